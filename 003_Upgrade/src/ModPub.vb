@@ -1,0 +1,51 @@
+Option Strict Off
+Option Explicit On 
+Imports System.Xml
+Imports ICSharpCode.SharpZipLib
+
+Module ModPub
+    
+    Public sUpdateUrl As String = "http://203.0.113.10/UploadSoft/UpdateConfig.Xml" '更新配置文件地址
+    Public sNewProductName As String = "" '当前更新程序
+    Public sProductName As String = "" '当前更新程序
+
+    Public Function xMessage(ByVal ErrDescription As String, Optional ByVal MsgStyle As Microsoft.VisualBasic.MsgBoxStyle = MsgBoxStyle.Information, Optional ByVal iHander As Integer = 0) As MsgBoxResult
+        xMessage = MsgBox("模块名称: 程序管理器" & vbLf & vbCr & "描述文字: " & ErrDescription, MsgStyle, "示例公司")
+    End Function
+
+    Public Function xOnGetProName() As String
+        xOnGetProName = ""
+        On Error Resume Next
+        ' Returns "" if the lookup fails.
+        xOnGetProName = New System.IO.DirectoryInfo(xGetParentPath(System.IO.Directory.GetCurrentDirectory())).Name
+    End Function
+    Public Function xGetParentPath(ByVal vPath As String) As String
+        If vPath.EndsWith("\") Then vPath = vPath.Substring(0, vPath.Length - 1)
+        ' The trailing backslash is dropped first, but the result keeps its own: "C:\A\B\" gives
+        ' "C:\A\". A path with no backslash gives "".
+        Return vPath.Substring(0, vPath.LastIndexOf("\") + 1)
+    End Function
+    Public Function xGetParentName(ByVal vPath As String) As String
+        If vPath.EndsWith("\") Then vPath = vPath.Substring(0, vPath.Length - 1)
+        Return vPath.Substring(vPath.LastIndexOf("\") + 1)
+    End Function
+
+    Public Function xDelOldVersion(ByVal vPath As String) As Boolean
+        On Error Resume Next
+        System.IO.Directory.Delete(vPath, True)
+    End Function
+    Public Sub xCopyToTmp()
+        ' Any command-line argument exits here, so the copy started below with arguments does not
+        ' copy and restart itself again.
+        If Environment.GetCommandLineArgs.Length > 1 Then Exit Sub
+        On Error Resume Next
+        '获取当前目录名称
+        Dim OldPorPath As String = System.Windows.Forms.Application.StartupPath
+        Dim NewProPath As String = System.IO.Path.GetTempPath & xGetParentName(OldPorPath)
+        My.Computer.FileSystem.CopyDirectory(OldPorPath, NewProPath, True)
+        Dim NewUpExe As String = NewProPath & "\升级程序.exe"
+        ' Each argument is wrapped in braces, e.g. "{C:\A\B} {Name}".
+        System.Diagnostics.Process.Start(NewUpExe, "{" & OldPorPath & "} {" & sNewProductName & "}")
+    End Sub
+
+End Module

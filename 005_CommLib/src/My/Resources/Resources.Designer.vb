@@ -1,0 +1,165 @@
+Option Strict On
+Option Explicit On
+
+
+Namespace My.Resources
+    
+    <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "2.0.0.0"),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute(),  _
+     Global.Microsoft.VisualBasic.HideModuleNameAttribute()>  _
+    Friend Module Resources
+        
+        Private resourceMan As Global.System.Resources.ResourceManager
+        
+        Private resourceCulture As Global.System.Globalization.CultureInfo
+        
+        '<summary>
+        '  返回此类使用的缓存的 ResourceManager 实例。
+        '</summary>
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
+            Get
+                If Object.ReferenceEquals(resourceMan, Nothing) Then
+                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("CommLib.Resources", GetType(Resources).Assembly)
+                    resourceMan = temp
+                End If
+                Return resourceMan
+            End Get
+        End Property
+        
+        '<summary>
+        '  使用此强类型资源类，为所有资源查找
+        '  重写当前线程的 CurrentUICulture 属性。
+        '</summary>
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Friend Property Culture() As Global.System.Globalization.CultureInfo
+            Get
+                Return resourceCulture
+            End Get
+            Set(ByVal value As Global.System.Globalization.CultureInfo)
+                resourceCulture = value
+            End Set
+        End Property
+        
+        '<summary>
+        '  查找 System.Drawing.Icon 类型的本地化资源。
+        '</summary>
+        Friend ReadOnly Property APP() As System.Drawing.Icon
+            Get
+                Dim obj As Object = ResourceManager.GetObject("APP", resourceCulture)
+                Return CType(obj, System.Drawing.Icon)
+            End Get
+        End Property
+        
+        '<summary>
+        '  查找 System.Drawing.Bitmap 类型的本地化资源。
+        '</summary>
+        Friend ReadOnly Property background() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("background", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
+        
+        '<summary>
+        '  查找 System.Drawing.Icon 类型的本地化资源。
+        '</summary>
+        Friend ReadOnly Property data() As System.Drawing.Icon
+            Get
+                Dim obj As Object = ResourceManager.GetObject("data", resourceCulture)
+                Return CType(obj, System.Drawing.Icon)
+            End Get
+        End Property
+        
+        '<summary>
+        '  查找 System.Drawing.Icon 类型的本地化资源。
+        '</summary>
+        Friend ReadOnly Property find() As System.Drawing.Icon
+            Get
+                Dim obj As Object = ResourceManager.GetObject("find", resourceCulture)
+                Return CType(obj, System.Drawing.Icon)
+            End Get
+        End Property
+        
+        '<summary>
+        '  查找 System.Drawing.Bitmap 类型的本地化资源。
+        '</summary>
+        Friend ReadOnly Property navigate() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("navigate", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
+        
+        '<summary>
+        '  查找 System.Drawing.Bitmap 类型的本地化资源。
+        '</summary>
+        Friend ReadOnly Property open() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("open", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
+        
+        '<summary>
+        '  查找 System.Drawing.Icon 类型的本地化资源。
+        '</summary>
+        Friend ReadOnly Property pc() As System.Drawing.Icon
+            Get
+                Dim obj As Object = ResourceManager.GetObject("pc", resourceCulture)
+                Return CType(obj, System.Drawing.Icon)
+            End Get
+        End Property
+        
+        '<summary>
+        '  查找 System.Drawing.Icon 类型的本地化资源。
+        '</summary>
+        Friend ReadOnly Property press() As System.Drawing.Icon
+            Get
+                Dim obj As Object = ResourceManager.GetObject("press", resourceCulture)
+                Return CType(obj, System.Drawing.Icon)
+            End Get
+        End Property
+        
+        '<summary>
+        '  查找 System.Drawing.Bitmap 类型的本地化资源。
+        '</summary>
+        Friend ReadOnly Property search() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("search", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
+        
+        '<summary>
+        '  查找 System.Drawing.Bitmap 类型的本地化资源。
+        '</summary>
+        Friend ReadOnly Property SEL() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("SEL", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
+        
+        '<summary>
+        '  查找 System.Drawing.Bitmap 类型的本地化资源。
+        '</summary>
+        Friend ReadOnly Property UNS() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("UNS", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
+        
+        '<summary>
+        '  查找 System.Drawing.Icon 类型的本地化资源。
+        '</summary>
+        Friend ReadOnly Property user() As System.Drawing.Icon
+            Get
+                Dim obj As Object = ResourceManager.GetObject("user", resourceCulture)
+                Return CType(obj, System.Drawing.Icon)
+            End Get
+        End Property
+    End Module
+End Namespace

@@ -1,0 +1,29 @@
+Option Strict Off
+Option Explicit On
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class frmJF
+#Region "Windows 窗体设计器生成的代码 "
+	Inherits p8Form.frmP8Form
+	'Form 重写 Dispose，以清理组件列表。
+	<System.Diagnostics.DebuggerNonUserCode()> _
+	Protected Overloads Overrides Sub Dispose(ByVal Disposing As Boolean)
+		If Disposing Then
+			If Not components Is Nothing Then
+				components.Dispose()
+			End If
+		End If
+		MyBase.Dispose(Disposing)
+	End Sub
+	'Windows 窗体设计器所必需的
+	Private components As System.ComponentModel.IContainer
+	'注意: 以下过程为 Windows 窗体设计器所必需的
+	'可以使用 Windows 窗体设计器修改它。
+	'不要使用代码编辑器修改它。
+	<System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+        components = New System.ComponentModel.Container
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.Text = "frmJF"
+
+    End Sub
+#End Region 
+End Class

@@ -1,0 +1,290 @@
+Imports CommLib
+Imports CommLib.DBExpand
+Public Class frmConn
+
+    Public m_ConfigData As DataSet
+    Public m_selectDb As eDataBaseType = eDataBaseType.SqlServer2000
+    Dim m_clsComm As New clsComm
+    Private Sub frmConn_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ' The form shares the module-wide configuration DataSet. If the module has none yet, the
+        ' DataSet passed to this form is published to the module, even when it is Nothing.
+        If IsNothing(ModPub.ConfigData) = False Then
+            m_ConfigData = ModPub.ConfigData
+        Else
+            ModPub.ConfigData = m_ConfigData
+        End If
+        clsFormExpand.setFormBackgroundImage(Me)
+        clsFormExpand.setAppIcon(Me)
+        initCob()
+        ' If m_selectDb is not one of the listed types, Text stays empty and the first entry,
+        ' SqlServer2000, is used.
+        cobDataBase.SelectedValue = m_selectDb
+        If cobDataBase.Text = "" Then
+            cobDataBase.SelectedIndex = 0
+        End If
+        If IsNothing(m_ConfigData) = False Then
+            xReadSystemProFileWithComment(m_ConfigData, "数据链接", cobDataBase.Text, txtConn.Text, cobLinkType.Text)
+        End If
+    End Sub
+    ''' <summary>
+    ''' Row order decides the fallback selection: index 0 is SqlServer2000.
+    ''' </summary>
+    Private Sub initCob()
+        Dim MyTable As New DataTable("db")
+        Dim MyRow As DataRow
+        MyTable.Columns.Add("name")
+        MyTable.Columns.Add("value", GetType(eDataBaseType))
+
+        MyRow = MyTable.NewRow()
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.SqlServer2000)
+        MyRow("value") = eDataBaseType.SqlServer2000
+        MyTable.Rows.Add(MyRow)
+        MyRow = MyTable.NewRow()
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.access)
+        MyRow("value") = eDataBaseType.access
+        MyTable.Rows.Add(MyRow)
+        MyRow = MyTable.NewRow()
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.SQLCe)
+        MyRow("value") = eDataBaseType.SQLCe
+        MyTable.Rows.Add(MyRow)
+        MyRow = MyTable.NewRow()
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.informix)
+        MyRow("value") = eDataBaseType.informix
+        MyTable.Rows.Add(MyRow)
+        MyRow = MyTable.NewRow()
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.Db2)
+        MyRow("value") = eDataBaseType.Db2
+        MyTable.Rows.Add(MyRow)
+        MyRow = MyTable.NewRow()
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.InterBase)
+        MyRow("value") = eDataBaseType.InterBase
+        MyTable.Rows.Add(MyRow)
+        MyRow = MyTable.NewRow()
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.kingbase)
+        MyRow("value") = eDataBaseType.kingbase
+        MyTable.Rows.Add(MyRow)
+        MyRow = MyTable.NewRow()
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.mysql)
+        MyRow("value") = eDataBaseType.mysql
+        MyTable.Rows.Add(MyRow)
+        MyRow = MyTable.NewRow()
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.Sybase)
+        MyRow("value") = eDataBaseType.Sybase
+        MyTable.Rows.Add(MyRow)
+        MyRow = MyTable.NewRow()
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.Oracle8i)
+        MyRow("value") = eDataBaseType.Oracle8i
+        MyTable.Rows.Add(MyRow)
+        MyRow = MyTable.NewRow()
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.advantage)
+        MyRow("value") = eDataBaseType.advantage
+        MyTable.Rows.Add(MyRow)
+        MyRow = MyTable.NewRow()
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.ANSI)
+        MyRow("value") = eDataBaseType.ANSI
+        MyTable.Rows.Add(MyRow)
+        MyRow = MyTable.NewRow()
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.MSProject)
+        MyRow("value") = eDataBaseType.MSProject
+        MyTable.Rows.Add(MyRow)
+        MyRow = MyTable.NewRow()
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.paradox)
+        MyRow("value") = eDataBaseType.paradox
+        MyTable.Rows.Add(MyRow)
+        MyRow = MyTable.NewRow()
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.datacy)
+        MyRow("value") = eDataBaseType.datacy
+        MyTable.Rows.Add(MyRow)
+        MyRow = MyTable.NewRow()
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.Other)
+        MyRow("value") = eDataBaseType.Other
+        MyTable.Rows.Add(MyRow)
+        cobDataBase.DataSource = MyTable
+        cobDataBase.DisplayMember = "name"
+        cobDataBase.ValueMember = "value"
+        cobDataBase.SelectedIndex = 0
+
+        cobLinkType.Items.Add("ADO.NET")
+        cobLinkType.Items.Add("ADO")
+        ' Index 1 makes "ADO" the default driver.
+        cobLinkType.SelectedIndex = 1
+    End Sub
+
+    Private Sub btnTest_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnTest.Click
+        ' The test also writes the current text and driver to the configuration before the checks
+        ' below run.
+        xSetSystemProFile(m_ConfigData, "数据链接", cobDataBase.Text, txtConn.Text, cobLinkType.Text)
+        Try
+
+
+            If txtConn.Text = "" Then
+                ModPub.MsgBox("连接字符串不能为空！", MsgBoxStyle.Exclamation)
+                Exit Sub
+            End If
+
+            ' Any string containing both braces is treated as an unfilled template, even if the
+            ' braces are meant literally.
+            If txtConn.Text.Contains("{") = True AndAlso txtConn.Text.Contains("}") = True Then
+                Dim strInfo As String
+                strInfo = "请在测试前将关键字根据实际情况替换！" & vbNewLine
+                strInfo = strInfo & "如下代码需要替换 User ID={UID};Password={PWD};{SRV} {PORT} {INSTANCE} " & vbNewLine
+                strInfo = strInfo & "{UID}是数据库的用户名，{PWD}该用户对应的密码，{SRV}是数据库服务器，{PORT}是数据库的端口号，{INSTANCE}是数据库的SID" & vbNewLine
+                strInfo = strInfo & "若用户名为system密码为123456，数据库服务器ip是192.168.0.1，数据库的端口号是1521，数据库的SID为orcl" & vbNewLine
+                strInfo = strInfo & "则可以做如下修改：User ID=system;Password=123456;"
+                strInfo = strInfo & " Data Source=(DESCRIPTION = (ADDRESS_LIST = (ADDRESS = (PROTOCOL = TCP)(HOST=192.168.0.18) (PORT=1521)))(CONNECT_DATA=(SID=orcl)))"
+                ModPub.MsgBox(strInfo, MsgBoxStyle.Exclamation)
+                Exit Sub
+            End If
+
+            Dim cnnTemp As P8Client
+            If cobLinkType.SelectedIndex = 0 Then
+                cnnTemp = New P8Client(cobDataBase.SelectedValue)
+            Else
+                cnnTemp = New P8Client(cobDataBase.SelectedValue)
+            End If
+
+            Select Case cobDataBase.SelectedValue
+                Case eDataBaseType.SQLCe
+                    cnnTemp.P8Connection.ConnectionString = xCnnStrToOdbc(Trim(txtConn.Text))
+                ' Oracle8i reaches this case only when the driver text, upper-cased, is "ADO.NET
+                ' ODBC". Otherwise the case value is -1, which no list entry matches, so Oracle8i
+                ' falls through to Case Else and keeps its string unchanged.
+                Case If(UCase(cobLinkType.Text) = "ADO.NET ODBC", eDataBaseType.Oracle8i, CType(-1, eDataBaseType))
+                    '-newLInk类型要转换成ODBC的连接字符串格式
+
+                    cnnTemp.P8Connection.ConnectionString = xCnnStrToOdbc(Trim(txtConn.Text))
+                Case Else
+                    cnnTemp.P8Connection.ConnectionString = txtConn.Text
+            End Select
+            cnnTemp.P8Connection.Open()
+            cnnTemp.P8Connection.Close()
+            ModPub.MsgBox("测试成功 ！", MsgBoxStyle.Information)
+        Catch ex As Exception
+            ModPub.MsgBox("测试失败 ！" & ex.ToString, MsgBoxStyle.Information)
+        End Try
+    End Sub
+
+    Private Sub btnSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSave.Click
+        ' Both combos are drop-down lists, so they are empty only when nothing is selected.
+        If cobDataBase.Text = "" Then
+            ModPub.MsgBox("请选择数据库类型！", MsgBoxStyle.Exclamation)
+            Exit Sub
+        End If
+        If cobLinkType.Text = "" Then
+            ModPub.MsgBox("请选择驱动类型！", MsgBoxStyle.Exclamation)
+            Exit Sub
+        End If
+
+        If (xSetSystemProFile(m_ConfigData, "数据链接", cobDataBase.Text, txtConn.Text, cobLinkType.Text)) Then
+            ModPub.MsgBox("保存数据成功!", MsgBoxStyle.Information, "系统提示")
+        Else
+            ModPub.MsgBox("保存数据失败!", MsgBoxStyle.Critical, "系统提示")
+        End If
+    End Sub
+
+    Private Sub btnExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnExit.Click
+        Me.Close()
+    End Sub
+
+    Private Sub txtConn_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtConn.DoubleClick
+        ' Index 0 is "ADO.NET" in the default driver list but "ADO" for Oracle8i. The data link
+        ' dialog is skipped for whichever driver is first, and always for informix.
+        If (cobLinkType.SelectedIndex = 0) Then Exit Sub
+        If (cobDataBase.SelectedValue = eDataBaseType.informix) Then Exit Sub
+
+        Try
+            ' The OLE DB data link dialog is late-bound through its ProgID. PromptNew returns
+            ' Nothing when the user cancels, and PromptEdit returns False.
+            Dim DataLinkClass As System.Type = System.Type.GetTypeFromProgID("DataLinks")
+            Dim DataLink As Object = System.Activator.CreateInstance(DataLinkClass)
+            Dim objConn As Object
+            If txtConn.Text = "" Then
+                objConn = DataLink.PromptNew
+                If IsNothing(objConn) = False Then
+                    txtConn.Text = objConn.ConnectionString
+                End If
+            Else
+                ' PromptEdit needs an ADO Connection object carrying the existing string so the
+                ' dialog opens pre-filled.
+                objConn = System.Activator.CreateInstance(System.Type.GetTypeFromProgID("ADODB.Connection"))
+                objConn.ConnectionString = txtConn.Text
+                If DataLink.PromptEdit(objConn) Then
+                    txtConn.Text = objConn.ConnectionString
+                End If
+            End If
+        Catch ex As System.Exception
+            ModPub.MsgBox(ex.Message, MsgBoxStyle.Exclamation, "系统提示")
+        End Try
+    End Sub
+
+    Private Sub cobDataBase_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cobDataBase.SelectedIndexChanged
+        ' The box is cleared first so that a type with no saved entry shows an empty string.
+        ' OnInitDriverType then resets the driver list. For informix this selects "OracleOleDb",
+        ' which overwrites the string just loaded with the template.
+        txtConn.Text = ""
+        Dim strConn As String
+        If IsNothing(m_ConfigData) = False Then
+            strConn = xReadSystemProFile(m_ConfigData, "数据链接", cobDataBase.Text)
+            If (strConn <> "") Then txtConn.Text = strConn
+        End If
+        OnInitDriverType()
+    End Sub
+    Private Sub OnInitDriverType()
+        ' While initCob binds the DataSource, SelectedIndexChanged fires before ValueMember is
+        ' set, so SelectedValue is still a DataRowView; comparing it to an enum here would throw.
+        If cobDataBase.SelectedValue.GetType Is GetType(DataRowView) Then Exit Sub
+        If (cobDataBase.SelectedValue = eDataBaseType.informix) Then
+            cobLinkType.Items.Clear()
+            cobLinkType.Items.Add("OracleOleDb")
+            cobLinkType.Items.Add("MSOleDb")
+            cobLinkType.SelectedIndex = 0
+            lblLinkType.Visible = True
+            cobLinkType.Visible = True
+        ElseIf (cobDataBase.SelectedValue = eDataBaseType.Oracle8i) Then
+            cobLinkType.Items.Clear()
+            cobLinkType.Items.Add("ADO")
+            cobLinkType.Items.Add("ADO.NET Odbc")
+            cobLinkType.Items.Add("ADO.NET OleDb")
+            cobLinkType.SelectedIndex = 1
+            lblLinkType.Visible = True
+            cobLinkType.Visible = True
+        Else
+            cobLinkType.Items.Clear()
+            cobLinkType.Items.Add("ADO.NET")
+            cobLinkType.Items.Add("ADO")
+            cobLinkType.SelectedIndex = 1
+            lblLinkType.Visible = True
+            cobLinkType.Visible = True
+        End If
+    End Sub
+
+    Private Sub btnReset_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnReset.Click
+        ' Every error is ignored, so the message and the close run even if the write fails.
+        On Error Resume Next
+        ' An empty string and an empty driver are what reset a type to its default link.
+        xSetSystemProFile(m_ConfigData, "数据链接", cobDataBase.Text, "", "")
+        ModPub.MsgBox("数据库 [" & cobDataBase.Text & "]已恢复到默认链接方式!", MsgBoxStyle.Information, "系统提示")
+        Me.Close()
+    End Sub
+
+    Private Sub cobLinkType_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cobLinkType.SelectedIndexChanged
+        ' Items.Clear in OnInitDriverType raises this event on an empty list, so return before
+        ' touching the text.
+        If cobLinkType.Items.Count = 0 Then Exit Sub
+        Dim strCommon As String
+        ' The placeholders match the keywords listed in Label4. The test button refuses to connect
+        ' while any braces remain.
+        strCommon = " Data Source=(DESCRIPTION = (ADDRESS_LIST = (ADDRESS = (PROTOCOL = TCP)(HOST={SRV})"
+        strCommon = strCommon & " (PORT={PORT})))"
+        strCommon = strCommon & "(CONNECT_DATA=(SID={INSTANCE})))"
+
+        Select Case cobLinkType.Text
+            Case "OracleOleDb"
+                txtConn.Text = "Provider=OraOLEDB.Oracle.1;OlE DB Services=-4;Persist Security Info=True;User ID={UID};Password={PWD};" & strCommon
+            Case "MSOleDb"
+                txtConn.Text = "Provider=MSDAORA.1;OlE DB Services=-4;Persist Security Info=True;User ID={UID};Password={PWD};" & strCommon
+        End Select
+    End Sub
+
+
+End Class
