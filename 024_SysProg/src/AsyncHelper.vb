@@ -1,4 +1,4 @@
-Imports System.ComponentModel
+﻿Imports System.ComponentModel
 
 ''' <summary>
 ''' Lets a worker thread drive the progress window through IProgress. Each call becomes a
@@ -79,6 +79,13 @@ Public Class AsyncHelper
         mNoticeInfo.iMethod = MethodType.DisposeProgress
         mNoticeInfo.sPara = Nothing
         ReportProgress(0, mNoticeInfo)
+    End Sub
+
+    ''' <summary>
+    ''' Closes the progress window, as Dispose does.
+    ''' </summary>
+    Public Sub DisposeProgress()
+        Me.Dispose()
     End Sub
 
     ''' <summary>

@@ -1,4 +1,4 @@
-Imports SysProgress
+Imports SysProg.SysProgress
 
 Friend Class FrmProgress
     Private mStartTime As Date

@@ -1,0 +1,21 @@
+#!/usr/bin/env bash
+# Builds every part that is in the build (All.slnx) and the tests, then runs the tests under
+# Mono and Xvfb in a GBK locale. The last line is "N passed, N failed".
+set -e
+cd "$(dirname "$0")"
+dotnet build All.slnx -nologo -v q
+dotnet build tests/Tests.vbproj -nologo -v q
+cp -u "$HOME"/.nuget/packages/xunit.runner.console/2.9.3/tools/net452/* bin/
+mkdir -p TestResults
+export MONO_IOMAP=all LANG=zh_CN.GBK LC_ALL=zh_CN.GBK
+set +e
+xvfb-run -a mono bin/xunit.console.exe bin/Tests.dll -noshadow -parallel none -xml TestResults/results.xml
+rc=$?
+set -e
+python3 - <<'PY'
+import xml.etree.ElementTree as E
+a = E.parse("TestResults/results.xml").getroot().findall("assembly")
+p = sum(int(x.get("passed", 0)) for x in a); f = sum(int(x.get("failed", 0)) for x in a)
+print(f"{p} passed, {f} failed")
+PY
+exit $rc
