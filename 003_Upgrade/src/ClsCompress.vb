@@ -262,9 +262,9 @@ Public Class ClsCompress
                 strTopDirectoryName = Directory.GetCurrentDirectory
             End If
 
-            ' The trailing backslash lets the folder and entry names below be joined by plain
-            ' concatenation.
-            If strTopDirectoryName.EndsWith("\") = False Then
+            ' The trailing separator (a root "/" under Mono has its own) lets the folder and entry
+            ' names below be joined by plain concatenation.
+            If strTopDirectoryName.EndsWith(Path.DirectorySeparatorChar) = False Then
                 strTopDirectoryName += "\"
             End If
 
@@ -524,7 +524,7 @@ Public Class ClsCompress
                 strTopDirectoryName = Directory.GetCurrentDirectory
             End If
 
-            If strTopDirectoryName.EndsWith("\") = False Then
+            If strTopDirectoryName.EndsWith(Path.DirectorySeparatorChar) = False Then
                 strTopDirectoryName += "\"
             End If
 
@@ -646,7 +646,7 @@ Public Class ClsCompress
     Private Shared Function IsInsideFolder(ByVal sBase As String, ByVal sTarget As String) As Boolean
         Try
             Dim sFullBase As String = Path.GetFullPath(sBase)
-            If sFullBase.EndsWith("\") = False Then
+            If sFullBase.EndsWith(Path.DirectorySeparatorChar) = False Then
                 sFullBase &= "\"
             End If
             Dim sFullTarget As String = Path.GetFullPath(sTarget)

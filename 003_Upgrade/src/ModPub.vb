@@ -5,7 +5,7 @@ Imports ICSharpCode.SharpZipLib
 
 Module ModPub
     
-    Public sUpdateUrl As String = "http://203.0.113.10/UploadSoft/UpdateConfig.Xml" '更新配置文件地址
+    Public sUpdateUrl As String = If(System.Configuration.ConfigurationManager.AppSettings("UpdateUrl"), "http://203.0.113.10/UploadSoft/UpdateConfig.Xml") '更新配置文件地址 (配置文件 UpdateUrl 优先)
     Public sNewProductName As String = "" '当前更新程序
     Public sProductName As String = "" '当前更新程序
 
@@ -22,12 +22,12 @@ Module ModPub
     Public Function xGetParentPath(ByVal vPath As String) As String
         If vPath.EndsWith("\") Then vPath = vPath.Substring(0, vPath.Length - 1)
         ' The trailing backslash is dropped first, but the result keeps its own: "C:\A\B\" gives
-        ' "C:\A\". A path with no backslash gives "".
-        Return vPath.Substring(0, vPath.LastIndexOf("\") + 1)
+        ' "C:\A\". A path with no "\" (nor the "/" of Mono's paths) gives "".
+        Return vPath.Substring(0, vPath.LastIndexOfAny("\/".ToCharArray) + 1)
     End Function
     Public Function xGetParentName(ByVal vPath As String) As String
         If vPath.EndsWith("\") Then vPath = vPath.Substring(0, vPath.Length - 1)
-        Return vPath.Substring(vPath.LastIndexOf("\") + 1)
+        Return vPath.Substring(vPath.LastIndexOfAny("\/".ToCharArray) + 1)
     End Function
 
     Public Function xDelOldVersion(ByVal vPath As String) As Boolean

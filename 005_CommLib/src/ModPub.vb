@@ -62,7 +62,7 @@ Public Module ModPub
             Return VB.MsgBox(vPrompt, vMsgBoxStyle, vTitle)
         Else
             ' The help button is added only when help is configured.
-            Return VB.MsgBox(vPrompt, vMsgBoxStyle + MsgBoxStyle.MsgBoxHelpButton, vTitle)
+            Return VB.MsgBox(vPrompt, vMsgBoxStyle + MsgBoxStyle.MsgBoxHelp, vTitle)
         End If
 
     End Function

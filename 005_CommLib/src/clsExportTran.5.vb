@@ -47,7 +47,7 @@ Partial Public Class clsExportTran
             sType = ""
 
             Select Case ExportFileType
-                Case eExportFileType.iExportCusName, eExportFileType.iExportItemName
+                Case eExportFileType.iExportProjectType, eExportFileType.iExportProject
 
                 Case eExportFileType.iExportAccount, eExportFileType.iExportAccount2
                     iBxfw = clsComm.xFormat(dict("row" & iRow & "col" & 3), clsComm.iDataFormat.iInteger, Nothing, 0)
@@ -84,7 +84,7 @@ Partial Public Class clsExportTran
                         iProjectStartCol = iProjectStartCol + 3
                     End If
 
-                Case eExportFileType.iExportSubj
+                Case eExportFileType.iExportGLBal
                     ' The two ledger layouts differ in column count, so the file reader must match
                     ' OnIsZZGLBal.
                     If Not clsFormExpand.OnIsZZGLBal(m_ClsForm) Then
@@ -103,7 +103,7 @@ Partial Public Class clsExportTran
                         sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 7), clsComm.iDataFormat.iDouble, 0, 4)
                         sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 8), clsComm.iDataFormat.iDouble, 0, 4)
                     End If
-                Case eExportFileType.iExportExpr
+                Case eExportFileType.iExportGLVoucher
                     If IsDBNull(dict("row" & iRow & "col" & 3)) OrElse IsNothing(dict("row" & iRow & "col" & 3)) Then
                         ' With no month column, the month is taken from characters 6 and 7 of the
                         ' formatted date text.
@@ -169,9 +169,9 @@ Partial Public Class clsExportTran
             ' Rows left empty are skipped but still counted.
             If sType <> "" Then
                 Select Case m_ExportType
-                    Case eExportType.iExportToTxt
+                    Case eExportType.iExportType_File
                         m_ExportStream.WriteLine(sType)
-                    Case eExportType.iExportToDll
+                    Case eExportType.iExportType_Class
                         sInfo = m_ExportClass.OnExport6(ExportFileType, sType)
                 End Select
             End If

@@ -69,7 +69,7 @@ L1:
         iDoubleBarWithTime = 5
     End Enum
 
-    Public Sub SetTipText(ByVal sTipTxt As String) Implements IProgress.SetTipText
+    Public Sub xSetTipText(ByVal sTipTxt As String) Implements IProgress.SetTipText
         On Error GoTo L0
         If OnCheckProgressObjExists() Then
             mProgressBars.xSetTipText(sTipTxt)
@@ -98,12 +98,12 @@ L0:
     ''' True once the window is gone, so a polling loop ends after Dispose or when the window is
     ''' closed. An error returns False.
     ''' </summary>
-    Public Function Stoped() As Boolean Implements IProgress.Stoped
+    Public Function xStoped() As Boolean Implements IProgress.Stoped
         On Error GoTo L0
         If OnCheckProgressObjExists() Then
-            Stoped = mProgressBars.xStoped
+            xStoped = mProgressBars.xStoped
         Else
-            Stoped = True
+            xStoped = True
         End If
 
         Exit Function
@@ -112,7 +112,7 @@ L0:
     ''' <summary>
     ''' The value overloads pass 1 and the step overloads pass 2 as the last argument.
     ''' </summary>
-    Public Sub SetProgressValue(ByVal maxStep As Integer, ByVal currentStep As Integer) Implements IProgress.SetProgressValue
+    Public Sub xSetProgressValue(ByVal maxStep As Integer, ByVal currentStep As Integer) Implements IProgress.SetProgressValue
         On Error GoTo L0
         If OnCheckProgressObjExists() Then
             mProgressBars.xSetProgressValue(maxStep, currentStep, 1)
@@ -121,7 +121,7 @@ L0:
 L0:
     End Sub
 
-    Public Sub SetProgressValue(ByVal currentStep As Integer) Implements IProgress.SetProgressValue
+    Public Sub xSetProgressValue(ByVal currentStep As Integer) Implements IProgress.SetProgressValue
         On Error GoTo L0
         If OnCheckProgressObjExists() Then
             mProgressBars.xSetProgressValue(currentStep, 1)
@@ -131,7 +131,7 @@ L0:
     End Sub
 
 
-    Public Sub SetProgressStep(ByVal maxStep As Integer, ByVal currentStep As Integer) Implements IProgress.SetProgressStep
+    Public Sub xSetProgressStep(ByVal maxStep As Integer, ByVal currentStep As Integer) Implements IProgress.SetProgressStep
         On Error GoTo L0
         If OnCheckProgressObjExists() Then
             mProgressBars.xSetProgressValue(maxStep, currentStep, 2)
@@ -140,7 +140,7 @@ L0:
 L0:
     End Sub
 
-    Public Sub SetProgressStep(ByVal currentStep As Integer) Implements IProgress.SetProgressStep
+    Public Sub xSetProgressStep(ByVal currentStep As Integer) Implements IProgress.SetProgressStep
         On Error GoTo L0
         If OnCheckProgressObjExists() Then
             mProgressBars.xSetProgressValue(currentStep, 2)
@@ -159,7 +159,7 @@ L0:
 L0:
     End Sub
 
-    Public Sub AddStep() Implements IProgress.AddStep
+    Public Sub xAddStep() Implements IProgress.AddStep
         On Error GoTo L0
         If OnCheckProgressObjExists() Then
             mProgressBars.xAddStep()
@@ -170,7 +170,7 @@ L0:
     End Sub
 
     ''' <summary>
-    ''' Uses the same xAddStep call as AddStep.
+    ''' Uses the same ProgressBars.xAddStep call as xAddStep.
     ''' </summary>
     Public Sub AddProgress() Implements IProgress.AddProgress
         On Error GoTo L0

@@ -324,7 +324,7 @@ Public Class frmMain
                 Exit Function
             End If
         End If
-        Dim wp As New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.formTip, SysProg.SysProgress.AviType.aniSearch)
+        Dim wp As New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iUp_Down, SysProg.SysProgress.AviType.iFind)
         wp.SetTipText("正在搜索...")
         AddHandler wp.DoWork, New System.ComponentModel.DoWorkEventHandler(AddressOf P8SearchWorkProc)
         AddHandler wp.RunWorkerCompleted, New System.ComponentModel.RunWorkerCompletedEventHandler(AddressOf P8SearchCompleteProc)
@@ -652,7 +652,7 @@ HError:
             Exit Sub
         End If
 
-        Dim wprocess As New SysProg.SysProgress(Me, SysProg.SysProgress.FormStyle.formTip, SysProg.SysProgress.AviType.aniNone)
+        Dim wprocess As New SysProg.SysProgress(Me, SysProg.SysProgress.FormStyle.iUp_Down, SysProg.SysProgress.AviType.iNone)
         wprocess.SetTipText("正在启动帐套搜索引擎...")
 
         obj = Activator.CreateInstance(t)
@@ -983,23 +983,15 @@ HError:
             Case "智能搜索" : Call SearchAuto()
             Case "手工搜索" : Call SearchManual()
             Case "文档搜索"
-                ofrm = GetObject(Application.StartupPath & "\p8Tool.dll", "p8Tool.frmFileCopy")
+                ' p8Tool's file search dialog does this work; it takes no config or export path.
+                ofrm = GetObject(Application.StartupPath & "\p8Tool.dll", "p8Tool.frmFileSearch")
                 If IsNothing(ofrm) Then Exit Sub
-                ofrm.m_ConfigData = ModMain.fConfigData
                 ofrm.ShowInTaskBar = False
-
-                Select Case clsComm.xGetDriverType(Application.StartupPath)
-                    Case IO.DriveType.Removable, IO.DriveType.Fixed
-                        sExpPath = System.IO.Path.GetPathRoot(Application.StartupPath) & "数据导出"
-                    Case Else
-                        sExpPath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Desktop) & "\数据导出"
-                End Select
-                ofrm.OnStart(sExpPath)
                 ofrm.ShowDialog()
             Case "主机搜索"
-                ofrm = GetObject(Application.StartupPath & "\p8Tool.dll", "p8Tool.frmMachineSearch")
-                If IsNothing(ofrm) Then Exit Sub
-                ofrm.ShowDialog()
+                ' CommLib's computer picker browses the network's computers.
+                ofrm = New ComputersDialog
+                ofrm.GetComputers(Me)
             Case "数据备份"
                 ofrm = GetObject(Application.StartupPath & "\p8Tool.dll", "p8Tool.frmBackup")
                 If IsNothing(ofrm) Then Exit Sub

@@ -33,9 +33,9 @@ Public Class AccountBookForm
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         ' The base start runs first with Nothing, then again with the filled settings.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.ZtData
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = {1}
-        mFormInfo.IntArrDataBaseType = {eDataBaseType.eMicrosoftAccess}
+        mFormInfo.IntArrDataBaseType = {eDataBaseType.eDB_Access}
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "*.mdb"
         mFormInfo.AcctFileCaption = "会计助手帐套文件 * .mdb"
@@ -98,7 +98,7 @@ Over:
         ' The third column is the database path: the folder taken from the account-book file
         ' name, then "\Data\", the book's cDatabaseName and ".mdb". Rows are read by position
         ' below, so the columns must stay in the order code, name, path.
-        _Sql += ",'" & xGetFileNameWOExt(xFormat(mFormInfo.AcctFile, clsComm.iDataFormat.Include_Window_Main_Path, Nothing, 0)) & "\Data\'" & "+ i.cDatabaseName + '.mdb'"
+        _Sql += ",'" & xGetFileNameWOExt(xFormat(mFormInfo.AcctFile, clsComm.iDataFormat.iString, Nothing, 0)) & "\Data\'" & "+ i.cDatabaseName + '.mdb'"
         _Sql += " FROM xz_AccountBook b"  '帐套文件
         _Sql += " INNER JOIN xz_AccountBookInfo i ON b.cAccountID = i.cAccountID"    '帐套信息
         ' Sorted by book number.
@@ -282,7 +282,7 @@ HandlerErr:
         TVItems.Nodes.Clear()
         Dim dt As DataTable = Nothing
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.in_Combine Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             dt = OnLoadDataFile(sFile)
         Else
             dt = OnLoadDataFile(sFile)
@@ -383,7 +383,7 @@ HandlerErr:
         ' Nothing runs if input checking fails.
         If OnCheckInput() = False Then Exit Function
         '----------------------------
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ZtData, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim vStep As New clsProStep(Me)
         ' The step count is set before any book is exported; each finished export step calls
@@ -428,29 +428,29 @@ HandlerErr:
         ' The six files are exported only when 合法性财务信息 is chosen, and each only if its file
         ' type is selected. Their results are not checked here, so a failed step does not stop
         ' the next.
-        If iExportInfo.Contains(clsComm.eExportInfo.合法性财务信息) Then
-            If CheckExportFile(clsExportTran.eExportFileType.会计期间) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.项目类型) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.项目目录) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.会计科目) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
 
 
-            If CheckExportFile(clsExportTran.eExportFileType.科目余额) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.凭证归集) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
 
@@ -465,7 +465,7 @@ HandlerErr:
         Dim strErr As String = ""
         OnTranPeriod = False
         '----------------------------------
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
         ' A user stop ends the step before its progress tick and returns False.
@@ -484,7 +484,7 @@ HandlerErr:
         ' whatever value it holds.
         iMaxProjectCount = 0
         '------------------------------------------------
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目类型, mFormInfo.MyP8Client, strErr, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strErr, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -500,7 +500,7 @@ HandlerErr:
         Dim strErr As String = ""
         Dim dt As New DataTable
         OnTranProject = False
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目目录, mFormInfo.MyP8Client, strErr, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, strErr, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -519,7 +519,7 @@ HandlerErr:
             "select csubcode ,csubname ,left(csubcode,1) ,iif(cjdorien='借',1,-1),0 " & _
             "from A_SubCode " & _
             "order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计科目, mFormInfo.MyP8Client, strErr, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, strErr, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -565,7 +565,7 @@ HandlerErr:
             strErr += " and a.cPeriod=1"
             strErr += " order by 1"
         End If
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额, mFormInfo.MyP8Client, strErr, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strErr, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -589,7 +589,7 @@ HandlerErr:
         strErr += " Where a.cacctyear = " & CurYear & "  And a.nvoucherid = b.nvoucherid"
         strErr += " order by 2,5"
         '---------------------------------------------------------
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证归集, mFormInfo.MyP8Client, strErr, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strErr, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -630,7 +630,7 @@ HandlerErr:
         If IsNothing(dt) OrElse dt.Rows.Count = 0 Then
             OnGetOption = ""
         Else
-            OnGetOption = xFormat(dt.Rows(0)(0), clsComm.iDataFormat.Include_Window_Main_Path, Nothing, 0)
+            OnGetOption = xFormat(dt.Rows(0)(0), clsComm.iDataFormat.iString, Nothing, 0)
         End If
     End Function
 

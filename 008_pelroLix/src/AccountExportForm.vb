@@ -48,12 +48,12 @@ Public Class AccountExportForm
         ' been filled in below.
         Call MyBase.OnP8Start(Nothing)
         '初始化主窗体
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eGL
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         ' Oracle is the only database type offered, and fn_TBName only adds the schema prefix
         ' for Oracle.
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.Oracle}
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.BaseData}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.Oracle
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Oracle}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle
         m_DataBaseType = mFormInfo.eDataBaseType
 
         Call MyBase.OnP8Start(mFormInfo)
@@ -384,7 +384,7 @@ L0:
             Exit Function
         End If
         '2.创建进度条
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.eExport, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim m_clsProStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(m_clsProStep.OnGetSetp)
@@ -424,35 +424,35 @@ L0:
         pAvi.xAddStep()
 
         '如果有导入基本信息,则将基本信息导出
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.BaseData) Then '导出基本信息
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then '导出基本信息
             ' The export order matters. OnTranProjectType sets iMaxProjectCount, which the
             ' account, balance and voucher exports rely on. If that file type is not selected,
             ' the count keeps its earlier value, 0 at first.
             Dim bolZZST As Boolean = False
 
             '导出会计期
-            bolZZST = CheckExportFile(CommLib.clsExportTran.eExportFileType.Period)
+            bolZZST = CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod)
             If bolZZST Then OnTranPeriod()
 
             '导出项目逻辑类型
-            bolZZST = CheckExportFile(CommLib.clsExportTran.eExportFileType.ProjectType)
+            bolZZST = CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType)
             If bolZZST Then OnTranProjectType()
 
 
             '导出项目
-            bolZZST = CheckExportFile(CommLib.clsExportTran.eExportFileType.Project)
+            bolZZST = CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject)
             If bolZZST Then OnTranProject()
 
             '导出科目表
-            bolZZST = CheckExportFile(CommLib.clsExportTran.eExportFileType.Account)
+            bolZZST = CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount)
             If bolZZST Then OnTranAccount()
 
             '导出科目余额表
-            bolZZST = CheckExportFile(CommLib.clsExportTran.eExportFileType.GLBal)
+            bolZZST = CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal)
             If bolZZST Then OnTranGLBal()
 
             '导出凭证表 iExportInfo
-            bolZZST = CheckExportFile(CommLib.clsExportTran.eExportFileType.GLVoucher)
+            bolZZST = CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher)
             If bolZZST Then OnTranGLVoucher()
 
 
@@ -474,7 +474,7 @@ L0:
         sql = sql & " and P_PNO between " & BegPeriod & " and " & EndPeriod
         sql = sql & " and COMPANY_FY = " & CurYear
         sql = sql & " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Period, mFormInfo.MyP8Client, sql, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sql, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -516,7 +516,7 @@ L0:
         sql = sql & " and mdattr='D' and md_id!='1' and md_id!='C'"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sql, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -595,7 +595,7 @@ L0:
         ' The sort applies to the whole union: first by type code, then by item code.
         sql = sql & " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sql, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -634,7 +634,7 @@ L0:
         sql = sql & " And ATTR_B <> '9'"
         sql = sql & " order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -662,7 +662,7 @@ L0:
                 sql = sql & vbCrLf & " order by 1"
                 ' The sixth argument is False only for the first period and True for every
                 ' later one.
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sql, pAvi, (i > BegPeriod)) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, (i > BegPeriod)) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -722,7 +722,7 @@ L0:
             For i = 1 To iMaxProjectCount
                 sql = sql & "," & CStr(i + 1)
             Next
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
         End If
         pAvi.xAddStep()
@@ -790,7 +790,7 @@ L0:
         sql = sql & " order by 2,4,5 ,v.V_SEQ"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -803,7 +803,7 @@ L0:
     ''' </summary>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         '表名增加库名前缀
-        If mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.Oracle Then
+        If mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             fn_TBName = mDBName & "." & sTableName
         Else
             fn_TBName = sTableName

@@ -29,10 +29,10 @@ Public Class AccountExportForm2
         ' The base is started once without form info and again at the end, after mFormInfo
         ' holds the collect type and database types.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.eCollectAcct
-        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eOracle, DBExpand.eDataBaseType.eSqlServer, DBExpand.eDataBaseType.eAccess}
-        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.eMasterFile}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eSqlServer
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eDB_Oracle, DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_Access}
+        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         ' m_DataBaseType picks the SQL dialect, while fn_TBName reads mFormInfo.eDataBaseType.
         ' OnLoadTree copies the value again so the two agree.
         m_DataBaseType = mFormInfo.eDataBaseType
@@ -307,7 +307,7 @@ L0:
         If Not OnCheckInput() Then
 
         Else
-            pAvi = New clsProgress(clsProgress.iProgressBarType.eTasklogV4, Me)
+            pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
             mFormInfo.TranPgr = pAvi
             Dim vStep As clsProStep = New clsProStep(Me)
             pAvi.xSetProgressStep(vStep.OnGetSetp(), 0)
@@ -346,23 +346,23 @@ L0:
             ' account, balance and voucher exports all loop over them, so it has to run before
             ' those steps. If it is not selected, the count stays 0 and their dimension loops
             ' add nothing.
-            If iExportInfo.Contains(clsComm.eExportInfo.eMasterFile) Then
-                If CheckExportFile(clsExportTran.eExportFileType.mAcctGLPeriod) Then
+            If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                     Call OnTranPeriod()
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.mAcctProjectType) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                     Call OnTranProjectType()
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.mAcctProject) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                     Call OnTranProject()
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.mAcctChartOfAccount) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                     Call OnTranAccount()
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.mAcctGLBalance) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                     Call OnTranGLBal()
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.mAcctGLVoucher) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                     Call OnTranGLVoucher()
                 End If
             End If
@@ -379,7 +379,7 @@ L0:
         ' Start date: year CurYear+byear, month bmonth or the period's month, day bday or 1.
         ' End date: the given eday, or the last day of the end month when eday is NULL. With
         ' all offsets NULL, month 2 runs from its day 1 to its last day.
-        If m_DataBaseType = DBExpand.eDataBaseType.eOracle Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSql = "SELECT month"
             sSql = sSql & ",to_date("
             sSql = sSql & "   to_Char(" & CurYear & " + nvl(byear,0),'0000')"
@@ -426,7 +426,7 @@ L0:
 
         sSql = sSql & " Order by 1 "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.mAcctGLPeriod, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             '------此处是出错退出。
             Exit Function
         Else
@@ -478,7 +478,7 @@ L999:
         sSql = sSql & ")"
         sSql = sSql & vbCrLf & " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.mAcctProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             '------此处是出错退出。
             Exit Function
         Else
@@ -535,12 +535,12 @@ L999:
 
         ' This ORDER BY applies to the whole UNION ALL.
         sSql = sSql & " ORDER BY 1,2"
-        If Not m_DataBaseType = DBExpand.eDataBaseType.eOracle Then
+        If Not m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' The replacement runs over the whole statement, so no literal built into these
             ' queries may contain "||".
             sSql = Replace(sSql, "||", "+")
         End If
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.mAcctProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             '------此处是出错退出。
             Exit Function
         Else
@@ -565,7 +565,7 @@ L999:
         sSql = sSql & ",ANAME"
         sSql = sSql & ",TYPE"
         sSql = sSql & ",DC"
-        If m_DataBaseType = DBExpand.eDataBaseType.eOracle Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' Dimension count: 1 if blevl is above 0 (key B), plus 1 for each other key whose
             ' property bit is set. An account with blevl 2 and two bits set gives 3.
             sSql = sSql & ",case when nvl(blevl,0)>0 then 1 else 0 end"
@@ -605,7 +605,7 @@ L999:
         ' not true, so the account falls to ELSE and is marked as detail (1).
         sSql = sSql & "  WHERE c.acode LIKE a.acode ||'%' AND len(c.acode) > len(a.acode))"
         sSql = sSql & "<> '' THEN 0 ELSE 1 END AS detail"
-        If Not m_DataBaseType = DBExpand.eDataBaseType.eOracle Then
+        If Not m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' This replacement must stay before FROM and the other text are appended, or the
             ' appended text would need the same handling.
             sSql = Replace(sSql, "||", "+")
@@ -617,7 +617,7 @@ L999:
 
 
         ' iMaxProjectCount is passed here, where the period and project exports pass 1.
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.mAcctChartOfAccountProject, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             '------此处是出错退出。
             Exit Function
         Else
@@ -687,7 +687,7 @@ L999:
                 sSql = sSql & vbCrLf & " group by acode order by 1"
                 ' The flag is False only for the first period of the range, so that period's
                 ' call differs from the ones after it.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.mAcctGLBalance, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") Then
                     '------此处是出错退出。
                     Exit Function
                 Else
@@ -719,7 +719,7 @@ L999:
             sSql = sSql & " GROUP BY a.acode"
             sSql = sSql & vbCrLf & " union all" & vbCrLf
             sSql = sSql & " SELECT a.acode"
-            If m_DataBaseType = DBExpand.eDataBaseType.eOracle Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 ' A blank code (' ') is exported as the literal shown. NULL means the account
                 ' does not use that dimension, so the two cases stay distinct.
                 sSql = sSql & ",case when nvl(a.blevl,0)>0 then case when b.bcode = ' ' then '无' else b.bcode end else NULL end"
@@ -743,7 +743,7 @@ L999:
             sSql = sSql & " Where year= " & CurYear
             sSql = sSql & " and month=" & BegPeriod - 1
             sSql = sSql & " and a.acode=b.acode"
-            If m_DataBaseType = DBExpand.eDataBaseType.eOracle Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSql = sSql & " and (nvl(a.blevl,0)>0"
                 For i = 1 To iMaxProjectCount - 1
                     sSql = sSql & " or bitand(a.property," & fn_Property(vProjKey(i)) & ")<>0"
@@ -767,7 +767,7 @@ L999:
                 sSql = sSql & "," & i + 1
             Next
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.mAcctGLBalance, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
                 '------此处是出错退出。
                 Exit Function
             Else
@@ -802,7 +802,7 @@ L999:
         sSql = sSql & ",m.vno"
         sSql = sSql & ",m.vappendix"
         sSql = sSql & ",b.acode"
-        If m_DataBaseType = DBExpand.eDataBaseType.eOracle Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSql = sSql & ",case when nvl(a.blevl,0)>0 then case when b.bcode = ' ' then '无' else b.bcode end else NULL end"
             For i = 1 To iMaxProjectCount - 1
                 sSql = sSql & ",case when bitand(a.property," & fn_Property(vProjKey(i)) & ")<>0 then case when b." & vProjKey(i) & "code = ' ' then '无' else b." & vProjKey(i) & "code end else NULL end"
@@ -841,7 +841,7 @@ L999:
         ' This order keeps the lines of one voucher together and in entry order.
         sSql = sSql & " Order by m.month,m.vtype,m.vno,b.ino"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.mAcctGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             '------此处是出错退出。
             Exit Function
         Else
@@ -878,7 +878,7 @@ L999:
         If IsNothing(tep) = True OrElse tep.Rows.Count = 0 Then
             Return 0
         Else
-            Return clsComm.xFormat((tep.Rows(0)(0)), clsComm.iDataFormat.eNumber, Nothing, 0)
+            Return clsComm.xFormat((tep.Rows(0)(0)), clsComm.iDataFormat.iInteger, Nothing, 0)
         End If
 L0:
     End Function
@@ -887,7 +887,7 @@ L0:
     ''' sTableName, so "balance b" becomes "&lt;db&gt;.balance b".
     ''' </summary>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
-        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eOracle Then
+        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             fn_TBName = mDBName & "." & sTableName
         Else
             fn_TBName = sTableName
@@ -911,7 +911,7 @@ L0:
         If (IsNothing(tep) = True OrElse tep.Rows.Count = 0) Then
             Return ""
         Else
-            Return clsComm.xFormat(tep.Rows(0)(0), clsComm.iDataFormat.eString, Nothing, 0)
+            Return clsComm.xFormat(tep.Rows(0)(0), clsComm.iDataFormat.iString, Nothing, 0)
         End If
 
 

@@ -45,8 +45,8 @@ Public Class AccountExportForm3
     ''' </summary>
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.eNone
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.eAcct}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_DB2}
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "Ztdbf.ovl"
@@ -130,19 +130,19 @@ ErrorProc:
         Dim vRow As DataRow
         For i = 0 To vData.Rows.Count - 1
             ' Rows with a blank zt are skipped.
-            If clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.eString, Nothing, 0) <> "" Then
+            If clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 vRow = vTran.NewRow
                 'select zt ",ztm ",ztml 
-                vRow("ZtBh") = clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.eString, Nothing, 0)
-                vRow("ZtName") = clsComm.xFormat(vData.Rows(i).Item(1), clsComm.iDataFormat.eString, Nothing, 0)
-                vRow("DBName") = clsComm.xFormat(vData.Rows(i).Item(2), clsComm.iDataFormat.eString, Nothing, 0)
+                vRow("ZtBh") = clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                vRow("ZtName") = clsComm.xFormat(vData.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
+                vRow("DBName") = clsComm.xFormat(vData.Rows(i).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
                 vRow("ServerName") = MyBase.cobServer.Text
                 vRow("DBType") = m_DataBaseType
                 vRow("UID") = MyBase.txtUID.Text
                 vRow("PWD") = MyBase.txtPWD.Text
                 ' DispName is "zt|ztm". iniTranPar takes the part after the first "|" as the
                 ' company name.
-                vRow("DispName") = clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.eString, Nothing, 0) & "|" & clsComm.xFormat(vData.Rows(i).Item(1), clsComm.iDataFormat.eString, Nothing, 0)
+                vRow("DispName") = clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) & "|" & clsComm.xFormat(vData.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
 
                 vTran.Rows.Add(vRow)
             End If
@@ -304,7 +304,7 @@ ErrorProc:
     ''' </summary>
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eCommon, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim vProStep As New clsProStep(Me)
@@ -322,7 +322,7 @@ ErrorProc:
         TVItems.Nodes.Clear()
         Dim vTable As DataTable = Nothing
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eFileAuto Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             vTable = OnLoadAcctFile(mFormInfo.AcctFile)
         Else
             vTable = OnLoadDataFile(vData)
@@ -385,23 +385,23 @@ ErrorProc:
         EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") = False Then Exit Function
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.eAcct) = True Then
-            If CheckExportFile(clsExportTran.eExportFileType.ePeriod) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then
                 Call OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eProjectType) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
                 Call OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eProject) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then
                 Call OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eAcctDefine) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then
                 Call OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eGLBal) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then
                 Call OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eGLVoucher) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then
                 Call OnTranGLVoucher()
             End If
         End If
@@ -415,7 +415,7 @@ ErrorProc:
         vSql = ""
 
         ' All 12 monthly periods of CurYear are written, whatever BegPeriod and EndPeriod are.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.eMonth, 12, 0, _
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, _
                                     CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped Then
             Exit Function
@@ -432,7 +432,7 @@ ErrorProc:
         ' set to 0 in this form.
         iMaxProjectCount = 0
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProjectType _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType _
             , mFormInfo.MyP8Client, _
                 vSql, pAvi, False, 1, "") = False Then Exit Function
 
@@ -449,7 +449,7 @@ ErrorProc:
         vSql = ""
 
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProject, mFormInfo.MyP8Client, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, _
                 vSql, pAvi, False, 1, "") = False Then Exit Function
 
         If pAvi.xStoped Then
@@ -473,7 +473,7 @@ ErrorProc:
         vSql = vSql & " FROM kmdbf.cwf "
         vSql = vSql & " Order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAcctDefine, mFormInfo.MyP8Client, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, _
                 vSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
         If pAvi.xStoped Then
@@ -493,7 +493,7 @@ ErrorProc:
         ' here.
         If clsFormExpand.OnIsZZGLBal(mFormInfo) = True Then
             For i As Integer = BegPeriod To EndPeriod
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBal, _
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                     mFormInfo.MyP8Client, vSql, pAvi, (i > BegPeriod), 1, "") = False Then Exit Function
                 If pAvi.xStoped Then
                     Exit Function
@@ -509,7 +509,7 @@ ErrorProc:
             vSql = vSql & " where km<>''"
             vSql = vSql & " Order By 1"
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBal, _
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                     mFormInfo.MyP8Client, vSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
             If pAvi.xStoped Then
                 Exit Function
@@ -569,7 +569,7 @@ ErrorProc:
         ' 14 columns in the same order, or these positions point at other fields.
         vSql = vSql & vbCrLf & " order by 2,5,14"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLVoucher, mFormInfo.MyP8Client, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, _
                     vSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
         If pAvi.xStoped Then

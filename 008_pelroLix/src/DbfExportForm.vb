@@ -52,9 +52,9 @@ Partial Public Class DbfExportForm
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         ' Called with Nothing first, then again once mFormInfo is filled.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.GetFromCustSell
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.Voucher}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.Dbase4}
+        mFormInfo.eCollectType = eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_DBaseIII}
 
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "*.WXH"
@@ -112,7 +112,7 @@ ErrorHand:
         Dim strFilePath As String = ""
         Dim strFilter As String = ""
         Dim iCount As Integer = 0
-        Dim FileSearcher As FileSearch
+        Dim FileSearcher As FileInfo()
         Dim i As Integer
         Dim sAttributes As String = Hex(16)
         Dim ID As Long
@@ -139,10 +139,9 @@ ErrorHand:
 
         strFilePath = sFile & "\"
 
-        FileSearcher = New FileSearch(New DirectoryInfo(strFilePath), "*.WXH", "*")
+        FileSearcher = New DirectoryInfo(strFilePath).GetFiles("*.WXH")
 
-        FileSearcher.Search(Nothing, Nothing, Nothing)
-        iCount = FileSearcher.Files.Count
+        iCount = FileSearcher.Length
 
         If iCount = 0 Then
             Return d_AcctData
@@ -150,7 +149,7 @@ ErrorHand:
 
         For i = 0 To iCount - 1
 
-            sName = xTrim(FileSearcher.Files.Item(i).ToString)
+            sName = xTrim(FileSearcher(i).Name)
 
             If sName <> "." And _
                 sName <> ".." And _
@@ -319,7 +318,7 @@ ErrorHand:
         Next
     End Function
 
-    Private m_DataBaseType As eDataBaseType = eDataBaseType.Dbase4
+    Private m_DataBaseType As eDataBaseType = eDataBaseType.eDB_DBaseIII
     Private iExportInfo As ArrayList = mArrExportInfo
 
     Private vAcct As DataRow
@@ -383,7 +382,7 @@ ErrorHand:
         If Me.OnCheckInput() = False Then
             Exit Function
         End If
-        pAvi = New clsProgress(clsProgress.iProgressBarType.SimpleProgressBar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
 
         mFormInfo.TranPgr = pAvi
 
@@ -400,7 +399,7 @@ ErrorHand:
 
         TVItems.Nodes.Clear()
         Dim d_FilesSource As DataTable = Nothing
-        If mFormInfo.eCollectStyle = eCollectStyle.GetFromFile Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             d_FilesSource = OnLoadAcctFile(mFormInfo.AcctFile)
         Else
             d_FilesSource = OnLoadDataFile(vData)
@@ -496,34 +495,34 @@ ErrorHand:
         pAvi.xAddStep()
 
 
-        If iExportInfo.Contains(eExportInfo.Voucher) = True Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) = True Then
             '创建期间文件
-            If CheckExportFile(eExportFileType.Period) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
 
             '创建核算项目类型文件
-            If CheckExportFile(eExportFileType.ItemClass) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
 
             '创建核算项目文件
-            If CheckExportFile(eExportFileType.ItemInfo) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
             '创建科目信息文件
-            If CheckExportFile(eExportFileType.AccountInfo) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
 
             '创建余额文件
-            If CheckExportFile(eExportFileType.GLBal) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
 
             '创建传票文件
-            If CheckExportFile(eExportFileType.GLVoucher) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -544,7 +543,7 @@ ErrorHand:
         Dim sSql As String = ""
         OnTranPeriod = False
 
-        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.PC_UFO_Data, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
 
@@ -566,7 +565,7 @@ ErrorHand:
         OnTranProjectType = False
 
         iMaxProjectCount = 0
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ItemClass, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             Exit Function
         End If
 
@@ -588,7 +587,7 @@ ErrorHand:
         OnTranProject = False
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ItemInfo, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             Exit Function
         End If
 
@@ -620,7 +619,7 @@ ErrorHand:
 
         sSql = sSql & " FROM subject Order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.AccountInfo, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
 
@@ -644,7 +643,7 @@ ErrorHand:
         Dim iPNum As Integer
         ' Without the first-period balance table an empty balance file is written instead.
         If Not File.Exists(mTempPath & "\bg" & iPeriodIndex & ".dbf") Then
-            If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.GLBal, pAvi) Then
+            If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportGLBal, pAvi) Then
                 Exit Function
             End If
         Else
@@ -692,7 +691,7 @@ ErrorHand:
 
                     iP = iP + 1
 
-                    If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, (iP > BegPeriod), 1, "") Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (iP > BegPeriod), 1, "") Then
                         Exit Function
                     End If
                     If pAvi.xStoped() = True Then
@@ -710,7 +709,7 @@ ErrorHand:
                 sSql = sSql & " group by b.科目代码,b.借贷"
                 sSql = sSql & " order by 1"
 
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
                     Exit Function
                 End If
 
@@ -763,7 +762,7 @@ ErrorHand:
 
         '执行文件提取 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
 
@@ -812,7 +811,7 @@ ErrorHand:
     ''' always add their own.
     ''' </summary>
     Private Function xGetTempPath() As String
-        Dim lpBuff As VB.Compatibility.VB6.FixedLengthString = New VB.Compatibility.VB6.FixedLengthString(1024)
+        Dim lpBuff = New With {.Value = New String(Chr(0), 1024)}
         Dim lResult As Integer
         Dim sRes As String
 

@@ -37,11 +37,11 @@ Public Class EnterpriseLeExportForm
         ' The base start runs first with Nothing and again once mFormInfo is filled.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.p8Z
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
         ' Only the PZFile data type is offered.
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.PZFile}
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.pExport}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.PZFile
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_FoxProv}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_FoxProv
         m_DataBaseType = mFormInfo.eDataBaseType
         mFormInfo.DataUsePath = True
         mFormInfo.DataFileCaption = "企业乐数据文件"
@@ -251,7 +251,7 @@ err_handle:
         If OnCheckInput() = False Then
         Else
 
-            pAvi = New clsProgress(clsProgress.iProgressBarType.P8Loading, Me)
+            pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
             mFormInfo.TranPgr = pAvi
 
             Dim clsStep As New clsProStep(Me)
@@ -292,23 +292,23 @@ err_handle:
 
         ' Return values of the parts below are not checked, so one failing part does not stop
         ' the next.
-        If iExportInfo.Contains(clsComm.eExportInfo.pExport) Then
-            If Me.CheckExportFile(clsExportTran.eExportFileType.kjqj) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 Me.OnTranPeriod()
             End If
-            If Me.CheckExportFile(clsExportTran.eExportFileType.fzlbmc) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If Me.CheckExportFile(clsExportTran.eExportFileType.fzmc) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 Me.OnTranProject()
             End If
-            If Me.CheckExportFile(clsExportTran.eExportFileType.kjkm) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 Me.OnTranAccount()
             End If
-            If Me.CheckExportFile(clsExportTran.eExportFileType.kmye) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 Me.OnTranGLBal()
             End If
-            If Me.CheckExportFile(clsExportTran.eExportFileType.kjpz) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 Me.OnTranGLVoucher()
             End If
         End If
@@ -323,8 +323,8 @@ err_handle:
 
         OnTranPeriod = False
         ' The period file always lists 12 monthly periods, whatever range was chosen.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.MonthOnly, 12, _
-                                      clsComm.eLangType.ChinType, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, _
+                                      0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
         ' A stop request leaves the result False and skips the progress step.
@@ -345,7 +345,7 @@ err_handle:
         iMaxProjectCount = 0
         OnTranProjectType = False
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fzlbmc, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -360,7 +360,7 @@ err_handle:
 
         OnTranProject = False
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fzmc, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -395,7 +395,7 @@ err_handle:
         sSQL = sSQL & " WHERE kmfx = 2"
         sSQL = sSQL & " ORDER BY 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.kjkm, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -466,7 +466,7 @@ err_handle:
 
                 ' Every period's rows go to the same kmye file. The flag is False only for the
                 ' first period and True for each later one.
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.kmye, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") = False Then
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") = False Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then
@@ -505,7 +505,7 @@ err_handle:
 
             sSQL = sSQL & " ORDER BY 1"
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.kmye, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
                 Exit Function
             End If
             If pAvi.xStoped Then
@@ -547,7 +547,7 @@ err_handle:
         ' Rows are ordered by period, then date, then voucher number.
         sSQL = sSQL & " ORDER BY 3,2,5"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.kjpz, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -560,7 +560,7 @@ err_handle:
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         ' Only SQL2000 tables are prefixed with the database name. Any alias follows after a
         ' space.
-        If mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQL2000 Then
+        If mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             fn_TBName = mDBName & "." & sTableName
 
         Else

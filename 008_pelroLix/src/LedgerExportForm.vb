@@ -1,5 +1,4 @@
 Option Explicit On
-Imports p8Form.clsForm
 Imports p8Form.clsProStep
 Imports CommLib.clsComm
 Imports System.Windows.Forms
@@ -23,7 +22,7 @@ Public Class LedgerExportForm
     Private BegPeriod As Integer = iBegPeriod   '起始期间
     Private EndPeriod As Integer = iEndPeriod   '截至期间
 
-    Private m_DataBaseType As DBExpand.eDataBaseType = eDataBaseType.SQLServer
+    Private m_DataBaseType As DBExpand.eDataBaseType = eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
 
@@ -44,10 +43,10 @@ Public Class LedgerExportForm
         ' info and database type are set.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = eCollectType.All_Depart
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.常规}
+        mFormInfo.eCollectType = eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
 
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.SQLServer}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -82,7 +81,7 @@ err_:
 
         ' The progress object must exist before GetNode, because every export step reports to and
         ' checks pAvi.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.less, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim vProStep As clsProStep
@@ -351,7 +350,7 @@ err_:
 
         ' The period file is always written as a yearly calendar of 12 periods for CurYear,
         ' whatever range is selected.
-        If mExportClass.xExportPeriod(Me.sExportPath, ePeriodType.iYear, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(Me.sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
         Else
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -362,7 +361,7 @@ err_:
         Dim sql As String = ""
         OnTranProjectType = False
 
-        If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.proType, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then
         Else
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -373,7 +372,7 @@ err_:
         Dim sql As String = ""
         OnTranProject = False
 
-        If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.project, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then
         Else
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -391,7 +390,7 @@ err_:
         sql &= " 0"
         sql &= " from DM"
         sql &= " order by 1"
-        If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.Kemu, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then
         Else
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -420,7 +419,7 @@ err_:
             sql &= " where A.nf=" & CurYear
             sql &= " and KJQJDM between " & BegPeriod & " and " & EndPeriod
             sql &= " and B.DM is not null and IDXMMX=0  order by 1,2"
-            If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.OrgGLBal, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         Else
@@ -433,7 +432,7 @@ err_:
             sql &= CurYear
             sql &= " and KJQJDM=" & BegPeriod
             sql &= " and B.DM is not null and IDXMMX=0  order by 1"
-            If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.OrgGLBal, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -470,7 +469,7 @@ err_:
         sql &= " and "
         sql &= EndPeriod
         sql &= " AND C.DM is not null order by 2,3,4,5 "
-        If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.Voucher, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -516,13 +515,13 @@ err_:
 
         ' The step results are not checked, so each file is attempted even if an earlier one
         ' failed.
-        If iExportInfo.Contains(eExportInfo.常规) Then
-            If CheckExportFile(eExportFileType.period) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.proType) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.project) Then OnTranProject()
-            If CheckExportFile(eExportFileType.Kemu) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.OrgGLBal) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.Voucher) Then OnTranGLVoucher()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         Return True

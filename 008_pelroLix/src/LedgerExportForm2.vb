@@ -55,14 +55,14 @@ Public Class LedgerExportForm2
         ' The base start runs once with Nothing and again with the filled settings, so mFormInfo
         ' must be complete before the second call.
         Call MyBase.OnP8Start(CType(Nothing, p8Form.clsForm))
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eCollect_BJNB_IndependentX
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         mFormInfo.IntArrDataBaseType = New Integer() {3, 1, 2}
         mFormInfo.IntArrExportInfo = New Integer() { _
          1 _
         }
         ' Sybase is the default database type. m_DataBaseType copies it for the SQL dialect
         ' choices below.
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.Sybase
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Sybase
         m_DataBaseType = mFormInfo.eDataBaseType
         Call MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -144,7 +144,7 @@ L0:
 10:     sql = "select distinct bcode,bname "
 20:     sql &= " from " & fn_TBName("bcode")
 
-30:     If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle Then
+30:     If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
 40:         sql &= " where bitand(flags,4)= 4 "
 50:     Else
 60:         sql &= " where flags & 4 = 4 "
@@ -174,16 +174,16 @@ L0:
 
         If TmpData.Rows.Count > 0 Then
 160:        For i As Integer = 0 To TmpData.Rows.Count - 1
-170:            If xFormat(TmpData.Rows(i).Item(0), iDataFormat.eString, Nothing, 0) <> "" Then
+170:            If xFormat(TmpData.Rows(i).Item(0), iDataFormat.iString, Nothing, 0) <> "" Then
 180:                Dim DataRow As DataRow = OutData.NewRow
-190:                DataRow.Item("ZtBh") = xFormat(TmpData.Rows(i).Item(0), iDataFormat.eString, Nothing, 0)
-200:                DataRow.Item("ZtName") = xFormat(TmpData.Rows(i).Item(1), iDataFormat.eString, Nothing, 0)
+190:                DataRow.Item("ZtBh") = xFormat(TmpData.Rows(i).Item(0), iDataFormat.iString, Nothing, 0)
+200:                DataRow.Item("ZtName") = xFormat(TmpData.Rows(i).Item(1), iDataFormat.iString, Nothing, 0)
 210:                DataRow.Item("ServerName") = Me.cobServer.Text
 220:                DataRow.Item("Database") = sTmpDatabase
 230:                DataRow.Item("DBType") = m_DataBaseType
 240:                DataRow.Item("UID") = Me.txtUID.Text
 250:                DataRow.Item("PWD") = Me.txtPWD.Text
-260:                DataRow.Item("DispName") = xFormat(TmpData.Rows(i).Item(1), iDataFormat.eString, Nothing, 0)
+260:                DataRow.Item("DispName") = xFormat(TmpData.Rows(i).Item(1), iDataFormat.iString, Nothing, 0)
 270:                OutData.Rows.Add(DataRow)
 280:            End If
 290:        Next
@@ -401,7 +401,7 @@ L0:
     Public Overrides Function OnTranProc() As Boolean
         ' No progress bar or export starts when input checks fail.
         If Me.OnCheckInput = False Then Exit Function
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.ProgressBarWithPercentWithText, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim ProStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(ProStep.OnGetSetp, 0)
@@ -438,13 +438,13 @@ L0:
         '////////////////////////////////////////账户信息/////////////////////////////'////////////////
 210:    'Main Information
         ' These exports run in this order, and each runs only when its file type is selected.
-        If iExportInfo.Contains(clsComm.eExportInfo.eMainInfo) Then
-            If CheckExportFile(clsExportTran.eExportFileType.ePeriod) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.eProjectAccountType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.eProjectAccount) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.eAcount) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.eGLBalance) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.eGLVoucher) Then OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 1000:   Call mExportClass.OnExportOK()
 1010:   OnMyTranProc = True
@@ -453,7 +453,7 @@ L0:
     Private Function OnTranPeriod() As Boolean
         Dim sSql As String
 291:    OnTranPeriod = False
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
 311:        sSql = "SELECT month"
             ' The start date is CurYear plus the byear offset, month bmonth or else the period
             ' month, day bday or else 1. A byear of -1 puts the start in the previous year.
@@ -502,7 +502,7 @@ L0:
         sSql &= " where month >0"
 341:    sSql &= " Order by 1 "
 
-351:    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ePeriod, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+351:    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
 371:    pAvi.xAddStep()
 
@@ -515,7 +515,7 @@ L0:
         sSql = ""
         ' An empty query is passed, so only the file for this type is produced, from whatever
         ' xExport_ToFile does with no SQL.
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProjectAccountType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -524,7 +524,7 @@ L0:
         Dim sSql As String
         OnTranProject = False
         sSql = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProjectAccount, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -544,7 +544,7 @@ L0:
         ' Single quotes are doubled so the code can sit inside a SQL literal.
         sSql &= " and b.bcode= '" & Replace(m_BUKRS, "'", "''") & "'"
         sSql &= " Order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAcount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -597,7 +597,7 @@ L0:
 420:            sSql &= " and b.bcode like  '" & Replace(m_BUKRS, "'", "''") & "%'"
 440:            sSql &= " and b.month=" & i - 1
 480:            sSql &= " and a.acode=b.acode"
-                If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle Then
+                If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
 490:                sSql &= " and (nvl(a.levl,0)>0"
 500:                sSql &= ")"
                 Else
@@ -644,7 +644,7 @@ L0:
 910:            sSql &= " and b.bcode like '" & Replace(m_BUKRS, "'", "''") & "%'"
 1050:           sSql &= " and b.month=" & i
 1090:           sSql &= " and a.acode=b.acode"
-                If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle Then
+                If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
 1100:               sSql &= " and (nvl(a.levl,0)>0"
 1110:               sSql &= ")"
 
@@ -655,7 +655,7 @@ L0:
 1140:           sSql &= " GROUP BY a.acode"
                 sSql &= ") aa"
                 sSql &= vbCrLf & " group by acode order by 1"
-1160:           If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBalance, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") Then Exit Function
+1160:           If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -685,7 +685,7 @@ L0:
 
 320:        sSql &= " and month=" & BegPeriod - 1
 350:        sSql &= " and a.acode=b.acode"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
                 sSql &= " and (nvl(a.levl,0)>0"
                 sSql &= ")"
             Else
@@ -695,7 +695,7 @@ L0:
             sSql &= " group by a.acode) aa"
             sSql &= vbCrLf & " order by 1"
 
-460:        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBalance, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+460:        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
         End If
         pAvi.xAddStep()
@@ -735,7 +735,7 @@ L0:
         ' Sorting by voucher number and then line keeps each voucher's lines together and in
         ' order.
         sSql &= " Order by m.month,m.vtype,m.vno,b.ino"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 150:    If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -758,7 +758,7 @@ L0:
         mFormInfo.MyP8Client.CommandText = strSQL
 50:     TmpData = mFormInfo.MyP8Client.GetDataTable
 60:     If IsNothing(TmpData) OrElse TmpData.Rows.Count = 0 Then Return 0
-        Return xFormat(TmpData.Rows(0).Item(0), iDataFormat.eInt64, Nothing, 0)
+        Return xFormat(TmpData.Rows(0).Item(0), iDataFormat.iInteger, Nothing, 0)
 
 L0:
     End Function
@@ -768,7 +768,7 @@ L0:
     ''' &amp; ".balance b". Other databases use the bare name and rely on the connection's database.
     ''' </summary>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
-        If mFormInfo.eDataBaseType = eDataBaseType.Oracle Then
+        If mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle Then
             fn_TBName = mDBName & "." & sTableName
         Else
             fn_TBName = sTableName

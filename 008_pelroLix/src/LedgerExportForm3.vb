@@ -43,10 +43,10 @@ Public Class LedgerExportForm3
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = eCollectType.SN7_LR
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.Sybase21}
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.Pr}
-        mFormInfo.eDataBaseType = eDataBaseType.Sybase21
+        mFormInfo.eCollectType = eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_Sybase}
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_Sybase
 
         ' Passed to xSQL_SubString, xSQL_Len and xSQL_Case in the export queries.
         m_DataBaseType = mFormInfo.eDataBaseType
@@ -314,7 +314,7 @@ L0:
 
         ' pAvi must exist before GetNode, because each export step reports progress to it and
         ' checks it for a stop.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Red, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         pStep = New clsProStep(Me)
         pAvi.xSetProgressStep(pStep.OnGetSetp, 0)
@@ -352,7 +352,7 @@ L0:
         ' iMaxProjectCount, and the project, account, balance and voucher queries all loop
         ' over those. If file 109 is not selected, iMaxProjectCount stays 0 and those loops
         ' add nothing.
-        If iExportInfo.Contains(eExportInfo.Pr) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(101) Then OnTranPeriod()         ''会计期间(期间数据573)
             If CheckExportFile(109) Then OnTranProjectType()    ''项目类型表
             If CheckExportFile(108) Then OnTranProject()        ''项目表
@@ -751,7 +751,7 @@ L0:
         If IsNothing(mData) OrElse mData.Rows().Count = 0 Then
             fn_Property = 0
         Else
-            fn_Property = xFormat(mData.Rows(0)(0), iDataFormat.Character, Nothing, 0)
+            fn_Property = xFormat(mData.Rows(0)(0), iDataFormat.iInteger, Nothing, 0)
         End If
         Exit Function
 
@@ -787,7 +787,7 @@ L0:
         If IsNothing(mData) OrElse mData.Rows().Count = 0 Then
             fn_UserName = ""
         Else
-            fn_UserName = xFormat(mData.Rows(0)(0), iDataFormat.String, Nothing, 0)
+            fn_UserName = xFormat(mData.Rows(0)(0), iDataFormat.iString, Nothing, 0)
         End If
         Exit Function
 

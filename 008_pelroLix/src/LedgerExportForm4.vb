@@ -48,18 +48,18 @@ Public Class LedgerExportForm4
 
 
         '导出类别定义{供应商、客户、银行账号、项目}
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.FmNormalAndCust '客户
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase '客户
 
         '表示支持的帐套数据库类型：XX("数据库名称",数据库软件产品类型,端口,数据库类型)
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.MSSQL_, eDataBaseType.Oracle_, eDataBaseType.Sybase_}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_SQLServer, eDataBaseType.eDB_Oracle, eDataBaseType.eDB_Sybase}
 
         '支持的数据类别
         ' 导出按原始凭证生成导出类 mExportClass
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.AccData}
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
 
 
         '表示表单可以导出,导出单电子帐套
-        mFormInfo.eDataBaseType = eDataBaseType.Oracle_
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
 
     End Sub
@@ -289,7 +289,7 @@ errHandle:
 
         Me.TVItems.ExpandAll()
 
-        p8Form.clsComm.OnSelectFristAcct(Me.TVItems)
+        OnSelectFristAcct(Me.TVItems)
         Exit Sub
 errHandle:
         CommLib.ModPub.MsgBox(Err.Description, , "")
@@ -370,7 +370,7 @@ errHandle:
         If Not OnCheckInput() Then Exit Function
         ' The progress bar is set up before any book is exported, and each step function advances
         ' it.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ProgressBar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim vProStep As New clsProStep(Me)
         Call pAvi.xSetProgressStep(vProStep.OnGetSetp, 0)
@@ -428,13 +428,13 @@ errHandle:
 
         ' The order matters: the project type step fills vProjKey and iMaxProjectCount for the
         ' steps after it.
-        If iExportInfo.Contains(eExportInfo.AccData) Then
-            If CheckExportFile(clsExportTran.eExportFileType.nbPeriod) Then Call OnTranPeriod() '期头
-            If CheckExportFile(clsExportTran.eExportFileType.nbProjectType) Then Call OnTranProjectType() '项目类型表
-            If CheckExportFile(clsExportTran.eExportFileType.nbProject) Then Call OnTranProject() '项目表
-            If CheckExportFile(clsExportTran.eExportFileType.nbAccount) Then Call OnTranAccount() '科目表
-            If CheckExportFile(clsExportTran.eExportFileType.nbGLBal) Then Call OnTranGLBal() '余额表
-            If CheckExportFile(clsExportTran.eExportFileType.nbGLVoucher) Then Call OnTranGLVoucher() '凭证表
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod() '期头
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType() '项目类型表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject() '项目表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount() '科目表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal() '余额表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher() '凭证表
         End If
 
         ' end
@@ -448,7 +448,7 @@ errHandle:
         Dim sqlstr As String = ""
         Dim vRetValue As Boolean = False
         '
-        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.AllPeriodData, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function '期头
         End If
 
@@ -495,7 +495,7 @@ errHandle:
         sqlstr = sqlstr & " and ismain>1"
         sqlstr = sqlstr & vbCrLf & " order by ismain"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.nbProjectType, mFormInfo.MyP8Client, sqlstr, pAvi, False, 1) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sqlstr, pAvi, False, 1) Then
             Exit Function '项目目录结构
         End If
         If pAvi.xStoped Then Exit Function
@@ -548,12 +548,12 @@ errHandle:
         sqlstr = sqlstr & " ORDER BY 1,2"
         ' || is Oracle concatenation; other databases get + instead. The replace runs on the
         ' finished text, so it also changes any || inside names taken from vProjKey.
-        If m_DataBaseType <> eDataBaseType.Oracle_ Then
+        If m_DataBaseType <> eDataBaseType.eDB_Oracle Then
             sqlstr = Replace(sqlstr, "||", "+")
         End If
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.nbProject, mFormInfo.MyP8Client, sqlstr, pAvi, False, 1) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sqlstr, pAvi, False, 1) Then
             Exit Function '项目表
         End If
         If pAvi.xStoped Then Exit Function
@@ -586,7 +586,7 @@ errHandle:
             ' type mask set in property. Then comes one column per type, holding its level or
             ' NULL. Example: blevl 2 with only row 1's mask set gives 2, row 0 level, row 1 level,
             ' NULL...
-            If m_DataBaseType = eDataBaseType.Oracle_ Then
+            If m_DataBaseType = eDataBaseType.eDB_Oracle Then
                 sqlstr = sqlstr & ",case when nvl(blevl,0)>0 then 1 else 0 end"
                 For i = 1 To iMaxProjectCount - 1
                     ' Oracle has no & operator on integers, so bitand is used; the other databases
@@ -614,7 +614,7 @@ errHandle:
         End If
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.nbAccount, mFormInfo.MyP8Client, sqlstr, pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sqlstr, pAvi, False, iMaxProjectCount) Then
             Exit Function '总帐科目表
         End If
 
@@ -678,7 +678,7 @@ errHandle:
                 sqlstr = sqlstr & " order by 1,2"
 
                 ' Passes False only for the first period, True for every later one.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.nbGLBal, mFormInfo.MyP8Client, sqlstr, pAvi, (i > BegPeriod), 1) Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sqlstr, pAvi, (i > BegPeriod), 1) Then
                     Exit Function '会计总帐统计
                 End If
                 If pAvi.xStoped Then Exit Function
@@ -706,7 +706,7 @@ errHandle:
 
             sqlstr = sqlstr & vbCrLf & " union all" & vbCrLf
             sqlstr = sqlstr & " SELECT a.acode"
-            If m_DataBaseType = eDataBaseType.Oracle_ Then
+            If m_DataBaseType = eDataBaseType.eDB_Oracle Then
                 ' A code stored as a single blank is exported as '无'. Accounts without the type
                 ' get NULL.
                 sqlstr = sqlstr & ",case when nvl(a.blevl,0)>0 then case when b.bcode = ' ' then '无' else b.bcode end else NULL end"
@@ -727,7 +727,7 @@ errHandle:
             sqlstr = sqlstr & " Where b.ayear= " & CurYear
             sqlstr = sqlstr & " and b.amonth=" & BegPeriod - 1
             sqlstr = sqlstr & " and a.acode=b.acode"
-            If m_DataBaseType = eDataBaseType.Oracle_ Then
+            If m_DataBaseType = eDataBaseType.eDB_Oracle Then
                 sqlstr = sqlstr & " and (nvl(a.blevl,0)>0"
                 For i = 1 To iMaxProjectCount - 1
                     sqlstr = sqlstr & " or bitand(a.property," & vProjKey.Rows(i).Item(4) & ")<>0"
@@ -751,7 +751,7 @@ errHandle:
             For i = 1 To iMaxProjectCount
                 sqlstr = sqlstr & "," & i + 1
             Next
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.nbGLBal, mFormInfo.MyP8Client, sqlstr, pAvi, False, iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sqlstr, pAvi, False, iMaxProjectCount) Then
                 Exit Function '会计总帐统计
             End If
             If pAvi.xStoped Then Exit Function
@@ -775,7 +775,7 @@ errHandle:
         sqlstr = sqlstr & ",m.vno"
         sqlstr = sqlstr & ",m.vappendix"
         sqlstr = sqlstr & ",b.acode"
-        If m_DataBaseType = eDataBaseType.Oracle_ Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             sqlstr = sqlstr & ",case when nvl(a.blevl,0)>0 then case when b.bcode = ' ' then '无' else b.bcode end else NULL end"
             For i = 1 To iMaxProjectCount - 1
                 sqlstr = sqlstr & ",case when bitand(a.property," & vProjKey.Rows(i).Item(4) & ")<>0 then case when b." & vProjKey.Rows(i).Item(6) & "= ' ' then '无' else b." & vProjKey.Rows(i).Item(6) & " end else NULL end"
@@ -813,7 +813,7 @@ errHandle:
         ' Entries of one voucher stay together and in line order.
         sqlstr = sqlstr & " Order by m.amonth,m.vtype,m.vno,b.ino"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.nbGLVoucher, mFormInfo.MyP8Client, sqlstr, pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sqlstr, pAvi, False, iMaxProjectCount) Then
             Exit Function '凭证表
         End If
         If pAvi.xStoped Then Exit Function
@@ -829,7 +829,7 @@ errHandle:
     ''' </summary>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         Dim vRetValue As String
-        If mFormInfo.eDataBaseType = eDataBaseType.Oracle_ Then
+        If mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle Then
             vRetValue = mDBName & "." & sTableName
         Else
             vRetValue = sTableName
@@ -859,7 +859,7 @@ errHandle:
         Table_ = mFormInfo.MyP8Client.GetDataTable()
 
         If IsNothing(Table_) OrElse Table_.Rows.Count = 0 Then Return ""
-        Return xFormat(Table_.Rows(0)(0), iDataFormat.StrDefault)
+        Return xFormat(Table_.Rows(0)(0), iDataFormat.iString)
 
         Exit Function
 errHandle:

@@ -22,7 +22,7 @@ Public Class SqlExportForm
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = xMSSQLDataBaseType
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim m_sConn As String
@@ -33,7 +33,7 @@ Public Class SqlExportForm
         ' The settings are filled in between the two base calls, so only the second call sees
         ' export-data mode with one export-info entry and one database-type entry.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = xEXPORTDATA
+        mFormInfo.eCollectType = eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {1}
         mFormInfo.IntArrDataBaseType = New Integer() {1}
         MyBase.OnP8Start(mFormInfo)
@@ -62,7 +62,7 @@ L0:
             Exit Function
         End If
 
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.eavi, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim ProcStep As New p8Form.clsProStep(Me)
@@ -269,7 +269,7 @@ L0:
         OnTranBatch()
     End Function
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Int32 = 0, Optional ByVal iEndYear As Int32 = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Int32, ByVal iEndYear As Int32) As Boolean
         On Error GoTo L0
         Dim sSql As String
         Dim vTable As DataTable
@@ -304,8 +304,8 @@ L0:
         If IsNothing(vTable) OrElse vTable.Rows.Count = 0 Then
             MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, "")
         Else
-            vMinYear = CInt(xFormat(vTable.Rows(0)(0), iDataFormat.eInteger, Nothing, 0))
-            vMaxYear = CInt(xFormat(vTable.Rows(0)(1), iDataFormat.eInteger, Nothing, 0))
+            vMinYear = CInt(xFormat(vTable.Rows(0)(0), iDataFormat.iInteger, Nothing, 0))
+            vMaxYear = CInt(xFormat(vTable.Rows(0)(1), iDataFormat.iInteger, Nothing, 0))
         End If
         MyBase.OnLoadYear(vMinYear, vMaxYear)
         Exit Function
@@ -313,7 +313,7 @@ L0:
         MsgBox(Err.Description, MsgBoxStyle.Critical, "")
     End Function
 
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As System.Collections.ArrayList = Nothing) As Boolean
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
         On Error GoTo L0
         MyBase.OnLoadPeriod(Nothing)
         Dim i As Integer
@@ -337,15 +337,15 @@ L0:
         If IsNothing(vTable) OrElse vTable.Rows.Count = 0 Then
             MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, "")
         Else
-            vMinPeriod = CInt(xFormat(vTable.Rows(0).Item(0), iDataFormat.eInteger, Nothing, 0))
-            vMaxPeriod = CInt(xFormat(vTable.Rows(0).Item(1), iDataFormat.eInteger, Nothing, 0))
+            vMinPeriod = CInt(xFormat(vTable.Rows(0).Item(0), iDataFormat.iInteger, Nothing, 0))
+            vMaxPeriod = CInt(xFormat(vTable.Rows(0).Item(1), iDataFormat.iInteger, Nothing, 0))
         End If
         ' With no vouchers in the year, the range falls back to 1 to 12. Items are two-digit
         ' strings, so min 3 and max 5 give "03", "04", "05".
         If vMinPeriod <= 0 Then vMinPeriod = 1
         If vMaxPeriod <= 0 Then vMaxPeriod = 12
         For i = vMinPeriod To vMaxPeriod
-            arr.Add(Format(i, "00"))
+            arr.Add(Strings.Format(i, "00"))
         Next
         MyBase.OnLoadPeriod(arr)
         Exit Function
@@ -358,7 +358,7 @@ L0:
     Private Function OnTranPeriod() As Boolean
         Dim sSql As String = ""
         OnTranPeriod = False
-        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.eGivenYear, 12, 0, CurYear, pAvi, _
+        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, _
                  mFormInfo.MyP8Client) Then
             Exit Function
         End If
@@ -372,7 +372,7 @@ L0:
     Private Function OnTranProjectType() As Boolean
         Dim sSql As String = ""
         OnTranProjectType = False
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.exptProjectType, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, _
          mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             Exit Function
         End If
@@ -386,7 +386,7 @@ L0:
     Private Function OnTranProject() As Boolean
         Dim sSql As String = ""
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.exptProject, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, _
                    mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             Exit Function
         End If
@@ -428,7 +428,7 @@ L0:
         sSql = sSql & " FROM  gl_acct_tree "
         sSql = sSql & " WHERE (company_code = '" & Replace(m_CompanyCode, "'", "''") & "')"
         sSql = sSql & " ORDER BY 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.exptAccountCode, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, _
                            mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
@@ -476,16 +476,16 @@ L0:
                 ' Filtering on b in WHERE drops detail rows that have no matching head, even
                 ' though the join is a LEFT join.
                 sSql = sSql & " WHERE b.company_code = '" & Replace(m_CompanyCode, "'", "''") & "'"
-                sSql = sSql & " and b.period_code = '" & Format(CurYear, "0000") & "/" & Format(j, "00") & "'"
+                sSql = sSql & " and b.period_code = '" & Strings.Format(CurYear, "0000") & "/" & Strings.Format(j, "00") & "'"
                 sSql = sSql & " group by a.acct_code) v"
                 ' The join uses the untrimmed a.acct_code, while the exported code is trimmed.
                 sSql = sSql & " on a.acct_code=v.acct_code"
-                sSql = sSql & " where a.company_code = '" & Replace(m_CompanyCode, "'", "''") & "' and a.period_code='" & Format(CurYear, "0000") & "/" & Format(j, "00") & "'"
+                sSql = sSql & " where a.company_code = '" & Replace(m_CompanyCode, "'", "''") & "' and a.period_code='" & Strings.Format(CurYear, "0000") & "/" & Strings.Format(j, "00") & "'"
                 sSql = sSql & " and a.acct_code<>'' "
                 sSql = sSql & " ORDER BY 1,2"
 
 
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.expgl_init, _
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, _
                             mFormInfo.MyP8Client, sSql, pAvi, j > BegPeriod, 1, "") Then
                     Exit Function
                 End If
@@ -498,11 +498,11 @@ L0:
             sSql = sSql & ",a.amt_initial  "
             sSql = sSql & ",a.quant_initial "
             sSql = sSql & " FROM (SELECT distinct acct_code,amt_initial,quant_initial,company_code,period_code,d_amt,c_amt from gl_query_gl_acct) a  "
-            sSql = sSql & " where a.company_code = '" & Replace(m_CompanyCode, "'", "''") & "' and a.period_code='" & Format(CurYear, "0000") & "/" & Format(BegPeriod, "00") & "'"
+            sSql = sSql & " where a.company_code = '" & Replace(m_CompanyCode, "'", "''") & "' and a.period_code='" & Strings.Format(CurYear, "0000") & "/" & Strings.Format(BegPeriod, "00") & "'"
             sSql = sSql & " and a.acct_code<>'' "
             sSql = sSql & " ORDER BY 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.expgl_init, _
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, _
                           mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
@@ -538,16 +538,16 @@ L0:
         sSql = sSql & ",gl_voucher_head.input_desc"
         sSql = sSql & " FROM gl_voucher_detail LEFT join  gl_voucher_head ON gl_voucher_detail.company_code = gl_voucher_head.company_code and gl_voucher_detail.voucher_id = gl_voucher_head.voucher_id "
         sSql = sSql & " WHERE gl_voucher_head.company_code = '" & Replace(m_CompanyCode, "'", "''") & "'"
-        sSql = sSql & " and left(gl_voucher_head.period_code,4) = '" & Format(CurYear, "0000") & "'"
+        sSql = sSql & " and left(gl_voucher_head.period_code,4) = '" & Strings.Format(CurYear, "0000") & "'"
         ' The two bounds are unquoted, so "between 03 and 05" compares the two-character
         ' period suffix as a number from 3 to 5.
-        sSql = sSql & " and right(gl_voucher_head.period_code,2) between " & Format(BegPeriod, "00") & " and " & Format(EndPeriod, "00")
+        sSql = sSql & " and right(gl_voucher_head.period_code,2) between " & Strings.Format(BegPeriod, "00") & " and " & Strings.Format(EndPeriod, "00")
         ' Rows are ordered by period, then voucher description, then voucher number, then
         ' detail sequence.
         sSql = sSql & " ORDER BY 3,4,5, gl_voucher_detail.seq_no"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.expGL_MainFile, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, _
                        mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
@@ -578,23 +578,23 @@ L0:
         ' Each later step runs only when the init-data option is chosen and its file type is
         ' selected. The steps' return values are ignored, so a failed or stopped step does not
         ' skip the rest, and OnExportOK is still called.
-        If iExportInfo.Contains(eExportInfo.eInitData) Then
-            If CheckExportFile(eExportFileType.exptYear) Then        '年度
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then        '年度
                 Call OnTranPeriod()
             End If
-            If CheckExportFile(eExportFileType.exptProjectType) Then  '项目类别
+            If CheckExportFile(eExportFileType.iExportProjectType) Then  '项目类别
                 Call OnTranProjectType()
             End If
-            If CheckExportFile(eExportFileType.exptProject) Then      '项目
+            If CheckExportFile(eExportFileType.iExportProject) Then      '项目
                 Call OnTranProject()
             End If
-            If CheckExportFile(eExportFileType.exptAccountCode) Then  '科目
+            If CheckExportFile(eExportFileType.iExportAccount) Then  '科目
                 Call OnTranAccount()
             End If
-            If CheckExportFile(eExportFileType.expgl_init) Then       '总账初始数
+            If CheckExportFile(eExportFileType.iExportGLBal) Then       '总账初始数
                 Call OnTranGLBal()
             End If
-            If CheckExportFile(eExportFileType.expGL_MainFile) Then   '凭证
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then   '凭证
                 Call OnTranGLVoucher()
             End If
         End If

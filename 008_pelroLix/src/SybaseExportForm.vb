@@ -25,7 +25,7 @@ Partial Public Class SybaseExportForm
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.SybaseASE
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Sybase
 
     Private iExportInfo As ArrayList = mArrExportInfo
 
@@ -48,9 +48,9 @@ Partial Public Class SybaseExportForm
 
         ' These settings must be in place before the second OnP8Start call, so that the base form
         ' receives the collect type, export info and database type.
-        mFormInfo.eCollectType = eCollectType.eCYSYSYB    '必须设置帐套种类
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.eAccount} '设置可输出的信息
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SybaseASE} '设置可支持的数据库类型
+        mFormInfo.eCollectType = eCollectType.DataBase    '必须设置帐套种类
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin} '设置可输出的信息
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Sybase} '设置可支持的数据库类型
 
         Call MyBase.OnP8Start(mFormInfo)
 
@@ -378,15 +378,15 @@ Err:
 
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(eExportInfo.eAccount) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             ' Steps run in this order, each only when its file type is selected. Their results are
             ' ignored, so one failing step does not stop the later ones.
-            If CheckExportFile(clsExportTran.eExportFileType.取得期间) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.取项目类型) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.取项目) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.取会计科目) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.取总帐科目余额) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.取总帐凭证) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         ' This is called even when an earlier step returned False.
@@ -408,7 +408,7 @@ Err:
         sSql = sSql + " and not KSRQ is null"
         sSql = sSql + " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.取得期间, mFormInfo.MyP8Client, sSql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSql, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -427,7 +427,7 @@ Err:
         sSql = sSql & " union all "
         sSql = sSql & "select 'P','人员核算'"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.取项目类型, mFormInfo.MyP8Client, sSql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -461,7 +461,7 @@ Err:
         sSql = sSql & "from ZD_JXC..RYXX "
         sSql = sSql & "order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.取项目, mFormInfo.MyP8Client, sSql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi) Then
             Return bResult
         End If
         If pAvi.xStoped Then Exit Function
@@ -502,7 +502,7 @@ Err:
         ' Table names carry the year, so with CurYear 2020, KM{Year} becomes KM2020.
         sSql = Replace(sSql, "{Year}", Format(CurYear), , , CompareMethod.Binary)
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.取会计科目, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -537,7 +537,7 @@ Err:
                 sSql = sSql & " order by 1,2"
 
                 ' The last flag is False only for the first exported period.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.取总帐科目余额, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod) Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod) Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then Exit Function
@@ -572,7 +572,7 @@ Err:
             sSql = sSql & "order by 1"
             sSql = Replace(sSql, "{Year}", Format(CurYear), , , CompareMethod.Binary)
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.取总帐科目余额, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -611,7 +611,7 @@ Err:
         sSql = sSql & "order by 2,3,4,5"
         sSql = Replace(sSql, "{Year}", Format(CurYear), , , CompareMethod.Binary)
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.取总帐凭证, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function

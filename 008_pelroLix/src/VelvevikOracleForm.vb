@@ -5,7 +5,7 @@ Public Class VelvevikOracleForm
 	'-----------	P8 部分
     Dim mFormInfo As New p8Form.clsForm
     Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType
-    Public m_LoadType As p8Form.frmP8Form.eLoadType = p8Form.frmP8Form.eLoadType.客户端
+    Public m_LoadType As p8Form.frmP8Form.eLoadType = p8Form.frmP8Form.eLoadType.Acct
     Sub New()
         ' 此调用是 Windows 窗体设计器所必需的。
         InitializeComponent()
@@ -16,10 +16,10 @@ Public Class VelvevikOracleForm
         ' The base start runs first with Nothing, then again after mFormInfo has its collect type,
         ' database type and export info set.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.数据转换
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.Oracle}
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.财务U8主原始}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.Oracle
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Oracle}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle
         m_DataBaseType = mFormInfo.eDataBaseType
 
         MyBase.OnP8Start(mFormInfo)
@@ -53,15 +53,15 @@ ErrHand:
             Dim mData As DataRow = vTreeNode.Tag
             ' vAcct must be set before OnLoadYear, which reads its connection string.
             vAcct = mData
-            OnLoadYear()
+            OnLoadYear(0, 0)
             txtCustName.Text = mData(1)
         End If
     End Sub
     Public Overrides Sub OnLoadTree(ByVal vData As Object)
         Dim vDataTable As DataTable
-        If m_LoadType = p8Form.frmP8Form.eLoadType.客户端 Then
+        If m_LoadType = p8Form.frmP8Form.eLoadType.Acct Then
             vDataTable = OnLoadAcct()
-        ElseIf m_LoadType = p8Form.frmP8Form.eLoadType.数据池 Then
+        ElseIf m_LoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             vDataTable = OnLoadAcctMore()
         Else
             vDataTable = Nothing
@@ -78,7 +78,7 @@ ErrHand:
         If TVItems.Nodes.Count > 0 Then
             TVItems.Nodes(0).Checked = True
             vAcct = vDataTable.Rows(0)
-            OnLoadYear()
+            OnLoadYear(0, 0)
             txtCustName.Text = vAcct(1)
         End If
 
@@ -149,8 +149,8 @@ ErrHand:
         GoTo Quit
     End Function
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
-        MyBase.OnLoadYear()
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
+        MyBase.OnLoadYear(0, 0)
         Dim iMaxYear, iMinYear As Integer
         Dim vTable As New DataTable
         Dim sSqlmem As String
@@ -165,8 +165,8 @@ ErrHand:
         MyBase.OnLoadYear(iMinYear, iMaxYear)
 
     End Function
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As System.Collections.ArrayList = Nothing) As Boolean
-        MyBase.OnLoadPeriod()
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
+        MyBase.OnLoadPeriod(Nothing)
         Dim iFirst, iLast As Long
         Dim arr As New ArrayList
         CurYear = mFormInfo.iBegYear
@@ -183,7 +183,7 @@ ErrHand:
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput() Then GoTo Quit
 
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.轮循, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim p8ProStep As New p8Form.clsProStep(Me)
@@ -224,13 +224,13 @@ Quit:
 
         ' All six exports run only when the journal list is selected, in this order. The project
         ' category export resets iMaxProjectCount, which the later exports receive.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.序时账清单) Then
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.期间月) Then Me.OnTranPeriod()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.项目大类) Then Me.OnTranProjectType()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.项目内容) Then Me.OnTranProject()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.科目表) Then Me.OnTranAccount()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.科目余额表) Then Me.OnTranGLBal()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.凭证正文表) Then Me.OnTranGLVoucher()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then Me.OnTranPeriod()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then Me.OnTranProjectType()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then Me.OnTranProject()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then Me.OnTranAccount()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then Me.OnTranGLBal()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then Me.OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -246,7 +246,7 @@ Quit:
     Private Function OnTranPeriod() As Boolean
         OnTranPeriod = False
         ' Exports 12 periods of CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.期间, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then GoTo Quit
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then GoTo Quit
         If pAvi.xStoped Then GoTo Quit
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -258,7 +258,7 @@ Quit:
         OnTranProjectType = False
         ' Reset on each run so no count carries over from an earlier account set.
         iMaxProjectCount = 0
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目大类, mFormInfo.MyP8Client, "", pAvi, False, 1, "") Then GoTo Quit
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, "", pAvi, False, 1, "") Then GoTo Quit
         If pAvi.xStoped Then GoTo Quit
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -267,7 +267,7 @@ Quit:
 
     Private Function OnTranProject() As Boolean
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目内容, mFormInfo.MyP8Client, "", pAvi, False, iMaxProjectCount, "") Then GoTo Quit
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, "", pAvi, False, iMaxProjectCount, "") Then GoTo Quit
         If pAvi.xStoped Then GoTo Quit
         pAvi.xAddStep()
         OnTranProject = True
@@ -279,9 +279,9 @@ Quit:
         ' A missing balance direction defaults to 1, and a constant 0 fills the last column. Rows
         ' are ordered by account number.
         Dim sSql As String = "select kmnumber,longname,kmtype,nvl(remaindir,1),0 " + _
-                " from zw_km where useyear=" + CommLib.clsComm.xFormat(CurYear, CommLib.clsComm.iDataFormat.Integer, Nothing, 0) + _
+                " from zw_km where useyear=" + CommLib.clsComm.xFormat(CurYear, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) + _
                 " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目表, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then GoTo Quit
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then GoTo Quit
         If pAvi.xStoped Then GoTo Quit
         pAvi.xAddStep()
         OnTranAccount = True
@@ -299,8 +299,8 @@ Quit:
             sSql = "select a.kmnumber,(sum(nvl(b.begmondebit,0)*nvl(a.remaindir,1))-sum(nvl(b.begmonlender,0)*nvl(a.remaindir,1))) as ncye,(sum(nvl(b.begmondebitqty,0))-sum(nvl(b.begmonlenderqty,0))) as ncsl from zw_km a "
             ' The b.useyear and b.usemonth tests sit in WHERE, so accounts with no month-1 row for
             ' the year are left out of the result.
-            sSql = sSql + "left join zw_acc_cutdate b on b.kmnumber like to_char(a.kmnumber) || '%' where a.useyear=" + CommLib.clsComm.xFormat(CurYear, CommLib.clsComm.iDataFormat.Integer, Nothing, 0) + " and b.useyear=" + CommLib.clsComm.xFormat(CurYear, CommLib.clsComm.iDataFormat.Integer, Nothing, 0) + " and b.usemonth=1 group by a.kmnumber order by a.kmnumber"
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.科目余额表, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then GoTo Quit
+            sSql = sSql + "left join zw_acc_cutdate b on b.kmnumber like to_char(a.kmnumber) || '%' where a.useyear=" + CommLib.clsComm.xFormat(CurYear, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) + " and b.useyear=" + CommLib.clsComm.xFormat(CurYear, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) + " and b.usemonth=1 group by a.kmnumber order by a.kmnumber"
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then GoTo Quit
             If pAvi.xStoped Then GoTo Quit
             pAvi.xAddStep()
         Else
@@ -308,7 +308,7 @@ Quit:
             For i = BegPeriod To EndPeriod
                 ' The SQL is empty in this branch. True is passed for every period after the
                 ' first, and no progress step is added.
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.科目余额表, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") Then GoTo Quit
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") Then GoTo Quit
                 If pAvi.xStoped Then GoTo Quit
 
             Next
@@ -324,11 +324,11 @@ Quit:
         Dim sSql As String = "select null,credate,usemonth,certtype,certseq,0," + _
         "detailcertnumber,summary,nvl(debit,0),nvl(lender,0),nvl(debitqty,0),nvl(lenderqty,0),inputmanname" + _
                 " from zw_account" + _
-                " where useyear=" + CommLib.clsComm.xFormat(CurYear, CommLib.clsComm.iDataFormat.Integer, Nothing, 0) + _
-                 " and usemonth between " + CommLib.clsComm.xFormat(BegPeriod, CommLib.clsComm.iDataFormat.Integer, Nothing, 0) + " and " + CommLib.clsComm.xFormat(EndPeriod, CommLib.clsComm.iDataFormat.Integer, Nothing, 0) + _
+                " where useyear=" + CommLib.clsComm.xFormat(CurYear, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) + _
+                 " and usemonth between " + CommLib.clsComm.xFormat(BegPeriod, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) + " and " + CommLib.clsComm.xFormat(EndPeriod, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) + _
                  " order by usemonth,certtype,certseq"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证正文表, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then GoTo Quit
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then GoTo Quit
         If pAvi.xStoped Then GoTo Quit
         pAvi.xAddStep()
         OnTranGLVoucher = True

@@ -12,7 +12,7 @@ Public Class VoucherExportForm
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.SyBase
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Sybase
     '要输出的表数组
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
@@ -35,11 +35,11 @@ Public Class VoucherExportForm
     Private mDBName As String = ""
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.SunData
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         ' Only export option 1 is offered to the user.
         mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SyBase}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.SyBase
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Sybase}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Sybase
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -199,7 +199,7 @@ Err_:
         '开始进行数据转换
         If Not MyBase.OnCheckInput() Then Exit Function
         '实例化一个进度类
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.TranAcct, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         '指定进度指针
         mFormInfo.TranPgr = pAvi
 
@@ -224,7 +224,7 @@ Err_:
             m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
         End If
         mFormInfo.MyP8Client.ConnectionString = m_sConn
-        Dim mData As Object = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.Oracle, mFormInfo.MyP8Client, "PZITEM")
+        Dim mData As Object = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_Sybase, mFormInfo.MyP8Client, "PZITEM")
         MyBase.OnLoadTree(mData)
         ' Selects the first account so years and periods load without a click.
         OnSelectFristAcct(TVItems)
@@ -282,14 +282,14 @@ Err_:
         pAvi.xAddStep()
         ' Files are written in this fixed order; each one runs only when its type is selected in
         ' mclsExportFileType.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.AllData) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             '总帐
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.JZBZ) Then Me.OnTranPeriod()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.WLDWLB) Then Me.OnTranProjectType()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.WLDW) Then Me.OnTranProject()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.KM) Then Me.OnTranAccount()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.GLBal) Then Me.OnTranGLBal()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.Voucher) Then Me.OnTranGLVoucher()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then Me.OnTranPeriod()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then Me.OnTranProjectType()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then Me.OnTranProject()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then Me.OnTranAccount()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then Me.OnTranGLBal()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then Me.OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         Return True
@@ -311,7 +311,7 @@ Err_:
         sSql = sSql & " order by 1"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.JZBZ, mFormInfo.MyP8Client, sSql, pAvi, False, 1) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSql, pAvi, False, 1) Then
             Exit Function
         End If
         ' A stopped run skips the step count and returns False.
@@ -335,7 +335,7 @@ Over:
         sSql = sSql & ",'往来单位'"
         sSql = sSql & " from " & fn_TableName("WLDW", "")
         sSql = sSql & " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.WLDWLB, mFormInfo.MyP8Client, sSql, pAvi, False, 1) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1) Then
             Exit Function
         End If
         If pAvi.xStoped() Then GoTo Over
@@ -361,7 +361,7 @@ Over:
         sSql = sSql & " from " & fn_TableName("WLDW", "")
         sSql = sSql & " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.WLDW, mFormInfo.MyP8Client, sSql, pAvi, False, 1) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1) Then
             Exit Function
         End If
         If pAvi.xStoped() Then GoTo Over
@@ -390,7 +390,7 @@ Over:
         sSql = sSql & " FROM " & Fn_TableName("KM", "KM")
         sSql = sSql & " where NIAN=" & CurYear
         sSql = sSql & " Order By 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.KM, mFormInfo.MyP8Client, sSql, pAvi, False, Me.iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, Me.iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped() Then GoTo Over
@@ -446,7 +446,7 @@ Over:
 
                 ' The flag is False only for the first period and True for every later one, so all
                 ' periods go into the one GLBal file in period order.
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1) Then
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1) Then
                     Exit Function
                 End If
                 ' A stop request ends the loop, and the function then returns False.
@@ -492,7 +492,7 @@ Over:
             sSql = sSql & " order by 1,2"
 
 
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, False, Me.iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, Me.iMaxProjectCount) Then
                 Exit Function
             End If
             If pAvi.xStoped() Then GoTo Over
@@ -557,7 +557,7 @@ Over:
         ' order.
         sSql = sSql & " order by b.ID,b.INX"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Voucher, mFormInfo.MyP8Client, sSql, pAvi, False, Me.iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, Me.iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped() Then GoTo Over
@@ -612,9 +612,9 @@ Over:
         fn_TableName = ""
         ' SQL Server gives db.table and Sybase gives db..table, with no owner; any other type
         ' gives the bare name. The field is set to SyBase where declared.
-        If Me.m_DataBaseType = CommLib.DBExpand.eDataBaseType.SQLSVR Then
+        If Me.m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             fn_TableName = mDBName & "." & sTable
-        ElseIf Me.m_DataBaseType = CommLib.DBExpand.eDataBaseType.SyBase Then
+        ElseIf Me.m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Sybase Then
             fn_TableName = mDBName & ".." & sTable
         Else
             fn_TableName = sTable

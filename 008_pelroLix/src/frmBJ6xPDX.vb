@@ -36,10 +36,10 @@ Public Class frmBJ6xPDX
         ' The base is first started with Nothing and then started again with the filled-in form
         ' settings.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.eNeedPZ
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.VelveVik6}
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.eExportData}
-        mFormInfo.eDataBaseType = eDataBaseType.VelveVik6
+        mFormInfo.eCollectType = eCollectType.LocalFile
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Paradox}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_Paradox
         Me.m_DataBaseType = Me.mFormInfo.eDataBaseType
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "ZWID.DB"
@@ -216,7 +216,7 @@ ErrProc:
         Do While sFName <> ""
             ' In a name matching CFG????.BJ, characters 4 to 7 are the four wildcard digits, read
             ' here as a year.
-            tmpYear = clsComm.xFormat(Mid(sFName, 4, 4), eDataFormat.eNumberic)
+            tmpYear = clsComm.xFormat(Mid(sFName, 4, 4), iDataFormat.iInteger)
             If tmpYear < iMinYear Then
                 iMinYear = tmpYear
             ElseIf tmpYear > iMaxYear Then
@@ -315,7 +315,7 @@ ErrProc:
     End Function
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
-        Me.pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.eNoPgr, Me)
+        Me.pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
 
         Me.mFormInfo.TranPgr = Me.pAvi
         Dim vStep As New p8Form.clsProStep(Me)
@@ -346,13 +346,13 @@ ErrProc:
 
         ' The export order matters. OnTranProjectType resets iMaxProjectCount to 0, and the
         ' account, balance and voucher exports that follow pass that value on.
-        If iExportInfo.Contains(eExportInfo.eExportData) Then
-            If CheckExportFile(eExportFileType.eExportCurPeriod) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.eExportProjectType) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.eExportProject) Then OnTranProject()
-            If CheckExportFile(eExportFileType.eExportAccount) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.eExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.eExportGLVoucher) Then OnTranGLVoucher()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -363,7 +363,7 @@ ErrProc:
         Dim sql As String = ""
         OnTranPeriod = False
         ' The period file always gets 12 periods of CurYear, whatever range was chosen.
-        If mExportClass.xExportPeriod(sExportPath, ePeriodType.eCurYear, 12, 0, CurYear, Me.pAvi, Me.mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, Me.pAvi, Me.mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -377,7 +377,7 @@ ErrProc:
         iMaxProjectCount = 0
 
         OnTranProjectType = False
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExportProjectType, Me.mFormInfo.MyP8Client, sql, pAvi, False, 1) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, Me.mFormInfo.MyP8Client, sql, pAvi, False, 1) Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -393,7 +393,7 @@ ErrProc:
         Dim sql As String = ""
 
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExportProject, Me.mFormInfo.MyP8Client, sql, pAvi, False, 1) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, Me.mFormInfo.MyP8Client, sql, pAvi, False, 1) Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -415,7 +415,7 @@ ErrProc:
         sql = sql & " FROM KMZD" & CurYear
         sql = sql & " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExportAccount, Me.mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, Me.mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount) Then
             Exit Function
         End If
 
@@ -480,7 +480,7 @@ ErrProc:
 
                 ' One query runs per period. The flag is False only for the first period of the
                 ' range and True for every later one.
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExportGLBal, Me.mFormInfo.MyP8Client, sql, pAvi, i > BegPeriod, 1) Then
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sql, pAvi, i > BegPeriod, 1) Then
                     Exit Function
                 End If
 
@@ -501,7 +501,7 @@ ErrProc:
             sql = sql & " where b.YEMONTH < '" & Format(BegPeriod, "00") & "'"
             sql = sql & " group by a.HEADCODE, a.REMAIN_D"
             sql = sql & " ORDER BY 1,2"
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExportGLBal, Me.mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
         End If
 
@@ -536,7 +536,7 @@ ErrProc:
         ' Rows are sorted by month, voucher type name, voucher number, then V_ROW, so each
         ' voucher's lines stay together and in order.
         sql = sql & " order by 3,4,5,14"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExportGLVoucher, Me.mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         Me.pAvi.xAddStep()
 
@@ -545,7 +545,7 @@ ErrProc:
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         ' Only Access_2007 prefixes table names with mDBName. Other database types use the bare
         ' name.
-        If Me.mFormInfo.eDataBaseType = eDataBaseType.Access_2007 Then
+        If Me.mFormInfo.eDataBaseType = eDataBaseType.eDB_Access Then
             fn_TBName = Me.mDBName & "." & sTableName
         Else
             fn_TBName = sTableName

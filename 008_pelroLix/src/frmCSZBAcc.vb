@@ -25,7 +25,7 @@ Public Class frmCSZBAcc
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataFile
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = {1}
         mFormInfo.IntArrDataBaseType = {0}
         mFormInfo.DataUsePath = False
@@ -152,7 +152,7 @@ Err_LoadPeriod:
         m_sFile = sFile
 
 
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.Account Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             dt = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             dt = OnLoadDataFile(sFile)
@@ -264,15 +264,15 @@ Err_LoadTree:
 
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.Account) Then
-            If CheckExportFile(eExportFileType.fPeriod) Then OnTranPeriod()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
             ' This runs before OnTranProject because it resets iMaxProjectCount to 0, and
             ' OnTranProject passes that value on.
-            If CheckExportFile(eExportFileType.fProjectType) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.fProject) Then OnTranProject()
-            If CheckExportFile(eExportFileType.fAccount) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.fGLBal) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.fVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -289,7 +289,7 @@ Err_LoadTree:
         OnTranPeriod = False
 
         ' Always exports 12 monthly periods of CurYear, independent of BegPeriod and EndPeriod.
-        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -310,7 +310,7 @@ Err_LoadTree:
         iMaxProjectCount = 0
 
         sSql = ""
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.fProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -327,7 +327,7 @@ Err_LoadTree:
         OnTranProject = False
 
         sSql = ""
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.fProject, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -368,7 +368,7 @@ Err_LoadTree:
 
 
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.fAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -389,7 +389,7 @@ Err_LoadTree:
             For i = BegPeriod To EndPeriod
                 sSql = " "
                 ' The first period creates the file and later periods append to it.
-                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.fGLBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") = False Then
+                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") = False Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then Exit Function
@@ -404,7 +404,7 @@ Err_LoadTree:
             sSql = sSql & " where FFinancialMonth=" & BegPeriod
             sSql = sSql & " ORDER BY 1"
 
-            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.fGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then
+            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -443,7 +443,7 @@ Err_LoadTree:
         ' Orders by month, voucher type name, then entry code.
         sSql = sSql & " order by 3,4,5"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.fVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function

@@ -31,10 +31,10 @@ Public Class frmCXAny
         ' The base first receives Nothing; the filled settings are passed in the second call
         ' below.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.苹果模式
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.MS_Access}
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.帐户}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.MS_Access
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_AnyWhere}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere
         ' m_DataBaseType is written into the DBType column of each ledger row.
         m_DataBaseType = mFormInfo.eDataBaseType
         mFormInfo.DataUsePath = False
@@ -138,16 +138,16 @@ ErrorHandler:
         If dt.Rows.Count > 0 Then
             For i = 0 To dt.Rows.Count - 1
                 ' Rows with an empty UID are skipped and get no tree node.
-                If clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.IsStr, , 0) <> "" Then
+                If clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.iString, , 0) <> "" Then
                     drAcct = dbFile.NewRow
-                    drAcct("ZtBh") = clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.IsStr, , 0)
-                    drAcct("ZtName") = clsComm.xFormat(dt.Rows(i)(2), clsComm.iDataFormat.IsStr, , 0)
+                    drAcct("ZtBh") = clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.iString, , 0)
+                    drAcct("ZtName") = clsComm.xFormat(dt.Rows(i)(2), clsComm.iDataFormat.iString, , 0)
                     drAcct("DBName") = sFile
                     drAcct("DBType") = m_DataBaseType
                     drAcct("UID") = txtUID.Text
                     drAcct("PWD") = txtPWD.Text
-                    drAcct("DispName") = clsComm.xFormat(dt.Rows(i)(1), clsComm.iDataFormat.IsStr, , 0)
-                    drAcct("BZ") = clsComm.xFormat(dt.Rows(i)(3), clsComm.iDataFormat.IsStr, , 0)
+                    drAcct("DispName") = clsComm.xFormat(dt.Rows(i)(1), clsComm.iDataFormat.iString, , 0)
+                    drAcct("BZ") = clsComm.xFormat(dt.Rows(i)(3), clsComm.iDataFormat.iString, , 0)
                     dbFile.Rows.Add(drAcct)
                 End If
             Next
@@ -302,7 +302,7 @@ ErrorHandler:
         Dim pStep As p8Form.clsProStep
         ' The progress object is created before GetNode because each batch reports its steps to
         ' pAvi.
-        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.TreeView, Me)
+        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         pStep = New p8Form.clsProStep(Me)
@@ -352,13 +352,13 @@ ErrorHandler:
 
         '开始导出信息...
         '================================================================================
-        If iExportInfo.Contains(clsComm.eExportInfo.帐户) Then
-            If CheckExportFile(clsExportTran.eExportFileType.ACCT_PERIOD) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.ACCT_PRJTYPE) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.ACCT_PRJ) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.GL_ACCT_1ST) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.GL_BAL) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.GL_VOUC) Then OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
 
         End If
@@ -372,7 +372,7 @@ ErrorHandler:
 
         OnTranPeriod = False
         ' Twelve monthly periods are always written for CurYear, whatever range is selected.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.按月, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             GoTo ErrorHandler
         End If
         If pAvi.xStoped = True Then Exit Function
@@ -389,7 +389,7 @@ ErrorHandler:
         iMaxProjectCount = 0
 
         OnTranProjectType = False
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ACCT_PRJTYPE, mFormInfo.MyP8Client, sql, Me.pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, Me.pAvi, False, 1, "") = False Then
             GoTo ErrorHandler
         End If
         If pAvi.xStoped = True Then Exit Function
@@ -402,7 +402,7 @@ ErrorHandler:
         Dim sql As String, mRecordCount As Long, mRet As Boolean
         sql = ""
         OnTranProject = False
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ACCT_PRJ, mFormInfo.MyP8Client, sql, Me.pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, Me.pAvi, False, 1, "") = False Then
             GoTo ErrorHandler
         End If
         If pAvi.xStoped = True Then Exit Function
@@ -429,7 +429,7 @@ ErrorHandler:
         sql = sql & " and c06 = '01'"
         sql = sql & " Order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_ACCT_1ST, mFormInfo.MyP8Client, sql, Me.pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, Me.pAvi, False, iMaxProjectCount, "") = False Then
             GoTo ErrorHandler
         End If
         If pAvi.xStoped = True Then Exit Function
@@ -488,7 +488,7 @@ ErrorHandler:
 
                 ' The flag is False only for the first period's call; every later period passes
                 ' True.
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_BAL, mFormInfo.MyP8Client, sql, Me.pAvi, i > BegPeriod, 1, "") = False Then
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, Me.pAvi, i > BegPeriod, 1, "") = False Then
                     GoTo ErrorHandler
                 End If
                 ' A stop inside the loop skips xAddStep and returns False.
@@ -507,7 +507,7 @@ ErrorHandler:
             sql = sql & " and c07 ='本月累计'"
             sql = sql & " ORDER BY 1, 2"
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_BAL, mFormInfo.MyP8Client, sql, Me.pAvi, False, iMaxProjectCount, "") = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, Me.pAvi, False, iMaxProjectCount, "") = False Then
                 GoTo ErrorHandler
             End If
             If pAvi.xStoped Then Exit Function
@@ -595,7 +595,7 @@ ErrorHandler:
         ' before its credit line.
         sql = sql & " order by 3,4,5,14,15"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_VOUC, mFormInfo.MyP8Client, sql, Me.pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, Me.pAvi, False, iMaxProjectCount, "") = False Then
             GoTo ErrorHandler
         End If
         If pAvi.xStoped = True Then Exit Function
@@ -610,7 +610,7 @@ ErrorHandler:
     ''' </summary>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
 
-        If mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.MS_SqlServer Then
+        If mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             fn_TBName = mDBName & "." & sTableName
         Else
             fn_TBName = sTableName
@@ -637,7 +637,7 @@ ErrorHandler:
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         mFormInfo.MyP8Client.CommandText = sql
         If IsDBNull(mFormInfo.MyP8Client.GetValue) = False Then
-            i = clsComm.xFormat(mFormInfo.MyP8Client.GetValue, clsComm.iDataFormat.IsStr, , 0)
+            i = clsComm.xFormat(mFormInfo.MyP8Client.GetValue, clsComm.iDataFormat.iString, , 0)
         Else
             i = ""
         End If

@@ -41,10 +41,10 @@ Public Class frmFormWareSQL
         ' afterward.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.eCollect_财务电子帐
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         mFormInfo.IntArrDataBaseType = {1}
         mFormInfo.IntArrExportInfo = {1}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.MSSQLSERVER
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -367,7 +367,7 @@ Public Class frmFormWareSQL
 
         EnableTranStatus(False)
 
-        TranPgr = New AsyncHelper(Me, SysProg.SysProgress.FormStyle.Gold, SysProg.SysProgress.AviType.LetterCpy)
+        TranPgr = New AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
 
@@ -407,7 +407,7 @@ Public Class frmFormWareSQL
         CheckExportFile = mclsExportFileType.mArrExportFileType.Contains(Val(i))
     End Function
     Public Overrides Function OnMyTranProc() As Boolean
-        Dim mDB As clsDB
+        Dim mDB As P8Client
         Dim bHaveOther As Boolean = False   '标明现金流量表、其他的(不重算现金流量表时均需要返回true)
         Dim bHaveStock As Boolean = False   '标明是否有股权变动表
         m_dbArr = Nothing
@@ -430,7 +430,7 @@ Public Class frmFormWareSQL
         ' Every section requires the general ledger export info, and each numeric code is then
         ' matched against the selected file types. A section that fails does not stop the later
         ' ones, and OnExportOK runs either way.
-        If iExportInfo.Contains(clsComm.eExportInfo.总帐) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(101) Then
                 Call OnTranPeriod()
             End If
@@ -478,7 +478,7 @@ Public Class frmFormWareSQL
         sSql &= " and company_ID= " & Company_ID
         sSql &= " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.核算期间, mFormInfo.MyP8Client, sSql, TranPgr) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSql, TranPgr) Then
             Exit Function
         End If
         '-------------------------------------------------------------------------------------------------
@@ -499,7 +499,7 @@ Public Class frmFormWareSQL
         '自定义核算项目接口
         '-------------------------------------------------------------------------------------------------
         iMaxProjectCount = 0
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.核算项目类型, mFormInfo.MyP8Client, sSql, TranPgr) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, TranPgr) Then
             Exit Function
         End If
         '-------------------------------------------------------------------------------------------------
@@ -520,7 +520,7 @@ Public Class frmFormWareSQL
 
         '自定义核算项目接口
         '-------------------------------------------------------------------------------------------------
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.核算项目, mFormInfo.MyP8Client, sSql, TranPgr) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, TranPgr) Then
             Exit Function
         End If
         '-------------------------------------------------------------------------------------------------
@@ -553,7 +553,7 @@ Public Class frmFormWareSQL
         sSql &= " select DISTINCT PRC_Code1+'-' +PRC_Code2 +'-'+ PRC_Code3,PRC_Name3 from Tmp_Mapping where PRC_Code3<>'' and PRC_Name3<>'') t"
         sSql &= " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.总帐科目, mFormInfo.MyP8Client, sSql, TranPgr, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, TranPgr, , iMaxProjectCount) Then
             Exit Function
         End If
         '-------------------------------------------------------------------------------------------------
@@ -597,7 +597,7 @@ Public Class frmFormWareSQL
                 sSql &= " Having Sum(A.PRC_PhaseBCredit) <> 0 Or Sum(A.PRC_PhaseBDebit) <> 0 "
                 sSql &= " order by 1"
                 '------------------------------------------------------------------------------------------------------
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.总帐科目余额, mFormInfo.MyP8Client, sSql, TranPgr, (i > BegPeriod)) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, TranPgr, (i > BegPeriod)) Then Exit Function
 
                 If TranPgr.Stoped Then Exit Function
             Next
@@ -614,7 +614,7 @@ Public Class frmFormWareSQL
             sSql &= " Having Sum(A.PRC_PhaseBCredit) <> 0 Or Sum(A.PRC_PhaseBDebit) <> 0 "
             sSql &= " order by 1"
             '------------------------------------------------------------------------------------------------------
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.总帐科目余额, mFormInfo.MyP8Client, sSql, TranPgr, , iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, TranPgr, , iMaxProjectCount) Then Exit Function
 
             If TranPgr.Stoped Then Exit Function
         End If
@@ -675,7 +675,7 @@ Public Class frmFormWareSQL
         ' Sorts by date, month, type and number, i.e. the second to fifth columns.
         sSql &= " order by 2,3,4,5"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.总帐凭证, mFormInfo.MyP8Client, sSql, TranPgr, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, TranPgr, , iMaxProjectCount) Then Exit Function
         '-------------------------------------------------------------------------------------------------
 
         If TranPgr.Stoped Then Exit Function
@@ -690,7 +690,7 @@ Public Class frmFormWareSQL
 
         ' Prefixes the database name only for the one database type tested. An alias is appended
         ' after a space, e.g. "Vouch_Head" with "a" gives "Vouch_Head a".
-        fn_TBName = IIf(mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.人信易融财务中心, mDBName & "." & sTableName, sTableName)
+        fn_TBName = IIf(mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer, mDBName & "." & sTableName, sTableName)
         If sAliasName <> "" Then fn_TBName = fn_TBName & " " & sAliasName
 
     End Function

@@ -36,7 +36,7 @@ Public Class frmHXSQL
     ''' 数据库类型
     ''' </summary>
     ''' <remarks></remarks>
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQLServer
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     ''' <summary>
     ''' 要导出的数据信息
     ''' </summary>
@@ -47,6 +47,7 @@ Public Class frmHXSQL
     ''' </summary>
     ''' <remarks></remarks>
     Private m_sConn As String
+    Private Const gcTextChar As String = "'" 'SQL 文本引号
 
 #End Region
 
@@ -128,13 +129,13 @@ LErr:
 
         '循环打开每一个帐套
         For i As Integer = 0 To dt1.Rows.Count - 1
-            If Not CommLib.clsComm.xFormat(dt1.Rows(i).Item(0), CommLib.clsComm.iDataFormat.CharType, Nothing, 0) = "" Then
+            If Not CommLib.clsComm.xFormat(dt1.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) = "" Then
                 row = Acct.NewRow
                 ' The number comes from the row's position, not the count of kept rows. For
                 ' example, if row 2 is blank, the sets are numbered 001 and 003.
                 row("ZtBh") = Format(i + 1, "000")
-                row("ZtName") = CommLib.clsComm.xFormat(dt1.Rows(i).Item(1), CommLib.clsComm.iDataFormat.CharType, Nothing, 0)
-                row("DispName") = CommLib.clsComm.xFormat(dt1.Rows(i).Item(1), CommLib.clsComm.iDataFormat.CharType, Nothing, 0)
+                row("ZtName") = CommLib.clsComm.xFormat(dt1.Rows(i).Item(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                row("DispName") = CommLib.clsComm.xFormat(dt1.Rows(i).Item(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 row("Database") = sFile
                 Acct.Rows.Add(row)
             End If
@@ -159,7 +160,7 @@ LErr:
         OnLoadAcctMore = Nothing
 
         Dim mConn As String = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
-        dtAcct = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.SQLServer, mFormInfo.MyP8Client, "pub_t_userInfo", 0)(0)
+        dtAcct = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "pub_t_userInfo", 0)(0)
 
         If dtAcct Is Nothing Or dtAcct.Rows.Count = 0 Then
             CommLib.ModPub.MsgBox("无财务帐套！", MsgBoxStyle.Information, "")
@@ -288,10 +289,10 @@ LErr:
         Dim dt As DataTable = Nothing
         m_sFile = sFile
         '检验文件是否存在
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.ClientDbf Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             dt = OnLoadAcctFile(sFile)
         Else
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.SQLServer Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
                 dt = OnLoadAcctMore()
             Else
                 dt = OnLoadDataFile(sFile)
@@ -343,7 +344,7 @@ LErr:
         Dim bTran As Boolean
         If OnCheckInput() = False Then Exit Function
 
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.Windows, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         '进度步长
@@ -385,8 +386,8 @@ LErr:
         '创建主文件
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, (EndPeriod - BegPeriod + 1), CurYear, BegPeriod, EndPeriod, "", 0L, 0L, "", "") Then Exit Function
         pAvi.xAddStep()
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.BaseData) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLPeriod) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod() ' 期间档，期初帐表数据根据分无法实现
             End If
 
@@ -395,21 +396,21 @@ LErr:
             iMaxProjectCount = 0
             ' The order is types, then projects, then accounts, balances and vouchers. The
             ' accounts and vouchers refer to the type letters E, D and C and to the project codes.
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLProjectType) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType() '核算项目类别档
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLProject) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject() '核算项目建立档
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLAccount) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount() '会计科目
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLGLBalance) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal() '总帐帐表
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLEVDData) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher() '转入凭证数据
             End If
         End If
@@ -428,7 +429,7 @@ LErr:
         Dim sSql As String = ""
         OnTranPeriod = False
         ' The periods are exported as 12 even periods of CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.Even, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         ' Each step is counted only after its export succeeds. A stop requested through the
         ' progress bar ends the step before counting.
         If pAvi.xStoped Then Exit Function
@@ -447,22 +448,22 @@ LErr:
         iMaxProjectCount = 3
         ' Three fixed types, E, D and C, are produced. DISTINCT over fnc_t_accounts yields one row
         ' each, but only when that table has rows; an empty table yields no types.
-        sSql = sSql & " SELECT distinct " & CommLib.ModPub.gcTextChar & "E" & CommLib.ModPub.gcTextChar
-        sSql = sSql & "," & CommLib.ModPub.gcTextChar & "个人核算" & CommLib.ModPub.gcTextChar
+        sSql = sSql & " SELECT distinct " & gcTextChar & "E" & gcTextChar
+        sSql = sSql & "," & gcTextChar & "个人核算" & gcTextChar
         sSql = sSql & " FROM fnc_t_accounts"
         sSql = sSql & " union all"
-        sSql = sSql & " SELECT distinct " & CommLib.ModPub.gcTextChar & "D" & CommLib.ModPub.gcTextChar
-        sSql = sSql & "," & CommLib.ModPub.gcTextChar & "部门核算" & CommLib.ModPub.gcTextChar
+        sSql = sSql & " SELECT distinct " & gcTextChar & "D" & gcTextChar
+        sSql = sSql & "," & gcTextChar & "部门核算" & gcTextChar
         sSql = sSql & " FROM fnc_t_accounts"
         ' Accounts whose code starts with 1 or 4 count debit-positive (factor 1); all others are
         ' negated (-1). OnTranAccount uses the same rule for the balance direction, so the two
         ' must change together.
         sSql = sSql & " union all"
-        sSql = sSql & " SELECT distinct " & CommLib.ModPub.gcTextChar & "C" & CommLib.ModPub.gcTextChar
-        sSql = sSql & "," & CommLib.ModPub.gcTextChar & "往来单位" & CommLib.ModPub.gcTextChar
+        sSql = sSql & " SELECT distinct " & gcTextChar & "C" & gcTextChar
+        sSql = sSql & "," & gcTextChar & "往来单位" & gcTextChar
         sSql = sSql & " FROM fnc_t_accounts"
         sSql = sSql & " ORDER BY 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bResult = True
@@ -480,26 +481,26 @@ LErr:
         Dim sSql As String = ""
 
         sSql = ""
-        sSql = sSql & " SELECT " & CommLib.ModPub.gcTextChar & "E" & CommLib.ModPub.gcTextChar
+        sSql = sSql & " SELECT " & gcTextChar & "E" & gcTextChar
         sSql = sSql & ", emp_code"
         sSql = sSql & ",emp_name"
-        sSql = sSql & "," & CommLib.ModPub.gcTextChar & CommLib.ModPub.gcTextChar
+        sSql = sSql & "," & gcTextChar & gcTextChar
         sSql = sSql & ",1"
         sSql = sSql & ",1"
         sSql = sSql & " FROM pnl_t_emp"
         sSql = sSql & " union all"
-        sSql = sSql & " SELECT " & CommLib.ModPub.gcTextChar & "D" & CommLib.ModPub.gcTextChar
+        sSql = sSql & " SELECT " & gcTextChar & "D" & gcTextChar
         sSql = sSql & ", dept_no"
         sSql = sSql & ",dept_name"
-        sSql = sSql & "," & CommLib.ModPub.gcTextChar & CommLib.ModPub.gcTextChar
+        sSql = sSql & "," & gcTextChar & gcTextChar
         sSql = sSql & ",1"
         sSql = sSql & ",1"
         sSql = sSql & " FROM fnc_t_code_dept"
         sSql = sSql & " union all"
-        sSql = sSql & " SELECT " & CommLib.ModPub.gcTextChar & "C" & CommLib.ModPub.gcTextChar
+        sSql = sSql & " SELECT " & gcTextChar & "C" & gcTextChar
         sSql = sSql & ",sup_code"
         sSql = sSql & ",sup_name"
-        sSql = sSql & "," & CommLib.ModPub.gcTextChar & CommLib.ModPub.gcTextChar
+        sSql = sSql & "," & gcTextChar & gcTextChar
         sSql = sSql & ",1"
         sSql = sSql & ",1"
         sSql = sSql & " FROM fnc_t_code_supplier"
@@ -508,25 +509,25 @@ LErr:
         ' A placeholder named 无 is added per type: 00 for E, 0 for D, 000 for C. These are the
         ' codes OnTranGLVoucher uses for blank employee, department and supplier. DISTINCT gives
         ' one row, and only if the source table is not empty.
-        sSql = sSql & " SELECT distinct " & CommLib.ModPub.gcTextChar & "E" & CommLib.ModPub.gcTextChar
-        sSql = sSql & "," & CommLib.ModPub.gcTextChar & "00" & CommLib.ModPub.gcTextChar
-        sSql = sSql & "," & CommLib.ModPub.gcTextChar & "无" & CommLib.ModPub.gcTextChar
-        sSql = sSql & "," & CommLib.ModPub.gcTextChar & CommLib.ModPub.gcTextChar
+        sSql = sSql & " SELECT distinct " & gcTextChar & "E" & gcTextChar
+        sSql = sSql & "," & gcTextChar & "00" & gcTextChar
+        sSql = sSql & "," & gcTextChar & "无" & gcTextChar
+        sSql = sSql & "," & gcTextChar & gcTextChar
         sSql = sSql & ",1"
         sSql = sSql & ",1"
         sSql = sSql & " FROM pnl_t_emp"
 
         sSql = sSql & " union all"
-        sSql = sSql & " SELECT distinct " & CommLib.ModPub.gcTextChar & "D" & CommLib.ModPub.gcTextChar
-        sSql = sSql & "," & CommLib.ModPub.gcTextChar & "0" & CommLib.ModPub.gcTextChar
-        sSql = sSql & "," & CommLib.ModPub.gcTextChar & "无" & CommLib.ModPub.gcTextChar
-        sSql = sSql & "," & CommLib.ModPub.gcTextChar & CommLib.ModPub.gcTextChar
+        sSql = sSql & " SELECT distinct " & gcTextChar & "D" & gcTextChar
+        sSql = sSql & "," & gcTextChar & "0" & gcTextChar
+        sSql = sSql & "," & gcTextChar & "无" & gcTextChar
+        sSql = sSql & "," & gcTextChar & gcTextChar
         sSql = sSql & ",1"
         sSql = sSql & ",1"
         sSql = sSql & " FROM fnc_t_code_dept"
 
         sSql = sSql & " union all"
-        sSql = sSql & " SELECT distinct " & CommLib.ModPub.gcTextChar & "C" & CommLib.ModPub.gcTextChar
+        sSql = sSql & " SELECT distinct " & gcTextChar & "C" & gcTextChar
         sSql = sSql & ", '000'"
         sSql = sSql & ", '无'"
         sSql = sSql & ", ''"
@@ -537,7 +538,7 @@ LErr:
         sSql = sSql & " order by 1,2"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLProject, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -559,7 +560,7 @@ LErr:
         sSql = sSql & "'C'"
         sSql = sSql & " FROM [fnc_t_accounts] a"
         sSql = sSql & " WHERE LEN(a.[acc_code])>2 ORDER BY 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bResult = True
@@ -613,7 +614,7 @@ LErr:
                 ' The flag is False only on the first period's call. Every later period passes
                 ' True into the same GLBalance export.
                 bWrite = (Period > BegPeriod)
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLGLBalance, mFormInfo.MyP8Client, Sql, pAvi, bWrite, iMaxProjectCount, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, Sql, pAvi, bWrite, iMaxProjectCount, "") Then Exit Function
 
                 If pAvi.xStoped Then Exit Function
                 pAvi.xAddStep()
@@ -632,7 +633,7 @@ LErr:
             Sql = Sql & "  AND YEAR(B.[evd_date])= " & CurYear
             Sql = Sql & "  GROUP BY a.ACC_CODE"
             Sql = Sql & "  ORDER BY 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLGLBalance, mFormInfo.MyP8Client, Sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, Sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -679,7 +680,7 @@ LErr:
         ' The sort is by month, voucher type name, voucher number and then date, which keeps the
         ' lines of one voucher together.
         sSql = sSql & " ORDER BY 3,4,5,2  "
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLEVDData, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bResult = True

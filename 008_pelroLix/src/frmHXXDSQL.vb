@@ -31,7 +31,7 @@ Public Class frmHXXDSQL
         CurYear = iCurYear
         BegPeriod = iBegPeriod
         EndPeriod = iEndPeriod
-        m_DataBaseType = CommLib.DBExpand.eDataBaseType.SqlServer
+        m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         iExportInfo = mArrExportInfo    '导出信息
 
         ' This call is required by the Windows Form Designer.
@@ -43,9 +43,9 @@ Public Class frmHXXDSQL
         ' The base is started once with Nothing and again after mFormInfo is configured. This form
         ' allows only voucher-based collection, basic export info and SQL Server.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.PeriodVoucher '按凭证
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.ModPub.eExportInfo.Basic}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.ModPub.eDataBaseType.SqlServer}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase '按凭证
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As System.Collections.ArrayList
@@ -74,7 +74,7 @@ L0:
     ''' </summary>
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput() Then Exit Function
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.Normal, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim stepp As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(stepp.OnGetSetp, 0)
@@ -84,7 +84,7 @@ L0:
                 ' Connection and company name are reset per checked node, so each batch runs
                 ' against its own account set.
                 vAcct = IIf(IsNothing(TVItems.Nodes(i).Tag), "", TVItems.Nodes(i).Tag)
-                If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.year Then
+                If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.ePeriod Then
                     m_Curdbname = vAcct(0)
                 Else
                     m_Curdbname = vAcct(2)
@@ -119,7 +119,7 @@ L0:
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         Dim vDataBase As New Object
         ' Databases are looked up by the table name Cwzz_VoucherMain.
-        vDataBase = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.SqlServer, mFormInfo.MyP8Client, "Cwzz_VoucherMain", 0)
+        vDataBase = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "Cwzz_VoucherMain", 0)
         '获取账套信息
         MyBase.OnLoadTree(vDataBase)
         ' The first account set is selected after the tree is filled.
@@ -150,7 +150,7 @@ L0:
         On Error GoTo L0
         MyBase.OnLoadYear(0, 0)
         Dim iMaxYear As Integer
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.year Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.ePeriod Then
             m_Curdbname = vAcct(0)
         Else
             m_Curdbname = vAcct(2)
@@ -174,11 +174,11 @@ L0:
             CommLib.ModPub.MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, "")
             Exit Function
         End If
-        Dim iBegYear As Integer = CommLib.clsComm.xFormat(vData.Rows(0)(0), CommLib.clsComm.iDataFormat.Integer, Nothing, 0)
-        iMaxYear = CommLib.clsComm.xFormat(vData.Rows(0)(1), CommLib.clsComm.iDataFormat.Integer, Nothing, 0)
+        Dim iBegYear As Integer = CommLib.clsComm.xFormat(vData.Rows(0)(0), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+        iMaxYear = CommLib.clsComm.xFormat(vData.Rows(0)(1), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
         ' Sets the module-level BegPeriod, which OnLoadPeriod reads when the earliest year is
         ' chosen. OnMyTranProc overwrites it from iBegPeriod before exporting.
-        BegPeriod = CommLib.clsComm.xFormat(vData.Rows(0)(2), CommLib.clsComm.iDataFormat.Integer, Nothing, 0)
+        BegPeriod = CommLib.clsComm.xFormat(vData.Rows(0)(2), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
         MyBase.OnLoadYear(iBegYear, iMaxYear)
         OnLoadYear = True
         Exit Function
@@ -202,8 +202,8 @@ L0:
         If IsNothing(vData) OrElse vData.Rows.Count = 0 Then
             CommLib.ModPub.MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, "")
         Else
-            iBegYear = CommLib.clsComm.xFormat(vData.Rows(0).Item(0), CommLib.clsComm.iDataFormat.Integer, Nothing, 0)
-            iMaxYear = CommLib.clsComm.xFormat(vData.Rows(0).Item(1), CommLib.clsComm.iDataFormat.Integer, Nothing, 0)
+            iBegYear = CommLib.clsComm.xFormat(vData.Rows(0).Item(0), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+            iMaxYear = CommLib.clsComm.xFormat(vData.Rows(0).Item(1), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
         End If
         ' An out-of-range year only warns; periods are still loaded below.
         If CurYear < iBegYear Or CurYear > iMaxYear Then
@@ -241,7 +241,7 @@ L0:
         ' KjYear is compared as a quoted string.
         vSQL += "where KjYear='" & CurYear
         vSQL += "' Order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.PeriodInfo, mFormInfo.MyP8Client, vSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, vSQL, pAvi, False, 1, "") = False Then Exit Function
         ' Each export returns False on a failed write or a user stop, and the step is counted only
         ' on success.
         If pAvi.xStoped Then Exit Function
@@ -252,7 +252,7 @@ L0:
     Private Function OnTranProjectType() As Boolean
         Dim vSQL As String = ""
         OnTranProjectType = False
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.XMLBM, mFormInfo.MyP8Client, vSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, vSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -260,7 +260,7 @@ L0:
     Private Function OnTranProject() As Boolean
         Dim vSQL As String = ""
         OnTranProject = False
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.KMXM, mFormInfo.MyP8Client, vSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, vSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -277,7 +277,7 @@ L0:
         vSQL += "0 "
         vSQL += "FROM Cwzz_AccCode "
         vSQL += "ORDER BY 1"
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, vSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, vSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -305,7 +305,7 @@ L0:
             vSQL += " where A.KjYear=" & CurYear
             vSQL += " and A.Period between " & BegPeriod & " and " & EndPeriod
             vSQL += " order by 1,2"
-            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, vSQL, pAvi, False, 1, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vSQL, pAvi, False, 1, "") = False Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         Else
@@ -318,7 +318,7 @@ L0:
             vSQL += " where A.KjYear=" & CurYear
             vSQL += " and A.Period =" & BegPeriod
             vSQL += " order by 1"
-            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, vSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -346,7 +346,7 @@ L0:
         vSQL += " and A.Period between " & BegPeriod & " and " & EndPeriod
         ' Rows are grouped by period, then voucher class, then voucher number.
         vSQL += "order by 3,4,5"
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, vSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, vSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True
@@ -367,7 +367,7 @@ L0:
 
         ' vAcct must already hold the current account set's row. Column 0 is the database name for
         ' yearly collection and column 2 otherwise.
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.year Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.ePeriod Then
             m_Curdbname = vAcct(0)
         Else
             m_Curdbname = vAcct(2)
@@ -387,23 +387,23 @@ L0:
 
         ' Each export's return value is ignored, so a failed or stopped file type does not prevent
         ' the later ones from being attempted.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.Basic) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.PeriodInfo) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
                 Call OnTranPeriod()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.XMLBM) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
                 Call OnTranProjectType()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.KMXM) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 Call OnTranProject()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Account) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
                 Call OnTranAccount()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLBal) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
                 Call OnTranGLBal()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLVoucher) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
                 Call OnTranGLVoucher()
             End If
         End If

@@ -43,7 +43,7 @@ Public Class frmJQCWSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.Both1
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         mFormInfo.IntArrDataBaseType = New Integer() {1}
         mFormInfo.IntArrExportInfo = New Integer() {1}
 
@@ -276,9 +276,9 @@ err_:
         TVItems.Nodes.Clear()
 
         dtAcct = Nothing
-        If m_eLoadType = p8Form.frmP8Form.eLoadType.SingleDB Then
+        If m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             dtAcct = OnLoadAcct() '获得账户
-        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.MoreDB Then
+        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             dtAcct = OnLoadAcctMore()
         End If
 
@@ -371,7 +371,7 @@ err_:
         If MyBase.OnCheckInput() = False Then Exit Function
 
         Dim m_clsProStep3 As p8Form.clsProStep
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.Step5, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         m_clsProStep3 = New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(m_clsProStep3.OnGetSetp)
@@ -414,26 +414,26 @@ err_:
 
         ' Project types run before the account, balance and voucher exports, because those read
         ' iMaxProjectCount set there.
-        If iExportInfo.Contains(clsComm.eExportInfo.BasisData) Then '基础数据  
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then '基础数据  
 
-            If CheckExportFile(clsExportTran.eExportFileType.ZTPeriod_ST2) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()            '导出期间信息
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType_ST8) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
 
                 OnTranProjectType()      '导出核算类别信息
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.Project_ST9) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
 
                 OnTranProject()               '导出核算项目信息
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.Account_OA) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()               '导出科目表(包含核算项目信息)
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal_GA) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()              '导出科目期初余额表
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher_ARAP) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()          '导出会计凭证信息
 
 
@@ -456,7 +456,7 @@ err_:
         sql = ""
 
         ' Periods are exported as 12 monthly periods of CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -498,7 +498,7 @@ L999:
         sql = sql & " FROM HSXMData"
 
         sql = sql & " ORDER BY 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType_ST8, mFormInfo.MyP8Client, sql, pAvi, False, 1) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, pAvi, False, 1) Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -550,7 +550,7 @@ L999:
         sql = sql & " FROM " & fn_TBName("HSXMData", CurYear)
         sql = sql & " ORDER BY 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project_ST9, mFormInfo.MyP8Client, sql, pAvi, False, 1) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, pAvi, False, 1) Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -584,7 +584,7 @@ L999:
         sql = sql & " where KmUsed<>-1"
         sql = sql & " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account_OA, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -617,7 +617,7 @@ L999:
             sql = sql & " where PZPERIOD between " & BegPeriod & " and " & EndPeriod
             sql = sql & " order by 2,1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal_GA, mFormInfo.MyP8Client, sql, pAvi) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi) Then
                 Exit Function
             End If
             If pAvi.xStoped() Then
@@ -663,7 +663,7 @@ L999:
             sql = sql & " where PZPERIOD = " & BegPeriod
             sql = sql & " order by 1,2,3,4,5"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal_GA, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then
                 Exit Function
             End If
             If pAvi.xStoped() Then
@@ -707,7 +707,7 @@ L999:
         ' Filtering on b.PZPERIOD drops items with no matching PZMAIN row, despite the left join.
         sql = sql & " where b.PZPERIOD between " & BegPeriod & " and " & EndPeriod
         sql = sql & " order by 2,3,4,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher_ARAP, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped() Then

@@ -22,7 +22,7 @@ Public Class frmRHAny
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.DBD_SQLServer8
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private vItem As DataTable
@@ -37,9 +37,9 @@ Public Class frmRHAny
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         ' The base is called first with Nothing and then again once the form info is filled in.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.eZMDCollect
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iGL}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.DBD_SQLServer8}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_AnyWhere}
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "rhcwdata6.db"
         mFormInfo.AcctFileCaption = "帐套文件 (rhcwdata6.db)"
@@ -138,18 +138,18 @@ L0:
         End If
         For i = 0 To dtData.Rows.Count - 1
             ' Rows with an empty first column are skipped.
-            If clsComm.xFormat(dtData.Rows(i).Item(0), clsComm.iDataFormat.Str, Nothing, 0) <> "" Then
+            If clsComm.xFormat(dtData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 Dim rowData As DataRow = NewAcct.NewRow
-                rowData("ZtBh") = clsComm.xFormat(dtData.Rows(i).Item(0), clsComm.iDataFormat.Str, Nothing, 0)
-                rowData("ZtName") = clsComm.xFormat(dtData.Rows(i).Item(1), clsComm.iDataFormat.Str, Nothing, 0)
+                rowData("ZtBh") = clsComm.xFormat(dtData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                rowData("ZtName") = clsComm.xFormat(dtData.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
 
                 rowData("Database") = sFile
                 rowData("ServerName") = cobServer.Text
                 rowData("DBType") = m_DataBaseType
                 rowData("UID") = "<db-user>"
                 rowData("PWD") = "<db-password>"
-                rowData("DispName") = clsComm.xFormat(dtData.Rows(i).Item(0), clsComm.iDataFormat.Str, Nothing, 0) & "|" & clsComm.xFormat(dtData.Rows(i).Item(1), clsComm.iDataFormat.Str, Nothing, 0)
-                rowData("KJRQ") = clsComm.xFormat(dtData.Rows(i).Item(2), clsComm.iDataFormat.Str, Nothing, 0)
+                rowData("DispName") = clsComm.xFormat(dtData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) & "|" & clsComm.xFormat(dtData.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
+                rowData("KJRQ") = clsComm.xFormat(dtData.Rows(i).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
                 NewAcct.Rows.Add(rowData)
             End If
         Next
@@ -196,7 +196,7 @@ L0:
         ' starts there. A value ending in "04" gives periods 4 to 12. A non-numeric value raises
         ' an error and the message at L0 is shown.
         If minyear = CLng(Microsoft.VisualBasic.Left(sKjrq, 4)) Then
-            BegPeriod = (CLng(clsComm.xFormat(Microsoft.VisualBasic.Right(sKjrq, 2), clsComm.iDataFormat.Num, Nothing, 0)))
+            BegPeriod = (CLng(clsComm.xFormat(Microsoft.VisualBasic.Right(sKjrq, 2), clsComm.iDataFormat.iInteger, Nothing, 0)))
         Else
             BegPeriod = 1
         End If
@@ -320,7 +320,7 @@ L0:
         If OnCheckInput() = False Then Exit Function
         ' Every export step reports through pAvi, so it must be created before GetNode starts any
         ' transfer.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.iPro_Import, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim MyClsProStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(MyClsProStep.OnGetSetp, 0)
@@ -347,13 +347,13 @@ L0:
 
         ' The steps run in a fixed order: periods, auxiliary types, auxiliary items, accounts,
         ' balances, vouchers. Their return values are not used.
-        If iExportInfo.Contains(clsComm.eExportInfo.iGL) = True Then
-            If Me.CheckExportFile(clsExportTran.eExportFileType.I_Period) = True Then Me.OnTranPeriod()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.IProject_Type) = True Then Me.OnTranProjectType()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.IProject) = True Then Me.OnTranProject()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.IAccount) = True Then Me.OnTranAccount()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.IGLBal) = True Then Me.OnTranGLBal()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.IGLVoucher) = True Then Me.OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then Me.OnTranPeriod()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then Me.OnTranProjectType()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then Me.OnTranProject()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then Me.OnTranAccount()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then Me.OnTranGLBal()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then Me.OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -363,7 +363,7 @@ L0:
     Private Function OnTranPeriod() As Boolean
         Dim sSQL As String = ""
         OnTranPeriod = False
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType._12, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -384,7 +384,7 @@ L0:
         sSQL = sSQL & vbNewLine & " Union All" & vbNewLine
         sSQL = sSQL & " SELECT '4','Vendor'"
         sSQL = sSQL & " order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.IProject_Type, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -433,7 +433,7 @@ L0:
         sSQL = sSQL & " where d_ztbm = '" & Replace(m_AcctNo, "'", "''") & "'"
         sSQL = sSQL & " and d_nf=" & CurYear
         sSQL = sSQL & " order by 1,2"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.IProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -455,7 +455,7 @@ L0:
         sSQL = sSQL & " where d_ztbm  = '" & Replace(m_AcctNo, "'", "''") & "'"
         sSQL = sSQL & " and d_nf =  " & CurYear
         sSQL = sSQL & " Order By 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.IAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -494,7 +494,7 @@ L0:
                 ' The first period's query is written with the append flag False and every later
                 ' period with True. All periods therefore end up in one balance file, with the
                 ' period number in the second column.
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.IGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") = False Then Exit Function
                 If pAvi.xStoped = True Then Exit Function
             Next i
         Else
@@ -572,7 +572,7 @@ L0:
             sSQL = sSQL & " and b.d_nf = " & CurYear
             sSQL = sSQL & " group by a.d_kmbm,b.d_gysbm,a.d_jhd"
             sSQL = sSQL & " ORDER BY 1, 2"
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.IGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
         End If
@@ -614,7 +614,7 @@ L0:
         ' Ordering by date, category, number and line keeps the lines of each voucher together and
         ' in sequence.
         sSQL = sSQL & " order by m.d_rq,m.d_pzlbh,m.d_pzbh,m.d_pzflh"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.IGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

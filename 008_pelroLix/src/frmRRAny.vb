@@ -8,7 +8,6 @@ Imports CommLib.DBExpand
 Imports CommLib.clsExportTran
 Imports CommLib.clsFormExpand
 Imports p8Form
-Imports p8Form.clsForm
 Imports p8Form.clsProStep
 
 Public Class frmRRAny
@@ -41,7 +40,7 @@ Public Class frmRRAny
         CurYear = iCurYear
         BegPeriod = iBegPeriod
         EndPeriod = iEndPeriod
-        m_DataBaseType = eDataBaseType.eSQLServer
+        m_DataBaseType = eDataBaseType.eDB_AnyWhere
         iExportInfo = mArrExportInfo
         InitializeComponent()
     End Sub
@@ -49,12 +48,12 @@ Public Class frmRRAny
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         ' The base is called first with Nothing, then again once mFormInfo is filled.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.eSingleCollect
+        mFormInfo.eCollectType = eCollectType.LocalFile
         ' Only voucher information is offered. OnMyTranProc exports the six files only when
         ' vchInfo is selected.
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.vchInfo}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eSQLServer}
-        mFormInfo.eDataBaseType = eDataBaseType.eSQLServer
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_AnyWhere}
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_AnyWhere
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "RdZwSet.db"
         mFormInfo.AcctFileCaption = "帐套文件 (RdZwSet.db)"
@@ -311,7 +310,7 @@ L0:
         m_sFile = sFile
         ' Single-data collection reads the account-set file, and any other style reads a data file
         ' directly.
-        If mFormInfo.eCollectStyle = eCollectStyle.eCollectSingleData Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             oDataTable = OnLoadAcctFile(sFile)
         Else
             oDataTable = OnLoadDataFile(sFile)
@@ -428,13 +427,13 @@ L0:
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", Nothing, Nothing, "", "") Then Exit Function
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(eExportInfo.vchInfo) Then
-            If CheckExportFile(eExportFileType.Period) Then OnTranPeriod()          '1.期别文件
-            If CheckExportFile(eExportFileType.ProjectType) Then OnTranProjectType()  '2.项目类别文件
-            If CheckExportFile(eExportFileType.Project) Then OnTranProject()        '3.项目文件
-            If CheckExportFile(eExportFileType.Account) Then OnTranAccount()        '4.科目文件
-            If CheckExportFile(eExportFileType.GLBal) Then OnTranGLBal()            '5.余额文件
-            If CheckExportFile(eExportFileType.GLVoucher) Then OnTranGLVoucher()    '6.帐头文件
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()          '1.期别文件
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()  '2.项目类别文件
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()        '3.项目文件
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()        '4.科目文件
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()            '5.余额文件
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()    '6.帐头文件
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -453,7 +452,7 @@ L0:
         sSql &= " order by 1"
 
         '导出 period表
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Period, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -491,7 +490,7 @@ L0:
         sSql &= " order by 1"
 
         '导出 项目类别表
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -533,19 +532,19 @@ L0:
         ' as name.
         For i = 0 To iItemCount - 1
             sSql &= vbCrLf & " union all " & vbCrLf
-            sSql &= " select 'P" & xFormat(RowsCountData.Rows(i), eIntType1) & "'"
+            sSql &= " select 'P" & xFormat(RowsCountData.Rows(i), iDataFormat.iInteger) & "'"
             sSql &= ",field0"
             sSql &= ",field1"
             sSql &= ",''"
             sSql &= ",1"
             sSql &= ",1"
-            sSql &= " from projitems" & xFormat(RowsCountData.Rows(i), eIntType1)
+            sSql &= " from projitems" & xFormat(RowsCountData.Rows(i), iDataFormat.iInteger)
         Next
 
         sSql &= " order by 1"
 
         '导出 Project表
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Project, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -579,7 +578,7 @@ L0:
         sSql &= " Order By 1"
 
         '导出 Account表
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Account, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -607,7 +606,7 @@ L0:
                 sSql &= " where b.byPeroid = " & lIndex
                 sSql &= " ORDER BY 1"
 
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, (lIndex > BegPeriod), 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (lIndex > BegPeriod), 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -635,18 +634,18 @@ L0:
             ' project class, and with no project classes the expression is just ''.
             sSql &= ",case when 1=2 then ''"
             For lIndex = 0 To iItemCount - 1
-                sSql &= " when b.sItemID = '" & xFormat(RowsCountData.Rows(lIndex), eIntType1) & "' then P" & xFormat(RowsCountData.Rows(lIndex), eIntType1) & ".field0 "
+                sSql &= " when b.sItemID = '" & xFormat(RowsCountData.Rows(lIndex), iDataFormat.iInteger) & "' then P" & xFormat(RowsCountData.Rows(lIndex), iDataFormat.iInteger) & ".field0 "
             Next
             sSql &= " else '' end"
             sSql &= ",b.mBegin"
             sSql &= ",b.dBegin"
             sSql &= " FROM  AssAcc b"
             For lIndex = 0 To iItemCount - 1
-                sSql &= ", projitems" & xFormat(RowsCountData.Rows(lIndex), eIntType1) & " P" & (xFormat(RowsCountData.Rows(lIndex), eIntType1))
+                sSql &= ", projitems" & xFormat(RowsCountData.Rows(lIndex), iDataFormat.iInteger) & " P" & (xFormat(RowsCountData.Rows(lIndex), iDataFormat.iInteger))
             Next
             sSql &= " where b.byPeroid= " & BegPeriod
             For lIndex = 0 To iItemCount - 1
-                sSql &= " and b.lItemID *= P" & xFormat(RowsCountData.Rows(lIndex), eIntType1) & ".lID"
+                sSql &= " and b.lItemID *= P" & xFormat(RowsCountData.Rows(lIndex), iDataFormat.iInteger) & ".lID"
             Next
             sSql &= " ORDER BY 1"
             ' Extends ORDER BY to the auxiliary columns; with 4 it becomes "1,2,3,4,5".
@@ -654,7 +653,7 @@ L0:
                 sSql &= "," & (lIndex + 1)
             Next
 
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -680,7 +679,7 @@ L0:
         sSql &= ",(select sDeptID   from dept   where lID = b.lDeptID)"
         sSql &= ",case when 1=2 then ''"
         For i = 0 To iItemCount - 1
-            sSql &= " when b.sItemID = '" & xFormat(RowsCountData.Rows(i), eIntType1) & "' then P" & xFormat(RowsCountData.Rows(i), eIntType1) & ".field0 "
+            sSql &= " when b.sItemID = '" & xFormat(RowsCountData.Rows(i), iDataFormat.iInteger) & "' then P" & xFormat(RowsCountData.Rows(i), iDataFormat.iInteger) & ".field0 "
         Next
         sSql &= " else '' end"
 
@@ -698,12 +697,12 @@ L0:
         For i = 0 To iItemCount - 1
             ' Each project class table is joined once under alias P<ID> with an outer join on
             ' lItemID, so lines without that class's item are kept.
-            sSql &= ", projitems" & xFormat(RowsCountData.Rows(i), eIntType1) & " P" & xFormat(RowsCountData.Rows(i), eIntType1)
+            sSql &= ", projitems" & xFormat(RowsCountData.Rows(i), iDataFormat.iInteger) & " P" & xFormat(RowsCountData.Rows(i), iDataFormat.iInteger)
         Next
         sSql &= " where m.byPeroid between " & BegPeriod & " and " & EndPeriod
         sSql &= " and m.lTieId = b.lTieId"
         For i = 0 To iItemCount - 1
-            sSql &= " and b.lItemID *= P" & xFormat(RowsCountData.Rows(i), eIntType1) & ".lID"
+            sSql &= " and b.lItemID *= P" & xFormat(RowsCountData.Rows(i), iDataFormat.iInteger) & ".lID"
         Next
 
         sSql &= vbCrLf & " union all" & vbCrLf
@@ -720,7 +719,7 @@ L0:
         sSql &= ",(select sDeptID   from dept   where lID = b.lDeptID)"
         sSql &= ",case when 1=2 then ''"
         For i = 0 To iItemCount - 1
-            sSql &= " when b.sItemID = '" & xFormat(RowsCountData.Rows(i), eIntType1) & "' then P" & xFormat(RowsCountData.Rows(i), eIntType1) & ".field0 "
+            sSql &= " when b.sItemID = '" & xFormat(RowsCountData.Rows(i), iDataFormat.iInteger) & "' then P" & xFormat(RowsCountData.Rows(i), iDataFormat.iInteger) & ".field0 "
         Next
         sSql &= " else '' end"
         sSql &= ",b.sDigest"
@@ -734,19 +733,19 @@ L0:
         sSql &= " FROM UnRegMain m"
         sSql &= " ,UnRegSub b"
         For i = 0 To iItemCount - 1
-            sSql &= ", projitems" & xFormat(RowsCountData.Rows(i), eIntType1) & " P" & xFormat(RowsCountData.Rows(i), eIntType1)
+            sSql &= ", projitems" & xFormat(RowsCountData.Rows(i), iDataFormat.iInteger) & " P" & xFormat(RowsCountData.Rows(i), iDataFormat.iInteger)
         Next
         sSql &= " where m.byPeroid between " & BegPeriod & " and " & EndPeriod
         sSql &= " and m.lTieId = b.lTieId"
         For i = 0 To iItemCount - 1
-            sSql &= " and b.lItemID *= P" & xFormat(RowsCountData.Rows(i), eIntType1) & ".lID"
+            sSql &= " and b.lItemID *= P" & xFormat(RowsCountData.Rows(i), iDataFormat.iInteger) & ".lID"
         Next
         ' Sorts by column positions: 3 = period, 4 = voucher sign name, 5 = lRegId, 18 = nRow.
         ' Adding or moving a column shifts these.
         sSql &= " order by 3,4,5,18"
 
         '导出 GLVoucher表
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()

@@ -22,7 +22,7 @@ Public Class frmRRFundSQL
     ''' <summary>
     ''' Defaults to SQL Server and is replaced by mFormInfo.eDataBaseType in OnLoadTree.
     ''' </summary>
-    Private m_DataBaseType As DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eSQL
+    Private m_DataBaseType As DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
 
     Private iMaxProjectCount As Integer
@@ -47,7 +47,7 @@ Public Class frmRRFundSQL
         ' The base is called twice: first with Nothing, then again once the collect type, export
         ' info and database type are set.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.瑞软3200D
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {1}
         mFormInfo.IntArrDataBaseType = New Integer() {1}
         MyBase.OnP8Start(mFormInfo)
@@ -62,7 +62,7 @@ Public Class frmRRFundSQL
         Dim sPara As String = ""
         ' Split of an empty string returns one empty element, so str(0) is always present. An
         ' empty value means no entry is added.
-        Dim str() As String = Split(CStr(clsReg.RegGetValue(clsReg.eHKEY_Area.LOCAL_MACHINE, "SOFTWARE\Readsoft\RsNetProduct", "Fund2006", "")), ",")
+        Dim str() As String = Split(CStr(clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Readsoft\RsNetProduct", "Fund2006", "")), ",")
         sName = str(0)
         If sName <> "" Then
             sName = "瑞软财务软件@" & sName
@@ -136,8 +136,8 @@ Err:
         ' brackets it as an identifier.
         For iRow As Integer = 0 To dtMyDb.Rows.Count - 1
             If sSql <> "" Then sSql &= " Union All "
-            sSql &= "select '" & SqlText(clsComm.xFormat(dtMyDb.Rows(iRow).Item(0), clsComm.iDataFormat.Text, Nothing, 0)) & "' DBName"
-            sSql &= " from " & SqlName(clsComm.xFormat(dtMyDb.Rows(iRow).Item(0), clsComm.iDataFormat.Text, Nothing, 0)) & ".dbo.sysobjects"
+            sSql &= "select '" & SqlText(clsComm.xFormat(dtMyDb.Rows(iRow).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & "' DBName"
+            sSql &= " from " & SqlName(clsComm.xFormat(dtMyDb.Rows(iRow).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & ".dbo.sysobjects"
             sSql &= " where upper(name)='ZPEROID'"
             sSql &= " and type= 'U'"
         Next
@@ -155,11 +155,11 @@ Err:
             If sSql <> "" Then sSql &= " Union All "
             ' Column order is 0 database, 1 display text, 2 ID and 3 name. An ID of '001' gives
             ' display text like "001|Name(YYYY)", where YYYY is the year of dtBegin.
-            sSql &= "select distinct '" & SqlText(clsComm.xFormat(dtMyConfig.Rows(iRow).Item(0), clsComm.iDataFormat.Text, Nothing, 0)) & "' DBName"
+            sSql &= "select distinct '" & SqlText(clsComm.xFormat(dtMyConfig.Rows(iRow).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & "' DBName"
             sSql &= ",sAccID + '|' + sAccName + '(' + convert(nvarchar(4),year(dtBegin)) + ')'"
             sSql &= ",sAccID"
             sSql &= ",sAccName + '(' + convert(nvarchar(4),year(dtBegin)) + ')'"
-            sSql &= " From " & SqlName(clsComm.xFormat(dtMyConfig.Rows(iRow).Item(0), clsComm.iDataFormat.Text, Nothing, 0)) & ".dbo.zAccountM"
+            sSql &= " From " & SqlName(clsComm.xFormat(dtMyConfig.Rows(iRow).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & ".dbo.zAccountM"
         Next
 
         mFormInfo.MyP8Client.ConnectionString = sTmpConn
@@ -186,19 +186,19 @@ Err:
         End If
 
         For iRow As Integer = 0 To dtCent.Rows.Count - 1
-            If clsComm.xFormat(dtCent.Rows(iRow).Item(0), clsComm.iDataFormat.Text, Nothing, 0) <> "" Then
+            If clsComm.xFormat(dtCent.Rows(iRow).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 Dim dr As DataRow
                 dr = vAcc.NewRow
                 ' Columns are filled by position from the query above, so changing its select list
                 ' means changing these indexes.
-                dr.Item("ZtBh") = clsComm.xFormat(dtCent.Rows(iRow).Item(2), clsComm.iDataFormat.Text, Nothing, 0)
-                dr.Item("ZtName") = clsComm.xFormat(dtCent.Rows(iRow).Item(3), clsComm.iDataFormat.Text, Nothing, 0)
-                dr.Item("Database") = clsComm.xFormat(dtCent.Rows(iRow).Item(0), clsComm.iDataFormat.Text, Nothing, 0)
+                dr.Item("ZtBh") = clsComm.xFormat(dtCent.Rows(iRow).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
+                dr.Item("ZtName") = clsComm.xFormat(dtCent.Rows(iRow).Item(3), clsComm.iDataFormat.iString, Nothing, 0)
+                dr.Item("Database") = clsComm.xFormat(dtCent.Rows(iRow).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 dr.Item("ServerName") = cobServer.Text
                 dr.Item("DBType") = Me.m_DataBaseType
                 dr.Item("UID") = txtUID.Text
                 dr.Item("PWD") = txtPWD.Text
-                dr.Item("DispName") = clsComm.xFormat(dtCent.Rows(iRow).Item(1), clsComm.iDataFormat.Text, Nothing, 0)
+                dr.Item("DispName") = clsComm.xFormat(dtCent.Rows(iRow).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
                 vAcc.Rows.Add(dr)
             End If
         Next
@@ -244,11 +244,11 @@ Err:
 
         For iRow As Integer = 0 To dtMyDb.Rows.Count - 1
             If sSql <> "" Then sSql &= " Union All "
-            sSql &= " select '" & SqlText(clsComm.xFormat(dtMyDb.Rows(iRow).Item(0), clsComm.iDataFormat.Text, Nothing, 0)) & "' n0"
-            sSql &= ",'" & SqlText(clsComm.xFormat(dtMyDb.Rows(iRow).Item(0), clsComm.iDataFormat.Text, Nothing, 0)) & "' n1"
+            sSql &= " select '" & SqlText(clsComm.xFormat(dtMyDb.Rows(iRow).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & "' n0"
+            sSql &= ",'" & SqlText(clsComm.xFormat(dtMyDb.Rows(iRow).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & "' n1"
             sSql &= ",'' n2"
-            sSql &= ",'" & SqlText(clsComm.xFormat(dtMyDb.Rows(iRow).Item(0), clsComm.iDataFormat.Text, Nothing, 0)) & "' n3"
-            sSql &= " from " & SqlName(clsComm.xFormat(dtMyDb.Rows(iRow).Item(0), clsComm.iDataFormat.Text, Nothing, 0)) & ".dbo.sysobjects "
+            sSql &= ",'" & SqlText(clsComm.xFormat(dtMyDb.Rows(iRow).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & "' n3"
+            sSql &= " from " & SqlName(clsComm.xFormat(dtMyDb.Rows(iRow).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & ".dbo.sysobjects "
             sSql &= " where upper(name)='ZPEROID' and type= 'U'"
         Next
 
@@ -275,19 +275,19 @@ Err:
         End If
 
         For iRow As Integer = 0 To dtCent.Rows.Count - 1
-            If clsComm.xFormat(dtCent.Rows(iRow).Item(0), clsComm.iDataFormat.Text, Nothing, 0) <> "" Then
+            If clsComm.xFormat(dtCent.Rows(iRow).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 Dim dr As DataRow
                 dr = vAcc.NewRow
                 ' The number comes from the row index, so a skipped row leaves a gap. Row 0 gives
                 ' "001".
                 dr.Item("ZtBh") = Format(iRow + 1, "000")
-                dr.Item("ZtName") = clsComm.xFormat(dtCent.Rows(iRow).Item(3), clsComm.iDataFormat.Text, Nothing, 0)
-                dr.Item("Database") = clsComm.xFormat(dtCent.Rows(iRow).Item(0), clsComm.iDataFormat.Text, Nothing, 0)
+                dr.Item("ZtName") = clsComm.xFormat(dtCent.Rows(iRow).Item(3), clsComm.iDataFormat.iString, Nothing, 0)
+                dr.Item("Database") = clsComm.xFormat(dtCent.Rows(iRow).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 dr.Item("ServerName") = cobServer.Text
                 dr.Item("DBType") = Me.m_DataBaseType
                 dr.Item("UID") = txtUID.Text
                 dr.Item("PWD") = txtPWD.Text
-                dr.Item("DispName") = Format(iRow + 1, "000") & "|" & clsComm.xFormat(dtCent.Rows(iRow).Item(1), clsComm.iDataFormat.Text, Nothing, 0)
+                dr.Item("DispName") = Format(iRow + 1, "000") & "|" & clsComm.xFormat(dtCent.Rows(iRow).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
                 vAcc.Rows.Add(dr)
             End If
         Next
@@ -351,7 +351,7 @@ Err:
 
         ' The progress object must exist before GetNode, because the export methods report through
         ' pAvi and check xStoped.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.共用的, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim mvClsProStep As New clsProStep(Me)
 
@@ -512,13 +512,13 @@ Err:
 
         ' The order matters: iMaxProjectCount is set by the item-type export and used by every
         ' export after it. Each step runs only when its file type is selected.
-        If iExportInfo.Contains(clsComm.eExportInfo.账套信息) = True Then
-            If Me.CheckExportFile(clsExportTran.eExportFileType.Accsum_Peroid) = True Then Call Me.OnTranPeriod()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.Proj_Type) = True Then Call Me.OnTranProjectType()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.Proj_Main) = True Then Call Me.OnTranProject()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.Accsum_Main) = True Then Call Me.OnTranAccount()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.Accsum_Detail) = True Then Call Me.OnTranGLBal()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.Acc_Main) = True Then Call Me.OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then Call Me.OnTranPeriod()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then Call Me.OnTranProjectType()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then Call Me.OnTranProject()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then Call Me.OnTranAccount()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then Call Me.OnTranGLBal()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then Call Me.OnTranGLVoucher()
         End If
 
 
@@ -538,7 +538,7 @@ Err:
         sSql &= " Where nYear = " & CurYear
         sSql &= " order by 1"
         If mExportClass.xExport_ToFile(sExportPath, _
-                                             clsExportTran.eExportFileType.Accsum_Peroid, _
+                                             clsExportTran.eExportFileType.iExportPeriod, _
                                              mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then
             Exit Function
         End If
@@ -566,7 +566,7 @@ Err:
         sSql &= " SELECT distinct 'A','人员核算'"
         sSql &= " from Person "
         If mExportClass.xExport_ToFile(sExportPath, _
-                                             clsExportTran.eExportFileType.Proj_Type, _
+                                             clsExportTran.eExportFileType.iExportProjectType, _
                                              mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then
             Exit Function
         End If
@@ -590,7 +590,7 @@ Err:
         sSql &= " from Person "
 
         Dim ReVal As Boolean = False
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Proj_Main, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped = True Then Exit Function
@@ -620,7 +620,7 @@ Err:
         sSql &= " FROM Code"
         sSql &= " Order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Accsum_Main, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped = True Then Exit Function
@@ -651,7 +651,7 @@ Err:
                 ' The flag is False only on the first period and True on later ones. For periods 3
                 ' to 5 there are three queries with False, True and True.
                 If mExportClass.xExport_ToFile(sExportPath, _
-                                               clsExportTran.eExportFileType.Accsum_Detail, _
+                                               clsExportTran.eExportFileType.iExportGLBal, _
                                                mFormInfo.MyP8Client, _
                                                sSql, _
                                                pAvi, _
@@ -691,7 +691,7 @@ Err:
             sSql &= " ORDER BY 1,2"
 
             If mExportClass.xExport_ToFile(sExportPath, _
-                                           clsExportTran.eExportFileType.Accsum_Detail, _
+                                           clsExportTran.eExportFileType.iExportGLBal, _
                                            mFormInfo.MyP8Client, _
                                            sSql, pAvi, False, iMaxProjectCount, "") = False Then
                 Exit Function
@@ -781,7 +781,7 @@ Err:
         ' voucher stay together in row order. Posted and unposted rows are interleaved by those
         ' keys.
         sSql &= " order by 3,4,5,17"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Acc_Main, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         ReVal = True

@@ -32,11 +32,11 @@ Public Class frmSJSQL
 
 #Region "设置窗体基本信息"
         '设置窗体基本信息
-        mFormInfo.eCollectType = clsComm.eCollectType.SIFaCollect
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         mFormInfo.IntArrDataBaseType = New Integer(0) {1}
         mFormInfo.IntArrExportInfo = New Integer(0) {1}
 
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SQLSERVER_SERVER
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType
 
         MyBase.OnP8Start(mFormInfo)
@@ -282,7 +282,7 @@ Err_Handle:
         If OnCheckInput() = False Then Exit Function
 
         '创建一个对象
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.dteDefault, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         ' The progress object is shared with the export class and checked after each file, so a
         ' stop request ends the run.
         mFormInfo.TranPgr = pAvi
@@ -317,7 +317,7 @@ Err_Handle:
 
         ' Each data file is exported only when its code is selected; project types (109) come
         ' before projects (108) and accounts.
-        If iExportInfo.Contains(clsComm.eExportInfo.Exp_TranFile) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             If CheckExportFile(101) Then
                 OnTranPeriod()
@@ -356,7 +356,7 @@ Err_Handle:
 
         OnTranPeriod = False
         ' The period file always lists 12 monthly periods of CurYear, whatever range is selected.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.PeriodType_Month, 12, 0, CurYear, pAvi, Me.mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, Me.mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -370,7 +370,7 @@ Err_Handle:
         ' Reset here and then passed to the account, balance and voucher exports.
         iMaxProjectCount = 0
         OnTranProjectType = False
-        If Not mExportClass.xExport_ToFile(sExportPath, mclsExportFileType.Enum_FileHead109_PrjKind, Me.mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, Me.mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -382,7 +382,7 @@ Err_Handle:
         Dim strSQL As String = ""
 
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, mclsExportFileType.Enum_FileHead108_Prj, Me.mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, Me.mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -415,7 +415,7 @@ Err_Handle:
         strSQL = strSQL + " from cw_km b "
         strSQL = strSQL + " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, mclsExportFileType.Enum_FileHead104_Account, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -471,7 +471,7 @@ Err_Handle:
 
                 ' The first period creates the balance file; each later period (i > BegPeriod)
                 ' appends to it.
-                If Not mExportClass.xExport_ToFile(sExportPath, mclsExportFileType.Enum_FileHead105_Balance, mFormInfo.MyP8Client, strSQL, pAvi, (i > BegPeriod), 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, (i > BegPeriod), 1, "") Then Exit Function
 
                 If pAvi.xStoped Then Exit Function
             Next
@@ -490,7 +490,7 @@ Err_Handle:
             strSQL = strSQL + " group by b.kmdm,b.fx "
             strSQL = strSQL + " order by 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, mclsExportFileType.Enum_FileHead105_Balance, Me.mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
             If pAvi.xStoped Then Exit Function
         End If
@@ -528,7 +528,7 @@ Err_Handle:
         strSQL = strSQL + " and isnull(b.ysfaxh,0)<>1 "
         ' Sorted by period, voucher type name and voucher number.
         strSQL = strSQL + " order by 3,4,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, mclsExportFileType.Enum_FileHead106_Voucher, Me.mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()

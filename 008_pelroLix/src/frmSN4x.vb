@@ -35,9 +35,9 @@ Public Class frmSN4x
     Public Overloads Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.Period
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.Access}
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.Tran}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         Me.m_DataBaseType = Me.mFormInfo.eDataBaseType
 
         mFormInfo.AcctUsePath = False
@@ -148,16 +148,16 @@ ErrHandle:
 
             For iRow = 0 To tbData.Rows.Count - 1
                 ' Rows with an empty id are skipped.
-                If clsComm.xFormat(tbData.Rows(iRow).Item(0), clsComm.iDataFormat.otherstypeasstring, Nothing, 0) <> "" Then
+                If clsComm.xFormat(tbData.Rows(iRow).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                     rw = acctData.NewRow
-                    rw.Item("ZtBh") = clsComm.xFormat(tbData.Rows(iRow).Item(0), clsComm.iDataFormat.otherstypeasstring, Nothing, 0)
-                    rw.Item("ZtName") = clsComm.xFormat(tbData.Rows(iRow).Item(2), clsComm.iDataFormat.otherstypeasstring, Nothing, 0)
-                    rw.Item("Path") = clsComm.xFormat(tbData.Rows(iRow).Item(3), clsComm.iDataFormat.otherstypeasstring, Nothing, 0)
-                    rw.Item("DBName") = clsComm.xFormat(tbData.Rows(iRow).Item(4), clsComm.iDataFormat.otherstypeasstring, Nothing, 0)
+                    rw.Item("ZtBh") = clsComm.xFormat(tbData.Rows(iRow).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                    rw.Item("ZtName") = clsComm.xFormat(tbData.Rows(iRow).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
+                    rw.Item("Path") = clsComm.xFormat(tbData.Rows(iRow).Item(3), clsComm.iDataFormat.iString, Nothing, 0)
+                    rw.Item("DBName") = clsComm.xFormat(tbData.Rows(iRow).Item(4), clsComm.iDataFormat.iString, Nothing, 0)
                     rw.Item("DBType") = m_DataBaseType
                     rw.Item("UID") = txtUID.Text
                     rw.Item("PWD") = txtPWD.Text
-                    rw.Item("DispName") = clsComm.xFormat(tbData.Rows(iRow).Item(1), clsComm.iDataFormat.otherstypeasstring, Nothing, 0)
+                    rw.Item("DispName") = clsComm.xFormat(tbData.Rows(iRow).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
                     acctData.Rows.Add(rw)
                 End If
             Next
@@ -296,7 +296,7 @@ ErrHandle:
         Dim ojbNode As TreeNode
         Dim i As Integer
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.Acct Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             tbData = OnLoadAcctFile()
         Else
             tbData = OnLoadDataFile(CType(sFile, String))
@@ -327,7 +327,7 @@ ErrHandle:
             vAcct = e.Tag
             txtCustName.Text = e.Text
 
-            If mFormInfo.eCollectStyle = clsComm.eCollectStyle.Acct Then
+            If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
 
                 ' The Path column is taken relative to the folder of the account-set file. ".\x"
                 ' and "." resolve against that folder. Drive and UNC paths stay as they are. A
@@ -394,7 +394,7 @@ ErrHandle:
         Else
             sCompanyName = Trim(e.Text)
         End If
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.Acct Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
 
             sDefPath = clsFile.GetParentPath(mFormInfo.mAcctFile) + "\"
 
@@ -432,7 +432,7 @@ ErrHandle:
         ' Returns False without exporting when the input check fails.
         If OnCheckInput() = False Then Exit Function
 
-        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.step_Only_ProgressBar, Me)
+        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim mClsProStep As New p8Form.clsProStep(Me)
@@ -469,13 +469,13 @@ ErrHandle:
         ' The order matters. OnTranProjectType fills the item keys that the later steps read. If
         ' its file type is not selected and no earlier run filled them, those steps see no item
         ' keys.
-        If iExportInfo.Contains(clsComm.eExportInfo.Tran) Then
-            If (CheckExportFile(clsExportTran.eExportFileType.MonthDefine)) Then Call OnTranPeriod()
-            If (CheckExportFile(clsExportTran.eExportFileType.ProjectTypeDefine)) Then Call OnTranProjectType()
-            If (CheckExportFile(clsExportTran.eExportFileType.ProjectDefine)) Then Call OnTranProject()
-            If (CheckExportFile(clsExportTran.eExportFileType.AccountDefine)) Then Call OnTranAccount()
-            If (CheckExportFile(clsExportTran.eExportFileType.BalanceData)) Then Call OnTranGLBal()
-            If (CheckExportFile(clsExportTran.eExportFileType.Voucher)) Then Call OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If (CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)) Then Call OnTranPeriod()
+            If (CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)) Then Call OnTranProjectType()
+            If (CheckExportFile(clsExportTran.eExportFileType.iExportProject)) Then Call OnTranProject()
+            If (CheckExportFile(clsExportTran.eExportFileType.iExportAccount)) Then Call OnTranAccount()
+            If (CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)) Then Call OnTranGLBal()
+            If (CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)) Then Call OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -501,7 +501,7 @@ ErrHandle:
         sSQL = sSQL & " From [month]"
         sSQL = sSQL & " where [month] >0"
         sSQL = sSQL & " Order by 1 "
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.MonthDefine, _
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportPeriod, _
                                            mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
         ' Each export returns False on a failed write or when the user stops. The progress step is
         ' added only after success.
@@ -545,7 +545,7 @@ ErrHandle:
         Next
         sSQL = sSQL & ")"
         sSQL = sSQL & vbCrLf & " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectTypeDefine, _
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, _
                                            mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -592,10 +592,10 @@ ErrHandle:
         Next
         sSql_Select = sSql_Select + " ORDER BY 1,2"
         ' Any || in the built text is turned into + unless the type is InformixSE.
-        If m_DataBaseType <> DBExpand.eDataBaseType.InformixSE Then
+        If m_DataBaseType <> DBExpand.eDataBaseType.eDB_Informix Then
             sSql_Select = Replace(sSql_Select, "||", "+")
         End If
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectDefine, _
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, _
                                            mFormInfo.MyP8Client, sSql_Select, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -629,7 +629,7 @@ ErrHandle:
         Next
         sSQL = sSQL & " FROM ACODE"
         sSQL = sSQL & " Order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.AccountDefine, _
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, _
                                            mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -697,7 +697,7 @@ ErrHandle:
 
 
                 sSQL = sSQL & vbCrLf & " group by acode order by 1"
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.BalanceData, _
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                     mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") Then Exit Function
                 ' Stopping is checked after each period, but the step is added once for the whole
                 ' range.
@@ -753,7 +753,7 @@ ErrHandle:
             For i = 0 To iMaxProjectCount - 1
                 sSQL = sSQL & "," & (i + 1)
             Next
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.BalanceData, _
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                 mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
         End If
@@ -800,7 +800,7 @@ ErrHandle:
         sSQL = sSQL & " Order by m.[month],m.vtype,m.vno,b.ino"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Voucher, _
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, _
                                            mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -833,7 +833,7 @@ ErrHandle:
         mFormInfo.MyP8Client.CommandText = sSQL
         tbData = mFormInfo.MyP8Client.GetDataTable()
         If IsNothing(tbData) OrElse tbData.Rows.Count = 0 Then Return 0
-        Return CommLib.clsComm.xFormat(tbData.Rows(0).Item(0), CommLib.clsComm.iDataFormat.long, Nothing, 0)
+        Return CommLib.clsComm.xFormat(tbData.Rows(0).Item(0), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
 
         Exit Function
 
@@ -844,7 +844,7 @@ ErrHandle:
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         ' Only InformixSE gets the database-name prefix. Callers pass alias text inside
         ' sTableName, e.g. "balance b".
-        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.InformixSE Then
+        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Informix Then
             fn_TBName = mDBName & "." & sTableName
         Else
             fn_TBName = sTableName
@@ -867,7 +867,7 @@ ErrHandle:
         tbData = mFormInfo.MyP8Client.GetDataTable()
 
         If IsNothing(tbData) OrElse tbData.Rows.Count = 0 Then Return ""
-        Return CommLib.clsComm.xFormat(tbData.Rows(0).Item(0), CommLib.clsComm.iDataFormat.otherstypeasstring, Nothing, 0)
+        Return CommLib.clsComm.xFormat(tbData.Rows(0).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
         Exit Function
 
 ErrHandle:
@@ -902,9 +902,9 @@ ErrHandle:
             For iRow = 0 To tbData.Rows.Count - 1
                 ' A LevlID below 2 starts the list again instead of appending to it.
                 If tbData.Rows(iRow).Item(0) < 2 Then
-                    sReturn = clsComm.xFormat(tbData.Rows(iRow).Item(1), clsComm.iDataFormat.long, Nothing, 0)
+                    sReturn = clsComm.xFormat(tbData.Rows(iRow).Item(1), clsComm.iDataFormat.iInteger, Nothing, 0)
                 Else
-                    sReturn = sReturn & "," & clsComm.xFormat(tbData.Rows(iRow).Item(1), clsComm.iDataFormat.long, Nothing, 0)
+                    sReturn = sReturn & "," & clsComm.xFormat(tbData.Rows(iRow).Item(1), clsComm.iDataFormat.iInteger, Nothing, 0)
                 End If
 
             Next

@@ -34,11 +34,11 @@ Public Class frmTYAcc
         ' The base start is called first with Nothing; the settings are filled in between the two
         ' calls.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eTree
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.eGL}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eAccess, DBExpand.eDataBaseType.eSQLEX2000}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access, DBExpand.eDataBaseType.eDB_SQLServer}
 
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eAccess
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
         m_DataBaseType = mFormInfo.eDataBaseType
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -66,7 +66,7 @@ Public Class frmTYAcc
         Dim sFile As String = StartPara
         If StartPara <> "" Then
             ' A trailing backslash is ensured, so "C:\x" becomes "C:\x\snact.mdb".
-            If Right(sFile, 1) <> "\" Then sFile = sFile & "\"
+            If Strings.Right(sFile, 1) <> "\" Then sFile = sFile & "\"
             sFile = sFile & "snact.mdb"
             If System.IO.File.Exists(sFile) = True Then
                 mFormInfo.mAcctFile = sFile
@@ -115,7 +115,7 @@ ErrM:
         m_DataBaseType = mFormInfo.eDataBaseType
         TVItems.Nodes.Clear()
         adoTmpData = Nothing
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eAccess Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             adoTmpData = OnLoadDataFile(CType(vData, String))
         Else
             adoTmpData = OnLoadAcct()
@@ -141,7 +141,7 @@ ErrM:
         vAcct.TableName = "AcctData"
         vAcct.Columns.Add("ZtBh")
         vAcct.Columns.Add("DispName")
-        If m_DataBaseType = DBExpand.eDataBaseType.eAccess Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             If System.IO.File.Exists(sFile) Then
                 m_sFile = sFile
                 m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sFile, "", "", "", "", "", "", "", "")
@@ -158,10 +158,10 @@ ErrM:
                 adoTmpData = mFormInfo.MyP8Client.GetDataTable()
                 For I As Integer = 0 To adoTmpData.Rows.Count - 1
                     ' Rows with an empty copy_id are skipped.
-                    If xFormat(adoTmpData.Rows(I).Item(0), clsComm.iDataFormat.eString, Nothing, 0) <> "" Then
+                    If xFormat(adoTmpData.Rows(I).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                         rowTmp = vAcct.NewRow
-                        rowTmp.Item("ZtBh") = xFormat(adoTmpData.Rows(I).Item(0), clsComm.iDataFormat.eString, Nothing, 0)
-                        rowTmp.Item("DispName") = xFormat(adoTmpData.Rows(I).Item(1), clsComm.iDataFormat.eString, Nothing, 0)
+                        rowTmp.Item("ZtBh") = xFormat(adoTmpData.Rows(I).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                        rowTmp.Item("DispName") = xFormat(adoTmpData.Rows(I).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
                         vAcct.Rows.Add(rowTmp)
                     End If
                 Next
@@ -199,7 +199,7 @@ ErrM:
         vAcctEmp.Columns.Add("ZtBh")
         vAcctEmp.Columns.Add("DispName")
         For I As Integer = 0 To vAcct.Rows.Count - 1
-            If xFormat(vAcct.Rows(I).Item(0), clsComm.iDataFormat.eString, Nothing, 0) <> "" Then
+            If xFormat(vAcct.Rows(I).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 If bolConWithServer = True Then
                     sConn = DBExpand.xGetConntionString(ConfigData, m_DataBaseType, vAcct.Rows(I).Item(0), cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
                 Else
@@ -209,10 +209,10 @@ ErrM:
                 ' read is still listed, without the suffix.
                 sCompanyName = GetSQLValues(sConn, "select co_name from copys ")
                 rowTmp = vAcctEmp.NewRow
-                rowTmp.Item("ZtBh") = xFormat(vAcct.Rows(I).Item(0), clsComm.iDataFormat.eString, Nothing, 0)
+                rowTmp.Item("ZtBh") = xFormat(vAcct.Rows(I).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 ' For example, "Acct|Co" is shown; OnLoadTreeItem later takes "Co" as the company
                 ' name.
-                rowTmp.Item("DispName") = xFormat(vAcct.Rows(I).Item(1), clsComm.iDataFormat.eString, Nothing, 0) & IIf(sCompanyName = "", "", "|" & sCompanyName)
+                rowTmp.Item("DispName") = xFormat(vAcct.Rows(I).Item(1), clsComm.iDataFormat.iString, Nothing, 0) & IIf(sCompanyName = "", "", "|" & sCompanyName)
                 vAcctEmp.Rows.Add(rowTmp)
 
             End If
@@ -256,7 +256,7 @@ ErrM:
         ' Column 0 (ZtBh) is the database name on SQL Server.
         sAcct = vAcct(0)
 
-        If m_DataBaseType = DBExpand.eDataBaseType.eAccess Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             ' The file may have been removed since the list was loaded.
             If File.Exists(m_sFile) = False Then
                 MsgBox("该帐套信息已经丢失!", MsgBoxStyle.Critical, "")
@@ -282,8 +282,8 @@ ErrM:
         End If
         ' Despite their names, MinPeriod and MaxPeriod hold years: the earliest start year and the
         ' latest end year.
-        MinPeriod = CInt(xFormat(dt.Rows(0)(0), clsComm.iDataFormat.eInt, Nothing, 0))
-        MaxPeriod = CInt(xFormat(dt.Rows(0)(1), clsComm.iDataFormat.eInt, Nothing, 0))
+        MinPeriod = CInt(xFormat(dt.Rows(0)(0), clsComm.iDataFormat.iInteger, Nothing, 0))
+        MaxPeriod = CInt(xFormat(dt.Rows(0)(1), clsComm.iDataFormat.iInteger, Nothing, 0))
 
         ' A zero or negative year means no usable year was read, so the year list is not loaded.
         If MinPeriod <= 0 Then
@@ -314,8 +314,8 @@ ErrM:
         mFormInfo.MyP8Client.CommandText = sSQL
         dt = mFormInfo.MyP8Client.GetDataTable
         If Not IsNothing(dt) AndAlso dt.Rows.Count <> 0 Then
-            BegPeriod = xFormat(dt.Rows(0).Item(0), clsComm.iDataFormat.eInt, Nothing, 0)
-            EndPeriod = xFormat(dt.Rows(0).Item(1), clsComm.iDataFormat.eInt, Nothing, 0)
+            BegPeriod = xFormat(dt.Rows(0).Item(0), clsComm.iDataFormat.iInteger, Nothing, 0)
+            EndPeriod = xFormat(dt.Rows(0).Item(1), clsComm.iDataFormat.iInteger, Nothing, 0)
         Else
             ' Processing continues after this message, and the defaults below are used.
             MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, "")
@@ -347,7 +347,7 @@ ErrM:
         sSQL &= " Order by 1 "
 
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eExportFile_Period, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, _
             mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -356,7 +356,7 @@ ErrM:
     Private Function OnTranProjectType() As Boolean
         OnTranProjectType = False
         Dim sSQL As String = ""
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eExportFile_ProjectType, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
             mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -366,7 +366,7 @@ ErrM:
     Private Function OnTranProject() As Boolean
         OnTranProject = False
         Dim sSQL As String = ""
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eExportFile_Project, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
             mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -382,7 +382,7 @@ ErrM:
         ' SQL Server takes the direction from if_debit; Access derives it from the first digit of
         ' acc_id, so 1xxx and 4xxx count as debit (1) and all others as credit (-1). For example,
         ' 1001 gives 1 and 2202 gives -1.
-        If m_DataBaseType = DBExpand.eDataBaseType.eSQLEX2000 Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             sSQL &= ",case when if_debit<>0 then 1 else -1 end"
         Else
             sSQL &= ",IIF(left(acc_id,1)=1 or left(acc_id,1)=4 ,1,-1)"
@@ -393,7 +393,7 @@ ErrM:
         sSQL &= " Order By 1"
 
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eExportFile_Account, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, _
            mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -409,7 +409,7 @@ ErrM:
         If clsFormExpand.OnIsZZGLBal(mFormInfo) Then
             sSQL = "SELECT a.acc_id AS 科目代码"
             sSQL &= ",a.copy_month"
-            If m_DataBaseType = DBExpand.eDataBaseType.eSQLEX2000 Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 ' The balance is signed by account direction, so a bal_os of 500 on a credit
                 ' account is exported as -500.
                 sSQL &= ",a.bal_os*(case when b.if_debit<>0 then 1 else -1 end) AS 期初余额 "
@@ -429,7 +429,7 @@ ErrM:
             sSQL &= " ORDER BY 1,2"
         Else
             sSQL = "SELECT a.acc_id AS 科目代码"
-            If m_DataBaseType = DBExpand.eDataBaseType.eSQLEX2000 Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 sSQL &= ",a.bal_os*(case when b.if_debit<>0 then 1 else -1 end) AS 期初余额 "
             Else
                 sSQL &= ",a.bal_os*IIF(left(b.acc_id,1)=1 or left(b.acc_id,1)=4,1,-1) AS 期初余额 "
@@ -440,7 +440,7 @@ ErrM:
             sSQL &= " WHERE a.copy_month  = '" & Format(BegPeriod, "00") & "'and a.acc_id=b.acc_id "
             sSQL &= " ORDER BY 1"
         End If
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eExportFile_GLBal, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
            mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -471,7 +471,7 @@ ErrM:
         sSQL &= " and month(a.v_date) between " & BegPeriod & "and " & EndPeriod
         ' Sorted by period, voucher type, then voucher number.
         sSQL &= " ORDER BY 3,4,5  "
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eExportFile_GLVoucher, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
            mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -489,7 +489,7 @@ ErrM:
 
         sExportPath = sTmpExportPath
         ' Export queries built after this point take their Access branches.
-        m_DataBaseType = DBExpand.eDataBaseType.eAccess
+        m_DataBaseType = DBExpand.eDataBaseType.eDB_Access
         iExportInfo = mArrExportInfo
         iMaxProjectCount = 0
 
@@ -504,16 +504,16 @@ ErrM:
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, m_DataBaseType, iExportInfo, _
             lPeriodCount, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") = False Then Exit Function '导出主文件
         pAvi.xAddStep()
-        If iExportInfo.Contains(clsComm.eExportInfo.eGL) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             ' Each step's result is ignored, so a failed or stopped step does not skip the later
             ' ones. Only file types selected for export are written.
-            If CheckExportFile(clsExportTran.eExportFileType.eExportFile_Period) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.eExportFile_ProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.eExportFile_Project) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.eExportFile_Account) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.eExportFile_GLBal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.eExportFile_GLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         Return True
@@ -534,7 +534,7 @@ ErrM:
         GetSQLValues = ""
         clientSQL.ConnectionString = sConn
         clientSQL.CommandText = sSQL
-        Dim strVlaue As String = xFormat(clientSQL.GetValue.ToString, clsComm.iDataFormat.eString, Nothing, 0)
+        Dim strVlaue As String = xFormat(clientSQL.GetValue.ToString, clsComm.iDataFormat.iString, Nothing, 0)
         If strVlaue <> "" Then Return strVlaue
         Return GetSQLValues
 ErrM:

@@ -24,7 +24,7 @@ Public Class frmZBCWAcc
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
 
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.Access
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access
     Private iExportInfo As ArrayList = mArrExportInfo
 
     Private iMaxProjectCount As Integer
@@ -34,11 +34,11 @@ Public Class frmZBCWAcc
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         ' The base is called first with Nothing, and again only after mFormInfo is filled.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.Acct
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         ' This is the only export info offered, and OnMyTranProc runs every data step only when it
         ' is present.
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.科目期初数}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.Access}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_Access}
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.MDB"
         mFormInfo.DataFileCaption = "正保数据文件 (*.MDB)"
@@ -149,7 +149,7 @@ L0:
         Dim pData As System.Data.DataTable = Nothing
 
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.选择账套文件 Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             pData = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             pData = OnLoadDataFile(sFile)
@@ -232,7 +232,7 @@ L0:
         End If
 
         ' The export steps use pAvi without a Nothing check, so it is created before GetNode runs.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.StandardProc, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
 
         mFormInfo.TranPgr = pAvi
         Dim pStep As New clsProStep(Me)
@@ -270,32 +270,32 @@ L0:
         pAvi.xAddStep()
 
         '时间
-        If iExportInfo.Contains(clsComm.eExportInfo.科目期初数) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
             '科目
 
-            If Me.CheckExportFile(clsExportTran.eExportFileType.会计期间) = True Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then
                 ' The order matters: item types come before items, and both come before accounts
                 ' that refer to them by code.
                 OnTranPeriod()
             End If
-            If Me.CheckExportFile(clsExportTran.eExportFileType.辅助核算项目类型) = True Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
                 ' iMaxProjectCount is set only here. If this step is skipped, the later steps pass
                 ' 0.
                 OnTranProjectType()
             End If
 
-            If Me.CheckExportFile(clsExportTran.eExportFileType.辅助核算档案) = True Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then
                 OnTranProject()
             End If
 
-            If Me.CheckExportFile(clsExportTran.eExportFileType.账户结构) = True Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then
                 OnTranAccount()
             End If
 
-            If Me.CheckExportFile(clsExportTran.eExportFileType.账户期初余额) = True Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then
                 OnTranGLBal()
             End If
-            If Me.CheckExportFile(clsExportTran.eExportFileType.账户交易数据) = True Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then
                 OnTranGLVoucher()
             End If
         End If
@@ -309,7 +309,7 @@ L0:
 
         sSQL = ""
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计期间,
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod,
                                        mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
@@ -332,7 +332,7 @@ L0:
         sSQL = sSQL & " union Select 'CON','往来' from cons"
         sSQL = sSQL & " union Select 'HUM','人员' from hum"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.辅助核算项目类型,
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType,
                                        mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
@@ -355,7 +355,7 @@ L0:
         sSQL = sSQL & " union Select 'CON', conkey,contract,'',1,1 from cons"
         sSQL = sSQL & " union Select 'HUM', humkey,name,'',1,1 from hum"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.辅助核算档案,
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject,
                                        mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
@@ -386,7 +386,7 @@ L0:
         sSQL = sSQL & " ,iif(ishum=1,'HUM','')"
         sSQL = sSQL & " from subj "
         sSQL = sSQL & " order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.账户结构,
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount,
                                        mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
@@ -404,7 +404,7 @@ L0:
         If CommLib.clsFormExpand.OnIsZZGLBal(mFormInfo) = True Then
             For i As Integer = BegPeriod To EndPeriod Step 1
                 sSQL = " "
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.账户期初余额,
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal,
                                                mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") = False Then
                     Exit Function
                 End If
@@ -423,7 +423,7 @@ L0:
             sSQL = sSQL & ",0 "
             sSQL = sSQL & " from subj"
             sSQL = sSQL & " order by 1 "
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.账户期初余额,
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal,
                                        mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
                 Exit Function
             End If
@@ -466,7 +466,7 @@ L0:
 
         ' Sorting by month, type and number keeps the lines of one voucher together.
         sSQL = sSQL & " order by 3,4,5"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.账户交易数据,
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher,
                                        mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If

@@ -27,7 +27,7 @@ Public Class frmZSDYAcc
         BegPeriod = iBegPeriod
         EndPeriod = iEndPeriod
         m_DataBaseType = 0
-        iExportInfo = mArrExportInfo()
+        iExportInfo = mArrExportInfo
 
         'This call is required by the Windows Form Designer.
         InitializeComponent()
@@ -37,10 +37,10 @@ Public Class frmZSDYAcc
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         Call MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.NoCollect
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         ' Exports are limited to account, wage and asset data, from Access files only.
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.Account, clsComm.eExportInfo.Wage, clsComm.eExportInfo.Asset}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.Access}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin, clsComm.eExportInfo.iExportInfo_Wag, clsComm.eExportInfo.iExportInfo_FA}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.acf"
         mFormInfo.DataFileCaption = "中税答疑数据文件(*.acf)"
@@ -192,7 +192,7 @@ L0:
 
         m_sFile = sFile
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.CollectFile Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             dt = OnLoadAcctFile(sFile)
         Else
             dt = OnLoadDataFile(sFile)
@@ -231,7 +231,7 @@ L0:
         Dim UID As String
         Dim PWD As String
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.V4StyleSgeTran, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         ProStep = New clsProStep(Me)
@@ -265,7 +265,7 @@ L0:
         BegPeriod = iBegPeriod
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
-        iExportInfo = mArrExportInfo()
+        iExportInfo = mArrExportInfo
 
         pAvi.xSetTipText("正在创建主文件...")
 
@@ -278,27 +278,27 @@ L0:
 
         ' Each step runs only if its file type is selected. A step returning False does not
         ' stop the later steps.
-        If iExportInfo.Contains(clsComm.eExportInfo.Account) Then
-            If CheckExportFile(clsExportTran.eExportFileType.fType_Period) Then Call OnTranPeriod()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
             ' The account, balance, voucher and wage exports all pass this value. It is only
             ' assigned inside the account branch, so a run without accounts leaves it
             ' unchanged.
             iMaxProjectCount = 3
-            If CheckExportFile(clsExportTran.eExportFileType.fType_ProjectType) Then Call OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.fTypeProject) Then Call OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.fTypeAccount) Then Call OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.fTypeGLBal) Then Call OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.fTypeGLVoucher) Then Call OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.Wage) Then
-            If CheckExportFile(clsExportTran.eExportFileType.fTypeWage) Then Call OnTranWage()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportWage) Then Call OnTranWage()
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.Asset) Then
-            If CheckExportFile(clsExportTran.eExportFileType.fTypeCate) Then Call OnTranCate()
-            If CheckExportFile(clsExportTran.eExportFileType.fTypeCard) Then Call OnTranCard()
-            If CheckExportFile(clsExportTran.eExportFileType.fTypeDeprBal) Then Call OnTranDepreciation()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then Call OnTranCate()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then Call OnTranCard()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then Call OnTranDepreciation()
         End If
 
         ' Runs once after all selected steps.
@@ -327,7 +327,7 @@ L0:
         ' The filter is by month only; the year is not checked.
         Sql += " SPeriodMonth between " & BegPeriod & " and " & EndPeriod
         Sql += " order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fTypeDeprBal, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Depreciation, _
         mFormInfo.MyP8Client, Sql, pAvi, False) Then Exit Function
         ' A stopped run returns False without adding a progress step.
         If pAvi.xStoped() Then Exit Function
@@ -361,7 +361,7 @@ L0:
         ' month-0 balance row are left out of the export.
         Sql += " Where b.SPeriodMonth =0"
         Sql += " order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fTypeCard, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Card, _
         mFormInfo.MyP8Client, Sql, pAvi, False) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         Call pAvi.xAddStep()
@@ -381,7 +381,7 @@ L0:
         Sql += ",1"
         Sql += " from FAGroup"
         Sql += " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fTypeCate, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Cate, _
         mFormInfo.MyP8Client, Sql, pAvi, False) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         Call pAvi.xAddStep()
@@ -404,7 +404,7 @@ L0:
         Sql += " and e.SEmpGroupID<>'00'"
         Sql += " and i.SIsPayrollData <> 0"
         Sql += " order by 1,2,3,4,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fTypeWage, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportWage, _
         mFormInfo.MyP8Client, Sql, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         Call pAvi.xAddStep()
@@ -437,7 +437,7 @@ L0:
         ' rtrim lets padded codes still match '00', which is excluded.
         Sql += " where rtrim(SClsID)<>'00'"
         Sql += " ORDER BY 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fType_ProjectType, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
         mFormInfo.MyP8Client, Sql, pAvi, False) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         Call pAvi.xAddStep()
@@ -459,7 +459,7 @@ L0:
         ' Only objects with codes longer than two characters are exported.
         Sql += " and len(rtrim(SObjID))>2"
         Sql += " order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fTypeProject, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
         mFormInfo.MyP8Client, Sql, pAvi, False) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         Call pAvi.xAddStep()
@@ -499,7 +499,7 @@ L0:
 
         Sql += "order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fTypeAccount, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, _
         mFormInfo.MyP8Client, Sql, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         Call pAvi.xAddStep()
@@ -554,7 +554,7 @@ L0:
             Sql += " order by 1,2"
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fTypeGLBal, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
         mFormInfo.MyP8Client, Sql, pAvi, False, Me.iMaxProjectCount) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         Call pAvi.xAddStep()
@@ -589,7 +589,7 @@ L0:
         ' Sorting by period, group, number, then date keeps each voucher's lines together.
         Sql += " order by 3, 4, 5, 2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fTypeGLVoucher, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
         mFormInfo.MyP8Client, Sql, pAvi, False, Me.iMaxProjectCount) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         Call pAvi.xAddStep()

@@ -24,7 +24,7 @@ Partial Public Class frmZs2000SQL
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
 
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.SQL2005
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
 
     Private iExportInfo As ArrayList = mArrExportInfo
 
@@ -53,11 +53,11 @@ Partial Public Class frmZs2000SQL
 
         MyBase.OnP8Start(Nothing)
 
-        Me.mFormInfo.eCollectType = clsComm.eCollectType.XTAUTOSEARCH
+        Me.mFormInfo.eCollectType = clsComm.eCollectType.DataBase
 
         ' Only the financial export and the SQL 2005 database type are offered.
-        Me.mFormInfo.IntArrExportInfo = New Integer(0) {clsComm.eExportInfo.FINANCIAL}
-        Me.mFormInfo.IntArrDataBaseType = New Integer(0) {DBExpand.eDataBaseType.SQL2005}
+        Me.mFormInfo.IntArrExportInfo = New Integer(0) {clsComm.eExportInfo.iExportInfo_Fin}
+        Me.mFormInfo.IntArrDataBaseType = New Integer(0) {DBExpand.eDataBaseType.eDB_SQLServer}
 
         MyBase.OnP8Start(Me.mFormInfo)
 
@@ -420,7 +420,7 @@ ErrExit:
 
 		' Progress must exist before GetNode, because each account's transfer reports through
 		' pAvi.
-		pAvi = New clsProgress(clsProgress.iProgressBarType.EXPAND, Me)
+		pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
 		mFormInfo.TranPgr = pAvi
 
 		Dim mclsProStep As New p8Form.clsProStep(Me)
@@ -451,9 +451,9 @@ ErrExit:
         Dim vNode As TreeNode
         Dim i As Integer
 
-        If Me.m_eLoadType = p8Form.frmP8Form.eLoadType.SINGLE Then
+        If Me.m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             vSource = OnLoadAcct()
-        ElseIf Me.m_eLoadType = p8Form.frmP8Form.eLoadType.MULTI Then
+        ElseIf Me.m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             vSource = OnLoadAcctMore()
         End If
 
@@ -539,20 +539,20 @@ ErrExit:
 
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.FINANCIAL) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             ' Each file is written only when its type is selected. This order keeps
             ' OnTranProjectType ahead of the exports that pass iMaxProjectCount.
-            If CheckExportFile(clsExportTran.eExportFileType.PERIOD) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
 
-            If CheckExportFile(clsExportTran.eExportFileType.PROJECTNAME) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.PROJECT) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
 
-            If CheckExportFile(clsExportTran.eExportFileType.KNTO) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
 
-            If CheckExportFile(clsExportTran.eExportFileType.KNACCBAL) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
 
-            If CheckExportFile(clsExportTran.eExportFileType.KNACCVOUCHER) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
         End If
 
@@ -581,7 +581,7 @@ ErrExit:
         sSQL = sSQL + " order by 1"
 
         ' 写入数据文件失败
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.PERIOD, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, _
         mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
@@ -609,7 +609,7 @@ ErrExit:
         iMaxProjectCount = 0
 
         ' 写入数据文件失败
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.PROJECTNAME, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
         mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
@@ -633,7 +633,7 @@ ErrExit:
         Dim bolReturn As Boolean = False
 
         ' 写入数据文件失败
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.PROJECT, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
         mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
@@ -670,7 +670,7 @@ ErrExit:
         sSQL = sSQL + " Order by 1"
 
         ' 写入数据文件失败
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.KNTO, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, _
         mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
@@ -738,7 +738,7 @@ ErrExit:
                 sSQL = sSQL & " group by a.SelfID"
                 sSQL = sSQL & " Order by 1"
 
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.KNACCBAL, _
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                 mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") = False Then
                     Exit Function
                 End If
@@ -766,7 +766,7 @@ ErrExit:
             sSQL = sSQL & " group by a.SelfID"
             sSQL = sSQL & " Order by 1"
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.KNACCBAL, _
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
             mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
                 Exit Function
             End If
@@ -817,7 +817,7 @@ ErrExit:
         sSQL = sSQL + " order by 3,4,5"
 
         ' 写入数据文件失败
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.KNACCVOUCHER, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
         mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If

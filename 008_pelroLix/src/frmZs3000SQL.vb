@@ -17,7 +17,7 @@ Partial Public Class frmZs3000SQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eMSSqlServer
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private iItemCount As Integer
@@ -39,9 +39,9 @@ Partial Public Class frmZs3000SQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
         With mFormInfo
-            .eCollectType = CommLib.clsComm.eCollectType.eZsMY3000_SQL
-            .IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.eGL}
-            .IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eMSSqlServer}
+            .eCollectType = CommLib.clsComm.eCollectType.DataBase
+            .IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+            .IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
         End With
         ' mFormInfo is filled before this second call, so the base gets the collect type,
         ' export info and database type together.
@@ -62,8 +62,8 @@ Partial Public Class frmZs3000SQL
         sName = clsComm.xGetUninstall("*至商*")
         ' An empty uninstall match returns an empty list.
         If sName <> "" Then
-            dbpath = clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.eHKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\App Paths\winsale.exe", "Path", "")
-            sName = clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.eHKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & sName, "DisplayName", "")
+            dbpath = clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\App Paths\winsale.exe", "Path", "")
+            sName = clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & sName, "DisplayName", "")
             With pHtable
                 .Add("sName", sName)
                 .Add("sPara", mypara)
@@ -106,13 +106,13 @@ ErrHandle:
             ModPub.MsgBox("请输入服务器名称!", MsgBoxStyle.Information)
             Exit Function
         End If
-        If m_DataBaseType = DBExpand.eDataBaseType.eMSSqlServer Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             ' The account-set list is read from STDataBase through a connection opened on
             ' master, not on an account database.
             sSqlConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eMSAccess Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
 
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eODBC Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Dns Then
 
         End If
         sSQL = "select ID" & _
@@ -334,7 +334,7 @@ ErrHandle:
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Return False
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eNormal, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim pStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep((pStep.OnGetSetp))
@@ -350,9 +350,9 @@ ErrHandle:
 
         TVItems.Nodes.Clear()
         Dim TT_Acct As DataTable = Nothing
-        If m_eLoadType = p8Form.frmP8Form.eLoadType.eAcctCom Then
+        If m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             TT_Acct = OnLoadAcct()
-        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.eAcctMore Then
+        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             TT_Acct = OnLoadAcctMore()
         End If
         Dim K As Integer
@@ -416,13 +416,13 @@ ErrHandle:
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) Then Exit Function
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.eGL) = True Then
-            If CheckExportFile(clsExportTran.eExportFileType.eFiscalPeriod) = True Then OnTranPeriod() '会计期间
-            If CheckExportFile(clsExportTran.eExportFileType.eProjectType) = True Then OnTranProjectType() '核算类型
-            If CheckExportFile(clsExportTran.eExportFileType.eProject) = True Then OnTranProject() '核算项目
-            If CheckExportFile(clsExportTran.eExportFileType.eAccount) = True Then OnTranAccount() '科目
-            If CheckExportFile(clsExportTran.eExportFileType.eGLBalance) = True Then OnTranGLBal()    '余额表
-            If CheckExportFile(clsExportTran.eExportFileType.eVoucherDetail) = True Then OnTranGLVoucher() '凭证
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then OnTranPeriod() '会计期间
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then OnTranProjectType() '核算类型
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then OnTranProject() '核算项目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then OnTranAccount() '科目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then OnTranGLBal()    '余额表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher() '凭证
         End If
 
         mExportClass.OnExportOK()
@@ -441,7 +441,7 @@ ErrHandle:
         mSQL = mSQL + " from PeriodCustom "
         mSQL = mSQL + " where left(StartDate,4)=" & CurYear
         mSQL = mSQL & " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eFiscalPeriod, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -455,7 +455,7 @@ ErrHandle:
         ' exports. If the project-type file is not selected, those exports get the value left
         ' from before.
         iMaxProjectCount = 0
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProjectType, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -465,7 +465,7 @@ ErrHandle:
         Dim mSQL As String
         mSQL = ""
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProject, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -488,7 +488,7 @@ ErrHandle:
         ' The balance query uses the same filter, so both files cover the same accounts.
         mSQL = mSQL & " where NodeIndex>0 and len(SelfID)>5"
         mSQL = mSQL & " Order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAccount, mFormInfo.MyP8Client, mSQL, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, mSQL, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -505,7 +505,7 @@ ErrHandle:
             For I = BegPeriod To EndPeriod
                 ' The last argument is False only for the first period of the range and True
                 ' for every later one.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBalance, mFormInfo.MyP8Client, mSQLStart, pAvi, I > BegPeriod) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mSQLStart, pAvi, I > BegPeriod) Then Exit Function
                 If pAvi.xStoped() Then Exit Function
             Next
         Else
@@ -531,7 +531,7 @@ ErrHandle:
             mSQL = mSQL & " Where a.NodeIndex > 0 And Len(a.SelfID) > 5 And b.ParentID = a.SelfID"
             mSQL = mSQL & " group by a.SelfID"
             mSQL = mSQL & " Order by a.SelfID "
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBalance, mFormInfo.MyP8Client, mSQL, pAvi, , iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mSQL, pAvi, , iMaxProjectCount) Then Exit Function
             If pAvi.xStoped() Then Exit Function
             pAvi.xAddStep()
         End If
@@ -569,7 +569,7 @@ ErrHandle:
         ' The sort is by period, then the constant empty column, then BillID, so the voucher
         ' lines come out grouped per voucher within each period.
         mSQL = mSQL & " order by 3,4,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eVoucherDetail, mFormInfo.MyP8Client, mSQL, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, mSQL, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         Return True

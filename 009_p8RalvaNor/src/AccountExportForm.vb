@@ -10,7 +10,7 @@ Public Class AccountExportForm
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.enuSQLServer
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim mDBName As String = ""
@@ -21,9 +21,9 @@ Public Class AccountExportForm
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
         '这部分信息必需填写
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.Acct9x
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.clsExportTran}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.enuSQLServer}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access}
 
         '这部分信息不必填,如果不填页使用系统默认的
         '数据文件,如果不涉及到,使用者可以不填以下信息
@@ -117,14 +117,14 @@ L0:
         Dim mNewRow As DataRow
         For i = 0 To mTempData.Rows.Count - 1
             ' Books with an empty ZTID are skipped.
-            If CommLib.clsComm.xFormat(mTempData.Rows(i).Item(0), CommLib.clsComm.iDataFormat.Str, Nothing, 0) <> "" Then
+            If CommLib.clsComm.xFormat(mTempData.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 mNewRow = mData.NewRow
-                mNewRow("ZtBh") = CommLib.clsComm.xFormat(mTempData.Rows(i).Item(0), CommLib.clsComm.iDataFormat.Str, Nothing, 0)
-                mNewRow("ZtName") = CommLib.clsComm.xFormat(mTempData.Rows(i).Item(1), CommLib.clsComm.iDataFormat.Str, Nothing, 0)
-                mNewRow("Database") = CommLib.clsComm.xFormat(mTempData.Rows(i).Item(3), CommLib.clsComm.iDataFormat.Str, Nothing, 0)
+                mNewRow("ZtBh") = CommLib.clsComm.xFormat(mTempData.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                mNewRow("ZtName") = CommLib.clsComm.xFormat(mTempData.Rows(i).Item(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                mNewRow("Database") = CommLib.clsComm.xFormat(mTempData.Rows(i).Item(3), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 mNewRow("ServerName") = cobServer.Text
                 mNewRow("DBType") = m_DataBaseType
-                mNewRow("DispName") = CommLib.clsComm.xFormat(mTempData.Rows(i).Item(2), CommLib.clsComm.iDataFormat.Str, Nothing, 0)
+                mNewRow("DispName") = CommLib.clsComm.xFormat(mTempData.Rows(i).Item(2), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 mData.Rows.Add(mNewRow)
             End If
         Next
@@ -195,7 +195,7 @@ L0:
         CurYear = mFormInfo.iBegYear
         ' Only the start year QYKJN begins at period QYKJY. Every other year starts at period 1.
         If CurYear = OnGetOption("QYKJN") Then
-            iBeginPeriod = CInt(CommLib.clsComm.xFormat(OnGetOption("QYKJY"), CommLib.clsComm.iDataFormat.Int, Nothing, 0))
+            iBeginPeriod = CInt(CommLib.clsComm.xFormat(OnGetOption("QYKJY"), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0))
         Else
             iBeginPeriod = 1
         End If
@@ -230,7 +230,7 @@ L0:
         Dim mData As DataTable = Nothing
         m_sFile = sFile
 
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.Acct Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             mData = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             mData = OnLoadDataFile(sFile)
@@ -313,7 +313,7 @@ L0:
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput() Then Exit Function
 
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.Custom, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim mclsProStep As New p8Form.clsProStep(Me)
@@ -343,24 +343,24 @@ L0:
 
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.clsExportTran) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             '账套基本信息表
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.Period) Then OnTranPeriod()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
 
             '工时项目基本信息表
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.ProjectType) Then Call OnTranProjectType()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
 
             '工时明细科目信息表
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.ProjectData) Then Call OnTranProject()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
 
             '科目余额及变动表
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.AccountData) Then Call OnTranAccount()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
 
             '期初余额表
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.BalData) Then Call OnTranGLBal()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
 
             '凭证表
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.VoucherData) Then Call OnTranGLVoucher()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -375,7 +375,7 @@ L0:
         sSql = sSql & " FROM " & OnGetTableName("HJQJ")
         sSql = sSql & " where KJN = " & CurYear
         sSql = sSql & " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Period, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -396,7 +396,7 @@ L0:
         sSql = sSql & " FROM " & OnGetTableName("HSXMLB")
         sSql = sSql & " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -433,7 +433,7 @@ L0:
             sSql = sSql & " FROM " & OnGetTableName("HSXMMX" & lTypeCode)
         Next
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectData, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -454,7 +454,7 @@ L0:
         sSql = sSql & " FROM " & OnGetTableName("KMDM")
         sSql = sSql & " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.AccountData, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -503,7 +503,7 @@ L0:
 
                 ' The flag passed here is False only for the first period and True for every later
                 ' one.
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.BalData, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") Then Exit Function
 
                 If pAvi.xStoped Then Exit Function
             Next
@@ -547,7 +547,7 @@ L0:
             sSql = sSql & " and   KJY= " & BegPeriod
             sSql = sSql & " ORDER BY 1,2,3,4,5"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.BalData, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -604,7 +604,7 @@ L0:
         sSql = sSql & " and m.KJY between " & BegPeriod & " and " & EndPeriod
         sSql = sSql & " order by 3,4,5,15"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.VoucherData, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -632,7 +632,7 @@ L0:
         If IsNothing(mTempdata) OrElse mTempdata.Rows.Count = 0 Then
             OnGetOption = ""
         Else
-            OnGetOption = CommLib.clsComm.xFormat(mTempdata.Rows(0).Item(0), CommLib.clsComm.iDataFormat.Str, Nothing, 0)
+            OnGetOption = CommLib.clsComm.xFormat(mTempdata.Rows(0).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
         End If
     End Function
 

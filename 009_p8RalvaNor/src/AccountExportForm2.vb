@@ -16,7 +16,7 @@ Public Class AccountExportForm2
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = DBExpand.eDataBaseType.Access
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim m_sConn As String
     Dim iMaxProjectCount As Integer
@@ -33,9 +33,9 @@ Public Class AccountExportForm2
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.Finance
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.cwsj}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.Access, CommLib.DBExpand.eDataBaseType.SqlServer}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access, CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
 
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "*.mdb"
@@ -92,11 +92,11 @@ L0:
         Dim i As Integer
         For i = 0 To dtTmp.Rows.Count - 1
             ' Rows with an empty set number are skipped.
-            If clsComm.xFormat(dtTmp.Rows(i)(0), clsComm.iDataFormat.abc) <> "" Then
+            If clsComm.xFormat(dtTmp.Rows(i)(0), clsComm.iDataFormat.iString) <> "" Then
                 Dim dr As DataRow = dt.NewRow
-                dr("ZtBh") = clsComm.xFormat(dtTmp.Rows(i)(0), clsComm.iDataFormat.abc)
-                dr("ZtName") = clsComm.xFormat(dtTmp.Rows(i)(1), clsComm.iDataFormat.abc)
-                dr("DispName") = clsComm.xFormat(dtTmp.Rows(i)(1), clsComm.iDataFormat.abc)
+                dr("ZtBh") = clsComm.xFormat(dtTmp.Rows(i)(0), clsComm.iDataFormat.iString)
+                dr("ZtName") = clsComm.xFormat(dtTmp.Rows(i)(1), clsComm.iDataFormat.iString)
+                dr("DispName") = clsComm.xFormat(dtTmp.Rows(i)(1), clsComm.iDataFormat.iString)
                 ' Every set read from one Access file records that file as its database.
                 dr("Database") = sFile
                 dt.Rows.Add(dr)
@@ -120,7 +120,7 @@ L0:
         strSQL = xGetConntionString(ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
         ' This lists the server databases that contain CWKMTBLE. Each database may hold
         ' several sets.
-        dtTmp = xSQL_FindDB(DBExpand.eDataBaseType.SqlServer, mFormInfo.MyP8Client, "CWKMTBLE")(0)
+        dtTmp = xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "CWKMTBLE")(0)
 
         If dtTmp Is Nothing Or dtTmp.Rows.Count = 0 Then
             MsgBox("无财务帐套！", MsgBoxStyle.Information)
@@ -261,10 +261,10 @@ L0:
         Dim dt As DataTable = Nothing
         m_sFile = CStr(sFile)
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.OneAcct Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             dt = OnLoadAcctFile(sFile)
         Else
-            If m_DataBaseType = DBExpand.eDataBaseType.SqlServer Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 dt = OnLoadAcctMore()
             Else
                 dt = OnLoadDataFile(sFile)
@@ -297,7 +297,7 @@ L0:
     End Sub
     Public Overrides Function OnTranProc() As Boolean
         If Me.OnCheckInput() = False Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.iMinToMax, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         '1. 设置步骤
         Dim vStep As New clsProStep(Me)
@@ -335,16 +335,16 @@ L0:
         ' The period count passed is EndPeriod - BegPeriod + 1, so periods 3 to 4 give 2.
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, ".") = False Then Exit Function
         pAvi.xAddStep()
-        If iExportInfo.Contains(clsComm.eExportInfo.cwsj) Then
-            If Me.CheckExportFile(clsExportTran.eExportFileType.ksjgb) Then Me.OnTranPeriod()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Me.OnTranPeriod()
             ' This is reset to 0 before each set's project-type export, and later exports pass
             ' the same field.
             iMaxProjectCount = 0
-            If Me.CheckExportFile(clsExportTran.eExportFileType.zzlbb) Then Me.OnTranProjectType()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.zzxmb) Then Me.OnTranProject()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.hsxmb) Then Me.OnTranAccount()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.ksyeb) Then Me.OnTranGLBal()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.pzzb) Then Me.OnTranGLVoucher()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Me.OnTranProjectType()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Me.OnTranProject()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Me.OnTranAccount()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Me.OnTranGLBal()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Me.OnTranGLVoucher()
 
         End If
 
@@ -360,7 +360,7 @@ L0:
         Dim strSQL As String = ""
         Dim vResult As Boolean = False
 
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.cwof, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         vResult = True
@@ -370,7 +370,7 @@ L0:
         Dim vResult As Boolean = False
         Dim strSQL As String = ""
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.zzlbb, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount) = False Then Return vResult
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount) = False Then Return vResult
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         vResult = True
@@ -385,7 +385,7 @@ L0:
         Dim vResult As Boolean = False
         Dim strSQL As String = ""
         strSQL = ""
-        If m_DataBaseType = DBExpand.eDataBaseType.Access Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             strSQL += "select distinct KMDM as kmdm"
             strSQL += ",KMMZ"
             strSQL += ",left(KMDM,1)"
@@ -452,7 +452,7 @@ L0:
         ' Ordering by code keeps each parent ahead of its dotted children.
         strSQL += vbCr & " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.hsxmb, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount) = False Then Return vResult
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount) = False Then Return vResult
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         vResult = True
@@ -465,7 +465,7 @@ L0:
         If Not clsFormExpand.OnIsZZGLBal(mFormInfo) Then
             strSQL = "select kmdm,sum(qcye),sum(qcsl) from"
             strSQL += "("
-            If m_DataBaseType = DBExpand.eDataBaseType.Access Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
                 strSQL += "select KMDM+iif(isnull(ZMDM),'','.'+cstr(clng(ZMDM)))+iif(isnull(SMDM),'','.'+cstr(clng(SMDM))) as kmdm"
                 ' Codes beginning with 1 or 4 keep the stored sign and all others are negated,
                 ' matching the direction column written by the account export.
@@ -484,7 +484,7 @@ L0:
             strSQL += ") b"
             strSQL += " group by kmdm"
             strSQL += " order by 1"
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ksyeb, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount) = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount) = False Then Exit Function
             If pAvi.xStoped() Then Exit Function
             pAvi.xAddStep()
         Else
@@ -494,7 +494,7 @@ L0:
 
                 ' Only the first period passes False in this argument; every later period
                 ' passes True.
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ksyeb, mFormInfo.MyP8Client, strSQL, pAvi, iPeriod > BegPeriod, 1) = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, iPeriod > BegPeriod, 1) = False Then Exit Function
                 If pAvi.xStoped() Then Exit Function
             Next
         End If
@@ -527,7 +527,7 @@ L0:
                 strSQL = strSQL & " ,''"
                 strSQL = strSQL & " ,PZH"
                 strSQL = strSQL & " ,FDJSL"
-                If m_DataBaseType = DBExpand.eDataBaseType.Access Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
                     strSQL = strSQL & " ,KMDM+iif(isnull(ZMDM),'','.'+cstr(clng(ZMDM)))+iif(isnull(SMDM),'','.'+cstr(clng(SMDM)))"
                 Else
                     strSQL = strSQL & " ,KMDM+case when rtrim(isnull(ZMDM,''))<>'' then '.'+convert(nvarchar,(convert(bigint,ZMDM))) else '' end+case when rtrim(isnull(SMDM,''))<>'' then '.'+convert(nvarchar,(convert(bigint,SMDM))) else '' end"
@@ -548,7 +548,7 @@ L0:
         ' Rows are sorted by month, then the empty fourth column, then voucher number PZH,
         ' then date NYR.
         strSQL = strSQL & vbCr & " order by 3,4,5,2"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.pzzb, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         vResult = True

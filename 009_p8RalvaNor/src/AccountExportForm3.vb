@@ -41,10 +41,10 @@ Public Class AccountExportForm3
         ' which carries the SQL Server, data-transfer and ztset.mdb settings.
         MyBase.OnP8Start(Nothing)
 
-        Me.mFormInfo.eCollectType = CommLib.clsComm.eCollectType.CollectFile
-        Me.mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.SQLServer}
-        Me.mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.DataTran}
-        mFormInfo.eDataBaseType = eDataBaseType.SQLServer
+        Me.mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        Me.mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_SQLServer}
+        Me.mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "ztset.mdb"
@@ -107,7 +107,7 @@ error_handle:
         ' The empty table becomes the return value here, so an early exit or error returns an
         ' empty table, not Nothing.
         OnLoadAcctFile = oldAcct
-        Dim sConn As String = xGetConntionString(CommLib.ModPub.ConfigData, eDataBaseType.Access, sFile, "", "", "", "", "", "", "", "")
+        Dim sConn As String = xGetConntionString(CommLib.ModPub.ConfigData, eDataBaseType.eDB_Access, sFile, "", "", "", "", "", "", "", "")
         ' The columns are read by position below (0 bh, 1 bh|mc, 2 mc, 3 port, 4 server, 5
         ' name, 6 Passkey, 7 dbName). Reordering this list changes what lands in each field.
         Dim sSql As String = "select bh"
@@ -120,7 +120,7 @@ error_handle:
         sSql &= ",dbName"
         sSql &= " from linkset"
         sSql &= " order by bh"
-        Dim MyP8Client As New CommLib.P8Client(eDataBaseType.Access)
+        Dim MyP8Client As New CommLib.P8Client(eDataBaseType.eDB_Access)
         MyP8Client.ConnectionString = sConn
         MyP8Client.CommandText = sSql
         oldAcct = MyP8Client.GetDataTable
@@ -144,17 +144,17 @@ error_handle:
         End If
         Dim i As Integer
         For i = 0 To oldAcct.Rows.Count - 1
-            If xFormat(oldAcct.Rows(i).Item(0), clsComm.iDataFormat.NoNull, Nothing, 0) <> "" Then
+            If xFormat(oldAcct.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 iRow = re.NewRow()
-                iRow("ZtBh") = xFormat(oldAcct.Rows(i).Item(0), clsComm.iDataFormat.NoNull, Nothing, 0)
-                iRow("ZtName") = xFormat(oldAcct.Rows(i).Item(2), clsComm.iDataFormat.NoNull, Nothing, 0)
-                iRow("Database") = xFormat(oldAcct.Rows(i).Item(7), clsComm.iDataFormat.NoNull, Nothing, 0)
-                iRow("ServerName") = xFormat(oldAcct.Rows(i).Item(4), clsComm.iDataFormat.NoNull, Nothing, 0)
+                iRow("ZtBh") = xFormat(oldAcct.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                iRow("ZtName") = xFormat(oldAcct.Rows(i).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
+                iRow("Database") = xFormat(oldAcct.Rows(i).Item(7), clsComm.iDataFormat.iString, Nothing, 0)
+                iRow("ServerName") = xFormat(oldAcct.Rows(i).Item(4), clsComm.iDataFormat.iString, Nothing, 0)
                 iRow("DBType") = m_DataBaseType
-                iRow("DispName") = xFormat(oldAcct.Rows(i).Item(1), clsComm.iDataFormat.NoNull, Nothing, 0)
-                iRow("Port") = xFormat(oldAcct.Rows(i).Item(3), clsComm.iDataFormat.NoNull, Nothing, 0)
-                iRow("UserName") = xFormat(oldAcct.Rows(i).Item(5), clsComm.iDataFormat.NoNull, Nothing, 0)
-                iRow("Passkey") = xFormat(oldAcct.Rows(i).Item(6), clsComm.iDataFormat.NoNull, Nothing, 0)
+                iRow("DispName") = xFormat(oldAcct.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
+                iRow("Port") = xFormat(oldAcct.Rows(i).Item(3), clsComm.iDataFormat.iString, Nothing, 0)
+                iRow("UserName") = xFormat(oldAcct.Rows(i).Item(5), clsComm.iDataFormat.iString, Nothing, 0)
+                iRow("Passkey") = xFormat(oldAcct.Rows(i).Item(6), clsComm.iDataFormat.iString, Nothing, 0)
                 re.Rows.Add(iRow)
             End If
         Next
@@ -190,7 +190,7 @@ error_Handle:
         ' Only databases holding that table return a row.
         For i = 0 To dbAcct.Rows.Count - 1
             If sSql <> "" Then sSql &= vbCrLf & " union all "
-            sDbName = xFormat(dbAcct.Rows(i).Item(0), clsComm.iDataFormat.NoNull, Nothing, 0)
+            sDbName = xFormat(dbAcct.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
             ' Quotes are doubled inside the string literal and ] is doubled inside the
             ' bracketed name; a database named a]b is written as [a]]b].
             sSql &= " select '" & Replace(sDbName, "'", "''") & "' n1"
@@ -222,17 +222,17 @@ error_Handle:
         End If
         Dim j As Integer
         For j = 0 To oldAcct.Rows.Count - 1
-            If xFormat(oldAcct.Rows(j).Item(0), clsComm.iDataFormat.NoNull, Nothing, 0) <> "" Then
+            If xFormat(oldAcct.Rows(j).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 iRow = re.NewRow()
                 ' The set number is the 1-based row position padded to three digits (j = 0
                 ' gives "001"). Skipped rows still advance j, so numbers can have gaps.
                 iRow("ZtBh") = Format(j + 1, "000")
-                iRow("ZtName") = xFormat(oldAcct.Rows(j).Item(0), clsComm.iDataFormat.NoNull, Nothing, 0)
-                iRow("Database") = xFormat(oldAcct.Rows(j).Item(0), clsComm.iDataFormat.NoNull, Nothing, 0)
-                iRow("ServerName") = xFormat(oldAcct.Rows(j).Item(0), clsComm.iDataFormat.NoNull, Nothing, 0)
+                iRow("ZtName") = xFormat(oldAcct.Rows(j).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                iRow("Database") = xFormat(oldAcct.Rows(j).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                iRow("ServerName") = xFormat(oldAcct.Rows(j).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 iRow("DBType") = m_DataBaseType
                 ' The text after "|" is what iniTranPar takes as the company name.
-                iRow("DispName") = Format(j + 1, "000") & "|" & xFormat(oldAcct.Rows(j).Item(0), clsComm.iDataFormat.NoNull, Nothing, 0)
+                iRow("DispName") = Format(j + 1, "000") & "|" & xFormat(oldAcct.Rows(j).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 iRow("Port") = ""
                 iRow("UserName") = ""
                 iRow("Passkey") = ""
@@ -311,10 +311,10 @@ error_handle:
         Me.TVItems.Nodes.Clear()
         '读取帐套信息，科智帐套全部都是用文件来描述，所以可以不采用其他方式采集帐套信息
         Dim re As DataTable = Nothing
-        If m_eLoadType = eLoadType.SingleFile Then
+        If m_eLoadType = eLoadType.Acct Then
             re = OnLoadAcctFile(vData)
         Else
-            If m_eLoadType = eLoadType.MoreFile Then
+            If m_eLoadType = eLoadType.AcctMore Then
                 re = OnLoadAcctMore()
             End If
         End If
@@ -397,7 +397,7 @@ error_handle:
         If Not Me.OnCheckInput Then Exit Function
         ' The progress object must exist before GetNode, because every export step reports to
         ' pAvi and checks xStoped.
-        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.Text, Me)
+        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim a As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(a.OnGetSetp, 0)
@@ -440,15 +440,15 @@ error_handle:
         ' OnTranProjectType sets iMaxProjectCount, which the account, balance and voucher
         ' exports pass on, so it must run before them. If that step is not selected, the field
         ' keeps its earlier value.
-        If iExportInfo.Contains(clsComm.eExportInfo.DataTran) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(clsExportTran.eExportFileType.Kj_Period) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.Pj_ClassType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.Pj_ClassCondition) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
 
-            If CheckExportFile(clsExportTran.eExportFileType.Gl_Account) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.Gl_GLBal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.Gl_GLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
         End If
         ' The results of the individual steps are not checked here; OnExportOK runs whatever
@@ -468,7 +468,7 @@ error_handle:
         sSql &= ",rq_end"
         sSql &= " from kjset"
         sSql &= " Order By 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Kj_Period, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, _
                             mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -492,7 +492,7 @@ error_handle:
         sSql &= " ORDER BY 1"
         If Not mExportClass.xExport_ToFile( _
             sExportPath, _
-            clsExportTran.eExportFileType.Pj_ClassType, _
+            clsExportTran.eExportFileType.iExportProjectType, _
             mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -529,7 +529,7 @@ error_handle:
 
         If Not mExportClass.xExport_ToFile( _
             sExportPath, _
-            clsExportTran.eExportFileType.Pj_ClassCondition, _
+            clsExportTran.eExportFileType.iExportProject, _
             mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -561,7 +561,7 @@ error_handle:
 
         If Not mExportClass.xExport_ToFile( _
             sExportPath, _
-            clsExportTran.eExportFileType.Gl_Account, _
+            clsExportTran.eExportFileType.iExportAccount, _
             mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -596,7 +596,7 @@ error_handle:
 
                 If Not mExportClass.xExport_ToFile( _
                     sExportPath, _
-                    clsExportTran.eExportFileType.Gl_GLBal, _
+                    clsExportTran.eExportFileType.iExportGLBal, _
                     mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
@@ -632,7 +632,7 @@ error_handle:
             '记主科目的汇总去除 2004-03-28
             If Not mExportClass.xExport_ToFile( _
                 sExportPath, _
-                clsExportTran.eExportFileType.Gl_GLBal, _
+                clsExportTran.eExportFileType.iExportGLBal, _
                 mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
         End If
@@ -683,7 +683,7 @@ error_handle:
 
         If Not mExportClass.xExport_ToFile( _
             sExportPath, _
-            clsExportTran.eExportFileType.Gl_GLVoucher, _
+            clsExportTran.eExportFileType.iExportGLVoucher, _
             mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -693,7 +693,7 @@ error_handle:
         Return bolExists
     End Function
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
-        If mFormInfo.eDataBaseType = eDataBaseType.Sybase Then
+        If mFormInfo.eDataBaseType = eDataBaseType.eDB_Sybase Then
             fn_TBName = mDBName & "." & sTableName
         Else
             fn_TBName = sTableName
@@ -730,7 +730,7 @@ error_handle:
         If IsNothing(mdData) OrElse mdData.Rows.Count = 0 Then
             Return re
         End If
-        re = xFormat(mdData.Rows(0).Item(0), clsComm.iDataFormat.NoNull, Nothing, 0)
+        re = xFormat(mdData.Rows(0).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
         Return re
     End Function
 End Class

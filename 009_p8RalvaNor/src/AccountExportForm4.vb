@@ -47,10 +47,10 @@ Public Class AccountExportForm4
         MyBase.OnP8Start(Nothing)
 
         '定义窗体属性
-        mFormInfo.eCollectType = clsComm.eCollectType.FinancialData
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.BaseInfo}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
         ' Only Access account files are offered.
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.Access}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.DataUsePath = False
         ' The pattern matches any extension starting with E.
         mFormInfo.DataFile = "*.E*"
@@ -174,7 +174,7 @@ err_rtn:
             MsgBox("年度信息丢失!", MsgBoxStyle.OkOnly, "")
         Else
             ' Only the first returned year is used, as both the start and the end year.
-            Dim iYear As Integer = clsComm.xFormat(dt.Rows(0)(0), clsComm.iDataFormat.cInt, Nothing, 0)
+            Dim iYear As Integer = clsComm.xFormat(dt.Rows(0)(0), clsComm.iDataFormat.iInteger, Nothing, 0)
 
             MyBase.OnLoadYear(iYear, iYear)
         End If
@@ -214,7 +214,7 @@ err_rtn:
         TVItems.Nodes.Clear()
         Dim dt As DataTable = Nothing
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.AcctFile Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             '账套模式
             dt = OnLoadAcctFile(sFile)
 
@@ -284,7 +284,7 @@ err_rtn:
     '进行转换
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput() Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Avi, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim pStep As clsProStep = New clsProStep(Me)
@@ -335,30 +335,30 @@ err_rtn:
 
 
         '========================================================================================
-        If iExportInfo.Contains(clsComm.eExportInfo.BaseInfo) Then       '基础信息
-            If CheckExportFile(clsExportTran.eExportFileType.cPeriod) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then       '基础信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 '会计期间
                 OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.cProjectType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 '辅助项类别
                 OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.cProject) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 '辅助项
                 OnTranProject()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.cAccount) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 '科目信息
                 OnTranAccount()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.cGLBal) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 '科目余额
                 OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.cGLVoucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 '会计凭证
                 OnTranGLVoucher()
             End If
@@ -375,7 +375,7 @@ err_rtn:
         OnTranPeriod = False
 
         ' Twelve normal periods of CurYear are written whatever BegPeriod and EndPeriod are.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Normal, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -393,7 +393,7 @@ err_rtn:
         ' voucher exports pass whatever value it holds at that point.
         iMaxProjectCount = 0
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.cProjectType, (mFormInfo.MyP8Client), sSQL, pAvi, False, 1L, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, (mFormInfo.MyP8Client), sSQL, pAvi, False, 1L, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -410,7 +410,7 @@ err_rtn:
 
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.cProject, (mFormInfo.MyP8Client), sSQL, pAvi, False, 1L, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, (mFormInfo.MyP8Client), sSQL, pAvi, False, 1L, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -437,7 +437,7 @@ err_rtn:
         sSQL += "FROM AccSubject "
         sSQL += "ORDER BY 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.cAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -474,7 +474,7 @@ err_rtn:
                 sSQL += " ORDER BY 1"
 
                 ' Only the first month passes False here; every later month passes True.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.cGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1L, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1L, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
 
             Next
@@ -488,7 +488,7 @@ err_rtn:
 
             ' Only the end balance of BegPeriod in RMB is taken, and 0 is written as the third
             ' column.
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.cGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
 
             ' This step is added only in the SubjectBal layout; the monthly branch adds none.
@@ -541,7 +541,7 @@ err_rtn:
         sSQL += "ORDER BY 3,4,5"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.cGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 

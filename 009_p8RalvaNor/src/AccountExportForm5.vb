@@ -22,9 +22,9 @@ Public Class AccountExportForm5
     Dim Syear As String = ""
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.Customer
-        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.财务}
-        mFormInfo.IntArrDataBaseType = {clsComm.eDataBaseType.Sql_Ce}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eDB_FoxProv}
         mFormInfo.DataUsePath = True
         mFormInfo.DataFile = "*.dbf"
         mFormInfo.DataFileCaption = "请选择账套文件(*.dbf)" '不是必须的，可以根据实际情况进行设置
@@ -149,8 +149,8 @@ Err_Renamed:
                 ' The period list runs from the first to the last jzqj row and is filled
                 ' without gaps. For example, first 3 and last 7 gives 3,4,5,6,7. With no rows
                 ' it stays 1 to 12.
-                sMinMonth = clsComm.xFormat(rsPer.Rows(0).Item(0), clsComm.iDataFormat.sInteger, Nothing, 0)
-                sMaxMonth = clsComm.xFormat(rsPer.Rows(rsPer.Rows.Count - 1).Item(0), clsComm.iDataFormat.sInteger, Nothing, 0)
+                sMinMonth = clsComm.xFormat(rsPer.Rows(0).Item(0), clsComm.iDataFormat.iInteger, Nothing, 0)
+                sMaxMonth = clsComm.xFormat(rsPer.Rows(rsPer.Rows.Count - 1).Item(0), clsComm.iDataFormat.iInteger, Nothing, 0)
             End If
 
             For i = 0 To sMaxMonth - sMinMonth
@@ -207,7 +207,7 @@ Err_Renamed:
             ' Nothing in a Boolean function returns False.
             Return Nothing
         End If
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Avi, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
 
         mFormInfo.TranPgr = pAvi
         objProgress = New p8Form.clsProStep(Me)
@@ -246,24 +246,24 @@ Err_Renamed:
             Exit Function
         End If
         pAvi.xAddStep()
-        bErr = iExportInfo.Contains(clsComm.eExportInfo.财务)
+        bErr = iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin)
         If bErr Then
             Dim bCheck As Boolean
-            bCheck = CheckExportFile(clsExportTran.eExportFileType.期间)
+            bCheck = CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)
             If bCheck Then OnTranPeriod()
-            bCheck = CheckExportFile(clsExportTran.eExportFileType.项目类型)
+            bCheck = CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)
             If bCheck Then OnTranProjectType()
 
-            bCheck = CheckExportFile(clsExportTran.eExportFileType.项目)
+            bCheck = CheckExportFile(clsExportTran.eExportFileType.iExportProject)
             If bCheck Then OnTranProject()
 
-            bCheck = CheckExportFile(clsExportTran.eExportFileType.科目)
+            bCheck = CheckExportFile(clsExportTran.eExportFileType.iExportAccount)
             If bCheck Then OnTranAccount()
 
-            bCheck = CheckExportFile(clsExportTran.eExportFileType.期初余额)
+            bCheck = CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)
             If bCheck Then OnTranGLBal()
 
-            bCheck = CheckExportFile(clsExportTran.eExportFileType.凭证)
+            bCheck = CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)
             If bCheck Then OnTranGLVoucher()
         End If
 
@@ -274,7 +274,7 @@ Err_Renamed:
     '导出期间
     Private Function OnTranPeriod() As Boolean
         Dim bErr As Boolean
-        bErr = Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.StartEnd, 12, 0, CurYear, pAvi, Me.mFormInfo.MyP8Client)
+        bErr = Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, Me.mFormInfo.MyP8Client)
         If bErr Then
             Exit Function
         End If
@@ -288,7 +288,7 @@ Err_Renamed:
         ' Reset before any file is written; every later xExport_ToFile call receives this
         ' value.
         iMaxProjectCount = 0
-        bErr = Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.项目类型, pAvi)
+        bErr = Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, pAvi)
         If bErr Then
             Exit Function
         End If
@@ -299,7 +299,7 @@ Err_Renamed:
     End Function
     Private Function OnTranProject() As Boolean
         Dim bErr As Boolean
-        bErr = Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.项目, pAvi)
+        bErr = Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProject, pAvi)
         If bErr Then
             Exit Function
         End If
@@ -330,7 +330,7 @@ Err_Renamed:
         sSQL = sSQL & " WHERE kmfx = 2"
         sSQL = sSQL & " ORDER BY 1"
 
-        bErr = Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "")
+        bErr = Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "")
         If bErr Then
             Exit Function
         End If
@@ -381,7 +381,7 @@ Err_Renamed:
                     sSQL = sSQL & vbCrLf & " Order By 1,2"
                 End If
             Next
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.期初余额, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -420,7 +420,7 @@ Err_Renamed:
             End If
             sSQL = sSQL & " ORDER BY 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.期初余额, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -456,7 +456,7 @@ Err_Renamed:
         ' Sorted by period, then date, then voucher number.
         sSQL = sSQL & " ORDER BY 3,2,5"
 
-        bErr = Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "")
+        bErr = Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "")
 
         If bErr Then
             Exit Function

@@ -44,9 +44,9 @@ Public Class AccountExportForm6
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
         '****************************
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.give_accs
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.Cwsj}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.access}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "账务数据.MDB"
         mFormInfo.DataFileCaption = "数据文件(账务数据.MDB)"
@@ -183,12 +183,12 @@ L0:
         Me.TVItems.Nodes.Clear()
         Dim tacct As DataTable = Nothing
         m_sFile = sFile
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.access Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             If sFile = "" Then Exit Sub
             tacct = OnLoadDataFile(sFile)
         End If
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.oracle Or _
-            m_DataBaseType = CommLib.DBExpand.eDataBaseType.sqlserver Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Or _
+            m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             tacct = OnLoadAcctFile(sFile)
         End If
         For i = 0 To tacct.Rows.Count - 1
@@ -272,7 +272,7 @@ L0:
         Dim pcs As clsProStep
         If OnCheckInput() = False Then Exit Function
 
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.cusProgressType, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         pcs = New clsProStep(Me)
@@ -299,14 +299,14 @@ L0:
 
         ' The exports run in this order: periods, project categories, projects, accounts, balances
         ' and vouchers. Each one runs only if its file type was chosen.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.Cwsj) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Period) Then OnTranPeriod() '会计期间
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType() '基础设置-核算类别
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Project) Then OnTranProject() '数据录入-项目-项目档案
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod() '会计期间
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType() '基础设置-核算类别
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject() '数据录入-项目-项目档案
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.AcctItemGroup) Then OnTranAccount() '科目数据
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GlBalAcct) Then OnTranGLBal() '余额数据
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Voucher) Then OnTranGLVoucher() '凭证数据
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount() '科目数据
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal() '余额数据
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher() '凭证数据
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -316,7 +316,7 @@ L0:
         Dim vSQL As String = ""
         OnTranPeriod = False
         ' Twelve monthly periods of CurYear are always exported, whatever period range was chosen.
-        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -332,7 +332,7 @@ L0:
         vSQL = ""
         ' The SQL for project categories is empty, so the export gets no query text from this
         ' form.
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, vSQL, pAvi, , 1) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, vSQL, pAvi, , 1) = False Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -344,7 +344,7 @@ L0:
 
         vSQL = ""
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, vSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, vSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -366,7 +366,7 @@ L0:
         vSQL = vSQL & " from 科目 "
         vSQL = vSQL & " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.AcctItemGroup, mFormInfo.MyP8Client, vSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, vSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -400,7 +400,7 @@ L0:
             vSQL = vSQL & " group by a.科目编码,a.余额方向,int(right(c.年月,2))"
             vSQL = vSQL & " order by 2,1"
 
-            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GlBalAcct, mFormInfo.MyP8Client, vSQL, pAvi, , 1) = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vSQL, pAvi, , 1) = False Then Exit Function
             If pAvi.xStoped() Then Exit Function
         Else
             vSQL = "select a.科目编码,"
@@ -413,7 +413,7 @@ L0:
             vSQL = vSQL & " where left(c.年月,4)='" & CurYear & "' and int(right(c.年月,2))=" & Me.BegPeriod
             vSQL = vSQL & " group by a.科目编码,a.余额方向 "
             vSQL = vSQL & " order by 1"
-            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GlBalAcct, mFormInfo.MyP8Client, vSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
             If pAvi.xStoped() Then Exit Function
 
 
@@ -451,7 +451,7 @@ L0:
         ' Vouchers are sorted by date, month, voucher category and monthly number.
         vSQL = vSQL & " order by 2,3,4,5"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Voucher, mFormInfo.MyP8Client, vSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, vSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True
@@ -471,7 +471,7 @@ L0:
         vClient.ConnectionString = sConn
         vClient.CommandText = sSQL
         ' An empty result or any error gives "", so no company suffix is added.
-        mRet = CommLib.clsComm.xFormat(vClient.GetValue, CommLib.clsComm.iDataFormat.sNull)
+        mRet = CommLib.clsComm.xFormat(vClient.GetValue, CommLib.clsComm.iDataFormat.iString)
         If mRet <> "" Then
             Return mRet
         Else

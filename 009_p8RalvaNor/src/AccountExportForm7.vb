@@ -22,7 +22,7 @@ Public Class AccountExportForm7
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
 
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQLServer
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
 
 
@@ -36,10 +36,10 @@ Public Class AccountExportForm7
         ' The base is started twice: once empty, then again after the form settings below are
         ' filled in.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.常用固定资产
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         ' Only the accounting data group is offered, and only SQL Server is allowed as the source.
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.核算}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
 
     End Sub
@@ -111,17 +111,17 @@ ErrHandler:
         Dim i As Integer
         Dim vNewRow As DataRow
         For i = 0 To vData.Rows.Count - 1
-            If clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.String, Nothing, 0) <> "" Then
+            If clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 vNewRow = vOldData.NewRow()
                 ' Number is the row's position in the result, so skipped rows leave gaps.
                 vNewRow.Item("ZtBh") = i + 1
-                vNewRow.Item("ZtName") = clsComm.xFormat(vData.Rows(i).Item(1), clsComm.iDataFormat.String, Nothing, 0)
+                vNewRow.Item("ZtName") = clsComm.xFormat(vData.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
                 ' Name and database both come from the second column; the first column is only
                 ' shown in the tree.
-                vNewRow.Item("Database") = clsComm.xFormat(vData.Rows(i).Item(1), clsComm.iDataFormat.String, Nothing, 0)
+                vNewRow.Item("Database") = clsComm.xFormat(vData.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
                 vNewRow.Item("ServerName") = cobServer.Text
                 vNewRow.Item("DBType") = m_DataBaseType
-                vNewRow.Item("DispName") = clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.String, Nothing, 0)
+                vNewRow.Item("DispName") = clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 vOldData.Rows.Add(vNewRow)
             End If
         Next
@@ -174,10 +174,10 @@ ErrHandler:
             ' Builds one probe per database, joined with UNION ALL; a probe returns the database
             ' name only if it holds a user table PZBANK1, so only databases that look like account
             ' sets come back.
-            sSQL &= "select '" & Replace(clsComm.xFormat(vDataName.Rows(i).Item(0), clsComm.iDataFormat.String, Nothing, 0), "'", "''") & "' n1"
+            sSQL &= "select '" & Replace(clsComm.xFormat(vDataName.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n1"
             ' The name is used twice: quotes are doubled for the string literal and "]" is doubled
             ' for the bracketed identifier.
-            sSQL &= " from [" & Replace(clsComm.xFormat(vDataName.Rows(i).Item(0), clsComm.iDataFormat.String, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
+            sSQL &= " from [" & Replace(clsComm.xFormat(vDataName.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
             sSQL &= " where upper(name)  like 'PZBANK1' and type ='U'"
         Next
 
@@ -202,15 +202,15 @@ ErrHandler:
             Exit Function
         End If
         For i As Integer = 0 To vData.Rows.Count - 1
-            If clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.String, Nothing, 0) <> "" Then
+            If clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 Dim vNewRow As DataRow
                 vNewRow = vOldData.NewRow()
                 vNewRow.Item("ZtBh") = i + 1
-                vNewRow.Item("ZtName") = clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.String, Nothing, 0)
-                vNewRow.Item("Database") = clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.String, Nothing, 0)
+                vNewRow.Item("ZtName") = clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                vNewRow.Item("Database") = clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 vNewRow.Item("ServerName") = cobServer.Text
                 vNewRow.Item("DBType") = m_DataBaseType
-                vNewRow.Item("DispName") = clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.String, Nothing, 0)
+                vNewRow.Item("DispName") = clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 vOldData.Rows.Add(vNewRow)
             End If
         Next
@@ -282,7 +282,7 @@ ErrHandler:
         ' AcctMore reads the unit table list; AcctOne scans every database on the server.
         If m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             vData1 = OnLoadAcct()
-        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctOne Then
+        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             vData1 = OnLoadAcctMore()
         End If
         If vData1 Is Nothing Then Exit Sub
@@ -374,7 +374,7 @@ ErrHandler:
             Exit Function
         End If
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.iAVI, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim pStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(pStep.OnGetSetp, 0)
@@ -404,20 +404,20 @@ ErrHandler:
 
 
         '---将信息输出到文件---
-        If iExportInfo.Contains(clsComm.eExportInfo.核算) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             '期间
-            If CheckExportFile(clsExportTran.eExportFileType.Period) = True Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then OnTranPeriod()
             '项目分类
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) = True Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then OnTranProjectType()
             '项目档案
-            If CheckExportFile(clsExportTran.eExportFileType.Project) = True Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then OnTranProject()
             '会计科目
-            If CheckExportFile(clsExportTran.eExportFileType.Account) = True Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then OnTranAccount()
             '期初余额
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) = True Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then OnTranGLBal()
             '凭证主表
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) = True Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -428,7 +428,7 @@ ErrHandler:
         OnTranPeriod = False
 
         ' Always exports 12 accounting periods for the current year.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Accounting,
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodAcct,
         12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
@@ -447,7 +447,7 @@ ErrHandler:
         ' must run before them.
         iMaxProjectCount = 0
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -462,7 +462,7 @@ ErrHandler:
         Dim sSQL As String = ""
         OnTranProject = False
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -487,7 +487,7 @@ ErrHandler:
         sSQL &= " FROM KMBANK_" & CurYear
         sSQL &= " Order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -562,7 +562,7 @@ ErrHandler:
 
                 ' One query runs per period, and every period after the first is passed True, so
                 ' each month's rows go after the earlier ones in the same balance file.
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, iPeriod > BegPeriod, 1, "") = False Then
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, iPeriod > BegPeriod, 1, "") = False Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then
@@ -588,7 +588,7 @@ ErrHandler:
             sSQL &= " FROM KMBANK_" & CurYear & ") AS A"
             sSQL &= " ORDER BY 1"
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
                 Exit Function
             End If
             If pAvi.xStoped Then
@@ -627,7 +627,7 @@ ErrHandler:
         ' Sorting by date, type and number keeps the lines of one voucher next to each other.
         sSQL &= " Order by A.PZ_RQ,A.PZ_LB,A.PZ_HM"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then

@@ -22,7 +22,7 @@ Public Class AccountExportForm8
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
 
-    Dim m_DataBaseType As eDataBaseType = eDataBaseType.Other
+    Dim m_DataBaseType As eDataBaseType = eDataBaseType.eDB_ODBC_Dns
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
 
@@ -57,10 +57,10 @@ Public Class AccountExportForm8
         MyBase.OnP8Start(Nothing)
 
         '导出格式为哈哈格式
-        mFormInfo.eCollectType = clsComm.eCollectType.HaHa
-        mFormInfo.IntArrExportInfo = New Integer() {eMenuType.SourceMenu}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
         ''对应数据库类型
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.Other}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_ODBC_Dns}
 
 
         '调用UI基类中初始化方法
@@ -273,13 +273,13 @@ ErrHand:
         Me.TVItems.Nodes.Clear()
 
         Dim dt As DataTable = Nothing
-        If m_eLoadType = eLoadType.Single Then
+        If m_eLoadType = eLoadType.Acct Then
             dt = OnLoadAcct()
-        ElseIf m_eLoadType = eLoadType.MoreAcct Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             dt = OnLoadAcctMore()
         End If
 
-        ' If m_eLoadType is neither Single nor MoreAcct, dt stays Nothing. The loop then
+        ' If m_eLoadType is neither Acct nor AcctMore, dt stays Nothing. The loop then
         ' raises an error, which ErrHand reports. Each node shows the set name, and its Tag
         ' holds the whole row.
         For I As Integer = 0 To dt.Rows.Count - 1
@@ -391,7 +391,7 @@ ErrHand:
         ' depend on this method having run first.
         If OnCheckInput() = False Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.IsStep, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim mStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(mStep.OnGetSetp)
@@ -445,14 +445,14 @@ ErrHand:
         ' account, balance and voucher exports pass that value on. The result of each step is
         ' ignored, so a failed or stopped step does not skip the later ones. OnExportOK also
         ' runs regardless.
-        If iExportInfo.Contains(eExportInfo.Curr) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(clsExportTran.eExportFileType.PeriodFile) Then OnTranPeriod()      'OK
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType()    'OK
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then OnTranProject()    'OK
-            If CheckExportFile(clsExportTran.eExportFileType.Account) Then OnTranAccount()     'OK
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then OnTranGLVoucher()    'OK
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()      'OK
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()    'OK
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()    'OK
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()     'OK
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()    'OK
         End If
 
         mExportClass.OnExportOK()
@@ -478,7 +478,7 @@ ErrHand:
         OnTranPeriod = False
 
         ' Always writes 12 periods for CurYear, whatever range was picked.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.New3901, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
 
@@ -506,7 +506,7 @@ ErrHand:
 
         ' The project type and project files pass an empty query and a count of 1. The
         ' account, balance and voucher files pass iMaxProjectCount instead.
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1) = False Then
             Return False
         End If
 
@@ -533,7 +533,7 @@ ErrHand:
 
         OnTranProject = False
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSql, pAvi, False, 1) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1) = False Then
             Return False
         End If
 
@@ -571,7 +571,7 @@ ErrHand:
 
         sSql += " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then
             Return False
         End If
 
@@ -598,7 +598,7 @@ ErrHand:
         '--- 2009-07-04
         If OnIsZZGLBal(mFormInfo) Then
             sSql = ""
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, False, 1) = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, 1) = False Then
                 Exit Function
             End If
 
@@ -627,7 +627,7 @@ ErrHand:
             sSql += " order by 1"
 
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then
                 Exit Function
             End If
 
@@ -685,7 +685,7 @@ ErrHand:
         ' Rows are ordered by posting date, then month, then the empty column, then voucher
         ' number.
         sSql += " order by 2,3,4,5"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then
             Exit Function
         End If
 

@@ -22,7 +22,7 @@ Public Class AccountExportForm9
   Dim CurYear As Integer = iCurYear
   Dim BegPeriod As Integer = iBegPeriod
   Dim EndPeriod As Integer = iEndPeriod
-  Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.SqlServer
+  Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
   Dim iExportInfo As ArrayList = mArrExportInfo
   Dim m_sConn As String
   '======预收款==============
@@ -40,7 +40,7 @@ Public Class AccountExportForm9
   ''' <remarks></remarks>
   Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
     MyBase.OnP8Start(Nothing)
-    mFormInfo.eCollectType = clsComm.eCollectType.项目数据库
+    mFormInfo.eCollectType = clsComm.eCollectType.DataBase
     mFormInfo.IntArrExportInfo = New Integer() {1}
     mFormInfo.IntArrDataBaseType = New Integer() {1}
     ' mFormInfo settings must be filled in before this second base call.
@@ -112,15 +112,15 @@ Err:
         Dim drNext As DataRow
         For iRow = 0 To dtData.Rows.Count - 1
           '                      <年度 ,账套名称 ,帐套编号 ,数据库名称 >
-          If clsComm.xFormat(dtData.Rows(iRow)(0), clsComm.iDataFormat.文本, Nothing, 0) <> "" Then
+          If clsComm.xFormat(dtData.Rows(iRow)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
             '--增加一个科目
             drNext = dtTmp.NewRow
             ' ZtBh is the one-based row position padded to three digits, so row 0 gives '001'.
             ' Rows with an empty first column are skipped, which can leave gaps in the
             ' numbering.
             drNext.Item("ZtBh") = Format(iRow + 1, "000")
-            drNext.Item("ZtName") = clsComm.xFormat(dtData.Rows(iRow)(0), clsComm.iDataFormat.文本, Nothing, 0)
-            drNext.Item("DispName") = clsComm.xFormat(dtData.Rows(iRow)(0), clsComm.iDataFormat.文本, Nothing, 0)
+            drNext.Item("ZtName") = clsComm.xFormat(dtData.Rows(iRow)(0), clsComm.iDataFormat.iString, Nothing, 0)
+            drNext.Item("DispName") = clsComm.xFormat(dtData.Rows(iRow)(0), clsComm.iDataFormat.iString, Nothing, 0)
             drNext.Item("Database") = sFile
             dtTmp.Rows.Add(drNext)
           End If
@@ -276,10 +276,10 @@ Err:
 
 
     '加载帐套目录
-    If mFormInfo.eCollectStyle = clsComm.eCollectStyle.项目数据库 Then
+    If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
       dtDataFile = OnLoadAcctFile(sFile)
     Else
-      If m_DataBaseType = DBExpand.eDataBaseType.SqlServer Then
+      If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
         dtDataFile = OnLoadAcctMore()
       Else
         dtDataFile = OnLoadDataFile(sFile)
@@ -324,7 +324,7 @@ Err:
     If Not OnCheckInput() Then Exit Function
 
     '创建进度控件
-    pAvi = New clsProgress(clsProgress.iProgressBarType.独立_分词, Me)
+    pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
     mFormInfo.TranPgr = pAvi
 
     '获得每一步进度
@@ -368,7 +368,7 @@ Err:
     If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 1L, 0L, "", "") Then Exit Function
 
     pAvi.xAddStep()
-    If iExportInfo.Contains(clsComm.eExportInfo.标准账套) Then
+    If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
       '期间
       If CheckExportFile(101) Then Call OnTranPeriod()
       '======预收款==============
@@ -395,7 +395,7 @@ Err:
   Private Function OnTranPeriod() As Boolean
     Dim sSql As String = ""
     OnTranPeriod = False
-    If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.月, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+    If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
 
     ' A stop request ends the step with False before the progress bar advances.
     If pAvi.xStoped Then Exit Function
@@ -408,7 +408,7 @@ Err:
     Dim sSql As String = ""
     OnTranProjectType = False
     '工程分类
-    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType._s工程分类, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
     If pAvi.xStoped Then Exit Function
     pAvi.xAddStep()
@@ -419,7 +419,7 @@ Err:
   Private Function OnTranProject() As Boolean
     Dim sSql As String = ""
     OnTranProject = False
-    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.s工程, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
 
     If pAvi.xStoped Then Exit Function
@@ -471,7 +471,7 @@ Err:
     sSql &= " left join ZW_XKM t2 on t1.kmh=t2.kmh" & vbCr
     sSql &= " order by 1"
 
-    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.s会计科目, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
     If pAvi.xStoped Then Exit Function
     pAvi.xAddStep()
@@ -514,7 +514,7 @@ Err:
       sSql &= " Order by 1,2"
     End If
 
-    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.s会计科目余额, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
     If pAvi.xStoped Then Exit Function
     pAvi.xAddStep()
@@ -550,7 +550,7 @@ Err:
     ' lines of one voucher stay together.
     sSql &= " order by 3,4,5,2"
 
-    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.s会计凭证, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
     If pAvi.xStoped Then Exit Function
     pAvi.xAddStep()

@@ -10,7 +10,7 @@ Public Class AccountImportForm
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQL2000
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private m_sConn As String
     Private iMaxProjectCount As Integer
@@ -22,8 +22,8 @@ Public Class AccountImportForm
         MyBase.OnP8Start(Nothing)
 
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.Database
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.ZBS}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SQL2000}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
 
     End Sub
@@ -80,13 +80,13 @@ ErrHandle:
         Else
 
             For i = 0 To tbDatabase.Rows.Count - 1
-                If clsComm.xFormat(tbDatabase.Rows(i)(0), clsComm.iDataFormat.String) <> "" Then
+                If clsComm.xFormat(tbDatabase.Rows(i)(0), clsComm.iDataFormat.iString) <> "" Then
                     tbRow = oDataTable.NewRow
                     ' The number follows the row position, for example row 0 gives "001". Rows
                     ' with blank names are skipped, so numbers can have gaps.
                     tbRow("ZtBh") = Format(i + 1, "000")
-                    tbRow("ZtName") = clsComm.xFormat(tbDatabase.Rows(i)(0), clsComm.iDataFormat.String)
-                    tbRow("DispName") = clsComm.xFormat(tbDatabase.Rows(i)(0), clsComm.iDataFormat.String)
+                    tbRow("ZtName") = clsComm.xFormat(tbDatabase.Rows(i)(0), clsComm.iDataFormat.iString)
+                    tbRow("DispName") = clsComm.xFormat(tbDatabase.Rows(i)(0), clsComm.iDataFormat.iString)
                     tbRow("Database") = sFile
                     oDataTable.Rows.Add(tbRow)
                 End If
@@ -104,7 +104,7 @@ ErrHandle:
         Dim mySvrConn As String, tbDatabase As DataTable
         mySvrConn = CommLib.DBExpand.xGetConntionString(ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
         '查找中纺华帐套
-        tbDatabase = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.SQL2000, mFormInfo.MyP8Client, "MONTHLOGB")(0)
+        tbDatabase = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "MONTHLOGB")(0)
         If tbDatabase Is Nothing Or tbDatabase.Rows.Count = 0 Then
             MsgBox("无南北中纺财务帐套！", MsgBoxStyle.Information)
             Exit Function
@@ -222,10 +222,10 @@ ErrHandle:
         TVItems.Nodes.Clear()
         Dim tbDefine As DataTable = Nothing
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.SingleAcct Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             tbDefine = OnLoadAcctFile(sFile)
         Else
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.SQL2000 Then '更多中纺华帐套
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then '更多中纺华帐套
                 tbDefine = OnLoadAcctMore()
             Else
                 tbDefine = OnLoadDataFile(sFile)
@@ -266,7 +266,7 @@ ErrHandle:
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput Then Exit Function
 
-        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.BarText, Me)
+        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
 
         mFormInfo.TranPgr = pAvi
 
@@ -307,15 +307,15 @@ ErrHandle:
         ' The period count is EndPeriod - BegPeriod + 1, so periods 1 to 12 give 12.
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) Then Exit Function
         pAvi.xAddStep()
-        If iExportInfo.Contains(clsComm.eExportInfo.ZBS) Then
-            If CheckExportFile(clsExportTran.eExportFileType.PERIOD) Then OnTranPeriod()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
             ' Must be set before OnTranProjectType, which sizes vProjKey from it.
             iMaxProjectCount = 9
-            If CheckExportFile(clsExportTran.eExportFileType.PROJTYPE) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.PROJECT) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.ACODE) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.GLBAL) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.GLVOUCHER) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -357,7 +357,7 @@ ErrHandle:
         sSQL += " where month >0"
         sSQL += " Order by 1 "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.PERIOD, mFormInfo.MyP8Client, sSQL, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSQL, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -398,7 +398,7 @@ ErrHandle:
         sSQL += vbCrLf
         sSQL += " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.PROJTYPE, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -430,7 +430,7 @@ ErrHandle:
         sSQL = Replace(sSQL, "||", "+")
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.PROJECT, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -457,7 +457,7 @@ ErrHandle:
         sSQL = sSQL & " Order by 1"
         sqlPro.Open(sSQL, m_sConn, 3, 1)
         If Not sqlPro.EOF Then
-            vResult = clsComm.xFormat(sqlPro("PROPERTY"), clsComm.iDataFormat.Long)
+            vResult = clsComm.xFormat(sqlPro("PROPERTY"), clsComm.iDataFormat.iInteger)
         Else
             vResult = 0
         End If
@@ -513,7 +513,7 @@ ErrHandle:
         sSQL += " FROM  " & fn_TableName("ACODE") & " a"
         sSQL += " Order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ACODEPROJ, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -570,7 +570,7 @@ ErrHandle:
 
 
                 ' Passes False only for the first period and True for every later one.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBAL, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod)) Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod)) Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then Exit Function
@@ -638,7 +638,7 @@ ErrHandle:
                 sSQL += "," & ii + 2
             Next
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBAL, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -690,7 +690,7 @@ ErrHandle:
         ' voucher.
         sSQL = sSQL & " Order by m.month,m.vtype,m.vno,b.ino"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVOUCHER, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function

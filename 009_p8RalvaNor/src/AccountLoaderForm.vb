@@ -5,7 +5,6 @@ Imports CommLib
 Imports SysProg.clsDS
 Imports CommLib.clsComm
 Imports P8Form.frmP8Form
-Imports P8Form.clsForm
 Imports CommLib.ModDate
 
 Public Class AccountLoaderForm
@@ -20,7 +19,7 @@ Public Class AccountLoaderForm
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = DBExpand.eDataBaseType.SQLServer
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private m_sConn As String
@@ -46,10 +45,10 @@ Public Class AccountLoaderForm
     Public Overrides Sub OnP8Start(ByVal vClsForm As P8Form.clsForm)
         ' The base is called twice, first with Nothing and then with the filled settings.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.AuditData
+        mFormInfo.eCollectType = eCollectType.DataBase
         ' Only date-file export and SQL Server are offered for this package.
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.Export_DateFile}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -105,7 +104,7 @@ L0:
 
         ' SETS holds the number of account sets. If it is 0 or missing, an empty table is
         ' returned.
-        lValue = xFormat(OnlyText(CommLib.clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_CURRENT_USER, "Software\VB and VBA Program Settings\Pc Run Parameter\GLS_SETS", "SETS", "")), clsComm.iDataFormat.DateFormat)
+        lValue = xFormat(OnlyText(CommLib.clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_CURRENT_USER, "Software\VB and VBA Program Settings\Pc Run Parameter\GLS_SETS", "SETS", "")), clsComm.iDataFormat.iInteger)
         If lValue = 0 Then
             Exit Function
         End If
@@ -241,8 +240,8 @@ L0:
 
         ' The year range is taken from the first four characters of the start and end period
         ' options.
-        iBeg = xFormat(Strings.Left(fn_Option("会计期间", "开账期间"), 4), clsComm.iDataFormat.DateFormat)
-        iEnd = xFormat(Strings.Left(fn_Option("会计期间", "结束期间"), 4), clsComm.iDataFormat.DateFormat)
+        iBeg = xFormat(Strings.Left(fn_Option("会计期间", "开账期间"), 4), clsComm.iDataFormat.iInteger)
+        iEnd = xFormat(Strings.Left(fn_Option("会计期间", "结束期间"), 4), clsComm.iDataFormat.iInteger)
 
         MyBase.OnLoadYear(iBeg, iEnd)
 
@@ -270,8 +269,8 @@ L0:
         sSQL &= " where acc_year ='" & CurYear & "'"
         ' Only in the opening year are months before the opening month left out. The option's
         ' first four characters give the year and its last two give the month.
-        If CurYear = xFormat(Strings.Left(fn_Option("会计期间", "开账期间"), 4), clsComm.iDataFormat.DateFormat, , 0) Then
-            sSQL &= " and acc_month >='" & Strings.Right(xFormat(fn_Option("会计期间", "开账期间"), clsComm.iDataFormat.StrFormat), 2) & "'"
+        If CurYear = xFormat(Strings.Left(fn_Option("会计期间", "开账期间"), 4), clsComm.iDataFormat.iInteger, , 0) Then
+            sSQL &= " and acc_month >='" & Strings.Right(xFormat(fn_Option("会计期间", "开账期间"), clsComm.iDataFormat.iString), 2) & "'"
         End If
         sSQL &= " order by 1"
 
@@ -304,9 +303,9 @@ L0:
 
         Dim dt As DataTable = Nothing
 
-        If m_eLoadType = p8Form.frmP8Form.eLoadType.File Then
+        If m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             dt = OnLoadAcct()
-        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.SQL Then
+        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             dt = OnLoadAcctMore()
         End If
 
@@ -411,7 +410,7 @@ L0:
         ' If the input check fails, no progress object is created and nothing is exported.
         If Not OnCheckInput() Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.CarrySchedule1, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim RS As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(RS.OnGetSetp)
@@ -443,13 +442,13 @@ L0:
         ' Order matters here. OnTranProjectType sets iMaxProjectCount to 1, and the account,
         ' balance and voucher exports pass that value on. If the type export is not selected,
         ' those exports get whatever value iMaxProjectCount last held.
-        If iExportInfo.Contains(eExportInfo.Export_DateFile) Then
-            If CheckExportFile(clsExportTran.eExportFileType.文件_期间信息) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.文件_辅助核算类型信息) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.文件_辅助核算信息) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.文件_会计科目信息) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.文件_会计科目期初) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.文件_会计凭帐信息) Then OnTranGLVoucher()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
         End If
 
@@ -470,7 +469,7 @@ L0:
         sSQL &= " where acc_year ='" & CurYear & "'"
         sSQL &= " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.文件_期间信息, mFormInfo.MyP8Client, sSQL, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSQL, pAvi) Then
             Exit Function
         End If
         ' A stop request ends the export without adding a progress step, and the function
@@ -493,7 +492,7 @@ L0:
         sSQL &= ",'往来核算'"
         sSQL &= " ORDER BY 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.文件_辅助核算类型信息, mFormInfo.MyP8Client, sSQL, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -510,7 +509,7 @@ L0:
         sSQL += " order by 1,2"
         OnTranProject = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.文件_辅助核算信息, mFormInfo.MyP8Client, sSQL, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -535,7 +534,7 @@ L0:
         sSQL &= " FROM ac_chart"
         sSQL &= " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.文件_会计科目信息, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -632,7 +631,7 @@ L0:
 
                 ' The last argument is False only for the first period of the loop, so the
                 ' first call differs from the ones that follow.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.文件_会计科目期初, mFormInfo.MyP8Client, sSQL, pAvi, I > BegPeriod) Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, I > BegPeriod) Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then Exit Function
@@ -707,7 +706,7 @@ L0:
             sSQL &= vbCrLf & " group by a.ac_code,b.client_id"
             sSQL &= vbCrLf & " ORDER BY 1, 2"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.文件_会计科目期初, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
                 Exit Function
             End If
             ' The non-period mode adds one progress step, but the per-period loop adds none.
@@ -749,7 +748,7 @@ L0:
         ' line_no keeps each voucher's lines in their entry order.
         sSQL &= " Order by v.acc_month,v.vo_type,v.vo_tyno,v.line_no"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.文件_会计凭帐信息, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function

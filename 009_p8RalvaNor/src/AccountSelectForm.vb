@@ -42,12 +42,12 @@ Public Class AccountSelectForm
         MyBase.OnP8Start(Nothing)
 
         With mFormInfo
-            .eCollectType = clsComm.eCollectType.bh
+            .eCollectType = clsComm.eCollectType.DataBase
             .IntArrExportInfo = New Integer() {1}
             .IntArrDataBaseType = New Integer() {0, 1}
             ' This is only the initial type; OnLoadTree replaces it with the type chosen on
             ' the form.
-            m_DataBaseType = DBExpand.eDataBaseType.SQLServer
+            m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         End With
         
         mFormInfo.DataUsePath = False
@@ -105,10 +105,10 @@ Public Class AccountSelectForm
         If StartPara <> "" Then
             Dim sPara = Split(StartPara, "|")
             If sPara(0) = "1" Then
-                mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SQLServer
+                mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
                 cobServer.Text = sPara(1)
             Else
-                mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Access
+                mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
                 cobServer.Text = sPara(1)
             End If
             Return True
@@ -427,9 +427,9 @@ L0:
         If m_DataBaseType = 0 Then
             vTable = OnLoadDataFile(sFile)
         Else
-            If m_eLoadType = frmP8Form.eLoadType.neibu Then
+            If m_eLoadType = frmP8Form.eLoadType.Acct Then
                 vTable = OnLoadAcct()
-            ElseIf m_eLoadType = frmP8Form.eLoadType.jituanwei Then
+            ElseIf m_eLoadType = frmP8Form.eLoadType.AcctMore Then
                 vTable = OnLoadAcctMore()
             End If
         End If
@@ -535,7 +535,7 @@ L0:
 
         ' The progress object must exist before GetNode, because every export step reports to
         ' pAvi and checks xStoped.
-        pAvi = New clsProgress(CommLib.clsProgress.iProgressBarType.aviBHTFile, Me)
+        pAvi = New clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim pStep As New clsProStep(Me)
         pAvi.xSetProgressStep(pStep.OnGetSetp, 0)
@@ -565,13 +565,13 @@ L0:
         pAvi.xAddStep()
         ' Order matters: periods, then project categories, projects, accounts, balances and
         ' vouchers. Each step runs only if its file type was chosen.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.Base) Then
-            If CheckExportFile(clsExportTran.eExportFileType.后台_期间定义文件_PERIOD) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.后台_项目分类码信息_PROGROUP) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.后台_项目码信息_PROGRAM) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.后台_科目信息_GLACCT) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.后台_科目余额_GLACBA) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.后台_凭证信息_GLTRAN) Then OnTranGLVoucher()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -597,7 +597,7 @@ L0:
             sSQL = sSQL & " , 1 as nType"
             sSQL = sSQL & " , '" & CurYear & "' as YY"
             sSQL = sSQL & ",'" & Format(DateSerial(CurYear, i, 1), "YYYYMMDD") & "' as T0"
-            sSQL = sSQL & ",'" & Format(xFormat(DateAdd("m", 1, DateSerial(CurYear, i, 1)), clsComm.iDataFormat.aDate) - 1, "YYYYMMDD") & "' as T1"
+            sSQL = sSQL & ",'" & Format(xFormat(DateAdd("m", 1, DateSerial(CurYear, i, 1)), clsComm.iDataFormat.iDate) - 1, "YYYYMMDD") & "' as T1"
             sSQL = sSQL & " from SYSTAB"
         Next
         sSQL &= " ) x"
@@ -607,7 +607,7 @@ L0:
 
 
         ' Writes 12 monthly periods of CurYear through the export library.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Mon, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -629,7 +629,7 @@ L0:
         sSQL &= " and FNO=''"
         sSQL &= " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.后台_项目分类码信息_PROGROUP, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -654,7 +654,7 @@ L0:
         sSQL &= " and FNO<>''"
         sSQL &= " and v.KNO like rtrim(KNO)+'%')"
 
-        If m_DataBaseType = DBExpand.eDataBaseType.Access Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             sSQL &= " ,(SELECT iif(count(*)=0,1,0)"
         Else
             sSQL &= " ,(SELECT case when count(*)=0 then 1 else 0 end"
@@ -669,7 +669,7 @@ L0:
         sSQL &= " and v.FNO<>''"
         sSQL &= " Order By 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.后台_项目码信息_PROGRAM, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -696,7 +696,7 @@ L0:
         ' Level is the number of shorter codes that prefix this account, plus 1. With accounts
         ' "1001" and "100101", the second gets level 2.
         sSQL &= " ,(select count(1) from CWPRG10 where HDO=a.HDO and rtrim(a.KNO) like rtrim(KNO)+'%' and KNO <> a.KNO)+1"
-        If m_DataBaseType = DBExpand.eDataBaseType.Access Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             ' The leaf flag is 1 when no account names this one as its FNO parent.
             sSQL &= " ,(select iif(count(1)<>0,0,1) from CWPRG10 where HDO=a.HDO and a.KNO=FNO)"
         Else
@@ -709,7 +709,7 @@ L0:
         sSQL &= " Order By 1"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.后台_科目辅助核算信息_GLACCTEX, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -793,7 +793,7 @@ L0:
 
                 ' The first period creates the balance file and later periods append to it (i
                 ' > BegPeriod), so reordering the loop would lose earlier periods.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.后台_科目余额_GLACBA, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -902,7 +902,7 @@ L0:
                 Next
             End If
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.后台_科目余额_GLACBA, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -948,7 +948,7 @@ L0:
         sSQL &= " order by m.TT,m.CER," & xSQL_IsNull(m_DataBaseType, "f.RN", "b.RN") & ",b.RN"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.后台_凭证信息_GLTRAN, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True

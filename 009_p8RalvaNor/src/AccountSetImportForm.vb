@@ -33,12 +33,12 @@ Public Class AccountSetImportForm
         ' The base is started once with no settings, then again at the end with the filled-in
         ' mFormInfo.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.CollectSoftWare
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
 
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.AllAcctPart}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.DBFoxPro}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access}
 
-        m_DataBaseType = DBExpand.eDataBaseType.DBFoxPro
+        m_DataBaseType = DBExpand.eDataBaseType.eDB_Access
 
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "*.mdb"
@@ -154,17 +154,17 @@ Err_Renamed:
         For i = 0 To srcTable.Rows.Count - 1
 
             ' Rows with a blank AccountID are skipped.
-            If clsComm.xFormat(srcTable.Rows(i).Item(0), clsComm.iDataFormat.Text) <> "" Then
+            If clsComm.xFormat(srcTable.Rows(i).Item(0), clsComm.iDataFormat.iString) <> "" Then
                 myRow = tblAcct.NewRow
-                myRow.Item("ZtBh") = clsComm.xFormat(srcTable.Rows(i).Item(0), clsComm.iDataFormat.Text)
-                myRow.Item("ZtName") = clsComm.xFormat(srcTable.Rows(i).Item(1), clsComm.iDataFormat.Text)
-                myRow.Item("Database") = clsComm.xFormat(srcTable.Rows(i).Item(2), clsComm.iDataFormat.Text)
+                myRow.Item("ZtBh") = clsComm.xFormat(srcTable.Rows(i).Item(0), clsComm.iDataFormat.iString)
+                myRow.Item("ZtName") = clsComm.xFormat(srcTable.Rows(i).Item(1), clsComm.iDataFormat.iString)
+                myRow.Item("Database") = clsComm.xFormat(srcTable.Rows(i).Item(2), clsComm.iDataFormat.iString)
                 myRow.Item("ServerName") = cobServer.Text
                 myRow.Item("DBType") = m_DataBaseType
                 ' Kept as "ID|Name". OnLoadTree reads it as column 5, and iniTranPar takes the
                 ' text after the bar as the company name, so the column order and the separator
                 ' must stay as they are.
-                myRow.Item("DispName") = clsComm.xFormat(srcTable.Rows(i).Item(0), clsComm.iDataFormat.Text) & "|" & clsComm.xFormat(srcTable.Rows(i).Item(1), clsComm.iDataFormat.Text)
+                myRow.Item("DispName") = clsComm.xFormat(srcTable.Rows(i).Item(0), clsComm.iDataFormat.iString) & "|" & clsComm.xFormat(srcTable.Rows(i).Item(1), clsComm.iDataFormat.iString)
                 tblAcct.Rows.Add(myRow)
             End If
         Next
@@ -192,7 +192,7 @@ Err_Renamed:
         sSQL = sSQL & " where AccountID =" & AccountID
         ' String comparison on the year prefix of StartDate. A period text "YYYYPP" sorts after
         ' the bare "YYYY" of the same year, so the start year itself is included.
-        sSQL = sSQL & " and AccountPeriod > '" & Left(OnGetOption("StartDate"), 4) & "'"
+        sSQL = sSQL & " and AccountPeriod > '" & Strings.Left(OnGetOption("StartDate"), 4) & "'"
         sSQL = sSQL & " Order By 1"
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         mFormInfo.MyP8Client.CommandText = sSQL
@@ -342,7 +342,7 @@ Err_Renamed:
 
         If Not MyBase.OnCheckInput Then Exit Function
         ' The progress object must exist before GetNode, since every export step reports to pAvi.
-        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.eOtherPgr, Me)
+        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim pStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(pStep.OnGetSetp())
@@ -372,18 +372,18 @@ Err_Renamed:
         ' Export order is periods, item types, items, accounts, balances, then vouchers.
         ' iMaxProjectCount is only set in OnTranProjectType; if item types are skipped it keeps
         ' its earlier value, 0 on a new form.
-        If iExportInfo.Contains(clsComm.eExportInfo.AllAcctPart) Then
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then OnTranPeriod()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
             'ProjectType
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
             'Project
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
             'Accounts
-            If CheckExportFile(clsExportTran.eExportFileType.Accounts) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
             'GLBal
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
             'GLVoucher
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -403,7 +403,7 @@ Err_Renamed:
         sSQL = sSQL & " order by 1"
 
         ' Calendar months, 12 per year, for CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.CalendarMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -424,7 +424,7 @@ Err_Renamed:
         sSQL = sSQL & " and cItemTypeID<>'#'"
         sSQL = sSQL & " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -442,7 +442,7 @@ Err_Renamed:
         sSQL = sSQL & " and cYear='" & CurYear & "'"
         sSQL = sSQL & " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -467,7 +467,7 @@ Err_Renamed:
         sSQL = sSQL & " and cYear = '" & CurYear & "'"
         sSQL = sSQL & " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Accounts, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -510,7 +510,7 @@ Err_Renamed:
 
                 ' The sixth argument is False only for the first period in the range and True for
                 ' every later one.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -532,7 +532,7 @@ Err_Renamed:
             sSQL = sSQL & " and (not b.cItemCode is null or not q.cItemCode is null)"
             sSQL = sSQL & " ORDER BY 1, 2"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -582,7 +582,7 @@ Err_Renamed:
         ' Ordered by period, voucher type name, voucher number and line key.
         sSQL = sSQL & " order by 3,4,5,15"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True
@@ -608,7 +608,7 @@ Err_Renamed:
 
         MyP8Client.ConnectionString = sConn
         MyP8Client.CommandText = sSQL
-        iTmp = clsComm.xFormat(CType(MyP8Client.GetValue, Object).ToString, clsComm.iDataFormat.Text, Nothing)
+        iTmp = clsComm.xFormat(CType(MyP8Client.GetValue, Object).ToString, clsComm.iDataFormat.iString, Nothing)
         If iTmp <> "" Then
             GetSQLValues = iTmp
         Else

@@ -13,7 +13,7 @@ Public Class AccountSyncForm
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.ACCESS
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim mDBName As String = ""
@@ -23,9 +23,9 @@ Public Class AccountSyncForm
     End Sub
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         Call MyBase.OnP8Start(Nothing)
-        Me.mFormInfo.eCollectType = clsComm.eCollectType.RalvaNor
-        Me.mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.科目余额表}
-        Me.mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.ACCESS}
+        Me.mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        Me.mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        Me.mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access}
 
         '可以放在公共数据类中进行初始化
         Me.mFormInfo.AcctUsePath = False
@@ -125,14 +125,14 @@ L0:
         Dim i As Integer
         For i = 0 To dtZTInfo.Rows.Count - 1
             ' Rows with an empty dwdm are skipped.
-            If clsComm.xFormat(dtZTInfo.Rows(i).Item(0), clsComm.iDataFormat.Text, Nothing, 0) <> "" Then
+            If clsComm.xFormat(dtZTInfo.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 row = vData.NewRow()
-                row.Item("ZtBh") = clsComm.xFormat(dtZTInfo.Rows(i).Item(0), clsComm.iDataFormat.Text, Nothing, 0)
-                row.Item("ZtName") = clsComm.xFormat(dtZTInfo.Rows(i).Item(2), clsComm.iDataFormat.Text, Nothing, 0)
-                row.Item("Database") = clsComm.xFormat(dtZTInfo.Rows(i).Item(3), clsComm.iDataFormat.Text, Nothing, 0)
+                row.Item("ZtBh") = clsComm.xFormat(dtZTInfo.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                row.Item("ZtName") = clsComm.xFormat(dtZTInfo.Rows(i).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
+                row.Item("Database") = clsComm.xFormat(dtZTInfo.Rows(i).Item(3), clsComm.iDataFormat.iString, Nothing, 0)
                 row.Item("ServerName") = cobServer.Text
                 row.Item("DBType") = m_DataBaseType
-                row.Item("DispName") = clsComm.xFormat(dtZTInfo.Rows(i).Item(1), clsComm.iDataFormat.Text, Nothing, 0)
+                row.Item("DispName") = clsComm.xFormat(dtZTInfo.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
                 vData.Rows.Add(row)
             End If
         Next i
@@ -241,7 +241,7 @@ L0:
 
         Dim vData As DataTable = Nothing
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.ACCT_Collect Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             vData = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             vData = OnLoadDataFile(sFile)
@@ -335,7 +335,7 @@ L0:
         If Not OnCheckInput() Then Exit Function
         ' The progress object must exist before GetNode, because each batch reports through
         ' pAvi.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.AviProgressBar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim vStep As New clsProStep(Me)
 
@@ -370,13 +370,13 @@ L0:
         ' These exports run only when the balance-table export is selected, and each one only
         ' if its file type is enabled. Their results are not checked, so one returning False
         ' does not skip the ones after it.
-        If iExportInfo.Contains(clsComm.eExportInfo.科目余额表) Then
-            If CheckExportFile(clsExportTran.eExportFileType.asPeriod) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.asProjtype) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.asProj) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.asAcct) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.asGLBal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.asGV) Then OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -399,7 +399,7 @@ L0:
         sSql = sSql & " Left Join a_qj as e On CLng(b.ny) + 1 = CLng(e.ny) "
         sSql = sSql & " where b.ny like '" & CurYear & "%'"
         sSql = sSql & " order by b.ny"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.asPeriod, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -433,7 +433,7 @@ L0:
         sSql = sSql & " FROM a_xm"
         sSql = sSql & " where yr = " & CurYear
         sSql = sSql & " ORDER BY 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.asProjtype, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -478,7 +478,7 @@ L0:
         sSql = sSql & " where yr = " & CurYear
         sSql = sSql & " and XMMX='1'"
         sSql = sSql & " order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.asProj, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -505,7 +505,7 @@ L0:
         sSql = sSql & " FROM a_km "
         sSql = sSql & " where yr=" & CurYear
         sSql = sSql & " Order By kmdm"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.asAcct, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -565,7 +565,7 @@ L0:
             If Not sSql = "" Then
                 sSql = sSql & " order by 1,2"
             End If
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.asGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
         Else
             ' This is the opening balance at BegPeriod: the year-opening amount plus the
@@ -704,7 +704,7 @@ L0:
             For iprj = 1 To iMaxProjectCount
                 sSql = sSql & "," & iprj + 1
             Next
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.asGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -743,7 +743,7 @@ L0:
         ' Sorting by date, voucher number and seq keeps each voucher's lines together and in
         ' entry order.
         sSql = sSql & " order by m.pzrq,m.pzh,b.seq"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.asGV, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()

@@ -43,11 +43,11 @@ Public Class AccountTransferForm
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eGL
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
 
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.eTran_All}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         '支持的数据库
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eAccess}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access}
 
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "public.mdb"
@@ -145,16 +145,16 @@ ErrorHand:
         End If
         For i As Integer = 0 To pTable.Rows.Count - 1
             '如果账套编号为空不添加
-            If CommLib.clsComm.xFormat(pTable.Rows(i)(0), CommLib.clsComm.iDataFormat.eString, Nothing, 0) <> "" Then
+            If CommLib.clsComm.xFormat(pTable.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 Dim pRow As DataRow = pData.NewRow
-                pRow("ZtBh") = CommLib.clsComm.xFormat(pTable.Rows(i)(0), CommLib.clsComm.iDataFormat.eString, Nothing, 0)
-                pRow("ZtName") = CommLib.clsComm.xFormat(pTable.Rows(i)(2), CommLib.clsComm.iDataFormat.eString, Nothing, 0)
-                pRow("Database") = CommLib.clsComm.xFormat(pTable.Rows(i)(3), CommLib.clsComm.iDataFormat.eString, Nothing, 0)
+                pRow("ZtBh") = CommLib.clsComm.xFormat(pTable.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                pRow("ZtName") = CommLib.clsComm.xFormat(pTable.Rows(i)(2), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                pRow("Database") = CommLib.clsComm.xFormat(pTable.Rows(i)(3), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 pRow("ServerName") = Me.cobServer.Text
                 pRow("DBType") = Me.m_DataBaseType
-                pRow("DispName") = CommLib.clsComm.xFormat(pTable.Rows(i)(1), CommLib.clsComm.iDataFormat.eString, Nothing, 0)
-                pRow("KJN") = CommLib.clsComm.xFormat(pTable.Rows(i)(4), CommLib.clsComm.iDataFormat.eString, Nothing, 0)
-                pRow("QYKJY") = CommLib.clsComm.xFormat(pTable.Rows(i)(5), CommLib.clsComm.iDataFormat.eString, Nothing, 0)
+                pRow("DispName") = CommLib.clsComm.xFormat(pTable.Rows(i)(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                pRow("KJN") = CommLib.clsComm.xFormat(pTable.Rows(i)(4), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                pRow("QYKJY") = CommLib.clsComm.xFormat(pTable.Rows(i)(5), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 pData.Rows.Add(pRow)
             End If
 
@@ -213,8 +213,8 @@ ErrorHand:
         End If
         ' The year is taken from the first four characters of the 系统日期 option. A value that does
         ' not read as a positive number stops loading.
-        Dim iBegY As Integer = CInt(CommLib.clsComm.xFormat(Strings.Left(OnGetOption("系统日期"), 4), CommLib.clsComm.iDataFormat.eInt, Nothing, 0))
-        Dim iEndY As Integer = CInt(CommLib.clsComm.xFormat(Strings.Left(OnGetOption("系统日期"), 4), CommLib.clsComm.iDataFormat.eInt, Nothing, 0))
+        Dim iBegY As Integer = CInt(CommLib.clsComm.xFormat(Strings.Left(OnGetOption("系统日期"), 4), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0))
+        Dim iEndY As Integer = CInt(CommLib.clsComm.xFormat(Strings.Left(OnGetOption("系统日期"), 4), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0))
 
         If iBegY <= 0 Then
             CommLib.ModPub.MsgBox("年度信息丢失!", MsgBoxStyle.Critical, "")
@@ -235,7 +235,7 @@ ErrorHand:
         Dim arrPeriodTemp As ArrayList = New ArrayList
         CurYear = Me.mFormInfo.iBegYear
         ' When the start month reads as zero or less, periods 1 to 12 are offered.
-        Dim BegP As Integer = CInt(CommLib.clsComm.xFormat(sQYKJY, CommLib.clsComm.iDataFormat.eInt, Nothing, 0))
+        Dim BegP As Integer = CInt(CommLib.clsComm.xFormat(sQYKJY, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0))
         If BegP <= 0 Then BegP = 1
         Dim EndP As Integer = 12
         For i As Integer = BegP To EndP
@@ -257,7 +257,7 @@ ErrorHand:
 
         Dim pTable As DataTable = Nothing
         m_sFile = sFile
-        If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eCollectByRegKey Then
+        If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             '加载账套信息
             pTable = OnLoadAcctFile(Me.mFormInfo.mAcctFile)
         Else
@@ -356,7 +356,7 @@ ErrorHand:
         End If
         ' pAvi is created only here, and every export step uses it. It must exist before GetNode
         ' starts the batches.
-        Me.pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.InfoBar, Me) '进度条
+        Me.pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me) '进度条
         Me.mFormInfo.TranPgr = pAvi
         Dim pProStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(pProStep.OnGetSetp, 0)
@@ -386,28 +386,28 @@ ErrorHand:
         pAvi.xAddStep()
 
         '导出相关信息
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.eTran_All) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             Dim tmpFlag As Boolean
-            'D1 期间         clsExportT.eExportFileType.eFile_Period
-            tmpFlag = CheckExportFile(clsExportTran.eExportFileType.eFile_Period)
+            'D1 期间         clsExportT.eExportFileType.iExportPeriod
+            tmpFlag = CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)
             If tmpFlag Then OnTranPeriod()
 
-            '项目分类  clsExportT.eExportFileType.eFile_ProjectType
-            tmpFlag = CheckExportFile(clsExportTran.eExportFileType.eFile_ProjectType)
+            '项目分类  clsExportT.eExportFileType.iExportProjectType
+            tmpFlag = CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)
             If tmpFlag Then OnTranProjectType()  'new
 
-            '辅助信息        clsExportT.eExportFileType.eFile_Project
-            tmpFlag = CheckExportFile(clsExportTran.eExportFileType.eFile_Project)
+            '辅助信息        clsExportT.eExportFileType.iExportProject
+            tmpFlag = CheckExportFile(clsExportTran.eExportFileType.iExportProject)
 
             If tmpFlag Then OnTranProject()
-            '会计科目        clsExportT.eExportFileType.eFile_Account
-            tmpFlag = CheckExportFile(clsExportTran.eExportFileType.eFile_Account)
+            '会计科目        clsExportT.eExportFileType.iExportAccount
+            tmpFlag = CheckExportFile(clsExportTran.eExportFileType.iExportAccount)
             If tmpFlag Then OnTranAccount()
-            '科目余额        clsExportT.eExportFileType.eFile_GLBal
-            tmpFlag = CheckExportFile(clsExportTran.eExportFileType.eFile_GLBal)
+            '科目余额        clsExportT.eExportFileType.iExportGLBal
+            tmpFlag = CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)
             If tmpFlag Then OnTranGLBal()
-            '凭证            clsExportT.eExportFileType.eFile_GLVoucher
-            tmpFlag = CheckExportFile(clsExportTran.eExportFileType.eFile_GLVoucher)
+            '凭证            clsExportT.eExportFileType.iExportGLVoucher
+            tmpFlag = CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)
             If tmpFlag Then OnTranGLVoucher()
 
         End If
@@ -422,7 +422,7 @@ ErrorHand:
         Dim bolRet As Boolean = False
 
         ' Twelve monthly periods are always written, whatever BegPeriod and EndPeriod are.
-        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.eMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         bolRet = True
@@ -450,7 +450,7 @@ ErrorHand:
         pSql = pSql & " SELECT distinct 'XM'"
         pSql = pSql & ",'项目核算' from t_gakm"
         pSql = pSql & " ORDER BY 1"
-        If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eFile_ProjectType, mFormInfo.MyP8Client, pSql, pAvi, False, 1, "") = False) Then Exit Function
+        If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, pSql, pAvi, False, 1, "") = False) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         bolRet = True
@@ -504,7 +504,7 @@ ErrorHand:
         pSql = pSql & " FROM t_xmk"
         pSql = pSql & " order by 1,2"
 
-        If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eFile_Project, mFormInfo.MyP8Client, pSql, pAvi, False, iMaxProjectCount, "") = False) Then Exit Function
+        If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, pSql, pAvi, False, iMaxProjectCount, "") = False) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         bolRet = True
@@ -528,7 +528,7 @@ ErrorHand:
         pSql = pSql & ",iif(F_FXM = -1 ,'XM' ,'')"
         pSql = pSql & " FROM t_gakm"
         pSql = pSql & " Order By 1"
-        If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eFile_Account, mFormInfo.MyP8Client, pSql, pAvi, False, iMaxProjectCount, "") = False) Then Exit Function
+        If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, pSql, pAvi, False, iMaxProjectCount, "") = False) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         bolRet = True
@@ -574,7 +574,7 @@ ErrorHand:
                 sSql = sSql & " order by 1,2"
                 ' Only the first period's call passes False for this flag; every later period
                 ' passes True.
-                If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eFile_GLBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") = False) Then Exit Function
+                If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") = False) Then Exit Function
                 If pAvi.xStoped() Then Exit Function
 
             Next
@@ -618,7 +618,7 @@ ErrorHand:
             sSql = sSql & " inner join T_FZQCK1 f on f.F_KMH=a.F_KMH"
             sSql = sSql & " group by a.F_KMH,f.F_BMH,f.F_DWH,f.F_GRH,f.F_XMH,a.F_FH"
             sSql = sSql & " ORDER BY 1, 2"
-            If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eFile_GLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False) Then Exit Function
+            If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False) Then Exit Function
             If pAvi.xStoped() Then Exit Function
             pAvi.xAddStep()
 
@@ -664,7 +664,7 @@ ErrorHand:
         sSql = sSql & " and t.F_xuanze<>0"
         ' Rows are sorted by month, voucher category, voucher number and then line F_XH.
         sSql = sSql & " order by 3,4,5,19"
-        If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eFile_GLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False) Then Exit Function
+        If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         bolRet = True
@@ -695,7 +695,7 @@ ErrorHand:
         If IsNothing(dtTable) OrElse dtTable.Rows.Count = 0 Then
             bolRet = ""
         Else
-            bolRet = CommLib.clsComm.xFormat(dtTable.Rows(0)(0), CommLib.clsComm.iDataFormat.eString, Nothing, 0)
+            bolRet = CommLib.clsComm.xFormat(dtTable.Rows(0)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
         End If
         Return bolRet
     End Function

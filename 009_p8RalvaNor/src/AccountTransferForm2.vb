@@ -45,11 +45,11 @@ Public Class AccountTransferForm2
 #Region "import file"
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eDatabase
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = {1}
         mFormInfo.IntArrDataBaseType = {0}
 
-        m_DataBaseType = CommLib.DBExpand.eDataBaseType.SQLServer
+        m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access
         mFormInfo.AcctUsePath = True
         mFormInfo.AcctFile = "*.ZTT"
         mFormInfo.AcctFileCaption = "数据文件(*.ZTT)"
@@ -303,7 +303,7 @@ Err:
             Exit Function
         End If
 
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.StepAndLabelProBar, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim vStep As New p8Form.clsProStep(Me)
@@ -342,18 +342,18 @@ Err:
         End If
         pAvi.xAddStep()
         '
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.eDetailData) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             'do export period
-            If CheckExportFile(clsExportTran.eExportFileType.ePeriod) Then OnTranPeriod() '期间
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod() '期间
 
 
             'do export Project   //项目类
-            If CheckExportFile(clsExportTran.eExportFileType.eProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.eProject) Then OnTranProject() '目录
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject() '目录
 
-            If CheckExportFile(clsExportTran.eExportFileType.eAccount) Then OnTranAccount() '会计科目清单
-            If CheckExportFile(clsExportTran.eExportFileType.eGLBal) Then OnTranGLBal() '期初余额
-            If CheckExportFile(clsExportTran.eExportFileType.eGLVouch) Then OnTranGLVoucher() '会计分录
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount() '会计科目清单
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal() '期初余额
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher() '会计分录
         End If
 
 
@@ -367,7 +367,7 @@ Err:
         Dim vStr As String = ""
         OnTranPeriod = False
         ' All 12 periods of the current year are exported.
-        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.eAll, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
         ' A stopped run returns False without adding a progress step.
@@ -384,7 +384,7 @@ Err:
         ' must run first.
         iMaxProjectCount = 0
         vStr = ""
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProjectType, mFormInfo.MyP8Client, vStr, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, vStr, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -402,7 +402,7 @@ Err:
 
 
         vStr = ""
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProject, mFormInfo.MyP8Client, vStr, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, vStr, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -449,7 +449,7 @@ Err:
         vStr = vStr & " where KJN=" & CurYear
         vStr = vStr & " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAccount, mFormInfo.MyP8Client, vStr, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, vStr, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
 
@@ -511,7 +511,7 @@ Err:
 
                 ' Only the first period starts a new file, and later periods are appended. For
                 ' periods 1 to 3, period 1 writes and periods 2 and 3 append.
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBal, mFormInfo.MyP8Client, vStr, pAvi, (lPeriod > BegPeriod), 1, "") = False Then
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vStr, pAvi, (lPeriod > BegPeriod), 1, "") = False Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then Exit Function
@@ -530,7 +530,7 @@ Err:
 
             vStr = vStr & " order by 1"
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBal, mFormInfo.MyP8Client, vStr, pAvi, False, iMaxProjectCount, "") = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vStr, pAvi, False, iMaxProjectCount, "") = False Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -570,7 +570,7 @@ Err:
         ' only keep the layout the export file expects.
         vStr = vStr & " order by 3,4,5,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLVouch, mFormInfo.MyP8Client, vStr, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, vStr, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
 
@@ -600,7 +600,7 @@ Err:
         If IsNothing(vDt) OrElse vDt.Rows.Count = 0 Then
             OnGetOption = ""
         Else
-            OnGetOption = CommLib.clsComm.xFormat(vDt.Rows(0)(0), CommLib.clsComm.iDataFormat.eFldStr, Nothing, 0)
+            OnGetOption = CommLib.clsComm.xFormat(vDt.Rows(0)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
         End If
 
     End Function

@@ -46,11 +46,11 @@ Public Class BhtAccountForm
         ' in.
         Call MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.TranFileVer
-        mFormInfo.IntArrDataBaseType = New Int32() {CommLib.DBExpand.eDataBaseType.AccessDB, CommLib.DBExpand.eDataBaseType.SQL_SERVER}
-        mFormInfo.IntArrExportInfo = New Int32() {CommLib.clsComm.eExportInfo.TranData}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Int32() {CommLib.DBExpand.eDataBaseType.eDB_Access, CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Int32() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         ' An Access data file is the default source; SQL Server is the other choice.
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.AccessDB
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access
         m_DataBaseType = mFormInfo.eDataBaseType
 
 
@@ -121,12 +121,12 @@ Public Class BhtAccountForm
         vPara = Split(StartPara, "|")
         iDBType = vPara(0)
         If iDBType = 1 Then
-            mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQL_SERVER
+            mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
             ' Both branches put the second part into cobServer, so it holds either a server
             ' name or a data folder depending on the type.
             cobServer.Text = vPara(1)
         Else
-            mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.AccessDB
+            mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access
             cobServer.Text = vPara(1)
         End If
         Return True
@@ -219,7 +219,7 @@ ErrProc:
 
         ' Only the first table returned by xSQL_FindDB is read, and its first column is taken
         ' as the database name.
-        sRs = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.SQL_SERVER, mFormInfo.MyP8Client, "CWBOOK1", 0)
+        sRs = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "CWBOOK1", 0)
 
         If sRs.Count = 0 Then
             CommLib.ModPub.MsgBox("数据库不存在!", MsgBoxStyle.Critical, "")
@@ -454,12 +454,12 @@ ErrProc:
         m_sFile = sFile
         ' A data file gives exactly one account set. SQL Server lists databases either by name
         ' pattern or through xSQL_FindDB, depending on the load type.
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.AccessDB Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             datAcct = OnLoadDataFile(sFile)
         Else
-            If MyBase.m_eLoadType = p8Form.frmP8Form.eLoadType.AcctLoad Then
+            If MyBase.m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
                 datAcct = OnLoadAcct()
-            ElseIf MyBase.m_eLoadType = p8Form.frmP8Form.eLoadType.AcctAndCompanyLoad Then
+            ElseIf MyBase.m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
                 datAcct = OnLoadAcctMore()
             End If
         End If
@@ -607,7 +607,7 @@ ErrProc:
 
         ' Progress steps are set before the tree walk, and OnTranBatchOK runs once after all
         ' checked units are done.
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.ExportTran, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         vProStep = New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(vProStep.OnGetSetp(), 0)
@@ -637,16 +637,16 @@ ErrProc:
         pAvi.xAddStep()
 
         '如果需要导出凭证，则通过编号查找凭证信息
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.TranData) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.FILE_FJHSSJ_DP_CUSTOMQTPERIOD) Then Me.OnTranPeriod()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then Me.OnTranPeriod()
             ' OnTranProject, OnTranAccount, OnTranGLBal and OnTranGLVoucher read vPro and
             ' iMaxProjectCount filled here, so this step must run before them.
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.FILE_FJHSSJ_DP_ACCTYPE) Then Me.OnTranProjectType() ' 辅助核算方案
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.FILE_FJHSSJ_DP_ACCITEM) Then Me.OnTranProject() ' 辅助核算
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.FILE_FJHSSJ_DP_ACCTITLE) Then Me.OnTranAccount() ' 科目计划
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.FILE_FJHSSJ_DP_ACCB0) Then Me.OnTranGLBal() ' 科目余额
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.FILE_FJHSSJ_DP_VOUCHER) Then Me.OnTranGLVoucher() ' 单据
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then Me.OnTranProjectType() ' 辅助核算方案
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then Me.OnTranProject() ' 辅助核算
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then Me.OnTranAccount() ' 科目计划
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then Me.OnTranGLBal() ' 科目余额
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then Me.OnTranGLVoucher() ' 单据
 
         End If
 
@@ -716,7 +716,7 @@ ErrProc:
         ' which replaces the 5 set above.
         iMaxProjectCount = UBound(vPro, 2) + 1
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.FILE_FJHSSJ_DP_ACCTYPE, _
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, _
                                         mFormInfo.MyP8Client, _
                                         sSQL, _
                                         pAvi, False, 1L, "") Then
@@ -760,7 +760,7 @@ ErrProc:
                 " where (HDO='' or HDO='" & mUnitNo & "') and rtrim(a.KNO) like rtrim(KNO) + '_%') + 1 "
             ' Access has no CASE, so iif is used instead. Both forms give 1 for a leaf and 0
             ' when any item code extends this one.
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.AccessDB Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sSQL += " ,(select iif(count(0)>0,0,1) from " & sTable & _
                     " where (HDO='' or HDO='" & mUnitNo & "') and rtrim(KNO) like rtrim(a.KNO) + '_%') "
             Else
@@ -776,7 +776,7 @@ ErrProc:
             sSQL = sSQL & " order by 1,2 "
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.FILE_FJHSSJ_DP_ACCITEM, _
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, _
                                        mFormInfo.MyP8Client, _
                                        sSQL, _
                                        pAvi, False, iMaxProjectCount, "") Then
@@ -813,7 +813,7 @@ ErrProc:
         ' One column per group, holding the group code when the account used it and ''
         ' otherwise.
         For i = 0 To iMaxProjectCount - 1
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.AccessDB Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sSQL = sSQL & " ,iif(b.k" & CommLib.clsComm.xFormat(vPro(0, i), 2, Nothing, 0) & _
                  ">0,'" & CommLib.clsComm.xFormat(vPro(0, i), 1, Nothing, 0) & "','')"
             Else
@@ -825,7 +825,7 @@ ErrProc:
         ' Account level counts the other accounts whose code is a prefix of this one, plus 1.
         ' The leaf flag comes from child rows whose FNO equals this code, not from prefixes.
         sSQL += " ,(select count(1) from CWPRG10 where (HDO='" & mUnitNo & "' or HDO='') and rtrim(a.KNO) like rtrim(KNO)+'%' and KNO <> a.KNO)+1"
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.AccessDB Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             sSQL += " ,(select iif(count(1)<>0,0,1) from CWPRG10 where (HDO='" & mUnitNo & "' or HDO='') and a.KNO=FNO)"
         Else
             sSQL += " ,(select case when count(1)<>0 then 0 else 1 end from CWPRG10 where (HDO='" & mUnitNo & "' or HDO='') and a.KNO=FNO)"
@@ -835,7 +835,7 @@ ErrProc:
         sSQL += " Select KNO"
 
         For i = 0 To iMaxProjectCount - 1
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.AccessDB Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 ' Per account, the MAX of a 0/1 flag shows whether any entry of CurYear filled
                 ' that group's K column.
                 sSQL += " ,MAX(iif(K" & CommLib.clsComm.xFormat(vPro(0, i), 2, Nothing, 0) & "='',0,1)) as K" & CommLib.clsComm.xFormat(vPro(0, i), 2, Nothing, 0)
@@ -852,7 +852,7 @@ ErrProc:
         sSQL = sSQL + " where (HDO='" & mUnitNo & "' or HDO='')"
         sSQL += " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.FILE_FJHSSJ_DP_ACCCODE, _
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount2, _
                                       mFormInfo.MyP8Client, _
                                       sSQL, _
                                       pAvi, False, iMaxProjectCount, "") Then
@@ -959,7 +959,7 @@ ErrProc:
 
                 ' The flag is False only for the first period of the range; every later period
                 ' passes True.
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.FILE_FJHSSJ_DP_ACCB0, _
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                                       mFormInfo.MyP8Client, _
                                       sSQL, _
                                       pAvi, (i > BegPeriod), 1L, "") Then
@@ -1072,7 +1072,7 @@ ErrProc:
                     sSQL = sSQL & "," & (i + 1)
                 Next
             End If
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.FILE_FJHSSJ_DP_ACCB0, _
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                                   mFormInfo.MyP8Client, _
                                   sSQL, _
                                   pAvi, False, iMaxProjectCount, "") Then
@@ -1105,7 +1105,7 @@ ErrProc:
         For i = 0 To iMaxProjectCount - 1
             sSQL = sSQL & ",f.K" & CommLib.clsComm.xFormat(vPro(0, i), 2, Nothing, 0)
         Next
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.AccessDB Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             ' The summary falls back to MRYCK when MRY is null in Access, or null or empty on
             ' SQL Server.
             sSQL += ",iif(isnull(f.MRY),f.MRYCK,f.MRY)"
@@ -1129,7 +1129,7 @@ ErrProc:
         ' Column 4 is NULL, so the sort order is date, period, then voucher number.
         sSQL += " order by 2,3,4,5"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.FILE_FJHSSJ_DP_VOUCHER, _
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, _
                                       mFormInfo.MyP8Client, _
                                       sSQL, _
                                       pAvi, False, iMaxProjectCount, "") Then

@@ -23,7 +23,7 @@ Public Class DbfExportForm
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.IC8_PostgreSql
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_FoxProv
     Dim iExportInfo As ArrayList = mArrExportInfo
 
     Dim iMaxProjectCount As Integer
@@ -32,9 +32,9 @@ Public Class DbfExportForm
     Public Overrides Sub OnP8Start(vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.时空助手DBF}
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
 
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.IC8_Standard_Mini}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_FoxProv}
         mFormInfo.DataUsePath = True
         mFormInfo.DataFile = ""
         mFormInfo.DataFileCaption = "请选择财务数据文件存放路径"
@@ -169,7 +169,7 @@ Err_H:
         m_sFile = sFile
         ' For the AcctFile style, the configured account file is used instead of the path passed
         ' in.
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.AcctFile Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             DBName = OnLoadDataFile(mFormInfo.mAcctFile)
         Else
             DBName = OnLoadDataFile(sFile)
@@ -244,7 +244,7 @@ Err_H:
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
         Dim vProSteps As clsProStep
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ByCount, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         vProSteps = New clsProStep(Me)
         pAvi.xSetProgressStep(vProSteps.OnGetSetp)
@@ -283,13 +283,13 @@ Err_H:
 
         ' The steps run in a fixed order: periods, project types, projects, accounts, balances,
         ' vouchers.
-        If iExportInfo.Contains(eExportInfo.时空助手DBF) Then
-            If CheckExportFile(Export_Period) Then OnTranPeriod()
-            If CheckExportFile(ExportProjectType) Then OnTranProjectType()
-            If CheckExportFile(Export_Project) Then OnTranProject()
-            If CheckExportFile(Export_Account) Then OnTranAccount()
-            If CheckExportFile(Export_GLBal) Then OnTranGLBal()
-            If CheckExportFile(Export_GLVoucher) Then OnTranGLVoucher()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(iExportProject) Then OnTranProject()
+            If CheckExportFile(iExportAccount) Then OnTranAccount()
+            If CheckExportFile(iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -302,7 +302,7 @@ Err_H:
         Dim strSQL As String = ""
         Dim Is_OK As Boolean = False
         ' Always exports 12 periods for CurYear, whatever BegPeriod and EndPeriod are.
-        If mExportClass.xExportPeriod(sExportPath, eOnlyShortPeriod, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
         ' After a stop the step is not counted and later exports still run.
@@ -321,7 +321,7 @@ Err_H:
         ' this file sets it, so it stays 0.
         iMaxProjectCount = 0
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportProjectType, mFormInfo.MyP8Client, strSQL, pAvi) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSQL, pAvi) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -337,7 +337,7 @@ Err_H:
         Dim strSQL As String = ""
         Dim Is_OK As Boolean = False
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Export_Project, mFormInfo.MyP8Client, strSQL, pAvi) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, strSQL, pAvi) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -367,7 +367,7 @@ Err_H:
         strSQL += " from kpz "
         strSQL += " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Export_AccountEx, mFormInfo.MyP8Client, strSQL, pAvi, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, strSQL, pAvi, , iMaxProjectCount) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -408,7 +408,7 @@ Err_H:
 
                 ' Only the first period's call gets False and each later one True; for periods 1
                 ' to 3 that is False, True, True.
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Export_GLBal, mFormInfo.MyP8Client, strSQL, pAvi, iPeriod <> BegPeriod) = False Then
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, iPeriod <> BegPeriod) = False Then
                     Exit Function
                 End If
             Next
@@ -420,7 +420,7 @@ Err_H:
             strSQL += " a left join kpz b on a.fbsh=b.fbsh "
             strSQL += " where b.fpzh is not null and b.fbz='M'"
             strSQL += " order by 1"
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Export_GLBal, mFormInfo.MyP8Client, strSQL, pAvi, , iMaxProjectCount) = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, , iMaxProjectCount) = False Then
                 Exit Function
             End If
         End If
@@ -461,7 +461,7 @@ Err_H:
         ' does not affect the order.
         strSQL += " order by 3,4,5,2 " '这种排序方式才是金蝶重排凭证号的结果
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Export_GLVoucher, mFormInfo.MyP8Client, strSQL, pAvi, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSQL, pAvi, , iMaxProjectCount) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -484,7 +484,7 @@ Err_H:
         GetSQLValues = ""
         objClient.ConnectionString = sConn
         objClient.CommandText = sSQL
-        Dim sValue As String = xFormat(objClient.GetValue.ToString, iDataFormat.ciString)
+        Dim sValue As String = xFormat(objClient.GetValue.ToString, iDataFormat.iString)
         ' Returns "" when the value is empty or any error occurs.
         If sValue <> "" Then Return sValue
         Exit Function

@@ -50,9 +50,9 @@ Public Class DbfImportForm
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         ' The base is started once with Nothing and again after mFormInfo has been filled in.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.AR_FUND
-        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.Tran}
-        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.Access}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.eDB_FoxProv}
 
         ' The account source is the DDCKDW.DBF file, while the data source is a directory.
         mFormInfo.AcctUsePath = False
@@ -355,7 +355,7 @@ L0:
         ' The last non-empty B04 sets the starting period.
         For i = 0 To vData.Rows.Count - 1
             If Not xFormat(vData.Rows(i).Item(0)) = "" Then
-                BegPeriod = Trim(xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.Number))
+                BegPeriod = Trim(xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.iInteger))
             End If
         Next
 
@@ -383,7 +383,7 @@ L0:
         TVItems.Nodes.Clear()
         vAcct = Nothing
 
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.AcctFile Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             vAcct = Me.OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             vAcct = Me.OnLoadDataFile(vData)
@@ -488,7 +488,7 @@ L0:
         If Not MyBase.OnCheckInput Then Exit Function
         ' The progress object must exist before GetNode, because every export step reports to
         ' pAvi.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.MultiForm, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         pStep = New clsProStep(Me)
         pAvi.xSetProgressStep(pStep.OnGetSetp)
@@ -521,7 +521,7 @@ L0:
         If IsNothing(vDr) OrElse vDr.Rows.Count = 0 Then
             MsgBox("CurGroupType 取值失败!", MsgBoxStyle.Information)
         Else
-            CurGroupType = Trim(xFormat(vDr.Rows(0).Item(12), clsComm.iDataFormat.Number))
+            CurGroupType = Trim(xFormat(vDr.Rows(0).Item(12), clsComm.iDataFormat.iInteger))
             For i = 12 To 1 Step -1
                 If Not IsNothing(vDr.Rows(0).Item(i - 1)) Then
                     iLastPeriod = i
@@ -545,7 +545,7 @@ L0:
                 sCat = mFormInfo.mAcctFile
             End If
 
-            If iExportInfo.Contains(CommLib.clsComm.eExportInfo.Tran) Then '凭证
+            If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then '凭证
                 If CheckExportFile(101) Then OnTranPeriod()
                 ' OnTranProjectType resets iMaxProjectCount to 0. If that export is not selected,
                 ' the account, balance and voucher exports receive whatever value the field
@@ -569,7 +569,7 @@ L0:
         tr = False
 
         ' This always writes 12 monthly periods for CurYear, whatever BegPeriod and EndPeriod are.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
 
         Else
             If pAvi.xStoped Then
@@ -590,7 +590,7 @@ L0:
 
         iMaxProjectCount = 0
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi) Then
         Else
             If pAvi.xStoped Then
             Else
@@ -610,7 +610,7 @@ L0:
         tr = False
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi) Then
         Else
             If pAvi.xStoped Then
             Else
@@ -670,7 +670,7 @@ L0:
         sSql = sSql + " FROM " + tbname
         sSql = sSql & " Order By 1 "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then
             Exit Function
         Else
@@ -742,7 +742,7 @@ L0:
                 sSql = sSql & " order by 1"
                 ' The append flag is False only for the first period and True for every later one.
                 If Not mExportClass.xExport_ToFile(sExportPath, _
-                                                    CommLib.clsExportTran.eExportFileType.GLBal, _
+                                                    CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                                                     mFormInfo.MyP8Client, _
                                                     sSql, pAvi, i > BegPeriod) Then
                     GoTo L0
@@ -762,7 +762,7 @@ L0:
             sSql = sSql + " FROM pz11" & Microsoft.VisualBasic.Right(Microsoft.VisualBasic.Format(CurYear, "0000"), 2) & Microsoft.VisualBasic.Format(BegPeriod, "00")
             sSql = sSql & " Order by 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then
                 GoTo L0
             ElseIf pAvi.xStoped Then
                 GoTo L0
@@ -813,7 +813,7 @@ L0:
                         vData1 = mFormInfo.MyP8Client.GetDataTable
                         If IsNothing(vData1) OrElse vData1.Rows.Count = 0 Then
                         Else
-                            iGroupType = xFormat(vData1.Rows(0).Item(0), clsComm.iDataFormat.Number)
+                            iGroupType = xFormat(vData1.Rows(0).Item(0), clsComm.iDataFormat.iInteger)
                         End If
 
                     End If
@@ -857,7 +857,7 @@ L0:
             ' the voucher number and 14 is A34.
             sSql = sSql & " order by 2,4,5,14"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then
             ElseIf pAvi.xStoped Then
             Else
                 pAvi.xAddStep()

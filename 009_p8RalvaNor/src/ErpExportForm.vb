@@ -17,7 +17,7 @@ Public Class ErpExportForm
     Private CurYear As Integer = iCurYear      '当前会计年度
     Private BegPeriod As Integer = iBegPeriod    '起始会计期间
     Private EndPeriod As Integer = iEndPeriod    '截止会计期间
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.dbAccess
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private mDBName As String = ""
@@ -27,8 +27,8 @@ Public Class ErpExportForm
         ' The base start runs once without form info, then again after the fields below are
         ' filled.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.GL
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.GL}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = New Integer() {0}
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "(*.mdb)"
@@ -292,7 +292,7 @@ L0:
     Public Overrides Function OnTranProc() As Boolean
         Dim clsStep As p8Form.clsProStep
         If Me.OnCheckInput = False Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Style4, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         clsStep = New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(clsStep.OnGetSetp, 0)
@@ -319,13 +319,13 @@ L0:
         pAvi.xAddStep()
         ' Order matters here. iMaxProjectCount is only set to 1 by the project-type export, so if
         ' that file type is not selected, the account, balance and voucher exports receive 0.
-        If iExportInfo.Contains(clsComm.eExportInfo.GL) Then
-            If CheckExportFile(eExportFileType.LedgMonth) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.prjSort) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.Project) Then OnTranProject()
-            If CheckExportFile(eExportFileType.subj) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.SubjAmt) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.vch) Then OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -334,7 +334,7 @@ L0:
         Dim sSql As String = ""
         OnTranPeriod = False
         ' Always writes 12 periods for the year, whatever range is selected.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Day, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -350,7 +350,7 @@ L0:
         sSql = "SELECT lb,lb"
         sSql = sSql & " FROM leibie"
         sSql = sSql & " Order By 1"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.prjSort, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -400,7 +400,7 @@ L0:
         End If
         ' Applies to the whole union, so rows are sorted by category and then by prefixed code.
         sSql = sSql & " ORDER BY 1, 2"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.Project, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -422,7 +422,7 @@ L0:
         ' Only accounts with an empty or null kmbj are exported.
         sSql = sSql & " and (kmbj='' or kmbj is null)"
         sSql = sSql & " Order By 1"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.subj, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -452,7 +452,7 @@ L0:
                 ' This flag is False for the first period in the range and True for every later
                 ' one, so only the first pass writes the file differently. All other exports
                 ' always pass False.
-                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.SubjAmt, mFormInfo.MyP8Client, sSql, pAvi, yy > BegPeriod, 1, "") = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, yy > BegPeriod, 1, "") = False Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -466,7 +466,7 @@ L0:
             sSql = sSql & " FROM xzyeyjlj"
             sSql = sSql & " where facctid<>''"
             sSql = sSql & " ORDER BY 1, 2"
-            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.SubjAmt, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -500,7 +500,7 @@ L0:
         sSql = sSql & " Where m.fperiod between '" & CurYear & Format(BegPeriod, "00") & "' and '" & CurYear & Format(EndPeriod, "00") & "'" '指定期间
         ' Sorts by month, voucher type, voucher number, then fcash.
         sSql = sSql & " order by 3,4,5,15"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.vch, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True

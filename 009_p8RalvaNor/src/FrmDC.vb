@@ -14,7 +14,7 @@ Public Class frmDC
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = DBExpand.eDataBaseType.ACCESS
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII
     Private iExportInfo As System.Collections.ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private mDBName As String = ""
@@ -28,7 +28,7 @@ Public Class frmDC
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
         'P8FORM 单元 初始化
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.CollectProject
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = New Integer() {1}
         mFormInfo.IntArrDataBaseType = New Integer() {4}
         mFormInfo.AcctUsePath = False
@@ -175,7 +175,7 @@ ErrHand:
             If FileName <> "" Then
                 ' The year is characters 4 to 7 of the file name. For example "BEZ2019.DBF" gives
                 ' 2019.
-                tmplong = clsComm.xFormat(Microsoft.VisualBasic.Right(Microsoft.VisualBasic.Left(FileName, 7), 4), clsComm.iDataFormat.Long)
+                tmplong = clsComm.xFormat(Microsoft.VisualBasic.Right(Microsoft.VisualBasic.Left(FileName, 7), 4), clsComm.iDataFormat.iInteger)
 
                 ' When no start year was passed in, the first year found seeds it so the minimum
                 ' check below has a starting value.
@@ -229,7 +229,7 @@ ErrHand:
         TVItems.Nodes.Clear()
         Dim dt As DataTable = Nothing
         m_sFile = CType(sFile, String)
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.CollectAcctFile Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             dt = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             dt = OnLoadDataFile(CType(sFile, String))
@@ -303,7 +303,7 @@ ErrHand:
 
         If Not System.IO.Directory.Exists(mDBName) Then
             ' The set number is read as Long before formatting, so "3" becomes "03".
-            mDBName = clsFile.GetParentPath(clsFile.GetParentPath(Me.cobServer.Text)) & "\ZW" & Format(clsComm.xFormat(vAcct(0), clsComm.iDataFormat.Long), "00")
+            mDBName = clsFile.GetParentPath(clsFile.GetParentPath(Me.cobServer.Text)) & "\ZW" & Format(clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iInteger), "00")
             txtCustName.Text = clsComm.xFormat(vAcct(1))
         Else
             txtCustName.Text = clsComm.xFormat(vAcct(1))
@@ -329,7 +329,7 @@ ErrHand:
     Public Overrides Function OnTranProc() As Boolean
         ' If the input check fails, the method returns False and no progress window is created.
         If Not OnCheckInput() Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ToPlan, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim clsStep As New clsProStep(Me)
         ' The step count is set before GetNode so that each export step's xAddStep moves the bar
@@ -357,16 +357,16 @@ ErrHand:
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 1, 0, "", "") = False Then Exit Function
 
         pAvi.xAddStep()
-        If iExportInfo.Contains(clsComm.eExportInfo.AcctInfo) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
 
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then OnTranPeriod() '期间
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.Account) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) Then OnTranGLBal() '科目余额表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod() '期间
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal() '科目余额表
 
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
         End If
         mExportClass.OnExportOK()
@@ -389,7 +389,7 @@ ErrHand:
         ' iMaxProjectCount is reset here and later passed to the account, balance and voucher
         ' exports. Keep this step before them in OnMyTranProc.
         iMaxProjectCount = 0
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -399,7 +399,7 @@ ErrHand:
     Private Function OnTranProject() As Boolean
         Dim sSql As String = ""
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -431,7 +431,7 @@ ErrHand:
         sSql = sSql & " ,(SELECT iif(count(*)=0,1,0) FROM bez WHERE ltrim(rtrim(ezhh)) LIKE ltrim(rtrim(b.ezhh)) + '%' and ltrim(rtrim(ezhh))>ltrim(rtrim(b.ezhh)) and zhh=b.zhh)"
         sSql = sSql & " from bez" & CurYear & " b"
         sSql = sSql & " order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.AccountEx, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -456,7 +456,7 @@ ErrHand:
             bolAppend = False
 
             ' Balance files are named m<yy><account>.DBF. For 2019 the pattern is "m19*.DBF".
-            FileName = Dir(mDBName & "\m" & Format(clsComm.xFormat(Microsoft.VisualBasic.Right(CurYear, 2), clsComm.iDataFormat.Long), "00") & "*.DBF", FileAttribute.Normal)
+            FileName = Dir(mDBName & "\m" & Format(clsComm.xFormat(Microsoft.VisualBasic.Right(CurYear, 2), clsComm.iDataFormat.iInteger), "00") & "*.DBF", FileAttribute.Normal)
             sSql = ""
             Do While FileName <> ""
                 ' Dropping the first 3 and last 4 characters leaves the account code. For example
@@ -500,7 +500,7 @@ ErrHand:
                 sSql = sSql & " and MYUE between " & BegPeriod & " and " & EndPeriod
                 sSql = sSql & " order by 2,1"
 
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, bolAppend, 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, bolAppend, 1, "") Then Exit Function
 
                 ' The first balance file overwrites the output and every later file appends to it.
                 bolAppend = True
@@ -510,7 +510,7 @@ ErrHand:
 
         Else
 
-            FileName = Dir(mDBName & "\m" & Format(clsComm.xFormat(Microsoft.VisualBasic.Right(CurYear, 2), clsComm.iDataFormat.Long), "00") & "*.DBF", FileAttribute.Normal)
+            FileName = Dir(mDBName & "\m" & Format(clsComm.xFormat(Microsoft.VisualBasic.Right(CurYear, 2), clsComm.iDataFormat.iInteger), "00") & "*.DBF", FileAttribute.Normal)
             sSql = ""
             bolAppend = False
             Do While FileName <> ""
@@ -539,7 +539,7 @@ ErrHand:
 
                 sSql = sSql & " order by 1 "
 
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, bolAppend, iMaxProjectCount, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, bolAppend, iMaxProjectCount, "") Then Exit Function
                 bolAppend = True
                 FileName = Dir()
             Loop
@@ -562,7 +562,7 @@ ErrHand:
         For i = BegPeriod To EndPeriod
             ' Voucher files are P<yy><mm>.DBF. For example 2019 period 3 is P1903.DBF. Months
             ' whose file is absent are skipped.
-            FileName = "P" & Format(clsComm.xFormat(Microsoft.VisualBasic.Right(CurYear, 2), clsComm.iDataFormat.Long), "00") & Format(i, "00")
+            FileName = "P" & Format(clsComm.xFormat(Microsoft.VisualBasic.Right(CurYear, 2), clsComm.iDataFormat.iInteger), "00") & Format(i, "00")
             If System.IO.File.Exists(mDBName & "\" & FileName & ".DBF") Then
                 sSql = ""
                 sSql = sSql & "SELECT ''"
@@ -580,14 +580,14 @@ ErrHand:
                 sSql = sSql & ",0"
                 sSql = sSql & ",0"
                 sSql = sSql & ",Pzzr"
-                sSql = sSql & " FROM P" & Format(clsComm.xFormat(Microsoft.VisualBasic.Right(CurYear, 2), clsComm.iDataFormat.Long), "00") & Format(i, "00") & " as m "
+                sSql = sSql & " FROM P" & Format(clsComm.xFormat(Microsoft.VisualBasic.Right(CurYear, 2), clsComm.iDataFormat.iInteger), "00") & Format(i, "00") & " as m "
                 sSql = sSql & " where Pzhh <> ''"
                 sSql = sSql & vbCrLf & " order by 2,4,5"
 
 
                 ' The file for BegPeriod starts the output and higher periods append, whether or
                 ' not an earlier file existed.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), iMaxProjectCount, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), iMaxProjectCount, "") Then Exit Function
             End If
         Next i
 

@@ -43,11 +43,11 @@ Public Class frm3ESQL
         ' The base is started once with Nothing, then again after mFormInfo is filled. Only SQL
         ' Server and data export are offered.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.THREEE
-        mFormInfo.IntArrDataBaseType = {eDataBaseType.SQLServer}
-        mFormInfo.IntArrExportInfo = {eExportInfo.Data}
+        mFormInfo.eCollectType = eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = {eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = {eExportInfo.iExportInfo_Fin}
 
-        mFormInfo.eDataBaseType = eDataBaseType.SQLServer '默认给SQL2000
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer '默认给SQL2000
         m_DataBaseType = mFormInfo.eDataBaseType
         MyBase.OnP8Start(mFormInfo)
 
@@ -114,8 +114,8 @@ ErrLine:
             End If
             ' Probes every listed database for a user table ZH_KJKM. Only databases that have it
             ' return a row.
-            sql = sql & " select '" & xFormat(dtAcct_Server2.Rows(DBCount).Item(0), , , eValueType.VT_CHAR) & "' n1"
-            sql = sql & " from [" & xFormat(dtAcct_Server2.Rows(DBCount).Item(0), , , eValueType.VT_CHAR) & "].dbo.sysobjects "
+            sql = sql & " select '" & xFormat(dtAcct_Server2.Rows(DBCount).Item(0), iDataFormat.iString) & "' n1"
+            sql = sql & " from [" & xFormat(dtAcct_Server2.Rows(DBCount).Item(0), iDataFormat.iString) & "].dbo.sysobjects "
             sql = sql & " where upper(name) ='ZH_KJKM' and type ='U'"
         Next
         mFormInfo.MyP8Client.ConnectionString = m_sConn
@@ -134,10 +134,10 @@ ErrLine:
             End If
             ' The first column is the database name as a literal, so each set row keeps its source
             ' database. Item 0 is the database, 1 is Ztdm, 2 is Dwmc and 3 is ZtMc.
-            sql = sql & " select distinct '" & xFormat(dtAcct_Server.Rows(DBCount).Item(0), , , eValueType.VT_CHAR) & "',Ztdm "
+            sql = sql & " select distinct '" & xFormat(dtAcct_Server.Rows(DBCount).Item(0), iDataFormat.iString) & "',Ztdm "
             sql = sql & ",Dwmc"
             sql = sql & ",ZtMc"
-            sql = sql & " from [" & xFormat(dtAcct_Server.Rows(DBCount).Item(0), , , eValueType.VT_CHAR) & "].dbo.Sys_Zt "
+            sql = sql & " from [" & xFormat(dtAcct_Server.Rows(DBCount).Item(0), iDataFormat.iString) & "].dbo.Sys_Zt "
         Next
 
         If sql = "" Then
@@ -177,19 +177,19 @@ ErrLine:
 
         For DBCount = 0 To dtAcct_kjkm.Rows.Count - 1
             ' Rows with a blank database name are skipped.
-            If xFormat(dtAcct_kjkm.Rows(DBCount).Item(0), , , eValueType.VT_CHAR) <> "" Then
+            If xFormat(dtAcct_kjkm.Rows(DBCount).Item(0), iDataFormat.iString) <> "" Then
                 row = dtAcct.NewRow
-                row.Item("ZtBh") = xFormat(dtAcct_kjkm.Rows(DBCount).Item(1), , , eValueType.VT_CHAR)
-                row.Item("ZtName") = xFormat(dtAcct_kjkm.Rows(DBCount).Item(3), , , eValueType.VT_CHAR)
-                row.Item("DBName") = xFormat(dtAcct_kjkm.Rows(DBCount).Item(0), , , eValueType.VT_CHAR)
+                row.Item("ZtBh") = xFormat(dtAcct_kjkm.Rows(DBCount).Item(1), iDataFormat.iString)
+                row.Item("ZtName") = xFormat(dtAcct_kjkm.Rows(DBCount).Item(3), iDataFormat.iString)
+                row.Item("DBName") = xFormat(dtAcct_kjkm.Rows(DBCount).Item(0), iDataFormat.iString)
                 row.Item("ServerName") = cobServer.Text
                 row.Item("DBType") = m_DataBaseType
                 row.Item("UID") = txtUID.Text
                 row.Item("PWD") = txtPWD.Text
                 ' DispName is "Ztdm|ZtMc". iniTranPar takes the part after "|" as the company
                 ' name.
-                row.Item("DispName") = xFormat(dtAcct_kjkm.Rows(DBCount).Item(1), , , eValueType.VT_CHAR) & "|" & xFormat(dtAcct_kjkm.Rows(DBCount).Item(3), , , eValueType.VT_CHAR)
-                row.Item("DWMC") = xFormat(dtAcct_kjkm.Rows(DBCount).Item(2), , , eValueType.VT_CHAR)
+                row.Item("DispName") = xFormat(dtAcct_kjkm.Rows(DBCount).Item(1), iDataFormat.iString) & "|" & xFormat(dtAcct_kjkm.Rows(DBCount).Item(3), iDataFormat.iString)
+                row.Item("DWMC") = xFormat(dtAcct_kjkm.Rows(DBCount).Item(2), iDataFormat.iString)
                 dtAcct.Rows.Add(row)
             End If
         Next
@@ -261,9 +261,9 @@ ErrLine:
         MyBase.OnLoadTree(Nothing)
 
         Dim dtAcct As DataTable = Nothing
-        If Me.m_eLoadType = eLoadType.DB2000 Then
+        If Me.m_eLoadType = eLoadType.Acct Then
             dtAcct = OnLoadAcct()
-        ElseIf m_eLoadType = eLoadType.DB2005 Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             dtAcct = OnLoadAcctMore()
         End If
 
@@ -349,7 +349,7 @@ ErrLine:
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput() Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.pNomal, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
 
         mFormInfo.TranPgr = pAvi
 
@@ -390,29 +390,29 @@ ErrLine:
 
         pAvi.xAddStep()
         ' Steps run in a fixed order, each only if its file type is selected.
-        If iExportInfo.Contains(clsComm.eExportInfo.Data) Then 'eExportInfo.Data
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then 'eExportInfo.iExportInfo_Fin
 
-            If CheckExportFile(eExportFileType.Tbl_Period) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
 
-            If CheckExportFile(eExportFileType.Tbl_ProjectType) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
 
-            If CheckExportFile(eExportFileType.Tbl_Project) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
-            If CheckExportFile(eExportFileType.Tbl_Account) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
 
-            If CheckExportFile(eExportFileType.Tbl_GLBal) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
 
-            If CheckExportFile(eExportFileType.Tbl_GLVoucher) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
 
@@ -429,7 +429,7 @@ ErrLine:
         sql = ""
 
 
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Norm, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -446,7 +446,7 @@ ErrLine:
         ' they get whatever value the field already holds.
         iMaxProjectCount = 0
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Tbl_ProjectType, mFormInfo.MyP8Client, sql, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -461,7 +461,7 @@ ErrLine:
 
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Tbl_Project, mFormInfo.MyP8Client, sql, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -480,7 +480,7 @@ ErrLine:
         sql = sql & " FROM zh_kjkm "
         sql = sql & " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Tbl_Account, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -533,7 +533,7 @@ ErrLine:
 
                 ' The flag is False only for the first period, so that call is the only one made
                 ' differently from the later periods.
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Tbl_GLBal, mFormInfo.MyP8Client, sql, pAvi, (i > BegPeriod)) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, (i > BegPeriod)) Then Exit Function
                 If pAvi.xStoped Then Exit Function
 
             Next
@@ -550,7 +550,7 @@ ErrLine:
             sql = sql & " ON A.KMDM=B.KMDM "
             sql = sql & " ORDER BY 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Tbl_GLBal, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount) Then Exit Function
 
             If pAvi.xStoped Then Exit Function
 
@@ -588,7 +588,7 @@ ErrLine:
         ' and EndPeriod are.
         sql = sql & " WHERE A.PZID=B.PZID AND A.PZLX=C.PZLX AND A.KJND= " & CurYear & "  ORDER BY 3,4,5  "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Tbl_GLVoucher, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -601,7 +601,7 @@ ErrLine:
 
         ' Only Oracle gets the database name as a prefix. For SQL Server, ("ZH_KJKM", "A") returns
         ' "ZH_KJKM A".
-        If mFormInfo.eDataBaseType = eDataBaseType.Oracle Then
+        If mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle Then
             sTable = mDBName & "." & sTableName
         Else
             sTable = sTableName

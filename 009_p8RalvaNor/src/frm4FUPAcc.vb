@@ -3,7 +3,6 @@ Imports CommLib.clsExportTran
 Imports SysProg
 Imports CommLib.DBExpand.eDataBaseType
 Imports CommLib.ModPub
-Imports p8Form.clsForm
 Imports p8Form.frmP8Form
 Imports p8Form.clsFormExpand
 Imports CommLib
@@ -29,11 +28,11 @@ Public Class frm4FUPAcc
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = eCollectType.FUP
+        mFormInfo.eCollectType = eCollectType.DataBase
         ' SQL Server and file databases are offered, with SQL Server as the default.
-        mFormInfo.IntArrDataBaseType = {eDataBaseType.MSSQL, eDataBaseType.FileDataBase}
-        mFormInfo.IntArrExportInfo = {eExportInfo.Exp_Begin}
-        mFormInfo.eDataBaseType = eDataBaseType.MSSQL
+        mFormInfo.IntArrDataBaseType = {eDataBaseType.eDB_SQLServer, eDataBaseType.eDB_Access}
+        mFormInfo.IntArrExportInfo = {eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType
 
         mFormInfo.DataUsePath = False
@@ -206,7 +205,7 @@ Err_tag:
         On Error GoTo Err_tag
         Dim txt As String
 
-        If m_DataBaseType = eDataBaseType.FileDataBase Then
+        If m_DataBaseType = eDataBaseType.eDB_Access Then
             txt = "Select distinct left(period,4) from voucher where period<>'' order by 1"
             mFormInfo.MyP8Client.ConnectionString = m_sConn
         Else
@@ -272,13 +271,13 @@ Err_tag:
         TVItems.Nodes.Clear()
         Dim dt As DataTable = Nothing
 
-        If m_DataBaseType = eDataBaseType.FileDataBase Then
+        If m_DataBaseType = eDataBaseType.eDB_Access Then
             dt = OnLoadDataFile(sFile)
-        ElseIf m_DataBaseType = eDataBaseType.MSSQL Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_SQLServer Then
 
-            If m_eLoadType = eLoadType.SaasFunPortal Then
+            If m_eLoadType = eLoadType.Acct Then
                 dt = OnLoadAcct()
-            ElseIf m_eLoadType = eLoadType.SaasFunPortalMore Then
+            ElseIf m_eLoadType = eLoadType.AcctMore Then
                 dt = OnLoadAcctMore()
             End If
 
@@ -356,7 +355,7 @@ Err_tag:
 
         ' The progress object must exist before GetNode runs, since every export step reports to
         ' pAvi.
-        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.ProgressBar, Me)
+        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim oStep As clsProStep = New clsProStep(Me)
@@ -389,13 +388,13 @@ Err_tag:
         End If
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(eExportInfo.Exp_Begin) Then
-            If CheckExportFile(eExportFileType.Period) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.ProjectType) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.Project) Then OnTranProject()
-            If CheckExportFile(eExportFileType.Account) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.GLBal) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.GLVoucher) Then OnTranGLVoucher()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         Return True
@@ -406,7 +405,7 @@ Err_tag:
         OnTranPeriod = False
 
         ' # 期间 #
-        If mExportClass.xExportPeriod(sExportPath, ePeriodType.Month_1_12, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -427,7 +426,7 @@ Err_tag:
         sSQL += " select distinct 'DD','订单核算' from po where IsGroup=0 and Id<>1 union all"
         sSQL += " select distinct 'G','货品核算' from goods where IsGroup=0 and Id<>1 union all"
         sSQL += " select distinct 'S','仓库核算' from storage where IsGroup=0 and Id<>1 order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -444,7 +443,7 @@ Err_tag:
         sSQL += " select 'DD',Poid,PoName,'',1,1 from po where IsGroup=0 union all "
         sSQL += " select 'S',StorageID,StorageName,'',1,1 from storage where IsGroup=0 "
         sSQL += " order by 1,2"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.Project, mFormInfo.MyP8Client, sSQL, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -458,7 +457,7 @@ Err_tag:
         sSQL += " ACTitle,"
         sSQL += " left(ACID,1),"
         sSQL += " BalanceType"
-        If m_DataBaseType = eDataBaseType.FileDataBase Then
+        If m_DataBaseType = eDataBaseType.eDB_Access Then
             ' The first computed column counts the categories in use, with department and staff
             ' counted once together. For example, isDept=1, isStaff=1 and isPrj=1 give 1+1=2. The
             ' sum assumes the flags hold 0 or 1.
@@ -483,7 +482,7 @@ Err_tag:
         sSQL += " from ac "
         sSQL += " where acid<>'' "
         sSQL += " order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.Account, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -541,7 +540,7 @@ Err_tag:
                 ' Period is compared as text: the year followed by a two-digit month. When iPeriod
                 ' is 1, the upper bound becomes the year followed by "00", so the range is empty
                 ' and this part adds nothing.
-                sSQL += " and b.period between '" & CurYear & "01' and '" & CurYear & Format(iPeriod - 1, "00") & "'"
+                sSQL += " and b.period between '" & CurYear & "01' and '" & CurYear & Strings.Format(iPeriod - 1, "00") & "'"
                 sSQL += " and d.ACID<>''"
                 sSQL += " group by d.ACID,d.BalanceType"
 
@@ -560,7 +559,7 @@ Err_tag:
                 sSQL += " from ((voucheritem a left join voucher b on a.vid=b.vid) "
                 sSQL += " left join vouchertype c on b.vtype=c.vtype ) left join ac d on a.ACID like d.ACID + '%'"
                 sSQL += " Where b.vno > 0"
-                sSQL += " and b.period = '" & CurYear & "" & Format(iPeriod, "00") & "'"
+                sSQL += " and b.period = '" & CurYear & "" & Strings.Format(iPeriod, "00") & "'"
                 sSQL += " and d.ACID<>''"
                 sSQL += " group by d.ACID,d.BalanceType"
                 '最后
@@ -569,7 +568,7 @@ Err_tag:
                 sSQL += " order by 1,2"
                 ' The flag is False only for the first exported period and True for each later
                 ' period written to the same GLBal file.
-                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, iPeriod > BegPeriod) = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, iPeriod > BegPeriod) = False Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -618,7 +617,7 @@ Err_tag:
                 '科目
                 sSQL += " Select c.ACID,"
                 For i = 0 To 5
-                    sSQL += "'' as i" & Format(i, "00") & ","
+                    sSQL += "'' as i" & Strings.Format(i, "00") & ","
                 Next
                 sSQL += " (sum(a.Debit)-sum(a.Credit))*c.BalanceType as ncje," ''期初借-贷
                 sSQL += " (sum(a.DQty) -sum(a.CQty))*c.BalanceType as ncsl," ''期初借-贷
@@ -640,7 +639,7 @@ Err_tag:
                 sSQL += " sum(a.Debit) ,sum(a.Credit) ,sum(a.DQty) ,sum(a.CQty) from ((voucheritem a left join voucher b on a.vid=b.vid) "
                 sSQL += " left join vouchertype c on b.vtype=c.vtype ) left join ac d on a.ACID like d.ACID + '%'"
                 sSQL += " Where b.vno > 0"
-                sSQL += " and b.period between '" & CurYear & "01' and '" & CurYear & Format(BegPeriod - 1, "00") & "'"
+                sSQL += " and b.period between '" & CurYear & "01' and '" & CurYear & Strings.Format(BegPeriod - 1, "00") & "'"
                 sSQL += " and d.ACID<>''"
                 ' This branch groups only by account, so BalanceType is joined again from ac to
                 ' apply the direction to the movements. The starting amounts already had it
@@ -690,13 +689,13 @@ Err_tag:
                 sSQL += " sum(a.Debit) ,sum(a.Credit) ,sum(a.DQty) ,sum(a.CQty) from ((voucheritem a left join voucher b on a.vid=b.vid) "
                 sSQL += " left join vouchertype c on b.vtype=c.vtype ) left join ac d on a.ACID like d.ACID + '%'"
                 sSQL += " Where b.vno > 0"
-                sSQL += " and b.period between '" & CurYear & "01' and '" & CurYear & Format(BegPeriod - 1, "00") & "'"
+                sSQL += " and b.period between '" & CurYear & "01' and '" & CurYear & Strings.Format(BegPeriod - 1, "00") & "'"
                 sSQL += " and d.ACID<>''"
                 sSQL += " and (DeptStaffID<>'' or PrjID<>'' or CompanyID<>'' or POID<>'' or GoodsID<>'' or StorageID<>'')"
                 sSQL += " group by d.ACID,DeptStaffID, PrjID, CompanyID, POID, GoodsID, StorageID) v left join ac a on v.acid=a.acid"
                 sSQL += " group by v.ACID,a.BalanceType,DeptStaffID,PrjID,CompanyID,POID,GoodsID,StorageID"
             End If
-            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then Exit Function
             If pAvi.xStoped Then Exit Function
         End If
 
@@ -733,13 +732,13 @@ Err_tag:
         sSQL += " Where b.vno > 0"
         ' The bounds are the year followed by a two-digit month. For example, periods 3 to 5 give
         ' the year plus "03" through the year plus "05".
-        sSQL += " and b.period between '" & CurYear & Format(BegPeriod, "00") & "' and '" & CurYear & Format(EndPeriod, "00") & "'"
+        sSQL += " and b.period between '" & CurYear & Strings.Format(BegPeriod, "00") & "' and '" & CurYear & Strings.Format(EndPeriod, "00") & "'"
 
         ' This sorts by date, month, voucher caption and vid. Lines of one voucher share all four,
         ' so they come out adjacent.
         sSQL += " order by 2,3,4,5"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -747,9 +746,9 @@ Err_tag:
     End Function
     '表名增加前缀
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
-        ' The database name is prefixed only for AccessSQLSever2000. For example, a database X
+        ' The database name is prefixed only for eDB_SQLServer. For example, a database X
         ' with table ac and alias a gives "X.ac a".
-        If mFormInfo.eDataBaseType = eDataBaseType.AccessSQLSever2000 Then
+        If mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer Then
             fn_TBName = mDBName & "." & sTableName
         Else
             fn_TBName = sTableName
@@ -762,7 +761,7 @@ Err_tag:
         Dim sName As String = ""
         ' The setting is queried only for a file database or when AcctFl is 0. Otherwise the
         ' command text stays empty.
-        If m_DataBaseType = eDataBaseType.FileDataBase Then
+        If m_DataBaseType = eDataBaseType.eDB_Access Then
             sSQL = "select ShortSetting from mysetting where Vname='AccName'"
         ElseIf AcctFl = 0 Then
             sSQL = "select ShortSetting from mysetting where Vname='AccName'"

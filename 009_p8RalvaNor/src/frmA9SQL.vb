@@ -1,6 +1,5 @@
 Imports System.IO
 
-Imports p8Form.clsForm
 Imports CommLib.clsComm
 
 Imports p8Form
@@ -18,7 +17,7 @@ Public Class frmA9SQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.SqlServer
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private m_sConn As String
     Private iMaxProjectCount As Integer
@@ -32,9 +31,9 @@ Public Class frmA9SQL
         ' The base is started once without form info, then again after collect type, export kinds
         ' and database type are set.
         MyBase.OnP8Start(Nothing)
-        Me.mFormInfo.eCollectType = eCollectType.SQLMore
-        Me.mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.GL_Data}
-        Me.mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SqlServer}
+        Me.mFormInfo.eCollectType = eCollectType.DataBase
+        Me.mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        Me.mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(Me.mFormInfo)
     End Sub
 
@@ -114,7 +113,7 @@ L0:
         Dim drA As DataRow
 
         Dim sCon As String = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, Me.m_DataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
-        iRet = DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.SqlServer, Me.mFormInfo.MyP8Client, "TZ_XT_ZTXX", 0)(0)
+        iRet = DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, Me.mFormInfo.MyP8Client, "TZ_XT_ZTXX", 0)(0)
         If iRet Is Nothing Or iRet.Rows.Count = 0 Then
             MsgBox("无A9财务帐套！", MsgBoxStyle.Information, "")
             Return dtData
@@ -246,10 +245,10 @@ L0:
         Dim iRet As DataTable = Nothing
         Me.m_sFile = sFile
 
-        If Me.mFormInfo.eCollectStyle = eCollectStyle.OneZT Then
+        If Me.mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             iRet = Me.OnLoadAcctFile(sFile)
         Else
-            If Me.m_DataBaseType = DBExpand.eDataBaseType.SqlServer Then
+            If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 iRet = Me.OnLoadAcctMore()
             Else
                 iRet = Me.OnLoadDataFile(sFile)
@@ -285,7 +284,7 @@ L0:
     Public Overrides Function OnTranProc() As Boolean
         ' When the input check fails, nothing is exported and the function returns False.
         If Me.OnCheckInput() = False Then Exit Function
-        Me.pAvi = New clsProgress(clsProgress.iProgressBarType.WithoutBar, Me)
+        Me.pAvi = New clsProgress(clsProgress.iProgressBarType.iNoBar, Me)
         Me.mFormInfo.TranPgr = Me.pAvi
 
         Dim AcctStep As New clsProStep(Me)
@@ -319,31 +318,31 @@ L0:
             Exit Function
         End If
         Me.pAvi.xAddStep()
-        If iExportInfo.Contains(eExportInfo.GL_Data) = True Then
-            If Me.CheckExportFile(eExportFileType.ap_systemperiod) = True Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) = True Then
+            If Me.CheckExportFile(eExportFileType.iExportPeriod) = True Then
                 Me.OnTranPeriod()
             End If
             ' This value is passed to every later export call, and it is reset for each account
             ' set.
             Me.iMaxProjectCount = 0
             ''核算项目分类
-            If Me.CheckExportFile(eExportFileType.bk_projecttype) = True Then
+            If Me.CheckExportFile(eExportFileType.iExportProjectType) = True Then
                 Me.OnTranProjectType()
             End If
             '核算项目
-            If Me.CheckExportFile(eExportFileType.bk_project) = True Then
+            If Me.CheckExportFile(eExportFileType.iExportProject) = True Then
                 Me.OnTranProject()
             End If
             '科目表
-            If Me.CheckExportFile(eExportFileType.bk_account) = True Then
+            If Me.CheckExportFile(eExportFileType.iExportAccount) = True Then
                 Me.OnTranAccount()
             End If
             '科目余额表
-            If Me.CheckExportFile(eExportFileType.gl_accountbalance) = True Then
+            If Me.CheckExportFile(eExportFileType.iExportGLBal) = True Then
                 Me.OnTranGLBal()
             End If
             '凭证录入
-            If Me.CheckExportFile(eExportFileType.gl_voucher) = True Then
+            If Me.CheckExportFile(eExportFileType.iExportGLVoucher) = True Then
                 Me.OnTranGLVoucher()
             End If
         End If
@@ -363,7 +362,7 @@ L0:
         Dim sSQL As String = ""
         iRet = False
         ' The period file always describes 12 standard periods, whatever range was chosen.
-        If Me.mExportClass.xExportPeriod(sExportPath, ePeriodType.Standard1, 12, 0, CurYear, Me.pAvi, Me.mFormInfo.MyP8Client) = False Then
+        If Me.mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, Me.pAvi, Me.mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
         If Me.pAvi.xStoped() = True Then Exit Function
@@ -377,7 +376,7 @@ L0:
     Private Function OnTranProjectType() As Boolean
         Dim iRet As Boolean = False
         Dim sSQL As String = ""
-        If Me.mExportClass.xExport_ToFile(sExportPath, eExportFileType.bk_projecttype, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, Me.iMaxProjectCount, "") = False Then
+        If Me.mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, Me.iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If Me.pAvi.xStoped() = True Then Exit Function
@@ -390,7 +389,7 @@ L0:
     Private Function OnTranProject() As Boolean
         Dim iRet As Boolean = False
         Dim sSQL As String = ""
-        If Me.mExportClass.xExport_ToFile(sExportPath, eExportFileType.bk_project, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, Me.iMaxProjectCount, "") = False Then
+        If Me.mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, Me.iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If Me.pAvi.xStoped() = True Then Exit Function
@@ -415,7 +414,7 @@ L0:
         sSQL &= " WHERE KJN = " & CurYear
         sSQL &= " AND KJY = " & Me.EndPeriod '结束会计期间
         sSQL &= " ORDER BY KMDM"
-        If Me.mExportClass.xExport_ToFile(sExportPath, eExportFileType.bk_account, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, Me.iMaxProjectCount, "") = False Then
+        If Me.mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, Me.iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If Me.pAvi.xStoped() = True Then Exit Function
@@ -439,7 +438,7 @@ L0:
             ' Opening balances are the YC_J and YC_S figures of the first chosen period.
             sSQL &= " and KJY=" & Me.BegPeriod
             sSQL &= " ORDER BY KMDM"
-            If Me.mExportClass.xExport_ToFile(sExportPath, eExportFileType.gl_accountbalance, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, Me.iMaxProjectCount, "") = False Then
+            If Me.mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, Me.iMaxProjectCount, "") = False Then
                 Exit Function
             End If
             If Me.pAvi.xStoped() = True Then Exit Function
@@ -478,7 +477,7 @@ L0:
         sSQL &= " AND (m.KJY between " & BegPeriod & " and " & EndPeriod & ") "
         ' PZFYXH keeps the voucher lines in their entry order within each voucher.
         sSQL &= " ORDER BY m.PZRQ,m.PZH,b.PZFYXH "
-        If Me.mExportClass.xExport_ToFile(sExportPath, eExportFileType.gl_voucher, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, Me.iMaxProjectCount, "") = False Then
+        If Me.mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, Me.iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If Me.pAvi.xStoped() = True Then Exit Function

@@ -20,7 +20,7 @@ Public Class frmACNet3xAcc
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eADOX
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
 
     Dim iExportInfo As ArrayList = mArrExportInfo
 
@@ -36,9 +36,9 @@ Public Class frmACNet3xAcc
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.eACNet
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.eGeneralLed}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eADOX}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.mdb"
         mFormInfo.DataFileCaption = "会稽山数据文件 (*.mdb)"
@@ -104,7 +104,7 @@ L0:
             ' "<dir>\AC01.MDB".
             tmpFile = fn_ParentDir(sFile) & fn_AcctFileName(tmpTab.Rows(i).Item(0))
             sConn = DBExpand.xGetConntionString(ConfigData, m_DataBaseType, tmpFile, "", "", "", sUid, sPwd, "", "", "")
-            tmpSql = "SELECT DQKJN,DQKJY,QYBZ FROM " & clsComm.xFormat(tmpTab.Rows(i).Item(0), clsComm.iDataFormat.eIsString) & "_XTSZ"
+            tmpSql = "SELECT DQKJN,DQKJY,QYBZ FROM " & clsComm.xFormat(tmpTab.Rows(i).Item(0), clsComm.iDataFormat.iString) & "_XTSZ"
             MyP8Client.CommandText = tmpSql
             MyP8Client.ConnectionString = sConn
             tmpTab2 = MyP8Client.GetDataTable
@@ -176,9 +176,9 @@ L0:
         Dim dta As DataTable = Nothing
         m_sFile = sFile
 
-        ' Both paths build the same table. Only the eADim1 path shows its own error message and
+        ' Both paths build the same table. Only the eAcct path shows its own error message and
         ' returns Nothing.
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eADim1 Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             dta = OnLoadAcctFile(sFile)
         Else
             dta = OnLoadDataFile(sFile)
@@ -211,7 +211,7 @@ L0:
 
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput() Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ProcessBar5, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
 
@@ -256,26 +256,26 @@ L0:
 
         ' Steps run in a fixed order: periods, project categories, projects, accounts, balances,
         ' vouchers.
-        If iExportInfo.Contains(clsComm.eExportInfo.eGeneralLed) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
 
-            If CheckExportFile(clsExportTran.eExportFileType.ePeriod) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then
                 Call OnTranPeriod()
             End If
             '找出某项目是几层工程类别
             iMaxProjectCount = 0
-            If CheckExportFile(clsExportTran.eExportFileType.eProject) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
                 Call OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eProjectItem) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then
                 Call OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eAccountSubject) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then
                 Call OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eAccountBal) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then
                 Call OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eAccountVoucher) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then
                 Call OnTranGLVoucher()
             End If
         End If
@@ -291,7 +291,7 @@ L0:
         Dim rmk As String = ""
         OnTranPeriod = False
 
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.ePer1_12, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -304,7 +304,7 @@ L0:
         Dim rmk As String = ""
         OnTranProjectType = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProject, mFormInfo.MyP8Client, rmk, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, rmk, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -316,7 +316,7 @@ L0:
         Dim rmk As String = ""
         OnTranProject = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProjectItem, mFormInfo.MyP8Client, rmk, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, rmk, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -334,7 +334,7 @@ L0:
         sSQL += "IIF(JDFX='0',1,-1),"
         sSQL += "0 "
         sSQL &= "FROM " & vAcct.Item(0) & "_Ye "
-        sSQL &= "WHERE KJN=" & clsComm.xFormat(CurYear, clsComm.iDataFormat.eIsString, Nothing, 0)
+        sSQL &= "WHERE KJN=" & clsComm.xFormat(CurYear, clsComm.iDataFormat.iString, Nothing, 0)
 
         ' UNION also drops rows that both halves return.
         sSQL += " union"
@@ -343,7 +343,7 @@ L0:
         sSQL &= " (SELECT KMDM FROM " & vAcct.Item(0) & "_Ye  WHERE KJN=2014)"
 
         sSQL &= " ORDER BY 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAccountSubject, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -361,12 +361,12 @@ L0:
             sSQL += "YC_J,"
             sSQL += "0 "
             sSQL &= "FROM " & vAcct.Item(0) & "_Ye "
-            sSQL &= "WHERE KJN=" & clsComm.xFormat(CurYear, clsComm.iDataFormat.eIsString, Nothing, 0)
+            sSQL &= "WHERE KJN=" & clsComm.xFormat(CurYear, clsComm.iDataFormat.iString, Nothing, 0)
             '直接取最小的期间,这样可以处理中期间内,可以处理物资账
 
-            If (CurYear = clsComm.xFormat(vAcct.Item(3), clsComm.iDataFormat.eIsInteger, Nothing, 0)) Then
-                If clsComm.xFormat(vAcct.Item(4), clsComm.iDataFormat.eIsInteger, Nothing, 0) <> 1 Then
-                    sSQL &= " AND KJY=" & clsComm.xFormat(vAcct.Item(4), clsComm.iDataFormat.eIsString, Nothing, 0) & " "
+            If (CurYear = clsComm.xFormat(vAcct.Item(3), clsComm.iDataFormat.iInteger, Nothing, 0)) Then
+                If clsComm.xFormat(vAcct.Item(4), clsComm.iDataFormat.iInteger, Nothing, 0) <> 1 Then
+                    sSQL &= " AND KJY=" & clsComm.xFormat(vAcct.Item(4), clsComm.iDataFormat.iString, Nothing, 0) & " "
                 Else
                     sSQL &= " AND KJY=1 "
                 End If
@@ -375,7 +375,7 @@ L0:
             End If
 
             sSQL &= " ORDER BY 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAccountBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -384,7 +384,7 @@ L0:
             ' One call per selected period with an empty query. The append flag is False only for
             ' the first period, so the file starts fresh and the later periods are added to it.
             For i As Integer = BegPeriod To EndPeriod
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAccountBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1L, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1L, "") Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then Exit Function
@@ -411,15 +411,15 @@ L0:
         sSQL += "IIF(INT(b.JDBZ)=0,b.SL,0),"
         sSQL += "IIF(INT(b.JDBZ)=1,b.SL,0),"
         sSQL += "a.ZZR "
-        sSQL &= "FROM " & clsComm.xFormat(vAcct.Item(0), clsComm.iDataFormat.eIsString, Nothing, 0) & "_Pzgl_M a "
+        sSQL &= "FROM " & clsComm.xFormat(vAcct.Item(0), clsComm.iDataFormat.iString, Nothing, 0) & "_Pzgl_M a "
         ' The LEFT JOIN keeps headers that have no detail lines. Matching on number, year and
         ' period stops a voucher number reused in another period from pairing.
-        sSQL &= "LEFT JOIN " & clsComm.xFormat(vAcct.Item(0), clsComm.iDataFormat.eIsString, Nothing, 0) & "_Pzgl_D b ON a.PZH=b.PZH and a.kjn=b.kjn and a.kjy=b.kjy "
-        sSQL &= "WHERE a.KJN=" & clsComm.xFormat(CurYear, clsComm.iDataFormat.eIsString, Nothing, 0) & " AND (a.KJY BETWEEN "
-        sSQL &= clsComm.xFormat(BegPeriod, clsComm.iDataFormat.eIsString, Nothing, 0) & " AND " & clsComm.xFormat(EndPeriod, clsComm.iDataFormat.eIsString, Nothing, 0) & ") "
+        sSQL &= "LEFT JOIN " & clsComm.xFormat(vAcct.Item(0), clsComm.iDataFormat.iString, Nothing, 0) & "_Pzgl_D b ON a.PZH=b.PZH and a.kjn=b.kjn and a.kjy=b.kjy "
+        sSQL &= "WHERE a.KJN=" & clsComm.xFormat(CurYear, clsComm.iDataFormat.iString, Nothing, 0) & " AND (a.KJY BETWEEN "
+        sSQL &= clsComm.xFormat(BegPeriod, clsComm.iDataFormat.iString, Nothing, 0) & " AND " & clsComm.xFormat(EndPeriod, clsComm.iDataFormat.iString, Nothing, 0) & ") "
         ' Rows are sorted by period, then voucher type text, then voucher number.
         sSQL &= "ORDER BY 3,4,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAccountVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function

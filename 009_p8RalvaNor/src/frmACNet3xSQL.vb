@@ -7,7 +7,6 @@ Imports p8Form.clsProStep
 Imports CommLib.ModPub
 Imports CommLib.clsFileExpand
 Imports CommLib.clsProgress
-Imports SysProg.IProgress
 Imports p8Form.clsP8Sql
 Imports p8Form
 Public Class frmACNet3xSQL
@@ -16,7 +15,7 @@ Public Class frmACNet3xSQL
 
     Private m_DataBaseType As eDataBaseType
     Private m_CollectType As eCollectType
-    Public m_LoadType As eLoadType = LoadAcct
+    Public m_LoadType As eLoadType = Acct
 
     Private vAcct As DataRow
     Private pAvi As clsProgress
@@ -30,10 +29,10 @@ Public Class frmACNet3xSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
         'NOTE:中成/PLUS SQL数据库
-        mFormInfo.eCollectType = eCollectType.数据库DB
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.SQLSERVER}
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.export}
-        mFormInfo.eDataBaseType = eDataBaseType.SQLSERVER
+        mFormInfo.eCollectType = eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer
 
         ' Copied before the second base start so that every connection string built later uses SQL
         ' Server.
@@ -61,7 +60,7 @@ OnError:
             Dim tDataRowRow As DataRow = vTreeNode.Tag
 
             vAcct = tDataRowRow
-            OnLoadYear()
+            OnLoadYear(0, 0)
             txtCustName.Text = tDataRowRow(1)
         End If
     End Sub
@@ -70,9 +69,9 @@ OnError:
         Dim tTNode As TreeNode
         Dim iRow As Integer
 
-        If m_LoadType = LoadAcct Then
+        If m_LoadType = Acct Then
             tDataTable = OnLoadAcct()
-        ElseIf m_LoadType = LoadAcctMore Then
+        ElseIf m_LoadType = AcctMore Then
             tDataTable = OnLoadAcctMore()
         Else
             tDataTable = Nothing
@@ -91,7 +90,7 @@ OnError:
         If TVItems.Nodes.Count > 0 Then
             TVItems.Nodes(0).Checked = True
             vAcct = tDataTable.Rows(0)
-            OnLoadYear()
+            OnLoadYear(0, 0)
             txtCustName.Text = vAcct(1)
         End If
         TVItems.ExpandAll()
@@ -113,8 +112,8 @@ OnError:
         MsgBox(Err.Description, MsgBoxStyle.Critical, "")
         Exit Function
     End Function
-    Public Overloads Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
-        MyBase.OnLoadYear()
+    Public Overloads Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
+        MyBase.OnLoadYear(0, 0)
         Dim tDataTable As New DataTable
         Dim strSql, m_sConn As String
         strSql = "SELECT MAX(KJN),MIN(KJN) " & _
@@ -150,7 +149,7 @@ OnError:
             Exit Function
         End If
 
-        pAvi = New clsProgress(iProgressBarType.进度条及提示框和取消按键, Me)
+        pAvi = New clsProgress(iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim p8Step As New clsProStep(Me)
 
@@ -183,7 +182,7 @@ OnError:
             Exit Function
         End If
         pAvi.xAddStep()
-        If iExportInfo.Contains(eExportInfo.export) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(101) Then
                 OnTranPeriod()
             End If
@@ -194,13 +193,13 @@ OnError:
                 OnTranProject()
             End If
 
-            If CheckExportFile(GLAccount) Then
+            If CheckExportFile(iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(GLBalance) Then
+            If CheckExportFile(iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(GLVoucher) Then
+            If CheckExportFile(iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -213,7 +212,7 @@ OnError:
     End Function
     Private Function OnTranPeriod() As Boolean
         OnTranPeriod = False
-        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.other, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         ' A cancel from the progress dialog ends the step before its progress step is counted.
@@ -228,7 +227,7 @@ OnError:
     End Function
     Private Function OnTranProjectType() As Boolean
         OnTranProjectType = False
-        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.ProjectType, pAvi) Then
+        If Not mExportClass.xExportZeroFile(sExportPath, iExportProjectType, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -240,7 +239,7 @@ OnError:
     End Function
     Private Function OnTranProject() As Boolean
         OnTranProject = False
-        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.ProjectType, pAvi) Then
+        If Not mExportClass.xExportZeroFile(sExportPath, iExportProject, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -266,7 +265,7 @@ OnError:
         strSql = strSql & "WHERE KJN=" & xFormat(CurYear)
         strSql &= " ORDER BY 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, GLAccount, mFormInfo.MyP8Client, strSql, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, iExportAccount, mFormInfo.MyP8Client, strSql, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
 
@@ -290,8 +289,8 @@ OnError:
             ' The opening balance comes from month QYY only when the chosen year equals the
             ' ledger's QYN year. For example, if the chosen year is the QYN year and QYY is 4, the
             ' query reads KJY=4. Any other year, or a QYY of 1, reads KJY=1.
-            If CurYear = xFormat(vAcct(3), iDataFormat.Numric) Then
-                If xFormat(vAcct(4), iDataFormat.Numric) <> 1 Then
+            If CurYear = xFormat(vAcct(3), iDataFormat.iInteger) Then
+                If xFormat(vAcct(4), iDataFormat.iInteger) <> 1 Then
                     strSql = strSql & " AND KJY=" & xFormat(vAcct(4)) & " "
                 Else
                     strSql &= " AND KJY=1 "
@@ -301,7 +300,7 @@ OnError:
             End If
             strSql &= " ORDER BY 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, GLBalance, mFormInfo.MyP8Client, strSql, pAvi, , iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, iExportGLBal, mFormInfo.MyP8Client, strSql, pAvi, , iMaxProjectCount) Then
                 Exit Function
             End If
             If pAvi.xStoped Then
@@ -326,7 +325,7 @@ OnError:
 
                 ' Passes False for the first period and True for each later one. The last argument
                 ' is fixed at 1 here instead of iMaxProjectCount.
-                If Not mExportClass.xExport_ToFile(sExportPath, GLBalance, mFormInfo.MyP8Client, strSql, pAvi, iRow > BegPeriod, 1) Then
+                If Not mExportClass.xExport_ToFile(sExportPath, iExportGLBal, mFormInfo.MyP8Client, strSql, pAvi, iRow > BegPeriod, 1) Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then
@@ -369,7 +368,7 @@ OnError:
         ' result runs period by period in voucher-number order.
         strSql = strSql & "ORDER BY 3,4,5"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, GLVoucher, mFormInfo.MyP8Client, strSql, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, iExportGLVoucher, mFormInfo.MyP8Client, strSql, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped Then

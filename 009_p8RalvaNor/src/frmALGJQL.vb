@@ -14,7 +14,7 @@ Public Class frmALGJQL
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.Sqlserver
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
 
@@ -30,9 +30,9 @@ Public Class frmALGJQL
         ' The base runs twice, first with Nothing and then with the filled form info. The export
         ' is limited to database collection, accounting data and SQL Server.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.eDBCollect
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.会计数据}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.Sqlserver}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -291,9 +291,9 @@ Public Class frmALGJQL
             Dim mDt As DataTable = Nothing
             ' m_eLoadType picks between one database found through its voucher table (single) and
             ' a scan of every user database (multiple).
-            If m_eLoadType = eLoadType.单户 Then
+            If m_eLoadType = eLoadType.Acct Then
                 mDt = OnLoadAcct()
-            ElseIf m_eLoadType = eLoadType.多户 Then
+            ElseIf m_eLoadType = eLoadType.AcctMore Then
                 mDt = OnLoadAcctMore()
             End If
             Dim Nod As TreeNode
@@ -370,7 +370,7 @@ Public Class frmALGJQL
 
         ' The progress object must exist before GetNode, since OnMyTranProc and each export step
         ' report through pAvi.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Loop_Direct, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim objProStep As New p8Form.clsProStep(Me)
         Call pAvi.xSetProgressStep(objProStep.OnGetSetp)
@@ -406,29 +406,29 @@ Public Class frmALGJQL
 
         ' The results of the steps are not checked. A step that returns False does not stop the
         ' later ones, and the method still returns True.
-        If iExportInfo.Contains(eExportInfo.会计数据) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.会计期间) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.核算类型) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.核算项目) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.会计科目) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.期初余额) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.凭证) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
 
@@ -442,7 +442,7 @@ Public Class frmALGJQL
         Dim strSql As String = ""
         OnTranPeriod = False
         If mExportClass.xExportPeriod(sExportPath, _
-                                  clsComm.ePeriodType.开始日期, _
+                                  clsComm.ePeriodType.iPeriodMonth, _
                                           12, _
                                   0, _
                                   CurYear, _
@@ -475,7 +475,7 @@ Public Class frmALGJQL
         strSql = strSql + " order by 1"
 
         If mExportClass.xExport_ToFile(sExportPath, _
-                                       clsExportTran.eExportFileType.核算类型, _
+                                       clsExportTran.eExportFileType.iExportProjectType, _
                                        mFormInfo.MyP8Client, strSql, _
                                        pAvi, _
                                        False, 1) = False Then Exit Function
@@ -497,7 +497,7 @@ Public Class frmALGJQL
         strSql = strSql + " order by 1,2"
 
         If mExportClass.xExport_ToFile(sExportPath, _
-                                       clsExportTran.eExportFileType.核算项目, _
+                                       clsExportTran.eExportFileType.iExportProject, _
                                        mFormInfo.MyP8Client, strSql, _
                                        pAvi, _
                                        False, 1) = False Then Exit Function
@@ -535,7 +535,7 @@ Public Class frmALGJQL
         strSql = strSql + " where f.grade>0 order by 1"
 
         If mExportClass.xExport_ToFile(sExportPath, _
-                                       clsExportTran.eExportFileType.会计科目, _
+                                       clsExportTran.eExportFileType.iExportAccount2, _
                                        mFormInfo.MyP8Client, strSql, _
                                        pAvi, _
                                        False, iMaxProjectCount) = False Then Exit Function
@@ -552,7 +552,7 @@ Public Class frmALGJQL
         If clsFormExpand.OnIsZZGLBal(mFormInfo) Then
             For I As Integer = BegPeriod To EndPeriod
                 If mExportClass.xExport_ToFile(sExportPath, _
-                                              clsExportTran.eExportFileType.期初余额, _
+                                              clsExportTran.eExportFileType.iExportGLBal, _
                                               mFormInfo.MyP8Client, strSql, _
                                               pAvi, _
                                            (I > BegPeriod), 1) = False Then Exit Function
@@ -579,7 +579,7 @@ Public Class frmALGJQL
             ' together.
             strSql = strSql + " order by 1"
             If mExportClass.xExport_ToFile(sExportPath, _
-                                         clsExportTran.eExportFileType.期初余额, _
+                                         clsExportTran.eExportFileType.iExportGLBal, _
                                          mFormInfo.MyP8Client, strSql, _
                                          pAvi, _
                                       False, iMaxProjectCount) = False Then Exit Function
@@ -624,7 +624,7 @@ Public Class frmALGJQL
         strSql = strSql + " order by 3,4,5"
 
         If mExportClass.xExport_ToFile(sExportPath, _
-                                       clsExportTran.eExportFileType.凭证, _
+                                       clsExportTran.eExportFileType.iExportGLVoucher, _
                                        mFormInfo.MyP8Client, strSql, _
                                        pAvi, _
                                        False, iMaxProjectCount) = False Then Exit Function

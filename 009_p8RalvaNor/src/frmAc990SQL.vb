@@ -18,7 +18,7 @@ Partial Public Class frmAc990SQL
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As eDataBaseType = eDataBaseType.SqlServer   'SqlServer
+    Dim m_DataBaseType As eDataBaseType = eDataBaseType.eDB_SQLServer   'SqlServer
     Dim iExportInfo As ArrayList = mArrExportInfo '数据类型
     Dim iMaxProjectCount As Integer '项目核算最大级数
 
@@ -35,12 +35,12 @@ Partial Public Class frmAc990SQL
 #Region "窗体初始化信息"
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.None
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
 
 
         ' This form offers only data export, and only from SQL Server.
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.Data}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.SqlServer}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_SQLServer}
 
 
         MyBase.OnP8Start(mFormInfo)
@@ -309,9 +309,9 @@ LError:
         TVItems.Nodes.Clear()
         Dim rs As DataTable = Nothing
         ' Any other load mode leaves the tree empty.
-        If Me.m_eLoadType = p8Form.frmP8Form.eLoadType.普通模式 Then
+        If Me.m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             rs = OnLoadAcct()               '加载账套
-        ElseIf Me.m_eLoadType = p8Form.frmP8Form.eLoadType.多账套模式 Then
+        ElseIf Me.m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             rs = OnLoadAcctMore()
         Else
             Exit Sub
@@ -407,7 +407,7 @@ LError:
         If OnCheckInput() = False Then Exit Function
         ' The progress object must exist before GetNode, because every batch it starts reports
         ' through pAvi.
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.NoCancel, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim pCls As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(pCls.OnGetSetp, 0)
@@ -430,13 +430,13 @@ LError:
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) Then Exit Function
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.Data) Then
-            If CheckExportFile(clsExportTran.eExportFileType.FJJ_HSQJ) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.FJJ_HSLB) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.FJJ_HSZD) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.FJJ_KMXX) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.FJJ_KMQC) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.FJJ_LSGL) Then OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -451,7 +451,7 @@ LError:
         Dim sSQL As String = ""
         OnTranPeriod = False
         ' Always writes 12 calendar-month periods for CurYear, whatever period range is selected.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.按自然月, 12, , CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -468,7 +468,7 @@ LError:
         ' Reset before the project exports. The value is then passed to the account, balance and
         ' voucher exports.
         iMaxProjectCount = 0
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FJJ_HSLB, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -482,7 +482,7 @@ LError:
     Private Function OnTranProject() As Boolean
         Dim sSQL As String = ""
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FJJ_HSZD, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -507,7 +507,7 @@ LError:
         sSQL = sSQL & " WHERE KJN = " & CurYear
         sSQL = sSQL & " AND KJY = " & EndPeriod
         sSQL = sSQL & " ORDER BY KMDM"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FJJ_KMXX, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -558,7 +558,7 @@ LError:
                 sSQL = sSQL & " order by 1,2"
                 ' The fifth argument is False for the first period and True for every later one,
                 ' so each period's rows go to the same file after the first.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FJJ_KMQC, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod)) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod)) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -571,7 +571,7 @@ LError:
             sSQL = sSQL & " WHERE KJN=" & CurYear
             sSQL = sSQL & " and KJY=" & BegPeriod
             sSQL = sSQL & " ORDER BY KMDM"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FJJ_KMQC, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -612,7 +612,7 @@ LError:
         ' Sorting by date, then voucher number, then PZFYXH keeps each voucher's lines together
         ' and in line order.
         sSQL = sSQL & " ORDER BY m.PZRQ,m.PZH,b.PZFYXH "
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FJJ_LSGL, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

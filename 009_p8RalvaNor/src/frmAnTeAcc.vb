@@ -26,10 +26,10 @@ Public Class frmAnTeAcc
     Dim dict As Dictionary(Of String, Object)
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.只导账套
-        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.凭证}
-        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType._数据文件}
-        m_DataBaseType = DBExpand.eDataBaseType._数据文件
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eDB_Access}
+        m_DataBaseType = DBExpand.eDataBaseType.eDB_Access
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.mdb"
         mFormInfo.DataFileCaption = "安特财务数据文件(*.mdb)"
@@ -228,9 +228,9 @@ L0:
         ' The tree is cleared before the empty-path check, so an empty path leaves an empty tree.
         Me.TVItems.Nodes.Clear()
         m_sFile = sFile
-        If m_DataBaseType = DBExpand.eDataBaseType._数据文件 Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             If sFile = "" Then Exit Sub
-            If mFormInfo.eCollectStyle = clsComm.eCollectStyle.采集账套信息 Then
+            If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
                 dt = OnLoadDataFile(sFile)
             Else
                 dt = OnLoadDataFile(sFile)
@@ -322,7 +322,7 @@ L0:
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput Then Exit Function
         '加载进度状态条
-        pAvi = New clsProgress(clsProgress.iProgressBarType.tboth, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim p As New clsProStep(Me)
         pAvi.xSetProgressStep(p.OnGetSetp, 0)
@@ -348,19 +348,19 @@ L0:
 
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.凭证) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '期间数据
-            If CheckExportFile(clsExportTran.eExportFileType.凭证期间) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
             '项目分类
-            If CheckExportFile(clsExportTran.eExportFileType.凭证项目分类) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
             '项目
-            If CheckExportFile(clsExportTran.eExportFileType.凭证项目) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
             '账簿科目表
-            If CheckExportFile(clsExportTran.eExportFileType.凭证科目表) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
             '余额表
-            If CheckExportFile(clsExportTran.eExportFileType.凭证余额) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
             '分类账
-            If CheckExportFile(clsExportTran.eExportFileType.凭证) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -373,7 +373,7 @@ L0:
         Dim sSQL As String = ""
         Dim bolRet As Boolean = False
         ' Periods are exported as natural months, 12 per year.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.自然, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped = True Then GoTo L0
         pAvi.xAddStep()
         bolRet = True
@@ -388,7 +388,7 @@ L0:
         ' that point.
         iMaxProjectCount = 0
         sSQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证项目分类, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
                                            mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped = True Then GoTo L0
         pAvi.xAddStep()
@@ -401,7 +401,7 @@ L0:
         Dim bolRet As Boolean = False
         Dim sSQL As String = ""
         sSQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证项目, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
                                            mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped = True Then GoTo L0
         pAvi.xAddStep()
@@ -426,7 +426,7 @@ L0:
         sSQL = sSQL & " FROM 科目库" & CurYear
         sSQL = sSQL & " ORDER BY 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证科目表, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, _
                                           mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped = True Then GoTo L0
         pAvi.xAddStep()
@@ -444,7 +444,7 @@ L0:
             ' first period and True for the rest.
             For i = BegPeriod To EndPeriod
                 sSQL = ""
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证余额,
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal,
                                                   mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped = True Then GoTo L0
             Next
@@ -458,7 +458,7 @@ L0:
             sSQL = sSQL & " LEFT JOIN 金额账" & CurYear & " tb ON ta.科目号 = tb.科目号"
             sSQL = sSQL & " WHERE ta.明细 = TRUE"
             sSQL = sSQL & " ORDER BY 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证余额,
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal,
                                                mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped = True Then GoTo L0
             pAvi.xAddStep()
@@ -493,7 +493,7 @@ L0:
         sSQL = sSQL & " WHERE 记账标志 = TRUE"
         sSQL = sSQL & " order by 3,4,5,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
                                            mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped = True Then GoTo L0
         pAvi.xAddStep()

@@ -32,10 +32,10 @@ Partial Public Class frmBHT4x
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         ' The base is started with Nothing first, then again once mFormInfo is filled in.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.Text
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.polices, clsComm.eExportInfo.Wage}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.DataFile, DBExpand.eDataBaseType.ADO_MSSQLSERVER}
-        m_DataBaseType = DBExpand.eDataBaseType.ADO_MSSQLSERVER
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin, clsComm.eExportInfo.iExportInfo_Wag}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access, DBExpand.eDataBaseType.eDB_SQLServer}
+        m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.CWD"
         mFormInfo.DataFileCaption = "保会通数据文件 (*.CWD)"
@@ -74,7 +74,7 @@ Partial Public Class frmBHT4x
         OnAutoSearch = False
         If StartPara <> "" Then
             If System.IO.File.Exists(StartPara) = True Then
-                mFormInfo.eDataBaseType = DBExpand.eDataBaseType.DataFile
+                mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
                 mFormInfo.DataFile = StartPara
                 cobServer.Text = StartPara
                 OnAutoSearch = True
@@ -289,7 +289,7 @@ err_Renamed:
         '获取基本信息
         m_sFile = sFile
         '获取帐套信息
-        If m_DataBaseType = DBExpand.eDataBaseType.DataFile Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             arrZtData = OnLoadDataFile(sFile)
         Else
             If m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
@@ -418,7 +418,7 @@ err_Renamed:
             Exit Function
         End If
         ' pAvi must exist before GetNode, since each batch's OnMyTranProc reports through it.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.iPgrType_AVI, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim vClsProStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(vClsProStep.OnGetSetp, 0)
@@ -445,18 +445,18 @@ err_Renamed:
 
         ' The step results are not checked here. Each step returns early on its own failure or
         ' stop, and the later steps still run.
-        If iExportInfo.Contains(clsComm.eExportInfo.polices) = True Then
-            If CheckExportFile(clsExportTran.eExportFileType.enExportFiletype_Period) = True Then Call OnTranPeriod() '系统期间信息
-            If CheckExportFile(clsExportTran.eExportFileType.enExportFiletype_ProjectType) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then Call OnTranPeriod() '系统期间信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
                 Call OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.enExportFiletype_Project) = True Then Call OnTranProject() '核算项目
-            If CheckExportFile(clsExportTran.eExportFileType.enExportFiletype_Account) = True Then Call OnTranAccount() '会计科目
-            If CheckExportFile(clsExportTran.eExportFileType.enExportFilename_TrialBal) = True Then Call OnTranGLBal() '发生额及余额表
-            If CheckExportFile(clsExportTran.eExportFileType.enExportFiletype_Voucher) = True Then Call OnTranGLVoucher() '凭证
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then Call OnTranProject() '核算项目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then Call OnTranAccount() '会计科目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then Call OnTranGLBal() '发生额及余额表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then Call OnTranGLVoucher() '凭证
         End If
-        If iExportInfo.Contains(clsComm.eExportInfo.Wage) = True Then
-            If CheckExportFile(clsExportTran.eExportFileType.enExportFiletype_Wage) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportWage) Then
                 OnTranWage()
             End If
         End If
@@ -469,7 +469,7 @@ err_Renamed:
         Dim sSQL As String = ""
         OnTranPeriod = False
         sSQL = "select b.CSN"
-        If m_DataBaseType = DBExpand.eDataBaseType.DataFile Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             sSQL = sSQL & ",DateSerial(LEFT(b.CSVAL,4) , mid(b.CSVAL,5,2) , mid(b.CSVAL,7,2))"
             sSQL = sSQL & ",DateSerial(LEFT(e.CSVAL,4) , mid(e.CSVAL,5,2) , mid(e.CSVAL,7,2)) - iif(e.CSN=13,0,1)"
         Else
@@ -484,7 +484,7 @@ err_Renamed:
 
         sSQL = sSQL & " order by 1"
         '写文件
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Enum_BeginEndDate, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -498,7 +498,7 @@ err_Renamed:
         OnTranProjectType = False
         iMaxProjectCount = 0
         If mExportClass.xExport_ToFile(sExportPath, _
-                                         clsExportTran.eExportFileType.enExportFiletype_ProjectType, _
+                                         clsExportTran.eExportFileType.iExportProjectType, _
                                          mFormInfo.MyP8Client, _
                                          sSQL, _
                                          pAvi, _
@@ -514,7 +514,7 @@ err_Renamed:
         Dim sSQL As String = ""
         OnTranProject = False
         If mExportClass.xExport_ToFile(sExportPath, _
-                                         clsExportTran.eExportFileType.enExportFiletype_Project, _
+                                         clsExportTran.eExportFileType.iExportProject, _
                                          mFormInfo.MyP8Client, _
                                          sSQL, _
                                          pAvi, _
@@ -542,7 +542,7 @@ err_Renamed:
         sSQL = sSQL & " Order By 1"
         '写文件
         If mExportClass.xExport_ToFile(sExportPath, _
-                                         clsExportTran.eExportFileType.enExportFiletype_Account, _
+                                         clsExportTran.eExportFileType.iExportAccount, _
                                          mFormInfo.MyP8Client, _
                                          sSQL, _
                                          pAvi, _
@@ -610,7 +610,7 @@ err_Renamed:
                 sSQL = sSQL & " order by 1,2"
                 '写文件
                 If mExportClass.xExport_ToFile(sExportPath, _
-                                         clsExportTran.eExportFileType.enExportFilename_TrialBal, _
+                                         clsExportTran.eExportFileType.iExportGLBal, _
                                          mFormInfo.MyP8Client, _
                                          sSQL, _
                                          pAvi, _
@@ -633,7 +633,7 @@ err_Renamed:
             sSQL = sSQL & " ORDER BY 1, 2"
             '写文件
             If mExportClass.xExport_ToFile(sExportPath, _
-                                         clsExportTran.eExportFileType.enExportFilename_TrialBal, _
+                                         clsExportTran.eExportFileType.iExportGLBal, _
                                          mFormInfo.MyP8Client, _
                                          sSQL, _
                                          pAvi, _
@@ -675,7 +675,7 @@ err_Renamed:
         sSQL = sSQL & " order by m.TT,m.CER,b.RN"
         '写文件
         If mExportClass.xExport_ToFile(sExportPath, _
-                                         clsExportTran.eExportFileType.enExportFiletype_Voucher, _
+                                         clsExportTran.eExportFileType.iExportGLVoucher, _
                                          mFormInfo.MyP8Client, _
                                          sSQL, _
                                          pAvi, _
@@ -704,7 +704,7 @@ err_Renamed:
         sSQL = sSQL & " order by v.TT,v.KNO,v.COL"
         '写文件
         If mExportClass.xExport_ToFile(sExportPath, _
-                                         clsExportTran.eExportFileType.enExportFiletype_Wage, _
+                                         clsExportTran.eExportFileType.iExportWage, _
                                          mFormInfo.MyP8Client, _
                                          sSQL, _
                                          pAvi, _
@@ -738,7 +738,7 @@ err_Renamed:
         mclsData.CommandText = sSQL
         ' A Nothing result throws on ToString and lands in the handler. Errors and empty values
         ' both return "".
-        Dim sValue As String = clsComm.xFormat(mclsData.GetValue.ToString, clsComm.iDataFormat.String, Nothing, 0)
+        Dim sValue As String = clsComm.xFormat(mclsData.GetValue.ToString, clsComm.iDataFormat.iString, Nothing, 0)
         If sValue <> "" Then Return sValue
         Exit Function
 err_Renamed:

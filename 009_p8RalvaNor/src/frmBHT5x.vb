@@ -48,11 +48,11 @@ Public Class frmBHT5x
 
         '传送常规导出信息
         With mFormInfo
-            .eCollectType = eCollectType.BHT '卡片采集模式
-            .IntArrExportInfo = {eExportInfo.Normal, eExportInfo.Wage}
-            .IntArrDataBaseType = {eDataBaseType.Access, eDataBaseType.MSSQLServer}
+            .eCollectType = eCollectType.DataBase '卡片采集模式
+            .IntArrExportInfo = {eExportInfo.iExportInfo_Fin, eExportInfo.iExportInfo_Wag}
+            .IntArrDataBaseType = {eDataBaseType.eDB_Access, eDataBaseType.eDB_SQLServer}
             ' This is only a default; OnLoadTree replaces it with the type chosen on the form.
-            m_DataBaseType = eDataBaseType.MSSQLServer
+            m_DataBaseType = eDataBaseType.eDB_SQLServer
             .DataUsePath = False
             .DataFile = "*.CWD"
             .DataFileCaption = "保会通数据文件 (*.CWD)"
@@ -118,10 +118,10 @@ Public Class frmBHT5x
             ' iArr(0) is converted to a number for this comparison. A non-numeric value, or a
             ' missing second part, raises an error and the function returns False.
             If iArr(0) = 1 Then  '工作在SQL Server模式
-                mFormInfo.eDataBaseType = eDataBaseType.MSSQLServer
+                mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer
                 cobServer.Text = iArr(1)
             Else
-                mFormInfo.eDataBaseType = eDataBaseType.Access
+                mFormInfo.eDataBaseType = eDataBaseType.eDB_Access
                 cobServer.Text = iArr(1)
             End If
 
@@ -177,14 +177,14 @@ L0:
         Dim dr As DataRow
         For i = 0 To tbSource.Rows.Count - 1
             ' Rows with an empty first column are skipped.
-            If xFormat(tbSource.Rows(i)(0), iDataFormat.Text) <> "" Then
+            If xFormat(tbSource.Rows(i)(0), iDataFormat.iString) <> "" Then
                 dr = sAcctData.NewRow
-                dr.Item("ZtBh") = xFormat(tbSource.Rows(i)(0), iDataFormat.Text)
-                dr.Item("ZtName") = xFormat(tbSource.Rows(i)(1), iDataFormat.Text)
-                dr.Item("Database") = xFormat(tbSource.Rows(i)(2), iDataFormat.Text)
+                dr.Item("ZtBh") = xFormat(tbSource.Rows(i)(0), iDataFormat.iString)
+                dr.Item("ZtName") = xFormat(tbSource.Rows(i)(1), iDataFormat.iString)
+                dr.Item("Database") = xFormat(tbSource.Rows(i)(2), iDataFormat.iString)
                 dr.Item("ServerName") = Me.cobServer
                 dr.Item("DBType") = m_DataBaseType
-                dr.Item("DispName") = xFormat(tbSource.Rows(i)(0), iDataFormat.Text) + "|" + xFormat(tbSource.Rows(i)(1), iDataFormat.Text)
+                dr.Item("DispName") = xFormat(tbSource.Rows(i)(0), iDataFormat.iString) + "|" + xFormat(tbSource.Rows(i)(1), iDataFormat.iString)
                 sAcctData.Rows.Add(dr)
             End If
         Next
@@ -239,16 +239,16 @@ L0:
         Dim i As Integer
         Dim dr As DataRow
         For i = 0 To tbSource.Rows.Count - 1
-            If xFormat(tbSource.Rows(i)(0), iDataFormat.Text) <> "" Then
+            If xFormat(tbSource.Rows(i)(0), iDataFormat.iString) <> "" Then
                 dr = sAcctData.NewRow
                 ' The number is the row position, e.g. the third database gets "003". It changes
                 ' when databases are added or removed, and skipped rows still use up a number.
                 dr.Item("ZtBh") = Format(i + 1, "000")
-                dr.Item("ZtName") = xFormat(tbSource.Rows(i)(0), iDataFormat.Text)
-                dr.Item("Database") = xFormat(tbSource.Rows(i)(0), iDataFormat.Text)
+                dr.Item("ZtName") = xFormat(tbSource.Rows(i)(0), iDataFormat.iString)
+                dr.Item("Database") = xFormat(tbSource.Rows(i)(0), iDataFormat.iString)
                 dr.Item("ServerName") = cobServer
                 dr.Item("DBType") = m_DataBaseType
-                dr.Item("DispName") = Format(i + 1, "000") + "|" + xFormat(tbSource.Rows(i)(0), iDataFormat.Text)
+                dr.Item("DispName") = Format(i + 1, "000") + "|" + xFormat(tbSource.Rows(i)(0), iDataFormat.iString)
                 sAcctData.Rows.Add(dr)
 
             End If
@@ -343,14 +343,14 @@ L0:
             End If
 
             For i = 0 To tb.Rows.Count - 1
-                If xFormat(tb.Rows(i)(0), iDataFormat.Text) <> "" Then
+                If xFormat(tb.Rows(i)(0), iDataFormat.iString) <> "" Then
                     dr = sAcctData.NewRow
                     dr.Item("ZtBh") = "001"
-                    dr.Item("ZtName") = xFormat(tb.Rows(i)(1), iDataFormat.Text)
+                    dr.Item("ZtName") = xFormat(tb.Rows(i)(1), iDataFormat.iString)
                     dr.Item("Database") = sDBName
                     dr.Item("ServerName") = Me.cobServer
                     dr.Item("DBType") = m_DataBaseType
-                    dr.Item("DispName") = "001|" + xFormat(tb.Rows(i)(1), iDataFormat.Text)
+                    dr.Item("DispName") = "001|" + xFormat(tb.Rows(i)(1), iDataFormat.iString)
                     sAcctData.Rows.Add(dr)
                 End If
             Next
@@ -358,14 +358,14 @@ L0:
         End If
 
         For i = 0 To TbSource.Rows.Count - 1
-            If xFormat(TbSource.Rows(i)(0), iDataFormat.Text) <> "" Then
+            If xFormat(TbSource.Rows(i)(0), iDataFormat.iString) <> "" Then
                 dr = sAcctData.NewRow
-                dr.Item("ZtBh") = xFormat(TbSource.Rows(i)(0), iDataFormat.Text)
-                dr.Item("ZtName") = xFormat(TbSource.Rows(i)(1), iDataFormat.Text)
+                dr.Item("ZtBh") = xFormat(TbSource.Rows(i)(0), iDataFormat.iString)
+                dr.Item("ZtName") = xFormat(TbSource.Rows(i)(1), iDataFormat.iString)
                 dr.Item("Database") = sDBName
                 dr.Item("ServerName") = Me.cobServer
                 dr.Item("DBType") = m_DataBaseType
-                dr.Item("DispName") = xFormat(TbSource.Rows(i)(0), iDataFormat.Text) + "|" + xFormat(TbSource.Rows(i)(1), iDataFormat.Text)
+                dr.Item("DispName") = xFormat(TbSource.Rows(i)(0), iDataFormat.iString) + "|" + xFormat(TbSource.Rows(i)(1), iDataFormat.iString)
                 sAcctData.Rows.Add(dr)
             End If
         Next
@@ -446,12 +446,12 @@ L0:
 
         ' File mode lists the chosen folder. Server mode lists one or all databases depending on
         ' the load type.
-        If m_DataBaseType = eDataBaseType.Access Then
+        If m_DataBaseType = eDataBaseType.eDB_Access Then
             iDataTable = OnLoadDataFile(sFile)
         Else
-            If Me.m_eLoadType = eLoadType.One Then
+            If Me.m_eLoadType = eLoadType.Acct Then
                 iDataTable = OnLoadAcct()
-            ElseIf Me.m_eLoadType = eLoadType.More Then
+            ElseIf Me.m_eLoadType = eLoadType.AcctMore Then
                 iDataTable = OnLoadAcctMore()
             End If
 
@@ -563,7 +563,7 @@ L0:
         If Not OnCheckInput() Then Exit Function
 
         ' The progress object must exist before GetNode, since every export step reports to pAvi.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Short, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim pCls As New clsProStep(Me)
         pAvi.xSetProgressStep(pCls.OnGetSetp)
@@ -596,9 +596,9 @@ L0:
         End If
         '普通信息
         pAvi.xAddStep()
-        b = iExportInfo.Contains(clsComm.eExportInfo.Normal)
+        b = iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin)
         If b = True Then
-            If CheckExportFile(eExportFileType.ZwQj) = True Then
+            If CheckExportFile(eExportFileType.iExportPeriod) = True Then
                 OnTranPeriod()
             End If
 
@@ -608,24 +608,24 @@ L0:
                 OnTranProjectType()
             End If
 
-            If CheckExportFile(eExportFileType.ZwProject) = True Then
+            If CheckExportFile(eExportFileType.iExportProject) = True Then
                 OnTranProject()
             End If
-            If CheckExportFile(eExportFileType.ZwYe) = True Then
+            If CheckExportFile(eExportFileType.iExportAccount) = True Then
                 OnTranAccount()
             End If
 
-            If CheckExportFile(eExportFileType.ZwWbye) = True Then
+            If CheckExportFile(eExportFileType.iExportGLBal) = True Then
                 OnTranGLBal()
             End If
 
-            If CheckExportFile(eExportFileType.ZwPz) = True Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) = True Then
                 OnTranGLVoucher()
             End If
         End If
 
         '工资数据
-        b = iExportInfo.Contains(clsComm.eExportInfo.Wage)
+        b = iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag)
         If b = True Then
             If CheckExportFile(301) = True Then
                 OnTranWage()
@@ -659,7 +659,7 @@ L0:
             mSql = mSql + " , 1 as nType"
             mSql = mSql + " , '" + CStr(CurYear) + "' as YY"
             mSql = mSql + ",'" + Format(DateSerial(CurYear, mPeriod, 1), "YYYYMMDD") + "' as T0"
-            mSql = mSql + ",'" + Format(xFormat(DateAdd("m", 1, DateSerial(CurYear, mPeriod, 1)), clsComm.iDataFormat.Date) - 1, "YYYYMMDD") + "' as T1"
+            mSql = mSql + ",'" + Format(xFormat(DateAdd("m", 1, DateSerial(CurYear, mPeriod, 1)), clsComm.iDataFormat.iDate) - 1, "YYYYMMDD") + "' as T1"
             mSql = mSql + " from SYSTAB"
         Next
         mSql = mSql + " ) x"
@@ -667,7 +667,7 @@ L0:
         mSql = mSql + " ) x"
         mSql = mSql + " order by 1"
 
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Month, 12, 0, Me.CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, Me.CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped() = True Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -690,7 +690,7 @@ L0:
         ' Entries with a blank FNO are the project types; OnTranProject takes all the others.
         mSql = mSql + " and FNO=''"
         mSql = mSql + " Order By 1"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ZwProjectType, mFormInfo.MyP8Client, mSql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, mSql, pAvi) = False Then Exit Function
         If pAvi.xStoped() = True Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -719,7 +719,7 @@ L0:
         mSql = mSql + " where (v.HDO='" & mUnitNo & "' or v.HDO='')"
         mSql = mSql + " and v.FNO<>''"
         mSql = mSql + " Order By 1,2"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ZwProject, mFormInfo.MyP8Client, mSql, pAvi, , iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, mSql, pAvi, , iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped() = True Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -756,7 +756,7 @@ L0:
         mSql = mSql + " where (HDO='" & mUnitNo & "' or HDO='')"
         mSql = mSql + " Order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ZwYe, mFormInfo.MyP8Client, mSql, pAvi, , iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, mSql, pAvi, , iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped() = True Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -831,7 +831,7 @@ L0:
 
                 ' One query runs per period. The flag passed is False only for the first period
                 ' and True for every later one.
-                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ZwWbye, mFormInfo.MyP8Client, mSql, pAvi, (i > BegPeriod), 1) = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mSql, pAvi, (i > BegPeriod), 1) = False Then Exit Function
                 If pAvi.xStoped() = True Then Exit Function
             Next
         Else
@@ -937,7 +937,7 @@ L0:
                 ' project fields this gives order by 1,2,3,4,5,6.
                 mSql = mSql + "," & j + 1
             Next
-            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ZwWbye, mFormInfo.MyP8Client, mSql, pAvi, , iMaxProjectCount) = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mSql, pAvi, , iMaxProjectCount) = False Then Exit Function
             If pAvi.xStoped() = True Then Exit Function
             pAvi.xAddStep()
         End If
@@ -995,7 +995,7 @@ L0:
         ' Lines stay grouped by period and voucher. Within a voucher, a line with a zero-amount
         ' partner sorts by the partner's RN, and the others sort by their own RN.
         mSql = mSql + " order by m.TT,m.CER," + xSQL_IsNull(m_DataBaseType, "f.RN", "b.RN") + ",b.RN"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ZwPz, mFormInfo.MyP8Client, mSql, pAvi, , iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, mSql, pAvi, , iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped() = True Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True
@@ -1024,7 +1024,7 @@ L0:
         sSQL = sSQL + " and v.TT between '" & CurYear & Format(BegPeriod, "00") & "' and '" & CurYear & Format(EndPeriod, "00") & "'"
         sSQL = sSQL + " order by v.TT,v.KNO,v.COL"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ZwWage, mFormInfo.MyP8Client, sSQL, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportWage, mFormInfo.MyP8Client, sSQL, pAvi) = False Then Exit Function
         If pAvi.xStoped() = True Then Exit Function
 
         pAvi.xAddStep()
@@ -1054,7 +1054,7 @@ L0:
         GetSQLValues = ""
         p8.ConnectionString = sConn
         p8.CommandText = sSQL
-        Dim iValue As String = CStr(xFormat((p8.GetValue).ToString, iDataFormat.Text))
+        Dim iValue As String = CStr(xFormat((p8.GetValue).ToString, iDataFormat.iString))
         If iValue <> "" Then
             GetSQLValues = iValue
             Exit Function

@@ -10,7 +10,7 @@ Public Class frmBK1xAcc
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eAcc
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
     Private iExportInfo As ArrayList = mArrExportInfo
 
     Private iMaxProjectCount As Integer      '最大辅助核算项目个数
@@ -19,9 +19,9 @@ Public Class frmBK1xAcc
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.eAcc
-        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.eAcc}
-        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eAcc}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "bkzwsys.bok"
 
@@ -119,8 +119,8 @@ L0:
                 tmpZTDir = Mid(tmp, 2, Len(tmp) - 2) '帐套编号
                 tmpZTName = DBExpand.xReadProFile(sFile, tmpZTDir, "UnitName") '帐套名
                 tmpZTDir1 = DBExpand.xReadProFile(sFile, tmpZTDir, "Path") '帐套路径
-                tmpBeginPeriod = clsComm.xFormat(DBExpand.xReadProFile(sFile, tmpZTDir, "BeginYear"), clsComm.iDataFormat.iNum, Nothing, 0)
-                tmpEndPeriod = clsComm.xFormat(DBExpand.xReadProFile(sFile, tmpZTDir, "ThisYear"), clsComm.iDataFormat.iNum, Nothing, 0)
+                tmpBeginPeriod = clsComm.xFormat(DBExpand.xReadProFile(sFile, tmpZTDir, "BeginYear"), clsComm.iDataFormat.iInteger, Nothing, 0)
+                tmpEndPeriod = clsComm.xFormat(DBExpand.xReadProFile(sFile, tmpZTDir, "ThisYear"), clsComm.iDataFormat.iInteger, Nothing, 0)
                 ' A missing or earlier ThisYear is clamped to BeginYear, so each section
                 ' produces at least one row.
                 If tmpEndPeriod < tmpBeginPeriod Then
@@ -252,13 +252,13 @@ L1:
             ' Periods start at QY_KJQ only in the year the set was enabled (DQ_Year =
             ' QY_Year); any other year starts at 1.
             If dT.Rows(0).Item(0) = dT.Rows(0).Item(2) Then
-                iBegKJQ = clsComm.xFormat(dT.Rows(0).Item(3), clsComm.iDataFormat.iNum, Nothing, 0)
+                iBegKJQ = clsComm.xFormat(dT.Rows(0).Item(3), clsComm.iDataFormat.iInteger, Nothing, 0)
             Else
                 iBegKJQ = 1
             End If
             ' The list runs from iBegKJQ up to KJQS. For example, KJQS 12 and QY_KJQ 4 give
             ' iUbound 8 and periods 4 to 12.
-            iUbound = clsComm.xFormat(dT.Rows(0).Item(1), clsComm.iDataFormat.iNum, Nothing, 0) - iBegKJQ
+            iUbound = clsComm.xFormat(dT.Rows(0).Item(1), clsComm.iDataFormat.iInteger, Nothing, 0) - iBegKJQ
             For i = 0 To iUbound
                 arrKJQ.Add(iBegKJQ + i)
             Next
@@ -276,7 +276,7 @@ L0:
         TVItems.Nodes.Clear()
         Dim dt As DataTable = Nothing
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcctFile Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             dt = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             dt = OnLoadDataFile(sFile)
@@ -374,7 +374,7 @@ L0:
         End If
 
         '处理进度条
-        pAvi = New clsProgress(clsProgress.iProgressBarType.iPB, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
 
         '设置收集进度接口
         mFormInfo.TranPgr = pAvi
@@ -408,31 +408,31 @@ L0:
             pAvi.xAddStep()
             ' The steps run in a fixed order: OnTranProjectType sets iMaxProjectCount before
             ' the later steps read it.
-            If iExportInfo.Contains(clsComm.eExportInfo.eAcc) Then
-                If CheckExportFile(clsExportTran.eExportFileType.CwKjq) Then
+            If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                     OnTranPeriod()
                 End If
 
-                If CheckExportFile(clsExportTran.eExportFileType.CwKmlb) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                     '科目类别导出
                     OnTranProjectType()
                 End If
 
-                If CheckExportFile(clsExportTran.eExportFileType.CwKm) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                     '将辅助核算项目作为科目处理
                     OnTranProject()
                 End If
 
-                If CheckExportFile(clsExportTran.eExportFileType.CwFhkm) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                     '科目
                     OnTranAccount()
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.CwFhkmQc) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                     '科目数据
                     OnTranGLBal()
                 End If
 
-                If CheckExportFile(clsExportTran.eExportFileType.CwFhkmPz) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                     '凭证数据
                     OnTranGLVoucher()
                 End If
@@ -456,7 +456,7 @@ L0:
 
         If mExportClass.xExport_ToFile( _
                 sExportPath, _
-                clsExportTran.eExportFileType.CwKjq, _
+                clsExportTran.eExportFileType.iExportPeriod, _
                 mFormInfo.MyP8Client, _
                 tmpSQL, _
                 pAvi, False, 1, "") = False Then
@@ -485,7 +485,7 @@ L0:
 
         If mExportClass.xExport_ToFile( _
          sExportPath, _
-             clsExportTran.eExportFileType.CwKmlb, _
+             clsExportTran.eExportFileType.iExportProjectType, _
         mFormInfo.MyP8Client, _
          tmpSQL, _
           pAvi, False, 1, "") = False Then
@@ -515,7 +515,7 @@ L0:
         tmpSQL &= " order by FZHSWLH_CodeID"
         If mExportClass.xExport_ToFile( _
             sExportPath, _
-                clsExportTran.eExportFileType.CwKm, _
+                clsExportTran.eExportFileType.iExportProject, _
            mFormInfo.MyP8Client, _
             tmpSQL, _
              pAvi, False, iMaxProjectCount, "") = False Then
@@ -546,7 +546,7 @@ L0:
         tmpSQL &= " Order By KM_CodeID"
         If mExportClass.xExport_ToFile( _
             sExportPath, _
-                clsExportTran.eExportFileType.CwFhkm, _
+                clsExportTran.eExportFileType.iExportAccount, _
             mFormInfo.MyP8Client, _
             tmpSQL, _
              pAvi, False, iMaxProjectCount, "") = False Then
@@ -608,7 +608,7 @@ L0:
                 tmpSQL &= " order by 1,2"
                 If mExportClass.xExport_ToFile( _
                     sExportPath, _
-                        clsExportTran.eExportFileType.CwFhkmQc, _
+                        clsExportTran.eExportFileType.iExportGLBal, _
                     mFormInfo.MyP8Client, _
                     tmpSQL, _
                      pAvi, iPeriod > BegPeriod, 1, "") = False Then
@@ -638,7 +638,7 @@ L0:
             tmpSQL &= " order by ZZ.KM_CodeID,ZZ.FZHSWLH_CodeID"
             If mExportClass.xExport_ToFile( _
              sExportPath, _
-                clsExportTran.eExportFileType.CwFhkmQc, _
+                clsExportTran.eExportFileType.iExportGLBal, _
              mFormInfo.MyP8Client, _
              tmpSQL, _
               pAvi, False, iMaxProjectCount, "") = False Then
@@ -683,7 +683,7 @@ L0:
         tmpSQL &= " order by PZFL.PZID,PZFl.FLBH,PZFL.ZFLBH"
         If mExportClass.xExport_ToFile( _
           sExportPath, _
-              clsExportTran.eExportFileType.CwFhkmPz, _
+              clsExportTran.eExportFileType.iExportGLVoucher, _
           mFormInfo.MyP8Client, _
           tmpSQL, _
            pAvi, False, iMaxProjectCount, "") = False Then

@@ -15,7 +15,7 @@ Public Class frmBKERA
     Dim CurYear As Integer = iCurYear           '当前年
     Dim BegPeriod As Integer = iBegPeriod       '开始期间
     Dim EndPeriod As Integer = iEndPeriod       '结束期间
-    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.DB_Access        '数库类型
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer        '数库类型
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer     '最大项目核算层次
     Dim mDBName As String = ""          '账套数据库名
@@ -35,10 +35,10 @@ Public Class frmBKERA
         MyBase.OnP8Start(Nothing)
 
         ' Only ODBC collection, full-account export and Access are offered.
-        mFormInfo.eCollectType = clsComm.eCollectType.CollectType_ODBC
-        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.FullAcct}
-        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.DB_Access}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.DB_Access
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -214,7 +214,7 @@ Err_:
 
         ' DB_Oracle and DB_SQLServerA get mod(id,100) and other types get the % operator. Both
         ' yield the period number, so 202403 gives 3.
-        If m_DataBaseType = DBExpand.eDataBaseType.DB_Oracle Or m_DataBaseType = DBExpand.eDataBaseType.DB_SQLServerA Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Or m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             SQL = "select mod(id,100)"
         Else
             SQL = "select id%100"
@@ -369,7 +369,7 @@ Err_:
             Exit Function
         End If
         ' The progress object must exist before GetNode, since each conversion reports into pAvi.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.type_three_forma, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim pr As New p8Form.clsProStep(Me)
@@ -399,23 +399,23 @@ Err_:
 
         ' Periods, types, items, accounts, balances and vouchers run in this order. The type step
         ' sets iMaxProjectCount for the steps after it.
-        If iExportInfo.Contains(clsComm.eExportInfo.FullAcct) Then      '全科目获取
-            If CheckExportFile(clsExportTran.eExportFileType.LedgerDate) Then                                           '会计期间
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then      '全科目获取
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then                                           '会计期间
                 OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then '核算类型
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then '核算类型
                 OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.CustomerRef) Then     '核算内容
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then     '核算内容
                 OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ChartOfAccount) Then               '科目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then               '科目
                 OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.BalanceDetails) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.JournalDetails) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -431,7 +431,7 @@ Err_:
         Dim m_Fail As Boolean = False
 
         '生成总账日期
-        If m_DataBaseType = DBExpand.eDataBaseType.DB_Oracle Or m_DataBaseType = DBExpand.eDataBaseType.DB_SQLServerA Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Or m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             ' Same dialect choice as in OnLoadPeriod. Here the year comes from CurYear and periods
             ' are not filtered by Status.
             m_Sql = "select mod(id,100)"
@@ -444,7 +444,7 @@ Err_:
         m_Sql = m_Sql & " where id between " & CurYear & "00 and " & CurYear & "99"
         m_Sql = m_Sql & " and CorpID=" & ID
         m_Sql = m_Sql & " Order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.LedgerDate, mFormInfo.MyP8Client, m_Sql, pAvi) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, m_Sql, pAvi) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -495,7 +495,7 @@ Err_:
         m_Sql = m_Sql & " from " & fn_TBName("CP_ITEM")
         m_Sql = m_Sql & " where CorpID=" & ID
         m_Sql = m_Sql & " order by 1,2"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, m_Sql, pAvi) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, m_Sql, pAvi) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -573,7 +573,7 @@ Err_:
         m_Sql = m_Sql & " where CorpID=" & ID
         m_Sql = m_Sql & " and nodetype = 0 "
         m_Sql = m_Sql & " Order by 1,2"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.CustomerRef, mFormInfo.MyP8Client, m_Sql, pAvi, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, m_Sql, pAvi, , iMaxProjectCount) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -620,7 +620,7 @@ Err_:
         m_Sql = m_Sql & " left join ERA_Account b on a.ParentId=b.Id and a.CorpId=b.CorpId"
         m_Sql = m_Sql & " Where a.CorpId = " & ID
         m_Sql = m_Sql & " order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ChartOfAccount, mFormInfo.MyP8Client, m_Sql, pAvi, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, m_Sql, pAvi, , iMaxProjectCount) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -654,7 +654,7 @@ Err_:
             m_Sql = m_Sql & " group by periodid,code"
             m_Sql = m_Sql & " order by periodid,code"
             '执行
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.BalanceDetails, mFormInfo.MyP8Client, m_Sql, pAvi) = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, m_Sql, pAvi) = False Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -734,7 +734,7 @@ Err_:
                 m_Sql = m_Sql & " and len(rtrim(ltrim(replace(a.AssProperty,'/',' '))))-len(replace(a.AssProperty,'/',''))=2"
             End If
             m_Sql = m_Sql & "order by 1,2"
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.BalanceDetails, mFormInfo.MyP8Client, m_Sql, pAvi, , iMaxProjectCount) = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, m_Sql, pAvi, , iMaxProjectCount) = False Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -782,7 +782,7 @@ Err_:
         ' 202412.
         m_Sql = m_Sql & " and b.PeriodId between " & Format(CurYear, "0000") & Format(BegPeriod, "00") & " and " & Format(CurYear, "0000") & Format(EndPeriod, "00")
         m_Sql = m_Sql & " order by 2,3,4,5"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.JournalDetails, mFormInfo.MyP8Client, m_Sql, pAvi, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, m_Sql, pAvi, , iMaxProjectCount) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -825,13 +825,13 @@ Err_:
 
         ' Only DB_SQLServerA qualifies the name with mDBName. An unknown type returns an empty
         ' string.
-        If m_DataBaseType = DBExpand.eDataBaseType.DB_Access Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             sResult = sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.DB_FoxPro Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_FoxProv Then
             sResult = sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.DB_SQLServerA Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             sResult = mDBName & "." & sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.DB_Oracle Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sResult = sTableName
         End If
         If sAliasName <> "" Then

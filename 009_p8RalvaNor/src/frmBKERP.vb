@@ -26,7 +26,7 @@ Public Class frmBKERP
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
 
-    Private m_DataBaseType As eDataBaseType = eDataBaseType.DT_SQL2000
+    Private m_DataBaseType As eDataBaseType = eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     ''' <summary>
     ''' Stays 0 until OnTranProjectType sets it to 6. The auxiliary column loops in OnTranAccount
@@ -42,10 +42,10 @@ Public Class frmBKERP
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.Initial_Balance
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.base}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.DT_SQL2000, eDataBaseType.DT_Oracle, eDataBaseType.DT_SQL2008, eDataBaseType.DT_SQL2005}
-        mFormInfo.eDataBaseType = eDataBaseType.DT_SQL2000
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_SQLServer, eDataBaseType.eDB_Oracle, eDataBaseType.eDB_SQLServer, eDataBaseType.eDB_DB2}
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
 
     End Sub
@@ -212,7 +212,7 @@ p_Err:
 
         ' Oracle and DT_SQL2005 take mod(). The other types use the % operator. The same split
         ' appears in OnTranPeriod and OnTranGLVoucher.
-        If m_DataBaseType = eDataBaseType.DT_SQL2005 Or m_DataBaseType = eDataBaseType.DT_Oracle Then
+        If m_DataBaseType = eDataBaseType.eDB_DB2 Or m_DataBaseType = eDataBaseType.eDB_Oracle Then
             sqlCa = "select mod(id,100)"
         Else
             sqlCa = "select id%100"
@@ -367,7 +367,7 @@ p_Err:
     ''' </summary>
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput() Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Export, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim pStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(pStep.OnGetSetp)
@@ -406,30 +406,30 @@ p_Err:
 
         ' Order matters here. OnTranProjectType sets iMaxProjectCount, and the account, balance
         ' and voucher exports size their auxiliary columns from it.
-        If iExportInfo.Contains(clsComm.eExportInfo.base) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.Account) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
 
 
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -447,7 +447,7 @@ p_Err:
         OnTranPeriod = False
 
 
-        If m_DataBaseType = eDataBaseType.DT_SQL2005 Or m_DataBaseType = eDataBaseType.DT_Oracle Then
+        If m_DataBaseType = eDataBaseType.eDB_DB2 Or m_DataBaseType = eDataBaseType.eDB_Oracle Then
             strSQLTmp = "select mod(id,100)"
         Else
             strSQLTmp = "select id%100"
@@ -464,7 +464,7 @@ p_Err:
         strSQLTmp = strSQLTmp & " Order by 1"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Period, mFormInfo.MyP8Client, strSQLTmp, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, strSQLTmp, pAvi) Then
             Exit Function
         Else
             If pAvi.xStoped Then Exit Function
@@ -512,7 +512,7 @@ p_Err:
         strSQLTmp = strSQLTmp & " from " & fn_TBName("CP_WAREHOUSE")
         strSQLTmp = strSQLTmp & " where CorpID=" & ID
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, strSQLTmp, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSQLTmp, pAvi) Then
             Exit Function
         Else
             If pAvi.xStoped Then Exit Function
@@ -592,7 +592,7 @@ p_Err:
         ' This ORDER BY applies to the whole UNION, sorting by category and then code.
         strSQLTmp = strSQLTmp & " Order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, strSQLTmp, pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, strSQLTmp, pAvi, False, iMaxProjectCount) Then
             Exit Function
         Else
             If pAvi.xStoped Then Exit Function
@@ -631,11 +631,11 @@ p_Err:
         ' prefixes. For 10010101, with 1001 and 100101 present, the parent is 100101 and the level
         ' is 3. The leaf flag is 1 only when no longer code starts with b.code. Only the string
         ' concatenation syntax and the table qualification differ by dialect.
-        If m_DataBaseType = eDataBaseType.DT_Oracle Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             strSQLTmp = strSQLTmp & " ,(SELECT max(code) FROM " & fn_TBName("CP_ACCOUNT") & " where  b.code like code||'%' and b.code>code and CorpID=b.CorpID)"
             strSQLTmp = strSQLTmp & " ,(SELECT case when count(*)=0 then 1 else count(*)+1 end   FROM " & fn_TBName("CP_ACCOUNT") & " where  b.code like code||'%' and b.code>code and CorpID=b.CorpID)"
             strSQLTmp = strSQLTmp & " ,(SELECT case when count(*)=0 then 1 else 0 end FROM " & fn_TBName("CP_ACCOUNT") & " where  code like b.code||'%' and code>b.code and CorpID=b.CorpID)"
-        ElseIf m_DataBaseType = eDataBaseType.DT_SQL2005 Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_DB2 Then
             strSQLTmp = strSQLTmp & " ,(SELECT max(code) FROM " & fn_TBName("CP_ACCOUNT") & " where  substr(b.code,1,length(code))=code and b.code>code and CorpID=b.CorpID)"
             strSQLTmp = strSQLTmp & " ,(SELECT case when count(*)=0 then 1 else count(*)+1 end   FROM " & fn_TBName("CP_ACCOUNT") & " where  substr(b.code,1,length(code))=code and b.code>code and CorpID=b.CorpID)"
             strSQLTmp = strSQLTmp & " ,(SELECT case when count(*)=0 then 1 else 0 end FROM " & fn_TBName("CP_ACCOUNT") & " where  substr(code,1,length(b.code))=b.code and code>b.code and CorpID=b.CorpID)"
@@ -652,7 +652,7 @@ p_Err:
         strSQLTmp = strSQLTmp & " where b.CorpID=" & ID
         strSQLTmp = strSQLTmp & " Order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, strSQLTmp, pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, strSQLTmp, pAvi, False, iMaxProjectCount) Then
             Exit Function
         Else
             If pAvi.xStoped Then Exit Function
@@ -709,7 +709,7 @@ p_Err:
                 strSQLTmp = strSQLTmp & " group by a.Code"
                 strSQLTmp = strSQLTmp & " order by 1,2"
 
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, strSQLTmp, pAvi, i > BegPeriod) Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQLTmp, pAvi, i > BegPeriod) Then
                     Exit Function
                 Else
                     If pAvi.xStoped Then Exit Function
@@ -781,7 +781,7 @@ p_Err:
                 strSQLTmp = strSQLTmp & "," & i + 1
             Next i
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, strSQLTmp, pAvi, False, iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQLTmp, pAvi, False, iMaxProjectCount) Then
                 Exit Function
             Else
                 If pAvi.xStoped Then Exit Function
@@ -800,7 +800,7 @@ p_Err:
 
         strSQLTmp = "SELECT m.ID"
         strSQLTmp = strSQLTmp & ",m.VOUCHERDATE"
-        If m_DataBaseType = eDataBaseType.DT_SQL2005 Or m_DataBaseType = eDataBaseType.DT_Oracle Then
+        If m_DataBaseType = eDataBaseType.eDB_DB2 Or m_DataBaseType = eDataBaseType.eDB_Oracle Then
             strSQLTmp = strSQLTmp & ",mod(m.PERIODID,100)"
         Else
             strSQLTmp = strSQLTmp & ",m.PERIODID%100"
@@ -845,7 +845,7 @@ p_Err:
         ' Lines stay grouped under their voucher head, in line-number order.
         strSQLTmp = strSQLTmp & " order by m.PERIODID,m.ID,b.NUMBER"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, strSQLTmp, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSQLTmp, pAvi, , iMaxProjectCount) Then
             Exit Function
         Else
             If pAvi.xStoped Then Exit Function
@@ -869,13 +869,13 @@ p_Err:
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         sTableName = Trim(sTableName)
         fn_TBName = ""
-        If m_DataBaseType = eDataBaseType.DT_SQL2000 Then
+        If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             fn_TBName = sTableName
-        ElseIf m_DataBaseType = eDataBaseType.DT_SQL2008 Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             fn_TBName = sTableName
-        ElseIf m_DataBaseType = eDataBaseType.DT_Oracle Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_Oracle Then
             fn_TBName = mDBName & "." & sTableName
-        ElseIf m_DataBaseType = eDataBaseType.DT_SQL2005 Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_DB2 Then
             fn_TBName = sTableName
         End If
         If sAliasName <> "" Then

@@ -18,7 +18,7 @@ Partial Public Class frmBKSJSQL
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
 
-    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.x_MsSql2000
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
 
     Dim iMaxProjectCount As Integer
@@ -29,10 +29,10 @@ Partial Public Class frmBKSJSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.AcctAss
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.ExportData}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.x_MsSql2000}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.x_MsSql2000
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -364,26 +364,26 @@ ErrHandle:
         Else
             pAvi.xAddStep() '1
 
-            If iExportInfo.Contains(clsComm.eExportInfo.ExportData) Then
+            If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
                 ' The exports run in this fixed order. ProjectType must run before the others that
                 ' use iMaxProjectCount.
-                If CheckExportFile(clsExportTran.eExportFileType.Period) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                     OnTranPeriod()
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                     OnTranProjectType()
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.Project) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                     OnTranProject()
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.Account) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                     OnTranAccount()
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.GLBalance) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                     OnTranGLBal()
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                     OnTranGLVoucher()
                 End If
             End If
@@ -407,7 +407,7 @@ ErrHandle:
         CommandText += " and l.Year=" & CurYear & " and b.OrgID ='" & ID & "'"
         CommandText += " Order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Period, mFormInfo.MyP8Client, CommandText, pAvi, False, 1) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, CommandText, pAvi, False, 1) Then
 
         Else
             ' If stopped, the function returns False without advancing the progress.
@@ -440,7 +440,7 @@ ErrHandle:
         CommandText += " Select distinct 'gxxn','高新项目核算'  from  CP_gxxn"
         CommandText += " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, CommandText, pAvi, False, 1) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, CommandText, pAvi, False, 1) Then
 
         Else
             If pAvi.xStoped Then Exit Function
@@ -513,7 +513,7 @@ ErrHandle:
         CommandText += " from   CP_gxxn p where ID<>'-1' "
         CommandText += " order by 1,2,3"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, CommandText, pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, CommandText, pAvi, False, iMaxProjectCount) Then
 
         Else
             If pAvi.xStoped Then Exit Function
@@ -553,7 +553,7 @@ ErrHandle:
         CommandText += " where  C.ID  ='" & ID & "'"
         CommandText += " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.AccountAss, mFormInfo.MyP8Client, CommandText, pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, CommandText, pAvi, False, iMaxProjectCount) Then
 
         Else
             If pAvi.xStoped Then Exit Function
@@ -608,7 +608,7 @@ ErrHandle:
             CommandText += " order by 1,2"
 
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBalance, mFormInfo.MyP8Client, CommandText, pAvi, False, 1) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, CommandText, pAvi, False, 1) Then
                 Exit Function
             Else
                 If pAvi.xStoped Then Exit Function
@@ -659,7 +659,7 @@ ErrHandle:
             CommandText += "order by 1,2,3,4,5,6,7,8"
 
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBalance, mFormInfo.MyP8Client, CommandText, pAvi, False, iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, CommandText, pAvi, False, iMaxProjectCount) Then
                 Exit Function
             Else
                 If pAvi.xStoped Then Exit Function
@@ -709,7 +709,7 @@ ErrHandle:
         ' together.
         CommandText += " order by 3,4,5,7,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, CommandText, pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, CommandText, pAvi, False, iMaxProjectCount) Then
 
         Else
             If pAvi.xStoped Then Exit Function
@@ -750,13 +750,13 @@ Err_Renamed:
         sTableName = Trim(sTableName)
         fn_TBName = ""
         ' Only MsSql7 prefixes the table with mDBName.
-        If m_DataBaseType = DBExpand.eDataBaseType.x_MsSql2000 Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             fn_TBName = sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.x_Oracle Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             fn_TBName = sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.x_MsSql7 Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             fn_TBName = mDBName & "." & sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.xDB2 Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_DB2 Then
             fn_TBName = sTableName
 
         End If

@@ -31,10 +31,10 @@ Public Class frmBS6xAnywhere
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
         ' ============ 设置安装端信息 ========== 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eTableCollect
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eSybase}
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.eATFData}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eSybase
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_AnyWhere}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_AnyWhere
         m_DataBaseType = mFormInfo.eDataBaseType
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "ZT.DB"
@@ -58,7 +58,7 @@ Public Class frmBS6xAnywhere
         vFileName = CommLib.clsComm.xGetUninstall("*博硕会计软件*")
         If vFileName <> "" Then
             vFileNamePath = CommLib.clsComm.xGetUninstallPath(vFileName, "-f")
-            If Right(vFileNamePath, 1) <> "\" Then
+            If Strings.Right(vFileNamePath, 1) <> "\" Then
                 vFileNamePath = vFileNamePath & "\"
             End If
             vFileNamePath = vFileNamePath & "data\zt.db"
@@ -132,14 +132,14 @@ Hand:
         End If
         For i As Integer = 0 To vDa.Rows.Count - 1
             ' Rows with a blank code are skipped.
-            If clsComm.xFormat(vDa.Rows(i).Item(0), clsComm.iDataFormat.xString) <> "" Then
+            If clsComm.xFormat(vDa.Rows(i).Item(0), clsComm.iDataFormat.iString) <> "" Then
                 Dim dr As DataRow = vTa.NewRow
-                dr.Item("ZtBh") = clsComm.xFormat(vDa.Rows(i).Item(0), clsComm.iDataFormat.xString)
-                dr.Item("ZtName") = clsComm.xFormat(vDa.Rows(i).Item(1), clsComm.iDataFormat.xString)
-                dr.Item("Database") = sPath & clsComm.xFormat(vDa.Rows(i).Item(3), clsComm.iDataFormat.xString)
+                dr.Item("ZtBh") = clsComm.xFormat(vDa.Rows(i).Item(0), clsComm.iDataFormat.iString)
+                dr.Item("ZtName") = clsComm.xFormat(vDa.Rows(i).Item(1), clsComm.iDataFormat.iString)
+                dr.Item("Database") = sPath & clsComm.xFormat(vDa.Rows(i).Item(3), clsComm.iDataFormat.iString)
                 dr.Item("ServerName") = cobServer.Text
                 dr.Item("DBType") = m_DataBaseType
-                dr.Item("DispName") = clsComm.xFormat(vDa.Rows(i).Item(2), clsComm.iDataFormat.xString)
+                dr.Item("DispName") = clsComm.xFormat(vDa.Rows(i).Item(2), clsComm.iDataFormat.iString)
                 vTa.Rows.Add(dr)
             End If
         Next
@@ -245,7 +245,7 @@ Hand:
         m_DataBaseType = mFormInfo.eDataBaseType
         TVItems.Nodes.Clear()
         vDa = Nothing
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcctFile Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             vDa = OnLoadAcctFile(sFile)
         Else
             vDa = OnLoadDataFile(sFile)
@@ -332,7 +332,7 @@ Hand:
             Exit Function
         End If
 
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.eTextLine, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iNoBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim cStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(cStep.OnGetSetp(), 0)
@@ -365,13 +365,13 @@ Hand:
 
         ' Project types run before accounts because they set iMaxProjectCount, and the 'C', 'D'
         ' and 'X' codes in the account rows are the type codes written there.
-        If iExportInfo.Contains(clsComm.eExportInfo.eATFData) Then
-            If CheckExportFile(clsExportTran.eExportFileType.eYear_Period) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.eProject_type) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.eProject) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.eAccount) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.eAccount_Balance) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.ePZ_Data) Then OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         ' Step results aren't checked; once the define file is written this returns True even if a
@@ -384,7 +384,7 @@ Hand:
         Dim mSql As String = ""
         Dim bOK As Boolean = False
 
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.eBooks, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
 
@@ -416,7 +416,7 @@ Hand:
         mSQl = mSQl & " from zw_xmdm"
         mSQl = mSQl & " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProject_type, mFormInfo.MyP8Client, mSQl, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, mSQl, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -459,7 +459,7 @@ Hand:
         vSql = vSql & " where fifmx=0"
         vSql = vSql & " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProject, mFormInfo.MyP8Client, vSql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, vSql, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -496,7 +496,7 @@ Hand:
         vSql = vSql & " where fyear=" & CurYear
         vSql = vSql & " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAccount, mFormInfo.MyP8Client, vSql, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, vSql, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -517,7 +517,7 @@ Hand:
         If clsFormExpand.OnIsZZGLBal(mFormInfo) Then
             For i = BegPeriod To EndPeriod
                 ' The sixth argument is False only for the first period.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAccount_Balance, mFormInfo.MyP8Client, vSql, pAvi, i > BegPeriod) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vSql, pAvi, i > BegPeriod) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -548,7 +548,7 @@ Hand:
             ' value a literal.
             vSql = vSql & "       and z.fyear=" & CurYear & " and z.fterm=" & BegPeriod & " and z.fbzdm='" & Replace(vdBalbz, "'", "''") & "'"
             vSql = vSql & " Order By 1,2"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAccount_Balance, mFormInfo.MyP8Client, vSql, pAvi, False, iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vSql, pAvi, False, iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
         End If
         pAvi.xAddStep()
@@ -592,7 +592,7 @@ Hand:
         ' Keeps each voucher's lines together, in fxh order.
         vSql = vSql & " Order by zw_pzto.fpzxh,zw_pzti.fxh"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ePZ_Data, mFormInfo.MyP8Client, vSql, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, vSql, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -604,7 +604,7 @@ Hand:
         Dim TBName As String = ""
 
         ' Only SQL Server gets the database-qualified name. An alias is appended after a space.
-        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eSqlServer Then
+        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             TBName = mDBName & "." & sTableName
         Else
             TBName = sTableName

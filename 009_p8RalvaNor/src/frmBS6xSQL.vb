@@ -31,10 +31,10 @@ Public Class frmBS6xSQL
     End Sub
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.SUN
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.Export_Transfer}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eSqlServer}
-        m_DataBaseType = CommLib.DBExpand.eDataBaseType.eSqlServer
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
+        m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As ArrayList
@@ -56,7 +56,7 @@ errProc:
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput() Then Exit Function
 
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.MyProgressBarType, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
 
         mFormInfo.TranPgr = pAvi
         Dim p8Step As New p8Form.clsProStep(Me)
@@ -165,7 +165,7 @@ errProc:
                 m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, sDBName, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
             End If
             mFormInfo.MyP8Client.ConnectionString = m_sConn
-            OnLoadYear()
+            OnLoadYear(0, 0)
             OnLoadPeriod(Nothing)
 
 
@@ -220,8 +220,8 @@ errproc:
         CommLib.ModPub.MsgBox(Err.Description, MsgBoxStyle.Critical)
         Return OnLoadAcct
     End Function
-    Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
-        MyBase.OnLoadYear()
+    Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
+        MyBase.OnLoadYear(0, 0)
         Dim sSql As String = ""
         sSql = "select distinct min(fyear),max(fyear) "
         sSql = sSql & " from zw_pzto"
@@ -235,8 +235,8 @@ errproc:
             CommLib.ModPub.MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical)
             Exit Function
         End If
-        iStartYear = CommLib.clsComm.xFormat(dt.Rows(0)(0), CommLib.clsComm.iDataFormat.PrjCode)
-        iEndYear = CommLib.clsComm.xFormat(dt.Rows(0)(1), CommLib.clsComm.iDataFormat.PrjCode)
+        iStartYear = CommLib.clsComm.xFormat(dt.Rows(0)(0), CommLib.clsComm.iDataFormat.iInteger)
+        iEndYear = CommLib.clsComm.xFormat(dt.Rows(0)(1), CommLib.clsComm.iDataFormat.iInteger)
         MyBase.OnLoadYear(iStartYear, iEndYear)
     End Function
     Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
@@ -257,7 +257,7 @@ errproc:
         sSql = ""
         ' Always exports all 12 periods of CurYear.
         If mExportClass.xExportPeriod(sExportPath, _
-               CommLib.clsComm.ePeriodType.fn_P_All, 12, 0, CurYear, pAvi, Me.mFormInfo.MyP8Client) = False Then
+               CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, Me.mFormInfo.MyP8Client) = False Then
         ElseIf pAvi.xStoped Then
             Exit Function
         Else
@@ -290,7 +290,7 @@ errproc:
         sSql = sSql & " from zw_xmdm"
         sSql = sSql & " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eProjectClass, _
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, _
                                         Me.mFormInfo.MyP8Client, sSql, pAvi) = False Then
         ElseIf pAvi.xStoped Then
             Exit Function
@@ -337,7 +337,7 @@ errproc:
         ' Sorted by category letter, then code.
         sSql = sSql & " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eProject, _
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, _
                                         Me.mFormInfo.MyP8Client, sSql, pAvi) = False Then
         ElseIf pAvi.xStoped Then
             Exit Function
@@ -375,7 +375,7 @@ errproc:
         sSql = sSql & " FROM zw_kmdm"
         sSql = sSql & " where fyear=" & CurYear
         sSql = sSql & " Order By 1"
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eAccountPrj, _
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, _
                                         Me.mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then
         ElseIf pAvi.xStoped Then
             Exit Function
@@ -392,7 +392,7 @@ errproc:
             sSql = sSql & " from zw_kmye"
             sSql = sSql & " where fyear=" & CurYear
             sSql = sSql & " order by 2,1"
-            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eGLBal, _
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                                             Me.mFormInfo.MyP8Client, sSql, pAvi) = False Then
                 Exit Function
             ElseIf pAvi.xStoped Then
@@ -430,7 +430,7 @@ errproc:
             ' inside the SQL literal.
             sSql = sSql & "       and z.fyear=" & CurYear & " and z.fterm=" & BegPeriod & " and z.fbzdm='" & Replace(sBWB, "'", "''") & "'"
             sSql = sSql & " Order By 1,2"
-            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eGLBal, _
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                                             Me.mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then
                 Exit Function
             ElseIf pAvi.xStoped Then
@@ -474,7 +474,7 @@ errproc:
         ' BETWEEN includes both ends, so a 3 to 5 selection exports periods 3, 4 and 5.
         sSql = sSql & " and zw_pzto.fterm between " & BegPeriod & " and " & EndPeriod
         sSql = sSql & " Order by zw_pzto.fpzxh,zw_pzti.fxh"
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eVoucher, _
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, _
                                         mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then
         ElseIf pAvi.xStoped Then
             Exit Function
@@ -498,16 +498,16 @@ errproc:
         If mExportClass.xExportDefineFile(Me.m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) = False Then Exit Function
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.Export_Transfer) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             ' The order of these steps matters. OnTranProjectType sets iMaxProjectCount and sBWB,
             ' which the account, balance and voucher exports read. If the category step is not
             ' selected, those fields keep their earlier values.
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ePeriod) = True Then OnTranPeriod()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eProjectClass) = True Then OnTranProjectType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eProject) = True Then OnTranProject()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eAccount) = True Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eGLBal) = True Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eVoucher) = True Then OnTranGLVoucher()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) = True Then OnTranPeriod()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) = True Then OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) = True Then OnTranProject()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) = True Then OnTranAccount()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) = True Then OnTranGLBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         Return True

@@ -17,7 +17,7 @@ Public Class frmBSCWAcc
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As eDataBaseType = eDataBaseType.eAccess
+    Private m_DataBaseType As eDataBaseType = eDataBaseType.eDB_Access
     Private iExportInfo As ArrayList = mArrExportInfo
     Private m_sConn As String
 
@@ -25,9 +25,9 @@ Public Class frmBSCWAcc
         '初始化
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = eCollectType.eAuto
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.eExportAccountRL}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eAccess}
+        mFormInfo.eCollectType = eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_Access}
 
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "*.mdb"
@@ -166,7 +166,7 @@ L0:
         Dim vNode As TreeNode
 
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = eCollectStyle.eAcctFile Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             tbla = OnLoadAcctFile(sFile)
         Else
             tbla = OnLoadDataFile(sFile)
@@ -204,7 +204,7 @@ L0:
         If Not MyBase.OnCheckInput Then Exit Function
 
         'init
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eBaseForm, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim cls As New p8Form.clsProStep(Me)
 
@@ -246,24 +246,24 @@ L0:
         pAvi.xAddStep()
 
         'LOOP Exp-Import XML FILE
-        If iExportInfo.Contains(eExportInfo.eExportAccountRL) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             'Export Period
-            If CheckExportFile(eExportFileType.ePeriodFile) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
 
             '创建项目类型
             iMaxProjectCount = 0
-            If CheckExportFile(eExportFileType.eProjectTypeFile) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
 
-            If CheckExportFile(eExportFileType.eProjectFile) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
 
             '创建会计科目
-            If CheckExportFile(eExportFileType.eAccounCodeFile) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
 
             '创建科目初期
-            If CheckExportFile(eExportFileType.eGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
 
             '创建凭证
-            If CheckExportFile(eExportFileType.eGLVoucherFile) Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
         End If
 
@@ -283,7 +283,7 @@ L0:
         OnTranPeriod = False
 
         ' Twelve periods match the fixed list given by OnLoadPeriod.
-        If Not (mExportClass.xExportPeriod(sExportPath, ePeriodType.eONEPeriod, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) _
+        If Not (mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) _
              ) Then Exit Function
         ' A stop request ends the step before the progress counter advances.
         If pAvi.xStoped Then Exit Function
@@ -297,7 +297,7 @@ L0:
         OnTranProjectType = False
         Dim sSelCmd As String = ""
 
-        If Not (mExportClass.xExport_ToFile(sExportPath, eExportFileType.eProjectTypeFile _
+        If Not (mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType _
                      , mFormInfo.MyP8Client, sSelCmd, pAvi, False, iMaxProjectCount, "") _
          ) Then Exit Function
 
@@ -324,7 +324,7 @@ L0:
         Dim sSelCmd As String = "SELECT ACCOUNTCODE,F_ACCOUNTDESCRIPTION," _
             & "LEFT(ACCOUNTCODE,1),1,0 FROM ACCOUNT"
 
-        If Not (mExportClass.xExport_ToFile(sExportPath, eExportFileType.eAccounCodeFile _
+        If Not (mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount _
                      , mFormInfo.MyP8Client, sSelCmd, pAvi, False, iMaxProjectCount, "") _
                          ) Then Exit Function
 
@@ -344,10 +344,10 @@ L0:
             ' The opening balance is the debit total minus the credit total over all history
             ' before CurYear, e.g. debits 500 and credits 200 give 300.
             sSelCmd = "SELECT A.ACCOUNT,SUM(A.DEBITNATURALAMOUNT)-SUM(A.CREDITNATURALAMOUNT),0" _
-                & " FROM DOCUMENTDETAILHISTORY A WHERE YEAR(A.DOCUMENTDATE)<" & xFormat(CurYear, iDataFormat.eDataInteger) _
+                & " FROM DOCUMENTDETAILHISTORY A WHERE YEAR(A.DOCUMENTDATE)<" & xFormat(CurYear, iDataFormat.iInteger) _
                 & " GROUP BY A.ACCOUNT ORDER BY 1"
 
-            If Not (mExportClass.xExport_ToFile(sExportPath, eExportFileType.eGLBal _
+            If Not (mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal _
                          , mFormInfo.MyP8Client, sSelCmd, pAvi, False, iMaxProjectCount, "") _
                              ) Then Exit Function
 
@@ -358,12 +358,12 @@ L0:
             For i As Integer = BegPeriod To EndPeriod
                 sSelCmd = "SELECT A.ACCOUNT,SUM(A.DEBITNATURALAMOUNT)-SUM(A.CREDITNATURALAMOUNT),0," & _
                                     "SUM(A.DEBITHOMEAMOUNT),SUM(A.CREDITHOMEAMOUNT),0,0" & _
-                                    " FROM DOCUMENTDETAILHISTORY A WHERE YEAR(A.DOCUMENTDATE)<" & xFormat(CurYear, iDataFormat.eDataInteger)
+                                    " FROM DOCUMENTDETAILHISTORY A WHERE YEAR(A.DOCUMENTDATE)<" & xFormat(CurYear, iDataFormat.iInteger)
                 sSelCmd &= " GROUP BY A.ACCOUNT ORDER BY 1"
 
                 ' The flag is False only for the first period in the range; later periods pass
                 ' True to the same export file type.
-                If Not (mExportClass.xExport_ToFile(sExportPath, eExportFileType.eGLBal _
+                If Not (mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal _
                              , mFormInfo.MyP8Client, sSelCmd, pAvi, i > BegPeriod, 1, "") _
                                  ) Then Exit Function
 
@@ -385,11 +385,11 @@ L0:
         sSelCmd = "Select null as bzh,documentdate,month(documentdate),documenttype,documentnumber," & _
                     "0,account,f_detaildescription," & _
                     "debithomeamount,credithomeamount,0,0,mod_user" & _
-                    " from documentdetailhistory where year(documentdate)=" & xFormat(CurYear, iDataFormat.eDataInteger) & _
-                    " and month(documentdate) between " & xFormat(BegPeriod, iDataFormat.eDataInteger) & _
-                     " and " & xFormat(EndPeriod, iDataFormat.eDataInteger) & " order by 3,4,5"
+                    " from documentdetailhistory where year(documentdate)=" & xFormat(CurYear, iDataFormat.iInteger) & _
+                    " and month(documentdate) between " & xFormat(BegPeriod, iDataFormat.iInteger) & _
+                     " and " & xFormat(EndPeriod, iDataFormat.iInteger) & " order by 3,4,5"
 
-        If Not (mExportClass.xExport_ToFile(sExportPath, eExportFileType.eGLVoucherFile _
+        If Not (mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher _
                      , mFormInfo.MyP8Client, sSelCmd, pAvi, False, iMaxProjectCount, "") _
                          ) Then Exit Function
 

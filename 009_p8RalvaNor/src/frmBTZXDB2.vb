@@ -32,10 +32,10 @@ Public Class frmBTZXDB2
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
         '此行一定要放在MyBase.OnP8Start(Nothing)之后
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.NonCollect
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.Acct}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.ORACLE_8i}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.ORACLE_8i
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType
 
         ' The base is called a second time so it receives the filled-in form settings.
@@ -86,7 +86,7 @@ ErrorHandler:
 
         ' This lists the databases that contain T_ztbm; only the first one found is used to read
         ' the account sets.
-        DTTmp = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.SQLSERVER_2000,
+        DTTmp = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer,
             mFormInfo.MyP8Client, "T_ztbm")(0)
         If (DTTmp Is Nothing OrElse DTTmp.Rows.Count = 0) Then
             CommLib.ModPub.MsgBox("无博通资讯帐套！", MsgBoxStyle.Information, "")
@@ -144,7 +144,7 @@ ErrorProc:
            "master", Me.cobServer.Text, "", "",
            Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
 
-        DTTmp = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.SQLSERVER_2000,
+        DTTmp = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer,
             mFormInfo.MyP8Client, "T_ztbm")(0)
         If DTTmp Is Nothing Or DTTmp.Rows.Count = 0 Then
             CommLib.ModPub.MsgBox("无博通资讯帐套！", MsgBoxStyle.Information, "")
@@ -214,8 +214,8 @@ ErrorHandler:
         End If
 
         tmpDT = mFormInfo.MyP8Client.GetDataTable
-        iMaxYear = CommLib.clsComm.xFormat(vAcctTmp.Rows(0)(0), CommLib.clsComm.iDataFormat.iNumeric)
-        iMinYear = CommLib.clsComm.xFormat(vAcctTmp.Rows(0)(1), CommLib.clsComm.iDataFormat.iNumeric)
+        iMaxYear = CommLib.clsComm.xFormat(vAcctTmp.Rows(0)(0), CommLib.clsComm.iDataFormat.iInteger)
+        iMinYear = CommLib.clsComm.xFormat(vAcctTmp.Rows(0)(1), CommLib.clsComm.iDataFormat.iInteger)
         MyBase.OnLoadYear(iMinYear, iMaxYear)
 
 Finally_:
@@ -248,9 +248,9 @@ Finally_:
 
         ' The load type decides whether account sets come from one database or from every database
         ' that contains T_ztbm.
-        If (m_eLoadType = p8Form.frmP8Form.eLoadType.SingleAccount) Then
+        If (m_eLoadType = p8Form.frmP8Form.eLoadType.Acct) Then
             tmpDT = OnLoadAcct()
-        ElseIf (m_eLoadType = p8Form.frmP8Form.eLoadType.MultiAccount) Then
+        ElseIf (m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore) Then
             tmpDT = OnLoadAcctMore()
         Else
             tmpDT = Nothing
@@ -315,8 +315,8 @@ ErrorHandler:
         If Not Me.OnCheckInput() Then Exit Function
         ' Controls are disabled while the export runs and are re-enabled in CompleteProc.
         Me.EnableTranStatus(False)
-        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.pgrTrackMove Or SysProg.SysProgress.FormStyle.pgrDoSeconds Or SysProg.SysProgress.FormStyle.pgrCenter,
-                        SysProg.SysProgress.AviType.GeneralTransfer)
+        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iUp_Down,
+                        SysProg.SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf Me.WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf Me.CompleteProc
 
@@ -388,13 +388,13 @@ ErrorHandler:
         TranPgr.AddStep()
         ' Files are written in this order: periods, voucher types, vouchers, accounts, balances
         ' and voucher lines. Each one is written only if CheckExportFile lists its type.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.Acct) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Period) Then OnTranPeriod() '期间文件
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLVouchType) Then OnTranProjectType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLVouch) Then OnTranProject()
-            If (CheckExportFile(CommLib.clsExportTran.eExportFileType.Acct)) Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLBal) Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLData) Then OnTranGLVoucher()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod() '期间文件
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If (CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount)) Then OnTranAccount()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         Ret = True
@@ -411,7 +411,7 @@ Finally_:
         Ret = False
 
         ' This writes 12 monthly periods for CurYear.
-        If Not (mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.Month, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client)) Then
+        If Not (mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client)) Then
             GoTo Finally_
         End If
         If TranPgr.Stoped Then GoTo Finally_
@@ -432,7 +432,7 @@ Finally_:
         iMaxProjectCount = 0
         Ret = False
 
-        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLVouchType, mFormInfo.MyP8Client,
+        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client,
                     sSQL, TranPgr, False, 1)) Then
             GoTo Finally_
         End If
@@ -452,7 +452,7 @@ Finally_:
 
         Ret = False
 
-        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLVouch, mFormInfo.MyP8Client,
+        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client,
                     sSQL, TranPgr, False, 1)) Then
             GoTo Finally_
         End If
@@ -481,7 +481,7 @@ Finally_:
         sSQL &= " where zhtbm='" & vAcct(0).ToString.Replace("'", "''") & "'"
         sSQL &= " Order By 1"
 
-        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Acct, mFormInfo.MyP8Client,
+        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client,
                 sSQL, TranPgr, False, iMaxProjectCount)) Then
             GoTo Finally_
         End If
@@ -523,7 +523,7 @@ Finally_:
 
                 ' The flag is False only for the first period of the range; every later period
                 ' passes True to the same GLBal file.
-                If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client,
+                If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client,
 sSQL, TranPgr, (i > BegPeriod), 1)) Then
                     GoTo Finally_
                 End If
@@ -548,7 +548,7 @@ sSQL, TranPgr, (i > BegPeriod), 1)) Then
             sSQL &= " group by b.kmbm"
             sSQL &= " ORDER BY b.kmbm"
 
-            If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client,
+            If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client,
                     sSQL, TranPgr, False, iMaxProjectCount)) Then
                 GoTo Finally_
             End If
@@ -596,7 +596,7 @@ Finally_:
         ' stay together.
         sSQL &= " ORDER BY 3,4,5 "
 
-        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLData, mFormInfo.MyP8Client,
+        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client,
                     sSQL, TranPgr, False, iMaxProjectCount)) Then
             GoTo Finally_
         End If

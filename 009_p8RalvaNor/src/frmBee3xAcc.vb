@@ -12,7 +12,7 @@ Public Class frmBee3xAcc
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = eDataBaseType.Access2003
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = eDataBaseType.eDB_Access
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim mDBName As String = ""
@@ -25,9 +25,9 @@ Public Class frmBee3xAcc
     Dim sID As String = ""
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.Single
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.GLVoucher_Sheet_Table}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.Access2003}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "BEEACCNT.INI"
         mFormInfo.AcctFileCaption = "小蜜蜂帐套文件(BEEACCNT.INI)"
@@ -247,7 +247,7 @@ L0:
         TVItems.Nodes.Clear()
         Dim DataTable As DataTable = Nothing
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.AcctFile Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             DataTable = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             DataTable = OnLoadDataFile(sFile)
@@ -327,7 +327,7 @@ L0:
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput Then Exit Function
         ' The progress object must exist before GetNode, because every batch reports through pAvi.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.MainAndSub, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iDoubleBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim demo As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(demo.OnGetSetp, 0)
@@ -353,23 +353,23 @@ L0:
             Exit Function
         End If
         pAvi.xAddStep()
-        If iExportInfo.Contains(clsComm.eExportInfo.GLVoucher_Sheet_Table) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Period) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ProjectType) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Project) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Account) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLBal) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLVoucher) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -380,7 +380,7 @@ L0:
         Dim Sql As String = ""
         OnTranPeriod = False
         ' 期间
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -396,7 +396,7 @@ L0:
         Sql = "SELECT distinct 'W'"
         Sql += ",'往来核算' from sys000"
         Sql += " ORDER BY 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, Sql, pAvi, False, 1) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, Sql, pAvi, False, 1) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -410,7 +410,7 @@ L0:
         Sql += ",KHName,'',1,1"
         Sql += " from " & m_Table & "K4"
         Sql += " order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, Sql, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, Sql, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -432,7 +432,7 @@ L0:
         Sql += " Left Join " & m_Table & "K0 as b"
         Sql += " On a.KMLB = b.dm"
         Sql += " Order By a.kmbm"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, Sql, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, Sql, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -467,7 +467,7 @@ L0:
                 Sql += " order by 1,2"
                 ' The sixth argument is False only on the first pass of the loop. Every later
                 ' period is written with True.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, Sql, pAvi, iPeriod > BegPeriod, 1) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, Sql, pAvi, iPeriod > BegPeriod, 1) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -492,7 +492,7 @@ L0:
             Sql += " LEFT JOIN " & m_Table & "KD as s on y.KMBM=s.KMBM and y.KHBM=s.KHBM"
             Sql += " where y.KZWBZL = '$$$'"
             Sql += " order by 1,2"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, Sql, pAvi, , iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, Sql, pAvi, , iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -529,7 +529,7 @@ L0:
         ' This ordering keeps all lines of one voucher together, in month and voucher-number
         ' order.
         Sql += " order by m.yue,m.pdh,m.bh"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, Sql, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, Sql, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

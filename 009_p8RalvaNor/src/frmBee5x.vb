@@ -39,10 +39,10 @@ Partial Public Class frmBee5x
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         ' The base is first called with Nothing, then again after mFormInfo has been filled.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.SCXJ
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         ' Only the general ledger export is offered, from Access or SQL Server sources.
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.GL}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.Access, CommLib.DBExpand.eDataBaseType.SQL2000}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access, CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         '===ACCOUNT===
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "*Account*.ini"
@@ -217,7 +217,7 @@ hErr:
                             ' Path.
                             drItem.Item("ServerName") = sTmp2 & "\" & sTmp1
                         End If
-                        drItem.Item("DBType") = IIf(sTmp = "SQLSERVER", CommLib.DBExpand.eDataBaseType.SQL2000, CommLib.DBExpand.eDataBaseType.Access)
+                        drItem.Item("DBType") = IIf(sTmp = "SQLSERVER", CommLib.DBExpand.eDataBaseType.eDB_SQLServer, CommLib.DBExpand.eDataBaseType.eDB_Access)
                         drItem.Item("DispName") = sFlag & "(" & sTmp & ")"
                         drItem.Item("FL") = "Y"
                         dtTmp.Rows.Add(drItem)
@@ -249,7 +249,7 @@ hErr:
 
         OnLoadAcctMore = dtAcct
         ' This method returns Nothing for any database type other than SQL2000.
-        If m_DataBaseType <> CommLib.DBExpand.eDataBaseType.SQL2000 Then
+        If m_DataBaseType <> CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             Exit Function
         End If
         sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
@@ -276,8 +276,8 @@ hErr:
             ' SELECT returns that database's name only if it holds a user table SYS000, so the
             ' result lists only databases with that table. Single quotes are doubled for the
             ' literal, and "]" is doubled for the bracketed name.
-            sSQL = sSQL & " select '" & Replace(CommLib.clsComm.xFormat(dtAcctTmp.Rows(i).Item(0), CommLib.clsComm.iDataFormat.StringType, Nothing, 0), "'", "''") & "' n1"
-            sSQL = sSQL & " from [" & Replace(CommLib.clsComm.xFormat(dtAcctTmp.Rows(i).Item(0), CommLib.clsComm.iDataFormat.StringType, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
+            sSQL = sSQL & " select '" & Replace(CommLib.clsComm.xFormat(dtAcctTmp.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n1"
+            sSQL = sSQL & " from [" & Replace(CommLib.clsComm.xFormat(dtAcctTmp.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
             sSQL = sSQL & " where upper(name) ='SYS000' and type ='U'"
         Next
         If sSQL <> "" Then
@@ -306,18 +306,18 @@ hErr:
             Exit Function
         End If
         For i = 0 To dtAcct.Rows.Count - 1
-            If CommLib.clsComm.xFormat(dtAcct.Rows(i).Item(0), CommLib.clsComm.iDataFormat.StringType, Nothing, 0) <> "" Then
+            If CommLib.clsComm.xFormat(dtAcct.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 drItem = dtTmp1.NewRow
                 ' ZtBh and the DispName prefix come from the row index, so a skipped empty name
                 ' leaves a gap in the numbering.
                 drItem.Item("ZtBh") = Format(i + 1, "000")
-                drItem.Item("ZtName") = CommLib.clsComm.xFormat(dtAcct.Rows(i).Item(0), CommLib.clsComm.iDataFormat.StringType, Nothing, 0)
-                drItem.Item("Database") = CommLib.clsComm.xFormat(dtAcct.Rows(i).Item(0), CommLib.clsComm.iDataFormat.StringType, Nothing, 0)
+                drItem.Item("ZtName") = CommLib.clsComm.xFormat(dtAcct.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                drItem.Item("Database") = CommLib.clsComm.xFormat(dtAcct.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 drItem.Item("ServerName") = Me.cobServer.Text
                 drItem.Item("DBType") = m_DataBaseType
                 ' DispName has the form "001|name". iniTranPar takes the part after "|" as the
                 ' company name.
-                drItem.Item("DispName") = Format(i + 1, "000") & "|" & CommLib.clsComm.xFormat(dtAcct.Rows(i).Item(0), CommLib.clsComm.iDataFormat.StringType, Nothing, 0)
+                drItem.Item("DispName") = Format(i + 1, "000") & "|" & CommLib.clsComm.xFormat(dtAcct.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 drItem.Item("FL") = "N"
                 dtTmp1.Rows.Add(drItem)
             End If
@@ -341,7 +341,7 @@ hErr:
         OnLoadAcct = dtAcct
         ' Only SQL Server connects to master. Other types get an empty database name.
         Select Case m_DataBaseType
-            Case CommLib.DBExpand.eDataBaseType.SQL2000
+            Case CommLib.DBExpand.eDataBaseType.eDB_SQLServer
                 sDatabase = "master"
         End Select
         sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, sDatabase, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
@@ -374,15 +374,15 @@ hErr:
             Exit Function
         End If
         For i = 0 To dtAcct.Rows.Count - 1
-            If CommLib.clsComm.xFormat(dtAcct.Rows(i).Item(0), CommLib.clsComm.iDataFormat.StringType, Nothing, 0) <> "" Then
+            If CommLib.clsComm.xFormat(dtAcct.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 drItem = dtTmp1.NewRow
                 drItem.Item("ZtBh") = Format(i + 1, "000")
-                drItem.Item("ZtName") = CommLib.clsComm.xFormat(dtAcct.Rows(i).Item(0), CommLib.clsComm.iDataFormat.StringType, Nothing, 0)
-                drItem.Item("Database") = CommLib.clsComm.xFormat(dtAcct.Rows(i).Item(1), CommLib.clsComm.iDataFormat.StringType, Nothing, 0)
+                drItem.Item("ZtName") = CommLib.clsComm.xFormat(dtAcct.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                drItem.Item("Database") = CommLib.clsComm.xFormat(dtAcct.Rows(i).Item(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 drItem.Item("ServerName") = Me.cobServer.Text
                 drItem.Item("DBType") = m_DataBaseType
-                drItem.Item("DispName") = Format(i + 1, "000") & "|" & CommLib.clsComm.xFormat(dtAcct.Rows(i).Item(0), CommLib.clsComm.iDataFormat.StringType, Nothing, 0)
-                drItem.Item("FL") = CommLib.clsComm.xFormat(dtAcct.Rows(i).Item(4), CommLib.clsComm.iDataFormat.StringType, Nothing, 0)
+                drItem.Item("DispName") = Format(i + 1, "000") & "|" & CommLib.clsComm.xFormat(dtAcct.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                drItem.Item("FL") = CommLib.clsComm.xFormat(dtAcct.Rows(i).Item(4), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 dtTmp1.Rows.Add(drItem)
             End If
         Next
@@ -416,7 +416,7 @@ hErr:
             drItem.Item("ZtName") = CommLib.clsComm.xGetFileNameWOExt(sFile)
             drItem.Item("Database") = sFile
             drItem.Item("ServerName") = Me.cobServer.Text
-            drItem.Item("DBType") = CommLib.DBExpand.eDataBaseType.Access
+            drItem.Item("DBType") = CommLib.DBExpand.eDataBaseType.eDB_Access
             drItem.Item("DispName") = 1 & "|" & CommLib.clsComm.xGetFileNameWOExt(sFile)
             drItem.Item("FL") = "N"
             dtTmp.Rows.Add(drItem)
@@ -453,14 +453,14 @@ hErr:
         Else
             ' Only the first row with ID > 0 is used, which is the lowest ID. The columns are 0
             ' ID, 1 Name, 2 server, 3 BWB, 4 Use_Month, 5 Use_Year, 6 NIAN, 7 YUE.
-            sID = CommLib.clsComm.xFormat(dtTmp.Rows(0).Item(0), CommLib.clsComm.iDataFormat.Double, Nothing, 0)
-            EndYear = CommLib.clsComm.xFormat(dtTmp.Rows(0).Item(5), CommLib.clsComm.iDataFormat.Double, Nothing, 0)
-            BegYear = CommLib.clsComm.xFormat(dtTmp.Rows(0).Item(6), CommLib.clsComm.iDataFormat.Double, Nothing, 0)
-            iUse_Year = CommLib.clsComm.xFormat(dtTmp.Rows(0).Item(5), CommLib.clsComm.iDataFormat.Double, Nothing, 0)
-            iCur_Year = CommLib.clsComm.xFormat(dtTmp.Rows(0).Item(6), CommLib.clsComm.iDataFormat.Double, Nothing, 0)
-            iBegPrd = CommLib.clsComm.xFormat(dtTmp.Rows(0).Item(4), CommLib.clsComm.iDataFormat.Double, Nothing, 0)
-            iEndPrd = CommLib.clsComm.xFormat(dtTmp.Rows(0).Item(7), CommLib.clsComm.iDataFormat.Double, Nothing, 0)
-            txtCustName.Text = CommLib.clsComm.xFormat(dtTmp.Rows(0).Item(1), CommLib.clsComm.iDataFormat.StringType, Nothing, 0)
+            sID = CommLib.clsComm.xFormat(dtTmp.Rows(0).Item(0), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+            EndYear = CommLib.clsComm.xFormat(dtTmp.Rows(0).Item(5), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+            BegYear = CommLib.clsComm.xFormat(dtTmp.Rows(0).Item(6), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+            iUse_Year = CommLib.clsComm.xFormat(dtTmp.Rows(0).Item(5), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+            iCur_Year = CommLib.clsComm.xFormat(dtTmp.Rows(0).Item(6), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+            iBegPrd = CommLib.clsComm.xFormat(dtTmp.Rows(0).Item(4), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+            iEndPrd = CommLib.clsComm.xFormat(dtTmp.Rows(0).Item(7), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+            txtCustName.Text = CommLib.clsComm.xFormat(dtTmp.Rows(0).Item(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
         End If
         ' Use_Year is passed as the start year and NIAN as the end year. If SYS000 returns no
         ' rows, both stay 0.
@@ -513,14 +513,14 @@ hErr:
         Me.TVItems.Nodes.Clear()
         dtAcct = Nothing
         m_sFile = sFile
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Access Then
-            If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.Account Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
+            If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
                 dtAcct = OnLoadAcctFile(mFormInfo.mAcctFile)
             Else
                 dtAcct = OnLoadDataFile(sFile)
             End If
         Else
-            If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.Account Then
+            If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
                 dtAcct = OnLoadAcct()
             Else
                 dtAcct = OnLoadAcctMore()
@@ -564,7 +564,7 @@ hErr:
             txtCustName.Text = e.Text
 
             If bolConWithServer Then '链接主数据库
-                If m_DataBaseType = CommLib.DBExpand.eDataBaseType.SQL2000 Then
+                If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
                     ' FL is "Y" only for rows read from the ini file. Those rows connect with the
                     ' account set's own user ID and password.
                     If FL = "Y" Then
@@ -645,7 +645,7 @@ hErr:
             sCompanyName = Trim(e.Text)
         End If
         If bolConWithServer Then '链接主数据库
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.SQL2000 Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
                 If FL = "Y" Then
                     m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, mDBName, sServer, "", "", mFormInfo.AcctUid, mFormInfo.AcctPwd, "", "", "")
                 Else
@@ -673,7 +673,7 @@ hErr:
     Public Overrides Function OnTranProc() As Boolean
         Dim pSteps As p8Form.clsProStep
         If OnCheckInput() = False Then Exit Function
-		pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.yuanjiao, Me)
+		pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         pSteps = New p8Form.clsProStep(Me)
 		pAvi.xSetProgressStep(pSteps.OnGetSetp(), 0)
@@ -701,7 +701,7 @@ hErr:
         ' into the table prefix. For example, ID 7 becomes "007" after the year. Every export
         ' query builds its table names from this prefix plus a suffix such as K8, KB or P1, so the
         ' prefix must be set before any of them run.
-        m_Table = Format(CurYear, "0000") & Format(CommLib.clsComm.xFormat(sID, CommLib.clsComm.iDataFormat.Double, Nothing, 0), "000")
+        m_Table = Format(CurYear, "0000") & Format(CommLib.clsComm.xFormat(sID, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0), "000")
 
         ' The period count is EndPeriod - BegPeriod + 1. For periods 4 to 9 that is 6.
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") = False Then Exit Function
@@ -709,26 +709,26 @@ hErr:
 		' The export order is periods, auxiliary categories, auxiliary items, accounts, opening
 		' balances, then vouchers. Each step runs only if its file type was selected, and the step
 		' results are not checked here.
-		If (iExportInfo.Contains(CommLib.clsComm.eExportInfo.GL)) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Period) Then
+		If (iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin)) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ProjectType) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Project) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
             '会计科目
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Account) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
             '初期余额
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLBal) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
             '凭证
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLVoucher) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -740,7 +740,7 @@ hErr:
 		Dim sSQL As String = ""
         OnTranPeriod = False
         ' Periods are always written as 12 months of CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
 		pAvi.xAddStep()
         OnTranPeriod = True
@@ -765,7 +765,7 @@ hErr:
         sSQL = sSQL & ",'个人核算' from sys000"
         sSQL = sSQL & " ORDER BY 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -776,7 +776,7 @@ hErr:
         OnTranProject = False
         ' The two branches differ only in delimiting table names. m_Table begins with digits, so
         ' the SQL Server form encloses each name in brackets.
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Access Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             sSQL = "select 'W',KHBH"
             sSQL = sSQL & ",KHName,'',1,1"
             sSQL = sSQL & " from " & m_Table & "K4"
@@ -804,7 +804,7 @@ hErr:
         ' Rows are sorted by category code, then by item code.
         sSQL = sSQL & " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -816,7 +816,7 @@ hErr:
         sSQL = "SELECT a.kmbm"
         sSQL = sSQL & ",a.kmmc"
         sSQL = sSQL & ",b.ID"
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Access Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             ' A YEFX value of 'J' gives direction 1 and anything else gives -1. The next column
             ' counts how many of USE_KH, USE_BM and USE_ZY are 'Y' (0 to 3). The three after it
             ' give the matching codes W, B and G, or ''.
@@ -841,7 +841,7 @@ hErr:
             sSQL = sSQL & " On a.KMLB = b.dm"
         End If
         sSQL = sSQL & " Order By a.kmbm"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -859,7 +859,7 @@ hErr:
             For i = BegPeriod To EndPeriod
                 sSQL = "SELECT y.KMBM, "
                 sSQL = sSQL & i
-                If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Access Then
+                If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                     ' The i - 1 suffix picks the balance column that ends the period before i,
                     ' while the debit and credit columns use i itself. For i = 3 the query reads
                     ' ZYE2, SYE2, ZYJ3, ZYD3, SYJ3 and SYD3.
@@ -891,7 +891,7 @@ hErr:
                 sSQL = sSQL & " order by 1"
                 ' The boolean argument is False only on the first pass (i = BegPeriod) and True on
                 ' every later period.
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -901,7 +901,7 @@ hErr:
             sSQL = sSQL & ",'' as fCustID"
             sSQL = sSQL & ",'' as fBMID"
             sSQL = sSQL & ",'' as fZYID"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Access Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sSQL = sSQL & ",iif(b.YEFX='J',1,-1) * y.ZYE" & BegPeriod - 1 & " as Bal"
                 sSQL = sSQL & ",iif(b.YEFX='J',1,-1) * s.SYE" & BegPeriod - 1 & " as Qty"
                 sSQL = sSQL & " FROM (" & m_Table & "KB as y "
@@ -922,7 +922,7 @@ hErr:
             sSQL = sSQL & ",y.KHBM as fCustID"
             sSQL = sSQL & ",'无' as fBMID"
             sSQL = sSQL & ",'无' as fZYID"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Access Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sSQL = sSQL & ",iif(b.YEFX='J',1,-1) * y.KZYE" & BegPeriod - 1 & " as Bal"
                 sSQL = sSQL & ",iif(b.YEFX='J',1,-1) * s.KSYE" & BegPeriod - 1 & " as Qty"
                 sSQL = sSQL & " FROM (" & m_Table & "KE as y"
@@ -943,7 +943,7 @@ hErr:
             sSQL = sSQL & ",'无' as fCustID"
             sSQL = sSQL & ",y.BMBM as fBMID"
             sSQL = sSQL & ",'无' as fZYID"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Access Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sSQL = sSQL & ",iif(b.YEFX='J',1,-1) * y.BZYE" & BegPeriod - 1 & " as Bal"
                 sSQL = sSQL & ",iif(b.YEFX='J',1,-1) * s.BSYE" & BegPeriod - 1 & " as Qty"
                 sSQL = sSQL & " FROM (" & m_Table & "KH as y"
@@ -962,7 +962,7 @@ hErr:
             sSQL = sSQL & ",'无' as fCustID"
             sSQL = sSQL & ",'无' as fBMID"
             sSQL = sSQL & ",y.ZYBM as fZYID"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Access Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sSQL = sSQL & ",iif(b.YEFX='J',1,-1) * y.ZZYE" & BegPeriod - 1 & " as Bal"
                 sSQL = sSQL & ",iif(b.YEFX='J',1,-1) * s.ZSYE" & BegPeriod - 1 & " as Qty"
                 sSQL = sSQL & " FROM (" & m_Table & "KK as y"
@@ -977,7 +977,7 @@ hErr:
             End If
             sSQL = sSQL & " where y.ZZWBZL = '$$$'"
             sSQL = sSQL & " order by 1,2"
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -987,7 +987,7 @@ hErr:
     Private Function OnTranGLVoucher() As Boolean
         Dim sSQL As String = ""
         OnTranGLVoucher = False
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Access Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             ' This puts a null in the first column, as the bare NULL in the SQL Server branch
             ' does.
             sSQL = "SELECT iif(1=1,NULL,0)"
@@ -1007,7 +1007,7 @@ hErr:
         sSQL = sSQL & ",m.bmbm"
         sSQL = sSQL & ",m.zybm"
         sSQL = sSQL & ",m.zy"
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Access Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             ' Amount and quantity are split by jd. 'J' goes to the debit column and any other
             ' value goes to the credit column.
             sSQL = sSQL & ",iif(m.jd = 'J',m.je,0)"
@@ -1035,7 +1035,7 @@ hErr:
         ' This ordering keeps each voucher's lines together and in sequence: month, category,
         ' number, then line.
         sSQL = sSQL & " order by m.yue,m.lb,m.pdh,m.bh"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

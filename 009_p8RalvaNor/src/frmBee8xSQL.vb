@@ -20,7 +20,7 @@ Public Class frmBee8xSQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.SQLServer
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private m_sConn As String
@@ -34,9 +34,9 @@ Public Class frmBee8xSQL
 
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.eRalvaNor_ExportData
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.eGL}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SQLServer}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
 
     End Sub
@@ -137,16 +137,16 @@ Err_:
 
 
         For i As Integer = 0 To datatabRData.Rows.Count - 1
-            If xFormat(datatabRData.Rows(i).Item(0), clsComm.iDataFormat.sString, Nothing, 0) <> "" Then
+            If xFormat(datatabRData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 Dim dr As DataRow = AcctTable.NewRow()
                 ' The number comes from the row index, so a skipped blank name leaves a gap: rows
                 ' 0 and 2 give "001" and "003".
                 dr("ZtBh") = Format(i + 1, "000")
-                dr("ZtName") = xFormat(datatabRData.Rows(i).Item(0), clsComm.iDataFormat.sString, Nothing, 0)
-                dr("Database") = xFormat(datatabRData.Rows(i).Item(2), clsComm.iDataFormat.sString, Nothing, 0)
+                dr("ZtName") = xFormat(datatabRData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                dr("Database") = xFormat(datatabRData.Rows(i).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
                 dr("ServerName") = mFormInfo.AcctServer
                 dr("DBType") = m_DataBaseType
-                dr("DispName") = Format(i + 1, "000") & "|" & xFormat(datatabRData.Rows(i).Item(0), clsComm.iDataFormat.sString, Nothing, 0)
+                dr("DispName") = Format(i + 1, "000") & "|" & xFormat(datatabRData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 AcctTable.Rows.Add(dr)
             End If
         Next
@@ -191,11 +191,11 @@ ErrH:
             If sSQl <> "" Then sSQl = sSQl & " Union All "
             ' Quotes are doubled inside literals and ']' is doubled inside the bracketed database
             ' name, so names containing those characters still form valid SQL.
-            sSQl = sSQl & " select '" & Replace(xFormat(rsName.Rows(i).Item(0), clsComm.iDataFormat.sString, Nothing, 0), "'", "''") & "' n1"
-            sSQl = sSQl & ",'" & Replace(xFormat(rsName.Rows(i).Item(0), clsComm.iDataFormat.sString, Nothing, 0), "'", "''") & "' n2"
-            sSQl = sSQl & ",'" & Replace(xFormat(rsName.Rows(i).Item(0), clsComm.iDataFormat.sString, Nothing, 0), "'", "''") & "' n3"
-            sSQl = sSQl & ",'" & Replace(xFormat(rsName.Rows(i).Item(0), clsComm.iDataFormat.sString, Nothing, 0), "'", "''") & "' n4"
-            sSQl = sSQl & " from [" & Replace(xFormat(rsName.Rows(i).Item(0), clsComm.iDataFormat.sString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
+            sSQl = sSQl & " select '" & Replace(xFormat(rsName.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n1"
+            sSQl = sSQl & ",'" & Replace(xFormat(rsName.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n2"
+            sSQl = sSQl & ",'" & Replace(xFormat(rsName.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n3"
+            sSQl = sSQl & ",'" & Replace(xFormat(rsName.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n4"
+            sSQl = sSQl & " from [" & Replace(xFormat(rsName.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
             ' Only databases that have a user table named GLAcct are kept, one UNION ALL branch
             ' per database.
             sSQl = sSQl & " where name ='GLAcct' and type ='U'"
@@ -225,14 +225,14 @@ ErrH:
 
 
         For i As Integer = 0 To DebTable.Rows.Count - 1
-            If xFormat(DebTable.Rows(i).Item(0), clsComm.iDataFormat.sString, Nothing, 0) <> "" Then
+            If xFormat(DebTable.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 Dim dr As DataRow = AcctTable.NewRow()
                 dr("ZtBh") = Format(i + 1, "000")
-                dr("ZtName") = xFormat(DebTable.Rows(i).Item(0), clsComm.iDataFormat.sString, Nothing, 0)
-                dr("Database") = xFormat(DebTable.Rows(i).Item(0), clsComm.iDataFormat.sString, Nothing, 0)
+                dr("ZtName") = xFormat(DebTable.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                dr("Database") = xFormat(DebTable.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 dr("ServerName") = Me.cobServer.Text
                 dr("DBType") = m_DataBaseType
-                dr("DispName") = Format(i + 1, "000") & "|" & xFormat(DebTable.Rows(i).Item(0), clsComm.iDataFormat.sString, Nothing, 0)
+                dr("DispName") = Format(i + 1, "000") & "|" & xFormat(DebTable.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 AcctTable.Rows.Add(dr)
             End If
         Next
@@ -281,10 +281,10 @@ Err_:
         Dim arrPeriod2 As New ArrayList
 
         sSql = ""
-        iCurStartYear = xFormat(XMF_Option("FStartYear"), clsComm.iDataFormat.sDigital, Nothing, 0)
-        iCurStartTerm = xFormat(XMF_Option("FStartTerm"), clsComm.iDataFormat.sDigital, Nothing, 0)
-        iCurEndYear = xFormat(XMF_Option("FCurYear"), clsComm.iDataFormat.sDigital, Nothing, 0)
-        iCurEndTerm = xFormat(XMF_Option("FCurTerm"), clsComm.iDataFormat.sDigital, Nothing, 0)
+        iCurStartYear = xFormat(XMF_Option("FStartYear"), clsComm.iDataFormat.iInteger, Nothing, 0)
+        iCurStartTerm = xFormat(XMF_Option("FStartTerm"), clsComm.iDataFormat.iInteger, Nothing, 0)
+        iCurEndYear = xFormat(XMF_Option("FCurYear"), clsComm.iDataFormat.iInteger, Nothing, 0)
+        iCurEndTerm = xFormat(XMF_Option("FCurTerm"), clsComm.iDataFormat.iInteger, Nothing, 0)
 
         i = mFormInfo.iBegYear
         sSql = "Select min(FTerm),max(FTerm)"
@@ -335,9 +335,9 @@ Err_:
         m_DataBaseType = mFormInfo.eDataBaseType
         Me.TVItems.Nodes.Clear()
         Dim dtbl As DataTable = Nothing
-        If Me.m_eLoadType = eLoadType.local_level_SinAcct Then
+        If Me.m_eLoadType = eLoadType.Acct Then
             dtbl = OnLoadAcct()
-        ElseIf Me.m_eLoadType = eLoadType.local_level_MulAcct Then
+        ElseIf Me.m_eLoadType = eLoadType.AcctMore Then
             dtbl = OnLoadAcctMore()
         End If
 
@@ -426,7 +426,7 @@ ErrH:
     End Function
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eITEM_ProBar_ITEM, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim Pgrstp As New clsProStep(Me)
         pAvi.xSetProgressStep(Pgrstp.OnGetSetp, 0)
@@ -453,13 +453,13 @@ ErrH:
         End If
 
         pAvi.xAddStep()
-        If iExportInfo.Contains(eExportInfo.eGL) Then
-            If CheckExportFile(clsExportTran.eExportFileType.eFileType_GLTerm) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.eFileType_GLItemCls) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.eFileType_GLItem) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.eFileType_GLACht) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.eFileType_GLBalance) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.eFileType_GLVch) Then OnTranGLVoucher()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -478,7 +478,7 @@ ErrH:
         sSql = sSql & " where FYear = " & CurYear
         sSql = sSql & " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eFileType_GLTerm, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -497,7 +497,7 @@ ErrH:
         sSql = sSql & " where fYear=" & CurYear
         sSql = sSql & " ORDER BY 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eFileType_GLItemCls, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -518,7 +518,7 @@ ErrH:
         sSql = sSql & " And  c.FItemSub=1"
         sSql = sSql & " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eFileType_GLItem, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -540,7 +540,7 @@ ErrH:
         sSql = sSql & " where a.FYear=" & CurYear
         sSql = sSql & " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eFileType_GLACht, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -590,7 +590,7 @@ ErrH:
 
                 ' The fifth argument is False only for the first period, so each later period's
                 ' query is given True when it is written to the same balance file.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eFileType_GLBalance, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -622,7 +622,7 @@ ErrH:
             sSql = sSql & " group by fAcctId,fCustCode"
             sSql = sSql & " order by 1,2"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eFileType_GLBalance, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
 
@@ -659,7 +659,7 @@ ErrH:
         ' Rows are sorted by date, voucher class word, voucher number and entry id.
         sSql = sSql & " order by 2,4,5,15"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eFileType_GLVch, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

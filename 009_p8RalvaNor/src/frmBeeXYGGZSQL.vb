@@ -22,7 +22,7 @@ Public Class frmBeeXYGGZSQL
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
     '--
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.SqlServer_DB
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private m_sConn As String
@@ -35,10 +35,10 @@ Public Class frmBeeXYGGZSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         '初始化信息
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.RalvaNor
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.erpInfo}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Wag}
         '数据库类型列表
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SqlServer_DB}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -63,7 +63,7 @@ Public Class frmBeeXYGGZSQL
 
         Exit Function
 Err_Deal:
-        Call CommLib.ModPub.MsgBox(Err.Description, MsgBoxStyle.Critical, gTitle)
+        Call CommLib.ModPub.MsgBox(Err.Description, MsgBoxStyle.Critical, "")
     End Function
 
 
@@ -325,7 +325,7 @@ Err_Deal:
         If OnCheckInput() = False Then Exit Function
 
         ' Progress must exist before GetNode, because every account export reports to it.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Type4_Day, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBarWithTime, Me)
         '--
         mFormInfo.TranPgr = pAvi
 
@@ -359,11 +359,11 @@ Err_Deal:
         pAvi.xAddStep()
 
         '------
-        bln = iExportInfo.Contains(clsComm.eExportInfo.erpInfo)
+        bln = iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag)
         If bln = True Then
             ' The wage file is written only when erpInfo is requested and file type _301 is
             ' enabled.
-            If CheckExportFile(clsExportTran.eExportFileType._301) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportWage) Then
                 OnTranWage()
             End If
         End If
@@ -423,7 +423,7 @@ Err_Deal:
         ' alias there. Rows sort by month, employee id, name, department, then item order.
         sql &= vbCr & " order by 1,2,3,4,forder"
         '-----
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType._301, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportWage, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then Exit Function
         ' A stop requested through the progress dialog ends the run without counting the step.
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()

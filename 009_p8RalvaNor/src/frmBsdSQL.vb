@@ -51,10 +51,10 @@ Partial Public Class frmBsdSQL
         '节点名称 eCollectType
         'IntArrDataBaseType 数据库类型集合
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.AccountData
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SQLServer}
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.Normal_Standard}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SQLServer
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -362,8 +362,8 @@ L0:
         If IsNothing(dt) OrElse dt.Rows.Count = 0 Then
             MsgBox("百顺达财务软件帐套信息丢失!", MsgBoxStyle.Critical)
         Else
-            MinPeriod = CommLib.clsComm.xFormat(dt.Rows(0).Item(0), clsComm.iDataFormat.LongType)
-            MaxPeriod = CommLib.clsComm.xFormat(dt.Rows(0).Item(1), clsComm.iDataFormat.LongType)
+            MinPeriod = CommLib.clsComm.xFormat(dt.Rows(0).Item(0), clsComm.iDataFormat.iInteger)
+            MaxPeriod = CommLib.clsComm.xFormat(dt.Rows(0).Item(1), clsComm.iDataFormat.iInteger)
         End If
         ' Only the first row of crc is read, so qsy 1 and maxyf 12 give periods 1 to 12. With no
         ' rows both stay 0, and the list holds the single period 0.
@@ -384,9 +384,9 @@ L0:
         TVItems.Nodes.Clear()
         Call MyBase.OnLoadTree(Nothing)
         Dim dt As DataTable = Nothing
-        If m_eLoadType = eLoadType.Normal Then
+        If m_eLoadType = eLoadType.Acct Then
             dt = OnLoadAcct()
-        ElseIf m_eLoadType = eLoadType.LoadAll Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             dt = OnLoadAcctMore()
         End If
         For ai = 0 To dt.Rows.Count - 1
@@ -446,7 +446,7 @@ L0:
 
     Public Overrides Function OnTranProc() As Boolean
         If MyBase.OnCheckInput() Then
-            pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.LeftShowPercentBar, Me)
+            pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
             mFormInfo.TranPgr = pAvi
             Dim vStep As New clsProStep(Me)
             pAvi.xSetProgressStep(vStep.OnGetSetp)
@@ -475,13 +475,13 @@ L0:
         pAvi.xAddStep()
         ' The file steps run in this order and their results are not checked here, so a later file
         ' is still attempted after an earlier one returns False.
-        If Me.iExportInfo.Contains(clsComm.eExportInfo.Normal_Standard) Then
-            If CheckExportFile(clsExportTran.eExportFileType.期间文件) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.工程类型文件) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.工程文件) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.科目文件) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.科目余额文件) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.凭证文件) Then OnTranGLVoucher()
+        If Me.iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -491,7 +491,7 @@ L0:
         Dim sSQL As String = ""
         OnTranPeriod = False
         ' Twelve periods are always exported for CurYear, whatever maxyf the set holds.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.P12, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -507,7 +507,7 @@ L0:
         sSQL = "SELECT distinct 'C'"
         sSQL &= ",'往来单位'"
         sSQL &= " FROM cwldw"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.工程类型文件, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -526,7 +526,7 @@ L0:
         sSQL &= ",1"
         sSQL &= " FROM cwldw order by 2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.工程文件, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -546,7 +546,7 @@ L0:
         sSQL &= " FROM ckm "
         sSQL &= " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目文件, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -578,7 +578,7 @@ L0:
                 sSQL &= " where b.kjqj = " & i
                 sSQL &= " order by 1"
                 '可能存在系统帐，所以先删后填,只有删除一次。因为存在分段取数，所以需要判断是否分段取数.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额文件, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod)) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod)) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -603,7 +603,7 @@ L0:
             sSQL &= " where b.yf = " & BegPeriod
             sSQL &= " and b.dwbm <> ''"
             sSQL &= " order by 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额文件, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
         End If
         pAvi.xAddStep()
@@ -639,14 +639,14 @@ L0:
         ' Rows sort by kjqj, pzlx, pzbh and then xh, which is the 16th column.
         sSQL &= " order by 3,4,5,16"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证文件, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
     End Function
 
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
-        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Sybase Then
+        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Sybase Then
             fn_TBName = mDBName & "." & sTableName
         Else
             fn_TBName = sTableName

@@ -11,7 +11,7 @@ Public Class frmCDJSAcc
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eAccess
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
     Private iExportInfo As ArrayList = mArrExportInfo
 
     Private m_sConn As String
@@ -26,10 +26,10 @@ Public Class frmCDJSAcc
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
 
         Mybase.OnP8Start(Nothing)
-        Me.mFormInfo.eCollectType = clsComm.eCollectType.eExport
-        Me.mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.eAcctFile}
+        Me.mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        Me.mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
 
-        Me.mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eAccess}
+        Me.mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access}
 
         Me.mFormInfo.DataUsePath = False
         Me.mFormInfo.DataFile = "*.mdb"
@@ -91,9 +91,9 @@ Public Class frmCDJSAcc
         End If
         For i = 0 To vGlAttTable.Rows.Count - 1
             vNewRow = vTable.NewRow
-            vNewRow("ZtBh") = clsComm.xFormat(vGlAttTable.Rows(i).Item(0), clsComm.iDataFormat.eString)
-            vNewRow("ZtName") = clsComm.xFormat(vGlAttTable.Rows(i).Item(1), clsComm.iDataFormat.eString)
-            vNewRow("DispName") = clsComm.xFormat(vGlAttTable.Rows(i).Item(0), clsComm.iDataFormat.eString) & "|" & clsComm.xFormat(vGlAttTable.Rows(i).Item(1), clsComm.iDataFormat.eString)
+            vNewRow("ZtBh") = clsComm.xFormat(vGlAttTable.Rows(i).Item(0), clsComm.iDataFormat.iString)
+            vNewRow("ZtName") = clsComm.xFormat(vGlAttTable.Rows(i).Item(1), clsComm.iDataFormat.iString)
+            vNewRow("DispName") = clsComm.xFormat(vGlAttTable.Rows(i).Item(0), clsComm.iDataFormat.iString) & "|" & clsComm.xFormat(vGlAttTable.Rows(i).Item(1), clsComm.iDataFormat.iString)
             Dim JSDataFile As String
             ' Data files are matched to account sets by row position, not by set number: with rows
             ' ordered by 账套编号, the first set maps to JSDATA.mdb and the third to JSDATA3.mdb.
@@ -201,7 +201,7 @@ L0:
 
         ' In account-set mode the file is the account-set list (ZT.MDB). Otherwise it is taken as
         ' one data file.
-        If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcctData Then
+        If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             vData = Me.OnLoadAcctFile(sFile)
         Else
             vData = Me.OnLoadDataFile(sFile)
@@ -234,7 +234,7 @@ L0:
         If Me.OnCheckInput = False Then Exit Function
         Dim pStep As p8Form.clsProStep
 
-        Me.pAvi = New clsProgress(clsProgress.iProgressBarType.eFormProgressBar, Me)
+        Me.pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         Me.mFormInfo.TranPgr = Me.pAvi
 
         Dim i As Integer
@@ -275,14 +275,14 @@ L0:
         Me.pAvi.xAddStep() '完成主文件
 
         '生成财务文件
-        If Me.iExportInfo.Contains(clsComm.eExportInfo.eAcctFile) = True Then
+        If Me.iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
 
-            If Me.CheckExportFile(clsExportTran.eExportFileType.eAccPeriod) = True Then Me.OnTranPeriod()   '期间
-            If Me.CheckExportFile(clsExportTran.eExportFileType.eAccProjectType) = True Then Me.OnTranProjectType() '核算项目类别
-            If Me.CheckExportFile(clsExportTran.eExportFileType.eAccProject) = True Then Me.OnTranProject() '核算项目
-            If Me.CheckExportFile(clsExportTran.eExportFileType.eAccAccount) = True Then Me.OnTranAccount()  '会计科目
-            If Me.CheckExportFile(clsExportTran.eExportFileType.eAccGLBal) = True Then Me.OnTranGLBal()    '科目余额
-            If Me.CheckExportFile(clsExportTran.eExportFileType.eAccGLVoucher) = True Then Me.OnTranGLVoucher()   '会计凭证
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then Me.OnTranPeriod()   '期间
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then Me.OnTranProjectType() '核算项目类别
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then Me.OnTranProject() '核算项目
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then Me.OnTranAccount()  '会计科目
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then Me.OnTranGLBal()    '科目余额
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then Me.OnTranGLVoucher()   '会计凭证
         End If
 
         Me.mExportClass.OnExportOK()
@@ -299,7 +299,7 @@ L0:
         OnTranPeriod = False
 
         '生成期间数据
-        If Me.mExportClass.xExportPeriod(Me.sExportPath, clsComm.ePeriodType.eOnePeriodData, 12, , Me.CurYear, Me.pAvi, Me.mFormInfo.MyP8Client) = False Then Exit Function
+        If Me.mExportClass.xExportPeriod(Me.sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, Me.CurYear, Me.pAvi, Me.mFormInfo.MyP8Client) = False Then Exit Function
         ' When the user has stopped the run, the step is not counted and False is returned.
         If Me.pAvi.xStoped = True Then Exit Function
         Me.pAvi.xAddStep()    '完成期间
@@ -313,7 +313,7 @@ L0:
         ' A one-row constant select with no table, exporting a single project type.
         vProjectType = "select 'WL','往来核算'"
         '生成往来核算项目类型文件
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.eAccProjectType, Me.mFormInfo.MyP8Client, vProjectType, Me.pAvi, , 1) = False Then Exit Function
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportProjectType, Me.mFormInfo.MyP8Client, vProjectType, Me.pAvi, , 1) = False Then Exit Function
         If Me.pAvi.xStoped = True Then Exit Function
         Me.pAvi.xAddStep()    '完成往来核算项目类型
 
@@ -329,7 +329,7 @@ L0:
 
         ' The fifth column is exported as a constant 0.
         vSql = "select 科目代码,科目名称,科目类别,余额方向,0 from 科目 order by 1"
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.eAccAccount, Me.mFormInfo.MyP8Client, vSql, Me.pAvi, , 1) = False Then Exit Function
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportAccount, Me.mFormInfo.MyP8Client, vSql, Me.pAvi, , 1) = False Then Exit Function
         If Me.pAvi.xStoped = True Then Exit Function
         Me.pAvi.xAddStep()
         OnTranAccount = True
@@ -345,7 +345,7 @@ L0:
             ' credit = 800. Null amounts count as 0, but a code missing from 科目 gives a null
             ' direction and so a null result.
             vSql = "select a.科目代码,'',(iif(isnull(a.历年累计余额),0,a.历年累计余额)-iif(isnull(a.本月借方合计),0,a.本月借方合计)+iif(isnull(a.本月贷方合计),0,a.本月贷方合计))*b.余额方向,0 from C余额表 a left outer join 科目 b on a.科目代码=b.科目代码 where a.年份=" & Me.CurYear & " and a.月份=1 order by 1"
-            If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.eAccGLBal, Me.mFormInfo.MyP8Client, vSql, Me.pAvi, , 1) = False Then Exit Function
+            If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, vSql, Me.pAvi, , 1) = False Then Exit Function
             If Me.pAvi.xStoped = True Then Exit Function
             Me.pAvi.xAddStep()
         Else
@@ -364,7 +364,7 @@ L0:
         ' The WHERE on b.年份 drops lines with no matching header, so the outer join acts as an
         ' inner one. Rows are sorted by month, voucher word, then voucher number.
         vSql = "select null,b.日期,b.月份,b.凭证字,b.凭证编号,b.附件,a.科目代码,'',a.摘要,a.借方金额,a.贷方金额,0,0,b.填制人 from C主 a left outer join C头 b on a.c头ID=b.C头ID where b.年份=" & Me.CurYear & " and b.月份 between " & Me.BegPeriod & " and " & Me.EndPeriod & " order by 3,4,5"
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.eAccGLVoucher, Me.mFormInfo.MyP8Client, vSql, Me.pAvi, , 1) = False Then Exit Function
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, vSql, Me.pAvi, , 1) = False Then Exit Function
         If Me.pAvi.xStoped = True Then Exit Function
         Me.pAvi.xAddStep()
 

@@ -11,7 +11,7 @@ Partial Public Class frmCLTJSQL
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = DBExpand.eDataBaseType.MSSQL
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim vItem As DataTable '存放院内医嘱项目
@@ -22,9 +22,9 @@ Partial Public Class frmCLTJSQL
         ' The base start is run with Nothing first. It runs again with mFormInfo once the collect
         ' type, export info and database type are filled in.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.ct_SqlServer
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.ei_Normal}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.MSSQL}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As System.Collections.ArrayList
@@ -76,8 +76,8 @@ L0:
             ' Each database gets one SELECT that returns its own name only if it holds a user
             ' table ZW_PJ. The name is embedded twice, so single quotes are doubled for the string
             ' literal and ']' is doubled for the bracketed identifier.
-            sSql += " select '" & Replace(clsComm.xFormat(vAcctZTInfo.Rows(i).Item(0), clsComm.iDataFormat.df_String, Nothing, 0), "'", "''") & "' n1"
-            sSql += " from [" & Replace(clsComm.xFormat(vAcctZTInfo.Rows(i).Item(0), clsComm.iDataFormat.df_String, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
+            sSql += " select '" & Replace(clsComm.xFormat(vAcctZTInfo.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n1"
+            sSql += " from [" & Replace(clsComm.xFormat(vAcctZTInfo.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
             sSql += " where upper(name) ='ZW_PJ' and type ='U'"
         Next
         mFormInfo.MyP8Client.ConnectionString = sConn
@@ -97,10 +97,10 @@ L0:
             End If
             ' The column order here is read by position further down: 0 database name, 1 ZtId, 2
             ' DwName, 3 ZTname.
-            sSql += " select distinct '" & Replace(clsComm.xFormat(vAcctData.Rows(i).Item(0), clsComm.iDataFormat.df_String, Nothing, 0), "'", "''") & "',ZtId "
+            sSql += " select distinct '" & Replace(clsComm.xFormat(vAcctData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "',ZtId "
             sSql += ",DwName"
             sSql += ",ZTname"
-            sSql += " from [" & Replace(clsComm.xFormat(vAcctData.Rows(i).Item(0), clsComm.iDataFormat.df_String, Nothing, 0), "]", "]]") & "].dbo.SysTem "
+            sSql += " from [" & Replace(clsComm.xFormat(vAcctData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0), "]", "]]") & "].dbo.SysTem "
         Next
         If sSql <> "" Then
             ' With UNION ALL, "order by 1" sorts the combined rows by database name.
@@ -131,17 +131,17 @@ L0:
         End If
         For i As Integer = 0 To vAcctMaster.Rows.Count - 1 Step 1
             ' Rows with an empty database name are skipped and add no tree node.
-            If clsComm.xFormat(vAcctMaster.Rows(i).Item(0), clsComm.iDataFormat.df_String, Nothing, 0) <> "" Then
+            If clsComm.xFormat(vAcctMaster.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 Dim iRow As DataRow = OnLoadAcctMore.NewRow
-                iRow("ZtBh") = clsComm.xFormat(vAcctMaster.Rows(i).Item(1), clsComm.iDataFormat.df_String, Nothing, 0)
-                iRow("ZtName") = clsComm.xFormat(vAcctMaster.Rows(i).Item(3), clsComm.iDataFormat.df_String, Nothing, 0)
-                iRow("Database") = clsComm.xFormat(vAcctMaster.Rows(i).Item(0), clsComm.iDataFormat.df_String, Nothing, 0)
+                iRow("ZtBh") = clsComm.xFormat(vAcctMaster.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
+                iRow("ZtName") = clsComm.xFormat(vAcctMaster.Rows(i).Item(3), clsComm.iDataFormat.iString, Nothing, 0)
+                iRow("Database") = clsComm.xFormat(vAcctMaster.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 iRow("ServerName") = cobServer.Text
                 iRow("DBType") = m_DataBaseType
                 ' For example, ZtId "001" and ZTname "Main" give "001|Main". iniTranPar takes the
                 ' text after '|' as the company name.
-                iRow("DispName") = clsComm.xFormat(vAcctMaster.Rows(i).Item(1), clsComm.iDataFormat.df_String, Nothing, 0) & "|" & clsComm.xFormat(vAcctMaster.Rows(i).Item(3), clsComm.iDataFormat.df_String, Nothing, 0)
-                iRow("DWMC") = clsComm.xFormat(vAcctMaster.Rows(i).Item(2), clsComm.iDataFormat.df_String, Nothing, 0)
+                iRow("DispName") = clsComm.xFormat(vAcctMaster.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0) & "|" & clsComm.xFormat(vAcctMaster.Rows(i).Item(3), clsComm.iDataFormat.iString, Nothing, 0)
+                iRow("DWMC") = clsComm.xFormat(vAcctMaster.Rows(i).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
                 OnLoadAcctMore.Rows.Add(iRow)
             End If
         Next
@@ -280,7 +280,7 @@ L0:
         If Not OnCheckInput() Then Exit Function
         '定义进度条
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.pbWithBtn, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         '定义步长
         Dim pStep As New p8Form.clsProStep(Me)
@@ -328,27 +328,27 @@ L0:
             Exit Function
         End If
         pAvi.xAddStep()
-        If iExportInfo.Contains(clsComm.eExportInfo.ei_Normal) Then
-            If CheckExportFile(clsExportTran.eExportFileType.eTran_Period) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
 
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eTran_ProjectType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
 
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eTran_Project) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eTran_Account) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
 
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eTran_GlBal) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
 
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eTran_GlVoucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
 
@@ -359,7 +359,7 @@ L0:
     Private Function OnTranPeriod() As Boolean
         Dim sSql As String = ""
         OnTranPeriod = False
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.dpByMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         ' When the user has stopped, the function returns False and skips the progress step.
@@ -374,7 +374,7 @@ L0:
         ' exports all pass its current value.
         iMaxProjectCount = 0
         ' sSql stays empty here, so no query text is passed for project types or projects.
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eTran_ProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped() Then Exit Function
@@ -384,7 +384,7 @@ L0:
     Private Function OnTranProject() As Boolean
         Dim sSql As String = ""
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eTran_Project, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped() Then Exit Function
@@ -408,7 +408,7 @@ L0:
         sSql += " FROM Zw_Code"
         sSql += " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eTran_Account, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped() Then Exit Function
@@ -440,7 +440,7 @@ L0:
                 sSql += " WHERE A.CODE=B.CODE AND A.MONTH0=" & i
                 sSql += " AND A.year0=" & CurYear
                 sSql += " ORDER BY 1"
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eTran_GlBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") Then
                     Exit Function
                 End If
                 If pAvi.xStoped() Then Exit Function
@@ -456,7 +456,7 @@ L0:
             sSql += " WHERE A.CODE=B.CODE AND A.MONTH0=" & BegPeriod
             sSql += " AND A.year0=" & CurYear
             sSql += " ORDER BY 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eTran_GlBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped() Then Exit Function
@@ -489,7 +489,7 @@ L0:
         " AND A.YEAR0= " & CurYear & _
         " AND A.MONTH0 BETWEEN " & BegPeriod & " AND " & EndPeriod & _
         " ORDER BY 3,4,5  "
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eTran_GlVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped() Then Exit Function

@@ -17,7 +17,7 @@ Partial Public Class frmCMTSQL
     Inherits p8Form.frmP8Form
     Private mFormInfo As New p8Form.clsForm
     Private m_DataBaseType As eDataBaseType
-    Public m_LoadType As eLoadType = eLoadType.eDataTree
+    Public m_LoadType As eLoadType = eLoadType.Acct
     Private vAcct As DataRow
     Private pAvi As CommLib.clsProgress
 
@@ -31,11 +31,11 @@ Partial Public Class frmCMTSQL
         ' type, database type and export info are filled in.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eGLType
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         mFormInfo.IntArrDataBaseType = New Integer() {1}
         mFormInfo.IntArrExportInfo = New Integer() {2}
 
-        mFormInfo.eDataBaseType = eDataBaseType.eSqlServer
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType
 
         MyBase.OnP8Start(mFormInfo)
@@ -67,7 +67,7 @@ err:
             ' vAcct.Item(2).
             vAcct = tmpR
 
-            OnLoadYear()
+            OnLoadYear(0, 0)
 
             Me.txtCustName.Text = tmpR.Item(1)
         End If
@@ -76,9 +76,9 @@ err:
     Public Overrides Sub OnLoadTree(ByVal vData As Object)
         Dim tmpTable As DataTable
 
-        If m_LoadType = eLoadType.eDataTree Then
+        If m_LoadType = eLoadType.Acct Then
             tmpTable = OnLoadAcct()
-        ElseIf m_LoadType = eLoadType.eDataTreewithNum Then
+        ElseIf m_LoadType = eLoadType.AcctMore Then
             tmpTable = OnLoadAcctMore()
         Else
             tmpTable = Nothing
@@ -110,7 +110,7 @@ err:
             Me.TVItems.Nodes.Item(0).Checked = True
             vAcct = tmpTable.Rows(0)
 
-            OnLoadYear()
+            OnLoadYear(0, 0)
 
             Me.txtCustName.Text = vAcct.Item(1)
         End If
@@ -192,8 +192,8 @@ err:
         MsgBox(Err.Description, MsgBoxStyle.Critical, "")
     End Function
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
-        MyBase.OnLoadYear()
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
+        MyBase.OnLoadYear(0, 0)
         Dim strSQL As String = ""
         Dim useConn As String
         Dim tmpTable As New DataTable
@@ -219,8 +219,8 @@ err:
 
     End Function
 
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As System.Collections.ArrayList = Nothing) As Boolean
-        MyBase.OnLoadPeriod()
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
+        MyBase.OnLoadPeriod(Nothing)
 
         Dim tmpArry As New ArrayList
         Dim i As Integer, From As Long, End_ As Long
@@ -285,19 +285,17 @@ err:
         pAvi.xAddStep()
 
 
-        ' The category file is gated by eGLItemCate, warehouses by eGLDept, and the last four
-        ' exports all by eGLVoucher.
-        If iExportInfo.Contains(eExportInfo.eIC) = True Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Inv) = True Then
 
-            If CheckExportFile(eExportFileType.eICType) = True Then OnTranICType()
-            If CheckExportFile(eExportFileType.eGLItemCate) = True Then OnTranICCate()
-            If CheckExportFile(eExportFileType.eGLItem) = True Then OnTranICItem()
-            If CheckExportFile(eExportFileType.eGLDept) = True Then OnTranICStock()
-            If CheckExportFile(eExportFileType.eGLVoucherType) = True Then OnTranICBussType()
-            If CheckExportFile(eExportFileType.eGLVoucher) = True Then OnTranICBal()
-            If CheckExportFile(eExportFileType.eGLVoucher) = True Then OnTranICList()
-            If CheckExportFile(eExportFileType.eGLVoucher) = True Then OnTranICBuy()
-            If CheckExportFile(eExportFileType.eGLVoucher) = True Then OnTranICSale()
+            If CheckExportFile(eExportFileType.iExportICType) = True Then OnTranICType()
+            If CheckExportFile(eExportFileType.iExportICCate) = True Then OnTranICCate()
+            If CheckExportFile(eExportFileType.iExportICItem) = True Then OnTranICItem()
+            If CheckExportFile(eExportFileType.iExportICStock) = True Then OnTranICStock()
+            If CheckExportFile(eExportFileType.iExportICBussType) = True Then OnTranICBussType()
+            If CheckExportFile(eExportFileType.iExportICBal) = True Then OnTranICBal()
+            If CheckExportFile(eExportFileType.iExportICList) = True Then OnTranICList()
+            If CheckExportFile(eExportFileType.iExportIC_Buy) = True Then OnTranICBuy()
+            If CheckExportFile(eExportFileType.iExportIC_Sale) = True Then OnTranICSale()
 
         End If
         mExportClass.OnExportOK()
@@ -316,7 +314,7 @@ err:
         OnTranICType = False
 
         ' This type file is written with no rows from the source database.
-        If mExportClass.xExportZeroFile(sExportPath, eExportFileType.eICType, pAvi) = False Then
+        If mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportICType, pAvi) = False Then
             Exit Function
         End If
 
@@ -338,7 +336,7 @@ err:
         ' no row lands in both files.
         tmpStr &= "WHERE sonCount<>0"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eICCate, mFormInfo.MyP8Client, tmpStr, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICCate, mFormInfo.MyP8Client, tmpStr, pAvi, False, 1, "") = False Then
             Exit Function
         End If
 
@@ -368,7 +366,7 @@ err:
         tmpStr &= "FROM BaseProduct "
         tmpStr &= "WHERE SonCount=0"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eICItem, mFormInfo.MyP8Client, tmpStr, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICItem, mFormInfo.MyP8Client, tmpStr, pAvi, False, 1, "") = False Then
             Exit Function
         End If
 
@@ -390,7 +388,7 @@ err:
         ' Only leaf storages that are not system rows are exported as warehouses.
         tmpStr &= "WHERE SonCount=0 AND sysrow=0"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eICStock, mFormInfo.MyP8Client, tmpStr, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICStock, mFormInfo.MyP8Client, tmpStr, pAvi, False, 1, "") = False Then
             Exit Function
         End If
 
@@ -414,7 +412,7 @@ err:
         tmpStr &= "UNION ALL SELECT 'XST','销售退货','销售退货单' "
         tmpStr &= "UNION ALL SELECT 'QC','存货','出入库单据'"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eICBussType, mFormInfo.MyP8Client, tmpStr, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICBussType, mFormInfo.MyP8Client, tmpStr, pAvi, False, 1, "") = False Then
             Exit Function
         End If
 
@@ -430,7 +428,7 @@ err:
         OnTranICBal = False
 
         ' The balance file is written with no rows from the source database.
-        If mExportClass.xExportZeroFile(sExportPath, eExportFileType.eICBal, pAvi) = False Then
+        If mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportICBal, pAvi) = False Then
             Exit Function
         End If
 
@@ -464,7 +462,7 @@ err:
         ' comparison. The month range is inclusive. CurYear and the periods are integers, so they
         ' are concatenated as plain numbers.
         tmpStr &= "WHERE year(b.rqi)=" & CurYear & " AND month(b.rqi) BETWEEN " & BegPeriod & " AND " & EndPeriod & ""
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eICList, mFormInfo.MyP8Client, tmpStr, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICList, mFormInfo.MyP8Client, tmpStr, pAvi, False, 1, "") = False Then
             Exit Function
         End If
 
@@ -507,7 +505,7 @@ err:
         tmpStr &= "LEFT JOIN BaseClient c ON b.c_id=c.id "
         tmpStr &= "WHERE year(b.rqi)=" & CurYear & " AND month(b.rqi) BETWEEN " & BegPeriod & " AND " & EndPeriod & ""
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eICBuy, mFormInfo.MyP8Client, tmpStr, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportIC_Buy, mFormInfo.MyP8Client, tmpStr, pAvi, False, 1, "") = False Then
             Exit Function
         End If
 
@@ -547,7 +545,7 @@ err:
         tmpStr &= "LEFT JOIN BaseClient c ON b.c_id=c.id "
         tmpStr &= "WHERE year(b.rqi)=" & CurYear & " AND month(b.rqi) BETWEEN " & BegPeriod & " AND " & EndPeriod & ""
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eICSale, mFormInfo.MyP8Client, tmpStr, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportIC_Sale, mFormInfo.MyP8Client, tmpStr, pAvi, False, 1, "") = False Then
             Exit Function
         End If
 

@@ -13,7 +13,7 @@ Public Class frmCXAny
     ''' <summary>
     ''' This is replaced by the form's selected database type in OnLoadTree.
     ''' </summary>
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.SYBASE_OLEDB_ANY
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_AnyWhere
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim mDBName As String = ""
@@ -26,9 +26,9 @@ Public Class frmCXAny
         ' type, export info and file settings.
         MyBase.OnP8Start(Nothing)
 
-        Me.mFormInfo.eCollectType = CommLib.clsComm.eCollectType.核算二维
-        Me.mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.科目余额表}
-        Me.mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SYBASE_OLEDB_ANY}
+        Me.mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        Me.mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        Me.mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_AnyWhere}
 
         Me.mFormInfo.DataUsePath = False
         Me.mFormInfo.DataFile = "*.db"
@@ -44,11 +44,11 @@ Public Class frmCXAny
         Dim arrSearch As New ArrayList
         Dim sInis As String = ""
         Dim sFile As String = ""
-        sFile = CommLib.clsComm.OnlyText(CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.LocalMachine, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\财星网络版", "DisplayName", ""))
+        sFile = CommLib.clsComm.OnlyText(CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\财星网络版", "DisplayName", ""))
 
         ' A missing registry value reads as "", which fails this match and returns an empty list.
         If sFile Like "*财星*" Then
-            sInis = CommLib.clsComm.OnlyText(CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.LocalMachine, "SOFTWARE\Haisnet\PATH", "APPPATH", ""))
+            sInis = CommLib.clsComm.OnlyText(CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Haisnet\PATH", "APPPATH", ""))
             sInis = sInis + "\haisnet.ini"
             If System.IO.File.Exists(sInis) Then
                 hSearchPar.Add("sName", sFile)
@@ -113,14 +113,14 @@ ErrHandle:
                 ' account name, and the right part is the database. For example "abc$xyz" gives
                 ' the name mName & "abc" and the database "xyz". An entry without "$" makes Left
                 ' raise an error, so the handler reports it and the empty AcctTable is returned.
-                newRow("ZtName") = mName & Left(sDBName, InStr(1, sDBName, "$") - 1)
-                newRow("Database") = Right(sDBName, Len(sDBName) - InStr(1, sDBName, "$"))
+                newRow("ZtName") = mName & Strings.Left(sDBName, InStr(1, sDBName, "$") - 1)
+                newRow("Database") = Strings.Right(sDBName, Len(sDBName) - InStr(1, sDBName, "$"))
 
                 newRow("ServerName") = Me.cobServer.Text
                 newRow("DBType") = m_DataBaseType
                 ' The "001|" prefix is stripped again in iniTranPar, which takes the text after
                 ' "|" as the company name.
-                newRow("DispName") = "001|" & mName & Left(sDBName, InStr(1, sDBName, "$") - 1)
+                newRow("DispName") = "001|" & mName & Strings.Left(sDBName, InStr(1, sDBName, "$") - 1)
                 reTable.Rows.Add(newRow)
             End If
         Next
@@ -245,7 +245,7 @@ ErrHandle:
         Else
             ' In account-set style the accounts come from the stored ini file, not from sFile.
             ' Otherwise sFile itself is the database file.
-            If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.帐套 Then
+            If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
                 oData = OnLoadAcctFile(Me.mFormInfo.mAcctFile)
             Else
                 oData = OnLoadDataFile(sFile)
@@ -380,7 +380,7 @@ ErrHandle:
     End Function
     Public Overrides Function OnTranProc() As Boolean
         If Not Me.OnCheckInput() Then Exit Function
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.provider, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
 
 
         Me.mFormInfo.TranPgr = pAvi
@@ -418,23 +418,23 @@ ErrHandle:
 
         ' This is the only export info offered in OnP8Start, so every file below depends on it
         ' being selected.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.科目余额表) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Period) = True Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) = True Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ProjectType) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) = True Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Project) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) = True Then
                 OnTranProject()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Account) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) = True Then
                 OnTranAccount()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLBal) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) = True Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLVoucher) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) = True Then
                 OnTranGLVoucher()
             End If
         End If
@@ -448,7 +448,7 @@ ErrHandle:
         OnTranPeriod = False
 
         ' Periods are exported as a natural year of 12 months for CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.自然年度, 12, 0, CurYear, pAvi, Me.mFormInfo.MyP8Client) = True Then
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, Me.mFormInfo.MyP8Client) = True Then
             Exit Function
         End If
 
@@ -464,7 +464,7 @@ ErrHandle:
         iMaxProjectCount = 0
 
         If Not mExportClass.xExport_ToFile(sExportPath, _
-                                            CommLib.clsExportTran.eExportFileType.ProjectType, _
+                                            CommLib.clsExportTran.eExportFileType.iExportProjectType, _
                                            Me.mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = True Then
             Exit Function
         End If
@@ -477,7 +477,7 @@ ErrHandle:
         Dim sSql As String = ""
         OnTranProject = False
         If Not mExportClass.xExport_ToFile(sExportPath, _
-                                            CommLib.clsExportTran.eExportFileType.Project, _
+                                            CommLib.clsExportTran.eExportFileType.iExportProject, _
                                            Me.mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = True Then
             Exit Function
         End If
@@ -503,7 +503,7 @@ ErrHandle:
         sSql &= " where substr(a.ud,1,1) not like '0%' order by a.ud"
 
         If Not mExportClass.xExport_ToFile(sExportPath, _
-                                            CommLib.clsExportTran.eExportFileType.Account, _
+                                            CommLib.clsExportTran.eExportFileType.iExportAccount, _
                                            Me.mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = True Then
             Exit Function
         End If
@@ -521,7 +521,7 @@ ErrHandle:
         If CommLib.clsFormExpand.OnIsZZGLBal(Me.mFormInfo) Then
             For I As Integer = BegPeriod To EndPeriod
                 If Not mExportClass.xExport_ToFile(sExportPath, _
-                                                     CommLib.clsExportTran.eExportFileType.GLBal, _
+                                                     CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                                                     Me.mFormInfo.MyP8Client, sSql, pAvi, (I > BegPeriod), 1, "") = True Then
                     Exit Function
                 End If
@@ -532,7 +532,7 @@ ErrHandle:
             ' or credit column in the voucher export.
             sSql = "select ud,initvalue*lending,0 from subject where left(ud,1)>0  order by ud "
             If Not mExportClass.xExport_ToFile(sExportPath, _
-                                                    CommLib.clsExportTran.eExportFileType.GLBal, _
+                                                    CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                                                    Me.mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = True Then
                 Exit Function
             End If
@@ -561,7 +561,7 @@ ErrHandle:
         ' and line number.
         sSql &= " order by 3,4,5,a.line_no"
         If Not mExportClass.xExport_ToFile(sExportPath, _
-                                            CommLib.clsExportTran.eExportFileType.GLVoucher, _
+                                            CommLib.clsExportTran.eExportFileType.iExportGLVoucher, _
                                            Me.mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = True Then
             Exit Function
         End If

@@ -10,7 +10,7 @@ Public Class frmDHZSQL
     Dim CurYear As Integer = iCurYear             '提取年
     Dim BegPeriod As Integer = iBegPeriod         '起始期间
     Dim EndPeriod As Integer = iEndPeriod         '结束期间
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQLSERVER_CH
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo '导出的文件信息
     Dim iMaxProjectCount As Integer         '最大核算项目数
     Dim vItem As DataTable
@@ -28,11 +28,11 @@ Public Class frmDHZSQL
         MyBase.OnP8Start(Nothing)
 
         '导出方式为包含数据或者不含数据     
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eNormal
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         '定义导出的方式
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.eOnlyAcct}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         '定义数据库类型
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SQLSERVER_CH}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
 
 
         '调用基类的OnStart过程
@@ -47,8 +47,8 @@ Public Class frmDHZSQL
         If sName <> "" Then
             ' NetServer supplies the server name. CHIPath is only checked for being non-empty, and
             ' sPara holds the server, not that path.
-            strPath = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.eLOCAL_MACHINE, "SOFTWARE\CHI\SMB\", "NetServer", "")
-            sPara = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.eLOCAL_MACHINE, "SOFTWARE\CHI\SMB\", "CHIPath", "")
+            strPath = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\CHI\SMB\", "NetServer", "")
+            sPara = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\CHI\SMB\", "CHIPath", "")
             If sPara <> "" Then
                 mFormInfo.mAcctFile = strPath
                 Me.cobServer.Text = strPath
@@ -64,7 +64,7 @@ Public Class frmDHZSQL
         On Error GoTo Err
         OnAutoSearch = False
         If StartPara <> "" Then
-            mFormInfo.AcctServer = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.eLOCAL_MACHINE, "SOFTWARE\CHI\SMB\", "NetServer", "")
+            mFormInfo.AcctServer = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\CHI\SMB\", "NetServer", "")
             mFormInfo.AcctUid = "sa"
             mFormInfo.AcctPwd = ""
             OnAutoSearch = True
@@ -129,14 +129,14 @@ Err:
 
             Dim j As Integer
             For j = 0 To dtRet.Rows.Count - 1 Step 1
-                If CommLib.clsComm.xFormat(dtRet.Rows(j).Item(0), CommLib.clsComm.iDataFormat.eString, Nothing, 0) <> "" Then
+                If CommLib.clsComm.xFormat(dtRet.Rows(j).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                     Newrow = dtAcct.NewRow()
-                    Newrow("ZtBh") = CommLib.clsComm.xFormat(dtRet.Rows(j).Item(1), CommLib.clsComm.iDataFormat.eString, Nothing, 0)
-                    Newrow("ZtName") = CommLib.clsComm.xFormat(dtRet.Rows(j).Item(2), CommLib.clsComm.iDataFormat.eString, Nothing, 0)
-                    Newrow("Database") = CommLib.clsComm.xFormat(dtRet.Rows(j).Item(0), CommLib.clsComm.iDataFormat.eString, Nothing, 0)
+                    Newrow("ZtBh") = CommLib.clsComm.xFormat(dtRet.Rows(j).Item(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                    Newrow("ZtName") = CommLib.clsComm.xFormat(dtRet.Rows(j).Item(2), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                    Newrow("Database") = CommLib.clsComm.xFormat(dtRet.Rows(j).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                     Newrow("ServerName") = Me.cobServer.Text
                     Newrow("DBType") = m_DataBaseType
-                    Newrow("DispName") = CommLib.clsComm.xFormat(dtRet.Rows(j).Item(1), CommLib.clsComm.iDataFormat.eString, Nothing, 0) & "|" & CommLib.clsComm.xFormat(dtRet.Rows(j).Item(2), CommLib.clsComm.iDataFormat.eString, Nothing, 0)
+                    Newrow("DispName") = CommLib.clsComm.xFormat(dtRet.Rows(j).Item(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "|" & CommLib.clsComm.xFormat(dtRet.Rows(j).Item(2), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                     dtAcct.Rows.Add(Newrow)
                 End If
             Next j
@@ -179,10 +179,10 @@ Err:
             ' Each name is escaped twice: quotes doubled for the string literal, ] doubled for the
             ' bracketed identifier. The name is repeated in n1 to n3, but only column 0 is read
             ' below.
-            strTmp &= " select '" & Replace(CommLib.clsComm.xFormat(dtRet.Rows(i).Item(0), CommLib.clsComm.iDataFormat.eString, Nothing, 0), "'", "''") & "' n1"
-            strTmp &= ",'" & Replace(CommLib.clsComm.xFormat(dtRet.Rows(i).Item(0), CommLib.clsComm.iDataFormat.eString, Nothing, 0), "'", "''") & "' n2"
-            strTmp &= ",'" & Replace(CommLib.clsComm.xFormat(dtRet.Rows(i).Item(0), CommLib.clsComm.iDataFormat.eString, Nothing, 0), "'", "''") & "' n3"
-            strTmp &= " from [" & Replace(CommLib.clsComm.xFormat(dtRet.Rows(i).Item(0), CommLib.clsComm.iDataFormat.eString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
+            strTmp &= " select '" & Replace(CommLib.clsComm.xFormat(dtRet.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n1"
+            strTmp &= ",'" & Replace(CommLib.clsComm.xFormat(dtRet.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n2"
+            strTmp &= ",'" & Replace(CommLib.clsComm.xFormat(dtRet.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n3"
+            strTmp &= " from [" & Replace(CommLib.clsComm.xFormat(dtRet.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
 
             ' A database yields a row only if it has a user table named ACCVOUCHERMAIN. LIKE
             ' without wildcards acts as equality here.
@@ -218,17 +218,17 @@ Err:
         Dim NewRow As DataRow
         Dim j As Integer
         For j = 0 To dtRet.Rows.Count - 1 Step 1
-            If CommLib.clsComm.xFormat(dtRet.Rows(j).Item(0), CommLib.clsComm.iDataFormat.eString, Nothing, 0) <> "" Then
+            If CommLib.clsComm.xFormat(dtRet.Rows(j).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 NewRow = dtAcct.NewRow()
                 ' ZtBh is the row's position in the sorted result, padded to three digits (the
                 ' third row gives "003"). The same ledger can get another number if databases are
                 ' added or removed.
                 NewRow("ZtBh") = Format(j + 1, "000")
-                NewRow("ZtName") = CommLib.clsComm.xFormat(dtRet.Rows(j).Item(0), CommLib.clsComm.iDataFormat.eString, Nothing, 0)
-                NewRow("Database") = CommLib.clsComm.xFormat(dtRet.Rows(j).Item(0), CommLib.clsComm.iDataFormat.eString, Nothing, 0)
+                NewRow("ZtName") = CommLib.clsComm.xFormat(dtRet.Rows(j).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                NewRow("Database") = CommLib.clsComm.xFormat(dtRet.Rows(j).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 NewRow("ServerName") = Me.cobServer.Text
                 NewRow("DBType") = m_DataBaseType
-                NewRow("DispName") = Format(j + 1, "000") & "|" & CommLib.clsComm.xFormat(dtRet.Rows(j).Item(0), CommLib.clsComm.iDataFormat.eString, Nothing, 0)
+                NewRow("DispName") = Format(j + 1, "000") & "|" & CommLib.clsComm.xFormat(dtRet.Rows(j).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 dtAcct.Rows.Add(NewRow)
             End If
         Next
@@ -314,9 +314,9 @@ Err:
 
         TVItems.Nodes.Clear()
         Dim dtAcct As DataTable
-        If m_eLoadType = p8Form.frmP8Form.eLoadType.eOneAcct Then
+        If m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             dtAcct = OnLoadAcct()
-        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.eMoreAcct Then
+        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             dtAcct = OnLoadAcctMore()
         End If
         Dim nNode As TreeNode
@@ -406,7 +406,7 @@ Err:
         ' Failed input validation returns False before any progress window is made.
         If OnCheckInput() = False Then Exit Function
         '显示进程进度
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.eExportBalInfo, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim sStep As p8Form.clsProStep = New p8Form.clsProStep(Me)
         ' The progress total is set before the tree is walked, so it must cover every step added
@@ -439,29 +439,29 @@ Err:
 
         ' Project types must run before accounts, balances and vouchers because those steps read
         ' iMaxProjectCount set there.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.eOnlyAcct) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             '导出期间信息
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ExportPeroid) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
                 Call OnTranPeriod()
             End If
             '导出项目类型信息
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ExportProjectType) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
                 Call OnTranProjectType()
             End If
             '导出项目档案
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ExportProject) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 Call OnTranProject()
             End If
             '导出科目数据
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ExportAccount) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
                 Call OnTranAccount()
             End If
             '导出余额数据
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ExportGLBal) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
                 Call OnTranGLBal()
             End If
             '导出凭证数据
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ExportVchRec) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
                 Call OnTranGLVoucher()
             End If
         End If
@@ -483,7 +483,7 @@ Err:
 
         ' Always 12 monthly periods of CurYear, independent of BegPeriod and EndPeriod.
         If Not (mExportClass.xExportPeriod(sExportPath, _
-                                           CommLib.clsComm.ePeriodType.eMonth, _
+                                           CommLib.clsComm.ePeriodType.iPeriodMonth, _
                                            12, 0, CurYear, pAvi, mFormInfo.MyP8Client)) Then
             Exit Function
         End If
@@ -507,7 +507,7 @@ Err:
         sSql = " SELECT distinct 'WL', '往来核算' FROM comCustomer order by 1"
 
 
-        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ExportProjectType, _
+        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, _
                                       mFormInfo.MyP8Client, sSql, pAvi, False, 1, "")) Then
             Exit Function
         End If
@@ -524,7 +524,7 @@ Err:
 
         ' Every customer becomes an item of type 'WL', ordered by type and ID.
         sSql = " SELECT 'WL', ID, FullName,'',1,1 FROM comCustomer order by 1,2 "
-        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ExportProject, _
+        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, _
                                       mFormInfo.MyP8Client, sSql, pAvi, False, 1, "")) Then
             Exit Function
         End If
@@ -548,7 +548,7 @@ Err:
         sSql &= " order by 1"
 
 
-        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ExportAccount, _
+        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, _
                                       mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "")) Then
             Exit Function
         End If
@@ -601,7 +601,7 @@ Err:
                 sSql &= " order by 1,2"
                 ' One query and export call per period. The fifth argument is False only for the
                 ' first period and True for every later one.
-                If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ExportGLBal, _
+                If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                                                     mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "")) Then
                     Exit Function
                 End If
@@ -641,7 +641,7 @@ Err:
             sSql &= "  ) B "
             sSql &= "ON A.SubjectID = B.SubjectID "
             sSql &= " ORDER BY 1"
-            If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ExportGLBal, _
+            If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                                                 mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "")) Then
                 Exit Function
             End If
@@ -674,7 +674,7 @@ Err:
         ' Sorted by month, then the empty column, then VoucherNo.
         sSql &= " order by 3,4,5"
 
-        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ExportVchRec, _
+        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, _
                                             mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "")) Then
             Exit Function
         End If

@@ -39,9 +39,9 @@ Public Class frmDYCWFoxp
         ' The base start is called twice: once with Nothing, then again after mFormInfo has been
         ' filled in.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.ePtnType
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.IntArrDataBaseType = New Integer() {CInt(DBExpand.eDataBaseType.efoxpr)}
+        mFormInfo.IntArrDataBaseType = New Integer() {CInt(DBExpand.eDataBaseType.eDB_FoxProv)}
         mFormInfo.DataUsePath = True
         mFormInfo.DataFile = "*.dbf"
         mFormInfo.DataFileCaption = "第一财务 (*.dbf)"
@@ -204,7 +204,7 @@ L0:
         Me.TVItems.Nodes.Clear()
         vTable = Nothing
         m_sFile = CStr(sFile)
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.efilenew Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             vTable = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             vTable = OnLoadDataFile(CStr(sFile))
@@ -301,7 +301,7 @@ mFormInfo.AcctUid, mFormInfo.AcctPwd)
         
         ' The export routines here report to pAvi, so it is created before any ledger is
         ' processed.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ePrgBar_Dialog, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         vProStep = New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(vProStep.OnGetSetp(), 0)
@@ -325,15 +325,15 @@ mFormInfo.AcctUid, mFormInfo.AcctPwd)
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, _
             iExportInfo, (EndPeriod - BegPeriod) + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") = False Then Exit Function
         pAvi.xAddStep()
-        If iExportInfo.Contains(clsComm.eExportInfo.eBaseData) Then
-            If CheckExportFile(clsExportTran.eExportFileType.eDefineFileType101) Then OnTranPeriod()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
             ' Project types run before projects; OnTranProjectType resets iMaxProjectCount, which
             ' the later exports pass on.
-            If CheckExportFile(clsExportTran.eExportFileType.eDefineFileType109) Then Call OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.eDefineFileType108) Then Call OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.eDefineFileType104) Then Call OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.eDefineFileType105) Then Call OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.eDefineFileType106) Then Call OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         Return True
@@ -358,7 +358,7 @@ mFormInfo.AcctUid, mFormInfo.AcctPwd)
         vTranResult = False
         iMaxProjectCount = 0
         strSql = ""
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eDefineFileType109, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
             mFormInfo.MyP8Client, strSql, pAvi, False, 1) = False Then Exit Function
         If pAvi.xStoped() = True Then Exit Function
         pAvi.xAddStep()
@@ -371,7 +371,7 @@ mFormInfo.AcctUid, mFormInfo.AcctPwd)
         vTranResult = False
         '开始导出核算项目
         strSql = ""
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eDefineFileType108, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
             mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped() = True Then Exit Function
         pAvi.xAddStep()
@@ -398,7 +398,7 @@ mFormInfo.AcctUid, mFormInfo.AcctPwd)
         Else
             strSql = "select kmbh,kmmc,left(kmbh,1),str(iif(kmyf='j',1,-1)),0 from zm" & CurYear & "  order by 1"
         End If
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eDefineFileType104, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, _
             mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped() = True Then Exit Function
         pAvi.xAddStep()
@@ -417,7 +417,7 @@ mFormInfo.AcctUid, mFormInfo.AcctPwd)
             ' True after that.
             For i = BegPeriod To EndPeriod
                 strSql = " "
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eDefineFileType105, _
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                     mFormInfo.MyP8Client, strSql, pAvi, i > BegPeriod, 1) = False Then GoTo vExit
                 If pAvi.xStoped() = True Then GoTo vExit
             Next
@@ -430,7 +430,7 @@ mFormInfo.AcctUid, mFormInfo.AcctPwd)
                 strSql = "select kmbh, ye" & CStr(BegPeriod - 1) & ",0 from zm" & CurYear & "  order by 1"
             End If
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eDefineFileType105, _
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                 mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount) = False Then GoTo vExit
             If pAvi.xStoped() = True Then GoTo vExit
             pAvi.xAddStep()
@@ -457,7 +457,7 @@ vExit:
         "  where pzyf between " & BegPeriod & " and " & EndPeriod & _
     " order by 1"
         End If
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eDefineFileType106, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
             mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped() = True Then Exit Function
         pAvi.xAddStep()

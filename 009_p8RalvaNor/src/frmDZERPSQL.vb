@@ -26,10 +26,10 @@ Public Class frmDZERPSQL
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         Call MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.ThirdPerson
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SqlServer}
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.企业信息}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SqlServer
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -302,7 +302,7 @@ Skip2:
         If OnCheckInput() = False Then Exit Function
 
         ' The progress bar must exist before GetNode, because every export step reads pAvi.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.MarqueeProgressBar1, Me)          '建立进度条
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)          '建立进度条
         mFormInfo.TranPgr = pAvi
         GetStep = New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(GetStep.OnGetSetp, 0)                                          '建立进度条步进数
@@ -343,13 +343,13 @@ Skip2:
 
         ' Steps run in this fixed order, each only if its file type is selected. Their return
         ' values are ignored, so one failing step does not stop the later ones.
-        If iExportInfo.Contains(clsComm.eExportInfo.账套信息) Then
-            If CheckExportFile(clsExportTran.eExportFileType.会计期间) = True Then Call OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.核算项目分类) = True Then Call OnTranProjectType()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.核算项目) = True Then Call OnTranProject()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.科目) = True Then Call OnTranAccount()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.科目余额) = True Then Call OnTranGLBal()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.会计凭证1) = True Then Call OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then Call OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then Call OnTranProjectType()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then Call OnTranProject()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then Call OnTranAccount()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then Call OnTranGLBal()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then Call OnTranGLVoucher()
 
 
         End If
@@ -373,7 +373,7 @@ Skip2:
         OnTranPeriod = False
 
         '转换会计期间
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.本年, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
 
@@ -411,7 +411,7 @@ End_Err:
         ' here and not set anywhere else in this form.
         iMaxProjectCount = 0
         ''1.导入数据
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.核算项目分类, mFormInfo.MyP8Client, strSql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSql, pAvi) = False Then Exit Function
         If pAvi.xStoped Then Exit Function       '取消了窗体数据转换
 
         pAvi.xAddStep()
@@ -430,7 +430,7 @@ End_Err:
         OnTranProject = False
         strSql = ""
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.核算项目, mFormInfo.MyP8Client, strSql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, strSql, pAvi) = False Then Exit Function
 
         If pAvi.xStoped Then Exit Function       '取消了窗体数据转换
 
@@ -460,7 +460,7 @@ End_Err:
 
 
         '1.导入数据
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -573,7 +573,7 @@ End_Err:
 
                 ' The last argument is False only for the first period and True for every later
                 ' one.
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额, mFormInfo.MyP8Client, strSql, pAvi, i > BegPeriod) = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSql, pAvi, i > BegPeriod) = False Then Exit Function
                 If pAvi.xStoped Then Exit Function  '取消了窗体数据转换
             Next
 
@@ -588,7 +588,7 @@ End_Err:
             strSql = strSql & " ORDER BY 1"
 
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount) = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount) = False Then Exit Function
             If pAvi.xStoped Then Exit Function  '取消了窗体数据转换
         End If
 
@@ -632,7 +632,7 @@ End_Err:
         ' Sorted by period, voucher type and voucher number (columns 3, 4, 5).
         strSql = strSql & "    ORDER BY 3,4,5  "
         '1.导入数据 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计凭证1, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped Then Exit Function       '取消了窗体数据转换
 
         pAvi.xAddStep()

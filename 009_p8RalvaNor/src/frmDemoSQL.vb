@@ -16,7 +16,7 @@ Public Class frmDemoSQL
     Private CurYear As Integer = iCurYear                       '当前导出的年度
     Private BegPeriod As Integer = iBegPeriod                   '当前导出的开始期间
     Private EndPeriod As Integer = iEndPeriod                   '当前导出的结束期间
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.SQLDB '当前账套的数据库类型
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer '当前账套的数据库类型
     Private iExportInfo As ArrayList = mArrExportInfo           '导出表的表名
     Private iMaxProjectCount As Integer                         '辅助核算个数
     Private vItem As DataTable                                  '访问访问项目
@@ -33,7 +33,7 @@ Public Class frmDemoSQL
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.娱乐税收
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = (New Integer() {1})
         mFormInfo.IntArrDataBaseType = (New Integer() {1})
         MyBase.OnP8Start(mFormInfo)
@@ -301,9 +301,9 @@ errLine:
         Dim vData1 As DataTable = Nothing
         Dim vNode As TreeNode
         ' With neither load type, vData1 stays Nothing and the loop below fails into errLine.
-        If MyBase.m_eLoadType = frmP8Form.eLoadType.single Then
+        If MyBase.m_eLoadType = frmP8Form.eLoadType.Acct Then
             vData1 = OnLoadAcct()
-        ElseIf MyBase.m_eLoadType = frmP8Form.eLoadType.all Then
+        ElseIf MyBase.m_eLoadType = frmP8Form.eLoadType.AcctMore Then
             vData1 = OnLoadAcctMore()
         End If
         For i As Integer = 0 To vData1.Rows.Count - 1
@@ -386,7 +386,7 @@ errLine:
         If OnCheckInput() = False Then Exit Function
         ' The progress object must exist before GetNode, because every export step reports to
         ' pAvi.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.MultiBar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iDoubleBar, Me)
         mFormInfo.TranPgr = pAvi
         pClsProStep = New clsProStep(Me)
         pAvi.xSetProgressStep(pClsProStep.OnGetSetp)
@@ -411,16 +411,16 @@ errLine:
                                           iExportInfo, EndPeriod - BegPeriod + 1, CurYear, _
                                           BegPeriod, EndPeriod) = False Then Exit Function
         pAvi.xAddStep()
-        If iExportInfo.Contains(eExportInfo.PZ) = True Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) = True Then
             ' Project types run before the account, balance and voucher exports because
             ' OnTranProjectType sets iMaxProjectCount, which those calls pass on. If project types
             ' are not selected, the count keeps its earlier value, 0 on first use.
-            If CheckExportFile(clsExportTran.eExportFileType.PERIOD) = True Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) = True Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.PROJECT) = True Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.Account) = True Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.Balance) = True Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.Voucher) = True Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()
         End If
         If m_Type = 2 Then
             ' This applies only to type 2, where m_Msg came from the fifth start parameter.
@@ -436,7 +436,7 @@ errLine:
         sSql = "Select Period,StartDate,EndDate from Period"
         sSql &= " Where ND=" & CurYear
         sSql &= " and ztbh='" & SqlText(vAcct(0)) & "'"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.PERIOD, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         Return (True)
@@ -450,7 +450,7 @@ errLine:
         sSql = "Select Code,Name from ProjectType"
         sSql &= " Where ztbh='" & SqlText(vAcct(0)) & "'"
         sSql &= " Order by 1,2"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         Return (True)
@@ -462,7 +462,7 @@ errLine:
         sSql = "Select Type, Code ,Name,Parent,JC,IsDetail from Project"
         sSql &= " where ztbh='" & SqlText(vAcct(0)) & "'"
         sSql &= " Order by 1,2"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.PROJECT, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         Return (True)
@@ -488,7 +488,7 @@ errLine:
         sSql &= " and ztbh='" & SqlText(vAcct(0)) & "'"
         sSql &= " order by 1"
         ' Columns are written by position, so reordering the SELECT changes the file layout.
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -504,7 +504,7 @@ errLine:
         If clsFormExpand.OnIsZZGLBal(mFormInfo) = True Then
             For i = BegPeriod To EndPeriod
                 sSql = ""
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Balance, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod)) = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod)) = False Then Exit Function
                 If pAvi.xStoped = True Then Exit Function
             Next
         Else
@@ -521,7 +521,7 @@ errLine:
             sSql &= " Where ND=" & CurYear
             sSql &= " and ztbh='" & SqlText(vAcct(0)) & "'"
             sSql &= " Order by 1 "
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Balance, mFormInfo.MyP8Client, sSql, pAvi, iMaxProjectCount:=iMaxProjectCount) = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, iProjectCount:=iMaxProjectCount) = False Then Exit Function
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
         End If
@@ -557,7 +557,7 @@ errLine:
         sSql &= " and ztbh='" & SqlText(vAcct(0)) & "'"
         ' The sort is by period, voucher type, voucher number, account code, then date.
         sSql &= " order by 3,4,5,7,2"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Voucher, mFormInfo.MyP8Client, sSql, pAvi, iMaxProjectCount:=iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, iProjectCount:=iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         Return True

@@ -30,9 +30,9 @@ Public Class frmDszx
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = eCollectType.CountAndData
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.Subject}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.SQLServer}
+        mFormInfo.eCollectType = eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_FoxProv}
         ' The chosen path is a folder holding .dbf tables, not a single file.
         mFormInfo.DataUsePath = True
         mFormInfo.DataFile = "*.dbf"
@@ -266,7 +266,7 @@ L0:
 
         ' The progress object is created before the batches so that every checked folder reports
         ' through it.
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iEFCProgressBar, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         ProStep = New p8Form.clsProStep(Me)
@@ -301,14 +301,14 @@ L0:
 
         ' This order matters: OnTranProjectType resets iMaxProjectCount before Account, GLBal and
         ' GLVoucher pass it on.
-        If iExportInfo.Contains(eExportInfo.Subject) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             '数据
-            If CheckExportFile(eExportFileType.Period) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.ProjectType) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.Project) Then OnTranProject()
-            If CheckExportFile(eExportFileType.Account) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.GLBal) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.GLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
         End If
 
@@ -323,7 +323,7 @@ L0:
 
         OnTranPeriod = False
         If Not mExportClass.xExportPeriod(sExportPath, _
-                     ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+                     ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -337,7 +337,7 @@ L0:
         iMaxProjectCount = 0
 
         OnTranProjectType = False
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ProjectType, mFormInfo.MyP8Client, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, _
                    sSql, pAvi, False, 1, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
@@ -350,7 +350,7 @@ L0:
         sSql = ""
 
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Project, mFormInfo.MyP8Client, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, _
                       sSql, pAvi, False, 1, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
@@ -381,7 +381,7 @@ L0:
         sSql &= " where isnull(代码1)=0"
         sSql &= " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Account, mFormInfo.MyP8Client, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, _
                                    sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
@@ -425,7 +425,7 @@ L0:
 
                 sSql &= " and isnull(代码1)=0"
                 sSql &= " ORDER BY 1"
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, _
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, _
                      sSql, pAvi, (i > BegPeriod), 1, "") Then Exit Function
 
                 If pAvi.xStoped Then Exit Function
@@ -449,7 +449,7 @@ L0:
 
             sSql &= " and isnull(代码1)=0"
             sSql &= " ORDER BY 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, _
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, _
                   sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
             If pAvi.xStoped Then Exit Function
@@ -494,7 +494,7 @@ L0:
         Next
         ' Vouchers come out ordered by period, then 种类, then 号数.
         sSql &= " order by 3,4,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLVoucher, mFormInfo.MyP8Client, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, _
               sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function

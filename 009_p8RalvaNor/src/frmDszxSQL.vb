@@ -28,10 +28,10 @@ Public Class frmDszxSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         ' The base is started once with Nothing, then again after mFormInfo is filled in.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.Dszx
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.会计科目}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.指定数据库}
-        mFormInfo.eDataBaseType = eDataBaseType.指定数据库
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_SQLServer}
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -64,7 +64,7 @@ L0:
         mFormInfo.MyP8Client.ConnectionString = m_sConnection
         mFormInfo.MyP8Client.CommandText = m_SQL
 
-        mRs = xSQL_FindDB(eDataBaseType.SQLSERVER, mFormInfo.MyP8Client, "ZWTABLE", 0)(0)
+        mRs = xSQL_FindDB(eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "ZWTABLE", 0)(0)
         If mRs Is Nothing OrElse mRs.Rows.Count = 0 Then
             MsgBox("无电算之星帐套！", MsgBoxStyle.Information, "")
             Return OnLoadAcct
@@ -110,7 +110,7 @@ L0:
 
         m_sConnection = xGetConntionString(ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
         mFormInfo.MyP8Client.ConnectionString = m_sConnection
-        m_SQL = CType(xSQL_FindDB(eDataBaseType.SQLSERVER, mFormInfo.MyP8Client, "ZTB", 0)(0), DataTable)
+        m_SQL = CType(xSQL_FindDB(eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "ZTB", 0)(0), DataTable)
 
 
         If (m_SQL Is Nothing) Or (m_SQL.Rows.Count = 0) Then
@@ -156,13 +156,13 @@ L0:
         Dim mRs As New DataTable
 
 
-        If m_eLoadType = eLoadType.账套 Then
+        If m_eLoadType = eLoadType.Acct Then
             ' substring(name,5,4) takes the four characters after kmdm, so kmdm2015 gives 2015.
             ' Names ending in $ are excluded from the max and min.
             vfind = "select max(substring(name,5,4)),min(substring(name,5,4)) "
             vfind &= " from sysobjects where name like 'kmdm%' and  name not like '%$'"
 
-        ElseIf m_eLoadType = eLoadType.多帐套 Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             vfind = "select max(substring(name,5,4)),min(substring(name,5,4)) "
             vfind &= " from sysobjects where name like 'kmdm%' and  name not like '%$'"
 
@@ -173,8 +173,8 @@ L0:
         mFormInfo.MyP8Client.CommandText = vfind
         mRs = mFormInfo.MyP8Client.GetDataTable
 
-        iMaxYear = xFormat(mRs.Rows(0)(0), iDataFormat.字符, Nothing, 0)
-        iMinYear = xFormat(mRs.Rows(0)(1), iDataFormat.字符, Nothing, 0)
+        iMaxYear = xFormat(mRs.Rows(0)(0), iDataFormat.iInteger, Nothing, 0)
+        iMinYear = xFormat(mRs.Rows(0)(1), iDataFormat.iInteger, Nothing, 0)
         MyBase.OnLoadYear(iMinYear, iMaxYear)
 
     End Function
@@ -202,9 +202,9 @@ L0:
         Dim vNewNode As TreeNode
         Dim i As Integer
 
-        If m_eLoadType = eLoadType.账套 Then
+        If m_eLoadType = eLoadType.Acct Then
             mRs = OnLoadAcct()
-        ElseIf m_eLoadType = eLoadType.多帐套 Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             mRs = OnLoadAcctMore()
         Else
             mRs = Nothing
@@ -257,7 +257,7 @@ lerr:
 
         ' Controls stay disabled until CompleteProc re-enables them after the worker finishes.
         EnableTranStatus(False)
-        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.SysProgress, SysProgress.AviType.FileMove)
+        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.iLeft_Right Or SysProgress.FormStyle.iShowTime Or SysProgress.FormStyle.iShowProg Or SysProgress.FormStyle.iShowStop Or SysProgress.FormStyle.iShowStep, SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(ProgStepManage.GetStep(Me), 0)
@@ -317,13 +317,13 @@ lerr:
 
         ' Steps run in a fixed order: periods, project types, units, accounts, opening balances,
         ' vouchers. Each step runs only if its file type is selected.
-        If iExportInfo.Contains(clsComm.eExportInfo.会计科目) Then
-            If CheckExportFile(clsExportTran.eExportFileType.会计期间) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.项目类型) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.单位) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.会计科目) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.会计期初) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.会计凭证) Then OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
 
         End If
@@ -337,7 +337,7 @@ lerr:
         OnTranPeriod = False
 
         ' Twelve periods are always written for CurYear, whatever range was chosen.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.公司类型, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -350,7 +350,7 @@ lerr:
         iMaxProjectCount = 0
         OnTranProjectType = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目类型, mFormInfo.MyP8Client, m_SQL, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, m_SQL, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -361,7 +361,7 @@ lerr:
         Dim m_SQL As String = ""
         OnTranProject = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.单位, mFormInfo.MyP8Client, m_SQL, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, m_SQL, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -387,7 +387,7 @@ lerr:
         m_SQL &= " where  代码 is not null"
         m_SQL &= " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计科目, mFormInfo.MyP8Client, m_SQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, m_SQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -423,7 +423,7 @@ lerr:
 
                 ' Only the first period is exported with False here; every later period in the
                 ' loop passes True.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计期初, mFormInfo.MyP8Client, m_SQL, TranPgr, lPer > BegPeriod, 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, m_SQL, TranPgr, lPer > BegPeriod, 1, "") Then Exit Function
                 If TranPgr.Stoped Then Exit Function
 
             Next
@@ -437,7 +437,7 @@ lerr:
             m_SQL &= " and 代码 is not null"
             m_SQL &= " ORDER BY 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计期初, mFormInfo.MyP8Client, m_SQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, m_SQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
         End If
@@ -473,7 +473,7 @@ lerr:
         ' query.
         m_SQL &= " order by 期间"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计凭证, mFormInfo.MyP8Client, m_SQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, m_SQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True

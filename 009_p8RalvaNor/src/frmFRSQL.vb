@@ -15,7 +15,7 @@ Public Class frmFRSQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQL
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private vItem As DataTable
@@ -33,10 +33,10 @@ Public Class frmFRSQL
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.GL_Report
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
 
         mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQL}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
         ' mFormInfo is filled in above, before it is passed to the base.
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -294,9 +294,9 @@ err:
         TVItems.Nodes.Clear()
         Dim LocalData As DataTable = Nothing
 
-        If m_eLoadType = eLoadType.Single_Acct Then
+        If m_eLoadType = eLoadType.Acct Then
             LocalData = OnLoadAcct()
-        ElseIf m_eLoadType = eLoadType.More_Acct Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             LocalData = OnLoadAcctMore()
         End If
 
@@ -396,7 +396,7 @@ err:
     Public Overrides Function OnTranProc() As Boolean
         ' Nothing runs when the input check fails, and the function returns False.
         If Not OnCheckInput() Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Giant_Bar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim mProStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(mProStep.OnGetSetp)
@@ -430,35 +430,35 @@ err:
         pAvi.xAddStep()
 
         '输出的数据文件定义
-        If iExportInfo.Contains(clsComm.eExportInfo.Data_File) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             '创建文件期间        
-            If CheckExportFile(eExportFileType.file_Qz) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
 
             '文件类型
-            If CheckExportFile(eExportFileType.file_ProjectType) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
 
             '项目文件
-            If CheckExportFile(eExportFileType.file_Project) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
             '科目文件
-            If CheckExportFile(eExportFileType.file_GLAcct) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
 
             '科目内容
-            If CheckExportFile(eExportFileType.file_GLBal) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
 
             '凭证文件
-            If CheckExportFile(eExportFileType.file_Voucher) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
 
@@ -475,7 +475,7 @@ err:
         OnTranPeriod = False
 
         ' Always exports 12 year-month periods for CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.YM, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -494,7 +494,7 @@ err:
         ' skipped, those exports use the value it already holds, 0 at start.
         iMaxProjectCount = 0
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.file_ProjectType, mFormInfo.MyP8Client, msSQL, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, msSQL, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -510,7 +510,7 @@ err:
         Dim msSQL As String = ""
 
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.file_Project, mFormInfo.MyP8Client, msSQL, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, msSQL, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -544,7 +544,7 @@ err:
         msSQL &= " where ck1<>''"
         msSQL &= " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.file_GLAcct, mFormInfo.MyP8Client, msSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, msSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -564,7 +564,7 @@ err:
             For i = BegPeriod To EndPeriod
                 msSQL = ""
                 ' Passes False for the first period and True for every later one in the range.
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.file_GLBal, mFormInfo.MyP8Client, msSQL, pAvi, i > BegPeriod, 1, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, msSQL, pAvi, i > BegPeriod, 1, "") Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then
@@ -599,7 +599,7 @@ err:
                 msSQL &= " where ck2=''  and ck1<>''"
             End If
             msSQL &= Chr(13) & Chr(10) & "order by 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.file_GLBal, mFormInfo.MyP8Client, msSQL, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, msSQL, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then
@@ -655,7 +655,7 @@ err:
         ' or moving a select column changes this order.
         msSQL &= " order by 3,4,5,7,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.file_Voucher, mFormInfo.MyP8Client, msSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, msSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then

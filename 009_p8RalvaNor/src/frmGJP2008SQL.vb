@@ -14,7 +14,7 @@ Public Class frmGJP2008SQL
     ''' them for each run.
     ''' </summary>
     Dim CurYear As Integer = iCurYear, BegPeriod As Integer = iBegPeriod, EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.SQLServer
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
 
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
@@ -35,9 +35,9 @@ Public Class frmGJP2008SQL
         ' the Base export group and SQL Server as the only database type.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.AutoSearch
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.Base}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SQLServer}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Inv}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
 
     End Sub
@@ -129,14 +129,14 @@ Err_Desc:
         Dim mi As Integer, mRow As DataRow
         For mi = 0 To mDtbData.Rows.Count - 1
             ' Rows whose order value formats to empty text are skipped.
-            If clsComm.xFormat(mDtbData.Rows(mi)(0), clsComm.iDataFormat.Text, Nothing, 0) <> "" Then
+            If clsComm.xFormat(mDtbData.Rows(mi)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 mRow = mData.NewRow
-                mRow("ZtBh") = clsComm.xFormat(mDtbData.Rows(mi)(0), clsComm.iDataFormat.Text, Nothing, 0)
-                mRow("ZtName") = clsComm.xFormat(mDtbData.Rows(mi)(2), clsComm.iDataFormat.Text, Nothing, 0)
-                mRow("Database") = clsComm.xFormat(mDtbData.Rows(mi)(3), clsComm.iDataFormat.Text, Nothing, 0)
+                mRow("ZtBh") = clsComm.xFormat(mDtbData.Rows(mi)(0), clsComm.iDataFormat.iString, Nothing, 0)
+                mRow("ZtName") = clsComm.xFormat(mDtbData.Rows(mi)(2), clsComm.iDataFormat.iString, Nothing, 0)
+                mRow("Database") = clsComm.xFormat(mDtbData.Rows(mi)(3), clsComm.iDataFormat.iString, Nothing, 0)
                 mRow("ServerName") = Me.cobServer.Text
                 mRow("DBType") = m_DataBaseType
-                mRow("DispName") = clsComm.xFormat(mDtbData.Rows(mi)(1), clsComm.iDataFormat.Text, Nothing, 0)
+                mRow("DispName") = clsComm.xFormat(mDtbData.Rows(mi)(1), clsComm.iDataFormat.iString, Nothing, 0)
 
                 mData.Rows.Add(mRow)
             End If
@@ -186,11 +186,11 @@ Err_Manage:
             ' when that database has a user table named Dlyndx, so other databases add no row.
             ' Single quotes are doubled for the string literal. A closing bracket is doubled for
             ' the bracketed name.
-            sSql = sSql & " select '" & Replace(clsComm.xFormat(mDtbMainDB.Rows(mi)(0), clsComm.iDataFormat.Text, Nothing, 0), "'", "''") & "' n1"
-            sSql = sSql & ",'" & Replace(clsComm.xFormat(mDtbMainDB.Rows(mi)(0), clsComm.iDataFormat.Text, Nothing, 0), "'", "''") & "' n2"
-            sSql = sSql & ",'" & Replace(clsComm.xFormat(mDtbMainDB.Rows(mi)(0), clsComm.iDataFormat.Text, Nothing, 0), "'", "''") & "' n3"
-            sSql = sSql & ",'" & Replace(clsComm.xFormat(mDtbMainDB.Rows(mi)(0), clsComm.iDataFormat.Text, Nothing, 0), "'", "''") & "' n4"
-            sSql = sSql & " from [" & Replace(clsComm.xFormat(mDtbMainDB.Rows(mi)(0), clsComm.iDataFormat.Text, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
+            sSql = sSql & " select '" & Replace(clsComm.xFormat(mDtbMainDB.Rows(mi)(0), clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n1"
+            sSql = sSql & ",'" & Replace(clsComm.xFormat(mDtbMainDB.Rows(mi)(0), clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n2"
+            sSql = sSql & ",'" & Replace(clsComm.xFormat(mDtbMainDB.Rows(mi)(0), clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n3"
+            sSql = sSql & ",'" & Replace(clsComm.xFormat(mDtbMainDB.Rows(mi)(0), clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n4"
+            sSql = sSql & " from [" & Replace(clsComm.xFormat(mDtbMainDB.Rows(mi)(0), clsComm.iDataFormat.iString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
             sSql = sSql & " where name ='Dlyndx' and type ='U'"
         Next
 
@@ -219,17 +219,17 @@ Err_Manage:
 
         Dim mRow As DataRow
         For mi = 0 To mDtbData.Rows.Count - 1
-            If clsComm.xFormat(mDtbData.Rows(mi)(0), clsComm.iDataFormat.Text, Nothing, 0) <> "" Then
+            If clsComm.xFormat(mDtbData.Rows(mi)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 mRow = mData.NewRow
                 ' Numbers come from the row position after sorting by name, so the third database
                 ' gets "003" and shows as "003|name". Adding a database changes the numbers of the
                 ' databases after it.
                 mRow("ZtBh") = Format((mi + 1), "000")
-                mRow("ZtName") = clsComm.xFormat(mDtbData.Rows(mi)(0), clsComm.iDataFormat.Text, Nothing, 0)
-                mRow("Database") = clsComm.xFormat(mDtbData.Rows(mi)(0), clsComm.iDataFormat.Text, Nothing, 0)
+                mRow("ZtName") = clsComm.xFormat(mDtbData.Rows(mi)(0), clsComm.iDataFormat.iString, Nothing, 0)
+                mRow("Database") = clsComm.xFormat(mDtbData.Rows(mi)(0), clsComm.iDataFormat.iString, Nothing, 0)
                 mRow("ServerName") = Me.cobServer.Text
                 mRow("DBType") = m_DataBaseType
-                mRow("DispName") = Format((mi + 1), "000") & "|" & clsComm.xFormat(mDtbData.Rows(mi)(0), clsComm.iDataFormat.Text, Nothing, 0)
+                mRow("DispName") = Format((mi + 1), "000") & "|" & clsComm.xFormat(mDtbData.Rows(mi)(0), clsComm.iDataFormat.iString, Nothing, 0)
 
                 mData.Rows.Add(mRow)
             End If
@@ -303,9 +303,9 @@ Err_Disc:
         ' mData stays Nothing if m_eLoadType is neither Zt nor Zts. Reading Rows then raises an
         ' error, and Err_Disc_Local shows it.
         Dim mData As DataTable = Nothing
-        If Me.m_eLoadType = eLoadType.Zt Then
+        If Me.m_eLoadType = eLoadType.Acct Then
             mData = OnLoadAcct()
-        ElseIf (Me.m_eLoadType = eLoadType.Zts) Then
+        ElseIf (Me.m_eLoadType = eLoadType.AcctMore) Then
             mData = OnLoadAcctMore()
         End If
 
@@ -399,7 +399,7 @@ Err_Disc_Local:
         ' export starts.
         If Not MyBase.OnCheckInput Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.CircularClockwise, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         mStep = New clsProStep(Me)
@@ -432,18 +432,18 @@ Err_Disc_Local:
         ' after its file is written.
         pAvi.xAddStep()
 
-        ' Only the Base group is handled. The files are produced in this fixed order, and each one
+        ' Only the inventory group is handled. The files are produced in this fixed order, and each one
         ' only when its file type is selected.
-        If iExportInfo.Contains(clsComm.eExportInfo.Base) Then
-            If CheckExportFile(clsExportTran.eExportFileType.ICCate) = True Then Call OnTranICCate()
-            If CheckExportFile(clsExportTran.eExportFileType.ICType) = True Then Call OnTranICType()
-            If CheckExportFile(clsExportTran.eExportFileType.ICItem) = True Then Call OnTranICItem()
-            If CheckExportFile(clsExportTran.eExportFileType.ICStock) = True Then Call OnTranICStock()
-            If CheckExportFile(clsExportTran.eExportFileType.ICBussType) = True Then Call OnTranICBussType()
-            If CheckExportFile(clsExportTran.eExportFileType.ICBal) = True Then Call OnTranICBal()
-            If CheckExportFile(clsExportTran.eExportFileType.ICList) = True Then Call OnTranICList()
-            If CheckExportFile(clsExportTran.eExportFileType.IC_Buy) = True Then Call OnTranIC_Buy()
-            If CheckExportFile(clsExportTran.eExportFileType.IC_Sale) = True Then Call OnTranIC_Sale()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) = True Then Call OnTranICCate()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) = True Then Call OnTranICType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) = True Then Call OnTranICItem()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) = True Then Call OnTranICStock()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) = True Then Call OnTranICBussType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) = True Then Call OnTranICBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) = True Then Call OnTranICList()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) = True Then Call OnTranIC_Buy()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) = True Then Call OnTranIC_Sale()
         End If
 
         Call mExportClass.OnExportOK()
@@ -475,7 +475,7 @@ Err_Disc_Local:
             sSql = sSql & " From ptype WHERE sonnum > 0 AND leveal > 0 AND deleted =0) t "
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICCate, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICCate, _
                                        mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         ' A stop request returns False before the progress step is counted. A failed export leaves
         ' through Exit Function with False.
@@ -493,7 +493,7 @@ Err_Disc_Local:
 
         ' ICType is always written through xExportZeroFile; no query is run against the account
         ' set.
-        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.ICType, pAvi) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportICType, pAvi) Then Exit Function
         If pAvi.xStoped Then Return False
 
         pAvi.xAddStep()
@@ -536,7 +536,7 @@ Err_Disc_Local:
             sSql = sSql & " Order by typeId"
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICItem, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICItem, _
                                        mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Return False
 
@@ -562,7 +562,7 @@ Err_Disc_Local:
             sSql = sSql & " Order by typeId "
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICStock, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICStock, _
                                        mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Return False
 
@@ -589,7 +589,7 @@ Err_Disc_Local:
             sSql = sSql & " Where sonnum = 0 And deleted = 0 "
             sSql = sSql & " Order by vchtype "
         End If
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICBussType, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBussType, _
                                        mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Return False
 
@@ -603,7 +603,7 @@ Err_Disc_Local:
 
         sSql = ""
         ' The query text passed here is empty.
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICBal, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBal, _
                                        mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Return False
 
@@ -913,7 +913,7 @@ Err_Disc_Local:
             sSql = sSql + " ORDER BY VchType, Number,[Date]"
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICList, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICList, _
                                        mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Return False
 
@@ -927,7 +927,7 @@ Err_Disc_Local:
 
         sSql = ""
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.IC_Buy, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Buy, _
                                        mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Return False
 
@@ -941,7 +941,7 @@ Err_Disc_Local:
 
         sSql = ""
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.IC_Sale, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Sale, _
                                        mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Return False
 
@@ -979,7 +979,7 @@ Err_Disc_Local:
             ModPub.MsgBox("该帐套年度信息已经丢失!", MsgBoxStyle.Critical, "")
             Exit Function
         Else
-            GJP_Option = clsComm.xFormat(mRtn.Rows(0)(0), clsComm.iDataFormat.Text, Nothing, 0)
+            GJP_Option = clsComm.xFormat(mRtn.Rows(0)(0), clsComm.iDataFormat.iString, Nothing, 0)
         End If
 
         Exit Function

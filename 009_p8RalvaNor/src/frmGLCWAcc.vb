@@ -17,10 +17,10 @@ Partial Public Class frmGLCWAcc
     Dim iMaxProjectCount As Integer
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.File
-        mFormInfo.IntArrDataBaseType = New Integer() {CType(DBExpand.eDataBaseType.MSAccess, Integer)}
-        mFormInfo.IntArrExportInfo = New Integer() {CType(clsComm.eExportInfo.GLVoucher, Integer)}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.MSAccess
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrDataBaseType = New Integer() {CType(DBExpand.eDataBaseType.eDB_Access, Integer)}
+        mFormInfo.IntArrExportInfo = New Integer() {CType(clsComm.eExportInfo.iExportInfo_Fin, Integer)}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
         m_DataBaseType = mFormInfo.eDataBaseType
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.mdb"
@@ -181,7 +181,7 @@ ErrLine:
         Dim rtn As Boolean
         rtn = OnCheckInput()
         If Not rtn Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Type5, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
         Dim mProStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(mProStep.OnGetSetp, 0)
@@ -207,20 +207,20 @@ ErrLine:
         rtn = Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "")
         If rtn Then Exit Function
         pAvi.xAddStep()
-        rtn = iExportInfo.Contains(clsComm.eExportInfo.GLVoucher)
+        rtn = iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin)
         If rtn Then
             '期间信息 
-            rtn = CheckExportFile(clsExportTran.eExportFileType.Period)
+            rtn = CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)
             If rtn Then OnTranPeriod()
-            rtn = CheckExportFile(clsExportTran.eExportFileType.ProjType)
+            rtn = CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)
             If rtn Then OnTranProjectType()
-            rtn = CheckExportFile(clsExportTran.eExportFileType.Project)
+            rtn = CheckExportFile(clsExportTran.eExportFileType.iExportProject)
             If rtn Then OnTranProject()
-            rtn = CheckExportFile(clsExportTran.eExportFileType.Account)
+            rtn = CheckExportFile(clsExportTran.eExportFileType.iExportAccount)
             If rtn Then OnTranAccount()
-            rtn = CheckExportFile(clsExportTran.eExportFileType.GLBal)
+            rtn = CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)
             If rtn Then OnTranGLBal()
-            rtn = CheckExportFile(clsExportTran.eExportFileType.GLVoucher)
+            rtn = CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)
             If rtn Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
@@ -236,7 +236,7 @@ ErrLine:
         sql &= " where "
         sql &= " kjyear=" & CurYear
         sql &= " order by yf"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Period, mFormInfo.MyP8Client, sql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sql, pAvi) Then
             Exit Function
         End If
         ' After a cancel the step is not counted and the function returns False.
@@ -250,7 +250,7 @@ ErrLine:
         ' The count is reset here before the account, balance and voucher exports use it, and
         ' nothing in this file raises it above zero.
         iMaxProjectCount = 0
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjType, mFormInfo.MyP8Client, sql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -260,7 +260,7 @@ ErrLine:
     Private Function OnTranProject() As Boolean
         Dim sql As String = ""
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -279,7 +279,7 @@ ErrLine:
         sql &= " iif(jc=1,'',iif(jc=2,left(bh,4),left(bh,8))),jc,iif(mj='Y',1,0) "
         sql &= " from Kmsz where kjYear=" & CurYear
         sql &= " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -329,7 +329,7 @@ ErrLine:
                 sql &= " order by 1,2"
                 ' The flag is False only for the first period of the range and True for every
                 ' later one, so the first GLBal call differs from the rest.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sql, pAvi, i > BegPeriod) Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, i > BegPeriod) Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then Exit Function
@@ -359,7 +359,7 @@ ErrLine:
             sql &= ",0 from Kmsz "
             sql &= " where kjYear=" & CurYear
             sql &= " order by 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -378,7 +378,7 @@ ErrLine:
         strSql &= " pz where kjyear=" & CurYear & " and YF between " & BegPeriod & " and " & EndPeriod
         ' Sorting by date, month, voucher type and number keeps the lines of one voucher together.
         strSql &= " order by 2,3,4,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, strSql, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSql, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -388,7 +388,7 @@ ErrLine:
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         ' Under SQL Server the table is qualified with the database name. For the Kmsz table,
         ' alias "a" and database "X", this gives "X.Kmsz a".
-        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SQLServer Then
+        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             fn_TBName = mDBName & "." & sTableName
         Else
             fn_TBName = sTableName

@@ -38,14 +38,14 @@ Public Class frmGreen
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         ' The base is started once with Nothing, then again after mFormInfo is filled in below.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.eMultiComp
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eSQLServer, _
-                                                    DBExpand.eDataBaseType.eAccess}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer, _
+                                                    DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.mdb"
         mFormInfo.DataFileCaption = "格林数据文件 (*.mdb)"
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eAccess
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
         m_DataBaseType = mFormInfo.eDataBaseType
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -156,7 +156,7 @@ L0:
             MyDr.Item("ZtName") = clsComm.xGetFileNameWOExt(sFile)
             MyDr.Item("Database") = sFile
             MyDr.Item("ServerName") = cobServer.Text
-            MyDr.Item("DBType") = DBExpand.eDataBaseType.eAccess
+            MyDr.Item("DBType") = DBExpand.eDataBaseType.eDB_Access
             MyDr.Item("DispName") = clsComm.xGetFileNameWOExt(sFile)
             MyDr.Item("User") = ""
             MyDr.Item("PassWord") = ""
@@ -343,12 +343,12 @@ L0:
 
         Dim vAcctInfo As DataTable = Nothing
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eDataFromFile Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             ' If vData is not an existing file, the books list file chosen earlier is reused.
             If IO.File.Exists(vData) Then mFormInfo.mAcctFile = vData
             vAcctInfo = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
-            If m_DataBaseType = DBExpand.eDataBaseType.eAccess Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
                 vAcctInfo = OnLoadDataFile(vData)
             Else
                 vAcctInfo = OnLoadAcctMore()
@@ -377,7 +377,7 @@ L0:
             m_DBType = vAcct.Item(4)
             sServer = vAcct.Item(3)
             txtCustName.Text = e.Text
-            If m_DBType = DBExpand.eDataBaseType.eAccess Then
+            If m_DBType = DBExpand.eDataBaseType.eDB_Access Then
                 If mFormInfo.mAcctFile <> "" Then
                     If IO.File.Exists(clsComm.xFormat(sServer)) Then
                         sDbPath = clsComm.xFormat(sServer)
@@ -391,7 +391,7 @@ L0:
                 m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, _
                                                                             mFormInfo.eDataBaseType, _
                                                                             sDbPath, "", "", "", "", "", "", "", "")
-            ElseIf m_DBType = DBExpand.eDataBaseType.eSQLServer Then
+            ElseIf m_DBType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 ' bolConWithServer takes the server name from the combo box; otherwise the IP,
                 ' instance and port fields are used.
                 If bolConWithServer Then
@@ -444,7 +444,7 @@ L0:
             sCompanyName = Trim(e.Text)
         End If
 
-        If m_DBType = DBExpand.eDataBaseType.eAccess Then
+        If m_DBType = DBExpand.eDataBaseType.eDB_Access Then
             If mFormInfo.mAcctFile <> "" Then
                 If IO.File.Exists(clsComm.xFormat(sServer)) Then
                     sDbPath = clsComm.xFormat(sServer)
@@ -458,7 +458,7 @@ L0:
             m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, _
                                                                         mFormInfo.eDataBaseType, _
                                                                         sDbPath, "", "", "", "", "", "", "", "")
-        ElseIf m_DBType = DBExpand.eDataBaseType.eSQLServer Then
+        ElseIf m_DBType = DBExpand.eDataBaseType.eDB_SQLServer Then
             If bolConWithServer Then
                 m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, _
                                                                mFormInfo.eDataBaseType, mDBName, _
@@ -478,7 +478,7 @@ L0:
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput() Then Exit Function
         ' One progress object is shared by every book exported in this run.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eProgress, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim vSetp As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(vSetp.OnGetSetp)
@@ -506,26 +506,26 @@ L0:
                                           BegPeriod, EndPeriod) Then Exit Function
         pAvi.xAddStep()
         ' Nothing below runs unless basic info is selected, but OnExportOK is still called.
-        If iExportInfo.Contains(clsComm.eExportInfo.eBasInfo) Then
-            If CheckExportFile(clsExportTran.eExportFileType.PERIOD) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
             ' Project types run before accounts because OnTranProjectType sets iMaxProjectCount to
             ' 1; if PRJTYPE is not selected, the later exports get the field's previous value,
             ' which is 0 on first use.
-            If CheckExportFile(clsExportTran.eExportFileType.PRJTYPE) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.PROJECT) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ACCOUNT) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GLBAL) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GLPZ) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -542,7 +542,7 @@ L0:
         sSQL += " Order By 1"
 
         ' Exports a fixed 12 periods for CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.ePeriodData, _
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, _
                                           12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -559,7 +559,7 @@ L0:
         sSQL &= ",'往来业务' from kmsz "
         sSQL &= " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.PRJTYPE, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
                                           mFormInfo.MyP8Client, sSQL, pAvi, , 1) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -583,7 +583,7 @@ L0:
         sSQL &= " order by 1"
 
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.PROJECT, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
                                            mFormInfo.MyP8Client, sSQL, pAvi, , 1) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -609,7 +609,7 @@ L0:
         sSQL &= " And Wlz<>'W'"
         sSQL &= " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ACCOUNT, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, _
                                           mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -652,7 +652,7 @@ L0:
                 sSQL &= " FROM kmsz"
                 sSQL &= " WHERE KjYear=" & CurYear
                 sSQL &= " order by 1,2"
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBAL, _
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                     mFormInfo.MyP8Client, sSQL, pAvi, (lBalYear > BegPeriod), 1) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
@@ -680,7 +680,7 @@ L0:
             sSQL &= " FROM kmsz"
             sSQL &= " WHERE KjYear=" & CurYear
             sSQL &= " order by 1,2"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBAL, _
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                             mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -721,7 +721,7 @@ L0:
         ' Sorts by column position: 2 date, 4 voucher word, 5 voucher number, 15 DyBh.
         sSQL &= " order by 2,4,5,15"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLPZ, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
             mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -738,9 +738,9 @@ L0:
     ''' </summary>
     Private Function MyIIf(ByVal Condition As String, ByVal TrueValue As String, ByVal FalseValue As String) As String
         MyIIf = ""
-        If m_DBType = DBExpand.eDataBaseType.eAccess Then
+        If m_DBType = DBExpand.eDataBaseType.eDB_Access Then
             MyIIf = " iif(" & Condition & "," & TrueValue & "," & FalseValue & ")"
-        ElseIf m_DBType = DBExpand.eDataBaseType.eSQLServer Then
+        ElseIf m_DBType = DBExpand.eDataBaseType.eDB_SQLServer Then
             MyIIf = " (case when " & Condition & " then " & TrueValue & " else " & FalseValue & " end)"
         End If
     End Function
@@ -758,9 +758,9 @@ L0:
     ''' </summary>
     Private Function NullToZero(ByVal sField As String) As String
         NullToZero = ""
-        If m_DBType = DBExpand.eDataBaseType.eAccess Then
+        If m_DBType = DBExpand.eDataBaseType.eDB_Access Then
             NullToZero = " iif(IsNull(" & sField & "),0," & sField & ")"
-        ElseIf m_DBType = DBExpand.eDataBaseType.eSQLServer Then
+        ElseIf m_DBType = DBExpand.eDataBaseType.eDB_SQLServer Then
             NullToZero = " IsNull(" & sField & ",0)"
         End If
     End Function

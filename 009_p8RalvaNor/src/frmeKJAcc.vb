@@ -17,10 +17,10 @@ Public Class frmeKJAcc
         MyBase.OnP8Start(Nothing)
         '初始化
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.CertificateofPayment '证件类型:3:代收缴通知书
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile '证件类型:3:代收缴通知书
         ' Only general-ledger data is offered, so OnMyTranProc only writes the GL group of files.
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.GL}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SupoFile} '支持的数据源
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access} '支持的数据源
         mFormInfo.DataUsePath = False '是否使用文件路径
         mFormInfo.DataFile = "*.ekj"
         mFormInfo.DataFileCaption = "数据文件(*.ekj)"
@@ -153,7 +153,7 @@ err_Renamed:
         Dim tmpTable As DataTable = Nothing
 
         m_sFile = sFile
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.SupoFile Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             ' An empty path leaves the tree empty, since it was cleared above.
             If sFile = "" Then
                 Exit Sub
@@ -249,7 +249,7 @@ err_Renamed:
 
         ' The progress object must exist before GetNode, because every export step reports to
         ' pAvi.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.PrograssBarWithContentInTitle, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = CType(pAvi, SysProg.IProgress)
         Dim tmpStep As New p8Form.clsProStep(Me)
 
@@ -282,34 +282,34 @@ err_Renamed:
 
         ' The order is periods, project types, projects, accounts, balances, then vouchers. The
         ' results of these steps are not read here, and OnExportOK runs afterwards in any case.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.GL) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             '帐期文件
-            If CheckExportFile(clsExportTran.eExportFileType.NY) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
 
             '项目类型
-            If CheckExportFile(clsExportTran.eExportFileType.JS) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
 
             '项目
-            If CheckExportFile(clsExportTran.eExportFileType.XM) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
             '科目
-            If CheckExportFile(clsExportTran.eExportFileType.KM) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
 
 
-            If CheckExportFile(clsExportTran.eExportFileType.QM) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
 
             '导出凭证
-            If CheckExportFile(clsExportTran.eExportFileType.CH) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -323,7 +323,7 @@ err_Renamed:
         OnTranPeriod = False
 
         ' The period file is always written with 12 accounting periods for CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.AccPeriod, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
 
@@ -345,7 +345,7 @@ err_Renamed:
         sSQL = ""
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.JS, mFormInfo.MyP8Client, sSQL, Me.pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, Me.pAvi) Then
             Exit Function
         End If
 
@@ -363,7 +363,7 @@ err_Renamed:
         OnTranProject = False
         sSQL = ""
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.XM, mFormInfo.MyP8Client, sSQL, Me.pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, Me.pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
 
@@ -390,7 +390,7 @@ err_Renamed:
         sSQL &= " from TBL_Account"
 
         sSQL &= " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.KM, mFormInfo.MyP8Client, sSQL, Me.pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, Me.pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
 
@@ -429,7 +429,7 @@ err_Renamed:
             sSQL &= " left join TBL_Account b on b.ACC_Code=a.RST_AccID"
             sSQL &= " where a.RST_Range between " & BegPeriod & " and " & EndPeriod
             sSQL &= " order by 2,1"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.QM, mFormInfo.MyP8Client, sSQL, Me.pAvi, False) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, Me.pAvi, False) Then
                 Exit Function
             End If
 
@@ -444,7 +444,7 @@ err_Renamed:
             sSQL &= " left join TBL_Account b on b.ACC_Code=a.RST_AccID"
             sSQL &= " where a.RST_Range= " & BegPeriod
             sSQL &= " order by 1 "
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.QM, mFormInfo.MyP8Client, sSQL, Me.pAvi, , iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, Me.pAvi, , iMaxProjectCount) Then
                 Exit Function
             End If
 
@@ -487,7 +487,7 @@ err_Renamed:
         ' together. The SQL sets no order among those lines.
         sSQL &= " order by 2,3,4,5 "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.CH, mFormInfo.MyP8Client, sSQL, Me.pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, Me.pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
 
@@ -516,7 +516,7 @@ err_Renamed:
         mss.ConnectionString = sConn
         mss.CommandText = sSQL
 
-        xGetSQLValues = CommLib.clsComm.xFormat(mss.GetValue, CommLib.clsComm.iDataFormat.Str)
+        xGetSQLValues = CommLib.clsComm.xFormat(mss.GetValue, CommLib.clsComm.iDataFormat.iString)
 
         ' An empty result falls through to the label below, which also returns "".
         If xGetSQLValues <> "" Then Exit Function
@@ -535,7 +535,7 @@ err_Renamed:
     ''' OnMyTranProc.
     ''' </summary>
     Dim CurYear As Integer = iCurYear, BegPeriod As Integer = iBegPeriod, EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.SupoFile
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access
     '导出信息
     Dim iExportInfo As ArrayList = mArrExportInfo, iMaxProjectCount As Integer
     Private mDBName As String = ""

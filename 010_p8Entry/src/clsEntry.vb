@@ -241,7 +241,7 @@ ErrHandle:
             tempArrlist = loadsearchdata(sExecPath & Split(sclass, ".")(0) & ".dll", sclass)
             If IsNothing(tempArrlist) Then Continue For
             ' With exactly one match, sClass is the fClass part before "#" plus "|sPara" when
-            ' sPara is not empty. With several matches, the full fClass is used instead.
+            ' sPara is not empty. With several matches, each starts again from the full fClass.
             If tempArrlist.Count = 1 Then
                 tableHashTable = New Hashtable
                 If CType(tempArrlist(0), Hashtable)("sPara") <> "" Then
@@ -251,8 +251,8 @@ ErrHandle:
                 tableHashTable.Add("sClass", sclass)
                 tableArrList.Add(tableHashTable)
             Else
-                sclass = sDt.Rows(i)("fClass")
                 For n As Integer = 0 To tempArrlist.Count - 1
+                    sclass = sDt.Rows(i)("fClass")
                     tableHashTable = New Hashtable
                     If CType(tempArrlist(n), Hashtable)("sPara") <> "" Then
                         sclass = sclass & "|" & CType(tempArrlist(n), Hashtable)("sPara")

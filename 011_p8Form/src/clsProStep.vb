@@ -143,13 +143,13 @@ Err:
             sumPeriodCount += arrPeroid(0) '累加期数
             sumSeasonCount += arrPeroid(1) '累加季数
         Next
-        If baseForm.m_CurCollectFormat = eCollectFormat.按月收集类型 Then
+        If baseForm.m_CurCollectFormat = eCollectFormat.Month Then
             StepCount = StepCount * sumPeriodCount
-        ElseIf baseForm.m_CurCollectFormat = eCollectFormat.按季收集类型 Then
+        ElseIf baseForm.m_CurCollectFormat = eCollectFormat.Quarter Then
             StepCount = StepCount * sumSeasonCount
-        ElseIf baseForm.m_CurCollectFormat = eCollectFormat.按年收集类型 Then
+        ElseIf baseForm.m_CurCollectFormat = eCollectFormat.Year Then
             If sumCount <> 0 Then StepCount = StepCount * sumCount '*Count '调整步长
-        ElseIf baseForm.m_CurCollectFormat = eCollectFormat.按立即收集类型 Then
+        ElseIf baseForm.m_CurCollectFormat = eCollectFormat.Period Then
             StepCount = StepCount * 1
         End If
 
@@ -168,35 +168,35 @@ Err:
         Dim arrNew As New ArrayList
         Dim arr As ArrayList = baseForm.mArrExportInfo
         Dim i As Integer
-        If arr.Contains(eExportInfo.表内公式型模板数据) Then
+        If arr.Contains(eExportInfo.iExportInfo_Fin) Then
 
-            arrNew.Add(Val(eExportFileType.表内公式数据))
-            arrNew.Add(Val(eExportFileType.表内反填汇总数据))
-            arrNew.Add(Val(eExportFileType.表内反填公式设置))
-            arrNew.Add(Val(eExportFileType.表内检查公式定义))
-            arrNew.Add(Val(eExportFileType.表内反填代码数据))
-            arrNew.Add(Val(eExportFileType.表内检查代码关系))
+            arrNew.Add(Val(eExportFileType.iExportPeriod))
+            arrNew.Add(Val(eExportFileType.iExportProjectType))
+            arrNew.Add(Val(eExportFileType.iExportProject))
+            arrNew.Add(Val(eExportFileType.iExportAccount))
+            arrNew.Add(Val(eExportFileType.iExportGLBal))
+            arrNew.Add(Val(eExportFileType.iExportGLVoucher))
         End If
 
-        If arr.Contains(eExportInfo.表间公式型模板数据) Then
-            arrNew.Add(Val(eExportFileType.表间公式数据))
-            arrNew.Add(Val(eExportFileType.表间公式反填公式设置))
-            arrNew.Add(Val(eExportFileType.表间反填汇总模板数据))
-            arrNew.Add(Val(eExportFileType.表间反填代码数据))
-            arrNew.Add(Val(eExportFileType.表间反填外部数据))
-            arrNew.Add(Val(eExportFileType.表间检查汇总表代码关系))
-            arrNew.Add(Val(eExportFileType.表间检查公式表代码关系))
-            arrNew.Add(Val(eExportFileType.表间检查公式定义))
-            arrNew.Add(Val(eExportFileType.表间反填补充公式模板数据))
+        If arr.Contains(eExportInfo.iExportInfo_Inv) Then
+            arrNew.Add(Val(eExportFileType.iExportICCate))
+            arrNew.Add(Val(eExportFileType.iExportICType))
+            arrNew.Add(Val(eExportFileType.iExportICItem))
+            arrNew.Add(Val(eExportFileType.iExportICStock))
+            arrNew.Add(Val(eExportFileType.iExportICBussType))
+            arrNew.Add(Val(eExportFileType.iExportICBal))
+            arrNew.Add(Val(eExportFileType.iExportICList))
+            arrNew.Add(Val(eExportFileType.iExportIC_Buy))
+            arrNew.Add(Val(eExportFileType.iExportIC_Sale))
         End If
-        If arr.Contains(eExportInfo.文本模板) Then
-            arrNew.Add(Val(eExportFileType.文本模板))
+        If arr.Contains(eExportInfo.iExportInfo_Wag) Then
+            arrNew.Add(Val(eExportFileType.iExportWage))
         End If
 
-        If arr.Contains(eExportInfo.采集指标) Then
-            arrNew.Add(Val(eExportFileType.基本数值))
-            arrNew.Add(Val(eExportFileType.采集期数))
-            arrNew.Add(Val(eExportFileType.附件数值))
+        If arr.Contains(eExportInfo.iExportInfo_FA) Then
+            arrNew.Add(Val(eExportFileType.iExportFA_Cate))
+            arrNew.Add(Val(eExportFileType.iExportFA_Card))
+            arrNew.Add(Val(eExportFileType.iExportFA_Depreciation))
         End If
 
         Count = arrNew.Count

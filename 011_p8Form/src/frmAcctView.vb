@@ -160,6 +160,15 @@ Partial Public Class frmAcctView
         TreenCheckChange(mTreeView, True)
     End Sub
 
+    '反选：叶子节点的勾选取反，再把全部勾选的子节点同步到父节点
+    Private Sub cmdSelectRev_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+        If IsNothing(mTreeView) Then
+            Exit Sub
+        End If
+        TreenCheckRev(mTreeView)
+        TreenCheckRev2(mTreeView)
+    End Sub
+
     Private Sub cmdSelectKey_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdSelectKey.Click
         If IsNothing(mTreeView) Then
             Exit Sub

@@ -3,7 +3,7 @@ Imports CommLib.DBExpand
 Public Class frmConn
 
     Public m_ConfigData As DataSet
-    Public m_selectDb As eDataBaseType = eDataBaseType.SqlServer2000
+    Public m_selectDb As eDataBaseType = eDataBaseType.eDB_SQLServer
     Dim m_clsComm As New clsComm
     Private Sub frmConn_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' The form shares the module-wide configuration DataSet. If the module has none yet, the
@@ -17,8 +17,9 @@ Public Class frmConn
         clsFormExpand.setAppIcon(Me)
         initCob()
         ' If m_selectDb is not one of the listed types, Text stays empty and the first entry,
-        ' SqlServer2000, is used.
-        cobDataBase.SelectedValue = m_selectDb
+        ' SQL Server, is used. The table's value column hands back the type as Integer (Mono), so
+        ' the type is looked up by its number.
+        cobDataBase.SelectedValue = CInt(m_selectDb)
         If cobDataBase.Text = "" Then
             cobDataBase.SelectedIndex = 0
         End If
@@ -36,68 +37,68 @@ Public Class frmConn
         MyTable.Columns.Add("value", GetType(eDataBaseType))
 
         MyRow = MyTable.NewRow()
-        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.SqlServer2000)
-        MyRow("value") = eDataBaseType.SqlServer2000
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.eDB_SQLServer)
+        MyRow("value") = eDataBaseType.eDB_SQLServer
         MyTable.Rows.Add(MyRow)
         MyRow = MyTable.NewRow()
-        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.access)
-        MyRow("value") = eDataBaseType.access
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.eDB_Access)
+        MyRow("value") = eDataBaseType.eDB_Access
         MyTable.Rows.Add(MyRow)
         MyRow = MyTable.NewRow()
-        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.SQLCe)
-        MyRow("value") = eDataBaseType.SQLCe
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.eDB_SQLLite)
+        MyRow("value") = eDataBaseType.eDB_SQLLite
         MyTable.Rows.Add(MyRow)
         MyRow = MyTable.NewRow()
-        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.informix)
-        MyRow("value") = eDataBaseType.informix
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.eDB_Informix)
+        MyRow("value") = eDataBaseType.eDB_Informix
         MyTable.Rows.Add(MyRow)
         MyRow = MyTable.NewRow()
-        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.Db2)
-        MyRow("value") = eDataBaseType.Db2
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.eDB_DB2)
+        MyRow("value") = eDataBaseType.eDB_DB2
         MyTable.Rows.Add(MyRow)
         MyRow = MyTable.NewRow()
-        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.InterBase)
-        MyRow("value") = eDataBaseType.InterBase
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.eDB_InterBase)
+        MyRow("value") = eDataBaseType.eDB_InterBase
         MyTable.Rows.Add(MyRow)
         MyRow = MyTable.NewRow()
-        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.kingbase)
-        MyRow("value") = eDataBaseType.kingbase
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.eDB_DM)
+        MyRow("value") = eDataBaseType.eDB_DM
         MyTable.Rows.Add(MyRow)
         MyRow = MyTable.NewRow()
-        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.mysql)
-        MyRow("value") = eDataBaseType.mysql
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.eDB_MySQL)
+        MyRow("value") = eDataBaseType.eDB_MySQL
         MyTable.Rows.Add(MyRow)
         MyRow = MyTable.NewRow()
-        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.Sybase)
-        MyRow("value") = eDataBaseType.Sybase
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.eDB_Sybase)
+        MyRow("value") = eDataBaseType.eDB_Sybase
         MyTable.Rows.Add(MyRow)
         MyRow = MyTable.NewRow()
-        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.Oracle8i)
-        MyRow("value") = eDataBaseType.Oracle8i
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.eDB_Oracle)
+        MyRow("value") = eDataBaseType.eDB_Oracle
         MyTable.Rows.Add(MyRow)
         MyRow = MyTable.NewRow()
-        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.advantage)
-        MyRow("value") = eDataBaseType.advantage
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.eDB_DBaseIII)
+        MyRow("value") = eDataBaseType.eDB_DBaseIII
         MyTable.Rows.Add(MyRow)
         MyRow = MyTable.NewRow()
-        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.ANSI)
-        MyRow("value") = eDataBaseType.ANSI
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.eDB_TextCVS)
+        MyRow("value") = eDataBaseType.eDB_TextCVS
         MyTable.Rows.Add(MyRow)
         MyRow = MyTable.NewRow()
-        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.MSProject)
-        MyRow("value") = eDataBaseType.MSProject
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.eDB_Excel)
+        MyRow("value") = eDataBaseType.eDB_Excel
         MyTable.Rows.Add(MyRow)
         MyRow = MyTable.NewRow()
-        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.paradox)
-        MyRow("value") = eDataBaseType.paradox
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.eDB_Paradox)
+        MyRow("value") = eDataBaseType.eDB_Paradox
         MyTable.Rows.Add(MyRow)
         MyRow = MyTable.NewRow()
-        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.datacy)
-        MyRow("value") = eDataBaseType.datacy
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.eDB_FoxProv)
+        MyRow("value") = eDataBaseType.eDB_FoxProv
         MyTable.Rows.Add(MyRow)
         MyRow = MyTable.NewRow()
-        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.Other)
-        MyRow("value") = eDataBaseType.Other
+        MyRow("name") = xGetDatabaseTypeName(eDataBaseType.eDB_ODBC_Drv)
+        MyRow("value") = eDataBaseType.eDB_ODBC_Drv
         MyTable.Rows.Add(MyRow)
         cobDataBase.DataSource = MyTable
         cobDataBase.DisplayMember = "name"
@@ -144,12 +145,12 @@ Public Class frmConn
             End If
 
             Select Case cobDataBase.SelectedValue
-                Case eDataBaseType.SQLCe
+                Case eDataBaseType.eDB_SQLLite
                     cnnTemp.P8Connection.ConnectionString = xCnnStrToOdbc(Trim(txtConn.Text))
                 ' Oracle8i reaches this case only when the driver text, upper-cased, is "ADO.NET
                 ' ODBC". Otherwise the case value is -1, which no list entry matches, so Oracle8i
                 ' falls through to Case Else and keeps its string unchanged.
-                Case If(UCase(cobLinkType.Text) = "ADO.NET ODBC", eDataBaseType.Oracle8i, CType(-1, eDataBaseType))
+                Case If(UCase(cobLinkType.Text) = "ADO.NET ODBC", eDataBaseType.eDB_Oracle, CType(-1, eDataBaseType))
                     '-newLInk类型要转换成ODBC的连接字符串格式
 
                     cnnTemp.P8Connection.ConnectionString = xCnnStrToOdbc(Trim(txtConn.Text))
@@ -190,7 +191,7 @@ Public Class frmConn
         ' Index 0 is "ADO.NET" in the default driver list but "ADO" for Oracle8i. The data link
         ' dialog is skipped for whichever driver is first, and always for informix.
         If (cobLinkType.SelectedIndex = 0) Then Exit Sub
-        If (cobDataBase.SelectedValue = eDataBaseType.informix) Then Exit Sub
+        If (cobDataBase.SelectedValue = eDataBaseType.eDB_Informix) Then Exit Sub
 
         Try
             ' The OLE DB data link dialog is late-bound through its ProgID. PromptNew returns
@@ -232,15 +233,17 @@ Public Class frmConn
     Private Sub OnInitDriverType()
         ' While initCob binds the DataSource, SelectedIndexChanged fires before ValueMember is
         ' set, so SelectedValue is still a DataRowView; comparing it to an enum here would throw.
-        If cobDataBase.SelectedValue.GetType Is GetType(DataRowView) Then Exit Sub
-        If (cobDataBase.SelectedValue = eDataBaseType.informix) Then
+        ' With no row selected (a type not in the list) SelectedValue is Nothing; Load then picks the
+        ' first entry.
+        If IsNothing(cobDataBase.SelectedValue) OrElse cobDataBase.SelectedValue.GetType Is GetType(DataRowView) Then Exit Sub
+        If (cobDataBase.SelectedValue = eDataBaseType.eDB_Informix) Then
             cobLinkType.Items.Clear()
             cobLinkType.Items.Add("OracleOleDb")
             cobLinkType.Items.Add("MSOleDb")
             cobLinkType.SelectedIndex = 0
             lblLinkType.Visible = True
             cobLinkType.Visible = True
-        ElseIf (cobDataBase.SelectedValue = eDataBaseType.Oracle8i) Then
+        ElseIf (cobDataBase.SelectedValue = eDataBaseType.eDB_Oracle) Then
             cobLinkType.Items.Clear()
             cobLinkType.Items.Add("ADO")
             cobLinkType.Items.Add("ADO.NET Odbc")

@@ -71,20 +71,20 @@ Partial Public Class frmP8Form
             If m_ClsForm.TranPgr Is Nothing OrElse m_ClsForm.TranPgr.Stoped() Then
                 Return False
             End If
-            If m_CurCollectFormat = clsMenu.eCollectFormat.AccountFormat_Year Then
+            If m_CurCollectFormat = clsMenu.eCollectFormat.Year Then
                 sName = CStr(iCurYear)
                 sTmpExportPath = OnCreateTmpPath(sName)
-            ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.AccountFormat_YearPeriod Then
+            ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.Month Then
                 ' The name becomes both the temp subfolder and the archive name. Example: year
                 ' 2020, period 3 gives "2020(3)" and "2020(3).dat"; periods 4 to 6 give
                 ' "2020(4-6)".
                 sName = CStr(iCurYear) & "(" & CStr(iBegPeriod) & ")"
                 sTmpExportPath = OnCreateTmpPath(sName)
 
-            ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.AccountFormat_Quarters Then
+            ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.Quarter Then
                 sName = CStr(iCurYear) & "(" & CStr(iBegPeriod) & "-" & CStr(iEndPeriod) & ")"
                 sTmpExportPath = OnCreateTmpPath(sName)
-            ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.AccountFormat_MultiYearPeriod Then
+            ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.Period Then
                 sName = CStr(iCurYear) & "(" & CStr(iBegPeriod) & "-" & CStr(iEndPeriod) & ")"
                 sTmpExportPath = OnCreateTmpPath(sName)
             End If
@@ -139,7 +139,7 @@ Exits:
         End Try
     End Function
     Public Function SaveForm() As Boolean
-        If m_CurCollectFormat = clsMenu.eCollectFormat.AccountFormat_MultiYearPeriod Then
+        If m_CurCollectFormat = clsMenu.eCollectFormat.Period Then
             Dim sConfigValue As String = ""
             If Not IsNothing(clickTabItem) Then
                 sConfigValue += "{collecttype:" & clickTabItem & "},"
@@ -238,27 +238,27 @@ Exits:
     ''' <remarks></remarks>
     Public Function OnTranBatch() As Boolean
         bolCheckPathIsSame = True
-        If m_CurCollectFormat = clsMenu.eCollectFormat.AccountFormat_Year Then
+        If m_CurCollectFormat = clsMenu.eCollectFormat.Year Then
             For i As Integer = iBegYear To iEndYear
                 iCurYear = i
                 m_ClsForm.iBegYear = iCurYear
                 OnLoadPeriod(Nothing)
                 ' The period combos are read only after OnLoadPeriod has run for this year.
-                iBegPeriod = xFormat(cobBegPeriod.Text, clsComm.iDataFormat.sInteger)
-                iEndPeriod = xFormat(cobEndPeriod.Text, clsComm.iDataFormat.sInteger)
+                iBegPeriod = xFormat(cobBegPeriod.Text, clsComm.iDataFormat.iInteger)
+                iEndPeriod = xFormat(cobEndPeriod.Text, clsComm.iDataFormat.iInteger)
                 ' A year whose start or end period reads as zero is skipped.
                 If iBegPeriod <> 0 AndAlso iEndPeriod <> 0 Then
                     OnTranOne()
                 End If
             Next
-        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.AccountFormat_Quarters Then
+        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.Quarter Then
             Dim iBegP As Integer, iEndP As Integer
             For i As Integer = iBegYear To iEndYear
                 iCurYear = i
                 m_ClsForm.iBegYear = iCurYear
                 OnLoadPeriod(Nothing)
-                iBegP = xFormat(cobBegPeriod.Text, clsComm.iDataFormat.sInteger)
-                iEndP = xFormat(cobEndPeriod.Text, clsComm.iDataFormat.sInteger)
+                iBegP = xFormat(cobBegPeriod.Text, clsComm.iDataFormat.iInteger)
+                iEndP = xFormat(cobEndPeriod.Text, clsComm.iDataFormat.iInteger)
                 If iBegP <> 0 AndAlso iEndP <> 0 Then
                     ' Holds the last quarter end already exported this year, so later periods
                     ' inside that quarter are skipped.
@@ -294,14 +294,14 @@ Exits:
                     Next
                 End If
             Next
-        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.AccountFormat_YearPeriod Then
+        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.Month Then
             Dim iBegP As Integer, iEndP As Integer
             For i As Integer = iBegYear To iEndYear
                 iCurYear = i
                 m_ClsForm.iBegYear = iCurYear
                 OnLoadPeriod(Nothing)
-                iBegP = xFormat(cobBegPeriod.Text, clsComm.iDataFormat.sInteger)
-                iEndP = xFormat(cobEndPeriod.Text, clsComm.iDataFormat.sInteger)
+                iBegP = xFormat(cobBegPeriod.Text, clsComm.iDataFormat.iInteger)
+                iEndP = xFormat(cobEndPeriod.Text, clsComm.iDataFormat.iInteger)
                 ' One export per period; nothing runs when the start period is after the end
                 ' period.
                 For j As Integer = iBegP To iEndP
@@ -310,7 +310,7 @@ Exits:
                     OnTranOne()
                 Next
             Next
-        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.AccountFormat_MultiYearPeriod Then
+        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.Period Then
             iCurYear = iBegYear
             '(注意，对于多年多期间的批量采集格式，需要在设置好相应的年份前期间后期间下拉中的值)
             iBegPeriod = iBegPeriod
@@ -452,25 +452,25 @@ Exits:
         End If
         ' Export types missing from the list are disabled and unchecked; an empty or missing list
         ' leaves every box as it is.
-        If Array.IndexOf(TmpArr, eExportInfoTable.财务) > -1 Then
+        If Array.IndexOf(TmpArr, CInt(eExportInfo.iExportInfo_Fin)) > -1 Then
             Me.chkExportInfo_Fin.Enabled = True
         Else
             Me.chkExportInfo_Fin.Enabled = False
             Me.chkExportInfo_Fin.Checked = False
         End If
-        If Array.IndexOf(TmpArr, eExportInfoTable.固定资产) > -1 Then
+        If Array.IndexOf(TmpArr, CInt(eExportInfo.iExportInfo_FA)) > -1 Then
             Me.chkExportInfo_FA.Enabled = True
         Else
             Me.chkExportInfo_FA.Enabled = False
             Me.chkExportInfo_FA.Checked = False
         End If
-        If Array.IndexOf(TmpArr, eExportInfoTable.进销存) > -1 Then
+        If Array.IndexOf(TmpArr, CInt(eExportInfo.iExportInfo_Inv)) > -1 Then
             Me.chkExportInfo_Inv.Enabled = True
         Else
             Me.chkExportInfo_Inv.Enabled = False
             Me.chkExportInfo_Inv.Checked = False
         End If
-        If Array.IndexOf(TmpArr, eExportInfoTable.工资) > -1 Then
+        If Array.IndexOf(TmpArr, CInt(eExportInfo.iExportInfo_Wag)) > -1 Then
             Me.chkExportInfo_Wag.Enabled = True
         Else
             Me.chkExportInfo_Wag.Enabled = False
@@ -489,16 +489,16 @@ Exits:
         Dim intTmpArr() As Integer = vClsForm.IntArrExportInfo
         ' Only enables boxes; unlike initChkExportInfo it never disables or unchecks any.
         If Not IsNothing(intTmpArr) AndAlso intTmpArr.Length <> 0 Then
-            If Array.IndexOf(intTmpArr, eExportInfoTable.财务) > -1 Then
+            If Array.IndexOf(intTmpArr, CInt(eExportInfo.iExportInfo_Fin)) > -1 Then
                 Me.chkExportInfo_Fin.Enabled = True
             End If
-            If Array.IndexOf(intTmpArr, eExportInfoTable.固定资产) > -1 Then
+            If Array.IndexOf(intTmpArr, CInt(eExportInfo.iExportInfo_FA)) > -1 Then
                 Me.chkExportInfo_FA.Enabled = True
             End If
-            If Array.IndexOf(intTmpArr, eExportInfoTable.进销存) > -1 Then
+            If Array.IndexOf(intTmpArr, CInt(eExportInfo.iExportInfo_Inv)) > -1 Then
                 Me.chkExportInfo_Inv.Enabled = True
             End If
-            If Array.IndexOf(intTmpArr, eExportInfoTable.工资) > -1 Then
+            If Array.IndexOf(intTmpArr, CInt(eExportInfo.iExportInfo_Wag)) > -1 Then
                 Me.chkExportInfo_Wag.Enabled = True
             End If
         End If
@@ -577,7 +577,7 @@ Exits:
             Dim sConfigValue As String = xReadSystemProFile(ConfigData, "FormFormat", m_ClsMenu.fID)
             ' Auto search is turned off only when a saved selection exists for this form in
             ' multi-year-period mode, so the saved nodes are kept.
-            If sConfigValue = "" OrElse m_CurCollectFormat <> clsMenu.eCollectFormat.AccountFormat_MultiYearPeriod Then Exit Function
+            If sConfigValue = "" OrElse m_CurCollectFormat <> clsMenu.eCollectFormat.Period Then Exit Function
             CheckAutoSearch = False
         Catch ex As Exception
 

@@ -21,10 +21,10 @@ Partial Public Class frmP8Form
         iEndPeriod = xFormat(cobEndPeriod.Text)
         'init ExportInfo
         mArrExportInfo = New ArrayList
-        If chkExportInfo_Fin.Checked = True Then mArrExportInfo.Add(clsComm.eExportInfo.eFin)
-        If chkExportInfo_FA.Checked = True Then mArrExportInfo.Add(clsComm.eExportInfo.eFA)
-        If chkExportInfo_Inv.Checked = True Then mArrExportInfo.Add(clsComm.eExportInfo.eInv)
-        If chkExportInfo_Wag.Checked = True Then mArrExportInfo.Add(clsComm.eExportInfo.eWage)
+        If chkExportInfo_Fin.Checked = True Then mArrExportInfo.Add(clsComm.eExportInfo.iExportInfo_Fin)
+        If chkExportInfo_FA.Checked = True Then mArrExportInfo.Add(clsComm.eExportInfo.iExportInfo_FA)
+        If chkExportInfo_Inv.Checked = True Then mArrExportInfo.Add(clsComm.eExportInfo.iExportInfo_Inv)
+        If chkExportInfo_Wag.Checked = True Then mArrExportInfo.Add(clsComm.eExportInfo.iExportInfo_Wag)
         Dim arrAll As New ArrayList
         Dim i As Integer
         ' arrAll holds positions, not enum values. With Fin and Wage ticked it is {0, 1}.
@@ -34,7 +34,7 @@ Partial Public Class frmP8Form
         mclsExportFileType.mArrCurExportInfo = arrAll
         ' This runs after arrAll is built, so with nothing ticked mArrCurExportInfo stays empty
         ' while mArrExportInfo carries eFin.
-        If mArrExportInfo.Count = 0 Then mArrExportInfo.Add(clsComm.eExportInfo.eFin)
+        If mArrExportInfo.Count = 0 Then mArrExportInfo.Add(clsComm.eExportInfo.iExportInfo_Fin)
         '删除日志信息
         If System.IO.File.Exists(txtExportPath.Text + "\Export.log") Then System.IO.File.Delete(txtExportPath.Text + "\Export.log")
     End Sub
@@ -153,13 +153,13 @@ ErrHand:
         Control.CheckForIllegalCrossThreadCalls = False
         ' Matching ignores case. Any other value leaves m_CurCollectFormat unchanged.
         If m_ClsMenu.fCollectFormat.ToLower = "year" Then
-            m_CurCollectFormat = clsMenu.eCollectFormat.byYear
+            m_CurCollectFormat = clsMenu.eCollectFormat.Year
         ElseIf m_ClsMenu.fCollectFormat.ToLower = "quarter" Then
-            m_CurCollectFormat = clsMenu.eCollectFormat.byQuarter
+            m_CurCollectFormat = clsMenu.eCollectFormat.Quarter
         ElseIf m_ClsMenu.fCollectFormat.ToLower = "month" Then
-            m_CurCollectFormat = clsMenu.eCollectFormat.byMonth
+            m_CurCollectFormat = clsMenu.eCollectFormat.Month
         ElseIf m_ClsMenu.fCollectFormat.ToLower = "period" Then
-            m_CurCollectFormat = clsMenu.eCollectFormat.byPeriod
+            m_CurCollectFormat = clsMenu.eCollectFormat.Period
         End If
 
         ' This takes the third '#' field, so "a#b#c" gives "c". A value with only one '#' throws
@@ -167,7 +167,7 @@ ErrHand:
         If m_ClsMenu.fClass.IndexOf("#") > -1 Then m_Code = (Split(m_ClsMenu.fClass, "#"))(2)
         ConfigData = m_ClsMenu.fConfigData
 
-        If IsNothing(m_CurCollectFormat) Then m_CurCollectFormat = clsMenu.eCollectFormat.byYear
+        If IsNothing(m_CurCollectFormat) Then m_CurCollectFormat = clsMenu.eCollectFormat.Year
 
         AddHandler Me.HelpRequested, AddressOf OnLinkToHelp '绑定帮助文件
 
@@ -231,7 +231,7 @@ ErrHand:
         Dim checkNode As TreeNode = Nothing
 
         ' Saved settings are restored only in period mode.
-        If m_CurCollectFormat <> clsMenu.eCollectFormat.byPeriod Then
+        If m_CurCollectFormat <> clsMenu.eCollectFormat.Period Then
             Exit Sub
         End If
 
@@ -317,7 +317,7 @@ ErrHand:
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function OnLoadANY(ByVal sFile As String, ByVal sUid As String, ByVal sPwd As String) As Boolean
-        If m_ClsForm.eDataBaseType = CommLib.DBExpand.eDataBaseType.eAnyWhere Then
+        If m_ClsForm.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_AnyWhere Then
             ' The engine name is the file name without its extension, so ledger.db runs as engine
             ' "ledger".
             Dim servicesName As String = Path.GetFileNameWithoutExtension(sFile)
@@ -337,16 +337,16 @@ ErrHand:
     Private Sub DisposeCon()
         ' Errors while closing connections are swallowed so form closing is never blocked.
         On Error GoTo ErrHand
-        If m_ClsForm.eDataBaseType = CommLib.DBExpand.eDataBaseType.eAnyWhere Then
+        If m_ClsForm.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_AnyWhere Then
             OnCloseANY()
-        ElseIf m_ClsForm.eDataBaseType = CommLib.DBExpand.eDataBaseType.eCloudP8Test Then
+        ElseIf m_ClsForm.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_InterBase Then
             m_ClsForm.MyP8Client.DisposeCon()
         End If
         Exit Sub
 ErrHand:
     End Sub
     Private Function OnCloseANY(Optional ByVal UID As String = "", Optional ByVal PWD As String = "") As Boolean
-        If m_ClsForm.eDataBaseType = CommLib.DBExpand.eDataBaseType.eAnyWhere Then
+        If m_ClsForm.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_AnyWhere Then
             For Each key As String In mANYServices.Keys
                 Dim servicesName As String = Split(mANYServices(key), vbTab)(0)
                 Dim sUid As String
@@ -485,9 +485,9 @@ ErrHand:
                     cmbDisplayCheck.Visible = False
                 Else
                     Select Case m_ClsForm.eDataBaseType
-                        Case CommLib.DBExpand.eDataBaseType.eOracle, CommLib.DBExpand.eDataBaseType.eSQLServer, CommLib.DBExpand.eDataBaseType.eSybase
+                        Case CommLib.DBExpand.eDataBaseType.eDB_Oracle, CommLib.DBExpand.eDataBaseType.eDB_SQLServer, CommLib.DBExpand.eDataBaseType.eDB_Sybase
                             cmbDisplayCheck.Visible = True
-                        Case CommLib.DBExpand.eDataBaseType.eAccess
+                        Case CommLib.DBExpand.eDataBaseType.eDB_Access
                             cmbDisplayCheck.Visible = True
                         Case Else
                             cmbDisplayCheck.Visible = False
@@ -495,9 +495,9 @@ ErrHand:
                 End If
             Case clsComm.eCollectType.eFileCollectByTB, clsComm.eCollectType.eSpibule
                 Select Case m_ClsForm.eDataBaseType
-                    Case CommLib.DBExpand.eDataBaseType.eOracle, CommLib.DBExpand.eDataBaseType.eSQLServer, CommLib.DBExpand.eDataBaseType.eSybase
+                    Case CommLib.DBExpand.eDataBaseType.eDB_Oracle, CommLib.DBExpand.eDataBaseType.eDB_SQLServer, CommLib.DBExpand.eDataBaseType.eDB_Sybase
                         cmbDisplayCheck.Visible = True
-                    Case CommLib.DBExpand.eDataBaseType.eAccess
+                    Case CommLib.DBExpand.eDataBaseType.eDB_Access
                         cmbDisplayCheck.Visible = True
                     Case Else
                         cmbDisplayCheck.Visible = False

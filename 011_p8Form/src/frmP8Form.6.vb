@@ -54,16 +54,16 @@ Partial Public Class frmP8Form
             If m_ClsForm.eCollectType = clsComm.eCollectType.eFNClass Then
                 eDBType = m_ClsForm.eDataBaseType
                 Select Case eDBType
-                    Case DBExpand.eDataBaseType.SERVER, DBExpand.eDataBaseType.Sybase
+                    Case DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_Sybase
                         ' User ID is blank when xCheckIsLocal accepts the server text, and "sa"
                         ' otherwise.
                         txtUID.Text = IIf(xCheckIsLocal(cobServer.Text), "", "sa")
                         txtPWD.Text = ""
-                    Case DBExpand.eDataBaseType.ORACLE
+                    Case DBExpand.eDataBaseType.eDB_Oracle
                         txtUID.Text = "system"
                         txtPWD.Text = "manager"
-                    Case DBExpand.eDataBaseType.OleDB_SQLSERVER
-                    Case DBExpand.eDataBaseType.OleDB_ORACLE
+                    Case DBExpand.eDataBaseType.eDB_SQLServer
+                    Case DBExpand.eDataBaseType.eDB_Oracle
                     Case Else
                         ' Unsupported types leave before the server buttons are set up and before
                         ' items load.
@@ -74,16 +74,16 @@ Partial Public Class frmP8Form
             m_ClsForm.eCollectStyle = -1
             m_ClsForm.eDataBaseType = vSelValue
             Select Case vSelValue
-                Case DBExpand.eDataBaseType.SERVER, DBExpand.eDataBaseType.Sybase
+                Case DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_Sybase
                     txtUID.Text = IIf(xCheckIsLocal(cobServer.Text), "", "sa")
                     txtPWD.Text = ""
-                Case DBExpand.eDataBaseType.ORACLE
+                Case DBExpand.eDataBaseType.eDB_Oracle
                     txtUID.Text = "system"
                     txtPWD.Text = "manager"
-                Case DBExpand.eDataBaseType.OleDB_SQLSERVER
-                Case DBExpand.eDataBaseType.OleDB_ORACLE
-                Case DBExpand.eDataBaseType.OleDB_AS400
-                Case DBExpand.eDataBaseType.ODBC
+                Case DBExpand.eDataBaseType.eDB_SQLServer
+                Case DBExpand.eDataBaseType.eDB_Oracle
+                Case DBExpand.eDataBaseType.eDB_DB2
+                Case DBExpand.eDataBaseType.eDB_ODBC_Dns
                 Case Else
                     Exit Sub
             End Select
@@ -214,7 +214,7 @@ Partial Public Class frmP8Form
 
         ' For SERVER the database argument is always "master"; other types pass the server combo
         ' text.
-        If m_ClsForm.eDataBaseType = DBExpand.eDataBaseType.SERVER Then
+        If m_ClsForm.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             sDataBase = "master"
         Else
             sDataBase = cobServer.Text
@@ -249,7 +249,7 @@ Partial Public Class frmP8Form
 
         ' For Oracle the charset is set first and the connection string is then rebuilt, which
         ' replaces whatever the branches above produced.
-        If m_ClsForm.eDataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        If m_ClsForm.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             m_ClsForm.MyP8Client.setOracleCharset()
             If bolConWithServer Then
                 m_ClsForm.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ConfigData, m_ClsForm.eDataBaseType, , cobServer.Text, , , txtUID.Text, txtPWD.Text)
@@ -260,7 +260,7 @@ Partial Public Class frmP8Form
 
         ' With a TNS setup the tree loads without a server name.
         If CheckIsOracleTNS() Then
-            OnLoadTree()
+            OnLoadTree(Nothing)
         Else
             OnLoadTree(cobServer.Text)
         End If
@@ -423,9 +423,9 @@ errHandle:
 
         ' Year formats need a valid year range. Every other format needs one year plus a period
         ' range.
-        If m_ClsMenu.fCollectFormat = clsMenu.eCollectFormat.yyyy.ToString Or _
-            m_ClsMenu.fCollectFormat = clsMenu.eCollectFormat.yy.ToString Or _
-            m_ClsMenu.fCollectFormat = clsMenu.eCollectFormat.yy_mm.ToString Then
+        If m_ClsMenu.fCollectFormat = clsMenu.eCollectFormat.Year.ToString Or _
+            m_ClsMenu.fCollectFormat = clsMenu.eCollectFormat.Quarter.ToString Or _
+            m_ClsMenu.fCollectFormat = clsMenu.eCollectFormat.Month.ToString Then
 
             If cobYear.Text = "" Then
                 MsgBox("请选择导出数据的起始年度!", MsgBoxStyle.Information + MsgBoxStyle.OkOnly)
@@ -469,7 +469,7 @@ errHandle:
                 Exit Function
             End If
             ' Periods are compared after xFormat, not as raw combo text.
-            If xFormat(cobBegPeriod.Text, clsComm.iDataFormat.PERIOD, 0, 0) > xFormat(cobEndPeriod.Text, clsComm.iDataFormat.PERIOD, 0, 0) Then
+            If xFormat(cobBegPeriod.Text, clsComm.iDataFormat.iInteger, 0, 0) > xFormat(cobEndPeriod.Text, clsComm.iDataFormat.iInteger, 0, 0) Then
                 MsgBox("起始期间不能大于截止期间!", MsgBoxStyle.Information + MsgBoxStyle.OkOnly)
                 cobEndPeriod.Focus()
                 Exit Function
@@ -507,7 +507,7 @@ errHandle:
             End If
             ' Example: path D:\Out with account key A1 gives D:\Out\A1\ plus the formatted year
             ' plus ".dat".
-            strAcctFile = txtExportPath.Text & "\" & strAcct & "\" & xFormat(cobYear.Text, clsComm.iDataFormat.PERIOD, Nothing, 0) & ".dat"
+            strAcctFile = txtExportPath.Text & "\" & strAcct & "\" & xFormat(cobYear.Text, clsComm.iDataFormat.iInteger, Nothing, 0) & ".dat"
 
             If File.Exists(strAcctFile) Then
                 If MsgBox("文件已经存在，是否覆盖?", MsgBoxStyle.Question + MsgBoxStyle.YesNo) = MsgBoxResult.No Then Exit Function

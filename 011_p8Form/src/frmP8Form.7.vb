@@ -4,18 +4,9 @@ Imports SysProg.StreamLib
 Partial Public Class frmP8Form
     Inherits System.Windows.Forms.Form
 
-    Protected WithEvents txtPWD As System.Windows.Forms.TextBox
-    Protected WithEvents txtUID As System.Windows.Forms.TextBox
-    Protected WithEvents txtIP As System.Windows.Forms.TextBox
-    Protected WithEvents txtPort As System.Windows.Forms.TextBox
-    Protected WithEvents txtInstance As System.Windows.Forms.TextBox
-    Protected WithEvents cobServer As System.Windows.Forms.ComboBox
-    Friend WithEvents lblServer As System.Windows.Forms.Label
 
-    Public bolConWithServer As Boolean
 #Region "加载服务器"
 
-    Dim bolLoading As Boolean
 
     Private Sub LoadItems()
         On Error Resume Next
@@ -32,13 +23,13 @@ Partial Public Class frmP8Form
                     lblServer.Text = "帐套文件:"
                 Else
                     Select Case m_ClsForm.eDataBaseType
-                        Case DBExpand.eDataBaseType.UnKnowType   '未知
+                        Case DBExpand.eDataBaseType.eDB_ODBC_Drv   '未知
                             cobServer.DropDownStyle = ComboBoxStyle.DropDown
                             ' An unknown type skips LoadWaitTxt, so bolLoading is not raised and
                             ' the label keeps its current text.
                             OnLoadDSN(m_ClsForm.eDataBaseType, "")
 
-                        Case DBExpand.eDataBaseType.ODBC         'ODBC
+                        Case DBExpand.eDataBaseType.eDB_ODBC_Dns         'ODBC
                             cobServer.DropDownStyle = ComboBoxStyle.DropDown
                             LoadWaitTxt("数据源名")
                             OnLoadDSN(m_ClsForm.eDataBaseType, "")
@@ -46,17 +37,17 @@ Partial Public Class frmP8Form
                             ' place. The other loaders clear it in their own Finally.
                             LoadOK()
 
-                        Case DBExpand.eDataBaseType.MsSqlserver
+                        Case DBExpand.eDataBaseType.eDB_SQLServer
                             cobServer.DropDownStyle = ComboBoxStyle.DropDown
                             LoadWaitTxt("服务器名")
                             LoadSQLServer()
 
-                        Case DBExpand.eDataBaseType.Oracle      'Oracle
+                        Case DBExpand.eDataBaseType.eDB_Oracle      'Oracle
                             cobServer.DropDownStyle = ComboBoxStyle.DropDown
                             LoadWaitTxt("服务名")
                             LoadOracleServer()
 
-                        Case DBExpand.eDataBaseType.Sybase      'Sybase
+                        Case DBExpand.eDataBaseType.eDB_Sybase      'Sybase
                             cobServer.DropDownStyle = ComboBoxStyle.DropDown
                             LoadWaitTxt("服务名")
                             LoadSybaseServer()
@@ -71,27 +62,27 @@ Partial Public Class frmP8Form
             ' account-file case.
             Case clsComm.eCollectType.ApplicationLog, clsComm.eCollectType.Syslog       '通过Command日志
                 Select Case m_ClsForm.eDataBaseType
-                    Case DBExpand.eDataBaseType.UnKnowType   '未知
+                    Case DBExpand.eDataBaseType.eDB_ODBC_Drv   '未知
                         cobServer.DropDownStyle = ComboBoxStyle.DropDown
                         OnLoadDSN(m_ClsForm.eDataBaseType, "")
 
-                    Case DBExpand.eDataBaseType.ODBC         'ODBC
+                    Case DBExpand.eDataBaseType.eDB_ODBC_Dns         'ODBC
                         cobServer.DropDownStyle = ComboBoxStyle.DropDown
                         LoadWaitTxt("数据源名")
                         OnLoadDSN(m_ClsForm.eDataBaseType, "")
                         LoadOK()
 
-                    Case DBExpand.eDataBaseType.MsSqlserver
+                    Case DBExpand.eDataBaseType.eDB_SQLServer
                         cobServer.DropDownStyle = ComboBoxStyle.DropDown
                         LoadWaitTxt("服务器名")
                         LoadSQLServer()
 
-                    Case DBExpand.eDataBaseType.Oracle      'Oracle
+                    Case DBExpand.eDataBaseType.eDB_Oracle      'Oracle
                         cobServer.DropDownStyle = ComboBoxStyle.DropDown
                         LoadWaitTxt("服务名")
                         LoadOracleServer()
 
-                    Case DBExpand.eDataBaseType.Sybase      'Sybase
+                    Case DBExpand.eDataBaseType.eDB_Sybase      'Sybase
                         cobServer.DropDownStyle = ComboBoxStyle.DropDown
                         LoadWaitTxt("服务名")
                         LoadSybaseServer()
@@ -257,7 +248,7 @@ Partial Public Class frmP8Form
         Try
             ' The result is True only for Oracle sources with bolConWithServer set and a non-empty
             ' server name that matches a listed server.
-            If Not m_ClsForm.eDataBaseType = DBExpand.eDataBaseType.Oracle Then Exit Try
+            If Not m_ClsForm.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then Exit Try
             If Not bolConWithServer Then Exit Try
             If Me.cobServer.Items.Count = 0 OrElse Me.cobServer.Text = "" Then Exit Try
             For i As Integer = 0 To Me.cobServer.Items.Count - 1

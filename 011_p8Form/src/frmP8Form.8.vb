@@ -108,19 +108,19 @@ Partial Public Class frmP8Form
                         End If
                     Else
                         Select Case m_ClsForm.eDataBaseType
-                            Case eDataBaseType.eOTHER, eDataBaseType.eSYBASE, eDataBaseType.eDB2
+                            Case eDataBaseType.eDB_ODBC_Drv, eDataBaseType.eDB_Sybase, eDataBaseType.eDB_DB2
                                 ' A cancelled computer pick here does not exit. The server text
                                 ' stays unchanged and the accounts are still reloaded.
                                 m_ComputersDialog = New ComputersDialog
                                 If m_ComputersDialog.GetComputers(Me) = Windows.Forms.DialogResult.OK Then
                                     cobServer.Text = m_ComputersDialog.Selected
                                 End If
-                            Case eDataBaseType.eODBC
+                            Case eDataBaseType.eDB_ODBC_Dns
                                 ' ODBC setup is handled entirely by OnConfigDSN, so the account
                                 ' reload is skipped.
                                 OnConfigDSN()
                                 Exit Sub
-                            Case eDataBaseType.eACCESS      '判断数据库类型
+                            Case eDataBaseType.eDB_Access      '判断数据库类型
                                 Dim frmFileSearch As Object = xLoadForm(AppPath() & "\p8Tool.dll", "p8Tool", "frmFileSearch")
                                 frmFileSearch.UsePath = m_ClsForm.DataUsePath
                                 frmFileSearch.File = m_ClsForm.DataFile
@@ -133,7 +133,7 @@ Partial Public Class frmP8Form
                                     mSearchResult = frmFileSearch.SearchResult
                                     Exit Sub
                                 End If
-                            Case eDataBaseType.eMSSQL
+                            Case eDataBaseType.eDB_SQLServer
                                 Dim frmFileSearch As Object = xLoadForm(AppPath() & "\p8Tool.dll", "p8Tool", "frmFileSearch")
                                 frmFileSearch.UsePath = m_ClsForm.DataUsePath
                                 frmFileSearch.File = m_ClsForm.DataFile
@@ -146,11 +146,11 @@ Partial Public Class frmP8Form
                                     mSearchResult = frmFileSearch.SearchResult
                                     Exit Sub
                                 End If
-                            Case eDataBaseType.eINTERBASE
+                            Case eDataBaseType.eDB_InterBase
                                 ' xGetOpenFileName returns "" on Cancel, which leaves
                                 ' cobServer.Text as it was.
                                 ID = xGetOpenFileName("*.gdb", "InterBase文件(*.gdb)|*.gdb|所有文件(*.*)|*.*||", "InterBase")
-                            Case eDataBaseType.eMYSQL, eDataBaseType.eORACLE, eDataBaseType.eFOXPRO
+                            Case eDataBaseType.eDB_MySQL, eDataBaseType.eDB_Oracle, eDataBaseType.eDB_FoxProv
                                 ID = xGetSearchPath(xGetDatabaseTypeName(m_ClsForm.eDataBaseType))
                             Case Else
                                 m_ComputersDialog = New ComputersDialog
@@ -164,10 +164,10 @@ Partial Public Class frmP8Form
                     End If
                 Case eCollectType.BD_TYPE, eCollectType.BDTEMP_TYPE
                     Select Case m_ClsForm.eDataBaseType
-                        Case eDataBaseType.eODBC
+                        Case eDataBaseType.eDB_ODBC_Dns
                             OnConfigDSN()
                             Exit Sub
-                        Case eDataBaseType.eACCESS
+                        Case eDataBaseType.eDB_Access
 
                             ' DataFile serves as both the default file name and the filter
                             ' pattern. For example, a caption "Data" and a pattern "*.dat" give
@@ -179,7 +179,7 @@ Partial Public Class frmP8Form
                                 ID = xGetOpenFileName("*.mdb", "Access文件(*.mdb)|*.mdb|所有文件(*.*)|*.*||", "Access")
                             End If
 
-                        Case eDataBaseType.eMSSQL
+                        Case eDataBaseType.eDB_SQLServer
                             ' This branch neither passes nor stores mSearchResult, so its search
                             ' state is not shared with the other file searches.
                             Dim frmFileSearch As Object = xLoadForm(AppPath() & "\p8Tool.dll", "p8Tool", "frmFileSearch")
@@ -191,9 +191,9 @@ Partial Public Class frmP8Form
                             Else
                                 Exit Sub
                             End If
-                        Case eDataBaseType.eINTERBASE
+                        Case eDataBaseType.eDB_InterBase
                             ID = xGetOpenFileName("*.gdb", "InterBase文件(*.gdb)|*.gdb|所有文件(*.*)|*.*||", "InterBase")
-                        Case eDataBaseType.eMYSQL, eDataBaseType.eORACLE, eDataBaseType.eFOXPRO
+                        Case eDataBaseType.eDB_MySQL, eDataBaseType.eDB_Oracle, eDataBaseType.eDB_FoxProv
                             ID = xGetSearchPath(xGetDatabaseTypeName(m_ClsForm.eDataBaseType))
                         Case Else
                             m_ComputersDialog = New ComputersDialog
@@ -234,7 +234,7 @@ Partial Public Class frmP8Form
                 ' below throws.
                 DSNItem = Split(DSN(iIndex), ",")
                 bolAddDsn = False
-                If iDB = eDataBaseType.eDB2 Then             '如果用户所选的是DB2数据源
+                If iDB = eDataBaseType.eDB_DB2 Then             '如果用户所选的是DB2数据源
                     ' UCase makes the match case-insensitive against the second field.
                     If UCase(DSNItem(1)) Like "*DB2*" Then bolAddDsn = True         '需要检查是否与DB2有关(例: "IBM DB2 ODBC DRIVER")
                 Else
@@ -311,19 +311,19 @@ Partial Public Class frmP8Form
             Me.lblYear.Text = "数据年度:"
             ' A given period needs only the data year, so the year panel is hidden.
             Me.pnYear.Visible = False
-            m_CurCollectFormat = eCollectFormat.PERIOD_FORMAT
+            m_CurCollectFormat = eCollectFormat.Period
         ElseIf Me.cobCollectType.Text = "按年" Then
             Me.lblYear.Text = "起始年度:"
             Me.pnYear.Visible = True
-            m_CurCollectFormat = eCollectFormat.YEAR_FORMAT
+            m_CurCollectFormat = eCollectFormat.Year
         ElseIf Me.cobCollectType.Text = "按月" Then
             Me.lblYear.Text = "起始年度:"
             Me.pnYear.Visible = True
-            m_CurCollectFormat = eCollectFormat.MONTH_FORMAT
+            m_CurCollectFormat = eCollectFormat.Month
         ElseIf Me.cobCollectType.Text = "按季" Then
             Me.lblYear.Text = "起始年度:"
             Me.pnYear.Visible = True
-            m_CurCollectFormat = eCollectFormat.QUARTER_FORMAT
+            m_CurCollectFormat = eCollectFormat.Quarter
         End If
 
     End Sub

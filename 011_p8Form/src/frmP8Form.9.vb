@@ -19,7 +19,7 @@ Partial Public Class frmP8Form
         Dim sANY_Para As String = ""
         ' Returns early when the connection string is unchanged or the database type is not eAny.
         ' Both operands of Or are always evaluated.
-        If mANYCurrentDbCon = sCon Or m_ClsForm.eDataBaseType <> eDataBaseType.eAny Then
+        If mANYCurrentDbCon = sCon Or m_ClsForm.eDataBaseType <> eDataBaseType.eDB_AnyWhere Then
             Exit Sub
         End If
         ' This is stored before the restart, so a repeated event with the same string exits at the

@@ -32,7 +32,7 @@ Public Class frmAcc
     Dim BegPeriod As Integer = iBegPeriod      '当前开始期间
     Dim EndPeriod As Integer = iEndPeriod      '当前结束期间
 
-    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.Access
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
     Dim iExportInfo As ArrayList = mArrExportInfo
     ''' <summary>
     ''' Set to 5 in OnMyTranProc before any query uses it.
@@ -59,13 +59,13 @@ Public Class frmAcc
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         Call MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.FLG_COLLECTTYPE_ACC
+        mFormInfo.eCollectType = clsComm.eCollectType.DATA_TYPE
 
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.FLG_TRANTYPE_FA _
-                                                   , clsComm.eExportInfo.FLG_TRANTYPE_GL _
-                                                   , clsComm.eExportInfo.FLG_TRANTYPE_WAGE _
-                                                   , clsComm.eExportInfo.FLG_TRANTYPE_IC}
-        mFormInfo.IntArrDataBaseType = New Integer() {clsExportTran.eDataBaseType.Access}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_FA _
+                                                   , clsComm.eExportInfo.iExportInfo_Fin _
+                                                   , clsComm.eExportInfo.iExportInfo_Wag _
+                                                   , clsComm.eExportInfo.iExportInfo_Inv}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.GDB"
         mFormInfo.DataFileCaption = "金算盘数据文件 (*.GDB)"
@@ -118,35 +118,35 @@ err:
         Dim iArr As New ArrayList
         Dim iArrSelected As ArrayList            '已经选中的报表类型
         iArrSelected = mArrExportInfo
-        If iArrSelected.Contains(clsComm.eExportInfo.FLG_TRANTYPE_GL) Then
+        If iArrSelected.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '报表添加
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_GL_PERIOD))
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_GL_PROJECTTYPE))
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_GL_PROJECT))
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_GL_ACCOUNT))
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_GL_ACCOUNTBAL))
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_GL_VOUCHER))
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportPeriod))
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportProjectType))
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportProject))
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportAccount))
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportGLBal))
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportGLVoucher))
         End If
-        If iArrSelected.Contains(clsComm.eExportInfo.FLG_TRANTYPE_IC) Then
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_IC_CATE))
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_IC_TYPE))
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_IC_ITEM))
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_IC_STOCK))
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_IC_BUSSCATE))
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_IC_BAL))
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_IC_LIST))
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_IC_BUY))
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_IC_SALE))
+        If iArrSelected.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportICCate))
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportICType))
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportICItem))
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportICStock))
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportICBussType))
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportICBal))
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportICList))
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportIC_Buy))
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportIC_Sale))
         End If
-        If iArrSelected.Contains(clsComm.eExportInfo.FLG_TRANTYPE_WAGE) Then
+        If iArrSelected.Contains(clsComm.eExportInfo.iExportInfo_Wag) Then
             '报表添加
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_WAGE))
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportWage))
         End If
-        If iArrSelected.Contains(clsComm.eExportInfo.FLG_TRANTYPE_FA) Then
+        If iArrSelected.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
             '报表添加
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_FA_CATE))
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_FA_CARD))
-            iArr.Add(Val(clsExportTran.eExportFileType.FILETYPE_FA_DEP))
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportFA_Cate))
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportFA_Card))
+            iArr.Add(Val(clsExportTran.eExportFileType.iExportFA_Depreciation))
         End If
         iCount = iArr.Count
         '计算除去不需要导出的，不需要导出的即在已经选择的导出文件类型中，但并不存在于具体类型的集合中
@@ -206,15 +206,15 @@ err:
 
         ' Year format multiplies by the total period count and quarter format by the total quarter
         ' count. All multiplies by the number of years and Single leaves the count as it is.
-        If m_CurCollectFormat = clsMenu.eCollectFormat.FLG_COLLECTFORMAT_YEAR Then '导出格式为帐套--年度
+        If m_CurCollectFormat = clsMenu.eCollectFormat.Month Then '导出格式为帐套--年度
             iStep = iStep * iMstep
-        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.FLG_COLLECTFORMAT_Quarter Then '导出格式为帐套--年度--季度
+        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.Quarter Then '导出格式为帐套--年度--季度
             iStep = iStep * iMMstep
-        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.FLG_COLLECTFORMAT_All Then '导出格式为帐套--全部
+        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.Year Then '导出格式为帐套--全部
             If iDyear <> 0 Then
                 iStep = iStep * iDyear
             End If
-        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.FLG_COLLECTFORMAT_Single Then
+        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.Period Then
             iStep = iStep * 1
         End If
         ' With no checked account the count stays unmultiplied rather than dropping to zero.
@@ -235,8 +235,8 @@ err:
         End If
 
         MyBase.EnableTranStatus(False)
-        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.LengthLimited + _
-                                          SysProg.SysProgress.FormStyle.ShowDetail, SysProg.SysProgress.AviType.FileCopy)
+        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iShowProg + _
+                                          SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(ProgStepManage.GetStep(Me), 0)
@@ -268,7 +268,7 @@ err:
                                                                                         mFormInfo.AcctUid, mFormInfo.AcctPwd, "", "", "")
                     ' The company name is read again for each account, so each batch carries the
                     ' name of the database being exported.
-                    sCompanyName = clsComm.xFormat(OnGetGasOption("strUserName"), clsComm.iDataFormat.gnTypeString)
+                    sCompanyName = clsComm.xFormat(OnGetGasOption("strUserName"), clsComm.iDataFormat.iString)
                     Call MyBase.OnTranBatch()
 
                 End If
@@ -375,7 +375,7 @@ err:
         End If
 
         Dim dtYear As New DataTable '取得帐套年度信息
-        sCompanyName = clsComm.xFormat(OnGetGasOption("strUserName"), clsComm.iDataFormat.gnTypeString)
+        sCompanyName = clsComm.xFormat(OnGetGasOption("strUserName"), clsComm.iDataFormat.iString)
 
 
         Dim sSQL As String
@@ -388,8 +388,8 @@ err:
         If IsNothing(dtYear) OrElse dtYear.Rows.Count = 0 Then
             CommLib.ModPub.MsgBox("金算盘财务软件当前年度信息丢失!", MsgBoxStyle.Critical)
         Else
-            begyear = clsComm.xFormat(dtYear.Rows(0)(0), clsComm.iDataFormat.gnTypeInteger)
-            endyear = clsComm.xFormat(dtYear.Rows(0)(1), clsComm.iDataFormat.gnTypeInteger)
+            begyear = clsComm.xFormat(dtYear.Rows(0)(0), clsComm.iDataFormat.iInteger)
+            endyear = clsComm.xFormat(dtYear.Rows(0)(1), clsComm.iDataFormat.iInteger)
 
         End If
 
@@ -397,14 +397,14 @@ err:
 
         ' The inventory category is offered only when the ItemActivity probe succeeds.
         If OnExistIC() Then
-            mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.FLG_TRANTYPE_FA _
-                                                   , clsComm.eExportInfo.FLG_TRANTYPE_GL _
-                                                   , clsComm.eExportInfo.FLG_TRANTYPE_WAGE _
-                                                   , clsComm.eExportInfo.FLG_TRANTYPE_IC}
+            mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_FA _
+                                                   , clsComm.eExportInfo.iExportInfo_Fin _
+                                                   , clsComm.eExportInfo.iExportInfo_Wag _
+                                                   , clsComm.eExportInfo.iExportInfo_Inv}
         Else
-            mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.FLG_TRANTYPE_FA _
-                                                   , clsComm.eExportInfo.FLG_TRANTYPE_GL _
-                                                   , clsComm.eExportInfo.FLG_TRANTYPE_WAGE}
+            mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_FA _
+                                                   , clsComm.eExportInfo.iExportInfo_Fin _
+                                                   , clsComm.eExportInfo.iExportInfo_Wag}
 
         End If
         ' The category checkboxes are set before the base loads the years.
@@ -428,9 +428,9 @@ err:
         iYear = mFormInfo.iBegYear
         ' iZZMonth holds year(strStartDate) from Business. In the account's starting year,
         ' counting starts at the start month, and otherwise at period 1.
-        iZZMonth = clsComm.xFormat(OnGetGasOption("year(strStartDate)"), clsComm.iDataFormat.gnTypeInteger)
+        iZZMonth = clsComm.xFormat(OnGetGasOption("year(strStartDate)"), clsComm.iDataFormat.iInteger)
         If iYear = iZZMonth Then
-            BegPeriod = clsComm.xFormat(OnGetGasOption("month(strStartDate)"), clsComm.iDataFormat.gnTypeInteger)
+            BegPeriod = clsComm.xFormat(OnGetGasOption("month(strStartDate)"), clsComm.iDataFormat.iInteger)
         Else
             BegPeriod = 1
         End If
@@ -446,7 +446,7 @@ err:
         strSQL = strSQL & " or (p.strEndDate >= b.StrStartDate and p.strStartDate <= b.StrStartDate ))"
         strSQL = strSQL & " and p.intYear=" & iYear
         mFormInfo.MyP8Client.CommandText = strSQL
-        EndPeriod = clsComm.xFormat(mFormInfo.MyP8Client.GetValue, clsComm.iDataFormat.gnTypeInteger)
+        EndPeriod = clsComm.xFormat(mFormInfo.MyP8Client.GetValue, clsComm.iDataFormat.iInteger)
 
 
         ' A value of zero or below, such as when no row comes back, falls back to a 12-period
@@ -530,7 +530,7 @@ err:
         strSQL = strSQL & " where intYear = " & CurYear
         strSQL = strSQL & " order by bytPeriod"
 
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.FILETYPE_GL_PERIOD, _
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportPeriod, _
                 mFormInfo.MyP8Client, strSQL, TranPgr, False) Then
             '记录错误ID
             Exit Function
@@ -582,7 +582,7 @@ err:
         strSQL = strSQL & " from Class2"
         strSQL = strSQL & " order by 1"
 
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.FILETYPE_GL_PROJECTTYPE, _
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
                        mFormInfo.MyP8Client, strSQL, TranPgr, False) Then
             '记录错误ID
             Exit Function
@@ -653,7 +653,7 @@ err:
         ' The sort applies to the whole union: dimension code first, then item code.
         strSQL = strSQL & " order by 1,2"
 
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.FILETYPE_GL_PROJECT, _
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportProject, _
                         mFormInfo.MyP8Client, strSQL, TranPgr) Then
             '记录错误ID
             Exit Function
@@ -694,7 +694,7 @@ err:
         strSQL = strSQL & " Order By strAccountCode"
 
         ' iMaxProjectCount must equal the five code columns in this query.
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.FILETYPE_GL_ACCOUNT, _
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportAccount, _
                                      mFormInfo.MyP8Client, strSQL, TranPgr, , iMaxProjectCount) Then
             '记录错误ID
             Exit Function
@@ -740,7 +740,7 @@ err:
                 strSQL = strSQL & " ,Account as p"
                 ' The balance part takes every posting dated before the first day of curMonth. For
                 ' CurYear 2023 and curMonth 4, that is everything before 2023-04-01.
-                strSQL = strSQL & " Where b.strDate < '" & clsComm.xFormat(CurYear & "-" & curMonth & "-01", clsComm.iDataFormat.gnTypeDate) & "'"
+                strSQL = strSQL & " Where b.strDate < '" & clsComm.xFormat(CurYear & "-" & curMonth & "-01", clsComm.iDataFormat.iDate) & "'"
                 ' This rolls every child posting up into each ancestor account through its code
                 ' prefix. For account '1001', rows come from '1001', '1001-01' and '1001-01-02',
                 ' but not from '10011'.
@@ -759,7 +759,7 @@ err:
                 strSQL = strSQL & " ,Account as p"
                 ' The upper bound is always day 31 of the month, as text, for every month. The
                 ' lower bound is the formatted first day of curMonth.
-                strSQL = strSQL & " Where b.strDate BETWEEN'" & clsComm.xFormat(CurYear & "-" & curMonth & "-01", clsComm.iDataFormat.gnTypeDate) & "' AND '" & CurYear & "-" & Format(curMonth, "00") & "-" & "31" & "'"
+                strSQL = strSQL & " Where b.strDate BETWEEN'" & clsComm.xFormat(CurYear & "-" & curMonth & "-01", clsComm.iDataFormat.iDate) & "' AND '" & CurYear & "-" & Format(curMonth, "00") & "-" & "31" & "'"
                 strSQL = strSQL & " and (a.strAccountCode Like p.strAccountCode + '-%' or a.strAccountCode = p.strAccountCode)"
 
                 strSQL = strSQL & " Group By p.strAccountCode"
@@ -767,7 +767,7 @@ err:
                 strSQL = strSQL & " ) "
                 strSQL = strSQL & " Group By strAccountCode "
                 strSQL = strSQL & " ORDER BY 1"
-                If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.FILETYPE_GL_ACCOUNTBAL, _
+                If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                            mFormInfo.MyP8Client, strSQL, TranPgr, (curMonth > BegPeriod)) Then '最后一个参数表示是否追加文件
                     '记录错误ID
                     Exit Function
@@ -794,7 +794,7 @@ err:
             strSQL = strSQL & " FROM (AccountDaily b"
             strSQL = strSQL & " Inner Join Account a on b.lngAccountID = a.lngAccountID)"
             strSQL = strSQL & " ,Account as p"
-            strSQL = strSQL & " Where b.strDate < '" & clsComm.xFormat(CurYear & "-" & BegPeriod & "-01", clsComm.iDataFormat.gnTypeDate) & "'"
+            strSQL = strSQL & " Where b.strDate < '" & clsComm.xFormat(CurYear & "-" & BegPeriod & "-01", clsComm.iDataFormat.iDate) & "'"
             strSQL = strSQL & " and (a.strAccountCode Like p.strAccountCode + '-%' or a.strAccountCode = p.strAccountCode)"
             strSQL = strSQL & " Group By p.strAccountCode,p.intDirection"
 
@@ -821,7 +821,7 @@ err:
             strSQL = strSQL & " Left  Join Class1 x1 on b.lngClassID1 = x1.lngClassID)"
             strSQL = strSQL & " Left  Join Class2 x2 on b.lngClassID2 = x2.lngClassID"
 
-            strSQL = strSQL & " Where b.strDate < '" & clsComm.xFormat(CurYear & "-" & BegPeriod & "-01", clsComm.iDataFormat.gnTypeDate) & "'"
+            strSQL = strSQL & " Where b.strDate < '" & clsComm.xFormat(CurYear & "-" & BegPeriod & "-01", clsComm.iDataFormat.iDate) & "'"
             ' Only detail accounts that track at least one auxiliary dimension get per-code rows.
             ' Other accounts appear only in the account-level part above.
             strSQL = strSQL & " and a.blnIsDetail " '2005-10-19  条件中的Inner join 
@@ -848,7 +848,7 @@ err:
                 strSQL = strSQL & "," & i + 1
             Next
 
-            If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.FILETYPE_GL_ACCOUNTBAL, _
+            If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                        mFormInfo.MyP8Client, strSQL, TranPgr, False, iMaxProjectCount) Then
                 Exit Function
             End If
@@ -914,7 +914,7 @@ err:
         ' This order keeps each voucher's lines together in row order, with vouchers grouped by
         ' period, type and number.
         strSQL = strSQL & " order by v.bytPeriod,v.lngVoucherTypeID,v.intVoucherNO,b.lngRowID"
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.FILETYPE_GL_VOUCHER, _
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
                 mFormInfo.MyP8Client, strSQL, TranPgr, , iMaxProjectCount) Then
             Exit Function
         End If
@@ -946,7 +946,7 @@ err:
         strSQL = strSQL & " Order by strItemTypeCode"
 
 
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.FILETYPE_IC_CATE, _
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportICCate, _
                    mFormInfo.MyP8Client, strSQL, TranPgr, False) Then
             '记录错误ID
             Exit Function
@@ -969,7 +969,7 @@ err:
         strSQL = strSQL & " From ItemNature"
         strSQL = strSQL & " Order by lngItemNatureID"
 
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.FILETYPE_IC_TYPE, _
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportICType, _
                                       mFormInfo.MyP8Client, strSQL, TranPgr, False) Then
             '记录错误ID
             Exit Function
@@ -1019,7 +1019,7 @@ err:
         strSQL = strSQL & " and i.lngStockUnitID = u.lngUnitID"
         strSQL = strSQL & " Order by i.strItemCode"
 
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.FILETYPE_IC_ITEM, _
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportICItem, _
                          mFormInfo.MyP8Client, strSQL, TranPgr, False) Then
             '记录错误ID
             Exit Function
@@ -1044,7 +1044,7 @@ err:
         strSQL = strSQL & " Order by strPositionCode"
 
 
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.FILETYPE_IC_STOCK, _
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportICStock, _
                            mFormInfo.MyP8Client, strSQL, TranPgr, False) Then
             '记录错误ID
             Exit Function
@@ -1088,7 +1088,7 @@ err:
         strSQL = strSQL & " order by 1"
 
 
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.FILETYPE_IC_BUSSCATE, _
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportICBussType, _
                            mFormInfo.MyP8Client, strSQL, TranPgr, False) Then
             '记录错误ID
             Exit Function
@@ -1133,9 +1133,9 @@ err:
             CommLib.ModPub.MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical)
         Else
             For i = 0 To dt.Rows.Count - 1
-                sPeriod.Add(clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.gnTypeInteger))
-                begD.Add(clsComm.xFormat(dt.Rows(i)(1), clsComm.iDataFormat.gnTypeDate))
-                endd.Add(clsComm.xFormat(dt.Rows(i)(2), clsComm.iDataFormat.gnTypeDate))
+                sPeriod.Add(clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.iInteger))
+                begD.Add(clsComm.xFormat(dt.Rows(i)(1), clsComm.iDataFormat.iDate))
+                endd.Add(clsComm.xFormat(dt.Rows(i)(2), clsComm.iDataFormat.iDate))
             Next
         End If
         For i = 0 To sPeriod.Count - 1
@@ -1223,13 +1223,13 @@ Err1:
         ' Gas_ICBAL returns an empty string after an error. In that case a zero file is written
         ' instead of running a query.
         If sSql = "" Then
-            If Not Me.mExportClass.xExportZeroFile(Me.sExportPath, clsExportTran.eExportFileType.FILETYPE_IC_TYPE, _
+            If Not Me.mExportClass.xExportZeroFile(Me.sExportPath, clsExportTran.eExportFileType.iExportICBal, _
                         TranPgr) Then
                 '记录错误ID
                 Exit Function
             End If
         Else
-            If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.FILETYPE_IC_BAL, _
+            If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportICBal, _
                         mFormInfo.MyP8Client, sSql, TranPgr, False) Then
                 '记录错误ID
                 Exit Function
@@ -1291,7 +1291,7 @@ Err1:
         strSQL = strSQL & " Order By m.lngActivityID,b.lngRowID"
 
 
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.FILETYPE_IC_LIST, _
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportICList, _
                      mFormInfo.MyP8Client, strSQL, TranPgr) Then
             '记录错误ID
             Exit Function
@@ -1371,7 +1371,7 @@ Err1:
         strSQL = strSQL & " and (m.lngReceiptTypeID=8 or m.strInvoiceType<>'0')"
         strSQL = strSQL & " Order By m.lngActivityID,b.lngRowID"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FILETYPE_IC_BUY, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Buy, _
         mFormInfo.MyP8Client, strSQL, TranPgr) Then
             Exit Function
         End If
@@ -1442,7 +1442,7 @@ Err1:
         strSQL = strSQL & " and r.lngReceiptID = 4"
         strSQL = strSQL & " and (m.lngReceiptTypeID=20 or m.strInvoiceType<>'0')"
         strSQL = strSQL & " Order By m.lngActivityID,b.lngRowID"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FILETYPE_IC_SALE, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Sale, _
         mFormInfo.MyP8Client, strSQL, TranPgr) Then
             Exit Function
         End If
@@ -1475,11 +1475,11 @@ Err1:
         Dim dt As DataTable = mFormInfo.MyP8Client.GetDataTable
         If dt.Rows.Count > 0 Then
             For i As Integer = 0 To dt.Rows.Count - 1
-                lField = clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.gnTypeInteger)
-                sFieldName = clsComm.xFormat(dt.Rows(i)(1), clsComm.iDataFormat.gnTypeString)
+                lField = clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.iInteger)
+                sFieldName = clsComm.xFormat(dt.Rows(i)(1), clsComm.iDataFormat.iString)
                 ' The field expression is upper-cased and its 'SALARY.' prefix is pointed at alias
                 ' d. 'SALARY.DBLBASE' becomes 'd.DBLBASE'.
-                sTableName = Replace(UCase(clsComm.xFormat(dt.Rows(i)(2), clsComm.iDataFormat.gnTypeString)), "SALARY.", "d.") '替换数据字典中的字段名
+                sTableName = Replace(UCase(clsComm.xFormat(dt.Rows(i)(2), clsComm.iDataFormat.iString)), "SALARY.", "d.") '替换数据字典中的字段名
 
                 '帐套、标识 实现数据的追加。
                 strSQL = ""
@@ -1513,7 +1513,7 @@ Err1:
                 strSQL = strSQL & " order by 1,2,3,4,5,6"
 
                 ' i > 0 appends, so only the first field's query overwrites the file.
-                If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.FILETYPE_WAGE, _
+                If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportWage, _
                     mFormInfo.MyP8Client, strSQL, TranPgr, i > 0) Then
                     '记录错误ID
                     Exit Function
@@ -1526,7 +1526,7 @@ Err1:
 
             Next
         Else
-            If Not Me.mExportClass.xExportZeroFile(Me.sExportPath, clsExportTran.eExportFileType.FILETYPE_WAGE, _
+            If Not Me.mExportClass.xExportZeroFile(Me.sExportPath, clsExportTran.eExportFileType.iExportWage, _
                                                    TranPgr) Then
                 '记录错误ID
                 Exit Function
@@ -1555,7 +1555,7 @@ Err1:
         strSQL = strSQL & " from FIXEDTYPE"
         strSQL = strSQL & " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FILETYPE_FA_CATE, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Cate, _
                     mFormInfo.MyP8Client, strSQL, TranPgr, False) Then
             '记录错误ID
             Exit Function
@@ -1609,7 +1609,7 @@ Err1:
 
         strSQL = strSQL & " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FILETYPE_FA_CARD, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Card, _
                 mFormInfo.MyP8Client, strSQL, TranPgr) Then
             '记录错误ID
             Exit Function
@@ -1652,7 +1652,7 @@ Err1:
         strSQL = strSQL & " and b.bytPeriod between " & BegPeriod & " and " & EndPeriod
         strSQL = strSQL & " order by 1,3"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FILETYPE_FA_DEP, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Depreciation, _
                       mFormInfo.MyP8Client, strSQL, TranPgr) Then
             '记录错误ID
             Exit Function
@@ -1701,72 +1701,72 @@ Err1:
 
         ' The Boolean result of each export is not checked, so a failed file does not stop the
         ' files after it. Only a raised error jumps to err.
-        If iExportInfo.Contains(clsComm.eExportInfo.FLG_TRANTYPE_GL) Then
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_GL_PERIOD) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 Call OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_GL_PROJECTTYPE) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 Call OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_GL_PROJECT) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 Call OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_GL_ACCOUNT) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 Call OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_GL_ACCOUNTBAL) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 Call OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_GL_VOUCHER) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 Call OnTranGLVoucher()
             End If
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.FLG_TRANTYPE_IC) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
 
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_IC_CATE) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then
                 Call OnTranICCate()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_IC_TYPE) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) Then
                 Call OnTranICType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_IC_ITEM) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) Then
                 Call OnTranICItem()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_IC_STOCK) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) Then
                 Call OnTranICStock()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_IC_BUSSCATE) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) Then
                 Call OnTranICBussType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_IC_BAL) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) Then
                 Call OnTranICBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_IC_LIST) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) Then
                 Call OnTranICList()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_IC_BUY) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) Then
                 Call OnTranIC_Buy()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_IC_SALE) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) Then
                 Call OnTranIC_Sale()
             End If
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.FLG_TRANTYPE_WAGE) Then
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_WAGE) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportWage) Then
                 Call OnTranWage()
             End If
         End If
-        If iExportInfo.Contains(clsComm.eExportInfo.FLG_TRANTYPE_FA) Then
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_FA_CATE) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then
                 Call OnTranFA_Cate()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_FA_CARD) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then
                 Call OnTranFA_Card()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FILETYPE_FA_DEP) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then
                 Call OnTranFA_Depreciation()
             End If
         End If

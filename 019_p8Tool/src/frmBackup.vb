@@ -17,6 +17,8 @@ Public Class frmBackup
     Public m_ConfigData As DataSet
     Private m_edb As CommLib.DBExpand.eDataBaseType
     Dim bolConWithServer As Boolean = True
+    '查找窗口 (btnQSQL_Click)
+    Private Declare Auto Function FindWindow Lib "user32" (ByVal lpClassName As String, ByVal lpWindowName As String) As Integer
 
     '改变按钮状态函数,以下二函数一起使用
     Private Sub setControlChecked(ByVal mToolStip As ToolStrip, ByVal strTxt As String)
@@ -67,7 +69,7 @@ Public Class frmBackup
                 chkFllBackup.Visible = False
                 btnQSQL.Visible = True
                 setControlChecked(tsOp, "backup")
-                m_edb = CommLib.DBExpand.eDataBaseType.iDB_SQLServer
+                m_edb = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
                 OnLoadServer()
                 cobDB.Items.Clear()
             Case "sybase"
@@ -78,7 +80,7 @@ Public Class frmBackup
                 chkFllBackup.Visible = False
                 btnQSQL.Visible = False
                 setControlChecked(tsOp, "backup")
-                m_edb = CommLib.DBExpand.eDataBaseType.iDB_Sybase
+                m_edb = CommLib.DBExpand.eDataBaseType.eDB_Sybase
                 OnLoadServer()
                 cobDB.Items.Clear()
             Case "oracle"
@@ -89,7 +91,7 @@ Public Class frmBackup
                 chkFllBackup.Visible = True
                 btnQSQL.Visible = False
                 setControlChecked(tsOp, "backup")
-                m_edb = CommLib.DBExpand.eDataBaseType.iDB_Oracle
+                m_edb = CommLib.DBExpand.eDataBaseType.eDB_Oracle
                 OnLoadServer()
                 cobDB.Items.Clear()
             Case "backup"
@@ -108,14 +110,14 @@ Public Class frmBackup
             Case "restore"
                 ' SQL Server restore needs both the backup file and a target folder for the Move
                 ' clauses. Sybase and Oracle restore take only the file.
-                If m_edb = CommLib.DBExpand.eDataBaseType.iDB_SQLServer Then
+                If m_edb = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
                     lblFile.Enabled = True
                     txtFile.Enabled = True
                     btnBack.Enabled = True
                     lblDir.Enabled = True
                     txtDir.Enabled = True
                     btnDes.Enabled = True
-                ElseIf m_edb = CommLib.DBExpand.eDataBaseType.iDB_Sybase OrElse m_edb = CommLib.DBExpand.eDataBaseType.iDB_Oracle Then
+                ElseIf m_edb = CommLib.DBExpand.eDataBaseType.eDB_Sybase OrElse m_edb = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
                     lblFile.Enabled = True
                     txtFile.Enabled = True
                     btnBack.Enabled = True
@@ -173,13 +175,13 @@ Public Class frmBackup
         sNote = "请选择" & lblFile.Text
         ' The attach check comes first, so for SQL Server the MDF filter wins over the .bak
         ' filter.
-        If m_Option = eOption.iOption_Attach And m_edb = CommLib.DBExpand.eDataBaseType.iDB_SQLServer Then
+        If m_Option = eOption.iOption_Attach And m_edb = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             sFilter = "SQL Server 数据库文件(*.mdf)|*.mdf|所有文件(*.*)|*.*"
-        ElseIf m_edb = CommLib.DBExpand.eDataBaseType.iDB_Oracle Then
+        ElseIf m_edb = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             sFilter = "Oracle数据库备份文件(*.dmp)|*.dmp|所有文件(*.*)|*.*"
-        ElseIf m_edb = CommLib.DBExpand.eDataBaseType.iDB_Sybase Then
+        ElseIf m_edb = CommLib.DBExpand.eDataBaseType.eDB_Sybase Then
             sFilter = "Sybase数据库备份文件(*.dat)|*.dat|所有文件(*.*)|*.*"
-        ElseIf m_edb = CommLib.DBExpand.eDataBaseType.iDB_SQLServer Then
+        ElseIf m_edb = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             sFilter = "SQL Server数据库备份文件(*.bak)|*.bak|所有文件(*.*)|*.*"
         Else
             sFilter = "所有文件(*.*)|*.*"
@@ -192,7 +194,7 @@ Public Class frmBackup
 
     Private Sub btnDes_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDes.Click
         Dim sNote, sDirFile, sFilter As String
-        If m_Option = eOption.iOption_Attach And m_edb = CommLib.DBExpand.eDataBaseType.iDB_SQLServer Then
+        If m_Option = eOption.iOption_Attach And m_edb = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             sNote = "请选择" & lblDir.Text
             sFilter = "SQL Server 数据库日志文件(*.ldf)|*.ldf|所有文件(*.*)|*.*"
             sDirFile = xGetOpenFileName("", sFilter, sNote)
@@ -218,7 +220,7 @@ Public Class frmBackup
         Dim rtn As ArrayList, i, j As Int32
         cobDB.Items.Clear()
         tmpC = GetP8Client()
-        If m_edb = CommLib.DBExpand.eDataBaseType.iDB_Oracle Then
+        If m_edb = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             ' For Oracle the list shows users, and every Oracle operation treats the selected name
             ' as a user.
             tmpC.CommandText = "select USERNAME from ALL_USERS order by 1"
@@ -294,11 +296,11 @@ l:
         FullName = UCase(System.Net.Dns.GetHostName)
         ' Both sides are shifted by one, so each case still matches exactly one database type.
         Select Case m_edb - 1
-            Case CommLib.DBExpand.eDataBaseType.iDB_SQLServer - 1
+            Case CommLib.DBExpand.eDataBaseType.eDB_SQLServer - 1
                 rtn = CommLib.DBExpand.xGetSQLServer()
-            Case CommLib.DBExpand.eDataBaseType.iDB_Sybase - 1
+            Case CommLib.DBExpand.eDataBaseType.eDB_Sybase - 1
                 rtn = CommLib.DBExpand.xGetSybaseServer()
-            Case CommLib.DBExpand.eDataBaseType.iDB_Oracle - 1
+            Case CommLib.DBExpand.eDataBaseType.eDB_Oracle - 1
                 rtn = CommLib.DBExpand.xGetOracleServer()
         End Select
         If Not IsNothing(rtn) Then
@@ -312,14 +314,14 @@ l:
             Next
         End If
         Select Case m_edb - 1
-            Case CommLib.DBExpand.eDataBaseType.iDB_SQLServer - 1
+            Case CommLib.DBExpand.eDataBaseType.eDB_SQLServer - 1
                 ' SQL Server starts with empty credentials, while Sybase and Oracle get preset
                 ' logins.
                 cobServer.Text = FullName
                 txtUID.Text = "" : txtPWD.Text = ""
-            Case CommLib.DBExpand.eDataBaseType.iDB_Sybase - 1
+            Case CommLib.DBExpand.eDataBaseType.eDB_Sybase - 1
                 txtUID.Text = "sa" : txtPWD.Text = ""
-            Case CommLib.DBExpand.eDataBaseType.iDB_Oracle - 1
+            Case CommLib.DBExpand.eDataBaseType.eDB_Oracle - 1
                 txtUID.Text = "system" : txtPWD.Text = "manager"
 
         End Select
@@ -363,7 +365,7 @@ L2:
                     txtFile.Focus()
                     Exit Sub
                 End If
-                If m_edb = CommLib.DBExpand.eDataBaseType.iDB_SQLServer And txtFile.Text = "" And m_Option = eOption.iOption_Copy Then
+                If m_edb = CommLib.DBExpand.eDataBaseType.eDB_SQLServer And txtFile.Text = "" And m_Option = eOption.iOption_Copy Then
                     ModPub.MsgBox("请输入数据库恢复目录!", MsgBoxStyle.Information)
                     txtFile.Focus()
                     Exit Sub
@@ -393,7 +395,7 @@ L2:
 
         IsRestore = False
         Select Case m_edb - 1
-            Case CommLib.DBExpand.eDataBaseType.iDB_SQLServer - 1
+            Case CommLib.DBExpand.eDataBaseType.eDB_SQLServer - 1
                 Select Case m_Option
                     Case eOption.iOption_Backup
                         sBackupFile = OnGetBackupFileName(sDatabase, sPath, "bak")
@@ -411,7 +413,7 @@ L2:
                     Case eOption.iOption_Del
                         sError = OnDelDatabase(sDatabase)
                 End Select
-            Case CommLib.DBExpand.eDataBaseType.iDB_Sybase - 1
+            Case CommLib.DBExpand.eDataBaseType.eDB_Sybase - 1
                 Select Case m_Option
                     Case eOption.iOption_Backup
                         ' Sybase dump names keep the timestamp but leave read-only attributes
@@ -425,7 +427,7 @@ L2:
                     Case eOption.iOption_Del
                         sError = OnDelDatabase(sDatabase)
                 End Select
-            Case CommLib.DBExpand.eDataBaseType.iDB_Oracle - 1
+            Case CommLib.DBExpand.eDataBaseType.eDB_Oracle - 1
                 Select Case m_Option
                     Case eOption.iOption_Backup
                         If chkFllBackup.Checked Then '全库备份
@@ -465,7 +467,7 @@ L2:
         tmpC = New P8Client(m_edb)
         ' Oracle gets no database name. The other types connect to master, so the session is not
         ' using the database being backed up, restored, attached or dropped.
-        If m_edb = CommLib.DBExpand.eDataBaseType.iDB_Oracle Then
+        If m_edb = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             If bolConWithServer Then
                 ' bolConWithServer chooses between the server name in cobServer and the separate
                 ' IP, instance and port fields.
@@ -841,10 +843,10 @@ L:
         On Error GoTo L
         Dim tmpC As P8Client, sStr As String
         tmpC = GetP8Client()
-        If m_edb = CommLib.DBExpand.eDataBaseType.iDB_Oracle Then
+        If m_edb = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             ' CASCADE drops the user together with all objects it owns.
             sStr = "Drop User " & sDatabaseName & " CASCADE"
-        ElseIf m_edb = CommLib.DBExpand.eDataBaseType.iDB_SQLServer Then
+        ElseIf m_edb = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             sStr = "Drop Database [" & Replace(sDatabaseName, "]", "]]") & "]"
         Else
             sStr = "Drop Database " & sDatabaseName

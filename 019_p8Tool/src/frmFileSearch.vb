@@ -221,7 +221,7 @@ Public Class frmFileSearch
 
         ' A new helper is created for every search, and the handlers are attached to that
         ' instance.
-        mProgress = New SysProg.AsyncHelper(Me, FormStyle.运行中带取消, AviType.复制)
+        mProgress = New SysProg.AsyncHelper(Me, FormStyle.iShowStop, AviType.iCopy)
         AddHandler mProgress.DoWork, AddressOf WorkProc
         AddHandler mProgress.RunWorkerCompleted, AddressOf CompleteProc
 

@@ -41,6 +41,9 @@ Partial Class frmSQL
         'lvwData
         '
         Me.lvwData.Dock = System.Windows.Forms.DockStyle.Fill
+        '恢复时按勾选的备份集取值 (Details 视图需要一列才显示项目)
+        Me.lvwData.CheckBoxes = True
+        Me.lvwData.Columns.Add("DatabaseName", 400)
         Me.lvwData.FullRowSelect = True
         Me.lvwData.HeaderStyle = System.Windows.Forms.ColumnHeaderStyle.None
         Me.lvwData.Location = New System.Drawing.Point(0, 0)

@@ -12,8 +12,8 @@ Public Class frmSQL
         Dim i As Integer
         OnLoadData = Nothing
         Do While r.Read
-            i = CommLib.clsComm.xFormat(r.Item("Position"), CommLib.clsComm.iDataFormat.iD_Integer)
-            Dim strName As String = CommLib.clsComm.xFormat(r.Item("DatabaseName"), CommLib.clsComm.iDataFormat.iD_String)
+            i = CommLib.clsComm.xFormat(r.Item("Position"), CommLib.clsComm.iDataFormat.iInteger)
+            Dim strName As String = CommLib.clsComm.xFormat(r.Item("DatabaseName"), CommLib.clsComm.iDataFormat.iString)
 
             Dim obj As ListViewItem = Me.lvwData.Items.Add(strName)
             ' The position sits behind a one-character prefix, which the OK handler strips with
@@ -40,13 +40,13 @@ Public Class frmSQL
                 iSelectCount += 1
                 ReDim Preserve mRet(1, iSelectCount)
                 strDBName = Me.lvwData.Items.Item(i).Text
-                mRet(0, iSelectCount) = CommLib.clsComm.xFormat(Mid(Me.lvwData.Items.Item(i).Tag, 2), CommLib.clsComm.iDataFormat.iD_Integer, Nothing, 0)
+                mRet(0, iSelectCount) = CommLib.clsComm.xFormat(Mid(Me.lvwData.Items.Item(i).Tag, 2), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
                 mRet(1, iSelectCount) = strDBName
             End If
         Next i
 
         If iSelectCount <> -1 Then
-            btnExit_Click(Nothing, Nothing)
+            Me.Close()
         Else
             CommLib.ModPub.MsgBox("请选择需要恢复的数据库!", MsgBoxStyle.Information, "")
         End If

@@ -28,8 +28,8 @@ Public Class frmBSAcc
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         ' The base runs once with Nothing, then again after mFormInfo is filled in.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.BIAO_ZHUN
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.JC_ZHANG}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = New Integer() {0}
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "Yngh.MDB"
@@ -77,7 +77,7 @@ L0:
     '////系统升级
     Public Overrides Function OnTranProc() As Boolean
         If MyBase.OnCheckInput = False Then Exit Function
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.CreateBar_Div, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         '////输入正确
         Dim clsvTemp As New p8Form.clsProStep(Me)
@@ -171,8 +171,8 @@ L0:
             cobServer.Text = ""
             mFormInfo.AcctFile = "yngh.MDB"
         Else
-            sbegYear = xFormat(dtAvi.Rows(0)(1), clsComm.iDataFormat.vbInteger, Nothing, 0)
-            sEndYear = xFormat(dtAvi.Rows(0)(2), clsComm.iDataFormat.vbInteger, Nothing, 0)
+            sbegYear = xFormat(dtAvi.Rows(0)(1), clsComm.iDataFormat.iInteger, Nothing, 0)
+            sEndYear = xFormat(dtAvi.Rows(0)(2), clsComm.iDataFormat.iInteger, Nothing, 0)
         End If
         If sbegYear <= 0 Then
             MsgBox("财务软件当前年度信息丢失!", MsgBoxStyle.Critical, "")
@@ -190,7 +190,7 @@ L0:
         MyBase.OnLoadPeriod(Nothing)
         Dim vPeriodList As New ArrayList
         Dim vYear As Integer = mFormInfo.iBegYear
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.CaiGou Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             '****************FSYS_KJRL(KJND,KJQJ,StaDate,EndDate)
             Dim mSQL As String = "SELECT KJQJ"
             mSQL &= " from SYS_KJRL "
@@ -203,7 +203,7 @@ L0:
                 MsgBox("该年度期间信息已经丢失!", MsgBoxStyle.Critical, "")
             Else
                 For ii As Integer = 0 To dtAvi.Rows.Count - 1
-                    vPeriodList.Add(xFormat(dtAvi.Rows(ii).Item(0), clsComm.iDataFormat.vbInteger, Nothing, 0))
+                    vPeriodList.Add(xFormat(dtAvi.Rows(ii).Item(0), clsComm.iDataFormat.iInteger, Nothing, 0))
                 Next
             End If
         Else
@@ -232,7 +232,7 @@ L0:
         mSQL &= " where TZH = '" & fn_SqlValue(vAcct(0)) & "'"
         mSQL &= " and KJND = '" & CurYear & "'"
         mSQL &= " order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZHANG_TAO, mFormInfo.MyP8Client, mSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, mSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -260,7 +260,7 @@ L0:
             mSQL &= " SELECT distinct 'Z','其他辅助' from " & fn_TBName("PUB_ZFZ")
             mSQL &= " ORDER BY 1"
         End If
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.XM_LEIBIE, mFormInfo.MyP8Client, mSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, mSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -313,7 +313,7 @@ L0:
             mSQL &= " from " & fn_TBName("PUB_ZFZ b")
             mSQL &= " order by 1,2"
         End If
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.XIANGMU, mFormInfo.MyP8Client, mSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, mSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -339,7 +339,7 @@ L0:
             mSQL &= " FROM " & fn_TBName("PUB_KM")
             mSQL &= " Order By 1"
         End If
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.KEMU, mFormInfo.MyP8Client, mSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, mSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -371,9 +371,9 @@ L0:
                     ' Only the first period's call passes False and every later one passes True,
                     ' so reordering the loop changes which call gets the False flag.
                     If jj = BegPeriod Then
-                        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.QIANZHI, mFormInfo.MyP8Client, mSQL, pAvi, False, 1, "") = False Then Exit Function
+                        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mSQL, pAvi, False, 1, "") = False Then Exit Function
                     Else
-                        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.QIANZHI, mFormInfo.MyP8Client, mSQL, pAvi, True, 1, "") = False Then Exit Function
+                        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mSQL, pAvi, True, 1, "") = False Then Exit Function
                     End If
                 Next
                 If pAvi.xStoped = True Then Exit Function
@@ -410,7 +410,7 @@ L0:
                 For ii As Integer = 1 To iMaxProjectCount
                     mSQL &= "," & ii + 1
                 Next
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.QIANZHI, mFormInfo.MyP8Client, mSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
                 If pAvi.xStoped = True Then Exit Function
                 pAvi.xAddStep()
             End If
@@ -448,7 +448,7 @@ L0:
             mSQL &= " where v.month between '" & Format(BegPeriod, "00") & "' and '" & Format(EndPeriod, "00") & "'"
             mSQL &= " order by v.Zh,v.SXH"
         End If
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.PING_ZHENG, mFormInfo.MyP8Client, mSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, mSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -463,7 +463,7 @@ L0:
         BegPeriod = iBegPeriod
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
-        m_DataBaseType = DBExpand.eDataBaseType.Access
+        m_DataBaseType = DBExpand.eDataBaseType.eDB_Access
         iExportInfo = mArrExportInfo
         ' One column each for the B, E, C, P and Z auxiliary codes. Account and balance queries
         ' build exactly this many columns.
@@ -475,15 +475,15 @@ L0:
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, m_DataBaseType, iExportInfo, lPeriodCount, _
                                           CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") = False Then Exit Function
         pAvi.xAddStep()
-        If iExportInfo.Contains(clsComm.eExportInfo.JC_ZHANG) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
             ' Each step runs only if its file type is selected. Their return values are ignored,
             ' so one failed step does not stop the later ones.
-            If CheckExportFile(clsExportTran.eExportFileType.ZHANG_TAO) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.XM_LEIBIE) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.XIANGMU) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.KEMU) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.QIANZHI) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.PING_ZHENG) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         Return True

@@ -38,9 +38,9 @@ Public Class frmCRECFIS2x
     ''' </summary>
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.ctSys
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.ExportAcct}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SQLSERVER}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -85,7 +85,7 @@ Err_Renamed:
         If Not MyBase.OnCheckInput() Then
             Exit Function
         End If
-        pAvi = New clsProgress(clsProgress.iProgressBarType.iO_Proc, Me) '创建进度窗体
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me) '创建进度窗体
         mFormInfo.TranPgr = pAvi '======定义进度条
 
 
@@ -98,8 +98,8 @@ Err_Renamed:
                 ' The Tag row has the ledger ID in column 0 and the database name in column 3,
                 ' matching the column order of both loading queries.
                 vAcct = IIf(IsNothing(TVItems.Nodes(i).Tag), "", TVItems.Nodes(i).Tag)
-                sDBName = clsComm.xFormat(vAcct.Item(3), clsComm.iDataFormat.tString, Nothing, 0)
-                m_AccgID = clsComm.xFormat(vAcct.Item(0), clsComm.iDataFormat.tString, Nothing, 0)
+                sDBName = clsComm.xFormat(vAcct.Item(3), clsComm.iDataFormat.iString, Nothing, 0)
+                m_AccgID = clsComm.xFormat(vAcct.Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 If bolConWithServer Then
                     m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, _
                              mFormInfo.eDataBaseType, _
@@ -150,7 +150,7 @@ Err_Renamed:
         MyBase.OnLoadTree(Nothing)
         m_DataBaseType = mFormInfo.eDataBaseType
         Dim vTable As DataTable = Nothing
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.CollectNormal Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             vTable = OnLoadAcct()
         Else
             vTable = OnLoadAcctMore()
@@ -176,8 +176,8 @@ Err_Renamed:
                                         Trim(Split(e.Text, "|")(1)),
                                         Trim(e.Text))
 
-        sDBName = clsComm.xFormat(vAcct.Item(3), clsComm.iDataFormat.tString, Nothing, 0)
-        m_AccgID = clsComm.xFormat(vAcct.Item(0), clsComm.iDataFormat.tString, Nothing, 0)
+        sDBName = clsComm.xFormat(vAcct.Item(3), clsComm.iDataFormat.iString, Nothing, 0)
+        m_AccgID = clsComm.xFormat(vAcct.Item(0), clsComm.iDataFormat.iString, Nothing, 0)
         If bolConWithServer Then
             m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, _
                      mFormInfo.eDataBaseType, _
@@ -357,7 +357,7 @@ Err_Renamed:
 
             m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, _
                             mFormInfo.eDataBaseType, _
-                             clsComm.xFormat(vAcct.Item(3), clsComm.iDataFormat.tString, Nothing, 0), _
+                             clsComm.xFormat(vAcct.Item(3), clsComm.iDataFormat.iString, Nothing, 0), _
                              cobServer.Text, _
                              "", _
                              "", _
@@ -369,7 +369,7 @@ Err_Renamed:
         Else
             m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, _
                                    mFormInfo.eDataBaseType, _
-                                   clsComm.xFormat(vAcct.Item(3), clsComm.iDataFormat.tString, Nothing, 0), _
+                                   clsComm.xFormat(vAcct.Item(3), clsComm.iDataFormat.iString, Nothing, 0), _
                                    txtIP.Text, _
                                    txtInstance.Text, _
                                    txtPort.Text, _
@@ -397,8 +397,8 @@ Err_Renamed:
             CommLib.ModPub.MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, "")
             Exit Function
         End If
-        iStartYear = clsComm.xFormat(vTable.Rows(0).Item(0), clsComm.iDataFormat.tInteger, Nothing, 0)
-        iEndYear = clsComm.xFormat(vTable.Rows(0).Item(1), clsComm.iDataFormat.tInteger, Nothing, 0)
+        iStartYear = clsComm.xFormat(vTable.Rows(0).Item(0), clsComm.iDataFormat.iInteger, Nothing, 0)
+        iEndYear = clsComm.xFormat(vTable.Rows(0).Item(1), clsComm.iDataFormat.iInteger, Nothing, 0)
 
         ' A missing year falls back to a wide range, from 20 years back to 5 years ahead of the
         ' current year.
@@ -452,7 +452,7 @@ Err_Renamed:
         sSQL += " and IsValid = 1"
         sSQL += " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZM021PERIOD, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -485,7 +485,7 @@ Err_Renamed:
         sSQL += " where AccgYearID = '" & SqlText(AccgYearID) & "'"
         sSQL += " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZM034PROJTYPE, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -511,7 +511,7 @@ Err_Renamed:
         sSQL += " order by 1,2"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZM033PROJECT, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -560,7 +560,7 @@ Err_Renamed:
         sSQL += " order by 1"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZM022ACCT, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -580,11 +580,11 @@ Err_Renamed:
             For i = BegPeriod To EndPeriod
                 sSQL = ""
                 If i = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZM023GLBAL, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
                         GoTo L100
                     End If
                 Else
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZM023GLBAL, mFormInfo.MyP8Client, sSQL, pAvi, True, 1, "") Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, True, 1, "") Then
                         GoTo L100
                     End If
                 End If
@@ -681,7 +681,7 @@ Err_Renamed:
             Next
 
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZM023GLBAL, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -742,7 +742,7 @@ L100:
 
         sSQL += " order by p.AccPeriod,v.VoucherSortID,v.VoucherSortON,b.VoucEntryON,a.AssbItemGroupID"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZM024GLVOUCHERZZ, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -776,34 +776,34 @@ L100:
         pAvi.xAddStep()
 
 
-        If iExportInfo.Contains(clsComm.eExportInfo.ExportAcct) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '导出会计期间  
-            If CheckExportFile(clsExportTran.eExportFileType.ZM021PERIOD) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 ' Return values are not checked, so each selected file is attempted even when an
                 ' earlier one failed or was stopped.
                 OnTranPeriod()
             End If
             '导出项目分类  
-            If CheckExportFile(clsExportTran.eExportFileType.ZM034PROJTYPE) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 ' This must run before the account, balance and entry exports, because they read
                 ' vProj. If this file is not selected, vProj keeps whatever an earlier run or
                 ' ledger left in it.
                 OnTranProjectType()
             End If
             '导出项目  
-            If CheckExportFile(clsExportTran.eExportFileType.ZM033PROJECT) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
             '导出会计科目  
-            If CheckExportFile(clsExportTran.eExportFileType.ZM022ACCT) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
             '导出会计平衡  
-            If CheckExportFile(clsExportTran.eExportFileType.ZM023GLBAL) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
             '导出会计分录  
-            If CheckExportFile(clsExportTran.eExportFileType.ZM024GLVOUCHERZZ) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -832,7 +832,7 @@ Err_Renamed:
         vClient.CommandText = sSQL
         Dim s As String
 
-        s = clsComm.xFormat(vClient.GetValue().ToString(), clsComm.iDataFormat.tString, Nothing, 0)
+        s = clsComm.xFormat(vClient.GetValue().ToString(), clsComm.iDataFormat.iString, Nothing, 0)
         If s <> "" Then
             GetSQLValues = s
         End If

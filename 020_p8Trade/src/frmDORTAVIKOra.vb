@@ -48,10 +48,10 @@ Public Class frmDORTAVIKOra
         ' The base is called twice: first with Nothing, then with mFormInfo once its export
         ' settings are filled.
         MyBase.OnP8Start(Nothing) '
-        mFormInfo.eCollectType = clsComm.eCollectType.DataExport '数据收取类型,导出/采集数据
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.TranData}  '导出的数据类型
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.OraCli}  '可选的工具数据库类型(标准导出格式用到)
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.OraCli '当前的工具数据库类型(标准导出格式用到)
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase '数据收取类型,导出/采集数据
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}  '导出的数据类型
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Oracle}  '可选的工具数据库类型(标准导出格式用到)
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle '当前的工具数据库类型(标准导出格式用到)
 
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -258,7 +258,7 @@ LoadErr:
     ''' <param name="iEndYear"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         Dim iMinYear As Integer, iMaxYear As Integer
         ' The base is called with 0,0 first. When no year is found, both bounds stay 0 and the
         ' second call passes 0,0 again.
@@ -467,7 +467,7 @@ LoadErr:
         If OnCheckInput() = False Then Exit Function
 
         '实例化循环信息
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.TranProcess, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim p As New p8Form.clsProStep(Me) '获取步长
@@ -491,16 +491,16 @@ LoadErr:
         ' The period count is derived from the range, e.g. periods 3 to 5 give 3.
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) Then Exit Function
         pAvi.xAddStep() '
-        If iExportInfo.Contains(eExportInfo.TranData) Then '导出帐务数据
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then '导出帐务数据
             ' Order matters: OnTranProjectType sets iMaxProjectCount, which the account, balance
             ' and voucher exports read. If the type file is skipped, the value stays 0 or whatever
             ' a previous run left.
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then OnTranPeriod() '期间文件;文件2
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType() '核算主体类型代码表  ;文件 9
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then OnTranProject() '核算主体类型代码表  ;文件 8
-            If CheckExportFile(clsExportTran.eExportFileType.Account) Then OnTranAccount() '导出科目;文件4
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) Then OnTranGLBal() '余额文件
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then OnTranGLVoucher() '账务文件
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod() '期间文件;文件2
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType() '核算主体类型代码表  ;文件 9
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject() '核算主体类型代码表  ;文件 8
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount() '导出科目;文件4
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal() '余额文件
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher() '账务文件
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -512,7 +512,7 @@ LoadErr:
         Dim sSql As String = ""
         OnTranPeriod = False
         ' Always twelve monthly periods of CurYear, whatever the chosen range.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.GL_M, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodAcct, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -534,7 +534,7 @@ LoadErr:
         sSql &= " ,'机构'"
         sSql &= " from dual"
         sSql &= " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ProjectType, mFormInfo.MyP8Client, sSql, pAvi, False) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -560,7 +560,7 @@ LoadErr:
         sSql &= " from " & fn_TBName("GLS_COM_BRANCH")
         sSql &= " where ACC_CODE = '" & fn_SqlStr(vAcct("ZTCode")) & "'"
         sSql &= " order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Project, mFormInfo.MyP8Client, sSql, pAvi, False) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -596,7 +596,7 @@ LoadErr:
         sSql &= " AND GCI.ACC_IND <=6 "
         sSql &= " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.AccountEx, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -611,11 +611,11 @@ LoadErr:
             For i = BegPeriod To EndPeriod
                 ' sSql is empty in both branches. The per-period loop passes False only for the
                 ' first period and adds no progress step.
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -683,7 +683,7 @@ LoadErr:
         ' Sorts by result position: month, note type, trace number, then date, so the lines of one
         ' voucher stay together within each month.
         sSql &= " order by 3,4,5,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True
@@ -702,15 +702,15 @@ LoadErr:
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         sTableName = Trim(sTableName)
         fn_TBName = ""
-        If m_DataBaseType = DBExpand.eDataBaseType.SQLServer Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             fn_TBName = sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.OraOLE Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Drv Then
             fn_TBName = sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.OraCli Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' For the Oracle client the schema is prefixed, e.g. mDBName "GL" gives
             ' "GL.GLS_BRANCH". An unlisted database type yields "".
             fn_TBName = mDBName & "." & sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.ODBC Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Dns Then
             fn_TBName = sTableName
         End If
         If sAliasName <> "" Then fn_TBName = fn_TBName & " " & sAliasName

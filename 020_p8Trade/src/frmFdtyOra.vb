@@ -23,10 +23,10 @@ Public Class frmFdtyOra
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.cltTxt
-        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.Ora}
-        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.exi_Gl_Base}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.Ora
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.eDB_Oracle}
+        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As ArrayList
@@ -286,7 +286,7 @@ Err_Handle:
 
     Private Function OnTranPeriod() As Boolean
         ' Twelve periods per year are passed for the year being exported.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.xcs_Period, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -301,7 +301,7 @@ Err_Handle:
         sSQL += " from " & fn_TBName("proj" & CurYear)
         sSQL += " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ddt, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -318,7 +318,7 @@ Err_Handle:
         sSQL += " from " & fn_TBName("proj" & CurYear)
         sSQL += " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.mkf, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -342,7 +342,7 @@ Err_Handle:
         sSQL += " on t.CODE=y.CODE and t.syear=y.syear and y.smonth=0 "
         sSQL += " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.kmh, Me.mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, Me.mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -380,9 +380,9 @@ Err_Handle:
                 ' Only the first period is exported without the trailing True argument, so
                 ' BegPeriod must stay the loop's first value.
                 If iArr = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.qcyebal, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
                 Else
-                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.qcyebal, mFormInfo.MyP8Client, sSQL, pAvi, True) Then Exit Function
+                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, True) Then Exit Function
                 End If
             Next iArr
         Else
@@ -422,7 +422,7 @@ Err_Handle:
             Next
 
 
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.qcyebal, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -459,7 +459,7 @@ Err_Handle:
         ' voucher.
         sSQL += " order by 3,4,5,d.ord"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.jzpz, Me.mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True
@@ -488,15 +488,15 @@ Err_Handle:
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) = False Then Return bolBack
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.exi_Gl_Base) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             ' The return values are ignored, so each selected export runs even if an earlier one
             ' failed.
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.period) Then OnTranPeriod()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ddt) Then OnTranProjectType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.mkf) Then OnTranProject()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.kmh) Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.qcyebal) Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.jzpz) Then OnTranGLVoucher()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         Return True
@@ -521,7 +521,7 @@ Err_Handle:
     ''' </summary>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
 
-        If mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.Ora Then
+        If mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             fn_TBName = sDBName & "." & sTableName
         Else
             fn_TBName = sTableName

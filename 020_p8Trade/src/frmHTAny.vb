@@ -44,13 +44,13 @@ Partial Public Class frmHTAny
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eTran
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
         ' Sybase is the only database type offered.
-        mFormInfo.IntArrDataBaseType = New Integer() {CInt(CommLib.DBExpand.eDataBaseType.Sybase)}
-        mFormInfo.IntArrExportInfo = New Integer() {CInt(CommLib.clsComm.eExportInfo.BaseData)}
+        mFormInfo.IntArrDataBaseType = New Integer() {CInt(CommLib.DBExpand.eDataBaseType.eDB_AnyWhere)}
+        mFormInfo.IntArrExportInfo = New Integer() {CInt(CommLib.clsComm.eExportInfo.iExportInfo_Fin)}
 
 
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.Sybase
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_AnyWhere
         m_DataBaseType = mFormInfo.eDataBaseType
 
         mFormInfo.AcctUsePath = False
@@ -277,7 +277,7 @@ ErrHandler:
 
         Dim dtt As DataTable = Nothing
         ' The collect style decides whether the tree lists ini account sets or a single data file.
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcctFile Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             dtt = OnLoadAcctFile(sFile)
         Else
             dtt = OnLoadDataFile(sFile)
@@ -380,7 +380,7 @@ ErrHandler:
 
         ' The progress object must exist before GetNode, because every export step reports through
         ' pAvi.
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iProgressBar_Avi, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim slt As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(slt.OnGetSetp, 0)
@@ -429,23 +429,23 @@ ErrHandler:
         pAvi.xAddStep()
         ' Each enabled step calls xAddStep when it succeeds, so progress advances only for the
         ' file types that are selected.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.BaseData) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eCW_QJ) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod() '期间
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eCW_XMLX) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eCW_XMDA) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eCW_KMDM) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eCW_ZWYE) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eCW_PZQD) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher() '记帐凭证单据
             End If
         End If
@@ -468,7 +468,7 @@ ErrHandler:
 
         sSql &= " FROM zwkjqj"
         sSql &= " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eCW_QJ, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
         Else
             ' A stop request returns False without advancing the progress step.
             If pAvi.xStoped Then Exit Function
@@ -484,7 +484,7 @@ ErrHandler:
         Dim sSql As String
         sSql = "Select lbbh,lbmc from zw_xmlb "
         sSql &= " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eCW_XMLX, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
         Else
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -509,7 +509,7 @@ ErrHandler:
         sSql &= ",1"
         sSql &= " from zw_xmdm"
         sSql &= " order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eCW_XMDA, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
         Else
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -551,7 +551,7 @@ ErrHandler:
 
         sSql &= " FROM zwkmzd"
         sSql &= " Order By 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eCW_KMDM, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
         Else
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -605,7 +605,7 @@ ErrHandler:
                 sSql &= " ORDER BY 1"
                 ' The flag is False only for BegPeriod and True for every later period, so all
                 ' periods of the loop go to the same eCW_ZWYE export in turn.
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eCW_ZWYE, mFormInfo.MyP8Client, sSql, pAvi, Not i = BegPeriod, 1, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, Not i = BegPeriod, 1, "") Then
                     Exit Function
                 Else
                     If pAvi.xStoped Then Exit Function
@@ -670,7 +670,7 @@ ErrHandler:
             sSql &= " and a.km8*=q.km8"
             sSql &= " group by a.kmbh"
             sSql &= " ORDER BY 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eCW_ZWYE, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             Else
                 If pAvi.xStoped Then Exit Function
@@ -723,7 +723,7 @@ ErrHandler:
         ' a selected column shifts these numbers.
         sSql &= " order by 3,4,5,22"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eCW_PZQD, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         Else
             If pAvi.xStoped Then Exit Function

@@ -20,10 +20,10 @@ Partial Public Class frmJHXOra
     ''' </summary>
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.ORACORAC_ADMIN_UPLOAD
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.Oracle}
-        mFormInfo.IntArrExportInfo = New Integer(0) {eExportInfo.DataInfo}
-        mFormInfo.eDataBaseType = eDataBaseType.Oracle
+        mFormInfo.eCollectType = eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_Oracle}
+        mFormInfo.IntArrExportInfo = New Integer(0) {eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -53,7 +53,7 @@ err_:
 
         If Not MyBase.OnCheckInput Then Exit Function
         '创建进度条
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ePB, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         ' The progress object must exist before GetNode runs, because every export step reports to
         ' pAvi.
         mFormInfo.TranPgr = pAvi
@@ -135,8 +135,8 @@ NoProc:
             sCompanyName = Trim(e.Text)
         End If
         ' The year list is loaded first because OnLoadPeriod reads mFormInfo.iBegYear.
-        OnLoadYear()
-        OnLoadPeriod()
+        OnLoadYear(0, 0)
+        OnLoadPeriod(Nothing)
 
         Exit Sub
 NoProc:
@@ -268,7 +268,7 @@ NoProc:
         MyBase.OnTranBatch()
     End Function
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         Dim iBegYear, iEndYear1 As Integer
         On Error GoTo NoProc
         MyBase.OnLoadYear(0, 0)
@@ -297,9 +297,9 @@ NoProc:
 NoProc:
         MsgBox(Err.Description, MsgBoxStyle.Critical)
     End Function
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As System.Collections.ArrayList = Nothing) As Boolean
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
         On Error GoTo NoProc
-        MyBase.OnLoadPeriod()
+        MyBase.OnLoadPeriod(Nothing)
         Dim iYear As Integer
         Dim arrData As New ArrayList
         Dim sSQL As String
@@ -339,7 +339,7 @@ NoProc:
         Dim sSQL As String = ""
         OnTranPeriod = False
         ' Periods are exported as 12 monthly periods of CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -350,7 +350,7 @@ NoProc:
         Dim sSQL As String = ""
         OnTranProjectType = False
         sSQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -361,7 +361,7 @@ NoProc:
         Dim sSQL As String = ""
         OnTranProject = False
         sSQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -383,7 +383,7 @@ NoProc:
         ' Val turns the branch code into a number, and text that is not numeric becomes 0.
         sSQL = sSQL & " AND   BRNO= " & Val(mCompanyCode)
         sSQL += " Order By 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -436,7 +436,7 @@ NoProc:
                 sSQL += " order by 1,2"
                 ' The fifth argument is False only for the first period and True for every later
                 ' one.
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, (iPeriod > BegPeriod), 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (iPeriod > BegPeriod), 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -451,7 +451,7 @@ NoProc:
             sSQL = sSQL & " AND A.BRNO=" & Val(mCompanyCode)
             sSQL += " GROUP BY A.KM"
             sSQL += " ORDER BY 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -477,7 +477,7 @@ NoProc:
         sSQL = sSQL & " AND A.MNY='" & Replace(mAmnyCode, "'", "''") & "'"
         ' Rows are ordered by period, voucher group name and voucher number.
         sSQL += " order by 3,4,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Voucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True
@@ -500,14 +500,14 @@ NoProc:
         pAvi.xAddStep()
         ' Steps run in this fixed order. Their results are not checked here, so a step that
         ' returns False does not keep the later ones from running.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.DataInfo) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             '根据页面条件设置，有选择地导出相关数据
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Period) Then OnTranPeriod()                 '导出日期期间
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType()       '核算项目分类
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Project) Then OnTranProject()               '核算项目
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Account) Then OnTranAccount()               '导出科目
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLBal) Then OnTranGLBal()                   '导出余额
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Voucher) Then OnTranGLVoucher()             '导出凭证
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()                 '导出日期期间
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()       '核算项目分类
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject()               '核算项目
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()               '导出科目
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()                   '导出余额
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()             '导出凭证
         End If
         '完成导出
         mExportClass.OnExportOK()

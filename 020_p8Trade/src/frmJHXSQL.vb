@@ -16,7 +16,7 @@ Public Class frmJHXSQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As eDataBaseType = eDataBaseType.SQLServer  '数据库类型
+    Private m_DataBaseType As eDataBaseType = eDataBaseType.eDB_SQLServer  '数据库类型
 
 
     Dim iExportInfo As ArrayList = mArrExportInfo
@@ -38,7 +38,7 @@ Public Class frmJHXSQL
         ' export info and database type are filled.
         MyBase.OnP8Start(Nothing)
 
-        Me.mFormInfo.eCollectType = clsComm.eCollectType.JHXS
+        Me.mFormInfo.eCollectType = clsComm.eCollectType.DataBase
 
         Me.mFormInfo.IntArrExportInfo = New Integer() {1}
         Me.mFormInfo.IntArrDataBaseType = New Integer() {1}
@@ -465,7 +465,7 @@ ExitHere:
             Exit Function
         End If
 
-        Me.pAvi = New clsProgress(clsProgress.iProgressBarType.eMiniPro3, Me)
+        Me.pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = Me.pAvi
 
         mProStep = New p8Form.clsProStep(Me)
@@ -508,25 +508,25 @@ ExitHere:
         pAvi.xAddStep()
 
         '---------------------------------------基础信息的处理-------------------------
-        If iExportInfo.Contains(clsComm.eExportInfo.eJCXX) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             '期间("期间数据文件")
-            If CheckExportFile(clsExportTran.eExportFileType.PeriodFile) Then Me.OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Me.OnTranPeriod()
 
             '项目类型("项目类型数据文件")
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectTypeFile) Then Me.OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Me.OnTranProjectType()
 
             '项目表("项目表数据文件")
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectFile) Then Me.OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Me.OnTranProject()
 
             '会计科目("会计科目代码表")
-            If CheckExportFile(clsExportTran.eExportFileType.AccountFile) Then Me.OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Me.OnTranAccount()
 
             '科目余额("科目余额表")
-            If CheckExportFile(clsExportTran.eExportFileType.GLBalFile) Then Me.OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Me.OnTranGLBal()
 
             '记账凭证("凭证表及表体")
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucherFile) Then Me.OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Me.OnTranGLVoucher()
 
         End If
 
@@ -546,7 +546,7 @@ ExitHere:
 
         vSQL = ""
         ' The 12 passed here is the number of periods per year.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.eYear, 12, 0, CurYear, _
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, _
                             pAvi, mFormInfo.MyP8Client) = False Then Exit Function
 
         If pAvi.xStoped Then Exit Function
@@ -572,7 +572,7 @@ ExitHere:
         ' previous value.
         iMaxProjectCount = 0
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectTypeFile, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
                         mFormInfo.MyP8Client, vSQL, pAvi, , 1) = False Then Exit Function
 
 
@@ -592,7 +592,7 @@ ExitHere:
         OnTranProject = False
 
         vSQL = ""
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectFile, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
                         mFormInfo.MyP8Client, vSQL, pAvi, , 1) = False Then Exit Function
 
         If pAvi.xStoped Then Exit Function
@@ -623,7 +623,7 @@ ExitHere:
         vSQL = vSQL + " WHERE YR= " & Me.CurYear
         vSQL = vSQL + " Order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.AccountFile, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, _
                         mFormInfo.MyP8Client, vSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
 
         If pAvi.xStoped Then Exit Function
@@ -685,7 +685,7 @@ ExitHere:
 
                 ' This is one call per period. The flag (iFor > BegPeriod) is False only for the
                 ' first period and True for every later one.
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBalFile, _
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                 mFormInfo.MyP8Client, vSQL, pAvi, (iFor > BegPeriod), 1) = False Then Exit Function
 
                 If pAvi.xStoped Then Exit Function
@@ -703,7 +703,7 @@ ExitHere:
             vSQL = vSQL + " ORDER BY 1"
 
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBalFile, _
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                             mFormInfo.MyP8Client, vSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
 
             If pAvi.xStoped Then Exit Function
@@ -740,7 +740,7 @@ ExitHere:
         ' Rows are sorted by period, voucher group name and voucher number.
         vSQL = vSQL + " order by 3,4,5"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucherFile, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
                         mFormInfo.MyP8Client, vSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
 
         If pAvi.xStoped Then Exit Function

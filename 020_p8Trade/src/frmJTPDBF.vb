@@ -24,10 +24,10 @@ Public Class frmJTPDBF
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         ' The base is started once with Nothing and again after mFormInfo is filled in.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.会计软件数据文件
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
 
         mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.FoxPro}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_FoxProv}
 
 
         ' The account set is opened from the TZXX file, while data is opened from a folder of DBF
@@ -145,7 +145,7 @@ Err:
 
         m_sFile = sFile
 
-        If mFormInfo.eCollectStyle = clsForm.eCollectStyle.帐套文件 Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             tmpDB = OnLoadAcctFile(m_sFile)
         Else
             tmpDB = OnLoadDataFile(m_sFile)
@@ -172,11 +172,11 @@ Err:
             m_sFile = vAcct.Item(2)
 
             '加载年度,期间.当前帐套下
-            mDataPath = clsComm.xFormat(Trim(vAcct(2)), clsComm.iDataFormat.去除两端空格)
+            mDataPath = clsComm.xFormat(Trim(vAcct(2)), clsComm.iDataFormat.iString)
             ' A path that is not drive-qualified (X:\...) is taken as relative to the account-set
             ' file's folder.
             If Not mDataPath Like "?:\*" Then
-                mDataPath = clsComm.xFormat(Trim(vAcct(0)), clsComm.iDataFormat.去除两端空格) & "\" & mDataPath
+                mDataPath = clsComm.xFormat(Trim(vAcct(0)), clsComm.iDataFormat.iString) & "\" & mDataPath
             End If
             m_sConn = DBExpand.xGetConntionString(ConfigData, m_DataBaseType, mDataPath)
             mFormInfo.MyP8Client.ConnectionString = m_sConn
@@ -320,7 +320,7 @@ Err:
         ' Set when a JZMC<year> file exists with no extension. In that case the year data is read
         ' from decoded copies named without the year (built by OnInitData), and the table names
         ' below drop CurYear.
-        mDataLock = IO.File.Exists(mDataPath & "\JZMC" & clsComm.xFormat(CurYear, clsComm.iDataFormat.去除两端空格, Nothing, 0))
+        mDataLock = IO.File.Exists(mDataPath & "\JZMC" & clsComm.xFormat(CurYear, clsComm.iDataFormat.iString, Nothing, 0))
 
         ' A period counts as present if JZPZ<year><mm> exists with or without .DBF. For example,
         ' period 3 of year Y checks JZPZY03 and JZPZY03.DBF.
@@ -340,7 +340,7 @@ Err:
     Private Function OnTranPeriod() As Boolean
         OnTranPeriod = False
 
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.会计期间, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodAcct, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
 
@@ -366,7 +366,7 @@ Err:
         stmp = stmp & " order by 1"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.金拓普_核算类别, mFormInfo.MyP8Client, stmp, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, stmp, pAvi, False, 1, "") Then
             Exit Function
         End If
 
@@ -393,7 +393,7 @@ Err:
         stmp = stmp & " from 核算项目" & CurYear
         stmp = stmp & " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.金拓普_核算项目, mFormInfo.MyP8Client, stmp, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, stmp, pAvi, False, 1, "") Then
             Exit Function
         End If
 
@@ -419,7 +419,7 @@ Err:
         stmp = stmp & " from jzmc" & IIf(mDataLock, "", CurYear)
         stmp = stmp & " where kmmc<>''order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.金拓普_会计科目, mFormInfo.MyP8Client, stmp, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, stmp, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
 
@@ -442,7 +442,7 @@ Err:
 
         Dim i, k As Integer
 
-        If OnIsZZGLBal(mFormInfo) Then
+        If CommLib.clsFormExpand.OnIsZZGLBal(mFormInfo) Then
             '不合计年初数，月数据填发生数
             For i = BegPeriod To EndPeriod
                 stmp = ""
@@ -477,11 +477,11 @@ Err:
                 ' The first period writes a new file (append False). Later periods append to it
                 ' (True), so the loop must start at BegPeriod.
                 If i = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.金拓普_科目余额, mFormInfo.MyP8Client, stmp, pAvi, False, 1, "") Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, stmp, pAvi, False, 1, "") Then
                         GoTo ErrProc
                     End If
                 Else
-                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.金拓普_科目余额, mFormInfo.MyP8Client, stmp, pAvi, True, 1, "") Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, stmp, pAvi, True, 1, "") Then
                         GoTo ErrProc
                     End If
                 End If
@@ -552,7 +552,7 @@ Err:
                 stmp = stmp & "," & i + 1
             Next i
 
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.金拓普_科目余额, mFormInfo.MyP8Client, stmp, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, stmp, pAvi, False, iMaxProjectCount, "") Then
                 GoTo ErrProc
             End If
 
@@ -601,7 +601,7 @@ ErrProc:
         Next i
         stmp = stmp & vbCrLf & " order by 2,4,5"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.金拓普_记帐凭证, mFormInfo.MyP8Client, stmp, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, stmp, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
 
@@ -629,20 +629,20 @@ ErrProc:
         pAvi.xSetTipText("正在创建主文件...")
 
         ' The period count passed here is inclusive. For example, periods 3 to 5 give 3.
-        If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1) Then Exit Function
+        If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) Then Exit Function
         pAvi.xAddStep()
 
         ' Must run before the exports below. When mDataLock is set, they read the JZMC.DBF and
         ' JZPZnn.DBF copies it creates.
         OnInitData(CurYear, BegPeriod, EndPeriod)
 
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.系统初始化) Then
-            If CheckExportFile(clsExportTran.eExportFileType.期间) Then Call OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.金拓普_核算类别) Then Call OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.金拓普_核算项目) Then Call OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.金拓普_会计科目) Then Call OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.金拓普_科目余额) Then Call OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.金拓普_记帐凭证) Then Call OnTranGLVoucher()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
 
@@ -676,14 +676,14 @@ Err:
         On Error Resume Next
 
         Dim strPath As String = ""
-        If Right(sPath, 1) = "\" Then sPath = Left(sPath, Len(sPath) - 1)
+        If Strings.Right(sPath, 1) = "\" Then sPath = Strings.Left(sPath, Len(sPath) - 1)
 
         If InStr(1, sPath, "\") = 0 Then
             strPath = ""
             Exit Function
         End If
 
-        strPath = Left(sPath, Len(sPath) - InStr(1, StrReverse(sPath), "\"))
+        strPath = Strings.Left(sPath, Len(sPath) - InStr(1, StrReverse(sPath), "\"))
         xGetParentDirectory = strPath
 
     End Function

@@ -49,9 +49,9 @@ Partial Public Class frmLMS4SQL
         ' collection, defile export info, SQL Server link.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.VoucherMain
-        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.Defile}
-        mFormInfo.IntArrDataBaseType = {CommLib.clsComm.eExportLinkType.SQLServer}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         Call MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -81,7 +81,7 @@ err_:
     Public Overloads Overrides Function OnTranProc() As Boolean
         Dim i As Integer
         If Not Me.OnCheckInput Then Exit Function
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.CollectData, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim StpTran As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(StpTran.OnGetSetp, 0)
@@ -223,7 +223,7 @@ err_:
         Exit Function
     End Function
 
-    Public Overloads Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overloads Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         Call MyBase.OnLoadYear(0, 0)
         ' The list spans 20 years back to 5 ahead of the current year, 26 entries in all.
         iStartYear = Year(Today) - 20
@@ -231,7 +231,7 @@ err_:
         Call MyBase.OnLoadYear(iStartYear, iEndYear)
     End Function
 
-    Public Overloads Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As System.Collections.ArrayList = Nothing) As Boolean
+    Public Overloads Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
         Dim arr As New ArrayList
         Call MyBase.OnLoadPeriod(Nothing)
         ' Periods are fixed at 1 to 12.
@@ -259,7 +259,7 @@ err_:
         iMaxProjectCount = 0
 
 
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.ProjectType, Me.mFormInfo.MyP8Client, sCmd, Me.pAvi, False, 1, "") Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, Me.mFormInfo.MyP8Client, sCmd, Me.pAvi, False, 1, "") Then Exit Function
         If Me.pAvi.xStoped Then Exit Function
 
         Me.pAvi.xAddStep()
@@ -271,7 +271,7 @@ err_:
         Dim sCmd As String = ""
         OnTranProject = False
 
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.Project, Me.mFormInfo.MyP8Client, sCmd, Me.pAvi, False, 1, "") Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, Me.mFormInfo.MyP8Client, sCmd, Me.pAvi, False, 1, "") Then Exit Function
         If Me.pAvi.xStoped Then Exit Function
 
         Me.pAvi.xAddStep()
@@ -300,7 +300,7 @@ err_:
 
         sCmd &= " Order By 1"
 
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.Account, Me.mFormInfo.MyP8Client, sCmd, Me.pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, Me.mFormInfo.MyP8Client, sCmd, Me.pAvi, False, iMaxProjectCount, "") Then Exit Function
         If Me.pAvi.xStoped Then Exit Function
 
         Me.pAvi.xAddStep()
@@ -321,7 +321,7 @@ err_:
 
                 sCmd = ""
 
-                If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, Me.mFormInfo.MyP8Client, sCmd, Me.pAvi, (i > Me.BegPeriod), 1, "") Then Exit Function
+                If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sCmd, Me.pAvi, (i > Me.BegPeriod), 1, "") Then Exit Function
             Next
 
             If Me.pAvi.xStoped Then Exit Function
@@ -341,7 +341,7 @@ err_:
 
             sCmd &= " Order By 1"
 
-            If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, Me.mFormInfo.MyP8Client, sCmd, Me.pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sCmd, Me.pAvi, False, iMaxProjectCount, "") Then Exit Function
             If Me.pAvi.xStoped Then Exit Function
             Me.pAvi.xAddStep()
 
@@ -393,7 +393,7 @@ err_:
 
                     ' All periods append to the same voucher file. A progress step is added only
                     ' for tables that exist.
-                    If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.GLVoucher, Me.mFormInfo.MyP8Client, sCmd, Me.pAvi, True, iMaxProjectCount, "") Then Exit Function
+                    If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, sCmd, Me.pAvi, True, iMaxProjectCount, "") Then Exit Function
 
                     If Me.pAvi.xStoped Then Exit Function
                     Me.pAvi.xAddStep()
@@ -433,30 +433,30 @@ err_:
 
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.Defile) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
 
             ' 导出期间信息
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Period) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
                 Call Me.OnTranPeriod()
             End If
             ' 导出辅助核算类别信息 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ProjectType) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
                 Call Me.OnTranProjectType()
             End If
             ' 导出辅助核算项目信息  
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Project) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 Call Me.OnTranProject()
             End If
             ' 导出科目表信息 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Account) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
                 Call Me.OnTranAccount()
             End If
             ' 导出科目余额 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLBal) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
                 Call Me.OnTranGLBal()
             End If
             ' 导出凭证信息 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLVoucher) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
                 Call Me.OnTranGLVoucher()
             End If
         End If

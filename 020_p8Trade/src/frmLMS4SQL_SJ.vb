@@ -43,9 +43,9 @@ Public Class frmLMS4SQL_SJ
         ' The base is reset first, then started again with the collect type, export info and
         ' database type filled in.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.xGeral_GL
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.Geral}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.SQLSvr2000}
+        mFormInfo.eCollectType = eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -100,7 +100,7 @@ QuitP8:
         ' Controls stay disabled until CompleteProc runs, which happens even after an error or
         ' cancel.
         Me.EnableTranStatus(False)
-        pAvi = New AsyncHelper(Me, SysProgress.FormStyle.ProgressBarCancel, SysProgress.AviType.FileMove)
+        pAvi = New AsyncHelper(Me, SysProgress.FormStyle.iLeft_Right Or SysProgress.FormStyle.iShowTime Or SysProgress.FormStyle.iShowProg Or SysProgress.FormStyle.iShowStop Or SysProgress.FormStyle.iShowStep, SysProgress.AviType.iCopy)
         AddHandler pAvi.DoWork, AddressOf WorkProc
         AddHandler pAvi.RunWorkerCompleted, AddressOf CompleteProc
         pAvi.SetProgressStep(GetStep(Me), 0)
@@ -257,7 +257,7 @@ QuitP8:
     Private Function OnTranPeriod() As Boolean
         Dim sSql As String = ""
         OnTranPeriod = False
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Accou, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodAcct, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If pAvi.Stoped Then Exit Function
@@ -272,7 +272,7 @@ QuitP8:
         OnTranProjectType = False
         iMaxProjectCount = 0
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.Stoped Then Exit Function
@@ -285,7 +285,7 @@ QuitP8:
         Dim sSql As String = ""
         OnTranProject = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.Stoped Then Exit Function
@@ -317,7 +317,7 @@ QuitP8:
         sSql += " and A11<>'' "
         sSql += " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.Stoped Then Exit Function
@@ -334,7 +334,7 @@ QuitP8:
         If OnIsZZGLBal(mFormInfo) = True Then
             For i = BegPeriod To EndPeriod
                 sSql = ""
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, _
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, _
                        sSql, pAvi, (i > BegPeriod), 1, "") Then
                     Exit Function
                 End If
@@ -351,7 +351,7 @@ QuitP8:
             sSql += " where A2=" & CurYear & " And A3=" & BegPeriod & " And Len(A1) > 1"
             sSql += " Order By 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.Stoped Then Exit Function
@@ -394,7 +394,7 @@ QuitP8:
                         sSql += " order by 3,4,5,A1"
                         ' Append is always True, so every voucher table and period lands in one
                         ' file.
-                        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSql, pAvi, True, iMaxProjectCount, "") Then
+                        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, True, iMaxProjectCount, "") Then
                             Exit Function
                         End If
                         If pAvi.Stoped Then Exit Function
@@ -428,7 +428,7 @@ QuitP8:
              EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 1, 0, "", "") = False Then Exit Function
         If pAvi.Stoped Then Exit Function
         pAvi.AddStep()
-        If iExportInfo.Contains(clsComm.eExportInfo.Geral) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             ' Each step runs only when its file type was selected. The order follows the chain
             ' from periods through projects and accounts to balances and vouchers.

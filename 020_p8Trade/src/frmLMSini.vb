@@ -34,7 +34,7 @@ Public Class frmLMSini
     '当前导出的结束会计期间
     Private EndPeriod As Integer = iEndPeriod
 
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.ORDINARY_DBF
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_DBaseIII
     '当前流程需要导出的信息
     Private iExportInfo As ArrayList = mArrExportInfo
 
@@ -109,7 +109,7 @@ L0:
         If (Not MyBase.OnCheckInput()) Then Exit Function
 
         ' 数据转换进度条设置
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.小窗体, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim ObjStep As New p8Form.clsProStep(Me)
@@ -154,7 +154,7 @@ L0:
 
         ' The collect style decides how sFile is read: as an account-set index file or as a data
         ' folder.
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.数据采集_账套文件 Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             vComp = OnLoadAcctFile(m_sFile)
         Else
             vComp = OnLoadDataFile(m_sFile)
@@ -433,7 +433,7 @@ L0:
                     If MyFile1 <> "." And MyFile1 <> ".." Then
                         ' Only two-character names that do not format to 0 count as years. For
                         ' example, "08" becomes "2008", while "00" is skipped.
-                        If Len(MyFile1) = 2 And xFormat(MyFile1, iDataFormat.xDmType数值格式化) <> 0 Then
+                        If Len(MyFile1) = 2 And xFormat(MyFile1, iDataFormat.iInteger) <> 0 Then
                             ReDim Preserve vYear1(iPek)
                             ' iPek starts at 0, so the first year found replaces the "0000"
                             ' placeholder.
@@ -469,7 +469,7 @@ L0:
         Dim bRet As Boolean = False
 
         ' Natural months, 12 periods in CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.按自然月, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -487,7 +487,7 @@ L0:
 
         iMaxProjectCount = 0
 
-        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.行业核算项目分类文件, pAvi) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -502,7 +502,7 @@ L0:
         Dim sTip As String = ""
         Dim bRet As Boolean = False
 
-        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.行业核算项目文件, pAvi) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -520,7 +520,7 @@ L0:
                 Exit Function
             End If
         Else
-            If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.会计科目文件, pAvi) Then Exit Function
+            If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, pAvi) Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -536,7 +536,7 @@ L0:
                 Exit Function
             End If
         Else
-            If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.科目余额文件, pAvi) Then Exit Function
+            If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, pAvi) Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -953,7 +953,7 @@ L0:
                     Marshal.FreeHGlobal(unmanagedPointer)
                     '过滤科目代码为"&"
                     If (xFormat(xTrim(Vou.fKM)) <> "&") And
-                        Len(xFormat(xTrim(Vou.fPZH))) > 6 And Len(xFormat(xTrim(Vou.fRq))) = 8 And xFormat(Vou.fBeg1, iDataFormat.xDmType数值格式化) <> -1 Then
+                        Len(xFormat(xTrim(Vou.fPZH))) > 6 And Len(xFormat(xTrim(Vou.fRq))) = 8 And xFormat(Vou.fBeg1, iDataFormat.iInteger) <> -1 Then
                         '导出所有的凭证 前4位为凭证类型编码 后为凭证号
 
                         myPeriodNum = j
@@ -975,11 +975,11 @@ L0:
                         vRow("fPeriod") = myPeriodNum                '期间号
                         vRow("fGroup") = lGroup                           '凭证类型
                         vRow("fGroupNum") = myTempPZ                 '凭证号
-                        vRow("fFJ") = xFormat(Vou.fFj, iDataFormat.xDmType数值格式化)                      '附件数
+                        vRow("fFJ") = xFormat(Vou.fFj, iDataFormat.iInteger)                      '附件数
                         vRow("fCode") = xFormat(xTrim(Vou.fKM), , , 255)       '科目代码(核算项目)
                         vRow("fSummary") = xFormat(xTrim(Vou.fZY), , , 255)    '摘要
-                        vRow("fDebit") = xFormat(Vou.fDebit, iDataFormat.xDmType外币格式化, 0, 2)                 '借方发生额
-                        vRow("fCredit") = xFormat(Vou.fCredit, iDataFormat.xDmType外币格式化, 0, 2)               '贷方发生额
+                        vRow("fDebit") = xFormat(Vou.fDebit, iDataFormat.iDouble, 0, 2)                 '借方发生额
+                        vRow("fCredit") = xFormat(Vou.fCredit, iDataFormat.iDouble, 0, 2)               '贷方发生额
                         vRow("fMaker") = xFormat(xTrim(Vou.fZdr), , , 255)    '制单
                         vAcctData.Rows.Add(vRow)
                     End If
@@ -997,13 +997,13 @@ L0:
                         strM = strM & vbTab & xFormat(.Item("fPeriod"))
                         strM = strM & vbTab & xFormat(.Item("fGroup"))
                         strM = strM & vbTab & xFormat(.Item("fGroupNum"))
-                        strM = strM & vbTab & xFormat(.Item("fFJ"), iDataFormat.xDmType数值格式化)
+                        strM = strM & vbTab & xFormat(.Item("fFJ"), iDataFormat.iInteger)
                         strM = strM & vbTab & xFormat(.Item("fCode"))
                         ' Six empty fields sit between the account code and the summary.
                         strM = strM & Replace(Space(6), " ", vbTab)
                         strM = strM & vbTab & xFormat(.Item("fSummary"))
-                        strM = strM & vbTab & xFormat(.Item("fDebit"), iDataFormat.xDmType外币格式化)
-                        strM = strM & vbTab & xFormat(.Item("fCredit"), iDataFormat.xDmType外币格式化)
+                        strM = strM & vbTab & xFormat(.Item("fDebit"), iDataFormat.iDouble)
+                        strM = strM & vbTab & xFormat(.Item("fCredit"), iDataFormat.iDouble)
                         ' Two fixed zero fields sit between the credit amount and the maker.
                         strM = strM & vbTab & "0"
                         strM = strM & vbTab & "0"
@@ -1079,27 +1079,27 @@ L1:
 
         ' Every detail file depends on this export option. Without it, only the main file is
         ' produced.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.期初余额数据) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(eExportFileType.会计期间文件) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
 
                 OnTranPeriod()
 
             End If
 
-            If CheckExportFile(eExportFileType.行业核算项目分类文件) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
 
                 OnTranProjectType()
 
             End If
 
-            If CheckExportFile(eExportFileType.行业核算项目文件) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
 
                 OnTranProject()
 
             End If
 
-            If CheckExportFile(eExportFileType.会计科目文件) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
 
                 OnTranAccount()
 
@@ -1107,13 +1107,13 @@ L1:
 
 
             '转换会计科目余额表(会计科目余额表)
-            If CheckExportFile(eExportFileType.科目余额文件) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
 
                 OnTranGLBal()
 
             End If
 
-            If CheckExportFile(eExportFileType.会计凭证文件) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
 
                 OnTranGLVoucher()
 
@@ -1182,7 +1182,7 @@ L0:
             Marshal.FreeHGlobal(unmanagedPointer)
 
             '过滤科目代码为&或长度为0的科目
-            If (Len(xFormat(xTrim(Account.fkm))) > 1) And (xFormat(xTrim(Account.fKMMC)) <> "&") And (xFormat(Account.fBeg1, iDataFormat.xDmType数值格式化) <> -1) Then
+            If (Len(xFormat(xTrim(Account.fkm))) > 1) And (xFormat(xTrim(Account.fKMMC)) <> "&") And (xFormat(Account.fBeg1, iDataFormat.iInteger) <> -1) Then
 
                 ' Records whose trimmed code is shorter than 2 characters, whose name is "&" or
                 ' whose fBeg1 is −1 are left out.
@@ -1195,10 +1195,10 @@ L0:
                 ' Debit opening > 0 gives 1, otherwise credit opening > 0 gives −1. With both
                 ' zero, codes starting "1" give 1 and all others give −1. For example, code 2101
                 ' with no opening gives −1.
-                If xFormat(Account.fYDBal, iDataFormat.xDmType外币格式化) > 0 Then
+                If xFormat(Account.fYDBal, iDataFormat.iDouble) > 0 Then
                     '年度期初余额借方大于零,余额为正常余额
                     iSign = 1
-                ElseIf xFormat(Account.fYCBal, iDataFormat.xDmType外币格式化) > 0 Then
+                ElseIf xFormat(Account.fYCBal, iDataFormat.iDouble) > 0 Then
                     '年度期初余额贷方大于零,余额为负数
                     iSign = -1
                 Else
@@ -1301,33 +1301,33 @@ L0:
             Marshal.FreeHGlobal(unmanagedPointer)
 
             '过滤无发生的行
-            If (Len(xFormat(xTrim(Account.fkm))) > 1) And (xFormat(xTrim(Account.fKMMC)) <> "&") And (xFormat(Account.fBeg1, iDataFormat.xDmType数值格式化) <> -1) Then
+            If (Len(xFormat(xTrim(Account.fkm))) > 1) And (xFormat(xTrim(Account.fKMMC)) <> "&") And (xFormat(Account.fBeg1, iDataFormat.iInteger) <> -1) Then
                 ' The record filter is the same as in OnExport_Account. Accounts with no movement
                 ' are still written.
-                mlDebit(1) = xFormat(Account.fDebit1, iDataFormat.xDmType外币格式化)     ' 1 月
-                mlDebit(2) = xFormat(Account.fDebit2, iDataFormat.xDmType外币格式化)     ' 2
-                mlDebit(3) = xFormat(Account.fDebit3, iDataFormat.xDmType外币格式化)     ' 3
-                mlDebit(4) = xFormat(Account.fDebit4, iDataFormat.xDmType外币格式化)     ' 4
-                mlDebit(5) = xFormat(Account.fDebit5, iDataFormat.xDmType外币格式化)     ' 5
-                mlDebit(6) = xFormat(Account.fDebit6, iDataFormat.xDmType外币格式化)     ' 6
-                mlDebit(7) = xFormat(Account.fDebit7, iDataFormat.xDmType外币格式化)     ' 7
-                mlDebit(8) = xFormat(Account.fDebit8, iDataFormat.xDmType外币格式化)     ' 8
-                mlDebit(9) = xFormat(Account.fDebit9, iDataFormat.xDmType外币格式化)     ' 9
-                mlDebit(10) = xFormat(Account.fDebit10, iDataFormat.xDmType外币格式化)    '10
-                mlDebit(11) = xFormat(Account.fDebit11, iDataFormat.xDmType外币格式化)    '11
-                mlDebit(12) = xFormat(Account.fDebit12, iDataFormat.xDmType外币格式化)    '12
-                mlCredit(1) = xFormat(Account.fCredit1, iDataFormat.xDmType外币格式化)    ' 1 月
-                mlCredit(2) = xFormat(Account.fCredit2, iDataFormat.xDmType外币格式化)    ' 2
-                mlCredit(3) = xFormat(Account.fCredit3, iDataFormat.xDmType外币格式化)    ' 3
-                mlCredit(4) = xFormat(Account.fCredit4, iDataFormat.xDmType外币格式化)    ' 4
-                mlCredit(5) = xFormat(Account.fCredit5, iDataFormat.xDmType外币格式化)    ' 5
-                mlCredit(6) = xFormat(Account.fCredit6, iDataFormat.xDmType外币格式化)    ' 6
-                mlCredit(7) = xFormat(Account.fCredit7, iDataFormat.xDmType外币格式化)    ' 7
-                mlCredit(8) = xFormat(Account.fCredit8, iDataFormat.xDmType外币格式化)    ' 8
-                mlCredit(9) = xFormat(Account.fCredit9, iDataFormat.xDmType外币格式化)    ' 9
-                mlCredit(10) = xFormat(Account.fCredit10, iDataFormat.xDmType外币格式化)  '10
-                mlCredit(11) = xFormat(Account.fCredit11, iDataFormat.xDmType外币格式化)  '11
-                mlCredit(12) = xFormat(Account.fCredit12, iDataFormat.xDmType外币格式化)  '12
+                mlDebit(1) = xFormat(Account.fDebit1, iDataFormat.iDouble)     ' 1 月
+                mlDebit(2) = xFormat(Account.fDebit2, iDataFormat.iDouble)     ' 2
+                mlDebit(3) = xFormat(Account.fDebit3, iDataFormat.iDouble)     ' 3
+                mlDebit(4) = xFormat(Account.fDebit4, iDataFormat.iDouble)     ' 4
+                mlDebit(5) = xFormat(Account.fDebit5, iDataFormat.iDouble)     ' 5
+                mlDebit(6) = xFormat(Account.fDebit6, iDataFormat.iDouble)     ' 6
+                mlDebit(7) = xFormat(Account.fDebit7, iDataFormat.iDouble)     ' 7
+                mlDebit(8) = xFormat(Account.fDebit8, iDataFormat.iDouble)     ' 8
+                mlDebit(9) = xFormat(Account.fDebit9, iDataFormat.iDouble)     ' 9
+                mlDebit(10) = xFormat(Account.fDebit10, iDataFormat.iDouble)    '10
+                mlDebit(11) = xFormat(Account.fDebit11, iDataFormat.iDouble)    '11
+                mlDebit(12) = xFormat(Account.fDebit12, iDataFormat.iDouble)    '12
+                mlCredit(1) = xFormat(Account.fCredit1, iDataFormat.iDouble)    ' 1 月
+                mlCredit(2) = xFormat(Account.fCredit2, iDataFormat.iDouble)    ' 2
+                mlCredit(3) = xFormat(Account.fCredit3, iDataFormat.iDouble)    ' 3
+                mlCredit(4) = xFormat(Account.fCredit4, iDataFormat.iDouble)    ' 4
+                mlCredit(5) = xFormat(Account.fCredit5, iDataFormat.iDouble)    ' 5
+                mlCredit(6) = xFormat(Account.fCredit6, iDataFormat.iDouble)    ' 6
+                mlCredit(7) = xFormat(Account.fCredit7, iDataFormat.iDouble)    ' 7
+                mlCredit(8) = xFormat(Account.fCredit8, iDataFormat.iDouble)    ' 8
+                mlCredit(9) = xFormat(Account.fCredit9, iDataFormat.iDouble)    ' 9
+                mlCredit(10) = xFormat(Account.fCredit10, iDataFormat.iDouble)  '10
+                mlCredit(11) = xFormat(Account.fCredit11, iDataFormat.iDouble)  '11
+                mlCredit(12) = xFormat(Account.fCredit12, iDataFormat.iDouble)  '12
                 ' Per-period mode writes one line for each period from BegPeriod to EndPeriod:
                 ' code, period, opening balance, 0, debit, credit, 0, 0.
                 If OnIsZZGLBal(mFormInfo) Then
@@ -1339,18 +1339,18 @@ L0:
                         ' Opening for period i = (debit opening − credit opening) + Σ(debit −
                         ' credit) over months 1 to i − 1. For example, with debit opening 100,
                         ' month 1 debit 30 and month 1 credit 10, period 2 gives 120.
-                        mlYE = xFormat(Account.fYDBal, iDataFormat.xDmType外币格式化) - xFormat(Account.fYCBal, iDataFormat.xDmType外币格式化)
+                        mlYE = xFormat(Account.fYDBal, iDataFormat.iDouble) - xFormat(Account.fYCBal, iDataFormat.iDouble)
                         For j = 1 To (i - 1)
                             mlYE = mlYE + mlDebit(j) - mlCredit(j)
                         Next
 
                         ' The sign is flipped when the debit opening is not above zero. For
                         ' example, credit opening 50 in period 1 gives (0 − 50) × −1 = 50.
-                        mlYE = mlYE * IIf(CDbl(xTrim(xFormat(Account.fYDBal, iDataFormat.xDmType外币格式化))) > 0, 1, -1)
-                        strM = strM & vbTab & xFormat(mlYE, iDataFormat.xDmType外币格式化, 0, 4)
+                        mlYE = mlYE * IIf(CDbl(xTrim(xFormat(Account.fYDBal, iDataFormat.iDouble))) > 0, 1, -1)
+                        strM = strM & vbTab & xFormat(mlYE, iDataFormat.iDouble, 0, 4)
                         strM = strM & vbTab & 0
-                        strM = strM & vbTab & xFormat(mlDebit(i), iDataFormat.xDmType外币格式化, 0, 4)
-                        strM = strM & vbTab & xFormat(mlCredit(i), iDataFormat.xDmType外币格式化, 0, 4)
+                        strM = strM & vbTab & xFormat(mlDebit(i), iDataFormat.iDouble, 0, 4)
+                        strM = strM & vbTab & xFormat(mlCredit(i), iDataFormat.iDouble, 0, 4)
                         strM = strM & vbTab & 0
                         strM = strM & vbTab & 0
 
@@ -1367,17 +1367,17 @@ L0:
                     ' With BegPeriod 1 there are no earlier months, so the result equals the
                     ' general branch with an empty sum.
                     If BegPeriod = 1 Then
-                        mlYE = (xFormat(Account.fYDBal, iDataFormat.xDmType外币格式化) - xFormat(Account.fYCBal, iDataFormat.xDmType外币格式化)) * IIf(CDbl(xTrim(xFormat(Account.fYDBal, iDataFormat.xDmType外币格式化))) > 0, 1, -1)
+                        mlYE = (xFormat(Account.fYDBal, iDataFormat.iDouble) - xFormat(Account.fYCBal, iDataFormat.iDouble)) * IIf(CDbl(xTrim(xFormat(Account.fYDBal, iDataFormat.iDouble))) > 0, 1, -1)
                         ' The balance is appended as plain Double text, unlike the xFormat output
                         ' of the per-period lines.
                         strM = strM & mlYE
                     Else
-                        mlYE = xFormat(Account.fYDBal, iDataFormat.xDmType外币格式化) - xFormat(Account.fYCBal, iDataFormat.xDmType外币格式化)
+                        mlYE = xFormat(Account.fYDBal, iDataFormat.iDouble) - xFormat(Account.fYCBal, iDataFormat.iDouble)
                         For i = 1 To (BegPeriod - 1)
                             mlYE = mlYE + mlDebit(i) - mlCredit(i)
                         Next
 
-                        mlYE = mlYE * IIf(CDbl(xTrim(xFormat(Account.fYDBal, iDataFormat.xDmType外币格式化))) > 0, 1, -1)
+                        mlYE = mlYE * IIf(CDbl(xTrim(xFormat(Account.fYDBal, iDataFormat.iDouble))) > 0, 1, -1)
                         strM = strM & mlYE
                     End If
                     strM = strM & vbTab & "0"

@@ -32,9 +32,9 @@ Public Class frmMTCWDBF
         ' form info.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.MTCWDBF
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.IntArrDataBaseType = New Integer() {clsComm.eDataBaseType.DBF_MTCW}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_FoxProv}
         mFormInfo.DataUsePath = True
         mFormInfo.DataFile = "*.DBF"
         mFormInfo.DataFileCaption = "MTCW数据 (*.DBF)"
@@ -182,7 +182,7 @@ ERROR_Renamed:
             ' A path that does not start with a drive letter and colon is placed under a folder
             ' named after ZtBh.
             If Not (mDBName Like "?:\*") Then
-                mDBName = clsComm.xFormat(Trim(vAcct("ZtBh")), clsComm.iDataFormat.igdNo) & "\" & mDBName
+                mDBName = clsComm.xFormat(Trim(vAcct("ZtBh")), clsComm.iDataFormat.iString) & "\" & mDBName
             End If
 
             If bolConWithServer Then
@@ -221,7 +221,7 @@ ERROR_Renamed:
         vAcct = e.Tag
         mDBName = vAcct("Database")
         If Not (mDBName Like "?:\*") Then
-            mDBName = clsComm.xFormat(Trim(vAcct("ZtBh")), clsComm.iDataFormat.igdNo) & "\" & mDBName
+            mDBName = clsComm.xFormat(Trim(vAcct("ZtBh")), clsComm.iDataFormat.iString) & "\" & mDBName
         End If
         ' For "code | name" style node text, the part after the first '|' becomes the company
         ' name.
@@ -243,7 +243,7 @@ ERROR_Renamed:
     Public Overrides Function OnTranProc() As Boolean
         Dim pGs As clsProStep
         If Not Me.OnCheckInput() Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.igbTreeViewBar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         Me.mFormInfo.TranPgr = pAvi
         pGs = New clsProStep(Me)
         pAvi.xSetProgressStep(pGs.OnGetSetp(), 0)
@@ -273,23 +273,23 @@ ERROR_Renamed:
 
         ' Nothing but the main file is exported unless expAll is selected. Each file type inside
         ' is then gated on its own.
-        If (iExportInfo.Contains(clsComm.eExportInfo.expAll)) Then
-            If CheckExportFile(clsExportTran.eExportFileType.aExpPeriod) Then
+        If (iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin)) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If (CheckExportFile(clsExportTran.eExportFileType.hExpProjectType)) Then
+            If (CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.iExpProject) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eExpAccount) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.fExpGLBal) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.gExpGLVoucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -302,7 +302,7 @@ ERROR_Renamed:
         Dim strTmp As String = ""
         OnTranPeriod = False
 
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.eType13, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -320,7 +320,7 @@ ERROR_Renamed:
         ' Reset here and passed to later exports. If the project type export is not selected, the
         ' value from an earlier run stays.
         iMaxProjectCount = 0
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.hExpProjectType, mFormInfo.MyP8Client, strTmp, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strTmp, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -334,7 +334,7 @@ ERROR_Renamed:
         Dim strTmp As String = ""
 
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExpProject, mFormInfo.MyP8Client, strTmp, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, strTmp, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -360,7 +360,7 @@ ERROR_Renamed:
         strTmp = strTmp & " from cwk" & Microsoft.VisualBasic.Right(CurYear, 2)
         strTmp = strTmp & " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eExpAccount, mFormInfo.MyP8Client, strTmp, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, strTmp, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -395,7 +395,7 @@ ERROR_Renamed:
                 ' This flag is False only for BegPeriod and True for every later period, so every
                 ' period after the first goes through the same export file type with a different
                 ' flag.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fExpGLBal, mFormInfo.MyP8Client, strTmp, pAvi, (iCurPeriod > BegPeriod), 1, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strTmp, pAvi, (iCurPeriod > BegPeriod), 1, "") Then
                     Exit Function
                 End If
                 If pAvi.xStoped() Then
@@ -409,7 +409,7 @@ ERROR_Renamed:
             strTmp = strTmp & " from CWK" & Microsoft.VisualBasic.Right(CurYear, 2) & " a "
             strTmp = strTmp & " left join CWY" & Microsoft.VisualBasic.Right(CurYear, 2) & Format(BegPeriod, "00") & " b on a.bm=b.bm "
             strTmp = strTmp & " order by 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fExpGLBal, mFormInfo.MyP8Client, strTmp, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strTmp, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped() Then
@@ -526,7 +526,7 @@ ERROR_Renamed:
             strSql = strSql & " order by 3,4,5,2"
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.gExpGLVoucher, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -563,7 +563,7 @@ ERROR_Renamed:
         If IsNothing(pDataTable) OrElse pDataTable.Rows.Count = 0 Then
             tmp_str = ""
         Else
-            tmp_str = CommLib.clsComm.xFormat(pDataTable.Rows.Item(0).Item(0), clsComm.iDataFormat.igdNo, Nothing, 0)
+            tmp_str = CommLib.clsComm.xFormat(pDataTable.Rows.Item(0).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
         End If
 
         GJP_Option = tmp_str

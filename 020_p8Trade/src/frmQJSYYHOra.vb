@@ -50,10 +50,10 @@ Public Class frmQJSYYHOra
         ' The base is started twice, first with Nothing and then with the filled form info.
         MyBase.OnP8Start(Nothing)
         mFormInfo.IntArrDataBaseType = New Integer() {3, 1, 2, 9}
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.PartItemValue
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.AllInfo}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
 
-        mFormInfo.eDataBaseType = eDataBaseType.Oracle
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
 
     End Sub
@@ -247,7 +247,7 @@ L0:
         mSql = "select CODE"
         mSql = mSql & " ,NAME"
         mSql = mSql & " ,PK_GROUP"
-        If m_DataBaseType = eDataBaseType.Oracle Or m_DataBaseType = eDataBaseType.DB2 Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_DB2 Then
             mSql = mSql & " ,CODE || '|' || NAME"
         Else
             mSql = mSql & " ,CODE + '|' + NAME"
@@ -284,7 +284,7 @@ L0:
         mSql = "select CODE"
         mSql = mSql & " ,NAME"
         mSql = mSql & " ,PK_CORP"
-        If m_DataBaseType = eDataBaseType.Oracle Or m_DataBaseType = eDataBaseType.DB2 Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_DB2 Then
             mSql = mSql & " ,CODE || '|' || NAME"
         Else
             mSql = mSql & " ,CODE + '|' + NAME"
@@ -313,13 +313,13 @@ L0:
         sTableName = Trim(sTableName)
         Dim sFullName As String = ""
 
-        If m_DataBaseType = eDataBaseType.Access Then
+        If m_DataBaseType = eDataBaseType.eDB_Access Then
             sFullName = sTableName
-        ElseIf m_DataBaseType = eDataBaseType.SQLServer Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             sFullName = sTableName
-        ElseIf m_DataBaseType = eDataBaseType.Oracle Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_Oracle Then
             sFullName = Me.mDBName & "." & sTableName
-        ElseIf m_DataBaseType = eDataBaseType.DB2 Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_DB2 Then
             sFullName = sTableName
 
         End If
@@ -346,7 +346,7 @@ L0:
         mSql = "select A.CODE"
         mSql = mSql & " ,A.NAME"
         mSql = mSql & " ,A.pk_accountingbook"
-        If m_DataBaseType = eDataBaseType.Oracle Or m_DataBaseType = eDataBaseType.DB2 Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_DB2 Then
             mSql = mSql & " ,A.CODE || '|' || A.NAME "
         Else
             mSql = mSql & " ,A.CODE  + '|' +  A.NAME "
@@ -555,7 +555,7 @@ L0:
 
         ' WorkProc and CompleteProc are attached before RunWorkerAsync, so neither event is
         ' missed.
-        TranPgr = New SysProg.AsyncHelper(Me, FormStyle.MarqueeBar, AviType.CopyFiles)
+        TranPgr = New SysProg.AsyncHelper(Me, FormStyle.iLeft_Right Or FormStyle.iShowTime Or FormStyle.iShowProg Or FormStyle.iShowStop Or FormStyle.iShowStep, AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc              '初始业务线程
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(p8Form.ProgStepManage.GetStep(Me), 0)
@@ -611,33 +611,33 @@ L0:
 
         ' Steps run in the order periods, item types, items, accounts, balances, vouchers. Each
         ' step runs only if its file type is selected.
-        If iExportInfo.Contains(eExportInfo.AllInfo) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             '导出期间文件
-            If CheckExportFile(eExportFileType.Period) Then      '期间
+            If CheckExportFile(eExportFileType.iExportPeriod) Then      '期间
                 TranPgr.SetTipText("正在导出期间文件...")
                 If OnTranPeriod() = False Then GoTo libExit
             End If
 
-            If CheckExportFile(eExportFileType.ProjectType) Then   '核算项目类型
+            If CheckExportFile(eExportFileType.iExportProjectType) Then   '核算项目类型
                 TranPgr.SetTipText("正在导出核算项目类型...")
                 If OnTranProjectType() = False Then GoTo libExit
             End If
 
-            If CheckExportFile(eExportFileType.Project) Then       '核算项目
+            If CheckExportFile(eExportFileType.iExportProject) Then       '核算项目
                 TranPgr.SetTipText("正在导出核算项目...")
                 If OnTranProject() = False Then GoTo libExit
             End If
 
 
-            If CheckExportFile(eExportFileType.Account) Then   '科目信息
+            If CheckExportFile(eExportFileType.iExportAccount) Then   '科目信息
                 TranPgr.SetTipText("正在导出科目信息...")
                 If OnTranAccount() = False Then GoTo libExit
             End If
-            If CheckExportFile(eExportFileType.GLBalance) Then    '期初、余额
+            If CheckExportFile(eExportFileType.iExportGLBal) Then    '期初、余额
                 TranPgr.SetTipText("正在导出科余额...")
                 If OnTranGLBal() = False Then GoTo libExit
             End If
-            If CheckExportFile(eExportFileType.GLVoucher) Then   '财务凭证
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then   '财务凭证
                 TranPgr.SetTipText("正在导出凭证...")
 
                 If OnTranGLVoucher() = False Then GoTo libExit
@@ -660,7 +660,7 @@ L1:
         OnTranPeriod = False
 
         ' Uses a monthly scheme of 12 periods for CurYear.
-        If mExportClass.xExportPeriod(sExportPath, ePeriodType.pt_Month, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then
             Exit Function              '导期间文件
         Else
             If TranPgr.Stoped = True Then Exit Function         '停止导出
@@ -677,13 +677,13 @@ L1:
         ' There are five fixed types. Their codes must match the xType values in OnTranProject and
         ' the slot codes in OnTranAccount. Oracle needs FROM dual, while SQL Server allows SELECT
         ' without FROM.
-        If m_DataBaseType = eDataBaseType.Oracle Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             sSql = "select 'Dept','部门' from dual" '部门
             sSql = sSql & " Union select 'WBKS','外部客商' from dual "
             sSql = sSql & " Union select 'NBKS','内部客商' from dual "
             sSql = sSql & " Union select 'KH','客户' from dual "
             sSql = sSql & " Union select 'GYS','供应商' from dual "
-        ElseIf m_DataBaseType = eDataBaseType.DB2 Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_DB2 Then
             ' On DB2 each constant row is selected from the type's own table, so a type is
             ' exported only when that table has at least one row.
             sSql = "select distinct 'Dept','部门' from " & fn_TBName("ORG_DEPT")  '部门
@@ -701,7 +701,7 @@ L1:
 
         sSql = sSql & " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ProjectType, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "") = False Then
             Exit Function
         Else
             If TranPgr.Stoped = True Then Exit Function         '停止导出
@@ -748,7 +748,7 @@ L1:
         sSql = sSql & " Where ((PK_ORG='GLOBLE00000000000000') Or (PK_ORG='" & m_PK_Corp & "'))"
         sSql = sSql & " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.Project, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "") = False Then
             Exit Function
         Else
             If TranPgr.Stoped = True Then Exit Function         '停止导出
@@ -855,7 +855,7 @@ L1:
         sSql = sSql & " Where B.ENABLESTATE='2'"
         sSql = sSql & " Order By B.CODE"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.AccountEx, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") = False Then
             Exit Function
 
         Else
@@ -874,7 +874,7 @@ L1:
         ' There are two layouts. When OnIsZZGLBal holds, one query runs per period from BegPeriod
         ' to EndPeriod with the opening amount and movements. Otherwise a single opening query
         ' runs, split by auxiliary items.
-        If clsFormExpand.OnIsZZGLBal(mFormInfo) Then        '直接期初余额
+        If CommLib.clsFormExpand.OnIsZZGLBal(mFormInfo) Then        '直接期初余额
 
             For i = BegPeriod To EndPeriod
                 sSql = "SELECT subjcode"
@@ -914,11 +914,11 @@ L1:
                 ' Matching a by prefix of p rolls every child subject up into each ancestor, so a
                 ' parent shows the sum of its children. DB2 compares a leading substring instead
                 ' of using LIKE.
-                If m_DataBaseType = eDataBaseType.Access Then
+                If m_DataBaseType = eDataBaseType.eDB_Access Then
                     sSql = sSql & " and a.subjcode Like p.subjcode + '%'"
-                ElseIf m_DataBaseType = eDataBaseType.Oracle Then
+                ElseIf m_DataBaseType = eDataBaseType.eDB_Oracle Then
                     sSql = sSql & " and a.subjcode Like p.subjcode || '%'"
-                ElseIf m_DataBaseType = eDataBaseType.DB2 Then
+                ElseIf m_DataBaseType = eDataBaseType.eDB_DB2 Then
                     sSql = sSql & " and p.subjcode = substr(a.subjcode,1,length(p.subjcode)) "
                 End If
 
@@ -948,11 +948,11 @@ L1:
                 sSql = sSql & " and p.PK_CORP = a.PK_CORP"
                 sSql = sSql & " and b.PK_CORP = a.PK_CORP"
                 sSql = sSql & " and a.pk_accsubj = b.pk_accsubj"
-                If m_DataBaseType = eDataBaseType.Access Then
+                If m_DataBaseType = eDataBaseType.eDB_Access Then
                     sSql = sSql & " and a.subjcode Like p.subjcode + '%'"
-                ElseIf m_DataBaseType = eDataBaseType.Oracle Then
+                ElseIf m_DataBaseType = eDataBaseType.eDB_Oracle Then
                     sSql = sSql & " and a.subjcode Like p.subjcode || '%'"
-                ElseIf m_DataBaseType = eDataBaseType.DB2 Then
+                ElseIf m_DataBaseType = eDataBaseType.eDB_DB2 Then
                     sSql = sSql & " and p.subjcode = substr(a.subjcode,1,length(p.subjcode)) "
                 End If
 
@@ -966,14 +966,14 @@ L1:
                 ' The first period passes False to the export call and every later period passes
                 ' True. Keep this split if the loop bounds change.
                 If i = BegPeriod Then
-                    If mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBalance, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "") = False Then
+                    If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "") = False Then
                         Exit Function
                     Else
                         If TranPgr.Stoped = True Then Exit Function         '停止导出
                         TranPgr.AddStep()
                     End If
                 Else
-                    If mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBalance, mFormInfo.MyP8Client, sSql, TranPgr, True, 1, "") = False Then
+                    If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, TranPgr, True, 1, "") = False Then
                         Exit Function
                     Else
                         If TranPgr.Stoped = True Then Exit Function         '停止导出
@@ -1094,7 +1094,7 @@ L1:
             End If
 
 
-            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBalance, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") = False Then
+            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") = False Then
                 Exit Function
 
             Else
@@ -1168,7 +1168,7 @@ L1:
         ' Sorted by period, voucher type, number, then date.
         sSql = sSql & " Order By 3,4,5,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") = False Then
             Exit Function
 
         Else

@@ -44,11 +44,11 @@ Public Class frmSHV6
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.OnlyExportData
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.MSSQL7, DBExpand.eDataBaseType.Oracle, DBExpand.eDataBaseType.Sybase, DBExpand.eDataBaseType.ODBD_Anywhere}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_Oracle, DBExpand.eDataBaseType.eDB_Sybase, DBExpand.eDataBaseType.eDB_AnyWhere}
         mFormInfo.IntArrExportInfo = New Integer() _
-            {clsComm.eExportInfo.ExportYearInfo}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.MSSQL7
+            {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "lscw.ini"
         mFormInfo.AcctFileCaption = "软件帐套文件(lscw.ini)"
@@ -82,10 +82,10 @@ Public Class frmSHV6
                 If vSubItem(j).ToString Like "*财务管理信息系统*" Then
                     Dim sKey1 As String
                     Dim sKey2 As String
-                    sKey1 = CStr(clsComm.xFormat(vCode(i), clsComm.iDataFormat.vString))
-                    sKey2 = CStr(clsComm.xFormat(vSubItem(j), clsComm.iDataFormat.vString))
+                    sKey1 = CStr(clsComm.xFormat(vCode(i), clsComm.iDataFormat.iString))
+                    sKey2 = CStr(clsComm.xFormat(vSubItem(j), clsComm.iDataFormat.iString))
                     sKeyValue = CStr(clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\" & sKey1 & "\" & sKey2, "HOME", ""))
-                    sKeyValue = CStr(clsComm.xFormat(sKeyValue, clsComm.iDataFormat.vString))
+                    sKeyValue = CStr(clsComm.xFormat(sKeyValue, clsComm.iDataFormat.iString))
                     If System.IO.File.Exists(sKeyValue & "\lscw.ini") Then
                         ' A new Hashtable for each hit keeps the entries from sharing one
                         ' instance.
@@ -139,10 +139,10 @@ L0:
         Else
             m_sConn = DBExpand.xGetConntionString(ConfigData, Me.mFormInfo.eDataBaseType, sDBName, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
         End If
-        If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' The display text is "code|name"; on Sybase it is the name only.
             sSQL = "Select F_CODE,F_CODE ||'|'|| F_STMC,F_STMC "
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.Sybase Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Sybase Then
             sSQL = "Select F_CODE,F_STMC,F_STMC "
         Else
             sSQL = "Select F_CODE,F_CODE +'|'+ F_STMC,F_STMC "
@@ -201,7 +201,7 @@ L0:
                         sZtBh = break(i)
                         sZtBh = Strings.Right(sZtBh, Len(sZtBh) - 5)
                     End If
-                    sMc = CommLib.clsComm.xFormat(Trim(DBExpand.xReadProFile(sFile, break(i), "ZtName")), clsComm.iDataFormat.vString)
+                    sMc = CommLib.clsComm.xFormat(Trim(DBExpand.xReadProFile(sFile, break(i), "ZtName")), clsComm.iDataFormat.iString)
                     sServerName = Trim(DBExpand.xReadProFile(sFile, break(i), "ServerName"))
 
                     sDbType = Trim(DBExpand.xReadProFile(sFile, break(i), "DBMS"))
@@ -218,25 +218,25 @@ L0:
                         ' filled per type.
                         sTmp = UCase(Strings.Left(sDbType, 3))
                         If sTmp = "SYC" Then
-                            myRow("DBType") = DBExpand.eDataBaseType.Sybase
+                            myRow("DBType") = DBExpand.eDataBaseType.eDB_Sybase
                             ' mFormInfo.eDataBaseType follows each section, so the last listed
                             ' section decides the type used afterwards.
-                            Me.mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Sybase
+                            Me.mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Sybase
                             myRow("UID") = "sa"
                             myRow("PWD") = ""
                         ElseIf sTmp = "ORA" Then
-                            myRow("DBType") = DBExpand.eDataBaseType.Oracle
-                            Me.mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Oracle
+                            myRow("DBType") = DBExpand.eDataBaseType.eDB_Oracle
+                            Me.mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle
                             myRow("UID") = "system"
                             myRow("PWD") = "manager"
                         ElseIf sTmp = "MSS" Then
-                            myRow("DBType") = DBExpand.eDataBaseType.MSSQL7
-                            Me.mFormInfo.eDataBaseType = DBExpand.eDataBaseType.MSSQL7
+                            myRow("DBType") = DBExpand.eDataBaseType.eDB_SQLServer
+                            Me.mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
                             myRow("UID") = "sa"
                             myRow("PWD") = ""
                         Else
-                            myRow("DBType") = DBExpand.eDataBaseType.ODBD_Anywhere
-                            Me.mFormInfo.eDataBaseType = DBExpand.eDataBaseType.ODBD_Anywhere
+                            myRow("DBType") = DBExpand.eDataBaseType.eDB_AnyWhere
+                            Me.mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere
                             myRow("UID") = "dba"
                             myRow("PWD") = "sql"
                         End If
@@ -312,7 +312,7 @@ L0:
         dataSource.Columns.Add("DispName")
         dataSource.Columns("DBType").DataType = GetType(DBExpand.eDataBaseType)
         ' Only SQL Anywhere is loaded from a file; other types return an empty table.
-        If m_DataBaseType = DBExpand.eDataBaseType.ODBD_Anywhere Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             Dim newRow As DataRow
             newRow = dataSource.NewRow
             newRow("ZtBh") = ""
@@ -334,9 +334,9 @@ L0:
         ' Account sets are listed from LSZTXX in the master catalog: cwmaster on SQL Server and
         ' Sybase, system on Oracle.
         Select Case m_DataBaseType
-            Case DBExpand.eDataBaseType.MSSQL7, DBExpand.eDataBaseType.Sybase
+            Case DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_Sybase
                 sDB = "cwmaster"
-            Case DBExpand.eDataBaseType.Oracle
+            Case DBExpand.eDataBaseType.eDB_Oracle
                 sDB = "system"
         End Select
 
@@ -390,7 +390,7 @@ L0:
     End Function
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput() Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ProgressBar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
 
         Me.mFormInfo.TranPgr = pAvi
 
@@ -446,18 +446,18 @@ L0:
         m_DataBaseType = Me.mFormInfo.eDataBaseType
         Me.TVItems.Nodes.Clear()
         ds = Nothing
-        If Me.mFormInfo.eCollectStyle = clsComm.eCollectStyle.AutoSave Then
+        If Me.mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             If IO.File.Exists(vData) Then
                 Me.mFormInfo.mAcctFile = vData
             End If
             ds = OnLoadAcctFile(mFormInfo.AcctFile)
         Else    '手动提取
-            If m_DataBaseType = DBExpand.eDataBaseType.ODBD_Anywhere Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
                 ds = OnLoadDataFile(vData)
             Else
-                If Me.m_eLoadType = eLoadType.Enterpr Then
+                If Me.m_eLoadType = eLoadType.Acct Then
                     ds = OnLoadAcct()
-                ElseIf Me.m_eLoadType = eLoadType.Year Then
+                ElseIf Me.m_eLoadType = eLoadType.AcctMore Then
                     ds = OnLoadAcctMore()
                 End If
             End If
@@ -532,16 +532,16 @@ L0:
             Else
                 sCompanyName = Trim(e.Text)
             End If
-            Call OnLoadYear()
-            Call OnLoadPeriod()
+            Call OnLoadYear(0, 0)
+            Call OnLoadPeriod(Nothing)
         End If
         Call MyBase.OnLoadTreeItem(Nothing)
         Exit Sub
 L0:
         ModPub.MsgBox(Err.Description, MsgBoxStyle.Critical)
     End Sub
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = Nothing, _
-        Optional ByVal iEndYear As Integer = Nothing) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, _
+        ByVal iEndYear As Integer) As Boolean
         On Error GoTo L0
         Call MyBase.OnLoadYear(0, 0)
         Dim sDB As String, sAcct As String
@@ -555,10 +555,10 @@ L0:
         vUser = vAcct(5)
         vPWD = vAcct(6)
         If Me.txtUID.Text = "" Then
-            If m_DataBaseType = DBExpand.eDataBaseType.ODBD_Anywhere Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
                 Me.txtUID.Text = "dba"
                 Me.txtPWD.Text = "sql"
-            ElseIf m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+            ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 Me.txtUID.Text = "system"
                 Me.txtPWD.Text = "manager"
             Else
@@ -592,7 +592,7 @@ L0:
 
     End Function
 
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As System.Collections.ArrayList = Nothing) As Boolean
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
         Dim m_MinyYear, m_MaxYear, lYear As Long
         On Error GoTo L0
         Dim i As Integer
@@ -622,7 +622,7 @@ L0:
         Dim sSQL As String = ""
         OnTranPeriod = False
         ' Exports twelve monthly periods for CurYear.
-        If Not Me.mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.MonthPeriod, 12, 0, CurYear, pAvi, Me.mFormInfo.MyP8Client) Then Exit Function
+        If Not Me.mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, Me.mFormInfo.MyP8Client) Then Exit Function
 
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
@@ -666,7 +666,7 @@ L0:
                     & " where F_CODE <> '" & "ZX" & "' " _
                     & " union all"
         ' Oracle concatenates strings with ||; the other databases use +.
-        If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL = sSQL + " SELECT 'ZX' || F_FLBH"
         Else
             sSQL = sSQL + " SELECT 'ZX' + F_FLBH"
@@ -704,7 +704,7 @@ L0:
             If vProj.rows(i).item(0) = "ZX" Then
                 vProj.rows(i).item(0) = Mid(vProj.rows(i).item(0), 2, Len(vProj.rows(i).item(0)) - 2)
 
-                If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     sSQL = sSQL + " SELECT 'ZX' || h.F_FLBH"
                 Else
                     sSQL = sSQL + " SELECT 'ZX' + h.F_FLBH"
@@ -717,7 +717,7 @@ L0:
                 sSQL += " (select min(F_HSBH) "
                 sSQL += " FROM  " & fn_TBName(vProj.Rows(i).Item(1))
                 sSQL += " where F_HSBH like " & LC_PDM_V5("h." & vProj.rows(i).item(2), "h." & vProj.rows(i).item(4), LC_Option(vProj.rows(i).item(6), CurYear))
-                If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     sSQL += " || '%'"
                 Else
                     sSQL += " + '%'"
@@ -793,7 +793,7 @@ L0:
         sSQL += ",case when k.F_CBZX=1 then 'CB' else NULL end "
         sSQL += ",case when k.F_CPHS=1 then 'CP' else NULL end "
         sSQL += ",case when k.F_BMHS=1 then 'BM' else NULL end "
-        If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL += ",case when k.F_FLBH<> '' then 'ZX' || k.F_FLBH else NULL end "
         Else
             sSQL += ",case when k.F_FLBH<> '' then 'ZX' + k.F_FLBH else NULL end "
@@ -869,7 +869,7 @@ L0:
                 If Me.mZRCode <> "" Then
                     sSQL += " and a.F_CODE = " & LC_Quote(mZRCode)
                 End If
-                If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     ' Quantity rows are optional. The outer join keeps every amount row and leaves
                     ' quantities null when ACKMSL has none. (+) is Oracle's form and *= the legacy
                     ' Transact-SQL form of the same left outer join.
@@ -925,7 +925,7 @@ L0:
             If Me.mZRCode <> "" Then
                 sSQL += " and a.F_CODE = " & LC_Quote(mZRCode)
             End If
-            If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL += " and a.F_CODE = s.F_CODE(+)"
                 sSQL += " and a.F_KMBH = s.F_KMBH(+)"
             Else
@@ -953,7 +953,7 @@ L0:
             If Me.mZRCode <> "" Then
                 sSQL += " and a.F_CODE = " & LC_Quote(mZRCode)
             End If
-            If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL += " and a.F_CODE = s.F_CODE(+)"
                 sSQL += " and a.F_KMBH = s.F_KMBH(+)"
                 sSQL += " and a.F_FZBH = s.F_FZBH(+)"
@@ -987,7 +987,7 @@ L0:
             If Me.mZRCode <> "" Then
                 sSQL += " and a.F_CODE = " & LC_Quote(mZRCode)
             End If
-            If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL += " and a.F_CODE = s.F_CODE(+)"
                 sSQL += " and a.F_KMBH = s.F_KMBH(+)"
                 sSQL += " and a.F_DWBH = s.F_DWBH(+)"
@@ -1073,7 +1073,7 @@ L0:
             If mZRCode <> "" Then
                 sSQL += " and a.F_CODE = " & LC_Quote(mZRCode)
             End If
-            If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL += " and a.F_CODE = s.F_CODE(+)"
                 sSQL += " and a.F_KMBH = s.F_KMBH(+)"
                 sSQL += " and a.F_CBBH = s.F_CBBH(+)"
@@ -1103,7 +1103,7 @@ L0:
             If mZRCode <> "" Then
                 sSQL += " and a.F_CODE = " & LC_Quote(mZRCode)
             End If
-            If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL += " and a.F_CODE = s.F_CODE(+)"
                 sSQL += " and a.F_KMBH = s.F_KMBH(+)"
                 sSQL += " and a.F_CPBH = s.F_CPBH(+)"
@@ -1130,7 +1130,7 @@ L0:
             sSQL += " where a.F_KMBH = k.F_KMBH"
             sSQL += " and k.F_CROS ='0'"
             sSQL += " and k.F_BMHS =1"
-            If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL += " and a.F_KMBH = s.F_KMBH(+)"
                 sSQL += " and a.F_BMBH = s.F_BMBH(+)"
             Else
@@ -1167,7 +1167,7 @@ L0:
             If mZRCode <> "" Then
                 sSQL += " and a.F_CODE = " & LC_Quote(mZRCode)
             End If
-            If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL += " and a.F_CODE = s.F_CODE(+)"
                 sSQL += " and a.F_KMBH = s.F_KMBH(+)"
                 sSQL += " and a.F_HSBH = s.F_HSBH(+)"
@@ -1261,7 +1261,7 @@ L0:
         ' sBegDate and sEndDate are YYYYMMDD strings built in OnMyTranProc. As fixed-width text
         ' they compare in date order, and both ends are inclusive.
         sSQL += " and ( p.F_DATE between '" & sBegDate & "' and '" & sEndDate & "') "
-        If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL += " and p.F_CODE = h.F_CODE(+)"
             sSQL += " and p.F_DATE = h.F_DATE(+)"
             sSQL += " and p.F_PZBH = h.F_PZBH(+)"
@@ -1324,26 +1324,26 @@ L0:
         lYearLen = Val(LC_Option("ZW_LSYJRQ", CurYear))
         sBegDate = Replace(clsComm.xFormat(clsComm.xOnGetBegDate(CurYear, BegPeriod, lYearLen)), "-", "")
         sEndDate = Replace(clsComm.xFormat(clsComm.xOnGetEndDate(CurYear, EndPeriod, lYearLen)), "-", "")
-        If Me.iExportInfo.Contains(clsComm.eExportInfo.ExportYearInfo) Then
+        If Me.iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             ' Each step's result is ignored, so one failing step does not stop the later files.
             ' The order still matters, because the category step fills vProj and iMaxProjectCount
             ' for the steps after it.
-            If CheckExportFile(clsExportTran.eExportFileType.ExportPeriod) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 Call OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ExportProjectType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 Call OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ExportProject) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 Call OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ExportAccount) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 Call OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ExportGLBal) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 Call OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ExportGLVoucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 Call OnTranGLVoucher()
             End If
         End If
@@ -1417,7 +1417,7 @@ L0:
         ' Without an account code the database is used directly. On Oracle the database name
         ' serves as the schema owner.
         If sAcctCode = "" Then
-            If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 If bolConWithServer Then
                     sConn = DBExpand.xGetConntionString(ConfigData, m_DataBaseType, _
                         "system", sServer, "", "", Me.txtUID.Text, Me.txtPWD.Text)
@@ -1448,7 +1448,7 @@ L0:
             ' With an account code, a master catalog is queried for the database that holds the
             ' set: system on Oracle, cwmaster on SQL Server and Sybase, and the file itself on
             ' Anywhere.
-            If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 If bolConWithServer Then
                     sConn = DBExpand.xGetConntionString(ConfigData, m_DataBaseType, "system", sServer, "", _
                         "", Me.txtUID.Text, Me.txtPWD.Text)
@@ -1456,7 +1456,7 @@ L0:
                     sConn = DBExpand.xGetConntionString(ConfigData, m_DataBaseType, "system", _
                 Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
                 End If
-            ElseIf m_DataBaseType = DBExpand.eDataBaseType.ODBD_Anywhere Then
+            ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
                 If bolConWithServer Then
                     sConn = DBExpand.xGetConntionString(ConfigData, m_DataBaseType, sDBName, sServer, "", _
                         "", Me.txtUID.Text, Me.txtPWD.Text)
@@ -1519,7 +1519,7 @@ L0:
     ''' </summary>
     Private Function LC_Date(ByVal sFiled As String) As String
         Select Case m_DataBaseType
-            Case DBExpand.eDataBaseType.Oracle
+            Case DBExpand.eDataBaseType.eDB_Oracle
                 LC_Date = DBExpand.xSQL_SubString(m_DataBaseType, sFiled, 1, 4) _
                     & " || '-' || " & DBExpand.xSQL_SubString(m_DataBaseType, sFiled, 5, 2) _
                     & " || '-' || " & DBExpand.xSQL_SubString(m_DataBaseType, sFiled, 7, 2)

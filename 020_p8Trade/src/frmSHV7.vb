@@ -52,10 +52,10 @@ Public Class frmSHV7
 
         mFormInfo.eCollectType = 2
         mFormInfo.IntArrDataBaseType = New Integer() {
-                                                    DBExpand.eDataBaseType.SQLSERVER2000, _
-                                                    DBExpand.eDataBaseType.ORACLE, _
-                                                    DBExpand.eDataBaseType.SYBASE, _
-                                                    DBExpand.eDataBaseType.AnyWhere}
+                                                    DBExpand.eDataBaseType.eDB_SQLServer, _
+                                                    DBExpand.eDataBaseType.eDB_Oracle, _
+                                                    DBExpand.eDataBaseType.eDB_Sybase, _
+                                                    DBExpand.eDataBaseType.eDB_AnyWhere}
 
         mFormInfo.IntArrExportInfo = New Integer() {1}
         mFormInfo.eDataBaseType = 1
@@ -98,10 +98,10 @@ Public Class frmSHV7
             For j = 0 To iCount2 - 1
 
                 If arrName2(j).ToString Like "*财务管理信息系统*" Then
-                    sTmp1 = xFormat(arrName1(i), clsComm.iDataFormat.alltrim, Nothing, 0)
-                    sTmp2 = xFormat(arrName2(j), clsComm.iDataFormat.alltrim, Nothing, 0)
+                    sTmp1 = xFormat(arrName1(i), clsComm.iDataFormat.iString, Nothing, 0)
+                    sTmp2 = xFormat(arrName2(j), clsComm.iDataFormat.iString, Nothing, 0)
                     sHome = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\" & sTmp1 & "\" & sTmp2, "HOME", "")
-                    sHome = xFormat(sHome, clsComm.iDataFormat.alltrim, Nothing, 0)
+                    sHome = xFormat(sHome, clsComm.iDataFormat.iString, Nothing, 0)
                     If System.IO.File.Exists(sHome & "\lscw.ini") Then
                         sColl = New Hashtable
                         ' The display name is sName when set, otherwise the subkey name.
@@ -166,7 +166,7 @@ On Error GoTo L0
 
         ' Oracle concatenates with ||, the others with +. The columns are code, "code|name", name
         ' and F_MX.
-        If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL = "Select F_CODE,F_CODE ||'|'|| F_STMC,F_STMC,F_MX "
         Else
             sSQL = "Select F_CODE,F_CODE +'|'+ F_STMC,F_STMC,F_MX "
@@ -237,7 +237,7 @@ L0:
                 End If
                 '帐套名称
                 tmp = Trim(CommLib.DBExpand.xReadProFile(sFile, vAcct(i), "ZtName"))
-                tmp = clsComm.xFormat(tmp, clsComm.iDataFormat.alltrim, Nothing, 0)
+                tmp = clsComm.xFormat(tmp, clsComm.iDataFormat.iString, Nothing, 0)
 
                 ' DB
                 server_name = Trim(CommLib.DBExpand.xReadProFile(sFile, vAcct(i), "ServerName"))
@@ -257,23 +257,23 @@ L0:
                     ' the last account read decides it.
                     Select Case UCase(Strings.Left(dbms, 3))
                         Case "SYC"
-                            row1.Item("DBType") = DBExpand.eDataBaseType.SYBASE
-                            mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SYBASE
+                            row1.Item("DBType") = DBExpand.eDataBaseType.eDB_Sybase
+                            mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Sybase
                             row1.Item("UID") = "sa"
                             row1.Item("PWD") = ""
                         Case "ORA"
-                            row1.Item("DBType") = DBExpand.eDataBaseType.ORACLE
-                            mFormInfo.eDataBaseType = DBExpand.eDataBaseType.ORACLE
+                            row1.Item("DBType") = DBExpand.eDataBaseType.eDB_Oracle
+                            mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle
                             row1.Item("UID") = "system"
                             row1.Item("PWD") = "manager"
                         Case "MSS"
-                            row1.Item("DBType") = DBExpand.eDataBaseType.SQLSERVER2000
-                            mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SQLSERVER2000
+                            row1.Item("DBType") = DBExpand.eDataBaseType.eDB_SQLServer
+                            mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
                             row1.Item("UID") = "sa"
                             row1.Item("PWD") = ""
                         Case Else
-                            row1.Item("DBType") = DBExpand.eDataBaseType.AnyWhere
-                            mFormInfo.eDataBaseType = DBExpand.eDataBaseType.AnyWhere
+                            row1.Item("DBType") = DBExpand.eDataBaseType.eDB_AnyWhere
+                            mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere
                             row1.Item("UID") = "dba"
                             row1.Item("PWD") = "sql"
                     End Select
@@ -357,7 +357,7 @@ L0:
 
         ' Only Anywhere yields a row: the data file path is the database, and the file name
         ' without extension is the display name. Other types get an empty table.
-        If m_DataBaseType = DBExpand.eDataBaseType.AnyWhere Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             Dim nr As DataRow
             nr = dt.NewRow
             nr.Item("ZtBh") = ""
@@ -385,11 +385,11 @@ L0:
         ' LSZTXX lives in a master database: system on Oracle, cwmaster on SQL Server and Sybase.
         ' Other types keep DBName "".
         Select Case m_DataBaseType
-            Case DBExpand.eDataBaseType.ORACLE
+            Case DBExpand.eDataBaseType.eDB_Oracle
                 DBName = "system"
-            Case DBExpand.eDataBaseType.SQLSERVER2000
+            Case DBExpand.eDataBaseType.eDB_SQLServer
                 DBName = "cwmaster"
-            Case DBExpand.eDataBaseType.SYBASE
+            Case DBExpand.eDataBaseType.eDB_Sybase
                 DBName = "cwmaster"
         End Select
 
@@ -426,18 +426,18 @@ L0:
 
         For i = 0 To ds.Rows.Count - 1
             ' Rows with a blank F_ZTBH are skipped, and F_NAME becomes the database name.
-            If xFormat(ds.Rows(i).Item(0), clsComm.iDataFormat.alltrim, Nothing, 0) <> "" Then
+            If xFormat(ds.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 nr = OnLoadAcct.NewRow
 
-                nr.Item("ZtBh") = xFormat(ds.Rows(i).Item(0), clsComm.iDataFormat.alltrim, Nothing, 0)
-                nr.Item("ZtName") = xFormat(ds.Rows(i).Item(1), clsComm.iDataFormat.alltrim, Nothing, 0)
+                nr.Item("ZtBh") = xFormat(ds.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                nr.Item("ZtName") = xFormat(ds.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
 
                 nr.Item("ServerName") = cobServer.Text
-                nr.Item("Database") = xFormat(ds.Rows(i).Item(2), clsComm.iDataFormat.alltrim, Nothing, 0)
+                nr.Item("Database") = xFormat(ds.Rows(i).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
                 nr.Item("DBType") = m_DataBaseType
                 nr.Item("UID") = txtUID.Text
                 nr.Item("PWD") = txtPWD.Text
-                nr.Item("DispName") = xFormat(ds.Rows(i).Item(0), clsComm.iDataFormat.alltrim, Nothing, 0) & "|" & xFormat(ds.Rows(i).Item(1), clsComm.iDataFormat.alltrim, Nothing, 0)
+                nr.Item("DispName") = xFormat(ds.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) & "|" & xFormat(ds.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
                 OnLoadAcct.Rows.Add(nr)
             End If
         Next
@@ -453,7 +453,7 @@ L0:
         ' Controls stay disabled until CompleteProc re-enables them after the worker ends, whether
         ' or not the export failed.
         EnableTranStatus(False)
-        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.SHOW_BAR, SysProg.SysProgress.AviType.FILEFILEMOVE)
+        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(p8Form.ProgStepManage.GetStep(Me), 0)
@@ -500,7 +500,7 @@ L0:
         vAcct = e.Tag
         mZRCode = vAcct(8)
         ' A nonzero F_MX in column 11 makes the voucher export match the center code exactly.
-        bZRMX = xFormat(vAcct(11), clsComm.iDataFormat.iLongValue, Nothing, 0)
+        bZRMX = xFormat(vAcct(11), clsComm.iDataFormat.iInteger, Nothing, 0)
 
         ' sCompanyName is the text after the first '|'; for example, "01|A(B)" gives "A(B)".
         If InStr(e.Text, "|") > 0 Then
@@ -526,7 +526,7 @@ L0:
         ' In database-collection mode the accounts come from lscw.ini. Otherwise they come from an
         ' Anywhere data file, the master account table or a database scan, depending on the load
         ' type.
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.DBCollect Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             If System.IO.File.Exists(vData) Then
                 mFormInfo.mAcctFile = vData
             End If
@@ -534,12 +534,12 @@ L0:
             dt = OnLoadAcctFile(mFormInfo.AcctFile)
 
         Else
-            If m_DataBaseType = DBExpand.eDataBaseType.AnyWhere Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
                 dt = OnLoadDataFile(vData)
             Else
-                If m_eLoadType = p8Form.frmP8Form.eLoadType.OnlyAcct Then  '只加载帐套
+                If m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then  '只加载帐套
                     dt = OnLoadAcct()
-                ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.MoreAcct Then
+                ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
                     dt = OnLoadAcctMore()
                 End If
 
@@ -607,12 +607,12 @@ L0:
                 dr(5) = dt.Rows(i).Item(5)
                 dr(6) = dt.Rows(i).Item(6)
                 dr(7) = dt.Rows(i).Item(7)
-                dr(8) = xFormat(dtzr.Rows(mycount).Item(0), clsComm.iDataFormat.alltrim, Nothing, 0)
+                dr(8) = xFormat(dtzr.Rows(mycount).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 ' CW_SYDWMC is appended in brackets when set; for example, "01|A" with "B" gives
                 ' "01|A(B)". LC_Option uses the m_sConn that OnLoadZR just built for this account.
-                dr(9) = xFormat(dtzr.Rows(mycount).Item(1), clsComm.iDataFormat.alltrim, Nothing, 0) & IIf(sSYDW = "", "", "(" & sSYDW & ")")
-                dr(10) = xFormat(dtzr.Rows(mycount).Item(2), clsComm.iDataFormat.alltrim, Nothing, 0)
-                dr(11) = xFormat(dtzr.Rows(mycount).Item(3), clsComm.iDataFormat.alltrim, Nothing, 0)
+                dr(9) = xFormat(dtzr.Rows(mycount).Item(1), clsComm.iDataFormat.iString, Nothing, 0) & IIf(sSYDW = "", "", "(" & sSYDW & ")")
+                dr(10) = xFormat(dtzr.Rows(mycount).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
+                dr(11) = xFormat(dtzr.Rows(mycount).Item(3), clsComm.iDataFormat.iString, Nothing, 0)
                 mdt.Rows.Add(dr)
                 mNode = New TreeNode
                 mNode.Text = dtzr.Rows(mycount).Item(1) & IIf(sSYDW = "", "", "(" & sSYDW & ")")
@@ -640,8 +640,8 @@ L0:
             Else
                 sCompanyName = Trim(e.Text)
             End If
-            OnLoadYear()
-            OnLoadPeriod()
+            OnLoadYear(0, 0)
+            OnLoadPeriod(Nothing)
         End If
         MyBase.OnLoadTreeItem(Nothing)
         Exit Sub
@@ -649,9 +649,9 @@ L0:
         Call MsgBox(Err.Description, MsgBoxStyle.Critical, "")
     End Sub
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         On Error GoTo L0
-        Call MyBase.OnLoadYear()
+        Call MyBase.OnLoadYear(0, 0)
         Dim sDBName As String
         Dim sAcctCode As String
         Dim sServer As String
@@ -669,10 +669,10 @@ L0:
         ' Blank login fields are filled: Anywhere and Oracle get fixed defaults, other types get
         ' the row's UID and PWD.
         If txtUID.Text = "" Then
-            If m_DataBaseType = DBExpand.eDataBaseType.AnyWhere Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
                 Me.txtUID.Text = "dba"
                 Me.txtPWD.Text = "sql"
-            ElseIf m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 Me.txtUID.Text = "system"
                 Me.txtPWD.Text = "manager"
             Else
@@ -709,10 +709,10 @@ L0:
 
     End Function
 
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As System.Collections.ArrayList = Nothing) As Boolean
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
 
         On Error GoTo L0
-        MyBase.OnLoadPeriod()
+        MyBase.OnLoadPeriod(Nothing)
         Dim arrPeriod1 As New ArrayList
         Dim i As Integer
         Dim iBegPeriod As Long
@@ -753,7 +753,7 @@ L0:
         OnTranPeriod = False
 
         ' Exports 16 monthly periods for CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Month, 16, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 16, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then Exit Function
 
         If TranPgr.Stoped() Then Exit Function
         TranPgr.AddStep()
@@ -819,7 +819,7 @@ L0:
 
         sSQL = sSQL & " Order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.BD_Ftype_Assist, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped() Then Exit Function
         TranPgr.AddStep()
 
@@ -840,7 +840,7 @@ L0:
         ' Custom categories in use (F_SYZT '1') are read first. Column 2 builds each category's
         ' table name; for example, F_LBBH '01' gives LSZFXM01, which fn_TBName may then suffix
         ' with the year.
-        If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL = sSQL & " SELECT F_LBBH ,'LSZFXM'||F_LBBH"
         Else
             sSQL = sSQL & " SELECT F_LBBH,'LSZFXM'+F_LBBH"
@@ -907,7 +907,7 @@ L0:
         '专项核算
         sSQL = sSQL & vbNewLine & " union all " & vbNewLine
         sSQL = sSQL & " SELECT distinct 'ZX'"
-        If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' The 'ZX' item code is F_HSLB followed by F_HSBH, the same concatenation the balance
             ' and voucher queries emit.
             sSQL = sSQL & ",a.F_HSLB || a.F_HSBH"
@@ -923,7 +923,7 @@ L0:
         sSQL = sSQL & " where  a.F_SYZT='1'"
 
         sSQL = sSQL & vbNewLine & " order by 1,2 "
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.BD_Ftype, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped() Then Exit Function
         TranPgr.AddStep()
 
@@ -951,7 +951,7 @@ L0:
         sSQL = sSQL & " ,case when (SELECT sum(F_SNJZ) from " & fn_TBName("ACKMJE")
         sSQL = sSQL & "  where F_CODE='" & fn_SQLValue(mZRCode) & "' "
         sSQL = sSQL & " and (F_KMBH=" & fn_TBName("LSKMXX") & ".F_KMBH "
-        If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL = sSQL & " or F_KMBH like " & fn_TBName("LSKMXX") & ".F_KMBH || '%') )>0 then 1 else -1 end "
         Else
             sSQL = sSQL & " or F_KMBH like " & fn_TBName("LSKMXX") & ".F_KMBH + '%') )>0 then 1 else -1 end "
@@ -961,7 +961,7 @@ L0:
         ' The project count is the sum of the 16 flag columns plus 1 for the 'ZX' column every
         ' subject carries. For example, a subject flagged only for DW and BM gives 3. The flag
         ' columns must hold numeric text for to_number or convert to succeed.
-        If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL = sSQL & ", to_number(F_DW)"
             sSQL = sSQL & "+  to_number(F_GR)"
             sSQL = sSQL & "+  to_number(F_XJLL)"
@@ -1027,7 +1027,7 @@ L0:
         sSQL = sSQL & " Order by 1"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.KM_Info, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         If TranPgr.Stoped() Then Exit Function
         TranPgr.AddStep()
 
@@ -1056,9 +1056,9 @@ L0:
                 sSQL = ""
 
                 If i = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.KM_Balance, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then Exit Function
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then Exit Function
                 Else
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.KM_Balance, mFormInfo.MyP8Client, sSQL, TranPgr, True, 1, "") Then Exit Function
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, True, 1, "") Then Exit Function
                 End If
 
             Next
@@ -1069,13 +1069,13 @@ L0:
 
             '总帐余额
             If BegPeriod = 1 Then
-                If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     sJE = "sum(to_number(a.F_SNJZ))"
                 Else
                     sJE = "sum(a.F_SNJZ)"
                 End If
             Else
-                If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     sJE = "sum(to_number(a.F_YE" & Format(BegPeriod - 1, "00") & "))"
                 Else
                     sJE = "sum(a.F_YE" & Format(BegPeriod - 1, "00") & ")"
@@ -1086,13 +1086,13 @@ L0:
 
             '数量
             If BegPeriod = 1 Then
-                If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     sSL = "sum(to_number(s.F_SNSL)) "
                 Else
                     sSL = "sum(s.F_SNSL) "
                 End If
             Else
-                If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     sSL = "sum(to_number(s.F_SL" & Format(BegPeriod - 1, "00") & "))"
                 Else
                     sSL = "sum(s.F_SL" & Format(BegPeriod - 1, "00") & ")"
@@ -1102,13 +1102,13 @@ L0:
 
             '余额
             If BegPeriod = 1 Then
-                If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     sYJE1 = "abs(sum(to_number(F_SNJZ)))"
                 Else
                     sYJE1 = "abs(sum(F_SNJZ))"
                 End If
             Else
-                If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     sYJE1 = "abs(sum(to_number(F_YE" & Format(BegPeriod - 1, "00") & ")))"
                 Else
                     sYJE1 = "abs(sum(F_YE" & Format(BegPeriod - 1, "00") & "))"
@@ -1118,13 +1118,13 @@ L0:
 
             '数量
             If BegPeriod = 1 Then
-                If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     sYSL = "sum(to_number(F_SNSL)) "
                 Else
                     sYSL = "sum(F_SNSL) "
                 End If
             Else
-                If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     sYSL = "sum(to_number(F_SL" & Format(BegPeriod - 1, "00") & "))"
                 Else
                     sYSL = "sum(F_SL" & Format(BegPeriod - 1, "00") & ")"
@@ -1141,7 +1141,7 @@ L0:
             Next
             '科目余额
             sSQL = sSQL & ",(SELECT " & sYJE1 & " from " & fn_TBName("ACKMJE")
-            If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
 
                 sSQL = sSQL & " where F_CODE='" & fn_SQLValue(mZRCode) & "' and (F_KMBH like " & fn_TBName("LSKMXX") & ".F_KMBH || '%' or F_KMBH= " & fn_TBName("LSKMXX") & ".F_KMBH))"
             Else
@@ -1149,7 +1149,7 @@ L0:
                 sSQL = sSQL & " where F_CODE='" & fn_SQLValue(mZRCode) & "' and (F_KMBH like " & fn_TBName("LSKMXX") & ".F_KMBH +'%' or F_KMBH= " & fn_TBName("LSKMXX") & ".F_KMBH))"
             End If
             sSQL = sSQL & ",(SELECT  " & sYSL & "  from " & fn_TBName("ACKMSL")
-            If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
 
                 sSQL = sSQL & " where F_CODE='" & fn_SQLValue(mZRCode) & "' and (F_KMBH like " & fn_TBName("LSKMXX") & ".F_KMBH || '%' or F_KMBH= " & fn_TBName("LSKMXX") & ".F_KMBH))"
             Else
@@ -1185,7 +1185,7 @@ L0:
             sSQL = sSQL & ",a.F_ZF09"
             sSQL = sSQL & ",a.F_ZF10"
             '专项核算
-            If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL = sSQL & ",a.F_HSLB || a.F_HSBH"
             Else
                 sSQL = sSQL & ",a.F_HSLB + a.F_HSBH"
@@ -1269,7 +1269,7 @@ L0:
                 sSQL = sSQL & " and a.F_CODE = '" & fn_SQLValue(mZRCode) & "'"
             End If
 
-            If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL = sSQL & " and a.F_CODE = s.F_CODE(+)"
                 sSQL = sSQL & " and a.F_KMBH = s.F_KMBH(+)"
                 sSQL = sSQL & " and a.F_DWBH = s.F_DWBH(+)"
@@ -1401,7 +1401,7 @@ L0:
             If mZRCode <> "" Then
                 sSQL = sSQL & " and a.F_CODE = '" & fn_SQLValue(mZRCode) & "'"
             End If
-            If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL = sSQL & " and a.F_CODE = s.F_CODE(+)"
                 sSQL = sSQL & " and a.F_KMBH = s.F_KMBH(+)"
                 sSQL = sSQL & " and a.F_CBBH = s.F_CBBH(+)"
@@ -1448,7 +1448,7 @@ L0:
             If mZRCode <> "" Then
                 sSQL = sSQL & " and a.F_CODE = '" & fn_SQLValue(mZRCode) & "'"
             End If
-            If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL = sSQL & " and a.F_CODE = s.F_CODE(+)"
                 sSQL = sSQL & " and a.F_KMBH = s.F_KMBH(+)"
                 sSQL = sSQL & " and a.F_CPBH = s.F_CPBH(+)"
@@ -1492,7 +1492,7 @@ L0:
             sSQL = sSQL & " where a.F_KMBH = k.F_KMBH"
             sSQL = sSQL & " and k.F_CROS ='0'"
             sSQL = sSQL & " and k.F_BMHS =1"
-            If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL = sSQL & " and a.F_KMBH = s.F_KMBH(+)"
                 sSQL = sSQL & " and a.F_BMBH = s.F_BMBH(+)"
             Else
@@ -1533,7 +1533,7 @@ L0:
             sSQL = sSQL & ",''"
             sSQL = sSQL & ",''"
             sSQL = sSQL & ",''"
-            If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL = sSQL & ",a.F_HSLB || a.F_HSBH"
             Else
                 sSQL = sSQL & ",a.F_HSLB + a.F_HSBH"
@@ -1551,7 +1551,7 @@ L0:
                 sSQL = sSQL & " and a.F_CODE = '" & fn_SQLValue(mZRCode) & "'"
             End If
 
-            If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL = sSQL & " and a.F_CODE = s.F_CODE(+)"
                 sSQL = sSQL & " and a.F_KMBH = s.F_KMBH(+)"
                 sSQL = sSQL & " and a.F_HSBH = s.F_HSBH(+)"
@@ -1570,7 +1570,7 @@ L0:
             Next
             sSQL = sSQL & ",21"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.KM_Balance, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
             If TranPgr.Stoped() Then Exit Function
             TranPgr.AddStep()
 
@@ -1642,7 +1642,7 @@ L0:
         sSQL = sSQL & "," & "h.F_ZF09"
         sSQL = sSQL & "," & "h.F_ZF10"
 
-        If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL = sSQL & ",h.F_HSLB || h.F_HSBH"
         Else
             sSQL = sSQL & ",h.F_HSLB + h.F_HSBH"
@@ -1667,7 +1667,7 @@ L0:
 
         ' The outer join on all five keys lets an entry without auxiliary rows export once with
         ' blank auxiliary columns. An entry with several auxiliary rows exports once per row.
-        If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL = sSQL & "  p.F_CODE = h.F_CODE(+)"
             sSQL = sSQL & " and p.F_VDATE = h.F_VDATE(+)"
             sSQL = sSQL & " and p.F_DATE = h.F_DATE(+)"
@@ -1706,7 +1706,7 @@ L0:
 
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.VC_Info, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         If TranPgr.Stoped() Then Exit Function
         TranPgr.AddStep()
 
@@ -1757,31 +1757,31 @@ L0:
         ' The steps run only when BasicData is selected, and each is gated by CheckExportFile. The
         ' first failing step ends the run without OnExportOK. OnTranProjectType sets
         ' iMaxProjectCount for the later steps, so it must stay ahead of them.
-        If iExportInfo.Contains(clsComm.eExportInfo.BasicData) Then
-            If CheckExportFile(clsExportTran.eExportFileType.BasePeriod) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 If Not OnTranPeriod() Then Exit Function
             End If
 
             '导出辅助核算.
-            If CheckExportFile(clsExportTran.eExportFileType.BD_Ftype_Assist) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 If Not OnTranProjectType() Then Exit Function
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.BD_Ftype) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 If Not OnTranProject() Then Exit Function
             End If
 
 
-            If CheckExportFile(clsExportTran.eExportFileType.KM_Info) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 If Not OnTranAccount() Then Exit Function
             End If
 
 
-            If CheckExportFile(clsExportTran.eExportFileType.KM_Balance) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 If Not OnTranGLBal() Then Exit Function
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.VC_Info) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 If Not OnTranGLVoucher() Then Exit Function
             End If
 
@@ -1863,7 +1863,7 @@ L1:
         ' With the first argument empty, Oracle takes that name as the owner. Other types look up
         ' the user owning LSCONF through sysobjects and sysusers.
         If sAcctCode = "" Then
-            If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then   '数据库为Oracle
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then   '数据库为Oracle
                 If bolConWithServer Then    '数据库在服务器上
                     m_sConn = xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, sDBName, sServer, "", "", txtUID.Text, txtPWD.Text, "", "", "")
                 Else
@@ -1888,14 +1888,14 @@ L1:
                 vAcct1.CommandText = strSQL
                 vAcct1.ConnectionString = m_sConn
 
-                m_sOwner = xFormat(vAcct1.GetValue(), clsComm.iDataFormat.alltrim, Nothing, 0)
+                m_sOwner = xFormat(vAcct1.GetValue(), clsComm.iDataFormat.iString, Nothing, 0)
 
             End If
         Else
             ' Otherwise LSZTXX is read from a master database: system on Oracle, cwmaster on SQL
             ' Server and Sybase, the given database on Anywhere. m_sConn is then rebuilt for the
             ' database named in F_NAME, and m_sOwner stays "".
-            If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 If bolConWithServer Then    '数据库在服务器上
 
                     sConn = xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, "system", sServer, "", "", txtUID.Text, txtPWD.Text, "", "", "")
@@ -1905,7 +1905,7 @@ L1:
                 End If
 
             Else
-                If m_DataBaseType = DBExpand.eDataBaseType.AnyWhere Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
                     If bolConWithServer Then    '数据库在服务器上
                         sConn = xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, sDBName, sServer, "", "", txtUID.Text, txtPWD.Text, "", "", "")
                     Else
@@ -1926,9 +1926,9 @@ L1:
             vAcct1.ConnectionString = sConn
             dt = vAcct1.GetDataTable()
             ' When F_NAME is blank, m_sConn stays "" and the function still returns True.
-            If xFormat(vAcct1.GetDataTable.Rows(0).Item(0), clsComm.iDataFormat.alltrim, Nothing, 0) <> "" Then
+            If xFormat(vAcct1.GetDataTable.Rows(0).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
 
-                sDBName = xFormat(dt.Rows(0).Item(0), clsComm.iDataFormat.alltrim, Nothing, 0)
+                sDBName = xFormat(dt.Rows(0).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 If bolConWithServer Then    '数据库在服务器上
                     m_sConn = xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, sDBName, sServer, "", "", txtUID.Text, txtPWD.Text, "", "", "")
                 Else
@@ -1974,7 +1974,7 @@ L0:
         vAcct1.CommandText = sSQL
         vAcct1.ConnectionString = m_sConn
 
-        LC_Option = xFormat(vAcct1.GetValue, clsComm.iDataFormat.alltrim, Nothing, 0)
+        LC_Option = xFormat(vAcct1.GetValue, clsComm.iDataFormat.iString, Nothing, 0)
 
 
 
@@ -2010,7 +2010,7 @@ L0:
     ''' </summary>
     Private Function LC_Date(ByVal sFiled As String) As String
         Select Case m_DataBaseType
-            Case DBExpand.eDataBaseType.ORACLE
+            Case DBExpand.eDataBaseType.eDB_Oracle
                 LC_Date = xSQL_SubString(m_DataBaseType, sFiled, 1, 4) & " || '-' || " & xSQL_SubString(m_DataBaseType, sFiled, 5, 2) & " || '-' || " & xSQL_SubString(m_DataBaseType, sFiled, 7, 2)
             Case Else
                 LC_Date = xSQL_SubString(m_DataBaseType, sFiled, 1, 4) & " + '-' + " & xSQL_SubString(m_DataBaseType, sFiled, 5, 2) & " + '-' + " & xSQL_SubString(m_DataBaseType, sFiled, 7, 2)

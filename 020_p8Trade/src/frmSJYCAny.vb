@@ -37,9 +37,9 @@ Public Class frmSJYCAny : Inherits p8Form.frmP8Form
         '-------------------以下是参数设置-------------------
 
         mFormInfo.eCollectType = DataBase
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.FoxPro}
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.CHECKVOUCHER}
-        mFormInfo.eDataBaseType = eDataBaseType.FoxPro
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_AnyWhere}
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere
         m_DataBaseType = mFormInfo.eDataBaseType
 
         mFormInfo.AcctUsePath = False
@@ -142,13 +142,13 @@ ErrorHandler:
             End If
             For i As Integer = 0 To dsTmp.Rows.Count - 1
                 ' Rows with an empty book number are skipped.
-                If xFormat(dsTmp.Rows(i)(0), iDataFormat.Str, Nothing, 0) <> "" Then
+                If xFormat(dsTmp.Rows(i)(0), iDataFormat.iString, Nothing, 0) <> "" Then
                     Dr = .NewRow
-                    Dr("ZtBh") = xFormat(dsTmp.Rows(i)(0), iDataFormat.Str, Nothing, 0)
-                    Dr("ZtShow") = xFormat(dsTmp.Rows(i)(1), iDataFormat.Str, Nothing, 0)
-                    Dr("Ztmc") = xFormat(dsTmp.Rows(i)(2), iDataFormat.Str, Nothing, 0)
-                    Dr("Dsn_bn") = xFormat(dsTmp.Rows(i)(3), iDataFormat.Str, Nothing, 0)
-                    Dr("Dsn_wn") = xFormat(dsTmp.Rows(i)(4), iDataFormat.Str, Nothing, 0)
+                    Dr("ZtBh") = xFormat(dsTmp.Rows(i)(0), iDataFormat.iString, Nothing, 0)
+                    Dr("ZtShow") = xFormat(dsTmp.Rows(i)(1), iDataFormat.iString, Nothing, 0)
+                    Dr("Ztmc") = xFormat(dsTmp.Rows(i)(2), iDataFormat.iString, Nothing, 0)
+                    Dr("Dsn_bn") = xFormat(dsTmp.Rows(i)(3), iDataFormat.iString, Nothing, 0)
+                    Dr("Dsn_wn") = xFormat(dsTmp.Rows(i)(4), iDataFormat.iString, Nothing, 0)
                     .Rows.Add(Dr)
                 End If
             Next
@@ -278,7 +278,7 @@ ErrorHandle:
 
         m_DataBaseType = mFormInfo.eDataBaseType
         Me.TVItems.Nodes.Clear()
-        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             TmpVar = OnLoadAcctFile(CStr(sFile))
         Else
             TmpVar = OnLoadDataFile(CStr(sFile))
@@ -365,7 +365,7 @@ ErrorHandler:
         If OnCheckInput() = False Then Return False
         ' The progress object must exist before GetNode, because each company's export reports to
         ' pAvi and checks it for cancellation.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.OtherProgress, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
 
         mFormInfo.TranPgr = pAvi
 
@@ -406,18 +406,18 @@ ErrorHandler:
 
         ' Files are written in a fixed order: periods, project types, projects, accounts,
         ' balances, vouchers; each runs only if its file type is selected.
-        If iExportInfo.Contains(eExportInfo.CHECKVOUCHER) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             '记帐-02
-            If CheckExportFile(eExportFileType.PeriodCharacterFile) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
 
-            If CheckExportFile(eExportFileType.iProjectCharacter) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
 
-            If CheckExportFile(eExportFileType.ProjectFile) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
 
-            If CheckExportFile(eExportFileType.AccountFile) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
 
-            If CheckExportFile(eExportFileType.GLBalFile) Then OnTranGLBal() '2
-            If CheckExportFile(eExportFileType.EvidenceFile) Then OnTranGLVoucher() '3
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal() '2
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher() '3
 
 
         End If
@@ -431,7 +431,7 @@ ErrorHandler:
         Dim sSql As String = ""
         OnTranPeriod = False
 
-        If Not mExportClass.xExportPeriod(sExportPath, 0, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then 'eExportFileType.PeriodCharacterFile 
+        If Not mExportClass.xExportPeriod(sExportPath, 0, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then 'eExportFileType.iExportPeriod 
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -449,7 +449,7 @@ ErrorHandler:
         ' voucher exports.
         iMaxProjectCount = 0
         OnTranProjectType = False
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iProjectCharacter, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -461,7 +461,7 @@ ErrorHandler:
         Dim sSql As String = ""
         OnTranProject = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ProjectFile, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -481,7 +481,7 @@ ErrorHandler:
         sSql += ",0"
         sSql += " FROM acc_table"
         sSql += " Order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.AccountFile, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -511,7 +511,7 @@ ErrorHandler:
             sSql += " and acc_month between " & BegPeriod & " and " & EndPeriod
             sSql += " order by 2,1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBalFile, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -525,7 +525,7 @@ ErrorHandler:
             sSql += " Where acc_year = " & CurYear
             sSql += " and acc_month= " & BegPeriod
             sSql += " ORDER BY 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBalFile, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -598,7 +598,7 @@ ErrorHandler:
         ' Positional ordering applies to the whole UNION: month, voucher type, voucher number,
         ' then line number acc_xh.
         sSql += " order by 3,4,5,14"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.EvidenceFile, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
 
@@ -622,7 +622,7 @@ ErrorHandler:
 
         ' True only when the smallest zw_data_character for the year formats to 0; any error goes
         ' to Errh and leaves the result False.
-        If xFormat(value, iDataFormat.Int, Nothing, 0) = 0 Then
+        If xFormat(value, iDataFormat.iInteger, Nothing, 0) = 0 Then
 
             Return True
         End If

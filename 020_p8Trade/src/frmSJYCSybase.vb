@@ -31,10 +31,10 @@ Public Class frmSJYCSybase
         ' The base start runs once with Nothing and again after mFormInfo carries the Sybase type
         ' and the GL export choice.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.Auxiliary_Accountant
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.SybaseASE}
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.ExportGLWork}
-        mFormInfo.eDataBaseType = eDataBaseType.SybaseASE
+        mFormInfo.eCollectType = eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_Sybase}
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_Sybase
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -279,7 +279,7 @@ Err_Handle:
         m_DataBaseType = mFormInfo.eDataBaseType
         TVItems.Nodes.Clear()
         Dim TreeTable As DataTable = Nothing
-        If mFormInfo.eCollectStyle = eCollectStyle.MdbFile Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             TreeTable = OnLoadAcctFile(sFile)
         Else
             TreeTable = OnLoadDataFile(sFile)
@@ -360,7 +360,7 @@ Err_Handle:
         End If
         ' The progress object must exist before GetNode, because each account set's export steps
         ' advance it.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.SingleSetpType, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim ster As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(ster.OnGetSetp, 0)
@@ -399,23 +399,23 @@ Err_Handle:
         pAvi.xAddStep()
         ' The steps run in this fixed order. A failed or stopped step does not keep the following
         ' ones from running.
-        If iExportInfo.Contains(eExportInfo.ExportGLWork) = True Then
-            If CheckExportFile(clsExportTran.eExportFileType.period) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.kmlb) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.kmzd) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.kmfl) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.glba) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.glzw) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -429,7 +429,7 @@ Err_Handle:
 
         If mExportClass _
            .xExportPeriod(sExportPath, _
-                          clsComm.ePeriodType.YearPeriod, _
+                          clsComm.ePeriodType.iPeriodMonth, _
                           12, 0, CurYear, _
                           pAvi, mFormInfo.MyP8Client) = False Then
 
@@ -450,7 +450,7 @@ Err_Handle:
 
         If mExportClass _
            .xExport_ToFile(sExportPath, _
-                            clsExportTran.eExportFileType.kmlb, _
+                            clsExportTran.eExportFileType.iExportProjectType, _
                             mFormInfo.MyP8Client, _
                             Select_sql, _
                             pAvi, False, 1, "") = False Then
@@ -470,7 +470,7 @@ Err_Handle:
 
         If mExportClass _
            .xExport_ToFile(sExportPath, _
-                            clsExportTran.eExportFileType.kmzd, _
+                            clsExportTran.eExportFileType.iExportProject, _
                             mFormInfo.MyP8Client, _
                             Select_sql, _
                             pAvi, False, 1, "") = False Then
@@ -503,7 +503,7 @@ Err_Handle:
 
         If mExportClass _
            .xExport_ToFile(sExportPath, _
-                           clsExportTran.eExportFileType.kmfl, _
+                           clsExportTran.eExportFileType.iExportAccount, _
                            mFormInfo.MyP8Client, _
                            Select_sql, _
                            pAvi, False, iMaxProjectCount, "") = False Then
@@ -545,7 +545,7 @@ Err_Handle:
             Select_sql = Select_sql & " order by 2,1"
 
             If mExportClass.xExport_ToFile(sExportPath, _
-                                           clsExportTran.eExportFileType.glba, _
+                                           clsExportTran.eExportFileType.iExportGLBal, _
                                            mFormInfo.MyP8Client, _
                                            Select_sql, _
                                            pAvi, False, 1, "") = False Then
@@ -561,7 +561,7 @@ Err_Handle:
             Select_sql = Select_sql & " and b.acc_month= " & BegPeriod
             Select_sql = Select_sql & " ORDER BY 1"
             If mExportClass.xExport_ToFile(sExportPath, _
-                                clsExportTran.eExportFileType.glba, _
+                                clsExportTran.eExportFileType.iExportGLBal, _
                                 mFormInfo.MyP8Client, _
                                 Select_sql, _
                                 pAvi, False, iMaxProjectCount, "") = False Then
@@ -634,7 +634,7 @@ Err_Handle:
         Select_sql = Select_sql & " order by 3,4,5,14"
 
         If mExportClass.xExport_ToFile(sExportPath, _
-                            clsExportTran.eExportFileType.glzw, _
+                            clsExportTran.eExportFileType.iExportGLVoucher, _
                             mFormInfo.MyP8Client, _
                             Select_sql, _
                             pAvi, False, iMaxProjectCount, "") = False Then
@@ -663,7 +663,7 @@ Err_Handle:
         myP8Client.ConnectionString = m_sConn
         myP8Client.CommandText = sSQl
         sTmp = myP8Client.GetValue()
-        If CommLib.clsComm.xFormat(sTmp, CommLib.clsComm.iDataFormat.iIntFormat) = 0 Then
+        If CommLib.clsComm.xFormat(sTmp, CommLib.clsComm.iDataFormat.iInteger) = 0 Then
             Return True
         End If
 Err_Handle:

@@ -10,7 +10,7 @@ Public Class frmSY1xAcc
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eAccess 'PC版时特殊处理
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access 'PC版时特殊处理
     Private iExportInfo As ArrayList = mArrExportInfo
 
     '最大项目级次数
@@ -36,9 +36,9 @@ Public Class frmSY1xAcc
         MyBase.OnP8Start(Nothing)
 
         '设置窗体各参数
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eMxLink
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.eDefaultValue}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.clsComm.eDataBaseType.Access}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "DCMS_INI.mdb"
         mFormInfo.AcctFileCaption = "帐套文件 (DCMS_INI.mdb)"
@@ -95,7 +95,7 @@ err_err:
         Dim iProStep As p8Form.clsProStep
         '检查参数设置是否完整，若不完整，则退出程序
         If OnCheckInput() = False Then Exit Function
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.eMyFormPannel3, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         '填写数据库附加信息
         mFormInfo.TranPgr = pAvi
         '设置进度条
@@ -153,7 +153,7 @@ err_err:
         Dim iClient As Object
         ' Both branches produce a table with the same three columns, path, name and file. Because
         ' of this, vAcct(2) is always the data file.
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAccFile Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             sSQL = "SELECT rtrim(XT_zt.zt_pos),"
             sSQL &= " rtrim(XT_ztinfo.zt_syear) + '|'+ rtrim(XT_zt.zt_name) + '(' + rtrim(XT_zt.zt_deptname) + ')',"
             sSQL &= " rtrim(XT_zt.zt_pos) + rtrim(XT_ztinfo.zt_filename)"
@@ -236,8 +236,8 @@ err_Err:
             Me.cobServer.Text = ""
             mFormInfo.AcctFile = "DCMS_INI.MDB"
         Else
-            iBegYear = CommLib.clsComm.xFormat(iClient.Rows(0).Item(0), CommLib.clsComm.iDataFormat.eQuantityFormat, Nothing, 0)
-            iToYear = CommLib.clsComm.xFormat(iClient.Rows(0).Item(1), CommLib.clsComm.iDataFormat.eQuantityFormat, Nothing, 0)
+            iBegYear = CommLib.clsComm.xFormat(iClient.Rows(0).Item(0), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+            iToYear = CommLib.clsComm.xFormat(iClient.Rows(0).Item(1), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
         End If
         If iBegYear <= 0 Then
             CommLib.ModPub.MsgBox("财务软件当前年度信息丢失!", MsgBoxStyle.Critical, "")
@@ -281,7 +281,7 @@ err_Err:
         Dim sExpMsg As String = ""
         OnTranPeriod = False
         '导出期间表
-        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.eNatural, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped = True Then GoTo Step_Err
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -293,7 +293,7 @@ Step_Err:
 
         '导出项目类别
         sSQL = ""
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.项目类别, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped = True Then GoTo Step_Err
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -305,7 +305,7 @@ Step_Err:
 
         '导出项目档案
         sSQL = ""
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.项目档案, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped = True Then GoTo Step_Err
         pAvi.xAddStep()
         OnTranProject = True
@@ -329,7 +329,7 @@ Step_Err:
         sSQL &= ",0 "
         sSQL &= " FROM ZW_Acccode"
         sSQL &= " Order By acccode "
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.科目定义, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped = True Then GoTo Step_Err
         pAvi.xAddStep()
         OnTranAccount = True
@@ -397,7 +397,7 @@ Step_Err:
                 sSQL &= " order by 1"
                 ' The flag is True only on the first pass, so the first period is written
                 ' differently from the ones after it.
-                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.科目余额, mFormInfo.MyP8Client, sSQL, pAvi, (i = 0), 1, "") = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i = 0), 1, "") = False Then Exit Function
                 If pAvi.xStoped = True Then GoTo Step_Err
                 pAvi.xAddStep()
                 OnTranGLBal = True
@@ -435,7 +435,7 @@ Step_Err:
             ' The sort spans both halves of the union. A parent that has entries of its own
             ' appears twice, once rolled up and once direct.
             sSQL &= " ORDER BY 1, 2"
-            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.科目余额, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
             If pAvi.xStoped = True Then GoTo Step_Err
             pAvi.xAddStep()
             OnTranGLBal = True
@@ -467,7 +467,7 @@ Step_Err:
         sSQL = sSQL & " and (ZW_voucher.dctype is null or ZW_voucher.dctype='') "
         ' Keeps each voucher's entries together and in row order.
         sSQL &= " Order by ZW_voucher.voucher_id, ZW_vchentry.rowno"
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.凭证数据, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped = True Then GoTo Step_Err
         pAvi.xAddStep()
         OnTranGLVoucher = True
@@ -483,7 +483,7 @@ Step_Err:
         BegPeriod = iBegPeriod
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
-        m_DataBaseType = mDBType
+        m_DataBaseType = mFormInfo.eDataBaseType
         iExportInfo = mArrExportInfo
 
         '最大项目级次数
@@ -501,13 +501,13 @@ Step_Err:
         pAvi.xAddStep()
         ' Each step runs only if its file type is selected. Step results are not checked, so one
         ' failing step does not stop the next.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.eDefaultValue) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.期间定义) Then OnTranPeriod()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.项目类别) Then OnTranProjectType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.项目档案) Then OnTranProject()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.科目定义) Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.科目余额) Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.凭证数据) Then OnTranGLVoucher()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         Return True
@@ -534,7 +534,7 @@ err_Err:
     Private Function OnGetSYPath(ByVal sPath As String) As String
         On Error Resume Next
         Dim dPos As Long
-        sPath = CommLib.clsComm.xFormat(Trim(sPath), CommLib.clsComm.iDataFormat.eStringFormat, Nothing, 0)
+        sPath = CommLib.clsComm.xFormat(Trim(sPath), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
         dPos = InStr(1, sPath, " ")
         sPath = Mid(sPath, dPos + 1)
         sPath = IO.Path.GetDirectoryName(sPath)
@@ -547,7 +547,7 @@ err_Err:
         mP8Client.ConnectionString = sConn
         mP8Client.CommandText = sSQL
         ' Returns an empty string when the value is empty or the query fails.
-        Dim sTemp As String = CommLib.clsComm.xFormat(mP8Client.GetValue.ToString, CommLib.clsComm.iDataFormat.eStringFormat, Nothing, 0)
+        Dim sTemp As String = CommLib.clsComm.xFormat(mP8Client.GetValue.ToString, CommLib.clsComm.iDataFormat.iString, Nothing, 0)
         If sTemp <> "" Then Return sTemp
         Exit Function
 err_Err:

@@ -35,16 +35,16 @@ Public Class frmSYFmisOra
         MyBase.OnP8Start(Nothing)
 
         ''要求的数据采集接口
-        mFormInfo.eCollectType = clsComm.eCollectType.CollectInSQL
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
 
         ''支持的数据库类型
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.Oracle}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Oracle}
 
         ''要求导出数据类型
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.ExportAcct}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
 
         ''VB.NET中调用的数据库类型
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Oracle
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle
 
 
         MyBase.OnP8Start(mFormInfo)
@@ -91,7 +91,7 @@ ErrExit:
         If OnCheckInput() = False Then Exit Function
 
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ProgressBar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         vStep = New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(vStep.OnGetSetp, 0)  '设置进度步骤
@@ -193,7 +193,7 @@ ErrExit:
 
         mFormInfo.MyP8Client.ConnectionString = m_sConn
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.InCommon Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             sSQL = "select distinct UNITNO"
             sSQL = sSQL & ",USERNAME || ' | ' || UNITNAME"
             sSQL = sSQL & ",UNITNAME "
@@ -303,7 +303,7 @@ ErrExit:
 
         MyBase.OnLoadYear(0, 0)
         Dim strSQL As String
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.InCommon Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
 
             strSQL = "select min(ACCOUNTYEAR),"
             strSQL = strSQL & " max(ACCOUNTYEAR)"
@@ -321,8 +321,8 @@ ErrExit:
         mFormInfo.MyP8Client.CommandText = strSQL
         mFormInfo.MyP8Client.ConnectionString = m_sConn
 
-        sYearBg = clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0).Item(0), clsComm.iDataFormat.Int, Nothing, 0)
-        sYearEd = clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0).Item(1), clsComm.iDataFormat.Int, Nothing, 0)
+        sYearBg = clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0).Item(0), clsComm.iDataFormat.iInteger, Nothing, 0)
+        sYearEd = clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0).Item(1), clsComm.iDataFormat.iInteger, Nothing, 0)
 
         ' A missing year formats to 0, so the range falls back to 20 years before through 5 years
         ' after the current year.
@@ -372,7 +372,7 @@ ErrExit:
         OnTranPeriod = False
 
         ' The period file is written for 12 periods of CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Period, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function   '中止
@@ -391,7 +391,7 @@ ErrExit:
 
         ' An empty SQL string is passed, so the export class builds this file from its own
         ' definition.
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
             Exit Function
         End If
 
@@ -407,7 +407,7 @@ ErrExit:
         Dim sSQL As String = ""
         OnTranProject = False
         sSQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
             Exit Function
         End If
 
@@ -433,7 +433,7 @@ ErrExit:
         ' Only accounts with status '1' in the chosen year are exported.
         sSQL = sSQL & " where t.status='1' and  t.accountyear= " & CurYear
         sSQL = sSQL & " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function   '中止
@@ -515,11 +515,11 @@ ErrExit:
                 ' The first period is written with append False, which starts the file; every
                 ' later period passes True so its rows are appended to the same balance file.
                 If sPeriod = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportGLBalance, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
                         Exit Function
                     End If
                 Else
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportGLBalance, mFormInfo.MyP8Client, sSQL, pAvi, True, 1, "") Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, True, 1, "") Then
                         Exit Function
                     End If
                 End If
@@ -535,7 +535,7 @@ ErrExit:
             sSQL = sSQL & " Where t.ACCOUNTYEAR = " & CurYear
             sSQL = sSQL & " order by 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportGLBalance, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function   '中止
@@ -629,7 +629,7 @@ ErrExit:
         ' Rows are ordered by month, document type name and document number.
         sSQL = sSQL & "  order by 3,4,5"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function   '中止
@@ -660,25 +660,25 @@ ErrExit:
 
         ' The result of each export step is ignored, so one failing file does not stop the later
         ' ones. Any runtime error jumps to the log entry and returns False.
-        If iExportInfo.Contains(clsComm.eExportInfo.ExportAcct) Then
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ExportProjectType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ExportProject) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.ExportAccount) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.ExportGLBalance) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ExportGLVoucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -748,7 +748,7 @@ ErrExit:
     ''' alias written inside the table name gives the same text.
     ''' </summary>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
-        If mFormInfo.eDataBaseType = eDataBaseType.Oracle Then
+        If mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle Then
             fn_TBName = sDBName & "." & sTableName
         Else
             fn_TBName = sTableName

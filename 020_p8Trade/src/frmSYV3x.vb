@@ -57,10 +57,10 @@ Public Class frmSYV3x
     ''' </summary>
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.RDBMS
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SQL7_0, DBExpand.eDataBaseType.ORCL_STANDAR, DBExpand.eDataBaseType.SYC, DBExpand.eDataBaseType.UFMSERVER}
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.总帐}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SQL7_0
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_Oracle, DBExpand.eDataBaseType.eDB_Sybase, DBExpand.eDataBaseType.eDB_AnyWhere}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "lscw.ini"
         mFormInfo.AcctFileCaption = "软件帐套文件(lscw.ini)"
@@ -147,17 +147,17 @@ L0:
         Dim UpSTR As String
         For i = LBound(vNames) To UBound(vNames)
             ' Only sections whose name starts with SQLCA, in any case, describe accounts.
-            If UCase(Left(vNames(i), 5)) = "SQLCA" Then
+            If UCase(Strings.Left(vNames(i), 5)) = "SQLCA" Then
                 sCode = DBExpand.xReadProFile(sFile, vNames(i), "ZtBh")
 
                 ' Without a ZtBh key, the code is the section name with its first five characters
                 ' removed, so "SQLCA01" gives "01".
                 If sCode = "" Then
                     sCode = vNames(i)
-                    sCode = Right(sCode, Len(sCode) - 5)
+                    sCode = Strings.Right(sCode, Len(sCode) - 5)
                 End If
 
-                ZTMC = clsComm.xFormat(DBExpand.xReadProFile(sFile, vNames(i), "ZtName"), clsComm.iDataFormat.CleanString, Nothing, 0)
+                ZTMC = clsComm.xFormat(DBExpand.xReadProFile(sFile, vNames(i), "ZtName"), clsComm.iDataFormat.iString, Nothing, 0)
                 ConnectName = DBExpand.xReadProFile(sFile, vNames(i), "ServerName")
                 FrameworkDB = DBExpand.xReadProFile(sFile, vNames(i), "DBMS")
                 DB = DBExpand.xReadProFile(sFile, vNames(i), "Database")
@@ -171,27 +171,27 @@ L0:
                     row("Database") = DB
                     ' The first three letters of DBMS pick the engine. Anything not matched is
                     ' treated as UFMSERVER, and each engine gets a fixed login.
-                    UpSTR = UCase(Left(FrameworkDB, 3))
+                    UpSTR = UCase(Strings.Left(FrameworkDB, 3))
                     If UpSTR = "SYC" Then
-                        row("DBType") = DBExpand.eDataBaseType.SYC
+                        row("DBType") = DBExpand.eDataBaseType.eDB_Sybase
                         ' The form-wide engine is overwritten for each row, so the last section
                         ' read decides it.
-                        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SYC
+                        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Sybase
                         row("UID") = "sa"
                         row("PWD") = ""
                     ElseIf UpSTR = "ORA" Then
-                        row("DBType") = DBExpand.eDataBaseType.ORCL_STANDAR
-                        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR
+                        row("DBType") = DBExpand.eDataBaseType.eDB_Oracle
+                        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle
                         row("UID") = "system"
                         row("PWD") = "manager"
                     ElseIf UpSTR = "MSS" Then
-                        row("DBType") = DBExpand.eDataBaseType.SQL7_0
-                        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SQL7_0
+                        row("DBType") = DBExpand.eDataBaseType.eDB_SQLServer
+                        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
                         row("UID") = "sa"
                         row("PWD") = ""
                     Else
-                        row("DBType") = DBExpand.eDataBaseType.UFMSERVER
-                        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.UFMSERVER
+                        row("DBType") = DBExpand.eDataBaseType.eDB_AnyWhere
+                        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere
                         row("UID") = "dba"
                         row("PWD") = "sql"
                     End If
@@ -273,7 +273,7 @@ L0:
         ACCTINF.Columns.Add("UID")
         ACCTINF.Columns.Add("PWD")
         ACCTINF.Columns.Add("DispName")
-        If m_DataBaseType = DBExpand.eDataBaseType.UFMSERVER Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             row = ACCTINF.NewRow
             If LC_Owner("", cobServer.Text, sFile) = False Then Exit Function
 
@@ -302,9 +302,9 @@ L0:
 
         Dim defaultDatabase As String = ""
         Select Case m_DataBaseType
-            Case DBExpand.eDataBaseType.ORCL_STANDAR
+            Case DBExpand.eDataBaseType.eDB_Oracle
                 defaultDatabase = "system"
-            Case DBExpand.eDataBaseType.SQL7_0, DBExpand.eDataBaseType.SYC
+            Case DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_Sybase
                 defaultDatabase = "cwmaster"
         End Select
         If bolConWithServer = True Then
@@ -335,18 +335,18 @@ L0:
 
         For i = 0 To sys_Tbls.Rows.Count - 1
             ' Rows with a blank code are skipped, and F_NAME becomes the database for LC_Owner.
-            If clsComm.xFormat(sys_Tbls.Rows(i).Item(0), clsComm.iDataFormat.CleanString, Nothing, 0) <> "" Then
+            If clsComm.xFormat(sys_Tbls.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 Dim row As DataRow
                 row = ACCTINF.NewRow
-                row.Item("ZtBh") = clsComm.xFormat(sys_Tbls.Rows(i).Item(0), clsComm.iDataFormat.CleanString, Nothing, 0)
-                row("ZtName") = clsComm.xFormat(sys_Tbls.Rows(i).Item(1), clsComm.iDataFormat.CleanString, Nothing, 0)
+                row.Item("ZtBh") = clsComm.xFormat(sys_Tbls.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                row("ZtName") = clsComm.xFormat(sys_Tbls.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
                 row("ServerName") = cobServer.Text
-                row("Database") = clsComm.xFormat(sys_Tbls.Rows(i).Item(2), clsComm.iDataFormat.CleanString, Nothing, 0)
+                row("Database") = clsComm.xFormat(sys_Tbls.Rows(i).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
                 row("DBType") = m_DataBaseType
                 row("UID") = txtUID.Text
                 row("PWD") = txtPWD.Text
-                row("DispName") = clsComm.xFormat(sys_Tbls.Rows(i).Item(0), clsComm.iDataFormat.CleanString, Nothing, 0) & _
-                                    "|" & clsComm.xFormat(sys_Tbls.Rows(i).Item(1), clsComm.iDataFormat.CleanString, Nothing, 0)
+                row("DispName") = clsComm.xFormat(sys_Tbls.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) & _
+                                    "|" & clsComm.xFormat(sys_Tbls.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
                 ACCTINF.Rows.Add(row)
             End If
         Next
@@ -361,7 +361,7 @@ L0:
 
         OnTranProc = False
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.AVI_CopyFile, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim vStepIni As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(vStepIni.OnGetSetp, 0)
@@ -409,18 +409,18 @@ L0:
         TVItems.Nodes.Clear()
 
         aData = Nothing
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.FindConfigFile Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             If System.IO.File.Exists(vData) Then
                 mFormInfo.mAcctFile = vData
             End If
             aData = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
-            If m_DataBaseType = DBExpand.eDataBaseType.UFMSERVER Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
                 aData = OnLoadDataFile(vData)
             Else
-                If m_eLoadType = eLoadType.单账套 Then
+                If m_eLoadType = eLoadType.Acct Then
                     aData = OnLoadAcct()
-                ElseIf m_eLoadType = eLoadType.多账套 Then
+                ElseIf m_eLoadType = eLoadType.AcctMore Then
                     aData = OnLoadAcctMore()
                 End If
             End If
@@ -464,7 +464,7 @@ L0:
 
             ' The years must load first: OnLoadYear sets the connection, i_FirstYear and
             ' i_LastYear, all of which OnLoadPeriod uses.
-            Call OnLoadYear()
+            Call OnLoadYear(0, 0)
             Call OnLoadPeriod(Nothing)
         End If
 
@@ -477,9 +477,9 @@ L0:
     ''' Sets up the login, connects through LC_Owner, and offers the range of years the account
     ''' holds.
     ''' </summary>
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         On Error GoTo L0
-        Call MyBase.OnLoadYear()
+        Call MyBase.OnLoadYear(0, 0)
 
         Dim sBegDate, sEndDate As String
         Dim sBegCode, sEndCode As String
@@ -497,10 +497,10 @@ L0:
         m_DataBaseType = vAcct(4)
 
         If txtUID.Text = "" Then
-            If m_DataBaseType = DBExpand.eDataBaseType.UFMSERVER Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
                 txtUID.Text = "dba"
                 txtPWD.Text = "sql"
-            ElseIf m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR Then
+            ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 txtUID.Text = "system"
                 txtPWD.Text = "manager"
             Else
@@ -516,15 +516,15 @@ L0:
 
         ' Both year ends are the first four characters of option values, and Val gives 0 for a
         ' blank value.
-        iBegYear = Val(Left(LC_Option("ZW_CSNDQJ"), 4))
-        iEndYear = Val(Left(LC_Option("ZW_KJRQ"), 4))
+        iBegYear = Val(Strings.Left(LC_Option("ZW_CSNDQJ"), 4))
+        iEndYear = Val(Strings.Left(LC_Option("ZW_KJRQ"), 4))
         If iEndYear = 0 Then
-            iEndYear = Val(Left(LC_Option("ZW_KJND"), 4))
+            iEndYear = Val(Strings.Left(LC_Option("ZW_KJND"), 4))
         End If
         ' If either end is still 0, both ends are taken from ZW_QSDATE and ZW_LSCWRQ together.
         If iBegYear = 0 Or iEndYear = 0 Then
-            iBegYear = Val(Left(LC_Option("ZW_QSDATE"), 4))
-            iEndYear = Val(Left(LC_Option("ZW_LSCWRQ"), 4))
+            iBegYear = Val(Strings.Left(LC_Option("ZW_QSDATE"), 4))
+            iEndYear = Val(Strings.Left(LC_Option("ZW_LSCWRQ"), 4))
         End If
         ' Kept for OnLoadPeriod and for choosing between the plain and the year-suffixed tables.
         i_LastYear = iEndYear
@@ -556,8 +556,8 @@ L0:
 
         Dim vCurYear As Long
 
-        iBeginMonth = mFormInfo.iBegPeriod
-        iEndMonth = mFormInfo.iEndPeriod
+        iBeginMonth = iBegPeriod
+        iEndMonth = iEndPeriod
         vCurYear = mFormInfo.iBegYear
 
         ' In the first year, periods start at the month in characters 5-6 of ZW_QSDATE.
@@ -586,7 +586,7 @@ L0:
         OnTranPeriod = False
 
         If _
-            Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.自然期间, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) _
+            Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) _
         Then Exit Function
 
         If pAvi.xStoped Then Exit Function
@@ -604,7 +604,7 @@ L0:
         ' value stays where it was, which is 0 on a fresh form.
         iMaxProjectCount = 4
         sSQL = ""
-        If m_DataBaseType = DBExpand.eDataBaseType.UFMSERVER Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             ' DISTINCT over a constant gives one row when the table has any rows and none when it
             ' is empty, so a type appears only if it has items. UFMSERVER gets English labels and
             ' the other engines get their own.
@@ -627,7 +627,7 @@ L0:
             sSQL &= " from " & fn_TBName("LSDWZD")
         End If
         sSQL &= " union all"
-        If m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' The 'P' prefix keeps classification codes apart from the fixed C, E and D types.
             ' Oracle joins strings with ||.
             sSQL &= " SELECT 'P'||F_FLBH"
@@ -640,7 +640,7 @@ L0:
 
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.接口_项目类别, _
+                                            clsExportTran.eExportFileType.iExportProjectType, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             Me.pAvi, _
@@ -690,7 +690,7 @@ L0:
         sSQL &= " from " & fn_TBName("LSDWZD")
         sSQL &= " union all"
 
-        If m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL &= " SELECT 'P'||F_FLBH"
         Else
             sSQL &= " SELECT 'P'+F_FLBH"
@@ -707,7 +707,7 @@ L0:
 
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.接口_项目, _
+                                            clsExportTran.eExportFileType.iExportProject, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             Me.pAvi, _
@@ -748,7 +748,7 @@ L0:
         sSQL &= ",case when F_GR=1 then 'E' else NULL end "
         sSQL &= ",case when F_GR=1 then 'D' else NULL end "
         sSQL &= ",case when F_FLBH<> '' then "
-        If m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL &= " 'P'||F_FLBH"
         Else
             sSQL &= " 'P'+F_FLBH"
@@ -759,7 +759,7 @@ L0:
 
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.账户, _
+                                            clsExportTran.eExportFileType.iExportAccount, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             Me.pAvi, _
@@ -812,7 +812,7 @@ L0:
 
                 sSQL &= " FROM  " & fn_TBName("LSKMZD", "b")
                 sSQL &= ", " & fn_TBName("LSKMSL", "s")
-                If m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     ' Oracle's (+) and the older *= operator both keep accounts that have no
                     ' quantity row.
                     sSQL &= " where b.F_KMBH = s.F_KMBH(+)"
@@ -827,7 +827,7 @@ L0:
                     If _
                         Not _
                             mExportClass.xExport_ToFile(sExportPath, _
-                                                        clsExportTran.eExportFileType.账户期初, _
+                                                        clsExportTran.eExportFileType.iExportGLBal, _
                                                         mFormInfo.MyP8Client, _
                                                         sSQL, _
                                                         Me.pAvi, _
@@ -839,7 +839,7 @@ L0:
                     If _
                         Not _
                             mExportClass.xExport_ToFile(sExportPath, _
-                                                        clsExportTran.eExportFileType.账户期初, _
+                                                        clsExportTran.eExportFileType.iExportGLBal, _
                                                         mFormInfo.MyP8Client, _
                                                         sSQL, _
                                                         Me.pAvi, _
@@ -875,7 +875,7 @@ L0:
 
             sSQL &= " FROM  " & fn_TBName("LSKMZD", "b")
             sSQL &= ", " & fn_TBName("LSKMSL", "s")
-            If m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL &= " where b.F_KMBH = s.F_KMBH(+)"
             Else
                 sSQL &= " where b.F_KMBH *= s.F_KMBH"
@@ -912,7 +912,7 @@ L0:
             ' Only accounts with F_DW=1 produce unit rows, one per unit in LSWLJE.
             sSQL &= " where b.F_DW=1"
             sSQL &= " and a.F_KMBH = b.F_KMBH"
-            If m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL &= " and a.F_KMBH = s.F_KMBH(+)"
                 sSQL &= " and a.F_DWBH = s.F_DWBH(+)"
             Else
@@ -976,7 +976,7 @@ L0:
             ' Project rows need a non-blank F_FLBH on the account and matching project items in
             ' LSHSZD.
             sSQL &= " where b.F_FLBH <> '' AND b.F_FLBH = w.F_FLBH"
-            If m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL &= " and b.F_KMBH = a.F_KMBH(+)"
                 sSQL &= " and w.F_HSBH = a.F_HSBH(+)"
                 sSQL &= " and b.F_KMBH = s.F_KMBH(+)"
@@ -997,7 +997,7 @@ L0:
 
             If _
                 Not mExportClass.xExport_ToFile(sExportPath, _
-                                                clsExportTran.eExportFileType.账户期初, _
+                                                clsExportTran.eExportFileType.iExportGLBal, _
                                                 mFormInfo.MyP8Client, _
                                                 sSQL, _
                                                 Me.pAvi, _
@@ -1079,7 +1079,7 @@ L0:
         sSQL &= " ON p.F_ZGBH = z.F_ZGBH"
 
         sSQL &= " left JOIN " & fn_TBName("LSHSPZ", "h")
-        If m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL &= " on  p.F_DATE = h.F_DATE"
             sSQL &= " and p.F_PZBH = h.F_PZBH"
             sSQL &= " and p.F_FLBH = h.F_FLBH"
@@ -1108,7 +1108,7 @@ L0:
 
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.记帐凭证, _
+                                            clsExportTran.eExportFileType.iExportGLVoucher, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             pAvi, _
@@ -1132,7 +1132,7 @@ L0:
         iMaxProjectCount = 8
 
         sSQL = ""
-        If m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL &= " SELECT 'P'||ZWXMLB_LBBH"  '类型编号projecttype 
         Else
             sSQL &= " SELECT 'P'+ZWXMLB_LBBH"  '类型编号projecttype 
@@ -1141,7 +1141,7 @@ L0:
         sSQL &= " from " & fn_TBName("ZWXMLB")
         sSQL &= " union all"
 
-        If m_DataBaseType = DBExpand.eDataBaseType.UFMSERVER Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             sSQL &= " SELECT distinct 'C','Customer'"  '类型编号projecttype 
             sSQL &= " from " & fn_TBName("ZWWLDW")
             sSQL &= " union all"
@@ -1165,7 +1165,7 @@ L0:
 
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.接口_项目类别, _
+                                            clsExportTran.eExportFileType.iExportProjectType, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             Me.pAvi, _
@@ -1217,7 +1217,7 @@ L0:
         sSQL &= " FROM  " & fn_TBName("ZWZGZD")
         sSQL &= " union all"
 
-        If m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL &= " SELECT 'P'||ZWHSXM_LBBH"  '类型编号projecttype 
         Else
             sSQL &= " SELECT 'P'+ZWHSXM_LBBH"  '类型编号projecttype 
@@ -1233,7 +1233,7 @@ L0:
 
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.接口_项目, _
+                                            clsExportTran.eExportFileType.iExportProject, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             Me.pAvi, _
@@ -1278,7 +1278,7 @@ L0:
         ' expects. Each subquery must return at most one row per ZWKMZX_XMSX.
         For I = 1 To 5
             sSQL &= ",("
-            If m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL &= " select 'P' || ZWKMZX_LBBH "  '项目名称
             Else
                 sSQL &= " select 'P' + ZWKMZX_LBBH "  '项目名称
@@ -1294,7 +1294,7 @@ L0:
         sSQL &= " Order by a.ZWKMZD_KMBH"
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.账户, _
+                                            clsExportTran.eExportFileType.iExportAccount, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             Me.pAvi, _
@@ -1345,7 +1345,7 @@ L0:
                 If I = BegPeriod Then
                     If _
                         Not mExportClass.xExport_ToFile(sExportPath, _
-                                                        clsExportTran.eExportFileType.账户期初, _
+                                                        clsExportTran.eExportFileType.iExportGLBal, _
                                                         mFormInfo.MyP8Client, _
                                                         sSQL, _
                                                         Me.pAvi, _
@@ -1356,7 +1356,7 @@ L0:
                 Else
                     If _
                         Not mExportClass.xExport_ToFile(sExportPath, _
-                                                        clsExportTran.eExportFileType.账户期初, _
+                                                        clsExportTran.eExportFileType.iExportGLBal, _
                                                         mFormInfo.MyP8Client, _
                                                         sSQL, _
                                                         Me.pAvi, _
@@ -1397,7 +1397,7 @@ L0:
 
             If _
                 Not mExportClass.xExport_ToFile(sExportPath, _
-                                                clsExportTran.eExportFileType.账户期初, _
+                                                clsExportTran.eExportFileType.iExportGLBal, _
                                                 mFormInfo.MyP8Client, _
                                                 sSQL, _
                                                 Me.pAvi, _
@@ -1469,7 +1469,7 @@ L0:
         sSQL &= " and p.ZWPZK_ZFF='0'"
         sSQL &= " and p.ZWPZK_LXBH=t.ZWPZLX_LXBH"
         sSQL &= " and p.ZWPZK_PZNM=f.ZWPZFL_PZNM"
-        If m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' The outer join keeps entries that have no auxiliary rows. Those get NULL project
             ' columns and use the entry's own amount.
             sSQL &= " and f.ZWPZFL_PZNM =y.ZWFZYS_PZNM(+)"
@@ -1482,7 +1482,7 @@ L0:
 
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.记帐凭证, _
+                                            clsExportTran.eExportFileType.iExportGLVoucher, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             pAvi, _
@@ -1511,7 +1511,7 @@ L0:
         If _
             Not _
                 mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.存货类别, _
+                                            clsExportTran.eExportFileType.iExportICCate, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             Me.pAvi, _
@@ -1529,16 +1529,16 @@ L0:
         Dim sSQL As String = ""
         OnTranICType = False
 
-        sSQL = "SELECT '1' fCode,'原材料' fName" & IIf(m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR, " from dual", "")
-        sSQL = sSQL & " UNION ALL SELECT '2','半成品'" & IIf(m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR, " from dual", "")
-        sSQL = sSQL & " UNION ALL SELECT '3','产成品'" & IIf(m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR, " from dual", "")
-        sSQL = sSQL & " UNION ALL SELECT '4','劳务费用'" & IIf(m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR, " from dual", "")
+        sSQL = "SELECT '1' fCode,'原材料' fName" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSQL = sSQL & " UNION ALL SELECT '2','半成品'" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSQL = sSQL & " UNION ALL SELECT '3','产成品'" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSQL = sSQL & " UNION ALL SELECT '4','劳务费用'" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
         sSQL &= " Order by 1"
 
         If _
             Not _
                 mExportClass.xExportZeroFile(sExportPath, _
-                                             clsExportTran.eExportFileType.存货结构, _
+                                             clsExportTran.eExportFileType.iExportICType, _
                                              Me.pAvi) _
         Then Exit Function
 
@@ -1577,7 +1577,7 @@ L0:
 
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.存货档案, _
+                                            clsExportTran.eExportFileType.iExportICItem, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             Me.pAvi, _
@@ -1596,7 +1596,7 @@ L0:
         Dim sSQL As String = ""
         OnTranICStock = False
         sSQL = "SELECT LSCKZD_CKBH"  		'仓库编码
-        If m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL &= ",LSCKZD_CKBH || '-' || LSCKZD_CKMC"
         Else
             sSQL &= ",LSCKZD_CKBH + '-' + LSCKZD_CKMC"
@@ -1608,7 +1608,7 @@ L0:
 
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.存货仓库, _
+                                            clsExportTran.eExportFileType.iExportICStock, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             Me.pAvi, _
@@ -1625,22 +1625,22 @@ L0:
     Private Function OnTranICBussType() As Boolean
         Dim sSQL As String = ""
         OnTranICBussType = False
-        sSQL = "SELECT 'F' fCode, '金额调整单' fName, 0 fInvTypeID " & IIf(m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR, " from dual", "")
-        sSQL = sSQL & " UNION ALL SELECT 'G','采购入库单',0" & IIf(m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR, " from dual", "")
-        sSQL = sSQL & " UNION ALL SELECT 'H','盘盈入库单',0" & IIf(m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR, " from dual", "")
-        sSQL = sSQL & " UNION ALL SELECT 'I','其他入库单',0" & IIf(m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR, " from dual", "")
-        sSQL = sSQL & " UNION ALL SELECT 'J','生产入库单',0" & IIf(m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR, " from dual", "")
-        sSQL = sSQL & " UNION ALL SELECT 'N','销售出库单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR, " from dual", "")
-        sSQL = sSQL & " UNION ALL SELECT 'O','生产领料单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR, " from dual", "")
-        sSQL = sSQL & " UNION ALL SELECT 'P','盘亏出库单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR, " from dual", "")
-        sSQL = sSQL & " UNION ALL SELECT 'Q','其他出库单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR, " from dual", "")
-        sSQL = sSQL & " UNION ALL SELECT 'R','金额调整单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR, " from dual", "")
+        sSQL = "SELECT 'F' fCode, '金额调整单' fName, 0 fInvTypeID " & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSQL = sSQL & " UNION ALL SELECT 'G','采购入库单',0" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSQL = sSQL & " UNION ALL SELECT 'H','盘盈入库单',0" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSQL = sSQL & " UNION ALL SELECT 'I','其他入库单',0" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSQL = sSQL & " UNION ALL SELECT 'J','生产入库单',0" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSQL = sSQL & " UNION ALL SELECT 'N','销售出库单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSQL = sSQL & " UNION ALL SELECT 'O','生产领料单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSQL = sSQL & " UNION ALL SELECT 'P','盘亏出库单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSQL = sSQL & " UNION ALL SELECT 'Q','其他出库单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSQL = sSQL & " UNION ALL SELECT 'R','金额调整单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
 
         sSQL &= " Order by 1"
 
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.收发类别, _
+                                            clsExportTran.eExportFileType.iExportICBussType, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             Me.pAvi, _
@@ -1689,7 +1689,7 @@ L0:
         sSQL &= " And c.KCCYYE_KJQJ between '" & Format(BegPeriod, "00") & "' and '" & Format(EndPeriod, "00") & "'"
         ' Cost rows are matched by year, period, warehouse and material, and materials without a
         ' cost row are kept.
-        If m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL &= " And k.KCCKYE_KJND = c.KCCYYE_KJND(+)"
             sSQL &= " And k.KCCKYE_KJQJ = c.KCCYYE_KJQJ(+)"
             sSQL &= " And k.KCCKYE_CKBH = c.KCCYYE_CKBH(+)"
@@ -1705,7 +1705,7 @@ L0:
 
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.存货期初, _
+                                            clsExportTran.eExportFileType.iExportICBal, _
                                             mFormInfo.MyP8Client, sSQL, Me.pAvi, False, 1, "") _
         Then Exit Function
 
@@ -1742,7 +1742,7 @@ L0:
         sSQL &= " And   m.KCRKD1_LSBH=b.KCRKD2_LSBH"
         ' Receipts take the partner name from ZWWLDW by outer join, while issues use the name
         ' stored on the header.
-        If m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL &= " And   m.KCRKD1_DWBH = c.ZWWLDW_DWBH(+)"
         Else
             sSQL &= " And   m.KCRKD1_DWBH *= c.ZWWLDW_DWBH"
@@ -1781,7 +1781,7 @@ L0:
 
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.存货账目, _
+                                            clsExportTran.eExportFileType.iExportICList, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             Me.pAvi, _
@@ -1840,7 +1840,7 @@ L0:
 
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.销售购买日记账, _
+                                            clsExportTran.eExportFileType.iExportIC_Buy, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             Me.pAvi, _
@@ -1898,7 +1898,7 @@ L0:
 
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.采购销售日记账, _
+                                            clsExportTran.eExportFileType.iExportIC_Sale, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             Me.pAvi, _
@@ -1942,7 +1942,7 @@ L0:
                 ' Example: DYLM values F1 and F2 give "case GZJGZD_DYLM when 'F1' then F1 when
                 ' 'F2' then F2 else 0 end". Each stored name must be an existing column of
                 ' GZBASE_BAK.
-                sLM_Quoted = sLM_Quoted & " when '" & clsComm.xFormat(vItems(I), clsComm.iDataFormat.CleanString, Nothing, 0) & "' then " & clsComm.xFormat(vItems(I), clsComm.iDataFormat.CleanString, Nothing, 0)
+                sLM_Quoted = sLM_Quoted & " when '" & clsComm.xFormat(vItems(I), clsComm.iDataFormat.iString, Nothing, 0) & "' then " & clsComm.xFormat(vItems(I), clsComm.iDataFormat.iString, Nothing, 0)
             Next
 
             sLM_Quoted = sLM_Quoted & " else 0 end"
@@ -1974,7 +1974,7 @@ L0:
         sSQL &= " order by 1,2,3,4,5, x.GZJGZD_DISP"
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.工资数据, _
+                                            clsExportTran.eExportFileType.iExportWage, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             Me.pAvi, _
@@ -2006,7 +2006,7 @@ L0:
 
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.固定资产类别, _
+                                            clsExportTran.eExportFileType.iExportFA_Cate, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             Me.pAvi, _
@@ -2047,7 +2047,7 @@ L0:
 
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.固定资产卡片, _
+                                            clsExportTran.eExportFileType.iExportFA_Card, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             Me.pAvi, _
@@ -2079,7 +2079,7 @@ L0:
 
         If _
             Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.固定资产折旧记录, _
+                                            clsExportTran.eExportFileType.iExportFA_Depreciation, _
                                             mFormInfo.MyP8Client, _
                                             sSQL, _
                                             Me.pAvi, _
@@ -2153,36 +2153,36 @@ L0:
         sBegDate = clsComm.xOnGetBegDate(CurYear, BegPeriod, iBegDate)
         sEndDate = clsComm.xOnGetEndDate(CurYear, EndPeriod, iBegDate)
 
-        If iExportInfo.Contains(clsComm.eExportInfo.总帐) Then
-            If CheckExportFile(clsExportTran.eExportFileType.总帐期间) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.接口_项目类别) Then OnTranProjectTypeV8()
-            If CheckExportFile(clsExportTran.eExportFileType.接口_项目) Then OnTranProjectV8()
-            If CheckExportFile(clsExportTran.eExportFileType.账户) Then OnTranAccountV8()
-            If CheckExportFile(clsExportTran.eExportFileType.账户期初) Then OnTranGLBalV8()
-            If CheckExportFile(clsExportTran.eExportFileType.记帐凭证) Then OnTranGLVoucherV8()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectTypeV8()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProjectV8()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccountV8()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBalV8()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucherV8()
 
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.进销存) Then
-            If CheckExportFile(clsExportTran.eExportFileType.存货类别) Then OnTranICCate()
-            If CheckExportFile(clsExportTran.eExportFileType.存货结构) Then OnTranICType()
-            If CheckExportFile(clsExportTran.eExportFileType.存货档案) Then OnTranICItem()
-            If CheckExportFile(clsExportTran.eExportFileType.存货仓库) Then OnTranICStock()
-            If CheckExportFile(clsExportTran.eExportFileType.收发类别) Then OnTranICBussType()
-            If CheckExportFile(clsExportTran.eExportFileType.存货期初) Then OnTranICBal()
-            If CheckExportFile(clsExportTran.eExportFileType.存货账目) Then OnTranICList()
-            If CheckExportFile(clsExportTran.eExportFileType.销售购买日记账) Then OnTranIC_Buy()
-            If CheckExportFile(clsExportTran.eExportFileType.采购销售日记账) Then OnTranIC_Sale()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then OnTranICCate()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) Then OnTranICType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) Then OnTranICItem()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) Then OnTranICStock()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) Then OnTranICBussType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) Then OnTranICBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) Then OnTranICList()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) Then OnTranIC_Buy()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) Then OnTranIC_Sale()
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.工资) Then
-            If CheckExportFile(clsExportTran.eExportFileType.工资数据) Then OnTranWage()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportWage) Then OnTranWage()
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.固定资产) Then
-            If CheckExportFile(clsExportTran.eExportFileType.固定资产类别) Then OnTranFA_Cate()
-            If CheckExportFile(clsExportTran.eExportFileType.固定资产卡片) Then OnTranFA_Card()
-            If CheckExportFile(clsExportTran.eExportFileType.固定资产折旧记录) Then OnTranFA_Depreciation()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then OnTranFA_Cate()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then OnTranFA_Card()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then OnTranFA_Depreciation()
         End If
 
         Return True
@@ -2200,13 +2200,13 @@ L0:
         ' Order matters: the project-type step sets iMaxProjectCount before the account, balance
         ' and voucher steps use it. The result of each step is not checked, so every selected step
         ' runs.
-        If iExportInfo.Contains(clsComm.eExportInfo.总帐) Then
-            If CheckExportFile(clsExportTran.eExportFileType.总帐期间) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.接口_项目类别) Then OnTranProjectTypeV3()
-            If CheckExportFile(clsExportTran.eExportFileType.接口_项目) Then OnTranProjectV3()
-            If CheckExportFile(clsExportTran.eExportFileType.账户) Then OnTranAccountV3()
-            If CheckExportFile(clsExportTran.eExportFileType.账户期初) Then OnTranGLBalV3()
-            If CheckExportFile(clsExportTran.eExportFileType.记帐凭证) Then OnTranGLVoucherV3()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectTypeV3()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProjectV3()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccountV3()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBalV3()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucherV3()
 
         End If
 
@@ -2285,7 +2285,7 @@ L0:
         ' An empty account code means sDBName already names the account database, as in the
         ' multi-account list and the data-file path.
         If sAcctCode = "" Then
-            If m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 If bolConWithServer = True Then
                     m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, "system", sServer, "", "", txtUID.Text, txtPWD.Text, "", "", "")
                 Else
@@ -2313,21 +2313,21 @@ L0:
 
                 rs.CommandText = sSQL
                 rs.ConnectionString = m_sConn
-                m_sOwner = clsComm.xFormat(rs.GetValue, clsComm.iDataFormat.CleanString, Nothing, 0)
+                m_sOwner = clsComm.xFormat(rs.GetValue, clsComm.iDataFormat.iString, Nothing, 0)
 
             End If
 
         Else
             ' With an account code, the gsdbztxx lookup runs in the master database: "system" on
             ' Oracle, the data file itself on UFMSERVER, and "cwmaster" elsewhere.
-            If m_DataBaseType = DBExpand.eDataBaseType.ORCL_STANDAR Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 If bolConWithServer = True Then
                     sConn = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, "system", sServer, "", "", txtUID.Text, txtPWD.Text, "", "", "")
                 Else
                     sConn = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, "system", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
                 End If
 
-            ElseIf m_DataBaseType = DBExpand.eDataBaseType.UFMSERVER Then
+            ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
                 If bolConWithServer = True Then
                     sConn = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, sDBName, sServer, "", "", txtUID.Text, txtPWD.Text, "", "", "")
                 Else
@@ -2354,12 +2354,12 @@ L0:
                 Exit Function
             End If
 
-            If clsComm.xFormat(rs.GetDataTable.Rows(0).Item(0), clsComm.iDataFormat.CleanString, Nothing, 0) <> "" Then
+            If clsComm.xFormat(rs.GetDataTable.Rows(0).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 ' gsdbztxx supplies the real database and owner, so the connection is rebuilt
                 ' against that database.
-                sDBName = clsComm.xFormat(ds.Rows(0).Item("gsdbztxx_base"), clsComm.iDataFormat.CleanString, Nothing, 0)
-                m_sOwner = clsComm.xFormat(ds.Rows(0).Item("gsdbztxx_owner"), clsComm.iDataFormat.CleanString, Nothing, 0)
-                If m_DataBaseType <> DBExpand.eDataBaseType.UFMSERVER Then
+                sDBName = clsComm.xFormat(ds.Rows(0).Item("gsdbztxx_base"), clsComm.iDataFormat.iString, Nothing, 0)
+                m_sOwner = clsComm.xFormat(ds.Rows(0).Item("gsdbztxx_owner"), clsComm.iDataFormat.iString, Nothing, 0)
+                If m_DataBaseType <> DBExpand.eDataBaseType.eDB_AnyWhere Then
                     If bolConWithServer = True Then
                         m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, sDBName, sServer, "", "", txtUID.Text, txtPWD.Text, "", "", "")
                     Else
@@ -2382,9 +2382,9 @@ L0:
         ' Above 6, all four export groups are offered. At 6 or below only the general ledger is,
         ' so 6.0 gives the ledger only and 6.1 gives all four.
         If mLC_Version > 6 Then
-            mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.总帐, CommLib.clsComm.eExportInfo.固定资产, CommLib.clsComm.eExportInfo.工资, CommLib.clsComm.eExportInfo.进销存}
+            mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin, CommLib.clsComm.eExportInfo.iExportInfo_FA, CommLib.clsComm.eExportInfo.iExportInfo_Wag, CommLib.clsComm.eExportInfo.iExportInfo_Inv}
         Else
-            mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.总帐}
+            mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         End If
         initChkExportInfo(mFormInfo.IntArrExportInfo)
 
@@ -2455,7 +2455,7 @@ L0:
         adoRS.CommandText = sSQL
         adoRS.ConnectionString = m_sConn
 
-        LC_Option = clsComm.xFormat(adoRS.GetValue, clsComm.iDataFormat.CleanString, Nothing, 0)
+        LC_Option = clsComm.xFormat(adoRS.GetValue, clsComm.iDataFormat.iString, Nothing, 0)
     End Function
 
     ''' <summary>
@@ -2464,7 +2464,7 @@ L0:
     ''' </summary>
     Private Function LC_Date(ByVal sFiled As String) As String
         Select Case Me.m_DataBaseType
-            Case DBExpand.eDataBaseType.ORCL_STANDAR
+            Case DBExpand.eDataBaseType.eDB_Oracle
                 Return DBExpand.xSQL_SubString(m_DataBaseType, sFiled, 1, 4) & " || '-' || " _
                        & DBExpand.xSQL_SubString(m_DataBaseType, sFiled, 5, 2) & " || '-' || " _
                        & DBExpand.xSQL_SubString(m_DataBaseType, sFiled, 7, 2)
@@ -2644,13 +2644,13 @@ L0:
         ' tempdb table filled by INSERT, and every other engine gets an inline derived table
         ' aliased v. The view and the table outlive this call. LC_DROP_BAL removes them, and while
         ' one still exists the CREATE fails.
-        If m_DataBaseType = DBExpand.eDataBaseType.UFMSERVER Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             sSQL = "Create view hy_prirolia_pGetData as " & vbCrLf & sSQL
             adoRS.CommandText = sSQL
             adoRS.Exec()
             sSQL = "hy_prirolia_pGetData"
         Else
-            If m_DataBaseType = DBExpand.eDataBaseType.SYC Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Sybase Then
                 ' Account codes are stored in varchar(30) and project codes in varchar(20), so
                 ' source values must fit these widths.
                 sCreate = "create table tempdb..hy_prirolia_pGetData("
@@ -2690,10 +2690,10 @@ L0:
 
         adoRS = New P8Client(m_DataBaseType)
         sSQL = ""
-        If m_DataBaseType = DBExpand.eDataBaseType.UFMSERVER Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             sSQL = "drop view hy_prirolia_pGetData"
         Else
-            If m_DataBaseType = DBExpand.eDataBaseType.SYC Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Sybase Then
                 sSQL = "drop table tempdb..hy_prirolia_pGetData"
             End If
         End If
@@ -2769,7 +2769,7 @@ L0:
             sName = "hy_prirolia_pGetData"
         End If
 
-        If m_DataBaseType = DBExpand.eDataBaseType.UFMSERVER Or m_DataBaseType = DBExpand.eDataBaseType.SYC Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Or m_DataBaseType = DBExpand.eDataBaseType.eDB_Sybase Then
             rs.ConnectionString = m_sConn
             rs.CommandText = "create view " & "hy_prirolia_pGetData" & " as " & sql
             rs.Exec()
@@ -2792,7 +2792,7 @@ L0:
         End If
 
         ' Only UFMSERVER and SYC have a view to drop, and errors are swallowed.
-        If m_DataBaseType = DBExpand.eDataBaseType.UFMSERVER Or m_DataBaseType = DBExpand.eDataBaseType.SYC Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Or m_DataBaseType = DBExpand.eDataBaseType.eDB_Sybase Then
             rs.ConnectionString = m_sConn
             rs.CommandText = "drop view " & sName
             rs.Exec()

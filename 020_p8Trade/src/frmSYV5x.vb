@@ -67,10 +67,10 @@ Public Class frmSYV5x
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         ' The base is called once with Nothing and again after mFormInfo is filled in.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.AccountAndData
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         mFormInfo.IntArrDataBaseType = New Integer() {1, 3, 2, 5}
         mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.MSSql
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "lscw.ini"
         mFormInfo.AcctFileCaption = "软件帐套文件(lscw.ini)"
@@ -201,23 +201,23 @@ L0:
                         ' login. mFormInfo.eDataBaseType is overwritten for each section, so the
                         ' last qualifying section decides it.
                         Case "SYC"
-                            vRows("DBType") = DBExpand.eDataBaseType.SyBase
-                            mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SyBase
+                            vRows("DBType") = DBExpand.eDataBaseType.eDB_Sybase
+                            mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Sybase
                             vRows("UID") = "sa"
                             vRows("PWD") = ""
                         Case "ORA"
-                            vRows("DBType") = DBExpand.eDataBaseType.OraDap
-                            mFormInfo.eDataBaseType = DBExpand.eDataBaseType.OraDap
+                            vRows("DBType") = DBExpand.eDataBaseType.eDB_Oracle
+                            mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle
                             vRows("UID") = "system"
                             vRows("PWD") = "manager"
                         Case "MSS"
-                            vRows("DBType") = DBExpand.eDataBaseType.MSSql
-                            mFormInfo.eDataBaseType = DBExpand.eDataBaseType.MSSql
+                            vRows("DBType") = DBExpand.eDataBaseType.eDB_SQLServer
+                            mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
                             vRows("UID") = "sa"
                             vRows("PWD") = ""
                         Case Else
-                            vRows("DBType") = DBExpand.eDataBaseType.Anywhere
-                            mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Anywhere
+                            vRows("DBType") = DBExpand.eDataBaseType.eDB_AnyWhere
+                            mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere
                             vRows("UID") = "dba"
                             vRows("PWD") = "sql"
                     End Select
@@ -307,7 +307,7 @@ L0:
         Table.Columns.Add("PWD")
         Table.Columns.Add("DispName")
 
-        If m_DataBaseType = DBExpand.eDataBaseType.Anywhere Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             Dim vRows As DataRow
             Dim sZtBh As String
             vRows = Table.NewRow
@@ -340,9 +340,9 @@ L0:
         sOwner = ""
 
         Select Case m_DataBaseType
-            Case DBExpand.eDataBaseType.OraDap
+            Case DBExpand.eDataBaseType.eDB_Oracle
                 sOwner = "system"
-            Case DBExpand.eDataBaseType.MSSql, DBExpand.eDataBaseType.SyBase
+            Case DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_Sybase
                 sOwner = "cwmaster"
         End Select
         ' A server-style connection uses the chosen server name. Otherwise IP, instance and port
@@ -398,7 +398,7 @@ L0:
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.PeriodProgressBar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim a As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(a.OnGetSetp, 0)
@@ -453,18 +453,18 @@ L0:
         TVItems.Nodes.Clear()
         pTable = Nothing
         Dim NewNode As TreeNode
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.AccountFile Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             If System.IO.File.Exists(vData) Then
                 mFormInfo.mAcctFile = vData
             End If
             pTable = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
-            If m_DataBaseType = DBExpand.eDataBaseType.Anywhere Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
                 pTable = OnLoadDataFile(vData)
             Else
-                If m_eLoadType = frmP8Form.eLoadType.FromOnline Then
+                If m_eLoadType = frmP8Form.eLoadType.Acct Then
                     pTable = OnLoadAcct()
-                ElseIf m_eLoadType = frmP8Form.eLoadType.FromOnlineMore Then
+                ElseIf m_eLoadType = frmP8Form.eLoadType.AcctMore Then
                     pTable = OnLoadAcctMore()
                 End If
             End If
@@ -531,10 +531,10 @@ L0:
         ' Default logins apply only when the user name box is empty. Anywhere and Oracle use fixed
         ' pairs, and other types use the row's values.
         If txtUID.Text = "" Then
-            If m_DataBaseType = DBExpand.eDataBaseType.Anywhere Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
                 txtUID.Text = "dba"
                 txtPWD.Text = "sql"
-            ElseIf m_DataBaseType = DBExpand.eDataBaseType.OraDap Then
+            ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 txtUID.Text = "system"
                 txtPWD.Text = "manager"
             Else
@@ -613,7 +613,7 @@ L0:
         OnTranPeriod = False
 
         ' Always writes 12 monthly periods for CurYear.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
 
         pAvi.xAddStep()
@@ -635,7 +635,7 @@ L0:
         iMaxProjectCount = 4 '最大核算项目为4
 
         sSql = ""
-        If m_DataBaseType = DBExpand.eDataBaseType.Anywhere Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             ' SELECT DISTINCT on constants gives one row when the source table has rows and none
             ' when it is empty. A built-in type is listed only if it has at least one item.
             sSql &= " SELECT distinct 'C','Customer'"
@@ -659,7 +659,7 @@ L0:
 
         '自定义核算类型
         sSql &= " union all"
-        If m_DataBaseType = DBExpand.eDataBaseType.OraDap Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' Oracle joins strings with || and the other databases use +. The 'P' prefix keeps
             ' custom type codes apart from C, D and E.
             sSql &= " SELECT 'P'||F_FLBH"
@@ -672,7 +672,7 @@ L0:
         '排序
         sSql &= " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
 
         pAvi.xAddStep()
@@ -717,7 +717,7 @@ L0:
         sSql &= " from " & fn_TBName("LSDWZD")
         sSql &= " union all"
         '自定义核算类型
-        If m_DataBaseType = DBExpand.eDataBaseType.OraDap Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSql &= " SELECT 'P'||F_FLBH"
         Else
             sSql &= " SELECT 'P'+F_FLBH"
@@ -733,7 +733,7 @@ L0:
 
         '排序
         sSql &= " ORDER BY 1,2"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
 
         pAvi.xAddStep()
@@ -766,7 +766,7 @@ L0:
         sSql &= ",case when F_GR=1 then 'E' else NULL end "
         sSql &= ",case when F_GR=1 then 'D' else NULL end "
         sSql &= ",case when F_FLBH<> '' then "
-        If m_DataBaseType = DBExpand.eDataBaseType.OraDap Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSql &= " 'P'||F_FLBH"
         Else
             sSql &= " 'P'+F_FLBH"
@@ -775,7 +775,7 @@ L0:
         sSql &= " FROM  " & fn_TBName("LSKMZD")
         sSql &= " Order by F_KMBH"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
 
         pAvi.xAddStep()
@@ -824,7 +824,7 @@ L0:
                 sSql &= ",s.F_ds" & Format(i, "00")
                 sSql &= " FROM  " & fn_TBName("LSKMZD", "b")
                 sSql &= ", " & fn_TBName("LSKMSL", "s")
-                If m_DataBaseType = DBExpand.eDataBaseType.OraDap Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     sSql &= " where b.F_KMBH = s.F_KMBH(+)"
                 Else
                     ' *= is the old-style left outer join of SQL Server and Sybase. Accounts
@@ -835,9 +835,9 @@ L0:
                 ' The first period creates the GLBAL file, and every later period is appended to
                 ' it.
                 If i = BegPeriod Then
-                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBAL, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
+                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
                 Else
-                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBAL, mFormInfo.MyP8Client, sSql, pAvi, True) = False Then Exit Function
+                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, True) = False Then Exit Function
                 End If
             Next
             If pAvi.xStoped = True Then Exit Function
@@ -866,7 +866,7 @@ L0:
             sSql &= " * (case when b.F_KMSX='01' or b.F_KMSX='04' then 1 else -1 end)"
             sSql &= " FROM  " & fn_TBName("LSKMZD", "b")
             sSql &= ", " & fn_TBName("LSKMSL", "s")
-            If m_DataBaseType = DBExpand.eDataBaseType.OraDap Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSql &= " where b.F_KMBH = s.F_KMBH(+)"
             Else
                 sSql &= " where b.F_KMBH *= s.F_KMBH"
@@ -896,7 +896,7 @@ L0:
             sSql &= ", " & fn_TBName("LSWLSL", "s")
             sSql &= " where b.F_DW=1"
             sSql &= " and a.F_KMBH = b.F_KMBH"
-            If m_DataBaseType = DBExpand.eDataBaseType.OraDap Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSql &= " and a.F_KMBH = s.F_KMBH(+)"
                 sSql &= " and a.F_DWBH = s.F_DWBH(+)"
             Else
@@ -963,7 +963,7 @@ L0:
             sSql &= ", " & fn_TBName("LSHSSL", "s")
             sSql &= " where b.F_FLBH <> ''"
 
-            If m_DataBaseType = DBExpand.eDataBaseType.OraDap Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSql &= " and b.F_KMBH = a.F_KMBH(+)"
                 sSql &= " and b.F_HSBH = a.F_HSBH(+)"
 
@@ -983,7 +983,7 @@ L0:
                 sSql &= "," & i + 1
             Next
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBAL, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then Exit Function
             ' The view has to be dropped here, because OnTranGLVoucherV5 creates one under the
             ' same name.
             LC_Drop_View()
@@ -1080,7 +1080,7 @@ L0:
         ' order.
         sSql &= " and ( p.F_DATE between '" & sBegDate & "' and '" & sEndDate & "') "
 
-        If m_DataBaseType = DBExpand.eDataBaseType.OraDap Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSql &= " and p.F_DATE = h.F_DATE(+)"
             sSql &= " and p.F_PZBH = h.F_PZBH(+)"
             sSql &= " and p.F_FLBH = h.F_FLBH(+)"
@@ -1095,7 +1095,7 @@ L0:
         sSql &= " Order by 2,4,5"
         sSql &= ",p.F_FLBH"
         sSql &= ",h.F_HSBH"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then Exit Function
 
         LC_Drop_View()
         If pAvi.xStoped = True Then Exit Function
@@ -1122,7 +1122,7 @@ L0:
         iMaxProjectCount = 8 '最大核算项目为8
 
         sSql = ""
-        If m_DataBaseType = DBExpand.eDataBaseType.OraDap Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSql &= " SELECT 'P'||ZWXMLB_LBBH"
         Else
             sSql &= " SELECT 'P'+ZWXMLB_LBBH"
@@ -1133,7 +1133,7 @@ L0:
         sSql &= " union all"
         ' Anywhere gets English type names and the other databases get Chinese ones. The type
         ' codes C, D and E are the same in both.
-        If m_DataBaseType = DBExpand.eDataBaseType.Anywhere Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             sSql &= " SELECT distinct 'C','Customer'"
             sSql &= " from " & fn_TBName("ZWWLDW")
             sSql &= " union all"
@@ -1155,7 +1155,7 @@ L0:
 
         sSql &= " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
 
         pAvi.xAddStep()
@@ -1208,7 +1208,7 @@ L0:
 
         '自定义核算类型
         sSql &= " union all"
-        If m_DataBaseType = DBExpand.eDataBaseType.OraDap Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSql &= " SELECT 'P'||ZWHSXM_LBBH"
         Else
             sSql &= " SELECT 'P'+ZWHSXM_LBBH"
@@ -1224,7 +1224,7 @@ L0:
         '排序
         sSql &= " ORDER BY 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
 
         pAvi.xAddStep()
@@ -1272,7 +1272,7 @@ L0:
             ' Slot i holds the custom type linked at position ZWKMZX_XMSX = i. The scalar subquery
             ' expects at most one row for each account and position.
             sSql &= ",("
-            If m_DataBaseType = DBExpand.eDataBaseType.OraDap Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSql &= " select 'P' || ZWKMZX_LBBH "
             Else
                 sSql &= " select 'P' + ZWKMZX_LBBH "
@@ -1288,7 +1288,7 @@ L0:
         '排序
         sSql &= " Order by a.ZWKMZD_KMBH"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
 
         pAvi.xAddStep()
@@ -1336,9 +1336,9 @@ L0:
                 sSql &= " and b.ZWKMJE_KJND='" & Format(CurYear, "0000") & "'"
                 sSql &= " and b.ZWKMJE_KJQJ='" & Format(i, "00") & "'"
                 If i = BegPeriod Then
-                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBAL, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
+                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
                 Else
-                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBAL, mFormInfo.MyP8Client, sSql, pAvi, True) = False Then Exit Function
+                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, True) = False Then Exit Function
                 End If
             Next
             If pAvi.xStoped = True Then Exit Function
@@ -1363,7 +1363,7 @@ L0:
                 sSql &= ",fProj" & i
             Next
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBAL, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then Exit Function
             ' Drops the view or tempdb table that LC_GET_BAL created, so the next run can create
             ' it again under the same name.
             LC_DROP_BAL()
@@ -1434,7 +1434,7 @@ L0:
         sSql &= " and p.ZWPZK_ZFF='0'"
         sSql &= " and p.ZWPZK_LXBH=t.ZWPZLX_LXBH"
         sSql &= " and p.ZWPZK_PZNM=f.ZWPZFL_PZNM"
-        If m_DataBaseType = DBExpand.eDataBaseType.OraDap Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSql &= " and f.ZWPZFL_PZNM =y.ZWFZYS_PZNM(+)"
             sSql &= " And f.ZWPZFL_FLNM =y.ZWFZYS_FLNM(+)"
         Else
@@ -1444,7 +1444,7 @@ L0:
 
         sSql &= " Order by p.ZWPZK_PZNM,f.ZWPZFL_FLBH,y.ZWFZYS_YSBH"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then Exit Function
         ' The FZYS view is created on every database type, so it is always dropped after the
         ' export.
         LC_DROP_FZYS()
@@ -1474,7 +1474,7 @@ L0:
 
         sSql &= " Order by LSWLLB_LBBH"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICCate, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICCate, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranICCate = True
@@ -1490,14 +1490,14 @@ L0:
         Dim sSql As String = ""
         OnTranICType = False
 
-        sSql = "SELECT '1' fCode,'原材料' fName" & IIf(m_DataBaseType = DBExpand.eDataBaseType.OraDap, " from dual", "")
-        sSql &= " UNION ALL SELECT '2','半成品'" & IIf(m_DataBaseType = DBExpand.eDataBaseType.OraDap, " from dual", "")
-        sSql &= " UNION ALL SELECT '3','产成品'" & IIf(m_DataBaseType = DBExpand.eDataBaseType.OraDap, " from dual", "")
-        sSql &= " UNION ALL SELECT '4','劳务费用'" & IIf(m_DataBaseType = DBExpand.eDataBaseType.OraDap, " from dual", "")
+        sSql = "SELECT '1' fCode,'原材料' fName" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSql &= " UNION ALL SELECT '2','半成品'" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSql &= " UNION ALL SELECT '3','产成品'" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSql &= " UNION ALL SELECT '4','劳务费用'" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
 
         sSql &= " Order by 1"
 
-        If mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.ICType, pAvi) = False Then Exit Function
+        If mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportICType, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranICType = True
@@ -1540,7 +1540,7 @@ L0:
         sSql &= " Where j.JSJLDW_DWDM = w.LSWLZD_JLDW"
 
         sSql &= " Order by w.LSWLZD_WLBH"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICItem, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICItem, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranICItem = True
@@ -1556,7 +1556,7 @@ L0:
         OnTranICStock = False
 
         sSql = "SELECT LSCKZD_CKBH"
-        If m_DataBaseType = DBExpand.eDataBaseType.OraDap Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSql &= ",LSCKZD_CKBH || '-' || LSCKZD_CKMC"
         Else
             sSql &= ",LSCKZD_CKBH + '-' + LSCKZD_CKMC"
@@ -1566,7 +1566,7 @@ L0:
         sSql &= " Where LSCKZD_MX=1"
         sSql &= " Order by LSCKZD_CKBH "
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICStock, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICStock, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranICStock = True
@@ -1594,20 +1594,20 @@ L0:
         '其他出库单	Q	1
         '金额调整单	R	1
 
-        sSql = "SELECT 'F' fCode, '金额调整单' fName, 0 fInvTypeID " & IIf(m_DataBaseType = DBExpand.eDataBaseType.OraDap, " from dual", "")
+        sSql = "SELECT 'F' fCode, '金额调整单' fName, 0 fInvTypeID " & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
         ' Oracle needs FROM dual for a SELECT of constants, so it is appended only there.
-        sSql &= " UNION ALL SELECT 'G','采购入库单',0" & IIf(m_DataBaseType = DBExpand.eDataBaseType.OraDap, " from dual", "")
-        sSql &= " UNION ALL SELECT 'H','盘盈入库单',0" & IIf(m_DataBaseType = DBExpand.eDataBaseType.OraDap, " from dual", "")
-        sSql &= " UNION ALL SELECT 'I','其他入库单',0" & IIf(m_DataBaseType = DBExpand.eDataBaseType.OraDap, " from dual", "")
-        sSql &= " UNION ALL SELECT 'J','生产入库单',0" & IIf(m_DataBaseType = DBExpand.eDataBaseType.OraDap, " from dual", "")
-        sSql &= " UNION ALL SELECT 'N','销售出库单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.OraDap, " from dual", "")
-        sSql &= " UNION ALL SELECT 'O','生产领料单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.OraDap, " from dual", "")
-        sSql &= " UNION ALL SELECT 'P','盘亏出库单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.OraDap, " from dual", "")
-        sSql &= " UNION ALL SELECT 'Q','其他出库单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.OraDap, " from dual", "")
-        sSql &= " UNION ALL SELECT 'R','金额调整单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.OraDap, " from dual", "")
+        sSql &= " UNION ALL SELECT 'G','采购入库单',0" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSql &= " UNION ALL SELECT 'H','盘盈入库单',0" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSql &= " UNION ALL SELECT 'I','其他入库单',0" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSql &= " UNION ALL SELECT 'J','生产入库单',0" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSql &= " UNION ALL SELECT 'N','销售出库单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSql &= " UNION ALL SELECT 'O','生产领料单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSql &= " UNION ALL SELECT 'P','盘亏出库单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSql &= " UNION ALL SELECT 'Q','其他出库单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
+        sSql &= " UNION ALL SELECT 'R','金额调整单',1" & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, " from dual", "")
 
         sSql &= " Order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICBussType, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBussType, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranICBussType = True
@@ -1659,7 +1659,7 @@ L0:
 
         ' Rows from KCCYYE are outer-joined by year, period, warehouse and item, so items without
         ' a KCCYYE row are still included.
-        If m_DataBaseType = DBExpand.eDataBaseType.OraDap Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSql &= " And k.KCCKYE_KJND = c.KCCYYE_KJND(+)"
             sSql &= " And k.KCCKYE_KJQJ = c.KCCYYE_KJQJ(+)"
             sSql &= " And k.KCCKYE_CKBH = c.KCCYYE_CKBH(+)"
@@ -1673,7 +1673,7 @@ L0:
 
         '期间
         sSql &= " GROUP BY k.KCCKYE_KJQJ,k.KCCKYE_WLBH "
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICCtrlAcc, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBal, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranICBal = True
@@ -1717,7 +1717,7 @@ L0:
         sSql &= " And   m.KCRKD1_LSBH=b.KCRKD2_LSBH"
         ' Receipts keep their rows when the unit code has no ZWWLDW match. Issues take the unit
         ' name from their own header instead.
-        If m_DataBaseType = DBExpand.eDataBaseType.OraDap Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSql &= " And   m.KCRKD1_DWBH = c.ZWWLDW_DWBH(+)"
         Else
             sSql &= " And   m.KCRKD1_DWBH *= c.ZWWLDW_DWBH"
@@ -1753,7 +1753,7 @@ L0:
         '入库单 出库单 end 
         sSql &= " ORDER BY 2,3,4,16"
         ' Rows are ordered by bill type, bill number, date and line number (column 16).
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICVoucher, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICList, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranICList = True
@@ -1807,7 +1807,7 @@ L0:
         sSql &= " and m.CGFP1_DWBH=d.ZWWLDW_DWBH"
         sSql &= " and (m.CGFP1_DJRQ BETWEEN '" & sBegDate & "' AND '" & sEndDate & "')"
         sSql &= " Order by m.CGFP1_DJRQ, m.CGFP1_LSBH,b.CGFP2_FLH"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICBuy, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Buy, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranIC_Buy = True
@@ -1859,7 +1859,7 @@ L0:
         ' Only invoices with XSFP_ZFBZ = '0' are exported.
         sSql &= " and m.XSFP_ZFBZ='0'"
         sSql &= " Order by m.XSFP_ZDRQ, m.XSFP_FPLS,b.XSFPMX_FPFL"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICSale, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Sale, mFormInfo.MyP8Client, sSql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranIC_Sale = True
@@ -1921,7 +1921,7 @@ L0:
         Sql = Sql & " and d.GZBASE_DATE between '" & sBegDate & "' and '" & sEndDate & "'"
         Sql = Sql & " and x.GZJGZD_DATE between '" & sBegDate & "' and '" & sEndDate & "'"
         Sql = Sql & " order by 1,2,3,4,5, x.GZJGZD_DISP"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Wages, mFormInfo.MyP8Client, Sql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportWage, mFormInfo.MyP8Client, Sql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranWage = True
@@ -1950,7 +1950,7 @@ L0:
         Sql = Sql & " from " & fn_TBName("GDZCLB") & " m"
         Sql = Sql & " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FA_Cate, mFormInfo.MyP8Client, Sql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Cate, mFormInfo.MyP8Client, Sql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranFA_Cate = True
@@ -1989,7 +1989,7 @@ L0:
 
 
         Sql = Sql & " order by 1,2"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FA_Card, mFormInfo.MyP8Client, Sql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Card, mFormInfo.MyP8Client, Sql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranFA_Card = True
@@ -2016,7 +2016,7 @@ L0:
         ' The period is compared as 2-digit text.
         Sql = Sql & " Where GDZCMX_KJQJ between '" & Format(BegPeriod, "00") & "' and '" & Format(EndPeriod, "00") & "'"
         Sql = Sql & " order by 1,2"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FA_Deprecise, mFormInfo.MyP8Client, Sql, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Depreciation, mFormInfo.MyP8Client, Sql, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranFA_Depreciation = True
@@ -2090,58 +2090,58 @@ L0:
         sEndDate = clsComm.xOnGetEndDate(CurYear, EndPeriod, itemp)
 
         '导出信息
-        If iExportInfo.Contains(clsComm.eExportInfo.GL) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '导出期数
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
             '导出核算项目类别
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then OnTranProjectTypeV8()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectTypeV8()
             '导出核算项目
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then OnTranProjectV8()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProjectV8()
             '导出科目
-            If CheckExportFile(clsExportTran.eExportFileType.Account) Then OnTranAccountV8()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccountV8()
             '导出科目余额
-            If CheckExportFile(clsExportTran.eExportFileType.GLBAL) Then OnTranGLBalV8()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBalV8()
             '导出凭证
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then OnTranGLVoucherV8()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucherV8()
         End If
 
         '导出IC
-        If iExportInfo.Contains(clsComm.eExportInfo.IC) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
             '导出核算项目类别
-            If CheckExportFile(clsExportTran.eExportFileType.ICCate) Then OnTranICCate()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then OnTranICCate()
             '导出核算项目类型
-            If CheckExportFile(clsExportTran.eExportFileType.ICType) Then OnTranICType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) Then OnTranICType()
             '导出核算项目
-            If CheckExportFile(clsExportTran.eExportFileType.ICItem) Then OnTranICItem()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) Then OnTranICItem()
             '导出仓库
-            If CheckExportFile(clsExportTran.eExportFileType.ICStock) Then OnTranICStock()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) Then OnTranICStock()
             '导出业务类型
-            If CheckExportFile(clsExportTran.eExportFileType.ICBussType) Then OnTranICBussType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) Then OnTranICBussType()
             '导出库存余额
-            If CheckExportFile(clsExportTran.eExportFileType.ICCtrlAcc) Then OnTranICBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) Then OnTranICBal()
             '导出库存流水帐
-            If CheckExportFile(clsExportTran.eExportFileType.ICVoucher) Then OnTranICList()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) Then OnTranICList()
             '导出采购发票 【BR帐】
-            If CheckExportFile(clsExportTran.eExportFileType.ICBuy) Then OnTranIC_Buy()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) Then OnTranIC_Buy()
             '导出销售发票 【SR帐】
-            If CheckExportFile(clsExportTran.eExportFileType.ICSale) Then OnTranIC_Sale()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) Then OnTranIC_Sale()
         End If
 
 
         '工资
-        If iExportInfo.Contains(clsComm.eExportInfo.Wages) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag) Then
             '导出工资
-            If CheckExportFile(clsExportTran.eExportFileType.Wages) Then OnTranWage()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportWage) Then OnTranWage()
         End If
 
         '固定资产
-        If iExportInfo.Contains(clsComm.eExportInfo.FA) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
             '导出固定资产类别
-            If CheckExportFile(clsExportTran.eExportFileType.FA_Cate) Then OnTranFA_Cate()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then OnTranFA_Cate()
             '导出固定资产卡片
-            If CheckExportFile(clsExportTran.eExportFileType.FA_Card) Then OnTranFA_Card()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then OnTranFA_Card()
             '导出固定资产变动单
-            If CheckExportFile(clsExportTran.eExportFileType.FA_Deprecise) Then OnTranFA_Depreciation()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then OnTranFA_Depreciation()
         End If
         OnTranProcV8 = True
     End Function
@@ -2158,19 +2158,19 @@ L0:
         sEndDate = clsComm.xOnGetEndDate(CurYear, EndPeriod, itemp)
 
         '导出信息
-        If iExportInfo.Contains(clsComm.eExportInfo.GL) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '导出期数
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
             '导出核算项目类别
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then OnTranProjectTypeV5()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectTypeV5()
             '导出核算项目
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then OnTranProjectV5()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProjectV5()
             '导出科目
-            If CheckExportFile(clsExportTran.eExportFileType.Account) Then OnTranAccountV5()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccountV5()
             '导出科目余额
-            If CheckExportFile(clsExportTran.eExportFileType.GLBAL) Then OnTranGLBalV5()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBalV5()
             '导出凭证
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then OnTranGLVoucherV5()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucherV5()
         End If
         OnTranProcV5 = True
     End Function
@@ -2254,7 +2254,7 @@ L0:
         '**********************************
         If sAcctCode = "" Then
             '******检查表是否移主******s
-            If m_DataBaseType = DBExpand.eDataBaseType.OraDap Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 If bolConWithServer = True Then
                     sCon = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, "system", sServer, "", "", txtUID.Text, txtPWD.Text)
                 Else
@@ -2279,13 +2279,13 @@ L0:
             End If
             '******检查表是否移主******e
         Else
-            If m_DataBaseType = DBExpand.eDataBaseType.OraDap Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 If bolConWithServer = True Then
                     sCon = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, "system", sServer, "", "", txtUID.Text, txtPWD.Text)
                 Else
                     sCon = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, "system", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
                 End If
-            ElseIf m_DataBaseType = DBExpand.eDataBaseType.Anywhere Then
+            ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
                 If bolConWithServer = True Then
                     sCon = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, sDBName, sServer, "", "", txtUID.Text, txtPWD.Text)
                 Else
@@ -2310,7 +2310,7 @@ L0:
                 sDBName = clsComm.xFormat(vTable.Rows(0).Item("gsdbztxx_base"))
                 m_sOwner = clsComm.xFormat(vTable.Rows(0).Item("gsdbztxx_owner"))
 
-                If m_DataBaseType = DBExpand.eDataBaseType.Anywhere Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
                     m_sConn = sCon
                 Else
                     If bolConWithServer = True Then
@@ -2409,7 +2409,7 @@ L0:
     ''' </summary>
     Private Function LC_Date(ByVal sFiled As String) As String
         Select Case m_DataBaseType
-            Case DBExpand.eDataBaseType.OraDap
+            Case DBExpand.eDataBaseType.eDB_Oracle
                 LC_Date = DBExpand.xSQL_SubString(m_DataBaseType, sFiled, 1, 4) & " || '-' || " & DBExpand.xSQL_SubString(m_DataBaseType, sFiled, 5, 2) & " || '-' || " & DBExpand.xSQL_SubString(m_DataBaseType, sFiled, 7, 2)
             Case Else
                 LC_Date = DBExpand.xSQL_SubString(m_DataBaseType, sFiled, 1, 4) & " + '-' + " & DBExpand.xSQL_SubString(m_DataBaseType, sFiled, 5, 2) & " + '-' + " & DBExpand.xSQL_SubString(m_DataBaseType, sFiled, 7, 2)
@@ -2584,13 +2584,13 @@ L0:
         ' Anywhere gets a view and Sybase gets a tempdb table. Both use the fixed name
         ' tmp_xfer_pGetData, so LC_DROP_BAL has to run before this is called again, or the create
         ' fails. Every other database gets the query inline as the derived table "v".
-        If m_DataBaseType = DBExpand.eDataBaseType.Anywhere Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             sTemp = "Create view tmp_xfer_pGetData as " & vbCrLf & sTemp
             api.CommandText = sTemp
             api.Exec()
             sTemp = "tmp_xfer_pGetData"
 
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.SyBase Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Sybase Then
             ' The column widths here are 30 for the account code and 20 for each project code.
             ' Longer codes in the source would not fit this table.
             sSql = "create table tempdb..tmp_xfer_pGetData("
@@ -2624,9 +2624,9 @@ L0:
         On Error GoTo L0
         Dim api As New P8Client(m_DataBaseType), sSql As String
         sSql = ""
-        If m_DataBaseType = DBExpand.eDataBaseType.Anywhere Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             sSql = "drop view tmp_xfer_pGetData"
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.SyBase Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Sybase Then
             sSql = "drop table tempdb..tmp_xfer_pGetData"
         End If
         api.CommandText = sSql
@@ -2690,7 +2690,7 @@ L0:
         If sName = "" Then sName = "tmp_xfer_pGetData"
         ' Only Anywhere and Sybase get a real view. All other databases get an inline subquery, so
         ' there is nothing to drop there.
-        If m_DataBaseType = DBExpand.eDataBaseType.Anywhere Or m_DataBaseType = DBExpand.eDataBaseType.SyBase Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Or m_DataBaseType = DBExpand.eDataBaseType.eDB_Sybase Then
             api.ConnectionString = m_sConn
             api.CommandText = "create view tmp_xfer_pGetData as " & sql
             api.Exec()
@@ -2708,7 +2708,7 @@ L0:
         On Error GoTo L0
         Dim api As New P8Client(m_DataBaseType)
         If sName = "" Then sName = "tmp_xfer_pGetData"
-        If m_DataBaseType = DBExpand.eDataBaseType.Anywhere Or m_DataBaseType = DBExpand.eDataBaseType.SyBase Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Or m_DataBaseType = DBExpand.eDataBaseType.eDB_Sybase Then
             api.ConnectionString = m_sConn
             api.CommandText = "drop view " & sName
             api.Exec()

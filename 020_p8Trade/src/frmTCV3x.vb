@@ -31,11 +31,11 @@ Public Class frmTCV3x
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.eFile
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.eBasic}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eSQL}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
 
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eSQL
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "Tc.ini"
         mFormInfo.AcctFileCaption = "软件帐套文件(Tc.ini)"
@@ -127,7 +127,7 @@ err_handle:
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput() Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.AutoClose, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim pStep As New clsProStep(Me)
@@ -169,9 +169,9 @@ err_handle:
         MyBase.OnLoadTree(Nothing)
         m_DataBaseType = mFormInfo.eDataBaseType
         Dim tabAcct As DataTable = Nothing
-        If m_eLoadType = frmP8Form.eLoadType.ByDir Then
+        If m_eLoadType = frmP8Form.eLoadType.Acct Then
             tabAcct = OnLoadAcct()
-        ElseIf m_eLoadType = frmP8Form.eLoadType.ByFile Then
+        ElseIf m_eLoadType = frmP8Form.eLoadType.AcctMore Then
             tabAcct = OnLoadAcctMore()
         End If
         MyBase.OnLoadTree(tabAcct)
@@ -330,9 +330,9 @@ err_handle:
             MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical)
             Exit Function
         End If
-        iStartYear = clsComm.xFormat(vImported.Rows(0).Item(0), clsComm.iDataFormat.Num, Nothing, 0)
+        iStartYear = clsComm.xFormat(vImported.Rows(0).Item(0), clsComm.iDataFormat.iInteger, Nothing, 0)
         BegYear = iStartYear
-        iEndYear = clsComm.xFormat(vImported.Rows(0).Item(1), clsComm.iDataFormat.Num, Nothing, 0)
+        iEndYear = clsComm.xFormat(vImported.Rows(0).Item(1), clsComm.iDataFormat.iInteger, Nothing, 0)
         MyBase.OnLoadYear(iStartYear, iEndYear)
     End Function
 
@@ -347,11 +347,11 @@ err_handle:
         CurYear = mFormInfo.iBegYear
 
 
-        iBeg = clsComm.xFormat(GetSQLValues(m_sConn, "select val from zwxtcs where csmc='ZW_QYNDQJ'"), clsComm.iDataFormat.Num, Nothing, 0)
+        iBeg = clsComm.xFormat(GetSQLValues(m_sConn, "select val from zwxtcs where csmc='ZW_QYNDQJ'"), clsComm.iDataFormat.iInteger, Nothing, 0)
         ' ZW_QYNDQJ is read as year followed by a two-digit period, e.g. "201807" gives year 2018
         ' and period 7. An empty value gives 0 for both, and the period is then raised to 1.
-        iEnd = clsComm.xFormat(Microsoft.VisualBasic.Left(iBeg, 4), clsComm.iDataFormat.Num, Nothing, 0)
-        iBeg = clsComm.xFormat(Microsoft.VisualBasic.Right(iBeg, 2), clsComm.iDataFormat.Num, Nothing, 0)
+        iEnd = clsComm.xFormat(Microsoft.VisualBasic.Left(iBeg, 4), clsComm.iDataFormat.iInteger, Nothing, 0)
+        iBeg = clsComm.xFormat(Microsoft.VisualBasic.Right(iBeg, 2), clsComm.iDataFormat.iInteger, Nothing, 0)
         If iBeg <= 0 Then iBeg = 1
 
         Dim sSQL As String
@@ -397,7 +397,7 @@ err_handle:
 
         ' The empty branches leave the result False and skip the progress step when the export
         ' fails or is stopped.
-        If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eKjQj, mFormInfo.MyP8Client, sSQL, pAvi, False, 1L) = False) Then
+        If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSQL, pAvi, False, 1L) = False) Then
         ElseIf pAvi.xStoped() Then
         Else
             pAvi.xAddStep()
@@ -418,7 +418,7 @@ err_handle:
 
         sSQL = sSQL & " ORDER BY 1"
 
-        If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eXmlx, mFormInfo.MyP8Client, sSQL, pAvi, False, 1L) = False) Then
+        If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1L) = False) Then
         ElseIf pAvi.xStoped() Then
         Else
             pAvi.xAddStep()
@@ -455,7 +455,7 @@ err_handle:
 
         sSQL = sSQL & " order by 1,2"
 
-        If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eXmzd, mFormInfo.MyP8Client, sSQL, pAvi, False, 1L) = False) Then
+        If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1L) = False) Then
         ElseIf pAvi.xStoped() Then
         Else
             pAvi.xAddStep()
@@ -492,7 +492,7 @@ err_handle:
         sSQL = sSQL & " FROM zwkmzd "
         sSQL = sSQL & " ORDER BY kmbh"
 
-        If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eKmzd, mFormInfo.MyP8Client, sSQL, pAvi, False, (Me.iMaxProjectCount)) = False) Then
+        If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSQL, pAvi, False, (Me.iMaxProjectCount)) = False) Then
         ElseIf pAvi.xStoped() Then
         Else
             pAvi.xAddStep()
@@ -524,7 +524,7 @@ err_handle:
             sSQL = sSQL & " WHERE b.kjnd = '" & Format(CurYear, "0000") & "'"
             sSQL = sSQL & " and b.kjqj between '" & Format(BegPeriod, "00") & "' and '" & Format(EndPeriod, "00") & "'"
             sSQL = sSQL & " order by 2,1"
-            If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eKjye, mFormInfo.MyP8Client, sSQL, pAvi, False, 1L) = False) Then GoTo errhand
+            If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, 1L) = False) Then GoTo errhand
             If pAvi.xStoped() Then GoTo errhand
             pAvi.xAddStep()
         Else
@@ -550,7 +550,7 @@ err_handle:
             sSQL = sSQL & " WHERE b.kjnd = '" & Format(CurYear, "0000") & "' and b.kjqj='" & Format(BegPeriod, "00") & "'"
             sSQL = sSQL & " and b.bmbh = z.bmbh and b.xmbh=z.xmbh "
             sSQL = sSQL & " Order by b.kmbh"
-            If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eKjye, mFormInfo.MyP8Client, sSQL, pAvi, False, Me.iMaxProjectCount) = False) Then GoTo errhand
+            If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, Me.iMaxProjectCount) = False) Then GoTo errhand
             If pAvi.xStoped() Then GoTo errhand
             pAvi.xAddStep()
         End If
@@ -595,7 +595,7 @@ errhand:
         ' Keeps the lines of each voucher together and in entry order.
         sSQL = sSQL & " ORDER BY v.pznm,f.flbh"
 
-        If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGlvch, mFormInfo.MyP8Client, sSQL, pAvi, False, Me.iMaxProjectCount) = False) Then
+        If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, Me.iMaxProjectCount) = False) Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -625,15 +625,15 @@ errhand:
         ' The period count is inclusive, e.g. periods 3 to 5 gives 3.
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) = False Then Exit Function
         pAvi.xAddStep()
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.eBasic) Then    '基本档案
-            If CheckExportFile(clsExportTran.eExportFileType.eKjQj) Then OnTranPeriod() '会计期间
-            If CheckExportFile(clsExportTran.eExportFileType.eXmlx) Then OnTranProjectType() '项目核算类型信息
-            If CheckExportFile(clsExportTran.eExportFileType.eXmzd) Then OnTranProject() '项目档案
-            If CheckExportFile(clsExportTran.eExportFileType.eKmzd) Then OnTranAccount() '科目档案
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then    '基本档案
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod() '会计期间
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType() '项目核算类型信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject() '项目档案
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount() '科目档案
             ' Return values are not checked, so a failed or stopped step does not prevent the
             ' later files from being attempted.
-            If CheckExportFile(clsExportTran.eExportFileType.eKjye) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.eGlvch) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()

@@ -51,10 +51,10 @@ Public Class frmTD5x
         ' The base is started first with Nothing; mFormInfo is passed only in the second call
         ' below.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.OutputFile
-        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.AccessDB}
-        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.P8Export}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.AccessDB
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eDB_Oracle}
+        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle
 
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -85,7 +85,7 @@ fErr:
         If OnCheckInput() <> True Then Exit Function
 
         '进度
-        pAvi = New clsProgress(clsProgress.iProgressBarType.OutPutFile, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim ProStep As New p8Form.clsProStep(Me)
@@ -132,7 +132,7 @@ fErr:
 
         vTab = Nothing
         ' OutTran reads one corp list; other styles scan every database that has GL_DOC_M.
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.OutTran Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             vTab = OnLoadAcct()
         Else
             vTab = OnLoadAcctMore()
@@ -163,7 +163,7 @@ fErr:
         End If
         ' The year and period queries below run on this connection, so it must be set first.
         mFormInfo.MyP8Client.ConnectionString = m_sConn
-        OnLoadYear()
+        OnLoadYear(0, 0)
         OnLoadPeriod(Nothing) '加载期间
         MyBase.OnLoadTreeItem(Nothing)
         Exit Sub
@@ -260,10 +260,10 @@ fErr:
         Return OutTab
     End Function
 
-    Public Overloads Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overloads Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         On Error GoTo fErr
         Dim sql As String
-        MyBase.OnLoadYear()
+        MyBase.OnLoadYear(0, 0)
         Dim vTab As New DataTable, iYearFrom, iYearTo As Integer
 
         sql = "select distinct min(IYEAR)"
@@ -277,8 +277,8 @@ fErr:
         vTab = mFormInfo.MyP8Client.GetDataTable
 
         If Not (vTab Is Nothing Or vTab.Rows.Count = 0) Then
-            iYearFrom = xFormat(mFormInfo.MyP8Client.GetDataTable().Rows(0)(0), iDataFormat.iLong)
-            iYearTo = xFormat(mFormInfo.MyP8Client.GetDataTable().Rows(0)(1), iDataFormat.iLong)
+            iYearFrom = xFormat(mFormInfo.MyP8Client.GetDataTable().Rows(0)(0), iDataFormat.iInteger)
+            iYearTo = xFormat(mFormInfo.MyP8Client.GetDataTable().Rows(0)(1), iDataFormat.iInteger)
         End If
 
         ' With no usable years, the list spans twenty years back to five years ahead of the
@@ -332,7 +332,7 @@ fErr:
         Dim sql As String = ""
         OnTranPeriod = False
         ' Always twelve periods of CurYear, whatever period range was chosen.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Thisyear, 12, , CurYear, pAvi, mFormInfo.MyP8Client) <> True Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) <> True Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -342,7 +342,7 @@ fErr:
         Dim sql As String = ""
         OnTranProjectType = False
         sql = ""
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.P8ProjectType, mFormInfo.MyP8Client, sql, pAvi, , 1) <> True Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, pAvi, , 1) <> True Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -352,7 +352,7 @@ fErr:
         Dim sql As String = ""
         OnTranProject = False
         sql = ""
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.P8Project, mFormInfo.MyP8Client, sql, pAvi, , 1) <> True Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, pAvi, , 1) <> True Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -378,7 +378,7 @@ fErr:
         sql = sql & "  order by SACC_CODE_C"
 
         ' iMaxProjectCount is reset to 0 per account set and nothing in this class raises it.
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.P8CodeBalance, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) <> True Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) <> True Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -412,7 +412,7 @@ fErr:
 
             ' Sorts by period first, then account code.
             sql = sql & " ORDER BY 2,1"
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.P8SubjectBalance, mFormInfo.MyP8Client, sql, pAvi) <> True Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi) <> True Then Exit Function
         Else
             sql = "select SACC_CODE_C"
             sql = sql + ",NOPEN_BAL"
@@ -423,7 +423,7 @@ fErr:
             sql = sql & " and SPERIODCODE='" & Format(CurYear, "0000") & "-" & Format(BegPeriod, "00") & "'"
             sql = sql + " and SCORPCODE= '" + SCORPCODE + "'"
             sql = sql & " ORDER BY 1"
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.P8SubjectBalance, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) <> True Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) <> True Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -475,7 +475,7 @@ fErr:
         ' voucher is not fixed by this query.
         sql = sql & " order by m.SDOC_ID,m.SCORPCODE "
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.P8Voucher, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) <> True Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) <> True Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -503,23 +503,23 @@ fErr:
         pAvi.xAddStep()
 
         ' Each export step runs whatever the previous one returned; their results are not checked.
-        If iExportInfo.Contains(clsComm.eExportInfo.P8Export) Then
-            If CheckExportFile(clsExportTran.eExportFileType.P8Period) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.P8ProjectType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.P8Project) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.P8CodeBalance) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.P8SubjectBalance) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.P8Voucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -543,7 +543,7 @@ fErr:
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         fn_TBName = ""
 
-        If mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.AccessDB Then
+        If mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             fn_TBName = sDBName & "." & sTableName
         Else
             fn_TBName = sTableName

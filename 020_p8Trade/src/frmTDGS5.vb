@@ -112,7 +112,7 @@ errHandle:
                 m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, (mFormInfo.eDataBaseType), sDBName, MyBase.txtIP.Text, MyBase.txtInstance.Text, MyBase.txtPort.Text, MyBase.txtUID.Text, MyBase.txtPWD.Text, "", "", "")
             End If
             mFormInfo.MyP8Client.ConnectionString = m_sConn
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.dbSQLServer Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
                 ' On SQL Server the owner is whoever owns the A0Orgn table. fn_TBName prefixes
                 ' every table with it.
                 sSQL = "select u.name "
@@ -167,7 +167,7 @@ errHandle:
                 m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, (mFormInfo.eDataBaseType), sDBName, MyBase.txtIP.Text, MyBase.txtInstance.Text, MyBase.txtPort.Text, MyBase.txtUID.Text, MyBase.txtPWD.Text, "", "", "")
             End If
             mFormInfo.MyP8Client.ConnectionString = m_sConn
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.dbSQLServer Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
                 Dim sSQL As String
                 sSQL = "select u.name "
                 sSQL = sSQL + " from sysusers u "
@@ -239,11 +239,11 @@ errHandle:
         mFormInfo.MyP8Client.ConnectionString = m_sConn
 
         sSQL = "Select a.OrgnNO "
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.dbSQLServer Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             ' String concatenation differs: + on SQL Server, || on Oracle. Column 1 is the
             ' "OrgnNO|OrgnName" text shown on the tree node.
             sSQL += " ,a.OrgnNO + '|' + a.OrgnName"
-        ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.dbOracle Then
+        ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL += " ,a.OrgnNO || '|' ||  a.OrgnName"
         End If
         sSQL += " ,OrgnName "
@@ -295,7 +295,7 @@ errHandle:
             m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, (mFormInfo.eDataBaseType), sDBName, MyBase.txtIP.Text, MyBase.txtInstance.Text, MyBase.txtPort.Text, MyBase.txtUID.Text, MyBase.txtPWD.Text, "", "", "")
         End If
         mFormInfo.MyP8Client.ConnectionString = m_sConn
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.dbSQLServer Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             sSQL = "select u.name "
             sSQL = sSQL + " from sysusers u "
             sSQL = sSQL + " inner join sysobjects o on u.uid=o.uid"
@@ -380,7 +380,7 @@ errHandle:
         bSucc = False
 
         sSQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.efGS5ZBSortFile, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
 
 
         If pAvi.xStoped Then Exit Function
@@ -399,7 +399,7 @@ errHandle:
 
 
         sSQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.efGS5ZBFile, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
 
 
         If pAvi.xStoped Then Exit Function
@@ -480,7 +480,7 @@ errHandle:
             sSQL = sSQL + " group by A.ZWKMYE_KMBH,A.ZWKMYE_KJQJ"
             sSQL = sSQL + " order by 2,1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.efGS5GLBal, mFormInfo.MyP8Client, sSQL, pAvi, True) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, True) Then Exit Function
         Else
             ' Starting at period 1 exports the year-opening balance stored on period '01'.
             If BegPeriod = 1 Then
@@ -491,13 +491,13 @@ errHandle:
                 sSQL = sSQL + " and A.ZWKMYE_KJQJ='" & Format(BegPeriod, "00") & "'"
                 sSQL = sSQL + " group by A.ZWKMYE_KMBH"
 
-            ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.dbOracle Then
+            ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL = "SELECT ZWKMYE_KMBH, ZWKMYE_DQYE, ZWKMYE_SLDQYE"
                 sSQL = sSQL + " from " & fn_TBName("A2SYJTKMYE")
                 sSQL = sSQL + "  where ZWKMYE_KJND=" & CurYear & " and ZWKMYE_DWBH='" & Replace(m_AcctNO, "'", "''") & "'"
                 sSQL = sSQL + " and ZWKMYE_KJQJ='" & Format(BegPeriod - 1, "00") & "'"
             End If
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.efGS5GLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -514,10 +514,10 @@ errHandle:
         ' The first column is always exported empty.
         sSQL = "SELECT ''"
 
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.dbSQLServer Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             ' Style 23 formats the date as yyyy-mm-dd.
             sSQL = sSQL + ",CONVERT(varchar(10), V.VchDate, 23)"
-        ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.dbOracle Then
+        ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL = sSQL + ",to_date(V.VchDate,'YYYY-MM-DD')"
         End If
         sSQL = sSQL + ",MONTH(V.VchDate) AS VchMonth"
@@ -550,7 +550,7 @@ errHandle:
         sSQL = sSQL + " Order by 3,4,5"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.efGS5GLEntry, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -583,25 +583,25 @@ errHandle:
 
         ' Each export runs only if its file type was selected. A failing step returns False but
         ' does not stop the steps after it.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.ei定义文件) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.efGS5PeriodFile) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.efGS5ZBSortFile) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.efGS5ZBFile) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
             If CheckExportFile(CType(104, CommLib.clsExportTran.eExportFileType)) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.efGS5GLBal) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
 
                 OnTranGLBal()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.efGS5GLEntry) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If

@@ -30,11 +30,11 @@ Public Class frmTDGS6
         ' The base is started twice. mFormInfo must be fully set before the second call, which
         ' receives it.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.本地表
+        mFormInfo.eCollectType = eCollectType.DataBase
         ' Only SQL Server and Oracle are offered, and SQL Server is the default.
-        mFormInfo.IntArrDataBaseType = {eDataBaseType.SqlServer6, eDataBaseType.Oracle8}
-        mFormInfo.IntArrExportInfo = {eExportInfo.数据信息}
-        mFormInfo.eDataBaseType = eDataBaseType.SqlServer6
+        mFormInfo.IntArrDataBaseType = {eDataBaseType.eDB_SQLServer, eDataBaseType.eDB_Oracle}
+        mFormInfo.IntArrExportInfo = {eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As ArrayList
@@ -67,7 +67,7 @@ ExitHand:
             Exit Function
         End If
         '使用的函数所在的窗体，要把pAvi声明成变量，否则不能在函数中使用
-        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.暂无数据量, Me)
+        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim y As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(y.OnGetSetp)
@@ -104,7 +104,7 @@ ExitHand:
                 m_sConn = xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, sDBName, MyBase.txtIP.Text, MyBase.txtInstance.Text, MyBase.txtPort.Text, MyBase.txtUID.Text, MyBase.txtPWD.Text, "", "", "")
             End If
             mFormInfo.MyP8Client.ConnectionString = m_sConn
-            If m_DataBaseType = eDataBaseType.SqlServer6 Then
+            If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
                 Sql = "select u.name "
                 Sql = Sql & " from sysusers u "
                 Sql = Sql & " inner join sysobjects o on u.uid=o.uid"
@@ -144,7 +144,7 @@ ReportErr:
         ' year and period lists.
         If e.Tag.GetType Is GetType(DataRow) Then
             vAcct = DirectCast(e.Tag, DataRow)
-            m_AcctNO = xFormat(vAcct(0), iDataFormat.字符串)
+            m_AcctNO = xFormat(vAcct(0), iDataFormat.iString)
             sDBName = CStr(e.Parent.Tag)
             If bolConWithServer Then
                 m_sConn = xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, sDBName, MyBase.cobServer.Text, "", "", MyBase.txtUID.Text, MyBase.txtPWD.Text, "", "", "")
@@ -152,7 +152,7 @@ ReportErr:
                 m_sConn = xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, sDBName, MyBase.txtIP.Text, MyBase.txtInstance.Text, MyBase.txtPort.Text, MyBase.txtUID.Text, MyBase.txtPWD.Text, "", "", "")
             End If
             mFormInfo.MyP8Client.ConnectionString = m_sConn
-            If m_DataBaseType = eDataBaseType.SqlServer6 Then
+            If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
                 Dim Sql As String
                 Sql = "select u.name "
                 Sql = Sql & " from sysusers u "
@@ -170,8 +170,8 @@ ReportErr:
             End If
 
             ' The year range must be loaded before the periods.
-            OnLoadYear()
-            OnLoadPeriod()
+            OnLoadYear(0, 0)
+            OnLoadPeriod(Nothing)
         End If
         Exit Sub
 ReportErr:
@@ -218,10 +218,10 @@ ReportErr:
         End If
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         strSQL = "Select a.OrgnNO "
-        If m_DataBaseType = eDataBaseType.SqlServer6 Then
+        If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             ' The two database types use different string concatenation operators.
             strSQL = strSQL & " ,a.OrgnNO + '|' + a.OrgnName"
-        ElseIf m_DataBaseType = eDataBaseType.Oracle8 Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_Oracle Then
             strSQL = strSQL & " ,a.OrgnNO || '|' ||  a.OrgnName"
 
         End If
@@ -260,7 +260,7 @@ ReportErr:
     ''' </summary>
     Private Function iniTranPar(ByVal e As TreeNode) As Boolean
         vAcct = DirectCast(e.Tag, DataRow)
-        m_AcctNO = xFormat(vAcct(0), iDataFormat.字符串)
+        m_AcctNO = xFormat(vAcct(0), iDataFormat.iString)
         sDBName = CStr(e.Parent.Tag)
         If bolConWithServer Then
             m_sConn = xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, sDBName, MyBase.cobServer.Text, "", "", MyBase.txtUID.Text, MyBase.txtPWD.Text, "", "", "")
@@ -269,7 +269,7 @@ ReportErr:
         End If
         mFormInfo.MyP8Client.ConnectionString = m_sConn
 
-        If m_DataBaseType = eDataBaseType.SqlServer6 Then
+        If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             Dim Sql As String
             Sql = "select u.name "
             Sql = Sql & " from sysusers u "
@@ -289,12 +289,12 @@ ReportErr:
         OnTranBatch()
     End Function
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         Dim strSQL As String
         Dim dtable As DataTable
         On Error GoTo ReportErr
 
-        MyBase.OnLoadYear()
+        MyBase.OnLoadYear(0, 0)
         ' The selectable years run from the lowest to the highest fiscal year stored for this
         ' organisation's database.
         strSQL = "select MIN(FiscalYear),MAX(FiscalYear) from " & fn_TBName("A2FiscalYear")
@@ -304,8 +304,8 @@ ReportErr:
         If IsNothing(dtable) OrElse dtable.Rows.Count = 0 Then
             MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "")
         Else
-            iStartYear = xFormat(dtable.Rows(0)(0), iDataFormat.整数)
-            iEndYear = xFormat(dtable.Rows(0)(1), iDataFormat.整数)
+            iStartYear = xFormat(dtable.Rows(0)(0), iDataFormat.iInteger)
+            iEndYear = xFormat(dtable.Rows(0)(1), iDataFormat.iInteger)
             MyBase.OnLoadYear(iStartYear, iEndYear)
         End If
         Exit Function
@@ -313,10 +313,10 @@ ReportErr:
         MsgBox(Err.Description, MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "")
         Exit Function
     End Function
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As System.Collections.ArrayList = Nothing) As Boolean
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
         Dim iPeriodCount As Integer
         On Error GoTo ReportErr
-        MyBase.OnLoadPeriod()
+        MyBase.OnLoadPeriod(Nothing)
 
         Dim arr As New ArrayList
         ' The list always offers months 1 to 12; the database is not read.
@@ -338,7 +338,7 @@ ReportErr:
 
 
         ' Twelve monthly periods are written for CurYear.
-        If mExportClass.xExportPeriod(sExportPath, ePeriodType.月, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
         Else
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
@@ -355,7 +355,7 @@ ReportErr:
 
 
         ' An empty query is passed for this file type.
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ProjectType, mFormInfo.MyP8Client, strSQL, pAvi) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSQL, pAvi) = False Then
         Else
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
@@ -372,7 +372,7 @@ ReportErr:
 
 
         ' An empty query is passed here as well.
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.Project, mFormInfo.MyP8Client, strSQL, pAvi) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, strSQL, pAvi) = False Then
         Else
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
@@ -409,7 +409,7 @@ ReportErr:
         strSQL = strSQL & " where FY.FiscalYear=" & CurYear & "and O.OrgnNO='" & Replace(m_AcctNO, "'", "''") & "'"
         strSQL = strSQL & " Order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.AccountInfo, mFormInfo.MyP8Client, strSQL, pAvi, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount2, mFormInfo.MyP8Client, strSQL, pAvi, , iMaxProjectCount) = False Then
         Else
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
@@ -464,7 +464,7 @@ ReportErr:
                 ' Only the first period's call passes False here; every later period passes True,
                 ' so all periods go to the same AcctBalance export in one run. If EndPeriod <
                 ' BegPeriod, no file is written and the function still returns True.
-                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.AcctBalance, mFormInfo.MyP8Client, strSQL, pAvi, i > BegPeriod) = False Then
+                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, i > BegPeriod) = False Then
                     Exit Function
                 Else
                     If pAvi.xStoped = True Then Exit Function
@@ -514,7 +514,7 @@ ReportErr:
                 strSQL = strSQL & " and d.OrgnNO='" & Replace(m_AcctNO, "'", "''") & "'"
                 strSQL = strSQL & " order by 1"
             End If
-            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.AcctBalance, mFormInfo.MyP8Client, strSQL, pAvi, , iMaxProjectCount) = False Then
+            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, , iMaxProjectCount) = False Then
                 Exit Function
             Else
                 If pAvi.xStoped = True Then Exit Function
@@ -538,9 +538,9 @@ ReportErr:
 
         strSQL = "SELECT ''"
 
-        If m_DataBaseType = eDataBaseType.SqlServer6 Then
+        If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             strSQL = strSQL & ",CONVERT(varchar(10), V.VchDate, 23)"
-        ElseIf m_DataBaseType = eDataBaseType.Oracle8 Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_Oracle Then
             strSQL = strSQL & ",to_date(V.VchDate,'YYYY-MM-DD')"
 
         End If
@@ -580,7 +580,7 @@ ReportErr:
         ' Sort keys are column 3 (month), 4 (voucher type short name) and 5 (voucher number), so
         ' each voucher's lines stay together within its month.
         strSQL = strSQL & " Order by 3,4,5"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.Voucher, mFormInfo.MyP8Client, strSQL, pAvi, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSQL, pAvi, , iMaxProjectCount) = False Then
             Exit Function
         Else
             If pAvi.xStoped = True Then Exit Function
@@ -610,27 +610,27 @@ ReportErr:
 
 
         ' A failing section does not stop the sections after it. Their return values are ignored.
-        If iExportInfo.Contains(eExportInfo.数据信息) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(eExportFileType.Period) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
             ''导出项目类型文件
-            If CheckExportFile(eExportFileType.ProjectType) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
 
             ''导出项目文件
-            If CheckExportFile(eExportFileType.Project) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(eExportFileType.Account) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(eExportFileType.AcctBalance) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(eExportFileType.Voucher) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
 
@@ -689,7 +689,7 @@ ReportErr:
         GetSQLValues = ""
         RS.ConnectionString = sConn
         RS.CommandText = sSQL
-        Dim sValue As String = xFormat(RS.GetValue.ToString, iDataFormat.字符串)
+        Dim sValue As String = xFormat(RS.GetValue.ToString, iDataFormat.iString)
         If sValue <> "" Then GetSQLValues = sValue
         Exit Function
 ReportErr:

@@ -29,10 +29,10 @@ Public Class frmTDOra
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.eClient
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eOracle}
+        mFormInfo.eCollectType = eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_Oracle}
         mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.eDataBaseType = eDataBaseType.eOracle
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -109,7 +109,7 @@ err_:
         m_DataBaseType = mFormInfo.eDataBaseType
 
         vData2 = Nothing
-        If mFormInfo.eCollectStyle = eCollectStyle.eOnlyOneAcct Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             vData2 = Me.OnLoadAcct
         Else
             vData2 = Me.OnLoadAcctMore
@@ -565,25 +565,25 @@ err_:
         Me.pAvi.xAddStep()
 
         '生成数据文件
-        If Me.iExportInfo.Contains(eExportInfo.data) Then
+        If Me.iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
 
             '总帐
-            If Me.CheckExportFile(clsExportTran.eExportFileType.ePeriod) = True Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then
                 OnTranPeriod()
             End If
-            If Me.CheckExportFile(clsExportTran.eExportFileType.eProjectType) = True Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
                 Me.OnTranProjectType()
             End If
-            If Me.CheckExportFile(clsExportTran.eExportFileType.eProject) = True Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then
                 Me.OnTranProject()
             End If
-            If Me.CheckExportFile(clsExportTran.eExportFileType.eAccount) = True Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then
                 Me.OnTranAccount()
             End If
-            If Me.CheckExportFile(clsExportTran.eExportFileType.eGLBal) = True Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then
                 Me.OnTranGLBal()
             End If
-            If Me.CheckExportFile(clsExportTran.eExportFileType.eGL) = True Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then
                 OnTranGLVoucher()
             End If
         End If
@@ -604,7 +604,7 @@ err_:
     End Function
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
 
-        If mFormInfo.eDataBaseType = eDataBaseType.eOracle Then
+        If mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle Then
             ' On Oracle each ledger is a schema named by sDBName. An alias can be passed in the
             ' name itself, as in "XT_XMZD o".
             fn_TBName = sDBName & "." & sTableName

@@ -15,10 +15,10 @@ Public Class frmYFErp
         ' Oracle is the default database type.
         Call MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.FormInput
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.Oracle, DBExpand.eDataBaseType.SqlServer}
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.eExpData}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Oracle
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Oracle, DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
 
     End Sub
@@ -74,9 +74,9 @@ Public Class frmYFErp
             ' Any TYPE other than ORACLE is treated as SQL Server.
             Select Case sType
                 Case "ORACLE"
-                    TmpilPrgType = DBExpand.eDataBaseType.Oracle
+                    TmpilPrgType = DBExpand.eDataBaseType.eDB_Oracle
                 Case Else
-                    TmpilPrgType = DBExpand.eDataBaseType.SqlServer
+                    TmpilPrgType = DBExpand.eDataBaseType.eDB_SQLServer
             End Select
 
             iHash = New Hashtable
@@ -101,7 +101,7 @@ Public Class frmYFErp
                 iHash = New Hashtable
                 iHash.Add("sName", sName)
                 ' This source gives no user name, so the third part is empty.
-                iHash.Add("sPara", DBExpand.eDataBaseType.SqlServer & "|" & sServer & "|")
+                iHash.Add("sPara", DBExpand.eDataBaseType.eDB_SQLServer & "|" & sServer & "|")
                 iArr.Add(iHash)
             End If
         End If
@@ -153,7 +153,7 @@ errProc:
 
         ' This sets up one progress bar for the whole batch. The export steps advance it and check
         ' it for a stop.
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.TableAllExportS, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         With New p8Form.clsProStep(Me)
             pAvi.xSetProgressStep(.OnGetSetp(), 0)
@@ -234,7 +234,7 @@ errProc:
                 sCompanyName = Trim(e.Text)
             End If
 
-            Call OnLoadYear()
+            Call OnLoadYear(0, 0)
             Call OnLoadPeriod(Nothing)
         Else
 
@@ -258,7 +258,7 @@ errProc:
         If cobServer.Text = "" Then
             Exit Function
         End If
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.SystemData Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             If bolConWithServer = True Then
                 sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "YFWFSYS", _
                Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
@@ -272,7 +272,7 @@ errProc:
             sSQL = "select DBSET_CODE,"
             sSQL = sSQL + " SQ_DWNAME,"
             sSQL = sSQL + " REPLACE(DQK_CONNECT,'DATABASE NAME=','')"
-            If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SqlServer Then
+            If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 sSQL = sSQL + " from TSYS_DBSET"
             Else
                 ' On Oracle, the table is qualified with the system schema.
@@ -465,7 +465,7 @@ errProc:
     ''' </summary>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         Dim sName As String
-        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Oracle Or mFormInfo.eDataBaseType = DBExpand.eDataBaseType.DB2 Then
+        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle Or mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_DB2 Then
             sName = mDBName & "." & sTableName
         Else
             sName = sTableName
@@ -480,7 +480,7 @@ errProc:
         Return Replace(sValue, "'", "''")
     End Function
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         On Error GoTo errProc
         Dim pSQL As String
         Dim pDate As DataTable
@@ -488,7 +488,7 @@ errProc:
         Dim iEndPeriod As Integer
 
         ' The base is called with no range first, and then again with the range that was found.
-        Call MyBase.OnLoadYear()
+        Call MyBase.OnLoadYear(0, 0)
         If mDBName = "" Then Exit Function
 
         m_SUBDB_CODE = sAcct
@@ -518,8 +518,8 @@ errProc:
             Call MsgBox("财务软件年度信息丢失!", MsgBoxStyle.Critical, "")
             GoTo lblEnd
         End If
-        iStartPeriod = xFormat(pDate.Rows(0)(0), clsComm.iDataFormat.Integer, Nothing, 0)
-        iEndPeriod = xFormat(pDate.Rows(0)(1), clsComm.iDataFormat.Integer, Nothing, 0)
+        iStartPeriod = xFormat(pDate.Rows(0)(0), clsComm.iDataFormat.iInteger, Nothing, 0)
+        iEndPeriod = xFormat(pDate.Rows(0)(1), clsComm.iDataFormat.iInteger, Nothing, 0)
 
 lblEnd:
         ' If the query fails, this passes 0 and 0.
@@ -596,7 +596,7 @@ errProc:
         Dim dbname As String
 
         '导出期间定义文件--------------------------------------------------------------
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.ePPNormal, _
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, _
                                         12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             GoTo ErrExit
         End If
@@ -619,7 +619,7 @@ ErrExit:
         mSQL += " AND SUBDB_CODE='" & fn_SQLStr(m_SUBDB_CODE) & "'"
         mSQL += " Order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eexp项目类型, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
                                 mFormInfo.MyP8Client, mSQL, pAvi, False, 1, "") Then
             GoTo ErrExit
         End If
@@ -676,7 +676,7 @@ ErrExit:
             Next
             mSQL += vbCrLf & " order by 1,2"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eexp项目, _
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
                                     mFormInfo.MyP8Client, mSQL, pAvi, False, 1, "") Then
                 GoTo ErrExit
             End If
@@ -684,14 +684,14 @@ ErrExit:
         Else
             mSQL = ""
 
-            If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.eexp项目, _
+            If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
                                         pAvi) Then
                 GoTo ErrExit
             End If
 
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eexp项目, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
                                 mFormInfo.MyP8Client, mSQL, pAvi, False, 1, "") Then
             GoTo ErrExit
         End If
@@ -735,7 +735,7 @@ ErrExit:
         mSQL += " and ACC_INHERITTAG = '0'"
         mSQL += " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eexp科目, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, _
                                 mFormInfo.MyP8Client, mSQL, pAvi, False, iMaxProjectCount, "") Then
             GoTo ErrExit
         End If
@@ -767,7 +767,7 @@ ErrExit:
                     mSQL = " select a.ACC_ACCODE"
                     mSQL += " ," & i
 
-                    If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Oracle Then
+                    If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                         ' The opening amount is ACC_BEGBAL plus the net of earlier vouchers,
                         ' signed by the account's direction. ACC_CRDR '1' adds the net and any
                         ' other value subtracts it. For example, an account whose ACC_CRDR is not
@@ -840,7 +840,7 @@ ErrExit:
                     mSQL += " and a.ACC_INHERITTAG = '0'"
                     mSQL += " Group by a.ACC_ACCODE,a.ACC_BEGBAL,q.ACC_BEGBAL"
 
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eexp科目余额, _
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                         mFormInfo.MyP8Client, mSQL, pAvi, False, 1, "") Then
                         GoTo ErrExit
                     End If
@@ -851,7 +851,7 @@ ErrExit:
                     mSQL = " select a.ACC_ACCODE"
                     mSQL += " ," & i
 
-                    If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Oracle Then
+                    If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                         mSQL += ",a.ACC_BEGBAL + sum(nvl(v.fAMT,0) * (case when a.ACC_CRDR='1' then 1 else -1 end)) fAmt"
                         mSQL += ",q.ACC_BEGBAL + sum(nvl(v.fQty,0) * (case when q.ACC_CRDR='1' then 1 else -1 end)) fQty"
                         mSQL += ",sum(nvl(vv.fJFAmt,0) * (case when a.ACC_CRDR='1' then 1 else -1 end)) fQty"
@@ -909,7 +909,7 @@ ErrExit:
 
                     ' Only the first period passes False in this argument. Every later period
                     ' passes True for the same balance file type.
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eexp科目余额, _
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                         mFormInfo.MyP8Client, mSQL, pAvi, True, 1, "") Then
                         GoTo ErrExit
                     End If
@@ -926,7 +926,7 @@ ErrExit:
                 mSQL += ",NULL"
             Next
 
-            If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Oracle Then
+            If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 mSQL += ",a.ACC_BEGBAL + sum(nvl(v.fAMT,0) * (case when a.ACC_CRDR='1' then 1 else -1 end)) fAmt"
                 mSQL += ",q.ACC_BEGBAL + sum(nvl(v.fQty,0) * (case when q.ACC_CRDR='1' then 1 else -1 end)) fQty"
             Else
@@ -965,7 +965,7 @@ ErrExit:
                 mSQL += vbCrLf & " union all" & vbCrLf
                 mSQL += " select c.SIO_ACCODE "
                 For j = 1 To iMaxProjectCount
-                    If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Oracle Then
+                    If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                         ' In each project column, NULL means the account has no project type in
                         ' slot j. The object code is placed in the slot being listed, and a fixed
                         ' placeholder text fills the other used slots. For example, an account
@@ -978,7 +978,7 @@ ErrExit:
 
 
                 Next
-                If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Oracle Then
+                If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     mSQL += ",c.SIO_BEGBAL + sum((case when c.SIO_CRDR='1' then 1 else -1 end) * Nvl(v.fAMT,0))"
                     mSQL += ",q.SIO_BEGBAL + sum((case when q.SIO_CRDR='1' then 1 else -1 end) * Nvl(v.fQty,0))"
                 Else
@@ -1023,7 +1023,7 @@ ErrExit:
                 ' Only accounts flagged 'K' in ACC_FLOORSIGN get project rows.
                 mSQL += " and a.ACC_FLOORSIGN = 'K'"
                 mSQL += " and a.ACC_INHERITTAG = '0'"
-                If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Oracle Then
+                If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     mSQL += " and Nvl(a.ACC_SIACTYPEID" & Format(i, "00") & ",0) >0 "
                 Else
                     mSQL += " and isnull(a.ACC_SIACTYPEID" & Format(i, "00") & ",0) >0 "
@@ -1044,7 +1044,7 @@ ErrExit:
                 mSQL += "," & i + 1
             Next
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eexp科目余额, _
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                 mFormInfo.MyP8Client, mSQL, pAvi, False, iMaxProjectCount, "") Then
                 GoTo ErrExit
             End If
@@ -1094,7 +1094,7 @@ ErrExit:
         mSQL += " and v.VOU_CANCELED<>'1'"
         mSQL += " order by v.VOU_VOUCHDATE,v.VOU_VOUCHNO,v.VOU_VOUCHENTRYNO"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eexp凭证, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
                                 mFormInfo.MyP8Client, mSQL, pAvi, False, iMaxProjectCount, "") Then
             GoTo ErrExit
         End If
@@ -1141,23 +1141,23 @@ ErrExit:
         ' The steps run in a fixed order, and each one only if its file type was selected. Their
         ' Boolean results are not read, so each later step runs whatever the earlier ones
         ' returned.
-        If iExportInfo.Contains(clsComm.eExportInfo.eExpData) Then
-            If Me.CheckExportFile(clsExportTran.eExportFileType.eexp期间定义) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()          '导出期间定义
             End If
-            If Me.CheckExportFile(clsExportTran.eExportFileType.eexp项目类型) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()      '导出项目类型
             End If
-            If Me.CheckExportFile(clsExportTran.eExportFileType.eexp项目) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()      '导出项目
             End If
-            If Me.CheckExportFile(clsExportTran.eExportFileType.eexp科目) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()      '导出科目
             End If
-            If Me.CheckExportFile(clsExportTran.eExportFileType.eexp科目余额) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()       '导出科目余额
             End If
-            If Me.CheckExportFile(clsExportTran.eExportFileType.eexp凭证) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()       '导出凭证
             End If
         End If

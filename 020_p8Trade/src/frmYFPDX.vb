@@ -20,9 +20,9 @@ Public Class frmYFPDX
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.eYFDataBak
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.基础信息}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eFox}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Paradox}
         mFormInfo.AcctUsePath = True
         mFormInfo.AcctFile = ""
         mFormInfo.AcctFileCaption = "安装路径"
@@ -89,7 +89,7 @@ Public Class frmYFPDX
     Public Overrides Function OnTranProc() As Boolean
         ' A failed input check returns False and does nothing else.
         If OnCheckInput() = False Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.枚举, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim oProStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(oProStep.OnGetSetp, 0)
@@ -126,7 +126,7 @@ Public Class frmYFPDX
         If IsNothing(sFile) = True OrElse sFile = "" Then Exit Sub
         m_sFile = sFile
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.帐套 Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             vTable = OnLoadAcctFile(m_sFile)
         Else
             vTable = OnLoadDataFile(m_sFile)
@@ -148,7 +148,7 @@ Err:
         ' Column 3 of the set row must be an existing folder. Otherwise the tree stays cleared
         ' and no year or period is loaded.
         If Not System.IO.Directory.Exists(m_sFile) Then
-            If mFormInfo.eCollectStyle = clsComm.eCollectStyle.最下级目录 Then
+            If mFormInfo.eCollectStyle = clsComm.eCollectStyle.ePeriod Then
                 MsgBox("请最下级文件夹，或其他文件夹！", MsgBoxStyle.Critical, "")
             Else
                 MsgBox("该账套下无数据，请选择其他账套！", MsgBoxStyle.Critical, "")
@@ -233,7 +233,7 @@ Err:
         Dim sYearFile As String
         ' yfcw.ini is looked for in the parent of the set folder. The company name falls back
         ' to column 2 of the set row when the file is absent.
-        sYearFile = Path.GetDirectoryName(clsComm.xFormat(vAcct(3), clsComm.iDataFormat.文件到目录, Nothing, 0)) & "\yfcw.ini"
+        sYearFile = Path.GetDirectoryName(clsComm.xFormat(vAcct(3), clsComm.iDataFormat.iString, Nothing, 0)) & "\yfcw.ini"
         Dim sConnName As String
         If System.IO.File.Exists(sYearFile) Then
             sCompanyName = xReadProFile(sYearFile, "User", "DW")
@@ -251,8 +251,8 @@ Err:
             Exit Function
         End If
         ' Y holds the start year and YZ the end year. Unparseable text becomes 0.
-        iStartYear = clsComm.xFormat(fn_GetOption("Y"), clsComm.iDataFormat.文本到数值, Nothing, 0)
-        iEndYear = clsComm.xFormat(fn_GetOption("YZ"), clsComm.iDataFormat.文本到数值, Nothing, 0)
+        iStartYear = clsComm.xFormat(fn_GetOption("Y"), clsComm.iDataFormat.iInteger, Nothing, 0)
+        iEndYear = clsComm.xFormat(fn_GetOption("YZ"), clsComm.iDataFormat.iInteger, Nothing, 0)
         MyBase.OnLoadYear(iStartYear, iEndYear)
     End Function
 
@@ -276,7 +276,7 @@ Err:
         Dim sGLBalSql As String
         sGLBalSql = ""
         OnTranPeriod = False
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.基础期间类型, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         Else
             If pAvi.xStoped = True Then Exit Function
@@ -295,7 +295,7 @@ Err:
         iMaxProjectCount = 0
 
         ' No query is passed, so nothing is read from the ledger for this file.
-        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.自定义核算项目, pAvi) Then
+        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, pAvi) Then
             Exit Function
         Else
             If pAvi.xStoped = True Then Exit Function
@@ -308,7 +308,7 @@ Err:
         Dim sGLBalSql As String
         sGLBalSql = ""
         OnTranProject = False
-        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.客户, pAvi) Then
+        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProject, pAvi) Then
             Exit Function
         Else
             If pAvi.xStoped = True Then Exit Function
@@ -330,7 +330,7 @@ Err:
         sGLBalSql &= ",0"
         sGLBalSql &= " FROM KM"
         sGLBalSql &= " Order By 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计科目, mFormInfo.MyP8Client, sGLBalSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sGLBalSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         Else
             If pAvi.xStoped = True Then Exit Function
@@ -384,11 +384,11 @@ Err:
                 ' Only the first period's query passes False. Every later period passes True
                 ' for the same balance file type.
                 If i = BegPeriod + 10 Then
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额, mFormInfo.MyP8Client, sGLBalSql, pAvi, False, 1, "") Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sGLBalSql, pAvi, False, 1, "") Then
                         Exit Function
                     End If
                 Else
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额, mFormInfo.MyP8Client, sGLBalSql, pAvi, True, 1, "") Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sGLBalSql, pAvi, True, 1, "") Then
                         Exit Function
                     End If
 
@@ -424,7 +424,7 @@ Err:
             sGLBalSql &= " FROM JEKM"
             sGLBalSql &= " ORDER BY KMDH"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额, mFormInfo.MyP8Client, sGLBalSql, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sGLBalSql, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             Else
                 If pAvi.xStoped = True Then Exit Function
@@ -464,7 +464,7 @@ Err:
         ' sequence within each month.
         sGLBalSql &= " order by PMONTH,PZBH,NDXV "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证, mFormInfo.MyP8Client, sGLBalSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sGLBalSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         Else
             If pAvi.xStoped = True Then Exit Function
@@ -491,23 +491,23 @@ Err:
         pAvi.xAddStep()
         ' Each step's return value is ignored, so a failed step does not prevent the later
         ' ones from running.
-        If iExportInfo.Contains(clsComm.eExportInfo.基础信息) Then
-            If CheckExportFile(clsExportTran.eExportFileType.期间) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.自定义核算项目) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.客户) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.会计科目) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.科目余额) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.凭证) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If

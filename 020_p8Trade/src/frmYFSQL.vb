@@ -19,12 +19,12 @@ Public Class frmYFSQL
     Dim sEndDate As String
 
     'p8SystemEvent
-    Public Overrides Sub OnP8Start(Optional ByVal vClsForm As p8Form.clsForm = Nothing)
-        MyBase.OnP8Start()
+    Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
+        MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.befYF_SQL
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.OwnerInfo}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.MSSQL}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
 
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -44,9 +44,9 @@ Public Class frmYFSQL
         Dim SupportSQL As Integer
         ' Scans the machine's uninstall entries for the finance package; only an install whose
         ' YFZW.ini names the MSSQL driver and a non-empty server is accepted.
-        vArr = CommLib.clsReg.RegEnumKey(CommLib.clsReg.eHKEY_Area.LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", "")
+        vArr = CommLib.clsReg.RegEnumKey(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", "")
         For i = 0 To vArr.Length - 1
-            para1 = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & vArr(i), "DisplayName", "")
+            para1 = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & vArr(i), "DisplayName", "")
             If para1 Like "*远方财务*" Then
                 para2 = CommLib.clsComm.xOnGet_ProgramMenuItemPath(para1, "账务处理")
                 para2 = para2 & "\YFZW.ini"
@@ -109,7 +109,7 @@ Err:
             Exit Function
         End If
 
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.AVIProgressBar, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim OnTranStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(OnTranStep.OnGetSetp)
@@ -148,7 +148,7 @@ Err:
 
         ' Single-account mode lists companies from the YFPUBSYS catalogue; otherwise every
         ' database holding an ACSETPARA table is listed.
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.SingleAcct Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             vData = OnLoadAcct()
         Else
             vData = OnLoadAcctMore()
@@ -263,7 +263,7 @@ Err:
     End Function
 
     Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
-        Call MyBase.OnLoadYear()
+        Call MyBase.OnLoadYear(0, 0)
         If bolConWithServer = True Then
             m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, CommLib.clsComm.xFormat(vAcct(3), 1), cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
         Else
@@ -292,7 +292,7 @@ Err:
 
 
     Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
-        Call MyBase.OnLoadPeriod()
+        Call MyBase.OnLoadPeriod(Nothing)
         Dim vSQL As String
         Dim vData As Object
         Dim vArr As New ArrayList
@@ -333,7 +333,7 @@ Err:
         vSQL = vSQL & " Where ACP_PARANAME like 'ACPERIOD%'"
         vSQL = vSQL & " and ACP_PARAVALUE <> ''"
         vSQL = vSQL & " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Period, mFormInfo.MyP8Client, vSQL, pAvi, , 1) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, vSQL, pAvi, , 1) Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -347,7 +347,7 @@ Err:
         vSQL = vSQL & ",SIT_SIACTYPENAME"
         vSQL = vSQL & " From SIACTYPE"
         vSQL = vSQL & " Order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, vSQL, pAvi, , 1) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, vSQL, pAvi, , 1) Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -385,11 +385,11 @@ Err:
             Next
             ' This ORDER BY applies to the whole union, sorting by type then item code.
             vSQL = vSQL & vbCrLf & " order by 1,2"
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, vSQL, pAvi, , 1) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, vSQL, pAvi, , 1) Then Exit Function
         Else
             ' With no auxiliary types an empty Project file is still written, so the file set
             ' stays complete.
-            If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.Project, pAvi) Then Exit Function
+            If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, pAvi) Then Exit Function
         End If
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -420,7 +420,7 @@ Err:
         vSQL = vSQL & " FROM ACCHART "
         vSQL = vSQL & " where ACC_INHERITTAG = '0'"
         vSQL = vSQL & " Order By 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, vSQL, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, vSQL, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -513,9 +513,9 @@ Err:
 
                 ' The first period creates the GLBal file and later periods append to it.
                 If i = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, vSQL, pAvi, , 1) Then Exit Function
+                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vSQL, pAvi, , 1) Then Exit Function
                 Else
-                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, vSQL, pAvi, True, 1) Then Exit Function
+                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vSQL, pAvi, True, 1) Then Exit Function
                 End If
             Next
             If pAvi.xStoped = True Then Exit Function
@@ -595,7 +595,7 @@ Err:
             For i As Integer = 1 To iMaxProjectCount
                 vSQL = vSQL & "," & i + 1
             Next
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, vSQL, pAvi, , iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vSQL, pAvi, , iMaxProjectCount) Then Exit Function
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
         End If
@@ -632,7 +632,7 @@ Err:
         vSQL = vSQL & " and v.VOU_CANCELED<>'1'"
         ' Entry order keeps the lines of each voucher together.
         vSQL = vSQL & " order by v.VOU_VOUCHDATE,v.VOU_VOUCHNO,v.VOU_VOUCHENTRYNO"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, vSQL, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, vSQL, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -664,13 +664,13 @@ Err:
 
         ' The export order matters: OnTranAccount sets the type-slot count that the balance and
         ' voucher exports use.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.OwnerInfo) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Period) Then OnTranPeriod()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Project) Then OnTranProject()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Account) Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLBal) Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLVoucher) Then OnTranGLVoucher()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         Return True

@@ -47,10 +47,10 @@ Public Class frmYG3SQL
     ''' </summary>
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.One
-        mFormInfo.IntArrDataBaseType = New Integer() {p8Form.clsComm.eDataBaseType.Condition}
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.SJAcct}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SQLSERVER
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As System.Collections.ArrayList
@@ -98,7 +98,7 @@ L0:
         If OnCheckInput() = False Then
             Exit Function
         End If
-        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.p8Batch, Me)
+        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.tranPgr = pAvi
 
         Dim sp As New p8Form.clsProStep(Me)
@@ -151,8 +151,8 @@ L0:
             Else
                 sCompanyName = Trim(e.Text)
             End If
-            OnLoadYear()
-            OnLoadPeriod()
+            OnLoadYear(0, 0)
+            OnLoadPeriod(Nothing)
         End If
         Exit Sub
 L0:
@@ -251,7 +251,7 @@ L0:
         ' database name as text.
         mDBName = e.Parent.Text
         If mDBName = "" Then Exit Function
-        mCurAcct = CommLib.clsComm.xFormat(vAcct(0), clsComm.iDataFormat.Varchar)
+        mCurAcct = CommLib.clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iString)
         If InStr(e.Text, "|") > 0 Then
             sCompanyName = Trim(Split(e.Text, "|")(1))
         Else
@@ -266,7 +266,7 @@ L0:
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         Me.OnTranBatch()
     End Function
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         On Error GoTo L0
         Dim iMinYear As Integer
         Dim iMaxYear As Integer
@@ -275,7 +275,7 @@ L0:
         Dim sValue As String
         Dim arrData As Array
 
-        Call MyBase.OnLoadYear()
+        Call MyBase.OnLoadYear(0, 0)
         OnLoadYear = False
         If mDBName = "" Then Exit Function
         If bolConWithServer = True Then
@@ -287,7 +287,7 @@ L0:
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         ' The export options depend on the selected account, so columns 3 and 4 of vAcct are added
         ' to IntArrExportInfo and the checkboxes are rebuilt.
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.SJAcct, CommLib.clsComm.xFormat(vAcct(3), CommLib.clsComm.iDataFormat.Int32), CommLib.clsComm.xFormat(vAcct(4), CommLib.clsComm.iDataFormat.Int32)}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin, CommLib.clsComm.xFormat(vAcct(3), CommLib.clsComm.iDataFormat.iInteger), CommLib.clsComm.xFormat(vAcct(4), CommLib.clsComm.iDataFormat.iInteger)}
         Call initChkExportInfo(mFormInfo.IntArrExportInfo)
 
         sSQL = "select CSZ from TFAcctBookParam "
@@ -316,10 +316,10 @@ L0:
     ''' <summary>
     ''' Always offers months "01" to "12". arrPeriod is not used.
     ''' </summary>
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As ArrayList = Nothing) As Boolean
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As ArrayList) As Boolean
         On Error GoTo L0
 
-        Call MyBase.OnLoadPeriod()
+        Call MyBase.OnLoadPeriod(Nothing)
         OnLoadPeriod = False
 
         Dim iCount As Integer
@@ -346,7 +346,7 @@ L0:
 
         OnTranPeriod = False
 
-        If Not Me.mExportClass.xExportPeriod(Me.sExportPath, clsComm.ePeriodType.Month, 12, 0, CurYear, Me.pAvi, Me.mFormInfo.MyP8Client) Then
+        If Not Me.mExportClass.xExportPeriod(Me.sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, Me.pAvi, Me.mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If pAvi.xStoped = True Then Exit Function
@@ -372,7 +372,7 @@ L0:
         sSQL = sSQL & " from " & fn_TBName("TF_ZXHSType")
         sSQL = sSQL & " order by 1"
 
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.SJProjectType, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, 1) Then
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportProjectType, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, 1) Then
             Exit Function
         End If
 
@@ -424,7 +424,7 @@ L0:
         Next
         sSQL = sSQL & " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.SJProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1) Then
             Exit Function
         End If
 
@@ -481,7 +481,7 @@ L0:
         sSQL = sSQL & " from " & fn_TBName("TF_Subject a")
         sSQL = sSQL & " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.SJSubject, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then
             Exit Function
         End If
 
@@ -517,7 +517,7 @@ L0:
             sSQL = sSQL & " order by 1,2"
 
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.SJCurrencyBalance, mFormInfo.MyP8Client, sSQL, pAvi, False, 1) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, 1) Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -583,7 +583,7 @@ L0:
             For i As Integer = 1 To 4 '项目
                 sSQL = sSQL & "," & CStr(i + 1)
             Next
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.SJCurrencyBalance, mFormInfo.MyP8Client, sSQL, pAvi, False, 4) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, 4) Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -638,7 +638,7 @@ L0:
         sSQL = sSQL & " and isnull(v.KMDM,'') <> '' "
         sSQL = sSQL & " order by p.PZRQN,p.PZRQY,p.PZLXDM,p.PZBH,v.FOrder,z.ZXFLDM"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.SJGLZhengfei, mFormInfo.MyP8Client, sSQL, pAvi, False, 4) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, 4) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -689,7 +689,7 @@ L0:
             sSQL = sSQL & " order by 1,2,3,4,5,6"
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.SJPayroll, mFormInfo.MyP8Client, sSQL, pAvi, False, 1) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportWage, mFormInfo.MyP8Client, sSQL, pAvi, False, 1) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -719,7 +719,7 @@ L0:
         sSQL = sSQL & " where FTypeID >0"
         sSQL = sSQL & " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.SJFACate, mFormInfo.MyP8Client, sSQL, pAvi, False, 1) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Cate, mFormInfo.MyP8Client, sSQL, pAvi, False, 1) Then
             Exit Function
         End If
 
@@ -752,7 +752,7 @@ L0:
         sSQL = sSQL & " from " & fn_TBName("TAAssetCard c")
         sSQL = sSQL & " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.SJFACard, mFormInfo.MyP8Client, sSQL, pAvi, False, 1) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Card, mFormInfo.MyP8Client, sSQL, pAvi, False, 1) Then
             Exit Function
         End If
 
@@ -782,7 +782,7 @@ L0:
         sSQL = sSQL & " and d.FMonth between " & BegPeriod & " and " & EndPeriod
         sSQL = sSQL & " order by 1,3"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.SJFADepreciation, mFormInfo.MyP8Client, sSQL, pAvi, False, 1) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Depreciation, mFormInfo.MyP8Client, sSQL, pAvi, False, 1) Then
             Exit Function
         End If
 
@@ -842,21 +842,21 @@ L0:
 
         ' Each export's return value is ignored, so one failed file does not stop the files after
         ' it.
-        If iExportInfo.Contains(clsComm.eExportInfo.SJAcct) Then
-            If CheckExportFile(clsExportTran.eExportFileType.SJPeriod) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.SJProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.SJProject) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.SJSubject) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.SJCurrencyBalance) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.SJGLZhengfei) Then OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
-        If iExportInfo.Contains(clsComm.eExportInfo.SJPayroll) Then
-            If CheckExportFile(clsExportTran.eExportFileType.SJPayroll) Then OnTranWage()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportWage) Then OnTranWage()
         End If
-        If iExportInfo.Contains(clsComm.eExportInfo.SJFA) Then
-            If CheckExportFile(clsExportTran.eExportFileType.SJFACate) Then OnTranFA_Cate()
-            If CheckExportFile(clsExportTran.eExportFileType.SJFACard) Then OnTranFA_Card()
-            If CheckExportFile(clsExportTran.eExportFileType.SJFADepreciation) Then OnTranFA_Depreciation()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then OnTranFA_Cate()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then OnTranFA_Card()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then OnTranFA_Depreciation()
         End If
 
         mExportClass.OnExportOK()
@@ -908,7 +908,7 @@ L0:
 
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         mFormInfo.MyP8Client.CommandText = sSQL
-        iMaxPeriod = clsComm.xFormat(mFormInfo.MyP8Client.GetValue, clsComm.iDataFormat.Int32)
+        iMaxPeriod = clsComm.xFormat(mFormInfo.MyP8Client.GetValue, clsComm.iDataFormat.iInteger)
 
         If iMaxPeriod < 1 Then
             OnGetEndPeriod = 12
@@ -928,7 +928,7 @@ L0:
         pClient.ConnectionString = sConn
         pClient.CommandText = sSQL
 
-        sTemp = clsComm.xFormat(pClient.GetValue.ToString, clsComm.iDataFormat.Varchar, , 0)
+        sTemp = clsComm.xFormat(pClient.GetValue.ToString, clsComm.iDataFormat.iString, , 0)
 
         If sTemp <> "" Then
             GetSQLValues = sTemp
@@ -939,7 +939,7 @@ L0:
 L0:
     End Function
     Private Function fn_SQLFrom(ByVal sTB As String, ByVal iYear As Long, Optional ByVal sAlias As String = "", Optional ByVal sND As String = "KJND") As String
-        If iYear = CommLib.clsComm.xFormat(vAcct(5), clsComm.iDataFormat.Int32) Then
+        If iYear = CommLib.clsComm.xFormat(vAcct(5), clsComm.iDataFormat.iInteger) Then
             fn_SQLFrom = " from " & sTB & IIf(sAlias = "", "", " " & sAlias)
             fn_SQLFrom = fn_SQLFrom & " where " & IIf(sAlias = "", "", sAlias & ".") & "SSZT = " & mCurAcct
         Else

@@ -32,11 +32,11 @@ Public Class frmYGFMIS
     End Sub
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.用友通1_1
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.ZZDataBase}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Oracle}
 
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.基本数据}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.ZZDataBase
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As System.Collections.ArrayList
@@ -63,7 +63,7 @@ Err_Handle:
     Public Overrides Function OnTranProc() As Boolean
         ' The function returns False, its default, when the input check fails.
         If Not OnCheckInput() Then Exit Function
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.主界面进度, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim p As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(p.OnGetSetp, 0)
@@ -135,7 +135,7 @@ Err_Handle:
         mFormInfo.MyP8Client.ConnectionString = m_sConn
 
         Dim sSql As String
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.机构 Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             sSql = " select distinct DWDM"
             sSql = sSql & ",DWDM || '|' || DWMC "
             sSql = sSql & ",DWMC"
@@ -218,13 +218,13 @@ Err_Handle:
 
         OnTranBatch()
     End Function
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         On Error GoTo Err_Handle
         MyBase.OnLoadYear(0, 0)
         Dim iMinYear As Integer
         ' Missing or non-positive settings fall back to the current year minus 20 and plus 5.
-        iMinYear = CommLib.clsComm.xFormat(fn_Option("XT_StartYear"), CommLib.clsComm.iDataFormat.整数, Nothing, 0)
-        Dim MaxYear As Integer = CommLib.clsComm.xFormat(fn_Option("XT_MaxYear"), CommLib.clsComm.iDataFormat.整数, Nothing, 0)
+        iMinYear = CommLib.clsComm.xFormat(fn_Option("XT_StartYear"), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+        Dim MaxYear As Integer = CommLib.clsComm.xFormat(fn_Option("XT_MaxYear"), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
         If iMinYear <= 0 Then iMinYear = Year(Today) - 20
         If MaxYear <= 0 Then MaxYear = Year(Today) + 5
         MyBase.OnLoadYear(iMinYear, MaxYear)
@@ -233,7 +233,7 @@ Err_Handle:
         CommLib.ModPub.MsgBox(Err.Description, MsgBoxStyle.Critical, "")
         Exit Function
     End Function
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As ArrayList = Nothing) As Boolean
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As ArrayList) As Boolean
         On Error GoTo Err_Handle
         MyBase.OnLoadPeriod(Nothing)
         Dim arr As New ArrayList
@@ -259,7 +259,7 @@ Err_Handle:
 
         If mExportClass.xExportPeriod( _
           sExportPath, _
-          CommLib.clsComm.ePeriodType.FMIS标准期间表, 12, 0, CurYear, _
+          CommLib.clsComm.ePeriodType.iPeriodAcct, 12, 0, CurYear, _
           pAvi, mFormInfo.MyP8Client) = False Then Exit Function
 
         ' A stopped progress returns False without advancing the step.
@@ -278,7 +278,7 @@ Err_Handle:
         sSql = sSql & " order by 1"
         If mExportClass.xExport_ToFile( _
           sExportPath, _
-          CommLib.clsExportTran.eExportFileType.项目类型文件, _
+          CommLib.clsExportTran.eExportFileType.iExportProjectType, _
             mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then Exit Function
 
         If pAvi.xStoped Then Exit Function
@@ -308,7 +308,7 @@ Err_Handle:
         sSql = sSql & vbCrLf & " order by 1,2"
         If mExportClass.xExport_ToFile( _
           sExportPath, _
-          CommLib.clsExportTran.eExportFileType.项目文件, _
+          CommLib.clsExportTran.eExportFileType.iExportProject, _
           mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then Exit Function
 
         If pAvi.xStoped Then Exit Function
@@ -355,7 +355,7 @@ Err_Handle:
         sSql = sSql & " order by 1"
         If mExportClass.xExport_ToFile( _
           sExportPath, _
-          CommLib.clsExportTran.eExportFileType.会计科目文件, _
+          CommLib.clsExportTran.eExportFileType.iExportAccount, _
             mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -420,7 +420,7 @@ Err_Handle:
 
         If mExportClass.xExport_ToFile( _
           sExportPath, _
-          CommLib.clsExportTran.eExportFileType.总账科目余额表, _
+          CommLib.clsExportTran.eExportFileType.iExportGLBal, _
             mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -452,7 +452,7 @@ Err_Handle:
 
         If mExportClass.xExport_ToFile( _
           sExportPath, _
-          CommLib.clsExportTran.eExportFileType.会计分录, _
+          CommLib.clsExportTran.eExportFileType.iExportGLVoucher, _
             mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -492,14 +492,14 @@ Err_Handle:
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, _
       iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") = False Then Exit Function
         pAvi.xAddStep()
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.基本数据) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             ' Return values are ignored, so one failed file does not stop the later ones.
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.期间文件) Then OnTranPeriod()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.项目类型文件) Then OnTranProjectType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.项目文件) Then OnTranProject()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.会计科目文件) Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.总账科目余额表) Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.会计分录) Then OnTranGLVoucher()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()

@@ -23,10 +23,10 @@ Public Class frmYGGRISOra
     Dim yeSQL As String = ""
     Public Overrides Sub OnP8Start(vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.STOraProjDataBase
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.Ora}
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.财务}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.Ora
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Oracle}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle
 
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -62,7 +62,7 @@ L0:
         If Not MyBase.OnCheckInput() Then
             Exit Function
         End If
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.FriendForm, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim proStep As New p8Form.clsProStep(Me)
@@ -133,7 +133,7 @@ L0:
 
         ' In entity-library mode, account sets come from SYSCW.ST_YHZT. Otherwise, every schema
         ' that owns ZWITEMSYW is treated as an account set.
-        If (mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.按实体库导出) Then
+        If (mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct) Then
             cSQL = " select distinct DWDM"
             cSQL = cSQL & ",DWDM || '|' || DWMC "
             cSQL = cSQL & ",DWMC"
@@ -226,8 +226,8 @@ L0:
         Dim iCurStartYear, iCurEndYear As Integer
         MyBase.OnLoadYear(0, 0)
 
-        iCurStartYear = CommLib.clsComm.xFormat(fn_Option("XT_StartYear"), CommLib.clsComm.iDataFormat.FormatYear, Nothing, 0)
-        iCurEndYear = CommLib.clsComm.xFormat(fn_Option("XT_MaxYear"), CommLib.clsComm.iDataFormat.FormatYear, Nothing, 0)
+        iCurStartYear = CommLib.clsComm.xFormat(fn_Option("XT_StartYear"), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+        iCurEndYear = CommLib.clsComm.xFormat(fn_Option("XT_MaxYear"), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
 
         ' A missing or non-positive option falls back to a range from twenty years before the
         ' current year to five years after it.
@@ -278,7 +278,7 @@ L0:
         Dim bl As Boolean = False
 
         cSQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.建设单位类型文件, mFormInfo.MyP8Client, cSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, cSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -291,7 +291,7 @@ L0:
         Dim bl As Boolean = False
 
         cSQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.建设单位文件, mFormInfo.MyP8Client, cSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, cSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -429,7 +429,7 @@ L0:
         cSQL = cSQL & " ON KM.CODE = YE.CODE"
         cSQL = cSQL & " ORDER BY 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.科目文件, mFormInfo.MyP8Client, cSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, cSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -454,7 +454,7 @@ L0:
             cSQL = cSQL & " ) YE "
             cSQL = cSQL & " ORDER BY 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.科目余额文件, mFormInfo.MyP8Client, cSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, cSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -515,7 +515,7 @@ L0:
         ' Rows are ordered by voucher date, period, voucher type, then voucher number.
         cSQL = cSQL & " ORDER BY 2,3,4,5"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.凭证文件, mFormInfo.MyP8Client, cSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, cSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -561,14 +561,14 @@ L0:
 
         ' Files are written in this order. The subject file must come before the balance file
         ' because the balance file reuses yeSQL.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.财务) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             ''在这儿造表
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.会计期间文件) Then OnTranPeriod()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.建设单位类型文件) Then OnTranProjectType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.建设单位文件) Then OnTranProject()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.科目文件) Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.科目余额文件) Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.凭证文件) Then OnTranGLVoucher()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -604,7 +604,7 @@ L0:
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         ' Only Oracle gets the schema prefix. This lets the same SQL address whichever account set
         ' is current.
-        fn_TBName = IIf(mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.Ora, m_Curdbname & "." & sTableName, sTableName)
+        fn_TBName = IIf(mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle, m_Curdbname & "." & sTableName, sTableName)
         If Not sAliasName = "" Then fn_TBName = fn_TBName & " " & sAliasName
         Return fn_TBName
     End Function

@@ -23,10 +23,10 @@ Public Class frmYYCWOra
         ' The base is started with Nothing first, and then again once mFormInfo carries the
         ' collect type, database type and export info.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.YYCW
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.ORACLE}
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.BAS}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.ORACLE
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Oracle}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -66,7 +66,7 @@ ErrDeal:
         For i = 0 To TVItems.Nodes.Count - 1
             If TVItems.Nodes(i).Checked Then
                 vAcct = IIf(IsNothing(TVItems.Nodes(i).Tag), "", TVItems.Nodes(i).Tag)
-                sDBName = clsComm.xFormat(vAcct(0), clsComm.iDataFormat.Str, , 0)
+                sDBName = clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iString, , 0)
                 If bolConWithServer Then
                     m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
                 Else
@@ -96,7 +96,7 @@ ErrDeal:
         TVItems.Nodes.Clear()
         m_DataBaseType = mFormInfo.eDataBaseType
         dt = Nothing
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.Single Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             dt = OnLoadAcct()
         Else
             dt = OnLoadAcctMore()
@@ -169,24 +169,24 @@ ErrDeal:
 
         ' Column 0 of the node's row is the schema name. Every query for this node uses the
         ' connection built from it.
-        sDBName = clsComm.xFormat(vAcct(0), clsComm.iDataFormat.Str, , 0)
+        sDBName = clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iString, , 0)
         If bolConWithServer Then
             m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
         Else
             m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
         End If
         mFormInfo.MyP8Client.ConnectionString = m_sConn
-        OnLoadYear()
-        OnLoadPeriod()
+        OnLoadYear(0, 0)
+        OnLoadPeriod(Nothing)
         MyBase.OnLoadTreeItem(Nothing)
         Exit Sub
 ErrDeal:
         MsgBox(Err.Description, MsgBoxStyle.Critical, "")
     End Sub
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         On Error GoTo ErrDeal
-        MyBase.OnLoadYear()
+        MyBase.OnLoadYear(0, 0)
 
         Dim SQL As String
         Dim StartYear As Integer
@@ -207,8 +207,8 @@ ErrDeal:
         If myTable Is Nothing OrElse myTable.Rows.Count = 0 Then
             MsgBox("会计年度缺失", MsgBoxStyle.Critical, "")
         Else
-            StartYear = clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0)(0), clsComm.iDataFormat.Int, , 0)
-            EndYear = clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0)(1), clsComm.iDataFormat.Int, , 0)
+            StartYear = clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0)(0), clsComm.iDataFormat.iInteger, , 0)
+            EndYear = clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0)(1), clsComm.iDataFormat.iInteger, , 0)
         End If
 
         ' With no vouchers or unreadable years, the range falls back to the current year minus 20
@@ -221,9 +221,9 @@ ErrDeal:
 ErrDeal:
         MsgBox(Err.Description, MsgBoxStyle.Critical, "")
     End Function
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As ArrayList = Nothing) As Boolean
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As ArrayList) As Boolean
         On Error GoTo ErrDeal
-        MyBase.OnLoadPeriod()
+        MyBase.OnLoadPeriod(Nothing)
 
         Dim arr As New ArrayList
         Dim i As Integer
@@ -258,7 +258,7 @@ ErrDeal:
         SQL = ""
         OnTranProjectType = False
         SQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.XM, mFormInfo.MyP8Client, SQL, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, SQL, _
             pAvi, False, 1, "") Then
             Exit Function
         ElseIf pAvi.xStoped Then
@@ -274,7 +274,7 @@ ErrDeal:
         SQL = ""
         OnTranProject = False
         SQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.KMMX, mFormInfo.MyP8Client, SQL, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, SQL, _
             pAvi, False, 1, "") Then
             Exit Function
         ElseIf pAvi.xStoped Then
@@ -290,7 +290,7 @@ ErrDeal:
         SQL = ""
         OnTranAccount = False
         SQL = "select KMNO,KMNAME,ZJZY,1,0 from " & fn_TBName("cwjbkm", "t") & " where YEAR=" & CurYear & " order by KMNO "
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.KM, mFormInfo.MyP8Client, SQL, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, SQL, _
            pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         ElseIf pAvi.xStoped Then
@@ -323,7 +323,7 @@ ErrDeal:
                     SQL = SQL & " 0"
                     SQL = SQL & " from " & fn_TBName("cwjzzwn", "t")
                     SQL = SQL & " where Year=" & CurYear & " order by 1"
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.QCYE, mFormInfo.MyP8Client, SQL, _
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, SQL, _
                         pAvi, False, 1, "") Then
                         Exit Function
                     End If
@@ -339,7 +339,7 @@ ErrDeal:
                     SQL = SQL & " ,0"
                     SQL = SQL & " from " & fn_TBName("cwjzzwn", "t")
                     SQL = SQL & " where Year=" & CurYear & " order by 1"
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.QCYE, mFormInfo.MyP8Client, SQL, _
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, SQL, _
                         pAvi, True, 1, "") Then
                         Exit Function
                     End If
@@ -354,7 +354,7 @@ ErrDeal:
             Else
                 SQL = " select KMNO,YMYE" & BegPeriod - 1 & ",0 from " & fn_TBName("cwjzzwn", "t") & " where Year=" & CurYear & " order by 1"
             End If
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.QCYE, mFormInfo.MyP8Client, SQL, _
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, SQL, _
                 pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             ElseIf pAvi.xStoped Then
@@ -380,7 +380,7 @@ ErrDeal:
         ' in sequence.
         SQL = SQL & " order by 2,3,5,JLH"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.PZPZB, mFormInfo.MyP8Client, SQL, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, SQL, _
             pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         ElseIf pAvi.xStoped Then
@@ -415,14 +415,14 @@ ErrDeal:
 
         ' A False result from one of these steps does not stop the later ones. Only a raised error
         ' jumps to ErrDeal and skips OnExportOK.
-        If iExportInfo.Contains(clsComm.eExportInfo.BAS) Then
-            If CheckExportFile(clsExportTran.eExportFileType.QJ) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.XM) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.KMMX) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.KM) Then OnTranAccount()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
 
-            If CheckExportFile(clsExportTran.eExportFileType.QCYE) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.PZPZB) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         Call mExportClass.OnExportOK()
@@ -445,7 +445,7 @@ ErrDeal:
     ''' the type to ORACLE, sDBName must be set before any query is built.
     ''' </summary>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
-        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             fn_TBName = sDBName & "." & sTableName
         Else
             fn_TBName = sTableName

@@ -15,7 +15,7 @@ Public Class frmYYTSQL
     Private EndPeriod As Integer = iEndPeriod
 
     '数据库类型
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.SqlServer2005
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
 
     Private iMaxProjectCount As Integer
@@ -37,7 +37,7 @@ Public Class frmYYTSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.UI
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {2}
         mFormInfo.IntArrDataBaseType = New Integer() {1}
 
@@ -464,7 +464,7 @@ L0:
 
         ' The progress object must exist before GetNode runs, because every export step reports to
         ' pAvi.
-        Me.pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.P8Progress, Me)
+        Me.pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         Me.mFormInfo.TranPgr = Me.pAvi
 
         vStepContorl = New p8Form.clsProStep(Me)
@@ -504,40 +504,40 @@ L0:
 
         ' The return values of the calls below are not checked. Each selected file is tried in
         ' turn, whatever happened to the earlier ones.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.GetRowData_base) = True Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.TS201) = True Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Inv) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICCate) = True Then
                 Call OnTranICCate()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.TS202) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICType) = True Then
                 Call OnTranICType()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.TS203) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICItem) = True Then
                 Call OnTranICItem()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.TS205) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICStock) = True Then
                 Call OnTranICStock()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.TS204) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBussType) = True Then
                 Call OnTranICBussType()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.TS206) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBal) = True Then
                 Call OnTranICBal()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.TS207) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICList) = True Then
                 Call OnTranICList()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.TS209) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportIC_Buy) = True Then
                 Call OnTranIC_Buy()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.TS210) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportIC_Sale) = True Then
                 Call OnTranIC_Sale()
             End If
 
@@ -558,7 +558,7 @@ L0:
         ' Only products that are not deleted and have child_number > 0 are written as categories.
         sSql &= " WHERE  deleted =0 and child_number>0 order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.TS201, Me.mFormInfo.MyP8Client, sSql, _
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICCate, Me.mFormInfo.MyP8Client, sSql, _
                    Me.pAvi, , 1) = False Then
             Exit Function
         End If
@@ -581,7 +581,7 @@ L0:
         OnTranICType = False
 
         sSql = " "
-        If mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.TS202, Me.pAvi) = False Then
+        If mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICType, Me.pAvi) = False Then
             Exit Function
         End If
 
@@ -607,7 +607,7 @@ L0:
         ' literal columns are written unchanged for every row.
         sSql &= " where products.deleted=0"
         sSql &= " Order by p_id"
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.TS203, Me.mFormInfo.MyP8Client, sSql, _
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICItem, Me.mFormInfo.MyP8Client, sSql, _
                                 Me.pAvi, , 1) = False Then
             Exit Function
         End If
@@ -630,7 +630,7 @@ L0:
         sSql &= " FROM storages"
         sSql &= " where deleted = 0"
         sSql &= " Order by s_id "
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.TS205, Me.mFormInfo.MyP8Client, sSql, _
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICStock, Me.mFormInfo.MyP8Client, sSql, _
                                    Me.pAvi, , 1) = False Then
             Exit Function
         End If
@@ -678,7 +678,7 @@ L0:
         ' '10','11','12','20','21','210','212','220','222','48','49'.
         sSql &= " Order by 1,2 "
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.TS204, Me.mFormInfo.MyP8Client, sSql, _
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICBussType, Me.mFormInfo.MyP8Client, sSql, _
                                Me.pAvi, , 1) = False Then
             Exit Function
         End If
@@ -699,7 +699,7 @@ L0:
 
         sSql = ""
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.TS206, Me.mFormInfo.MyP8Client, sSql, _
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICBal, Me.mFormInfo.MyP8Client, sSql, _
                                 Me.pAvi, , 1) = False Then
             Exit Function
         End If
@@ -812,7 +812,7 @@ L0:
         ' branches.
         sSql &= " ORDER BY 2, 3,4"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.TS207, Me.mFormInfo.MyP8Client, sSql, _
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICList, Me.mFormInfo.MyP8Client, sSql, _
                                 Me.pAvi, , 1) = False Then
             Exit Function
         End If
@@ -834,7 +834,7 @@ L0:
 
         sSql = ""
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.TS209, Me.mFormInfo.MyP8Client, sSql, _
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportIC_Buy, Me.mFormInfo.MyP8Client, sSql, _
                                 Me.pAvi, , 1) = False Then
             Exit Function
         End If
@@ -855,7 +855,7 @@ L0:
 
         sSql = ""
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.TS210, Me.mFormInfo.MyP8Client, sSql, _
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportIC_Sale, Me.mFormInfo.MyP8Client, sSql, _
                                 Me.pAvi, , 1) = False Then
             Exit Function
         End If

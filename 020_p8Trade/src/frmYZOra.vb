@@ -21,10 +21,10 @@ Public Class frmYZOra
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
 
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eCollect_YZ_ORA
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eOracle}
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.eExportData}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eOracle
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Oracle}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As System.Collections.ArrayList
@@ -37,7 +37,7 @@ Public Class frmYZOra
         RegistrationCode = CommLib.clsReg.RegGetValue(&H80000002, "SOFTWARE\better.sjz\cwwin", "path", "")
         If RegistrationCode = "" Then Return vReturn
 
-        RegistrationCode = CommLib.clsComm.xFormat(RegistrationCode, CommLib.clsComm.iDataFormat.eString)
+        RegistrationCode = CommLib.clsComm.xFormat(RegistrationCode, CommLib.clsComm.iDataFormat.iString)
         RegistrationCode = RegistrationCode & "\cw_new.ini"
         'C:\Progarm\cwwin\cw_new.ini
         If System.IO.File.Exists(RegistrationCode) Then
@@ -134,12 +134,12 @@ PError:
         TVItems.Nodes.Clear()
         m_DataBaseType = mFormInfo.eDataBaseType
 
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eCollectStyle_ZT Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             vData2 = OnLoadAcct()
         Else
-            If m_eLoadType = p8Form.frmP8Form.eLoadType.eLoad_Master Then
+            If m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
                 vData2 = OnLoadAcct()
-            ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.eLoad_MasterMore Then
+            ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
                 vData2 = OnLoadAcctMore()
             End If
         End If
@@ -264,8 +264,8 @@ PError:
         ' Set just before running, because m_sConn is the connection built for the current form
         ' state.
         mFormInfo.MyP8Client.ConnectionString = m_sConn
-        lBegYear = CommLib.clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0)(0), CommLib.clsComm.iDataFormat.eInt)
-        lEndYear = CommLib.clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0)(1), CommLib.clsComm.iDataFormat.eInt)
+        lBegYear = CommLib.clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0)(0), CommLib.clsComm.iDataFormat.iInteger)
+        lEndYear = CommLib.clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0)(1), CommLib.clsComm.iDataFormat.iInteger)
 
         ' With no flagged years, the range falls back to 20 years before the current year, and the
         ' end to 5 years after. For current year Y, that gives Y-20 to Y+5.
@@ -308,7 +308,7 @@ PError:
         bolTmp = False
 
         ' Writes 12 monthly periods for CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.eMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             '期间文件
             Exit Function
         End If
@@ -329,7 +329,7 @@ PError:
         '项目类型
         sSql = ""
         ' An empty SQL string is passed for project types.
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eProjectType, mFormInfo.MyP8Client, sSql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi) Then
             Exit Function
         End If
 
@@ -348,7 +348,7 @@ PError:
         '项目
         sSql = ""
         ' An empty SQL string is passed for projects.
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eProjectInfo, mFormInfo.MyP8Client, sSql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi) Then
             Exit Function
         End If
 
@@ -374,7 +374,7 @@ PError:
         sSql = sSql & ",0"
         sSql = sSql + " from " + fn_TBName("HS_YKMK")
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eAccount, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount, "") Then
             Exit Function
         End If
 
@@ -401,11 +401,11 @@ PError:
             For iPeriod = BegPeriod To EndPeriod
                 sSql = ""
                 If iPeriod = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eVoucherTemp, mFormInfo.MyP8Client, sSql, pAvi) Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi) Then
                         Exit Function
                     End If
                 Else
-                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eVoucherTemp, mFormInfo.MyP8Client, sSql, pAvi, True) Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, True) Then
                         Exit Function
                     End If
                 End If
@@ -420,7 +420,7 @@ PError:
             ' number, without quotes.
             sSql = sSql & " where MON = " & BegPeriod
             sSql = sSql & " order by 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eVoucherTemp, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -460,15 +460,15 @@ PError:
         sSql = sSql & " where m.PZID = v.PZID"
         ' The range starts on day 1 of BegPeriod in CurYear. Both bounds go through to_date with
         ' the 'yyyy-mm-dd' mask, so the formatted text must match that pattern.
-        sSql = sSql & " and m.NYR between to_date('" & CommLib.clsComm.xFormat(DateSerial(CurYear, BegPeriod, 1), CommLib.clsComm.iDataFormat.eDate) & "','yyyy-mm-dd') "
+        sSql = sSql & " and m.NYR between to_date('" & CommLib.clsComm.xFormat(DateSerial(CurYear, BegPeriod, 1), CommLib.clsComm.iDataFormat.iDate) & "','yyyy-mm-dd') "
         ' The end bound is the first day of the month after EndPeriod, minus one day. For example,
         ' EndPeriod 2 gives the last day of February, which is 28 or 29 depending on the year.
-        sSql = sSql & " and to_date('" & CommLib.clsComm.xFormat(DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Month, 1, DateSerial(CurYear, EndPeriod, 1))), CommLib.clsComm.iDataFormat.eDate) & "','yyyy-mm-dd')"
+        sSql = sSql & " and to_date('" & CommLib.clsComm.xFormat(DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Month, 1, DateSerial(CurYear, EndPeriod, 1))), CommLib.clsComm.iDataFormat.iDate) & "','yyyy-mm-dd')"
         ' Sorting by date, then voucher id, then I_REC keeps each voucher's lines together and in
         ' entry order.
         sSql = sSql & " order by m.NYR,m.PZID,v.I_REC"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eVoucher, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
 
@@ -509,24 +509,24 @@ PError:
 
         ' Each step runs only when its file type was selected. Their return values are ignored, so
         ' a failed step does not stop the later ones.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.eExportData) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ePeriod) Then   '期间
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then   '期间
                 OnTranPeriod()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eProjectType) Then    '项目类型
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then    '项目类型
                 OnTranProjectType()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eProjectInfo) Then   '项目
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then   '项目
                 OnTranProject()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eAccount) Then     '科目
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then     '科目
                 OnTranAccount()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eVoucherTemp) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eVoucher) Then   '凭证
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then   '凭证
                 OnTranGLVoucher()
 
             End If
@@ -547,7 +547,7 @@ PError:
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         Dim sTmp As String
 
-        If mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eOracle Then
+        If mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             ' On Oracle, names become "schema.table". Callers that pass "HS_YSFZ m" get the alias
             ' after the schema-qualified name.
             sTmp = sDBName & "." & sTableName

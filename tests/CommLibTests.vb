@@ -1,0 +1,179 @@
+Imports System.IO
+Imports System.Text
+Imports CommLib
+Imports Xunit
+
+''' <summary>
+''' CommLib's jobs: connection strings from the 数据链接 templates, the tSys profile, xFormat,
+''' period dates, the export file step DoExchange, INI files, packing, and clsExportTran writing an
+''' export file from a source through P8Client (on the database stand-in).
+''' </summary>
+Public Class CommLibTests
+    ''' <summary>The late-bound form info clsExportTran reads (p8Form.clsForm's sExportCaption).</summary>
+    Public Class FormInfo
+        Public sExportCaption As String = "测试"
+    End Class
+
+    Private Shared Function Config(ParamArray sRows() As String) As DataSet
+        Dim ds As New DataSet
+        Dim t As DataTable = ds.Tables.Add("tSys")
+        For Each c In {"fCate", "fKey", "fValue", "fComment"}
+            t.Columns.Add(c)
+        Next
+        For i As Integer = 0 To sRows.Length - 1 Step 4
+            t.Rows.Add(sRows(i), sRows(i + 1), sRows(i + 2), sRows(i + 3))
+        Next
+        Return ds
+    End Function
+
+    <Fact>
+    Public Sub ConnectionStringIsFilledFromTheConfiguredTemplate()
+        Dim ds = Config("数据链接", "Oracle", "Provider=MSDAORA.1;User ID={UID};Password={PWD};Data Source=(DESCRIPTION=(ADDRESS=(HOST={SRV})(PORT={PORT}))(CONNECT_DATA=(SID={INSTANCE})))", "ADO")
+        Assert.Equal("Provider=MSDAORA.1;User ID=system;Password=manager;Data Source=(DESCRIPTION=(ADDRESS=(HOST=10.0.0.5)(PORT=1522))(CONNECT_DATA=(SID=orcl)))",
+                     xGetConntionString(ds, eDataBaseType.eDB_Oracle, "", "10.0.0.5", "orcl", "1522", "system", "manager", "", "", ""))
+    End Sub
+
+    <Fact>
+    Public Sub ConnectionStringFallsBackToTheDefaultTemplate()
+        ' No template (and no config at all): the type's default; instance and port join the server.
+        Assert.Equal("Provider=SQLOLEDB.1;Persist Security Info=True;Data Source=srv\SQL2008,1433;Initial Catalog=master;User ID=sa;Password=pw",
+                     xGetConntionString(Nothing, eDataBaseType.eDB_SQLServer, "master", "srv", "SQL2008", "1433", "sa", "pw", "", "", ""))
+        ' A file database: only the file; the workgroup file is added when given, extra properties are appended.
+        Assert.Equal("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=D:\a.mdb;User ID=Admin;Password=;Jet OLEDB:System Database=D:\xz.mdw;Mode=Read",
+                     xGetConntionString(Config(), eDataBaseType.eDB_Access, "D:\a.mdb", "D:\xz.mdw", , , , , , , "Mode=Read"))
+    End Sub
+
+    <Fact>
+    Public Sub ProfileValueIsWrittenAndReadBack()
+        ' No config or no tSys reads as "".
+        Assert.Equal("", xReadSystemProFile(Nothing, "FormFormat", "NoticeTitle"))
+        Assert.Equal("", xReadSystemProFile(New DataSet, "FormFormat", "NoticeTitle"))
+        ' xSetSystemProFile also saves the config file, so App's shipped one is put back afterwards.
+        Dim sConfig As String = clsFile.ConfigPath(), sKeep As String = Path.GetTempFileName()
+        Dim bHad As Boolean = File.Exists(sConfig)
+        If bHad Then File.Copy(sConfig, sKeep, True) Else Directory.CreateDirectory(Path.GetDirectoryName(sConfig))
+        Try
+            Dim ds As New DataSet
+            Assert.True(xSetSystemProFile(ds, "FormFormat", "01", "{server:srv},{ExportInfo:1#0#0#1},{period:1#12}"))
+            Assert.True(xSetSystemProFile(ds, "数据链接", "Oracle", "Data Source={SRV}", "ADO.NET"))
+            Dim sValue As String = "", sComment As String = ""
+            xReadSystemProFileWithComment(ds, "数据链接", "Oracle", sValue, sComment)
+            Assert.Equal("Data Source={SRV}|ADO.NET", sValue & "|" & sComment)
+            Assert.Equal("1#0#0#1", xReadFormProFile(ds, "FormFormat", "01", "ExportInfo"))
+            Assert.Equal("1#12", xReadFormProFile(ds, "FormFormat", "01", "Period"))
+            ' The saved file reads back through the code's own decryption.
+            Dim dsFile As New DataSet
+            clsEncrypt.DecryptData(dsFile, sConfig)
+            Assert.Equal("{server:srv},{ExportInfo:1#0#0#1},{period:1#12}", xReadSystemProFile(dsFile, "FormFormat", "01"))
+        Finally
+            If bHad Then File.Copy(sKeep, sConfig, True) Else File.Delete(sConfig)
+            File.Delete(sKeep)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub XFormatConvertsAndCleansValues()
+        Assert.Equal("ab c", clsComm.xFormat(" ab" & vbTab & "c" & vbCrLf))
+        Assert.Equal("abc", clsComm.xFormat("abcdef", clsComm.iDataFormat.iString, , 3))
+        Assert.Equal("", clsComm.xFormat(DBNull.Value, clsComm.iDataFormat.iString))
+        Assert.Equal(12L, clsComm.xFormat("12", 2, Nothing, 0))
+        Assert.Equal(0, clsComm.xFormat("x12", clsComm.iDataFormat.iInteger, 0))
+        Assert.Equal(3.46, clsComm.xFormat("3.456", clsComm.iDataFormat.iDouble, 0, 2))
+        Assert.Equal(1, clsComm.xFormat(True, clsComm.iDataFormat.iBit, 0))
+        Assert.Equal("2020-02-29", clsComm.xFormat("20200229", 6))
+        Assert.Equal("2021-03-01", clsComm.xFormat(#3/1/2021 10:30:00 AM#, clsComm.iDataFormat.iDate))
+    End Sub
+
+    <Fact>
+    Public Sub PeriodBeginAndEndDatesFollowTheCutOffDay()
+        Assert.Equal("2020-02-01|2020-02-29", clsComm.xOnGetBegDate(2020, 2) & "|" & clsComm.xOnGetEndDate(2020, 2))
+        ' Cut-off day 25: March runs from 26 February to 25 March; January starts on the 1st.
+        Assert.Equal("2021-02-26|2021-03-25", clsComm.xOnGetBegDate(2021, 3, 25) & "|" & clsComm.xOnGetEndDate(2021, 3, 25))
+        Assert.Equal("2021-01-01", clsComm.xOnGetBegDate(2021, 1, 25))
+        ' A day past month end gives the month end; December always ends on the 31st.
+        Assert.Equal("2021-04-30|2021-05-01", clsComm.xOnGetEndDate(2021, 4, 31) & "|" & clsComm.xOnGetBegDate(2021, 5, 31))
+        Assert.Equal("2021-12-31", clsComm.xOnGetEndDate(2021, 12, 25))
+    End Sub
+
+    <Fact>
+    Public Sub DoExchangeTwiceGivesTheFileBack()
+        Dim sFile As String = Path.GetTempFileName()
+        Dim bytData() As Byte = Encoding.Default.GetBytes("[版本]" & vbCrLf & "采集时间=2021-1-1" & vbCrLf)
+        File.WriteAllBytes(sFile, bytData)
+        Try
+            Assert.True(clsComm.DoExchange(sFile))
+            Assert.NotEqual(bytData, File.ReadAllBytes(sFile))
+            Assert.True(clsComm.DoExchange(sFile))
+            Assert.Equal(bytData, File.ReadAllBytes(sFile))
+            Assert.False(clsComm.DoExchange(sFile & ".none"))
+        Finally
+            File.Delete(sFile)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub IniValuesAreWrittenAndSectionsRead()
+        Dim sIni As String = Path.GetTempFileName()
+        File.WriteAllText(sIni, "[表1]" & vbCrLf & "文件名=a.txt" & vbCrLf & "字段01=科目代码,0" & vbCrLf & "[表2]" & vbCrLf & "x=1" & vbCrLf, Encoding.Default)
+        Try
+            xWriteProFile(sIni, "表1", "字段02", "科目名称,1")
+            xWriteProFile(sIni, "表3", "y", "2")
+            Assert.Equal("科目名称,1", xReadProFile(sIni, "表1", "字段02"))
+            Assert.Equal("1", xReadProFile(sIni, "表2", "x"))
+            Dim vFields As Object = Nothing, vNames As Object = Nothing
+            Assert.Equal(2, xReadProFileSection(sIni, "表1", vFields, "字段"))
+            Assert.Equal("科目代码,0|科目名称,1", Mid(vFields(0), 4) & "|" & Mid(vFields(1), 4))
+            Assert.Equal(3, xReadProFileSectionNames(sIni, vNames))
+        Finally
+            File.Delete(sIni)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ExportTranWritesAFileFromASourceThroughP8Client()
+        DbStandIn.StandInHost.xRegister()
+        Dim sDir As String = Path.Combine(Path.GetTempPath(), "CommLibExport" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sDir)
+        Dim sMdb As String = Path.Combine(sDir, "acct.mdb")
+        File.WriteAllBytes(sMdb, New Byte() {})
+        Try
+            Dim client As New P8Client(eDataBaseType.eDB_Access)
+            client.ConnectionString = xGetConntionString(Nothing, eDataBaseType.eDB_Access, sMdb)
+            client.CommandText = "create table xmlb(lbdm text, lbmc text); insert into xmlb values('01','部门'), ('02',' 往来单位 ')"
+            client.Exec()
+            Dim tran As New clsExportTran(New FormInfo)
+            Dim pgr As New clsProgress(clsProgress.iProgressBarType.iNoBar, Nothing)
+            Assert.True(tran.xExport_ToFile(sDir, clsExportTran.eExportFileType.iExportProjectType, client, "select lbdm, lbmc from xmlb order by lbdm", pgr))
+            pgr.Dispose()
+            ' The file is left in its exchanged form; exchanging it back gives the tab-separated rows.
+            Dim sFile As String = Path.Combine(sDir, "ProjectType.txt")
+            clsComm.DoExchange(sFile)
+            Assert.Equal(New String() {"01" & vbTab & "部门", "02" & vbTab & "往来单位"}, File.ReadAllLines(sFile, Encoding.Default))
+            Assert.Contains("导出项目类别记录数", clsFile.xReadLogs(sDir))
+        Finally
+            Directory.Delete(sDir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CompressZipPacksTheExportFolderWithAPassword()
+        Dim sDir As String = Path.Combine(Path.GetTempPath(), "CommLibZip" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(sDir, "sub"))
+        File.WriteAllText(Path.Combine(sDir, "a.txt"), "A")
+        File.WriteAllText(Path.Combine(sDir, "sub", "b.txt"), "B")
+        Dim sZip As String = sDir & ".dat"
+        Try
+            Assert.True(clsCompress.CompressZip(sZip, New String() {Path.Combine(sDir, "a.txt"), Path.Combine(sDir, "sub")}, sDir, "SuperStar", False))
+            Using zf As New ICSharpCode.SharpZipLib.Zip.ZipFile(sZip)
+                zf.Password = "SuperStar"
+                Dim e = zf.GetEntry("sub/b.txt")
+                Assert.True(e.IsCrypted)
+                Assert.Equal("B", New StreamReader(zf.GetInputStream(e)).ReadToEnd())
+                Assert.Equal(2L, zf.Count)
+            End Using
+        Finally
+            Directory.Delete(sDir, True)
+            File.Delete(sZip)
+        End Try
+    End Sub
+End Class
