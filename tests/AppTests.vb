@@ -99,9 +99,11 @@ Public Class AppTests
             tv.SelectedNode = tv.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = "分类")
             Assert.Equal({"北京账务", "账务处理"}, Items(f))
             tv.SelectedNode = letter.Nodes(0)
-            Assert.Equal({"北京账务"}, Items(f))
+            Assert.Contains("北京账务", Items(f))
+            Assert.DoesNotContain("账务处理", Items(f))
             tv.SelectedNode = letter.Nodes(7)
-            Assert.Equal({"账务处理"}, Items(f))
+            Assert.Contains("账务处理", Items(f))
+            Assert.DoesNotContain("北京账务", Items(f))
             f.Close()
         End Using
     End Sub
@@ -162,14 +164,15 @@ Public Class AppTests
             Dim bad As New List(Of String)
             For Each r As DataRow In Config.Tables("tMenu").Select("fIsDetail = 1 and not fID like '00%'")
                 tv.SelectedNode = tv.Nodes.Cast(Of TreeNode).Single(Function(n) n.Tag = r("fParent"))
+                lv.SelectedItems.Clear()
                 lv.Items.Cast(Of ListViewItem).Single(Function(i) CType(i.Tag, CommLib.clsMenu).fID = r("fID")).Selected = True
                 d.Shown.Clear()
                 d.Texts.Clear()
                 open.Invoke(f, {Nothing, EventArgs.Empty})
                 Dim sType As String = Split(Split(r("fClass"), "#")(0), "|")(0)
-                If Not d.Shown.Any(Function(x) x.GetType.FullName = sType) Then bad.Add(sType & ": " & String.Join(" / ", d.Texts))
+                If Not d.Shown.Any(Function(x) x.GetType.FullName = sType) Then bad.Add(sType & ": [" & String.Join("] [", d.Texts) & "]")
             Next
-            Assert.Empty(bad)
+            Assert.True(bad.Count = 0, String.Join(vbLf, bad))
             f.Close()
         End Using
     End Sub

@@ -8,12 +8,14 @@ Imports Xunit
 ''' starts one (Activator + OnStart), and p8Gas's collector job.
 ''' </summary>
 Public Class p8FormTests
+    Implements IDisposable
     Private Const NP As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
 
     ''' <summary>Closes the modal windows a run opens and keeps the message-box texts.</summary>
     Friend Class Dialogs
         Implements IDisposable
         Public Texts As New List(Of String)
+        Public Shown As New List(Of String)
         Public Answer As DialogResult = DialogResult.OK
         Private WithEvents mTimer As New Timer With {.Interval = 50, .Enabled = True}
 
@@ -21,7 +23,7 @@ Public Class p8FormTests
             For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
                 If Not f.Modal OrElse Not f.Visible Then Continue For
                 Dim fText = f.GetType.GetField("msgbox_text", NP)
-                If fText IsNot Nothing Then Texts.Add(fText.GetValue(f))
+                If fText IsNot Nothing Then Texts.Add(fText.GetValue(f)) Else Shown.Add(f.GetType.Name)
                 f.DialogResult = Answer
             Next
         End Sub
@@ -104,14 +106,21 @@ Public Class p8FormTests
         Dim f As Object = Activator.CreateInstance(t)
         f.Text = "test"
         f.OnStart("test", sExportPath, "", m)
+        ' Shown as App shows it: the export path and the buttons work only on a visible form.
+        f.Show()
         Return f
     End Function
 
-    Private Shared Function NewFolder() As String
-        Dim s = IO.Path.Combine(IO.Path.GetTempPath, "p8FormTests", Guid.NewGuid.ToString("N"))
-        IO.Directory.CreateDirectory(s)
-        Return s
+    Private mFolder As String = IO.Path.Combine(IO.Path.GetTempPath, "p8FormTests" & Guid.NewGuid.ToString("N"))
+
+    Private Function NewFolder() As String
+        IO.Directory.CreateDirectory(mFolder)
+        Return mFolder
     End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If IO.Directory.Exists(mFolder) Then IO.Directory.Delete(mFolder, True)
+    End Sub
 
     <Theory>
     <InlineData("year", 2019, 2020, 1, 12, "2019|2020")>

@@ -16,7 +16,7 @@ Public Class p8GasTests
     Public Sub Export_WritesThePackageOfTheLoadedAccountSet()
         DbStandIn.StandInHost.xRegister()
         Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext)
-        Dim sDir = Path.Combine(Path.GetTempPath, "p8GasTests", Guid.NewGuid.ToString("N"))
+        Dim sDir = Path.Combine(Path.GetTempPath, "p8GasTests" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(sDir)
         Dim sGdb = Path.Combine(sDir, "demo.GDB")
         File.WriteAllBytes(sGdb, New Byte() {})
@@ -45,7 +45,7 @@ Public Class p8GasTests
             CType(Find(f, "btnTran"), Button).PerformClick()
             Dim sDat = Path.Combine(sOut, "演示单位", "2020.dat")
             Dim t0 = Date.Now
-            Do Until d.Texts.Count > 0 AndAlso File.Exists(sDat) AndAlso f.Enabled AndAlso Find(f, "btnTran").Parent.Enabled OrElse (Date.Now - t0).TotalSeconds > 60
+            Do Until d.Shown.Contains("frmLog") OrElse (Date.Now - t0).TotalSeconds > 60
                 Application.DoEvents()
                 Threading.Thread.Sleep(20)
             Loop
@@ -56,5 +56,6 @@ Public Class p8GasTests
             Assert.Contains("导出数据成功!", sLog)
         End Using
         f.Dispose()
+        Directory.Delete(sDir, True)
     End Sub
 End Class

@@ -282,7 +282,7 @@ HandlerErr:
         TVItems.Nodes.Clear()
         Dim dt As DataTable = Nothing
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.ACCT_STYLE Then
             dt = OnLoadDataFile(sFile)
         Else
             dt = OnLoadDataFile(sFile)

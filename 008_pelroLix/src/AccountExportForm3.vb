@@ -322,7 +322,7 @@ ErrorProc:
         TVItems.Nodes.Clear()
         Dim vTable As DataTable = Nothing
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.ACCT_STYLE Then
             vTable = OnLoadAcctFile(mFormInfo.AcctFile)
         Else
             vTable = OnLoadDataFile(vData)

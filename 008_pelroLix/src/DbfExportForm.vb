@@ -399,7 +399,7 @@ ErrorHand:
 
         TVItems.Nodes.Clear()
         Dim d_FilesSource As DataTable = Nothing
-        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
+        If mFormInfo.eCollectStyle = eCollectStyle.ACCT_STYLE Then
             d_FilesSource = OnLoadAcctFile(mFormInfo.AcctFile)
         Else
             d_FilesSource = OnLoadDataFile(vData)

@@ -152,7 +152,7 @@ Err_LoadPeriod:
         m_sFile = sFile
 
 
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.ACCT_STYLE Then
             dt = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             dt = OnLoadDataFile(sFile)

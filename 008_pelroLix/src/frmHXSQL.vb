@@ -289,7 +289,7 @@ LErr:
         Dim dt As DataTable = Nothing
         m_sFile = sFile
         '检验文件是否存在
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.ACCT_STYLE Then
             dt = OnLoadAcctFile(sFile)
         Else
             If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then

@@ -310,7 +310,7 @@ L0:
         m_sFile = sFile
         ' Single-data collection reads the account-set file, and any other style reads a data file
         ' directly.
-        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
+        If mFormInfo.eCollectStyle = eCollectStyle.ACCT_STYLE Then
             oDataTable = OnLoadAcctFile(sFile)
         Else
             oDataTable = OnLoadDataFile(sFile)

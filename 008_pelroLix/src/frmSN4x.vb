@@ -296,7 +296,7 @@ ErrHandle:
         Dim ojbNode As TreeNode
         Dim i As Integer
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.ACCT_STYLE Then
             tbData = OnLoadAcctFile()
         Else
             tbData = OnLoadDataFile(CType(sFile, String))
@@ -327,7 +327,7 @@ ErrHandle:
             vAcct = e.Tag
             txtCustName.Text = e.Text
 
-            If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
+            If mFormInfo.eCollectStyle = clsComm.eCollectStyle.ACCT_STYLE Then
 
                 ' The Path column is taken relative to the folder of the account-set file. ".\x"
                 ' and "." resolve against that folder. Drive and UNC paths stay as they are. A
@@ -394,7 +394,7 @@ ErrHandle:
         Else
             sCompanyName = Trim(e.Text)
         End If
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.ACCT_STYLE Then
 
             sDefPath = clsFile.GetParentPath(mFormInfo.mAcctFile) + "\"
 

@@ -87,8 +87,8 @@ L0:
             mRow = mTv.NewRow
             mRow("ZtBh") = 1
             ' The name starts at the second character of the file name, and the year is its last
-            ' four characters. A file name shorter than four characters makes Substring throw.
-            mRow("ZtName") = aFile.Substring(1, Len(aFile) - 4)
+            ' four characters. A file name shorter than five characters makes Substring throw.
+            mRow("ZtName") = aFile.Substring(1, Len(aFile) - 5)
             mRow("ZtYear") = aFile.Substring(Len(aFile) - 4, 4)
             mRow("ZtFile") = sFile
             mTv.Rows.Add(mRow)
@@ -149,7 +149,7 @@ L0:
         Dim pData As System.Data.DataTable = Nothing
 
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.ACCT_STYLE Then
             pData = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             pData = OnLoadDataFile(sFile)

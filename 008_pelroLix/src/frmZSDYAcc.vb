@@ -192,7 +192,7 @@ L0:
 
         m_sFile = sFile
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.ACCT_STYLE Then
             dt = OnLoadAcctFile(sFile)
         Else
             dt = OnLoadDataFile(sFile)
