@@ -64,6 +64,8 @@ Public Class AppTests
     End Sub
 
     Private Shared Function OpenMain() As frmMain
+        ' As on App's UI thread, the search's completion comes back through the WinForms context.
+        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext)
         Dim f As New frmMain
         f.Show()
         WaitSearch(f)

@@ -38,7 +38,7 @@ Public Module DBExpand
         ODP = 1
     End Enum
 
-    Public mOracleLinkType As eOracleLinkType = eOracleLinkType.None
+    Private mOracleLinkType As eOracleLinkType = eOracleLinkType.None
 
     Private Const sLinkSection As String = "数据链接"
     Private Const sImageSection As String = "Image"
@@ -288,7 +288,7 @@ Public Module DBExpand
     ''' 各数据库类型的缺省连接模板, 按 P8Client 对该类型所用的提供程序书写。
     ''' 关键字: {SRV} 服务器, {DBQ} 数据库(或文件/文件夹), {UID}/{PWD} 用户/密码, {INSTANCE} 实例(Oracle 为 SID/服务名), {PORT} 端口。
     ''' </summary>
-    Public Function xGetDefaultConnTemplate(ByVal iDBType As eDataBaseType) As String
+    Private Function xGetDefaultConnTemplate(ByVal iDBType As eDataBaseType) As String
         Select Case iDBType
             Case eDataBaseType.eDB_SQLServer
                 Return "Provider=SQLOLEDB.1;Persist Security Info=True;Data Source={SRV};Initial Catalog={DBQ};User ID={UID};Password={PWD}"
@@ -408,7 +408,10 @@ Public Module DBExpand
         Return Join(lst.ToArray(), ";")
     End Function
 
-    ''' <summary>设置 Oracle 连接方式(客户端字符集为 WE8DEC 时 ODP, 关闭时恢复 None)。</summary>
+    ''' <summary>
+    ''' 设置 Oracle 连接方式(客户端字符集为 WE8DEC 时 ODP, 关闭时恢复 None)。调用处只在 数据链接 没有模板时设置,
+    ''' 这时 P8Client 本已经由 ODP.NET(Oracle.DataAccess.Client)连接, 缺省模板也是 ODP.NET 的写法, 所以这里只记下该方式。
+    ''' </summary>
     Public Sub xSetOracleLinkType(ByVal iType As eOracleLinkType)
         mOracleLinkType = iType
     End Sub

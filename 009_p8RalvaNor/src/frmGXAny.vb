@@ -33,12 +33,12 @@ Public Class frmGXAny
       Call MyBase.OnP8Start(Nothing)
 
       '采集方式
-      mFormInfo.eCollectType = DirectCast(clsComm.eCollectType.eDB, clsComm.eCollectType)
+      mFormInfo.eCollectType = DirectCast(clsComm.eCollectType.LocalFile, clsComm.eCollectType)
       '可行的数据库类型
-      mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eMSSQLSERVER}
+      mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_AnyWhere}
       '安装信息
-      mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.BasicInfo}
-      mFormInfo.eDataBaseType = DirectCast(DBExpand.eDataBaseType.eMSSQLSERVER, DBExpand.eDataBaseType)
+      mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+      mFormInfo.eDataBaseType = DirectCast(DBExpand.eDataBaseType.eDB_AnyWhere, DBExpand.eDataBaseType)
       m_DataBaseType = mFormInfo.eDataBaseType
       mFormInfo.AcctUsePath = False
       mFormInfo.AcctFile = "Quicc.ini"
@@ -126,7 +126,7 @@ ErrHandler:
       Dim vRow As DataRow
       ' The set count comes from [ztgl_info] count in the ini file. Set i lives in DB\quicc_i.db
       ' beside the ini file, and missing files are skipped.
-      For i = 1 To clsComm.xFormat(xReadProFile(sFile, "ztgl_info", "count"), clsComm.iDataFormat.Integer, Nothing, 0)
+      For i = 1 To clsComm.xFormat(xReadProFile(sFile, "ztgl_info", "count"), clsComm.iDataFormat.iInteger, Nothing, 0)
          sTmpFile = clsFile.GetParentPath(sFile) + "\DB\quicc_" + CStr(i) + ".db"
          If File.Exists(sTmpFile) Then
             sName = xReadProFile(sFile, "ztgl_info", CStr(i))
@@ -285,7 +285,7 @@ ErrHandler:
       Dim vDt As DataTable = Nothing
 
       '如果为单体方式, 则加载账套信息文件只提示帐套
-      If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.SingleStyle Then
+      If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
          vDt = OnLoadAcctFile(mFormInfo.mAcctFile)
       Else
          '如果要根据数据文件建立帐套信息,则如下这样处理
@@ -407,7 +407,7 @@ ErrHandler:
 
       If Not OnCheckInput() Then Exit Function
 
-      pAvi = New clsProgress(clsProgress.iProgressBarType.iOnSilverLight, Me)
+      pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
       mFormInfo.TranPgr = DirectCast(pAvi, IProgress)
 
       Dim ProStp As New clsProStep(Me)
@@ -447,14 +447,14 @@ ErrHandler:
       pAvi.xAddStep()
 
       '账套基本信息
-      If iExportInfo.Contains(clsComm.eExportInfo.BasicInfo) Then
+      If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
-         If CheckExportFile(clsExportTran.eExportFileType.Period) Then OnTranPeriod()
-         If CheckExportFile(clsExportTran.eExportFileType.Fzhsk) Then OnTranProjectType()
-         If CheckExportFile(clsExportTran.eExportFileType.Fzdmk) Then OnTranProject()
-         If CheckExportFile(clsExportTran.eExportFileType.Kmdmk) Then OnTranAccount()
-         If CheckExportFile(clsExportTran.eExportFileType.Yek) Then OnTranGLBal()
-         If CheckExportFile(clsExportTran.eExportFileType.Pzk) Then OnTranGLVoucher()
+         If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+         If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+         If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+         If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+         If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+         If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
 
       End If
@@ -473,7 +473,7 @@ NoProc:
       Dim blnOK As Boolean = False
 
       'a-初始化导出所需变量
-      blnOK = mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client)
+      blnOK = mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client)
       If Not blnOK Then GoTo NoProc
       If pAvi.xStoped Then Exit Function
       pAvi.xAddStep()
@@ -514,7 +514,7 @@ NoProc:
       sSql = sSql & " from fzhsk "
       sSql = sSql & " order by 1"
 
-      If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Fzhsk, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then GoTo NoProc
+      If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then GoTo NoProc
 
       If pAvi.xStoped Then Exit Function
       pAvi.xAddStep()
@@ -538,7 +538,7 @@ NoProc:
       sSql = sSql & " from fzdmk "
       sSql = sSql & " order by 1"
 
-      If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Fzdmk, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then GoTo NoProc
+      If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then GoTo NoProc
 
       If pAvi.xStoped Then Exit Function
       pAvi.xAddStep()
@@ -572,7 +572,7 @@ NoProc:
       sSql = sSql & " FROM kmk"
       sSql = sSql & " Order by 1"
 
-      If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Kmdmk, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then GoTo NoProc
+      If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then GoTo NoProc
 
       If pAvi.xStoped Then Exit Function
 
@@ -613,7 +613,7 @@ NoProc:
             sSql = sSql & " ORDER BY 1,2 "
 
             '导出到文本
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Yek, mFormInfo.MyP8Client, sSql, pAvi, CBool(intJ > BegPeriod), 1, "") Then GoTo NoProc
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, CBool(intJ > BegPeriod), 1, "") Then GoTo NoProc
             If pAvi.xStoped Then GoTo NoProc
          Next
       Else
@@ -644,7 +644,7 @@ NoProc:
          For intTmp = 1 To iMaxProjectCount
             sSql = sSql & "," & intTmp + 1
          Next
-         If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Yek, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then GoTo NoProc
+         If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then GoTo NoProc
          If pAvi.xStoped Then GoTo NoProc
       End If
 
@@ -705,7 +705,7 @@ NoProc:
       sSql = sSql & " order by m.kjmonth,m.pzlh,m.pzh,m.row_sort"
 
       '导出到文本()
-      If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Pzk, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then GoTo NoProc
+      If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then GoTo NoProc
 
       If pAvi.xStoped Then Exit Function
 
@@ -722,7 +722,7 @@ NoProc:
 
 
       ' Only Oracle table names are prefixed with mDBName.
-      If mFormInfo.eDataBaseType = eDataBaseType.eOracleServer Then
+      If mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle Then
          fn_TBName = mDBName & "." & sTableName
       Else
          fn_TBName = sTableName

@@ -29,11 +29,11 @@ Public Class frmGXCWAny
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         Call MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType._reg_gxcwany
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         ' Only DB files and SQL Server are offered, and DB files are the default.
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eMsDataSHAREMDB, eDataBaseType.eSQLSERVER}
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.Accounts}
-        mFormInfo.eDataBaseType = eDataBaseType.eMsDataSHAREMDB
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_AnyWhere, eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_AnyWhere
 
         m_DataBaseType = mFormInfo.eDataBaseType
         mFormInfo.AcctUsePath = False
@@ -163,16 +163,16 @@ ErrorHD:
             ' This adds one row per year from year(jzrq) to kjnd, and each row names its own file,
             ' quicc<ztid><year>.db. When kjnd is one above year(jzrq), the set gives two rows;
             ' when kjnd is below it, the set gives none.
-            For j = clsComm.xFormat(tmp_CaoZuo.Rows(i)(2), clsComm.iDataFormat.dtzInteger, Nothing, 0) To clsComm.xFormat(tmp_CaoZuo.Rows(i)(3), clsComm.iDataFormat.dtzInteger, Nothing, 0)
-                If clsComm.xFormat(tmp_CaoZuo.Rows(i)(0), clsComm.iDataFormat.dtzString, Nothing, 0) <> "" Then
+            For j = clsComm.xFormat(tmp_CaoZuo.Rows(i)(2), clsComm.iDataFormat.iInteger, Nothing, 0) To clsComm.xFormat(tmp_CaoZuo.Rows(i)(3), clsComm.iDataFormat.iInteger, Nothing, 0)
+                If clsComm.xFormat(tmp_CaoZuo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                     Dim newRow As DataRow
                     newRow = dt.NewRow
-                    newRow("ZtBh") = clsComm.xFormat(tmp_CaoZuo.Rows(i)(0), clsComm.iDataFormat.dtzString, Nothing, 0)
-                    newRow("ZtName") = clsComm.xFormat(tmp_CaoZuo.Rows(i)(1), clsComm.iDataFormat.dtzString, Nothing, 0)
-                    newRow("Database") = "\quicc" & clsComm.xFormat(tmp_CaoZuo.Rows(i)(0), clsComm.iDataFormat.dtzString, Nothing, 0) & j & ".db"
+                    newRow("ZtBh") = clsComm.xFormat(tmp_CaoZuo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
+                    newRow("ZtName") = clsComm.xFormat(tmp_CaoZuo.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
+                    newRow("Database") = "\quicc" & clsComm.xFormat(tmp_CaoZuo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & j & ".db"
                     newRow("ServerName") = cobServer.Text
                     newRow("DBType") = m_DataBaseType
-                    newRow("DispName") = clsComm.xFormat(tmp_CaoZuo.Rows(i)(0), clsComm.iDataFormat.dtzString, Nothing, 0) & "|" & clsComm.xFormat(tmp_CaoZuo.Rows(i)(1), clsComm.iDataFormat.dtzString, Nothing, 0) & "(" & j & ")"
+                    newRow("DispName") = clsComm.xFormat(tmp_CaoZuo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "|" & clsComm.xFormat(tmp_CaoZuo.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0) & "(" & j & ")"
                     dt.Rows.Add(newRow)
                 End If
             Next
@@ -218,8 +218,8 @@ ErrorHD:
             If sSQL <> "" Then sSQL += " Union All "
             ' The name is used twice: as a string literal with quotes doubled, and as a bracketed
             ' database name with ']' doubled.
-            sSQL &= " select '" & SqlText(clsComm.xFormat(tmpDs2.Rows(i)(0), clsComm.iDataFormat.dtzString, Nothing, 0)) & "' n1"
-            sSQL &= " from [" & CStr(clsComm.xFormat(tmpDs2.Rows(i)(0), clsComm.iDataFormat.dtzString, Nothing, 0)).Replace("]", "]]") & "].dbo.sysobjects "
+            sSQL &= " select '" & SqlText(clsComm.xFormat(tmpDs2.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)) & "' n1"
+            sSQL &= " from [" & CStr(clsComm.xFormat(tmpDs2.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)).Replace("]", "]]") & "].dbo.sysobjects "
             sSQL += " where upper(name) ='ZZPZK' and type ='U'"
         Next
         If sSQL <> "" Then
@@ -248,17 +248,17 @@ ErrorHD:
         End If
 
         For i As Integer = 0 To tmpDs3.Rows.Count - 1
-            If clsComm.xFormat(tmpDs3.Rows(i)(0), clsComm.iDataFormat.dtzString, Nothing, 0) <> "" Then
+            If clsComm.xFormat(tmpDs3.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 Dim newRow As DataRow
                 newRow = dt.NewRow
                 ' ZtBh is the position in the filtered list, so 001, 002 and so on shift when
                 ' databases are added or dropped.
                 newRow("ZtBh") = Format(i + 1, "000")
-                newRow("ZtName") = clsComm.xFormat(tmpDs3.Rows(i)(0), clsComm.iDataFormat.dtzString, Nothing, 0)
-                newRow("Database") = clsComm.xFormat(tmpDs3.Rows(i)(0), clsComm.iDataFormat.dtzString, Nothing, 0)
+                newRow("ZtName") = clsComm.xFormat(tmpDs3.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
+                newRow("Database") = clsComm.xFormat(tmpDs3.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
                 newRow("ServerName") = cobServer.Text
                 newRow("DBType") = m_DataBaseType
-                newRow("DispName") = Format(i + 1, "000") & "|" & clsComm.xFormat(tmpDs3.Rows(i)(0), clsComm.iDataFormat.dtzString, Nothing, 0)
+                newRow("DispName") = Format(i + 1, "000") & "|" & clsComm.xFormat(tmpDs3.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
                 dt.Rows.Add(newRow)
             End If
         Next
@@ -318,16 +318,16 @@ ErrorHD:
         For i As Integer = 0 To tmp_CaoZuo.Rows.Count - 1
             ' This follows the same per-year rule as OnLoadAcct, but the file path is built next
             ' to the system file sFile.
-            For j = clsComm.xFormat(tmp_CaoZuo.Rows(i)(2), clsComm.iDataFormat.dtzInteger, Nothing, 0) To clsComm.xFormat(tmp_CaoZuo.Rows(i)(3), clsComm.iDataFormat.dtzInteger, Nothing, 0)
-                If clsComm.xFormat(tmp_CaoZuo.Rows(i)(0), clsComm.iDataFormat.dtzString, Nothing, 0) <> "" Then
+            For j = clsComm.xFormat(tmp_CaoZuo.Rows(i)(2), clsComm.iDataFormat.iInteger, Nothing, 0) To clsComm.xFormat(tmp_CaoZuo.Rows(i)(3), clsComm.iDataFormat.iInteger, Nothing, 0)
+                If clsComm.xFormat(tmp_CaoZuo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                     Dim newRow As DataRow
                     newRow = dt.NewRow
-                    newRow("ZtBh") = clsComm.xFormat(tmp_CaoZuo.Rows(i)(0), clsComm.iDataFormat.dtzString, Nothing, 0)
-                    newRow("ZtName") = clsComm.xFormat(tmp_CaoZuo.Rows(i)(1), clsComm.iDataFormat.dtzString, Nothing, 0)
-                    newRow("Database") = clsFile.GetParentPath(sFile) + "\quicc" & clsComm.xFormat(tmp_CaoZuo.Rows(i)(0), clsComm.iDataFormat.dtzString, Nothing, 0) & j & ".db"
+                    newRow("ZtBh") = clsComm.xFormat(tmp_CaoZuo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
+                    newRow("ZtName") = clsComm.xFormat(tmp_CaoZuo.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
+                    newRow("Database") = clsFile.GetParentPath(sFile) + "\quicc" & clsComm.xFormat(tmp_CaoZuo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & j & ".db"
                     newRow("ServerName") = cobServer.Text
                     newRow("DBType") = m_DataBaseType
-                    newRow("DispName") = clsComm.xFormat(tmp_CaoZuo.Rows(i)(0), clsComm.iDataFormat.dtzString, Nothing, 0) & "|" & clsComm.xFormat(tmp_CaoZuo.Rows(i)(1), clsComm.iDataFormat.dtzString, Nothing, 0) & "(" & j & ")"
+                    newRow("DispName") = clsComm.xFormat(tmp_CaoZuo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "|" & clsComm.xFormat(tmp_CaoZuo.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0) & "(" & j & ")"
                     dt.Rows.Add(newRow)
                 End If
             Next
@@ -436,16 +436,16 @@ ErrorHD:
 
         tmpDs = Nothing
 
-        If m_DataBaseType = eDataBaseType.eMsDataSHAREMDB Then
-            If mFormInfo.eCollectStyle = clsComm.eCollectStyle._reg_Acct Then
+        If m_DataBaseType = eDataBaseType.eDB_AnyWhere Then
+            If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
                 tmpDs = OnLoadAcctFile(mFormInfo.mAcctFile)
             Else
                 tmpDs = OnLoadDataFile(sFile)
             End If
-        ElseIf m_DataBaseType = eDataBaseType.eSQLSERVER Then
-            If m_eLoadType = eLoadType._LoadType_OneAcct Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_SQLServer Then
+            If m_eLoadType = eLoadType.Acct Then
                 tmpDs = OnLoadAcct()
-            ElseIf m_eLoadType = eLoadType._LoadType_MoreAcct Then
+            ElseIf m_eLoadType = eLoadType.AcctMore Then
                 tmpDs = OnLoadAcctMore()
             End If
         End If
@@ -525,7 +525,7 @@ ErrorHD:
 
         If OnCheckInput() = False Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eNumber, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim iClsProStep As p8Form.clsProStep
@@ -570,28 +570,28 @@ ErrorHD:
 
         ' Step order matters. OnTranProjectType fills hTmpTable and iMaxProjectCount, which the
         ' account, balance and voucher steps after it read.
-        If iExportInfo.Contains(clsComm.eExportInfo.Accounts) Then
-            If CheckExportFile(eExportFileType.PzFile) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.ConstFZCodeFiles) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.ConstFZFiles) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.ConstACCodeFile) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.GLBalFile) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.GLMonthFile) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
 
@@ -611,7 +611,7 @@ ErrorHD:
         OnTranPeriod = False
 
         ' Twelve periods of CurYear are passed whatever range was chosen.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.PeriodType_XNQ, 12, 0, CurYear, pAvi, Me.mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, Me.mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
         If pAvi.xStoped = True Then
@@ -650,7 +650,7 @@ ErrorHD:
         sql += " from fzhsk "
         sql += " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ConstFZCodeFiles, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped = True Then
@@ -675,7 +675,7 @@ ErrorHD:
         sql += " from fzdmk "
         sql += " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ConstFZFiles, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped = True Then
@@ -697,7 +697,7 @@ ErrorHD:
         sql += ",km"
         ' Balance direction is written as a sign: 1 when yefx is '0', and -1 for any other value.
         sql += ",case when yefx='0' then 1 else -1 end "
-        If m_DataBaseType = eDataBaseType.eMsDataSHAREMDB Then
+        If m_DataBaseType = eDataBaseType.eDB_AnyWhere Then
             ' fzbz lists codes between '*' marks. With single-character codes, '*A*B*' has length
             ' 5, which gives (5-1)/2 = 2 types. The DB-file driver takes length, and SQL Server
             ' takes len.
@@ -713,7 +713,7 @@ ErrorHD:
         sql += " FROM kmk"
         sql += " Order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ConstACCodeFile, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped = True Then
@@ -770,7 +770,7 @@ ErrorHD:
 
                 ' The flag is False only for the first period; every later period passes True to
                 ' the same GLBalFile export.
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBalFile, mFormInfo.MyP8Client, sql, pAvi, i > BegPeriod, 1, "") = False Then
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, i > BegPeriod, 1, "") = False Then
                     Exit Function
                 End If
                 If pAvi.xStoped = True Then
@@ -803,7 +803,7 @@ ErrorHD:
             For j As Integer = 1 To iMaxProjectCount
                 sql += "," + CStr(j + 1)
             Next
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBalFile, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then
                 Exit Function
             End If
             If pAvi.xStoped = True Then
@@ -833,7 +833,7 @@ ErrorHD:
 
         For j As Integer = 0 To iMaxProjectCount - 1
             sql2 = "charindex('*" & SqlText(hTmpTable.Rows(j)(0)) & "-',fzdm)"
-            If m_DataBaseType = eDataBaseType.eMsDataSHAREMDB Then
+            If m_DataBaseType = eDataBaseType.eDB_AnyWhere Then
                 ' fzdm holds segments like '*A-101*B-7*'. For code A, sql2 finds '*A-' at 1, and
                 ' the value starts at 1+2+1 = 4. sql3 is then '101*B-7*', and cutting before the
                 ' next '*' gives '101'.
@@ -864,7 +864,7 @@ ErrorHD:
         ' voucher together in entry order.
         sql += " order by m.kjmonth,m.pzlh,m.pzh,m.pzid"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLMonthFile, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped = True Then
@@ -877,7 +877,7 @@ ErrorHD:
 
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         ' Only eAccess prefixes the table with mDBName; every other type uses the bare table name.
-        If mFormInfo.eDataBaseType = eDataBaseType.eAccess Then
+        If mFormInfo.eDataBaseType = eDataBaseType.eDB_Access Then
             fn_TBName = mDBName + "." + sTableName
         Else
             fn_TBName = sTableName

@@ -41,10 +41,10 @@ Public Class frmGspYYGLSQL
         MyBase.OnP8Start(Nothing)
 
         ' The base start runs first with Nothing, then again once mFormInfo is filled in.
-        mFormInfo.eCollectType = clsComm.eCollectType.单框结构
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {2}
         mFormInfo.IntArrDataBaseType = New Integer() {1}
-        m_DataBaseType = CommLib.DBExpand.eDataBaseType.SQL2000
+        m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         MyBase.Onp8Start(mFormInfo)
     End Sub
 
@@ -68,7 +68,7 @@ Err_:
         ' Progress is created before the tree walk because every store batch reports into pAvi.
         ' OnTranBatchOK runs once after all stores.
         If Not MyBase.OnCheckInput() Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.SubStep, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim proStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(proStep.OnGetSetp, 0)
@@ -261,8 +261,8 @@ Err_:
             CommLib.ModPub.MsgBox("该帐套无年度信息!", MsgBoxStyle.Information, "")
             Exit Function
         End If
-        iStartYear = clsComm.xFormat(iTable.Rows(0)(0), clsComm.iDataFormat.Integer, Nothing, 0)
-        iEndYear = clsComm.xFormat(iTable.Rows(0)(1), clsComm.iDataFormat.Integer, Nothing, 0)
+        iStartYear = clsComm.xFormat(iTable.Rows(0)(0), clsComm.iDataFormat.iInteger, Nothing, 0)
+        iEndYear = clsComm.xFormat(iTable.Rows(0)(1), clsComm.iDataFormat.iInteger, Nothing, 0)
         MyBase.OnLoadYear(iStartYear, iEndYear)
     End Function
     Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
@@ -290,7 +290,7 @@ Err_:
         ' 0 here.
         iMaxProjectCount = 0
         tmp = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目类型表, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -299,7 +299,7 @@ Err_:
         Dim tmp As String = ""
         OnTranProject = False
         tmp = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目表, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -314,7 +314,7 @@ Err_:
         tmp = tmp & ",jdbs"
         tmp = tmp & ",0" & vbCr
         tmp = tmp & " From zw_kmdm"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目信息, mFormInfo.MyP8Client, tmp, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, tmp, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -331,7 +331,7 @@ Err_:
                 tmp = ""
                 ' The flag is False only for the first period, so the first call behaves
                 ' differently from the later ones.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额表, mFormInfo.MyP8Client, tmp, pAvi, (i <> BegPeriod), 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, tmp, pAvi, (i <> BegPeriod), 1, "") Then Exit Function
             Next i
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -340,7 +340,7 @@ Err_:
             tmp = tmp & ",qcye1*qcyebs*jdbs"
             tmp = tmp & ",0" & vbCr
             tmp = tmp & " From zw_kmdm" & CurYear & Format(BegPeriod, "00")
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额表, mFormInfo.MyP8Client, tmp, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, tmp, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -371,7 +371,7 @@ Err_:
             tmp = tmp & " from zw_jzpz" & CurYear & Format(i, "00")
         Next
         tmp = tmp & vbCr & " order by 2,3,4,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.记账凭证表, mFormInfo.MyP8Client, tmp, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, tmp, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True
@@ -392,24 +392,24 @@ Err_:
         pAvi.xAddStep()
         ' Ledger steps go on after a failed step. Stock steps stop at the first failure, so
         ' OnExportOK is not reached and the result stays False.
-        If iExportInfo.Contains(clsComm.eExportInfo.帐务) Then
-            If CheckExportFile(clsExportTran.eExportFileType.基础期间表) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.项目类型表) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.项目表) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.科目信息) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.科目余额表) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.记账凭证表) Then OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
-        If iExportInfo.Contains(clsComm.eExportInfo.库存) Then
-            If CheckExportFile(clsExportTran.eExportFileType.库存大类) Then If Not OnTranICCate() Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.库存小类) Then If Not OnTranICType() Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.库存商品) Then If Not OnTranICItem() Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.库存库房) Then If Not OnTranICStock() Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.收发类别) Then If Not OnTranICBussType() Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.库存余额) Then If Not OnTranICBal() Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.收发存明细) Then If Not OnTranICList() Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.收货单) Then If Not OnTranIC_Buy() Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.出货单) Then If Not OnTranIC_Sale() Then Exit Function
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then If Not OnTranICCate() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) Then If Not OnTranICType() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) Then If Not OnTranICItem() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) Then If Not OnTranICStock() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) Then If Not OnTranICBussType() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) Then If Not OnTranICBal() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) Then If Not OnTranICList() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) Then If Not OnTranIC_Buy() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) Then If Not OnTranIC_Sale() Then Exit Function
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -426,7 +426,7 @@ Err_Handler:
         ' empty.
         tmp = "select distinct '0','所有类别' from doc_Small_Items"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.库存大类, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICCate, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranICCate = True
@@ -437,7 +437,7 @@ Err_Handler:
         tmp = "select distinct '0','所有性质' from doc_Small_Items"
 
         ' This file type is written with no rows.
-        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.库存小类, pAvi) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportICType, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranICType = True
@@ -449,7 +449,7 @@ Err_Handler:
         tmp = tmp & "FROM doc_Goods "
         tmp = tmp & "order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.库存商品, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICItem, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranICItem = True
@@ -460,7 +460,7 @@ Err_Handler:
         tmp = "select 仓库ID,仓库名称 from doc_Lib "
         ' Only the selected store's warehouses are exported.
         tmp = tmp & " where 门店ID = '" & vAcct(0) & "'"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.库存库房, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICStock, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranICStock = True
@@ -475,7 +475,7 @@ Err_Handler:
         tmp = tmp & "select distinct 调库方式,调库方式,2 from rec_Piao_To "
         tmp = tmp & "Union "
         tmp = tmp & "select distinct 出库方式,出库方式,1 from rec_Piao_Out "
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.收发类别, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBussType, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranICBussType = True
@@ -718,7 +718,7 @@ Err_Handler:
         tmp = tmp & vbCr & " ) as tmp "
         tmp = tmp & " group by 期间,商品id,品名"
         tmp = tmp & " order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.库存余额, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBal, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranICBal = True
@@ -752,7 +752,7 @@ Err_Handler:
         tmp = tmp & " and t1.门店ID = " & vAcct(0) & " "
         ' Rows are sorted by date, then transaction type, then 票号.
         tmp = tmp & " order by 4,2,3"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.收发存明细, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICList, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranICList = True
@@ -763,7 +763,7 @@ Err_Handler:
         tmp = ""
 
         ' No query is supplied for this file type.
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.收货单, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Buy, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranIC_Buy = True
@@ -773,7 +773,7 @@ Err_Handler:
         OnTranIC_Sale = False
         tmp = ""
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.出货单, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Sale, mFormInfo.MyP8Client, tmp, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranIC_Sale = True

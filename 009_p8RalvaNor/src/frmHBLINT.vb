@@ -18,7 +18,7 @@ Partial Public Class frmHBLINT
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
 
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.HBL
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_InterBase
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private mDBName As String = ""
@@ -39,9 +39,9 @@ Partial Public Class frmHBLINT
         ' The base is started once with Nothing, then again with the settings filled in below.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.DataFormat
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.数据}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.HBLWithOutOptr}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_InterBase}
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.gdb"
         mFormInfo.DataFileCaption = "宏宝莱数据文件 (*.gdb)" '设置选择文件对话框标题
@@ -215,7 +215,7 @@ HError:
         Dim vDt As DataTable = Nothing
 
         m_sFile = CType(sFile, String)
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.AcctFormat Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             ' OnLoadAcctFile always returns Nothing, so in AcctFormat the tree stays empty.
             vDt = OnLoadAcctFile(mFormInfo.mAcctFile)
 
@@ -307,7 +307,7 @@ HError:
 
         ' The export functions call pAvi directly, so it is created before any account is
         ' processed.
-        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.StepBar, Me)
+        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim vStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(vStep.OnGetSetp, 0)
@@ -336,24 +336,24 @@ HError:
         pAvi.xAddStep()
         ' Order matters: OnTranProject sets vItem and iMaxProjectCount, which the later exports
         ' use to build one column per category.
-        If iExportInfo.Contains(clsComm.eExportInfo.数据) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '1、导出会计期间文件
-            If CheckExportFile(clsExportTran.eExportFileType.会计期间) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
 
             'GL_Project(项目类别档案)
-            If CheckExportFile(clsExportTran.eExportFileType.项目类别) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
             '生成GL_Proj文件(项目档案)
-            If CheckExportFile(clsExportTran.eExportFileType.项目档案) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
 
             '生成GL_Account文件(会计科目档案)
-            If CheckExportFile(clsExportTran.eExportFileType.会计科目) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
 
             '生成GL_Balance文件(期初余额金额数量)
-            If CheckExportFile(clsExportTran.eExportFileType.总帐余额) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
 
 
             '生成 会计凭证文件
-            If CheckExportFile(clsExportTran.eExportFileType.会计凭证) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -366,7 +366,7 @@ HError:
         OnTranPeriod = False
         strSql = ""
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计期间, mFormInfo.MyP8Client, strSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, strSql, pAvi, False, 1, "") Then Exit Function
         ' If the user stopped the run, the step is not counted and the function returns False.
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -381,7 +381,7 @@ HError:
         iMaxProjectCount = 0
         strSql = "select fxbm,fxmc from fxm"
         strSql += " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目类别, mFormInfo.MyP8Client, strSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -413,12 +413,12 @@ HError:
             ' Each category code also names a table. Every row is tagged with its code, and rows
             ' with a blank BM are skipped. With no categories, the query is only the ORDER BY
             ' clause.
-            strSql += " Select '" & vItem(0, i) & "',BM,MC,1,1,1 from  " & xFormat(vItem(0, i), iDataFormat.SqlString, Nothing, 0)
+            strSql += " Select '" & vItem(0, i) & "',BM,MC,1,1,1 from  " & xFormat(vItem(0, i), iDataFormat.iString, Nothing, 0)
             strSql += " where BM<> ''"
 
         Next
         strSql += " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目档案, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -440,14 +440,14 @@ HError:
         For i As Integer = 0 To iMaxProjectCount - 1
             ' For each category, this column holds the category code if any fxyedef row for the
             ' account contains it in selectitem, otherwise ''. The match is a substring LIKE.
-            strSql += ",Case when  (select max(b.bm) from fxyedef b where a.bm=b.bm and b.selectitem like '%" & xFormat(vItem(0, i), iDataFormat.SqlString, Nothing, 0) & "%') is null"
-            strSql += " then  '' else '" & xFormat(vItem(0, i), iDataFormat.SqlString, Nothing, 0) & "' end "
+            strSql += ",Case when  (select max(b.bm) from fxyedef b where a.bm=b.bm and b.selectitem like '%" & xFormat(vItem(0, i), iDataFormat.iString, Nothing, 0) & "%') is null"
+            strSql += " then  '' else '" & xFormat(vItem(0, i), iDataFormat.iString, Nothing, 0) & "' end "
         Next
         strSql += " FROM CWBM a"
         strSql += " Where a.BM<>''"
         strSql += " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计科目, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -470,7 +470,7 @@ HError:
                 strSql = " "
                 ' This is False only for BegPeriod and True for every later period.
                 bolFirstRun = i > BegPeriod
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.总帐余额, mFormInfo.MyP8Client, strSql, pAvi, bolFirstRun, 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSql, pAvi, bolFirstRun, 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -488,7 +488,7 @@ HError:
             strSql += " and (a.QCJE<>'0' or a.QCSL<>'0')"
             strSql += " ORDER BY 1,2"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.总帐余额, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
             ' YE rows get the same number of blank category columns as the FXYE export, so both
             ' passes share one column layout. True means this pass is written after the FXYE rows.
@@ -502,7 +502,7 @@ HError:
             strSql += " Where  b.QJ = '" & CurYear.ToString("0000") & "-" & BegPeriod.ToString("00") & "'"
             strSql += " and (b.QCJE<>'0' or b.QCSL<>'0')"
             strSql += " ORDER BY 1,2"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.总帐余额, mFormInfo.MyP8Client, strSql, pAvi, True, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSql, pAvi, True, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
             ' One progress step covers both balance passes.
             pAvi.xAddStep()
@@ -546,7 +546,7 @@ HError:
         strSql += " and (n.je<>'0' or n.sl<>'0')"
         ' Rows are ordered by date, then the blank fourth column, then voucher number.
         strSql += " order by  2,4,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计凭证, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 

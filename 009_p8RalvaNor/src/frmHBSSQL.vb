@@ -10,7 +10,7 @@ Public Class frmHBSSQL
     Private vAcct As DataRow
     Private pAvi As clsProgress
     Private CurYear As Integer = iCurYear, BegPeriod As Integer = iBegPeriod, EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eSQL
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
 
     Private iExportInfo As ArrayList = mArrExportInfo
     Private m_sConn As String
@@ -19,9 +19,9 @@ Public Class frmHBSSQL
     Private mZTNO As String
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eHS_RALVANOR
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.DBExpand.eDataBaseType.eSQL}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eSQL}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As ArrayList
@@ -73,13 +73,13 @@ ErrorHandle:
         Dim drow As DataRow
         For x As Integer = 0 To dt.Rows.Count - 1
             ' Rows with a blank first column are not listed.
-            If clsComm.xFormat(dt.Rows(x).Item(0), clsComm.iDataFormat.eString) <> "" Then
+            If clsComm.xFormat(dt.Rows(x).Item(0), clsComm.iDataFormat.iString) <> "" Then
                 drow = dtRet.NewRow
                 ' The number is the source row position, three digits, so row index 4 gives "005".
                 ' Skipped blank names leave gaps.
                 drow.Item("ZtBh") = Format(x + 1, "000")
-                drow.Item("ZtName") = clsComm.xFormat(dt.Rows(x).Item(0), clsComm.iDataFormat.eString)
-                drow.Item("DispName") = clsComm.xFormat(dt.Rows(x).Item(0), clsComm.iDataFormat.eString)
+                drow.Item("ZtName") = clsComm.xFormat(dt.Rows(x).Item(0), clsComm.iDataFormat.iString)
+                drow.Item("DispName") = clsComm.xFormat(dt.Rows(x).Item(0), clsComm.iDataFormat.iString)
                 drow.Item("Database") = sFile
                 dtRet.Rows.Add(drow)
             End If
@@ -104,7 +104,7 @@ ErrorHandle:
         Dim sConn As String
         sConn = DBExpand.xGetConntionString(ConfigData, Me.m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
         ' Only the first table returned by the "KMB" lookup is used.
-        dtDB = DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eSQL, mFormInfo.MyP8Client, "KMB")(0)
+        dtDB = DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "KMB")(0)
         If dtDB Is Nothing Or dtDB.Rows.Count = 0 Then
             MsgBox("无好帮手财务帐套！", MsgBoxStyle.Information)
             Return dtAcct
@@ -235,10 +235,10 @@ ErrorHandle:
         Dim dtAcct As DataTable = Nothing
         m_sFile = sFile
 
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eOneFile Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             dtAcct = OnLoadAcctFile(sFile)
         Else
-            If m_DataBaseType = DBExpand.eDataBaseType.eSQL Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 dtAcct = OnLoadAcctMore()
             Else
                 dtAcct = OnLoadDataFile(sFile)
@@ -275,7 +275,7 @@ ErrorHandle:
 
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eStep, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim oStep As New clsProStep(Me)
         Call pAvi.xSetProgressStep(oStep.OnGetSetp) '设置进度条
@@ -313,23 +313,23 @@ ErrorHandle:
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 1, 0, "", "") Then Exit Function
 
         pAvi.xAddStep()
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.eBase) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             ' The later exports still run when an earlier one returns False, because the results
             ' are not checked.
-            If CheckExportFile(eExportFileType.ZHFLAG) Then Call OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportPeriod) Then Call OnTranPeriod()
             ' Reset before the project exports that receive it, so each account set starts from
             ' zero.
             iMaxProjectCount = 0
             '项目大类
-            If CheckExportFile(eExportFileType.Project_Type) Then Call OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then Call OnTranProjectType()
             '项目辅助账
-            If CheckExportFile(eExportFileType.Project) Then Call OnTranProject()
+            If CheckExportFile(eExportFileType.iExportProject) Then Call OnTranProject()
             '写科目
-            If CheckExportFile(eExportFileType.ACCTHEADER) Then Call OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportAccount) Then Call OnTranAccount()
             '导出期初数
-            If CheckExportFile(eExportFileType.STARTVAL) Then Call OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then Call OnTranGLBal()
             '导出凭证数据
-            If CheckExportFile(eExportFileType.VCHTABLE) Then Call OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
 
         End If
 
@@ -350,7 +350,7 @@ ErrorHandle:
         OnTranPeriod = False
 
         '换算期间
-        If Not (mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.eMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client)) Then
+        If Not (mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client)) Then
             Exit Function
         End If
 
@@ -366,7 +366,7 @@ ErrorHandle:
         OnTranProjectType = False
 
         sSQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Project_Type, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -384,7 +384,7 @@ ErrorHandle:
         OnTranProject = False
 
         sSQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -414,7 +414,7 @@ ErrorHandle:
         sSQL = sSQL & " inner join mxb t2 on t1.xm_id=t2.xm_id "
         sSQL = sSQL & " inner join kmb t3 on t2.km_id = t3.km_id left join xmb t4 on t1.[parent]=t4.[key] left join mxb t5 on t4.xm_id=t5.xm_id order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ACCTHEADER, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -467,7 +467,7 @@ ErrorHandle:
             sSQL = sSQL & " order by 1"
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.STARTVAL, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -495,7 +495,7 @@ ErrorHandle:
         ' missing have a null fsrq and fail this filter. Lines with km_id 0 are excluded.
         sSQL = sSQL & " where month(fsrq) between " & BegPeriod & " and " & EndPeriod & " and year(fsrq)=" & CurYear & " and t2.km_id<>0 "
         sSQL = sSQL & " order by 3,4,5,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.VCHTABLE, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()

@@ -26,10 +26,10 @@ Public Class frmHFAcc
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.通过文件采集
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.总账信息}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
 
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.Access}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "config.ini"
         mFormInfo.AcctFileCaption = "四方帐套文件 (config.ini)"
@@ -172,7 +172,7 @@ L0:
         Dim dt As DataTable = Nothing
         m_sFile = sFile
         ' Both collection styles end up reading the chosen file as a single account set.
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.整体数据采集 Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             dt = OnLoadAcctFile(sFile)
         Else
             dt = OnLoadDataFile(sFile)
@@ -211,7 +211,7 @@ L0:
         If Me.OnCheckInput() <> True Then
             Exit Function
         End If
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.processbar_picture, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim mStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(mStep.OnGetSetp)
@@ -259,14 +259,14 @@ L0:
         '=====================================================
         '  总账信息转储标志位
         '=====================================================
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.总账信息) = True Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.会计期间) = True Then OnTranPeriod()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) = True Then OnTranPeriod()
             iMaxProjectCount = 1
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.项目类型代码) = True Then OnTranProjectType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.项目代码) = True Then OnTranProject()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.科目代码) = True Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.期初余额) = True Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.会计分录) = True Then OnTranGLVoucher()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) = True Then OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) = True Then OnTranProject()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) = True Then OnTranAccount()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) = True Then OnTranGLBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         Return True
@@ -281,7 +281,7 @@ L0:
         Dim sSql As String = ""
         OnTranPeriod = False
         ' The period file is always written with 12 periods for CurYear.
-        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.会计期间, 12, , CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodAcct, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -298,7 +298,7 @@ L0:
         sSql += ",'往来核算' from sys_setting"
         sSql += " ORDER BY 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.项目类型代码, mFormInfo.MyP8Client, sSql, pAvi,, 1) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi,, 1) = False Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -318,7 +318,7 @@ L0:
         sSql += " and NodeID <>'0'"
         sSql += " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.项目代码, mFormInfo.MyP8Client, sSql, pAvi,, 1) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi,, 1) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -340,7 +340,7 @@ L0:
         sSql += " FROM D" & CurYear & "Subject"
         sSql += " Order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.科目代码, mFormInfo.MyP8Client, sSql, pAvi,, CLng(iMaxProjectCount)) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi,, CLng(iMaxProjectCount)) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -371,7 +371,7 @@ L0:
 
                 sSql += " ) w  group by  w.科目代码 order by w.科目代码"
 
-                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.期初余额, mFormInfo.MyP8Client, sSql, pAvi,, CLng(iMaxProjectCount)) = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi,, CLng(iMaxProjectCount)) = False Then Exit Function
                 If pAvi.xStoped Then Exit Function
                 pAvi.xAddStep()
             Next
@@ -411,7 +411,7 @@ L0:
             sSql += " group by a.科目代码,v.企业代码"
             sSql += " ORDER BY 1, 2"
 
-            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.期初余额, mFormInfo.MyP8Client, sSql, pAvi,, CLng(iMaxProjectCount)) = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi,, CLng(iMaxProjectCount)) = False Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -446,7 +446,7 @@ L0:
         ' Sorting by voucher and then item keeps each voucher's lines together and in order.
         sSql += " order by m.credence_id,b.item_id"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.会计分录, mFormInfo.MyP8Client, sSql, pAvi,, CLng(iMaxProjectCount)) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi,, CLng(iMaxProjectCount)) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

@@ -31,7 +31,7 @@ Public Class frmHFTVfp
 
     Public Overrides Function OnP8Search() As System.Collections.ArrayList
         On Error GoTo err_Renamed
-        Dim vp As clsSearchPara
+        Dim vp As Object
 
         Exit Function
 err_Renamed:
@@ -209,7 +209,7 @@ err_Renamed:
 
         If Not OnCheckInput() Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.isSmallBar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         pStep = New clsProStep(Me)
@@ -252,23 +252,23 @@ err_Renamed:
         pAvi.xAddStep()
 
         '1-基本资料
-        If iExportInfo.Contains(clsComm.eExportInfo.iBaseInfo) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iPeriodExport) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 Call OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.iCOST_CATALOG_DEFINE_EXPORT) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 Call OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.iCostObj) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 Call OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.iGLACCOUNTEXPORT) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 Call OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.iGLBalExport) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 Call OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.iGLVOUCHEREXPORT) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 Call OnTranGLVoucher()
             End If
         End If
@@ -284,7 +284,7 @@ err_Renamed:
 
         OnTranPeriod = False
         ' The period file always holds 12 monthly periods of CurYear, whatever range was chosen.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -303,7 +303,7 @@ err_Renamed:
         ' The maximum is reset only here. The account, balance and voucher exports below pass it
         ' on as it stands.
         iMaxProjectCount = 0
-        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iCOST_CATALOG_DEFINE_EXPORT, pAvi) Then
+        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -319,7 +319,7 @@ err_Renamed:
 
         OnTranProject = False
 
-        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iCostObj, pAvi) Then
+        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProject, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -346,7 +346,7 @@ err_Renamed:
         ' comes before its sub-accounts.
         sSql += " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iGLACCOUNTEXPORT, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -371,7 +371,7 @@ err_Renamed:
             sSql += " union all select KM1+'.'+KM2+'.'+KM3,sum(QCYE),0 from to" + CStr(CurYear) + BegPeriod.ToString("00") + " where KM3<>'' group by KM1,KM2,KM3 "
             sSql += " union all select KM1+'.'+KM2+'.'+KM3+'.'+KM4,sum(QCYE),0 from to" + CStr(CurYear) + BegPeriod.ToString("00") + " where KM4<>'' group by KM1,KM2,KM3,KM4 "
             sSql += " order by 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iGLBalExport, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped() Then
@@ -380,7 +380,7 @@ err_Renamed:
             pAvi.xAddStep()
         Else
             For i = BegPeriod To EndPeriod
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iGLBalExport, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") Then
                     Exit Function
                 End If
                 If pAvi.xStoped() Then
@@ -413,7 +413,7 @@ err_Renamed:
         ' The order is month, then pzlb, then hzpdh, then date, so each voucher's lines stay
         ' together within its period.
         sSql += " order by 3,4,5,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iGLVOUCHEREXPORT, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped() Then

@@ -14,7 +14,7 @@ Public Class frmHJSQL
     Dim pAvi As clsProgress
 
     Private CurYear As Integer = iCurYear, BegPeriod As Integer = iBegPeriod, EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.SQLServer2000
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private m_sConn As String
     Private iMaxProjectCount As Integer ' 项目在目路最大数
@@ -27,7 +27,7 @@ Public Class frmHJSQL
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = 5
         mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.IntArrDataBaseType = New Integer() {clsComm.eDataBaseType2.SQLServer}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
         ' The base is started once with Nothing and again after collect type, export items and
         ' database type are set.
         MyBase.OnP8Start(mFormInfo)
@@ -75,13 +75,13 @@ L0:
 
             For i As Integer = 0 To dtTemp.Rows.Count - 1
                 ' Blank names produce no account set.
-                If clsComm.xFormat(dtTemp.Rows(i)(0), clsComm.iDataFormat.My_String, Nothing, 0) <> "" Then
+                If clsComm.xFormat(dtTemp.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                     Dim row As DataRow = dt.NewRow
                     ' The number comes from the row's position in SYS000, counting skipped blank
                     ' names, so 001 and 003 can appear without 002.
                     row("ZtBh") = Format(i + 1, "000")
-                    row("ZtName") = clsComm.xFormat(dtTemp.Rows(i)(0), clsComm.iDataFormat.My_String, Nothing, 0)
-                    row("DispName") = clsComm.xFormat(dtTemp.Rows(i)(0), clsComm.iDataFormat.My_String, Nothing, 0)
+                    row("ZtName") = clsComm.xFormat(dtTemp.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
+                    row("DispName") = clsComm.xFormat(dtTemp.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
                     row("Database") = sFile
                     dt.Rows.Add(row)
                 End If
@@ -101,7 +101,7 @@ L0:
         Dim rtn As DataTable = tbl
 
         sCon = xGetConntionString(ModPub.ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
-        tbl = xSQL_FindDB(DBExpand.eDataBaseType.SQLServer2000, mFormInfo.MyP8Client, "hfactory", 0)(0)
+        tbl = xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "hfactory", 0)(0)
         If tbl Is Nothing Or tbl.Rows.Count = 0 Then
             ModPub.MsgBox("无鸿嘉财务帐套！", MsgBoxStyle.Information, "")
             Return rtn
@@ -172,8 +172,8 @@ L0:
             ModPub.MsgBox("该帐套年度信息已经丢失!", MsgBoxStyle.Critical, "")
         Else
             ' The first row is taken as the earliest year and the last row as the latest.
-            iMinYear% = clsComm.xFormat(dt.Rows(0).Item(0), clsComm.iDataFormat.My_Int, Nothing, 0)
-            iMaxYear% = clsComm.xFormat(dt.Rows(dt.Rows.Count - 1).Item(0), clsComm.iDataFormat.My_Int, Nothing, 0)
+            iMinYear% = clsComm.xFormat(dt.Rows(0).Item(0), clsComm.iDataFormat.iInteger, Nothing, 0)
+            iMaxYear% = clsComm.xFormat(dt.Rows(dt.Rows.Count - 1).Item(0), clsComm.iDataFormat.iInteger, Nothing, 0)
         End If
         MyBase.OnLoadYear(iMinYear%, iMaxYear%)
         Return Rtn
@@ -212,10 +212,10 @@ L0:
         TVItems.Nodes.Clear()
         Dim dt As Data.DataTable = Nothing, TvN As TreeNode, i As Integer
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.File Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             dt = OnLoadAcctFile(CStr(sFile))
         Else
-            If m_DataBaseType = DBExpand.eDataBaseType.SQLServer2000 Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 dt = OnLoadAcctMore()
             Else
                 dt = OnLoadDataFile(sFile)
@@ -251,7 +251,7 @@ L0:
         ' When the input check fails nothing is exported and the result is False.
         If Not MyBase.OnCheckInput() Then Exit Function
         Dim i As Integer
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ProgressBar1, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim pro As New clsProStep(Me)
         pAvi.xSetProgressStep(pro.OnGetSetp, 0)
@@ -289,16 +289,16 @@ L0:
         pAvi.xAddStep()
 
         ' Nothing is exported unless All is among the chosen items, yet OnExportOK still runs.
-        If iExportInfo.Contains(clsComm.eExportInfo.All) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '************************科目**********************
-            If CheckExportFile(eExportFileType.AcctPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
             ' This is reset on every export run, before the project files.
             iMaxProjectCount = 0
-            If CheckExportFile(eExportFileType.ProjectType) Then OnTranProjectType()  '项目大类
-            If CheckExportFile(eExportFileType.Project) Then OnTranProject() '项目
-            If CheckExportFile(eExportFileType.Account) Then OnTranAccount() '科目表
-            If CheckExportFile(eExportFileType.GLBal) Then OnTranGLBal() ' 期初科目余额
-            If CheckExportFile(eExportFileType.GL) Then OnTranGLVoucher() ' 凭证表
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()  '项目大类
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject() '项目
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount() '科目表
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal() ' 期初科目余额
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher() ' 凭证表
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -315,7 +315,7 @@ L0:
         Dim sSQL As String = ""
         OnTranPeriod = False
         ' The 13 periods here match the 1 to 13 list built in OnLoadPeriod.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.MonthPeriod, 13, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then    '是否出错了  
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 13, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then    '是否出错了  
             Exit Function
         End If
 
@@ -329,7 +329,7 @@ L0:
         OnTranProjectType = False
         Dim sSQL As String = ""
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -340,7 +340,7 @@ L0:
         OnTranProject = False
         Dim sSQL As String = ""
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Project, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -364,7 +364,7 @@ L0:
         sSQL &= "union select distinct code+'.'+code1+'.'+code2+'.'+code3,name,LEFT(code,1),case when LEFT(code,1)=1 or LEFT(code,1)=4 then 1 else -1 end ,0 " & _
                        " from [" & sDB & "].dbo.cwsubject where code1 <> '' and code2<>'' and code3<>''"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Account, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -398,7 +398,7 @@ L0:
                 sSQL &= " ) w  group by  w.科目代码 order by w.科目代码"
                 ' This flag is False only for the first period in the range. The other exports
                 ' always pass False.
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), iMaxProjectCount, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), iMaxProjectCount, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
                 pAvi.xAddStep()
             Next
@@ -410,7 +410,7 @@ L0:
             sSQL &= "FROM Zzk" & CurYear & " "
             sSQL &= " where pznd = " & CurYear & "-1 group by km,zm,xm order by 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
 
@@ -433,7 +433,7 @@ L0:
         ' (zzrq).
         sSQL &= "order by 3,4,5,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GL, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

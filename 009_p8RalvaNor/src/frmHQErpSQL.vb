@@ -21,7 +21,7 @@ Public Class frmHQErpSQL
     Private BegPeriod As Integer
     Private EndPeriod As Integer
 
-    Private m_DataBaseType As DBExpand.eDataBaseType = eDataBaseType.SQLServer
+    Private m_DataBaseType As DBExpand.eDataBaseType = eDataBaseType.eDB_SQLServer
 
     Private iExportInfo As ArrayList
 
@@ -54,12 +54,12 @@ Public Class frmHQErpSQL
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.SQLServerCollect_5
+        mFormInfo.eCollectType = eCollectType.DataBase
         ReDim mFormInfo.IntArrExportInfo(0)
-        mFormInfo.IntArrExportInfo(0) = eExportInfo.Account_1
+        mFormInfo.IntArrExportInfo(0) = eExportInfo.iExportInfo_Fin
 
         ReDim mFormInfo.IntArrDataBaseType(0)
-        mFormInfo.IntArrDataBaseType(0) = eDataBaseType.SQLServer
+        mFormInfo.IntArrDataBaseType(0) = eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -370,7 +370,7 @@ ErrHandle:
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput() Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.NoneButton_5, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim ProSteps As New clsProStep(Me)
 
@@ -407,17 +407,17 @@ ErrHandle:
         ' Files are written only when Account_1 is selected, and each one only if its type is in
         ' the chosen file list. Step results are not checked, so a step returning False does not
         ' stop the next one.
-        If iExportInfo.Contains(eExportInfo.Account_1) Then
-            If CheckExportFile(eExportFileType.Period_101) Then Call OnTranPeriod()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then Call OnTranPeriod()
 
 
             ' This step is the only place that sets iMaxProjectCount. The account, balance and
             ' voucher exports pass that value on.
-            If CheckExportFile(eExportFileType.WanglddwType_109) Then Call OnTranProjectType()
-            If CheckExportFile(eExportFileType.Wangldw_108) Then Call OnTranProject()
-            If CheckExportFile(eExportFileType.Acct_104) Then Call OnTranAccount()
-            If CheckExportFile(eExportFileType.GLBal_105) Then Call OnTranGLBal()
-            If CheckExportFile(eExportFileType.GLVoucher_106) Then Call OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then Call OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then Call OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then Call OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then Call OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -431,7 +431,7 @@ ErrHandle:
 
         OnTranPeriod = False
 
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.YearMon_0, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
 
@@ -451,7 +451,7 @@ ErrHandle:
         vsql = "SELECT distinct 'W'"
         vsql = vsql & ",'往来核算'"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.WanglddwType_109, mFormInfo.MyP8Client _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client _
             , vsql, pAvi) Then
             Exit Function
         End If
@@ -473,7 +473,7 @@ ErrHandle:
         vsql = vsql & " ORDER BY bm "
 
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Wangldw_108, mFormInfo.MyP8Client, vsql, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, vsql, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -499,7 +499,7 @@ ErrHandle:
         vsql = vsql & " order by 1 "
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Acct_104, mFormInfo.MyP8Client, vsql, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, vsql, pAvi, False, iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -513,7 +513,7 @@ ErrHandle:
         If OnIsZZGLBal(mFormInfo) Then
             For i As Integer = BegPeriod To EndPeriod
                 ' The flag is False only for the first period and True for every later one.
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal_105, mFormInfo.MyP8Client, vsql, pAvi, i > BegPeriod) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vsql, pAvi, i > BegPeriod) Then Exit Function
 
                 If pAvi.xStoped Then Exit Function
 
@@ -539,7 +539,7 @@ ErrHandle:
             vsql = vsql & " order by 1,2"
 
 
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal_105, mFormInfo.MyP8Client, vsql, pAvi, False, iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vsql, pAvi, False, iMaxProjectCount) Then Exit Function
 
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -575,7 +575,7 @@ ErrHandle:
         vsql = vsql & " order by 期间,Acct_Yijzpzjbxx.pingzz,Acct_Yijzpzjbxx.fenlxxljz"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLVoucher_106, mFormInfo.MyP8Client, vsql, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, vsql, pAvi, False, iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()

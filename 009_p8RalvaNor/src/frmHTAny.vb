@@ -14,7 +14,7 @@ Public Class frmHTAny
     Private CurYear As Integer
     Private BegPeriod As Integer
     Private EndPeriod As Integer
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = eDataBaseType.dAccess
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = eDataBaseType.eDB_AnyWhere
     Private iExportInfo As ArrayList
     Private m_sConn As String
     Private iMaxProjectCount As Integer
@@ -34,10 +34,10 @@ Public Class frmHTAny
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.ThreeGrid
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         ' Only the base-information export is offered, with an Access database.
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.BaseInfo}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.dAccess}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_AnyWhere}
 
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "Tycw.ini"
@@ -116,7 +116,7 @@ ErrHandle:
 
         ' The index file's zt section holds a count followed by entries zt1..ztN, each written as
         ' "file;name". Empty entries are skipped.
-        vCount = CInt(xFormat(xReadProFile(sFile, "zt", "count"), clsComm.iDataFormat.dInt))
+        vCount = CInt(xFormat(xReadProFile(sFile, "zt", "count"), clsComm.iDataFormat.iInteger))
 
         For lp = 0 To vCount - 1
             vFile = xReadProFile(sFile, "zt", "zt" & (lp + 1).ToString)
@@ -168,15 +168,15 @@ ErrHandle:
         ' front is used instead.
         AcctPath = vAcct(0)
         If IO.File.Exists(AcctPath) Then
-            m_sConn = xGetConntionString(ConfigData, eDataBaseType.dAccess, AcctPath) '得到连接字符串
+            m_sConn = xGetConntionString(ConfigData, eDataBaseType.eDB_AnyWhere, AcctPath) '得到连接字符串
         Else
-            m_sConn = xGetConntionString(ConfigData, eDataBaseType.dAccess, "htkj_" & AcctPath) '得到连接字符串
+            m_sConn = xGetConntionString(ConfigData, eDataBaseType.eDB_AnyWhere, "htkj_" & AcctPath) '得到连接字符串
         End If
         Dim nzqjz As String = OnGetOption("ZW_QYNDQJ")
         ' The first four characters of this option are taken as the start year. An option shorter
         ' than four characters raises and ends in ErrHandle.
-        iStartYear0 = CInt(xFormat(nzqjz.Substring(0, 4), clsComm.iDataFormat.dInt))
-        iCurYear = CInt(xFormat(OnGetOption("ZW_KJND"), clsComm.iDataFormat.dInt)) '读取浩天数据文件的当前年
+        iStartYear0 = CInt(xFormat(nzqjz.Substring(0, 4), clsComm.iDataFormat.iInteger))
+        iCurYear = CInt(xFormat(OnGetOption("ZW_KJND"), clsComm.iDataFormat.iInteger)) '读取浩天数据文件的当前年
         MyBase.OnLoadYear(iStartYear0, iCurYear)
         Return False
 ErrHandle:
@@ -218,7 +218,7 @@ ErrHandle:
         TVItems.Nodes.Clear()
         Dim vTblAcctData As DataTable = Nothing
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = eCollectStyle.AcctFile Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             vTblAcctData = OnLoadAcctFile(sFile)
         Else
             vTblAcctData = OnLoadDataFile(sFile)
@@ -251,7 +251,7 @@ ErrHandle:
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
         '1 通过mFormInfo传的值有导出类型，有数据库连接
-        pAvi = New clsProgress(clsProgress.iProgressBarType.RichbarAndPercent, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim vP8Step As New clsProStep(Me)
         pAvi.xSetProgressStep(vP8Step.OnGetSetp)
@@ -291,14 +291,14 @@ ErrHandle:
 
         ' Keep this order. OnTranProjectType sets iMaxProjectCount, which the account, balance and
         ' voucher exports pass on.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.BaseInfo) Then
-            If CheckExportFile(clsExportTran.eExportFileType.ZwPeriod) Then OnTranPeriod()  '会计期间文件
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType()  '项目大类文件
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then OnTranProject()  '项目代码文件
-            If CheckExportFile(clsExportTran.eExportFileType.Account) Then OnTranAccount()  '会计科目
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()  '会计期间文件
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()  '项目大类文件
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()  '项目代码文件
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()  '会计科目
 
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) Then OnTranGLBal()  '科目余额表
-            If CheckExportFile(clsExportTran.eExportFileType.GLVou) Then OnTranGLVoucher()  '记账凭证
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()  '科目余额表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()  '记账凭证
         End If
         mExportClass.OnExportOK()
         Return True
@@ -329,7 +329,7 @@ ErrHandle:
         sSQL += " order by 1"
 
         '     '开始导入 --由于表结构不一样所所以要重新组织一下数据。
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ZwPeriod, mFormInfo.MyP8Client, sSQL, pAvi, False) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSQL, pAvi, False) = False Then
             Exit Function
         End If
         ' The step advances only after the file is written and the run has not been stopped.
@@ -354,7 +354,7 @@ ErrHandle:
         sSQL += " order by 1"
 
         '     '开始导入
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False) = False Then
             Exit Function
         End If
 
@@ -384,7 +384,7 @@ ErrHandle:
         sSQL += " order by 1,2"
 
         '     '开始导入
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSQL, pAvi, False) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False) = False Then
             Exit Function
         End If
 
@@ -431,7 +431,7 @@ ErrHandle:
         sSQL += " FROM zwkmzd"
         sSQL += " Order By 1"
         '     '开始导入
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then
             Exit Function
         End If
 
@@ -515,7 +515,7 @@ ErrHandle:
                 " ORDER BY 1"
 
             '     '开始导入 --由于表结构不一样所所以要重新组织一下数据。
-            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then
                 Exit Function
             End If
 
@@ -569,7 +569,7 @@ ErrHandle:
 
 
         '     '开始导入 --由于表结构不一样所所以要重新组织一下数据。
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLVou, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function

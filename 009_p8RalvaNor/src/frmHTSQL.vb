@@ -23,7 +23,7 @@ Public Class frmHTSQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eSQL
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private m_sConn As String
     Private iMaxProjectCount As Integer
@@ -31,9 +31,9 @@ Public Class frmHTSQL
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        Me.mFormInfo.eCollectType = clsComm.eCollectType.eHT
-        Me.mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.eBasic}
-        Me.mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eSQL}
+        Me.mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        Me.mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        Me.mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As ArrayList
@@ -123,8 +123,8 @@ ErrorExit:
             iBeg = xGetSQLValue(m_sConn, "select MIN(KJND) from zwpzb")
             iEnd = xGetSQLValue(m_sConn, "select MAX(KJND) from zwpzb")
         Else
-            iBeg = CInt(clsComm.xFormat(xsYear.Substring(0, 4), clsComm.iDataFormat.DF_STRING, Nothing, 0))
-            iEnd = CInt(clsComm.xFormat(OnGetOption("ZW_KJND"), clsComm.iDataFormat.DF_STRING, Nothing, 0))
+            iBeg = CInt(clsComm.xFormat(xsYear.Substring(0, 4), clsComm.iDataFormat.iString, Nothing, 0))
+            iEnd = CInt(clsComm.xFormat(OnGetOption("ZW_KJND"), clsComm.iDataFormat.iString, Nothing, 0))
         End If
         MyBase.OnLoadYear(iBeg, iEnd)
         Exit Function
@@ -167,7 +167,7 @@ ErrorExit:
         Dim vData As DataTable = Nothing
         m_sFile = sFile
         Dim vNote As TreeNode
-        If Me.mFormInfo.eCollectStyle = clsComm.eCollectStyle.eEzCollect Then
+        If Me.mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             vData = OnLoadAcct()
         Else
             vData = OnLoadAcctMore()
@@ -198,7 +198,7 @@ ErrorExit:
     End Sub
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput() Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eForm, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         Me.mFormInfo.TranPgr = pAvi
         'Add Step
         Dim vStep As New clsProStep(Me)
@@ -239,13 +239,13 @@ ErrorExit:
 
         ' The files are written in this fixed order. Project categories come before the account,
         ' balance and voucher files because they set iMaxProjectCount.
-        If iExportInfo.Contains(clsComm.eExportInfo.eBasic) Then
-            If CheckExportFile(clsExportTran.eExportFileType.eKJQJDM) Then OnTranPeriod()   '会计期间
-            If CheckExportFile(clsExportTran.eExportFileType.eXMLB) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.eXMDM) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.eKMZD) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.eKMYE) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.ePZHZB) Then OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()   '会计期间
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -265,7 +265,7 @@ ErrorExit:
         sSql &= ",'" & CurYear & "-' + substring(jsrq,1,2) + '-' + substring(jsrq,3,2)"
         sSql &= " FROM zwkjqj"
         sSql &= " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eKJQJDM, Me.mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then GoTo ErrorExit
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, Me.mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then GoTo ErrorExit
         ' When the user stops, this returns False without adding a progress step.
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -279,7 +279,7 @@ ErrorExit:
         iMaxProjectCount = 8    '最多的记账形态数
         Dim sSql As String = "Select lbbh,lbmc from zw_xmlb "
         sSql &= " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eXMLB, Me.mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then GoTo ErrorExit
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, Me.mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then GoTo ErrorExit
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -296,7 +296,7 @@ ErrorExit:
         sSql &= ",1"
         sSql &= " from zw_xmdm"
         sSql &= " order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eXMDM, Me.mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then GoTo ErrorExit
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, Me.mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then GoTo ErrorExit
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -330,7 +330,7 @@ ErrorExit:
         sSqlNM &= ",case when kmhs8='' then Null else kmhs8 end "
         sSqlNM &= " FROM zwkmzd"
         sSqlNM &= " Order By 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eKMZD, Me.mFormInfo.MyP8Client, sSqlNM, pAvi, False, iMaxProjectCount, "") Then GoTo ErrorExit
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, Me.mFormInfo.MyP8Client, sSqlNM, pAvi, False, iMaxProjectCount, "") Then GoTo ErrorExit
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -407,7 +407,7 @@ ErrorExit:
             sSqlNM &= " and a.km8*=q.km8"
             sSqlNM &= " group by a.kmbh"
             sSqlNM &= " ORDER BY 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eKMYE, Me.mFormInfo.MyP8Client, sSqlNM, pAvi, False, iMaxProjectCount, "") Then GoTo ErrorExit
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sSqlNM, pAvi, False, iMaxProjectCount, "") Then GoTo ErrorExit
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         Else '直投
@@ -451,7 +451,7 @@ ErrorExit:
         sSql += " and m.kjqj between '" & BegPeriod.ToString("00") & "' and '" & EndPeriod.ToString("00") & "'"
         ' Rows are sorted by period, then voucher type name, then voucher number, then date.
         sSql += " order by 3,4,5,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ePZHZB, Me.mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then GoTo ErrorExit
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then GoTo ErrorExit
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True

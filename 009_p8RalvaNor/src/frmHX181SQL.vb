@@ -18,7 +18,7 @@ Public Class frmHX181SQL
     Dim CurYear As Integer = Me.iCurYear
     Dim BegPeriod As Integer = Me.iBegPeriod
     Dim EndPeriod As Integer = Me.iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = DBExpand.eDataBaseType.SQLServer
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = Me.mArrExportInfo
     Dim iMaxProjectCount As Int32
 
@@ -44,9 +44,9 @@ Public Class frmHX181SQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         ' The second call passes the collect type, export kind and database type set just above.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.SQL_MS2000
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.期初及凭证}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SQLServer}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
 
 
@@ -113,18 +113,18 @@ lxErr:
         Dim iRow As Integer
         Dim vNewRow As DataRow
         For iRow = 0 To vData.Rows.Count - 1
-            If CommLib.clsComm.xFormat(vData.Rows(iRow)(0), CommLib.clsComm.iDataFormat.字符, Nothing, 0) <> "" Then
+            If CommLib.clsComm.xFormat(vData.Rows(iRow)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 vNewRow = vAcctData.NewRow
                 ' The number comes from the row's position in the query, so skipped rows leave
                 ' gaps; row index 0 gives "001".
-                vNewRow("ZtBh") = Format(iRow + 1, "000")
-                vNewRow("ZtName") = CommLib.clsComm.xFormat(vData.Rows(iRow)(1), CommLib.clsComm.iDataFormat.字符, Nothing, 0)
-                vNewRow("Database") = CommLib.clsComm.xFormat(vData.Rows(iRow)(0), CommLib.clsComm.iDataFormat.字符, Nothing, 0)
+                vNewRow("ZtBh") = Strings.Format(iRow + 1, "000")
+                vNewRow("ZtName") = CommLib.clsComm.xFormat(vData.Rows(iRow)(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                vNewRow("Database") = CommLib.clsComm.xFormat(vData.Rows(iRow)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 vNewRow("ServerName") = Me.cobServer.Text
                 vNewRow("DBType") = m_DataBaseType
                 ' Display text is number, bar, name, e.g. "001|Name"; iniTranPar takes the part
                 ' after the bar as the company name.
-                vNewRow("DispName") = Format(iRow + 1, "000") + "|" & CommLib.clsComm.xFormat(vData.Rows(iRow)(1), CommLib.clsComm.iDataFormat.字符, Nothing, 0)
+                vNewRow("DispName") = Strings.Format(iRow + 1, "000") + "|" & CommLib.clsComm.xFormat(vData.Rows(iRow)(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 vAcctData.Rows.Add(vNewRow)
             End If
         Next
@@ -170,8 +170,8 @@ lxErr:
                 ' One select per database, joined with union all; a database's name is returned
                 ' only if it holds a user table named ObjectData. Quotes are doubled for the
                 ' string literal and closing brackets for the bracketed name.
-                sSQL = sSQL + " select '" & Replace(CommLib.clsComm.xFormat(vData2.Rows(iRow_1)(0), CommLib.clsComm.iDataFormat.字符, Nothing, 0), "'", "''") & "' n1"
-                sSQL = sSQL + " from [" & Replace(CommLib.clsComm.xFormat(vData2.Rows(iRow_1)(0), CommLib.clsComm.iDataFormat.字符, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
+                sSQL = sSQL + " select '" & Replace(CommLib.clsComm.xFormat(vData2.Rows(iRow_1)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n1"
+                sSQL = sSQL + " from [" & Replace(CommLib.clsComm.xFormat(vData2.Rows(iRow_1)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
                 sSQL = sSQL + " where name ='ObjectData' and type ='U'"
             Next
         End If
@@ -199,15 +199,15 @@ lxErr:
         Dim iRow As Integer
         Dim vNewRow As DataRow
         For iRow = 0 To vData.Rows.Count - 1
-            If CommLib.clsComm.xFormat(vData.Rows(iRow)(0), CommLib.clsComm.iDataFormat.字符, Nothing, 0) <> "" Then
+            If CommLib.clsComm.xFormat(vData.Rows(iRow)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 vNewRow = vAcctData.NewRow
-                vNewRow("ZtBh") = Format(iRow + 1, "000")
+                vNewRow("ZtBh") = Strings.Format(iRow + 1, "000")
                 ' In multi-set mode the database name serves as both set name and database.
-                vNewRow("ZtName") = CommLib.clsComm.xFormat(vData.Rows(iRow)(0), CommLib.clsComm.iDataFormat.字符, Nothing, 0)
-                vNewRow("Database") = CommLib.clsComm.xFormat(vData.Rows(iRow)(0), CommLib.clsComm.iDataFormat.字符, Nothing, 0)
+                vNewRow("ZtName") = CommLib.clsComm.xFormat(vData.Rows(iRow)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                vNewRow("Database") = CommLib.clsComm.xFormat(vData.Rows(iRow)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 vNewRow("ServerName") = Me.cobServer.Text
                 vNewRow("DBType") = m_DataBaseType
-                vNewRow("DispName") = Format(iRow + 1, "000") + "|" & CommLib.clsComm.xFormat(vData.Rows(iRow)(0), CommLib.clsComm.iDataFormat.字符, Nothing, 0)
+                vNewRow("DispName") = Strings.Format(iRow + 1, "000") + "|" & CommLib.clsComm.xFormat(vData.Rows(iRow)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 vAcctData.Rows.Add(vNewRow)
             End If
         Next
@@ -236,10 +236,10 @@ lxErr:
         Else
             ' SystemYear becomes the start year and MyYear the end year, raised to SystemYear when
             ' lower. With SystemYear 5 and MyYear 3 the range is 5 to 5. With no rows both stay 0.
-            iEnd = CommLib.clsComm.xFormat(vData.Rows(0)(0), CommLib.clsComm.iDataFormat.数值, Nothing, 0)
-            iBeg = CommLib.clsComm.xFormat(vData.Rows(0)(1), CommLib.clsComm.iDataFormat.数值, Nothing, 0)
+            iEnd = CommLib.clsComm.xFormat(vData.Rows(0)(0), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+            iBeg = CommLib.clsComm.xFormat(vData.Rows(0)(1), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
             m_StartYear = iEnd
-            m_StartPeriod = CommLib.clsComm.xFormat(vData.Rows(0)(2), CommLib.clsComm.iDataFormat.数值, Nothing, 0)
+            m_StartPeriod = CommLib.clsComm.xFormat(vData.Rows(0)(2), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
             If iBeg < iEnd Then
                 iBeg = iEnd
             End If
@@ -263,7 +263,7 @@ lxErr:
         End If
         ' Only the set's starting year begins at its SystemMonth; every other year starts at
         ' period 1. A start month of 4 gives periods 4 to 12.
-        If CommLib.clsComm.xFormat(iBegYear, CommLib.clsComm.iDataFormat.数值, Nothing, 0) = m_StartYear Then
+        If CommLib.clsComm.xFormat(iBegYear, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) = m_StartYear Then
             Me.BegPeriod = m_StartPeriod
         Else
             Me.BegPeriod = 1
@@ -292,9 +292,9 @@ lxErr:
 
         ' Any other load type leaves vAcct as Nothing, and the loop below raises an error that the
         ' handler reports.
-        If Me.m_eLoadType = p8Form.frmP8Form.eLoadType.AcctName Then
+        If Me.m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             vAcct = OnLoadAcct()
-        ElseIf Me.m_eLoadType = p8Form.frmP8Form.eLoadType.AcctName_Mutl Then
+        ElseIf Me.m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             vAcct = OnLoadAcctMore()
         End If
         Dim vNode As TreeNode
@@ -390,7 +390,7 @@ lxErr:
         ' The progress object must exist before GetNode, because every export step reports through
         ' pAvi.
         If Not Me.OnCheckInput Then Exit Function
-        Me.pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.分两部分, Me)
+        Me.pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
 
 
         Me.mFormInfo.TranPgr = Me.pAvi
@@ -425,13 +425,13 @@ lxErr:
         pAvi.xAddStep()
         ' The order follows the step list: periods, project types, projects, accounts, balances,
         ' vouchers. Each runs only if its file type is selected.
-        If Me.iExportInfo.Contains(CommLib.clsComm.eExportInfo.期初及凭证) Then
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.账期) Then OnTranPeriod()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.项目类型) Then OnTranProjectType()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.项目) Then OnTranProject()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.科目) Then OnTranAccount()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.期初) Then OnTranGLBal()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.凭证) Then OnTranGLVoucher()
+        If Me.iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
         End If
 
@@ -447,7 +447,7 @@ lxErr:
         Dim bRet As Boolean = False
 
         ' Always 12 monthly periods for CurYear, whatever period range is selected.
-        If Not Me.mExportClass.xExportPeriod(Me.sExportPath, CommLib.clsComm.ePeriodType.月, 12, 0, Me.CurYear, Me.pAvi, Me.mFormInfo.MyP8Client) Then Exit Function
+        If Not Me.mExportClass.xExportPeriod(Me.sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, Me.CurYear, Me.pAvi, Me.mFormInfo.MyP8Client) Then Exit Function
 
 
         If Me.pAvi.xStoped Then Exit Function
@@ -462,10 +462,10 @@ lxErr:
         Dim sSQL As String = ""
         Dim bRet As Boolean = False
         ' This is the only place iMaxProjectCount is set; the account, balance and voucher exports
-        ' pass it as lMaxRecCount.
+        ' pass it as iProjectCount.
         Me.iMaxProjectCount = 0
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.项目类型, _
-        Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, bAppend:=False, lMaxRecCount:=1, sFilter:="") Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, _
+        Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, bAppend:=False, iProjectCount:=1, sProjSplitKey:="") Then Exit Function
 
         If Me.pAvi.xStoped Then Exit Function
 
@@ -479,8 +479,8 @@ lxErr:
         Dim sSQL As String = ""
         Dim bRet As Boolean = False
 
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.项目, _
-        Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, bAppend:=False, lMaxRecCount:=1, sFilter:="") Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, _
+        Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, bAppend:=False, iProjectCount:=1, sProjSplitKey:="") Then Exit Function
 
         If Me.pAvi.xStoped Then Exit Function
 
@@ -528,8 +528,8 @@ lxErr:
         sSQL = sSQL & " From Subject6 Where Subject6.UseYear =" & CurYear
         sSQL = sSQL & " group by Subject6.LedgerCode,Subject6.TwoCode,Subject6.ThreeCode,Subject6.FourCode,Subject6.FiveCode,Subject6.MyCode,Subject6.UseYear"
         sSQL = sSQL & " order by 1"
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.科目, _
-                     Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, bAppend:=False, lMaxRecCount:=Me.iMaxProjectCount, sFilter:="") Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, _
+                     Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, bAppend:=False, iProjectCount:=Me.iMaxProjectCount, sProjSplitKey:="") Then Exit Function
 
         If Me.pAvi.xStoped Then Exit Function
 
@@ -550,7 +550,7 @@ lxErr:
             ' After the first period each file is appended rather than overwritten. This branch
             ' adds no progress step.
             For iPerid = Me.BegPeriod To Me.EndPeriod
-                If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.期初, _
+                If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                         Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, iPerid > Me.BegPeriod, 1, "") Then Exit Function
 
                 If Me.pAvi.xStoped Then Exit Function
@@ -568,11 +568,11 @@ lxErr:
             sSQL = sSQL & " 0 AS Expr3, 0 AS Expr4"
             ' Only the first selected period's opening money is read, from a table named by its
             ' two-digit number, e.g. period 3 reads Balance03; zero balances are left out.
-            sSQL = sSQL & " From Balance" & Format(Me.BegPeriod, "00")
+            sSQL = sSQL & " From Balance" & Strings.Format(Me.BegPeriod, "00")
             sSQL = sSQL & " Where  BeginMoney<>0 and MyYear = " & Me.CurYear
             sSQL = sSQL & " ORDER BY 1"
-            If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.期初, _
-                                      Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, bAppend:=False, lMaxRecCount:=Me.iMaxProjectCount, sFilter:="") Then Exit Function
+            If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, _
+                                      Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, bAppend:=False, iProjectCount:=Me.iMaxProjectCount, sProjSplitKey:="") Then Exit Function
 
             If Me.pAvi.xStoped Then Exit Function
 
@@ -616,15 +616,15 @@ lxErr:
             sSQL = sSQL & " 0 AS Expr8, '' AS Expr9"
             ' Each period has its own table, e.g. Voucher07. The final ORDER BY sorts the whole
             ' union.
-            sSQL = sSQL & " From Voucher" & Format(iPerid, "00")
+            sSQL = sSQL & " From Voucher" & Strings.Format(iPerid, "00")
             sSQL = sSQL & " Where MyYear = " & Me.CurYear
         Next
         ' With BegPeriod above EndPeriod no table is added and the query stays empty.
         If sSQL <> "" Then
             sSQL = sSQL & " ORDER BY MyMonth, VoucherType, VoucherNo"
         End If
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.凭证, _
-                 Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, bAppend:=False, lMaxRecCount:=Me.iMaxProjectCount, sFilter:="") Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, _
+                 Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, bAppend:=False, iProjectCount:=Me.iMaxProjectCount, sProjSplitKey:="") Then Exit Function
 
         If Me.pAvi.xStoped Then Exit Function
 

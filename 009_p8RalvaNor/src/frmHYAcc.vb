@@ -31,12 +31,12 @@ Public Class frmHYAcc
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         ' The base start runs once with Nothing and again with the filled settings below.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.CommonEx
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         ' Only general-ledger voucher data is offered, from Access or SQL Server, and Access is
         ' the default.
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.GLVoucher}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.Access, CommLib.DBExpand.eDataBaseType.MSSqlServer}
-        m_DataBaseType = CommLib.DBExpand.eDataBaseType.Access
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access, CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
+        m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.mdb"
         mFormInfo.DataFileCaption = "数据文件 (*.mdb)"
@@ -204,11 +204,11 @@ L0:
             TVItems.Nodes.Clear()
             Dim mAcctData As DataTable = Nothing
             m_sFile = sFile
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Access Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 If sFile = "" Then
                     Exit Sub
                 End If
-                If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.SinglePro Then
+                If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
                     mAcctData = Me.OnLoadDataFile(sFile)
                 Else
                     mAcctData = Me.OnLoadDataFile(sFile)
@@ -304,7 +304,7 @@ L0:
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput() Then Exit Function
         '此处设置工具条中的进度条
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.TipOneByOneAndPercent, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim vProStep As New p8Form.clsProStep(Me)
@@ -335,32 +335,32 @@ L0:
 
         '以下是需要导出的内容开始
 
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.GLVoucher) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
 
             ' The order of these exports matters because OnTranProjectType prepares
             ' iMaxProjectCount for the later files.
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Period) Then   '导出期间文件
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then   '导出期间文件
                 OnTranPeriod()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.pubProjectType) Then  '导出项目分类文件
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then  '导出项目分类文件
                 OnTranProjectType()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.pubProject) Then      '导出项目文件
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then      '导出项目文件
                 OnTranProject()
             End If
 
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Account) Then         '导出科目文件
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then         '导出科目文件
                 OnTranAccount()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLBal) Then           '导出科目金额文件
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then           '导出科目金额文件
                 OnTranGLBal()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLVoucher) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()                    '导出记账凭证
             End If
 
@@ -376,7 +376,7 @@ lbl_Exit1:
         Dim sSQL As String = ""
         OnTranPeriod = False
         ' Always writes 12 monthly periods for CurYear, whatever range was chosen.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -391,7 +391,7 @@ lbl_Exit1:
         ' type file is not selected, the previous value is kept.
         iMaxProjectCount = 0
         sSQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.pubProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -403,7 +403,7 @@ lbl_Exit1:
         Dim sSQL As String = ""
         OnTranProject = False
         sSQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.pubProject, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -416,7 +416,7 @@ lbl_Exit1:
         sSQL = "select a.bm_all,"
         sSQL += " a.na_one,"
         sSQL += " left(a.bm_all,1),"
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Access Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             '借贷方向为1表示借方，-1表示贷方
             sSQL += " iif((select sum(ncye) from ZWJEZZ where a.bm_all=bm_all and a.year=year and jldw_fh='RMB')<0,-1,1),"
             '如果为上下级则其所有下级科目[借贷方]必须一致，其上级科目不需设置，固在导入是将其设置为0
@@ -439,7 +439,7 @@ lbl_Exit1:
         sSQL += " from zwkm a "
         sSQL += " where a.year=" & CurYear
         sSQL += " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -474,7 +474,7 @@ lbl_Exit1:
                 sSQL += " order by 1"
                 ' The append argument is False only for the first period of the range and True for
                 ' every later period in the same file.
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, I > BegPeriod, 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, I > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -503,7 +503,7 @@ lbl_Exit1:
                 sSQL += " order by 1"
             End If
 
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -522,7 +522,7 @@ lbl_Exit1:
         sSQL += " b.no_fdj,"
         sSQL += " a.bm_all,"
         sSQL += " a.summ_pz,"
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Access Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             ' Direction 1 fills the debit column and -1 the credit column. Any other direc_jf
             ' value gives 0 in both.
             sSQL += " iif(a.direc_jf=1,a.numbers_fs,0),"
@@ -550,7 +550,7 @@ lbl_Exit1:
         ' Sorts by month, voucher type name and voucher number, then by date, so each voucher's
         ' lines stay together.
         sSQL += " order by 3,4,5,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

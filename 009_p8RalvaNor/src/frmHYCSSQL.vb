@@ -14,7 +14,7 @@ Public Class frmHYCSSQL : Inherits p8Form.frmP8Form
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.Sql2000
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     '本工程导入的科目信息
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
@@ -29,9 +29,9 @@ Public Class frmHYCSSQL : Inherits p8Form.frmP8Form
         ' The base is started with Nothing first, then again below once mFormInfo carries the SQL
         ' file collect type, the GL export kind and SQL2000.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.SQLFile
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.GL}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.clsComm.eDataType.SQL2000}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As System.Collections.ArrayList
@@ -76,8 +76,8 @@ errHand:
         End If
         For i As Integer = 0 To tbInfo.Rows.Count - 1
             If strSQL <> "" Then strSQL = strSQL & " Union All "
-            strSQL = strSQL & " select '" & clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.VarChar, Nothing, 0) & "' n1"
-            strSQL = strSQL & " from " & clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.VarChar, Nothing, 0) & ".dbo.sysobjects "
+            strSQL = strSQL & " select '" & clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "' n1"
+            strSQL = strSQL & " from " & clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & ".dbo.sysobjects "
             strSQL = strSQL & " where upper(name) ='ReportInfo' and type ='U'"
         Next
         '
@@ -95,10 +95,10 @@ errHand:
             If strSQL <> "" Then strSQL = strSQL & vbCrLf & " Union All " & vbCrLf
             ' One distinct row set per database: column 0 is the database name, 1 is 序号, and 2 and
             ' 3 are both 报表名称. The final order by 1 sorts the union by database name.
-            strSQL = strSQL & " select distinct '" & clsComm.xFormat(tbreport.Rows(i)(0), clsComm.iDataFormat.VarChar, Nothing, 0) & "',序号 "
+            strSQL = strSQL & " select distinct '" & clsComm.xFormat(tbreport.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "',序号 "
             strSQL = strSQL & ",[报表名称]"
             strSQL = strSQL & ",[报表名称]"
-            strSQL = strSQL & " from [" & clsComm.xFormat(tbreport.Rows(i)(0), clsComm.iDataFormat.VarChar, Nothing, 0) & "].dbo.[ReportInfo] "
+            strSQL = strSQL & " from [" & clsComm.xFormat(tbreport.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "].dbo.[ReportInfo] "
         Next
         If strSQL <> "" Then
             strSQL = strSQL & " order by 1"
@@ -129,20 +129,20 @@ errHand:
 
         For i As Integer = 0 To tb.Rows.Count - 1
             ' Rows with an empty database name get no tree node.
-            If (clsComm.xFormat(tb.Rows(i)(0), clsComm.iDataFormat.VarChar, Nothing, 0) = "") Then
+            If (clsComm.xFormat(tb.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) = "") Then
                 Continue For
             End If
             Dim dr As DataRow
             dr = tbAcct.NewRow
             ' ZtBh comes from 序号, Database from column 0, and ZtName and DWMC from the report
             ' name. DispName is "序号|报表名称", the form that iniTranPar splits on "|".
-            dr("ZtBh") = clsComm.xFormat(tb.Rows(i)(1), clsComm.iDataFormat.VarChar, Nothing, 0)
-            dr("ZtName") = clsComm.xFormat(tb.Rows(i)(3), clsComm.iDataFormat.VarChar, Nothing, 0)
-            dr("Database") = clsComm.xFormat(tb.Rows(i)(0), clsComm.iDataFormat.VarChar, Nothing, 0)
+            dr("ZtBh") = clsComm.xFormat(tb.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
+            dr("ZtName") = clsComm.xFormat(tb.Rows(i)(3), clsComm.iDataFormat.iString, Nothing, 0)
+            dr("Database") = clsComm.xFormat(tb.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
             dr("ServerName") = cobServer.Text
             dr("DBType") = m_DataBaseType
-            dr("DispName") = (clsComm.xFormat(tb.Rows(i)(1), clsComm.iDataFormat.VarChar, Nothing, 0) & "|" & clsComm.xFormat(tb.Rows(i)(3), clsComm.iDataFormat.VarChar, Nothing, 0))
-            dr("DWMC") = clsComm.xFormat(tb.Rows(i)(2), clsComm.iDataFormat.VarChar, Nothing, 0)
+            dr("DispName") = (clsComm.xFormat(tb.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0) & "|" & clsComm.xFormat(tb.Rows(i)(3), clsComm.iDataFormat.iString, Nothing, 0))
+            dr("DWMC") = clsComm.xFormat(tb.Rows(i)(2), clsComm.iDataFormat.iString, Nothing, 0)
             tbAcct.Rows.Add(dr)
         Next
         Return tbAcct
@@ -182,8 +182,8 @@ errHand:
             ' row per database that has a ReportInfo user table. The number is the 1-based
             ' position in the full sysdatabases list, not among the matches: with databases A, B
             ' and C in name order and ReportInfo only in B and C, ZtBh becomes 2 and 3.
-            strSQL = strSQL & " select '" & (i + 1) & "','" & clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.VarChar, Nothing, 0) & "' n1"
-            strSQL = strSQL & " from " & clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.VarChar, Nothing, 0) & ".dbo.sysobjects "
+            strSQL = strSQL & " select '" & (i + 1) & "','" & clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "' n1"
+            strSQL = strSQL & " from " & clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & ".dbo.sysobjects "
             strSQL = strSQL & " where upper(name) ='ReportInfo' and type ='U'"
         Next
         '
@@ -212,18 +212,18 @@ errHand:
         ' Column 0 is the generated number and is never empty here; ZtName, Database and DWMC all
         ' take the database name.
         For i As Integer = 0 To tbreport.Rows.Count - 1
-            If (clsComm.xFormat(tbreport.Rows(i)(0), clsComm.iDataFormat.VarChar, Nothing, 0) = "") Then
+            If (clsComm.xFormat(tbreport.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) = "") Then
                 Continue For
             End If
             Dim dr As DataRow
             dr = tbAcct.NewRow
-            dr("ZtBh") = clsComm.xFormat(tbreport.Rows(i)(0), clsComm.iDataFormat.VarChar, Nothing, 0)
-            dr("ZtName") = clsComm.xFormat(tbreport.Rows(i)(1), clsComm.iDataFormat.VarChar, Nothing, 0)
-            dr("Database") = clsComm.xFormat(tbreport.Rows(i)(1), clsComm.iDataFormat.VarChar, Nothing, 0)
+            dr("ZtBh") = clsComm.xFormat(tbreport.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
+            dr("ZtName") = clsComm.xFormat(tbreport.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
+            dr("Database") = clsComm.xFormat(tbreport.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
             dr("ServerName") = cobServer.Text
             dr("DBType") = m_DataBaseType
-            dr("DispName") = (clsComm.xFormat(tbreport.Rows(i)(0), clsComm.iDataFormat.VarChar, Nothing, 0) & "|" & clsComm.xFormat(tbreport.Rows(i)(1), clsComm.iDataFormat.VarChar, Nothing, 0))
-            dr("DWMC") = clsComm.xFormat(tbreport.Rows(i)(1), clsComm.iDataFormat.VarChar, Nothing, 0)
+            dr("DispName") = (clsComm.xFormat(tbreport.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "|" & clsComm.xFormat(tbreport.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0))
+            dr("DWMC") = clsComm.xFormat(tbreport.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
             tbAcct.Rows.Add(dr)
         Next
         Return tbAcct
@@ -291,7 +291,7 @@ errHand:
         Dim tbAcct As DataTable = Nothing
         ' 类Single gives one row per database holding ReportInfo; otherwise there is one row per
         ' ReportInfo entry across those databases.
-        If m_eLoadType = p8Form.frmP8Form.eLoadType.类Single Then
+        If m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             tbAcct = OnLoadAcct()
         Else
             tbAcct = OnLoadAcctMore()
@@ -379,7 +379,7 @@ errHand:
         If OnCheckInput() = False Then
             Exit Function
         End If
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.ProcessBar, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim mStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(mStep.OnGetSetp, 0)
@@ -428,29 +428,29 @@ errHand:
         pAvi.xAddStep()
         ' The return values of the steps below are not checked; a step that fails or is stopped
         ' still lets the later steps and OnExportOK run.
-        If iExportInfo.Contains(clsComm.eExportInfo.GL) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
             '期间
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Period) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) = True Then
                 OnTranPeriod()
             End If
             '项目分类
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ProjectType) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) = True Then
                 OnTranProjectType()
             End If
             '项目
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Project) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) = True Then
                 OnTranProject()
             End If
             '科目
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Account) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) = True Then
                 OnTranAccount()
             End If
             '期初余额
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLBal) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) = True Then
                 OnTranGLBal()
             End If
             '凭证
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLVoucher) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) = True Then
                 OnTranGLVoucher()
             End If
         End If
@@ -464,7 +464,7 @@ OnTranEndErr:
         Dim sql As String = ""
         OnTranPeriod = False
         ' Twelve monthly periods of CurYear are exported whatever BegPeriod and EndPeriod are.
-        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             GoTo OnTranEnd
 
         End If
@@ -483,7 +483,7 @@ OnTranEnd:
         ' exports pass it on.
         iMaxProjectCount = 0
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then
             GoTo OnTranEnd
 
         End If
@@ -498,7 +498,7 @@ OnTranEnd:
     Private Function OnTranProject() As Boolean
         Dim sql As String = ""
         OnTranProject = False
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then
             GoTo OnTranEnd
 
         End If
@@ -522,7 +522,7 @@ OnTranEnd:
         sql = sql & ",0"
         sql = sql & " FROM [Subject]"
         sql = sql & " Order By 1"
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then
             GoTo OnTranEnd
 
         End If
@@ -556,7 +556,7 @@ OnTranEnd:
                 sql = sql & " AND A.[会计期间]=" & i
                 sql = sql & " ORDER BY 1"
                 ' The flag is False only for BegPeriod and True for every later period.
-                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sql, pAvi, i > BegPeriod, 1, "") = False Then
+                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, i > BegPeriod, 1, "") = False Then
                     GoTo OnTranEnd
 
                 End If
@@ -596,7 +596,7 @@ OnTranEnd:
                 sql = sql & " AND 会计年度=" & CurYear
             End If
             sql = sql & " ORDER BY 1"
-            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then
                 GoTo OnTranEnd
             End If
 
@@ -633,7 +633,7 @@ OnTranEnd:
         sql = sql & " AND [会计期间]  BETWEEN " & BegPeriod & " AND " & EndPeriod
         sql = sql & " ORDER BY 3,4,5  "
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then
             GoTo OnTranEnd
         End If
 

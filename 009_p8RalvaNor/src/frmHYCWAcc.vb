@@ -51,12 +51,12 @@ Public Class frmHYCWAcc
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eCKF
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = New Integer() _
-                            {CommLib.clsComm.eExportInfo.eAccount, CommLib.clsComm.eExportInfo.eGLBalance _
-                            , CommLib.clsComm.eExportInfo.eGLVoucher, CommLib.clsComm.eExportInfo.ePeriod}
+                            {CommLib.clsComm.eExportInfo.iExportInfo_Fin, CommLib.clsComm.eExportInfo.iExportInfo_Fin _
+                            , CommLib.clsComm.eExportInfo.iExportInfo_Fin, CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = New Integer() _
-                      {CommLib.clsComm.eDataBaseType.eDBFAccess}
+                      {CommLib.DBExpand.eDataBaseType.eDB_Access}
 
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "Public.MDB"
@@ -95,7 +95,7 @@ err:
         EnableTranStatus(False)
 
         '开始创建传输线程
-        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.AppStartingCursor Or SysProgress.FormStyle.AllowCancel Or SysProgress.FormStyle.AutoClose Or SysProgress.FormStyle.NullBorder, SysProgress.AviType.CopyFiles)
+        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.iShowProg Or SysProgress.FormStyle.iShowStop Or SysProgress.FormStyle.iShowStep Or SysProgress.FormStyle.iUp_Down, SysProgress.AviType.iCopy)
 
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
@@ -151,7 +151,7 @@ err:
 
         m_sFile = sFile
 
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAutoCollect Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
 
             ' The third column joins the Public.MDB folder with "\TZ" and the set number, so each
             ' set's folder sits beside Public.MDB. Single quotes in the path are doubled so they
@@ -320,7 +320,7 @@ Err:
         Dim strSQl As String = ""
         OnTranPeriod = False
         ' Exported as a yearly calendar of 12 periods for CurYear.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.eYear, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then
             GoTo errProc
         End If
         If TranPgr.Stoped Then
@@ -338,7 +338,7 @@ errProc:
         iMaxProjectCount = 0
 
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProjectTypeInfo, mFormInfo.MyP8Client, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, _
             strSQl, TranPgr, False, 1L, "") = False Then
             GoTo errProc
         End If
@@ -354,7 +354,7 @@ errProc:
         Dim strSQl As String = ""
         OnTranProject = False
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProjectInfo, mFormInfo.MyP8Client, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, _
             strSQl, TranPgr, False, 1L, "") = False Then
             GoTo errProc
         End If
@@ -379,7 +379,7 @@ errProc:
         strSQl = strSQl & " FROM T_Pub_ZwKm"
         strSQl = strSQl & " Order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAccountInfo, mFormInfo.MyP8Client, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, _
             strSQl, TranPgr, False, 1L, "") = False Then
             GoTo errProc
         End If
@@ -425,7 +425,7 @@ errProc:
         End If
 
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eSubAccGLBalInfo, mFormInfo.MyP8Client, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, _
             strSQl, TranPgr, False, iMaxProjectCount, "") = False Then
             GoTo errProc
         End If
@@ -466,7 +466,7 @@ errProc:
         ' Ordered by period, voucher type, voucher number, account code, then date.
         strSQl = strSQl & " order by 3,4,5,7,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eSubAccGLVoucherInfo, mFormInfo.MyP8Client, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, _
             strSQl, TranPgr, False, iMaxProjectCount, "") = False Then
             GoTo errProc
         End If
@@ -501,26 +501,26 @@ errProc:
 
         ' All tables are exported only when general ledger balances are chosen. Each table is also
         ' gated by CheckExportFile.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.eGLBalance) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
 
             ' AndAlso runs an export only for a chosen file type. A failed or cancelled step jumps
             ' past the remaining ones.
-            If CheckExportFile(clsExportTran.eExportFileType.ePeriodInfo) AndAlso OnTranPeriod() = False Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso OnTranPeriod() = False Then
                 GoTo ErrorProc
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eProjectTypeInfo) AndAlso OnTranProjectType() = False Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso OnTranProjectType() = False Then
                 GoTo ErrorProc
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eProjectInfo) AndAlso OnTranProject() = False Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso OnTranProject() = False Then
                 GoTo ErrorProc
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eAccountInfo) AndAlso OnTranAccount() = False Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso OnTranAccount() = False Then
                 GoTo ErrorProc
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eSubAccGLBalInfo) AndAlso OnTranGLBal() = False Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso OnTranGLBal() = False Then
                 GoTo ErrorProc
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eSubAccGLVoucherInfo) AndAlso OnTranGLVoucher() = False Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso OnTranGLVoucher() = False Then
                 GoTo ErrorProc
             End If
         End If

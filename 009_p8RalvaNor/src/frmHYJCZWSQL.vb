@@ -20,7 +20,7 @@ Public Class frmHYJCZWSQL
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = DBExpand.eDataBaseType.mdb
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim m_sConn As String
@@ -31,9 +31,9 @@ Public Class frmHYJCZWSQL
         ' export info and database type.
         Call MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.汇苑集成帐务财务软件
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.全账套}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.mdb}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
 
         Call MyBase.OnP8Start(mFormInfo)
 
@@ -326,9 +326,9 @@ LoadPeriodErr:
         Dim vbData As DataTable = Nothing
         Dim i As Integer
 
-        If m_eLoadType = eLoadType.OpenBalFile Then
+        If m_eLoadType = eLoadType.Acct Then
             vbData = OnLoadAcct()
-        ElseIf m_eLoadType = eLoadType.GetAcct Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             vbData = OnLoadAcctMore()
         End If
 
@@ -416,7 +416,7 @@ LoadDataErr:
         '设置进度条
         If Not MyBase.OnCheckInput Then Exit Function
 
-        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.progresstip, Me)
+        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim xStep As New clsProStep(Me) '载入步骤
@@ -450,23 +450,23 @@ LoadDataErr:
 
         ' Steps run in this order, and each runs only when its file type is selected. A step
         ' returning False does not stop the later ones.
-        If iExportInfo.Contains(clsComm.eExportInfo.全账套) Then       '输出全账 套
-            bom = CheckExportFile(eExportFileType.PERIOD)
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then       '输出全账 套
+            bom = CheckExportFile(eExportFileType.iExportPeriod)
             If bom Then OnTranPeriod()
 
-            bom = CheckExportFile(eExportFileType.PROJECTTYPE)
+            bom = CheckExportFile(eExportFileType.iExportProjectType)
             If bom Then OnTranProjectType()
 
-            bom = CheckExportFile(eExportFileType.PROJECT)
+            bom = CheckExportFile(eExportFileType.iExportProject)
             If bom Then OnTranProject()
 
-            bom = CheckExportFile(eExportFileType.ACCOUNT)
+            bom = CheckExportFile(eExportFileType.iExportAccount)
             If bom Then OnTranAccount()
 
-            bom = CheckExportFile(eExportFileType.GLBAL)
+            bom = CheckExportFile(eExportFileType.iExportGLBal)
             If bom Then OnTranGLBal()
 
-            bom = CheckExportFile(eExportFileType.GLVOUCHER)
+            bom = CheckExportFile(eExportFileType.iExportGLVoucher)
             If bom Then OnTranGLVoucher()
 
         End If
@@ -482,7 +482,7 @@ LoadDataErr:
         OnTranPeriod = False
 
         ' This always writes twelve monthly periods for CurYear, whatever range was chosen.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.月度, 12, , CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -504,7 +504,7 @@ LoadDataErr:
         sql &= " FROM hysrmdbf"
         sql &= " ORDER BY 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.PROJECTTYPE, mFormInfo.MyP8Client, sql, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -533,7 +533,7 @@ LoadDataErr:
         sql &= " FROM hysrmdbf"
         sql &= " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.PROJECT, mFormInfo.MyP8Client, sql, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -556,7 +556,7 @@ LoadDataErr:
         sql &= " Order By 1"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ACCOUNT, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -593,7 +593,7 @@ LoadDataErr:
 
                 ' The flag is False only for the first period and True for every later one, so the
                 ' first period is told apart from the rest.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBAL, mFormInfo.MyP8Client, sql, pAvi, i > BegPeriod) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, i > BegPeriod) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -623,7 +623,7 @@ LoadDataErr:
                 sql &= "," & CStr(i + 1)
             Next
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBAL, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
 
@@ -691,7 +691,7 @@ LoadDataErr:
         ' of one voucher in a fixed order.
         sql &= " Order by 2,4,5,masterkey"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVOUCHER, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

@@ -38,11 +38,11 @@ Public Class frmHYSQL
         MyBase.OnP8Start(Nothing)
 
         ' This form offers only SQL Server and only the GL voucher export info.
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.ExcelDirect
-        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.SqlServer}
-        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.GLVoucher}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin}
 
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.SqlServer
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType
 
         MyBase.OnP8Start(mFormInfo)
@@ -332,7 +332,7 @@ Ope_err:
 
         If OnCheckInput = False Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.SmallProgress, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim oStep As New clsProStep(Me)
 
@@ -370,13 +370,13 @@ Ope_err:
 
         ' Every file step depends on the GL voucher export info, and each step runs only if its
         ' file type is selected. The order here is the order in which the files are written.
-        If iExportInfo.Contains(clsComm.eExportInfo.GLVoucher) Then
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then Call OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then Call OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then Call OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.Account) Then Call OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) Then Call OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then Call OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -391,7 +391,7 @@ Ope_err:
 
 
         ' Twelve normal periods are always written for CurYear, whatever range was chosen.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Normal, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
 
@@ -409,7 +409,7 @@ Ope_err:
 
         sSql = ""
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
                                        mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then Exit Function
 
 
@@ -425,7 +425,7 @@ Ope_err:
 
         sSql = ""
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
                                        mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then Exit Function
 
         If pAvi.xStoped = True Then Exit Function
@@ -450,7 +450,7 @@ Ope_err:
 
         sSql += " Order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, _
                                             mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
 
@@ -492,7 +492,7 @@ Ope_err:
 
                 ' The first period in the range is exported with False and every later period with
                 ' True; only this argument changes between the calls of the loop.
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, _
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                                     mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") = False Then Exit Function
 
                 If pAvi.xStoped() = True Then Exit Function
@@ -513,7 +513,7 @@ Ope_err:
             sSql = sSql + " and b.kjnf=" & CurYear
             sSql = sSql + " order by 1"
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, _
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                                  mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
             If pAvi.xStoped() = True Then Exit Function
@@ -553,7 +553,7 @@ Ope_err:
         sSql = sSql & " Order by 3, 4,5"
 
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
                                         mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
         If pAvi.xStoped() = True Then Exit Function

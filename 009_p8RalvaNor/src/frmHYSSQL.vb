@@ -13,11 +13,11 @@ Public Class frmHYSSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
         '设置接口信息
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eCollect_GetTree
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         ' Exports both ledger and inventory data, and only SQL Server databases are offered.
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.eExport_Ledger_Info, CommLib.clsComm.eExportInfo.eExport_IC_Products}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin, CommLib.clsComm.eExportInfo.iExportInfo_Inv}
         '导出信息包含库存信息
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.MSSQLServer}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -34,12 +34,12 @@ Public Class frmHYSSQL
         ' version subkey are all found.
         RegName = CommLib.clsComm.xGetUninstall("*黄药师*")
         If RegName <> "" Then
-            RegName = CommLib.clsComm.OnlyText(CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.eLOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & RegName, "DisplayName", ""))
-            Path = CommLib.clsComm.OnlyText(CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.eLOCAL_MACHINE, "SOFTWARE\XSDRJ\InstallPath", "path", ""))
+            RegName = CommLib.clsComm.OnlyText(CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & RegName, "DisplayName", ""))
+            Path = CommLib.clsComm.OnlyText(CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\XSDRJ\InstallPath", "path", ""))
             '获取数据库版本-没有的话，不管了
             If System.IO.Directory.Exists(Path) Then
                 Dim Reg() As String
-                Reg = CommLib.clsReg.RegEnumKey(CommLib.clsReg.eHKEY_Area.eLOCAL_MACHINE, "SOFTWARE\新生代软件\《黄药师》药业", "")
+                Reg = CommLib.clsReg.RegEnumKey(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\新生代软件\《黄药师》药业", "")
                 If Reg.Length > 0 Then
                     ' The section name is the display name plus "V" plus the first version subkey.
                     ' It is looked up in c:\DB_ConnSet.ini to get the server name.
@@ -292,9 +292,9 @@ Err_Line:
         m_DataBaseType = mFormInfo.eDataBaseType
         TVItems.Nodes.Clear()
         Dim dt As DataTable = Nothing
-        If m_eLoadType = eLoadType.OnlyShowAcctTree Then
+        If m_eLoadType = eLoadType.Acct Then
             dt = OnLoadAcct()
-        ElseIf m_eLoadType = eLoadType.ShowForAcctTree Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             dt = OnLoadAcctMore()
         End If
         For i = 0 To dt.Rows.Count - 1
@@ -378,7 +378,7 @@ Err_Line:
         Else
             ' The progress object must exist before GetNode, because every export step reports
             ' through pAvi and checks xStoped.
-            pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.eNoPctBar, Me)
+            pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
             '设置进度条
 
             mFormInfo.TranPgr = pAvi
@@ -414,70 +414,70 @@ Err_Line:
         pAvi.xAddStep()
 
         '是否包含账务信息
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.eExport_Ledger_Info) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.ePeriod) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
                 Me.OnTranPeriod()
             End If
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.ePJT) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
                 Me.OnTranProjectType()
             End If
 
             '扩充1  需要导出项目设置
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.eProject) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 Me.OnTranProject()
             End If
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.eAccount) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
                 Me.OnTranAccount()
             End If
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.eGL_Bal) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
                 Me.OnTranGLBal()
             End If
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.eGL_Voucher) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
                 Me.OnTranGLVoucher()
             End If
 
         End If
 
         '是否包含库存信息
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.eExport_IC_Products) Then
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.eIC_CateGory) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Inv) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICCate) Then
                 Me.OnTranICCate()
             End If
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.eIC_Type) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICType) Then
                 Me.OnTranICType()
             End If
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.eIC_ITEM) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICItem) Then
                 Me.OnTranICItem()
             End If
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.eIC_Stock) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICStock) Then
                 Me.OnTranICStock()
             End If
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.eIC_BusType) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBussType) Then
                 Me.OnTranICBussType()
             End If
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.eIC_Bal) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBal) Then
                 Me.OnTranICBal()
             End If
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.eIC_List) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICList) Then
                 Me.OnTranICList()
             End If
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.eIC_Buy) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportIC_Buy) Then
                 Me.OnTranIC_Buy()
             End If
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.eIC_Sale) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportIC_Sale) Then
                 Me.OnTranIC_Sale()
             End If
 
@@ -499,7 +499,7 @@ Err_Line:
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.MSSQLServer
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
 
@@ -511,7 +511,7 @@ Err_Line:
         Dim mStr As String = ""
         OnTranPeriod = False
         ' Always writes 12 daily-type periods for CurYear, regardless of BegPeriod and EndPeriod.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.eDaily, 12, 0, CurYear, Me.pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, Me.pAvi, mFormInfo.MyP8Client) Then Exit Function
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -524,7 +524,7 @@ Err_Line:
         ' Resets iMaxProjectCount to 0; the account, GL balance and voucher exports then receive
         ' this value. When this file is not selected, the count keeps its previous value.
         iMaxProjectCount = 0
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ePJT, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -536,7 +536,7 @@ Err_Line:
     Private Function OnTranProject() As Boolean
         Dim mStr As String = ""
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eProject, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -545,7 +545,7 @@ Err_Line:
     Private Function OnTranAccount() As Boolean
         Dim mStr As String = ""
         OnTranAccount = False
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eAccount, mFormInfo.MyP8Client, mStr, Me.pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, mStr, Me.pAvi, False, iMaxProjectCount, "") Then Exit Function
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -560,12 +560,12 @@ Err_Line:
                 mStr = ""
                 ' When OnIsZZGLBal holds, there is one call per period, and the sixth argument is
                 ' False only for the first period. This branch does not call xAddStep.
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eGL_Bal, mFormInfo.MyP8Client, mStr, Me.pAvi, i > BegPeriod, 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mStr, Me.pAvi, i > BegPeriod, 1, "") Then Exit Function
                 If Me.pAvi.xStoped Then Exit Function
             Next
         Else
             mStr = ""
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eGL_Bal, mFormInfo.MyP8Client, mStr, Me.pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mStr, Me.pAvi, False, iMaxProjectCount, "") Then Exit Function
             If Me.pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -576,7 +576,7 @@ Err_Line:
         Dim mStr As String = ""
         OnTranGLVoucher = False
         mStr = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eGL_Voucher, mFormInfo.MyP8Client, mStr, Me.pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, mStr, Me.pAvi, False, iMaxProjectCount, "") Then Exit Function
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -596,7 +596,7 @@ Err_Line:
         mStr = mStr & " FROM goods "
         mStr = mStr & " where is_mx = 'N'"
         mStr = mStr & " Order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eIC_CateGory, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICCate, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -614,7 +614,7 @@ Err_Line:
         mStr = mStr & vbCrLf & " union all SELECT '08' , '中药'"
         mStr = mStr & vbCrLf & " union all SELECT '','无需验收' "
         mStr = mStr & " order by 1"
-        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.eIC_Type, Me.pAvi) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICType, Me.pAvi) Then Exit Function
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -650,7 +650,7 @@ Err_Line:
         mStr = mStr & " FROM goods "
         mStr = mStr & " where is_mx='Y'"
         mStr = mStr & " Order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eIC_ITEM, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICItem, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -663,7 +663,7 @@ Err_Line:
         mStr = mStr & " FROM store"
         mStr = mStr & " where is_mx='Y'"
         mStr = mStr & " Order by 1 "
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eIC_Stock, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICStock, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -682,7 +682,7 @@ Err_Line:
         mStr = mStr & ",1"
         mStr = mStr & " FROM str_out_type "
         mStr = mStr & "  order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eIC_BusType, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICBussType, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -755,13 +755,13 @@ Err_Line:
             mStr = mStr & " SELECT " & CStr(i)
             mStr = mStr & ",goods_id"
             '总帐期初结存数量 = 期初 - 期初实存数量
-            mStr = mStr & vbCrLf & "," & HYS_IC_Bal(i, CDate(CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.eDate, Nothing, 0)), CDate(CommLib.clsComm.xFormat(sBegDate, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) - 1), True, False) & _
-                " -" & HYS_IC_Bal(i, CDate(CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.eDate, Nothing, 0)), CDate(CommLib.clsComm.xFormat(sBegDate, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) - 1), False, False)
+            mStr = mStr & vbCrLf & "," & HYS_IC_Bal(i, CDate(CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.iDate, Nothing, 0)), CDate(CommLib.clsComm.xFormat(sBegDate, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) - 1), True, False) & _
+                " -" & HYS_IC_Bal(i, CDate(CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.iDate, Nothing, 0)), CDate(CommLib.clsComm.xFormat(sBegDate, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) - 1), False, False)
 
             ' Same range as the opening quantity, valued at price for receipts and costprice for
             ' issues.
-            mStr = mStr & vbCrLf & "," & HYS_IC_Bal(i, CDate(CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.eDate, Nothing, 0)), CDate(CommLib.clsComm.xFormat(sBegDate, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) - 1), True, True) & _
-                " -" & HYS_IC_Bal(i, CDate(CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.eDate, Nothing, 0)), CDate(CommLib.clsComm.xFormat(sBegDate, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) - 1), False, True)
+            mStr = mStr & vbCrLf & "," & HYS_IC_Bal(i, CDate(CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.iDate, Nothing, 0)), CDate(CommLib.clsComm.xFormat(sBegDate, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) - 1), True, True) & _
+                " -" & HYS_IC_Bal(i, CDate(CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.iDate, Nothing, 0)), CDate(CommLib.clsComm.xFormat(sBegDate, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) - 1), False, True)
             mStr = mStr & vbCrLf & ",0"
             mStr = mStr & ",0"
             mStr = mStr & ",0"
@@ -774,10 +774,10 @@ Err_Line:
             mStr = mStr & vbCrLf & "," & HYS_IC_Bal(i, sBegDate, sEndDate, False, False) ' <----期末实存数量
             mStr = mStr & vbCrLf & "," & HYS_IC_Bal(i, sBegDate, sEndDate, False, True)  ' <----期末含税实存金额
 
-            mStr = mStr & vbCrLf & "," & HYS_IC_Bal(i, CDate(CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.eDate, Nothing, 0)), CDate(CommLib.clsComm.xFormat(sEndDate, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) + 1), True, False) & _
-                " - " & HYS_IC_Bal(i, CDate(CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.eDate, Nothing, 0)), CDate(CommLib.clsComm.xFormat(sEndDate, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) - 1), False, False)
-            mStr = mStr & vbCrLf & "," & HYS_IC_Bal(i, CDate(CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.eDate, Nothing, 0)), CDate(CommLib.clsComm.xFormat(sEndDate, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) + 1), True, True) & _
-                " - " & HYS_IC_Bal(i, CDate(CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.eDate, Nothing, 0)), CDate(CommLib.clsComm.xFormat(sEndDate, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) - 1), False, True)
+            mStr = mStr & vbCrLf & "," & HYS_IC_Bal(i, CDate(CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.iDate, Nothing, 0)), CDate(CommLib.clsComm.xFormat(sEndDate, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) + 1), True, False) & _
+                " - " & HYS_IC_Bal(i, CDate(CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.iDate, Nothing, 0)), CDate(CommLib.clsComm.xFormat(sEndDate, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) - 1), False, False)
+            mStr = mStr & vbCrLf & "," & HYS_IC_Bal(i, CDate(CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.iDate, Nothing, 0)), CDate(CommLib.clsComm.xFormat(sEndDate, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) + 1), True, True) & _
+                " - " & HYS_IC_Bal(i, CDate(CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.iDate, Nothing, 0)), CDate(CommLib.clsComm.xFormat(sEndDate, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) - 1), False, True)
 
             mStr = mStr & vbCrLf & ",0"
             mStr = mStr & ",0"
@@ -790,7 +790,7 @@ Err_Line:
             mStr = mStr & " where is_mx='Y'"
         Next
         mStr = mStr & " ORDER BY  1,2 "
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eIC_Bal, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICBal, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -867,7 +867,7 @@ Err_Line:
         mStr = mStr & " ORDER BY 4,2,3,16"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eIC_List, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICList, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -911,7 +911,7 @@ Err_Line:
         ' Only receipt types 5 and B are exported as purchases.
         mStr = mStr & " and m.str_in_type_id in ( '5', 'B')"
         mStr = mStr & " Order by m.str_in_bill_id, b.DSort"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eIC_Buy, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportIC_Buy, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -950,7 +950,7 @@ Err_Line:
         ' Only issue types 3, 4, B and F are exported as sales. Unlike the purchase query, there
         ' is no ORDER BY.
         mStr = mStr & " and m.str_out_type_id in ( '3', '4', 'B', 'F') "
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eIC_Sale, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportIC_Sale, mFormInfo.MyP8Client, mStr, Me.pAvi, False, 1, "") Then Exit Function
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -989,7 +989,7 @@ Err_Line:
             Exit Function
         End If
         For i = 0 To v_m1.Rows.Count - 1
-            For j = 1 To CommLib.clsComm.xFormat(v_m1.Rows(i)(0), CommLib.clsComm.iDataFormat.eInteger) - 1
+            For j = 1 To CommLib.clsComm.xFormat(v_m1.Rows(i)(0), CommLib.clsComm.iDataFormat.iInteger) - 1
                 ' Column names are built as level01, level02 and so on, with two digits.
                 sql = "Select level" & Format(j, "00")
                 sql = sql & " from classlevel"
@@ -997,7 +997,7 @@ Err_Line:
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
                 mFormInfo.MyP8Client.CommandText = sql
                 Dim v_m2 As DataTable = mFormInfo.MyP8Client.GetDataTable
-                HYS_ParentLen = HYS_ParentLen + CommLib.clsComm.xFormat(v_m2.Rows(0)(0), CommLib.clsComm.iDataFormat.eInteger)
+                HYS_ParentLen = HYS_ParentLen + CommLib.clsComm.xFormat(v_m2.Rows(0)(0), CommLib.clsComm.iDataFormat.iInteger)
             Next
         Next
         Exit Function
@@ -1025,24 +1025,24 @@ Err_Line:
             HYS_IC_Bal = HYS_IC_Bal & " WHERE b.goods_id=goods.goods_id"
             ' A date equal to the formatted zero date means no lower bound. The same test on
             ' sEndDate drops the upper bound.
-            If CommLib.clsComm.xFormat(sBegDate, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) <> CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) Then
-                HYS_IC_Bal = HYS_IC_Bal & " and m.str_in_date >= convert(datetime,'" & CommLib.clsComm.xFormat(sBegDate, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) & "') "
+            If CommLib.clsComm.xFormat(sBegDate, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) <> CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) Then
+                HYS_IC_Bal = HYS_IC_Bal & " and m.str_in_date >= convert(datetime,'" & CommLib.clsComm.xFormat(sBegDate, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) & "') "
             End If
-            If CommLib.clsComm.xFormat(sEndDate, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) <> CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) Then
+            If CommLib.clsComm.xFormat(sEndDate, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) <> CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) Then
                 ' Adding 1 to a SQL Server datetime adds one day, so the end date is inclusive: an
                 ' end of 31 March gives str_in_date < 1 April.
-                HYS_IC_Bal = HYS_IC_Bal & " and m.str_in_date < convert(datetime,'" & CommLib.clsComm.xFormat(sEndDate, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) & "')+1"
+                HYS_IC_Bal = HYS_IC_Bal & " and m.str_in_date < convert(datetime,'" & CommLib.clsComm.xFormat(sEndDate, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) & "')+1"
             End If
         Else
             HYS_IC_Bal = "select sum(b.qty" & IIf(bAmt, " * b.costprice", "") & ") "
             HYS_IC_Bal = HYS_IC_Bal & " from str_out_bill m"
             HYS_IC_Bal = HYS_IC_Bal & " inner join str_out_bill_detail b on m.str_out_bill_id=b.str_out_bill_id"
             HYS_IC_Bal = HYS_IC_Bal & " WHERE b.goods_id=goods.goods_id"
-            If CommLib.clsComm.xFormat(sBegDate, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) <> CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) Then
-                HYS_IC_Bal = HYS_IC_Bal & " and m.str_out_date >= convert(datetime,'" & CommLib.clsComm.xFormat(sBegDate, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) & "') "
+            If CommLib.clsComm.xFormat(sBegDate, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) <> CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) Then
+                HYS_IC_Bal = HYS_IC_Bal & " and m.str_out_date >= convert(datetime,'" & CommLib.clsComm.xFormat(sBegDate, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) & "') "
             End If
-            If CommLib.clsComm.xFormat(sEndDate, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) <> CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) Then
-                HYS_IC_Bal = HYS_IC_Bal & " and m.str_out_date < convert(datetime,'" & CommLib.clsComm.xFormat(sEndDate, CommLib.clsComm.iDataFormat.eDate, Nothing, 0) & "')+1"
+            If CommLib.clsComm.xFormat(sEndDate, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) <> CommLib.clsComm.xFormat(0, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) Then
+                HYS_IC_Bal = HYS_IC_Bal & " and m.str_out_date < convert(datetime,'" & CommLib.clsComm.xFormat(sEndDate, CommLib.clsComm.iDataFormat.iDate, Nothing, 0) & "')+1"
             End If
         End If
         HYS_IC_Bal = "isnull((" & HYS_IC_Bal & "),0)"

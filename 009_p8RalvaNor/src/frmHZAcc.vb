@@ -38,10 +38,10 @@ Public Class frmHZAcc
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.FileCollect
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.MsDataBase}
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.BaseInfo}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.MsDataBase
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
         m_DataBaseType = mFormInfo.eDataBaseType
 
         mFormInfo.AcctUsePath = False
@@ -297,7 +297,7 @@ L0:
         TVItems.Nodes.Clear()
 
         Dim rsTmp As DataTable = Nothing
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.ServerCollect Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             rsTmp = OnLoadDataFile(sFile)
         Else
             rsTmp = OnLoadDataFile(sFile)
@@ -367,7 +367,7 @@ L0:
             Exit Function
         End If
 
-        pAvi = New CommLib.clsProgress((clsProgress.iProgressBarType.ProgressStep), Me)
+        pAvi = New CommLib.clsProgress((clsProgress.iProgressBarType.iOneBar), Me)
         mFormInfo.TranPgr = pAvi
 
         Dim mProStep = New p8Form.clsProStep(Me)
@@ -407,16 +407,16 @@ L0:
 
         ' Every file below is written only when base information was requested, and each only if
         ' its file type is enabled.
-        If iExportInfo.Contains(clsComm.eExportInfo.BaseInfo) = True Then
-            If CheckExportFile(clsExportTran.eExportFileType.PeriodTbl) = True Then OnTranPeriod()    '输出会计期间表
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then OnTranPeriod()    '输出会计期间表
             ' Every later export that takes a project count is given 1, matching the single
             ' project column xmdm1.
             iMaxProjectCount = 1
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectTypeTbl) = True Then OnTranProjectType()    '输出项目类型
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectTbl) = True Then OnTranProject()    '输出项目信息
-            If CheckExportFile(clsExportTran.eExportFileType.AccountTbl) = True Then OnTranAccount()    '输出会计科目
-            If CheckExportFile(clsExportTran.eExportFileType.GLBalTbl) = True Then OnTranGLBal()    '输出总帐余额
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucherTbl) = True Then OnTranGLVoucher()    '输出总帐凭证
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then OnTranProjectType()    '输出项目类型
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then OnTranProject()    '输出项目信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then OnTranAccount()    '输出会计科目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then OnTranGLBal()    '输出总帐余额
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()    '输出总帐凭证
         End If
 
         mExportClass.OnExportOK()
@@ -427,7 +427,7 @@ L0:
         Dim sSql As String = ""
         OnTranPeriod = False
         ' The period table always lists 12 periods of CurYear, whatever range was chosen.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.PeiodInfo, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
 
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -443,7 +443,7 @@ L0:
         sSql &= ",'companys'"
         sSql &= " from cons"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectTypeTbl, mFormInfo.MyP8Client, sSql, pAvi) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi) = False Then
             Exit Function
         End If
         If pAvi.xStoped = True Then Exit Function
@@ -465,7 +465,7 @@ L0:
         sSql &= ",1"
         sSql &= " from cons"
         sSql &= " order by 1,2"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectTbl, mFormInfo.MyP8Client, sSql, pAvi) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi) = False Then
             Exit Function
         End If
         If pAvi.xStoped = True Then Exit Function
@@ -497,7 +497,7 @@ L0:
         sSql &= " from subj b"
         sSql &= " order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.AccountExTbl, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then
             Exit Function
         End If
         If pAvi.xStoped = True Then Exit Function
@@ -561,7 +561,7 @@ L0:
             sSql &= "group by kmdm,xmdm1"
             sSql &= " order by 1,2"
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBalTbl, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then
                 Exit Function
             End If
             If pAvi.xStoped = True Then Exit Function
@@ -598,7 +598,7 @@ L0:
         ' affect the order.
         sSql &= " order by 3,4,5,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucherTbl, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then
             Exit Function
         End If
         If pAvi.xStoped = True Then Exit Function

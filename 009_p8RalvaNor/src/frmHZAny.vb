@@ -44,10 +44,10 @@ Public Class frmHZAny
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.sjck_cwrj
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.dbAccess}
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.财务数据}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.dbAccess
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_AnyWhere}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_AnyWhere
         m_DataBaseType = mFormInfo.eDataBaseType
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "*.db"
@@ -279,7 +279,7 @@ ErrorHandler:
         Me.TVItems.Nodes.Clear()
         '下面为树状结构
         dt = Nothing
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.账类采集 Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             dt = OnLoadAcctFile(mFormInfo.AcctFile)
         Else
             dt = OnLoadDataFile(sFile)
@@ -353,7 +353,7 @@ ErrorHandler:
 
         If OnCheckInput() = False Then Exit Function
 
-        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.None, Me)
+        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         vPro = New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(vPro.OnGetSetp, 0)
@@ -388,16 +388,16 @@ ErrorHandler:
         End If
         pAvi.xAddStep()
         ' Each file is written only when its type is selected, in this fixed order.
-        If iExportInfo.Contains(clsComm.eExportInfo.财务数据) Then
-            If CheckExportFile(clsExportTran.eExportFileType.账期) Then Call OnTranPeriod()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
 
             ' This must be set before the account, balance and voucher exports that pass it on.
             iMaxProjectCount = 1
-            If CheckExportFile(clsExportTran.eExportFileType.项目类型) Then Call OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.项目) Then Call OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.账目) Then Call OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.余额) Then Call OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.凭证) Then Call OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
 
         End If
         Call mExportClass.OnExportOK()
@@ -412,7 +412,7 @@ ErrorHandler:
         Dim sSQL As String = ""
         OnTranPeriod = False
         '导入当前帐政的日期
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.月度, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             GoTo ErrorHandler
         End If
 
@@ -429,7 +429,7 @@ ErrorHandler:
         sSQL = "SELECT distinct 'C'"
         sSQL &= ",'companys'"
         sSQL &= " from cons"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目类型, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
             GoTo ErrorHandler
         End If
 
@@ -451,7 +451,7 @@ ErrorHandler:
         sSQL &= ",1"
         sSQL &= " from cons"
         sSQL &= " order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
             GoTo ErrorHandler
         End If
 
@@ -489,7 +489,7 @@ ErrorHandler:
         sSQL &= " from DBA.subj b"
         sSQL &= " order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             GoTo ErrorHandler
         End If
         If pAvi.xStoped Then Exit Function
@@ -556,7 +556,7 @@ ErrorHandler:
         sSQL &= "group by kmdm,xmdm1"
         sSQL &= " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.余额, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             GoTo ErrorHandler
         End If
 
@@ -594,7 +594,7 @@ ErrorHandler:
         ' stay together within a month.
         sSQL &= " order by 3,4,5,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             GoTo ErrorHandler
         End If
 

@@ -38,7 +38,7 @@ Public Class frmHZSQL
         CurYear = iCurYear
         BegPeriod = iBegPeriod
         EndPeriod = iEndPeriod
-        m_DataBaseType = CommLib.DBExpand.eDataBaseType.SQLServer
+        m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         iExportInfo = mArrExportInfo
         InitializeComponent()
 
@@ -49,9 +49,9 @@ Public Class frmHZSQL
         ' The base is called with Nothing first, then again once mFormInfo is filled. That
         ' restricts this form to a complex database, general information only and SQL Server only.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.复杂数据库
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.一般信息}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SQLServer}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -332,9 +332,9 @@ EndHere:
         Dim orgTable As DataTable = Nothing
         ' Single-unit mode reads the package's account-set list. Multi-unit mode treats each
         ' qualifying database as one account set.
-        If m_eLoadType = p8Form.frmP8Form.eLoadType.单核算单位 Then
+        If m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             orgTable = OnLoadAcct()
-        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.多核算单位 Then
+        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             orgTable = OnLoadAcctMore()
         End If
 
@@ -433,7 +433,7 @@ EndHere:
         If OnCheckInput() = False Then Exit Function
 
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ByStepNumaric, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         ps = New p8Form.clsProStep(Me)
@@ -468,20 +468,20 @@ EndHere:
         Call pAvi.xAddStep()
 
         '当导出类型有一般信息时，导出以下信息
-        If iExportInfo.Contains(clsComm.eExportInfo.一般信息) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             ''导出期间
-            If CheckExportFile(clsExportTran.eExportFileType.期间) Then Call OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
             ''导出项目类别
-            If CheckExportFile(clsExportTran.eExportFileType.项目类别) Then Call OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
             ''导出项目
-            If CheckExportFile(clsExportTran.eExportFileType.项目) Then Call OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
             ''导出会计科目
-            If CheckExportFile(clsExportTran.eExportFileType.会计科目) Then Call OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
             '导出余额
-            If CheckExportFile(clsExportTran.eExportFileType.余额) Then Call OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
             '导出账页
-            If CheckExportFile(clsExportTran.eExportFileType.账页) Then Call OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
 
         End If
 
@@ -501,7 +501,7 @@ EndHere:
         OnTranPeriod = False
 
         '导出期间 
-        bResult = mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.期间, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client)
+        bResult = mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client)
 
         If bResult = False Then Exit Function
         If pAvi.xStoped() = True Then GoTo EndHere
@@ -521,7 +521,7 @@ EndHere:
 
 
         '导出项目类别
-        bResult = mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目类别, mFormInfo.MyP8Client, strSQL, pAvi, False, 1)
+        bResult = mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSQL, pAvi, False, 1)
 
         If bResult = False Then Exit Function
         If pAvi.xStoped() = True Then GoTo EndHere
@@ -537,7 +537,7 @@ EndHere:
 
 
         '导出项目
-        bResult = mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目, mFormInfo.MyP8Client, strSQL, pAvi, False, 1)
+        bResult = mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, strSQL, pAvi, False, 1)
 
         If bResult = False Then Exit Function
         If pAvi.xStoped() = True Then GoTo EndHere
@@ -564,7 +564,7 @@ EndHere:
         strSQL = strSQL & " WHERE 帐套编号=" & SID
         strSQL = strSQL & " Order By 1"
 
-        bResult = mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计科目, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount)
+        bResult = mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount)
 
         If bResult = False Then Exit Function
         If pAvi.xStoped() = True Then GoTo EndHere
@@ -654,7 +654,7 @@ EndHere:
                 strSQL = strSQL & " order by 1,2"
                 ' False is passed only for the first period, BegPeriod, and True for every later
                 ' one. All periods go to the one 余额 file type.
-                bResult = mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.余额, mFormInfo.MyP8Client, strSQL, pAvi, (i > BegPeriod), 1)
+                bResult = mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, (i > BegPeriod), 1)
                 If bResult = False Then Exit Function
                 If pAvi.xStoped() = True Then Exit Function
             Next i
@@ -666,7 +666,7 @@ EndHere:
             strSQL = strSQL & " from HZCW_KJKM "
             strSQL = strSQL & " WHERE 帐套编号=" & SID
             strSQL = strSQL & " ORDER BY 1"
-            bResult = mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.余额, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount)
+            bResult = mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount)
             If bResult = False Then Exit Function
             If pAvi.xStoped() = True Then Exit Function
             Call pAvi.xAddStep()
@@ -701,7 +701,7 @@ EndHere:
         ' Sorting by month, voucher type and voucher number keeps each voucher's lines together,
         ' in period order.
         strSQL = strSQL & "    ORDER BY 3,4,5  "
-        bResult = mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.账页, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount)
+        bResult = mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount)
         If bResult = False Then Exit Function
         If pAvi.xStoped() = True Then GoTo EndHere
         Call pAvi.xAddStep()

@@ -11,7 +11,7 @@ Public Class frmHongJiDBF
 
     Dim pAvi As CommLib.clsProgress
     Dim lPeriodCount, lDays, CurYear, BegPeriod, EndPeriod As Integer
-    Private m_DataBaseType As eDataBaseType = eDataBaseType.CW246
+    Private m_DataBaseType As eDataBaseType = eDataBaseType.eDB_FoxProv
     Private iExportInfo As ArrayList
     Private iMaxProjectCount As Integer
     Private mDBName As String = ""
@@ -32,12 +32,12 @@ Public Class frmHongJiDBF
         MyBase.OnP8Start(Nothing)
 
         '定义窗体显示属性 不需要的的参数不用考虑
-        mFormInfo.eCollectType = eCollectType.eCollectAcct
+        mFormInfo.eCollectType = eCollectType.LocalFile
 
         ' Only general-ledger export and the CW246 database type are offered. Both file pickers
         ' filter for *p1.dbf.
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.ExportGL}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.CW246}
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_FoxProv}
 
         '账套文件相关
         mFormInfo.AcctUsePath = False
@@ -221,7 +221,7 @@ LB:
         Dim oTable As DataTable = Nothing
         m_sFile = sFile
 
-        If mFormInfo.eCollectStyle = eCollectStyle.eGroupData Then
+        If mFormInfo.eCollectStyle = eCollectStyle.ePeriod Then
             oTable = OnLoadDataFile(sFile)
         Else
             oTable = OnLoadDataFile(sFile)
@@ -305,7 +305,7 @@ LB:
 
         ' The progress object must exist before GetNode, because every export step calls xAddStep
         ' and xStoped on it.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ePgrDoubleNoText, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim rStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(rStep.OnGetSetp, 0)
@@ -334,29 +334,29 @@ LB:
         End If
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(eExportInfo.ExportGL) Then
-            If CheckExportFile(clsExportTran.eExportFileType.ExportPeriod) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
 
             ' Project types go before projects because OnTranProjectType resets iMaxProjectCount
             ' to 0, and the later exports pass that value on.
-            If CheckExportFile(clsExportTran.eExportFileType.ExportProjectType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.ExportProject) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.ExportAccount) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.ExportCompleteGLbal) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ExportGLVoucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -373,7 +373,7 @@ LB:
         OnTranPeriod = False
         sTable = "" : sCondtion = ""
         ' Always writes 12 monthly periods for CurYear, whatever BegPeriod and EndPeriod are.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.ePeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -383,7 +383,7 @@ LB:
         Dim sTable, sCondtion As String
         OnTranProjectType = False
         iMaxProjectCount = 0 : sTable = "" : sCondtion = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportProjectType, mFormInfo.MyP8Client, sCondtion, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sCondtion, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -393,7 +393,7 @@ LB:
         Dim sTable, sCondtion As String
         OnTranProject = False
         sTable = "" : sCondtion = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportProject, mFormInfo.MyP8Client, sCondtion, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sCondtion, pAvi, False, iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -427,7 +427,7 @@ LB:
         sCondtion = sCondtion & " ) t1"
         sCondtion = sCondtion & " group by kmdm"
         sCondtion = sCondtion & "  order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportAccount, mFormInfo.MyP8Client, sCondtion, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sCondtion, pAvi, False, iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -444,14 +444,14 @@ LB:
                 sCondtion = ""
                 ' One export runs per period. The extra flag is False only for the first period
                 ' and True for each later one.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportCompleteGLbal, mFormInfo.MyP8Client, sCondtion, pAvi, (i > BegPeriod)) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sCondtion, pAvi, (i > BegPeriod)) Then Exit Function
                 If pAvi.xStoped Then Exit Function
 
             Next
         Else
 
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportCompleteGLbal, mFormInfo.MyP8Client, sCondtion, pAvi, False, iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sCondtion, pAvi, False, iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -467,7 +467,7 @@ LB:
         sCondtion = sCondtion & " from " & CurYear & "p1"
         sCondtion = sCondtion & "  order by 3,4,5,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportGLVoucher, mFormInfo.MyP8Client, sCondtion, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sCondtion, pAvi, False, iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()

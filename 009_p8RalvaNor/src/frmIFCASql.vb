@@ -28,9 +28,9 @@ Public Class frmIFCASql
         ' The base is started once with Nothing. It is then started again after mFormInfo is
         ' filled with the database, collect and export settings.
         mFormInfo.IntArrDataBaseType = New Integer() {1}
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eComIFCA
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eAc_Sql2005
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
 
     End Sub
@@ -344,7 +344,7 @@ Public Class frmIFCASql
         If Not OnCheckInput() Then Exit Function
 
         '开始转账
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eProgressBarType_Avi, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
 
@@ -384,13 +384,13 @@ Public Class frmIFCASql
         Call pAvi.xAddStep()
 
         ' The files are written in this fixed order, each only if its file type was selected.
-        If iExportInfo.Contains(clsComm.eExportInfo.eEXPBaseInfo) Then
-            If Me.CheckExportFile(clsExportTran.eExportFileType.Period) Then Call OnTranPeriod()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then Call OnTranProjectType()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.Project) Then Call OnTranProject()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.Acct) Then Call OnTranAccount()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.GLBal) Then Call OnTranGLBal()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.ZZFAVoucher) Then Call OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
         End If
 
         Call mExportClass.OnExportOK()
@@ -407,7 +407,7 @@ Public Class frmIFCASql
 
         sql = ""
         '调用标准类模块导出账户信息
-        If Not mExportClass.xExportPeriod(Me.sExportPath, clsComm.ePeriodType.eZZPeriod, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(Me.sExportPath, clsComm.ePeriodType.iPeriodAcct, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
 
@@ -435,7 +435,7 @@ Public Class frmIFCASql
         sql = ""
         '调用标准类模块导出账户信息
 
-        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") Then Exit Function
 
         '停止不保存
         If pAvi.xStoped Then GoTo 2
@@ -456,7 +456,7 @@ Public Class frmIFCASql
 
         sql = ""
         '调用标准类模块导出账户信息
-        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") Then Exit Function
 
         '停止不保存
         If pAvi.xStoped Then GoTo 2
@@ -486,7 +486,7 @@ Public Class frmIFCASql
         sql &= " order by 1"
 
         '调用标准类模块导出账户信息
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Acct, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         '停止不保存
         If pAvi.xStoped Then GoTo 2
@@ -565,7 +565,7 @@ Public Class frmIFCASql
         End If
 
         '调用标准类模块导出账户信息
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         '停止不保存
         If pAvi.xStoped Then GoTo 2
@@ -617,7 +617,7 @@ Public Class frmIFCASql
         sql = sql & " order by 2,3,4,5"
 
         '调用标准类模块导出账户信息
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZZFAVoucher, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         '停止不保存
         If pAvi.xStoped Then GoTo 2

@@ -27,7 +27,7 @@ Public Class frmJBHAcc
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
 
-    Dim m_DataBaseType As eDataBaseType = eDataBaseType.eAcessDataBase
+    Dim m_DataBaseType As eDataBaseType = eDataBaseType.eDB_Access
 
     Dim iExportInfo As System.Collections.ArrayList = mArrExportInfo
 
@@ -46,13 +46,13 @@ Public Class frmJBHAcc
         '========================================================================
         '描述：软件信息
         '------------------------------------------------------------------------
-        mFormInfo.eCollectType = eCollectType.ecDBCollect
+        mFormInfo.eCollectType = eCollectType.DataBase
 
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.eCommTran}
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
 
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eAcessDataBase, eDataBaseType.eSqlDataBase}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_Access, eDataBaseType.eDB_SQLServer}
 
-        mFormInfo.eDataBaseType = eDataBaseType.eAcessDataBase
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_Access
 
 
         mFormInfo.DataUsePath = False
@@ -91,7 +91,7 @@ Public Class frmJBHAcc
             sFile = xReadProFile(strFileName, "init", "系统库连接串")
             If sFile <> "" Then
                 vDisplay.Add("sName", sName & "@(SQL Server)")
-                vDisplay.Add("sPara", eDataBaseType.eSqlDataBase & "|" & xReadProFile(strFileName, "init", "系统库连接串"))
+                vDisplay.Add("sPara", eDataBaseType.eDB_SQLServer & "|" & xReadProFile(strFileName, "init", "系统库连接串"))
             End If
         End If
 
@@ -104,7 +104,7 @@ Public Class frmJBHAcc
 
         If File.Exists(sFile) Then
             vDisplay.Add("sName", sName & "@(Access)")
-            vDisplay.Add("sPara", eDataBaseType.eAcessDataBase & "|" & sFile)
+            vDisplay.Add("sPara", eDataBaseType.eDB_Access & "|" & sFile)
         End If
 
         '=========================================================
@@ -136,14 +136,14 @@ Public Class frmJBHAcc
         '---------------------------------------------------
         '获取信息
 
-        If xFormat(arr(0), eString2Number) = eDataBaseType.eSqlDataBase Then
+        If xFormat(arr(0), iDataFormat.iInteger) = eDataBaseType.eDB_SQLServer Then
             'Sqlserver 模式
-            mFormInfo.eDataBaseType = (eDataBaseType.eSqlDataBase)
+            mFormInfo.eDataBaseType = (eDataBaseType.eDB_SQLServer)
 
 
             ' The connection string is split on ";" into parts and each part on "=" into a key and
             ' value. Keys are compared in lower case.
-            arrAcct = Split(xFormat(arr(1), eString2String), ";")
+            arrAcct = Split(xFormat(arr(1), iDataFormat.iString), ";")
             mFormInfo.AcctPwd = ""
 
             For lLoop = LBound(arrAcct) To UBound(arrAcct)
@@ -180,10 +180,10 @@ Public Class frmJBHAcc
             Return True
         End If
 
-        If xFormat(arr(0), eString2Number) = eDataBaseType.eAcessDataBase Then
+        If xFormat(arr(0), iDataFormat.iInteger) = eDataBaseType.eDB_Access Then
             'ACCESS模式
-            If File.Exists(xFormat(arr(1), eString2String)) Then
-                mFormInfo.AcctFile = xFormat(arr(1), eString2String)
+            If File.Exists(xFormat(arr(1), iDataFormat.iString)) Then
+                mFormInfo.AcctFile = xFormat(arr(1), iDataFormat.iString)
                 OnAutoSearch = True
             End If
         End If
@@ -217,7 +217,7 @@ L0:
         sSQL = "select TZBM "
         sSQL = sSQL & ",TZBM + '|' + TZMC"
         sSQL = sSQL & ",TZMC "
-        sSQL = sSQL & ", " & eDataBaseType.eAcessDataBase
+        sSQL = sSQL & ", " & eDataBaseType.eDB_Access
         ' Each account set is expected as "<code>.MDB" in the folder that holds the account-set
         ' file. With C:\Cobra\cobra.sys and code 001, the path is C:\Cobra\001.MDB. Quotes in the
         ' path are doubled for the SQL literal.
@@ -252,14 +252,14 @@ L0:
         For X = 0 To RetTable.Rows.Count - 1
 
             ' Rows with an empty account-set code are skipped.
-            If xFormat(RetTable.Rows(X)(0), eString2String) <> "" Then
+            If xFormat(RetTable.Rows(X)(0), iDataFormat.iString) <> "" Then
                 iR = mTable.NewRow
-                iR.Item("ZtBh") = xFormat(RetTable.Rows(X)(0), eString2String)
-                iR.Item("ZtName") = xFormat(RetTable.Rows(X)(2), eString2String)
-                iR.Item("Database") = xFormat(RetTable.Rows(X)(4), eString2String)
+                iR.Item("ZtBh") = xFormat(RetTable.Rows(X)(0), iDataFormat.iString)
+                iR.Item("ZtName") = xFormat(RetTable.Rows(X)(2), iDataFormat.iString)
+                iR.Item("Database") = xFormat(RetTable.Rows(X)(4), iDataFormat.iString)
                 iR.Item("ServerName") = cobServer.Text
-                iR.Item("DBType") = xFormat(RetTable.Rows(X)(3), eString2String)
-                iR.Item("DispName") = xFormat(RetTable.Rows(X)(1), eString2String)
+                iR.Item("DBType") = xFormat(RetTable.Rows(X)(3), iDataFormat.iString)
+                iR.Item("DispName") = xFormat(RetTable.Rows(X)(1), iDataFormat.iString)
 
                 mTable.Rows.Add(iR)
             End If
@@ -304,7 +304,7 @@ L0:
             iR.Item("ZtName") = xGetFileNameWOExt(sFile)
             iR.Item("Database") = sFile
             iR.Item("ServerName") = cobServer.Text
-            iR.Item("DBType") = eDataBaseType.eAcessDataBase
+            iR.Item("DBType") = eDataBaseType.eDB_Access
             iR.Item("DispName") = xGetFileNameWOExt(sFile)
 
             mTable.Rows.Add(iR)
@@ -331,12 +331,12 @@ L0:
             Exit Function
         End If
 
-        DB = xGetConntionString(ConfigData, eDataBaseType.eSqlDataBase, mSYSDB, mFormInfo.AcctServer, "", "", mFormInfo.AcctUid, mFormInfo.AcctPwd, "", "", "")
+        DB = xGetConntionString(ConfigData, eDataBaseType.eDB_SQLServer, mSYSDB, mFormInfo.AcctServer, "", "", mFormInfo.AcctUid, mFormInfo.AcctPwd, "", "", "")
 
         sSQL = "SELECT ID"
         sSQL = sSQL & ",ID + '|' + TZMC"
         sSQL = sSQL & ",TZMC"
-        sSQL = sSQL & "," & eDataBaseType.eSqlDataBase
+        sSQL = sSQL & "," & eDataBaseType.eDB_SQLServer
         sSQL = sSQL & ",CONNECT_S"
         sSQL = sSQL & " FROM CW_SYSTEM_TZSZ"
         sSQL = sSQL & " order by 1"
@@ -365,14 +365,14 @@ L0:
         Dim iR As DataRow
         For X = 0 To RetTable.Rows.Count - 1
 
-            If xFormat(RetTable.Rows(X)(0), eString2String) <> "" Then
+            If xFormat(RetTable.Rows(X)(0), iDataFormat.iString) <> "" Then
                 iR = mTable.NewRow
-                iR.Item("ZtBh") = xFormat(RetTable.Rows(X)(0), eString2String)
-                iR.Item("ZtName") = xFormat(RetTable.Rows(X)(2), eString2String)
-                iR.Item("Database") = xFormat(RetTable.Rows(X)(4), eString2String)
+                iR.Item("ZtBh") = xFormat(RetTable.Rows(X)(0), iDataFormat.iString)
+                iR.Item("ZtName") = xFormat(RetTable.Rows(X)(2), iDataFormat.iString)
+                iR.Item("Database") = xFormat(RetTable.Rows(X)(4), iDataFormat.iString)
                 iR.Item("ServerName") = cobServer.Text
-                iR.Item("DBType") = xFormat(RetTable.Rows(X)(3), eString2String)
-                iR.Item("DispName") = xFormat(RetTable.Rows(X)(1), eString2String)
+                iR.Item("DBType") = xFormat(RetTable.Rows(X)(3), iDataFormat.iString)
+                iR.Item("DispName") = xFormat(RetTable.Rows(X)(1), iDataFormat.iString)
 
                 mTable.Rows.Add(iR)
             End If
@@ -403,11 +403,11 @@ L0:
         OnLoadAcctMore = RetTable
 
         '自动适配 JBH 10.1、11.0
-        DB = xGetConntionString(ConfigData, eDataBaseType.eSqlDataBase, "master", mFormInfo.AcctServer, "", "", mFormInfo.AcctUid, mFormInfo.AcctPwd, "", "", "")
+        DB = xGetConntionString(ConfigData, eDataBaseType.eDB_SQLServer, "master", mFormInfo.AcctServer, "", "", mFormInfo.AcctUid, mFormInfo.AcctPwd, "", "", "")
         mFormInfo.MyP8Client.ConnectionString = DB
         ' Looks for databases on the server that hold CW_SYSTEM_TZSZ. The first element of the
         ' result is read as a DataTable of database names.
-        SvAcct = xSQL_FindDB(eDataBaseType.eSqlDataBase, mFormInfo.MyP8Client, "CW_SYSTEM_TZSZ", 0)
+        SvAcct = xSQL_FindDB(eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "CW_SYSTEM_TZSZ", 0)
         intAcctCount = DirectCast(SvAcct(0), DataTable).Rows.Count
 
         sSQL = ""
@@ -420,7 +420,7 @@ L0:
                     sSQL = sSQL & " SELECT ID"
                     sSQL = sSQL & ",ID + '|' + TZMC"
                     sSQL = sSQL & ",TZMC"
-                    sSQL = sSQL & "," & eDataBaseType.eSqlDataBase
+                    sSQL = sSQL & "," & eDataBaseType.eDB_SQLServer
                     sSQL = sSQL & ",CONNECT_S"
                     ' Database names go inside square brackets, and any "]" is doubled so that it
                     ' cannot close the bracket early.
@@ -458,14 +458,14 @@ L0:
         Dim iR As DataRow
         For X = 0 To RetTable.Rows.Count - 1
 
-            If xFormat(RetTable.Rows(X)(0), eString2String) <> "" Then
+            If xFormat(RetTable.Rows(X)(0), iDataFormat.iString) <> "" Then
                 iR = mTable.NewRow
-                iR.Item("ZtBh") = xFormat(RetTable.Rows(X)(0), eString2String)
-                iR.Item("ZtName") = xFormat(RetTable.Rows(X)(2), eString2String)
-                iR.Item("Database") = xFormat(RetTable.Rows(X)(4), eString2String)
+                iR.Item("ZtBh") = xFormat(RetTable.Rows(X)(0), iDataFormat.iString)
+                iR.Item("ZtName") = xFormat(RetTable.Rows(X)(2), iDataFormat.iString)
+                iR.Item("Database") = xFormat(RetTable.Rows(X)(4), iDataFormat.iString)
                 iR.Item("ServerName") = cobServer.Text
-                iR.Item("DBType") = xFormat(RetTable.Rows(X)(3), eString2String)
-                iR.Item("DispName") = xFormat(RetTable.Rows(X)(1), eString2String)
+                iR.Item("DBType") = xFormat(RetTable.Rows(X)(3), iDataFormat.iString)
+                iR.Item("DispName") = xFormat(RetTable.Rows(X)(1), iDataFormat.iString)
 
                 mTable.Rows.Add(iR)
             End If
@@ -591,19 +591,19 @@ L0:
 
         m_sFile = sFile '选择的文件名
 
-        If m_DataBaseType = eDataBaseType.eAcessDataBase Then
-            If mFormInfo.eCollectStyle = eCollectStyle.eAcctFileCollect Then
+        If m_DataBaseType = eDataBaseType.eDB_Access Then
+            If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
 
                 mTmpTable = OnLoadAcctFile(mFormInfo.mAcctFile)
             Else
                 mTmpTable = OnLoadDataFile(sFile)
             End If
-        ElseIf m_DataBaseType = eDataBaseType.eSqlDataBase Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_SQLServer Then
 
-            If m_eLoadType = eLoadType.ASubByB Then
+            If m_eLoadType = eLoadType.Acct Then
 
                 mTmpTable = OnLoadAcct()
-            ElseIf m_eLoadType = eLoadType.AMinusB Then
+            ElseIf m_eLoadType = eLoadType.AcctMore Then
 
                 mTmpTable = OnLoadAcctMore()
             End If
@@ -639,7 +639,7 @@ L0:
 
             mFormInfo.eDataBaseType = vAcct.Item(4)
 
-            If mFormInfo.eDataBaseType = eDataBaseType.eAcessDataBase Then
+            If mFormInfo.eDataBaseType = eDataBaseType.eDB_Access Then
                 If Not File.Exists(mDBName) Then
                     Call MsgBox("帐套文件丢失!", MsgBoxStyle.Critical)
                     Exit Sub
@@ -701,7 +701,7 @@ L0:
             sCompanyName = Trim(e.Text)
         End If
 
-        If mFormInfo.eDataBaseType = eDataBaseType.eAcessDataBase Then
+        If mFormInfo.eDataBaseType = eDataBaseType.eDB_Access Then
             If Not File.Exists(mDBName) Then
                 Call MsgBox("帐套文件丢失!", MsgBoxStyle.Critical)
                 Exit Function
@@ -730,7 +730,7 @@ L0:
             Exit Function
         End If
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eMyTranbar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
 
         mFormInfo.TranPgr = pAvi
 
@@ -787,43 +787,43 @@ L0:
 
         ' The exports run in this fixed order: periods, cost-centre types, cost centres, accounts,
         ' balances, vouchers. Each one runs only when its file type is selected.
-        If iExportInfo.Contains(eExportInfo.eCommTran) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             '----------------------------------------------------------------------------------------------
             '科目基础资料
 
             '创建科目类别档案
-            If CheckExportFile(eExportFileType.eSubjClass_DBF) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
 
             '-----------------------------------------
             ' 项目类型档案
 
-            If CheckExportFile(eExportFileType.eCCClass_DBF) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
 
             '-----------------------------------------
             '成本中心档案
-            If CheckExportFile(eExportFileType.eCCtr_DBF) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
             '-----------------------------------------
             '创建科目档案
-            If CheckExportFile(eExportFileType.eSubj_DBF) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
 
             '-----------------------------------------
             '创建余额档案
-            If CheckExportFile(eExportFileType.eBal_DBF) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
 
             '-----------------------------------------
             '创建凭证
-            If CheckExportFile(eExportFileType.eGL_DBF) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
 
@@ -842,7 +842,7 @@ L0:
 
         ' Twelve periods of the Access period type are written for CurYear.
         If Not mExportClass.xExportPeriod(sExportPath, _
-            clsComm.ePeriodType.eAcess, 12, 0, CurYear, pAvi, _
+            clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, _
         mFormInfo.MyP8Client) Then
 
             Exit Function
@@ -874,7 +874,7 @@ L0:
         sTran = sTran & " Order By 1"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eCCClass_DBF, _
+        If Not mExportClass.xExport_ToFile(sExportPath, iExportProjectType, _
            mFormInfo.MyP8Client, sTran, pAvi, , 1) Then Exit Function
 
 
@@ -915,7 +915,7 @@ L0:
         sTran = sTran & " Order By 1"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eCCtr_DBF, _
+        If Not mExportClass.xExport_ToFile(sExportPath, iExportProject, _
            mFormInfo.MyP8Client, sTran, pAvi, , iMaxProjectCount) Then Exit Function
 
 
@@ -954,7 +954,7 @@ L0:
         sTran = sTran & " Order By 1"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eSubj_DBF, _
+        If Not mExportClass.xExport_ToFile(sExportPath, iExportAccount, _
            mFormInfo.MyP8Client, sTran, pAvi, , iMaxProjectCount) Then Exit Function
 
 
@@ -1079,7 +1079,7 @@ L0:
 
                 ' Every period writes to eBal_DBF. The flag is False only on the first pass (ii =
                 ' BegPeriod) and True on each later one.
-                If Not mExportClass.xExport_ToFile(sExportPath, eBal_DBF, _
+                If Not mExportClass.xExport_ToFile(sExportPath, iExportGLBal, _
                    mFormInfo.MyP8Client, sTran, pAvi, (ii > BegPeriod), 1) Then Exit Function
 
 
@@ -1149,7 +1149,7 @@ L0:
             ' Ordering by account and then cost centre applies to the whole UNION ALL result.
             sTran = sTran & vbCrLf & " order by 1,2"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, eBal_DBF, _
+            If Not mExportClass.xExport_ToFile(sExportPath, iExportGLBal, _
                mFormInfo.MyP8Client, sTran, pAvi, , iMaxProjectCount) Then Exit Function
 
             If pAvi.xStoped Then
@@ -1171,9 +1171,9 @@ L0:
         sTran = "SELECT NULL"
 
         '凭证日期
-        If m_DataBaseType = eDataBaseType.eAcessDataBase Then
+        If m_DataBaseType = eDataBaseType.eDB_Access Then
             sTran = sTran & ",DateSerial(m.nian,m.yue,m.ri)"
-        ElseIf m_DataBaseType = eDataBaseType.eSqlDataBase Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             sTran = sTran & ",convert(datetime,str(m.nian)+ '-' + str(m.yue) + '-' + str(m.ri),20)"
         End If
 
@@ -1225,7 +1225,7 @@ L0:
         sTran = sTran & " order by m.KJQJ,m.LB,m.PDH,b.bh"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eGL_DBF, _
+        If Not mExportClass.xExport_ToFile(sExportPath, iExportGLVoucher, _
            mFormInfo.MyP8Client, sTran, pAvi, , iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then
@@ -1260,7 +1260,7 @@ L0:
         If IsNothing(vDispTable) OrElse vDispTable.Rows.Count = 0 Then
             fn_Option = ""
         Else
-            fn_Option = xFormat(vDispTable.Rows(0).Item(0), eString2String)
+            fn_Option = xFormat(vDispTable.Rows(0).Item(0), iDataFormat.iString)
         End If
     End Function
 
@@ -1278,11 +1278,11 @@ L0:
         Else
             ' Format pads a short year before the last two digits are taken, so 5 becomes "0005"
             ' and then "05".
-            fn_TBName = Microsoft.VisualBasic.Right(Format(iYear, "0000"), 2) & sTableName
+            fn_TBName = Microsoft.VisualBasic.Right(Strings.Format(iYear, "0000"), 2) & sTableName
 
         End If
 
-        If m_DataBaseType = eDataBaseType.eSqlDataBase Then
+        If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             ' The "C" goes in front of the year digits, which are already prefixed, so the order
             ' of these two steps fixes the final name.
             fn_TBName = "C" & fn_TBName

@@ -40,13 +40,13 @@ Public Class frmJF
 		' The base is started first with Nothing and then again with the filled mFormInfo below.
 		Call MyBase.OnP8Start(Nothing)
 		
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eNormal
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
 
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.eNormal}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.JFSoft, CommLib.DBExpand.eDataBaseType.MSSQL, CommLib.DBExpand.eDataBaseType.Oracle, CommLib.DBExpand.eDataBaseType.Sybase}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_FoxProv, CommLib.DBExpand.eDataBaseType.eDB_SQLServer, CommLib.DBExpand.eDataBaseType.eDB_Oracle, CommLib.DBExpand.eDataBaseType.eDB_Sybase}
 
         '手动选择数据库类型
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.MSSQL
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         ' This is a copy. OnLoadTree reads it again from mFormInfo before loading.
         m_DataBaseType = mFormInfo.eDataBaseType
 
@@ -126,23 +126,23 @@ Err_Line:
                 myRow("ZtName") = sTmpItem
                 Select Case UCase(CommLib.DBExpand.xReadProFile(sFile, sItem, "DBType"))
                     Case "STANDARD"
-                        myRow("DBType") = CommLib.DBExpand.eDataBaseType.JFSoft
+                        myRow("DBType") = CommLib.DBExpand.eDataBaseType.eDB_FoxProv
                     Case "MSSQL"
-                        myRow("DBType") = CommLib.DBExpand.eDataBaseType.MSSQL
+                        myRow("DBType") = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
                     Case "ORACLE"
-                        myRow("DBType") = CommLib.DBExpand.eDataBaseType.Oracle
+                        myRow("DBType") = CommLib.DBExpand.eDataBaseType.eDB_Oracle
                     Case "SYBASE"
-                        myRow("DBType") = CommLib.DBExpand.eDataBaseType.Sybase
+                        myRow("DBType") = CommLib.DBExpand.eDataBaseType.eDB_Sybase
                 End Select
                 myRow("ServerName") = CommLib.DBExpand.xReadProFile(sFile, sItem, "DBServer")
                 ' A standard-type account set is a file, so Database holds the DBServer folder
                 ' joined with DBName. Other types keep only the database name on the server.
-                If myRow("DBType") = CommLib.DBExpand.eDataBaseType.JFSoft Then
+                If myRow("DBType") = CommLib.DBExpand.eDataBaseType.eDB_FoxProv Then
                     myRow("Database") = CommLib.DBExpand.xReadProFile(sFile, sItem, "DBServer") & "\" & CommLib.DBExpand.xReadProFile(sFile, sItem, "DBName")
                 Else
                     myRow("Database") = CommLib.DBExpand.xReadProFile(sFile, sItem, "DBName")
                 End If
-                myRow("DispName") = Strings.Right(sItem, 2) & "|" & sTmpItem & "(" & CommLib.DBExpand.xGetDatabaseTypeName(CommLib.clsComm.xFormat(myRow("DBType"), CommLib.clsComm.iDataFormat.f_String, Nothing, 0)) & ")"
+                myRow("DispName") = Strings.Right(sItem, 2) & "|" & sTmpItem & "(" & CommLib.DBExpand.xGetDatabaseTypeName(CommLib.clsComm.xFormat(myRow("DBType"), CommLib.clsComm.iDataFormat.iString, Nothing, 0)) & ")"
                 myRow("UserName") = CommLib.DBExpand.xReadProFile(sFile, sItem, "UserName")
                 myRow("PassWord") = CommLib.DBExpand.xReadProFile(sFile, sItem, "PassWord")
                 r_Data.Rows.Add(myRow)
@@ -244,11 +244,11 @@ Err_Line:
                 If CType(r_DataSet(0), DataTable).Rows(i)(0) <> "" Then
                     myRow = myTable.NewRow
                     myRow("ZtBh") = Format(i, "000")
-                    myRow("ZtName") = CommLib.clsComm.xFormat(CType(r_DataSet(0), DataTable).Rows(i)(0), CommLib.clsComm.iDataFormat.f_String, Nothing, 0)
+                    myRow("ZtName") = CommLib.clsComm.xFormat(CType(r_DataSet(0), DataTable).Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                     myRow("ServerName") = cobServer.Text
-                    myRow("Database") = CommLib.clsComm.xFormat(CType(r_DataSet(0), DataTable).Rows(i)(0), CommLib.clsComm.iDataFormat.f_String, Nothing, 0)
+                    myRow("Database") = CommLib.clsComm.xFormat(CType(r_DataSet(0), DataTable).Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                     myRow("DBType") = Me.m_DataBaseType
-                    myRow("DispName") = Format(i, "000") & "|" & CommLib.clsComm.xFormat(CType(r_DataSet(0), DataTable).Rows(i)(0), CommLib.clsComm.iDataFormat.f_String, Nothing, 0)
+                    myRow("DispName") = Format(i, "000") & "|" & CommLib.clsComm.xFormat(CType(r_DataSet(0), DataTable).Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                     myRow("UserName") = mFormInfo.AcctUid
                     myRow("PassWord") = mFormInfo.AcctPwd
                     myTable.Rows.Add(myRow)
@@ -363,8 +363,8 @@ Err_Line:
         Dim vAcctData As DataTable = Nothing
         ' Standard and Sybase account sets are read from the INI file or the data folder. Every
         ' other type lists databases from the server.
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.JFSoft Or m_DataBaseType = CommLib.DBExpand.eDataBaseType.Sybase Then
-            If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eFile Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_FoxProv Or m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Sybase Then
+            If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
                 vAcctData = OnLoadAcctFile(mFormInfo.mAcctFile)
             Else
                 vAcctData = OnLoadDataFile(vData)
@@ -457,7 +457,7 @@ Err_Line:
         If Not MyBase.OnCheckInput Then Exit Function
         ' A new progress object is created for every run, and OnMyTranProc and the export steps
         ' report to it.
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.eBank, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim vClsStep As New p8Form.clsProStep(Me)
@@ -488,13 +488,13 @@ Err_Line:
 
         ' The steps run in a fixed order: periods, auxiliary types, auxiliary items, accounts,
         ' balances, vouchers.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.eNormal) Then
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.frTerm) Then Call OnTranPeriod()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.frPrjItm) Then Call OnTranProjectType()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.frPrjItmDig) Then Call OnTranProject()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.frExp) Then Call OnTranAccount()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.frBal) Then Call OnTranGLBal()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.frVchInf) Then Call OnTranGLVoucher()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
         End If
 
         '====================================================================================
@@ -513,7 +513,7 @@ Err_Line:
 
         ' The period file always describes 12 monthly periods for CurYear, whatever range is
         ' selected.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.eMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
 
 
@@ -546,7 +546,7 @@ Err_Line:
         sSql = sSql & " SELECT distinct 'I','项目' from " & fn_TBName("glitm", "")
         sSql = sSql & " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.frPrjItm, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -573,7 +573,7 @@ Err_Line:
         sSql = sSql & " SELECT 'I',FCode,FDesc,'',1,1 from " & fn_TBName("glitm", "")
         sSql = sSql & " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.frPrjItmDig, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -626,7 +626,7 @@ Err_Line:
         sSql = sSql & " from " & fn_TBName("glacnt", "") & " where FDesc<>''"
         sSql = sSql & " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.frExp, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -646,7 +646,7 @@ Err_Line:
 
             For i = BegPeriod To EndPeriod
                 ' The first period writes the file and each later period appends to it.
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.frBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
 
@@ -698,7 +698,7 @@ Err_Line:
                 sSql = sSql & "," & (i + 1)
             Next
 
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.frBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
 
             pAvi.xAddStep()
@@ -724,7 +724,7 @@ Err_Line:
         ' This runs while sSql holds only the NULL column and the date expression, so only the
         ' date's "+" operators become Oracle's "||". Columns appended later are not touched, so
         ' the replacement must stay before them.
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle Then sSql = Replace(sSql, "+", "||")
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then sSql = Replace(sSql, "+", "||")
 
 
         '2.期间(6,2)
@@ -773,7 +773,7 @@ Err_Line:
 
         sSql = sSql & " order by v.FTerm ,v.FNO ,v.FSeq"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.frVchInf, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -798,7 +798,7 @@ Err_Line:
 
         sTableName = Trim(sTableName)
 
-        If mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.Oracle Then
+        If mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             ' On Oracle, table names are qualified with m_DBName. An alias passed inside
             ' sTableName, such as "glvch v", stays after the name.
             fn_TBName = m_DBName & "." & sTableName

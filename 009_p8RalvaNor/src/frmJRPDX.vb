@@ -18,7 +18,7 @@ Public Class frmJRPDX
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
 
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQLServer
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Paradox
 
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
@@ -48,9 +48,9 @@ Public Class frmJRPDX
         ' AcctUsePath False means the account source is one file (ZWCFG.DB). DataUsePath True
         ' means the data source is a folder, which OnLoadDataFile requires.
         mFormInfo.eCollectType = 1
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.业务数据}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
 
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.PDX_FSSYS}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Paradox}
 
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "ZWCFG.DB"
@@ -232,7 +232,7 @@ L0:
         vAcctTable = Nothing
         m_sFile = sFile
 
-        If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.设置帐套文件 Then
+        If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             vAcctTable = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             vAcctTable = OnLoadDataFile(sFile)
@@ -327,7 +327,7 @@ L0:
         ' When the input check fails, nothing is exported and no progress window is created.
         If Me.OnCheckInput() = False Then Exit Function
 
-        pAvi = New clsProgress(CommLib.clsProgress.iProgressBarType.PB_PROGRESSBAR, Me)
+        pAvi = New clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim vProcess As New p8Form.clsProStep(Me)
@@ -362,30 +362,30 @@ L0:
         Else
             pAvi.xAddStep()
 
-            If Me.iExportInfo.Contains(CommLib.clsComm.eExportInfo.业务数据) = True Then
+            If Me.iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) = True Then
 
 
                 ' The order matters. OnTranProjectType resets iMaxProjectCount to 0 before the
                 ' account, balance and voucher exports pass it on. When project types are not
                 ' selected, the value left from an earlier run is used.
-                If Me.CheckExportFile(clsExportTran.eExportFileType.期间文件) Then
+                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                     Me.OnTranPeriod()
                 End If
 
-                If Me.CheckExportFile(clsExportTran.eExportFileType.项目分类) Then
+                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                     Me.OnTranProjectType()
                 End If
-                If Me.CheckExportFile(clsExportTran.eExportFileType.项目文件) Then
+                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                     Me.OnTranProject()
                 End If
 
-                If Me.CheckExportFile(clsExportTran.eExportFileType.会计科目文件) Then
+                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                     Me.OnTranAccount()
                 End If
-                If Me.CheckExportFile(clsExportTran.eExportFileType.总帐科目余额表) Then
+                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                     Me.OnTranGLBal()
                 End If
-                If Me.CheckExportFile(clsExportTran.eExportFileType.总帐凭证文件) Then
+                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                     Me.OnTranGLVoucher()
                 End If
 
@@ -432,7 +432,7 @@ L0:
         ' exports pass a query.
         xDTable.WriteXml(sTmpFileName)
 
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.期间文件, Me.mFormInfo.MyP8Client, sTmpFileName, Me.pAvi, False, 1, "") = False Then
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportPeriod, Me.mFormInfo.MyP8Client, sTmpFileName, Me.pAvi, False, 1, "") = False Then
             Exit Function
         End If
 
@@ -453,7 +453,7 @@ L0:
 
         xSelect = ""
 
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.项目分类, Me.mFormInfo.MyP8Client, xSelect, Me.pAvi, False, 1, "") = False Then
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportProjectType, Me.mFormInfo.MyP8Client, xSelect, Me.pAvi, False, 1, "") = False Then
             Exit Function
         End If
 
@@ -470,7 +470,7 @@ L0:
         Dim bolStoped As Boolean = False, xSelect As String
         xSelect = ""
 
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.项目文件, Me.mFormInfo.MyP8Client, xSelect, Me.pAvi, False, 1, "") = False Then
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportProject, Me.mFormInfo.MyP8Client, xSelect, Me.pAvi, False, 1, "") = False Then
             Exit Function
         End If
 
@@ -487,7 +487,7 @@ L0:
         ' Column 3 is the first character of the account code. Column 4 is -1 for credit-direction
         ' accounts (FX = 'C') and 1 otherwise.
         xSelect = "Select HeadCode,HeadName,Left(HeadCode,1),iif(FX='C',-1,1),0 From kmzd order by 1"
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.会计科目文件, Me.mFormInfo.MyP8Client, xSelect, Me.pAvi, False, iMaxProjectCount, "") = False Then
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportAccount, Me.mFormInfo.MyP8Client, xSelect, Me.pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
 
@@ -512,7 +512,7 @@ L0:
 
                 ' The flag is False only for the first month of the range and True for every later
                 ' month.
-                If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.总帐科目余额表, Me.mFormInfo.MyP8Client, xSelect, Me.pAvi, (iMonth > BegPeriod), 1, "") = False Then
+                If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, xSelect, Me.pAvi, (iMonth > BegPeriod), 1, "") = False Then
                     Exit Function
                 End If
                 bolStoped = Me.pAvi.xStoped
@@ -533,7 +533,7 @@ L0:
             End If
 
 
-            If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.总帐科目余额表, Me.mFormInfo.MyP8Client, xSelect, Me.pAvi, False, iMaxProjectCount, "") = False Then
+            If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, xSelect, Me.pAvi, False, iMaxProjectCount, "") = False Then
                 Exit Function
             End If
 
@@ -568,7 +568,7 @@ L0:
         ' together.
         xSelect = xSelect & " order by 2,3,4,5"
 
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.总帐凭证文件, Me.mFormInfo.MyP8Client, xSelect, Me.pAvi, False, iMaxProjectCount, "") = False Then
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, xSelect, Me.pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
 

@@ -51,10 +51,10 @@ Public Class frmJS4x
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.ezw_soft
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.Anywhere, DBExpand.eDataBaseType.SQLServer}
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.ExportData}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Anywhere
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_AnyWhere, DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere
         m_DataBaseType = mFormInfo.eDataBaseType
 
         mFormInfo.DataUsePath = False
@@ -75,7 +75,7 @@ Public Class frmJS4x
             sName = "金沙财务@单机版4x@(Anywhere)"
             ' Each ODBC data source found adds one entry. sPara carries the database type as a
             ' number, which OnAutoSearch reads back from the first "|" field.
-            sAcctDBType = DBExpand.eDataBaseType.Anywhere
+            sAcctDBType = DBExpand.eDataBaseType.eDB_AnyWhere
             ph = New Hashtable
             ph.Add("sName", sName)
             ph.Add("sPara", sAcctDBType)
@@ -85,7 +85,7 @@ Public Class frmJS4x
         vDriver = clsComm.OnlyText(clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_CURRENT_USER, "Software\ODBC\ODBC.INI\ZW_DQ", "Driver", ""))
         If vDriver <> "" Then
             sName = "金沙财务@网络版4x@(Anywhere)"
-            sAcctDBType = DBExpand.eDataBaseType.SQLServer
+            sAcctDBType = DBExpand.eDataBaseType.eDB_SQLServer
             ph = New Hashtable
             ph.Add("sName", sName)
             ph.Add("sPara", sAcctDBType)
@@ -313,7 +313,7 @@ myError:
         TVItems.Nodes.Clear()
         vAcctView = Nothing
 
-        If m_DataBaseType = DBExpand.eDataBaseType.Anywhere Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             vAcctView = OnLoadAcctFile(sFile)
         Else
             vAcctView = OnLoadAcct()
@@ -407,7 +407,7 @@ myError:
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
 
-        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.MultiBuffer, Me)
+        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim s As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(s.OnGetSetp())
@@ -448,13 +448,13 @@ myError:
 
             ' Order matters: OnTranProjectType sets iMaxProjectCount, which the chart, balance
             ' and voucher steps use afterwards.
-            If iExportInfo.Contains(clsComm.eExportInfo.ExportData) Then
-                If Me.CheckExportFile(clsExportTran.eExportFileType.GLPeriod) Then Call OnTranPeriod()
-                If Me.CheckExportFile(clsExportTran.eExportFileType.GLDeptItem) Then Call OnTranProjectType()
-                If Me.CheckExportFile(clsExportTran.eExportFileType.GLDeptItemInfo) Then Call OnTranProject()
-                If Me.CheckExportFile(clsExportTran.eExportFileType.GLSubject) Then Call OnTranAccount()
-                If Me.CheckExportFile(clsExportTran.eExportFileType.GLBegBal) Then Call OnTranGLBal()
-                If Me.CheckExportFile(clsExportTran.eExportFileType.GLVou) Then Call OnTranGLVoucher()
+            If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
+                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
+                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
+                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
+                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
+                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
             End If
 
             Call mExportClass.OnExportOK()
@@ -468,7 +468,7 @@ myError:
         OnTranPeriod = False
 
         ' The year is always laid out as 12 periods, whatever BegPeriod and EndPeriod are.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.YearPeriod, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
         Else
             If pAvi.xStoped Then Exit Function
 
@@ -486,7 +486,7 @@ myError:
         iMaxProjectCount = 4
 
         sSql = ""
-        If m_DataBaseType = DBExpand.eDataBaseType.Anywhere Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             ' The codes B, E, C and X are the same in both branches; only the names differ.
             ' distinct gives one row per category, and a category whose table has no rows for
             ' this set is left out.
@@ -534,7 +534,7 @@ myError:
             sSql += vbCrLf & " order by 1"
         End If
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLDeptItem, mFormInfo.MyP8Client, sSql, pAvi) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi) = False Then
         Else
             If pAvi.xStoped Then Exit Function
 
@@ -602,7 +602,7 @@ myError:
 
         sSql += vbCrLf & " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLDeptItemInfo, mFormInfo.MyP8Client, sSql, pAvi) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi) = False Then
         Else
             If pAvi.xStoped Then Exit Function
 
@@ -650,7 +650,7 @@ myError:
         sSql += " where ztdm='" & SqlText(sID) & "'"
         sSql += " Order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLSubject, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) = False Then
         Else
             If pAvi.xStoped Then Exit Function
 
@@ -669,7 +669,7 @@ myError:
             ' first period and True from the second on. Here i is the class field, not a
             ' local.
             For i = BegPeriod To EndPeriod
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBegBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1) = False Then
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1) = False Then
                     Exit Function
                 Else
                     If pAvi.xStoped Then Exit Function
@@ -761,7 +761,7 @@ myError:
                 sSql += "," & i + 1
             Next
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBegBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then
                 Exit Function
             Else
                 If pAvi.xStoped Then Exit Function
@@ -841,7 +841,7 @@ myError:
         ' in a fixed order.
         sSql += " order by p.pzrq,p.pzlx,convert(int,p.pzbh),p.pzhh,f.zwid"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVou, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then
         Else
             If pAvi.xStoped Then Exit Function
 

@@ -28,7 +28,7 @@ Public Class frmJSMSQL
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
 
-    Dim m_DataBaseType As eDataBaseType = eDataBaseType.SqlServer
+    Dim m_DataBaseType As eDataBaseType = eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
 
     '连接字符串保存为公用的
@@ -55,9 +55,9 @@ Public Class frmJSMSQL
         MyBase.OnP8Start(Nothing)
 
         '初始化子窗口信息
-        mFormInfo.eCollectType = eCollectType.SqlWithPath
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.ExportAcctBook}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SqlServer}
+        mFormInfo.eCollectType = eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
 
         MyBase.OnP8Start(mFormInfo)
 
@@ -137,7 +137,7 @@ Err:
                     newRow = dt.NewRow
                     ' The number comes from the source row index, so skipped rows leave gaps, for
                     ' example 001 then 003.
-                    newRow("ZtBh") = Format(i + 1, "000")
+                    newRow("ZtBh") = Strings.Format(i + 1, "000")
                     newRow("ZtName") = xFormat(dtAcct.Rows(i)(0))
                     newRow("DispName") = xFormat(dtAcct.Rows(i)(0))
                     newRow("Database") = sFile
@@ -175,7 +175,7 @@ Err:
             "", "", txtUID.Text, txtPWD.Text)
 
         '取数据库中的所用相关的帐套信息
-        dt = xSQL_FindDB(eDataBaseType.SqlServer, mFormInfo.MyP8Client, "zw_kmdm", 0)(0)
+        dt = xSQL_FindDB(eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "zw_kmdm", 0)(0)
 
 
         If (dt Is Nothing OrElse dt.Rows.Count = 0) Then
@@ -307,10 +307,10 @@ Err:
         m_sFile = sFile
 
         '填充树
-        If mFormInfo.eCollectStyle = eCollectStyle.UseFile Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             dtAcct = OnLoadAcctFile(sFile)
         Else
-            If m_DataBaseType = eDataBaseType.SqlServer Then
+            If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
                 dtAcct = OnLoadAcctMore()
             Else
                 dtAcct = OnLoadDataFile(sFile)
@@ -359,7 +359,7 @@ Err:
 
         ' One progress object serves all checked sets; OnTranBatch runs once per checked set, and
         ' OnTranBatchOK runs once after the loop.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Two, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         pStep = New clsProStep(Me)
@@ -412,9 +412,9 @@ Err:
 
 
         '账表信息
-        If iExportInfo.Contains(eExportInfo.ExportAcctBook) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             '选择导出期间信息
-            If CheckExportFile(eExportFileType.FileAccrPeriold) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
 
@@ -422,28 +422,28 @@ Err:
             ' Reset for each set before the project-type and project exports that receive it.
             iMaxProjectCount = 0
 
-            If CheckExportFile(eExportFileType.FileAccrProjectType) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
 
             '项目信息
-            If CheckExportFile(eExportFileType.FileAccrProject) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
 
             '导出科目信息
-            If CheckExportFile(eExportFileType.FileAccrAccount) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
 
             '导出科目余额信息
-            If CheckExportFile(eExportFileType.FileAccrGLBal) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
 
 
-            If CheckExportFile(eExportFileType.FileAccrVouchIndex) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
 
@@ -464,7 +464,7 @@ Err:
         OnTranPeriod = False
 
         ' Periods are always exported as a year of 12 for CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.eYearType, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
 
         ' After a user stop, the step is not advanced and False is returned.
         If pAvi.xStoped Then Exit Function
@@ -478,7 +478,7 @@ Err:
         Dim sErr As String = ""
         OnTranProjectType = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.FileAccrProjectType, mFormInfo.MyP8Client, sErr, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sErr, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -491,7 +491,7 @@ Err:
         Dim sErr As String = ""
         OnTranProject = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.FileAccrProject, mFormInfo.MyP8Client, sErr, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sErr, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -519,7 +519,7 @@ Err:
         SQL += " where  a.fyear = " & CurYear
         SQL += " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.FileAccrAccountSQL, mFormInfo.MyP8Client, SQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount2, mFormInfo.MyP8Client, SQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -560,7 +560,7 @@ Err:
             strSQL += "  Order by 1,2"
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.FileAccrGLBal, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -598,7 +598,7 @@ Err:
         ' date text, where '2016-3-10' sorts before '2016-3-5'.
         strSQL += " order by 3,4,5,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.FileAccrVouchIndex, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()

@@ -25,10 +25,10 @@ Public Class frmJSSCSQL
     Dim iExportInfo As ArrayList
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.eOtherAccount '必须实现基类的赋初值，赋当前采集的类型；
-        mFormInfo.IntArrDataBaseType = {eDataBaseType.SQL_Server}
-        mFormInfo.IntArrExportInfo = {eExportInfo.GLBal}
-        mFormInfo.eDataBaseType = eDataBaseType.SQL_Server
+        mFormInfo.eCollectType = eCollectType.DataBase '必须实现基类的赋初值，赋当前采集的类型；
+        mFormInfo.IntArrDataBaseType = {eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = {eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -141,7 +141,7 @@ L0:
 
         '得到所有帐套,放到树中
         '得到数据库别的帐套
-        m_rst = xSQL_FindDB(eDataBaseType.SQL_Server, mFormInfo.MyP8Client, "sysconfig", 0)(0)
+        m_rst = xSQL_FindDB(eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "sysconfig", 0)(0)
         If IsNothing(m_rst) = True Or m_rst.Rows.Count = 0 Then
             MsgBox("无精算财务帐套信息!", MsgBoxStyle.Information, "")
             Exit Function
@@ -252,9 +252,9 @@ L0:
         Dim dtAcct As DataTable = Nothing
         ' The load type decides between the single and multiple account-set lists. If no list
         ' comes back, the tree stays cleared.
-        If m_eLoadType = [p8Form].frmP8Form.eLoadType.SigleAcct Then
+        If m_eLoadType = [p8Form].frmP8Form.eLoadType.Acct Then
             dtAcct = OnLoadAcct() '单帐套
-        ElseIf m_eLoadType = [p8Form].frmP8Form.eLoadType.MoreAcct Then '多帐套
+        ElseIf m_eLoadType = [p8Form].frmP8Form.eLoadType.AcctMore Then '多帐套
             dtAcct = OnLoadAcctMore()
         End If
         If dtAcct Is Nothing Then
@@ -342,7 +342,7 @@ L0:
     ''' </summary>
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
-        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.eNumText, Me)
+        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim vTmpPro As New p8Form.clsProStep(Me)
 
@@ -370,23 +370,23 @@ L0:
 
         ' Each file is written only when its type is selected. Each export that completes advances
         ' the progress bar by one step.
-        If iExportInfo.Contains(eExportInfo.GLBal) Then
-            If CheckExportFile(eExportFileType.eP8AccountPeriod) Then '期间表
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then '期间表
                 OnTranPeriod()
             End If
-            If CheckExportFile(eExportFileType.eP8ProjectType) Then '辅助核算类型
+            If CheckExportFile(eExportFileType.iExportProjectType) Then '辅助核算类型
                 OnTranProjectType()
             End If
-            If CheckExportFile(eExportFileType.eP8Project) Then '辅助核算
+            If CheckExportFile(eExportFileType.iExportProject) Then '辅助核算
                 OnTranProject()
             End If
-            If CheckExportFile(eExportFileType.eP8Account) Then '会计科目
+            If CheckExportFile(eExportFileType.iExportAccount) Then '会计科目
                 OnTranAccount()
             End If
-            If CheckExportFile(eExportFileType.eP8GLBal) Then '科目余额
+            If CheckExportFile(eExportFileType.iExportGLBal) Then '科目余额
                 OnTranGLBal()
             End If
-            If CheckExportFile(eExportFileType.eP8Voucher) Then '原始凭证
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then '原始凭证
                 OnTranGLVoucher()
             End If
         End If
@@ -401,7 +401,7 @@ L0:
         Dim sSQL As String = ""
 
         bolRet = False
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.eYear, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bolRet = True
@@ -419,7 +419,7 @@ L0:
         sSQL += " union select 'C','客  户'"
         sSQL += " union select 'S','供应商'"
         sSQL += " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eP8ProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bolRet = True
@@ -468,7 +468,7 @@ L0:
         sSQL += " from clients "
         sSQL += " where parent_id = (select class_id from clients where name='供应商') and deleted =0 "
         sSQL += " order by 1,2 "
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eP8Project, mFormInfo.MyP8Client, sSQL, pAvi, False, 1) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bolRet = True
@@ -502,7 +502,7 @@ L0:
         sSQL += " where ca.leveal > 1 and ca.deleted=0 "
         sSQL += " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eP8AccountEx, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bolRet = True
@@ -533,7 +533,7 @@ L0:
             sSQL += " where iPeriod between " & Format(CurYear, "0000") & Format(BegPeriod, "00") & " and " & Format(CurYear, "0000") & Format(EndPeriod, "00")
             sSQL += " and b.leveal > 1 "  '不过滤零期初的
             sSQL += " order by 2,1"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eP8GLBal, mFormInfo.MyP8Client, sSQL, pAvi, False) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False) Then Exit Function
             If pAvi.xStoped Then Exit Function
         Else
             ' This branch exports only opening balances, read at the period key just before
@@ -567,7 +567,7 @@ L0:
             sSQL += " left join clients f on a.s_id = f.client_id "
             sSQL += " where a.iperiod=" & Format(CurYear, "0000") & Format(BegPeriod - 1, "00")
             sSQL += " order by 1,2"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eP8GLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
         End If
         pAvi.xAddStep()
@@ -609,7 +609,7 @@ L0:
         sSQL += " where a.period between " & Format(CurYear, "0000") & Format(BegPeriod, "00") & " and " & Format(CurYear, "0000") & Format(EndPeriod, "00")
         ' Rows are ordered by period, then voucher date, then voucher number.
         sSQL += " order by 3,2,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eP8Voucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bolRet = True

@@ -41,10 +41,10 @@ Public Class frmJinYeSQL
         MyBase.OnP8Start(Nothing)
 
         With mFormInfo
-            .eCollectType = clsComm.eCollectType.JYSQL
-            .IntArrExportInfo = {p8Form.clsForm.ExportInfo.U8}
-            .IntArrDataBaseType = {p8Form.clsForm.DataBaseType.SQLSERVER}
-            m_DataBaseType = DBExpand.eDataBaseType.SQLSERVER
+            .eCollectType = clsComm.eCollectType.DataBase
+            .IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin}
+            .IntArrDataBaseType = {DBExpand.eDataBaseType.eDB_SQLServer}
+            m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         End With
 
         MyBase.OnP8Start(mFormInfo)
@@ -74,7 +74,7 @@ L:
             Exit Function
         End If
         '建立进度条
-        pAvi = New clsProgress(clsProgress.iProgressBarType.收集, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         '根据步长初始化进度条
         Dim p As p8Form.clsProStep = New p8Form.clsProStep(Me)
@@ -303,8 +303,8 @@ L:
         If IsNothing(tblDic) OrElse tblDic.Rows.Count = 0 Then
             MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, "")
         Else
-            iStartYear = clsComm.xFormat(tblDic.Rows(0)(0), clsComm.iDataFormat.INT, Nothing, 0)
-            iEndYear = clsComm.xFormat(tblDic.Rows(0)(1), clsComm.iDataFormat.INT, Nothing, 0)
+            iStartYear = clsComm.xFormat(tblDic.Rows(0)(0), clsComm.iDataFormat.iInteger, Nothing, 0)
+            iEndYear = clsComm.xFormat(tblDic.Rows(0)(1), clsComm.iDataFormat.iInteger, Nothing, 0)
             MyBase.OnLoadYear(iStartYear, iEndYear) '加载年度
         End If
     End Function
@@ -344,7 +344,7 @@ L:
         Dim sSql As String = ""
         OnTranPeriod = False
         sSql = ""
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.CheckPeriod, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -362,7 +362,7 @@ L:
         iMaxProjectCount = 0
         sSql = ""
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.项目类型, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             Exit Function
         End If
 
@@ -380,7 +380,7 @@ L:
 
         sSql = ""
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.T8_项目档案, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             Exit Function
         End If
 
@@ -403,7 +403,7 @@ L:
         sSql &= ",0" & vbCr
         sSql &= " From zw_kmdm"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.KM, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
 
@@ -428,7 +428,7 @@ L:
                 sSql = ""
                 ' The fifth argument is False only for the first period and True for every later
                 ' one.
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.zw_kzdm, mFormInfo.MyP8Client, sSql, pAvi, i <> BegPeriod, 1, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, i <> BegPeriod, 1, "") Then
                     Exit Function
                 End If
             Next i
@@ -445,7 +445,7 @@ L:
             sSql &= " From zw_kmdm" & CurYear & Format(BegPeriod, "00")
 
 
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.zw_kzdm, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -486,7 +486,7 @@ L:
         Next
         sSql &= vbCr & " order by 2,3,4,5"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GL_Voucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -518,23 +518,23 @@ L:
         pAvi.xAddStep()
         ' Every file is exported only when vouchers are selected. Each step's result is ignored,
         ' so one failing export does not stop the next.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.GLVoucher) Then
-            If CheckExportFile(clsExportTran.eExportFileType.会计期间) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.项目类型) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.T8_项目档案) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.KM) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.zw_kzdm) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GL_Voucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If

@@ -17,7 +17,7 @@ Partial Public Class frmP8Form
         End If
         If Not TypeOf vData Is DataTable Then Exit Sub
         Dim dt As DataTable = CType(vData, DataTable)
-        ' OnSelectFristAcct/OnInitDictAcct/clsProStep only take rows of table "AcctData".
+        ' OnSelectFristAcct and OnInitDictAcct only take rows of table "AcctData".
         dt.TableName = "AcctData"
         For Each r As DataRow In dt.Rows
             ' The second column is the display name (e.g. Fname, ZtName, cCompName); a
