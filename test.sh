@@ -7,13 +7,16 @@ dotnet build All.slnx -nologo -v q
 dotnet build tests/Tests.vbproj -nologo -v q
 cp -u "$HOME"/.nuget/packages/xunit.runner.console/2.9.3/tools/net452/* bin/
 mkdir -p TestResults
+rm -f TestResults/results.xml
 export MONO_IOMAP=all LANG=zh_CN.GBK LC_ALL=zh_CN.GBK
 set +e
-xvfb-run -a mono bin/xunit.console.exe bin/Tests.dll -noshadow -parallel none -xml TestResults/results.xml
+xvfb-run -a -s "-screen 0 1280x1024x24" mono bin/xunit.console.exe bin/Tests.dll -noshadow -parallel none -xml TestResults/results.xml
 rc=$?
 set -e
 python3 - <<'PY'
-import xml.etree.ElementTree as E
+import os, xml.etree.ElementTree as E
+if not os.path.exists("TestResults/results.xml"):
+    print("0 passed, 1 failed"); raise SystemExit
 a = E.parse("TestResults/results.xml").getroot().findall("assembly")
 p = sum(int(x.get("passed", 0)) for x in a); f = sum(int(x.get("failed", 0)) for x in a)
 print(f"{p} passed, {f} failed")

@@ -146,9 +146,10 @@ Public Class AppTests
             Using d As New Dialogs
                 Dim f = OpenMain()
                 ' Every plug-in row was searched without ending the search, then the list's hit came.
-                Console.WriteLine("DBG texts=[" & String.Join("] [", d.Texts) & "] first=" & GetType(frmMain).GetField("mbFirst", NP).GetValue(f) & " nodes=" & Find(Of TreeView)(f, "tvMenu").Nodes.Count & " rows=" & Config.Tables("tMenu").Rows.Count & " ctx=" & Threading.SynchronizationContext.Current?.GetType.FullName & " sel=" & Find(Of TreeView)(f, "tvMenu").SelectedNode?.Text)
-                Assert.Contains("列表软件", Items(f))
                 Assert.Contains(Config.Tables("tMenu").Select("fParent = '00'"), Function(r) r("fClass") = "None.frmList")
+                Dim tv = Find(Of TreeView)(f, "tvMenu")
+                tv.SelectedNode = tv.Nodes.Cast(Of TreeNode).Single(Function(n) "00".Equals(n.Tag))
+                Assert.Contains("列表软件", Items(f))
                 f.Close()
             End Using
         Finally

@@ -235,8 +235,8 @@ PROC_ERR:
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         MyBase.OnTranBatch()
     End Function
-    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, Optional ByVal iEndYear As Integer = 0) As Boolean
-        MyBase.OnLoadYear()
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
+        MyBase.OnLoadYear(0, 0)
         Dim i As Integer
         Dim sTmp As String
         Dim iYear As Integer
@@ -286,7 +286,7 @@ PROC_ERR:
     End Function
     Public Overrides Function OnLoadPeriod(ByVal arrPeriod As ArrayList) As Boolean
         On Error GoTo PROC_ERR
-        MyBase.OnLoadPeriod()
+        MyBase.OnLoadPeriod(Nothing)
         Dim sSQL As String
         Dim vTab As DataTable = Nothing
         Dim iArrPeriod As ArrayList = New ArrayList
