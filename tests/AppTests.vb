@@ -146,7 +146,7 @@ Public Class AppTests
             Using d As New Dialogs
                 Dim f = OpenMain()
                 ' Every plug-in row was searched without ending the search, then the list's hit came.
-                Assert.Contains(Config.Tables("tMenu").Select("fParent = '00'"), Function(r) r("fClass") = "None.frmList")
+                Assert.True(Config.Tables("tMenu").Select("fParent = '00'").Any(Function(r) r("fClass") = "None.frmList"), String.Join(" / ", d.Texts))
                 Dim tv = Find(Of TreeView)(f, "tvMenu")
                 tv.SelectedNode = tv.Nodes.Cast(Of TreeNode).Single(Function(n) "00".Equals(n.Tag))
                 Assert.Contains("列表软件", Items(f))

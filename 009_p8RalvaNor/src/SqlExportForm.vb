@@ -159,7 +159,7 @@ Err:
         Call CommLib.ModPub.MsgBox(Err.Description, MsgBoxStyle.Critical, "")
     End Function
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         MyBase.OnLoadYear(0, 0)
         Dim iMaxYear, iMinYear As Integer
         On Error GoTo Err

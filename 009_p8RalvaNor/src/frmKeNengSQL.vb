@@ -280,8 +280,8 @@ hErr:
                     ' MyP8Client holds. This line must therefore stay before both loads.
                     mFormInfo.MyP8Client.ConnectionString = m_sConn
 
-                    OnLoadYear()
-                    OnLoadPeriod()
+                    OnLoadYear(0, 0)
+                    OnLoadPeriod(Nothing)
             End Select
         End If
         MyBase.OnLoadTreeItem(Nothing)
@@ -364,8 +364,8 @@ hErr:
 hErr:
         ModPub.MsgBox(Err.Description, MsgBoxStyle.Critical, "")
     End Function
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
-        MyBase.OnLoadYear()
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
+        MyBase.OnLoadYear(0, 0)
         Dim sSQL As String
         ' Min and max come back as one row. An empty voucher table still returns that row with
         ' NULL years, so the message below is not reached and the NULLs go to xFormat.
@@ -391,8 +391,8 @@ hErr:
         MyBase.OnLoadYear(iStartYear, iEndYear)
     End Function
 
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As ArrayList = Nothing) As Boolean
-        MyBase.OnLoadPeriod()
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As ArrayList) As Boolean
+        MyBase.OnLoadPeriod(Nothing)
         Dim ar As New ArrayList
         Dim sSQL As String
         ' Periods are the distinct months that have vouchers in this year. Months without vouchers

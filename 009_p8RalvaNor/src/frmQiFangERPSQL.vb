@@ -216,7 +216,7 @@ Err:
 
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
 
-                OnLoadYear()
+                OnLoadYear(0, 0)
                 OnLoadPeriod(Nothing)
             End If
         End If
@@ -274,7 +274,7 @@ Err:
         MsgBox(Err.Description, vbCritical, "")
     End Function
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         MyBase.OnLoadYear(0, 0)
 
         Dim SQL As String

@@ -136,8 +136,8 @@ Err_Handle:
             Me.txtCustName.Text = sCompanyName
             ' OnLoadPeriod queries months for mFormInfo.iBegYear, so the year list is loaded
             ' first.
-            Me.OnLoadYear()
-            Me.OnLoadPeriod()
+            Me.OnLoadYear(0, 0)
+            Me.OnLoadPeriod(Nothing)
         Else
         End If
 
@@ -325,10 +325,10 @@ Err_Handle:
 #End Region
 
 #Region "导出条件设置"
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         Dim iBeg As Integer
         Dim iEnd As Integer
-        MyBase.OnLoadYear()
+        MyBase.OnLoadYear(0, 0)
         On Error GoTo Err_Handle
         Dim sSQL As String = ""
 
@@ -358,8 +358,8 @@ Err_Handle:
         ModPub.MsgBox(Err.Description, MsgBoxStyle.Critical, "")
     End Function
 
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As System.Collections.ArrayList = Nothing) As Boolean
-        MyBase.OnLoadPeriod()
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
+        MyBase.OnLoadPeriod(Nothing)
         Dim sSQL As String
         Dim vRS As DataTable
 

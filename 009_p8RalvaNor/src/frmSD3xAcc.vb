@@ -29,7 +29,7 @@ Public Class frmSD3xAcc
         ' The base is started once with Nothing, and again below after the form info has been
         ' filled in.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.文件方式
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         '导出信息
         mFormInfo.IntArrExportInfo = New Integer() {1}
         '现在支持的数据库类型
@@ -121,14 +121,14 @@ L0:
         Dim vRow As DataRow
         For i = 0 To vTable.Rows.Count - 1
             ' Rows whose rid formats to an empty string are skipped.
-            If clsComm.xFormat(vTable.Rows(i)(0), clsComm.iDataFormat.字符型, Nothing, 0) <> "" Then
+            If clsComm.xFormat(vTable.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 vRow = vData.NewRow
-                vRow("ZtBh") = clsComm.xFormat(vTable.Rows(i)(0), clsComm.iDataFormat.字符型, Nothing, 0)
-                vRow("ZtName") = clsComm.xFormat(vTable.Rows(i)(1), clsComm.iDataFormat.字符型, Nothing, 0)
-                vRow("Database") = clsComm.xFormat(vTable.Rows(i)(2), clsComm.iDataFormat.字符型, Nothing, 0)
+                vRow("ZtBh") = clsComm.xFormat(vTable.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
+                vRow("ZtName") = clsComm.xFormat(vTable.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
+                vRow("Database") = clsComm.xFormat(vTable.Rows(i)(2), clsComm.iDataFormat.iString, Nothing, 0)
                 vRow("ServerName") = cobServer.Text
                 vRow("DBType") = m_DataBaseType
-                vRow("DispName") = clsComm.xFormat(vTable.Rows(i)(0), clsComm.iDataFormat.字符型, Nothing, 0) & "|" & clsComm.xFormat(vTable.Rows(i)(1), clsComm.iDataFormat.字符型, Nothing, 0)
+                vRow("DispName") = clsComm.xFormat(vTable.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "|" & clsComm.xFormat(vTable.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
                 vData.Rows.Add(vRow)
             End If
         Next
@@ -227,7 +227,7 @@ L0:
         TVItems.Nodes.Clear()
         Dim vData As DataTable = Nothing
         m_sFile = CStr(sFile)
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.帐套方式 Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             vData = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             vData = OnLoadDataFile(CStr(sFile))
@@ -314,7 +314,7 @@ L0:
             Return False
         End If
         '初始化进度条
-        pAvi = New clsProgress(clsProgress.iProgressBarType.只显示工具条, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         VoStep = New p8Form.clsProStep(Me)
@@ -345,16 +345,16 @@ L0:
             Exit Function
         End If
         pAvi.xAddStep()
-        If iExportInfo.Contains(clsComm.eExportInfo.总账) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '总账的数据导出.导出总账信息时,要重新创建主数据文件的建立方式有点麻烦
-            If CheckExportFile(clsExportTran.eExportFileType.AUX_Period) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
 
-            If CheckExportFile(clsExportTran.eExportFileType.DEF_ProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
 
-            If CheckExportFile(clsExportTran.eExportFileType.DEF_Project) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.DEF_Account) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.DATA_Bal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.VOU_Voucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -366,7 +366,7 @@ L0:
 
         OnTranPeriod = False
 
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.旧帐期间, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -388,7 +388,7 @@ L0:
         ' voucher exports.
         iMaxProjectCount = 0
         ' Project types are written through xExportZeroFile without querying the book.
-        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.DEF_ProjectType, pAvi) Then
+        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, pAvi) Then
             Exit Function
         Else
             If pAvi.xStoped Then
@@ -408,7 +408,7 @@ L0:
         OnTranProject = False
 
 
-        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.DEF_Project, pAvi) Then
+        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProject, pAvi) Then
             Exit Function
         Else
             If pAvi.xStoped Then
@@ -439,7 +439,7 @@ L0:
         strSql &= " FROM gl_subject"
         strSql &= " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.DEF_Account, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         Else
             If pAvi.xStoped Then
@@ -510,7 +510,7 @@ L0:
 
                 ' The append flag is False only for the first period and True for every later one,
                 ' so all periods go into the same DATA_Bal file.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.DATA_Bal, mFormInfo.MyP8Client, strSql, pAvi, (jSubjCode > BegPeriod), 1, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSql, pAvi, (jSubjCode > BegPeriod), 1, "") Then
                     Exit Function
                 Else
                     If pAvi.xStoped Then
@@ -526,7 +526,7 @@ L0:
             strSql &= " From gl_subject as a Inner Join gl_Vouch as b On a.SubjCode = b.SubjCode"
             strSql &= " where (b.AccoYear < " & CurYear & " or b.AccoPeriod < " & BegPeriod & ")"
             strSql &= " Group By a.SubjCode ORDER BY 1, 2"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.DATA_Bal, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             Else
                 If pAvi.xStoped Then
@@ -567,7 +567,7 @@ L0:
         ' then orderno.
         strSql &= " order by 3,4,5,14"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.VOU_Voucher, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         Else
             If pAvi.xStoped Then

@@ -21,7 +21,7 @@ Public Class frmSDSQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.MuitiServer
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
 
     '初始化导出财务信息数组
     Private iExportInfo As ArrayList = mArrExportInfo
@@ -42,9 +42,9 @@ Public Class frmSDSQL
         ' The base is started once with Nothing, and again below after the collect type, export
         ' info and database type have been filled in.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.call_function
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.ba00}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.MuitiServer}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -117,16 +117,16 @@ err_handle:
 
             For i = 0 To vDataTable.Rows.Count - 1
                 ' Rows with an empty database name are skipped and get no entry in the tree.
-                If CommLib.clsComm.xFormat(vDataTable.Rows(i)(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0) <> "" Then
+                If CommLib.clsComm.xFormat(vDataTable.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                     Dim vNewRow As DataRow = vAcct.NewRow
-                    vNewRow("ZtBh") = CommLib.clsComm.xFormat(vDataTable.Rows(i)(1), CommLib.clsComm.iDataFormat.Text, Nothing, 0)
-                    vNewRow("ZtName") = CommLib.clsComm.xFormat(vDataTable.Rows(i)(2), CommLib.clsComm.iDataFormat.Text, Nothing, 0)
-                    vNewRow("Database") = CommLib.clsComm.xFormat(vDataTable.Rows(i)(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0)
+                    vNewRow("ZtBh") = CommLib.clsComm.xFormat(vDataTable.Rows(i)(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                    vNewRow("ZtName") = CommLib.clsComm.xFormat(vDataTable.Rows(i)(2), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                    vNewRow("Database") = CommLib.clsComm.xFormat(vDataTable.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                     vNewRow("ServerName") = Me.cobServer.Text
                     vNewRow("DBType") = Me.m_DataBaseType
                     ' DispName is "code|name", for example "001|X". iniTranPar takes the text
                     ' after the first "|" as the company name, so neither part should contain "|".
-                    vNewRow("DispName") = CommLib.clsComm.xFormat(vDataTable.Rows(i)(1), CommLib.clsComm.iDataFormat.Text, Nothing, 0) & "|" & CommLib.clsComm.xFormat(vDataTable.Rows(i)(2), CommLib.clsComm.iDataFormat.Text, Nothing, 0)
+                    vNewRow("DispName") = CommLib.clsComm.xFormat(vDataTable.Rows(i)(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "|" & CommLib.clsComm.xFormat(vDataTable.Rows(i)(2), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                     vAcct.Rows.Add(vNewRow)
                 End If
             Next
@@ -169,13 +169,13 @@ err_handle:
 
         For i = 0 To vTMPDT.Rows.Count - 1
             If sSQL <> "" Then sSQL &= vbNewLine & " union all "
-            sSQL &= " select '" & Replace(CommLib.clsComm.xFormat(vTMPDT.Rows(i)(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0), "'", "''") & "'"
+            sSQL &= " select '" & Replace(CommLib.clsComm.xFormat(vTMPDT.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "'"
             sSQL &= " n1"
-            sSQL &= ",'" & Replace(CommLib.clsComm.xFormat(vTMPDT.Rows(i)(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0), "'", "''") & "'"
+            sSQL &= ",'" & Replace(CommLib.clsComm.xFormat(vTMPDT.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "'"
             sSQL &= " n2"
-            sSQL &= ",'" & Replace(CommLib.clsComm.xFormat(vTMPDT.Rows(i)(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0), "'", "''") & "'"
+            sSQL &= ",'" & Replace(CommLib.clsComm.xFormat(vTMPDT.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "'"
             sSQL &= " n3"
-            sSQL &= " from [" & Replace(CommLib.clsComm.xFormat(vTMPDT.Rows(i)(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
+            sSQL &= " from [" & Replace(CommLib.clsComm.xFormat(vTMPDT.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
             ' LIKE without wildcards matches the exact name. A database yields a row only if it
             ' holds a user table called comsys, and that row repeats its own name three times.
             sSQL &= " where upper(name) like 'comsys' and type ='U'"
@@ -208,16 +208,16 @@ err_handle:
             Exit Function
         End If
         For i = 0 To vDataTable.Rows.Count - 1
-            If CommLib.clsComm.xFormat(vDataTable.Rows(i)(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0) <> "" Then
+            If CommLib.clsComm.xFormat(vDataTable.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 Dim vNewRow As DataRow = vAcct.NewRow
                 ' The number comes from the row position: i = 0 gives "001", and i = 11 gives
                 ' "012". Skipped rows leave gaps in the sequence.
                 vNewRow("ZtBh") = Format(i + 1, "000")
-                vNewRow("ZtName") = CommLib.clsComm.xFormat(vDataTable.Rows(i)(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0)
-                vNewRow("Database") = CommLib.clsComm.xFormat(vDataTable.Rows(i)(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0)
+                vNewRow("ZtName") = CommLib.clsComm.xFormat(vDataTable.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                vNewRow("Database") = CommLib.clsComm.xFormat(vDataTable.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 vNewRow("ServerName") = Me.cobServer.Text
                 vNewRow("DBType") = Me.m_DataBaseType
-                vNewRow("DispName") = Format(i + 1, "000") & "|" & CommLib.clsComm.xFormat(vDataTable.Rows(i)(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0)
+                vNewRow("DispName") = Format(i + 1, "000") & "|" & CommLib.clsComm.xFormat(vDataTable.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 vAcct.Rows.Add(vNewRow)
             End If
         Next
@@ -289,9 +289,9 @@ err_handle:
         Dim vAcct As DataTable = Nothing
         ' The load type decides whether account sets come from comsys tables or from a scan of
         ' every database.
-        If Me.m_eLoadType = eLoadType.OnMuitiSuit Then
+        If Me.m_eLoadType = eLoadType.Acct Then
             vAcct = Me.OnLoadAcct()
-        ElseIf Me.m_eLoadType = eLoadType.OnMuitiSuitMuitiDB Then
+        ElseIf Me.m_eLoadType = eLoadType.AcctMore Then
             vAcct = Me.OnLoadAcctMore()
         End If
         If IsNothing(vAcct) Then Exit Sub
@@ -380,7 +380,7 @@ err_handle:
         If Not MyBase.OnCheckInput Then Exit Function
 
         ' The progress bar must exist before the tree walk. OnMyTranProc uses pAvi for every set.
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.DayProgress, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
 
         mFormInfo.TranPgr = pAvi
         Dim mClsProStep As New p8Form.clsProStep(Me)
@@ -410,7 +410,7 @@ err_handle:
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") = False Then Exit Function
         pAvi.xAddStep()
         '导出财务数据文件
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.qc01) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             '期间设置
             If CheckExportFile(101) Then Call OnTranPeriod()
             '核算项目类型
@@ -433,7 +433,7 @@ err_handle:
         OnTranPeriod = False
 
         ' Twelve monthly periods are written for CurYear.
-        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function '导出
+        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function '导出
         '初始化主文件
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()

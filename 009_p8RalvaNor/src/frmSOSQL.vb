@@ -49,10 +49,10 @@ Public Class frmSOSQL
     ''' </summary>
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.cl_SOSQL
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.DB_MSSQL}
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eFormExportInfo.DefaultInfo_CommCollect}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.DB_MSSQL
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType
         MyBase.OnP8Start(mFormInfo)
 	End Sub
@@ -377,7 +377,7 @@ Err_Ren:
         If OnCheckInput() = False Then
             Exit Function
         End If
-        pAvi = New clsProgress(clsProgress.iProgressBarType.TranProgress, Me) '加上窗体的目的是登陆的时候不至于乱窜
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me) '加上窗体的目的是登陆的时候不至于乱窜
         mFormInfo.TranPgr = pAvi
         oStep = New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(oStep.OnGetSetp, 0)
@@ -406,13 +406,13 @@ Err_Ren:
         Call pAvi.xAddStep()
         ' Data files are written only when CmmInfo_Customer is among the export options. Otherwise
         ' only the define file and OnExportOK run.
-        If iExportInfo.Contains(clsComm.eExportInfo.CmmInfo_Customer) Then
-            If CheckExportFile(clsExportTran.eExportFileType.Export_Period) Then Call OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.Export_ProjectType) Then Call OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.Export_Project) Then Call OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.Export_Account) Then Call OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.Export_GLBal) Then Call OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.Export_GLVoucher) Then Call OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -422,7 +422,7 @@ Err_Ren:
 		Dim sSQL As String = ""
 		OnTranPeriod = False
 		' Exports twelve periods of type cl_NatureSeason for CurYear.
-		If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.cl_NatureSeason, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+		If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
 			Exit Function
 		ElseIf pAvi.xStoped Then
 			Exit Function
@@ -437,7 +437,7 @@ Err_Ren:
 		' exports always pass 0.
 		iMaxProjectCount = 0
 		OnTranProjectType = False
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Export_ProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
             Exit Function
         ElseIf pAvi.xStoped Then
             Exit Function
@@ -449,7 +449,7 @@ Err_Ren:
 	Private Function OnTranProject() As Boolean '转项目的信息
 		Dim sSQL As String = ""
 		OnTranProject = False
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Export_Project, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
             Exit Function
         ElseIf pAvi.xStoped Then
             Exit Function
@@ -475,7 +475,7 @@ Err_Ren:
 		sSQL = sSQL & " union "
 		sSQL = sSQL & " select distinct rtrim(kmbh)+'.'+rtrim(km2)+'.'+rtrim(km3)+'.'+RTRIM(km4)+'.'+RTRIM(km5),km5,LEFT(kmbh,1),1,0 from triokkm2 where rtrim(km5)<>'' and rtrim(km5)<>'.' "
 		sSQL = sSQL & " order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Export_Account, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         ElseIf pAvi.xStoped Then
             Exit Function
@@ -592,7 +592,7 @@ Err_Ren:
 				sSQL = sSQL & " order by 1,2"
 				' One query and one file call run per period. The fifth argument is False only for
 				' BegPeriod and True for every later period.
-				If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Export_GLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") = False Then
+				If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") = False Then
 					Exit Function
 				ElseIf pAvi.xStoped Then
 					Exit Function
@@ -611,7 +611,7 @@ Err_Ren:
             sSQL = sSQL & " union "
             sSQL = sSQL & " select rtrim(kmbh)+'.'+rtrim(km2)+'.'+rtrim(km3)+'.'+RTRIM(km4)+'.'+RTRIM(km5),sum(jfje)-SUM(dfje),0 from triokcw1 where rtrim(km5)<>'' and rtrim(km5)<>'.' and yy< " & CurYear & " group by kmbh,km2,km3,km4,km5 "
             sSQL = sSQL & " order by 1"
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Export_GLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
                 Exit Function
             ElseIf pAvi.xStoped Then
                 Exit Function
@@ -649,7 +649,7 @@ Err_Ren:
 		sSQL = sSQL & " where yy = '" & CurYear & "' and right(ym,2) between " & BegPeriod & " and '" & EndPeriod & "'"
 		' Rows are sorted by pzrq, period, pzz and pzhm.
 		sSQL = sSQL & " order by 2,3,4,5"
-		If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Export_GLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
+		If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
 			Exit Function
 		ElseIf pAvi.xStoped Then
 			Exit Function

@@ -8,7 +8,7 @@ Public Class frmST
     Private m_frm As New p8Form.clsForm
     Private mDataBaseType As CommLib.DBExpand.eDataBaseType
 
-    Public mLoadType As eLoadType = eLoadType.____MORE
+    Public mLoadType As eLoadType = eLoadType.AcctMore
 
     Private mCurAcct As DataRow
     '进度条
@@ -30,13 +30,13 @@ Public Class frmST
 
         MyBase.OnP8Start(Nothing)
 
-        m_frm.eCollectType = CommLib.clsComm.eCollectType.CollectBySobId
+        m_frm.eCollectType = CommLib.clsComm.eCollectType.DataBase
 
-        m_frm.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SqlSvr}
+        m_frm.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
 
-        m_frm.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.XT_Info}
+        m_frm.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
 
-        m_frm.eDataBaseType = CommLib.DBExpand.eDataBaseType.SqlSvr
+        m_frm.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
 
         ' Kept in a separate field because every connection string in OnLoadAcctMore is built from
         ' it.
@@ -79,9 +79,9 @@ ErrorHand:
     Public Overrides Sub OnLoadTree(ByVal vData As Object)
         Dim dr As DataTable
 
-        If mLoadType = eLoadType.____NORMAL Then
+        If mLoadType = eLoadType.Acct Then
             dr = OnLoadAcct()
-        ElseIf mLoadType = eLoadType.____MORE Then
+        ElseIf mLoadType = eLoadType.AcctMore Then
             dr = OnLoadAcctMore()
         Else
             dr = Nothing
@@ -255,7 +255,7 @@ ErrorHand:
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput Then Exit Function
 
-        pBar = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.____Old, Me)
+        pBar = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         m_frm.TranPgr = pBar
 
         Dim clsStep As New p8Form.clsProStep(Me)
@@ -297,13 +297,13 @@ ErrorHand:
         pBar.xAddStep()
 
         ' The export steps run in this order, and each runs only when its file type was selected.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.XT_Info) Then
-            If CheckExportFile(clsExportTran.eExportFileType.CW_ZW_QJ) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.CW_ZW_XMTYPE) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.CW_ZW_XM) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.CW_ZL_KM) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.CW_ZW_YE) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.CW_ZW_PZ) Then OnTranGLVoucher()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -326,7 +326,7 @@ ErrorHand:
         '转出会计期间-2010.01.01--2010.01.31;2010年2月EXCEL
 
         If Not mExportClass.xExport_ToFile(sExportPath, _
-                            clsExportTran.eExportFileType.CW_ZW_QJ, _
+                            clsExportTran.eExportFileType.iExportPeriod, _
                             m_frm.MyP8Client, _
                             strSQL, _
                             pBar, _
@@ -347,7 +347,7 @@ ErrorHand:
         strSQL = "select 'WL','往来核算'"
 
         If Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.CW_ZW_XMTYPE, _
+                                            clsExportTran.eExportFileType.iExportProjectType, _
                                             m_frm.MyP8Client, _
                                             strSQL, _
                                             pBar, _
@@ -377,7 +377,7 @@ ErrorHand:
                 "from CW_ZL_KM where NF='" & CurYear & "' and KMBM<>'700' order by 1"
 
         If Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.CW_ZL_KM, _
+                                            clsExportTran.eExportFileType.iExportAccount, _
                                             m_frm.MyP8Client, _
                                             strSQL, _
                                             pBar, _
@@ -405,7 +405,7 @@ ErrorHand:
             "a.KMBM like b.KMBM+'%' where a.PZLX_DM is null and a.NF='" & CurYear & "' group by b.KMBM order by 1"
 
             If Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.CW_ZW_YE, _
+                                            clsExportTran.eExportFileType.iExportGLBal, _
                                             m_frm.MyP8Client, _
                                             strSQL, _
                                             pBar, _
@@ -433,7 +433,7 @@ ErrorHand:
                 ' 3 to 5 it is False, True, True, and every pass writes to the same CW_ZW_YE file
                 ' type.
                 If Not mExportClass.xExport_ToFile(sExportPath, _
-                                                clsExportTran.eExportFileType.CW_ZW_YE, _
+                                                clsExportTran.eExportFileType.iExportGLBal, _
                                                 m_frm.MyP8Client, _
                                                 strSQL, _
                                                 pBar, _
@@ -463,7 +463,7 @@ ErrorHand:
                     " order by 3,4,5"
 
         If Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.CW_ZW_PZ, _
+                                            clsExportTran.eExportFileType.iExportGLVoucher, _
                                             m_frm.MyP8Client, _
                                             strSQL, _
                                             pBar, _

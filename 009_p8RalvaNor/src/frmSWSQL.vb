@@ -17,10 +17,10 @@ Public Class frmSWSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
         '识别文件类型
-        mFormInfo.eCollectType = clsComm.eCollectType.eCollectType_Sql
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDataBaseType_ACCESS, 1}
-        m_DataBaseType = DBExpand.eDataBaseType.eDataBaseType_ACCESS
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access, 1}
+        m_DataBaseType = DBExpand.eDataBaseType.eDB_Access
         '账套
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "SWConfig.ini"
@@ -49,7 +49,7 @@ ErrHand:
         If Not OnCheckInput() Then Exit Function
         ' The progress bar must exist before GetNode, because every export step calls pAvi.xStoped
         ' and pAvi.xAddStep.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eProgressBar_OnlyPrecent, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi '将进度条传给框架
         Dim clsStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(clsStep.OnGetSetp, 0)
@@ -208,7 +208,7 @@ ErrHand:
         drAcct = vAcct.NewRow
         ' The account number is the first five characters of the database name. For example,
         ' "ABCDEFG" gives "ABCDE".
-        drAcct("ZtBh") = Left(sDBName, 5)
+        drAcct("ZtBh") = Strings.Left(sDBName, 5)
         drAcct("ZtName") = sDBName
         drAcct("Database") = sDBName
         drAcct("ServerName") = cobServer.Text
@@ -224,7 +224,7 @@ ErrHand:
     Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         MyBase.OnLoadYear(0, 0)
         Dim vYear As Object, i As Long, sSql As String
-        If m_DataBaseType = DBExpand.eDataBaseType.eDataBaseType_SQLSERVER Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             If bolConWithServer = True Then
                 m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, sDBName, cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
             Else
@@ -246,7 +246,7 @@ ErrHand:
             While sFile <> ""
                 If System.IO.File.Exists(sDBName & "\" & sFile) And Len(sFile) > 9 Then
                     ReDim Preserve vYear(0, i)
-                    vYear(0, i) = Right(clsComm.xGetFileNameWOExt(sFile), 4)
+                    vYear(0, i) = Strings.Right(clsComm.xGetFileNameWOExt(sFile), 4)
                     i = i + 1
                 End If
                 sFile = Dir()
@@ -254,7 +254,7 @@ ErrHand:
         End If
         ' i counts the years found. Zero means no year table or file exists, and the message below
         ' is shown instead.
-        If i > 0 Then iStartYear = clsComm.xFormat(vYear(0, 0), clsComm.iDataFormat.eDataFormat_Long, Nothing, 0) : iEndYear = clsComm.xFormat(vYear(1, 0), clsComm.iDataFormat.eDataFormat_Long, Nothing, 0) : MyBase.OnLoadYear(iStartYear, iEndYear)
+        If i > 0 Then iStartYear = clsComm.xFormat(vYear(0, 0), clsComm.iDataFormat.iInteger, Nothing, 0) : iEndYear = clsComm.xFormat(vYear(1, 0), clsComm.iDataFormat.iInteger, Nothing, 0) : MyBase.OnLoadYear(iStartYear, iEndYear)
         If i <= 0 Then ModPub.MsgBox("该帐套年度信息已经丢失!", MsgBoxStyle.Critical, "")
     End Function
     Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
@@ -285,7 +285,7 @@ ErrHand:
         OnTranPeriod = False
         sSql = ""
         ' Periods are written as a yearly layout of 12 periods for CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.eYear, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -297,7 +297,7 @@ ErrHand:
         ' account, balance and voucher exports that pass it.
         iMaxProjectCount = 0
         sSql = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -307,7 +307,7 @@ ErrHand:
         Dim sSql As String = ""
         OnTranProject = False
         sSql = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -331,7 +331,7 @@ ErrHand:
         sSql += ",case when (select min(c.subjectcode0) from " & fn_TBName("ZWXTKM" & CurYear, "c") & " where replace(c.subjectcode0,' ','') like replace(a.subjectcode0,' ','')+ '%' and len(c.subjectcode0) > len(a.subjectcode0))<>'' then 0 else 1 end"
         sSql += " from " & fn_TBName("ZWXTKM" & CurYear, "a") & ""
         sSql += " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eExportAccountEx, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -344,7 +344,7 @@ ErrHand:
             For i = BegPeriod To EndPeriod
                 sSql = ""
                 '期初可以任意导出
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, i <> BegPeriod, 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, i <> BegPeriod, 1, "") Then Exit Function
             Next
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -360,7 +360,7 @@ ErrHand:
             ' Only the balance rows for the first selected period are read.
             sSql += " where month0=" & BegPeriod & ""
             sSql += " order by 1,2"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -387,7 +387,7 @@ ErrHand:
         ' Sorted by voucher time, month and voucher number. The fourth column is a constant, so it
         ' does not change the order.
         sSql += " order by 2,3,4,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True
@@ -407,19 +407,19 @@ ErrHand:
         pAvi.xAddStep()
         ' Each table is exported only when business data is chosen and that file type is selected.
         ' Results of the steps are ignored, so one failed step does not stop the ones after it.
-        If iExportInfo.Contains(clsComm.eExportInfo.eBusinessData) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
             '期间表导出
-            If CheckExportFile(clsExportTran.eExportFileType.eExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
             '项目类型表导出
-            If CheckExportFile(clsExportTran.eExportFileType.eExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
             '项目
-            If CheckExportFile(clsExportTran.eExportFileType.eExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
             '账户表导出
-            If CheckExportFile(clsExportTran.eExportFileType.eExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
             '科目余额表
-            If CheckExportFile(clsExportTran.eExportFileType.eExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
             '账务明细表导出
-            If CheckExportFile(clsExportTran.eExportFileType.eExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         Return True

@@ -22,7 +22,7 @@ Public Class frmSYAcc
         ' base picks up the settings.
         MyBase.OnP8Start(Nothing)
         '这里进行参数赋值，将父窗体的变量赋值给子窗体
-        mFormInfo.eCollectType = commLib.clsComm.eCollectType.财务账
+        mFormInfo.eCollectType = commLib.clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = New Integer() {1}
         mFormInfo.IntArrDataBaseType = New Integer() {0}
         mFormInfo.DataUsePath = False
@@ -143,7 +143,7 @@ L0:
         vGLTable = Nothing
         m_sFile = sFile
 
-        If mFormInfo.eCollectStyle = commLib.clsComm.eCollectStyle.账套 Then
+        If mFormInfo.eCollectStyle = commLib.clsComm.eCollectStyle.eAcct Then
             vGLTable = OnLoadAcctFile(sFile)
         Else
             vGLTable = OnLoadDataFile(sFile)
@@ -189,7 +189,7 @@ L0:
         '检查输入参数
         If Me.OnCheckInput = False Then Exit Function
 
-        pAvi = New CommLib.clsProgress(commLib.clsProgress.iProgressBarType.账多帐, Me)
+        pAvi = New CommLib.clsProgress(commLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim mStep As New p8Form.clsProStep(Me)     '获取总步数
@@ -231,7 +231,7 @@ L0:
         End If
         Call pAvi.xAddStep()
 
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.帐务) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(101) Then OnTranPeriod()
             ' The project count is reset on every run before the exports that pass it along.
             iMaxProjectCount = 0
@@ -258,7 +258,7 @@ L0:
 
         '转换期间表
         If mExportClass.xExportPeriod(sExportPath, _
-                    CommLib.clsComm.ePeriodType.年度对应, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+                    CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
         ' When the user stops the run, the function returns False and the step is not counted.
@@ -340,7 +340,7 @@ L1:
             sSql += "LEFT JOIN AAcct b ON a.SAcctID=b.SAcctID "
             ' Only the month 1 row in RMB is read here, so this branch exports opening balances
             ' without period activity.
-            sSql = sSql & "WHERE SPeriodYear=" & commLib.clsComm.xFormat(CurYear, commLib.clsComm.iDataFormat.数值, Nothing, 0) & " AND SPeriodMonth=1 AND SCyID='RMB' "
+            sSql = sSql & "WHERE SPeriodYear=" & commLib.clsComm.xFormat(CurYear, commLib.clsComm.iDataFormat.iInteger, Nothing, 0) & " AND SPeriodMonth=1 AND SCyID='RMB' "
             sSql += "ORDER BY 1"
             If mExportClass.xExport_ToFile(sExportPath, 105, _
                 mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then
@@ -362,8 +362,8 @@ L1:
                 sSql += "0 "
                 sSql += "FROM ABal a "
                 sSql += "LEFT JOIN AAcct b ON a.SAcctID=b.SAcctID "
-                sSql = sSql & "WHERE SCyID='RMB' AND SPeriodYear=" & commLib.clsComm.xFormat(CurYear, commLib.clsComm.iDataFormat.数值, Nothing, 0) & _
-                    " AND SPeriodMonth=" & commLib.clsComm.xFormat(i, commLib.clsComm.iDataFormat.数值, Nothing, 0) & " ORDER BY 1"
+                sSql = sSql & "WHERE SCyID='RMB' AND SPeriodYear=" & commLib.clsComm.xFormat(CurYear, commLib.clsComm.iDataFormat.iInteger, Nothing, 0) & _
+                    " AND SPeriodMonth=" & commLib.clsComm.xFormat(i, commLib.clsComm.iDataFormat.iInteger, Nothing, 0) & " ORDER BY 1"
 
                 If mExportClass.xExport_ToFile(sExportPath, 105, _
                     mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") = False Then
@@ -399,9 +399,9 @@ L1:
         sSql += "FROM AVch "
         ' The third and fifth columns are period and voucher number; the fourth is the constant
         ' 'JZ'. Ordering on them keeps each voucher's lines together within its period.
-        sSql = sSql & "WHERE SPeriodYear=" & commLib.clsComm.xFormat(CurYear, commLib.clsComm.iDataFormat.数值, Nothing, 0) & " AND SPeriodMonth BETWEEN " & _
-            commLib.clsComm.xFormat(BegPeriod, commLib.clsComm.iDataFormat.数值, Nothing, 0) & " AND " & _
-            commLib.clsComm.xFormat(EndPeriod, commLib.clsComm.iDataFormat.数值, Nothing, 0) & " ORDER BY 3,4,5"
+        sSql = sSql & "WHERE SPeriodYear=" & commLib.clsComm.xFormat(CurYear, commLib.clsComm.iDataFormat.iInteger, Nothing, 0) & " AND SPeriodMonth BETWEEN " & _
+            commLib.clsComm.xFormat(BegPeriod, commLib.clsComm.iDataFormat.iInteger, Nothing, 0) & " AND " & _
+            commLib.clsComm.xFormat(EndPeriod, commLib.clsComm.iDataFormat.iInteger, Nothing, 0) & " ORDER BY 3,4,5"
         If mExportClass.xExport_ToFile(sExportPath, 106, _
             mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function

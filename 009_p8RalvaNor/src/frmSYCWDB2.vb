@@ -31,10 +31,10 @@ Public Class frmSYCWDB2
     ''' </summary>
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.p8会计本位币
-        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.凭证库}
-        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.SQLServer}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQLServer
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -59,7 +59,7 @@ err_:
         mFormInfo.MyP8Client.ConnectionString = sConn
         mFormInfo.MyP8Client.CommandText = sSql
         ' Only the first database holding BBDW is used, and only its first column is read.
-        Dim t1 As DataTable = xSQL_FindDB(CommLib.DBExpand.eDataBaseType.Sybase, mFormInfo.MyP8Client, "BBDW", 0)(0)
+        Dim t1 As DataTable = xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_Sybase, mFormInfo.MyP8Client, "BBDW", 0)(0)
         If t1 Is Nothing OrElse t1.Rows.Count = 0 Then
             CommLib.ModPub.MsgBox("无苏源财务帐套！", MsgBoxStyle.Information, "")
             Exit Function
@@ -103,7 +103,7 @@ err_:
         OnLoadAcctMore = CurDataT
         Dim sConn As String
         sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
-        CurDataT = xSQL_FindDB(CommLib.DBExpand.eDataBaseType.Sybase, mFormInfo.MyP8Client, "BBDW", 0)(0)
+        CurDataT = xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_Sybase, mFormInfo.MyP8Client, "BBDW", 0)(0)
         If CurDataT Is Nothing Or CurDataT.Rows.Count = 0 Then
             CommLib.ModPub.MsgBox("无苏源财务帐套！", MsgBoxStyle.Information, "")
             Exit Function
@@ -149,8 +149,8 @@ errLine:
             CommLib.ModPub.MsgBox("该帐套年度信息已经丢失！", MsgBoxStyle.Information, "")
         Else
             InDataT = mFormInfo.MyP8Client.GetDataTable
-            iEYear = CommLib.clsComm.xFormat(CurDataT.Rows(0)(0), CommLib.clsComm.iDataFormat.整数, Nothing, 0)
-            iSYear = CommLib.clsComm.xFormat(CurDataT.Rows(0)(1), CommLib.clsComm.iDataFormat.整数, Nothing, 0)
+            iEYear = CommLib.clsComm.xFormat(CurDataT.Rows(0)(0), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+            iSYear = CommLib.clsComm.xFormat(CurDataT.Rows(0)(1), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
             MyBase.OnLoadYear(iSYear, iEYear)
         End If
     End Function
@@ -169,9 +169,9 @@ errLine:
     Public Overrides Sub OnLoadTree(ByVal vData As Object)
         Dim CurDataT As DataTable
         ' Only these two load types fill the tree. Any other type leaves it empty.
-        If m_eLoadType = p8Form.frmP8Form.eLoadType.萨普 Then
+        If m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             CurDataT = OnLoadAcct()
-        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.萨普多加加 Then
+        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             CurDataT = OnLoadAcctMore()
         Else
             CurDataT = Nothing
@@ -217,7 +217,7 @@ errLine:
     Public Overrides Function OnTranProc() As Boolean
         If Not Me.OnCheckInput() Then Exit Function
         Me.EnableTranStatus(False)
-        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.Modeless, SysProgress.AviType.FileCopy)
+        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.iLeft_Right Or SysProgress.FormStyle.iShowTime Or SysProgress.FormStyle.iShowProg Or SysProgress.FormStyle.iShowStop Or SysProgress.FormStyle.iShowStep, SysProgress.AviType.iCopy)
 
         ' Both handlers are attached before RunWorkerAsync so that no event is missed.
         AddHandler TranPgr.DoWork, AddressOf WorkProc
@@ -276,13 +276,13 @@ errLine:
 
         ' Steps run in this fixed order, each only when its file type was selected. A step
         ' returning False does not stop the later ones or OnExportOK.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.凭证库) Then
-            If CheckExportFile(clsExportTran.eExportFileType.期间表) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.项目类别表) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.项目表) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.科目表) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.科目余额表) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.凭证表) Then OnTranGLVoucher()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -292,7 +292,7 @@ errLine:
         Dim sSql As String = ""
         OnTranPeriod = False
         ' Always writes 12 natural-month periods, whatever range was selected.
-        If Not mExportClass.xExportPeriod(Me.sExportPath, CommLib.clsComm.ePeriodType.自然月, 12, 0, CurYear, Me.TranPgr, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(Me.sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, Me.TranPgr, mFormInfo.MyP8Client) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         OnTranPeriod = True
@@ -302,7 +302,7 @@ errLine:
         ' Reset here; the account, balance and voucher exports pass this value on.
         iMaxProjectCount = 0
         OnTranProjectType = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目类别表, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         OnTranProjectType = True
@@ -310,7 +310,7 @@ errLine:
     Private Function OnTranProject() As Boolean
         Dim sSql As String = ""
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目表, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         OnTranProject = True
@@ -328,7 +328,7 @@ errLine:
         sSql &= " FROM T_KMBM "
         sSql &= " where zhtbm='" & Replace(vAcct(0).ToString, "'", "''") & "'"
         sSql &= " Order By 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目表, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         OnTranAccount = True
@@ -354,7 +354,7 @@ errLine:
                 sSql &= " and 代码 is not null"
                 sSql &= " ORDER BY 1"
                 ' The first month creates the file; each later month is appended to it.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额表, mFormInfo.MyP8Client, sSql, TranPgr, (j > BegPeriod), 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, TranPgr, (j > BegPeriod), 1, "") Then Exit Function
                 If TranPgr.Stoped Then Exit Function
             Next
         Else
@@ -375,7 +375,7 @@ errLine:
             sSql &= " and b.mx='1'"
             sSql &= " group by b.kmbm"
             sSql &= " ORDER BY b.kmbm"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额表, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") Then Exit Function
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
         End If
@@ -408,14 +408,14 @@ errLine:
         sSql &= " and b.yue >= " & BegPeriod & " and b.yue <= " & EndPeriod & ""
         ' Sorting by month, voucher type and voucher id keeps the lines of one voucher together.
         sSql &= " ORDER BY 3,4,5 "
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证表, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         OnTranGLVoucher = True
     End Function
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         ' Only Oracle prefixes the table with mDBName. Other types use the bare name.
-        If mFormInfo.eDataBaseType = eDataBaseType.Oracle Then
+        If mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle Then
             fn_TBName = mDBName & "." & sTableName
         Else
             fn_TBName = sTableName

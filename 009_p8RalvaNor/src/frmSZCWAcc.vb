@@ -22,7 +22,7 @@ Public Class frmSZCWAcc
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.ACCESS
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access
 
     Dim iExportInfo As ArrayList = mArrExportInfo
 
@@ -33,7 +33,7 @@ Public Class frmSZCWAcc
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.新平台
+        mFormInfo.eCollectType = eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = New Integer(0) {1}
         mFormInfo.IntArrDataBaseType = New Integer(0) {0}
 
@@ -152,7 +152,7 @@ Public Overrides Function OnLoadPeriod(ByVal arrPeriod As ArrayList) As Boolean
     Sql = "select distinct month"
     Sql = Sql & " From pzGL "
     Sql = Sql & " where "
-    Sql = Sql & " year=" & xFormat(CurYear, iDataFormat.iInt, Nothing, 0)      '区分账套
+    Sql = Sql & " year=" & xFormat(CurYear, iDataFormat.iInteger, Nothing, 0)      '区分账套
 
 
     ' Reset before the query so the periods come from the selected account.
@@ -262,7 +262,7 @@ End Function
         If Not MyBase.OnCheckInput Then Exit Function
 
         '提取需要抓取的数据
-        pAvi = New CommLib.clsProgress((CommLib.clsProgress.iProgressBarType.Balanced), Me)
+        pAvi = New CommLib.clsProgress((CommLib.clsProgress.iProgressBarType.iOneBar), Me)
         '设置进度条的值
         mFormInfo.TranPgr = pAvi
         Dim pStep As New p8Form.clsProStep(Me)
@@ -301,17 +301,17 @@ End Function
 
 
         '初始数据采集包
-        If iExportInfo.Contains(eExportInfo.数据采集包) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             ' The results of these exports are not checked, so later files are still attempted
             ' after one returns False.
-            If CheckExportFile(eExportFileType.期间) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
             ' OnTranProjectType resets iMaxProjectCount to 0, and every later export passes it on,
             ' so it must run before them.
-            If CheckExportFile(eExportFileType.项目类别) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.项目主文件) Then OnTranProject()
-            If CheckExportFile(eExportFileType.会计科目文件) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.总账科目余额表) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.总账凭证) Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
         End If
 
@@ -326,7 +326,7 @@ End Function
     Private Function OnTranPeriod() As Boolean
         Dim sSql As String = ""
         OnTranPeriod = False
-        If mExportClass.xExportPeriod(sExportPath, ePeriodType.年, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
 
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
@@ -339,7 +339,7 @@ End Function
         Dim sSql As String = ""
         OnTranProjectType = False
         iMaxProjectCount = 0
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.项目类别, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then Exit Function
 
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
@@ -353,7 +353,7 @@ End Function
 
         Dim sSql As String = ""
         OnTranProject = False
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.项目主文件, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
@@ -375,7 +375,7 @@ End Function
         sSql = "select dm,mc,mid(dm,1,1),iif(fx=0,1,-1),0  "
         sSql = sSql & " from kjkmGL  order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.会计科目文件, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
@@ -413,7 +413,7 @@ End Function
 
                 ' This flag is False only for the first period and True for each later one, all
                 ' into the same file.
-                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.总账科目余额表, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") = False Then Exit Function
 
                 If pAvi.xStoped() Then Exit Function
             Next
@@ -422,7 +422,7 @@ End Function
             sSql = " select kjdm,je "
             sSql = sSql & ",0 from yeGL "
             sSql = sSql & " where year=" & CurYear & " and month =1  order by 1"
-            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.总账科目余额表, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
             If pAvi.xStoped() Then Exit Function
             pAvi.xAddStep()
         End If
@@ -443,7 +443,7 @@ End Function
         ' BETWEEN includes both the start and end periods.
         sSql = sSql & " pzGL where year=" & CurYear & " and month between " & BegPeriod & " and " & EndPeriod
         sSql = sSql & " order by 2,3,4,5"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.总账凭证, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()

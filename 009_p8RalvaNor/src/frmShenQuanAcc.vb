@@ -36,9 +36,9 @@ Public Class frmShenQuanAcc : Inherits p8Form.frmP8Form
     Dim SubConn As String = ""
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.账套备份
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.都导出}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.Access}
+        mFormInfo.eCollectType = eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_Access}
 
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "ZT.MDB"
@@ -249,7 +249,7 @@ errHand:
 
         ' An empty BeginUseDate leaves the scan starting at year 0, which normally finds nothing.
         If BeginUseDate <> "" Then
-            i = Year(xFormat(BeginUseDate, iDataFormat.日期))
+            i = Year(xFormat(BeginUseDate, iDataFormat.iDate))
         End If
 
 
@@ -311,7 +311,7 @@ errHand:
         TVItems.Nodes.Clear()
         Dim dt As DataTable = Nothing
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = eCollectStyle.按帐套存放 Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             dt = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             dt = OnLoadDataFile(CStr(sFile))
@@ -392,7 +392,7 @@ errHand:
     End Function
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.进度条形式显示, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim cStep As New clsProStep(Me)
         pAvi.xSetProgressStep(cStep.OnGetSetp)
@@ -423,15 +423,15 @@ errHand:
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, (EndPeriod - BegPeriod + 1), CurYear, BegPeriod, EndPeriod) = False Then Exit Function
         pAvi.xAddStep()
         ' Nothing below runs unless the account information option is selected.
-        If iExportInfo.Contains(eExportInfo.科目信息) Then
-            If CheckExportFile(eExportFileType.Period) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.ProjectType) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.Project) Then OnTranProject()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
 
 
-            If CheckExportFile(eExportFileType.Account) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.GLBal) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.Voucher) Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -442,7 +442,7 @@ errHand:
         Dim sSql As String = ""
         OnTranPeriod = False
         ' Periods are exported as twelve single-month periods for CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, ClsComm.ePeriodType.单月制期间, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, ClsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -458,7 +458,7 @@ errHand:
         sSql = "SELECT distinct 'C'"
         sSql = sSql & ",'往来单位'"
         sSql = sSql & " FROM l_subject"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -480,7 +480,7 @@ errHand:
 
         ' Counterparties are read from funds.mdb, not from the set's ly.mdb.
         mFormInfo.MyP8Client.ConnectionString = SubConn
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Project, mFormInfo.MyP8Client, sSql, pAvi, False, 1) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -521,7 +521,7 @@ errHand:
 
 
         sSql = sSql & " Order By subjectNumber "
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Account, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -573,7 +573,7 @@ errHand:
                 sSql = sSql & vbCrLf & " GROUP BY  CODE order by 1"
                 ' Only the first period creates the file; every later period appends (j >
                 ' BegPeriod).
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, j > BegPeriod, 1) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, j > BegPeriod, 1) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -587,7 +587,7 @@ errHand:
             sSql = sSql & " and m.isUse=1"
             sSql = sSql & " Group BY z.subjectNumber"
             sSql = sSql & " ORDER BY z.subjectNumber"
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
             If SubConn <> "" Then
@@ -608,7 +608,7 @@ errHand:
                 ' This query runs against funds.mdb; the connection is switched back to m_sConn
                 ' once it finishes.
                 mFormInfo.MyP8Client.ConnectionString = SubConn
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, True, iMaxProjectCount) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, True, iMaxProjectCount) Then Exit Function
                 If pAvi.xStoped Then Exit Function
                 pAvi.xAddStep()
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
@@ -634,7 +634,7 @@ errHand:
                 sSql = sSql & " Group BY p.subjectNumber,p.acceptNumber,p.payNumber"
             Next
             If sSql <> "" Then
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, True, iMaxProjectCount) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, True, iMaxProjectCount) Then Exit Function
             End If
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -674,7 +674,7 @@ errHand:
             sSql = sSql & " FROM l_pz" & j & " p"
         Next
         sSql = sSql & " Order by 2,4,5,16"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Voucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

@@ -14,7 +14,7 @@ Public Class frmShenQuanSQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eSQLServer
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo '导出哪些文件
     Dim iMaxProjectCount As Integer
     Dim vItem As DataTable
@@ -32,7 +32,7 @@ Public Class frmShenQuanSQL
         '开始
         MyBase.OnP8Start(Nothing)
         ' These settings are filled in before the second base call so that call receives them.
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eSerialFile
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {1}
         mFormInfo.IntArrDataBaseType = New Integer() {1}
         MyBase.OnP8Start(mFormInfo)
@@ -46,19 +46,19 @@ Public Class frmShenQuanSQL
         Dim arr(-1) As String
         Dim arr2(-1) As String
         '^key true   没有子键  false有子键
-        arr = CommLib.clsReg.RegEnumKey(CommLib.clsReg.eHKEY_Area.HKEY_IDL, "Software\吉联商软", "")
+        arr = CommLib.clsReg.RegEnumKey(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "Software\吉联商软", "")
         If arr.Length > 0 Then
             For i As Integer = 0 To arr.Length - 1
                 '神犬ERP3.*
                 Dim sName As String = arr(i)
                 If sName Like "神犬ERP3.*" Then
                     '安装目录
-                    arr2 = CommLib.clsReg.RegEnumKey(CommLib.clsReg.eHKEY_Area.HKEY_IDL, "Software\吉联商软\" & sName, "")
+                    arr2 = CommLib.clsReg.RegEnumKey(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "Software\吉联商软\" & sName, "")
                     If arr2.Length > 0 Then
                         For j As Integer = 0 To arr2.Length - 1
                             ' Every install subkey with a FilePath value adds an entry.
                             ' cobServer.Text and mAcctFile end up holding the last one found.
-                            sPara = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_IDL, "Software\吉联商软\" & sName & "\" & arr2(j), "FilePath", "")
+                            sPara = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "Software\吉联商软\" & sName & "\" & arr2(j), "FilePath", "")
                             If sPara <> "" Then
                                 mFormInfo.mAcctFile = sPara
                                 cobServer.Text = sPara
@@ -338,9 +338,9 @@ L0:
         TVItems.Nodes.Clear()
 
         Dim vItemData As DataTable = Nothing
-        If m_eLoadType = eLoadType.eSingleClass Then
+        If m_eLoadType = eLoadType.Acct Then
             vItemData = OnLoadAcct()
-        ElseIf m_eLoadType = eLoadType.eMultiClass Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             vItemData = OnLoadAcctMore()
         End If
         ' If m_eLoadType is neither mode, vItemData is Nothing and the error handler shows the
@@ -469,19 +469,19 @@ L0:
 
         ' All table exports run only when eCurInfo is chosen. Each one is then gated by its own
         ' file type and they run in this order.
-        If iExportInfo.Contains(eExportInfo.eCurInfo) = True Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) = True Then
             '期间表
-            If CheckExportFile(eExportFileType.ePeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
             '核算类型信息
-            If CheckExportFile(eExportFileType.eItemType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
             '核算信息
-            If CheckExportFile(eExportFileType.eItem) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
             '科目字典
-            If CheckExportFile(eExportFileType.eAcct) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
             '科目余额表
-            If CheckExportFile(eExportFileType.eBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
             '凭证 
-            If CheckExportFile(eExportFileType.eVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -494,7 +494,7 @@ L0:
 
         OnTranPeriod = False
         ' The period table is written as 12 periods for CurYear.
-        If mExportClass.xExportPeriod(sExportPath, ePeriodType.eYearType, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
         Else
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -510,7 +510,7 @@ L0:
         ' this value.
         iMaxProjectCount = 0
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eItemType, mFormInfo.MyP8Client, sSql, pAvi, False, 1) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1) = False Then
         Else
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -521,7 +521,7 @@ L0:
         Dim sSql As String = ""
         OnTranProject = False
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eItem, mFormInfo.MyP8Client, sSql, pAvi, False, 1) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1) = False Then
         Else
             If pAvi.xStoped() Then Exit Function
             pAvi.xAddStep()
@@ -547,7 +547,7 @@ L0:
         sSql = sSql & ",l_IsDetail"
         sSql = sSql & " FROM TA_Subject "
         sSql = sSql & " Order By 1"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eAcct, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then
         Else
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -611,7 +611,7 @@ L0:
                 sSql = sSql & " Order by 1"
                 ' The fifth argument is False only for the first period of the range and True for
                 ' each later one.
-                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1) = False Then
+                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1) = False Then
                     Exit Function
                 Else
                     If pAvi.xStoped Then Exit Function
@@ -635,7 +635,7 @@ L0:
             sSql = sSql & " group by l_subjectID"
             sSql = sSql & " ) b on b.l_subjectID = a.l_SubjectID"
             sSql = sSql & " order by 1"
-            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then
+            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then
                 Exit Function
             Else
                 If pAvi.xStoped Then Exit Function
@@ -680,7 +680,7 @@ L0:
         ' together in detail ID order.
         sSql = sSql & " order by 1,15"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then
         Else
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()

@@ -42,13 +42,13 @@ Public Class frmSuperStarSQL
         ' mFormInfo.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.ctTable
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
 
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.Sql2000}
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.AcctFile}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
 
         ''默认数据库为SQL Server
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.Sql2000
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
 
         ' Kept in a field because the account lists stamp it into the DBType of each row.
         m_DataBaseType = mFormInfo.eDataBaseType
@@ -182,15 +182,15 @@ EndProc:
         For iCount = 0 To dt.Rows.Count - 1
             ' Rows without fEntCode are skipped. Source columns by position: 1 fAccountCode, 3
             ' fEntName, 4 the display text, 5 fDataBase.
-            If clsComm.xFormat(dt.Rows(iCount).Item(0), clsComm.iDataFormat.String_Type, Nothing, 0) <> "" Then
+            If clsComm.xFormat(dt.Rows(iCount).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 vRow = vDt.NewRow()
-                vRow("ZtBh") = clsComm.xFormat(dt.Rows(iCount).Item(1), clsComm.iDataFormat.String_Type, Nothing, 0)
-                vRow("ZtName") = clsComm.xFormat(dt.Rows(iCount).Item(4), clsComm.iDataFormat.String_Type, Nothing, 0)
-                vRow("Database") = clsComm.xFormat(dt.Rows(iCount).Item(5), clsComm.iDataFormat.String_Type, Nothing, 0)
+                vRow("ZtBh") = clsComm.xFormat(dt.Rows(iCount).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
+                vRow("ZtName") = clsComm.xFormat(dt.Rows(iCount).Item(4), clsComm.iDataFormat.iString, Nothing, 0)
+                vRow("Database") = clsComm.xFormat(dt.Rows(iCount).Item(5), clsComm.iDataFormat.iString, Nothing, 0)
                 vRow("ServerName") = mFormInfo.AcctServer
                 vRow("DBType") = m_DataBaseType
-                vRow("DispName") = clsComm.xFormat(dt.Rows(iCount).Item(4), clsComm.iDataFormat.String_Type, Nothing, 0)
-                vRow("CustName") = clsComm.xFormat(dt.Rows(iCount).Item(3), clsComm.iDataFormat.String_Type, Nothing, 0)
+                vRow("DispName") = clsComm.xFormat(dt.Rows(iCount).Item(4), clsComm.iDataFormat.iString, Nothing, 0)
+                vRow("CustName") = clsComm.xFormat(dt.Rows(iCount).Item(3), clsComm.iDataFormat.iString, Nothing, 0)
                 vDt.Rows.Add(vRow)
             End If
         Next
@@ -260,12 +260,12 @@ EndProc:
                 End If
                 ' Quotes the database name as a string literal by doubling single quotes, e.g. a'b
                 ' becomes 'a''b'.
-                sRetSQL = sRetSQL & " select '" & Replace(CStr(clsComm.xFormat(dtHaveZtInfo.Rows(iDb).Item(0), clsComm.iDataFormat.String_Type, Nothing, 0)), "'", "''") & "' n1"
-                sRetSQL = sRetSQL & ",'" & Replace(CStr(clsComm.xFormat(dtHaveZtInfo.Rows(iDb).Item(0), clsComm.iDataFormat.String_Type, Nothing, 0)), "'", "''") & "' n2"
-                sRetSQL = sRetSQL & ",'" & Replace(CStr(clsComm.xFormat(dtHaveZtInfo.Rows(iDb).Item(0), clsComm.iDataFormat.String_Type, Nothing, 0)), "'", "''") & "' n3"
+                sRetSQL = sRetSQL & " select '" & Replace(CStr(clsComm.xFormat(dtHaveZtInfo.Rows(iDb).Item(0), clsComm.iDataFormat.iString, Nothing, 0)), "'", "''") & "' n1"
+                sRetSQL = sRetSQL & ",'" & Replace(CStr(clsComm.xFormat(dtHaveZtInfo.Rows(iDb).Item(0), clsComm.iDataFormat.iString, Nothing, 0)), "'", "''") & "' n2"
+                sRetSQL = sRetSQL & ",'" & Replace(CStr(clsComm.xFormat(dtHaveZtInfo.Rows(iDb).Item(0), clsComm.iDataFormat.iString, Nothing, 0)), "'", "''") & "' n3"
                 ' Brackets the name as an identifier by doubling closing brackets, e.g. x]y
                 ' becomes [x]]y].
-                sRetSQL = sRetSQL & " from [" & Replace(CStr(clsComm.xFormat(dtHaveZtInfo.Rows(iDb).Item(0), clsComm.iDataFormat.String_Type, Nothing, 0)), "]", "]]") & "].dbo.sysobjects "
+                sRetSQL = sRetSQL & " from [" & Replace(CStr(clsComm.xFormat(dtHaveZtInfo.Rows(iDb).Item(0), clsComm.iDataFormat.iString, Nothing, 0)), "]", "]]") & "].dbo.sysobjects "
                 sRetSQL = sRetSQL & " where upper(name) ='g_VoucherList' and type ='U'"
             Next
 
@@ -298,18 +298,18 @@ EndProc:
         Dim vRow As DataRow
         Dim iCount As Integer
         For iCount = 0 To dt.Rows.Count - 1
-            If clsComm.xFormat(dt.Rows(iCount).Item(0), clsComm.iDataFormat.String_Type, Nothing, 0) <> "" Then
+            If clsComm.xFormat(dt.Rows(iCount).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 vRow = vDt.NewRow()
                 ' The number is the row position in the result, e.g. the third row gets "003" and
                 ' displays as "003|name". A row skipped for an empty name still uses up its
                 ' number.
                 vRow("ZtBh") = Format(iCount + 1, "000")
-                vRow("ZtName") = clsComm.xFormat(dt.Rows(iCount).Item(0), clsComm.iDataFormat.String_Type, Nothing, 0)
-                vRow("Database") = clsComm.xFormat(dt.Rows(iCount).Item(0), clsComm.iDataFormat.String_Type, Nothing, 0)
+                vRow("ZtName") = clsComm.xFormat(dt.Rows(iCount).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                vRow("Database") = clsComm.xFormat(dt.Rows(iCount).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 vRow("ServerName") = MyBase.cobServer.Text
                 vRow("DBType") = m_DataBaseType
-                vRow("DispName") = Format(iCount + 1, "000") & "|" & clsComm.xFormat(dt.Rows(iCount).Item(0), clsComm.iDataFormat.String_Type, Nothing, 0)
-                vRow("CustName") = clsComm.xFormat(dt.Rows(iCount).Item(0), clsComm.iDataFormat.String_Type, Nothing, 0)
+                vRow("DispName") = Format(iCount + 1, "000") & "|" & clsComm.xFormat(dt.Rows(iCount).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                vRow("CustName") = clsComm.xFormat(dt.Rows(iCount).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 vDt.Rows.Add(vRow)
             End If
 
@@ -414,9 +414,9 @@ EndProc:
         TVItems.Nodes.Clear()
 
         Dim dtAcct As DataTable = Nothing
-        If m_eLoadType = frmP8Form.eLoadType.ltSingleAcct Then
+        If m_eLoadType = frmP8Form.eLoadType.Acct Then
             dtAcct = OnLoadAcct()
-        ElseIf m_eLoadType = frmP8Form.eLoadType.ltMoreAcct Then
+        ElseIf m_eLoadType = frmP8Form.eLoadType.AcctMore Then
             dtAcct = OnLoadAcctMore()
         End If
 
@@ -522,7 +522,7 @@ ENbdProc:
     ''' <remarks></remarks>
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput() Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.NetFrom, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim proStep As clsProStep = New clsProStep(Me)
         pAvi.xSetProgressStep(proStep.OnGetSetp, 0)
@@ -559,15 +559,15 @@ ENbdProc:
         pAvi.xAddStep()
 
 
-        If iExportInfo.Contains(clsComm.eExportInfo.AcctFile) Then
-            If CheckExportFile(clsExportTran.eExportFileType.pPeriod) Then OnTranPeriod()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
             ' Must stay before the account, balance and voucher exports, because OnTranProjectType
             ' sets the iMaxProjectCount they use.
-            If CheckExportFile(clsExportTran.eExportFileType.pProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.pProject) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.pAccount) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.pGLBal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.pGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -585,7 +585,7 @@ ENbdProc:
         strSQL &= " From s_Period "
         strSQL &= " Order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.pPeriod, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then Exit Function
 
         ' Stopping is checked after the file is written and before xAddStep, so a stopped run
         ' neither advances the progress nor returns True.
@@ -611,7 +611,7 @@ ENbdProc:
         strSQL &= " FROM p_Class"
         strSQL &= " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.pProjectType, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then
             Exit Function
         End If
@@ -633,7 +633,7 @@ ENbdProc:
         strSQL &= " FROM p_ClassItem"
         strSQL &= " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.pProject, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then Exit Function
 
         If pAvi.xStoped Then
             Exit Function
@@ -663,7 +663,7 @@ ENbdProc:
         strSQL &= " FROM p_Account "
         strSQL &= " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.pAccount, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         If pAvi.xStoped Then
             Exit Function
@@ -687,7 +687,7 @@ ENbdProc:
             For i = BegPeriod To EndPeriod
                 ' The append flag is False for the first period and True afterwards, e.g. periods
                 ' 1 to 3 give False, True, True.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.pGLBal, mFormInfo.MyP8Client, strSQL, pAvi, (i > BegPeriod), 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, (i > BegPeriod), 1, "") Then Exit Function
 
                 If pAvi.xStoped Then
                     Exit Function
@@ -707,7 +707,7 @@ ENbdProc:
             strSQL &= " and fCyCode = ''"
             strSQL &= " order by 1,2,3,4,5"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.pGLBal, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
             If pAvi.xStoped Then
                 Exit Function
@@ -754,7 +754,7 @@ ENbdProc:
         ' order.
         strSQL &= " order by m.fPeriod,m.fVchID,b.fRow"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.pGLVoucher, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then
             Exit Function
         End If

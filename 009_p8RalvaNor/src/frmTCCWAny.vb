@@ -61,11 +61,11 @@ Public Class frmTCCWAny
         '初始化基类窗体
         MyBase.OnP8Start(Nothing)
         '以下代码必须改动
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.FILE   '--文件数据采集
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.TIANCAI}  '--天财软件
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.数据}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile   '--文件数据采集
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_AnyWhere}  '--天财软件
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
 
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.TIANCAI
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_AnyWhere
         m_DataBaseType = mFormInfo.eDataBaseType
 
         '获取数据库目录文件信息。
@@ -204,12 +204,12 @@ PROC_ERR:
         If dtTable.Rows.Count > 0 Then
             For i = 0 To dtTable.Rows.Count - 1
                 ' Rows with an empty set code are skipped.
-                If clsComm.xFormat(dtTable.Rows(i)(0), clsComm.iDataFormat.aString, Nothing, 0) <> "" Then
+                If clsComm.xFormat(dtTable.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                     myRow = m_myTable.NewRow()
-                    myRow("AccCode") = clsComm.xFormat(dtTable.Rows(i)(0), clsComm.iDataFormat.aString, Nothing, 0)
-                    myRow("AccName") = clsComm.xFormat(dtTable.Rows(i)(1), clsComm.iDataFormat.aString, Nothing, 0)
-                    myRow("StartYear") = clsComm.xFormat(dtTable.Rows(i)(2), clsComm.iDataFormat.aString, Nothing, 0)
-                    myRow("EndYear") = clsComm.xFormat(dtTable.Rows(i)(3), clsComm.iDataFormat.aString, Nothing, 0)
+                    myRow("AccCode") = clsComm.xFormat(dtTable.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
+                    myRow("AccName") = clsComm.xFormat(dtTable.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
+                    myRow("StartYear") = clsComm.xFormat(dtTable.Rows(i)(2), clsComm.iDataFormat.iString, Nothing, 0)
+                    myRow("EndYear") = clsComm.xFormat(dtTable.Rows(i)(3), clsComm.iDataFormat.iString, Nothing, 0)
                     myRow("DBType") = m_DataBaseType
                     m_myTable.Rows.Add(myRow)
                 End If
@@ -231,8 +231,8 @@ PROC_ERR:
         Dim BegYear As Integer
         Dim EndYear As Integer
         ' Columns 2 and 3 are StartYear and EndYear, loaded from zt inityear and curyear.
-        BegYear = CType(clsComm.xFormat(vAcct(2), clsComm.iDataFormat.aInt16, Nothing, 0), Integer)
-        EndYear = CType(clsComm.xFormat(vAcct(3), clsComm.iDataFormat.aInt16, Nothing, 0), Integer)
+        BegYear = CType(clsComm.xFormat(vAcct(2), clsComm.iDataFormat.iInteger, Nothing, 0), Integer)
+        EndYear = CType(clsComm.xFormat(vAcct(3), clsComm.iDataFormat.iInteger, Nothing, 0), Integer)
         '如果没有最小年份,则赋值最大.
         If BegYear = 0 Then
             BegYear = EndYear
@@ -356,7 +356,7 @@ PROC_ERR:
         If MyBase.OnCheckInput = False Then Exit Function
         ' The progress object must exist before GetNode, since every export step reports to it and
         ' checks xStoped.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ItemProcessBar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi    '将进度赋值给接口中定义的TranPgr,相当于指针进度
         Dim myProStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(myProStep.OnGetSetp, 0)
@@ -410,30 +410,30 @@ PROC_ERR:
 
         ' Every table export sits under the data scope, and each table runs only if it is selected
         ' in the export scheme.
-        If iExportInfo.Contains(clsComm.eExportInfo.数据) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
 
             '导出期间
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.期间) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) = True Then
                 OnTranPeriod()
             End If
             '导出一级项目类型
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.一级项目类型) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) = True Then
                 OnTranProjectType()
             End If
             '导出一级项目
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.一级项目) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) = True Then
                 OnTranProject()
             End If
             '导出科目
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.科目) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) = True Then
                 OnTranAccount()
             End If
             '导出总帐余额
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.总帐余额) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) = True Then
                 OnTranGLBal()
             End If
             '导出总帐凭证
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.总帐凭证) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) = True Then
                 OnTranGLVoucher()
             End If
 
@@ -457,7 +457,7 @@ PROC_ERR:
         OnTranPeriod = False
 
         '导出到的目的地，数据起始期，数据结束期
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.月度期间, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
 
         pAvi.xAddStep()
@@ -473,7 +473,7 @@ PROC_ERR:
 
         '获取项目一级类型数据
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.一级项目类型, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
 
         If pAvi.xStoped = True Then Exit Function
 
@@ -486,7 +486,7 @@ PROC_ERR:
         Dim sSQL As String = ""
         OnTranProject = False
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.一级项目, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
 
         If pAvi.xStoped = True Then Exit Function
 
@@ -520,7 +520,7 @@ PROC_ERR:
         sSQL = sSQL & " Order by 1 "
 
         '导出科目数据.
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
         If pAvi.xStoped = True Then Exit Function
 
@@ -601,7 +601,7 @@ PROC_ERR:
                 sSQL = sSQL & " on a.ACNT_CODE = b.ACNT_CODE"
                 sSQL = sSQL & " order BY 1,2"
                 '导出总账余额表
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.总帐余额, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") = False Then Exit Function
 
                 If pAvi.xStoped = True Then Exit Function
             Next
@@ -627,7 +627,7 @@ PROC_ERR:
 
 
             '导出总帐余额数据.
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.总帐余额, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
             If pAvi.xStoped = True Then Exit Function
         End If
@@ -667,7 +667,7 @@ PROC_ERR:
         ' Sorts by period, the empty project column, voucher number, then date.
         sSQL = sSQL & " order by 3,4,5,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.总帐凭证, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
         If pAvi.xStoped = True Then Exit Function
 

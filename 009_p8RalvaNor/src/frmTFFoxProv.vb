@@ -22,7 +22,7 @@ Public Class frmTFFoxProv
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = eDataBaseType.天风
+    Private m_DataBaseType As DBExpand.eDataBaseType = eDataBaseType.eDB_FoxProv
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private iItemCount As Integer
@@ -41,9 +41,9 @@ Public Class frmTFFoxProv
     Private wsPath As String
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.账套采集
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.科目明细数据}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.天风}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_FoxProv}
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "rock.ini"
         mFormInfo.AcctFileCaption = "天风帐套文件(tfsystem.ini)"
@@ -157,18 +157,18 @@ ProvErr:
         Dim dr As DataRow
         For i = 0 To dt.Rows.Count - 1
             ' Rows with an empty ledger number are skipped.
-            If Not xFormat(dt.Rows(i).Item(0), clsComm.iDataFormat.字符, Nothing, 0) <> "" Then Continue For
+            If Not xFormat(dt.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then Continue For
             dr = dtAcct.NewRow
-            dr("ZtBh") = xFormat(dt.Rows(i)(0), clsComm.iDataFormat.字符, Nothing, 0)
-            dr("ZtName") = xFormat(dt.Rows(i)(1), clsComm.iDataFormat.字符, Nothing, 0)
-            dr("DBName") = xFormat(dt.Rows(i)(3), clsComm.iDataFormat.字符, Nothing, 0)
+            dr("ZtBh") = xFormat(dt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
+            dr("ZtName") = xFormat(dt.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
+            dr("DBName") = xFormat(dt.Rows(i)(3), clsComm.iDataFormat.iString, Nothing, 0)
             dr("ServerName") = Me.cobServer.Text
             dr("DBType") = Me.m_DataBaseType
             dr("UID") = txtUID.Text
             dr("PWD") = txtPWD.Text
-            dr("DispName") = xFormat(dt.Rows(i)(0), clsComm.iDataFormat.字符, Nothing, 0) & "|" & xFormat(dt.Rows(i)(1), clsComm.iDataFormat.字符, Nothing, 0)
-            dr("FengBi") = xFormat(dt.Rows(i)(2), clsComm.iDataFormat.字符, Nothing, 0)
-            dr("QYQJ") = xFormat(dt.Rows(i)(4), clsComm.iDataFormat.字符, Nothing, 0)
+            dr("DispName") = xFormat(dt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "|" & xFormat(dt.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
+            dr("FengBi") = xFormat(dt.Rows(i)(2), clsComm.iDataFormat.iString, Nothing, 0)
+            dr("QYQJ") = xFormat(dt.Rows(i)(4), clsComm.iDataFormat.iString, Nothing, 0)
             dtAcct.Rows.Add(dr)
         Next
         Return dtAcct
@@ -225,8 +225,8 @@ ProvErr:
             ModPub.MsgBox("该帐套年度信息已经丢失!", MsgBoxStyle.Critical, "")
         Else
             ' The year is the first four characters of cTf_Set_1 and the period is characters 7–8.
-            m_EndYear = xFormat(Microsoft.VisualBasic.Left(dt.Rows(0)(0), 4), clsComm.iDataFormat.数值, Nothing, 0)
-            m_EndPeriod = xFormat(Microsoft.VisualBasic.Mid(dt.Rows(0)(0), 7, 2), clsComm.iDataFormat.数值, Nothing, 0)
+            m_EndYear = xFormat(Microsoft.VisualBasic.Left(dt.Rows(0)(0), 4), clsComm.iDataFormat.iInteger, Nothing, 0)
+            m_EndPeriod = xFormat(Microsoft.VisualBasic.Mid(dt.Rows(0)(0), 7, 2), clsComm.iDataFormat.iInteger, Nothing, 0)
         End If
         '现在已经确定年了,可以确定名字了
         If m_EndYear = 0 Or m_EndPeriod = 0 Then
@@ -238,8 +238,8 @@ ProvErr:
         ' last two the begin period. A data-folder ledger has no QYQJ, so begin falls back to the
         ' latest period.
         If mFormInfo.mAcctFile <> "" And m_QYQJ <> "" Then
-            m_BngYear = xFormat(Microsoft.VisualBasic.Left(m_QYQJ, 4), clsComm.iDataFormat.数值, Nothing, 0)
-            m_BngPeriod = xFormat(Microsoft.VisualBasic.Right(m_QYQJ, 2), clsComm.iDataFormat.数值, Nothing, 0)
+            m_BngYear = xFormat(Microsoft.VisualBasic.Left(m_QYQJ, 4), clsComm.iDataFormat.iInteger, Nothing, 0)
+            m_BngPeriod = xFormat(Microsoft.VisualBasic.Right(m_QYQJ, 2), clsComm.iDataFormat.iInteger, Nothing, 0)
         Else
             m_BngYear = m_EndYear
             m_BngPeriod = m_EndPeriod
@@ -321,7 +321,7 @@ ProvErr:
         If Not mFormInfo.mAcctFile = "" Then
             wsPath = clsFile.GetParentPath(clsFile.GetParentPath(Trim(mFormInfo.mAcctFile))) + "\tf" + Format(vAcct(0), "000")
         Else
-            wsPath = xFormat(vAcct(2), clsComm.iDataFormat.字符, Nothing, 0)
+            wsPath = xFormat(vAcct(2), clsComm.iDataFormat.iString, Nothing, 0)
         End If
 
         ' mDBName, m_sConn, wsPath and sCompanyName must all be set before this call, because the
@@ -335,7 +335,7 @@ ProvErr:
 
         ' The progress object must exist before GetNode, because each batch's export steps report
         ' through pAvi.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.动态进度条, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         objProStep = New clsProStep(Me)
         pAvi.xSetProgressStep(objProStep.OnGetSetp, 0)
@@ -347,7 +347,7 @@ ProvErr:
         m_DataBaseType = mFormInfo.eDataBaseType
         TVItems.Nodes.Clear()
         Dim dt As DataTable = Nothing
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.帐套采集 Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             dt = OnLoadAcctFile(mFormInfo.AcctFile)
         Else
             dt = OnLoadDataFile(vData)
@@ -396,7 +396,7 @@ ProvErr:
             If mFormInfo.mAcctFile <> "" Then
                 wsPath = clsFile.GetParentPath(clsFile.GetParentPath(Trim(mFormInfo.mAcctFile))) + "\tf" + Format(vAcct(0), "000")
             Else
-                wsPath = xFormat(vAcct(2), clsComm.iDataFormat.字符, Nothing, 0)
+                wsPath = xFormat(vAcct(2), clsComm.iDataFormat.iString, Nothing, 0)
             End If
         End If
 
@@ -424,29 +424,29 @@ ProvErr:
            CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") Then Exit Function
         pAvi.xAddStep()
         '---------------------------------------------------------------------------------
-        If iExportInfo.Contains(clsComm.eExportInfo.科目明细数据) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '二、基础信息ok
             '期间表
-            If CheckExportFile(clsExportTran.eExportFileType.期间表) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
             '核算项目类别
-            If CheckExportFile(clsExportTran.eExportFileType.核算项目类别) Then '09
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then '09
                 OnTranProjectType()
             End If
             '核算项目
-            If CheckExportFile(clsExportTran.eExportFileType.核算项目) Then '08
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then '08
                 OnTranProject()
             End If
             '科目表
-            If CheckExportFile(clsExportTran.eExportFileType.科目表) Then '04
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then '04
                 OnTranAccount()
             End If
             '科目期初数据
-            If CheckExportFile(clsExportTran.eExportFileType.科目月发生数) Then '05
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then '05
                 OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.凭证) Then '06
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then '06
                 OnTranGLVoucher()
             End If
         End If
@@ -476,7 +476,7 @@ ProvErr:
         strSQL += " Where cTf_id in ('01','02','03','04','05','06')"
         strSQL += " order by 1"
         If Not mExportClass.xExport_ToFile(sExportPath, _
-            CommLib.clsExportTran.eExportFileType.期间表, _
+            CommLib.clsExportTran.eExportFileType.iExportPeriod, _
             mFormInfo.MyP8Client, _
             strSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
@@ -502,7 +502,7 @@ ProvErr:
         strSQL += ",'往来业务' from tf_kmbm "
         strSQL += " Order By 1"
         If Not mExportClass.xExport_ToFile(sExportPath, _
-           CommLib.clsExportTran.eExportFileType.核算项目类别, _
+           CommLib.clsExportTran.eExportFileType.iExportProjectType, _
          mFormInfo.MyP8Client, _
             strSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
@@ -540,12 +540,12 @@ ProvErr:
         ' When none of the item tables exist, an empty item file is still written.
         If strSQL = "" Then
             If Not mExportClass.xExportZeroFile(sExportPath, _
-                CommLib.clsExportTran.eExportFileType.核算项目, pAvi) Then
+                CommLib.clsExportTran.eExportFileType.iExportProject, pAvi) Then
                 Exit Function
             End If
         Else
             If Not mExportClass.xExport_ToFile(sExportPath, _
-                 CommLib.clsExportTran.eExportFileType.核算项目, _
+                 CommLib.clsExportTran.eExportFileType.iExportProject, _
                 mFormInfo.MyP8Client, _
                  strSQL, pAvi, False, 1, "") Then Exit Function
         End If
@@ -574,7 +574,7 @@ ProvErr:
 
         strSQL += " Order By 1"
         If Not mExportClass.xExport_ToFile(sExportPath, _
-           CommLib.clsExportTran.eExportFileType.科目表, _
+           CommLib.clsExportTran.eExportFileType.iExportAccount, _
          mFormInfo.MyP8Client, _
             strSQL, pAvi, False, CLng(iMaxProjectCount), "") Then Exit Function
         If pAvi.xStoped Then Exit Function
@@ -611,7 +611,7 @@ ProvErr:
                 strSQL += " where c.ckema<>'' "
                 strSQL += " order by 1,2"
                 If Not mExportClass.xExport_ToFile(sExportPath, _
-                          CommLib.clsExportTran.eExportFileType.科目月发生数, _
+                          CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                         mFormInfo.MyP8Client, _
                            strSQL, pAvi, (i > BegPeriod), 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
@@ -665,7 +665,7 @@ ProvErr:
 
             strSQL += " order by 1,2"
             If Not mExportClass.xExport_ToFile(sExportPath, _
-                CommLib.clsExportTran.eExportFileType.科目月发生数, _
+                CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                mFormInfo.MyP8Client, _
                strSQL, pAvi, False, CLng(iMaxProjectCount), "") Then Exit Function
             If pAvi.xStoped Then Exit Function
@@ -711,7 +711,7 @@ ProvErr:
             strSQL += vbCrLf + " order by 2,4,5,15"
 
             If Not mExportClass.xExport_ToFile(sExportPath, _
-                CommLib.clsExportTran.eExportFileType.凭证, _
+                CommLib.clsExportTran.eExportFileType.iExportGLVoucher, _
                  mFormInfo.MyP8Client, _
                 strSQL, pAvi, False, CLng(iMaxProjectCount), "") Then Exit Function
             If pAvi.xStoped Then Exit Function

@@ -41,13 +41,13 @@ Public Class frmTJMSSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.企业采集专用库
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
 
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.MSSQL2000}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
 
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.导出账套财务数据}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
 
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.MSSQL2000
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
 
         m_DataBaseType = mFormInfo.eDataBaseType
 
@@ -388,7 +388,7 @@ err_:
         End If
 
         ' The progress steps must be set before GetNode, since every export step advances pAvi.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.整体分步百分比, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim vSetp As clsProStep
@@ -432,20 +432,20 @@ err_:
         '2、开始处理
 
         '专管数据处理
-        If iExportInfo.Contains(clsComm.eExportInfo.导出账套财务数据) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             '开始转出账套数据
-            If CheckExportFile(clsExportTran.eExportFileType.期间设置) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
 
             ' OnTranProjectType resets iMaxProjectCount to 0. The account, voucher and
             ' single-opening exports pass that value on.
-            If CheckExportFile(clsExportTran.eExportFileType.项目分类) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
 
-            If CheckExportFile(clsExportTran.eExportFileType.项目目录) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
 
-            If CheckExportFile(clsExportTran.eExportFileType.会计科目) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.总账期初) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.总账凭证) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -460,7 +460,7 @@ err_:
         Dim sSQL As String = ""
         OnTranPeriod = False
         ' A fixed 12 accounting periods are written for CurYear.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.会计期间, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then GoTo out_TranPeriod
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodAcct, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then GoTo out_TranPeriod
         ' A user stop leaves the function returning False without advancing the step count. The
         ' same pattern holds in every export below.
         If pAvi.xStoped = True Then GoTo out_TranPeriod
@@ -478,7 +478,7 @@ out_TranPeriod:
 
         OnTranProjectType = False
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目分类, mFormInfo.MyP8Client, sSQL, pAvi) = False Then GoTo out_TranProjectType
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi) = False Then GoTo out_TranProjectType
         If pAvi.xStoped = True Then GoTo out_TranProjectType
         pAvi.xAddStep()
 
@@ -491,7 +491,7 @@ out_TranProjectType:
 
         Dim sSQL As String = ""
         OnTranProject = False
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目目录, mFormInfo.MyP8Client, sSQL, pAvi) = False Then GoTo out_TranProject
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi) = False Then GoTo out_TranProject
         If pAvi.xStoped = True Then GoTo out_TranProject
         pAvi.xAddStep()
 
@@ -514,7 +514,7 @@ out_TranProject:
         sSQL += ",0"
         sSQL += " FROM subject"
         sSQL += " Order By 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计科目, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then GoTo out_TranAccount
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then GoTo out_TranAccount
         If pAvi.xStoped = True Then GoTo out_TranAccount
         pAvi.xAddStep()
 
@@ -572,7 +572,7 @@ out_TranAccount:
                 sSQL += " order by 1,2"
                 ' The flag is False only for the first period in the range and True for every
                 ' later period written to the same export type.
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.总账期初, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1) = False Then GoTo out_TranGLBal
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1) = False Then GoTo out_TranGLBal
                 If pAvi.xStoped = True Then GoTo out_TranGLBal
             Next
         Else
@@ -584,7 +584,7 @@ out_TranAccount:
             ' every voucher before it.
             sSQL += " where a.科目编码=b.科目编码 and CONVERT(VARCHAR(10),a.会计年度)+right('00'+CONVERT(VARCHAR(10),a.会计期间),2)<  CONVERT(VARCHAR(10)," & CurYear & ")+right('00'+CONVERT(VARCHAR(10)," & BegPeriod & "),2)"
             sSQL += " group by a.科目编码 order by 1"
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.总账期初, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then GoTo out_TranGLBal
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then GoTo out_TranGLBal
             If pAvi.xStoped = True Then GoTo out_TranGLBal
         End If
 
@@ -628,7 +628,7 @@ out_TranGLBal:
         sSQL += " where  会计年度= " & CurYear & "  and 会计期间 between " & BegPeriod & " and " & EndPeriod
         ' Rows are ordered by period, voucher type and voucher number.
         sSQL += " order by 3,4,5  "
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.总账凭证, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then GoTo out_TranGLVoucher
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then GoTo out_TranGLVoucher
         If pAvi.xStoped = True Then GoTo out_TranGLVoucher
         pAvi.xAddStep()
 

@@ -40,11 +40,11 @@ Partial Public Class frmTJMSv7SQL
         ' The base is called first with Nothing and then again after mFormInfo is filled, so it
         ' builds the export formats from these settings.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.QT_SP
-        mFormInfo.IntArrDataBaseType = New Integer() {SqlServer}
-        mFormInfo.IntArrExportInfo = New Integer() {ExportDataInfo}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {iExportInfo_Fin}
         '将控件和变量同步 
-        mFormInfo.eDataBaseType = SqlServer
+        mFormInfo.eDataBaseType = eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType
         MyBase.OnP8Start(mFormInfo) '构建导出格式
     End Sub
@@ -95,14 +95,14 @@ Err_:
         For i = 0 To dtAcctData.Rows.Count - 1
             If strSum <> "" Then strSum += vbCrLf & " union all "
 
-            strSum += " select '" & Replace(xFormat(dtAcctData.Rows(i).Item(0), iDataFormat.字符串, Nothing, 0), "'", "''") & "' n1"
-            strSum += ",'" & Replace(xFormat(dtAcctData.Rows(i).Item(0), iDataFormat.字符串, Nothing, 0), "'", "''") & "' n2"
-            strSum += ",'" & Replace(xFormat(dtAcctData.Rows(i).Item(0), iDataFormat.字符串, Nothing, 0), "'", "''") & "' n3"
-            strSum += ",'" & Replace(xFormat(dtAcctData.Rows(i).Item(0), iDataFormat.字符串, Nothing, 0), "'", "''") & "' n4"
+            strSum += " select '" & Replace(xFormat(dtAcctData.Rows(i).Item(0), iDataFormat.iString, Nothing, 0), "'", "''") & "' n1"
+            strSum += ",'" & Replace(xFormat(dtAcctData.Rows(i).Item(0), iDataFormat.iString, Nothing, 0), "'", "''") & "' n2"
+            strSum += ",'" & Replace(xFormat(dtAcctData.Rows(i).Item(0), iDataFormat.iString, Nothing, 0), "'", "''") & "' n3"
+            strSum += ",'" & Replace(xFormat(dtAcctData.Rows(i).Item(0), iDataFormat.iString, Nothing, 0), "'", "''") & "' n4"
             ' A database contributes a row only if it has a user table named VOUCH. Single quotes
             ' are doubled for the string literals and "]" is doubled inside the bracketed name, so
             ' unusual database names still form valid SQL.
-            strSum += " from [" & Replace(xFormat(dtAcctData.Rows(i).Item(0), iDataFormat.字符串, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
+            strSum += " from [" & Replace(xFormat(dtAcctData.Rows(i).Item(0), iDataFormat.iString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
             strSum += " where upper(name) like 'VOUCH' and type ='U'"
 
         Next
@@ -130,18 +130,18 @@ Err_:
         End If
         Dim nRow As DataRow
         For i = 0 To dtTmp.Rows.Count - 1
-            If xFormat(dtTmp.Rows(i).Item(0), iDataFormat.字符串, Nothing, 0) <> "" Then
+            If xFormat(dtTmp.Rows(i).Item(0), iDataFormat.iString, Nothing, 0) <> "" Then
                 nRow = dtAcctData.NewRow()
                 ' Numbers come from the row's position in dtTmp. Blank names are skipped, so
                 ' numbers can have gaps. Row 7 gives "007".
-                nRow.Item("ZtBh") = Format(i + 1, "000")
-                nRow.Item("ZtName") = xFormat(dtTmp.Rows(i).Item(0), iDataFormat.字符串, Nothing, 0)
-                nRow.Item("Database") = xFormat(dtTmp.Rows(i).Item(0), iDataFormat.字符串, Nothing, 0)
+                nRow.Item("ZtBh") = Strings.Format(i + 1, "000")
+                nRow.Item("ZtName") = xFormat(dtTmp.Rows(i).Item(0), iDataFormat.iString, Nothing, 0)
+                nRow.Item("Database") = xFormat(dtTmp.Rows(i).Item(0), iDataFormat.iString, Nothing, 0)
                 nRow.Item("ServerName") = cobServer.Text
                 nRow.Item("DBType") = m_DataBaseType
                 ' DispName is "number|database". The tree shows column 5 (DispName), and
                 ' iniTranPar takes the text after "|" as the company name.
-                nRow.Item("DispName") = Format(i + 1, "000") & "|" & xFormat(dtTmp.Rows(i).Item(0), iDataFormat.字符串, Nothing, 0)
+                nRow.Item("DispName") = Strings.Format(i + 1, "000") & "|" & xFormat(dtTmp.Rows(i).Item(0), iDataFormat.iString, Nothing, 0)
                 dtAcctData.Rows.Add(nRow)
             End If
         Next
@@ -304,7 +304,7 @@ ERR_:
         If Not OnCheckInput() Then Exit Function
         ' The progress steps are set before the tree walk, which adds steps for each exported
         ' ledger.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Module_PB, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim proStep As New clsProStep(Me)
         pAvi.xSetProgressStep(proStep.OnGetSetp, 0)
@@ -328,15 +328,15 @@ ERR_:
         '建立设置文件
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") Then Exit Function
         pAvi.xAddStep()
-        If iExportInfo.Contains(ExportDataInfo) Then
+        If iExportInfo.Contains(iExportInfo_Fin) Then
             ' OnTranProjectType runs before the account, balance and voucher exports because it
             ' resets iMaxProjectCount, which they pass on.
-            If CheckExportFile(eExportFileType.财务期间表) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.项目分类表) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.项目表) Then OnTranProject()
-            If CheckExportFile(eExportFileType.科目表) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.科目余额表) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.凭证库) Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -357,7 +357,7 @@ ERR_:
         '建立项目分类文件
         OnTranProjectType = False
         ' The SQL is empty for both project exports.
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.项目分类表, mFormInfo.MyP8Client, SQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, SQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -365,7 +365,7 @@ ERR_:
     Private Function OnTranProject() As Boolean
         Dim SQL As String = ""
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.项目表, mFormInfo.MyP8Client, SQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, SQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -384,7 +384,7 @@ ERR_:
         ' credit.
         sql += "where len(subid)<>1 "
         sql += "Order By 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.科目表, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -468,7 +468,7 @@ ERR_:
 
 
                 '余额表
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.科目余额表, mFormInfo.MyP8Client, sql, pAvi, (i > BegPeriod), 1, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, (i > BegPeriod), 1, "") Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then Exit Function
@@ -496,7 +496,7 @@ ERR_:
             sql += "Order By 1"
 
             '余额表
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.科目余额表, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
         End If
         pAvi.xAddStep()
@@ -528,7 +528,7 @@ ERR_:
         sql += " and accmonth between " & BegPeriod & " and " & EndPeriod
         ' Rows are sorted by date, month, voucher type and voucher number.
         sql += " order by 2,3,4,5  "
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.凭证库, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

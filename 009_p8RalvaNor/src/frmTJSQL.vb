@@ -25,10 +25,10 @@ Public Class frmTJSQL
         ' The base start-up runs twice: first with Nothing, then again once mFormInfo carries the
         ' collect type, export info and database type.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.按往来
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SQLServer}
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.Data}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SQLServer
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -78,10 +78,10 @@ L0:
             If sSQL <> "" Then
                 sSQL = sSQL & vbCrLf & " union all "
             End If
-            sSQL = sSQL & " select '" & CommLib.clsComm.xFormat(dt1.Rows(i).Item(0), clsComm.iDataFormat.Str) & "' n1"
-            sSQL = sSQL & ",'" & CommLib.clsComm.xFormat(dt1.Rows(i).Item(0), clsComm.iDataFormat.Str) & "' n2"
-            sSQL = sSQL & ",'" & CommLib.clsComm.xFormat(dt1.Rows(i).Item(0), clsComm.iDataFormat.Str) & "' n3"
-            sSQL = sSQL & " from " & CommLib.clsComm.xFormat(dt1.Rows(i).Item(0), clsComm.iDataFormat.Str) & ".dbo.sysobjects "
+            sSQL = sSQL & " select '" & CommLib.clsComm.xFormat(dt1.Rows(i).Item(0), clsComm.iDataFormat.iString) & "' n1"
+            sSQL = sSQL & ",'" & CommLib.clsComm.xFormat(dt1.Rows(i).Item(0), clsComm.iDataFormat.iString) & "' n2"
+            sSQL = sSQL & ",'" & CommLib.clsComm.xFormat(dt1.Rows(i).Item(0), clsComm.iDataFormat.iString) & "' n3"
+            sSQL = sSQL & " from " & CommLib.clsComm.xFormat(dt1.Rows(i).Item(0), clsComm.iDataFormat.iString) & ".dbo.sysobjects "
             sSQL = sSQL & " where upper(name) ='TJERPLITE6_DATA' and type ='U'"
         Next
         If sSQL <> "" Then
@@ -105,16 +105,16 @@ L0:
         End If
         Dim vRow As Data.DataRow
         For i = 0 To dt.Rows.Count - 1
-            If CommLib.clsComm.xFormat(dt.Rows(i).Item(0), clsComm.iDataFormat.Str) <> "" Then
+            If CommLib.clsComm.xFormat(dt.Rows(i).Item(0), clsComm.iDataFormat.iString) <> "" Then
                 vRow = OnLoadAcctMore.NewRow
                 ' Numbering uses the row position, so a skipped blank name leaves a gap; row 0
                 ' becomes "001" and DispName "001|name".
                 vRow("ZtBh") = Format(i + 1, "000")
-                vRow("ZtName") = CommLib.clsComm.xFormat(dt.Rows(i).Item(0), clsComm.iDataFormat.Str)
-                vRow("Database") = CommLib.clsComm.xFormat(dt.Rows(i).Item(0), clsComm.iDataFormat.Str)
+                vRow("ZtName") = CommLib.clsComm.xFormat(dt.Rows(i).Item(0), clsComm.iDataFormat.iString)
+                vRow("Database") = CommLib.clsComm.xFormat(dt.Rows(i).Item(0), clsComm.iDataFormat.iString)
                 vRow("ServerName") = Me.cobServer.Text
                 vRow("DBType") = m_DataBaseType
-                vRow("DispName") = Format(i + 1, "000") & "|" & CommLib.clsComm.xFormat(dt.Rows(i).Item(0), clsComm.iDataFormat.Str)
+                vRow("DispName") = Format(i + 1, "000") & "|" & CommLib.clsComm.xFormat(dt.Rows(i).Item(0), clsComm.iDataFormat.iString)
                 OnLoadAcctMore.Rows.Add(vRow)
             End If
         Next
@@ -286,7 +286,7 @@ L0:
         End If
         ' The progress object must exist before GetNode, because the export steps reached through
         ' OnTranBatch all report to pAvi.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Simple, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim clsProSteps As clsProStep = New clsProStep(Me)
@@ -319,32 +319,32 @@ L0:
         End If
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.Data) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(clsExportTran.eExportFileType.Periods) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
 
             ' Must stay ahead of the account, balance and voucher steps, because OnTranProjectType
             ' resets iMaxProjectCount to 0 and those steps pass it on. If this step is skipped,
             ' they get whatever value the field already held.
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.Account) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.GLBalance) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -371,7 +371,7 @@ L0:
         OnTranProjectType = False
         iMaxProjectCount = 0
         sSQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, [clsExportTran].eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, [clsExportTran].eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi) Then
             Exit Function
         End If
 
@@ -385,7 +385,7 @@ L0:
         Dim sSQL As String = ""
         OnTranProject = False
         sSQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, [clsExportTran].eExportFileType.Project, mFormInfo.MyP8Client, sSQL, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, [clsExportTran].eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi) Then
             Exit Function
         End If
 
@@ -406,7 +406,7 @@ L0:
         sSQL = sSQL & ",0 "
         sSQL = sSQL & " FROM Subject"
         sSQL = sSQL & " Order By 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, [clsExportTran].eExportFileType.Account, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, [clsExportTran].eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -461,7 +461,7 @@ L0:
                 sSQL = sSQL & " order by 1,2"
 
                 If Not mExportClass.xExport_ToFile(sExportPath, _
-                                                     [clsExportTran].eExportFileType.GLBalance, _
+                                                     [clsExportTran].eExportFileType.iExportGLBal, _
                                                      mFormInfo.MyP8Client, sSQL, pAvi, _
                                                      i > BegPeriod) Then
                     Exit Function
@@ -480,7 +480,7 @@ L0:
             sSQL = sSQL & " group by s.科目编码"
             sSQL = sSQL & " ORDER BY 1"
             If Not mExportClass.xExport_ToFile(sExportPath, _
-                                                 [clsExportTran].eExportFileType.GLBalance, _
+                                                 [clsExportTran].eExportFileType.iExportGLBal, _
                                                  mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
                 Exit Function
             End If
@@ -516,7 +516,7 @@ L0:
         ' 序号 keeps each voucher's lines in entry order within the voucher number.
         sSQL = sSQL & " Order by 会计年度, 会计期间,凭证编号,序号"
         If Not mExportClass.xExport_ToFile(sExportPath, _
-                                             [clsExportTran].eExportFileType.GLVoucher, _
+                                             [clsExportTran].eExportFileType.iExportGLVoucher, _
                                              mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If

@@ -18,7 +18,7 @@ Public Class frmTMSQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As eDataBaseType = eDataBaseType.DtBase_SQLServer
+    Private m_DataBaseType As eDataBaseType = eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private m_sConn As String
     Private iMaxProjectCount As Integer
@@ -26,9 +26,9 @@ Public Class frmTMSQL
     Private mZTNO As String
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.ePgTMSQL
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.eDataInfo}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.DtBase_SQLServer}
+        mFormInfo.eCollectType = eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -61,7 +61,7 @@ err_line:
             Exit Function
         End If
         Dim m_sConn As String = xGetConntionString(ConfigData, m_DataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
-        vTable = xSQL_FindDB(eDataBaseType.DtBase_SQLServer, mFormInfo.MyP8Client, "t_qbkm", 0)(0)
+        vTable = xSQL_FindDB(eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "t_qbkm", 0)(0)
         If vTable Is Nothing OrElse vTable.Rows.Count = 0 Then
             MsgBox("无财务帐套！", MsgBoxStyle.Information)
             Exit Function
@@ -95,11 +95,11 @@ err_line:
             If sSQL <> "" Then
                 sSQL &= vbCrLf & " union all "
             End If
-            sSQL &= " select '" & Replace(xFormat(vAcct.Rows(i)(0), iDataFormat.IsString), "'", "''") & "' n1"
+            sSQL &= " select '" & Replace(xFormat(vAcct.Rows(i)(0), iDataFormat.iString), "'", "''") & "' n1"
             ' Only databases holding a user table named t_qbkm are kept. Each name is quoted
             ' twice: quotes are doubled inside the literal and ] is doubled inside the bracketed
             ' identifier.
-            sSQL &= " from [" & Replace(xFormat(vAcct.Rows(i)(0), iDataFormat.IsString), "]", "]]") & "].dbo.sysobjects "
+            sSQL &= " from [" & Replace(xFormat(vAcct.Rows(i)(0), iDataFormat.iString), "]", "]]") & "].dbo.sysobjects "
             sSQL &= " where upper(name) like 't_qbkm' and type ='U'"
         Next
         If sSQL <> "" Then
@@ -127,7 +127,7 @@ err_line:
         End If
         Dim row As DataRow
         For i As Integer = 0 To vAcct.Rows.Count - 1
-            If xFormat(vAcct.Rows(i)(0), iDataFormat.IsString) = "" Then
+            If xFormat(vAcct.Rows(i)(0), iDataFormat.iString) = "" Then
                 Continue For
             End If
 
@@ -135,11 +135,11 @@ err_line:
             ' The number comes from the row index, so a skipped blank row leaves a gap. For
             ' example, the third row gets "003" and DispName "003|name".
             row.Item("ZtBh") = Format(i + 1, "000")
-            row.Item("ZtName") = xFormat(vAcct.Rows(i)(0), iDataFormat.IsString)
-            row.Item("Database") = xFormat(vAcct.Rows(i)(0), iDataFormat.IsString)
+            row.Item("ZtName") = xFormat(vAcct.Rows(i)(0), iDataFormat.iString)
+            row.Item("Database") = xFormat(vAcct.Rows(i)(0), iDataFormat.iString)
             row.Item("ServerName") = Me.cobServer.Text
             row.Item("DBType") = Me.m_DataBaseType
-            row.Item("DispName") = Format(i + 1, "000") & "|" & xFormat(vAcct.Rows(i)(0), iDataFormat.IsString)
+            row.Item("DispName") = Format(i + 1, "000") & "|" & xFormat(vAcct.Rows(i)(0), iDataFormat.iString)
 
             RtnTable.Rows.Add(row)
         Next
@@ -218,10 +218,10 @@ err_line:
         Dim vTable As DataTable = Nothing
         m_sFile = CType(sFile, String)
         ' An empty file path returns Nothing, and the tree is left empty.
-        If mFormInfo.eCollectStyle = eCollectStyle.CollectByFile Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             vTable = OnLoadAcctFile(CType(sFile, String))
         Else
-            If m_DataBaseType = eDataBaseType.DtBase_SQLServer Then
+            If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
                 vTable = OnLoadAcctMore()
             Else
                 vTable = OnLoadDataFile(CType(sFile, String))
@@ -258,7 +258,7 @@ err_line:
 
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.intFromUnKnow, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim vProStep As New clsProStep(Me)
         Call pAvi.xSetProgressStep(vProStep.OnGetSetp)
@@ -303,16 +303,16 @@ err_line:
 
 
         ' The order of these steps is fixed. Each step runs only if its file type was chosen.
-        If iExportInfo.Contains(eExportInfo.eDataInfo) Then
-            If CheckExportFile(eExportFileType.elcType_t_Period) Then OnTranPeriod()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
             ' Five auxiliary categories are exported (cwkno, cdpno, cempno, cgcno, cspno). The
             ' same limit is passed to every export below.
             iMaxProjectCount = 5
-            If CheckExportFile(eExportFileType.elcType_t_Project_Type) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.elcType_t_Project) Then OnTranProject()
-            If CheckExportFile(eExportFileType.elcType_t_Account) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.elcType_t_GL_Acct_Bal) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.elcType_t_GL_Voucher) Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -333,7 +333,7 @@ err_line:
 
         OnTranPeriod = False
 
-        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.eSQLPeriodTypeAcc, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodAcct, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -357,7 +357,7 @@ err_line:
         sSQL &= " union all select 'cgcno' as fType,cgcno,cgcna,'','',1 as fIsDetail from t_gc"
         sSQL &= " union all select 'cspno' as fType,cspno,cspna,'','',1 as fIsDetail from t_sp"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.elcType_t_Project, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, _
          mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
@@ -380,7 +380,7 @@ err_line:
         sSQL &= " union all select 'cgcno' as fCode,'合同' as fName"
         sSQL &= " union all select 'cspno' as fCode,'费用' as fName"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.elcType_t_Project_Type, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, _
          mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
@@ -430,7 +430,7 @@ err_line:
         sSQL &= " or (k.year=" & CurYear + 1 & " and k.ckmno not in (select ckmno from t_qbkm where year=" & CurYear & " ))"
 
         sSQL &= "order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.elcType_t_Account, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, _
          mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
@@ -467,7 +467,7 @@ err_line:
             sSQL &= "from t_mx"
             sSQL &= " where year(dmxday)=" & CurYear & "  and month(dmxday) =1 and (cwkno<>'' or cdpno<>'' and cempno<>'' and cgcno<>'' and cspno<>'') Order by 1"
         End If
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.elcType_t_GL_Acct_Bal, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, _
          mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
@@ -494,7 +494,7 @@ err_line:
         sSQL &= " order by dpzday,cpzno,crdno"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.elcType_t_GL_Voucher, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, _
         mFormInfo.MyP8Client, CType(sSQL, String), pAvi, , iMaxProjectCount) Then
             Exit Function
         End If

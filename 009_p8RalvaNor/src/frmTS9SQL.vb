@@ -36,13 +36,13 @@ Public Class frmTS9SQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As P8Form.clsForm)
         MyBase.OnP8Start(Nothing)
         '表单信息设置
-        mFormInfo.eCollectType = clsComm.eCollectType.RD_DATABASE   '采集类型为帐套
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase   '采集类型为帐套
         '导出信息， 1.主文件
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.主文件}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
         '支持数据库版本        
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SQLSERVER}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
 
-        m_DataBaseType = DBExpand.eDataBaseType.SQLSERVER
+        m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -68,7 +68,7 @@ Err:
 
         ' The progress object must exist before GetNode, because each export step reports to and
         ' checks pAvi.
-        pAvi = New clsProgress(c5AABVia1StepofTree, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim x As New p8Form.clsProStep(Me)
@@ -287,8 +287,8 @@ Err:
             IsDBNull(TableData.Rows(0)(0)) Then '没有选择
             MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, "")
         Else
-            iStartYear = xFormat(TableData.Rows(0)(0), clsComm.iDataFormat.Year, Nothing, 0)
-            iEndYear = xFormat(TableData.Rows(0)(1), clsComm.iDataFormat.Year, Nothing, 0)
+            iStartYear = xFormat(TableData.Rows(0)(0), clsComm.iDataFormat.iInteger, Nothing, 0)
+            iEndYear = xFormat(TableData.Rows(0)(1), clsComm.iDataFormat.iInteger, Nothing, 0)
 
             Call MyBase.OnLoadYear(iStartYear, iEndYear)
         End If
@@ -322,7 +322,7 @@ Err:
         sSql = ""
 
         '2. 导入期间表
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.NM, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped() = True Then Exit Function
         Call pAvi.xAddStep()
 
@@ -347,7 +347,7 @@ Err:
         iMaxProjectCount = 2
         sSql = "SELECT 'CS','单位往来' "
         sSql += "UNION ALL SELECT 'P','个人'"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.CSLB, mFormInfo.MyP8Client, sSql, pAvi, False, 1L, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1L, "") = False Then Exit Function
         If pAvi.xStoped() = True Then Exit Function
         Call pAvi.xAddStep()
 
@@ -372,7 +372,7 @@ Err:
         sSql = "SELECT 'CS',CUS_NO,SNM,'',1,1 FROM CUST "
         sSql += "UNION ALL SELECT 'P',SAL_NO,NAME,'',1,1 FROM SALM "
         sSql += "ORDER BY 1,2"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZDH, mFormInfo.MyP8Client, sSql, pAvi, False, 1L, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1L, "") = False Then Exit Function
         If pAvi.xStoped() = True Then Exit Function
         Call pAvi.xAddStep()
 
@@ -408,7 +408,7 @@ Err:
         sSql += "(SELECT case when count(*)=0 then 1 else 0 end FROM ACCN WHERE ACC_NO_UP=a.ACC_NO)"
         sSql += "FROM ACCN a "
         sSql += "ORDER BY 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.KJKM_FZ, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped() = True Then Exit Function
         Call pAvi.xAddStep()
 
@@ -430,7 +430,7 @@ Err:
         ' When OnIsZZGLBal is True, no balance query is built here.
         If clsFormExpand.OnIsZZGLBal(mFormInfo) Then
             sSql = ""
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.QCYE, mFormInfo.MyP8Client, sSql, pAvi, False, 1L, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, 1L, "") = False Then Exit Function
             If pAvi.xStoped() = True Then Exit Function
             Call pAvi.xAddStep()
         Else
@@ -469,7 +469,7 @@ Err:
             sSql += "WHERE b.YEARS=" & CurYear & " AND a.SW_OBJ=3 "
             sSql += " GROUP BY a.ACC_NO ,b.OBJ having isnull(sum(b.AMTN_INT),0)<>0 "
             sSql += " ORDER BY 1"
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.QCYE, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
             If pAvi.xStoped() = True Then Exit Function
             Call pAvi.xAddStep()
         End If
@@ -521,7 +521,7 @@ Err:
         sSql = sSql & "WHERE (VHED.VOH_ID >='2') AND (VHED.VOH_ID <='8') and YEAR(VHED.VOH_DAT)=" & CurYear & " AND MONTH(VHED.VOH_DAT) BETWEEN " & BegPeriod & " AND " & EndPeriod
         ' Sort order is month, then voucher ID, then voucher number, then date.
         sSql += "ORDER BY 3,4,5,2"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.KJPZ, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped() = True Then Exit Function
         Call pAvi.xAddStep()
 
@@ -547,34 +547,34 @@ Err:
 
         ' Steps run in this order because later files use values set by earlier ones, such as
         ' iMaxProjectCount.
-        If iExportInfo.Contains(eExportInfo.主文件) Then
-            If CheckExportFile(clsExportTran.eExportFileType.QJB) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 Call OnTranPeriod()    '1. 导入期间表文件
 
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.CSLB) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 Call OnTranProjectType()   '2. 导入核算项目类型总表
 
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.ZDH) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 Call OnTranProject()   '3. 导入基本档案文件
 
             End If
 
             ' The selection is tested against KJKM, while the file written is KJKM_FZ.
-            If CheckExportFile(clsExportTran.eExportFileType.KJKM) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 Call OnTranAccount()   '4. 导入会计科目
 
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.QCYE) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 Call OnTranGLBal()     '5. 导入会计科目余额
 
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.KJPZ) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 Call OnTranGLVoucher() '8. 导入凭证文件
 
             End If

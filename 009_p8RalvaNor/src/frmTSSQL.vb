@@ -33,10 +33,10 @@ Public Class frmTSSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        Me.mFormInfo.eCollectType = CommLib.clsComm.eCollectType.TSSQL
-        Me.mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SqlServer}
-        Me.mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.Acct}
-        Me.mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.SqlServer
+        Me.mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        Me.mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
+        Me.mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        Me.mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         m_DataBaseType = Me.mFormInfo.eDataBaseType
 
         MyBase.OnP8Start(Me.mFormInfo)
@@ -312,9 +312,9 @@ Err_:
         Dim ldt As DataTable = Nothing
         ' Load_1 lists sets from SYSPARAM, and Load_more lists any database holding a COMP table.
         ' Any other mode leaves ldt as Nothing and the tree empty.
-        If m_eLoadType = p8Form.frmP8Form.eLoadType.Load_1 Then
+        If m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             ldt = OnLoadAcct()
-        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.Load_more Then
+        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             ldt = OnLoadAcctMore()
         End If
 
@@ -414,7 +414,7 @@ Err_:
         End If
 
         ' One progress object serves all checked sets, and every export step advances it.
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.ltranyear, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim pTmp As New p8Form.clsProStep(Me)
@@ -446,7 +446,7 @@ Err_:
         ' Project categories run before accounts, balances and vouchers because OnTranProjectType
         ' resets iMaxProjectCount, which those steps pass on. When 109 is not selected, the
         ' earlier value is kept.
-        If (iExportInfo.Contains(CommLib.clsComm.eExportInfo.Acct)) Then
+        If (iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin)) Then
 
             If Me.CheckExportFile(101) Then '期间
                 Me.OnTranPeriod()
@@ -480,7 +480,7 @@ Err_:
 
         OnTranPeriod = False
         ' Always twelve monthly periods for CurYear, regardless of the chosen period range.
-        If Not mExportClass.xExportPeriod(Me.sExportPath, CommLib.clsComm.ePeriodType.Month, 12, 0, Me.CurYear, pAvi, Me.mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(Me.sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, Me.CurYear, pAvi, Me.mFormInfo.MyP8Client) Then
             Exit Function
         End If
 
@@ -500,7 +500,7 @@ Err_:
         SQL = ""
 
 
-        If Not mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.ProjCls, Me.mFormInfo.MyP8Client, SQL, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, Me.mFormInfo.MyP8Client, SQL, pAvi, False, 1, "") Then
             Exit Function
         End If
 
@@ -518,7 +518,7 @@ Err_:
 
         SQL = ""
 
-        If Not mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.Proj, Me.mFormInfo.MyP8Client, SQL, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, Me.mFormInfo.MyP8Client, SQL, pAvi, False, 1, "") Then
             Exit Function
         End If
 
@@ -550,7 +550,7 @@ Err_:
         SQL = SQL & " WHERE (LEN(a.ACC_NO) > 1)"
         SQL = SQL & " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.Acct, Me.mFormInfo.MyP8Client, SQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount2, Me.mFormInfo.MyP8Client, SQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
 
@@ -571,7 +571,7 @@ Err_:
             ' i here is the class field, not a local. The sixth argument is False for the first
             ' period and True for every later one.
             For i = Me.BegPeriod To Me.EndPeriod
-                If Not mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, Me.mFormInfo.MyP8Client, SQL, pAvi, i > Me.BegPeriod, 1, "") Then
+                If Not mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, SQL, pAvi, i > Me.BegPeriod, 1, "") Then
                     Exit Function
                 End If
 
@@ -592,7 +592,7 @@ Err_:
             SQL = SQL & " WHERE AMTN_INT <> 0 AND YEARS=" & CurYear
             SQL = SQL & " GROUP BY ACC_NO ORDER BY 1"
 
-            If Not mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, Me.mFormInfo.MyP8Client, SQL, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, SQL, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
 
@@ -633,7 +633,7 @@ Err_:
         SQL = SQL + " WHERE (VDTL.VOH_ID >='2') AND (VDTL.VOH_ID <='8') AND  YEAR(VHED.VOH_DAT)= " & CurYear & "    ORDER BY 3,4,5  "
 
 
-        If Not mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.GLVoucher, Me.mFormInfo.MyP8Client, SQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, SQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
 

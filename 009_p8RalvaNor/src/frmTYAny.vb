@@ -36,13 +36,13 @@ Public Class frmTYAny
         ' The base is called first with Nothing and again with the filled settings at the end, so
         ' the settings must be assigned between the two calls.
         Call MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.FileForAutoConn
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         '输入数据库类型接口
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.Access}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_AnyWhere}
         '设置输出信息接口
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.Data}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
         '设置数据库类型
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Access
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere
         ' This value is cached to tag book rows, and OnLoadTree refreshes it.
         m_DataBaseType = mFormInfo.eDataBaseType
 
@@ -104,11 +104,11 @@ ErrProc:
             Dim i As Integer
             For i = 0 To AcctInfo.Rows.Count - 1
                 ' Rows with a blank book code are skipped.
-                If clsComm.xFormat(AcctInfo.Rows(i).Item(0), clsComm.iDataFormat.CharType, Nothing, 0) <> "" Then
+                If clsComm.xFormat(AcctInfo.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                     Dim aRow1 As DataRow = MyExAcct.NewRow()
-                    aRow1("AccCode") = clsComm.xFormat(AcctInfo.Rows(i).Item(0), clsComm.iDataFormat.CharType, Nothing, 0)
-                    aRow1("AccName") = clsComm.xFormat(AcctInfo.Rows(i).Item(1), clsComm.iDataFormat.CharType, Nothing, 0)
-                    aRow1("StartYear") = clsComm.xFormat(AcctInfo.Rows(i).Item(2), clsComm.iDataFormat.CharType, Nothing, 0)
+                    aRow1("AccCode") = clsComm.xFormat(AcctInfo.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                    aRow1("AccName") = clsComm.xFormat(AcctInfo.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
+                    aRow1("StartYear") = clsComm.xFormat(AcctInfo.Rows(i).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
                     ' Every book row is tagged with this form's database type, which is Access.
                     aRow1("DBType") = m_DataBaseType
                     MyExAcct.Rows.Add(aRow1)
@@ -141,8 +141,8 @@ ErrProc:
         mFormInfo.MyP8Client.CommandText = sCommand
         YearInfo = mFormInfo.MyP8Client.GetDataTable()
         If YearInfo.Rows.Count > 0 Then
-            iMinYear = clsComm.xFormat(YearInfo.Rows(0).Item(0), clsComm.iDataFormat.NumberType, Nothing, 0)
-            iMaxYear = clsComm.xFormat(YearInfo.Rows(0).Item(1), clsComm.iDataFormat.NumberType, Nothing, 0)
+            iMinYear = clsComm.xFormat(YearInfo.Rows(0).Item(0), clsComm.iDataFormat.iInteger, Nothing, 0)
+            iMaxYear = clsComm.xFormat(YearInfo.Rows(0).Item(1), clsComm.iDataFormat.iInteger, Nothing, 0)
         End If
         ' When MIN comes back as 0 it takes the MAX value, so an empty book gives 0 for both.
         If iMinYear = 0 Then iMinYear = iMaxYear
@@ -174,8 +174,8 @@ ErrProc:
             mFormInfo.MyP8Client.CommandText = sCommand
             PeriodInfo = mFormInfo.MyP8Client.GetDataTable()
             If PeriodInfo.Rows.Count > 0 Then
-                iMin = clsComm.xFormat(PeriodInfo.Rows(0).Item(0), clsComm.iDataFormat.NumberType, Nothing, 0)
-                iMax = clsComm.xFormat(PeriodInfo.Rows(0).Item(1), clsComm.iDataFormat.NumberType, Nothing, 0)
+                iMin = clsComm.xFormat(PeriodInfo.Rows(0).Item(0), clsComm.iDataFormat.iInteger, Nothing, 0)
+                iMax = clsComm.xFormat(PeriodInfo.Rows(0).Item(1), clsComm.iDataFormat.iInteger, Nothing, 0)
             End If
 
         End If
@@ -257,7 +257,7 @@ ErrProc:
 
     Public Overrides Function OnTranProc() As Boolean
         If MyBase.OnCheckInput = False Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.StepBar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim mvarTranStep As New clsProStep(Me)
         pAvi.xSetProgressStep(mvarTranStep.OnGetSetp, 0)
@@ -288,20 +288,20 @@ ErrProc:
         ' The order matters because OnTranProjectType resets iMaxProjectCount to 0. The account,
         ' balance and voucher exports pass that value on, so if project types are not chosen the
         ' field keeps whatever it held before.
-        If iExportInfo.Contains(clsComm.eExportInfo.Data) Then
-            If CheckExportFile(clsExportTran.eExportFileType.SrcPeriod) Then Call OnTranPeriod() '刷新期间文件基本信息
-            If CheckExportFile(clsExportTran.eExportFileType.SrcProjectType) Then Call OnTranProjectType() '刷新关联辅助核算基本信息
-            If CheckExportFile(clsExportTran.eExportFileType.SrcProject) Then Call OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.SrcAccount) Then Call OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.GLBalance) Then Call OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then Call OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod() '刷新期间文件基本信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType() '刷新关联辅助核算基本信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
     End Function
     '3.2、生成SrcMonth.DBF
     Private Function OnTranPeriod() As Boolean
-        Dim vPeriod As clsComm.ePeriodType = clsComm.ePeriodType.Month, s As String = ""
+        Dim vPeriod As clsComm.ePeriodType = clsComm.ePeriodType.iPeriodMonth, s As String = ""
         OnTranPeriod = False
         ' All 12 monthly periods of CurYear are written, whatever range was selected.
         If Not mExportClass.xExportPeriod(sExportPath, vPeriod, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
@@ -313,7 +313,7 @@ ErrProc:
         Dim sql As String = ""
         iMaxProjectCount = 0
         OnTranProjectType = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.SrcProjectType, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -322,7 +322,7 @@ ErrProc:
     Private Function OnTranProject() As Boolean
         Dim sql As String = ""
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.SrcProject, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -345,7 +345,7 @@ ErrProc:
         sql = sql & " and ACCOUNT_BOOK_CODE = '" & Replace(acctCode, "'", "''") & "'"
         sql = sql & " order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.SrcAccount, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -421,7 +421,7 @@ ErrProc:
                 sql = sql & " order BY 1,2"
                 ' The flag is False only on the first period's pass and True on every later pass,
                 ' all into the GLBalance file.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBalance, mFormInfo.MyP8Client, sql, pAvi, i > BegPeriod, 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, i > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -456,7 +456,7 @@ ErrProc:
             sql = sql & " group by a.ACNT_CODE,b.BALANCE_POS"
             sql = sql & " order BY 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBalance, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
         End If
         pAvi.xAddStep()
@@ -494,7 +494,7 @@ ErrProc:
         ' Rows are sorted by period, voucher sequence and then account code.
         sl = sl & " order by 3,5,7"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sl, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sl, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

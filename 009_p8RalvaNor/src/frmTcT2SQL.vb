@@ -42,10 +42,10 @@ Public Class frmTcT2SQL
         ' below must be set before the second call.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eRalvaNor
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         mFormInfo.IntArrDataBaseType = New Integer() {1}
         mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.eDataBaseType = eDataBaseType.eSQLServer
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer
         ' The database type is kept here because every account row stores it in the DBType column.
         m_DataBaseType = mFormInfo.eDataBaseType
 
@@ -121,18 +121,18 @@ Err:
 
             For i = 0 To objTb.Rows.Count - 1
                 ' Rows with a blank database name are skipped.
-                If xFormat(objTb.Rows(i).Item(0)) <> "" Then
+                If clsComm.xFormat(objTb.Rows(i).Item(0)) <> "" Then
                     dr = DT.NewRow()
                     ' Numbering follows the row index, not the count of rows added, so skipped
                     ' blank rows leave gaps. Row 0 gives "001".
                     dr("ZtBh") = Format(i + 1, "000")
-                    dr("ZtName") = xFormat(objTb.Rows(i).Item(0))
-                    dr("Database") = xFormat(objTb.Rows(i).Item(0))
+                    dr("ZtName") = clsComm.xFormat(objTb.Rows(i).Item(0))
+                    dr("Database") = clsComm.xFormat(objTb.Rows(i).Item(0))
                     dr("ServerName") = Me.cobServer.Text
                     dr("DBType") = m_DataBaseType
                     ' The "|" matters because iniTranPar takes the text after it as the company
                     ' name.
-                    dr("DispName") = Format(i + 1, "000") & "|" & xFormat(objTb.Rows(i).Item(1))
+                    dr("DispName") = Format(i + 1, "000") & "|" & clsComm.xFormat(objTb.Rows(i).Item(1))
                     DT.Rows.Add(dr)
                 End If
             Next
@@ -182,9 +182,9 @@ Err:
             If sSQL <> "" Then
                 sSQL = sSQL & vbCrLf & "union all" & vbCrLf
             End If
-            sSQL = sSQL & " select '" & Replace(xFormat(objTb1.Rows(i).Item(0)), "'", "''") & "' n1"
-            sSQL = sSQL & ",'" & Replace(xFormat(objTb1.Rows(i).Item(0)), "'", "''") & "' n2"
-            sSQL = sSQL & " from [" & Replace(xFormat(objTb1.Rows(i).Item(0)), "]", "]]") & "].dbo.sysobjects "
+            sSQL = sSQL & " select '" & Replace(clsComm.xFormat(objTb1.Rows(i).Item(0)), "'", "''") & "' n1"
+            sSQL = sSQL & ",'" & Replace(clsComm.xFormat(objTb1.Rows(i).Item(0)), "'", "''") & "' n2"
+            sSQL = sSQL & " from [" & Replace(clsComm.xFormat(objTb1.Rows(i).Item(0)), "]", "]]") & "].dbo.sysobjects "
             ' A branch yields a row only if that database has a user table named Pu_AccountSet.
             ' Databases without it drop out of the result.
             sSQL = sSQL & " where upper(name) like 'PU_ACCOUNTSET' and type ='U'"
@@ -216,14 +216,14 @@ Err:
             Exit Function
         End If
         For i = 0 To objTb.Rows.Count - 1
-            If xFormat(objTb.Rows(i).Item(0)) <> "" Then
+            If clsComm.xFormat(objTb.Rows(i).Item(0)) <> "" Then
                 dr = DT.NewRow()
                 dr("ZtBh") = Format(i + 1, "000")
-                dr("ZtName") = xFormat(objTb.Rows(i).Item(0))
-                dr("Database") = xFormat(objTb.Rows(i).Item(0))
+                dr("ZtName") = clsComm.xFormat(objTb.Rows(i).Item(0))
+                dr("Database") = clsComm.xFormat(objTb.Rows(i).Item(0))
                 dr("ServerName") = Me.cobServer.Text
                 dr("DBType") = m_DataBaseType
-                dr("DispName") = Format(i + 1, "000") & "|" & xFormat(objTb.Rows(i).Item(0))
+                dr("DispName") = Format(i + 1, "000") & "|" & clsComm.xFormat(objTb.Rows(i).Item(0))
                 DT.Rows.Add(dr)
             End If
         Next
@@ -311,9 +311,9 @@ Err:
         MyBase.OnLoadTree(Nothing)
 
         DT_Acct = Nothing
-        If Me.m_eLoadType = p8Form.frmP8Form.eLoadType.eNormal Then
+        If Me.m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             DT_Acct = OnLoadAcct()
-        ElseIf Me.m_eLoadType = p8Form.frmP8Form.eLoadType.eMore Then
+        ElseIf Me.m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             DT_Acct = OnLoadAcctMore()
         End If
         For i = 0 To DT_Acct.Rows.Count - 1
@@ -442,17 +442,17 @@ Err:
             pAvi.xAddStep()
         End If
 
-        If iExportInfo.Contains(eExportInfo.ExportInfo) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             ' Order matters: OnTranProjectType resets iMaxProjectCount to 0 before the account,
             ' balance and voucher exports read it. If that file type is not selected, the previous
             ' value is kept.
-            If CheckExportFile(eExportFileType.ETF_Period) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.ETF_ProjectType) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.ETF_JProject) Then OnTranProject()
-            If CheckExportFile(eExportFileType.ETF_Acct) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.ETF_Bal) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.ETF_Voucher) Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
         End If
 
@@ -470,7 +470,7 @@ Err:
         OnTranPeriod = False
 
         ' 12 and CurYear are passed whatever period range was chosen.
-        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.ETP_All, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
         If pAvi.xStoped = True Then Exit Function
@@ -485,7 +485,7 @@ Err:
         iMaxProjectCount = 0
 
         OnTranProjectType = False
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ETF_ProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
 
@@ -496,7 +496,7 @@ Err:
         Dim sSQL As String = ""
 
         OnTranProject = False
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ETF_JProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
 
@@ -511,7 +511,7 @@ Err:
         ' The account direction becomes a sign: iDC=0 gives 1, any other value gives -1.
         sSQL = " select cAccId,cAccName,cATId,case when iDC=0 then 1 else -1 end,0 "
         sSQL = sSQL & " from Pu_Account order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ETF_Acct, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -546,7 +546,7 @@ Err:
                 sSQL = sSQL & "WHERE (cYear = '" & CStr(CurYear) & "' ) AND (cMonth = '" & Format(i, "00") & "') order by 1"
                 ' The flag is False only for the first period and True for every later period of
                 ' the same file.
-                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ETF_Bal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") = False Then Exit Function
                 If pAvi.xStoped = True Then Exit Function
             Next
         Else
@@ -556,7 +556,7 @@ Err:
             sSQL = sSQL & "on Gl_AccSum.cAccId=Pu_Account.cAccId "
             ' Only the rows of the first selected period are read.
             sSQL = sSQL & "WHERE (cYear = '" & CStr(CurYear) & "' ) AND (cMonth = '" & Format(BegPeriod, "00") & "') order by 1"
-            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ETF_Bal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
             If pAvi.xStoped = True Then Exit Function
         End If
         pAvi.xAddStep()
@@ -592,7 +592,7 @@ Err:
         sSQL = sSQL & " month(dBillDate) between " & BegPeriod & " and " & EndPeriod _
                   & " ORDER BY MONTH(dBillDate),cVTName, iNumber, iEntryId "
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ETF_Voucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
 
         pAvi.xAddStep()

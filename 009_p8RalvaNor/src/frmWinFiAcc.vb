@@ -27,8 +27,8 @@ Public Class frmWinFiAcc
     Dim m_sConn As String
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.UFGL
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.会计信息, eExportInfo.普通核算报表}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin, eExportInfo.iExportInfo_Inv}
         mFormInfo.IntArrDataBaseType = New Integer() {0}
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.gdb"
@@ -283,29 +283,29 @@ L0:
         ' Project types must be exported before projects, accounts, balances and vouchers, because
         ' OnTranProjectType sets iMaxProjectCount, which those exports use for their column
         ' counts.
-        If iExportInfo.Contains(eExportInfo.会计信息) Then
-            If CheckExportFile(eExportFileType.usPer) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 Call OnTranPeriod()
             End If
-            If CheckExportFile(eExportFileType.usItC) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 Call OnTranProjectType()
             End If
-            If CheckExportFile(eExportFileType.usItem) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 Call OnTranProject()
             End If
-            If CheckExportFile(eExportFileType.usAcc) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 Call OnTranAccount()
             End If
-            If CheckExportFile(eExportFileType.usGBal) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 Call OnTranGLBal()
             End If
-            If CheckExportFile(eExportFileType.usGVou) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 Call OnTranGLVoucher()
             End If
         End If
 
-        If iExportInfo.Contains(eExportInfo.普通核算报表) Then
-            If CheckExportFile(eExportFileType.gdICBal) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Inv) Then
+            If CheckExportFile(eExportFileType.iExportICBal) Then
                 Call OnTranICBal()
             End If
         End If
@@ -328,7 +328,7 @@ L0:
         sSql = sSql & " and intYear = " & CurYear
         sSql = sSql & " order by bytPeriod"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.usPer, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             Exit Function
         End If
 
@@ -351,7 +351,7 @@ L0:
         sSql = sSql & ",'往来核算' from Customer"
         sSql = sSql & " ORDER BY 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.usItC, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             Exit Function
         End If
 
@@ -370,7 +370,7 @@ L0:
         sSql = sSql & " from Customer"
         sSql = sSql & " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.usItem, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
 
@@ -395,7 +395,7 @@ L0:
         sSql = sSql & " FROM Account"
         sSql = sSql & " Order By strAccountCode"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.usAcc, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
 
@@ -482,7 +482,7 @@ L0:
                 sSql = sSql & " order by 1,2"
                 ' This flag is False only for the first period of the range and True for every
                 ' later one.
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.usGBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") Then
                     Exit Function
                 End If
 
@@ -517,7 +517,7 @@ L0:
             ' without a customer come through the left join with an empty customer code.
             sSql = sSql & " Group By a.strAccountCode, c.strCustomerCode"
             sSql = sSql & " ORDER BY 1, 2"
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.usGBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
 
@@ -564,7 +564,7 @@ L0:
         ' Ordering by voucher then row keeps each voucher's lines together and in entry order.
         sSql = sSql & " order by v.lngVoucherID,b.lngRowID"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.usGVou, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
 
@@ -670,7 +670,7 @@ L0:
         sSql = sSql & " ORDER BY 1,2"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.gdICBal, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICBal, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             Exit Function
         End If
 

@@ -42,10 +42,10 @@ Public Class frmWinFiOra
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         ' The base is started once with Nothing and again with the filled mFormInfo at the end.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.eCollectNo
-        mFormInfo.IntArrDataBaseType = {eDataBaseType.eDBOracle}
-        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.eBaseInfo}
-        mFormInfo.eDataBaseType = eDataBaseType.eDBOracle
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = {eDataBaseType.eDB_Oracle}
+        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle
         ' Rows built in the load routines take DBType from this field.
         m_DataBaseType = mFormInfo.eDataBaseType
 
@@ -133,16 +133,16 @@ L0:
 
         For i As Integer = 0 To Vdgv.Rows.Count - 1
             ' Rows with an empty BOOKNO are skipped.
-            If clsComm.xFormat(Vdgv.Rows(i).Item(0), clsComm.iDataFormat.eVarChar, Nothing, 0) <> "" Then
+            If clsComm.xFormat(Vdgv.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 dtr = vdt.NewRow()
-                dtr("ZtBh") = clsComm.xFormat(Vdgv.Rows(i).Item(0), clsComm.iDataFormat.eVarChar, Nothing, 0)
-                dtr("ZtName") = clsComm.xFormat(Vdgv.Rows(i).Item(3), clsComm.iDataFormat.eVarChar, Nothing, 0)
+                dtr("ZtBh") = clsComm.xFormat(Vdgv.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                dtr("ZtName") = clsComm.xFormat(Vdgv.Rows(i).Item(3), clsComm.iDataFormat.iString, Nothing, 0)
                 dtr("ServerName") = cobServer.Text
                 dtr("DBType") = Me.m_DataBaseType
                 dtr("UID") = txtUID.Text
                 dtr("PWD") = txtPWD.Text
-                dtr("DispName") = clsComm.xFormat(Vdgv.Rows(i).Item(1), clsComm.iDataFormat.eVarChar, Nothing, 0)
-                dtr("VapNo") = clsComm.xFormat(Vdgv.Rows(i).Item(2), clsComm.iDataFormat.eVarChar, Nothing, 0)
+                dtr("DispName") = clsComm.xFormat(Vdgv.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
+                dtr("VapNo") = clsComm.xFormat(Vdgv.Rows(i).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
                 vdt.Rows.Add(dtr)
             End If
         Next
@@ -203,13 +203,13 @@ L0:
             For i As Integer = 0 To Vdgv.Rows.Count - 1
                 dtr = vdt.NewRow()
                 dtr("ZtBh") = Format$(i + 1, "000")
-                dtr("ZtName") = clsComm.xFormat(Vdgv.Rows(i).Item(3), clsComm.iDataFormat.eVarChar, Nothing, 0)
+                dtr("ZtName") = clsComm.xFormat(Vdgv.Rows(i).Item(3), clsComm.iDataFormat.iString, Nothing, 0)
                 dtr("ServerName") = cobServer.Text
                 dtr("DBType") = Me.m_DataBaseType
                 dtr("UID") = txtUID.Text
                 dtr("PWD") = txtPWD.Text
-                dtr("DispName") = clsComm.xFormat(Vdgv.Rows(i).Item(1), clsComm.iDataFormat.eVarChar, Nothing, 0)
-                dtr("VapNo") = clsComm.xFormat(Vdgv.Rows(i).Item(2), clsComm.iDataFormat.eVarChar, Nothing, 0)
+                dtr("DispName") = clsComm.xFormat(Vdgv.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
+                dtr("VapNo") = clsComm.xFormat(Vdgv.Rows(i).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
                 vdt.Rows.Add(dtr)
             Next
         Else
@@ -297,9 +297,9 @@ L0:
         Dim iyt As TreeNode
 
 
-        If Me.m_eLoadType = eLoadType.eNormal Then
+        If Me.m_eLoadType = eLoadType.Acct Then
             vdt = OnLoadAcct()
-        ElseIf Me.m_eLoadType = eLoadType.eLoadSonCompany Then
+        ElseIf Me.m_eLoadType = eLoadType.AcctMore Then
             vdt = OnLoadAcctMore()
         End If
 
@@ -320,8 +320,8 @@ L0:
     Public Overrides Sub OnLoadTreeItem(ByVal e As System.Windows.Forms.TreeNode)
         If e.Tag.GetType Is GetType(System.Data.DataRow) Then
             vAcct = CType(e.Tag, System.Data.DataRow)
-            ' Index 2 is the "Database" column of the row built in OnLoadAcct or OnLoadAcctMore.
-            mDBName = vAcct(2)
+            ' VapNo holds the set's schema (e.g. "VAP001"), which fn_TBName puts before each table.
+            mDBName = vAcct("VapNo")
             Me.txtCustName.Text = vAcct(1)
             If Me.cobServer.Text = "" Then Me.cobServer.Text = Me.mFormInfo.AcctServer
             If Me.txtUID.Text = "" Then Me.txtUID.Text = Me.mFormInfo.AcctUid
@@ -363,7 +363,7 @@ L0:
     ''' </summary>
     Private Function iniTranPar(ByVal e As System.Windows.Forms.TreeNode) As Boolean
         vAcct = CType(e.Tag, System.Data.DataRow)
-        mDBName = vAcct(2)
+        mDBName = vAcct("VapNo")
         If InStr(e.Text, "|") > 0 Then
             ' Only the text after the first "|" is used, so "001|Head Office" gives "Head Office".
             ' A second "|" would cut the name short.
@@ -392,7 +392,7 @@ L0:
 
         ' The progress object must exist before GetNode, because every export step reports to pAvi
         ' and checks xStoped.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eProgressBar2, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iDoubleBar, Me)
         Me.mFormInfo.TranPgr = pAvi
         Dim pStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(pStep.OnGetSetp(), 0)
@@ -433,7 +433,7 @@ L0:
         If IsNothing(dtTemp) OrElse dtTemp.Rows.Count = 0 Then
             bCustomer = False
         Else
-            bCustomer = clsComm.xFormat(dtTemp.Rows(0).Item(0), clsComm.iDataFormat.eBoolean, Nothing, 0)
+            bCustomer = clsComm.xFormat(dtTemp.Rows(0).Item(0), clsComm.iDataFormat.iBit, Nothing, 0)
         End If
 
         OnMyTranProc = False
@@ -444,16 +444,16 @@ L0:
         End If
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.eBaseInfo) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
             ' Keep this order. OnTranProjectType sets iMaxProjectCount to 1, and the project,
             ' account, balance and voucher exports read it. If the project type file is not
             ' selected, they get whatever value the field already holds.
-            If Me.CheckExportFile(eExportFileType.eV_4_PERIOD) Then Call OnTranPeriod()
-            If Me.CheckExportFile(eExportFileType.eV_4_PROJECTTYPE) Then Call OnTranProjectType()
-            If Me.CheckExportFile(eExportFileType.eV_4_PROJECT) Then Call OnTranProject()
-            If Me.CheckExportFile(eExportFileType.eV_4_ACCOUNT) Then Call OnTranAccount()
-            If Me.CheckExportFile(eExportFileType.eV_4_GLBAL) Then Call OnTranGLBal()
-            If Me.CheckExportFile(eExportFileType.eV_4_GLVOUCHER) Then Call OnTranGLVoucher()
+            If Me.CheckExportFile(eExportFileType.iExportPeriod) Then Call OnTranPeriod()
+            If Me.CheckExportFile(eExportFileType.iExportProjectType) Then Call OnTranProjectType()
+            If Me.CheckExportFile(eExportFileType.iExportProject) Then Call OnTranProject()
+            If Me.CheckExportFile(eExportFileType.iExportAccount) Then Call OnTranAccount()
+            If Me.CheckExportFile(eExportFileType.iExportGLBal) Then Call OnTranGLBal()
+            If Me.CheckExportFile(eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
         End If
 
         Call mExportClass.OnExportOK()
@@ -470,7 +470,7 @@ L0:
         sSql &= " where FISNO = " & CStr(CurYear)
         sSql &= " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eV_4_PERIOD, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -487,7 +487,7 @@ L0:
         sSql = "SELECT distinct 'W','往来核算'"
         sSql &= " from GL_GST"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eV_4_PROJECTTYPE, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -507,13 +507,13 @@ L0:
             sSql &= ",UNAME"
             sSql &= " from GL_GST"
             sSql &= " order by 1,2"
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eV_4_PROJECT, mFormInfo.MyP8Client, sSql, pAvi, False, Me.iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, Me.iMaxProjectCount, "") Then
                 Exit Function
             End If
         Else
             ' An empty project file is still written when there is no customer table, so the file
             ' set stays complete.
-            If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.eV_4_PROJECT, pAvi) Then
+            If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportProject, pAvi) Then
                 Exit Function
             End If
         End If
@@ -543,7 +543,7 @@ L0:
         sSql &= " FROM GL_ACT"
 
         sSql &= " Order By 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eV_4_ACCOUNT, mFormInfo.MyP8Client, sSql, pAvi, False, Me.iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, Me.iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -559,7 +559,7 @@ L0:
             For i = BegPeriod To EndPeriod
                 ' The append flag is False for the first period and True for every later one, so
                 ' all periods go into one file.
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eV_4_GLBAL, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then Exit Function
@@ -600,7 +600,7 @@ L0:
             End If
             ' This ORDER BY sorts the whole UNION ALL result, not only the last SELECT.
             sSql &= " ORDER BY 1, 2"
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eV_4_GLBAL, mFormInfo.MyP8Client, sSql, pAvi, False, Me.iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, Me.iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -647,7 +647,7 @@ L0:
         ' number.
         sSql &= " order by 2,3,4,5,15"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eV_4_GLVOUCHER, mFormInfo.MyP8Client, sSql, pAvi, False, Me.iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, Me.iMaxProjectCount, "") Then
             Exit Function
         End If
 
@@ -663,7 +663,7 @@ L0:
     ''' </summary>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         Dim sTmp As String
-        If mFormInfo.eDataBaseType = eDataBaseType.eDBOracle Then
+        If mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle Then
             sTmp = mDBName & "." & sTableName
         Else
             sTmp = sTableName

@@ -45,12 +45,12 @@ Public Class frmXDKJAcc
 
     
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
-        MyBase.OnP8Start()
+        MyBase.OnP8Start(Nothing)
         ' Only voucher data from Access files is offered for this package.
-        mFormInfo.eCollectType = eCollectType.Comm
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.pz1}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.Access}
-        m_DataBaseType = eDataBaseType.Access
+        mFormInfo.eCollectType = eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_Access}
+        m_DataBaseType = eDataBaseType.eDB_Access
 
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "xdacsys.dat"
@@ -155,7 +155,7 @@ PROC_ERR:
         iTab = Nothing
 
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.Acct Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             iTab = OnLoadAcctFile(m_sFile)
         Else
             iTab = OnLoadDataFile(m_sFile)
@@ -197,7 +197,7 @@ PROC_ERR:
 
             mFormInfo.MyP8Client.ConnectionString = m_sConn
             ' Years are loaded before periods because the period query reads mFormInfo.iBegYear.
-            OnLoadYear(0)
+            OnLoadYear(0, 0)
             OnLoadPeriod(Nothing)
         End If
     End Sub
@@ -259,7 +259,7 @@ PROC_ERR:
             ' Only table names of seven characters starting with PZ1 count; the last four are read
             ' as the year, e.g. PZ12015 gives 2015.
             If UCase(Microsoft.VisualBasic.Left(sTmp, 3)) = UCase("PZ1") And Len(sTmp) = 7 Then
-                iYear = xFormat(Microsoft.VisualBasic.Right(sTmp, 4), clsComm.iDataFormat.Year)
+                iYear = xFormat(Microsoft.VisualBasic.Right(sTmp, 4), clsComm.iDataFormat.iInteger)
                 ' The first matching year seeds both ends; after that, a year of 0 never widens or
                 ' narrows the range.
                 If iBegYear = 0 Then
@@ -319,7 +319,7 @@ PROC_ERR:
     Public Overrides Function OnTranProc() As Boolean
         Dim iProData As clsProStep
         If OnCheckInput() = False Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Text, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iNoBar, Me)
         mFormInfo.TranPgr = pAvi
         iProData = New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(iProData.OnGetSetp())
@@ -346,14 +346,14 @@ PROC_ERR:
         pAvi.xAddStep()
         ' Exports run in this order and each runs only when its file type is chosen; project types
         ' must run before projects.
-        If iExportInfo.Contains(eExportInfo.pz1) Then
-            If CheckExportFile(eExportFileType.I_PERIOD) = True Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.I_PROJECTType) = True Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.I_PROJECT) = True Then OnTranProject()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) = True Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportProjectType) = True Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) = True Then OnTranProject()
 
-            If CheckExportFile(eExportFileType.I_ACCTCODE) = True Then OnTranAccount()
-            If CheckExportFile(eExportFileType.I_BAL) = True Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.I_VOUCHER) = True Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportAccount) = True Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) = True Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()
 
         End If
         mExportClass.OnExportOK()
@@ -367,7 +367,7 @@ PROC_EXIT:
         OnTranPeriod = False
         sSQL = ""
         ' Periods are always exported as 12 monthly periods of CurYear.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then GoTo PROC_EXIT
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then GoTo PROC_EXIT
         If pAvi.xStoped() = True Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -381,7 +381,7 @@ PROC_EXIT:
         ' iMaxProjectCount is reset here, before the project export that reads it.
         iMaxProjectCount = 0
         sSQL = ""
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.I_PROJECTType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1) = False Then GoTo PROC_EXIT
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1) = False Then GoTo PROC_EXIT
         If pAvi.xStoped() = True Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -393,7 +393,7 @@ PROC_EXIT:
         Dim sSQL As String = ""
         OnTranProject = False
         sSQL = ""
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.I_PROJECT, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then GoTo PROC_EXIT
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then GoTo PROC_EXIT
         If pAvi.xStoped() = True Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -412,7 +412,7 @@ PROC_EXIT:
         sSQL = sSQL & " ,0 "
         sSQL = sSQL & " from kjkm" & Format(CurYear, "0000")
         sSQL = sSQL & " order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.I_ACCTCODE, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then GoTo PROC_EXIT
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then GoTo PROC_EXIT
         If pAvi.xStoped() = True Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -444,7 +444,7 @@ PROC_EXIT:
                 sSQL = sSQL & " where a.zz_kjy <= " & i & " group by zz_kmcode"
                 sSQL = sSQL & " order by 1"
                 ' Only the first period passes False here; every later period passes True.
-                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.I_BAL, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1) = False Then GoTo PROC_EXIT
+                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1) = False Then GoTo PROC_EXIT
                 If pAvi.xStoped() = True Then Exit Function
             Next
         Else
@@ -459,7 +459,7 @@ PROC_EXIT:
             sSQL = sSQL & " where a.zz_kjy < " & BegPeriod
             sSQL = sSQL & " group by zz_kmcode "
             sSQL = sSQL & " order by 1"
-            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.I_BAL, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then GoTo PROC_EXIT
+            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then GoTo PROC_EXIT
             If pAvi.xStoped() = True Then Exit Function
             pAvi.xAddStep()
         End If
@@ -496,7 +496,7 @@ PROC_EXIT:
         ' Rows are grouped by period, type and voucher number, then date, so each voucher's lines
         ' stay together.
         sSQL = sSQL & " order by 3,4,5,2 "
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.I_VOUCHER, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then GoTo PROC_EXIT
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then GoTo PROC_EXIT
         If pAvi.xStoped() = True Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

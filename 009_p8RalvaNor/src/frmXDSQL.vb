@@ -12,7 +12,7 @@ Public Class frmXDSQL
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = DBExpand.eDataBaseType.SQLServer
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
 
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
@@ -31,9 +31,9 @@ Public Class frmXDSQL
         '基本的属性在开始时被定义
 
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.SQL
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.核算帐套}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SQLServer}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
 
         MyBase.OnP8Start(mFormInfo)
 
@@ -108,15 +108,15 @@ Err:
 
             For i As Integer = 0 To vData.Rows.Count - 1
                 ' Rows without a database name are skipped.
-                If clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.sql, Nothing, 0) <> "" Then
+                If clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                     vDataItem = dtAcctData.NewRow
-                    vDataItem("ZtBh") = clsComm.xFormat(vData.Rows(i).Item(1), clsComm.iDataFormat.sql, Nothing, 0)
-                    vDataItem("ZtName") = clsComm.xFormat(vData.Rows(i).Item(2), clsComm.iDataFormat.sql, Nothing, 0)
+                    vDataItem("ZtBh") = clsComm.xFormat(vData.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
+                    vDataItem("ZtName") = clsComm.xFormat(vData.Rows(i).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
 
-                    vDataItem("Database") = clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.sql, Nothing, 0)
+                    vDataItem("Database") = clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                     vDataItem("ServerName") = Me.cobServer.Text
                     vDataItem("DBType") = m_DataBaseType
-                    vDataItem("DispName") = clsComm.xFormat(vData.Rows(i).Item(1), clsComm.iDataFormat.sql, Nothing, 0) & "|" & clsComm.xFormat(vData.Rows(i).Item(2), clsComm.iDataFormat.sql, Nothing, 0)
+                    vDataItem("DispName") = clsComm.xFormat(vData.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0) & "|" & clsComm.xFormat(vData.Rows(i).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
 
                     dtAcctData.Rows.Add(vDataItem)
                 End If
@@ -161,13 +161,13 @@ Err:
 
         For i As Integer = 0 To vData2.Rows.Count - 1
             If TmpSQL <> "" Then TmpSQL = TmpSQL & vbCrLf & " union all "
-            TmpSQL = TmpSQL & " select '" & SqlText(clsComm.xFormat(vData2.Rows(i).Item(0), clsComm.iDataFormat.sql, Nothing, 0)) & "' n1"
-            TmpSQL = TmpSQL & ",'" & SqlText(clsComm.xFormat(vData2.Rows(i).Item(0), clsComm.iDataFormat.sql, Nothing, 0)) & "' n2"
-            TmpSQL = TmpSQL & ",'" & SqlText(clsComm.xFormat(vData2.Rows(i).Item(0), clsComm.iDataFormat.sql, Nothing, 0)) & "' n3"
+            TmpSQL = TmpSQL & " select '" & SqlText(clsComm.xFormat(vData2.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & "' n1"
+            TmpSQL = TmpSQL & ",'" & SqlText(clsComm.xFormat(vData2.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & "' n2"
+            TmpSQL = TmpSQL & ",'" & SqlText(clsComm.xFormat(vData2.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & "' n3"
             ' Each branch returns a row only if that database has a user table named Pz_Fb. All
             ' three columns hold the database name. A database the login cannot read makes the
             ' whole statement fail, and the error handler reports it.
-            TmpSQL = TmpSQL & " from [" & SqlName(clsComm.xFormat(vData2.Rows(i).Item(0), clsComm.iDataFormat.sql, Nothing, 0)) & "].dbo.sysobjects "
+            TmpSQL = TmpSQL & " from [" & SqlName(clsComm.xFormat(vData2.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & "].dbo.sysobjects "
             TmpSQL = TmpSQL & " where upper(name) like 'Pz_Fb' and type ='U'"
         Next
         If TmpSQL <> "" Then
@@ -200,16 +200,16 @@ Err:
         End If
 
         For i As Integer = 0 To vData.Rows.Count - 1
-            If clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.sql, Nothing, 0) <> "" Then
+            If clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 vDataItem = dtAcctData.NewRow
                 ' Numbering is 1-based over the sorted rows, e.g. the first row gives "001". A
                 ' skipped empty name still uses up its number.
                 vDataItem("ZtBh") = Format(i + 1, "000")
-                vDataItem("ZtName") = clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.sql, Nothing, 0)
-                vDataItem("Database") = clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.sql, Nothing, 0)
+                vDataItem("ZtName") = clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                vDataItem("Database") = clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 vDataItem("ServerName") = Me.cobServer.Text
                 vDataItem("DBType") = m_DataBaseType
-                vDataItem("DispName") = Format(i + 1, "000") & "|" & clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.sql, Nothing, 0)
+                vDataItem("DispName") = Format(i + 1, "000") & "|" & clsComm.xFormat(vData.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
 
                 dtAcctData.Rows.Add(vDataItem)
             End If
@@ -288,9 +288,9 @@ Err:
 
         ' If neither load type applies or the loader returns Nothing, reading Rows raises an
         ' error, and the handler shows it.
-        If m_eLoadType = eLoadType.单个加载 Then
+        If m_eLoadType = eLoadType.Acct Then
             vData2 = OnLoadAcct()
-        ElseIf m_eLoadType = eLoadType.多个加载 Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             vData2 = OnLoadAcctMore()
         End If
 
@@ -387,7 +387,7 @@ Err:
 
         ' The progress object must exist before GetNode, because each batch's exports report to
         ' pAvi.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ShowProcess, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim mProStepClass As New clsProStep(Me)
         '设置进度步长
@@ -424,34 +424,34 @@ Err:
 
         ' The order of these exports is kept on purpose: project types come before accounts,
         ' balances and vouchers, because they reset iMaxProjectCount.
-        If iExportInfo.Contains(clsComm.eExportInfo.核算帐套) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             Dim IsExport As Boolean
-            IsExport = CheckExportFile(clsExportTran.eExportFileType.AccountPeriod)
+            IsExport = CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)
             If IsExport Then
                 Call Me.OnTranPeriod()
             End If
 
-            IsExport = CheckExportFile(clsExportTran.eExportFileType.EngageTypeInfo)
+            IsExport = CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)
             If IsExport Then
                 Call Me.OnTranProjectType()
             End If
 
-            IsExport = CheckExportFile(clsExportTran.eExportFileType.EngageInfo)
+            IsExport = CheckExportFile(clsExportTran.eExportFileType.iExportProject)
             If IsExport Then
                 Call Me.OnTranProject()
             End If
 
-            IsExport = CheckExportFile(clsExportTran.eExportFileType.SubjectInfo)
+            IsExport = CheckExportFile(clsExportTran.eExportFileType.iExportAccount)
             If IsExport Then
                 Call Me.OnTranAccount()
             End If
 
-            IsExport = CheckExportFile(clsExportTran.eExportFileType.GLBal)
+            IsExport = CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)
             If IsExport Then
                 Call Me.OnTranGLBal()
             End If
 
-            IsExport = CheckExportFile(clsExportTran.eExportFileType.GLInfo)
+            IsExport = CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)
             If IsExport Then
                 Call Me.OnTranGLVoucher()
             End If
@@ -469,7 +469,7 @@ Err:
         OnTranPeriod = False
 
         ' Periods are written as twelve date-range periods of CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.区间时段, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         ' A stop request returns False without adding a progress step. The Err label is also the
@@ -489,7 +489,7 @@ Err:
         iMaxProjectCount = 0
         ' Resets iMaxProjectCount, which the account, balance and voucher exports pass on. If this
         ' export is not selected, the field keeps its earlier value.
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.EngageTypeInfo, mFormInfo.MyP8Client, pArrType, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, pArrType, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -505,7 +505,7 @@ Err:
         Dim pArrType As String = ""
         OnTranProject = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.EngageInfo, mFormInfo.MyP8Client, pArrType, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, pArrType, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -523,7 +523,7 @@ Err:
         ' Columns are code, name, first character of the code, balance direction (1 for debit '借',
         ' otherwise -1) and a fixed 0.
         pArrType = "select d_s_Kmdm,d_s_Kmmc,left(d_s_Kmdm,1),case when d_s_Ncxz='借' then 1 else -1 end,0 from Kjkm order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.SubjectInfo, mFormInfo.MyP8Client, pArrType, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, pArrType, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -552,7 +552,7 @@ Err:
                 pArrType = pArrType & ",0 from Kjkm order by 1"
                 ' The flag is False only for the first period and True for each later one, so all
                 ' periods go to the same GLBal export.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, pArrType, pAvi, i > BegPeriod, 1, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, pArrType, pAvi, i > BegPeriod, 1, "") Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then
@@ -562,7 +562,7 @@ Err:
         Else
             ' Without per-period balances only the opening balance and quantity are sent.
             pArrType = "select d_s_Kmdm,d_n_Ncye,d_n_Ycsl from Kjkm order by 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, pArrType, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, pArrType, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then
@@ -600,7 +600,7 @@ Err:
         pArrType = pArrType & " and month(d_d_Rq) between " & BegPeriod & " and " & EndPeriod
         pArrType = pArrType & " order by 2,4,5"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLInfo, mFormInfo.MyP8Client, pArrType, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, pArrType, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then

@@ -20,10 +20,10 @@ Public Class frmXDSWAny
 #Region "系统函数"
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.FromP8
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SYBASE_ASA}
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.CWinfo}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SYBASE_ASA
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_AnyWhere}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere
         m_DataBaseType = mFormInfo.eDataBaseType
 
         mFormInfo.AcctUsePath = False
@@ -259,7 +259,7 @@ Err:
         m_DataBaseType = mFormInfo.eDataBaseType
         Me.TVItems.Nodes.Clear()
         vTable2 = Nothing
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.FromAcctFile Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             vTable2 = OnLoadAcctFile(mFormInfo.AcctFile)
         Else
             vTable2 = OnLoadDataFile(sFile)
@@ -326,7 +326,7 @@ Err:
     Public Overrides Function OnTranProc() As Boolean
         ' Nothing is exported when the base input check fails.
         If MyBase.OnCheckInput = False Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.DockStyle, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim sp As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(sp.OnGetSetp())
@@ -360,7 +360,7 @@ Err:
         pAvi.xAddStep()
         ' The steps run in this order; project types reset iMaxProjectCount, which the account,
         ' balance and detail steps then pass on.
-        If iExportInfo.Contains(clsComm.eExportInfo.CWinfo) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
             '1、账套信息生成
             '2、会计期间生成
             '3、项目类别生成
@@ -369,12 +369,12 @@ Err:
             '6、账户余额生成
             '7、分录生成
 
-            If CheckExportFile(clsExportTran.eExportFileType.ExportPeriod) = True Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) = True Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.Project) = True Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.Account) = True Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.Balance) = True Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.Detail) = True Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -388,7 +388,7 @@ Err:
 
 
         ' A fixed 12 periods per year are written for CurYear, whatever range is selected.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.PeriodOfYear, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
 
         ' On a user stop the step returns False and the progress bar does not advance.
         If pAvi.xStoped Then Exit Function
@@ -409,7 +409,7 @@ Err:
         iMaxProjectCount = 0
 
         vSQL = ""
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, vSQL, pAvi, False) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, vSQL, pAvi, False) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -421,7 +421,7 @@ Err:
         OnTranProject = False
 
         vSQL = ""
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, vSQL, pAvi, False) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, vSQL, pAvi, False) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -444,7 +444,7 @@ Err:
         vSQL &= " and LEVEAL>1 "
         vSQL &= " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, vSQL, pAvi, False, iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, vSQL, pAvi, False, iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -462,7 +462,7 @@ Err:
                 vSQL = ""
                 ' The first period is written with False like the other exports, and every later
                 ' period with True.
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Balance, mFormInfo.MyP8Client, vSQL, pAvi, i > BegPeriod) = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vSQL, pAvi, i > BegPeriod) = False Then Exit Function
                 If pAvi.xStoped Then Exit Function
 
             Next
@@ -479,7 +479,7 @@ Err:
             vSQL &= " where year= " & CurYear
             vSQL &= " and LEVEAL>1 "
             vSQL &= " order by 1"
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Balance, mFormInfo.MyP8Client, vSQL, pAvi, False, iMaxProjectCount) = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vSQL, pAvi, False, iMaxProjectCount) = False Then Exit Function
             If pAvi.xStoped Then Exit Function
         End If
 
@@ -520,7 +520,7 @@ Err:
         ' Sorted by d.Period, then the NULL type column, then voucher number, then date.
         vSQL &= " order by 3,4,5,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Detail, mFormInfo.MyP8Client, vSQL, pAvi, False, iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, vSQL, pAvi, False, iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 

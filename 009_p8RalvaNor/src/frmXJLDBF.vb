@@ -18,10 +18,10 @@ Public Class frmXJLDBF
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         Call MyBase.OnP8Start(Nothing)
         With mFormInfo
-            .eCollectType = CommLib.clsComm.eCollectType.enuFile
+            .eCollectType = CommLib.clsComm.eCollectType.LocalFile
             .IntArrExportInfo = New Integer() {1}
             'xj数据源共用
-            .eDataBaseType = CommLib.DBExpand.eDataBaseType.Ex_DBF
+            .eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_FoxProv
             '账套的指定信息
             .AcctUsePath = False
             .AcctFile = "*sydwmc.dbf"
@@ -254,7 +254,7 @@ Err0:
 
         Dim tmpTable As DataTable
         Me.mFormInfo.mAcctFile = Me.cobServer.Text
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.enuAcct Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             tmpTable = Me.OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             tmpTable = Me.OnLoadDataFile(sFile)
@@ -290,7 +290,7 @@ Err0:
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput() Then Return False
 
-        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.gs_OWNER_SELF_KS, SysProg.SysProgress.AviType.WinFileMove)
+        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         ' The step total is set before the worker starts, because each export step calls AddStep.
@@ -368,23 +368,23 @@ Err0:
         End If
         TranPgr.AddStep()
         '导出 期初余额文件
-        If iExportInfo.Contains(clsComm.eExportInfo.EX_info_QCYE) Then
-            If CheckExportFile(clsExportTran.eExportFileType.EX_FILE_PERIOD) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.EX_FILE_ProjectType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.EX_FILE_Project) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.EX_FILE_ACCOUNT) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.EX_FILE_GLBAL) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.EX_FILE_GLVoucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -399,7 +399,7 @@ Err0:
 
         ' Twelve monthly periods are always written, whatever range is selected.
         If Not mExportClass.xExportPeriod(sExportPath, _
-                                            clsComm.ePeriodType.EX_PERIOD_MONTH, _
+                                            clsComm.ePeriodType.iPeriodMonth, _
                                             12, 0, CurYear, TranPgr, Me.mFormInfo.MyP8Client) Then
             Exit Function
         End If
@@ -416,7 +416,7 @@ Err0:
         iMaxProjectCount = 0 '先设定项目数为0
         '按新方法,先建立一个空的类型文件
         If Not mExportClass.xExportZeroFile(sExportPath, _
-                                                       clsExportTran.eExportFileType.EX_FILE_ProjectType, _
+                                                       clsExportTran.eExportFileType.iExportProjectType, _
                                                        TranPgr) Then
             Exit Function
         End If
@@ -430,7 +430,7 @@ Err0:
         Dim bRet As Boolean = False
         '按新方法,先建立一个空的类型文件
         If Not mExportClass.xExportZeroFile(sExportPath, _
-                                                       clsExportTran.eExportFileType.EX_FILE_Project, _
+                                                       clsExportTran.eExportFileType.iExportProject, _
                                                        TranPgr) Then
             Exit Function
         End If
@@ -459,7 +459,7 @@ Err0:
         End If
 
         If Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.EX_FILE_ACCOUNT, _
+                                            clsExportTran.eExportFileType.iExportAccount, _
                                             Me.mFormInfo.MyP8Client, _
                                             sSQL, _
                                             TranPgr, _
@@ -489,7 +489,7 @@ Err0:
                 sSQL = sSQL & "ORDER BY 1"
             End If
             If Not mExportClass.xExport_ToFile(sExportPath, _
-                                                clsExportTran.eExportFileType.EX_FILE_GLBAL, _
+                                                clsExportTran.eExportFileType.iExportGLBal, _
                                                 Me.mFormInfo.MyP8Client, _
                                                 sSQL, _
                                                 TranPgr, _
@@ -520,7 +520,7 @@ Err0:
                 End If
 
                 If Not mExportClass.xExport_ToFile(sExportPath, _
-                    clsExportTran.eExportFileType.EX_FILE_GLBAL, _
+                    clsExportTran.eExportFileType.iExportGLBal, _
                     Me.mFormInfo.MyP8Client, _
                     sSQL, _
                     TranPgr, _
@@ -577,7 +577,7 @@ Err0:
         If sSQL <> "" Then sSQL = sSQL & "ORDER BY 3,4,5"
 
         If Not mExportClass.xExport_ToFile(sExportPath, _
-                                            clsExportTran.eExportFileType.EX_FILE_GLVoucher, _
+                                            clsExportTran.eExportFileType.iExportGLVoucher, _
                                             Me.mFormInfo.MyP8Client, _
                                             sSQL, _
                                             TranPgr, _

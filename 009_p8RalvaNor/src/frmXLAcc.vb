@@ -15,7 +15,7 @@ Public Class frmXLAcc
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As eDataBaseType = eDataBaseType.ADO
+    Dim m_DataBaseType As eDataBaseType = eDataBaseType.eDB_Access
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim mDBName As String = ""
@@ -34,11 +34,11 @@ Public Class frmXLAcc
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
         ' 采集类型
-        mFormInfo.eCollectType = eCollectType.ACC
+        mFormInfo.eCollectType = eCollectType.LocalFile
         '导入信息设置部份
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.BS}
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
         '数据库选项设置部份，这些选项将决定连接部份的显示
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.ADO}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_Access}
         '数据文件
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "AC*.mdb"
@@ -269,7 +269,7 @@ L0:
         m_sFile = sFile
         ' YYG style lists account sets from the account file. Any other style lists the single
         ' data file.
-        If mFormInfo.eCollectStyle = eCollectStyle.YYG Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             dt = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             dt = OnLoadDataFile(sFile)
@@ -380,7 +380,7 @@ L0:
     Public Overrides Function OnTranProc() As Boolean
         ' Returns before any progress bar is created when input checking fails.
         If OnCheckInput() = False Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.PT_NEW, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim mStep As New clsProStep(Me)
         pAvi.xSetProgressStep(mStep.OnGetSetp(), 0)
@@ -416,7 +416,7 @@ L0:
         ' Step results are not checked here, and OnExportOK runs after all of them.
         ' OnTranProjectType resets iMaxProjectCount to 0 before OnTranProject. OnTranProject and
         ' the later exports are handed that value, so keep this order.
-        If iExportInfo.Contains(eExportInfo.BS) Then   '帐套基本信息
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then   '帐套基本信息
             If CheckExportFile(101) = True Then OnTranPeriod()       '会计期间
             If CheckExportFile(109) = True Then OnTranProjectType()  '辅助类别
             If CheckExportFile(108) = True Then OnTranProject()
@@ -432,7 +432,7 @@ L0:
         OnTranPeriod = False
         ' Always describes 12 monthly periods for CurYear, starting at 0.
         If mExportClass.xExportPeriod(sExportPath, _
-                                         clsComm.ePeriodType.Month, _
+                                         clsComm.ePeriodType.iPeriodMonth, _
                                          12, 0, _
                                          CurYear, _
                                          pAvi, _
@@ -448,7 +448,7 @@ L0:
         OnTranProjectType = False
         iMaxProjectCount = 0
         If mExportClass.xExport_ToFile(sExportPath, _
-                                       eExportFileType.BJBMITEMNAMS, _
+                                       eExportFileType.iExportProjectType, _
                                        mFormInfo.MyP8Client, _
                                        sSql, _
                                        pAvi) = False Then Exit Function
@@ -461,7 +461,7 @@ L0:
         Dim sSql As String = ""
         OnTranProject = False
         If mExportClass.xExport_ToFile(sExportPath, _
-                                       eExportFileType.BJBMITEMSOURCE, _
+                                       eExportFileType.iExportProject, _
                                        mFormInfo.MyP8Client, _
                                        sSql, _
                                        pAvi, , _
@@ -505,7 +505,7 @@ L0:
         sSql &= " ORDER BY 1"
 
         If mExportClass.xExport_ToFile(sExportPath, _
-                                       eExportFileType.KMItem, _
+                                       eExportFileType.iExportAccount, _
                                        mFormInfo.MyP8Client, _
                                        sSql, _
                                        pAvi, , _
@@ -563,7 +563,7 @@ L0:
                 ' The last argument is False only for the first period; periods 1 to 3 pass False,
                 ' True, True.
                 If mExportClass.xExport_ToFile(sExportPath, _
-                                               eExportFileType.GL, _
+                                               eExportFileType.iExportGLBal, _
                                                mFormInfo.MyP8Client, _
                                                sSql, _
                                                pAvi, _
@@ -582,7 +582,7 @@ L0:
             sSql = sSql & " and (YC_J<>0 or YC_S<>0)"
             sSql = sSql & " ORDER BY KMDM"
             If mExportClass.xExport_ToFile(sExportPath, _
-                                           eExportFileType.GL, _
+                                           eExportFileType.iExportGLBal, _
                                            mFormInfo.MyP8Client, _
                                            sSql, _
                                            pAvi, , _
@@ -625,7 +625,7 @@ L0:
         ' Lines are ordered by date, then voucher number, then line sequence PZFYXH.
         sSql &= " ORDER BY m.PZRQ,m.PZH,b.PZFYXH "
         If mExportClass.xExport_ToFile(sExportPath, _
-                                       eExportFileType.PZ, _
+                                       eExportFileType.iExportGLVoucher, _
                                        mFormInfo.MyP8Client, _
                                        sSql, _
                                        pAvi, , _

@@ -15,7 +15,7 @@ Public Class frmXMOra
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As eDataBaseType = eDataBaseType.Oracle
+    Private m_DataBaseType As eDataBaseType = eDataBaseType.eDB_Oracle
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
 
@@ -29,10 +29,10 @@ Public Class frmXMOra
     Public Overloads Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.SJJC
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.SJKC}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.Sybase}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.Sybase
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Oracle}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle
 
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -92,16 +92,16 @@ err_:
         Dim ItmDr As DataRow
         For i = 0 To TmpAlDt.Rows.Count - 1
             ' Ledgers with an empty code are not listed.
-            If xFormat(TmpAlDt.Rows(i)(0), iDataFormat.Text, Nothing, 0) <> "" Then
+            If xFormat(TmpAlDt.Rows(i)(0), iDataFormat.iString, Nothing, 0) <> "" Then
                 ItmDr = TmpDt.NewRow
-                ItmDr("ZtBh") = xFormat(TmpAlDt.Rows(i)(0), iDataFormat.Text, Nothing, 0)
-                ItmDr("ZtName") = xFormat(TmpAlDt.Rows(i)(2), iDataFormat.Text, Nothing, 0)
+                ItmDr("ZtBh") = xFormat(TmpAlDt.Rows(i)(0), iDataFormat.iString, Nothing, 0)
+                ItmDr("ZtName") = xFormat(TmpAlDt.Rows(i)(2), iDataFormat.iString, Nothing, 0)
 
                 ItmDr("Database") = mDBName
 
                 ItmDr("ServerName") = cobServer.Text
                 ItmDr("DBType") = m_DataBaseType
-                ItmDr("DispName") = xFormat(TmpAlDt.Rows(i)(1), iDataFormat.Text, Nothing, 0)
+                ItmDr("DispName") = xFormat(TmpAlDt.Rows(i)(1), iDataFormat.iString, Nothing, 0)
                 TmpDt.Rows.Add(ItmDr)
             End If
         Next
@@ -328,7 +328,7 @@ err_:
             Exit Function
         End If
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.InfoBar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iNoBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim vStep As New p8Form.clsProStep(Me)
@@ -365,19 +365,19 @@ err_:
 
         ' Order matters: OnTranProjectType fills TmpTable_P and iMaxProjectCount, which the
         ' account, balance and voucher queries use to build one column per item type.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.SJKC) Then
-            If Me.CheckExportFile(clsExportTran.eExportFileType.会计期间) Then OnTranPeriod()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
 
-            If Me.CheckExportFile(clsExportTran.eExportFileType.明细类型) Then OnTranProjectType()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
 
-            If Me.CheckExportFile(clsExportTran.eExportFileType.明细项目) Then OnTranProject()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
 
-            If Me.CheckExportFile(clsExportTran.eExportFileType.会计科目) Then OnTranAccount()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
 
 
-            If Me.CheckExportFile(clsExportTran.eExportFileType.科目余额表) Then OnTranGLBal()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
 
-            If Me.CheckExportFile(clsExportTran.eExportFileType.凭证) Then OnTranGLVoucher()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
         End If
         mExportClass.OnExportOK()
@@ -400,7 +400,7 @@ err_:
         sSQL += " and T_NAME like '" & CurYear & "%'"
         sSQL += " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计期间, mFormInfo.MyP8Client, sSQL, pAvi, False, 1L, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSQL, pAvi, False, 1L, "") = False Then
         Else
             ' When the user stops, the step is not counted and False is returned.
             If pAvi.xStoped = True Then Exit Function
@@ -438,7 +438,7 @@ err_:
         sSQL += " order by 1"
 
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.明细类型, mFormInfo.MyP8Client, sSQL, pAvi, False, 1L, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1L, "") = False Then
         Else
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
@@ -463,7 +463,7 @@ err_:
         sSQL += " where T_ACCOUNT = '" & mCompanyCode & "'"
         sSQL += " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.明细项目, mFormInfo.MyP8Client, sSQL, pAvi, False, 1L, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1L, "") = False Then
         Else
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
@@ -502,7 +502,7 @@ err_:
         sSQL += " from " & fn_TBName("SUBJECT s")
         sSQL += " where T_ACCOUNT = '" & mCompanyCode & "'"
         sSQL += " Order By 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计科目, mFormInfo.MyP8Client, sSQL, pAvi, False, CType(iMaxProjectCount, Long), "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, CType(iMaxProjectCount, Long), "") = False Then
         Else
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
@@ -521,7 +521,7 @@ err_:
         bolIsOK = False
         If clsFormExpand.OnIsZZGLBal(mFormInfo) = True Then
             For i = BegPeriod To EndPeriod
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额表, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1L, "") = False Then
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1L, "") = False Then
                     Exit Function
                 Else
                     If pAvi.xStoped = True Then Exit Function
@@ -573,7 +573,7 @@ err_:
             For i = 1 To iMaxProjectCount
                 sSQL += "," & i + 1
             Next
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额表, mFormInfo.MyP8Client, sSQL, pAvi, False, CType(iMaxProjectCount, Long), "") = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, CType(iMaxProjectCount, Long), "") = False Then
                 Exit Function
             Else
                 If pAvi.xStoped = True Then Exit Function
@@ -632,7 +632,7 @@ err_:
         sSQL += " and m.T_DATE between TO_DATE('" & xOnGetBegDate(CurYear, BegPeriod, 0) & "','yyyy-mm-dd') and TO_DATE('" & xOnGetEndDate(CurYear, EndPeriod, 0) & "','yyyy-mm-dd') "
         ' Keeps the lines of one voucher together and in entry order.
         sSQL += " order by m.T_DATE,m.T_TYPE,m.T_VOUCHER_CODE,b.T_ORDER"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证, mFormInfo.MyP8Client, sSQL, pAvi, False, CType(iMaxProjectCount, Long), "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, CType(iMaxProjectCount, Long), "") = False Then
         Else
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
@@ -651,15 +651,15 @@ err_:
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         sTableName = Trim(sTableName)
         fn_TBName = ""
-        If m_DataBaseType = eDataBaseType.Oracle Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             fn_TBName = sTableName
-        ElseIf m_DataBaseType = eDataBaseType.SQLServer Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             fn_TBName = sTableName
-        ElseIf m_DataBaseType = eDataBaseType.Sybase Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_Sybase Then
             ' Only Sybase qualifies the table with the database name, e.g. "TERM" in database
             ' "acct" becomes "acct.TERM".
             fn_TBName = mDBName & "." & sTableName
-        ElseIf m_DataBaseType = eDataBaseType.Informix Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_Informix Then
             fn_TBName = sTableName
         End If
 

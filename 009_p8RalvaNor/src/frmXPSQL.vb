@@ -17,7 +17,7 @@ Public Class frmXPSQL
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.中文版SQLServer
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim vItem As DataTable
@@ -34,10 +34,10 @@ Public Class frmXPSQL
         ' info and database type are set.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.AccountSql
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         ' Only general ledger information is offered for export.
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.总帐信息}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.中文版SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
 
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -277,9 +277,9 @@ MyERR:
         TVItems.Nodes.Clear()
 
         Dim dtAcct As DataTable = Nothing
-        If Me.m_eLoadType = eLoadType.LoadAcct Then
+        If Me.m_eLoadType = eLoadType.Acct Then
             dtAcct = Me.OnLoadAcct
-        ElseIf Me.m_eLoadType = eLoadType.LoadAcctMore Then
+        ElseIf Me.m_eLoadType = eLoadType.AcctMore Then
             dtAcct = Me.OnLoadAcctMore
         End If
 
@@ -362,7 +362,7 @@ MyERR:
         ' When the input check fails, the function returns False and no progress window is
         ' created.
         If Not Me.OnCheckInput() Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.AVIasOpen, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iNoBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim vStep As New clsProStep(Me)
         pAvi.xSetProgressStep(vStep.OnGetSetp, 0)
@@ -392,23 +392,23 @@ MyERR:
         pAvi.xAddStep()
         ' The steps run in this fixed order, each only when its file type is selected. A False
         ' from one step does not stop the later ones.
-        If iExportInfo.Contains(clsComm.eExportInfo.总帐信息) Then
-            If CheckExportFile(clsExportTran.eExportFileType.PERIOD) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.PROJECTTYPE) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.PROJECT) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then
                 OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ACCOUNT) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then
                 OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GLBAL) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GLVOUCHER) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then
                 OnTranGLVoucher()
             End If
         End If
@@ -425,7 +425,7 @@ MyERR:
         OnTranPeriod = False
 
         ' The period file always covers 12 periods of CurYear, whatever range was chosen.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.记帐期, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodAcct, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -438,7 +438,7 @@ MyERR:
         ' is not selected, it keeps its earlier value.
         iMaxProjectCount = 0
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.PROJECTTYPE, mFormInfo.MyP8Client, sSQL, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
 
@@ -449,7 +449,7 @@ MyERR:
         Dim sSQL As String = ""
         OnTranProject = False
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.PROJECT, mFormInfo.MyP8Client, sSQL, pAvi) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -461,7 +461,7 @@ MyERR:
         ' left(Code,1) takes the leading digit of the account code, so "1002" gives "1".
         sSQL = "SELECT Code, Name ,left(Code,1), 余额方向,0 FROM cw_科目 order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ACCOUNT, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -477,7 +477,7 @@ MyERR:
             ' In this branch there is one export per period. The sixth argument is False for the
             ' first period and True for every later one.
             For i = BegPeriod To EndPeriod
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBAL, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod)) = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod)) = False Then Exit Function
                 If pAvi.xStoped = True Then Exit Function
             Next
         Else
@@ -497,7 +497,7 @@ MyERR:
             sSQL += " group by km.code"
             sSQL += " order by 1"
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBAL, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
         End If
@@ -535,7 +535,7 @@ MyERR:
         ' Positions refer to the select list: 3 is the period, 4 the constant '', 5 the voucher
         ' number, 2 the date. Reordering the select columns changes the sort.
         sSQL += " order by 3,4,5,2"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVOUCHER, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
 

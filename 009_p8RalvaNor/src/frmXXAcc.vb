@@ -52,7 +52,7 @@ Public Class frmXXAcc
         ' The base start runs once here with Nothing and again below with the filled-in settings.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.TranByCompany
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         ' One export-info choice (1) and one database type (0) are offered.
         mFormInfo.IntArrExportInfo = New Integer(0) {1}
         mFormInfo.IntArrDataBaseType = New Integer(0) {0}
@@ -312,7 +312,7 @@ L0:
 
         ' The progress object has to exist before GetNode, because every transfer step reports to
         ' pAvi and checks xStoped.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.iType5, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
         Dim pStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(pStep.OnGetSetp, 0)
@@ -354,19 +354,19 @@ L0:
         ' OnTranProjectType resets iMaxProjectCount to 0 before the later steps pass it on. Step
         ' results are not checked, so a failed or stopped step does not keep the later ones from
         ' running.
-        If iExportInfo.Contains(clsComm.eExportInfo.页面导入) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(clsExportTran.eExportFileType.自定义期间) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
 
-            If CheckExportFile(clsExportTran.eExportFileType.项目类型) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
 
-            If CheckExportFile(clsExportTran.eExportFileType.项目资料) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
 
-            If CheckExportFile(clsExportTran.eExportFileType.科目余额表) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
 
-            If CheckExportFile(clsExportTran.eExportFileType.总账余额) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
 
-            If CheckExportFile(clsExportTran.eExportFileType.总账凭证) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
         End If
 
@@ -384,7 +384,7 @@ L0:
 
 
         If Not mExportClass.xExportPeriod(sExportPath, _
-                                            clsComm.ePeriodType.全部期间, _
+                                            clsComm.ePeriodType.iPeriodMonth, _
                                             12, _
                                             0, _
                                             CurYear, _
@@ -408,7 +408,7 @@ L0:
         OnTranProjectType = False
 
         iMaxProjectCount = 0
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目类型, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
                                                 mFormInfo.MyP8Client, sSelectStr, pAvi, False, 1, "") Then
             Exit Function
         End If
@@ -425,7 +425,7 @@ L0:
         sSelectStr = ""
         OnTranProject = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目资料, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
                                                 mFormInfo.MyP8Client, sSelectStr, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
@@ -455,7 +455,7 @@ L0:
         sSelectStr = sSelectStr & " FROM xkm "
         sSelectStr = sSelectStr & " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额表, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, _
                                                 mFormInfo.MyP8Client, sSelectStr, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
@@ -511,7 +511,7 @@ L0:
                 sSelectStr = sSelectStr & " order by 1,2"
 
                 '传总账余额
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.总账余额, _
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                                         mFormInfo.MyP8Client, sSelectStr, pAvi, (am > BegPeriod), 1, "") Then
                     Exit Function
                 End If
@@ -530,7 +530,7 @@ L0:
             sSelectStr = sSelectStr & " Where rq= '" & CurYear & "00'"
             sSelectStr = sSelectStr & " ORDER BY 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.总账余额, _
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                                mFormInfo.MyP8Client, sSelectStr, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
@@ -742,7 +742,7 @@ L0:
 
 
         '传凭证
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.总账凭证, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
                                            mFormInfo.MyP8Client, sSelectStr, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If

@@ -22,7 +22,7 @@ Partial Public Class frmXZ5xAcc
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eAccess
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private mDBName As String = ""
@@ -33,11 +33,11 @@ Partial Public Class frmXZ5xAcc
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
         '指明客户ERP取数类型
-        mFormInfo.eCollectType = clsComm.eCollectType.MySql
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         '指明要导出哪些对象
-        mFormInfo.IntArrExportInfo = New Integer() {clsExportTran.eExportInfo.GI_EI_ZhangTao}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
         '指明备份的数据库类型
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eAccess}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.DataUsePath = False
 
         '指明数据库文件如下特征 
@@ -253,7 +253,7 @@ HE:
         arrAccts = Nothing
 
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eCollectAcctBak Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             arrAccts = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             arrAccts = OnLoadDataFile(sFile)
@@ -344,7 +344,7 @@ HE:
     Public Overrides Function OnTranProc() As Boolean
         Dim e As p8Form.clsProStep
         If OnCheckInput() = False Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ToolStripProBar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         e = New clsProStep(Me)
 
@@ -378,19 +378,19 @@ HE:
 
         ' The detail files are written only when FormatSFGI is selected. Project types must run
         ' before accounts, balances and vouchers because it sets iMaxProjectCount.
-        If iExportInfo.Contains(clsComm.eExportInfo.GI_EI_FormatSFGI) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '期间分隔符
-            If CheckExportFile(clsExportTran.eExportFileType.GI_ETF_Period) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
             '项目类型
-            If CheckExportFile(clsExportTran.eExportFileType.GI_ETF_ProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
             '项目
-            If CheckExportFile(clsExportTran.eExportFileType.GI_ETF_Project) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
             '科目
-            If CheckExportFile(clsExportTran.eExportFileType.GI_ETF_Account) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
             '总账余额
-            If CheckExportFile(clsExportTran.eExportFileType.GI_ETF_GLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
             '凭证
-            If CheckExportFile(clsExportTran.eExportFileType.GI_ETF_GLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
 
@@ -402,7 +402,7 @@ HE:
 
         sSQL = ""
         OnTranPeriod = False
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.eDate, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
 
         If pAvi.xStoped = True Then Exit Function
 
@@ -425,7 +425,7 @@ HE:
         sSQL = "SELECT lb,lb"
         sSQL = sSQL & " FROM leibie"
         sSQL = sSQL & " Order By 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GI_ETF_ProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
 
         If pAvi.xStoped = True Then Exit Function
 
@@ -492,7 +492,7 @@ HE:
 
         ' This ORDER BY sorts the whole union, not just the last SELECT.
         sSQL = sSQL & " ORDER BY 1, 2"
-        bolResult = mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GI_ETF_Project, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "")
+        bolResult = mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "")
         If bolResult = False Then Exit Function
 
         If pAvi.xStoped = True Then Exit Function
@@ -535,7 +535,7 @@ HE:
         ' in the opening balance export.
         sSQL = sSQL & " and (kmbj='' or kmbj is null)"
         sSQL = sSQL & " Order By 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GI_ETF_Account, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
         If pAvi.xStoped = True Then Exit Function
 
@@ -569,7 +569,7 @@ HE:
                 sSQL = sSQL & " ORDER BY 1, 2"
                 ' Only the first period creates the file; later periods append to it (iPeriod >
                 ' BegPeriod).
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GI_ETF_GLBal, mFormInfo.MyP8Client, sSQL, pAvi, iPeriod > BegPeriod, 1, "") = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, iPeriod > BegPeriod, 1, "") = False Then Exit Function
 
                 If pAvi.xStoped = True Then Exit Function
             Next
@@ -583,7 +583,7 @@ HE:
             sSQL = sSQL & " FROM xzyeyjlj"
             sSQL = sSQL & " where facctid<>''"
             sSQL = sSQL & " ORDER BY 1, 2"
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GI_ETF_GLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
             If pAvi.xStoped = True Then Exit Function
 
@@ -622,7 +622,7 @@ HE:
         sSQL = sSQL & " Where m.fperiod between '" & CurYear & Format(BegPeriod, "00") & "' and '" & CurYear & Format(EndPeriod, "00") & "'"
         ' Rows are sorted by period, voucher type, number, then date.
         sSQL = sSQL & " order by 3,4,5,2"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GI_ETF_GLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
         If pAvi.xStoped = True Then Exit Function
 
@@ -665,7 +665,7 @@ HE:
             OnGetOption = ""
             Exit Function
         Else
-            OnGetOption = clsComm.xFormat(adoTmp1.Rows(0)(0), clsComm.iDataFormat.IntType, Nothing, 0)
+            OnGetOption = clsComm.xFormat(adoTmp1.Rows(0)(0), clsComm.iDataFormat.iInteger, Nothing, 0)
         End If
 
 

@@ -119,7 +119,7 @@ errRoutine:
 
     End Function
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         MyBase.OnLoadYear()
 
         Dim vMaxYear As Integer

@@ -29,7 +29,7 @@ Public Class frmZWSQL
     Private dict As Dictionary(Of String, Object)
     Private mZTNO As String
 
-    Public Overrides Sub OnP8Start(Optional ByVal vClsForm As p8Form.clsForm = Nothing)
+    Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
         mFormInfo.eCollectType = clsComm.eCollectType.XTGL

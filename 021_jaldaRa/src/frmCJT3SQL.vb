@@ -8,7 +8,6 @@ Imports CommLib.DBExpand
 Imports CommLib.ModPub
 Imports p8Form
 Imports p8Form.clsBaseDoc
-Imports p8Form.clsForm
 Imports p8Form.ProgStepManage
 Imports SysProg
 Imports SysProg.SysProgress
@@ -94,9 +93,9 @@ err:
             sCompanyName = Trim(e.Text)
         End If
         '日期
-        OnLoadYear()
+        OnLoadYear(0, 0)
         '期间
-        OnLoadPeriod()
+        OnLoadPeriod(Nothing)
 
         MyBase.OnLoadTreeItem(Nothing)
         Exit Sub
@@ -143,7 +142,7 @@ err:
             Me.TVItems.Nodes.Item(0).Checked = True
             vAcct = Table.Rows(0)
 
-            OnLoadYear()
+            OnLoadYear(0, 0)
             '显示第一个客户
             Me.txtCustName.Text = CStr(vAcct(1))
         End If
@@ -253,9 +252,9 @@ err:
         MsgBox(Err.Description, MsgBoxStyle.Critical, "")
     End Function
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
 
-        MyBase.OnLoadYear()
+        MyBase.OnLoadYear(0, 0)
         Dim iBeginYear As Integer
         Dim iCurrentYear As Integer
         Dim TmpStr As String = ""
@@ -277,8 +276,8 @@ err:
         iBeginYear = CInt(xFormat(tempTable.Rows(0).Item(1), iDataFormat.Int))
         MyBase.OnLoadYear(iBeginYear, iCurrentYear)
     End Function
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As System.Collections.ArrayList = Nothing) As Boolean
-        MyBase.OnLoadPeriod()
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
+        MyBase.OnLoadPeriod(Nothing)
         Dim arrPeriods As New ArrayList
         ' This CurYear is only a default, since OnMyTranProc resets it from iCurYear.
         Me.CurYear = mFormInfo.iBegYear

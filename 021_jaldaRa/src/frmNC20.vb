@@ -2,7 +2,6 @@ Imports System.Math
 Imports CommLib.ModPub
 Imports SysProg.SysProgress
 Imports p8Form.frmP8Form
-Imports p8Form.clsForm
 Imports CommLib.clsComm
 Imports CommLib.clsExportTran
 Imports CommLib.DBExpand

@@ -144,7 +144,7 @@ Public Class frmNC30
     ''' pk_corp and the ledger Tag is its DataRow; later code reads these through Parent, so the
     ''' levels must stay. Any error ends the load silently, keeping the nodes already added.
     ''' </summary>
-    Public Overrides Sub OnLoadTree(Optional ByVal vData = Nothing)
+    Public Overrides Sub OnLoadTree(ByVal vData As Object)
         On Error GoTo L1
         m_DataBaseType = mFormInfo.eDataBaseType
 
@@ -217,8 +217,8 @@ L1:
             vAcct = e.Tag
             m_PK_Corp = e.Parent.Tag
             mDBName = e.Parent.Parent.Text
-            OnLoadYear()
-            OnLoadPeriod()
+            OnLoadYear(0, 0)
+            OnLoadPeriod(Nothing)
         Else
 
         End If
@@ -368,7 +368,7 @@ L1:
     ''' Needs vAcct and mDBName set by the caller. The base first receives 0, 0 and then the range
     ''' found.
     ''' </summary>
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         Dim iFirstYear, iLastYear As Integer
         On Error GoTo L1
         MyBase.OnLoadYear(0, 0)
@@ -440,7 +440,7 @@ L1:
     ''' Lists the non-adjustment months of m_PK_AccPeriod, so OnLoadYear must run first. Rows whose
     ''' dr is NULL are kept.
     ''' </summary>
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As System.Collections.ArrayList = Nothing) As Boolean
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
         On Error GoTo L1
         MyBase.OnLoadPeriod(Nothing)
         Dim dtsource As DataTable = Nothing

@@ -371,7 +371,7 @@ Err_:
         MsgBox(Err.Description, vbCritical, "")
     End Sub
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         '帐套年度信息　
 
         Dim iStart, iEnd As Integer
@@ -415,7 +415,7 @@ Err_:
 
     End Function
 
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As ArrayList = Nothing) As Boolean
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As ArrayList) As Boolean
 
         On Error GoTo Err_
 

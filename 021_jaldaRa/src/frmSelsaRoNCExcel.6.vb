@@ -110,7 +110,7 @@ Partial Public Class frmSelsaRoNCExcel
                                     ' If the sheet has no numeric year, the year is taken from the
                                     ' file name before "年", keeping only the last four characters.
                                     ' For example, "账套2019年.xls" gives "2019".
-                                    dictVchFile("t_vch" & dictVchFile("TableCount") & "_BegYear") = IIf((Len(Trim(Mid(ifileName, 1, InStr(ifileName, "年") - 1))) > 4), Right(Trim(Mid(ifileName, 1, InStr(ifileName, "年") - 1)), 4), Trim(Mid(ifileName, 1, InStr(ifileName, "年") - 1)))
+                                    dictVchFile("t_vch" & dictVchFile("TableCount") & "_BegYear") = IIf((Len(Trim(Mid(ifileName, 1, InStr(ifileName, "年") - 1))) > 4), Strings.Right(Trim(Mid(ifileName, 1, InStr(ifileName, "年") - 1)), 4), Trim(Mid(ifileName, 1, InStr(ifileName, "年") - 1)))
                                     If Not (IsNumeric(dictVchFile("t_vch" & dictVchFile("TableCount") & "_BegYear"))) Then
                                         CommLib.ModPub.MsgBox("未找到凭证文件：" + ifileName + "的年度", MsgBoxStyle.Information, "")
                                         Exit Function

@@ -263,7 +263,7 @@ ErrLine:
             TVItems.Nodes(0).Checked = True
             ' vAcct must be set before OnLoadYear, which builds its connection from vAcct(2).
             vAcct = MyTable.Rows(0)
-            OnLoadYear()
+            OnLoadYear(0, 0)
             txtCustName.Text = vAcct(1)
         End If
         TVItems.ExpandAll()
@@ -280,8 +280,8 @@ ErrLine:
 
         e.Nodes.Clear()
         ' Years load before periods because OnLoadPeriod reads mFormInfo.iBegYear.
-        OnLoadYear()
-        OnLoadPeriod()
+        OnLoadYear(0, 0)
+        OnLoadPeriod(Nothing)
 
         MyBase.OnLoadTreeItem(Nothing)
 
@@ -293,9 +293,9 @@ ErrLine:
     ''' <summary>
     ''' The parameters are not used. The year range always comes from the bill dates in MasterBill.
     ''' </summary>
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         On Error GoTo ErrLine
-        MyBase.OnLoadYear()
+        MyBase.OnLoadYear(0, 0)
 
         Dim sqlRecCount As Integer = 0
 
@@ -337,9 +337,9 @@ ErrLine:
     ''' The locals BegPeriod and EndPeriod hide the fields of the same name. Periods are always 1 to
     ''' 12, whatever arrPeriod holds.
     ''' </summary>
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As System.Collections.ArrayList = Nothing) As Boolean
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
         On Error GoTo ErrLine
-        MyBase.OnLoadPeriod()
+        MyBase.OnLoadPeriod(Nothing)
         Dim BegPeriod, EndPeriod As Long
         Dim arrMonth As New ArrayList
         CurYear = mFormInfo.iBegYear
