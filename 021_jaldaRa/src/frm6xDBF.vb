@@ -41,7 +41,7 @@ Public Class frm6xDBF
         CurYear = iCurYear
         BegPeriod = iBegPeriod
         EndPeriod = iEndPeriod
-        m_DataBaseType = DBExpand.eDataBaseType.eoleDB
+        m_DataBaseType = DBExpand.eDataBaseType.eDB_FoxProv
         iExportInfo = mArrExportInfo
 
         ' 此调用是设计器所必需的。
@@ -53,9 +53,9 @@ Public Class frm6xDBF
         ' calls, and the second call hands it over.
         MyBase.OnP8Start(Nothing)
         '把一、二级科目的导出转入窗体的主要功能加载到窗体上
-        mFormInfo.eCollectType = clsComm.eCollectType.eCollect
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.eExportItem}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eoleDB}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_FoxProv}
         '"不使用"/"使用"帐套选择文件路径
         mFormInfo.AcctUsePath = False
         '如果使用帐套文件路径，则设置路径选择的文件
@@ -129,13 +129,13 @@ err_label:
         Dim xArrExportFileType As ArrayList
         xArrExportFileType = New ArrayList
         '获得导出格式均导出,则反映最大导出文件
-        If mArrExportInfo.Contains(clsComm.eExportInfo.eExportItem) Then
-            xArrExportFileType.Add(Val(clsExportTran.eExportFileType.ePeriod))
-            xArrExportFileType.Add(Val(clsExportTran.eExportFileType.eProjectType))
-            xArrExportFileType.Add(Val(clsExportTran.eExportFileType.eProject))
-            xArrExportFileType.Add(Val(clsExportTran.eExportFileType.eAccount))
-            xArrExportFileType.Add(Val(clsExportTran.eExportFileType.eGLBal))
-            xArrExportFileType.Add(Val(clsExportTran.eExportFileType.eGLVoucher))
+        If mArrExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            xArrExportFileType.Add(Val(clsExportTran.eExportFileType.iExportPeriod))
+            xArrExportFileType.Add(Val(clsExportTran.eExportFileType.iExportProjectType))
+            xArrExportFileType.Add(Val(clsExportTran.eExportFileType.iExportProject))
+            xArrExportFileType.Add(Val(clsExportTran.eExportFileType.iExportAccount))
+            xArrExportFileType.Add(Val(clsExportTran.eExportFileType.iExportGLBal))
+            xArrExportFileType.Add(Val(clsExportTran.eExportFileType.iExportGLVoucher))
         End If
 
         Dim lCnt As Integer = xArrExportFileType.Count
@@ -221,19 +221,19 @@ err_label:
         nStep = xGetStepValues() + 1
 
         '此处还要考虑步数的设置问题
-        If m_CurCollectFormat = clsMenu.eCollectFormat.eCollectFormat3312 Then     '按月归集,导出期间数
+        If m_CurCollectFormat = clsMenu.eCollectFormat.Month Then     '按月归集,导出期间数
             ' Worked example: 6 enabled files give 7. With 13 periods per year over 2 years (26
             ' periods), the total is 7 × 26 = 182, before multiplying by the checked nodes.
             nStep = nStep * iAllPeriodCount
-        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.eCollectFormat3311 Then '按季度归集,导出季度数
+        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.Quarter Then '按季度归集,导出季度数
             nStep = nStep * iAllQuarterCount
-        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.eCollectFormat3310 Then
+        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.Year Then
             '按年度归集,导出年度数
             '注意：对于按年归集而言,必须全导所有表
             If iYearCount <> 0 Then
                 nStep = nStep * iYearCount
             End If
-        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.eCollectFormat133 Then
+        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.Period Then
             '使用单一数据文件
             nStep = nStep * 1
 
@@ -253,7 +253,7 @@ err_label:
             '新增转入进度的禁止和恢复设置
             MyBase.EnableTranStatus(False)
             '新增进度条
-            TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.fEmbed + SysProgress.FormStyle.fAutoIncrease, SysProgress.AviType.aeNormalFile)
+            TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.iLeft_Right Or SysProgress.FormStyle.iShowTime Or SysProgress.FormStyle.iShowProg Or SysProgress.FormStyle.iShowStop Or SysProgress.FormStyle.iShowStep, SysProgress.AviType.iCopy)
             '修改进度条的步进设置
             AddHandler TranPgr.DoWork, AddressOf WorkProc
             AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
@@ -278,7 +278,7 @@ err_label:
 
                     '************************************************************
                     '第一层
-                    m_sFile = clsComm.xFormat(TVItems.Nodes(i).Tag.Item(3), clsComm.iDataFormat.eFilePath, Nothing, 0)
+                    m_sFile = clsComm.xFormat(TVItems.Nodes(i).Tag.Item(3), clsComm.iDataFormat.iString, Nothing, 0)
                     '当用户修改了"帐套路径","数据库名"能自行的改变,但是其它
                     '(单位标识,单位名称,所属数据源,当前会计年度,当前期间信息不能够改变)
                     vAcct = IIf(IsNothing(TVItems.Nodes(i).Tag), "", TVItems.Nodes(i).Tag)
@@ -337,7 +337,7 @@ err_label:
 
         Dim vTable As Object
         '如果使用"帐套信息单"来组织,则需要另外一种方法获得详细信息
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eUseAcctInfoTable Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             ' Column order must match the manual branch below: item 2 is the name and item 3 is
             ' the folder path (parent of CS.DBF + "\ZT" + account number), which WorkProc and
             ' OnLoadYear read by position.
@@ -512,7 +512,7 @@ err_label:
         Dim xExportFileName As String = ""
         OnTranPeriod = False
         ' Exports 12 periods starting from 0, where 0 is the year-start period.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.ePeriod, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodAcct, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then Exit Function
         '***************************
         '对于"帐套移民(某个期间转出)"而言，不在这儿中断，而是在父窗体的主调程序中中断
         '也就是在对"所有选项结转"的情况下，这儿不用中断,只有在按照"模板/格式移民"的情况下才能够照顾到这儿的中断
@@ -537,7 +537,7 @@ err_label:
         xExportFileName = xExportFileName & " FROM " & UF_TableName("za")
         xExportFileName = xExportFileName & " ORDER BY 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProjectType, mFormInfo.MyP8Client, xExportFileName, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, xExportFileName, TranPgr, False, 1, "") = False Then Exit Function
 
         '***************************
         If TranPgr.Stoped = True Then Exit Function
@@ -574,7 +574,7 @@ err_label:
         xExportFileName = xExportFileName & " order by 1,2"
 
         '按照目标数据库的格式写入相应的数据库表中
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProject, mFormInfo.MyP8Client, xExportFileName, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, xExportFileName, TranPgr, False, 1, "") = False Then Exit Function
 
         '***************************
         If TranPgr.Stoped = True Then Exit Function
@@ -613,7 +613,7 @@ err_label:
         xExportFileName = xExportFileName & " Order By 1 "
 
         '按照目标数据库的格式写入相应的数据库表中
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAccount, mFormInfo.MyP8Client, xExportFileName, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, xExportFileName, TranPgr, False, 1, "") = False Then Exit Function
 
         '***************************
         If TranPgr.Stoped = True Then Exit Function
@@ -681,9 +681,9 @@ err_label:
                 ' Every period is written to the same eGLBal file. Only the first period's call
                 ' passes False; every later period passes True.
                 If (iBegPeriod = BegPeriod) Then
-                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBal, mFormInfo.MyP8Client, xExportFileName, TranPgr, False, 1, "") = False Then Exit Function
+                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, xExportFileName, TranPgr, False, 1, "") = False Then Exit Function
                 Else
-                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBal, mFormInfo.MyP8Client, xExportFileName, TranPgr, True, 1, "") = False Then Exit Function
+                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, xExportFileName, TranPgr, True, 1, "") = False Then Exit Function
                 End If
             Next
             '************************
@@ -748,7 +748,7 @@ err_label:
             xExportFileName = xExportFileName & " group by  b.科目编码,b.往来"
             xExportFileName = xExportFileName & " Order by 1,2"
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBal, mFormInfo.MyP8Client, xExportFileName, TranPgr, False, 1, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, xExportFileName, TranPgr, False, 1, "") = False Then Exit Function
 
             '************************
             If TranPgr.Stoped = True Then Exit Function
@@ -800,7 +800,7 @@ err_label:
         ' 15 = p.行号. Adding or removing a column before 行号 changes what this sorts on.
         xExportFileName = xExportFileName & " order by 2,4,5,15"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLVoucher, mFormInfo.MyP8Client, xExportFileName, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, xExportFileName, TranPgr, False, 1, "") = False Then Exit Function
 
         '***************************
         If TranPgr.Stoped = True Then Exit Function
@@ -827,7 +827,7 @@ err_label:
         '目标数据库文件(肯定是文本文件)
         sExportPath = sTmpExportPath
 
-        m_DataBaseType = DBExpand.eDataBaseType.eoleDB
+        m_DataBaseType = DBExpand.eDataBaseType.eDB_FoxProv
 
         iExportInfo = mArrExportInfo
 
@@ -837,7 +837,7 @@ err_label:
         ' Each year's tables live in a four-digit year folder under the account path, for example
         ' "...\ZT001\2007". The connection is rebuilt per run, so it points at the year being
         ' exported.
-        m_sFile = clsComm.xFormat(vAcct(3), clsComm.iDataFormat.eFilePath, Nothing, 0) & "\" & Microsoft.VisualBasic.Format(iCurYear, "0000")
+        m_sFile = clsComm.xFormat(vAcct(3), clsComm.iDataFormat.iString, Nothing, 0) & "\" & Microsoft.VisualBasic.Format(iCurYear, "0000")
         m_DataConn = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, m_sFile, "", "", "", "", "", "", "", "")
         mFormInfo.MyP8Client.ConnectionString = m_DataConn
 
@@ -851,30 +851,30 @@ err_label:
 
         ' The order is fixed and each step runs only if the previous one returned True. A failure
         ' or a stop request in any step skips all later files.
-        If iExportInfo.Contains(clsComm.eExportInfo.eExportItem) Then     '获得具体的导出内容是导出一、二级科目
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then     '获得具体的导出内容是导出一、二级科目
             '各项依次导出,其中一项未完成时不再导出其后各项
             Dim bGoOn As Boolean = True
             '会计期间
-            If CheckExportFile(clsExportTran.eExportFileType.ePeriod) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 bGoOn = OnTranPeriod()
             End If
             '工程类型 B,00C 转为 clsComm.eProjectType 1/2
-            If bGoOn AndAlso CheckExportFile(clsExportTran.eExportFileType.eProjectType) Then
+            If bGoOn AndAlso CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 bGoOn = OnTranProjectType()
             End If
             '工程代码信息 clsComm.eProject
-            If bGoOn AndAlso CheckExportFile(clsExportTran.eExportFileType.eProject) Then
+            If bGoOn AndAlso CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 bGoOn = OnTranProject()
             End If
-            If bGoOn AndAlso CheckExportFile(clsExportTran.eExportFileType.eAccount) Then
+            If bGoOn AndAlso CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 bGoOn = OnTranAccount()
             End If
             '科目期间余额
-            If bGoOn AndAlso CheckExportFile(clsExportTran.eExportFileType.eGLBal) Then
+            If bGoOn AndAlso CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 bGoOn = OnTranGLBal()
             End If
             '科目凭证 CW
-            If bGoOn AndAlso CheckExportFile(clsExportTran.eExportFileType.eGLVoucher) Then
+            If bGoOn AndAlso CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 bGoOn = OnTranGLVoucher()
             End If
 

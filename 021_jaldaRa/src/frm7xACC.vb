@@ -38,9 +38,9 @@ Public Class frm7xACC
         ' again with the completed set.
         MyBase.OnP8Start(CType(Nothing, clsForm))
 
-        mFormInfo.eCollectType = clsComm.eCollectType.Tool
-        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.Base}
-        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.Microsoft_Jet_OLEDB_40}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "ZWSET.MDB"
         mFormInfo.AcctFileCaption = "用友帐套文件 (ZWSET.MDB)"
@@ -76,7 +76,7 @@ Public Class frm7xACC
             sRegPath = clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, _
                             "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & sName, _
                             "AppRegisterKey", "")
-            sRegPath = clsComm.xFormat(sRegPath, clsComm.iDataFormat.CommStr, Nothing, 0)
+            sRegPath = clsComm.xFormat(sRegPath, clsComm.iDataFormat.iString, Nothing, 0)
 
             sFile = clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, _
                                 sRegPath + "\CurrentInstPath", "", "")
@@ -135,9 +135,9 @@ L0:
         ' The export runs in the background; EnableTranStatus(True) in CompleteProc gives control
         ' back to the user.
         Me.TranPgr = New AsyncHelper(Me, _
-                                    SysProg.SysProgress.FormStyle.AutoAjust + _
-                                    SysProg.SysProgress.FormStyle.Standard, _
-                                    SysProg.SysProgress.AviType.FileMove _
+                                    SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop + _
+                                    SysProg.SysProgress.FormStyle.iShowStep, _
+                                    SysProg.SysProgress.AviType.iCopy _
                                     )
         ' Both handlers are attached before RunWorkerAsync so no event is missed.
         AddHandler TranPgr.DoWork, AddressOf WorkProc
@@ -155,13 +155,13 @@ L0:
             For i = 0 To TVItems.Nodes.Count - 1
                 If TVItems.Nodes(i).Checked Then
                     '12.0.4.0	20081106	附件的路径从账套文件中获取(一个目录)为从文件夹中获取(一个目录下有多个账套文件夹)，所以需要增加对文件夹路径的判断
-                    If mFormInfo.eCollectStyle = clsComm.eCollectStyle.Normal Then
+                    If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
                         ' Tag column 3 is the path and column 0 the account id. In Normal style
                         ' the data file is built from them and the chosen year; otherwise column 3
                         ' already holds the data file.
-                        m_sFile = GetZTDB(CommLib.clsComm.xFormat(TVItems.Nodes(i).Tag.item(3), clsComm.iDataFormat.CommStr, Nothing, 0), CommLib.clsComm.xFormat(TVItems.Nodes(i).Tag.item(0), clsComm.iDataFormat.CommStr, Nothing, 0), mFormInfo.iBegYear)
+                        m_sFile = GetZTDB(CommLib.clsComm.xFormat(TVItems.Nodes(i).Tag.item(3), clsComm.iDataFormat.iString, Nothing, 0), CommLib.clsComm.xFormat(TVItems.Nodes(i).Tag.item(0), clsComm.iDataFormat.iString, Nothing, 0), mFormInfo.iBegYear)
                     Else
-                        m_sFile = CommLib.clsComm.xFormat(TVItems.Nodes(i).Tag.item(3), clsComm.iDataFormat.CommStr, Nothing, 0)
+                        m_sFile = CommLib.clsComm.xFormat(TVItems.Nodes(i).Tag.item(3), clsComm.iDataFormat.iString, Nothing, 0)
                     End If
 
                     vAcct = IIf(IsNothing(TVItems.Nodes(i).Tag), "", TVItems.Nodes(i).Tag)
@@ -210,7 +210,7 @@ L0:
         mFormInfo.MyP8Client.ConnectionString = m_sConn
 
         Dim rsAcct As Object
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.Normal Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             ' The column order matters: 0 is the id, 3 is the path and 4 is the year key read
             ' through vAcct.Item(4).
             sSQL = "SELECT cacc_id"         '--账套编号
@@ -311,11 +311,11 @@ L0:
         Dim iBegYear As Integer
         Dim iLastYear As Integer
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.Normal Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             ' This gives the first and last year stored for the selected set.
             sSQL = "select distinct min(iYear),max(iYear) "
             sSQL = sSQL & " from g_period "
-            sSQL = sSQL & " where iacc_id=" & clsComm.xFormat(vAcct.Item(4), clsComm.iDataFormat.SQL, Nothing, 0)
+            sSQL = sSQL & " where iacc_id=" & clsComm.xFormat(vAcct.Item(4), clsComm.iDataFormat.iString, Nothing, 0)
 
             mFormInfo.MyP8Client.CommandText = sSQL
             Dim rsPeriod As DataTable = mFormInfo.MyP8Client.GetDataTable
@@ -327,8 +327,8 @@ L0:
                     mFormInfo.AcctFile = "ZWSET.MDB"
                     Exit Function
                 Else
-                    iBegYear = clsComm.xFormat(rsPeriod.Rows(0).Item(0), clsComm.iDataFormat.SQL, Nothing, 0)
-                    iLastYear = clsComm.xFormat(rsPeriod.Rows(0).Item(1), clsComm.iDataFormat.SQL, Nothing, 0)
+                    iBegYear = clsComm.xFormat(rsPeriod.Rows(0).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                    iLastYear = clsComm.xFormat(rsPeriod.Rows(0).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
                 End If
             Else
                 Exit Function
@@ -368,10 +368,10 @@ L0:
 
         iBegYear = mFormInfo.iBegYear
         '----------从帐套数据库中获取帐套信息
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.Normal Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             sSQL = "Select iID "
             sSQL = sSQL & " From g_Period "
-            sSQL = sSQL & " Where iacc_id=" & clsComm.xFormat(vAcct.Item(4), clsComm.iDataFormat.SQL, Nothing, 0)
+            sSQL = sSQL & " Where iacc_id=" & clsComm.xFormat(vAcct.Item(4), clsComm.iDataFormat.iString, Nothing, 0)
             sSQL = sSQL & " and iYear=" & iBegYear
 
             ' The connection is pointed back at the list file, because WorkProc and OnLoadTreeItem
@@ -411,7 +411,7 @@ L0:
         OnTranPeriod = False
 
         '会计期间KJQJ,kjnd
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Month, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then
             Exit Function
         End If
 
@@ -450,7 +450,7 @@ L0:
         ' the item join.
         Call xCheckItem(vItem, iItemCount)
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.AuxAccType, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
 
@@ -507,7 +507,7 @@ L0:
         Next
         sSQL = sSQL & " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
 
@@ -542,7 +542,7 @@ L0:
         sSQL = sSQL & " FROM g_code "
         sSQL = sSQL & " Order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then
             Exit Function
         End If
 
@@ -628,7 +628,7 @@ L0:
 
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         '-- 判断转换是否中断
         If TranPgr.Stoped Then Exit Function
 
@@ -736,7 +736,7 @@ L0:
         sSQL = sSQL & " and (v.iFlag is null) "
         sSQL = sSQL & " Order by 1,15 "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then '10.0.6.3	20080718	核算项目个数为实际的最大核算项目个数
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then '10.0.6.3	20080718	核算项目个数为实际的最大核算项目个数
             Exit Function
             '-- 判断转换是否中断
         ElseIf TranPgr.Stoped Then
@@ -771,30 +771,30 @@ L0:
         End If
         TranPgr.AddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.Base) Then
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 If Not OnTranPeriod() Then Exit Function
             End If
 
             ' This step must come before the project, balance and voucher steps, because it loads
             ' the item classes they use.
-            If CheckExportFile(clsExportTran.eExportFileType.AuxAccType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 If Not OnTranProjectType() Then Exit Function
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 If Not OnTranProject() Then Exit Function
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.Account) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 If Not OnTranAccount() Then Exit Function
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 If Not OnTranGLBal() Then Exit Function
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
@@ -868,7 +868,7 @@ L1:
             For i = 0 To iItemCount - 1
                 ' Row counts of all item tables are summed. Any error jumps to L1 and leaves
                 ' iItemCount unchanged.
-                iRealItemNum = iRealItemNum + clsComm.xFormat(GetSQLValues(m_DataConn, "select count(1) from g_itemss" & vItem.Rows(i).Item(0)), clsComm.iDataFormat.Number, Nothing, 0)
+                iRealItemNum = iRealItemNum + clsComm.xFormat(GetSQLValues(m_DataConn, "select count(1) from g_itemss" & vItem.Rows(i).Item(0)), clsComm.iDataFormat.iInteger, Nothing, 0)
             Next i
             If iRealItemNum = 0 Then
                 iItemCount = 0
@@ -886,7 +886,7 @@ L1:
 
         myClient.ConnectionString = sConn
         myClient.CommandText = sSQL
-        Dim vValue As String = clsComm.xFormat(myClient.GetValue.ToString, clsComm.iDataFormat.CommStr, Nothing, 0)
+        Dim vValue As String = clsComm.xFormat(myClient.GetValue.ToString, clsComm.iDataFormat.iString, Nothing, 0)
         ' An error or an empty value both return an empty string.
         If (vValue <> "") Then
             GetSQLValues = vValue

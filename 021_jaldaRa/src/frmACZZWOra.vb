@@ -43,7 +43,7 @@ Public Class frmACZZWOra
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
         mFormInfo.IntArrDataBaseType = New Integer(0) {3}
-        mFormInfo.eCollectType = clsComm.eCollectType.ct_DB_Oracle_ZZW
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
 
         mFormInfo.IntArrExportInfo = New Integer(0) {1}
         MyBase.OnP8Start(mFormInfo)
@@ -227,8 +227,8 @@ L:
         If IsNothing(TmpData) OrElse TmpData.Rows.Count = 0 Then
             Call ModPub.MsgBox("该帐套年度信息已经丢失!", MsgBoxStyle.Critical, "")
         Else
-            BeginYear = clsComm.xFormat(TmpData.Rows(0)(0), clsComm.iDataFormat.NumericType, Nothing, 0)
-            EndYear = clsComm.xFormat(TmpData.Rows(0)(1), clsComm.iDataFormat.NumericType, Nothing, 0)
+            BeginYear = clsComm.xFormat(TmpData.Rows(0)(0), clsComm.iDataFormat.iInteger, Nothing, 0)
+            EndYear = clsComm.xFormat(TmpData.Rows(0)(1), clsComm.iDataFormat.iInteger, Nothing, 0)
         End If
         Call MyBase.OnLoadYear(BeginYear, EndYear)
         Exit Function
@@ -325,7 +325,7 @@ L:
         EnableTranStatus(False)
 
         '进度条改造
-        TranPgr = New SysProg.AsyncHelper(Me, SysProgress.FormStyle.E_TimeAndProgress, SysProgress.AviType.FileMove)
+        TranPgr = New SysProg.AsyncHelper(Me, SysProgress.FormStyle.iLeft_Right Or SysProgress.FormStyle.iShowTime Or SysProgress.FormStyle.iShowProg Or SysProgress.FormStyle.iShowStop Or SysProgress.FormStyle.iShowStep, SysProgress.AviType.iCopy)
         ' Handlers and mFormInfo.TranPgr must be set before RunWorkerAsync, since the export steps
         ' report through TranPgr.
         AddHandler TranPgr.DoWork, AddressOf WorkProc  '启动导出工作函数
@@ -377,41 +377,41 @@ L:
         TranPgr.AddStep()
 
         '总帐表导出
-        If iExportInfo.Contains(clsComm.eExportInfo.ACC) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '账套信息
-            If CheckExportFile(eExportFileType.PeriodFile) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 If Not OnTranPeriod() Then GoTo L '
             End If
             ''总帐信息
             '加载核算类型信息
-            If CheckExportFile(eExportFileType.ICATEGORY) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 If Not OnTranProjectType() Then GoTo L '
             End If
 
             '加载核算项目
-            If CheckExportFile(eExportFileType.ProjectFile) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 If Not OnTranProject() Then GoTo L '
             End If
 
             '科目信息表
-            If CheckExportFile(eExportFileType.AccFile) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 If Not OnTranAccount() Then GoTo L
             End If
 
             '总帐期初表
-            If CheckExportFile(eExportFileType.ZzBalFile) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 If Not OnTranGLBal() Then GoTo L
             End If
 
             '凭证表
-            If CheckExportFile(eExportFileType.VouFile) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 If Not OnTranGLVoucher() Then GoTo L
             End If
 
         End If
 
         '库存信息导出
-        If iExportInfo.Contains(clsComm.eExportInfo.STK) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
 
 
             ' Only the stock queries use these dates. They compare DBILLDATE with BETWEEN, which
@@ -419,48 +419,48 @@ L:
             sBegDate = xOnGetBegDate(CurYear, BegPeriod, 0) '获取开始日期
             sEndDate = xOnGetEndDate(CurYear, EndPeriod, 0)  '获取截止日期
             ''产品大类
-            If CheckExportFile(eExportFileType.StockCateFile) Then
+            If CheckExportFile(eExportFileType.iExportICCate) Then
                 If Not OnTranICCate() Then GoTo L
             End If
 
             ''产品属性(目前无资料)
-            If CheckExportFile(eExportFileType.StockTypeFile) Then
+            If CheckExportFile(eExportFileType.iExportICType) Then
                 If Not OnTranICType() Then GoTo L
             End If
 
             ''产品
-            If CheckExportFile(eExportFileType.StockFile) Then
+            If CheckExportFile(eExportFileType.iExportICItem) Then
                 If Not OnTranICItem() Then GoTo L
             End If
 
             ''仓库
-            If CheckExportFile(eExportFileType.StockList_DirFile) Then
+            If CheckExportFile(eExportFileType.iExportICStock) Then
                 If Not OnTranICStock() Then GoTo L
             End If
 
             ''库存收发类型文件
-            If CheckExportFile(eExportFileType.StkBillTypFile) Then
+            If CheckExportFile(eExportFileType.iExportICBussType) Then
                 If Not OnTranICBussType() Then GoTo L
             End If
 
             '库存期初
-            If CheckExportFile(eExportFileType.StkBalFile) Then
+            If CheckExportFile(eExportFileType.iExportICBal) Then
                 If Not OnTranICBal() Then GoTo L
             End If
 
             '出入库单
-            If CheckExportFile(eExportFileType.StkVouFile) Then
+            If CheckExportFile(eExportFileType.iExportICList) Then
                 If Not OnTranICList() Then GoTo L
             End If
 
 
             '采购详细信息
-            If CheckExportFile(eExportFileType.StkPurchDetlFile) Then
+            If CheckExportFile(eExportFileType.iExportIC_Buy) Then
                 If Not OnTranIC_Buy() Then GoTo L
             End If
 
             '销售详细信息
-            If CheckExportFile(eExportFileType.StkSaleDetlFile) Then
+            If CheckExportFile(eExportFileType.iExportIC_Sale) Then
                 If Not OnTranIC_Sale() Then GoTo L
             End If
 
@@ -485,7 +485,7 @@ L1:
         OnTranPeriod = False
 
         ' Always 12 periods, whatever range was chosen.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.OtherERP, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -516,7 +516,7 @@ L1:
             iMaxProjectCount = 0
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ICATEGORY, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -542,7 +542,7 @@ L1:
         SQL = SQL & " AND  CO_CODE = " & m_PK_Corp
         SQL = SQL & " AND ACCOUNT_ID=001"
         SQL = SQL & "  order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ProjectFile, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -596,7 +596,7 @@ L1:
         SQL = SQL & " AND FISCAL = '" & CurYear & "'"
         SQL = SQL & " AND ACCOUNT_ID =001 "
         SQL = SQL & " Order By 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.AccFile, mFormInfo.MyP8Client, SQL, TranPgr, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount2, mFormInfo.MyP8Client, SQL, TranPgr, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -613,7 +613,7 @@ L1:
         ' progress still moves one step so the step count stays the same.
         If clsFormExpand.OnIsZZGLBal(mFormInfo) Then  '不需要导出
 
-            If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.ZzBalFile, TranPgr) Then
+            If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportGLBal, TranPgr) Then
                 Exit Function
             End If
             If TranPgr.Stoped Then Exit Function
@@ -677,7 +677,7 @@ L1:
                 SQL = SQL & "," & (i + 1)
             Next
 
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ZzBalFile, mFormInfo.MyP8Client, SQL, TranPgr, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, SQL, TranPgr, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If TranPgr.Stoped Then Exit Function
@@ -724,7 +724,7 @@ L1:
         SQL = SQL & " AND v.FIS_PERD between " & BegPeriod & " and " & EndPeriod
         ' Ordered by period, voucher type name, voucher number, then date.
         SQL = SQL & " order by 3,4,5,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.VouFile, mFormInfo.MyP8Client, SQL, TranPgr, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, SQL, TranPgr, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -743,7 +743,7 @@ L1:
         SQL = SQL & " WHERE SDWDM = '" & fn_SQLStr(m_PK_Corp) & "'"
         SQL = SQL & " and SFLGLASTLEVEL='T'"
         SQL = SQL & " Order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.StockCateFile, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICCate, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -760,7 +760,7 @@ L1:
         SQL = " "
 
         ' No query runs. The file always comes from xExportZeroFile.
-        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.StockTypeFile, TranPgr) Then
+        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportICType, TranPgr) Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -789,7 +789,7 @@ L1:
         SQL = SQL & " FROM " & fn_TBName("ST_COMPRODUCT")
         SQL = SQL & " WHERE SDWDM = '" & fn_SQLStr(m_PK_Corp) & "'"
         SQL = SQL & " Order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.StockFile, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICItem, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -809,7 +809,7 @@ L1:
         SQL = SQL & " WHERE SDWDM = '" & fn_SQLStr(m_PK_Corp) & "'"
         SQL = SQL & " and not SCOSTUSE is null"
         SQL = SQL & " Order by 1 "
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.StockList_DirFile, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICStock, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -840,7 +840,7 @@ L1:
         SQL = SQL & " FROM " & fn_TBName("ST_BILLTYPE b")
         SQL = SQL & " where SDC='0'"
         SQL = SQL & " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.StkBillTypFile, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICBussType, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -885,7 +885,7 @@ L1:
         SQL = SQL & " GROUP BY SPRODID "
         SQL = SQL & " ORDER BY 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.StkBalFile, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICBal, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -953,7 +953,7 @@ L1:
         ' Orders by date, bill type, bill number and line serial (column 16). Both halves must
         ' keep 16 columns in the same order.
         SQL = SQL & " ORDER BY 4,2,3,16"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.StkVouFile, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICList, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -994,7 +994,7 @@ L1:
         SQL = SQL & " AND (b.DBILLDATE BETWEEN '" & sBegDate & "' AND '" & sEndDate & "')"
         SQL = SQL & " and b.IFLAG=110"
         SQL = SQL & " order by b.DBILLDATE,b.IFLAG,b.SBILLNO,b.ISERNO"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.StkPurchDetlFile, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportIC_Buy, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -1033,7 +1033,7 @@ L1:
         SQL = SQL & " AND (b.DBILLDATE BETWEEN '" & sBegDate & "' AND '" & sEndDate & "')"
         SQL = SQL & " and b.IFLAG=121"
         SQL = SQL & " order by b.DBILLDATE,b.IFLAG,b.SBILLNO,b.ISERNO"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.StkSaleDetlFile, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportIC_Sale, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -1079,7 +1079,7 @@ L:
             End If
 
         End If
-        Return clsComm.xFormat(dEndDate, clsComm.iDataFormat.DateType, Nothing, 0)
+        Return clsComm.xFormat(dEndDate, clsComm.iDataFormat.iDate, Nothing, 0)
     End Function
 
     '取开始日期
@@ -1095,7 +1095,7 @@ L:
             ' 25) gives 2013-04-26. OnMyTranProc passes 0, so exports use calendar months.
             dBegDate = DateSerial(IntYear, IntMonth - 1, lDays + 1)
         End If
-        Return clsComm.xFormat(dBegDate, clsComm.iDataFormat.DateType, Nothing, 0)
+        Return clsComm.xFormat(dBegDate, clsComm.iDataFormat.iDate, Nothing, 0)
     End Function
 
 End Class

@@ -25,7 +25,7 @@ Public Class frmCJT3SQL
     '类库的公共变量:
 #Region " 类库的公共变量  "
     Private m_DataBaseType As eDataBaseType          '数据库类型
-    Public m_LoadType As eLoadType = eLoadType.Form            '加载类型
+    Public m_LoadType As eLoadType = eLoadType.Acct            '加载类型
 #End Region
 
     '子窗体中内部使用的变量:
@@ -45,11 +45,11 @@ Public Class frmCJT3SQL
         'Begin 2005-07-26 添加信息
         MyBase.OnP8Start(Nothing)
         ' The base is started once without info, then again below with the filled mFormInfo.
-        mFormInfo.eCollectType = eCollectType.SQL '采集类型
+        mFormInfo.eCollectType = eCollectType.DataBase '采集类型
         mFormInfo.IntArrDataBaseType = New Integer() {1} '数据库数组
         ' Only opening data is offered, and it is the only info OnMyTranProc handles.
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.期初数据} '信息数组
-        mFormInfo.eDataBaseType = eDataBaseType.SQL2000 '数据库类型
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin} '信息数组
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer '数据库类型
         'End
         m_DataBaseType = mFormInfo.eDataBaseType
         MyBase.OnP8Start(mFormInfo)
@@ -107,11 +107,11 @@ err:
 
         ' Form mode lists ledgers from EAP_Account in UFTSystem. CheckGroup mode finds each
         ' database that holds AA_Account. Any other type shows nothing.
-        If m_eLoadType = eLoadType.Form Then
+        If m_eLoadType = eLoadType.Acct Then
             '取出所有帐套信息
             Table = OnLoadAcct()
 
-        ElseIf m_eLoadType = eLoadType.CheckGroup Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             '取出所有帐套信息
             Table = OnLoadAcctMore()
         Else
@@ -203,7 +203,7 @@ err:
         "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
 
         '查找指定系统的所有账套
-        TempTable = xSQL_FindDB(eDataBaseType.SQL2000, mFormInfo.MyP8Client, "AA_Account")(0)
+        TempTable = xSQL_FindDB(eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "AA_Account")(0)
 
         If TempTable Is Nothing Or TempTable.Rows.Count = 0 Then
             MsgBox("无用友畅捷通帐套！", MsgBoxStyle.Information, "")
@@ -261,9 +261,9 @@ err:
         Dim tempTable As New DataTable
 
         ' Both load types use the same query. Any other type leaves TmpStr empty.
-        If m_eLoadType = eLoadType.Form Then
+        If m_eLoadType = eLoadType.Acct Then
             TmpStr = "select max(accountingyear),min(accountingyear) from AA_Account"
-        ElseIf m_eLoadType = eLoadType.CheckGroup Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             TmpStr = "select max(accountingyear),min(accountingyear) from AA_Account"
         End If
         mFormInfo.MyP8Client.ConnectionString = CStr(Me.vAcct(2))
@@ -272,8 +272,8 @@ err:
 
         ' The latest year in AA_Account becomes the current year, and the earliest becomes the
         ' begin year.
-        iCurrentYear = CInt(xFormat(tempTable.Rows(0).Item(0), iDataFormat.Int))
-        iBeginYear = CInt(xFormat(tempTable.Rows(0).Item(1), iDataFormat.Int))
+        iCurrentYear = CInt(xFormat(tempTable.Rows(0).Item(0), iDataFormat.iInteger))
+        iBeginYear = CInt(xFormat(tempTable.Rows(0).Item(1), iDataFormat.iInteger))
         MyBase.OnLoadYear(iBeginYear, iCurrentYear)
     End Function
     Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
@@ -296,7 +296,7 @@ err:
         '控件不可用:
         EnableTranStatus(False)
 
-        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.P8stle, SysProgress.AviType.CopyFile2)
+        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.iLeft_Right Or SysProgress.FormStyle.iShowTime Or SysProgress.FormStyle.iShowProg Or SysProgress.FormStyle.iShowStop Or SysProgress.FormStyle.iShowStep, SysProgress.AviType.iCopy)
         ' Handlers must be attached before RunWorkerAsync.
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
@@ -378,11 +378,11 @@ err:
         TranPgr.AddStep()
 
         ' 期初数据 is the only export info set in OnP8Start, so this block is the whole export.
-        If iExportInfo.Contains(eExportInfo.期初数据) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             ' Runs once. Exit Do skips the remaining exports after the first step that returns
             ' False, but OnExportOK below still runs and the function still returns True.
             Do
-                If CheckExportFile(eExportFileType.GL_Period) Then
+                If CheckExportFile(eExportFileType.iExportPeriod) Then
                     If OnTranPeriod() = False Then Exit Do
                 End If
 
@@ -390,22 +390,22 @@ err:
                 ' AccountdirectionIsInt and iMaxProjectCount for the account, balance and voucher
                 ' queries. If ProjectType is not selected, both keep the values from the previous
                 ' ledger, or False and 0 before any run.
-                If CheckExportFile(eExportFileType.ProjectType) Then
+                If CheckExportFile(eExportFileType.iExportProjectType) Then
                     If OnTranProjectType() = False Then Exit Do
                 End If
 
-                If CheckExportFile(eExportFileType.ProjectDetail) Then
+                If CheckExportFile(eExportFileType.iExportProject) Then
                     If OnTranProject() = False Then Exit Do
                 End If
 
-                If CheckExportFile(eExportFileType.AccountCode) Then
+                If CheckExportFile(eExportFileType.iExportAccount) Then
                     If OnTranAccount() = False Then Exit Do
                 End If
 
-                If CheckExportFile(eExportFileType.GL_Balance) Then
+                If CheckExportFile(eExportFileType.iExportGLBal) Then
                     If OnTranGLBal() = False Then Exit Do
                 End If
-                If CheckExportFile(eExportFileType.GL_Detail) Then
+                If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                     If OnTranGLVoucher() = False Then Exit Do
                 End If
             Loop While False
@@ -427,7 +427,7 @@ err:
         Dim iResult As Boolean = False
 
         ' Always exports 12 monthly periods of CurYear, regardless of BegPeriod and EndPeriod.
-        If mExportClass.xExportPeriod(sExportPath, ePeriodType.Month, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -460,7 +460,7 @@ err:
             strSql = "select distinct 'C','往来核算' from AA_PartnerClass order by 1"
         End If
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, strSql, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSql, TranPgr) = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -482,7 +482,7 @@ err:
             strSql &= " order by 1,2"
         End If
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectDetail, mFormInfo.MyP8Client, strSql, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, strSql, TranPgr) = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -509,7 +509,7 @@ err:
             strSql &= " order by 1"
         End If
         ' iMaxProjectCount gives the number of category slots in each row.
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.AccountCode, mFormInfo.MyP8Client, strSql, TranPgr, False, iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, strSql, TranPgr, False, iMaxProjectCount) = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -642,7 +642,7 @@ err:
 
             End If
 
-            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GL_Balance, mFormInfo.MyP8Client, strSql, TranPgr, False, iMaxProjectCount) = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSql, TranPgr, False, iMaxProjectCount) = False Then Exit Function
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
             iResult = True
@@ -661,7 +661,7 @@ err:
                     ' (isPeriodBegin=1 rows) plus debits minus credits of all earlier periods.
                     ' Debit and credit come from iPeriod alone. Begin 1000, earlier Dr 500 and Cr
                     ' 200 give 1300.
-                    strSql = "select t_ncye.kmdm," + xFormat(iPeriod, iDataFormat.Str) + ",(isnull(SUM(t_ncye.ncye),0)+isnull(SUM(b.jfe),0)-"
+                    strSql = "select t_ncye.kmdm," + xFormat(iPeriod, iDataFormat.iString) + ",(isnull(SUM(t_ncye.ncye),0)+isnull(SUM(b.jfe),0)-"
                     strSql &= "ISNULL(sum(b.dfe),0)) as qcye,0,ISNULL(sum(c.jfe),0) as jfe,"
                     strSql &= "ISNULL(SUM(c.dfe),0) as dfe,0,0 from (select b.code as kmdm,isnull(sum(a.NCYE),0) as ncye from "
                     strSql &= "(select a.科目代码 as KMDM,a.科目名称 as KMMC, case when a.direction='BCB904BB-5154-4B1F-8A46-6ECAF2BE4E12' then sum(a.借方余额) else SUM(a.贷方余额) end as NCYE,0 as NCSL,a.direction from "
@@ -669,10 +669,10 @@ err:
                     strSql &= "group by a.科目代码,a.科目名称,a.direction) a right join AA_Account b on a.KMDM like b.code+'%' group by b.code) t_ncye left join (select b.code as KMDM, isnull(sum(a.NCYE),0) as ncye,isnull(sum(a.jfe),0) as jfe, isnull(sum(a.dfe),0) as dfe from "
                     strSql &= "(select a.科目代码 as KMDM,a.科目名称 as KMMC, case when a.direction='BCB904BB-5154-4B1F-8A46-6ECAF2BE4E12' then sum(a.借方余额) else SUM(a.贷方余额) end as NCYE,sum(a.jfe) as jfe,sum(a.dfe) as dfe,0 as NCSL,a.direction from "
                     strSql += "(select a.idaccount as ID,b.code as 科目代码,b.name as 科目名称,isnull(a.periodBeginAmountDr,0) as 借方余额,isnull(a.periodBeginAmountCr,0) as 贷方余额,isnull(a.amountDr,0) as jfe, isnull(a.amountCr,0) as dfe, a.direction from GL_Journal a right join AA_Account b on a.idaccount=b.id where a.currentperiod<" + _
-                     xFormat(iPeriod, iDataFormat.Str) + ") a group by a.科目代码,a.科目名称,a.direction) a "
+                     xFormat(iPeriod, iDataFormat.iString) + ") a group by a.科目代码,a.科目名称,a.direction) a "
                     strSql &= "right join AA_Account b on a.KMDM like b.code+'%' group by b.code) b on t_ncye.kmdm=b.KMDM left join (select b.code as KMDM, isnull(sum(a.jfe),0) as jfe, isnull(sum(a.dfe),0) as dfe from (select a.科目代码 as KMDM,a.科目名称 as KMMC, case when a.direction='BCB904BB-5154-4B1F-8A46-6ECAF2BE4E12' then sum(a.借方余额) else SUM(a.贷方余额) end as NCYE,sum(a.jfe) as jfe,sum(a.dfe) as dfe,0 as NCSL,a.direction from "
                     strSql += "(select a.idaccount as ID,b.code as 科目代码,b.name as 科目名称,isnull(a.periodBeginAmountDr,0) as 借方余额,isnull(a.periodBeginAmountCr,0) as 贷方余额,isnull(a.amountDr,0) as jfe, isnull(a.amountCr,0) as dfe, a.direction from GL_Journal a right join AA_Account b on a.idaccount=b.id where a.currentperiod=" + _
-                    xFormat(iPeriod, iDataFormat.Str) + ") a group by a.科目代码,a.科目名称,a.direction) a "
+                    xFormat(iPeriod, iDataFormat.iString) + ") a group by a.科目代码,a.科目名称,a.direction) a "
                     strSql &= "right join AA_Account b on a.KMDM like b.code+'%' group by b.code) c"
                     strSql &= " on b.KMDM=c.KMDM"
                     strSql &= " group by t_ncye.kmdm"
@@ -729,7 +729,7 @@ err:
 
                 ' The flag is False only for BegPeriod and True for each later period written to
                 ' the GL_Balance file.
-                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GL_Balance, mFormInfo.MyP8Client, strSql, TranPgr, (iPeriod > BegPeriod)) = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSql, TranPgr, (iPeriod > BegPeriod)) = False Then Exit Function
                 If TranPgr.Stoped Then Exit Function
             Next
             iResult = True
@@ -765,7 +765,7 @@ err:
         End If
 
         ' iMaxProjectCount sets the slot count, and the omitted flag takes its default.
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GL_Detail, mFormInfo.MyP8Client, strSql, TranPgr, , iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSql, TranPgr, , iMaxProjectCount) = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 

@@ -42,12 +42,12 @@ Public Class frmHSOra
         ' database type, collect type and export flags.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.ORACLE}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Oracle}
         '迁移类型
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.Excute
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
 
         '导出标记
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.Finance, CommLib.clsComm.eExportInfo.IC}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin, CommLib.clsComm.eExportInfo.iExportInfo_Inv}
 
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -199,8 +199,8 @@ L0:
         If IsNothing(TmpData) = True OrElse TmpData.Rows.Count = 0 Then
             CommLib.ModPub.MsgBox("该帐套年度信息已经丢失!", MsgBoxStyle.Critical, "")
         Else
-            nStartYear = CommLib.clsComm.xFormat(TmpData.Rows(0)(0), CommLib.clsComm.iDataFormat.Number, Nothing, 0)
-            nEndYear = CommLib.clsComm.xFormat(TmpData.Rows(0)(1), CommLib.clsComm.iDataFormat.Number, Nothing, 0)
+            nStartYear = CommLib.clsComm.xFormat(TmpData.Rows(0)(0), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+            nEndYear = CommLib.clsComm.xFormat(TmpData.Rows(0)(1), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
 
         End If
         MyBase.OnLoadYear(nStartYear, nEndYear)
@@ -289,7 +289,7 @@ L0:
         ' Input is disabled while the background worker runs and re-enabled in CompleteProc.
         EnableTranStatus(False)
 
-        TranPgr = New AsyncHelper(Me, FormStyle.All, AviType.FileCopy)
+        TranPgr = New AsyncHelper(Me, FormStyle.iLeft_Right Or FormStyle.iShowTime Or FormStyle.iShowProg Or FormStyle.iShowStop Or FormStyle.iShowStep, AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(p8Form.ProgStepManage.GetStep(Me), 0)
@@ -347,31 +347,31 @@ L0:
 
         ' The finance files are written in this order. A failed or stopped step jumps to L0, which
         ' skips every later step, and the files written so far are still finished by OnExportOK.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.Finance) Then
-            If CheckExportFile(eExportFileType.CA_PERIOD) AndAlso OnTranPeriod() = False Then GoTo L0
-            If CheckExportFile(eExportFileType.CA_FITEMCLASS) AndAlso OnTranProjectType() = False Then GoTo L0
-            If CheckExportFile(eExportFileType.CA_FITEM) AndAlso OnTranProject() = False Then GoTo L0
-            If CheckExportFile(eExportFileType.CA_SUBJECT) AndAlso OnTranAccount() = False Then GoTo L0
-            If CheckExportFile(eExportFileType.GL_ACCSUM) AndAlso OnTranGLBal() = False Then GoTo L0
-            If CheckExportFile(eExportFileType.GL_ACCVOUCH) AndAlso OnTranGLVoucher() = False Then GoTo L0
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) AndAlso OnTranPeriod() = False Then GoTo L0
+            If CheckExportFile(eExportFileType.iExportProjectType) AndAlso OnTranProjectType() = False Then GoTo L0
+            If CheckExportFile(eExportFileType.iExportProject) AndAlso OnTranProject() = False Then GoTo L0
+            If CheckExportFile(eExportFileType.iExportAccount) AndAlso OnTranAccount() = False Then GoTo L0
+            If CheckExportFile(eExportFileType.iExportGLBal) AndAlso OnTranGLBal() = False Then GoTo L0
+            If CheckExportFile(eExportFileType.iExportGLVoucher) AndAlso OnTranGLVoucher() = False Then GoTo L0
         End If
 
 
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.IC) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Inv) Then
 
             ' The date range is computed only for the inventory branch. The bill-detail, purchase
             ' and sales queries use it as text.
             sBegDate = xOnGetBegDate(CurYear, BegPeriod, 0)
             sEndDate = xOnGetEndDate(CurYear, EndPeriod, 0)
-            If CheckExportFile(eExportFileType.IC_COMPRODUCTTYPE) AndAlso OnTranICCate() = False Then GoTo L0
-            If CheckExportFile(eExportFileType.IC_COMWAREHOUSECLASS) AndAlso OnTranICType() = False Then GoTo L0
-            If CheckExportFile(eExportFileType.IC_COMPRODUCT) AndAlso OnTranICItem() = False Then GoTo L0
-            If CheckExportFile(eExportFileType.IC_COMWAREHOUSE) AndAlso OnTranICStock() = False Then GoTo L0
-            If CheckExportFile(eExportFileType.IC_BILLINOUTTYPE) AndAlso OnTranICBussType() = False Then GoTo L0
-            If CheckExportFile(eExportFileType.IC_COMWAREAMOUNT) AndAlso OnTranICBal() = False Then GoTo L0
-            If CheckExportFile(eExportFileType.IC_COMWAREBILLDETAIL) AndAlso OnTranICList() = False Then GoTo L0
-            If CheckExportFile(eExportFileType.IC_Buy) AndAlso OnTranIC_Buy() = False Then GoTo L0 '导出采购
-            If CheckExportFile(eExportFileType.IC_Sale) AndAlso OnTranIC_Sale() = False Then GoTo L0 '导出销售
+            If CheckExportFile(eExportFileType.iExportICCate) AndAlso OnTranICCate() = False Then GoTo L0
+            If CheckExportFile(eExportFileType.iExportICType) AndAlso OnTranICType() = False Then GoTo L0
+            If CheckExportFile(eExportFileType.iExportICItem) AndAlso OnTranICItem() = False Then GoTo L0
+            If CheckExportFile(eExportFileType.iExportICStock) AndAlso OnTranICStock() = False Then GoTo L0
+            If CheckExportFile(eExportFileType.iExportICBussType) AndAlso OnTranICBussType() = False Then GoTo L0
+            If CheckExportFile(eExportFileType.iExportICBal) AndAlso OnTranICBal() = False Then GoTo L0
+            If CheckExportFile(eExportFileType.iExportICList) AndAlso OnTranICList() = False Then GoTo L0
+            If CheckExportFile(eExportFileType.iExportIC_Buy) AndAlso OnTranIC_Buy() = False Then GoTo L0 '导出采购
+            If CheckExportFile(eExportFileType.iExportIC_Sale) AndAlso OnTranIC_Sale() = False Then GoTo L0 '导出销售
         End If
 
 L0:
@@ -392,7 +392,7 @@ L1:
         OnTranPeriod = False
 
         '导出有数据的区间
-        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.ccMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then Exit Function
 
 
         If TranPgr.Stoped Then Exit Function
@@ -442,7 +442,7 @@ L1:
 
         ' ORDER BY applies to the whole union.
         sql = sql & " ORDER by 1"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.CA_FITEMCLASS, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then Exit Function
 
 
         If TranPgr.Stoped Then Exit Function
@@ -530,7 +530,7 @@ L1:
         ' Sorted by class code, then item code.
         sql = sql & " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.CA_FITEM, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then Exit Function
 
         If TranPgr.Stoped Then Exit Function
 
@@ -576,7 +576,7 @@ L1:
 
         sql = sql & " Order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.CA_SUBJECT, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
 
         If TranPgr.Stoped Then Exit Function
 
@@ -592,7 +592,7 @@ L1:
 
         ' In this mode the balance file is written empty instead of being queried.
         If CommLib.clsFormExpand.OnIsZZGLBal(mFormInfo) Then
-            If mExportClass.xExportZeroFile(sExportPath, eExportFileType.GL_ACCSUM, TranPgr) = False Then GoTo L0
+            If mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportGLBal, TranPgr) = False Then GoTo L0
             If TranPgr.Stoped Then GoTo L0
             TranPgr.AddStep()
         Else
@@ -657,7 +657,7 @@ L1:
                 sql = sql & "," & i + 1
             Next
 
-            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.GL_ACCSUM, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount, "") = False Then GoTo L0
+            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount, "") = False Then GoTo L0
 
 
             If TranPgr.Stoped Then GoTo L0
@@ -705,7 +705,7 @@ L0:
         ' INID keeps the lines of each voucher in their original order.
         sql = sql & " order by v.IPERIOD,v.SSIGN,v.INOID,v.INID"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.GL_ACCVOUCH, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
 
 
         If TranPgr.Stoped Then Exit Function
@@ -727,7 +727,7 @@ L0:
         ' Only last-level categories are exported.
         Sql = Sql & " and SFLGLASTLEVEL='T'"
         Sql = Sql & " Order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.IC_COMPRODUCTTYPE, mFormInfo.MyP8Client, Sql, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICCate, mFormInfo.MyP8Client, Sql, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
 
 
@@ -742,7 +742,7 @@ L0:
 
         Sql = " "
         ' Warehouse classes are always written as an empty file.
-        If mExportClass.xExportZeroFile(sExportPath, eExportFileType.IC_COMWAREHOUSECLASS, TranPgr) = False Then Exit Function
+        If mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportICType, TranPgr) = False Then Exit Function
 
 
         If TranPgr.Stoped Then Exit Function
@@ -773,7 +773,7 @@ L0:
         Sql = Sql & " WHERE SDWDM = '" & m_PK_Corp & "'"
 
         Sql = Sql & " Order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.IC_COMPRODUCT, mFormInfo.MyP8Client, Sql, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICItem, mFormInfo.MyP8Client, Sql, TranPgr, False, 1, "") = False Then Exit Function
 
 
         If TranPgr.Stoped Then Exit Function
@@ -792,7 +792,7 @@ L0:
         ' Only warehouses with SCOSTUSE set are exported.
         Sql = Sql & " and not SCOSTUSE is null"
         Sql = Sql & " Order by 1 "
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.IC_COMWAREHOUSE, mFormInfo.MyP8Client, Sql, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICStock, mFormInfo.MyP8Client, Sql, TranPgr, False, 1, "") = False Then Exit Function
 
         If TranPgr.Stoped Then Exit Function
 
@@ -821,7 +821,7 @@ L0:
         Sql = Sql & " FROM " & fn_TBName("ST_BILLTYPE b")
         Sql = Sql & " where SDC='0'"
         Sql = Sql & " order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.IC_BILLINOUTTYPE, mFormInfo.MyP8Client, Sql, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICBussType, mFormInfo.MyP8Client, Sql, TranPgr, False, 1, "") = False Then Exit Function
 
 
         If TranPgr.Stoped Then Exit Function
@@ -869,7 +869,7 @@ L0:
         Sql = Sql & " GROUP BY SPRODID "
         Sql = Sql & " ORDER BY 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.IC_COMWAREAMOUNT, mFormInfo.MyP8Client, Sql, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICBal, mFormInfo.MyP8Client, Sql, TranPgr, False, 1, "") = False Then Exit Function
 
         If TranPgr.Stoped Then Exit Function
 
@@ -934,7 +934,7 @@ L0:
         Sql = Sql & " AND (b.DBILLDATE BETWEEN '" & sBegDate & "' AND '" & sEndDate & "')"
         ' Sorted by date, bill type, bill number and then ISERNO, the sixteenth column.
         Sql = Sql & " ORDER BY 4,2,3,16"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.IC_COMWAREBILLDETAIL, mFormInfo.MyP8Client, Sql, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICList, mFormInfo.MyP8Client, Sql, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
 
         TranPgr.AddStep()
@@ -974,7 +974,7 @@ L0:
         Sql = Sql & " AND (b.DBILLDATE BETWEEN '" & sBegDate & "' AND '" & sEndDate & "')"
         Sql = Sql & " and b.IFLAG=110"
         Sql = Sql & " order by b.DBILLDATE,b.IFLAG,b.SBILLNO,b.ISERNO"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.IC_Buy, mFormInfo.MyP8Client, Sql, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportIC_Buy, mFormInfo.MyP8Client, Sql, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
 
         TranPgr.AddStep()
@@ -1013,7 +1013,7 @@ L0:
         Sql = Sql & " AND (b.DBILLDATE BETWEEN '" & sBegDate & "' AND '" & sEndDate & "')"
         Sql = Sql & " and b.IFLAG=121"
         Sql = Sql & " order by b.DBILLDATE,b.IFLAG,b.SBILLNO,b.ISERNO"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.IC_Sale, mFormInfo.MyP8Client, Sql, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportIC_Sale, mFormInfo.MyP8Client, Sql, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
 
         TranPgr.AddStep()
@@ -1070,7 +1070,7 @@ L0:
             End If
         End If
 
-        Return CommLib.clsComm.xFormat(dDate, CommLib.clsComm.iDataFormat.DateShort, Nothing, 0)
+        Return CommLib.clsComm.xFormat(dDate, CommLib.clsComm.iDataFormat.iDate, Nothing, 0)
     End Function
 
     ''' <summary>
@@ -1092,7 +1092,7 @@ L0:
             End If
         End If
 
-        Return CommLib.clsComm.xFormat(dDate, CommLib.clsComm.iDataFormat.DateShort, Nothing, 0)
+        Return CommLib.clsComm.xFormat(dDate, CommLib.clsComm.iDataFormat.iDate, Nothing, 0)
     End Function
 #End Region
 

@@ -40,10 +40,10 @@ Public Class frmNC20
         ' The base start runs first with no settings and again after mFormInfo is filled; only the
         ' second call carries the database types, collect type and export kinds.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.ORACLE, eDataBaseType.SQLSERVER2000, eDataBaseType.SQLSERVER2005, eDataBaseType.DB2}
-        mFormInfo.eCollectType = clsComm.eCollectType.eFirstCompany
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.eZhangTao, eExportInfo.ePingZheng}
-        mFormInfo.eDataBaseType = eDataBaseType.ORACLE
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_Oracle, eDataBaseType.eDB_SQLServer, eDataBaseType.eDB_SQLServer, eDataBaseType.eDB_DB2}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin, eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -63,24 +63,24 @@ Public Class frmNC20
         Dim lngSteps As Integer
         Dim tmpExportInfo As New ArrayList
         With mArrExportInfo
-            If (.Contains(clsComm.eExportInfo.eZhangTao)) Then
-                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.eWZFL))
-                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.eWZDefine))
-                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.eWangZhang))
-                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.eACCOUNT))
-                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.eGLBal))
-                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.eGLVoucher))
+            If (.Contains(clsComm.eExportInfo.iExportInfo_Fin)) Then
+                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.iExportPeriod))
+                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.iExportProjectType))
+                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.iExportProject))
+                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.iExportAccount))
+                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.iExportGLBal))
+                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.iExportGLVoucher))
             End If
-            If (.Contains(clsComm.eExportInfo.ePingZheng)) Then
-                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.eOM_entityflow))
-                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.eOM_HROrg))
-                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.eOM_service))
-                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.eOM_QUOTA))
-                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.eOM_ACCSUBJ))
-                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.eOM_ACCBAL))
-                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.eOM_ACCSUM))
-                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.eOM_GLFLOW))
-                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.eOM_ORG_ACCPERIOD))
+            If (.Contains(clsComm.eExportInfo.iExportInfo_Fin)) Then
+                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.iExportProjectType))
+                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.iExportProject))
+                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.iExportProject))
+                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.iExportProject))
+                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.iExportAccount))
+                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.iExportGLBal))
+                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.iExportGLBalFull))
+                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.iExportGLVoucher))
+                tmpExportInfo.Add(Val(clsExportTran.eExportFileType.iExportPeriod))
             End If
 
             lngSteps = tmpExportInfo.Count
@@ -133,15 +133,15 @@ Public Class frmNC20
             TmpMonthCount = TmpMonthCount + tmpArr(0)           '月末
             TmpQuarterCount = TmpQuarterCount + tmpArr(1)       '季末
         Next
-        If Me.m_CurCollectFormat = CommLib.clsMenu.eCollectFormat.eMonth Then
+        If Me.m_CurCollectFormat = CommLib.clsMenu.eCollectFormat.Month Then
             lngSteps = lngSteps * TmpMonthCount
-        ElseIf Me.m_CurCollectFormat = CommLib.clsMenu.eCollectFormat.eQuarter Then
+        ElseIf Me.m_CurCollectFormat = CommLib.clsMenu.eCollectFormat.Quarter Then
             lngSteps = lngSteps * TmpQuarterCount
-        ElseIf Me.m_CurCollectFormat = CommLib.clsMenu.eCollectFormat.eYear Then
+        ElseIf Me.m_CurCollectFormat = CommLib.clsMenu.eCollectFormat.Year Then
             If TmpSubCount <> 0 Then
                 lngSteps = lngSteps * TmpSubCount
             End If
-        ElseIf Me.m_CurCollectFormat = CommLib.clsMenu.eCollectFormat.eSnapshot Then
+        ElseIf Me.m_CurCollectFormat = CommLib.clsMenu.eCollectFormat.Period Then
             lngSteps = lngSteps * 1
         End If
         If OnGetSetp <> 0 Then
@@ -297,10 +297,10 @@ OnErr:
         sTableName = Trim(sTableName)
         sTmp = ""
         Select Case m_DataBaseType
-            Case eDataBaseType.SQLSERVER2000 : sTmp = sTableName
-            Case eDataBaseType.SQLSERVER2005 : sTmp = sTableName
-            Case eDataBaseType.ORACLE : sTmp = mDBName & "." & sTableName
-            Case eDataBaseType.DB2 : sTmp = sTableName
+            Case eDataBaseType.eDB_SQLServer : sTmp = sTableName
+            Case eDataBaseType.eDB_SQLServer : sTmp = sTableName
+            Case eDataBaseType.eDB_Oracle : sTmp = mDBName & "." & sTableName
+            Case eDataBaseType.eDB_DB2 : sTmp = sTableName
         End Select
         If sAliasName <> "" Then sTmp = sTmp & " " & sAliasName
         Return sTmp
@@ -479,7 +479,7 @@ OnErr:
             Exit Function
         Else
             EnableTranStatus(False)                         '设置窗体的按钮等的状态
-            TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.eZdDlg Or SysProg.SysProgress.FormStyle.eShowCanel, AviType.eCopyFile)
+            TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, AviType.iCopy)
             ' Handlers are attached before RunWorkerAsync so that neither event is missed.
             AddHandler TranPgr.DoWork, AddressOf WorkProc
             AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
@@ -531,28 +531,28 @@ OnErr:
 
         TranPgr.AddStep()       '建立主文件 步长开始
         '生成账套导出信息
-        If iExportInfo.Contains(clsComm.eExportInfo.eZhangTao) Then
-            If CheckExportFile(eExportFileType.eWZFL) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 If Not OnTranPeriod() Then GoTo OnOK                            '生成账套期间档案                  -1
             End If
 
-            If CheckExportFile(eExportFileType.eWZDefine) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 If Not OnTranProjectType() Then GoTo OnOK                       '生成往来单位分类                  -2
             End If
 
-            If CheckExportFile(eExportFileType.eWangZhang) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 If Not OnTranProject() Then GoTo OnOK                           '生成往来单位档案                  -2
             End If
 
-            If CheckExportFile(eExportFileType.eACCOUNT) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 If Not OnTranAccount() Then GoTo OnOK                           '科目节点及科目属性导出          -3
             End If
 
-            If CheckExportFile(eExportFileType.eGLBal) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 If Not OnTranGLBal() Then GoTo OnOK                             '科目余额表导出                  -4
             End If
 
-            If CheckExportFile(eExportFileType.eGLVoucher) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 If Not OnTranGLVoucher() Then GoTo OnOK
             End If
 
@@ -577,7 +577,7 @@ OnErr:
         Dim bolOK As Boolean = False
         sql = ""
         ' Returns False both on failure and on stop; a step is added only on success.
-        If Not mExportClass.xExportPeriod(Me.sExportPath, clsComm.ePeriodType.eWZ, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(Me.sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then
         Else
             If TranPgr.Stoped Then GoTo OnOK '处理是否中断
             TranPgr.AddStep()
@@ -596,10 +596,10 @@ OnOK:
         iMaxProjectCount = 1
         sql = "select 'WL'" & ",'往来单位'"
         ' Oracle requires a FROM clause for a constant SELECT, and dual gives exactly one row.
-        If m_DataBaseType = eDataBaseType.ORACLE Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             sql = sql & " from dual"
         End If
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eWZDefine, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") Then
         Else
             If TranPgr.Stoped Then GoTo OnOK '处理是否中断
             TranPgr.AddStep()
@@ -633,13 +633,13 @@ OnOK:
 
         ' DISTINCT collapses the bd_corp rows into the one placeholder row on DB2; Oracle reads it
         ' from dual, and SQL Server needs no FROM.
-        If m_DataBaseType = eDataBaseType.ORACLE Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             sql = sql & " FROM  dual"
-        ElseIf m_DataBaseType = eDataBaseType.DB2 Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_DB2 Then
             sql = sql & " FROM  " & fn_TBName("bd_corp", "")
         End If
         sql = sql & " ORDER BY 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eWangZhang, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") Then
         Else
             If TranPgr.Stoped Then GoTo OnOK '处理是否中断
             TranPgr.AddStep()
@@ -678,7 +678,7 @@ OnOK:
         sql = sql & " and   a.pk_subjtype = t.pk_subjtype"
         sql = sql & " Order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eACCOUNT, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount, "") Then
         Else
             If TranPgr.Stoped Then GoTo OnOK '处理是否中断
             TranPgr.AddStep()
@@ -703,11 +703,11 @@ OnOK:
             sql = sql & " and p.PK_CORP = a.PK_CORP"
             sql = sql & " and b.PK_CORP = a.PK_CORP"
             sql = sql & " and a.pk_accsubj = b.pk_accsubj"
-            If m_DataBaseType = eDataBaseType.SQLSERVER2000 Then
+            If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
                 sql = sql & " and a.subjcode Like p.subjcode + '%'"
-            ElseIf m_DataBaseType = eDataBaseType.ORACLE Then
+            ElseIf m_DataBaseType = eDataBaseType.eDB_Oracle Then
                 sql = sql & " and a.subjcode Like p.subjcode || '%'"
-            ElseIf m_DataBaseType = eDataBaseType.DB2 Then
+            ElseIf m_DataBaseType = eDataBaseType.eDB_DB2 Then
                 sql = sql & " and p.subjcode = substr(a.subjcode,1,length(p.subjcode)) "
             End If
 
@@ -719,12 +719,12 @@ OnOK:
             For i = BegPeriod To EndPeriod
                 sql = ""
                 If i = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.eGLBal, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") Then GoTo OnOK
+                    If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") Then GoTo OnOK
 
                     If TranPgr.Stoped Then GoTo OnOK  '处理是否中断
                     TranPgr.AddStep()
                 Else
-                    If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.eGLBal, mFormInfo.MyP8Client, sql, TranPgr, True, 1, "") Then GoTo OnOK
+                    If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, TranPgr, True, 1, "") Then GoTo OnOK
 
                     If TranPgr.Stoped Then GoTo OnOK  '处理是否中断
                     TranPgr.AddStep()
@@ -748,11 +748,11 @@ OnOK:
 
             ' The prefix match is written per dialect: + for SQL Server, || for Oracle, and a
             ' leading substring compare for DB2.
-            If m_DataBaseType = eDataBaseType.SQLSERVER2000 Then
+            If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
                 sql = sql & " and a.subjcode Like p.subjcode + '%'"
-            ElseIf m_DataBaseType = eDataBaseType.ORACLE Then
+            ElseIf m_DataBaseType = eDataBaseType.eDB_Oracle Then
                 sql = sql & " and a.subjcode Like p.subjcode || '%'"
-            ElseIf m_DataBaseType = eDataBaseType.DB2 Then
+            ElseIf m_DataBaseType = eDataBaseType.eDB_DB2 Then
                 sql = sql & " and p.subjcode = substr(a.subjcode,1,length(p.subjcode)) "
             End If
 
@@ -789,7 +789,7 @@ OnOK:
             sql = sql & " and b.dr = 0"
             sql = sql & " group by a.pk_accsubj,a.subjcode,a.balanorient,f.valuecode"
             sql = sql & " Order By 1,2"
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eGLBal, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount, "") Then GoTo OnOK
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount, "") Then GoTo OnOK
             If TranPgr.Stoped Then GoTo OnOK
             TranPgr.AddStep()
         End If
@@ -849,7 +849,7 @@ OnOK:
         ' Keeps each voucher's lines together and in detail order.
         sql = sql & " order by v.pk_voucher,d.pk_detail"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eGLVoucher, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount, "") Then
         Else
             If TranPgr.Stoped Then GoTo OnOK '处理是否中断
             TranPgr.AddStep()

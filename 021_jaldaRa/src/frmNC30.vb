@@ -32,10 +32,10 @@ Public Class frmNC30
         ' The first call passes no form info; the supported databases, collect type and export
         ' sections are filled in before the second call hands mFormInfo to the base.
         MyBase.OnP8Start(CType(Nothing, p8Form.clsForm))
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eOracle9i, DBExpand.eDataBaseType.eSql2000, DBExpand.eDataBaseType.eSQL2005, DBExpand.eDataBaseType.eDB2}
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eNC3x
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.eBody, CommLib.clsComm.eExportInfo.eAssList}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eOracle9i
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Oracle, DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_DB2}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin, CommLib.clsComm.eExportInfo.iExportInfo_Inv}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnAutoSearch(ByVal StartPara As String) As Boolean
@@ -51,24 +51,24 @@ Public Class frmNC30
         Dim Count As Integer
         Dim arr As New Collections.ArrayList
         With mArrExportInfo
-            If .Contains(clsComm.eExportInfo.eBody) Then
-                arr.Add(Val(clsExportTran.eExportFileType._101_ETYear))
-                arr.Add(Val(clsExportTran.eExportFileType._109_ETProjectType))
-                arr.Add(Val(clsExportTran.eExportFileType._108_ETProject))
-                arr.Add(Val(clsExportTran.eExportFileType._104_ETAcct))
-                arr.Add(Val(clsExportTran.eExportFileType._105_ETBalance))
-                arr.Add(Val(clsExportTran.eExportFileType._106_ETVoucher))
+            If .Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+                arr.Add(Val(clsExportTran.eExportFileType.iExportPeriod))
+                arr.Add(Val(clsExportTran.eExportFileType.iExportProjectType))
+                arr.Add(Val(clsExportTran.eExportFileType.iExportProject))
+                arr.Add(Val(clsExportTran.eExportFileType.iExportAccount))
+                arr.Add(Val(clsExportTran.eExportFileType.iExportGLBal))
+                arr.Add(Val(clsExportTran.eExportFileType.iExportGLVoucher))
             End If
-            If .Contains(clsComm.eExportInfo.eAssList) Then
-                arr.Add(Val(clsExportTran.eExportFileType._201_ETClass))
-                arr.Add(Val(clsExportTran.eExportFileType._202_ETClassDef))
-                arr.Add(Val(clsExportTran.eExportFileType._203_ETBillStyle))
-                arr.Add(Val(clsExportTran.eExportFileType._205_ETClient))
-                arr.Add(Val(clsExportTran.eExportFileType._204_ETDepartment))
-                arr.Add(Val(clsExportTran.eExportFileType._206_ETEmployee))
-                arr.Add(Val(clsExportTran.eExportFileType._207_ETParaDef))
-                arr.Add(Val(clsExportTran.eExportFileType._209_ETUnit))
-                arr.Add(Val(clsExportTran.eExportFileType._210_ETUnitGroup))
+            If .Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
+                arr.Add(Val(clsExportTran.eExportFileType.iExportICCate))
+                arr.Add(Val(clsExportTran.eExportFileType.iExportICType))
+                arr.Add(Val(clsExportTran.eExportFileType.iExportICItem))
+                arr.Add(Val(clsExportTran.eExportFileType.iExportICStock))
+                arr.Add(Val(clsExportTran.eExportFileType.iExportICBussType))
+                arr.Add(Val(clsExportTran.eExportFileType.iExportICBal))
+                arr.Add(Val(clsExportTran.eExportFileType.iExportICList))
+                arr.Add(Val(clsExportTran.eExportFileType.iExportIC_Buy))
+                arr.Add(Val(clsExportTran.eExportFileType.iExportIC_Sale))
             End If
 
             Count = arr.Count
@@ -122,15 +122,15 @@ Public Class frmNC30
             iPeriodCount += arr.Item(0)
             iTranPeriodCount += arr.Item(1)
         Next i
-        If m_CurCollectFormat = clsMenu.eCollectFormat.eYear Then
+        If m_CurCollectFormat = clsMenu.eCollectFormat.Month Then
             shengchengyongshi *= iPeriodCount
-        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.eSeason Then
+        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.Quarter Then
             shengchengyongshi *= iTranPeriodCount
-        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.eHalfYear Then
+        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.Year Then
             If iTranYearCount <> 0 Then
                 shengchengyongshi *= iTranYearCount
             End If
-        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.eMonth Then
+        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.Period Then
             shengchengyongshi *= 1
         End If
         If iReturn <> 0 Then
@@ -279,7 +279,7 @@ L1:
         sQry &= " , unitname "
         sQry &= " , pk_corp "
         ' Oracle and DB2 join text with ||, SQL Server with +.
-        If m_DataBaseType = DBExpand.eDataBaseType.eOracle9i OrElse m_DataBaseType = DBExpand.eDataBaseType.eDB2 Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle OrElse m_DataBaseType = DBExpand.eDataBaseType.eDB_DB2 Then
             sQry &= " , unitcode || '|' || unitname"
         Else
             sQry &= " , unitcode + '|' + unitname"
@@ -310,13 +310,13 @@ L1:
         sTableName = Trim(sTableName)
 
         Dim y As String = ""
-        If m_DataBaseType = DBExpand.eDataBaseType.eSql2000 Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             y = sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eSQL2005 Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             y = sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eOracle9i Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             y = mDBName + "." + sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB2 Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_DB2 Then
             y = sTableName
         End If
 
@@ -340,7 +340,7 @@ L1:
         sQry &= ",''"
         sQry &= ",b.PK_CURRENCY"
         sQry &= ",''"
-        If m_DataBaseType = DBExpand.eDataBaseType.eSql2000 Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             sQry &= ",ACCOUNTYEAR + ACCOUNTMONTH"
         Else
             sQry &= ",ACCOUNTYEAR||ACCOUNTMONTH"
@@ -539,7 +539,7 @@ L1:
 
         If Not OnCheckInput() Then Exit Function
         EnableTranStatus(False)
-        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.SetpProcess, SysProg.SysProgress.AviType.TransFerData)
+        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
         ' Handlers are attached and mFormInfo.TranPgr is set before RunWorkerAsync so the export
         ' code can report from its first step.
         AddHandler TranPgr.DoWork, AddressOf WorkProc
@@ -600,14 +600,14 @@ L1:
         ' Files are written in a fixed order and the first one returning False ends the run. Each
         ' helper also returns False when the progress was stopped, so a cancel skips the remaining
         ' files and OnExportOK.
-        If iExportInfo.Contains(clsComm.eExportInfo.eBody) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(eExportFileType._101_ETYear) AndAlso OnTranPeriod() = False Then Exit Function
-            If CheckExportFile(eExportFileType._109_ETProjectType) AndAlso OnTranProjectType() = False Then Exit Function
-            If CheckExportFile(eExportFileType._108_ETProject) AndAlso OnTranProject() = False Then Exit Function
-            If CheckExportFile(eExportFileType._104_ETAcct) AndAlso OnTranAccount() = False Then Exit Function
-            If CheckExportFile(eExportFileType._105_ETBalance) AndAlso OnTranGLBal() = False Then Exit Function
-            If CheckExportFile(eExportFileType._106_ETVoucher) AndAlso OnTranGLVoucher() = False Then Exit Function
+            If CheckExportFile(eExportFileType.iExportPeriod) AndAlso OnTranPeriod() = False Then Exit Function
+            If CheckExportFile(eExportFileType.iExportProjectType) AndAlso OnTranProjectType() = False Then Exit Function
+            If CheckExportFile(eExportFileType.iExportProject) AndAlso OnTranProject() = False Then Exit Function
+            If CheckExportFile(eExportFileType.iExportAccount) AndAlso OnTranAccount() = False Then Exit Function
+            If CheckExportFile(eExportFileType.iExportGLBal) AndAlso OnTranGLBal() = False Then Exit Function
+            If CheckExportFile(eExportFileType.iExportGLVoucher) AndAlso OnTranGLVoucher() = False Then Exit Function
         End If
         mExportClass.OnExportOK()
         Return True
@@ -627,7 +627,7 @@ L1:
         sSQl &= " and (isadj<>'Y' or isadj is null)"
         sSQl &= " and (dr = 0 or dr is null)"
         sSQl &= " Order by 1 "
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType._101_ETYear, mFormInfo.MyP8Client, sSQl, TranPgr, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSQl, TranPgr, False, 1, "") = False Then
 
         Else
             If TranPgr.Stoped Then Exit Function
@@ -647,7 +647,7 @@ L1:
         sSQl &= ",'往来核算'"
         sSQl = sSQl & " from " + fn_TBName("bd_corp")
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType._109_ETProjectType, mFormInfo.MyP8Client, sSQl, TranPgr, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQl, TranPgr, False, 1, "") = False Then
 
         Else
             If TranPgr.Stoped Then Exit Function
@@ -677,14 +677,14 @@ L1:
         sSQl &= ",''"
         sSQl &= ",1"
         sSQl &= ",1"
-        If m_DataBaseType = DBExpand.eDataBaseType.eOracle9i Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQl &= " FROM  dual"
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB2 Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_DB2 Then
             sSQl = sSQl & " FROM  " + fn_TBName("bd_corp")
         End If
 
         sSQl &= " ORDER BY 1"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType._108_ETProject, mFormInfo.MyP8Client, sSQl, TranPgr, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQl, TranPgr, False, 1, "") = False Then
 
         Else
             If TranPgr.Stoped Then Exit Function
@@ -721,7 +721,7 @@ L1:
         sSQl &= " and   a.pk_subjtype = t.pk_subjtype"
         sSQl &= " Order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType._104_ETAcct, mFormInfo.MyP8Client, sSQl, TranPgr, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQl, TranPgr, False, iMaxProjectCount, "") = False Then
 
         Else
             If TranPgr.Stoped Then Exit Function
@@ -768,11 +768,11 @@ L1:
                 sSQl &= " and a.pk_accsubj = b.pk_accsubj"
                 ' Joining p by code prefix rolls each detail subject up into itself and every
                 ' ancestor, so a balance on 100201 is also summed under 1002.
-                If m_DataBaseType = DBExpand.eDataBaseType.eSql2000 Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                     sSQl &= " and a.subjcode Like p.subjcode + '%'"
-                ElseIf m_DataBaseType = DBExpand.eDataBaseType.eOracle9i Then
+                ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     sSQl &= " and a.subjcode Like p.subjcode || '%'"
-                ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB2 Then
+                ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_DB2 Then
                     sSQl &= " and p.subjcode = substr(a.subjcode,1,length(p.subjcode)) "
                 End If
                 ' Year and period are compared as zero-padded text; period 3 becomes '03'.
@@ -796,11 +796,11 @@ L1:
                 sSQl &= " and p.PK_CORP = a.PK_CORP"
                 sSQl &= " and b.PK_CORP = a.PK_CORP"
                 sSQl &= " and a.pk_accsubj = b.pk_accsubj"
-                If m_DataBaseType = DBExpand.eDataBaseType.eSql2000 Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                     sSQl &= " and a.subjcode Like p.subjcode + '%'"
-                ElseIf m_DataBaseType = DBExpand.eDataBaseType.eOracle9i Then
+                ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     sSQl &= " and a.subjcode Like p.subjcode || '%'"
-                ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB2 Then
+                ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_DB2 Then
                     sSQl &= " and p.subjcode = substr(a.subjcode,1,length(p.subjcode)) "
                 End If
                 sSQl = sSQl & " and b.year = '" + Format(CurYear, "0000") + "'"
@@ -813,14 +813,14 @@ L1:
                 ' The first iteration creates the balance file and each later period appends to it
                 ' (the True argument).
                 If i = BegPeriod Then
-                    If mExportClass.xExport_ToFile(sExportPath, eExportFileType._105_ETBalance, mFormInfo.MyP8Client, sSQl, TranPgr, False, 1, "") = False Then
+                    If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQl, TranPgr, False, 1, "") = False Then
                         Exit Function
                     Else
                         If TranPgr.Stoped Then Exit Function
                         TranPgr.AddStep()
                     End If
                 Else
-                    If mExportClass.xExport_ToFile(sExportPath, eExportFileType._105_ETBalance, mFormInfo.MyP8Client, sSQl, TranPgr, True, 1, "") = False Then
+                    If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQl, TranPgr, True, 1, "") = False Then
                         Exit Function
                     Else
                         If TranPgr.Stoped Then Exit Function
@@ -841,11 +841,11 @@ L1:
             sSQl &= " and p.PK_CORP = a.PK_CORP"
             sSQl &= " and b.PK_CORP = a.PK_CORP"
             sSQl &= " and a.pk_accsubj = b.pk_accsubj"
-            If m_DataBaseType = DBExpand.eDataBaseType.eSql2000 Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 sSQl &= " and a.subjcode Like p.subjcode + '%'"
-            ElseIf m_DataBaseType = DBExpand.eDataBaseType.eOracle9i Then
+            ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQl &= " and a.subjcode Like p.subjcode || '%'"
-            ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB2 Then
+            ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_DB2 Then
                 sSQl &= " and p.subjcode = substr(a.subjcode,1,length(p.subjcode)) "
             End If
             sSQl = sSQl & " and b.year = '" & Format(CurYear, "0000") & "'"
@@ -881,7 +881,7 @@ L1:
             sSQl = sSQl & " and b.dr = 0"
             sSQl = sSQl & " group by a.pk_accsubj,a.subjcode,a.balanorient,f.valuecode"
             sSQl &= " Order By 1,2"
-            If mExportClass.xExport_ToFile(sExportPath, eExportFileType._105_ETBalance, mFormInfo.MyP8Client, sSQl, TranPgr, False, iMaxProjectCount, "") = False Then
+            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQl, TranPgr, False, iMaxProjectCount, "") = False Then
                 Exit Function
             Else
                 If TranPgr.Stoped Then Exit Function
@@ -934,7 +934,7 @@ L1:
         ' Sorting by voucher and then detail keeps each voucher's lines together in pk_detail
         ' order.
         sSQl = sSQl & " order by v.pk_voucher,d.pk_detail"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType._106_ETVoucher, mFormInfo.MyP8Client, sSQl, TranPgr, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQl, TranPgr, False, iMaxProjectCount, "") = False Then
 
         Else
             If TranPgr.Stoped Then Exit Function

@@ -10,13 +10,13 @@ Public Class frmNC6x
         MyBase.OnP8Start(Nothing)
         ' mFormInfo is filled between the two base calls. The second call passes the engine list,
         ' the collect type, the export info and Oracle8i as the default engine.
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.Oracle8i,
-         CommLib.DBExpand.eDataBaseType.SQLServer2005,
-         CommLib.DBExpand.eDataBaseType.Sybase,
-         CommLib.DBExpand.eDataBaseType.Oracle9i}
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.FinanceCloud
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Oracle,
+         CommLib.DBExpand.eDataBaseType.eDB_SQLServer,
+         CommLib.DBExpand.eDataBaseType.eDB_Sybase,
+         CommLib.DBExpand.eDataBaseType.eDB_Oracle}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.Oracle8i
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -175,7 +175,7 @@ ErrProc:
         sc = sc & " ,NAME"
         sc = sc & " ,PK_GROUP"
         ' Oracle concatenates with ||, the other engines with +.
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle8i Or m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle9i Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Or m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             sc = sc & " ,CODE || '|' || NAME"
         Else
             sc = sc & " ,CODE + '|' + NAME"
@@ -205,7 +205,7 @@ ErrProc:
         sc = "select CODE"
         sc = sc & " ,NAME"
         sc = sc & " ,PK_CORP"
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle8i Or m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle9i Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Or m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             sc = sc & " ,CODE || '|' || NAME"
         Else
             sc = sc & " ,CODE + '|' + NAME"
@@ -231,16 +231,16 @@ ErrProc:
         sTableName = Trim(sTableName)
         sReturn = ""
 
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.SQLServer2005 Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             sReturn = sTableName
         Else
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Sybase Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Sybase Then
                 sReturn = sTableName
             Else
-                If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle8i Then
+                If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
                     sReturn = mDBName & "." & sTableName
                 Else
-                    If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle9i Then
+                    If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
                         sReturn = sTableName
                     End If
                 End If
@@ -271,7 +271,7 @@ ErrProc:
         Dim sc As String = "select A.CODE"
         sc = sc & " ,A.NAME"
         sc = sc & " ,A.pk_accountingbook"
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle8i Or m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle9i Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Or m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             sc = sc & " ,A.CODE || '|' || A.NAME "
         Else
             sc = sc & " ,A.CODE  + '|' +  A.NAME "
@@ -450,7 +450,7 @@ ErrProc:
         If OnCheckInput() = False Then Return False
         ' Controls stay disabled until CompleteProc re-enables them.
         EnableTranStatus(False)
-        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.Modal Or SysProgress.FormStyle.Transpant, SysProgress.AviType.FileFolderClose)
+        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.iLeft_Right Or SysProgress.FormStyle.iShowTime Or SysProgress.FormStyle.iShowProg Or SysProgress.FormStyle.iShowStop Or SysProgress.FormStyle.iShowStep, SysProgress.AviType.iCopy)
         ' Handlers are attached before RunWorkerAsync so no event is missed.
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
@@ -500,23 +500,23 @@ ErrProc:
         TranPgr.AddStep()
         ' Steps run in this fixed order. The first one returning False ends the export without
         ' OnExportOK.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.Business) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.期间档) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
                 If OnTranPeriod() = False Then Exit Function
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.核算项目类型档) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
                 If OnTranProjectType() = False Then Exit Function
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.核算项目档) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 If OnTranProject() = False Then Exit Function
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.科目档) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
                 If OnTranAccount() = False Then Exit Function
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.总账余额档) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
                 If OnTranGLBal() = False Then Exit Function
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.总账凭证档) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
                 If OnTranGLVoucher() = False Then Exit Function
             End If
         End If
@@ -532,7 +532,7 @@ ErrProc:
     Private Function OnTranPeriod() As Boolean
         Dim sc As String = ""
         OnTranPeriod = False
-        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.ByMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         OnTranPeriod = True
@@ -544,14 +544,14 @@ ErrProc:
         sc = ""
         ' Five fixed item types. Oracle8i selects them from dual, and the non-Oracle engines
         ' select them without FROM.
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle8i Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             sc = "select 'Dept','部门' from dual"
             sc = sc & " Union select 'WBKS','外部客商' from dual "
             sc = sc & " Union select 'NBKS','内部客商' from dual "
             sc = sc & " Union select 'KH','客户' from dual "
             sc = sc & " Union select 'GYS','供应商' from dual "
         Else
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle9i Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
                 ' Here each type is selected from its own table with distinct, so a type is listed
                 ' only when that table has at least one row. For example, an empty BD_SUPPLIER
                 ' drops GYS.
@@ -569,7 +569,7 @@ ErrProc:
             End If
         End If
         sc = sc & " order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.核算项目类型档, _
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, _
         mFormInfo.MyP8Client, sc, TranPgr) = False Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
@@ -611,7 +611,7 @@ ErrProc:
         sc = sc & " Where ((PK_ORG='GLOBLE00000000000000') Or (PK_ORG='" & fn_SQLText(m_PK_Corp) & "'))"
 
         sc = sc & " order by 1,2"
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.核算项目档, _
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, _
         mFormInfo.MyP8Client, sc, TranPgr) = False Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
@@ -690,7 +690,7 @@ ErrProc:
         Next
         sc = sc & " Where A.PK_ACCCHART='" & fn_SQLText(m_PK_AccChart) & "'"
         sc = sc & " Order By B.CODE"
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.科目档, _
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, _
         mFormInfo.MyP8Client, sc, TranPgr, , iMaxProjectCount) = False Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
@@ -733,11 +733,11 @@ ErrProc:
                 sc = sc & " and p.PK_CORP = a.PK_CORP"
                 sc = sc & " and b.PK_CORP = a.PK_CORP"
                 sc = sc & " and a.pk_accsubj = b.pk_accsubj"
-                If m_DataBaseType = CommLib.DBExpand.eDataBaseType.SQLServer2005 Then
+                If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
                     sc = sc & " and a.subjcode Like p.subjcode + '%'"
-                ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle8i Then
+                ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
                     sc = sc & " and a.subjcode Like p.subjcode || '%'"
-                ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle9i Then
+                ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
                     sc = sc & " and p.subjcode = substr(a.subjcode,1,length(p.subjcode)) "
                 End If
                 ' Year is padded to four digits and period to two, e.g. period 3 becomes '03'.
@@ -762,11 +762,11 @@ ErrProc:
                 sc = sc & " and p.PK_CORP = a.PK_CORP"
                 sc = sc & " and b.PK_CORP = a.PK_CORP"
                 sc = sc & " and a.pk_accsubj = b.pk_accsubj"
-                If m_DataBaseType = CommLib.DBExpand.eDataBaseType.SQLServer2005 Then
+                If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
                     sc = sc & " and a.subjcode Like p.subjcode + '%'"
-                ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle8i Then
+                ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
                     sc = sc & " and a.subjcode Like p.subjcode || '%'"
-                ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle9i Then
+                ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
                     sc = sc & " and p.subjcode = substr(a.subjcode,1,length(p.subjcode)) "
                 End If
                 sc = sc & " and b.year = '" & Format(CurYear, "0000") & "'"
@@ -779,12 +779,12 @@ ErrProc:
                 ' later period passes True. The loop must therefore start at BegPeriod and run in
                 ' ascending order.
                 If i = BegPeriod Then
-                    If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.总账余额档, _
+                    If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                     mFormInfo.MyP8Client, sc, TranPgr) = False Then Exit Function
                     If TranPgr.Stoped = True Then Exit Function
                     TranPgr.AddStep()
                 Else
-                    If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.总账余额档, _
+                    If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                     mFormInfo.MyP8Client, sc, TranPgr, True) = False Then Exit Function
                     If TranPgr.Stoped = True Then Exit Function
                     TranPgr.AddStep()
@@ -885,7 +885,7 @@ ErrProc:
                 sc = sc & " order by 1,2,3,4,5,6,7"
 
             End If
-            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.总账余额档, _
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                     mFormInfo.MyP8Client, sc, TranPgr, , iMaxProjectCount) = False Then Exit Function
             If TranPgr.Stoped = True Then Exit Function
             TranPgr.AddStep()
@@ -942,7 +942,7 @@ ErrProc:
         ' Sorting by period, type, number and then date keeps the lines of one voucher together.
         sc = sc & " Order By 3,4,5,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.总账凭证档, _
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, _
         mFormInfo.MyP8Client, sc, TranPgr, , iMaxProjectCount) = False Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()

@@ -74,10 +74,10 @@ Public Class frmNCBS
         ' The base runs once with Nothing and again with the filled settings.
         MyBase.OnP8Start(Nothing)
         ' These are the database types this form offers; Oracle is the default.
-        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.Oracle, DBExpand.eDataBaseType.SQLServer, DBExpand.eDataBaseType.DB2, DBExpand.eDataBaseType.OSCAR}
-        mFormInfo.eCollectType = clsComm.eCollectType.SelsaRo
-        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.FI, clsComm.eExportInfo.IC}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Oracle
+        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eDB_Oracle, DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_DB2, DBExpand.eDataBaseType.eDB_ODBC_Drv}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin, clsComm.eExportInfo.iExportInfo_Inv}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
 
     End Sub
@@ -274,7 +274,7 @@ L0:
         sql += " , pk_corp "
         ' Oracle and OSCAR concatenate with ||, the others with +. The same split recurs in later
         ' queries.
-        If m_DataBaseType = DBExpand.eDataBaseType.Oracle Or m_DataBaseType = DBExpand.eDataBaseType.OSCAR Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Or m_DataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Drv Then
             sql += " , unitcode || '|' || unitname"
         Else
             sql += " , unitcode + '|' + unitname"
@@ -311,7 +311,7 @@ L0:
         ' OnLoadTree reads these columns by index: 0 is pk_glorg, 1 is the code-name text and 4 is
         ' pk_entityorg.
         sql += " select  pk_glorg"
-        If m_DataBaseType = DBExpand.eDataBaseType.Oracle Or m_DataBaseType = DBExpand.eDataBaseType.OSCAR Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Or m_DataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Drv Then
             sql += " , glorgcode|| '-' || glorgname"
         Else
             sql += " , glorgcode + '-' + glorgname"
@@ -343,13 +343,13 @@ L0:
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         sTableName = Trim(sTableName)
         Dim TBName As String = ""
-        If m_DataBaseType = DBExpand.eDataBaseType.SQLServer Then                       'sql server
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then                       'sql server
             TBName = sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.DB2 Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_DB2 Then
             TBName = sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.Oracle Then                   'oracle
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then                   'oracle
             TBName = mDBName & "." & sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.OSCAR Then                   'oscar
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Drv Then                   'oscar
             TBName = mDBName & "." & sTableName
         End If
 
@@ -630,7 +630,7 @@ L0:
         ' an error.
         EnableTranStatus(False)
 
-        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.Single, SysProgress.AviType.FileCopy)
+        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.iLeft_Right Or SysProgress.FormStyle.iShowTime Or SysProgress.FormStyle.iShowProg Or SysProgress.FormStyle.iShowStop Or SysProgress.FormStyle.iShowStep, SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
 
@@ -687,7 +687,7 @@ L0:
             Exit Function
         Else
             TranPgr.AddStep()
-            If iExportInfo.Contains(clsComm.eExportInfo.FI) Then
+            If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
                 ' The view created here is where every finance step reads subjects from. It is
                 ' dropped only after the voucher step, so all finance exports must stay between
@@ -696,20 +696,20 @@ L0:
                 If sBD_Accsubj = "" Then
                     Exit Function
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.FA_Period) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                     ' On failure, control goes to L2, past the view drop and the inventory steps.
                     ' L2 finishes the export files and returns True.
                     If OnTranPeriod() = False Then GoTo L2 '期间
                 End If
 
                 '调整表问题待解决
-                If CheckExportFile(clsExportTran.eExportFileType.FA_ProjectType) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                     If OnTranProjectType() = False Then GoTo L2 '核算项目类别
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.FA_Project) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                     If OnTranProject() = False Then GoTo L2 '核算项目
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.FA_Account) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                     ' OnTranAccount sets iMaxProjectCount, which the balance and voucher queries
                     ' use for their number of auxiliary-code columns, so it must run before them.
                     ' If the account file is not selected, they use the value the field already
@@ -717,46 +717,46 @@ L0:
                     If OnTranAccount() = False Then GoTo L2      '科目
                 End If
 
-                If CheckExportFile(clsExportTran.eExportFileType.FA_GLBalance) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                     If OnTranGLBal() = False Then GoTo L2 '余额
                 End If
 
-                If CheckExportFile(clsExportTran.eExportFileType.FA_GLVoucher) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                     If OnTranGLVoucher() = False Then GoTo L2      '凭证
                 End If
                 ' The temporary view is a real database object and must be dropped after the last
                 ' step that reads it.
                 fn_Execute("drop view " & sBD_Accsubj)          '处理临时视图
             End If
-            If iExportInfo.Contains(clsComm.eExportInfo.IC) Then
-                If CheckExportFile(clsExportTran.eExportFileType.IC_Cate) Then
+            If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then
                     ' Inventory steps exit with False on failure, so OnExportOK is not called for
                     ' them.
                     If OnTranICCate() = False Then Exit Function    '存货分类ok和033一样
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.IC_Type) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICType) Then
                     If OnTranICType() = False Then Exit Function    '存货类别为空
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.IC_Item) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) Then
                     If OnTranICItem() = False Then Exit Function '存货档案ok使用和033一样的
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.IC_Stock) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) Then
                     If OnTranICStock() = False Then Exit Function '仓库档案
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.IC_BussType) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) Then
                     If OnTranICBussType() = False Then Exit Function       '收发类别ok使用和033一样的
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.IC_Bal) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) Then
                     If OnTranICBal() = False Then Exit Function            '存货余额
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.IC_List) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICList) Then
                     If OnTranICList() = False Then Exit Function '存货入库单与出库单
                 End If
-                If CheckExportFile(clsExportTran.eExportFileType.IC_Buy) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) Then
                     If OnTranIC_Buy() = False Then Exit Function '采购发票
                 End If
 
-                If CheckExportFile(clsExportTran.eExportFileType.IC_Sale) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) Then
                     If OnTranIC_Sale() = False Then Exit Function '销售发票
                 End If
             End If
@@ -791,7 +791,7 @@ L1:
         sql += " and (isadj<>'Y' or isadj is null)"
         sql += " and (dr = 0 or dr is null)"
         sql += " Order by 1 "
-        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.FA_Period, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -821,7 +821,7 @@ L1:
         sql += " )"
         sql += " and (dr = 0 or dr is null)"
         sql += " Order by 1 "
-        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.FA_ProjectType, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -843,7 +843,7 @@ L1:
         ' The balance and voucher queries build the same expression, so codes match across files.
         sql = "select distinct (SELECT bdcode from " & fn_TBName("bd_bdinfo", "")
         sql += " Where pk_bdinfo = f.checktype) bdcode,"
-        If m_DataBaseType = DBExpand.eDataBaseType.SQLServer Or m_DataBaseType = DBExpand.eDataBaseType.DB2 Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Or m_DataBaseType = DBExpand.eDataBaseType.eDB_DB2 Then
             sql += DBExpand.xSQL_IsNull(m_DataBaseType, "f.valuecode", "''") & " + '_' + f.checkvalue"
         Else
             sql += DBExpand.xSQL_IsNull(m_DataBaseType, "f.valuecode", "''") & " || '_' || f.checkvalue"
@@ -884,7 +884,7 @@ L1:
         sql += " where f.FREEVALUEID =v.assid"
         sql += " order by 1,2"
 
-        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.FA_Project, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -909,7 +909,7 @@ L1:
         sql += " select pk_accsubj from " & sBD_Accsubj
         sql += ")"
         mFormInfo.MyP8Client.CommandText = sql
-        iMaxProjectCount = clsComm.xFormat(mFormInfo.MyP8Client.GetValue, clsComm.iDataFormat.String, Nothing, 0)
+        iMaxProjectCount = clsComm.xFormat(mFormInfo.MyP8Client.GetValue, clsComm.iDataFormat.iString, Nothing, 0)
 
         sql = "SELECT a.subjcode"
         sql += ",a.subjname"
@@ -933,7 +933,7 @@ L1:
         sql += " FROM " & sBD_Accsubj & " a"
         sql += " Order by 1"
 
-        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.FA_Account, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -980,12 +980,12 @@ L1:
                 sql += " ," & sBD_Accsubj & " a"
                 sql += " ," & sBD_Accsubj & " p"
                 sql += " where a.pk_accsubj = b.pk_accsubj"
-                If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     ' Each balance row also counts under every subject whose code is a prefix of
                     ' its own, so parents carry their children's totals. A row on 100101 adds to
                     ' both 100101 and 1001. OSCAR uses LEFT/LENGTH in place of LIKE.
                     sql += " and a.subjcode Like p.subjcode || '%'"
-                ElseIf m_DataBaseType = DBExpand.eDataBaseType.OSCAR Then
+                ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Drv Then
                     sql += " and left(a.subjcode,length(p.subjcode)) = p.subjcode"
                 Else
                     sql += " and a.subjcode Like p.subjcode + '%'"
@@ -1009,9 +1009,9 @@ L1:
                 sql += " ," & sBD_Accsubj & " a"
                 sql += " ," & sBD_Accsubj & " p"
                 sql += " where a.pk_accsubj = b.pk_accsubj"
-                If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     sql += " and a.subjcode Like p.subjcode || '%'"
-                ElseIf m_DataBaseType = DBExpand.eDataBaseType.OSCAR Then
+                ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Drv Then
                     sql += " and left(a.subjcode,length(p.subjcode)) = p.subjcode"
                 Else
                     sql += " and a.subjcode Like p.subjcode + '%'"
@@ -1028,11 +1028,11 @@ L1:
                 ' The first period creates the file; later periods pass True and are appended to
                 ' it.
                 If i = BegPeriod Then
-                    If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.FA_GLBalance, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
+                    If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
                         GoTo L2
                     End If
                 Else
-                    If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.FA_GLBalance, mFormInfo.MyP8Client, sql, TranPgr, True, 1, "") = False Then
+                    If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, TranPgr, True, 1, "") = False Then
                         GoTo L2
                     End If
                 End If
@@ -1064,9 +1064,9 @@ L1:
             sql += " ," & sBD_Accsubj & " a"
             sql += " ," & sBD_Accsubj & " p"
             sql += " where a.pk_accsubj = b.pk_accsubj"
-            If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sql += " and a.subjcode Like p.subjcode || '%'"
-            ElseIf m_DataBaseType = DBExpand.eDataBaseType.OSCAR Then
+            ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Drv Then
                 sql += " and left(a.subjcode,length(p.subjcode)) = p.subjcode"
             Else
                 sql += " and a.subjcode Like p.subjcode + '%'"
@@ -1083,7 +1083,7 @@ L1:
             sql += " SELECT a.subjcode"
             For i = 1 To iMaxProjectCount
                 sql += ",(select "
-                If m_DataBaseType = DBExpand.eDataBaseType.SQLServer Or m_DataBaseType = DBExpand.eDataBaseType.DB2 Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Or m_DataBaseType = DBExpand.eDataBaseType.eDB_DB2 Then
                     sql += DBExpand.xSQL_IsNull(m_DataBaseType, "f.valuecode", "''") & " + '_' + f.checkvalue"
                 Else
                     sql += DBExpand.xSQL_IsNull(m_DataBaseType, "f.valuecode", "''") & " || '_' || f.checkvalue"
@@ -1120,7 +1120,7 @@ L1:
                 sql += "," & i + 1
             Next
 
-            If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.FA_GLBalance, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount, "") = False Then
+            If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount, "") = False Then
                 GoTo L2
             End If
             If TranPgr.Stoped Then
@@ -1155,7 +1155,7 @@ L2:
         sql += " where pk_accsubj = d.pk_accsubj)"
         For i = 1 To iMaxProjectCount
             sql += ",(select "
-            If m_DataBaseType = DBExpand.eDataBaseType.SQLServer Or m_DataBaseType = DBExpand.eDataBaseType.DB2 Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Or m_DataBaseType = DBExpand.eDataBaseType.eDB_DB2 Then
                 sql += DBExpand.xSQL_IsNull(m_DataBaseType, "f.valuecode", "''") & " + '_' + f.checkvalue"
             Else
                 sql += DBExpand.xSQL_IsNull(m_DataBaseType, "f.valuecode", "''") & " || '_' || f.checkvalue"
@@ -1185,7 +1185,7 @@ L2:
         ' This order keeps the lines of one voucher together, in entry order.
         sql += " order by v.period,v.pk_vouchertype,v.no,d.pk_detail"
 
-        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.FA_GLVoucher, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -1210,7 +1210,7 @@ L2:
         sql += " FROM  " & fn_TBName("bd_invcl", "")
         sql += " where (dr=0 or dr is null)"
         sql += " Order by 1"
-        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.IC_Cate, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportICCate, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
             Exit Function     '导出存货分类
         End If
         If TranPgr.Stoped Then
@@ -1230,7 +1230,7 @@ L2:
 
         sql = " "
         ' Inventory types are written as a file with no rows.
-        If mExportClass.xExportZeroFile(MyBase.sExportPath, clsExportTran.eExportFileType.IC_Type, TranPgr) = False Then
+        If mExportClass.xExportZeroFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportICType, TranPgr) = False Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -1252,7 +1252,7 @@ L2:
         sql += ",b.invname"
         sql += ",(select invclasscode from " & fn_TBName("bd_invcl", "") & " where pk_invcl = b.pk_invcl)"
         sql += ",''"
-        If m_DataBaseType = DBExpand.eDataBaseType.Oracle Or m_DataBaseType = DBExpand.eDataBaseType.OSCAR Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Or m_DataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Drv Then
             sql += ",b.invspec || ' ' || b.invtype "
         Else
             sql += ",b.invspec + ' ' + b.invtype "
@@ -1270,7 +1270,7 @@ L2:
         sql += " and (m.dr=0 or m.dr is null)"
         sql += " and (b.dr=0 or b.dr is null)"
         sql += " Order by 1"
-        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.IC_Item, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportICItem, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -1294,7 +1294,7 @@ L2:
         sql += " where pk_corp = ''"                           '没有公司概念
         sql += " and (dr=0 or dr is null)"
         sql += " Order by 1 "
-        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.IC_Stock, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportICStock, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -1316,7 +1316,7 @@ L2:
         sql += ",rdname "
         sql += ",rdflag"
         sql += " FROM " & fn_TBName("bd_rdcl", "")
-        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.IC_BussType, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportICBussType, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -1403,7 +1403,7 @@ L2:
         ' An item, month and warehouse that lack either record type drop out of the join.
         sql += " GROUP BY e.cinventoryid,e.caccountmonth "     '物料编码分组
         sql += " ORDER BY  1,2 "
-        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.IC_Bal, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportICBal, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -1450,7 +1450,7 @@ L2:
         ' IG bills are left out.
         sql += " and m.cbilltypecode<>'IG'"
         sql += " ORDER BY m.dbilldate,m.vbillcode,m.cdispatchid,b.irownumber"
-        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.IC_List, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportICList, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -1481,7 +1481,7 @@ L2:
         sql += ",1"                      '单位
         sql += ",b.sl"      '数量
         sql += ",b.dfbbsj "  '采购辅币金额 = 采购金额*采购数量
-        If m_DataBaseType = DBExpand.eDataBaseType.Oracle Or m_DataBaseType = DBExpand.eDataBaseType.OSCAR Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Or m_DataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Drv Then
             sql += ",m.scomment || b.zy "            '摘要
         Else
             sql += ",m.scomment + b.zy "            '摘要
@@ -1500,7 +1500,7 @@ L2:
         sql += " and m.djkjnd ='" & CurYear & "'"
         sql += " and m.djkjqj Between '" & Format(BegPeriod, "00") & "' AND '" & Format(EndPeriod, "00") & "'"
         sql += " Order by m.djrq, m.vouchid,b.fb_oid "
-        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.IC_Buy, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportIC_Buy, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -1547,7 +1547,7 @@ L2:
         sql += ",1"                      '单位
         sql += ",b.sl"      '数量
         sql += ",b.jfbbsj "  '辅币金额
-        If m_DataBaseType = DBExpand.eDataBaseType.Oracle Or m_DataBaseType = DBExpand.eDataBaseType.OSCAR Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Or m_DataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Drv Then
             sql += ",m.scomment || b.zy "            '摘要
         Else
             sql += ",m.scomment + b.zy "            '摘要
@@ -1566,7 +1566,7 @@ L2:
         sql += " and m.djkjnd ='" & CurYear & "'"
         sql += " and m.djkjqj Between '" & Format(BegPeriod, "00") & "' AND '" & Format(EndPeriod, "00") & "'"
         sql += " Order by m.djrq, m.vouchid,b.fb_oid "
-        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.IC_Sale, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportIC_Sale, mFormInfo.MyP8Client, sql, TranPgr, False, 1, "") = False Then
             Exit Function
         End If
         If TranPgr.Stoped Then

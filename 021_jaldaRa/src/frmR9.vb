@@ -44,10 +44,10 @@ Public Class frmR9
 
         ' Only SQL Server 2000 and Oracle are offered, with SQL Server as the default. Exports
         ' cover basic ledger data and fixed assets.
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.SingleCompanyFromNet
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SQLServer2000, CommLib.DBExpand.eDataBaseType.ORACLE}
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.BasicInfo, CommLib.clsComm.eExportInfo.FixedAssets}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQLServer2000
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer, CommLib.DBExpand.eDataBaseType.eDB_Oracle}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin, CommLib.clsComm.eExportInfo.iExportInfo_FA}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
 
     End Sub
@@ -156,7 +156,7 @@ Err_:
 
         MyBase.EnableTranStatus(False)
 
-        TranPgr = New SysProg.AsyncHelper(Me, FormStyle.ShowPercent, AviType.Search)
+        TranPgr = New SysProg.AsyncHelper(Me, FormStyle.iLeft_Right Or FormStyle.iShowTime Or FormStyle.iShowProg Or FormStyle.iShowStop Or FormStyle.iShowStep, AviType.iFind)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(ProgStepManage.GetStep(Me), 0)
@@ -189,7 +189,7 @@ Err_:
                     End If
 
                     sSQL = "select ZTMC from " & fn_TbName("GL_ZTCS")
-                    If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.SelectedCompaniesFromNet Then
+                    If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
                         ' Column 3 of an OnLoadAcct row is rtrim(dbname). In the other mode, the
                         ' row from xSQL_FindDB is read at column 2.
                         m_Curdbname = vAcct(3).ToString.Trim
@@ -249,7 +249,7 @@ Err_:
             m_sConn = xGetConntionString(ConfigData, m_DataBaseType, "anyisys", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
         End If
 
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.SelectedCompaniesFromNet Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             v = OnLoadAcct()
             ' When AnyiGL yields nothing, the list falls back to the databases holding GL_ZTCS,
             ' searched from master.
@@ -348,7 +348,7 @@ Err_:
             sCompanyName = Trim(e.Text)
         End If
 
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.SelectedCompaniesFromNet Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             m_Curdbname = vAcct(3).ToString.Trim
         Else
             m_Curdbname = vAcct(2).ToString.Trim
@@ -397,8 +397,8 @@ Err_:
             MsgBox("该帐套无年度信息!", vbCritical, "")
         Else
 
-            iStart = xFormat(v.Rows(0).Item(0), CommLib.clsComm.iDataFormat.Number, Nothing, 0)
-            iEnd = xFormat(v.Rows(0).Item(1), CommLib.clsComm.iDataFormat.Number, Nothing, 0)
+            iStart = xFormat(v.Rows(0).Item(0), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+            iEnd = xFormat(v.Rows(0).Item(1), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
 
         End If
 
@@ -461,7 +461,7 @@ Err_:
 
         OnTranPeriod = False
         ' Periods are always exported as 12 months of CurYear.
-        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.Month, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
 
@@ -504,7 +504,7 @@ Err_:
         sSQL = sSQL & " where (gsdm='' or gsdm='_' or gsdm='SY1')"
         sSQL = sSQL & " ORDER BY 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
 
@@ -568,7 +568,7 @@ Err_:
 
         sSQL = sSQL & " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.Project, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
 
@@ -601,7 +601,7 @@ Err_:
         sSQL = sSQL & " where (gsdm='' or gsdm='_' or gsdm='SY1')"
         sSQL = sSQL & " Order By kmdm"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.Account, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
 
@@ -703,9 +703,9 @@ Err_:
                 ' Only the first period passes False for this flag, and every later period passes
                 ' True. The loop must therefore start at BegPeriod.
                 If m = BegPeriod Then
-                    If mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
+                    If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
                 Else
-                    If mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, TranPgr, True, 1, "") = False Then Exit Function
+                    If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, True, 1, "") = False Then Exit Function
                 End If
 
                 If TranPgr.Stoped = True Then Exit Function
@@ -784,7 +784,7 @@ Err_:
             sSQL = sSQL & "," & fn_TbName("GL_fzye w")
             sSQL = sSQL & " where w.gsdm=k.gsdm"
             sSQL = sSQL & " and w.KMDM=k.KMDM and w.kjnd='" & CurYear & "'"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.ORACLE Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
                 ' The auxiliary balance type is the first two characters of fzhs plus 'B' for
                 ' amounts, so fzhs '03' selects yeblx '03B'. The branch below uses 'S' for
                 ' quantities.
@@ -814,7 +814,7 @@ Err_:
             sSQL = sSQL & "," & fn_TbName("GL_fzye s")
             sSQL = sSQL & " where s.gsdm=k.gsdm"
             sSQL = sSQL & " and s.KMDM=k.KMDM and s.kjnd='" & CurYear & "'"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.ORACLE Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL = sSQL & " and s.yeblx=substr(k.fzhs,1,2) ||'S'"
             Else
                 sSQL = sSQL & " and s.yeblx=left(k.fzhs,2) +'S'"
@@ -825,7 +825,7 @@ Err_:
             sSQL = sSQL & " group by fAcctCode,fzdm1,fzdm2"
             sSQL = sSQL & " order by 1,2,3"
 
-            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
 
             If TranPgr.Stoped = True Then Exit Function
 
@@ -846,7 +846,7 @@ Err_:
         sSQL = "SELECT NULL"
         sSQL = sSQL & "," & fn_ToDate("m.pzrq")
 
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.ORACLE Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             ' kjqj is a six-character year-and-period string, so its last two characters are the
             ' period. The first four characters of pzh are the voucher type and the rest is the
             ' voucher number.
@@ -894,7 +894,7 @@ Err_:
         sSQL = sSQL & " and m.zt <> 0 "
         sSQL = sSQL & " order by m.pzrq,m.pzh,b.flh"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
 
@@ -920,7 +920,7 @@ Err_:
         sSQL = sSQL & " where gsdm=''"
         sSQL = sSQL & " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.FA_Cate, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportFA_Cate, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
 
@@ -957,7 +957,7 @@ Err_:
         sSQL = sSQL & " and c.gsdm='' "
         sSQL = sSQL & " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.FA_Card, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportFA_Card, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
 
@@ -1013,7 +1013,7 @@ Err_:
         ' Rows are sorted by period, then by card number kpbh.
         sSQL = sSQL & vbCrLf & " order by 1,3"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.FA_Depreciation, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportFA_Depreciation, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
 
@@ -1082,7 +1082,7 @@ Err_:
         sSQL = sSQL & " and SFQY =1"
         sSQL = sSQL & " ORDER BY 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
 
@@ -1152,7 +1152,7 @@ Err_:
         sSQL = sSQL & ",fzmc"
 
         '**********固定资产没有以下字段**************
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.ORACLE Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             ' Both branches compute the same three columns and differ only in concatenation and
             ' trim syntax. The parent is the largest other code that prefixes o.fzdm, the level
             ' counts the prefixing codes including itself, and the leaf flag is 1 when no other
@@ -1203,7 +1203,7 @@ Err_:
 
         sSQL = sSQL & " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.Project, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
 
@@ -1241,7 +1241,7 @@ Err_:
         sSQL = sSQL & " where gsdm ='" & CurYear & "' or gsdm='" & m_PK_Corp & "' or gsdm='' or gsdm='SY1' or gsdm='_'"
         sSQL = sSQL & " Order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.Account, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
 
@@ -1344,9 +1344,9 @@ Err_:
                 sSQL = sSQL & " order by 1,2"
 
                 If m = BegPeriod Then
-                    If mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
+                    If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
                 Else
-                    If mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, TranPgr, True, 1, "") = False Then Exit Function
+                    If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, True, 1, "") = False Then Exit Function
                 End If
 
 
@@ -1515,7 +1515,7 @@ Err_:
                 sSQL = sSQL & ",fzdm" & i
             Next
 
-            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, 11, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, 11, "") = False Then Exit Function
 
             If TranPgr.Stoped = True Then Exit Function
 
@@ -1537,7 +1537,7 @@ Err_:
         sSQL = "SELECT NULL"
 
         sSQL = sSQL & "," & fn_ToDate("m.pzrq")
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.ORACLE Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL = sSQL & ",substr(m.kjqj,5,2)"
             sSQL = sSQL & ",trim(substr(m.pzh,1,4))"
             sSQL = sSQL & ",trim(substr(m.pzh,5))"
@@ -1582,7 +1582,7 @@ Err_:
         sSQL = sSQL & " order by m.pzrq,m.pzh,b.flh"
 
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSQL, TranPgr, False, 11, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, TranPgr, False, 11, "") = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
 
@@ -1622,7 +1622,7 @@ Err_:
         sSQL = sSQL & " where (gsdm='' or gsdm='SY1' or gsdm='_' or gsdm='" & m_PK_Corp & "')"
         sSQL = sSQL & " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.FA_Cate, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportFA_Cate, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
 
@@ -1660,7 +1660,7 @@ Err_:
 
         sSQL = sSQL & " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.FA_Card, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportFA_Card, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
 
@@ -1710,7 +1710,7 @@ Err_:
 
         sSQL = sSQL & vbCrLf & " order by 1,3"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.FA_Depreciation, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportFA_Depreciation, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
 
@@ -1744,7 +1744,7 @@ Err_:
 
         ' Column 3 of an AnyiGL row from OnLoadAcct is the trimmed dbname. In the other mode,
         ' column 2 of the row is used.
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.SelectedCompaniesFromNet Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             m_Curdbname = vAcct(3).ToString.Trim
         Else
             m_Curdbname = vAcct(2)
@@ -1790,7 +1790,7 @@ Err_:
         ' queries over GL_kmye and GL_fzye are used.
         If sVersion <> "" Then
             If sVersion > "9.5" Or sVersion = "" Then
-                If m_DataBaseType = CommLib.DBExpand.eDataBaseType.SQLServer2000 Then
+                If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
                     sSQL = " select name from sysobjects where name='GL_Yeb' and xtype='U'"
                 Else
                     sSQL = " select table_name from all_tables where upper(table_name)='GL_YEB' and OWNER='" & vAcct(2).ToString.Trim & "'"
@@ -1805,7 +1805,7 @@ Err_:
                 OnMyTranProc = OnTranProc_R95(sExportPath, CurYear, BegPeriod, EndPeriod, iExportInfo, TranPgr)
             End If
         Else
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.SQLServer2000 Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
                 sSQL = " select name from sysobjects where name='GL_Yeb' and xtype='U'"
             Else
                 sSQL = " select table_name from all_tables where upper(table_name)='GL_YEB' and OWNER='" & vAcct(2).ToString.Trim & "'"
@@ -1844,48 +1844,48 @@ Err_:
 
         ' Step order matters: the project type step sets iMaxProjectCount, which the account,
         ' balance and voucher steps pass on.
-        bBasicInfo = iExportInfo.Contains(CommLib.clsComm.eExportInfo.BasicInfo)
+        bBasicInfo = iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin)
         If bBasicInfo Then
 
-            If CheckExportFile(eExportFileType.Period) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 If OnTranPeriod() = False Then Exit Function
             End If
 
-            If CheckExportFile(eExportFileType.ProjectType) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 If OnTranProjectType95() = False Then Exit Function
             End If
 
-            If CheckExportFile(eExportFileType.Project) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 If OnTranProject95() = False Then Exit Function
             End If
 
-            If CheckExportFile(eExportFileType.Account) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 If OnTranAccount95() = False Then Exit Function
             End If
 
-            If CheckExportFile(eExportFileType.GLBal) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 If OnTranGLBal95() = False Then Exit Function
             End If
 
 
-            If CheckExportFile(eExportFileType.GLVoucher) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 If OnTranGLVoucher95() = False Then Exit Function
             End If
 
         End If
 
-        bFA = iExportInfo.Contains(CommLib.clsComm.eExportInfo.FixedAssets)
+        bFA = iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_FA)
         If bFA Then
 
-            If CheckExportFile(eExportFileType.FA_Cate) Then
+            If CheckExportFile(eExportFileType.iExportFA_Cate) Then
                 If OnTranFA_Cate95() = False Then Exit Function
             End If
 
-            If CheckExportFile(eExportFileType.FA_Card) Then
+            If CheckExportFile(eExportFileType.iExportFA_Card) Then
                 If OnTranFA_Card95() = False Then Exit Function
             End If
 
-            If CheckExportFile(eExportFileType.FA_Depreciation) Then
+            If CheckExportFile(eExportFileType.iExportFA_Depreciation) Then
                 If OnTranFA_Depreciation95() = False Then Exit Function
             End If
         End If
@@ -1914,49 +1914,49 @@ Err_:
         ' Only the first value returned is kept.
         m_PK_Corp = mFormInfo.MyP8Client.GetValue.ToString.Trim
 
-        bBasicInfo = iExportInfo.Contains(CommLib.clsComm.eExportInfo.BasicInfo)
+        bBasicInfo = iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin)
         ' The project type step fills vProj and iMaxProjectCount for the account step, so this
         ' order must stay.
         If bBasicInfo Then
 
-            If CheckExportFile(eExportFileType.Period) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 If OnTranPeriod() = False Then Exit Function
             End If
 
-            If CheckExportFile(eExportFileType.ProjectType) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 If OnTranProjectType97() = False Then Exit Function
             End If
 
-            If CheckExportFile(eExportFileType.Project) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 If OnTranProject97() = False Then Exit Function
             End If
 
-            If CheckExportFile(eExportFileType.Account) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 If OnTranAccount97() = False Then Exit Function
             End If
 
-            If CheckExportFile(eExportFileType.GLBal) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 If OnTranGLBal97() = False Then Exit Function
             End If
 
 
-            If CheckExportFile(eExportFileType.GLVoucher) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 If OnTranGLVoucher97() = False Then Exit Function
             End If
 
         End If
 
-        bFA = iExportInfo.Contains(CommLib.clsComm.eExportInfo.FixedAssets)
+        bFA = iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_FA)
         If bFA Then
-            If CheckExportFile(eExportFileType.FA_Cate) Then
+            If CheckExportFile(eExportFileType.iExportFA_Cate) Then
                 If OnTranFA_Cate97() = False Then Exit Function
             End If
 
-            If CheckExportFile(eExportFileType.FA_Card) Then
+            If CheckExportFile(eExportFileType.iExportFA_Card) Then
                 If OnTranFA_Card97() = False Then Exit Function
             End If
 
-            If CheckExportFile(eExportFileType.FA_Depreciation) Then
+            If CheckExportFile(eExportFileType.iExportFA_Depreciation) Then
                 If OnTranFA_Depreciation97() = False Then Exit Function
             End If
         End If
@@ -1980,7 +1980,7 @@ Err_:
 
         ' On Oracle, tables are qualified by the account schema m_Curdbname. On SQL Server, the
         ' connection's database is used.
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.ORACLE Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             fn_TbName = m_Curdbname & "." & Trim(sTable)
         Else
             fn_TbName = Trim(sTable)
@@ -1996,7 +1996,7 @@ Err_:
 
     Private Function fn_ToDate(ByVal sField As String) As String
 
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.ORACLE Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             ' An eight-character date string becomes 'yyyy-mm-dd', built from characters 1–4, 5–6
             ' and 7–8.
             Return "substr(" & sField & ",1,4) || '-' || substr(" & sField & ",5,2) || '-' || substr(" & sField & ",7,2)"
@@ -2022,7 +2022,7 @@ Err_:
             Exit Function
         End If
 
-        Dim sValue As String = xFormat(tmpClient.GetValue.ToString, CommLib.clsComm.iDataFormat.Text, Nothing, 0)
+        Dim sValue As String = xFormat(tmpClient.GetValue.ToString, CommLib.clsComm.iDataFormat.iString, Nothing, 0)
         If sValue <> "" Then
             GetSQLValues = sValue
         End If

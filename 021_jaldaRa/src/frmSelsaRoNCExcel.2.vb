@@ -33,7 +33,7 @@ Partial Public Class frmSelsaRoNCExcel
         End With
 
         '单位代码
-        m_Table = Format(CurYear, "0000") & Format(xFormat(sID, iDataFormat.xtDataMain, Nothing, 0), "000")
+        m_Table = Format(CurYear, "0000") & Format(xFormat(sID, iDataFormat.iInteger, Nothing, 0), "000")
 
         ' The period count is EndPeriod - BegPeriod + 1, so periods 1 to 12 give 12. If this
         ' fails, no data file is written.
@@ -45,7 +45,7 @@ Partial Public Class frmSelsaRoNCExcel
         pAvi.xAddStep()
 
         ' Data files are written only when Main is among the selected export items.
-        If iExportInfo.Contains(eExportInfo.Main) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
 
             '期间表
             If CheckExportFile(101) Then
@@ -90,7 +90,7 @@ Partial Public Class frmSelsaRoNCExcel
         Dim iwhere As String = ""
 
         ' Always a yearly period table with 12 periods, whatever BegPeriod and EndPeriod are.
-        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.xYear, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
 

@@ -159,7 +159,7 @@ Partial Public Class frmSelsaRoNCExcel
 
         '4.执行和数据补充
         If (Not mExportClass.xExport_ToFile2(sExportPath, _
-                              clsExportTran.eExportFileType.txt_Sep, _
+                              clsExportTran.eExportFileType.iExportAccount, _
                               mFormInfo.MyP8Client, _
                               m_DBC, _
                               pAvi, _

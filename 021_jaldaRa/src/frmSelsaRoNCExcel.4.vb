@@ -25,7 +25,7 @@ Partial Public Class frmSelsaRoNCExcel
         OnTranGLBal = False
         If CommLib.clsFormExpand.OnIsZZGLBal(mFormInfo) Then
             For i = BegPeriod To EndPeriod
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, _
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                                            mFormInfo.MyP8Client, sql, pAvi, i > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next i
@@ -149,7 +149,7 @@ Partial Public Class frmSelsaRoNCExcel
 
             ' No export file is written when no rows passed the filter.
             If balfile("rowCount") > 0 Then
-                If Not mExportClass.xExport_ToFile2(sExportPath, clsExportTran.eExportFileType.GLBal, _
+                If Not mExportClass.xExport_ToFile2(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                                            mFormInfo.MyP8Client, balfile, pAvi, False, iMaxProjectCount, "") Then Exit Function
             End If
             If pAvi.xStoped Then Exit Function

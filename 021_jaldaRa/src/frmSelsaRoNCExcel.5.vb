@@ -203,7 +203,7 @@ Partial Public Class frmSelsaRoNCExcel
                 rsExcel = Nothing
                 ' Each workbook gets one export, and only when it yielded rows.
                 If rd("rowCount") > 0 Then
-                    If Not mExportClass.xExport_ToFile2(sExportPath, clsExportTran.eExportFileType.Txt, mFormInfo.MyP8Client, rd, pAvi, True, iMaxProjectCount, "") Then
+                    If Not mExportClass.xExport_ToFile2(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, rd, pAvi, True, iMaxProjectCount, "") Then
                         GoTo AFTER_PROC
                     End If
                 End If
@@ -332,7 +332,7 @@ Partial Public Class frmSelsaRoNCExcel
                         rs = Nothing
                         rsExcel = Nothing
                         If rd("rowCount") > 0 Then
-                            If Not mExportClass.xExport_ToFile2(sExportPath, clsExportTran.eExportFileType.Txt, mFormInfo.MyP8Client, rd, pAvi, True, iMaxProjectCount, "") Then
+                            If Not mExportClass.xExport_ToFile2(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, rd, pAvi, True, iMaxProjectCount, "") Then
                                 GoTo AFTER_PROC
                             End If
                         End If

@@ -30,7 +30,7 @@ Partial Public Class frmSelsaRoNCExcel
             ' The Excel version comes from dictSet("xlsVersion"), which xlsxEngineCheck sets to
             ' 12.0 or 8.0.
             m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "" + strPath + ifileName + "", "", "", "", "", "", "", "", "Extended Properties='Excel " & dictSet("xlsVersion") & ";HDR=NO;IMEX=1'")
-            m_P8Client = New CommLib.P8Client(CommLib.DBExpand.eDataBaseType.OLEDB_For_Excel)
+            m_P8Client = New CommLib.P8Client(CommLib.DBExpand.eDataBaseType.eDB_Excel)
             m_P8Client.ConnectionString = m_sConn
             Dim vlTables As Object = CommLib.DBExpand.xSQL_GetTables(m_P8Client, "")
             Dim SheetCount As Long = vlTables.Rows.Count

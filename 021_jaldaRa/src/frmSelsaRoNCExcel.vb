@@ -20,7 +20,7 @@ Partial Public Class frmSelsaRoNCExcel
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
 
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.xNull
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Excel
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private mDBName As String = ""
@@ -97,9 +97,9 @@ Partial Public Class frmSelsaRoNCExcel
 
         '窗体初始化时有效位置 p8Form._Load
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.clt_AcctTran
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = {1}
-        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.xExcel}
+        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eDB_Excel}
 
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.xls;*.xlsx"
@@ -186,7 +186,7 @@ L0:
         m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "" & dictBalFile("t_bal1") & "", "", "", "", "", "", "", "", "Extended Properties='Excel " & dictSet("xlsVersion") & ";HDR=NO;IMEX=1'")
         '应该读取弹出框的table1:  dictBalFile("t_bal1")
 
-        m_P8Client = New P8Client(DBExpand.eDataBaseType.xExcel)
+        m_P8Client = New P8Client(DBExpand.eDataBaseType.eDB_Excel)
         m_P8Client.ConnectionString = m_sConn
         tblname = DBExpand.xSQL_GetTables(m_P8Client, "")
 
@@ -379,7 +379,7 @@ L0:
         m_sFile = sFile
         mFormInfo.mAcctFile = sFile
         If Trim(sFile) = "" Then Exit Sub
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.StructType Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             dtblAcct = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             dtblAcct = OnLoadDataFile(sFile)
@@ -477,7 +477,7 @@ L0:
         If OnCheckInput() = False Then Exit Function
 
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ProgressBar5, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim iStepPro As New p8Form.clsProStep(Me)
         ' The progress bar is attached to mFormInfo before the tree walk so each batch can report

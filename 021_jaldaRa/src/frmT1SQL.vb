@@ -19,7 +19,7 @@ Public Class frmT1SQL
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = eDataBaseType.SqlServer
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
     Private m_sConn As String
 
@@ -33,9 +33,9 @@ Public Class frmT1SQL
     ''' </summary>
     Public Overloads Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.帐套
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.SqlServer}
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.存货资料}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Inv}
         MyBase.OnP8Start(mFormInfo)
 
     End Sub
@@ -192,7 +192,7 @@ ErrLine:
         '检查数据完整性
         If Not OnCheckInput() Then Exit Function
         Me.EnableTranStatus(False)
-        TranPgr = New SysProg.AsyncHelper(Me, FormStyle.ShowPrgTran)
+        TranPgr = New SysProg.AsyncHelper(Me, FormStyle.iLeft_Right Or FormStyle.iShowTime Or FormStyle.iShowProg Or FormStyle.iShowStop Or FormStyle.iShowStep)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(ProgStepManage.GetStep(Me))
@@ -212,7 +212,7 @@ ErrLine:
                 If TVItems.Nodes(i).Checked Then
                     vAcct = IIf(IsNothing(TVItems.Nodes(i).Tag), "", TVItems.Nodes(i).Tag)
                     mFormInfo.MyP8Client.ConnectionString = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(2), cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
-                    CommLib.ModPub.sCompanyName = vAcct(1)
+                    sCompanyName = vAcct(1)
                     OnTranBatch()
                 End If
             Next
@@ -239,9 +239,9 @@ ErrLine:
         On Error GoTo ErrLine
         Dim MyTable As DataTable
         Select Case m_eLoadType
-            Case eLoadType.单账套
+            Case eLoadType.Acct
                 MyTable = OnLoadAcct()
-            Case eLoadType.多账套
+            Case eLoadType.AcctMore
                 MyTable = OnLoadAcctMore()
             Case Else
                 MyTable = Nothing
@@ -376,17 +376,17 @@ ErrLine:
         ' Each step runs only if its file type was selected. The first step that fails or is
         ' stopped skips all later ones. OnExportOK still runs and the result is True. Only a
         ' raised error logs and returns False.
-        If iExportInfo.Contains(eExportInfo.存货资料) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Inv) Then
 
-            If CheckExportFile(eExportFileType.Icbill) Then If Not OnTranICCate() Then GoTo ExitLine
-            If CheckExportFile(eExportFileType.IcClass) Then If Not OnTranICType() Then GoTo ExitLine
-            If CheckExportFile(eExportFileType.ICItem) Then If Not OnTranICItem() Then GoTo ExitLine
-            If CheckExportFile(eExportFileType.ICStock) Then If Not OnTranICStock() Then GoTo ExitLine
-            If CheckExportFile(eExportFileType.ICTransType) Then If Not OnTranICBussType() Then GoTo ExitLine
-            If CheckExportFile(eExportFileType.ICBal) Then If Not OnTranICBal() Then GoTo ExitLine
-            If CheckExportFile(eExportFileType.IcAll) Then If Not OnTranICList() Then GoTo ExitLine
-            If CheckExportFile(eExportFileType.ICInit_Buy) Then If Not OnTranIC_Buy() Then GoTo ExitLine
-            If CheckExportFile(eExportFileType.ICInit_Sell) Then If Not OnTranIC_Sale() Then GoTo ExitLine
+            If CheckExportFile(eExportFileType.iExportICCate) Then If Not OnTranICCate() Then GoTo ExitLine
+            If CheckExportFile(eExportFileType.iExportICType) Then If Not OnTranICType() Then GoTo ExitLine
+            If CheckExportFile(eExportFileType.iExportICItem) Then If Not OnTranICItem() Then GoTo ExitLine
+            If CheckExportFile(eExportFileType.iExportICStock) Then If Not OnTranICStock() Then GoTo ExitLine
+            If CheckExportFile(eExportFileType.iExportICBussType) Then If Not OnTranICBussType() Then GoTo ExitLine
+            If CheckExportFile(eExportFileType.iExportICBal) Then If Not OnTranICBal() Then GoTo ExitLine
+            If CheckExportFile(eExportFileType.iExportICList) Then If Not OnTranICList() Then GoTo ExitLine
+            If CheckExportFile(eExportFileType.iExportIC_Buy) Then If Not OnTranIC_Buy() Then GoTo ExitLine
+            If CheckExportFile(eExportFileType.iExportIC_Sale) Then If Not OnTranIC_Sale() Then GoTo ExitLine
 
 
         End If
@@ -416,7 +416,7 @@ ErrLine:
         ' before their children.
         sFilter &= " order by 4,1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ICCate, mFormInfo.MyP8Client, sFilter, TranPgr, False) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICCate, mFormInfo.MyP8Client, sFilter, TranPgr, False) Then Exit Function
         ' A stop request after the file is written returns False, so OnMyTranProc skips the
         ' remaining steps. AddStep is reached only on success.
         If TranPgr.Stoped Then Exit Function
@@ -428,7 +428,7 @@ ErrLine:
     '转换存货类型信息 
     Private Function OnTranICType() As Boolean
         OnTranICType = False
-        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.IcClass, TranPgr) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportICType, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -450,7 +450,7 @@ ErrLine:
         sFilter &= " where a.prodstop=0 and a.s_syb=1 and b.s_syb=1 and a.s_SonCount=0 and a.u_Code<>''"
         sFilter &= " Order by a.u_Code"
 
-        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.ICItem, TranPgr) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportICItem, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -466,7 +466,7 @@ ErrLine:
         sFilter &= " WHERE  s_syb=1 and s_SonCount=0 order by 1"
 
 
-        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.ICStock, TranPgr) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportICStock, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -483,7 +483,7 @@ ErrLine:
         sFilter &= " from BillType "
         sFilter &= " WHERE  s_SonCount=0 and InOutType is not null order by 1"
 
-        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.ICTransType, TranPgr) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportICBussType, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -494,7 +494,7 @@ ErrLine:
     Private Function OnTranICBal() As Boolean
         OnTranICBal = False
 
-        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.ICBal, TranPgr) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportICBal, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -542,7 +542,7 @@ ErrLine:
         sFilter &= " ORDER BY MasterBill.BillType, MasterBill.BillSN, MasterBill.BillDate" & vbCrLf
 
 
-        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.IcAll, TranPgr) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportICList, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -570,7 +570,7 @@ ErrLine:
         sFilter &= " And '" & CurYear.ToString("0000") & "-" & EndPeriod.ToString("00") & "-31'" & vbCrLf
         sFilter &= " ORDER BY MasterBill.BillType, MasterBill.BillSN, MasterBill.BillDate" & vbCrLf
 
-        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.ICInit_Buy, TranPgr) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportIC_Buy, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -596,7 +596,7 @@ ErrLine:
         sFilter &= " And '" & CurYear.ToString("0000") & "-" & EndPeriod.ToString("00") & "-31'" & vbCrLf
         sFilter &= " ORDER BY MasterBill.BillType, MasterBill.BillSN, MasterBill.BillDate" & vbCrLf
 
-        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.ICInit_Sell, TranPgr) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportIC_Sale, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True

@@ -32,7 +32,7 @@ Public Class frmU8Acc
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.imAC
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
 
     Dim iExportInfo As ArrayList = mArrExportInfo
 
@@ -55,7 +55,7 @@ Public Class frmU8Acc
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.imAcct
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = New Integer() {4, 1, 3, 2}
         mFormInfo.IntArrDataBaseType = New Integer() {0}
         mFormInfo.AcctUsePath = False
@@ -75,13 +75,13 @@ Public Class frmU8Acc
         Dim sPath As String = ""
 
         '多帐套查询
-        arr = clsReg.RegEnumKey(clsReg.eHKEY_Area.imHKEY_LOCAL_MACHINE, _
+        arr = clsReg.RegEnumKey(clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, _
                                 "SOFTWARE\SelsaRo\UfErp-M\8.0\Install", "")
         ' Enumerates install keys. The first one with a non-empty CurrentInstGroup produces the
         ' single result, pointing at UFSystem.MDB under the Windows system folder. Returns an
         ' empty list when none match.
         For i As Long = 0 To arr.Length - 1
-            sName = clsReg.RegGetValue(clsReg.eHKEY_Area.imHKEY_LOCAL_MACHINE, _
+            sName = clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, _
                                        "SOFTWARE\SelsaRo\UfErp-M\8.0\Install\" + arr(i) + "\CurrentInstGroup", _
                                        "", "")
             If sName <> "" Then
@@ -153,13 +153,13 @@ get_error:
         Try
             For i As Integer = 0 To TVItems.Nodes.Count - 1
                 If (TVItems.Nodes(i).Checked) Then
-                    If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.imBulk Then
+                    If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
                         ' Tag columns follow OnLoadTree: item(0) is the account id and item(3) the
                         ' path. Bulk mode resolves that year's data file under the path for
                         ' iBegYear. Otherwise item(3) is already the file.
-                        m_sFile = GetZTDB(xFormat(TVItems.Nodes(i).Tag.item(3), clsComm.iDataFormat.imText), xFormat(TVItems.Nodes(i).Tag.item(0), clsComm.iDataFormat.imText), mFormInfo.iBegYear)
+                        m_sFile = GetZTDB(xFormat(TVItems.Nodes(i).Tag.item(3), clsComm.iDataFormat.iString), xFormat(TVItems.Nodes(i).Tag.item(0), clsComm.iDataFormat.iString), mFormInfo.iBegYear)
                     Else
-                        m_sFile = xFormat(TVItems.Nodes(i).Tag.item(3), clsComm.iDataFormat.imText)
+                        m_sFile = xFormat(TVItems.Nodes(i).Tag.item(3), clsComm.iDataFormat.iString)
                     End If
                     vAcct = IIf(IsNothing(TVItems.Nodes(i).Tag), "", TVItems.Nodes(i).Tag)
                     ' In bulk mode node text is "id|name", and the company name is the part after
@@ -200,7 +200,7 @@ get_error:
         mFormInfo.MyP8Client.ConnectionString = m_sConn
 
         Dim vDs As Object
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.imBulk Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             ' Column order matters: later code reads item(0) as the id, item(2) as the name or
             ' file, and item(3) as the path. The second column is the "id|name" display text.
             sSQL = "SELECT cAcc_ID"
@@ -296,17 +296,17 @@ get_error:
 
         ' Bulk mode reads the account's year range from UA_Period. Single-file mode uses
         ' iSystemYear from AccInformation, whose cValue is text, so min and max compare as text.
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.imBulk Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             sSQL = "select distinct min(iYear),max(iYear) "
             sSQL = sSQL & " from UA_Period "
-            sSQL = sSQL & " where cAcc_ID='" & Replace(xFormat(vAcct(0), clsComm.iDataFormat.imText), "'", "''") & "'"
+            sSQL = sSQL & " where cAcc_ID='" & Replace(xFormat(vAcct(0), clsComm.iDataFormat.iString), "'", "''") & "'"
             mFormInfo.MyP8Client.ConnectionString = m_sConn
             mFormInfo.MyP8Client.CommandText = sSQL
             vDs = mFormInfo.MyP8Client.GetDataTable
 
             If IsNothing(vDs) = False AndAlso vDs.Rows.Count <> 0 Then
-                BegYear = xFormat(vDs.Rows(0).Item(0), clsComm.iDataFormat.imInt)
-                EndYear = xFormat(vDs.Rows(0).Item(1), clsComm.iDataFormat.imInt)
+                BegYear = xFormat(vDs.Rows(0).Item(0), clsComm.iDataFormat.iInteger)
+                EndYear = xFormat(vDs.Rows(0).Item(1), clsComm.iDataFormat.iInteger)
             Else
                 MsgBox("财务软件年度信息丢失!", MsgBoxStyle.Critical, "")
                 cobServer.Text = ""
@@ -323,8 +323,8 @@ get_error:
                 Exit Function
             End If
 
-            BegYear = xFormat(vDs.Rows(0).Item(0), clsComm.iDataFormat.imInt)
-            EndYear = xFormat(vDs.Rows(0).Item(1), clsComm.iDataFormat.imInt)
+            BegYear = xFormat(vDs.Rows(0).Item(0), clsComm.iDataFormat.iInteger)
+            EndYear = xFormat(vDs.Rows(0).Item(1), clsComm.iDataFormat.iInteger)
         End If
 
         ' A missing year is reported, but the base still receives the values.
@@ -351,11 +351,11 @@ get_error:
         ' to 12.
         Dim CurYear As Integer
 
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.imBulk Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             Dim sSQL As String
             sSQL = "Select iID"
             sSQL = sSQL & " From UA_Period"
-            sSQL = sSQL & " Where cAcc_id='" & Replace(xFormat(vAcct(0), clsComm.iDataFormat.imText), "'", "''") & "'"
+            sSQL = sSQL & " Where cAcc_id='" & Replace(xFormat(vAcct(0), clsComm.iDataFormat.iString), "'", "''") & "'"
             ' Takes the periods of the start year from iBegPeriod on. An empty result passes
             ' Nothing to the base.
             sSQL = sSQL & " and iYear=" & iLimitYear
@@ -392,7 +392,7 @@ get_error:
 
         ' Twelve monthly periods for CurYear, with no SQL.
         If mExportClass.xExportPeriod(sExportPath _
-                                   , clsComm.ePeriodType.imPeriodMonth _
+                                   , clsComm.ePeriodType.iPeriodMonth _
                                    , 12 _
                                    , 0 _
                                    , CurYear _
@@ -437,7 +437,7 @@ get_error:
         sSQL = sSQL & " ORDER BY 1"
 
         If mExportClass.xExport_ToFile(sExportPath _
-                                       , clsExportTran.eExportFileType.clsExportGLProjectType _
+                                       , clsExportTran.eExportFileType.iExportProjectType _
                                        , mFormInfo.MyP8Client _
                                        , sSQL _
                                        , TranPgr _
@@ -527,7 +527,7 @@ get_error:
                 sSQL = sSQL & " union all"
                 ' A class backed by the inventory table takes its codes and names from cInvCode
                 ' and cInvName instead of citemcode and citemname.
-                If LCase(xFormat(vDs.Rows(i).Item(1), clsComm.iDataFormat.imText, "", 0)) = "inventory" Then
+                If LCase(xFormat(vDs.Rows(i).Item(1), clsComm.iDataFormat.iString, "", 0)) = "inventory" Then
                     ' This 'I' + class prefix must match the item-class type codes from
                     ' OnTranProjectType and the cass_item codes in OnTranAccount.
                     sSQL = sSQL & " SELECT 'I" & vDs.Rows(i).Item(0) & "'"
@@ -555,7 +555,7 @@ xxx:
         ' Sorts the whole union by type code, then by code.
         sSQL = sSQL & " order by 1,2"
         If mExportClass.xExport_ToFile(sExportPath _
-                                      , clsExportTran.eExportFileType.clsExportGLProject _
+                                      , clsExportTran.eExportFileType.iExportProject _
                                       , mFormInfo.MyP8Client _
                                       , sSQL _
                                       , TranPgr _
@@ -608,7 +608,7 @@ xxx:
         xSQL = xSQL & " FROM code"
         xSQL = xSQL & " Order by ccode"
         If mExportClass.xExport_ToFile(sExportPath _
-                                      , clsExportTran.eExportFileType.clsExportGLAcc _
+                                      , clsExportTran.eExportFileType.iExportAccount _
                                       , mFormInfo.MyP8Client _
                                       , xSQL _
                                       , TranPgr _
@@ -699,7 +699,7 @@ xxx:
         End If
 
         If mExportClass.xExport_ToFile(sExportPath _
-                                       , clsExportTran.eExportFileType.clsExportGLBal _
+                                       , clsExportTran.eExportFileType.iExportGLBal _
                                        , mFormInfo.MyP8Client _
                                        , sSQL _
                                        , TranPgr _
@@ -760,7 +760,7 @@ xxx:
         sSQL = sSQL & " Order by v.iperiod,v.csign,v.ino_id,v.inid"
 
         If mExportClass.xExport_ToFile(sExportPath _
-                                       , clsExportTran.eExportFileType.clsExportGLVouch _
+                                       , clsExportTran.eExportFileType.iExportGLVoucher _
                                        , mFormInfo.MyP8Client _
                                        , sSQL _
                                        , TranPgr _
@@ -788,7 +788,7 @@ xxx:
         sSQL = sSQL & " Order by cInvCCode"
 
         If mExportClass.xExport_ToFile(sExportPath _
-                                       , clsExportTran.eExportFileType.clsExportICCate _
+                                       , clsExportTran.eExportFileType.iExportICCate _
                                        , mFormInfo.MyP8Client _
                                        , sSQL _
                                        , TranPgr _
@@ -814,7 +814,7 @@ xxx:
 
         ' No source query is used. xExportZeroFile writes this file without rows.
         If mExportClass.xExportZeroFile(sExportPath _
-                                       , clsExportTran.eExportFileType.clsExportICType _
+                                       , clsExportTran.eExportFileType.iExportICType _
                                        , TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped Then Exit Function
@@ -867,7 +867,7 @@ xxx:
         sSQL = sSQL & " Order by i.cInvCode"
 
         If mExportClass.xExport_ToFile(sExportPath _
-                                       , clsExportTran.eExportFileType.clsExportICItem _
+                                       , clsExportTran.eExportFileType.iExportICItem _
                                        , mFormInfo.MyP8Client _
                                        , sSQL _
                                        , TranPgr _
@@ -897,7 +897,7 @@ xxx:
         sSQL = sSQL & " Order by cWhCode "
 
         If mExportClass.xExport_ToFile(sExportPath _
-                                       , clsExportTran.eExportFileType.clsExportICStock _
+                                       , clsExportTran.eExportFileType.iExportICStock _
                                        , mFormInfo.MyP8Client _
                                        , sSQL _
                                        , TranPgr _
@@ -924,14 +924,14 @@ xxx:
         '==========================================================
         sSQL = "SELECT distinct cRdCode"
         sSQL = sSQL & ",cRdCode + '-' + cRdName"
-        If m_DataBaseType = DBExpand.eDataBaseType.imAC Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             ' Direction column: 0 when bRdFlag is set, 1 otherwise. The transfer row uses 2.
             sSQL = sSQL & ",iif(bRdFlag,0,1) "
         Else
             sSQL = sSQL & ",case when bRdFlag=1 then 0 else 1 end "
         End If
         sSQL = sSQL & " FROM Rd_Style "
-        If m_DataBaseType = DBExpand.eDataBaseType.imAC Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             sSQL = sSQL & " Where bRdEnd"
         Else
             sSQL = sSQL & " Where bRdEnd=1 "
@@ -942,7 +942,7 @@ xxx:
         ' these codes match the bill types exported there.
         sSQL = sSQL & " SELECT cVouchType"
         sSQL = sSQL & ",cVouchType + '-' + max(cBusType)"
-        If m_DataBaseType = DBExpand.eDataBaseType.imAC Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             sSQL = sSQL & ",iif(bRdFlag,0,1) "
         Else
             sSQL = sSQL & ",case when bRdFlag=1 then 0 else 1 end "
@@ -964,7 +964,7 @@ xxx:
         sSQL = sSQL & " From  TransVouch"
 
         If mExportClass.xExport_ToFile(sExportPath _
-                                       , clsExportTran.eExportFileType.clsExportICBussType _
+                                       , clsExportTran.eExportFileType.iExportICBussType _
                                        , mFormInfo.MyP8Client _
                                        , sSQL _
                                        , TranPgr _
@@ -1028,7 +1028,7 @@ xxx:
         sSQL = sSQL & " ORDER BY  1,2 "
 
         If mExportClass.xExport_ToFile(sExportPath _
-                                       , clsExportTran.eExportFileType.clsExportICBal _
+                                       , clsExportTran.eExportFileType.iExportICBal _
                                        , mFormInfo.MyP8Client _
                                        , sSQL _
                                        , TranPgr _
@@ -1058,7 +1058,7 @@ xxx:
         sSQL = sSQL & ",m.dDate"
         sSQL = sSQL & ",m.cWhCode"
         sSQL = sSQL & ",''"
-        If m_DataBaseType = DBExpand.eDataBaseType.imAC Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             ' The counterparty is the customer when cCusCode is non-empty, else the vendor.
             sSQL = sSQL & ",iif(m.cCusCode<>'',c.cCusName,v.cVenName)"
         Else
@@ -1084,7 +1084,7 @@ xxx:
         End If
         sSQL = sSQL & ") left join Vendor v ON v.cVenCode = m.cVenCode"
         sSQL = sSQL & ") left join Customer c ON c.cCusCode = m.cCusCode"
-        If m_DataBaseType = DBExpand.eDataBaseType.imAC Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             ' BETWEEN includes both BegDate and EndDate. Access receives them through cdate().
             sSQL = sSQL & " WHERE (m.dDate BETWEEN cdate('" & BegDate & "') AND cdate('" & EndDate & "'))"
         Else
@@ -1112,7 +1112,7 @@ xxx:
         sSQL = sSQL & ",f.AutoID"
         sSQL = sSQL & " FROM TransVouch m INNER JOIN TransVouchs f ON m.cTVCode = f.cTVCode"
 
-        If m_DataBaseType = DBExpand.eDataBaseType.imAC Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             sSQL = sSQL & " WHERE (m.dTVDate BETWEEN cdate('" & BegDate & "') AND cdate('" & EndDate & "'))"
         Else
             sSQL = sSQL & " WHERE (m.dTVDate BETWEEN '" & BegDate & "' AND '" & EndDate & "')"
@@ -1123,7 +1123,7 @@ xxx:
         sSQL = sSQL & " ORDER BY 4,2,3,16"
 
         If mExportClass.xExport_ToFile(sExportPath _
-                                       , clsExportTran.eExportFileType.clsExportICList _
+                                       , clsExportTran.eExportFileType.iExportICList _
                                        , mFormInfo.MyP8Client _
                                        , sSQL _
                                        , TranPgr _
@@ -1160,7 +1160,7 @@ xxx:
         Else
             sSQL = sSQL & ",i.cInvM_Unit"
         End If
-        If m_DataBaseType = DBExpand.eDataBaseType.imAC Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             ' Unit price is amount over quantity, or 0 when quantity is 0. iOriSum 1000 with
             ' quantity 4 gives 250.
             sSQL = sSQL & ",iif(b.iPBVQuantity=0,0, b.iOriSum/b.iPBVQuantity)"
@@ -1184,7 +1184,7 @@ xxx:
         End If
         sSQL = sSQL & " )"
         sSQL = sSQL & " Left Join Vendor v ON v.cVenCode = m.cVenCode"
-        If m_DataBaseType = DBExpand.eDataBaseType.imAC Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             sSQL = sSQL & " WHERE (m.dPBVDate BETWEEN cdate('" & BegDate & "') AND cdate('" & EndDate & "'))"
         Else
             sSQL = sSQL & " WHERE (m.dPBVDate BETWEEN '" & BegDate & "' AND '" & EndDate & "')"
@@ -1193,7 +1193,7 @@ xxx:
 
 
         If mExportClass.xExport_ToFile(sExportPath _
-                                       , clsExportTran.eExportFileType.clsExportICBuy _
+                                       , clsExportTran.eExportFileType.iExportIC_Buy _
                                        , mFormInfo.MyP8Client _
                                        , sSQL _
                                        , TranPgr _
@@ -1247,7 +1247,7 @@ xxx:
         End If
         sSQL = sSQL & " )"
         sSQL = sSQL & " Left Join Customer v ON v.cCusCode = m.cCusCode"
-        If m_DataBaseType = DBExpand.eDataBaseType.imAC Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             sSQL = sSQL & " WHERE (m.dDate BETWEEN cdate('" & BegDate & "') AND cdate('" & EndDate & "'))"
         Else
             sSQL = sSQL & " WHERE (m.dDate BETWEEN '" & BegDate & "' AND '" & EndDate & "')"
@@ -1257,7 +1257,7 @@ xxx:
         sSQL = sSQL & " Order by m.dDate, m.SBVID,b.AutoID"
 
         If mExportClass.xExport_ToFile(sExportPath _
-                                       , clsExportTran.eExportFileType.clsExportICSale _
+                                       , clsExportTran.eExportFileType.iExportIC_Sale _
                                        , mFormInfo.MyP8Client _
                                        , sSQL _
                                        , TranPgr _
@@ -1297,12 +1297,12 @@ xxx:
             ' exported but carry no amounts.
             sItemValue = "'<无名称>'"
         Else
-            If m_DataBaseType = DBExpand.eDataBaseType.imSQLServer Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 ' Maps each item id to its own F_<id> column of WA_GZData. An id not in the list
                 ' falls to 0.
                 sItemValue = "case i.iGZItem_id "
                 For i = 0 To vList.Count - 1
-                    sItemValue = sItemValue & " when " & xFormat(vList.Item(i), clsComm.iDataFormat.imInt) & " then d.F_" & xFormat(vList.Item(i), clsComm.iDataFormat.imInt)
+                    sItemValue = sItemValue & " when " & xFormat(vList.Item(i), clsComm.iDataFormat.iInteger) & " then d.F_" & xFormat(vList.Item(i), clsComm.iDataFormat.iInteger)
                 Next i
                 sItemValue = sItemValue & " else 0 end"
             Else
@@ -1312,7 +1312,7 @@ xxx:
                 ' An id past the end of the list yields Null.
                 sItemValue = "choose(i.iGZItem_id"
                 For i = 0 To vList.Count - 1
-                    sItemValue = sItemValue & ",d.F_" & xFormat(vList.Item(i), clsComm.iDataFormat.imInt)
+                    sItemValue = sItemValue & ",d.F_" & xFormat(vList.Item(i), clsComm.iDataFormat.iInteger)
                 Next i
                 sItemValue = sItemValue & ")"
             End If
@@ -1338,7 +1338,7 @@ xxx:
         sSQL = sSQL & " order by 1,2,3,4,5, i.iOrder"
 
         If mExportClass.xExport_ToFile(sExportPath _
-                               , clsExportTran.eExportFileType.clsExportWage _
+                               , clsExportTran.eExportFileType.iExportWage _
                                , mFormInfo.MyP8Client _
                                , sSQL _
                                , TranPgr _
@@ -1366,7 +1366,7 @@ xxx:
         sSQL = sSQL & ",sName"
         sSQL = sSQL & ",sParentNum"
         sSQL = sSQL & ",iLevel"
-        If m_DataBaseType = DBExpand.eDataBaseType.imSQLServer Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             sSQL = sSQL & ",case when lChilds=0 then 1 else 0 end"
         Else
             sSQL = sSQL & ",iif(lChilds=0 ,1 ,0)"
@@ -1378,7 +1378,7 @@ xxx:
         sSQL = sSQL & " order by 1"
 
         If mExportClass.xExport_ToFile(sExportPath _
-                                       , clsExportTran.eExportFileType.clsExportFACate _
+                                       , clsExportTran.eExportFileType.iExportFA_Cate _
                                        , mFormInfo.MyP8Client _
                                        , sSQL _
                                        , TranPgr _
@@ -1424,7 +1424,7 @@ xxx:
         sSQL = sSQL & " SELECT  MAX(sCardID) "
         sSQL = sSQL & " FROM fa_Cards "
         sSQL = sSQL & " where (dTransDate is null "
-        If m_DataBaseType = DBExpand.eDataBaseType.imSQLServer Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             sSQL = sSQL & " or dTransDate < convert(datetime, '" & EndDate & "')"
         Else
             sSQL = sSQL & " or dTransDate < CDate('" & EndDate & "')"
@@ -1435,7 +1435,7 @@ xxx:
         sSQL = sSQL & " order by 1,2"
 
         If mExportClass.xExport_ToFile(sExportPath _
-                                       , clsExportTran.eExportFileType.clsExportFACard _
+                                       , clsExportTran.eExportFileType.iExportFA_Card _
                                        , mFormInfo.MyP8Client _
                                        , sSQL _
                                        , TranPgr _
@@ -1485,7 +1485,7 @@ xxx:
         sSQL = sSQL & vbCrLf & " order by 1,3"
 
         If mExportClass.xExport_ToFile(sExportPath _
-                                       , clsExportTran.eExportFileType.clsExportFADep _
+                                       , clsExportTran.eExportFileType.iExportFA_Depreciation _
                                        , mFormInfo.MyP8Client _
                                        , sSQL _
                                        , TranPgr _
@@ -1519,7 +1519,7 @@ xxx:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         ' From here on every SQL builder takes its Access branch (iif, cdate, IsNull forms).
-        m_DataBaseType = DBExpand.eDataBaseType.imAC
+        m_DataBaseType = DBExpand.eDataBaseType.eDB_Access
         iExportInfo = mArrExportInfo
         ' Five matches the five auxiliary columns (supplier, customer, department, person, item)
         ' in the account, balance and voucher queries.
@@ -1529,12 +1529,12 @@ xxx:
         mFormInfo.MyP8Client.ConnectionString = m_DataConn
         ' VersionFlag is kept as text and later passed to CDbl. An empty or non-numeric value
         ' raises at the first version-dependent step and ends the run through sError.
-        sVersion = xFormat(OnGetU8Option(mFormInfo.MyP8Client.ConnectionString, "AA", "VersionFlag"), clsComm.iDataFormat.imText)
+        sVersion = xFormat(OnGetU8Option(mFormInfo.MyP8Client.ConnectionString, "AA", "VersionFlag"), clsComm.iDataFormat.iString)
 
         ' Fills BegDate and EndDate, which bound the inventory, purchase, sales and fixed-asset
         ' queries. UA_Period is read through the system database connection m_sConn.
-        OnGetPeriodDate(m_sConn, xFormat(vAcct(0), clsComm.iDataFormat.imText), CurYear _
-                        , clsComm.ePeriodType.imPeriodMonth, 0, BegPeriod, EndPeriod, BegDate, EndDate)
+        OnGetPeriodDate(m_sConn, xFormat(vAcct(0), clsComm.iDataFormat.iString), CurYear _
+                        , clsComm.ePeriodType.iPeriodMonth, 0, BegPeriod, EndPeriod, BegDate, EndDate)
 
         '=========   1.0 创建目标数据库   =========
         TranPgr.SetTipText("正在创建主文件...")
@@ -1549,84 +1549,84 @@ xxx:
 
         ' Each area runs only when it is selected, and within it only the file types listed in
         ' mArrExportFileType.
-        If iExportInfo.Contains(clsComm.eExportInfo.imExportInfoGL) Then
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportGLPeriod) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then
                 If OnTranPeriod() = False Then GoTo Tran_Error
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportGLProjectType) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
                 If OnTranProjectType() = False Then GoTo Tran_Error
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportGLProject) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then
                 If OnTranProject() = False Then GoTo Tran_Error
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportGLAcc) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then
                 If OnTranAccount() = False Then GoTo Tran_Error
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportGLBal) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then
                 If OnTranGLBal() = False Then GoTo Tran_Error
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportGLVouch) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then
                 If OnTranGLVoucher() = False Then GoTo Tran_Error
             End If
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.imExportInfoIC) Then
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportICCate) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) = True Then
                 If OnTranICCate() = False Then GoTo Tran_Error
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportICType) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) = True Then
                 If OnTranICType() = False Then GoTo Tran_Error
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportICItem) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) = True Then
                 If OnTranICItem() = False Then GoTo Tran_Error
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportICStock) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) = True Then
                 If OnTranICStock() = False Then GoTo Tran_Error
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportICBussType) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) = True Then
                 If OnTranICBussType() = False Then GoTo Tran_Error
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportICBal) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) = True Then
                 If OnTranICBal() = False Then GoTo Tran_Error
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportICList) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) = True Then
                 If OnTranICList() = False Then GoTo Tran_Error
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportICBuy) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) = True Then
                 If OnTranIC_Buy() = False Then GoTo Tran_Error
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportICSale) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) = True Then
                 If OnTranIC_Sale() = False Then GoTo Tran_Error
             End If
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.imExportInfoPayroll) Then
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportWage) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportWage) = True Then
                 If OnTranWage() = False Then GoTo Tran_Error
             End If
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.imExportInfoFA) Then
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportFACate) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) = True Then
                 If OnTranFA_Cate() = False Then GoTo Tran_Error
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportFACard) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) = True Then
                 If OnTranFA_Card() = False Then GoTo Tran_Error
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.clsExportFADep) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) = True Then
                 If OnTranFA_Depreciation() = False Then GoTo Tran_Error
             End If
         End If
@@ -1692,7 +1692,7 @@ sError:
         clsP8Client.ConnectionString = sConn
         clsP8Client.CommandText = xSQL
         ' If GetValue returns Nothing, ToString raises and the handler turns that into "".
-        vOption = xFormat(CStr(clsP8Client.GetValue.ToString), clsComm.iDataFormat.imText)
+        vOption = xFormat(CStr(clsP8Client.GetValue.ToString), clsComm.iDataFormat.iString)
         If vOption <> "" Then
             Return vOption
         End If
@@ -1724,7 +1724,7 @@ get_error:
 
         clsP8Client.ConnectionString = sConn
         clsP8Client.CommandText = xSQL
-        vOption = xFormat(CStr(clsP8Client.GetValue.ToString), clsComm.iDataFormat.imText)
+        vOption = xFormat(CStr(clsP8Client.GetValue.ToString), clsComm.iDataFormat.iString)
         If vOption <> "" Then
             Return vOption
         End If
@@ -1774,9 +1774,9 @@ get_error:
                                ByVal iMonth As Long) As String
 
 
-        If dbType = DBExpand.eDataBaseType.imAC Then
+        If dbType = DBExpand.eDataBaseType.eDB_Access Then
             Return "Sum(iif(iMonth=" & iMonth & "," & GetIsNull(dbType, sFieldName, "0") & ",0))"
-        ElseIf dbType = DBExpand.eDataBaseType.imSQLServer Then
+        ElseIf dbType = DBExpand.eDataBaseType.eDB_SQLServer Then
             Return "Sum(case when iMonth = " & iMonth & " then " & GetIsNull(dbType, sFieldName, "0") & " else 0 end)"
         Else
             Return ""
@@ -1790,9 +1790,9 @@ get_error:
     Private Function GetCurBeg(ByVal dbType As DBExpand.eDataBaseType, ByVal sEName As String, ByVal sIName As String, ByVal sOName As String, _
                                ByVal iMonth As Long) As String
         Dim str As String = GetIsNull(dbType, sEName, "0") & " - " & GetIsNull(dbType, sIName, "0") & " + " & GetIsNull(dbType, sOName, "0")
-        If dbType = DBExpand.eDataBaseType.imAC Then
+        If dbType = DBExpand.eDataBaseType.eDB_Access Then
             Return "Sum(iif(iMonth=" & iMonth & "," & str & ",0))"
-        ElseIf dbType = DBExpand.eDataBaseType.imSQLServer Then
+        ElseIf dbType = DBExpand.eDataBaseType.eDB_SQLServer Then
             Return "Sum(case when iMonth = " & iMonth & " then " & str & " else 0 end)"
         Else
             Return ""
@@ -1806,9 +1806,9 @@ get_error:
     Private Function GetIsNull(ByVal dbType As DBExpand.eDataBaseType, ByVal sFieldName As String, _
                                Optional ByVal sDefault As String = "0") As String
 
-        If dbType = DBExpand.eDataBaseType.imAC Then
+        If dbType = DBExpand.eDataBaseType.eDB_Access Then
             Return "iif(Isnull(" & sFieldName & ")," & sDefault & "," & sFieldName & ")"
-        ElseIf dbType = DBExpand.eDataBaseType.imSQLServer Then
+        ElseIf dbType = DBExpand.eDataBaseType.eDB_SQLServer Then
             Return "Isnull(" & sFieldName & "," & sDefault & ")"
         Else
             Return ""
@@ -1834,7 +1834,7 @@ get_error:
         Dim clsP8Client As New P8Client(m_DataBaseType)
 
         If sMainConn = "" Then
-            If iPeriodType = clsComm.ePeriodType.imPeriodMonth Then
+            If iPeriodType = clsComm.ePeriodType.iPeriodMonth Then
                 BegDate = clsComm.xOnGetBegDate(CurYear, BegPeriod, 0)
                 EndDate = clsComm.xOnGetEndDate(CurYear, EndPeriod, 0)
             Else
@@ -1852,7 +1852,7 @@ get_error:
             xSQL = xSQL & " and iID = " & BegPeriod
             clsP8Client.ConnectionString = sMainConn
             clsP8Client.CommandText = xSQL
-            sReturn = clsComm.xFormat(CStr(clsP8Client.GetValue), clsComm.iDataFormat.imText)
+            sReturn = clsComm.xFormat(CStr(clsP8Client.GetValue), clsComm.iDataFormat.iString)
             ' An empty lookup keeps the value passed in, which is then validated below.
             If sReturn <> "" Then
                 BegDate = sReturn
@@ -1870,7 +1870,7 @@ get_error:
             xSQL = xSQL & " and iID = " & EndPeriod
 
             clsP8Client.CommandText = xSQL
-            sReturn = clsComm.xFormat(CStr(clsP8Client.GetValue), clsComm.iDataFormat.imText)
+            sReturn = clsComm.xFormat(CStr(clsP8Client.GetValue), clsComm.iDataFormat.iString)
             If sReturn <> "" Then
                 EndDate = sReturn
             End If

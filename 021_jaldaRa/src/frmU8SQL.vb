@@ -23,7 +23,7 @@ Public Class frmU8SQL
     ''' refreshes them.
     ''' </summary>
     Dim CurYear As Integer = iCurYear, BegPeriod As Integer = iBegPeriod, EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDataSQLSERVER
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
 
@@ -44,13 +44,13 @@ Public Class frmU8SQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eCtLocalToLocal
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDataSQLSERVER}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
         mFormInfo.IntArrExportInfo = New Integer() { _
-            clsComm.eExportInfo.eExportFA, _
-            clsComm.eExportInfo.eExportGL, _
-            clsComm.eExportInfo.eExportWage, _
-            clsComm.eExportInfo.eExportIC _
+            clsComm.eExportInfo.iExportInfo_FA, _
+            clsComm.eExportInfo.iExportInfo_Fin, _
+            clsComm.eExportInfo.iExportInfo_Wag, _
+            clsComm.eExportInfo.iExportInfo_Inv _
             }
 
         MyBase.OnP8Start(mFormInfo)
@@ -166,7 +166,7 @@ L0:
         ' Controls stay disabled until CompleteProc re-enables them.
         EnableTranStatus(False)
 
-        TranPgr = New AsyncHelper(Me, SysProg.SysProgress.FormStyle.AllowPause + SysProgress.FormStyle.SingleStart + SysProg.SysProgress.FormStyle.ExportAnimate, SysProg.SysProgress.AviType.DataExport)
+        TranPgr = New AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iDB)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
 
@@ -220,7 +220,7 @@ L0:
                 txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
         End If
 
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eBeturnprite Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             ' The columns are id, "id|name", name and path. Later code reads column 0 as the
             ' account ID and column 2 as the name.
             sTemp = "SELECT cAcc_ID"
@@ -248,11 +248,11 @@ L0:
                 End If
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
 
-                vData = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDataSQLSERVER, mFormInfo.MyP8Client, "ACCINFORMATION", 0)
+                vData = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "ACCINFORMATION", 0)
             End If
         Else
             ' This branch keeps whatever connection MyP8Client already holds.
-            vData = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDataSQLSERVER, mFormInfo.MyP8Client, "ACCINFORMATION", 0)
+            vData = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "ACCINFORMATION", 0)
         End If
 
         '提取帐套数据
@@ -290,17 +290,17 @@ L0:
 
         OnLoadYear = True
 
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eBeturnprite Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             sTemp = "select distinct min(iYear),max(iYear) "
             sTemp += " from UA_Period "
-            sTemp += " where cAcc_ID='" & clsComm.xFormat(vAcct(0), CommLib.clsComm.iDataFormat.eString, Nothing, 0) & "'"
+            sTemp += " where cAcc_ID='" & clsComm.xFormat(vAcct(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "'"
 
             mFormInfo.MyP8Client.ConnectionString = m_sConn
             mFormInfo.MyP8Client.CommandText = sTemp
             Dim vData As DataTable = mFormInfo.MyP8Client.GetDataTable
             If IsNothing(vData) = False AndAlso vData.Rows.Count <> 0 Then
-                iBegYear = clsComm.xFormat(vData.Rows(0).Item(0), CommLib.clsComm.iDataFormat.eInt, Nothing, 0)
-                iCuryear = clsComm.xFormat(vData.Rows(0).Item(1), CommLib.clsComm.iDataFormat.eInt, Nothing, 0)
+                iBegYear = clsComm.xFormat(vData.Rows(0).Item(0), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+                iCuryear = clsComm.xFormat(vData.Rows(0).Item(1), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
             Else
                 ModPub.MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, "")
                 Exit Function
@@ -322,8 +322,8 @@ L0:
 
             Dim vData As DataTable = mFormInfo.MyP8Client.GetDataTable
             If IsNothing(vData) = False AndAlso vData.Rows.Count <> 0 Then
-                iBegYear = clsComm.xFormat(vData.Rows(0).Item(0), CommLib.clsComm.iDataFormat.eInt, Nothing, 0)
-                iCuryear = clsComm.xFormat(vData.Rows(0).Item(1), CommLib.clsComm.iDataFormat.eInt, Nothing, 0)
+                iBegYear = clsComm.xFormat(vData.Rows(0).Item(0), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+                iCuryear = clsComm.xFormat(vData.Rows(0).Item(1), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
             Else    '这里必须控制日期。因为vba.date函数获取的是当前日期
                 ' When the query returns nothing, the current year and the twenty before it are
                 ' offered.
@@ -359,10 +359,10 @@ L0:
         Dim arrMonth As New ArrayList
         iYear = mFormInfo.iBegYear
 
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eBeturnprite Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             sTemp = "Select iID"
             sTemp += " From UA_Period"
-            sTemp += " Where cAcc_id='" & clsComm.xFormat(vAcct(0), CommLib.clsComm.iDataFormat.eString, Nothing, 0) & "'"
+            sTemp += " Where cAcc_id='" & clsComm.xFormat(vAcct(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "'"
             sTemp += " and iYear=" & iYear
             ' Only periods from iBegPeriod on are offered.
             sTemp += " and iID>=" & iBegPeriod
@@ -370,13 +370,13 @@ L0:
             If fn_CheckVersion("UA_AccountDatabase", "*") Then
                 sDBName = "select cDatabase "
                 sDBName += "from UA_AccountDatabase "
-                sDBName += "where cAcc_Id ='" & clsComm.xFormat(vAcct(0), CommLib.clsComm.iDataFormat.eString, Nothing, 0) & "' "
+                sDBName += "where cAcc_Id ='" & clsComm.xFormat(vAcct(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "' "
                 ' A null iEndYear counts as open up to 9999, so the current database matches.
                 sDBName += "and " & iYear & " between iBeginYear and isnull(iEndYear,9999)"
 
                 m_Curdbname = GetSQLValues(m_sConn, sDBName)
             Else
-                m_Curdbname = GetZTDB(vAcct(0), clsComm.xFormat(iYear, CommLib.clsComm.iDataFormat.eInt, Nothing, 0))
+                m_Curdbname = GetZTDB(vAcct(0), clsComm.xFormat(iYear, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0))
             End If
 
             mFormInfo.MyP8Client.ConnectionString = m_sConn
@@ -419,7 +419,7 @@ L0:
         OnTranPeriod = False
 
         ' This always writes twelve monthly periods of CurYear, whatever range is selected.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.eMonth _
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth _
             , 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -450,7 +450,7 @@ L0:
         sTmp += " SELECT 'I' + citem_class ,citem_name"
         sTmp += " FROM fItem"
         sTmp += " ORDER BY 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eIScode, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
 
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -525,7 +525,7 @@ L0:
                 If OnIsExistItemClass(mFormInfo.MyP8Client.ConnectionString, vData.Rows(iCount).Item(1)) <> "" Then
 
                     sTmp += " union all"
-                    Select Case LCase(clsComm.xFormat(vData.Rows(iCount).Item(1), CommLib.clsComm.iDataFormat.eString, "", 0))
+                    Select Case LCase(clsComm.xFormat(vData.Rows(iCount).Item(1), CommLib.clsComm.iDataFormat.iString, "", 0))
                         Case "inventory"
                             sTmp += " SELECT 'I" & vData.Rows(iCount).Item(0) & "'"
                             sTmp += ",cInvCode"
@@ -553,7 +553,7 @@ L0:
         ' This ORDER BY applies to the whole union.
         sTmp += " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eIScodeList, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         OnTranProject = True
@@ -593,7 +593,7 @@ L0:
         sTmp += " Order by ccode"
         ' iMaxProjectCount is 5 to match the five auxiliary columns S, C, D, P and I; the exports
         ' without auxiliaries pass 1.
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eIAccount, mFormInfo.MyP8Client, sTmp, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sTmp, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -688,7 +688,7 @@ L0:
             sTmp += " Order by 1,2,3,4,5,6"
             '导出明细
         End If
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eIGLBal, mFormInfo.MyP8Client, sTmp, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sTmp, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -735,7 +735,7 @@ L0:
             sTmp += " and Year(v.dbill_date)=" & CurYear
         End If
 
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             sTmp += " and iif(isnull(v.iflag),0,v.iflag) = 0 "
         Else
             ' Only rows with iflag null or 0 are exported.
@@ -744,7 +744,7 @@ L0:
 
         sTmp += " Order by v.iperiod,v.csign,v.ino_id,v.inid"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eIGLVouch, mFormInfo.MyP8Client, sTmp, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sTmp, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         OnTranGLVoucher = True
@@ -759,7 +759,7 @@ L0:
         sTmp += " FROM InventoryClass "
         sTmp += " Order by cInvCCode"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eICTYPE, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICCate, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -771,7 +771,7 @@ L0:
 
         OnTranICType = False
         sTmp = " "
-        If mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.eIType, TranPgr) = False Then Exit Function
+        If mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportICType, TranPgr) = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         OnTranICType = True
@@ -815,7 +815,7 @@ L0:
 
         sTmp += " Order by i.cInvCode"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eIInventoryList, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICItem, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -830,7 +830,7 @@ L0:
         sTmp += ",cWhName"
         sTmp += " FROM Warehouse"
         sTmp += " Order by cWhCode "
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eIStockCode, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICStock, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -844,7 +844,7 @@ L0:
 
         sTmp = "SELECT distinct cRdCode"
         sTmp += ",cRdCode + '-' + cRdName"
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             sTmp += ",iif(bRdFlag,0,1) "
         Else
             ' Flag is 0 when bRdFlag is 1, otherwise 1. Access reads bRdFlag as a boolean
@@ -852,7 +852,7 @@ L0:
             sTmp += ",case when bRdFlag=1 then 0 else 1 end "
         End If
         sTmp += " FROM Rd_Style "
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             sTmp += " Where bRdEnd"
         Else
             ' Only leaf categories (bRdEnd) are listed.
@@ -861,7 +861,7 @@ L0:
         sTmp += " union all"
         sTmp += " SELECT cVouchType"
         sTmp += ",cVouchType + '-' + max(cBusType)"
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             sTmp += ",iif(bRdFlag,0,1) "
         Else
             sTmp += ",case when bRdFlag=1 then 0 else 1 end "
@@ -886,7 +886,7 @@ L0:
         sTmp += ",2 "
         sTmp += " From  TransVouch"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eIVouchType, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBussType, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -947,7 +947,7 @@ L0:
         Next
 
         sTmp += " ORDER BY  1,2 "
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eIBalance, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBal, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -974,7 +974,7 @@ L0:
             sTmp += ",m.dDate"
             sTmp += ",m.cWhCode"
             sTmp += ",''"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sTmp += ",iif(m.cCusCode<>'',c.cCusName,v.cVenName)"
             Else
                 ' The counterparty is the customer name when cCusCode is non-empty, otherwise the
@@ -995,7 +995,7 @@ L0:
             sTmp += "  INNER JOIN RdRecords01 f ON m.ID = f.ID"
             sTmp += ") left join Vendor v ON v.cVenCode = m.cVenCode"
             sTmp += ") left join Customer c ON c.cCusCode = m.cCusCode"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sTmp += " WHERE (m.dDate BETWEEN cdate('" & BegDate & "') AND cdate('" & EndDate & "'))"
             Else
                 ' BegDate and EndDate come from OnGetPeriodDate as text and are compared as the
@@ -1012,7 +1012,7 @@ L0:
             sTmp += ",m.dDate"
             sTmp += ",m.cWhCode"
             sTmp += ",''"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sTmp += ",iif(m.cCusCode<>'',c.cCusName,v.cVenName)"
             Else
                 sTmp += ",case when m.cCusCode<>'' then c.cCusName else v.cVenName end"
@@ -1031,7 +1031,7 @@ L0:
             sTmp += "  INNER JOIN RdRecords08 f ON m.ID = f.ID"
             sTmp += ") left join Vendor v ON v.cVenCode = m.cVenCode"
             sTmp += ") left join Customer c ON c.cCusCode = m.cCusCode"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sTmp += " WHERE (m.dDate BETWEEN cdate('" & BegDate & "') AND cdate('" & EndDate & "'))"
             Else
                 sTmp += " WHERE (m.dDate BETWEEN '" & BegDate & "' AND '" & EndDate & "')"
@@ -1046,7 +1046,7 @@ L0:
             sTmp += ",m.dDate"
             sTmp += ",m.cWhCode"
             sTmp += ",''"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sTmp += ",iif(m.cCusCode<>'',c.cCusName,v.cVenName)"
             Else
                 sTmp += ",case when m.cCusCode<>'' then c.cCusName else v.cVenName end"
@@ -1065,7 +1065,7 @@ L0:
             sTmp += "  INNER JOIN RdRecords09 f ON m.ID = f.ID"
             sTmp += ") left join Vendor v ON v.cVenCode = m.cVenCode"
             sTmp += ") left join Customer c ON c.cCusCode = m.cCusCode"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sTmp += " WHERE (m.dDate BETWEEN cdate('" & BegDate & "') AND cdate('" & EndDate & "'))"
             Else
                 sTmp += " WHERE (m.dDate BETWEEN '" & BegDate & "' AND '" & EndDate & "')"
@@ -1080,7 +1080,7 @@ L0:
             sTmp += ",m.dDate"
             sTmp += ",m.cWhCode"
             sTmp += ",''"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sTmp += ",iif(m.cCusCode<>'',c.cCusName,v.cVenName)"
             Else
                 sTmp += ",case when m.cCusCode<>'' then c.cCusName else v.cVenName end"
@@ -1099,7 +1099,7 @@ L0:
             sTmp += "  INNER JOIN RdRecords10 f ON m.ID = f.ID"
             sTmp += ") left join Vendor v ON v.cVenCode = m.cVenCode"
             sTmp += ") left join Customer c ON c.cCusCode = m.cCusCode"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sTmp += " WHERE (m.dDate BETWEEN cdate('" & BegDate & "') AND cdate('" & EndDate & "'))"
             Else
                 sTmp += " WHERE (m.dDate BETWEEN '" & BegDate & "' AND '" & EndDate & "')"
@@ -1114,7 +1114,7 @@ L0:
             sTmp += ",m.dDate"
             sTmp += ",m.cWhCode"
             sTmp += ",''"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sTmp += ",iif(m.cCusCode<>'',c.cCusName,v.cVenName)"
             Else
                 sTmp += ",case when m.cCusCode<>'' then c.cCusName else v.cVenName end"
@@ -1133,7 +1133,7 @@ L0:
             sTmp += "  INNER JOIN RdRecords11 f ON m.ID = f.ID"
             sTmp += ") left join Vendor v ON v.cVenCode = m.cVenCode"
             sTmp += ") left join Customer c ON c.cCusCode = m.cCusCode"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sTmp += " WHERE (m.dDate BETWEEN cdate('" & BegDate & "') AND cdate('" & EndDate & "'))"
             Else
                 sTmp += " WHERE (m.dDate BETWEEN '" & BegDate & "' AND '" & EndDate & "')"
@@ -1148,7 +1148,7 @@ L0:
             sTmp += ",m.dDate"
             sTmp += ",m.cWhCode"
             sTmp += ",''"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sTmp += ",iif(m.cCusCode<>'',c.cCusName,v.cVenName)"
             Else
                 sTmp += ",case when m.cCusCode<>'' then c.cCusName else v.cVenName end"
@@ -1167,7 +1167,7 @@ L0:
             sTmp += "  INNER JOIN RdRecords32 f ON m.ID = f.ID"
             sTmp += ") left join Vendor v ON v.cVenCode = m.cVenCode"
             sTmp += ") left join Customer c ON c.cCusCode = m.cCusCode"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sTmp += " WHERE (m.dDate BETWEEN cdate('" & BegDate & "') AND cdate('" & EndDate & "'))"
             Else
                 sTmp += " WHERE (m.dDate BETWEEN '" & BegDate & "' AND '" & EndDate & "')"
@@ -1182,7 +1182,7 @@ L0:
             sTmp += ",m.dDate"
             sTmp += ",m.cWhCode"
             sTmp += ",''"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sTmp += ",iif(m.cCusCode<>'',c.cCusName,v.cVenName)"
             Else
                 sTmp += ",case when m.cCusCode<>'' then c.cCusName else v.cVenName end"
@@ -1201,7 +1201,7 @@ L0:
             sTmp += "  INNER JOIN RdRecords f ON m.ID = f.ID"
             sTmp += ") left join Vendor v ON v.cVenCode = m.cVenCode"
             sTmp += ") left join Customer c ON c.cCusCode = m.cCusCode"
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 sTmp += " WHERE (m.dDate BETWEEN cdate('" & BegDate & "') AND cdate('" & EndDate & "'))"
             Else
                 sTmp += " WHERE (m.dDate BETWEEN '" & BegDate & "' AND '" & EndDate & "')"
@@ -1231,7 +1231,7 @@ L0:
         sTmp += ",m.cMaker"		 '.sn_maker,操作员
         sTmp += ",f.AutoID"		 '.sn_sn_order 序号
         sTmp += " FROM TransVouch m INNER JOIN TransVouchs f ON m.cTVCode = f.cTVCode"
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             sTmp += " WHERE (m.dTVDate BETWEEN cdate('" & BegDate & "') AND cdate('" & EndDate & "'))"
         Else
             sTmp += " WHERE (m.dTVDate BETWEEN '" & BegDate & "' AND '" & EndDate & "')"
@@ -1239,7 +1239,7 @@ L0:
         ' Sort order is date, category, document number, then AutoID.
         sTmp += " ORDER BY 4,2,3,16"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eIList, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICList, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         OnTranICList = True
@@ -1266,7 +1266,7 @@ L0:
         Else
             sTmp += ",i.cInvM_Unit" 'zz0802 实际无此数据
         End If
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             sTmp += ",iif(b.iPBVQuantity=0,0, b.iOriSum/b.iPBVQuantity)"
         Else
             ' Unit price is the original amount divided by quantity, and 0 when quantity is 0, so
@@ -1293,7 +1293,7 @@ L0:
         End If
         sTmp += " )"
         sTmp += " Left Join Vendor v ON v.cVenCode = m.cVenCode"
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             sTmp += " WHERE (m.dPBVDate BETWEEN cdate('" & BegDate & "') AND cdate('" & EndDate & "'))"
         Else
             sTmp += " WHERE (m.dPBVDate BETWEEN '" & BegDate & "' AND '" & EndDate & "')"
@@ -1301,7 +1301,7 @@ L0:
 
         sTmp += " Order by m.dPBVDate, m.PBVID,b.ID"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eIBuy, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Buy, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -1346,7 +1346,7 @@ L0:
         End If
         sTmp += " )"
         sTmp += " Left Join Customer v ON v.cCusCode = m.cCusCode"
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataACCESS Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             sTmp += " WHERE (m.dDate BETWEEN cdate('" & BegDate & "') AND cdate('" & EndDate & "'))"
         Else
             sTmp += " WHERE (m.dDate BETWEEN '" & BegDate & "' AND '" & EndDate & "')"
@@ -1355,7 +1355,7 @@ L0:
         sTmp += " and (m.cInvalider is NULL or m.cInvalider = '')"
         sTmp += " Order by m.dDate, m.SBVID,b.AutoID"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eISale, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Sale, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -1386,13 +1386,13 @@ L0:
             ' the wage file expects.
             sItemValue = "'<无名称>'"
         Else
-            If m_DataBaseType = DBExpand.eDataBaseType.eDataSQLSERVER Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 sItemValue = "case i.iGZItem_id "
                 For iCount = 0 To arr.Count - 1
                     ' Example: ids 3 and 7 build "case i.iGZItem_id when 3 then d.F_3 when 7 then
                     ' d.F_7 else 0 end". Each item id therefore needs a matching F_<id> column in
                     ' WA_GZData.
-                    sItemValue = sItemValue & " when " & clsComm.xFormat(arr(iCount), clsComm.iDataFormat.eInt, Nothing, 0) & " then d.F_" & clsComm.xFormat(arr(iCount), clsComm.iDataFormat.eInt, Nothing, 0)
+                    sItemValue = sItemValue & " when " & clsComm.xFormat(arr(iCount), clsComm.iDataFormat.iInteger, Nothing, 0) & " then d.F_" & clsComm.xFormat(arr(iCount), clsComm.iDataFormat.iInteger, Nothing, 0)
                 Next
                 sItemValue = sItemValue & " else 0 end"
             Else
@@ -1400,7 +1400,7 @@ L0:
                 For iCount = 0 To arr.Count - 1
                     ' choose picks by position: item id 1 takes the first listed column, id 2 the
                     ' second, whatever ids were found. An id beyond the list yields Null.
-                    sItemValue = sItemValue & ",d.F_" & clsComm.xFormat(arr(iCount), clsComm.iDataFormat.eInt, Nothing, 0)
+                    sItemValue = sItemValue & ",d.F_" & clsComm.xFormat(arr(iCount), clsComm.iDataFormat.iInteger, Nothing, 0)
                 Next
                 sItemValue = sItemValue & ")"
             End If
@@ -1435,7 +1435,7 @@ L0:
         ' i.iOrder comes last, so items keep their configured order within each person and month.
         sTmp += " order by 1,2,3,4,5, i.iOrder"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eIWage, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportWage, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -1451,7 +1451,7 @@ L0:
         sTmp += ",sName"
         sTmp += ",sParentNum"
         sTmp += ",iLevel"
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataSQLSERVER Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             sTmp += ",case when lChilds=0 then 1 else 0 end"
         Else
             sTmp += ",iif(lChilds=0 ,1 ,0)"
@@ -1460,7 +1460,7 @@ L0:
         sTmp += " where iLevel >0"
         sTmp += " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eFAVouchCate, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Cate, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -1495,7 +1495,7 @@ L0:
         sTmp += " SELECT  MAX(sCardID) "
         sTmp += " FROM fa_Cards "
         sTmp += " where (dTransDate is null "
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDataSQLSERVER Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             sTmp += " or dTransDate < convert(datetime, '" & EndDate & "')"
         Else
             sTmp += " or dTransDate < CDate('" & EndDate & "')"
@@ -1507,7 +1507,7 @@ L0:
 
         sTmp += " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eFAVOUCH, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Card, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -1544,7 +1544,7 @@ L0:
         Next
         sTmp += vbCrLf & " order by 1,3"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eFA_DeprTrans, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Depreciation, mFormInfo.MyP8Client, sTmp, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -1571,7 +1571,7 @@ L0:
         ' Example: periods 3 to 5 give 3.
         lPeriodCount = EndPeriod - BegPeriod + 1
 
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eBeturnprite Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
 
             If fn_CheckVersion("UA_AccountDatabase", "*") Then
 
@@ -1579,14 +1579,14 @@ L0:
 
                 sDBName = "select cDatabase "
                 sDBName += "from UA_AccountDatabase "
-                sDBName += "where cAcc_Id ='" & clsComm.xFormat(vAcct(0), CommLib.clsComm.iDataFormat.eString, Nothing, 0) & "' "
+                sDBName += "where cAcc_Id ='" & clsComm.xFormat(vAcct(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "' "
                 ' Here a null iEndYear matches only iBeginYear itself, whereas OnLoadPeriod treats
                 ' it as running to 9999.
                 sDBName += "and " & CurYear & " between iBeginYear and isnull(iEndYear,iBeginYear)"
 
                 m_Curdbname = GetSQLValues(m_sConn, sDBName)
             Else
-                m_Curdbname = GetZTDB(vAcct(0), clsComm.xFormat(CurYear, CommLib.clsComm.iDataFormat.eInt, Nothing, 0))
+                m_Curdbname = GetZTDB(vAcct(0), clsComm.xFormat(CurYear, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0))
             End If
         Else
             m_Curdbname = vAcct(2)
@@ -1602,10 +1602,10 @@ L0:
         ' the first section runs.
         mFormInfo.MyP8Client.ConnectionString = m_DataConn
         ' sVersion must be read before the inventory exports, which branch on it.
-        sVersion = clsComm.xFormat(OnGetU8Option(mFormInfo.MyP8Client.ConnectionString, "AA", "VersionFlag"), clsComm.iDataFormat.eString, Nothing, 0)
+        sVersion = clsComm.xFormat(OnGetU8Option(mFormInfo.MyP8Client.ConnectionString, "AA", "VersionFlag"), clsComm.iDataFormat.iString, Nothing, 0)
         ' Period dates come from UA_Period over the system connection and fill the BegDate and
         ' EndDate fields.
-        OnGetPeriodDate(m_sConn, vAcct(0), CurYear, clsComm.ePeriodType.eMonth, 0, BegPeriod, EndPeriod, BegDate, EndDate)
+        OnGetPeriodDate(m_sConn, vAcct(0), CurYear, clsComm.ePeriodType.iPeriodMonth, 0, BegPeriod, EndPeriod, BegDate, EndDate)
 
 
         TranPgr.SetTipText("正在创建主文件...")
@@ -1616,86 +1616,86 @@ L0:
 
 
         '信息导出  
-        If iExportInfo.Contains(clsComm.eExportInfo.eExportGL) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(clsExportTran.eExportFileType.eIPeriod) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 ' A section returning False, including after a user stop, ends the export with
                 ' False and no log entry; OnExportOK is then not called.
                 If OnTranPeriod() = False Then Exit Function
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.eIScode) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 If OnTranProjectType() = False Then Exit Function
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eIScodeList) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 If OnTranProject() = False Then Exit Function
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.eIAccount) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 If OnTranAccount() = False Then Exit Function
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eIGLBal) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 If OnTranGLBal() = False Then Exit Function
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.eIGLVouch) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 If OnTranGLVoucher() = False Then Exit Function
             End If
         End If
 
         '信息导出
-        If iExportInfo.Contains(clsComm.eExportInfo.eExportIC) Then
-            If CheckExportFile(clsExportTran.eExportFileType.eICTYPE) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then
                 If OnTranICCate() = False Then Exit Function
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eIType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) Then
                 If OnTranICType() = False Then Exit Function
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eIInventoryList) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) Then
                 If OnTranICItem() = False Then Exit Function
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eIStockCode) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) Then
                 If OnTranICStock() = False Then Exit Function
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eIVouchType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) Then
                 If OnTranICBussType() = False Then Exit Function
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eIBalance) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) Then
                 If OnTranICBal() = False Then Exit Function
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.eIList) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) Then
                 If OnTranICList() = False Then Exit Function
             End If
             '采购发票表
-            If CheckExportFile(clsExportTran.eExportFileType.eIBuy) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) Then
                 If OnTranIC_Buy() = False Then Exit Function
             End If
             '销售发票表
-            If CheckExportFile(clsExportTran.eExportFileType.eISale) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) Then
                 If OnTranIC_Sale() = False Then Exit Function
             End If
 
         End If
 
         '信息导出  
-        If iExportInfo.Contains(clsComm.eExportInfo.eExportWage) Then
-            If CheckExportFile(clsExportTran.eExportFileType.eIWage) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportWage) Then
                 If OnTranWage() = False Then Exit Function
             End If
         End If
-        If iExportInfo.Contains(clsComm.eExportInfo.eExportFA) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
 
             '固定资产类型
-            If CheckExportFile(clsExportTran.eExportFileType.eFAVouchCate) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then
                 If OnTranFA_Cate() = False Then Exit Function
             End If
 
             '资产卡片
-            If CheckExportFile(clsExportTran.eExportFileType.eFAVOUCH) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then
                 If OnTranFA_Card() = False Then Exit Function
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.eFA_DeprTrans) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then
                 If OnTranFA_Depreciation() = False Then Exit Function
             End If
 
@@ -1736,7 +1736,7 @@ L1:
         sSql += " and cName='" & sKey & "'"
         mP8Client.ConnectionString = sConn
         mP8Client.CommandText = sSql
-        sTmp = clsComm.xFormat(mP8Client.GetValue.ToString(), clsComm.iDataFormat.eString, Nothing, 0)
+        sTmp = clsComm.xFormat(mP8Client.GetValue.ToString(), clsComm.iDataFormat.iString, Nothing, 0)
         If sTmp <> "" Then
             Return sTmp
         End If
@@ -1760,7 +1760,7 @@ L0:
 
         mP8Client.ConnectionString = sConn
         mP8Client.CommandText = sSql
-        sTmp = clsComm.xFormat(mP8Client.GetValue.ToString(), clsComm.iDataFormat.eString, Nothing, 0)
+        sTmp = clsComm.xFormat(mP8Client.GetValue.ToString(), clsComm.iDataFormat.iString, Nothing, 0)
         If sTmp <> "" Then
             Return sTmp
         End If
@@ -1814,10 +1814,10 @@ L0:
     End Function
     '累计值
     Private Function GetCurSum(ByVal dbType As CommLib.DBExpand.eDataBaseType, ByVal sFieldName As String, ByVal iMonth As Long) As String
-        If dbType = DBExpand.eDataBaseType.eDataACCESS Then
+        If dbType = DBExpand.eDataBaseType.eDB_Access Then
             ' This sums only the rows whose iMonth equals the given month, not a running total.
             GetCurSum = "Sum(iif(iMonth=" & iMonth & "," & GetIsNull(dbType, sFieldName) & ",0))"
-        ElseIf dbType = DBExpand.eDataBaseType.eDataSQLSERVER Then
+        ElseIf dbType = DBExpand.eDataBaseType.eDB_SQLServer Then
             GetCurSum = "Sum(case when iMonth = " & iMonth & " then " & GetIsNull(dbType, sFieldName) & " else 0 end)"
         Else
             GetCurSum = ""
@@ -1832,9 +1832,9 @@ L0:
         ' iINum 30 and iONum 10 give an opening of 30.
         sCurBeg = GetIsNull(dbType, sEName) & " - " & GetIsNull(dbType, sIName) & " + " & GetIsNull(dbType, sOName)
 
-        If dbType = DBExpand.eDataBaseType.eDataACCESS Then
+        If dbType = DBExpand.eDataBaseType.eDB_Access Then
             GetCurBeg = "Sum(iif(iMonth=" & iMonth & "," & sCurBeg & ",0))"
-        ElseIf dbType = DBExpand.eDataBaseType.eDataSQLSERVER Then
+        ElseIf dbType = DBExpand.eDataBaseType.eDB_SQLServer Then
             GetCurBeg = "Sum(case when iMonth = " & iMonth & " then " & sCurBeg & " else 0 end)"
         Else
             GetCurBeg = ""
@@ -1845,9 +1845,9 @@ L0:
     Private Function GetIsNull(ByVal dbType As CommLib.DBExpand.eDataBaseType, ByVal sFieldName As String, Optional ByVal sDefault As String = "0") As String
 
         ' sDefault is inserted as SQL text, so a string default must carry its own quotes.
-        If dbType = DBExpand.eDataBaseType.eDataACCESS Then
+        If dbType = DBExpand.eDataBaseType.eDB_Access Then
             GetIsNull = "iif(Isnull(" & sFieldName & ")," & sDefault & "," & sFieldName & ")"
-        ElseIf dbType = DBExpand.eDataBaseType.eDataSQLSERVER Then
+        ElseIf dbType = DBExpand.eDataBaseType.eDB_SQLServer Then
             ' Other database types get an empty string, which leaves no expression.
             GetIsNull = "Isnull(" & sFieldName & "," & sDefault & ")"
         Else
@@ -1862,7 +1862,7 @@ L0:
 
         'sMainConnection 为空采用默认当月1号至期末，否则获取起始日期
         If sMainConn = "" Then
-            If iPeriodType = clsComm.ePeriodType.eMonth Then
+            If iPeriodType = clsComm.ePeriodType.iPeriodMonth Then
                 BegDate = CommLib.clsComm.xOnGetBegDate(CInt(CurYear), CInt(BegPeriod), 0)
                 EndDate = CommLib.clsComm.xOnGetEndDate(CInt(CurYear), CInt(EndPeriod), 0)
             Else
@@ -1880,7 +1880,7 @@ L0:
             mP8Client.ConnectionString = sMainConn
             mP8Client.CommandText = sTmp
 
-            sCon = clsComm.xFormat(mP8Client.GetValue(), clsComm.iDataFormat.eString, Nothing, 0)
+            sCon = clsComm.xFormat(mP8Client.GetValue(), clsComm.iDataFormat.iString, Nothing, 0)
             ' An empty result keeps whatever BegDate already held, which in a batch may be the
             ' previous account's value. Only an empty or invalid value triggers the fallback.
             If sCon <> "" Then BegDate = sCon
@@ -1894,7 +1894,7 @@ L0:
             sTmp += " and iID = " & EndPeriod
             mP8Client.CommandText = sTmp
 
-            sCon = clsComm.xFormat(mP8Client.GetValue(), clsComm.iDataFormat.eString, Nothing, 0)
+            sCon = clsComm.xFormat(mP8Client.GetValue(), clsComm.iDataFormat.iString, Nothing, 0)
             If sCon <> "" Then EndDate = sCon
             ' Fallback: the last day of EndPeriod, computed as in OnTranFA_Depreciation.
             If EndDate = "" Or Not IsDate(EndDate) Then EndDate = DateAdd(DateInterval.Month, 1, DateSerial(CInt(CurYear), CInt(EndPeriod), 1)).AddDays(-1).ToString("yyyy-MM-dd")
@@ -1920,7 +1920,7 @@ L0:
         mP8Client.ConnectionString = sConn
         mP8Client.CommandText = sSQL
         ' Any error returns "", leaving the caller with an empty database name.
-        sTmp = clsComm.xFormat(mP8Client.GetValue.ToString(), clsComm.iDataFormat.eString, Nothing, 0)
+        sTmp = clsComm.xFormat(mP8Client.GetValue.ToString(), clsComm.iDataFormat.iString, Nothing, 0)
         If sTmp <> "" Then
             Return sTmp
         End If

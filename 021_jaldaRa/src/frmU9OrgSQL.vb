@@ -11,7 +11,7 @@ Public Class frmU9OrgSQL
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.SqlServer
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim m_sConn As String
@@ -35,7 +35,7 @@ Public Class frmU9OrgSQL
         ' The base start runs twice: first with no form info, then with the collect type, database
         ' types and export info set here.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.Tran
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         mFormInfo.IntArrDataBaseType = New Integer() {1}
         mFormInfo.IntArrExportInfo = New Integer() {1}  '只有业务更新
         MyBase.OnP8Start(mFormInfo)
@@ -78,7 +78,7 @@ OnErr:
         If OnCheckInput() = False Then Return False
         EnableTranStatus(False)
 
-        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.ProgressBarOnly, SysProg.SysProgress.AviType.CopyFiles)
+        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
 
@@ -375,8 +375,8 @@ OnErr:
         If IsNothing(arr) OrElse arr.Rows.Count = 0 Then
             CommLib.ModPub.MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, "")
         Else
-            iBYear = xFormat(arr.Rows(0)(0), iDataFormat.Integer, Nothing, 0)
-            iEYear = xFormat(arr.Rows(0)(1), iDataFormat.Integer, Nothing, 0)
+            iBYear = xFormat(arr.Rows(0)(0), iDataFormat.iInteger, Nothing, 0)
+            iEYear = xFormat(arr.Rows(0)(1), iDataFormat.iInteger, Nothing, 0)
         End If
 
         If iBYear <= 0 Then
@@ -435,7 +435,7 @@ OnErr:
         Dim sSQL As String = ""
         OnTranPeriod = False
 
-        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.UnKnow, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then
         Else
             If TranPgr.Stoped() Then Exit Function
             TranPgr.AddStep()
@@ -458,7 +458,7 @@ OnErr:
         sSQL = sSQL & " and B.CODE <> 'NASet_1'"
         sSQL = sSQL & " Order By A.NUMBER"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then
         Else
             If TranPgr.Stoped() Then Exit Function
             TranPgr.AddStep()
@@ -486,7 +486,7 @@ OnErr:
         iMaxProjectCount = xGetobjects(m_sConn, sSQL, vObjects)
         sSQL = sGetSQLString(iMaxProjectCount, vObjects)
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then
         Else
             If TranPgr.Stoped() Then Exit Function
             TranPgr.AddStep()
@@ -538,7 +538,7 @@ OnErr:
         sSQL = sSQL & " Where (A.naturalaccountset = " & sNaSet & ") And (A.bemergered = 0)"
         sSQL = sSQL & " Order By Code"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then
         Else
             If TranPgr.Stoped() Then Exit Function
             TranPgr.AddStep()
@@ -557,11 +557,11 @@ OnErr:
                 If i = BegPeriod Then
                     ' The SQL is empty here. The first period passes False and later periods pass
                     ' True for the same file type.
-                    If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
+                    If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
                     If TranPgr.Stoped() Then Exit Function
                     TranPgr.AddStep()
                 Else
-                    If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, TranPgr, True, 1, "") = False Then Exit Function
+                    If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, True, 1, "") = False Then Exit Function
                     If TranPgr.Stoped() Then Exit Function
                     TranPgr.AddStep()
                 End If
@@ -640,7 +640,7 @@ OnErr:
                 sSQL = sSQL & "," & i
             Next
 
-            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
             If TranPgr.Stoped() Then Exit Function
             TranPgr.AddStep()
         End If
@@ -680,12 +680,12 @@ OnErr:
         ' Period codes compare as strings. This sorts correctly because both ends are padded, e.g.
         ' BegPeriod 1 and EndPeriod 12 give between '01' and '12'. Cancelled vouchers are left
         ' out.
-        sSQL = sSQL & " Where (d.Year=" & CurYear & ") and (d.code between '" & xFormat(BegPeriod, iDataFormat.String, "00", 0) & "' and '" & xFormat(EndPeriod, iDataFormat.String, "00", 0) & "') And ( A.SOB='" & m_PK_SOB & "') And (A.Cancel_Canceled<>1) "
+        sSQL = sSQL & " Where (d.Year=" & CurYear & ") and (d.code between '" & xFormat(BegPeriod, iDataFormat.iString, "00", 0) & "' and '" & xFormat(EndPeriod, iDataFormat.iString, "00", 0) & "') And ( A.SOB='" & m_PK_SOB & "') And (A.Cancel_Canceled<>1) "
         ' The leading empty column counts as position 1, so this sorts by creation date, period
         ' code, category short name and display number.
         sSQL = sSQL & " Order By 2,3,4,5"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then
         Else
             If TranPgr.Stoped() Then Exit Function
             TranPgr.AddStep()
@@ -719,14 +719,14 @@ OnErr:
         TranPgr.AddStep()
         ' Steps run in this fixed order. The first chosen step that fails jumps to OnOK, skipping
         ' the rest, but the export is still finished and True returned.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.Default_) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             '//导入会计期       
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Period) AndAlso OnTranPeriod() = False Then GoTo OnOK
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ProjectType) AndAlso OnTranProjectType() = False Then GoTo OnOK
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Project) AndAlso OnTranProject() = False Then GoTo OnOK
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Account) AndAlso OnTranAccount() = False Then GoTo OnOK
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLBal) AndAlso OnTranGLBal() = False Then GoTo OnOK
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLVoucher) AndAlso OnTranGLVoucher() = False Then GoTo OnOK
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) AndAlso OnTranPeriod() = False Then GoTo OnOK
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) AndAlso OnTranProjectType() = False Then GoTo OnOK
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) AndAlso OnTranProject() = False Then GoTo OnOK
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) AndAlso OnTranAccount() = False Then GoTo OnOK
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) AndAlso OnTranGLBal() = False Then GoTo OnOK
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) AndAlso OnTranGLVoucher() = False Then GoTo OnOK
         End If
 
 OnOK:

@@ -14,7 +14,7 @@ Public Class frmU9SQL
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.MSSql7
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
 
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
@@ -33,9 +33,9 @@ Public Class frmU9SQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.OneServer
-        mFormInfo.IntArrDataBaseType = New Integer() {clsComm.eDataBaseType.MSS}
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.GL, clsComm.eExportInfo.FA}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin, clsComm.eExportInfo.iExportInfo_FA}
 
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -50,7 +50,7 @@ Public Class frmU9SQL
         sTemp = ""
         ' The server name is read from the current user's registry; when it is empty, no entry is
         ' returned.
-        Value = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.CURRENT_USER, "Anyi2000 for SQLServer", "ServerName", "")
+        Value = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_CURRENT_USER, "Anyi2000 for SQLServer", "ServerName", "")
         If Value <> "" Then
             sName = "用友U9(SQLSERVER)"
             h.Add("sName", sName)
@@ -72,10 +72,10 @@ Public Class frmU9SQL
         Dim bolflag As Boolean = False
         Dim Value As String
         If Not (StartPara = "") Then
-            Value = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.CURRENT_USER, "Anyi2000 for SQLServer", "ServerName", "")
+            Value = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_CURRENT_USER, "Anyi2000 for SQLServer", "ServerName", "")
             If Value <> "" Then
-                mFormInfo.AcctServer = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.CURRENT_USER, "Anyi2000 for SQLServer", "ServerName", "")
-                mFormInfo.AcctUid = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.CURRENT_USER, "Anyi2000 for SQLServer", "UserName", "")
+                mFormInfo.AcctServer = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_CURRENT_USER, "Anyi2000 for SQLServer", "ServerName", "")
+                mFormInfo.AcctUid = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_CURRENT_USER, "Anyi2000 for SQLServer", "UserName", "")
 
             Else
                 Value = StartPara
@@ -104,7 +104,7 @@ PROC_ERR:
 
         Call EnableTranStatus(False)
 
-        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.ProgressCancel, SysProg.SysProgress.AviType.CopyFile)
+        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
 
@@ -194,7 +194,7 @@ PROC_ERR:
         Else
             m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "anyisys", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
         End If
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.SameDataBase Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             vDataBase = OnLoadAcct()
             If IsNothing(vDataBase) OrElse vDataBase.Rows.Count = 0 Then
                 If bolConWithServer Then
@@ -203,11 +203,11 @@ PROC_ERR:
                     m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
                 End If
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
-                vDataBase = DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.MSSql7, mFormInfo.MyP8Client, "gl_yeb", 1)(0)
+                vDataBase = DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "gl_yeb", 1)(0)
 
             End If
         Else
-            vDataBase = DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.MSSql7, mFormInfo.MyP8Client, "gl_yeb", 1)(0)
+            vDataBase = DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "gl_yeb", 1)(0)
 
         End If
 
@@ -219,7 +219,7 @@ PROC_ERR:
             vNode.Tag = vDataBase.Rows(x)
             TVItems.Nodes.Add(vNode)
             ' The database name is in column 3 of an AnyiGL row and in column 2 otherwise.
-            If mFormInfo.eCollectStyle = clsComm.eCollectStyle.SameDataBase Then
+            If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
                 m_Curdbname = vDataBase.Rows(x)(3).ToString.Trim
             Else
                 m_Curdbname = vDataBase.Rows(x)(2)
@@ -368,7 +368,7 @@ PROC_ERR:
         MyBase.sCompanyName = MyBase.sCompanyName
         sSql = "Select distinct min(kjnd),max(kjnd) "
         sSql = sSql & " from PubKjqj"
-        sSql = sSql & " where zth ='" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.AcctData, Nothing, 0) & "'"
+        sSql = sSql & " where zth ='" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iString, Nothing, 0) & "'"
         sSql = sSql & " and gsdm ='" & Me.m_PK_Corp & "'"
 
         sSql = sSql & " order by 1"
@@ -381,8 +381,8 @@ PROC_ERR:
         If IsNothing(YearData) OrElse YearData.Rows.Count = 0 Then
             MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical)
         Else
-            BegYear = clsComm.xFormat(YearData.Rows(0)(0), clsComm.iDataFormat.Int32, Nothing, 0)
-            EndYear = clsComm.xFormat(YearData.Rows(0)(1), clsComm.iDataFormat.Int32, Nothing, 0)
+            BegYear = clsComm.xFormat(YearData.Rows(0)(0), clsComm.iDataFormat.iInteger, Nothing, 0)
+            EndYear = clsComm.xFormat(YearData.Rows(0)(1), clsComm.iDataFormat.iInteger, Nothing, 0)
 
         End If
 
@@ -411,7 +411,7 @@ PROC_ERR:
         x = mFormInfo.iBegYear
         sSql = "select kjqjxh"
         sSql = sSql & " from PubKjqj"
-        sSql = sSql & " where zth ='" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.AcctData, Nothing, 0) & "'"
+        sSql = sSql & " where zth ='" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iString, Nothing, 0) & "'"
         sSql = sSql & " and gsdm ='" & Me.m_PK_Corp & "' and kjnd=" & x
         sSql = sSql & " order by 1"
 
@@ -441,7 +441,7 @@ PROC_ERR:
         OnTranPeriod = False
 
         ' Periods are exported as month periods, 12 per year, for CurYear.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.MonthPeriod, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
 
@@ -488,7 +488,7 @@ PROC_ERR:
         sSql = sSql & " group BY lbdm"
         sSql = sSql & " ORDER BY 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_FZhs, mFormInfo.MyP8Client, sSql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, TranPgr) = False Then
             Exit Function
         End If
 
@@ -567,7 +567,7 @@ PROC_ERR:
         End If
         sSql = sSql & " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_FZhsType, mFormInfo.MyP8Client, sSql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, TranPgr) = False Then
             Exit Function
         End If
 
@@ -609,14 +609,14 @@ PROC_ERR:
 
         sSql = sSql & " FROM GL_Kmxx "
 
-        sSql = sSql & " where zth ='" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.AcctData, Nothing, 0) & "'"
+        sSql = sSql & " where zth ='" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iString, Nothing, 0) & "'"
         sSql = sSql & " and gsdm ='" & Me.m_PK_Corp & "'"
         sSql = sSql & " and kjnd ='" & CurYear & "'"
 
         sSql = sSql & " group by kmdm,kmxz,yefx,fzhs"
         sSql = sSql & " Order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_Kmdm, mFormInfo.MyP8Client, sSql, TranPgr, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, TranPgr, , iMaxProjectCount) = False Then
             Exit Function
         End If
 
@@ -663,11 +663,11 @@ PROC_ERR:
                 sSql = sSql & " from GL_Yeb y "
                 sSql = sSql & " , GL_Kmxx k "
                 sSql = sSql & " where y.gsdm = '" & Me.m_PK_Corp & "'"
-                sSql = sSql & " and y.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.AcctData, Nothing, 0) & "'"
+                sSql = sSql & " and y.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iString, Nothing, 0) & "'"
                 sSql = sSql & " and y.kjnd = '" & CurYear & "'"
                 sSql = sSql & " and y.yeblx = 'B'"
                 sSql = sSql & " and k.gsdm = '" & Me.m_PK_Corp & "'"
-                sSql = sSql & " and k.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.AcctData, Nothing, 0) & "'"
+                sSql = sSql & " and k.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iString, Nothing, 0) & "'"
                 sSql = sSql & " and k.kjnd = '" & CurYear & "'"
                 ' The prefix join rolls sub-accounts into their parent: account 1001 sums the
                 ' GL_Yeb rows for 1001, 100101, 100102 and so on.
@@ -692,11 +692,11 @@ PROC_ERR:
                 sSql = sSql & " from GL_Yeb y "
                 sSql = sSql & " , GL_Kmxx k "
                 sSql = sSql & " where y.gsdm = '" & Me.m_PK_Corp & "'"
-                sSql = sSql & " and y.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.AcctData, Nothing, 0) & "'"
+                sSql = sSql & " and y.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iString, Nothing, 0) & "'"
                 sSql = sSql & " and y.kjnd = '" & CurYear & "'"
                 sSql = sSql & " and y.yeblx = 'S'"
                 sSql = sSql & " and k.gsdm = '" & Me.m_PK_Corp & "'"
-                sSql = sSql & " and k.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.AcctData, Nothing, 0) & "'"
+                sSql = sSql & " and k.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iString, Nothing, 0) & "'"
                 sSql = sSql & " and k.kjnd = '" & CurYear & "'"
                 sSql = sSql & " and y.kmdm like rtrim(k.kmdm) + '%'"
                 sSql = sSql & " group by k.kmdm,k.yefx"
@@ -709,11 +709,11 @@ PROC_ERR:
                 ' Each pass exports one period. Only the first call omits the trailing True; every
                 ' later period passes it for the same GL_Balance file type.
                 If y = BegPeriod Then
-                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_Balance, mFormInfo.MyP8Client, sSql, TranPgr) = False Then
+                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, TranPgr) = False Then
                         Exit Function
                     End If
                 Else
-                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_Balance, mFormInfo.MyP8Client, sSql, TranPgr, True) = False Then
+                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, TranPgr, True) = False Then
                         Exit Function
                     End If
                 End If
@@ -750,11 +750,11 @@ PROC_ERR:
             sSql = sSql & " from GL_Yeb y "
             sSql = sSql & " , GL_Kmxx k "
             sSql = sSql & " where y.gsdm = '" & Me.m_PK_Corp & "'"
-            sSql = sSql & " and y.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.AcctData, Nothing, 0) & "'"
+            sSql = sSql & " and y.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iString, Nothing, 0) & "'"
             sSql = sSql & " and y.kjnd = '" & CurYear & "'"
             sSql = sSql & " and y.yeblx = 'B'"
             sSql = sSql & " and k.gsdm = '" & Me.m_PK_Corp & "'"
-            sSql = sSql & " and k.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.AcctData, Nothing, 0) & "'"
+            sSql = sSql & " and k.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iString, Nothing, 0) & "'"
             sSql = sSql & " and k.kjnd = '" & CurYear & "'"
             sSql = sSql & " and y.kmdm like rtrim(k.kmdm) + '%'"
             sSql = sSql & " group by k.kmdm,k.yefx"
@@ -773,11 +773,11 @@ PROC_ERR:
             sSql = sSql & " from GL_Yeb y "
             sSql = sSql & " , GL_Kmxx k "
             sSql = sSql & " where y.gsdm = '" & Me.m_PK_Corp & "'"
-            sSql = sSql & " and y.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.AcctData, Nothing, 0) & "'"
+            sSql = sSql & " and y.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iString, Nothing, 0) & "'"
             sSql = sSql & " and y.kjnd = '" & CurYear & "'"
             sSql = sSql & " and y.yeblx = 'S'"
             sSql = sSql & " and k.gsdm = '" & Me.m_PK_Corp & "'"
-            sSql = sSql & " and k.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.AcctData, Nothing, 0) & "'"
+            sSql = sSql & " and k.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iString, Nothing, 0) & "'"
             sSql = sSql & " and k.kjnd = '" & CurYear & "'"
             sSql = sSql & " and y.kmdm like rtrim(k.kmdm) + '%'"
             sSql = sSql & " group by k.kmdm,k.yefx"
@@ -798,7 +798,7 @@ PROC_ERR:
             sSql = sSql & " from GL_Yeb y "
             sSql = sSql & " inner Join GL_Kmxx k On y.kmdm = k.kmdm and y.gsdm=k.gsdm and y.kjnd='" & CurYear & "' and y.zth=k.zth"
             sSql = sSql & " where y.gsdm = '" & Me.m_PK_Corp & "'"
-            sSql = sSql & " and y.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.AcctData, Nothing, 0) & "'"
+            sSql = sSql & " and y.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iString, Nothing, 0) & "'"
             sSql = sSql & " and y.kjnd = '" & CurYear & "'"
             sSql = sSql & " and y.yeblx = 'B'"
             sSql = sSql & " and ("
@@ -822,7 +822,7 @@ PROC_ERR:
             sSql = sSql & " from GL_Yeb y "
             sSql = sSql & " inner Join GL_Kmxx k On y.kmdm = k.kmdm and y.gsdm=k.gsdm and y.kjnd='" & CurYear & "' and y.zth=k.zth"
             sSql = sSql & " where y.gsdm = '" & Me.m_PK_Corp & "'"
-            sSql = sSql & " and y.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.AcctData, Nothing, 0) & "'"
+            sSql = sSql & " and y.zth = '" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iString, Nothing, 0) & "'"
             sSql = sSql & " and y.kjnd = '" & CurYear & "'"
             sSql = sSql & " and y.yeblx = 'S'"
             sSql = sSql & " and ("
@@ -841,7 +841,7 @@ PROC_ERR:
                 sSql = sSql & ",fzdm" & y
             Next
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_Balance, mFormInfo.MyP8Client, sSql, TranPgr, , 11) = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, TranPgr, , 11) = False Then
                 Exit Function
             End If
 
@@ -904,7 +904,7 @@ PROC_ERR:
         sSql = sSql & " From GL_Pzml m"
         sSql = sSql & " Inner join GL_Pznr b on m.gsdm=b.gsdm and m.zth=b.zth and m.kjqj=b.kjqj AND m.pzly=b.pzly AND m.pzh=b.pzh "
 
-        sSql = sSql & " where m.zth ='" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.AcctData, Nothing, 0) & "'"
+        sSql = sSql & " where m.zth ='" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iString, Nothing, 0) & "'"
         sSql = sSql & " and m.gsdm ='" & Me.m_PK_Corp & "'"
 
 
@@ -917,7 +917,7 @@ PROC_ERR:
 
         sSql = sSql & " order by m.kjqj,m.pzh,b.flh"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_Voucher, mFormInfo.MyP8Client, sSql, TranPgr, , 11) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, TranPgr, , 11) = False Then
             Exit Function
         End If
 
@@ -966,7 +966,7 @@ PROC_ERR:
         sSql = sSql & " where gsdm ='" & Me.m_PK_Corp & "'"
         sSql = sSql & " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FA_Cate, mFormInfo.MyP8Client, sSql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Cate, mFormInfo.MyP8Client, sSql, TranPgr) = False Then
             Exit Function
         End If
 
@@ -1007,7 +1007,7 @@ PROC_ERR:
         sSql = sSql & " where gsdm ='" & Me.m_PK_Corp & "'"
         sSql = sSql & " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FA_Card, mFormInfo.MyP8Client, sSql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Card, mFormInfo.MyP8Client, sSql, TranPgr) = False Then
             Exit Function
         End If
 
@@ -1039,7 +1039,7 @@ PROC_ERR:
             sSql = sSql & ",(select left(jsrq,4) +'-' + substring(jsrq,5,2) + '-' + right(jsrq,2) "
             sSql = sSql & " from PubKjqj"
             sSql = sSql & " where gsdm ='" & Me.m_PK_Corp & "'"
-            sSql = sSql & " and zth ='" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.AcctData, Nothing, 0) & "'"
+            sSql = sSql & " and zth ='" & clsComm.xFormat(vAcct(0), clsComm.iDataFormat.iString, Nothing, 0) & "'"
             sSql = sSql & " and kjnd ='" & CurYear & "'"
             sSql = sSql & " and kjqjxh =" & x
             sSql = sSql & ")"
@@ -1060,7 +1060,7 @@ PROC_ERR:
         sSql = sSql & vbCrLf & " order by 1,3"
 
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FA_Depreciation, mFormInfo.MyP8Client, sSql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Depreciation, mFormInfo.MyP8Client, sSql, TranPgr) = False Then
             Exit Function
         End If
 
@@ -1091,7 +1091,7 @@ PROC_ERR:
         ' Periods 3 to 5 give 3.
         lPeriodCount = EndPeriod - BegPeriod + 1
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.SameDataBase Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             m_Curdbname = vAcct(3).ToString.Trim
         Else
             m_Curdbname = vAcct(2)
@@ -1110,42 +1110,42 @@ PROC_ERR:
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, m_DataBaseType, iExportInfo, lPeriodCount, CurYear, BegPeriod, EndPeriod) = False Then Exit Function
         TranPgr.AddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.GL) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
 
             ' Order matters here: OnTranProjectType must run before OnTranAccount, because it
             ' fills iMaxProjectCount and vProj.
-            If CheckExportFile(clsExportTran.eExportFileType.GL_Period) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 ' A step that fails or is cancelled returns False and jumps to EXPORT_OK. The
                 ' remaining steps are skipped, but OnExportOK still runs and the method returns
                 ' True.
                 If OnTranPeriod() = False Then GoTo EXPORT_OK
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GL_FZhs) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 If OnTranProjectType() = False Then GoTo EXPORT_OK
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GL_FZhsType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 If OnTranProject() = False Then GoTo EXPORT_OK
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GL_Kmdm) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 If OnTranAccount() = False Then GoTo EXPORT_OK
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GL_Balance) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 If OnTranGLBal() = False Then GoTo EXPORT_OK
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GL_Voucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 If OnTranGLVoucher() = False Then GoTo EXPORT_OK
             End If
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.FA) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) = True Then
 
-            If CheckExportFile(clsExportTran.eExportFileType.FA_Cate) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then
                 If OnTranFA_Cate() = False Then GoTo EXPORT_OK
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FA_Card) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then
                 If OnTranFA_Card() = False Then GoTo EXPORT_OK
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FA_Depreciation) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then
                 If OnTranFA_Depreciation() = False Then GoTo EXPORT_OK
             End If
 

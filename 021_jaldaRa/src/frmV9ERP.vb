@@ -24,10 +24,10 @@ Public Class frmV9ERP
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.IntArrDataBaseType = New Int32() {clsComm.eDataBaseType.SelsaRo_V9, clsComm.eDataBaseType.SelsaRo_V9_PS, clsComm.eDataBaseType.SelsaRo_V10}
-        mFormInfo.eCollectType = clsComm.eCollectType.选择帐套
-        mFormInfo.IntArrExportInfo = New Int32() {CommLib.clsComm.eExportInfo.按凭证输出}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.MicrosoftSQLServer
+        mFormInfo.IntArrDataBaseType = New Int32() {DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Int32() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
 
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -48,13 +48,13 @@ Public Class frmV9ERP
         Dim iSteps As Int32
         Dim arrList As New ArrayList()
 
-        If mArrExportInfo.Contains(clsComm.eExportInfo.按凭证输出) Then
-            arrList.Add(Val(clsExportTran.eExportFileType.会计期间))
-            arrList.Add(Val(clsExportTran.eExportFileType.项目类别))
-            arrList.Add(Val(clsExportTran.eExportFileType.项目))
-            arrList.Add(Val(clsExportTran.eExportFileType.会计科目))
-            arrList.Add(Val(clsExportTran.eExportFileType.余额))
-            arrList.Add(Val(clsExportTran.eExportFileType.凭证))
+        If mArrExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            arrList.Add(Val(clsExportTran.eExportFileType.iExportPeriod))
+            arrList.Add(Val(clsExportTran.eExportFileType.iExportProjectType))
+            arrList.Add(Val(clsExportTran.eExportFileType.iExportProject))
+            arrList.Add(Val(clsExportTran.eExportFileType.iExportAccount))
+            arrList.Add(Val(clsExportTran.eExportFileType.iExportGLBal))
+            arrList.Add(Val(clsExportTran.eExportFileType.iExportGLVoucher))
         End If
 
         iSteps = arrList.Count
@@ -116,15 +116,15 @@ Public Class frmV9ERP
             iSplitCount = iSplitCount + vMenuArr(1)
         Next
 
-        If Me.m_CurCollectFormat = clsMenu.eCollectFormat.按科目期间 Then
+        If Me.m_CurCollectFormat = clsMenu.eCollectFormat.Month Then
             iStep = iStep * iActCount
-        ElseIf Me.m_CurCollectFormat = clsMenu.eCollectFormat.按科目期间段 Then
+        ElseIf Me.m_CurCollectFormat = clsMenu.eCollectFormat.Quarter Then
             iStep = iStep * iSplitCount
-        ElseIf Me.m_CurCollectFormat = clsMenu.eCollectFormat.按科目年度 Then
+        ElseIf Me.m_CurCollectFormat = clsMenu.eCollectFormat.Year Then
             If iYearCout <> 0 Then
                 iStep = iStep * iYearCout
             End If
-        ElseIf Me.m_CurCollectFormat = clsMenu.eCollectFormat.按科目 Then
+        ElseIf Me.m_CurCollectFormat = clsMenu.eCollectFormat.Period Then
             iStep = iStep * 1
         End If
 
@@ -240,7 +240,7 @@ ErrHandle:
 
         ' This database type joins strings with + instead of ||. Replace rewrites every || in the
         ' statement, not just the one in the select list.
-        If m_DataBaseType = DBExpand.eDataBaseType.SYBACEpro Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             vSQL = Replace(vSQL, "||", "+")
         End If
 
@@ -404,7 +404,7 @@ ErrHandle:
 
         Me.EnableTranStatus(False)
 
-        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.Cancel And SysProg.SysProgress.FormStyle.WarnCancel And SysProg.SysProgress.FormStyle.TextData, SysProg.SysProgress.AviType.文件复制)
+        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
 
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
@@ -459,24 +459,24 @@ ErrHandle:
         ' Project categories run before accounts, balances and vouchers because they fill
         ' iMaxProjectCount and vProj. If that file type is not selected, those fields keep
         ' whatever the previous ledger left in them.
-        If iExportInfo.Contains(clsComm.eExportInfo.按凭证输出) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             strBaseCurrency = OnGetCurrency()
-            If CheckExportFile(clsExportTran.eExportFileType.会计期间) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then
                 If OnTranPeriod() = False Then Exit Function
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.项目类别) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
                 If OnTranProjectType() = False Then Exit Function
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.项目) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then
                 If OnTranProject() = False Then Exit Function
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.会计科目) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then
                 If OnTranAccount() = False Then Exit Function
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.余额) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then
                 If OnTranGLBal() = False Then Exit Function
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.凭证) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then
                 If OnTranGLVoucher() = False Then Exit Function
             End If
         End If
@@ -498,7 +498,7 @@ ErrHandle:
         vSQL = vSQL & " Where nd='" & Format(CurYear, "0000") & "'"
         vSQL = vSQL & " Order by yf"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计期间, mFormInfo.MyP8Client, vSQL, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, vSQL, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -541,7 +541,7 @@ ErrHandle:
         vSQL = vSQL & " Where dwbm = '" & m_PK_Acct & "'"
         vSQL = vSQL & " ORDER BY 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目类别, mFormInfo.MyP8Client, vSQL, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, vSQL, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -572,11 +572,11 @@ ErrHandle:
         vSQL = vSQL & " Where dwbm='" & m_PK_Acct & "'"
         vSQL = vSQL & " Order by 1,2"
 
-        If m_DataBaseType = DBExpand.eDataBaseType.SYBACEpro Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             vSQL = Replace(vSQL, "||", "+")
         End If
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目, mFormInfo.MyP8Client, vSQL, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, vSQL, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -617,7 +617,7 @@ ErrHandle:
         vSQL = vSQL & " Where DWBM ='" & m_PK_Acct & "'"
         vSQL = vSQL & " Order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计科目, mFormInfo.MyP8Client, vSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, vSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -650,11 +650,11 @@ ErrHandle:
                 ' Only the first period passes False for the sixth argument; every later period
                 ' passes True to the same balance file type.
                 If i = BegPeriod Then
-                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.余额, mFormInfo.MyP8Client, vSQL, TranPgr, False, 1, "") = False Then Exit Function
+                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vSQL, TranPgr, False, 1, "") = False Then Exit Function
                     If TranPgr.Stoped = True Then Exit Function
                     TranPgr.AddStep()
                 Else
-                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.余额, mFormInfo.MyP8Client, vSQL, TranPgr, True, 1, "") = False Then Exit Function
+                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vSQL, TranPgr, True, 1, "") = False Then Exit Function
                     If TranPgr.Stoped = True Then Exit Function
                     TranPgr.AddStep()
                 End If
@@ -697,7 +697,7 @@ ErrHandle:
             vSQL = vSQL & " and bzbm='" & strBaseCurrency & "'"
             vSQL = vSQL & " Order by 1,2,3,4"
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.余额, mFormInfo.MyP8Client, vSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
             If TranPgr.Stoped = True Then Exit Function
             TranPgr.AddStep()
         End If
@@ -743,7 +743,7 @@ ErrHandle:
         ' Ordering by GLH then FLH keeps the lines of each voucher together and in line order.
         vSQL = vSQL & " Order by f.GLH, f.FLH "
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证, mFormInfo.MyP8Client, vSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, vSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -779,7 +779,7 @@ qErr:
     ''' With mDBName "db1", "zz_km" becomes "db1.zz_km"; other database types use the bare name.
     ''' </summary>
     Private Function fn_TBName(ByVal sTB As String) As String
-        If m_DataBaseType = DBExpand.eDataBaseType.MicrosoftSQLServer Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             fn_TBName = mDBName & "." & sTB
         Else
             fn_TBName = sTB
