@@ -40,15 +40,15 @@ Public Class frmA3
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        m_ClsForm.eCollectType = clsComm.eCollectType.ClientNoME
-        m_ClsForm.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.ORACLE,
-                                                    DBExpand.eDataBaseType.SQLSERVER,
-                                                    DBExpand.eDataBaseType.SYBASE,
-                                                    DBExpand.eDataBaseType.DATAFILE_DB}
-        m_ClsForm.IntArrExportInfo = New Integer() {clsComm.eExportInfo.GL,
-                                                  clsComm.eExportInfo.FA,
-                                                  clsComm.eExportInfo.IC}
-        m_ClsForm.eDataBaseType = DBExpand.eDataBaseType.SQLSERVER
+        m_ClsForm.eCollectType = clsComm.eCollectType.DataBase
+        m_ClsForm.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Oracle,
+                                                    DBExpand.eDataBaseType.eDB_SQLServer,
+                                                    DBExpand.eDataBaseType.eDB_Sybase,
+                                                    DBExpand.eDataBaseType.eDB_AnyWhere}
+        m_ClsForm.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin,
+                                                  clsComm.eExportInfo.iExportInfo_FA,
+                                                  clsComm.eExportInfo.iExportInfo_Inv}
+        m_ClsForm.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         m_DataBaseType = m_ClsForm.eDataBaseType
         m_ClsForm.DataUsePath = False
         m_ClsForm.DataFile = "*.DB"
@@ -93,23 +93,23 @@ Public Class frmA3
             ' vendor still adds an entry, with an empty sPara.
             Select Case Strings.Left(UCase(DBExpand.xReadProFile(sConfigFile, "Database", "Vendor")), 3)
                 Case "ASA"
-                    sName &= "@" & "(" & DBExpand.xGetDatabaseTypeName(DBExpand.eDataBaseType.DATAFILE_DB) & ")"
+                    sName &= "@" & "(" & DBExpand.xGetDatabaseTypeName(DBExpand.eDataBaseType.eDB_AnyWhere) & ")"
                     ' File-based installs store the literal marker NGSOFT instead of a server
                     ' name. OnLoadDataFile recognises it.
                     sServer = "NGSOFT"
-                    sServerPara = sServer & "|" & DBExpand.eDataBaseType.DATAFILE_DB
+                    sServerPara = sServer & "|" & DBExpand.eDataBaseType.eDB_AnyWhere
                 Case "MSS"
-                    sName &= "@" & "(" & DBExpand.xGetDatabaseTypeName(DBExpand.eDataBaseType.SQLSERVER) & ")"
+                    sName &= "@" & "(" & DBExpand.xGetDatabaseTypeName(DBExpand.eDataBaseType.eDB_SQLServer) & ")"
                     sServer = DBExpand.xReadProFile(sConfigFile, sServicename, "ServerName")
-                    sServerPara = sServer & "|" & DBExpand.eDataBaseType.SQLSERVER
+                    sServerPara = sServer & "|" & DBExpand.eDataBaseType.eDB_SQLServer
                 Case "SYB"
-                    sName &= "@" & "(" & DBExpand.xGetDatabaseTypeName(DBExpand.eDataBaseType.SYBASE) & ")"
+                    sName &= "@" & "(" & DBExpand.xGetDatabaseTypeName(DBExpand.eDataBaseType.eDB_Sybase) & ")"
                     sServer = DBExpand.xReadProFile(sConfigFile, sServicename, "ServerName")
-                    sServerPara = sServer & "|" & DBExpand.eDataBaseType.SYBASE
+                    sServerPara = sServer & "|" & DBExpand.eDataBaseType.eDB_Sybase
                 Case "ORA"
-                    sName &= "@" & "(" & DBExpand.xGetDatabaseTypeName(DBExpand.eDataBaseType.ORACLE) & ")"
+                    sName &= "@" & "(" & DBExpand.xGetDatabaseTypeName(DBExpand.eDataBaseType.eDB_Oracle) & ")"
                     sServer = DBExpand.xReadProFile(sConfigFile, sServicename, "ServerName")
-                    sServerPara = sServer & "|" & DBExpand.eDataBaseType.ORACLE
+                    sServerPara = sServer & "|" & DBExpand.eDataBaseType.eDB_Oracle
             End Select
 
             If sName <> "" Then
@@ -142,7 +142,7 @@ err_:
 
         m_ClsForm.eDataBaseType = SV(1)
 
-        If CLng(SV(1)) = DBExpand.eDataBaseType.DATAFILE_DB Then
+        If CLng(SV(1)) = DBExpand.eDataBaseType.eDB_AnyWhere Then
             m_ClsForm.DataFile = SV(0)
         Else
             cobServer.Text = SV(0)
@@ -233,7 +233,7 @@ err_:
         sConn = ""
         OnLoadAcctMore = DT_Acct
 
-        If (m_DataBaseType = DBExpand.eDataBaseType.SQLSERVER Or m_DataBaseType = DBExpand.eDataBaseType.SYBASE) Then
+        If (m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Or m_DataBaseType = DBExpand.eDataBaseType.eDB_Sybase) Then
 
             sConn = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
             sql = " Select name "
@@ -265,7 +265,7 @@ err_:
                 MsgBox("无新中大帐套！", MsgBoxStyle.Information)
                 Exit Function
             End If
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
 
             If bolConWithServer Then
                 sConn = DBExpand.xGetConntionString(ModPub.ConfigData, m_ClsForm.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
@@ -325,7 +325,7 @@ err_:
         Dim sSql, sConn As String
 
 
-        If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             If bolConWithServer Then
                 sConn = DBExpand.xGetConntionString(ModPub.ConfigData, m_ClsForm.eDataBaseType, "NGSoft", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
             Else
@@ -334,7 +334,7 @@ err_:
         Else
             sConn = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, "NGSoft", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
         End If
-        m_DBName = IIf(m_DataBaseType = DBExpand.eDataBaseType.ORACLE, "NGSoft", "")
+        m_DBName = IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, "NGSoft", "")
 
         '取用户账套相关的财务信息
         sSql = "SELECT u.ucode"
@@ -387,7 +387,7 @@ err_:
                     ' The latest year uses the bare database name, and every earlier year uses the
                     ' name plus the year. For example, dbname "acc01" with years 2022 and 2023
                     ' gives "acc01" for 2023 and "acc012022" for 2022.
-                    NewRow("Database") = IIf(iYear = clsComm.xFormat(TmpData.Rows(i)(4), clsComm.iDataFormat.tNumber), xjs_dbname, xjs_dbname & iYear)
+                    NewRow("Database") = IIf(iYear = clsComm.xFormat(TmpData.Rows(i)(4), clsComm.iDataFormat.iInteger), xjs_dbname, xjs_dbname & iYear)
                     NewRow("DBType") = m_DataBaseType
                     NewRow("UID") = txtUID.Text
                     NewRow("PWD") = txtPWD.Text
@@ -418,7 +418,7 @@ err_:
 
         On Error GoTo err_
 
-        If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' Both formats start with the four-digit year: to_char gives YYYY-MM-DD, and convert
             ' style 102 gives yyyy.mm.dd.
             sql = "select distinct " & DBExpand.xSQL_SubString(m_ClsForm.eDataBaseType, "to_char(tr_date,'YYYY-MM-DD')", 1, 4)
@@ -485,7 +485,7 @@ err_:
         sql &= " where uyear= " & CurYear
         ' Periods before the value stored under gl_def id 1 are left out. A non-numeric value
         ' counts as 0.
-        sql &= " and accper >=" & clsComm.xFormat(A3_Option("1"), clsComm.iDataFormat.tNumber, 0)
+        sql &= " and accper >=" & clsComm.xFormat(A3_Option("1"), clsComm.iDataFormat.iInteger, 0)
         sql &= " order by accper"
 
         ' No connection string is set here. This relies on m_sConn having been applied by
@@ -516,14 +516,14 @@ err_:
         Dim Result As DataTable = Nothing
 
         'Get data table according to database type
-        If m_DataBaseType = DBExpand.eDataBaseType.DATAFILE_DB Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             Result = OnLoadDataFile(vData)
         Else
 
-            If m_eLoadType = eLoadType.AcctList Then
+            If m_eLoadType = eLoadType.Acct Then
                 Result = OnLoadAcct()
             Else
-                If m_eLoadType = eLoadType.AcctListMore Then
+                If m_eLoadType = eLoadType.AcctMore Then
                     Result = OnLoadAcctMore()
                 End If
             End If
@@ -577,7 +577,7 @@ err_:
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
 
         fn_TBName = ""
-        If m_ClsForm.eDataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        If m_ClsForm.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             fn_TBName = mDBName & "." & sTableName
         Else
 
@@ -607,7 +607,7 @@ err_:
         sql = "select accper "
         sql &= " from " & fn_TBName("accper")
         sql &= " where uyear= " & CurYear
-        sql &= " and accper >=" & clsComm.xFormat(A3_Option("1"), clsComm.iDataFormat.tNumber, 0)
+        sql &= " and accper >=" & clsComm.xFormat(A3_Option("1"), clsComm.iDataFormat.iInteger, 0)
         sql &= " order by accper"
 
         m_ClsForm.MyP8Client.ConnectionString = m_sConn
@@ -681,7 +681,7 @@ err_:
 
         EnableTranStatus(False)
         'Asynchronous program
-        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.WINXP, SysProgress.AviType.FileCopy)
+        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.iLeft_Right Or SysProgress.FormStyle.iShowTime Or SysProgress.FormStyle.iShowProg Or SysProgress.FormStyle.iShowStop Or SysProgress.FormStyle.iShowStep, SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(ProgStepManage.GetStep(Me), 0)
@@ -761,82 +761,82 @@ err_:
 
         TranPgr.AddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.GL) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
 
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
 
             ' OnTranProject sets iMaxProjectCount to 5, and the Account, Balance and Voucher
             ' exports use it for column counts and sort clauses. Keep it ahead of them. If the
             ' Project file is not selected, the field keeps its earlier value, which starts at 0.
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.Account) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.Balance) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.Voucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
 
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.IC) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) = True Then
             '2.存货
 
-            If CheckExportFile(clsExportTran.eExportFileType.ICStockKind) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then
                 OnTranICCate()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.ICItemClass) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) Then
                 OnTranICType()
             End If
 
 
-            If CheckExportFile(clsExportTran.eExportFileType.ICItem) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) Then
                 OnTranICItem()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.ICStock) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) Then
                 OnTranICStock()
             End If
 
 
-            If CheckExportFile(clsExportTran.eExportFileType.ICBusType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) Then
                 OnTranICBussType()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.ICBal) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) Then
                 OnTranICBal()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.ICList) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) Then
                 OnTranICList()
             End If
 
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.FA) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) = True Then
             '4.固定资产
-            If CheckExportFile(clsExportTran.eExportFileType.FACate) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then
                 OnTranFA_Cate()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.FACard) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then
                 OnTranFA_Card()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.FADepreciation) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then
                 OnTranFA_Depreciation()
             End If
 
@@ -861,7 +861,7 @@ err_:
         sSql &= " ORDER BY accper"
 
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Period, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
             Exit Function
         End If
 
@@ -884,7 +884,7 @@ err_:
         Dim sSql As String = ""
         Dim Result As Boolean = False
 
-        If m_DataBaseType = DBExpand.eDataBaseType.DATAFILE_DB Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
 
             sSql = ""
             sSql &= " SELECT distinct 'C','Customer'"
@@ -922,7 +922,7 @@ err_:
             sSql &= " order by 1"
         End If
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
             Exit Function
         End If
 
@@ -993,7 +993,7 @@ err_:
 
         sSql &= " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
             Exit Function
         End If
 
@@ -1041,7 +1041,7 @@ err_:
         sSql &= " From " & fn_TBName("fg_acco")
         sSql &= " Order by ac_code"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, m_ClsForm.MyP8Client, sSql, TranPgr, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, m_ClsForm.MyP8Client, sSql, TranPgr, , iMaxProjectCount) = False Then
             Exit Function
         End If
 
@@ -1138,7 +1138,7 @@ err_:
                 ' prefix of it, including the account itself. For example, 100201 counts toward
                 ' both 1002 and 100201. Oracle concatenates with ||, the other engines with +.
                 sSql &= " inner join " & fn_TBName("fg_acco", "p")
-                If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     sSql &= " on b.ac_code Like p.ac_code || '%' "
                 Else
                     sSql &= " on b.ac_code Like p.ac_code + '%' "
@@ -1150,7 +1150,7 @@ err_:
                 ' The flag is False only for the first period, so the first query and the later
                 ' per-period queries are passed to xExport_ToFile differently. This mode passes 1
                 ' where the single-query mode passes iMaxProjectCount.
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Balance, m_ClsForm.MyP8Client, sSql, TranPgr, i > BegPeriod, 1) = False Then
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, m_ClsForm.MyP8Client, sSql, TranPgr, i > BegPeriod, 1) = False Then
                     Exit Function
                 End If
 
@@ -1202,7 +1202,7 @@ err_:
             sSql &= " on b.ac_code = s.ac_code " & ")"
             sSql &= " inner join " & fn_TBName("fg_acco", "p")
 
-            If m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSql &= " on b.ac_code Like p.ac_code || '%' "
             Else
                 sSql &= " on b.ac_code Like p.ac_code + '%' "
@@ -1409,7 +1409,7 @@ err_:
             Next
 
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Balance, m_ClsForm.MyP8Client, sSql, TranPgr, , iMaxProjectCount) = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, m_ClsForm.MyP8Client, sSql, TranPgr, , iMaxProjectCount) = False Then
                 Exit Function
             End If
 
@@ -1497,7 +1497,7 @@ err_:
         sSql &= "," & 15 + iMaxProjectCount - 1
         sSql &= "," & 16 + iMaxProjectCount - 1
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Voucher, m_ClsForm.MyP8Client, sSql, TranPgr, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, m_ClsForm.MyP8Client, sSql, TranPgr, , iMaxProjectCount) = False Then
             Exit Function
         End If
 
@@ -1526,7 +1526,7 @@ err_:
         sSql &= " From " & fn_TBName("prdclass")
         sSql &= " Order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICStockKind, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICCate2, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
             Exit Function
         End If
 
@@ -1553,7 +1553,7 @@ err_:
         sSql &= " From " & fn_TBName("itemtype")
         sSql &= " Order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICItemClass, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICType, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
             Exit Function
         End If
 
@@ -1605,7 +1605,7 @@ err_:
         sSql &= " and u.msunit=u.um_um "
         sSql &= " Order by 1 "
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICItem, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICItem, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
             Exit Function
         End If
 
@@ -1633,7 +1633,7 @@ err_:
         sSql &= " where whtype > 0"
         sSql &= " Order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICStock, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICStock, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
             Exit Function
         End If
 
@@ -1665,7 +1665,7 @@ err_:
         sSql &= " from " & fn_TBName("transtype")
         sSql &= " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICBusType, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBussType, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
             Exit Function
         End If
 
@@ -1745,7 +1745,7 @@ err_:
 
         sSql &= " ORDER BY 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICBal, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBal, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
             Exit Function
         End If
 
@@ -1796,7 +1796,7 @@ err_:
         sSql &= " Where m.accper between " & BegPeriod & " and " & EndPeriod
         sSql &= " Order By 1,16"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICList, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICList, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
             Exit Function
         End If
 
@@ -1869,7 +1869,7 @@ err_:
         sSql &= " from " & fn_TBName("fa_class c")
         sSql &= " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FACate, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Cate, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
             Exit Function
         End If
 
@@ -1906,7 +1906,7 @@ err_:
         sSql &= " from " & fn_TBName("fa_card", "c")
         sSql &= " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FACard, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Card, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
             Exit Function
         End If
 
@@ -1942,7 +1942,7 @@ err_:
         sSql &= " and mon between " & BegPeriod & " and " & EndPeriod
         sSql &= " order by 1,3"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FADepreciation, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Depreciation, m_ClsForm.MyP8Client, sSql, TranPgr) = False Then
             Exit Function
         End If
 

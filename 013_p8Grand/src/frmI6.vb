@@ -53,12 +53,12 @@ Public Class frmI6
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        m_ClsForm.eCollectType = eCollectType.eVouchData
+        m_ClsForm.eCollectType = eCollectType.DataBase
         '数据库
-        m_ClsForm.IntArrDataBaseType = New Integer() {eDataBaseType.eOracle, eDataBaseType.eSQLServer, eDataBaseType.eSybase, eDataBaseType.eAccessDB}
-        m_ClsForm.IntArrExportInfo = New Integer() {eExportInfo.eGLInfo, eExportInfo.eICInfo}
+        m_ClsForm.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_Oracle, eDataBaseType.eDB_SQLServer, eDataBaseType.eDB_Sybase, eDataBaseType.eDB_AnyWhere}
+        m_ClsForm.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin, eExportInfo.iExportInfo_Inv}
         '数据库
-        m_ClsForm.eDataBaseType = eDataBaseType.eSQLServer
+        m_ClsForm.eDataBaseType = eDataBaseType.eDB_SQLServer
         m_DataBaseType = m_ClsForm.eDataBaseType
         '文件
         m_ClsForm.DataUsePath = False
@@ -87,21 +87,21 @@ Public Class frmI6
             ' built as "instance|type", which OnAutoSearch splits.
             Select Case Strings.Left(UCase(CommLib.DBExpand.xReadProFile(sFileName, "Database", "Vendor")), 3)
                 Case "ASA"
-                    strCurServerName &= "@(" & DBExpand.xGetDatabaseTypeName(eDataBaseType.eAccessDB) & ")"
+                    strCurServerName &= "@(" & DBExpand.xGetDatabaseTypeName(eDataBaseType.eDB_AnyWhere) & ")"
                     strCurInstance = "NGSOFT"
-                    strCurServerValue = strCurInstance & "|" & DBExpand.eDataBaseType.eAccessDB
+                    strCurServerValue = strCurInstance & "|" & DBExpand.eDataBaseType.eDB_AnyWhere
                 Case "MSS"
-                    strCurServerName &= "@(" & DBExpand.xGetDatabaseTypeName(eDataBaseType.eSQLServer) & ")"
+                    strCurServerName &= "@(" & DBExpand.xGetDatabaseTypeName(eDataBaseType.eDB_SQLServer) & ")"
                     strCurInstance = CommLib.DBExpand.xReadProFile(sFileName, strSection, "ServerName")
-                    strCurServerValue = strCurInstance & "|" & DBExpand.eDataBaseType.eSQLServer
+                    strCurServerValue = strCurInstance & "|" & DBExpand.eDataBaseType.eDB_SQLServer
                 Case "SYB"
-                    strCurServerName &= "@(" & DBExpand.xGetDatabaseTypeName(eDataBaseType.eSybase) & ")"
+                    strCurServerName &= "@(" & DBExpand.xGetDatabaseTypeName(eDataBaseType.eDB_Sybase) & ")"
                     strCurInstance = CommLib.DBExpand.xReadProFile(sFileName, strSection, "ServerName")
-                    strCurServerValue = strCurInstance & "|" & DBExpand.eDataBaseType.eSybase
+                    strCurServerValue = strCurInstance & "|" & DBExpand.eDataBaseType.eDB_Sybase
                 Case "ORA"
-                    strCurServerName &= "@(" & DBExpand.xGetDatabaseTypeName(eDataBaseType.eOracle) & ")"
+                    strCurServerName &= "@(" & DBExpand.xGetDatabaseTypeName(eDataBaseType.eDB_Oracle) & ")"
                     strCurInstance = CommLib.DBExpand.xReadProFile(sFileName, strSection, "ServerName")
-                    strCurServerValue = strCurInstance & "|" & DBExpand.eDataBaseType.eOracle
+                    strCurServerValue = strCurInstance & "|" & DBExpand.eDataBaseType.eDB_Oracle
             End Select
             ' strCurServerName is already non-empty at this point, so an entry is added even for
             ' an unknown vendor, with an empty sPara.
@@ -132,7 +132,7 @@ EndProc:
             strArr = Split(StartPara, "|")
 
             m_ClsForm.eDataBaseType = CInt(strArr(1))
-            If CLng(strArr(1)) = CommLib.DBExpand.eDataBaseType.eAccessDB Then
+            If CLng(strArr(1)) = CommLib.DBExpand.eDataBaseType.eDB_AnyWhere Then
                 '文件
                 m_ClsForm.DataFile = strArr(0)
             Else
@@ -216,7 +216,7 @@ EndProc:
         dbTable.Columns.Add("DispName")
         strConn = ""
         OnLoadAcctMore = dbTable
-        If m_DataBaseType = eDataBaseType.eSQLServer Or m_DataBaseType = eDataBaseType.eSybase Then
+        If m_DataBaseType = eDataBaseType.eDB_SQLServer Or m_DataBaseType = eDataBaseType.eDB_Sybase Then
             strConn = CommLib.DBExpand.xGetConntionString(ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
             sql = " Select name "
             sql &= " from sysdatabases "
@@ -248,7 +248,7 @@ EndProc:
                 Exit Function
             End If
 
-        ElseIf m_DataBaseType = eDataBaseType.eOracle Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_Oracle Then
             If bolConWithServer = True Then
                 strConn = CommLib.DBExpand.xGetConntionString(ConfigData, m_ClsForm.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
             Else
@@ -303,7 +303,7 @@ EndProc:
         Dim j As Integer
 
         OnLoadAcct = vTmp
-        If m_DataBaseType = eDataBaseType.eOracle Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             If bolConWithServer = True Then
                 strConn = CommLib.DBExpand.xGetConntionString(ConfigData, m_ClsForm.eDataBaseType, "NGSoft", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
             Else
@@ -312,7 +312,7 @@ EndProc:
         Else
             strConn = CommLib.DBExpand.xGetConntionString(ConfigData, m_DataBaseType, "NGSoft", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
         End If
-        m_DBName = IIf(m_DataBaseType = eDataBaseType.eOracle, "NGSoft", "")
+        m_DBName = IIf(m_DataBaseType = eDataBaseType.eDB_Oracle, "NGSoft", "")
         strSQL = "SELECT u.ucode"
         strSQL &= ",u.uname"
         strSQL &= ",u.dbname"
@@ -382,7 +382,7 @@ EndProc:
 
         OnLoadSAcct = vTmp
 
-        If m_DataBaseType = eDataBaseType.eOracle Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             If bolConWithServer = True Then
                 strConn = CommLib.DBExpand.xGetConntionString(ConfigData, m_ClsForm.eDataBaseType, sDBName, cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
             Else
@@ -502,7 +502,7 @@ EndProc:
         Dim dbTable As DataTable = Nothing, dData As DataTable, rNode, cNode As TreeNode
         Dim i, iGet As Integer
         '得到公司账套
-        If m_DataBaseType = eDataBaseType.eAccessDB Then
+        If m_DataBaseType = eDataBaseType.eDB_AnyWhere Then
             dData = OnLoadDataFile(vData)
             For i = 0 To dData.Rows.Count - 1
                 ' Column 7 is DispName, and column 2 of the tag row is Database, which is passed
@@ -521,7 +521,7 @@ EndProc:
             Next i
             OnSelectFristAcct(TVItems)
         Else
-            If m_eLoadType = frmP8Form.eLoadType.eLTOnlyOne Then
+            If m_eLoadType = frmP8Form.eLoadType.Acct Then
                 dData = OnLoadAcct()
                 For i = 0 To dData.Rows.Count - 1
                     rNode = TVItems.Nodes.Add(dData.Rows(i).Item(7))
@@ -536,7 +536,7 @@ EndProc:
                     rNode.Expand()
                 Next i
                 OnSelectFristAcct(TVItems)
-            ElseIf m_eLoadType = frmP8Form.eLoadType.eLTMoreTime Then
+            ElseIf m_eLoadType = frmP8Form.eLoadType.AcctMore Then
 
                 dData = OnLoadAcctMore()
                 For i = 0 To dData.Rows.Count - 1
@@ -592,7 +592,7 @@ EndProc:
     ''' any Oracle query is built.
     ''' </summary>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
-        If m_ClsForm.eDataBaseType = eDataBaseType.eOracle Then
+        If m_ClsForm.eDataBaseType = eDataBaseType.eDB_Oracle Then
             fn_TBName = mDBName & "." & sTableName
         Else
             fn_TBName = sTableName
@@ -683,7 +683,7 @@ EndProc:
         If (OnCheckInput() = False) Then Exit Function
         EnableTranStatus(False)
 
-        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.eFixDelriver_FixCancel Or SysProgress.FormStyle.ePIBshow Or SysProgress.FormStyle.eBtnTplToBig, SysProgress.AviType.eAviFileCopy)
+        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.iLeft_Right Or SysProgress.FormStyle.iShowTime Or SysProgress.FormStyle.iShowProg Or SysProgress.FormStyle.iShowStop Or SysProgress.FormStyle.iShowStep, SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(p8Form.ProgStepManage.GetStep(Me))
@@ -756,31 +756,31 @@ EndProc:
                         BegPeriod, EndPeriod) Then Exit Function
         TranPgr.AddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.eGLInfo) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '帐套基本信息
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eAcctPeriod) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.eGLProjClass) Then OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
             ' This must stay before the account, balance and voucher exports, because it sets
             ' iMaxProjectCount, which they read.
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eGLProj) Then OnTranProject()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
 
             '总帐科目期初余额表
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eGLAcct) Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eGLBal) Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eGLTran) Then OnTranGLVoucher()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.eICInfo) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
             '进销存帐套资料导出
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eICProductClass) Then OnTranICCate()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eICGoodsType) Then OnTranICType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eICItem) Then OnTranICItem()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eICStock) Then OnTranICStock()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eICBussType) Then OnTranICBussType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICCate) Then OnTranICCate()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICType) Then OnTranICType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICItem) Then OnTranICItem()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICStock) Then OnTranICStock()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBussType) Then OnTranICBussType()
 
             '进销存信息导出
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eICBal) Then OnTranICBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eICList) Then OnTranICList()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBal) Then OnTranICBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICList) Then OnTranICList()
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -796,7 +796,7 @@ EndProc:
         strSQL &= " Where uyear = '" & CurYear & "'"
         strSQL &= " ORDER BY accper"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAcctPeriod, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
         ' A cancelled run returns False without advancing the progress step; every export below
         ' follows the same pattern.
         If TranPgr.Stoped = True Then Exit Function
@@ -810,7 +810,7 @@ EndProc:
 
         ' Access databases get English class names and all others Chinese; the letters are the
         ' same in both.
-        If m_DataBaseType = eDataBaseType.eAccessDB Then
+        If m_DataBaseType = eDataBaseType.eDB_AnyWhere Then
             strSQL = ""
             ' DISTINCT over constant columns yields one row per table that has at least one record
             ' for the unit, so a class with no items is not listed. ORDER BY 1 sorts the letters
@@ -859,7 +859,7 @@ EndProc:
             strSQL &= " order by 1"
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLProjClass, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         OnTranProjectType = True
@@ -924,7 +924,7 @@ EndProc:
         strSQL &= " where ocode = '" & mUnitNo & "'"
         strSQL &= " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLProj, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         OnTranProject = True
@@ -962,7 +962,7 @@ EndProc:
         strSQL &= " where ocode = '" & mUnitNo & "'"
         strSQL &= " Order by ac_code"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eGLAcct, m_ClsForm.MyP8Client, strSQL, TranPgr, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, m_ClsForm.MyP8Client, strSQL, TranPgr, , iMaxProjectCount) Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         OnTranAccount = True
@@ -1011,7 +1011,7 @@ EndProc:
                 strSQL &= " Order by 1 "
 
                 ' The flag passed is False only for the first period and True for every later one.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBal, m_ClsForm.MyP8Client, strSQL, TranPgr, (i > BegPeriod), 1) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, m_ClsForm.MyP8Client, strSQL, TranPgr, (i > BegPeriod), 1) Then Exit Function
                 If TranPgr.Stoped = True Then Exit Function
             Next i
         Else
@@ -1149,7 +1149,7 @@ EndProc:
                 strSQL &= "," & i + 1
             Next i
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBal, m_ClsForm.MyP8Client, strSQL, TranPgr, , iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, m_ClsForm.MyP8Client, strSQL, TranPgr, , iMaxProjectCount) Then Exit Function
             If TranPgr.Stoped = True Then Exit Function
         End If
         '
@@ -1195,7 +1195,7 @@ EndProc:
             ' The outer-join syntax differs by database: LEFT JOIN on SQL Server, (+) on Oracle,
             ' and *= for the others. Only the SQL Server form leaves out project items of class
             ' 'CashFlow' for this unit.
-            If m_DataBaseType = eDataBaseType.eSQLServer Then
+            If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
                 strSQL &= " left join (select gl_projtr.* from gl_projtr left join fg_item on gl_projtr.tr_proj=fg_item.proj_code where fg_item.projclass<>'CashFlow' and fg_item.ocode='" & mUnitNo & "') p "
                 strSQL &= " on p.trn_id = a.id"
                 strSQL &= " and p.open_num = a.open_num"
@@ -1205,7 +1205,7 @@ EndProc:
                 strSQL &= ", " & fn_TBName("gl_projtr", "p")
                 strSQL &= " where a.ocode = '" & mUnitNo & "'"
                 strSQL &= " and a.uyear = '" & CurYear & "'"
-                If m_DataBaseType = eDataBaseType.eOracle Then
+                If m_DataBaseType = eDataBaseType.eDB_Oracle Then
                     strSQL &= " and a.id=p.trn_id(+)"
                     strSQL &= " and a.open_num= p.open_num(+) "
                 Else
@@ -1221,7 +1221,7 @@ EndProc:
         strSQL &= " Order by 2,4,5"
         strSQL &= "," & 15 + iMaxProjectCount - 1
         strSQL &= "," & 16 + iMaxProjectCount - 1
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLTran, m_ClsForm.MyP8Client, strSQL, TranPgr, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, m_ClsForm.MyP8Client, strSQL, TranPgr, , iMaxProjectCount) Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         OnTranGLVoucher = True
@@ -1238,7 +1238,7 @@ EndProc:
         strSQL &= " From " & fn_TBName("prdclass")
         strSQL &= " Order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eICProductType, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICCate2, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         OnTranICCate = True
@@ -1253,7 +1253,7 @@ EndProc:
         strSQL &= " From " & fn_TBName("itemtype")
         strSQL &= " Order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eICGoodsType, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICType, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         OnTranICType = True
@@ -1287,7 +1287,7 @@ EndProc:
 
         strSQL &= " Order by 1 "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eICItem, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICItem, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         OnTranICItem = True
@@ -1304,7 +1304,7 @@ EndProc:
         strSQL &= " and ocode='" & mUnitNo & "'"
         strSQL &= " Order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eICStock, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICStock, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         OnTranICStock = True
@@ -1324,7 +1324,7 @@ EndProc:
         strSQL &= " from " & fn_TBName("transtype")
         strSQL &= " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eICBussType, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICBussType, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         OnTranICBussType = True
@@ -1389,7 +1389,7 @@ EndProc:
         ' Rows are ordered by period, then item.
         sSQL &= " ORDER BY 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eICBal, m_ClsForm.MyP8Client, sSQL, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICBal, m_ClsForm.MyP8Client, sSQL, TranPgr) Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         OnTranICBal = True
@@ -1429,7 +1429,7 @@ EndProc:
         ' b.lineid.
         strSQL &= " Order By 1,16"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eICList, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICList, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         OnTranICList = True

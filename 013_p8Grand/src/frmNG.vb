@@ -106,13 +106,13 @@ Public Class frmNG
         ' type, database types, export kinds and data-file filter are filled in.
         MyBase.OnP8Start(Nothing)
 
-        Me.m_ClsForm.eCollectType = CommLib.clsComm.eCollectType.更多套帐
-        Me.m_ClsForm.IntArrDataBaseType = New Integer() {CommLib.clsComm.iDataBaseType.iOracle11g, CommLib.clsComm.iDataBaseType.iSQLServer2000, CommLib.clsComm.iDataBaseType.iSQLServer2005, CommLib.clsComm.iDataBaseType.iAnyWhere, CommLib.clsComm.iDataBaseType.iDBF}
-        Me.m_ClsForm.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.总帐导出, CommLib.clsComm.eExportInfo.固定资产导出, CommLib.clsComm.eExportInfo.进销存导出, CommLib.clsComm.eExportInfo.工资导出}
+        Me.m_ClsForm.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        Me.m_ClsForm.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Oracle, CommLib.DBExpand.eDataBaseType.eDB_SQLServer, CommLib.DBExpand.eDataBaseType.eDB_SQLServer, CommLib.DBExpand.eDataBaseType.eDB_AnyWhere, CommLib.DBExpand.eDataBaseType.eDB_DBaseIII}
+        Me.m_ClsForm.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin, CommLib.clsComm.eExportInfo.iExportInfo_FA, CommLib.clsComm.eExportInfo.iExportInfo_Inv, CommLib.clsComm.eExportInfo.iExportInfo_Wag}
 
         ' Defaults to SQL Server 2000. m_DataBaseType mirrors this until OnLoadTree reads the
         ' form's choice again.
-        m_ClsForm.eDataBaseType = CommLib.DBExpand.eDataBaseType.iSQLServer2000
+        m_ClsForm.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         m_DataBaseType = m_ClsForm.eDataBaseType
         m_ClsForm.DataUsePath = False
         m_ClsForm.DataFile = "user*.db"
@@ -157,17 +157,17 @@ Public Class frmNG
             ' VENDOR is upper-cased and matched by substring in this order. The ODBC DSN check
             ' is used only when none of them matches.
             If InStr(1, SysDB, "MSSQL") > 0 Then
-                strPara = Server & "|" & iDataBaseType.iSQLServer2000
+                strPara = Server & "|" & DBExpand.eDataBaseType.eDB_SQLServer
                 sName = "SQL Server"
             ElseIf InStr(1, SysDB, "ORACLE") > 0 Then
-                strPara = Server & "|" & iDataBaseType.iOracle11g
+                strPara = Server & "|" & DBExpand.eDataBaseType.eDB_Oracle
                 sName = "Oracle"
             ElseIf InStr(1, SysDB, "SYC") > 0 Then
-                strPara = Server & "|" & iDataBaseType.iSybase
+                strPara = Server & "|" & DBExpand.eDataBaseType.eDB_Sybase
                 sName = "Sybase"
 
             ElseIf CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_CURRENT_USER, "Software\ODBC\ODBC.INI\PUBDATA", "DatabaseName", "") <> "" Then
-                strPara = "PUBDATA|" & iDataBaseType.iAnyWhere
+                strPara = "PUBDATA|" & DBExpand.eDataBaseType.eDB_AnyWhere
                 sName = "AnyWhere"
             End If
             If sName <> "" Then
@@ -196,7 +196,7 @@ ErrorHandler:
         ' server name.
         Dim vTmp = Split(StartPara, "|")
         m_ClsForm.eDataBaseType = CInt(vTmp(1))
-        If CLng(vTmp(1)) = iDataBaseType.iAnyWhere Then
+        If CLng(vTmp(1)) = DBExpand.eDataBaseType.eDB_AnyWhere Then
             m_ClsForm.DataFile = CStr(vTmp(0))
         Else
             cobServer.Text = CStr(vTmp(0))
@@ -233,7 +233,7 @@ ErrorHandler:
         ' The AnyWhere row is added whether or not the file exists; only ZtName differs (name
         ' without extension versus full path). DispName is the last four characters of the
         ' name without extension, so "user0012" gives "0012".
-        If m_DataBaseType = eDataBaseType.iAnyWhere Then '导出ANYWHERE数据库
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then '导出ANYWHERE数据库
             DtRow = vData.NewRow
             DtRow.Item("ZtBh") = "0001"
 
@@ -256,7 +256,7 @@ ErrorHandler:
                 DtRow.Item("DispName") = Microsoft.VisualBasic.Right(xGetFileNameWOExt(sFile), 4)
                 vData.Rows.Add(DtRow)
             End If
-        ElseIf m_DataBaseType = eDataBaseType.iDBF Then '导出DBF数据库
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then '导出DBF数据库
             ' The DBF path is a folder that must contain KM.DBF; otherwise the result is
             ' Nothing and the tree stays empty.
             If Not System.IO.File.Exists(sFile & "\KM.DBF") Then Exit Function
@@ -301,7 +301,7 @@ ErrorHandler:
 
         OnLoadAcctMore = vData
 
-        If m_DataBaseType = eDataBaseType.iSQLServer2000 Or m_DataBaseType = eDataBaseType.iSQLServer2005 Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Or m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
 
             ' SQL Server: first list the USER* databases from master, then keep only those
             ' holding a user table Z_PZ01.
@@ -324,8 +324,8 @@ ErrorHandler:
                 If sql <> "" Then
                     sql &= vbCrLf & " union all "
                 End If
-                sql &= " select '" & xFormat(FLData.Rows.Item(i).Item(0), iDataFormat.sSring, Nothing) & "' n1"
-                sql &= " from [" & xFormat(FLData.Rows.Item(i).Item(0), iDataFormat.sSring, Nothing) & "].dbo.sysobjects "
+                sql &= " select '" & xFormat(FLData.Rows.Item(i).Item(0), iDataFormat.iString, Nothing) & "' n1"
+                sql &= " from [" & xFormat(FLData.Rows.Item(i).Item(0), iDataFormat.iString, Nothing) & "].dbo.sysobjects "
                 sql &= " where upper(name) ='Z_PZ01' and type ='U'"
             Next
 
@@ -338,7 +338,7 @@ ErrorHandler:
                 Exit Function
             End If
         Else
-            If m_DataBaseType = eDataBaseType.iOracle11g Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 '可以按单位汇总！
                 If bolConWithServer Then
                     sConnect = xGetConntionString(ConfigData, m_ClsForm.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
@@ -369,7 +369,7 @@ ErrorHandler:
                 Dim DtRow As DataRow
                 DtRow = vData.NewRow
                 ' ZtBh is the two characters after "USER", so "USER012019" gives "01".
-                DtRow.Item("ZtBh") = Mid(CStr(xFormat(FLData.Rows.Item(i).Item(0), iDataFormat.sSring, Nothing)), 5, 2)
+                DtRow.Item("ZtBh") = Mid(CStr(xFormat(FLData.Rows.Item(i).Item(0), iDataFormat.iString, Nothing)), 5, 2)
 
                 DtRow.Item("ZtName") = FLData.Rows.Item(i).Item(0)
                 DtRow.Item("ServerName") = cobServer.Text
@@ -417,20 +417,20 @@ ErrorHandler:
 
         OnLoadAcct = Nothing
 
-        If m_DataBaseType = eDataBaseType.iAnyWhere Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             If cobServer.Text = "" Then Exit Function
             sSearchSerName = cobServer.Text
             If InStr(1, sSearchSerName, ",") <> 0 Then sSearchSerName = Microsoft.VisualBasic.Left(sSearchSerName, InStr(1, sSearchSerName, ",") - 1)
             sConnect = xGetConntionString(ConfigData, m_DataBaseType, sSearchSerName, "", "", "", txtUID.Text, txtPWD.Text)
 
             m_DBName = ""
-        ElseIf m_DataBaseType = eDataBaseType.iDBF Then '导出DBF数据库
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then '导出DBF数据库
             If cobServer.Text = "" Then Exit Function
             sSearchSerName = cobServer.Text
             sConnect = xGetConntionString(ConfigData, m_DataBaseType, sSearchSerName, "", "", "", "", "", "", "", "")
             m_DBName = ""
         Else
-            If m_DataBaseType = eDataBaseType.iOracle11g Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 If bolConWithServer Then
                     sConnect = xGetConntionString(ConfigData, m_ClsForm.eDataBaseType, "PUBDATA", cobServer.Text, "", _
                                                         "", txtUID.Text, txtPWD.Text)
@@ -459,14 +459,14 @@ ErrorHandler:
         ' and year "NNNN" give "USER001NNNN". Column 1 is "dwdm|dwmc(year)", which iniTranPar
         ' splits on "|".
         sqlStr = "SELECT u.dwdm"
-        If m_DataBaseType = eDataBaseType.iOracle11g Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sqlStr = sqlStr & ",u.dwdm || '|' || u.dwmc || '(' || y.year || ')'"
         Else
             sqlStr = sqlStr & ",u.dwdm + '|' + u.dwmc + '(' + y.year + ')'"
         End If
         sqlStr = sqlStr & ",u.dwmc"
         sqlStr = sqlStr & ",y.year"
-        If m_DataBaseType = eDataBaseType.iOracle11g Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sqlStr = sqlStr & ",'USER'||u.dwdm||y.year"
         Else
             sqlStr = sqlStr & ",'USER'+u.dwdm+y.year"
@@ -483,17 +483,17 @@ ErrorHandler:
         If TmpData.Rows.Count > 0 Then
             For i = 0 To TmpData.Rows.Count - 1
                 ' Rows with an empty unit code are skipped.
-                If xFormat(TmpData.Rows.Item(i).Item(0), iDataFormat.sSring, Nothing) <> "" Then
+                If xFormat(TmpData.Rows.Item(i).Item(0), iDataFormat.iString, Nothing) <> "" Then
                     Dim DtRow As DataRow
                     DtRow = vData.NewRow
-                    DtRow.Item("ZtBh") = xFormat(TmpData.Rows.Item(i).Item(0), iDataFormat.sSring, Nothing)
-                    DtRow.Item("ZtName") = xFormat(TmpData.Rows.Item(i).Item(1), iDataFormat.sSring, Nothing)
+                    DtRow.Item("ZtBh") = xFormat(TmpData.Rows.Item(i).Item(0), iDataFormat.iString, Nothing)
+                    DtRow.Item("ZtName") = xFormat(TmpData.Rows.Item(i).Item(1), iDataFormat.iString, Nothing)
                     DtRow.Item("ServerName") = cobServer.Text
-                    DtRow.Item("Database") = xFormat(TmpData.Rows.Item(i).Item(4), iDataFormat.sSring, Nothing)
+                    DtRow.Item("Database") = xFormat(TmpData.Rows.Item(i).Item(4), iDataFormat.iString, Nothing)
                     DtRow.Item("DBType") = m_DataBaseType
                     DtRow.Item("UID") = txtUID.Text
                     DtRow.Item("PWD") = txtPWD.Text
-                    DtRow.Item("DispName") = xFormat(TmpData.Rows.Item(i).Item(1), iDataFormat.sSring, Nothing)
+                    DtRow.Item("DispName") = xFormat(TmpData.Rows.Item(i).Item(1), iDataFormat.iString, Nothing)
                     vData.Rows.Add(DtRow)
                 End If
             Next
@@ -553,12 +553,12 @@ ErrorHandler:
                 ' The first row goes to the first argument of MyBase.OnLoadYear and the last
                 ' row to the second. With the ascending order above, the first is the earliest
                 ' year.
-                endYear = xFormat(currData.Rows(0).Item(0), iDataFormat.iInt, Nothing)
-                beginYear = xFormat(currData.Rows(currData.Rows.Count - 1).Item(0), iDataFormat.iInt, Nothing)
+                endYear = xFormat(currData.Rows(0).Item(0), iDataFormat.iInteger, Nothing)
+                beginYear = xFormat(currData.Rows(currData.Rows.Count - 1).Item(0), iDataFormat.iInteger, Nothing)
             End If
         Else
-            endYear = xFormat(currData.Rows(0).Item(0), iDataFormat.iInt, Nothing)
-            beginYear = xFormat(currData.Rows(currData.Rows.Count - 1).Item(0), iDataFormat.iInt, Nothing)
+            endYear = xFormat(currData.Rows(0).Item(0), iDataFormat.iInteger, Nothing)
+            beginYear = xFormat(currData.Rows(currData.Rows.Count - 1).Item(0), iDataFormat.iInteger, Nothing)
         End If
 
         ' Both stay 0 when no year is found.
@@ -594,13 +594,13 @@ ErrorHandler:
         Dim vTmp As DataTable = Nothing
         Dim i As Integer
 
-        If m_DataBaseType = eDataBaseType.iAnyWhere Or m_DataBaseType = eDataBaseType.iDBF Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Or m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then
             ' For AnyWhere and DBF, vData is the data file or folder path.
             vTmp = OnLoadDataFile(vData)
         Else '如果数据库是SQL server,Oracle or Sybase
-            If m_eLoadType = eLoadType.iOneAcct Then
+            If m_eLoadType = eLoadType.Acct Then
                 vTmp = OnLoadAcct()
-            ElseIf m_eLoadType = eLoadType.iMoreAcct Then
+            ElseIf m_eLoadType = eLoadType.AcctMore Then
                 vTmp = OnLoadAcctMore()
             End If
         End If
@@ -648,7 +648,7 @@ ErrorHandler:
     ''' be set for the ledger before any query is built.
     ''' </summary>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
-        If m_ClsForm.eDataBaseType = eDataBaseType.iOracle11g Then
+        If m_ClsForm.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             fn_TBName = mDBName & "." & sTableName
         Else
             fn_TBName = sTableName
@@ -702,7 +702,7 @@ ErrorHandler:
         If Not MyBase.OnCheckInput Then Exit Function
 
         MyBase.EnableTranStatus(False)
-        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.OneOutlook2000, SysProgress.AviType.Access)
+        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.iLeft_Right Or SysProgress.FormStyle.iShowTime Or SysProgress.FormStyle.iShowProg Or SysProgress.FormStyle.iShowStop Or SysProgress.FormStyle.iShowStep, SysProgress.AviType.iDB)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(ProgStepManage.GetStep(Me))
@@ -765,35 +765,35 @@ ErrorHandler:
         ' Order matters: OnTranProject sets iMaxProjectCount before the account, balance and
         ' voucher exports read it. Return values of these calls are not checked, so a failed
         ' step does not stop the later ones from running.
-        If iExportInfo.Contains(clsComm.eExportInfo.总帐导出) Then
-            If CheckExportFile(eExportFileType.ft_QiJianShu_Period) Then Call OnTranPeriod()
-            If CheckExportFile(eExportFileType.ZH_Type) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.ZH_Item) Then OnTranProject()
-            If CheckExportFile(eExportFileType.ZH_Code) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.ft_GL_Balance_z) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.ft_GL_Detail_z) Then OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then Call OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.进销存导出) Then
-            If CheckExportFile(eExportFileType.ICCate) Then OnTranICCate()
-            If CheckExportFile(eExportFileType.ICType) Then OnTranICType()
-            If CheckExportFile(eExportFileType.ICItem) Then OnTranICItem()
-            If CheckExportFile(eExportFileType.ICStock) Then OnTranICStock()
-            If CheckExportFile(eExportFileType.ICBusType) Then OnTranICBussType()
-            If CheckExportFile(eExportFileType.ICBal) Then OnTranICBal()
-            If CheckExportFile(eExportFileType.ICList) Then OnTranICList()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
+            If CheckExportFile(eExportFileType.iExportICCate) Then OnTranICCate()
+            If CheckExportFile(eExportFileType.iExportICType) Then OnTranICType()
+            If CheckExportFile(eExportFileType.iExportICItem) Then OnTranICItem()
+            If CheckExportFile(eExportFileType.iExportICStock) Then OnTranICStock()
+            If CheckExportFile(eExportFileType.iExportICBussType) Then OnTranICBussType()
+            If CheckExportFile(eExportFileType.iExportICBal) Then OnTranICBal()
+            If CheckExportFile(eExportFileType.iExportICList) Then OnTranICList()
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.工资导出) Then
-            If CheckExportFile(eExportFileType.Wage) Then OnTranWage()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag) Then
+            If CheckExportFile(eExportFileType.iExportWage) Then OnTranWage()
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.固定资产导出) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
             ' OnTranFA_Cate fills sLen, which OnTranFA_Card uses to build parent codes, so
             ' Cate must run before Card.
-            If CheckExportFile(eExportFileType.FA_Cate) Then OnTranFA_Cate()
-            If CheckExportFile(eExportFileType.FA_Card) Then OnTranFA_Card()
-            If CheckExportFile(eExportFileType.FA_Depreciation) Then OnTranFA_Depreciation()
+            If CheckExportFile(eExportFileType.iExportFA_Cate) Then OnTranFA_Cate()
+            If CheckExportFile(eExportFileType.iExportFA_Card) Then OnTranFA_Card()
+            If CheckExportFile(eExportFileType.iExportFA_Depreciation) Then OnTranFA_Depreciation()
         End If
 
         Call mExportClass.OnExportOK()
@@ -808,7 +808,7 @@ ErrorHandler:
     ''' </summary>
     Private Function NG_DC(Optional ByVal sAlias As String = "") As String
         If sAlias <> "" Then sAlias &= "."
-        If m_DataBaseType = eDataBaseType.iOracle11g Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             Return "decode(" & sAlias & "yefx,'1',1,'2',-1,decode(substr(" & sAlias & "kmdm,1,1),'1',1,'4',1,-1))"
         Else
             Return xSQL_Case(m_DataBaseType, sAlias & "yefx='1'", "1", _
@@ -834,7 +834,7 @@ ErrorHandler:
 
         rs.Open(sSQL, m_sConn, 3, 1)
 
-        If Not rs.EOF Then NG_PZTypeID = xFormat(rs("type"), iDataFormat.iInt, 0)                                       '类型
+        If Not rs.EOF Then NG_PZTypeID = xFormat(rs("type"), iDataFormat.iInteger, 0)                                       '类型
 
         rs.Close()
 
@@ -862,7 +862,7 @@ Err1:
 
         ' UCase upper-cases the whole statement, string literals included. Under DBF any
         ' literal must already be upper case to keep its value.
-        If m_DataBaseType = eDataBaseType.iDBF Then strSQL0 = UCase(strSQL0)   '大写
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then strSQL0 = UCase(strSQL0)   '大写
 
         rs.Open(strSQL0, m_sConn, 3, 1)     'adOpenStatic, adLockOptimistic
 
@@ -875,7 +875,7 @@ Err1:
             Do While Not rs.EOF
                 Row = Row + 1
                 ReDim Preserve vCase(Row * 2)
-                vCase(Row * 2 - 2) = "k.seq=" & xFormat(rs(0), iDataFormat.iInt, Nothing)
+                vCase(Row * 2 - 2) = "k.seq=" & xFormat(rs(0), iDataFormat.iInteger, Nothing)
                 vCase(Row * 2 - 1) = "d.item" & Format(rs(0), "00")
                 rs.MoveNext()
             Loop
@@ -897,24 +897,24 @@ Err1:
     Private Function NG_PZType(ByVal iPZTypeID As Long) As String
         NG_PZType = ""
         Select Case iPZTypeID
-            Case clsComm.ePZType.脚种
-                If m_DataBaseType = eDataBaseType.iAnyWhere Then
+            Case 1 '脚种
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
                     NG_PZType = " 'JZ' "
-                ElseIf m_DataBaseType = eDataBaseType.iDBF Then
+                ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then
                     NG_PZType = " 'JZ' "
                 Else
                     NG_PZType = " '记账' "
                 End If
-            Case clsComm.ePZType.收付
-                If m_DataBaseType = eDataBaseType.iAnyWhere Then
+            Case 2 '收付
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
                     NG_PZType = " case "
                     NG_PZType = NG_PZType & " when p.pzlx='1' then 'SK'"
                     NG_PZType = NG_PZType & " when p.pzlx='2' then 'FK'"
                     NG_PZType = NG_PZType & " else 'ZZ'"
                     NG_PZType = NG_PZType & " end "
-                ElseIf m_DataBaseType = eDataBaseType.iDBF Then
+                ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then
                     NG_PZType = " iif(pzlx='1','SK',iif(pzlx='2','FK','ZZ')) "
-                ElseIf m_DataBaseType = eDataBaseType.iOracle11g Then
+                ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     NG_PZType = " decode(p.pzlx,'1','收款','2','付款','转帐')"
                 Else
                     NG_PZType = " case "
@@ -923,8 +923,8 @@ Err1:
                     NG_PZType = NG_PZType & " else '转帐'"
                     NG_PZType = NG_PZType & " end "
                 End If
-            Case clsComm.ePZType.收付现
-                If m_DataBaseType = eDataBaseType.iAnyWhere Then
+            Case 3 '收付现
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
                     NG_PZType = " case "
                     NG_PZType = NG_PZType & " when p.pzlx='1' then 'XS' "
                     NG_PZType = NG_PZType & " when p.pzlx='2' then 'XF' "
@@ -932,9 +932,9 @@ Err1:
                     NG_PZType = NG_PZType & " when p.pzlx='4' then 'YF' "
                     NG_PZType = NG_PZType & " else 'ZZ' "
                     NG_PZType = NG_PZType & " end"
-                ElseIf m_DataBaseType = eDataBaseType.iDBF Then
+                ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then
                     NG_PZType = " iif(pzlx='1','XS',iif(pzlx='2','XF',iif(pzlx='3','YS',iif(pzlx='4','YF','ZZ'))))"
-                ElseIf m_DataBaseType = eDataBaseType.iOracle11g Then
+                ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     NG_PZType = " decode(p.pzlx,'1','现收','2','现付','3','银收','4','银付','转帐')"
                 Else
                     NG_PZType = " case "
@@ -945,16 +945,16 @@ Err1:
                     NG_PZType = NG_PZType & " else '转帐' "
                     NG_PZType = NG_PZType & " end"
                 End If
-            Case clsComm.ePZType.现转
-                If m_DataBaseType = eDataBaseType.iAnyWhere Then
+            Case 4 '现转
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
                     NG_PZType = " case "
                     NG_PZType = NG_PZType & " when p.pzlx='1' then 'XJ' "
                     NG_PZType = NG_PZType & " when p.pzlx='2' then 'YH' "
                     NG_PZType = NG_PZType & " else 'ZZ' "
                     NG_PZType = NG_PZType & " end "
-                ElseIf m_DataBaseType = eDataBaseType.iDBF Then
+                ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then
                     NG_PZType = " iif(pzlx='1','XJ',iif(pzlx='2','YH','ZZ'))  "
-                ElseIf m_DataBaseType = eDataBaseType.iOracle11g Then
+                ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     NG_PZType = " decode(p.pzlx,'1','现金','2','银行','转帐')"
                 Else
                     NG_PZType = " case "
@@ -970,7 +970,7 @@ Err1:
         Dim strSql As String = ""
         OnTranPeriod = False
 
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.自然月, 12, 0, CurYear, TranPgr, m_ClsForm.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, m_ClsForm.MyP8Client) Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -983,7 +983,7 @@ Err1:
         Dim strSql As String = ""
         OnTranProjectType = False
         strSql = ""
-        If m_DataBaseType = eDataBaseType.iAnyWhere Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             strSql = strSql & " SELECT distinct 'C','Customer'"
             strSql = strSql & " from " & fn_TBName("dwtx")
             strSql = strSql & " union all"
@@ -1011,7 +1011,7 @@ Err1:
         End If
         strSql = strSql & " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ZH_Type, m_ClsForm.MyP8Client, strSql, TranPgr) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, m_ClsForm.MyP8Client, strSql, TranPgr) Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -1031,7 +1031,7 @@ Err1:
 
         strSql = ""
         strSql = strSql & " SELECT 'C'"
-        If m_DataBaseType = eDataBaseType.iOracle11g Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' Customer code is dqh and dwdm joined. The balance and voucher queries build the
             ' same concatenation, and codes only match while all of them use it.
             strSql = strSql & ",dqh || dwdm"
@@ -1070,9 +1070,9 @@ Err1:
 
         strSql = strSql & " order  by 1,2"
 
-        If m_DataBaseType = eDataBaseType.iDBF Then strSql = UCase(strSql)
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then strSql = UCase(strSql)
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ZH_Item, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
 
         TranPgr.AddStep()
@@ -1091,7 +1091,7 @@ Err1:
         strSql = strSql & ",k.kmmc"
         strSql = strSql & "," & xSQL_SubString(m_DataBaseType, "k.kmdm", 1, 1)
         strSql = strSql & "," & NG_DC("k")
-        If m_DataBaseType = eDataBaseType.iOracle11g Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' Oracle count: 1 for kmxz 3, 5 or 6, plus 1 when bm is neither null nor 0, plus 1
             ' when a project link exists.
             strSql = strSql & ",decode(k.kmxz,'3',1,'5',1,'6',1,0)"
@@ -1109,7 +1109,7 @@ Err1:
             strSql = strSql & "," & xSQL_Case(m_DataBaseType, "k.kmxz='3' or k.kmxz='5' or (select max(dqh+dwdm) from z_proj where kmdm = k.kmdm) is not null", "1", "0")
             strSql = strSql & "+" & xSQL_Case(m_DataBaseType, "k.kmxz='6'", "1", "0")
             strSql = strSql & "+" & xSQL_Case(m_DataBaseType, "k.bm<>0", "1", "0")
-            If m_DataBaseType = eDataBaseType.iDBF Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then
                 strSql = strSql & "+(select iif(Count(*)>0,1,0) from " & fn_TBName("z_projkm", "p")
                 strSql = strSql & " where p.kmdm=k.kmdm)"
             Else
@@ -1129,9 +1129,9 @@ Err1:
         strSql = strSql & " group by k.kmdm,k.kmmc,k.kmxz,k.bm,k.yefx"
         strSql = strSql & " Order by k.kmdm"
 
-        If m_DataBaseType = eDataBaseType.iDBF Then strSql = UCase(strSql)
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then strSql = UCase(strSql)
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ZH_Code, m_ClsForm.MyP8Client, strSql, TranPgr, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, m_ClsForm.MyP8Client, strSql, TranPgr, , iMaxProjectCount) Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -1180,7 +1180,7 @@ Err1:
                 ' earlier month. The total is then multiplied by the NG_DC sign. For i = 3 the
                 ' earlier months add jfe01-dfe01 and jfe02-dfe02; for i = 1 nothing is added.
                 ' Quantities are not multiplied by the sign.
-                If m_DataBaseType = eDataBaseType.iOracle11g Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     '期初
                     strSql = strSql & ",(" & N2Z("h.ncye") & " * decode(h.jhd,'1',1,-1) + "
                     strSql = strSql & N2Z("h.jlje") & " - " & N2Z("h.dlje") & sDebit & ") *" & NG_DC("k")
@@ -1209,7 +1209,7 @@ Err1:
 
                 ' The sixth argument is False only for the first period in the range and True
                 ' for every later period.
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ft_GL_Balance_z, _
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, _
                  m_ClsForm.MyP8Client, strSql, TranPgr, i > BegPeriod) Then
                     Exit Function
                 End If
@@ -1236,7 +1236,7 @@ Err1:
                 strSql = strSql & ",''"
             Next
 
-            If m_DataBaseType = eDataBaseType.iOracle11g Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 '期初
                 strSql = strSql & ",(" & N2Z("h.ncye") & " * decode(h.jhd,'1',1,-1) + "
                 strSql = strSql & N2Z("h.jlje") & " - " & N2Z("h.dlje") & sDebit & ") *" & NG_DC("k")
@@ -1264,7 +1264,7 @@ Err1:
             '带供应商内容明细
             strSql = strSql & " SELECT k.kmdm"
 
-            If m_DataBaseType = eDataBaseType.iOracle11g Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 strSql = strSql & ",d.dqh||d.dwdm"
             Else
                 strSql = strSql & ",d.dqh+d.dwdm"
@@ -1277,9 +1277,9 @@ Err1:
 
             'NG-Open 不能有数量操作，删除此数据影响不大，性能提高 
 
-            If m_DataBaseType = eDataBaseType.iDBF Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then
                 strSql = strSql & ",0"
-            ElseIf m_DataBaseType = eDataBaseType.iOracle11g Then
+            ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 ' Quantity counts +sl when the line has no debit amount (j is null) and -sl
                 ' otherwise.
                 strSql = strSql & ",sum(decode(d.j,null,1, -1) * d.sl)"
@@ -1306,9 +1306,9 @@ Err1:
 
             strSql = strSql & ",sum((" & N2Z("d.j") & " - " & N2Z("d.d") & ") * " & NG_DC("k") & ")"
 
-            If m_DataBaseType = eDataBaseType.iDBF Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then
                 strSql = strSql & ",0"
-            ElseIf m_DataBaseType = eDataBaseType.iOracle11g Then
+            ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 strSql = strSql & ",sum(decode(d.j,null,1, -1) * d.sl)"
             Else
                 strSql = strSql & ",sum(" & xSQL_Case(m_DataBaseType, "d.j is null", "1", " -1") & " * d.sl)"
@@ -1337,7 +1337,7 @@ Err1:
                 sDebit = sDebit & " + " & N2Z("d.jfe" & Format(i, "00")) & " - " & N2Z("d.dfe" & Format(i, "00"))
                 sCredit = sCredit & " + " & N2Z("d.ssl" & Format(i, "00")) & " - " & N2Z("d.fsl" & Format(i, "00"))
             Next
-            If m_DataBaseType = eDataBaseType.iOracle11g Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 '期初
                 strSql = strSql & ",(" & N2Z("d.ncye") & " * decode(d.jhd,'1',1,-1) + "
                 strSql = strSql & N2Z("d.jlje") & " - " & N2Z("d.dlje") & sDebit & ") *" & NG_DC("k")
@@ -1375,7 +1375,7 @@ Err1:
 
             strSql = strSql & ",sum((" & N2Z("d.j") & " - " & N2Z("d.d") & ") * " & NG_DC("k") & ")"
 
-            If m_DataBaseType = eDataBaseType.iOracle11g Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 strSql = strSql & ",sum(decode(d.j,null,1,-1) * d.sl)"
             Else
                 strSql = strSql & ",sum(" & xSQL_Case(m_DataBaseType, "d.j is null", "1", " -1") & " * d.sl)"
@@ -1385,12 +1385,12 @@ Err1:
             strSql = strSql & " where k.kmxz<>'6' and k.kmxz<>'3' and k.kmxz<>'5'"
             strSql = strSql & " and (k.bm<>1 or k.bm is null)"
 
-            If m_DataBaseType = eDataBaseType.iOracle11g Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 ' Project detail is cut by date instead of by month: entries dated before the
                 ' first day of month BegPeriod in CurYear. All three dialect branches must
                 ' produce the same cut-off.
                 strSql = strSql & " and d.pzrq < TO_DATE('" & Format(DateSerial(CurYear, BegPeriod, 1), "yyyy-MM-dd") & "','yyyy-mm-dd')"
-            ElseIf m_DataBaseType = eDataBaseType.iDBF Then
+            ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then
                 strSql = strSql & " and d.pzrq < CDate('" & Format(DateSerial(CurYear, BegPeriod, 1), "yyyy-MM-dd") & "')"
 
             Else
@@ -1407,9 +1407,9 @@ Err1:
             For i = 1 To iMaxProjectCount
                 strSql = strSql & "," & i + 1
             Next
-            If m_DataBaseType = eDataBaseType.iDBF Then strSql = UCase(strSql)
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then strSql = UCase(strSql)
 
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ft_GL_Balance_z, _
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, _
              m_ClsForm.MyP8Client, strSql, TranPgr, , iMaxProjectCount) Then
                 Exit Function
             End If
@@ -1438,12 +1438,12 @@ Err1:
             strSql = strSql & " Select NULL"
             strSql = strSql & ",p.pzrq"  '1
             strSql = strSql & "," & i  '2
-            If m_DataBaseType = eDataBaseType.iDBF Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then
                 strSql = strSql & ",''"
             Else
-                If ii <> ePZType.记账 Then '非脚种、记账
+                If ii <> 5 Then '非脚种、记账
                     strSql = strSql & "," & NG_PZType(ii)
-                ElseIf m_DataBaseType = eDataBaseType.iOracle11g Then
+                ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     strSql = strSql & ",t.mc"
                 Else
                     'NG账-GL5系列  记账-记账
@@ -1453,7 +1453,7 @@ Err1:
             strSql = strSql & " ,p.pzh"
             strSql = strSql & " ,p.fj"
             strSql = strSql & " ,p.kmdm"
-            If m_DataBaseType = eDataBaseType.iOracle11g Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 strSql = strSql & " ,p.dqh || p.dwdm"
             Else
                 strSql = strSql & " ,p.dqh + p.dwdm"
@@ -1461,7 +1461,7 @@ Err1:
 
             strSql = strSql & " ,p.lxr"
             strSql = strSql & " ,p.bmry"
-            If m_DataBaseType <> eDataBaseType.iDBF Then
+            If m_DataBaseType <> DBExpand.eDataBaseType.eDB_DBaseIII Then
                 ' Project code comes from the voucher line, or from the matched z_pzxm row
                 ' when the line's code is null.
                 strSql = strSql & " ," & N2Z("p.proj", "x.proj")
@@ -1470,12 +1470,12 @@ Err1:
             End If
 
             strSql = strSql & " ,p.zy"
-            If m_DataBaseType <> eDataBaseType.iDBF Then
+            If m_DataBaseType <> DBExpand.eDataBaseType.eDB_DBaseIII Then
                 ' Amounts prefer the z_pzxm row and fall back to the voucher line when x.j or
                 ' x.d is null, which includes the case where no z_pzxm row matched.
                 strSql = strSql & " ," & N2Z("x.j", "p.j")
                 strSql = strSql & " ," & N2Z("x.d", "p.d")
-                If m_DataBaseType = eDataBaseType.iOracle11g Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     ' Quantity p.sl goes to the debit or the credit quantity column, whichever
                     ' side carries an amount; the other column gets 0.
                     strSql = strSql & " ,decode(p.j,null,0,p.sl)"
@@ -1492,7 +1492,7 @@ Err1:
             End If
             strSql = strSql & " ,p.zdy"
             strSql = strSql & " ,p.id"
-            If m_DataBaseType <> eDataBaseType.iDBF Then
+            If m_DataBaseType <> DBExpand.eDataBaseType.eDB_DBaseIII Then
                 strSql = strSql & " ,x.id"
             Else
                 ' DBF has no z_pzxm join, so a constant 0 keeps column 19 present for the
@@ -1502,8 +1502,8 @@ Err1:
 
             strSql = strSql & " From " & fn_TBName("z_pz" & Format(i, "00"), "p")
 
-            If m_DataBaseType <> eDataBaseType.iDBF Then
-                If m_DataBaseType = eDataBaseType.iOracle11g Then
+            If m_DataBaseType <> DBExpand.eDataBaseType.eDB_DBaseIII Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     strSql = strSql & "," & fn_TBName("z_pzxm", "x")
                     strSql = strSql & "," & fn_TBName("pzlxzdy", "t")
                     ' The (+) outer joins keep voucher lines that have no z_pzxm or pzlxzdy
@@ -1531,9 +1531,9 @@ Err1:
         ' column above shifts these positions and changes the sort without any error.
         strSql = strSql & " order by 2,4,5,18 desc,19 desc"
 
-        If m_DataBaseType = eDataBaseType.iDBF Then strSql = UCase(strSql)
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then strSql = UCase(strSql)
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ft_GL_Detail_z, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, _
          m_ClsForm.MyP8Client, strSql, TranPgr, , iMaxProjectCount) Then Exit Function
         If TranPgr.Stoped Then Exit Function
 
@@ -1558,9 +1558,9 @@ Err1:
         strSql = strSql & " From " & fn_TBName("kc_chlb")
         strSql = strSql & " Order by dm"
 
-        If m_DataBaseType = eDataBaseType.iDBF Then strSql = UCase(strSql) '字段名大写
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then strSql = UCase(strSql) '字段名大写
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ICCate, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICCate2, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
 
         TranPgr.AddStep()
@@ -1577,9 +1577,9 @@ Err1:
         strSql = strSql & " From " & fn_TBName("kc_chlb")
         strSql = strSql & " Order by dm"
 
-        If m_DataBaseType = eDataBaseType.iDBF Then strSql = UCase(strSql)
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then strSql = UCase(strSql)
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ICType, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICType, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
 
         TranPgr.AddStep()
@@ -1600,7 +1600,7 @@ Err1:
         strSql = strSql & ",dj_j" '单价
         strSql = strSql & ",0"  '最高库存
         strSql = strSql & ",0"  '最低库存
-        If m_DataBaseType = eDataBaseType.iOracle11g Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' ffid 1, 2, 4, 5, 7 map to 1, 3, 2, 4, 6 and anything else to 2. Keep the decode
             ' and the CASE in step.
             strSql = strSql & ",decode(ffid,1,1,2,3,4,2,5,4,7,6,2)"
@@ -1615,9 +1615,9 @@ Err1:
         strSql = strSql & " and islb=0 "
         strSql = strSql & " Order by dm "
 
-        If m_DataBaseType = eDataBaseType.iDBF Then strSql = UCase(strSql)
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then strSql = UCase(strSql)
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ICItem, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICItem, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
 
         TranPgr.AddStep()
@@ -1635,9 +1635,9 @@ Err1:
         strSql = strSql & " Where dm<>'00' "
         strSql = strSql & " Order by dm"
 
-        If m_DataBaseType = eDataBaseType.iDBF Then strSql = UCase(strSql)
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then strSql = UCase(strSql)
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ICStock, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICStock, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
 
         TranPgr.AddStep()
@@ -1649,7 +1649,7 @@ Err1:
         Dim strSql As String = ""
         OnTranICBussType = False
 
-        If m_DataBaseType = eDataBaseType.iOracle11g Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' Prefix '01' marks kc_ly rows and '02' marks kc_yt rows. OnTranICList builds the
             ' same prefixes, so both places must change together.
             strSql = "Select '01' || dm"
@@ -1660,7 +1660,7 @@ Err1:
         strSql = strSql & ",0"
         strSql = strSql & " from " & fn_TBName("kc_ly")
         strSql = strSql & " union all"
-        If m_DataBaseType = eDataBaseType.iOracle11g Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             strSql = strSql & " Select '02' || dm"
         Else
             strSql = strSql & " Select '02' + dm"
@@ -1670,9 +1670,9 @@ Err1:
         strSql = strSql & " from " & fn_TBName("kc_yt")
         strSql = strSql & " order by 1"
 
-        If m_DataBaseType = eDataBaseType.iDBF Then strSql = UCase(strSql)
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then strSql = UCase(strSql)
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ICBusType, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICBussType, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
 
         TranPgr.AddStep()
@@ -1757,7 +1757,7 @@ Err1:
             ' For ffid 1 these columns take the difference between the amount totals and their
             ' _j counterparts; for any other ffid they are 0. The decode and the CASE branch
             ' must stay equal.
-            If m_DataBaseType = eDataBaseType.iOracle11g Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 strSql = strSql & vbCrLf & ",decode(ffid,1," & ncyesjs & "-" & ncyeje_js & ",0)"
                 strSql = strSql & ",0"
                 strSql = strSql & ",0"
@@ -1782,9 +1782,9 @@ Err1:
 
         strSql = strSql & " ORDER BY 1,2"
 
-        If m_DataBaseType = eDataBaseType.iDBF Then strSql = UCase(strSql)
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then strSql = UCase(strSql)
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ICBal, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICBal, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
 
         TranPgr.AddStep()
@@ -1800,19 +1800,19 @@ Err1:
         For i = BegPeriod To EndPeriod
             If i > BegPeriod Then strSql = strSql & vbCrLf & " union all " & vbCrLf
 
-            If m_DataBaseType = eDataBaseType.iOracle11g Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 ' Line id is period * 1000000 - b.id + 1, so period 3 with id 25 gives
                 ' 2999976. Periods never overlap for ids 0 to 999999, and within one period a
                 ' higher id gives a smaller value. b.id is converted to a number in each
                 ' dialect, so all three conversions must agree.
                 strSql = strSql & "SELECT " & i & " * 1000000 - TO_NUMBER(b.id) + 1"
-            ElseIf m_DataBaseType = eDataBaseType.iDBF Then
+            ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then
                 strSql = strSql & "SELECT " & i & " * 1000000 - CLng(b.id) + 1"
             Else
                 strSql = strSql & "SELECT " & i & " * 1000000 - Convert(int,b.id) + 1"
             End If
             '单据类型，1、收货 2、发货、出库、退货 3、其它入出库
-            If m_DataBaseType = eDataBaseType.iOracle11g Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 ' Business type codes must match OnTranICBussType: '01' plus lydm when pzlx is
                 ' '1', otherwise '02' plus ytdm.
                 strSql = strSql & ",decode(m.pzlx,'1','01'||m.lydm,'02'||m.ytdm)"
@@ -1834,7 +1834,7 @@ Err1:
             strSql = strSql & ",m.jzy"
             strSql = strSql & ",m.smon"
 
-            If m_DataBaseType = eDataBaseType.iDBF Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then
                 strSql = strSql & " FROM (" & fn_TBName("kc_dj") & " m"
                 strSql = strSql & "  inner join " & fn_TBName("kc_mx" & Format(i, "00")) & " b"
                 strSql = strSql & " on m.pzlx = b.pzlx and m.pzh = b.pzh"
@@ -1858,9 +1858,9 @@ Err1:
         ' above.
         strSql = strSql & " Order By 16,3,2,1 "
 
-        If m_DataBaseType = eDataBaseType.iDBF Then strSql = UCase(strSql)
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then strSql = UCase(strSql)
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ICList, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICList, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
 
         TranPgr.AddStep()
@@ -1886,7 +1886,7 @@ Err1:
             strSql = strSql & ",c.classname" '部门名称
             strSql = strSql & ",1"
             strSql = strSql & ",k.mc" '项目名称
-            If m_DataBaseType = eDataBaseType.iOracle11g Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 strSql = strSql & ",decode(k.seq"
                 ' UBound(vCase) is 2n, so this visits the n pairs. The last two characters of
                 ' "d.itemNN" give back the seq number, so "d.item03" yields 3. The result is
@@ -1901,11 +1901,11 @@ Err1:
             strSql = strSql & " from " & fn_TBName("gz_data", "d")
             strSql = strSql & " ," & fn_TBName("gz_class", "c")
             strSql = strSql & " ," & fn_TBName("gz_kx", "k")              '项目顺序定义表
-            If m_DataBaseType = eDataBaseType.iOracle11g Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 ' d.mon is converted to a number in each dialect before it is matched to
                 ' k.mon.
                 strSql = strSql & " where TO_NUMBER(d.mon)=k.mon"
-            ElseIf m_DataBaseType = eDataBaseType.iDBF Then
+            ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then
                 strSql = strSql & " where CLng(d.mon)=k.mon"
             Else
                 strSql = strSql & " where convert(int,d.mon)=k.mon"
@@ -1919,9 +1919,9 @@ Err1:
 
             strSql = strSql & " order by 1,2,3,4,5,k.seq"
 
-            If m_DataBaseType = eDataBaseType.iDBF Then strSql = UCase(strSql)   '大写
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then strSql = UCase(strSql)   '大写
 
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Wage, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportWage, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
             If TranPgr.Stoped Then Exit Function
 
             TranPgr.AddStep()
@@ -1947,7 +1947,7 @@ Err1:
             strSQL = "select * "
             strSQL = strSQL & " from " & fn_TBName("gd_jzbz", "z")
             strSQL = strSQL & " where z.id = 1"
-            If m_DataBaseType = eDataBaseType.iDBF Then strSQL = UCase(strSQL)   '大写
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then strSQL = UCase(strSQL)   '大写
 
             m_ClsForm.MyP8Client.ConnectionString = m_sConn
             m_ClsForm.MyP8Client.CommandText = strSQL
@@ -1962,10 +1962,10 @@ Err1:
                 ' Level lengths come from len1..len10 of the last row, stopping at the first
                 ' 0. Lengths 2, 2, 3 give sLen "223", iMaxLevel 3 and iMaxLen 7.
                 For i = 1 To 10
-                    If xFormat(rsDbf.Rows(rsDbf.Rows.Count - 1).Item("len" & i), iDataFormat.iInt, Nothing) = 0 Then Exit For
-                    sLen = sLen & xFormat(rsDbf.Rows(rsDbf.Rows.Count - 1).Item("len" & i), iDataFormat.iInt, Nothing)
+                    If xFormat(rsDbf.Rows(rsDbf.Rows.Count - 1).Item("len" & i), iDataFormat.iInteger, Nothing) = 0 Then Exit For
+                    sLen = sLen & xFormat(rsDbf.Rows(rsDbf.Rows.Count - 1).Item("len" & i), iDataFormat.iInteger, Nothing)
                     iMaxLevel = i
-                    iMaxLen = iMaxLen + xFormat(rsDbf.Rows(rsDbf.Rows.Count - 1).Item("len" & i), iDataFormat.iInt, Nothing)
+                    iMaxLen = iMaxLen + xFormat(rsDbf.Rows(rsDbf.Rows.Count - 1).Item("len" & i), iDataFormat.iInteger, Nothing)
                 Next
             End If
         End If
@@ -1979,7 +1979,7 @@ Err1:
 
 
             '新增明细判断   2010.3.3
-            If m_DataBaseType = eDataBaseType.iDBF Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then
                 ' The detail flag counts category rows whose code starts with d.dm, and the
                 ' row itself counts once. So a count of 1 gives 1 (no subcategory) and more
                 ' gives 0: "01" with "0101" present counts 2 and gives 0.
@@ -1991,7 +1991,7 @@ Err1:
             strSQL = strSQL & " from " & fn_TBName("gd_kp")
             strSQL = strSQL & " where islb = 1"
 
-            If m_DataBaseType = eDataBaseType.iOracle11g Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 strSQL = strSQL & " and dm like d.dm||'%')"
             Else
                 strSQL = strSQL & " and dm like d.dm+'%')"
@@ -2005,9 +2005,9 @@ Err1:
             strSQL = ""
         End If
 
-        If m_DataBaseType = eDataBaseType.iDBF Then strSQL = UCase(strSQL)   '大写
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then strSQL = UCase(strSQL)   '大写
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.FA_Cate, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportFA_Cate, m_ClsForm.MyP8Client, strSQL, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
 
         TranPgr.AddStep()
@@ -2043,7 +2043,7 @@ Err1:
             strSql = strSql & ",c.yj_years*12" '折旧年限
             strSql = strSql & ",c.yz" '已计提月数
             strSql = strSql & ",c.ljzj" '已提累计折旧
-            If m_DataBaseType = eDataBaseType.iOracle11g Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 ' Monthly amount is yjcz / yz, and 0 when yz is 0 to avoid a division by zero.
                 strSql = strSql & ",decode(c.yz,0,0,c.yjcz/c.yz)"
             Else
@@ -2058,9 +2058,9 @@ Err1:
         Else
             strSql = ""
         End If
-        If m_DataBaseType = eDataBaseType.iDBF Then strSql = UCase(strSql)   '大写
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then strSql = UCase(strSql)   '大写
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.FA_Card, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportFA_Card, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
 
         TranPgr.AddStep()
@@ -2087,9 +2087,9 @@ Err1:
         strSql = strSql & " and MON between " & BegPeriod & " and " & EndPeriod
         strSql = strSql & " order by 1,3"
 
-        If m_DataBaseType = eDataBaseType.iDBF Then strSql = UCase(strSql)   '大写
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_DBaseIII Then strSql = UCase(strSql)   '大写
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.FA_Depreciation, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportFA_Depreciation, m_ClsForm.MyP8Client, strSql, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
 
         TranPgr.AddStep()

@@ -17,7 +17,7 @@ Public Class frmNGAcctBak
     Dim pAvi As clsProgress
     Dim lPeriodCount, lDays As Integer
     Dim CurYear As Integer = iCurYear, BegPeriod As Integer = iBegPeriod, EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.NG
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_TextCVS
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim mDBName As String = ""
@@ -32,9 +32,9 @@ Public Class frmNGAcctBak
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
         Call GetTemplate()
-        mFormInfo.eCollectType = clsComm.eCollectType.ExportCollect
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.IntArrDataBaseType = New Integer() {7}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_TextCVS}
         mFormInfo.DataUsePath = False       '启用数据路径
         mFormInfo.DataFile = "ZWDATA*.VAL"
         mFormInfo.DataFileCaption = "新中大NG账套备份文件(ZWDATA*.VAL)"
@@ -143,7 +143,7 @@ L0:
         Dim mytb As DataTable = Nothing
         m_sFile = sFile
         mFormInfo.mAcctFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.FileCollect Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             mytb = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             mytb = OnLoadDataFile(sFile)
@@ -219,7 +219,7 @@ L0:
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.FileLoad, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim mStep As New clsProStep(Me)
         pAvi.xSetProgressStep(mStep.OnGetSetp, 0)
@@ -259,7 +259,7 @@ L0:
 
         '导出科目信息
 
-        If iExportInfo.Contains(clsComm.eExportInfo.AcctInfo) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             ' Order matters: later steps read iMaxProjectCount, which only OnTranProjectType sets
             ' to 4. If that step is not selected, it keeps its default of 0 and the later queries
             ' get no auxiliary columns in their ORDER BY.
@@ -286,7 +286,7 @@ L0:
 
         OnTranPeriod = False
 
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Auto, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -301,7 +301,7 @@ L0:
         ' number of auxiliary columns.
         iMaxProjectCount = 4
         sql = ""
-        If Me.m_DataBaseType = DBExpand.eDataBaseType.ACCESS Then
+        If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             ' SELECT DISTINCT of constants gives one row per type when the CSV has any rows. An
             ' empty table yields no row for that type.
             sql &= " SELECT distinct 'C','Customer'"
@@ -329,7 +329,7 @@ L0:
         End If
         sql &= " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.XMLX, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -340,7 +340,7 @@ L0:
         OnTranProject = False
         sql = ""
         sql &= " SELECT distinct 'C'"
-        If Me.m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' A customer code is dqh joined to dwdm, built the same way in the type, balance and
             ' voucher queries so the codes match.
             sql &= ",dqh || dwdm"
@@ -378,7 +378,7 @@ L0:
         sql &= " from " & fn_TBName("z_items.csv")
         sql &= " order  by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.KM_XM, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -395,7 +395,7 @@ L0:
         sql &= "," & DBExpand.xSQL_SubString(m_DataBaseType, "k.kmdm", 1, 1)
         sql &= "," & NG_DC("k")
 
-        If Me.m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sql &= ",decode(k.kmxz,'3',1,'5',1,'6',1,0)"
             sql &= "+decode(k.bm,null,0,0,0,1)"
             sql &= "+decode(max(p.dm),null,0,1)"
@@ -409,7 +409,7 @@ L0:
             sql &= "," & DBExpand.xSQL_Case(m_DataBaseType, "k.kmxz='3' or k.kmxz='5' or (select max(dqh+dwdm) from z_proj.csv where kmdm = k.kmdm) is not null", "1", "0")
             sql &= "+" & DBExpand.xSQL_Case(m_DataBaseType, "k.kmxz='6'", "1", "0")
             sql &= "+" & DBExpand.xSQL_Case(m_DataBaseType, "k.bm<>'0'", "1", "0")
-            If Me.m_DataBaseType = DBExpand.eDataBaseType.SQLServer Then
+            If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_TextCVS Then
                 sql &= "+(select iif(Count(*)>0,1,0) from " & fn_TBName("z_projkm.csv", "p")
                 sql &= " where p.kmdm=k.kmdm)"
             Else
@@ -432,9 +432,9 @@ L0:
         sql &= " Order by k.kmdm"
         ' Uppercasing applies to the whole statement, including literals. The literals used here
         ' contain no lowercase letters, so they are unchanged.
-        If Me.m_DataBaseType = DBExpand.eDataBaseType.SQLServer Then sql = UCase(sql)
+        If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_TextCVS Then sql = UCase(sql)
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_KM, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -451,7 +451,7 @@ L0:
 
                 ' This branch sends an empty query for every period; the append flag is False only
                 ' for the first period.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_THIS_BAL, mFormInfo.MyP8Client, sql, pAvi, (i > BegPeriod), 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, (i > BegPeriod), 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
 
@@ -471,7 +471,7 @@ L0:
             For i = 1 To iMaxProjectCount
                 sql &= ",''"
             Next
-            If Me.m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 ' The opening balance of BegPeriod is the signed year-opening balance, plus jlje
                 ' minus dlje, plus the debit minus credit of each earlier month, all multiplied by
                 ' the account's direction. For example, with BegPeriod 3, ncye 500, jhd '1', both
@@ -497,7 +497,7 @@ L0:
             sql &= vbCrLf & " union all" & vbCrLf
 
             sql &= " SELECT k.kmdm"
-            If Me.m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sql &= ",d.dqh||d.dwdm"
             Else
                 sql &= ",d.dqh+d.dwdm"
@@ -509,10 +509,10 @@ L0:
             ' monthly totals. Amounts use debit minus credit times direction. A quantity is added
             ' when the row has no debit value and subtracted when it has one.
             sql &= ",sum((" & N2Z("d.j") & " - " & N2Z("d.d") & ") * " & NG_DC("k") & ")"
-            If Me.m_DataBaseType = DBExpand.eDataBaseType.SQLServer Then
-                ' SQLServer here writes a zero quantity for every customer line.
+            If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_TextCVS Then
+                ' The text (CSV) type writes a zero quantity for every customer line.
                 sql &= ",0"
-            ElseIf Me.m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            ElseIf Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sql &= ",sum(decode(d.j,null,1, -1) * d.sl)"
             Else
                 sql &= ",sum(" & DBExpand.xSQL_Case(m_DataBaseType, "d.j is null", 1, " -1") & " * d.sl)"
@@ -536,9 +536,9 @@ L0:
             sql &= ",e.bmry"
             sql &= ",''"
             sql &= ",sum((" & N2Z("d.j") & " - " & N2Z("d.d") & ") * " & NG_DC("k") & ")"
-            If Me.m_DataBaseType = DBExpand.eDataBaseType.SQLServer Then
+            If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_TextCVS Then
                 sql &= ",0"
-            ElseIf Me.m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            ElseIf Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sql &= ",sum(decode(d.j,null,1, -1) * d.sl)"
             Else
                 sql &= ",sum(" & DBExpand.xSQL_Case(m_DataBaseType, "d.j is null", 1, " -1") & " * d.sl)"
@@ -565,7 +565,7 @@ L0:
                 dcName &= " + " & N2Z("d.jfe" & Format(i, "00")) & " - " & N2Z("d.dfe" & Format(i, "00"))
                 sumSL &= " + " & N2Z("d.ssl" & Format(i, "00")) & " - " & N2Z("d.fsl" & Format(i, "00"))
             Next
-            If Me.m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sql &= ",(" & N2Z("d.ncye") & " * decode(d.jhd,'1',1,-1) + " & N2Z("d.jlje") & " - " & N2Z("d.dlje") & dcName & ") *" & NG_DC("k")
                 sql &= ",(" & N2Z("d.ncjcsl") & " * decode(k.sf,1,1,-1)  + " & N2Z("d.sljsl") & " - " & N2Z("d.fljsl") & sumSL & ")"
 
@@ -592,7 +592,7 @@ L0:
             sql &= ",d.dm"
 
             sql &= ",sum((" & N2Z("d.j") & " - " & N2Z("d.d") & ") * " & NG_DC("k") & ")"
-            If Me.m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sql &= ",sum(decode(d.j,null,1,-1) * d.sl)"
             Else
                 sql &= ",sum(" & DBExpand.xSQL_Case(m_DataBaseType, "d.j is null", 1, " -1") & " * d.sl)"
@@ -603,11 +603,11 @@ L0:
             sql &= "," & fn_TBName("km.csv", "k")
             sql &= " where k.kmxz<>'6' and k.kmxz<>'3' and k.kmxz<>'5'"
             sql &= " and (k.bm<>'1' or k.bm is null)"
-            If Me.m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 ' Project rows count only vouchers dated before the first day of month BegPeriod
                 ' of CurYear. For example, BegPeriod 4 keeps vouchers from months 1 to 3.
                 sql &= " and d.pzrq < TO_DATE('" & Format(DateSerial(CurYear, BegPeriod, 1), "yyyy-mm-dd") & "','yyyy-mm-dd')"
-            ElseIf Me.m_DataBaseType = DBExpand.eDataBaseType.SQLServer Then
+            ElseIf Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_TextCVS Then
                 sql &= " and d.pzrq < CDate('" & Format(DateSerial(CurYear, BegPeriod, 1), "yyyy-mm-dd") & "')"
             Else
                 sql &= " and d.pzrq < '" & Format(DateSerial(CurYear, BegPeriod, 1), "yyyy-mm-dd") & "'"
@@ -622,8 +622,8 @@ L0:
             For i = 1 To iMaxProjectCount
                 sql = sql & "," & CStr(i + 1)
             Next
-            If Me.m_DataBaseType = DBExpand.eDataBaseType.SQLServer Then sql = UCase(sql)
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_THIS_BAL, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_TextCVS Then sql = UCase(sql)
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
 
             pAvi.xAddStep()
@@ -651,14 +651,14 @@ L0:
             sql &= ",p.pzrq"
 
             sql &= "," & CStr(i)
-            If Me.m_DataBaseType = DBExpand.eDataBaseType.SQLServer Then
+            If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_TextCVS Then
                 sql &= ",''"
             Else
                 ' Type 5 takes the voucher type name from the user-defined table pzlxzdy; types 1
                 ' to 4 map pzlx codes through NG_PZType.
                 If s <> 5 Then
                     sql &= "," & NG_PZType(s)
-                ElseIf Me.m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+                ElseIf Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     sql &= ",t.mc"
                 Else
                     sql &= ",(select mc from " & fn_TBName("pzlxzdy.csv") & " where dm=p.pzlx)"
@@ -669,14 +669,14 @@ L0:
             sql &= " ,p.pzh"
             sql &= " ,p.fj"
             sql &= " ,p.kmdm"
-            If Me.m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sql &= " ,p.dqh || p.dwdm"
             Else
                 sql &= " ,p.dqh + p.dwdm"
             End If
             sql &= " ,p.lxr"
             sql &= " ,p.bmry"
-            If Me.m_DataBaseType <> DBExpand.eDataBaseType.SQLServer Then
+            If Me.m_DataBaseType <> DBExpand.eDataBaseType.eDB_TextCVS Then
                 ' When a voucher line is split by project in z_pzxm, the split's project and
                 ' amounts replace the line's own. An unsplit line keeps p.proj, p.j and p.d.
                 sql &= " ," & N2Z("p.proj", "x.proj")
@@ -685,11 +685,11 @@ L0:
             End If
             sql &= " ,p.zy"
 
-            If Me.m_DataBaseType <> DBExpand.eDataBaseType.SQLServer Then
+            If Me.m_DataBaseType <> DBExpand.eDataBaseType.eDB_TextCVS Then
                 sql &= " ," & N2Z("x.j", "p.j")
                 sql &= " ," & N2Z("x.d", "p.d")
 
-                If Me.m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+                If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     ' A quantity goes to the debit or credit column according to which amount side
                     ' is present, and 0 on the other.
                     sql &= " ,decode(p.j,null,0,p.sl)"
@@ -707,14 +707,14 @@ L0:
 
             sql &= " ,p.zdy"
             sql &= " ,p.id"
-            If Me.m_DataBaseType <> DBExpand.eDataBaseType.SQLServer Then
+            If Me.m_DataBaseType <> DBExpand.eDataBaseType.eDB_TextCVS Then
                 sql &= " ,x.id"
             Else
                 sql &= " ,0"
             End If
             sql &= " From " & fn_TBName("z_pz" & Format(i, "00") & ".csv", "p")
-            If Me.m_DataBaseType = DBExpand.eDataBaseType.SQLServer Then
-            ElseIf Me.m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+            If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_TextCVS Then
+            ElseIf Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sql &= "," & fn_TBName("z_pzxm", "x")
                 sql &= "," & fn_TBName("pzlxzdy", "t")
 
@@ -737,8 +737,8 @@ L0:
         ' descending.
         sql &= " order by 2,4,5,18 desc,19 desc"
 
-        If Me.m_DataBaseType = DBExpand.eDataBaseType.SQLServer Then sql = UCase(sql)
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_VOUCHER, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_TextCVS Then sql = UCase(sql)
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True
@@ -1044,7 +1044,7 @@ L0:
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         Dim myt As String
         sTableName = Trim(sTableName)
-        If Me.m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             myt = m_DBName & "." & sTableName
 
 
@@ -1061,7 +1061,7 @@ L0:
     ''' </summary>
     Private Function NG_DC(Optional ByVal sAlias As String = "") As String
         If sAlias <> "" Then sAlias &= "."
-        If Me.m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             Return "decode(" & sAlias & "yefx,'1',1,'2',-1,decode(substr(" & sAlias & "kmdm,1,1),'1',1,'4',1,-1))"
         Else
             Return DBExpand.xSQL_Case(m_DataBaseType, sAlias & "yefx='1'", 1, sAlias & "yefx='2'", -1, _
@@ -1088,7 +1088,7 @@ L0:
         ' must already point at the exported CSV folder.
         rs.Open(sql, m_sConn, 3, 1)
         If Not rs.EOF Then
-            NG_PZTypeID = clsComm.xFormat(rs("type"), clsComm.iDataFormat.Long, 0, 0)
+            NG_PZTypeID = clsComm.xFormat(rs("type"), clsComm.iDataFormat.iInteger, 0, 0)
         End If
 
         rs.Close()
@@ -1102,7 +1102,7 @@ L0:
     Private Function NG_PZType(ByVal iPZTypeID As Long) As String
         '1-记录凭证,2-收付转凭证,3-现银转凭证,4-现付收凭证,5-五类凭证
         NG_PZType = ""
-        If m_DataBaseType = DBExpand.eDataBaseType.ACCESS Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             ' A pzlx code not listed falls to the ELSE value. A type id outside 1 to 4 returns an
             ' empty string.
             Select Case iPZTypeID
@@ -1129,7 +1129,7 @@ L0:
                     NG_PZType &= " else 'ZZ' "
                     NG_PZType &= " end "
             End Select
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.SQLServer Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_TextCVS Then
             Select Case iPZTypeID
                 Case 1
                     NG_PZType = " 'JZ' "
@@ -1140,7 +1140,7 @@ L0:
                 Case 4
                     NG_PZType &= " iif(pzlx='1','XJ',iif(pzlx='2','YH','ZZ'))  "
             End Select
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             Select Case iPZTypeID
                 Case 1
                     NG_PZType = " '记账' "

@@ -55,16 +55,16 @@ Public Class frmEAS60
             Dim TmpInt(2) As Integer
             ' The three database types accepted; eDataBaseType starts as SQL Server, which
             ' fn_TBName treats as needing no database prefix.
-            TmpInt(0) = DBExpand.eDataBaseType.FoxPro
-            TmpInt(1) = DBExpand.eDataBaseType.SQLServer
-            TmpInt(2) = DBExpand.eDataBaseType.Oracle9i
+            TmpInt(0) = DBExpand.eDataBaseType.eDB_DB2
+            TmpInt(1) = DBExpand.eDataBaseType.eDB_SQLServer
+            TmpInt(2) = DBExpand.eDataBaseType.eDB_Oracle
             .IntArrDataBaseType = TmpInt
-            .eCollectType = clsComm.eCollectType.EAS
+            .eCollectType = clsComm.eCollectType.DataBase
             '定义导出数据项类型
             Dim tmpIntArrExportInfo(0) As Integer
-            tmpIntArrExportInfo(0) = clsComm.eExportInfo.CW
+            tmpIntArrExportInfo(0) = clsComm.eExportInfo.iExportInfo_Fin
             .IntArrExportInfo = tmpIntArrExportInfo
-            .eDataBaseType = DBExpand.eDataBaseType.SQLServer
+            .eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
 
         End With
 
@@ -272,10 +272,10 @@ L0:
 
         fn_TBName = ""
 
-        ' FoxPro and Oracle need the database prefix; SQL Server relies on the connection's
+        ' DB2 and Oracle need the database prefix; SQL Server relies on the connection's
         ' database. For example, mDBName "db1" turns "T_BD_Period" into "db1.T_BD_Period", and
         ' alias "a" appends " a".
-        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.FoxPro Or mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Oracle9i Then
+        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_DB2 Or mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             fn_TBName = mDBName & "." & sTableName
         Else
             fn_TBName = sTableName
@@ -559,7 +559,7 @@ L0:
 
         EnableTranStatus(False)
 
-        TranPgr = New AsyncHelper(Me, SysProg.SysProgress.FormStyle.沿用当前窗体, SysProg.SysProgress.AviType.数据库更新)
+        TranPgr = New AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iDB)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(ProgStepManage.GetStep(Me))
@@ -651,29 +651,29 @@ L0:
 
 
         '期间
-        If iExportInfo.Contains(clsComm.eExportInfo.CW) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(clsExportTran.eExportFileType.期间) = True AndAlso OnTranPeriod() = False Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True AndAlso OnTranPeriod() = False Then
                 GoTo L2
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.科目类别激活) = True AndAlso OnTranProjectType() = False Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True AndAlso OnTranProjectType() = False Then
                 GoTo L2
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.项目) = True AndAlso OnTranProject() = False Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True AndAlso OnTranProject() = False Then
                 GoTo L2
             End If
             '科目
-            If CheckExportFile(clsExportTran.eExportFileType.科目) = True AndAlso OnTranAccount() = False Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True AndAlso OnTranAccount() = False Then
                 GoTo L2
             End If
             '初始余额
-            If CheckExportFile(clsExportTran.eExportFileType.初始余额) = True AndAlso OnTranGLBal() = False Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True AndAlso OnTranGLBal() = False Then
                 GoTo L2
             End If
 
             '凭证
-            If CheckExportFile(clsExportTran.eExportFileType.凭证) = True AndAlso OnTranGLVoucher() = False Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True AndAlso OnTranGLVoucher() = False Then
                 GoTo L2
             End If
 
@@ -700,7 +700,7 @@ L1:
         ' Exports every period of the year, not only the selected range.
         sql += " and FPeriodYear = " & CurYear
         sql += " order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.期间, mFormInfo.MyP8Client, sql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sql, TranPgr) = False Then
             Exit Function
         End If
 
@@ -789,7 +789,7 @@ L1:
         sql += " from " & fn_TBName("T_BD_AsstActType", "")
         sql += " Order by 1 "
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目类别激活, mFormInfo.MyP8Client, sql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, TranPgr) = False Then
             GoTo L2
         End If
 
@@ -826,7 +826,7 @@ L2:
             ' a group table whose table has fIsLeaf. Otherwise every item is exported as a
             ' top-level leaf (NULL, 1, 1).
             If clsComm.xFormat(TmpData.Rows(i).Item(7)) = "" _
-                        And clsComm.xFormat(TmpData.Rows(i).Item(9), clsComm.iDataFormat.Number) = 1 _
+                        And clsComm.xFormat(TmpData.Rows(i).Item(9), clsComm.iDataFormat.iInteger) = 1 _
                         And fn_Check(fn_TBName(CStr(clsComm.xFormat(TmpData.Rows(i).Item(3))), ""), "fIsLeaf") Then
                 sql += ",(select " & IIf(CStr(clsComm.xFormat(TmpData.Rows(i).Item(6))) = "", "FNumber", "FLongNumber") & " from " & fn_TBName(CStr(clsComm.xFormat(TmpData.Rows(i).Item(3))), "") & " where FID = a.fParentID)"
                 sql += ",fLevel"
@@ -839,7 +839,7 @@ L2:
 
             sql += " from " & fn_TBName(CStr(clsComm.xFormat(TmpData.Rows(i).Item(3))), "a")
             sql += " where 1=1"
-            If clsComm.xFormat(TmpData.Rows(i).Item(5), clsComm.iDataFormat.Number) = 1 Then
+            If clsComm.xFormat(TmpData.Rows(i).Item(5), clsComm.iDataFormat.iInteger) = 1 Then
                 If fn_Check(CStr(clsComm.xFormat(TmpData.Rows(i).Item(3))), "FCompanyID") = True Then
                     sql += " and FCompanyID = '" & m_PK_Corp & "' or (FControlUnitID = '" & vAcct(0) & "'and (FCompanyID is null or FCompanyID=''))"
                 Else
@@ -853,7 +853,7 @@ L2:
         Next
         ' The ORDER BY applies to the whole union: by type number, then item number.
         sql += " order by 1,2"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目, mFormInfo.MyP8Client, sql, TranPgr) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, TranPgr) = False Then
             GoTo L2
         End If
 
@@ -918,7 +918,7 @@ L2:
         For i = 1 To iMaxProjectCount
             sql += "," & CStr(i + 1)
         Next
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目, mFormInfo.MyP8Client, sql, TranPgr, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, TranPgr, , iMaxProjectCount) = False Then
             GoTo L2
         End If
 
@@ -1005,7 +1005,7 @@ L2:
 
         End If
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.初始余额, mFormInfo.MyP8Client, sql, TranPgr, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, TranPgr, , iMaxProjectCount) = False Then
             GoTo L2
         End If
 
@@ -1060,7 +1060,7 @@ L2:
         ' FSeq order.
         sql += " order by p.FPeriodNumber,v.FVoucherTypeID,v.FNumber,b.FSeq,f.FSeq"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证, mFormInfo.MyP8Client, sql, TranPgr, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, TranPgr, , iMaxProjectCount) = False Then
             GoTo L2
         End If
 

@@ -38,10 +38,10 @@ Public Class frmEASJCSQL
     Private sql As String = ""
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.SQL2000}
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DB
-        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.Basic}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQL2000
+        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnAutoSearch(ByVal StartPara As String) As Boolean
@@ -190,7 +190,7 @@ L0:
     ''' </summary>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         Dim tmpTbName As String
-        If Me.mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Oracle Or Me.mFormInfo.eDataBaseType = DBExpand.eDataBaseType.DB2 Then
+        If Me.mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle Or Me.mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_DB2 Then
             tmpTbName = Me.mDBName & "." & sTableName
         Else
             tmpTbName = sTableName
@@ -502,35 +502,35 @@ L0:
         End If
 
         Me.TranPgr.AddStep()
-        bResult = iExportInfo.Contains(clsComm.eExportInfo.Basic)
+        bResult = iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin)
         If bResult = True Then      '基础信息
 
-            If CheckExportFile(clsExportTran.eExportFileType.Period) = True Then    '期间--------------------------
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then    '期间--------------------------
                 bResult = OnTranPeriod()
                 If bResult = False Then GoTo L0
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) = True Then  '项目分类表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then  '项目分类表
 
 
                 bResult = OnTranProjectType()
                 If bResult = False Then GoTo L0
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.Project) = True Then      '项目表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then      '项目表
 
                 bResult = OnTranProject()
                 If bResult = False Then GoTo L0
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.Account) = True Then    '辅助账
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then    '辅助账
                 bResult = OnTranAccount()
                 If bResult = False Then GoTo L0
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) = True Then        '总账
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then        '总账
                 bResult = OnTranGLBal()
                 If bResult = False Then GoTo L0
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) = True Then    '记帐凭证
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then    '记帐凭证
                 bResult = OnTranGLVoucher()
                 If bResult = False Then GoTo L0
             End If
@@ -554,7 +554,7 @@ L0:
         sSql = sSql & " and FPeriodYear = " & CurYear
         ' All periods of the year are written, not only the selected range.
         sSql = sSql & " order by 1"
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.Period, Me.mFormInfo.MyP8Client, sSql, Me.TranPgr, False, 1, "") = False Then
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportPeriod, Me.mFormInfo.MyP8Client, sSql, Me.TranPgr, False, 1, "") = False Then
             Exit Function
         End If
         If Me.TranPgr.Stoped = True Then Exit Function
@@ -568,7 +568,7 @@ L0:
         iMaxProjectCount = 0
 
 
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.ProjectType, Me.mFormInfo.MyP8Client, sSql, Me.TranPgr, False, 1, "") = False Then
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportProjectType, Me.mFormInfo.MyP8Client, sSql, Me.TranPgr, False, 1, "") = False Then
             Exit Function
         End If
         If Me.TranPgr.Stoped = True Then Exit Function
@@ -580,7 +580,7 @@ L0:
         OnTranProject = False
         Dim sSql As String = ""
 
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.Project, Me.mFormInfo.MyP8Client, sSql, Me.TranPgr, False, 1, "") = False Then
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportProject, Me.mFormInfo.MyP8Client, sSql, Me.TranPgr, False, 1, "") = False Then
             Exit Function
         End If
         If Me.TranPgr.Stoped = True Then Exit Function
@@ -609,7 +609,7 @@ L0:
         For i = 1 To Me.iMaxProjectCount
             sSql = sSql & "," & i + 1                      '核算项目
         Next
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.Account, Me.mFormInfo.MyP8Client, sSql, Me.TranPgr, False, iMaxProjectCount, "") = False Then
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportAccount, Me.mFormInfo.MyP8Client, sSql, Me.TranPgr, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If Me.TranPgr.Stoped = True Then Exit Function
@@ -658,7 +658,7 @@ L0:
             sSql = sSql & " and b.FAccountID =a.FID"
             sSql = sSql & " Order By 1"
         End If
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.GLBal, Me.mFormInfo.MyP8Client, sSql, Me.TranPgr, False, iMaxProjectCount, "") = False Then
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sSql, Me.TranPgr, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If Me.TranPgr.Stoped = True Then Exit Function
@@ -700,7 +700,7 @@ L0:
         ' The sort keeps each voucher's lines together and in entry and assist-record order.
         sSql = sSql & " order by p.FPeriodNumber,v.FVoucherTypeID,v.FNumber,b.FSeq,f.FSeq"
 
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.GLVoucher, Me.mFormInfo.MyP8Client, sSql, Me.TranPgr, False, iMaxProjectCount, "") = False Then
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, sSql, Me.TranPgr, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If Me.TranPgr.Stoped = True Then Exit Function
@@ -722,7 +722,7 @@ L0:
         dtUnit = Me.mFormInfo.MyP8Client.GetDataTable
         ' Each id is expected to have a row; an empty result raises an error here.
         lUnitLev = dtUnit.Rows(0).Item(2)
-        sUnitID = CommLib.clsComm.xFormat(dtUnit.Rows(0).Item(1), CommLib.clsComm.iDataFormat.Varchar, Nothing, 0)
+        sUnitID = CommLib.clsComm.xFormat(dtUnit.Rows(0).Item(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
 
         ' The array is sized from the first unit's level only, so each parent must sit exactly one
         ' level higher.

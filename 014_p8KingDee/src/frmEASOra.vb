@@ -31,11 +31,11 @@ Public Class frmEASOra
         ' The first call passes Nothing before mFormInfo is set up. The second passes the
         ' configured form info.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.Asset
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         ' Only Oracle is offered as a source type.
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.Oracle}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Oracle}
         ' Only the opening-balance option is offered. Every export below runs under that one flag.
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.期初}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As System.Collections.ArrayList
@@ -73,7 +73,7 @@ Public Class frmEASOra
             Exit Sub
         End If
 
-        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.ClientServer Then
+        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             If bolConWithServer Then
                 sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType _
                                                            , "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
@@ -106,7 +106,7 @@ Public Class frmEASOra
                 sSql = sSql & " order by 1"
             End If
             Reader.Close()
-        ElseIf mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Oracle Then
+        ElseIf mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             If bolConWithServer Then
                 sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType _
                                                            , "", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
@@ -120,7 +120,7 @@ Public Class frmEASOra
             sSql = sSql & " from ALL_TABLES"
             sSql = sSql + " where upper(TABLE_NAME) ='TSYSCOREENTERPRISE'"
             sSql = sSql + " order by OWNER "
-        ElseIf mFormInfo.eDataBaseType = DBExpand.eDataBaseType.DB9 Then
+        ElseIf mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_DB2 Then
 
         End If
 
@@ -187,7 +187,7 @@ ErrHandler:
     End Sub
 #End Region
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
-        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Oracle Then
+        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' On Oracle every table is qualified by the owner chosen as mDBName. An alias can ride
             ' along in sTableName, as in "TGLRFACCOUNT k", because the prefix is only
             ' concatenated.
@@ -298,7 +298,7 @@ ErrHandler:
         iEndMon = iEndPeriod
         '
         Dim sExportPath As String = sTmpExportPath
-        Dim eDBType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.ClientServer
+        Dim eDBType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         Dim arrExportInfo As ArrayList = mArrExportInfo
         Dim PCnn As P8Client
         Dim PCnn2 As P8Client
@@ -322,8 +322,8 @@ ErrHandler:
         PCnn = New P8Client(mFormInfo.eDataBaseType)
         PCnn2 = New P8Client(mFormInfo.eDataBaseType)
 
-        sDateMin = clsComm.xFormat(vPeriod.Rows(1)(iBegPeriod), clsComm.iDataFormat.Date, Nothing, 0)
-        sDateMax = clsComm.xFormat(vPeriod.Rows(2)(iEndPeriod), clsComm.iDataFormat.Date, Nothing, 0)
+        sDateMin = clsComm.xFormat(vPeriod.Rows(1)(iBegPeriod), clsComm.iDataFormat.iDate, Nothing, 0)
+        sDateMax = clsComm.xFormat(vPeriod.Rows(2)(iEndPeriod), clsComm.iDataFormat.iDate, Nothing, 0)
 
         ' Lists the item types used by any assist-book config line of the company, sorted by
         ' TCODE. The query runs several times below, so the chart and voucher queries number their
@@ -349,7 +349,7 @@ ErrHandler:
 
         ' All exports depend on the opening-balance option. Without it, only the define file is
         ' written.
-        If arrExportInfo.Contains(clsComm.eExportInfo.期初) Then
+        If arrExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '期初
             sSql = "select TFISCALMONTH"
             sSql = sSql & ",TSTARTDATE"
@@ -358,7 +358,7 @@ ErrHandler:
             sSql = sSql & " where TFISCALYEAR = " & iYear
             sSql = sSql & " and TCOMPANYOID = '" & Me.m_PK_Corp & "'"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.DBF_ACC年度期间信息, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
                 Exit Function
             End If
             ' A stop request is checked after each file, so cancelling ends between exports and
@@ -373,7 +373,7 @@ ErrHandler:
             sSql = sSql & " from " & fn_TBName("TGLRACCTITEMTYPE")
             sSql = sSql & " where TCOMPANYOID = '" & Me.m_PK_Corp & "'"
             sSql = sSql & " Order by 1 "
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.DBF_ACC往来科目类型信息, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -387,10 +387,10 @@ ErrHandler:
             Do While rst.Read
                 ' UNION ALL goes only between branches, never before the first one.
                 If sSql <> "" Then sSql = sSql & vbCrLf & " union all " & vbCrLf
-                sSql = sSql & "select '" & xFormat(rst("TCODE"), clsComm.iDataFormat.Text, Nothing, 0) & "'"
+                sSql = sSql & "select '" & xFormat(rst("TCODE"), clsComm.iDataFormat.iString, Nothing, 0) & "'"
                 ' Item types stored in tsysitem use CODE/NAME and key OID. All other item tables
                 ' use TCODE/TNAME and key TOID.
-                If LCase(xFormat(rst("TTABLENAME"), clsComm.iDataFormat.Text, Nothing, 0)) = "tsysitem" Then
+                If LCase(xFormat(rst("TTABLENAME"), clsComm.iDataFormat.iString, Nothing, 0)) = "tsysitem" Then
                     sSql = sSql & ",CODE"
                     sSql = sSql & ",NAME"
 
@@ -403,9 +403,9 @@ ErrHandler:
                 sSql = sSql & ",''"
                 sSql = sSql & ",1"
                 sSql = sSql & ",1"
-                sSql = sSql & " from " & Me.fn_TBName(xFormat(rst("TTABLENAME"), clsComm.iDataFormat.Text, Nothing, 0))
+                sSql = sSql & " from " & Me.fn_TBName(xFormat(rst("TTABLENAME"), clsComm.iDataFormat.iString, Nothing, 0))
                 sSql = sSql & " where TCOMPANYOID = '" & Me.m_PK_Corp & "'"
-                If LCase(xFormat(rst("TTABLENAME"), clsComm.iDataFormat.Text, Nothing, 0)) = "tsysitem" Then
+                If LCase(xFormat(rst("TTABLENAME"), clsComm.iDataFormat.iString, Nothing, 0)) = "tsysitem" Then
                     sSql = sSql & " and not CODE IS NULL"
                 Else
                     sSql = sSql & " and not TCODE IS NULL"
@@ -416,7 +416,7 @@ ErrHandler:
             Loop
             rst.Close()
             sSql = sSql & " order by 1,2"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.DBF_ACC往来核算项目信息, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -445,10 +445,10 @@ ErrHandler:
             Do While rst.Read
                 iTmp = iTmp + 1
                 sSql = sSql & vbCrLf & ",("
-                sSql = sSql & " select '" & xFormat(rst("TCODE"), clsComm.iDataFormat.Text, Nothing, 0) & "'"
+                sSql = sSql & " select '" & xFormat(rst("TCODE"), clsComm.iDataFormat.iString, Nothing, 0) & "'"
                 sSql = sSql & " from " & Me.fn_TBName("TGLRASTBOOKCFGLINE")
                 sSql = sSql & " where THEADEROID = k.TASSISTBOOKCFGOID"
-                sSql = sSql & " and TACCTITEMTYPEOID = '" & xFormat(rst("TOID"), clsComm.iDataFormat.Text, Nothing, 0) & "'"
+                sSql = sSql & " and TACCTITEMTYPEOID = '" & xFormat(rst("TOID"), clsComm.iDataFormat.iString, Nothing, 0) & "'"
                 sSql = sSql & " )"
                 sSql = sSql & " TCODE" & iTmp
             Loop
@@ -456,7 +456,7 @@ ErrHandler:
             sSql = sSql & " FROM " & Me.fn_TBName("TGLRFACCOUNT k")
             sSql = sSql & " where k.TCOMPANYOID = '" & Me.m_PK_Corp & "'"
             sSql = sSql & " Order by 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.DBF_ACC会计科目表, mFormInfo.MyP8Client, sSql, pAvi, False, iField, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iField, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -521,14 +521,14 @@ ErrHandler:
                 Do While rst2.Read
                     iTmp = iTmp + 1
                     sSql = sSql & vbCrLf & ",("
-                    If LCase(xFormat(rst2("TTABLENAME"), clsComm.iDataFormat.Text, Nothing, 0)) = "tsysitem" Then
+                    If LCase(xFormat(rst2("TTABLENAME"), clsComm.iDataFormat.iString, Nothing, 0)) = "tsysitem" Then
                         sSql = sSql & " select CODE"
-                        sSql = sSql & " from " & Me.fn_TBName(xFormat(rst2("TTABLENAME"), clsComm.iDataFormat.Text, Nothing, 0))
-                        sSql = sSql & " where b." & xFormat(rst2("TFIELDNAME"), clsComm.iDataFormat.Text, Nothing, 0) & " = OID"
+                        sSql = sSql & " from " & Me.fn_TBName(xFormat(rst2("TTABLENAME"), clsComm.iDataFormat.iString, Nothing, 0))
+                        sSql = sSql & " where b." & xFormat(rst2("TFIELDNAME"), clsComm.iDataFormat.iString, Nothing, 0) & " = OID"
                     Else
                         sSql = sSql & " select TCODE"
-                        sSql = sSql & " from " & Me.fn_TBName(xFormat(rst2("TTABLENAME"), clsComm.iDataFormat.Text, Nothing, 0))
-                        sSql = sSql & " where b." & xFormat(rst2("TFIELDNAME"), clsComm.iDataFormat.Text, Nothing, 0) & " = TOID"
+                        sSql = sSql & " from " & Me.fn_TBName(xFormat(rst2("TTABLENAME"), clsComm.iDataFormat.iString, Nothing, 0))
+                        sSql = sSql & " where b." & xFormat(rst2("TFIELDNAME"), clsComm.iDataFormat.iString, Nothing, 0) & " = TOID"
                     End If
                     sSql = sSql & ")"
                 Loop
@@ -543,7 +543,7 @@ ErrHandler:
                 sSql = sSql & ",b.TMONTHSTARTQTY"
                 ' Alias b is the config's own balance table. The item lookups above compare its
                 ' TFIELDNAME columns.
-                sSql = sSql & vbCrLf & " FROM " & fn_TBName(xFormat(rst("TTABLENAME"), clsComm.iDataFormat.Text, Nothing, 0), "b")
+                sSql = sSql & vbCrLf & " FROM " & fn_TBName(xFormat(rst("TTABLENAME"), clsComm.iDataFormat.iString, Nothing, 0), "b")
                 sSql = sSql & " , " & fn_TBName("TGLRFACCOUNT k")
                 sSql = sSql & " WHERE b.TCOMPANYOID = '" & Me.m_PK_Corp & "'"
                 sSql = sSql & " and k.TOID = b.TFACCOUNTOID"
@@ -558,7 +558,7 @@ ErrHandler:
                 sSql = sSql & "," & iTmp + 1
             Next
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.DBF_ACC会计科目期初余额, mFormInfo.MyP8Client, sSql, pAvi, False, iField, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iField, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -578,14 +578,14 @@ ErrHandler:
             rst = PCnn.GetDataReader()
             Do While rst.Read
                 sSql = sSql & vbCrLf & ",("
-                If LCase(xFormat(rst("TTABLENAME"), clsComm.iDataFormat.Text, Nothing, 0)) = "tsysitem" Then
+                If LCase(xFormat(rst("TTABLENAME"), clsComm.iDataFormat.iString, Nothing, 0)) = "tsysitem" Then
                     sSql = sSql & " select CODE"
-                    sSql = sSql & " from " & Me.fn_TBName(xFormat(rst("TTABLENAME"), clsComm.iDataFormat.Text, Nothing, 0))
-                    sSql = sSql & " where OID = f." & xFormat(rst("TFIELDNAME"), clsComm.iDataFormat.Text, Nothing, 0)
+                    sSql = sSql & " from " & Me.fn_TBName(xFormat(rst("TTABLENAME"), clsComm.iDataFormat.iString, Nothing, 0))
+                    sSql = sSql & " where OID = f." & xFormat(rst("TFIELDNAME"), clsComm.iDataFormat.iString, Nothing, 0)
                 Else
                     sSql = sSql & " select TCODE"
-                    sSql = sSql & " from " & Me.fn_TBName(xFormat(rst("TTABLENAME"), clsComm.iDataFormat.Text, Nothing, 0))
-                    sSql = sSql & " where TOID = f." & xFormat(rst("TFIELDNAME"), clsComm.iDataFormat.Text, Nothing, 0)
+                    sSql = sSql & " from " & Me.fn_TBName(xFormat(rst("TTABLENAME"), clsComm.iDataFormat.iString, Nothing, 0))
+                    sSql = sSql & " where TOID = f." & xFormat(rst("TFIELDNAME"), clsComm.iDataFormat.iString, Nothing, 0)
                 End If
                 sSql = sSql & ")"
             Loop
@@ -627,7 +627,7 @@ ErrHandler:
             sSql = sSql & ",b.TSEQUENCENUM"
             sSql = sSql & ",f.TOID"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.DBF_ACC记帐凭证, mFormInfo.MyP8Client, sSql, pAvi, False, iField, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iField, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function

@@ -20,7 +20,7 @@ Public Class frmK3CloudSQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQL
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private mDBName As String = ""
@@ -34,10 +34,10 @@ Public Class frmK3CloudSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eDataBase
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.eGLinfo}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQL}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQL
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
 
         Call MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -123,15 +123,15 @@ ErrH:
 
         If IsNothing(mDBase) OrElse mDBase.Rows.Count = 0 Then CommLib.ModPub.MsgBox("金蝶K3Cloud帐套信息丢失!", vbInformation, "") : Exit Function
         For I = 0 To mDBase.Rows.Count - 1
-            If CommLib.clsComm.xFormat(mDBase.Rows(I).Item(0), CommLib.clsComm.iDataFormat.eString) <> "" Then
+            If CommLib.clsComm.xFormat(mDBase.Rows(I).Item(0), CommLib.clsComm.iDataFormat.iString) <> "" Then
                 dr = sd.NewRow
-                dr.Item("ZtBh") = CommLib.clsComm.xFormat(mDBase.Rows(I).Item(0), CommLib.clsComm.iDataFormat.eString)
-                dr.Item("ZtName") = CommLib.clsComm.xFormat(mDBase.Rows(I).Item(1), CommLib.clsComm.iDataFormat.eString)
+                dr.Item("ZtBh") = CommLib.clsComm.xFormat(mDBase.Rows(I).Item(0), CommLib.clsComm.iDataFormat.iString)
+                dr.Item("ZtName") = CommLib.clsComm.xFormat(mDBase.Rows(I).Item(1), CommLib.clsComm.iDataFormat.iString)
                 dr.Item("Database") = mDBName
                 dr.Item("ServerName") = cobServer.Text
                 dr.Item("DBType") = m_DataBaseType
-                dr.Item("DispName") = CommLib.clsComm.xFormat(mDBase.Rows(I).Item(0), CommLib.clsComm.iDataFormat.eString) & "|" & CommLib.clsComm.xFormat(mDBase.Rows(I).Item(1), CommLib.clsComm.iDataFormat.eString)
-                dr.Item("DataID") = CommLib.clsComm.xFormat(mDBase.Rows(I).Item(2), CommLib.clsComm.iDataFormat.eString)
+                dr.Item("DispName") = CommLib.clsComm.xFormat(mDBase.Rows(I).Item(0), CommLib.clsComm.iDataFormat.iString) & "|" & CommLib.clsComm.xFormat(mDBase.Rows(I).Item(1), CommLib.clsComm.iDataFormat.iString)
+                dr.Item("DataID") = CommLib.clsComm.xFormat(mDBase.Rows(I).Item(2), CommLib.clsComm.iDataFormat.iString)
 
                 sd.Rows.Add(dr)
             End If
@@ -284,7 +284,7 @@ ErrH:
     Public Overrides Function OnTranProc() As Boolean
 
         If Not OnCheckInput() Then Exit Function '这个过程不能少
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.eAviFile, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim vProStep As clsProStep = New clsProStep(Me)
         pAvi.xSetProgressStep(vProStep.OnGetSetp, 0)
@@ -311,13 +311,13 @@ ErrH:
             GoTo ErrH '创建主文件失败，返回
         End If
         pAvi.xAddStep()
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.eGLinfo) Then '会计信息
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ePeriod) Then OnTranPeriod()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eProjectType) Then OnTranProjectType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eProject) Then OnTranProject()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eAccount) Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eGLBal) Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eGLVoucher) Then OnTranGLVoucher()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then '会计信息
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
         End If
         mExportClass.OnExportOK()
@@ -339,7 +339,7 @@ ErrH:
         strSQL = strSQL & " AND FID = " & DataID
         strSQL = strSQL & " order by 1"
         '将期间数据到处到csv文件
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ePeriod, mFormInfo.MyP8Client, strSQL, pAvi, False, 1,
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, strSQL, pAvi, False, 1,
                                     "") Then
             GoTo ErrH ' 将查询结果导出到csv文件
         End If
@@ -370,7 +370,7 @@ ErrH:
         Else
             iMaxProjectCount = 0
         End If
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eProjectType, mFormInfo.MyP8Client, strSQL, pAvi, False, 1,
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSQL, pAvi, False, 1,
                                     "") Then
             GoTo ErrH ' 将查询结果导出到csv文件
         End If
@@ -439,7 +439,7 @@ ErrH:
             strSQL = strSQL.Substring(6, strSQL.Length - 6)
         End If
         strSQL = strSQL & " order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eProject, mFormInfo.MyP8Client, strSQL, pAvi, False, 1,
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, strSQL, pAvi, False, 1,
                                     "") Then
             GoTo ErrH ' 将查询结果导出到csv文件
         End If
@@ -465,13 +465,13 @@ ErrH:
         Dim I As Integer
         For I = 0 To TmpData.Rows.Count - 1
             If Not I = 0 Then strSQL = strSQL & "+"
-            strSQL = strSQL & " case when '" & CommLib.clsComm.xFormat(TmpData.Rows(I).Item(0), CommLib.clsComm.iDataFormat.eString) & "' IN (select FDATAFIELDNAME from  " & fn_TBName("T_BD_FLEXITEMGRPENTRY") & " where FID=b.FITEMDETAILID)"
+            strSQL = strSQL & " case when '" & CommLib.clsComm.xFormat(TmpData.Rows(I).Item(0), CommLib.clsComm.iDataFormat.iString) & "' IN (select FDATAFIELDNAME from  " & fn_TBName("T_BD_FLEXITEMGRPENTRY") & " where FID=b.FITEMDETAILID)"
             strSQL = strSQL & "   then 1 else 0  end  "
         Next
 
         For I = 0 To TmpData.Rows.Count - 1
-            strSQL = strSQL & " , case when '" & CommLib.clsComm.xFormat(TmpData.Rows(I).Item(0), CommLib.clsComm.iDataFormat.eString) & "' IN (select FDATAFIELDNAME from  " & fn_TBName("T_BD_FLEXITEMGRPENTRY") & " where FID=b.FITEMDETAILID)"
-            strSQL = strSQL & "   then '" & CommLib.clsComm.xFormat(TmpData.Rows(I).Item(0), CommLib.clsComm.iDataFormat.eString) & "' else '' end  "
+            strSQL = strSQL & " , case when '" & CommLib.clsComm.xFormat(TmpData.Rows(I).Item(0), CommLib.clsComm.iDataFormat.iString) & "' IN (select FDATAFIELDNAME from  " & fn_TBName("T_BD_FLEXITEMGRPENTRY") & " where FID=b.FITEMDETAILID)"
+            strSQL = strSQL & "   then '" & CommLib.clsComm.xFormat(TmpData.Rows(I).Item(0), CommLib.clsComm.iDataFormat.iString) & "' else '' end  "
         Next
 
         strSQL = strSQL & " FROM " & fn_TBName("T_BD_ACCOUNT") & " b"
@@ -479,7 +479,7 @@ ErrH:
         strSQL = strSQL & "  on  a.FACCTID = b.FACCTID "
         strSQL = strSQL & "  order  by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eAccount, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount,
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount,
                                     "") Then
             GoTo ErrH ' 将查询结果导出到csv文件
         End If
@@ -518,7 +518,7 @@ ErrH:
             strSQL = " Select  a.FNUMBER"
             Dim I As Integer
             For I = 0 To TmpData.Rows.Count - 1
-                strSQL = strSQL & "  , CASE WHEN c." & CommLib.clsComm.xFormat(TmpData.Rows(I).Item(0), CommLib.clsComm.iDataFormat.eString) & "='0' THEN NULL ELSE c." & CommLib.clsComm.xFormat(TmpData.Rows(I).Item(0), CommLib.clsComm.iDataFormat.eString) & " END "
+                strSQL = strSQL & "  , CASE WHEN c." & CommLib.clsComm.xFormat(TmpData.Rows(I).Item(0), CommLib.clsComm.iDataFormat.iString) & "='0' THEN NULL ELSE c." & CommLib.clsComm.xFormat(TmpData.Rows(I).Item(0), CommLib.clsComm.iDataFormat.iString) & " END "
             Next
 
             strSQL = strSQL & "  ,sum(b.FBEGINBALANCE) * a.FDC "
@@ -536,7 +536,7 @@ ErrH:
             strSQL = strSQL & "  GROUP BY a.FNUMBER,a.FDC "
 
             For I = 0 To TmpData.Rows.Count - 1
-                strSQL = strSQL & "  ,c." & CommLib.clsComm.xFormat(TmpData.Rows(I).Item(0), CommLib.clsComm.iDataFormat.eString) & " "
+                strSQL = strSQL & "  ,c." & CommLib.clsComm.xFormat(TmpData.Rows(I).Item(0), CommLib.clsComm.iDataFormat.iString) & " "
             Next
 
             strSQL = strSQL & "  UNION ALL "
@@ -561,7 +561,7 @@ ErrH:
             Next
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eGLBal, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount,
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount,
                                     "") Then
             GoTo ErrH ' 将查询结果导出到csv文件
         End If
@@ -589,7 +589,7 @@ ErrH:
 
         Dim I As Integer
         For I = 0 To TmpData.Rows.Count - 1
-            strSQL = strSQL & "  , CASE WHEN e." & CommLib.clsComm.xFormat(TmpData.Rows(I).Item(0), CommLib.clsComm.iDataFormat.eString) & "='0' THEN NULL ELSE e." & CommLib.clsComm.xFormat(TmpData.Rows(I).Item(0), CommLib.clsComm.iDataFormat.eString) & " END "
+            strSQL = strSQL & "  , CASE WHEN e." & CommLib.clsComm.xFormat(TmpData.Rows(I).Item(0), CommLib.clsComm.iDataFormat.iString) & "='0' THEN NULL ELSE e." & CommLib.clsComm.xFormat(TmpData.Rows(I).Item(0), CommLib.clsComm.iDataFormat.iString) & " END "
         Next
 
         strSQL = strSQL & " ,a.FEXPLANATION"
@@ -613,7 +613,7 @@ ErrH:
         strSQL = strSQL & "  and b.FINVALID=0 "
         strSQL = strSQL & "  order by 3,4,5,2 "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eGLVoucher, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount,
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount,
                                     "") Then
             GoTo ErrH ' 将查询结果导出到csv文件
         End If
@@ -666,11 +666,11 @@ ErrH:
 
         If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then '判断帐套数据库是SQL SERVER 还是 ACCESS
             fn_TBName = sTableName
-        ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle8i Then
+        ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             fn_TBName = mDBName & "." & sTableName
         ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_MySql Then
             fn_TBName = sTableName
-        ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQL Then
+        ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             fn_TBName = mDBName & ".dbo." & sTableName
         End If
 

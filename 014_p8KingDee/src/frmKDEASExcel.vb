@@ -67,11 +67,11 @@ Public Class frmKDEASExcel
         MyBase.OnP8Start(Nothing)
 
         '开启文件选择功能
-        mFormInfo.eCollectType = clsComm.eCollectType.ecGLVch
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
 
         '用户可选择帐务类型的输出项
-        mFormInfo.IntArrExportInfo = {eExportInfo.eAccount}
-        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.ecKingDEEAS_Excel}
+        mFormInfo.IntArrExportInfo = {eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eDB_Excel}
 
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.xls;*.xlsx"
@@ -230,8 +230,8 @@ L0:
                 MsgBox("财务软件年度信息丢失!", MsgBoxStyle.Critical)
             Else
                 ' Only the first row of the union result supplies the start and current year.
-                iUse_Year = xFormat(oRs.Rows(0).Item(0), clsComm.iDataFormat.ftNumberNoFormat)
-                iCur_Year = xFormat(oRs.Rows(0).Item(1), clsComm.iDataFormat.ftNumberNoFormat)
+                iUse_Year = xFormat(oRs.Rows(0).Item(0), clsComm.iDataFormat.iInteger)
+                iCur_Year = xFormat(oRs.Rows(0).Item(1), clsComm.iDataFormat.iInteger)
                 oRs = Nothing
             End If
         Else
@@ -324,7 +324,7 @@ L0:
 
         If Trim(sFile) = "" Then Exit Sub
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.ecByDataFile Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             '帐套信息导入.20081109
             tb = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
@@ -429,7 +429,7 @@ L0:
         If OnCheckInput() = False Then Exit Function
         ' The progress object has to exist before GetNode, because every export step reports to
         ' pAvi and checks it for cancel.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ptBig, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim mStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(mStep.OnGetSetp)
@@ -455,43 +455,43 @@ L0:
         pAvi.xSetTipText("正在创建主文件...")
         ' Four-digit year followed by sID padded to three digits; sID "001" adds "001" after the
         ' year.
-        m_Table = Format(CurYear, "0000") & Format(xFormat(sID, iDataFormat.ftNumberNoFormat), "000")
+        m_Table = Format(CurYear, "0000") & Format(xFormat(sID, iDataFormat.iInteger), "000")
 
         ' The period count is inclusive: periods 3 to 6 give 4.
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) Then Exit Function
 
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(eExportInfo.eAccount) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             '帐务 ;认为此时所有数据已经完成
             Dim bolTemp As Boolean
             ' Exports run in this order: periods, accounts, balances, vouchers. The balance step
             ' depends on indexYear set during the account step.
-            bolTemp = CheckExportFile(clsExportTran.eExportFileType.eTable_Period_Info)
+            bolTemp = CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)
             If bolTemp Then
                 OnTranPeriod()
             End If
 
-            bolTemp = CheckExportFile(clsExportTran.eExportFileType.eTable_AGw_Project_Type_Info)
+            bolTemp = CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)
             If bolTemp Then
             End If
 
-            bolTemp = CheckExportFile(clsExportTran.eExportFileType.eTable_Project_Info)
+            bolTemp = CheckExportFile(clsExportTran.eExportFileType.iExportProject)
 
             If bolTemp Then
             End If
 
-            bolTemp = CheckExportFile(clsExportTran.eExportFileType.eTable_Account_Info)
+            bolTemp = CheckExportFile(clsExportTran.eExportFileType.iExportAccount)
             If bolTemp Then
                 OnTranAccount()
             End If
 
-            bolTemp = CheckExportFile(clsExportTran.eExportFileType.eTable_GL_Bal_Info)
+            bolTemp = CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)
             If bolTemp Then
                 OnTranGLBal()
             End If
 
-            bolTemp = CheckExportFile(clsExportTran.eExportFileType.eTable_GL_Voucher_Info)
+            bolTemp = CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)
             If bolTemp Then
                 OnTranGLVoucher()
             End If
@@ -508,7 +508,7 @@ L0:
         OnTranPeriod = False
 
         ' The period table is written for 12 periods of CurYear, whatever range was selected.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.ptSelectPeriod, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Return False
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -525,7 +525,7 @@ L0:
         strSQL = ""
         '导出项目分组
         '-----<导入所有项目类型
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eTable_AGw_Project_Type_Info, mFormInfo.MyP8Client, strSQL, pAvi, False) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSQL, pAvi, False) Then Exit Function
         '----->
         If pAvi.xStoped Then Return False
         pAvi.xAddStep()
@@ -541,7 +541,7 @@ L0:
         strSQL = ""
         '导出项目
         '-----<导入所有项目类型
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eTable_Project_Info, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount) Then Exit Function
         '----->
         '----->
         If pAvi.xStoped Then Return False
@@ -774,7 +774,7 @@ L0:
 
         ' No account rows means Nothing is passed to the export instead of an empty dictionary.
         If rc("rowCount") = 0 Then rc = Nothing
-        If Not mExportClass.xExport_ToFile2(sExportPath, clsExportTran.eExportFileType.eTable_Account_Info, mFormInfo.MyP8Client, rc, pAvi, False, 0) Then Exit Function
+        If Not mExportClass.xExport_ToFile2(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, rc, pAvi, False, 0) Then Exit Function
         If pAvi.xStoped Then Return False
         pAvi.xAddStep()
 
@@ -810,7 +810,7 @@ L0:
             For iFiles = BegPeriod To EndPeriod
                 sql = ""
 
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eTable_GL_Bal_Info, mFormInfo.MyP8Client, sql, pAvi, iFiles > BegPeriod) Then Return bolSuccessed
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, iFiles > BegPeriod) Then Return bolSuccessed
 
                 '----------------------
                 If pAvi.xStoped Then Return bolSuccessed
@@ -973,7 +973,7 @@ L0:
 
             ' The balance export is skipped entirely when no rows were found.
             If rc("rowCount") > 0 Then
-                If Not mExportClass.xExport_ToFile2(sExportPath, clsExportTran.eExportFileType.eTable_GL_Bal_Info, mFormInfo.MyP8Client, rc, pAvi, False, iMaxProjectCount) Then Return bolSuccessed
+                If Not mExportClass.xExport_ToFile2(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, rc, pAvi, False, iMaxProjectCount) Then Return bolSuccessed
             End If
 
             If pAvi.xStoped Then Return bolSuccessed
@@ -1175,7 +1175,7 @@ L0:
                                 '解决每行有借贷方，每个凭证分录大于5000的情况
                                 If rc("rowCount") >= 5000 Then
                                     '' 提交会计凭证数据
-                                    If Not mExportClass.xExport_ToFile2(sExportPath, clsExportTran.eExportFileType.eTable_GL_Voucher_Info, mFormInfo.MyP8Client, rc, pAvi, True, iMaxProjectCount) Then Return bolSuccessed
+                                    If Not mExportClass.xExport_ToFile2(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, rc, pAvi, True, iMaxProjectCount) Then Return bolSuccessed
                                     rc = Nothing
                                     rc = New Dictionary(Of String, Object)
                                     rc("rowCount") = 0
@@ -1217,7 +1217,7 @@ L0:
                 ' here.
                 If rc("rowCount") > 0 Then
                     '' 提交会计凭证数据
-                    If Not mExportClass.xExport_ToFile2(sExportPath, clsExportTran.eExportFileType.eTable_GL_Voucher_Info, mFormInfo.MyP8Client, rc, pAvi, True, iMaxProjectCount) Then Return bolSuccessed
+                    If Not mExportClass.xExport_ToFile2(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, rc, pAvi, True, iMaxProjectCount) Then Return bolSuccessed
                 End If
 
                 If pAvi.xStoped Then Return bolSuccessed
@@ -1276,7 +1276,7 @@ nextLoop:
             Me.m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "" & filePath & fileRaw & "", , , , , , , , "Extended Properties='Excel " & dictSet("xlsVersion") & ";HDR=NO;IMEX=1'")
             ' A new client is created per file, so m_P8Client is left bound to the last scanned
             ' file. Later methods reuse it and set their own connection strings.
-            m_P8Client = New P8Client(DBExpand.eDataBaseType.ecKingDEEAS_Excel)
+            m_P8Client = New P8Client(DBExpand.eDataBaseType.eDB_Excel)
             m_P8Client.ConnectionString = m_sConn
             tb = CommLib.DBExpand.xSQL_GetTables(m_P8Client)
             rowCountServer = tb.Rows.Count

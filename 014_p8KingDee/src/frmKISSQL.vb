@@ -7,7 +7,6 @@ Imports CommLib.DBExpand
 Imports CommLib.ModPub
 Imports p8Form
 Imports p8Form.frmP8Form
-Imports p8Form.clsForm
 Imports SysProg
 Imports SysProg.SysProgress
 Imports SysProg.AsyncHelper
@@ -102,13 +101,13 @@ Handler:
         ' 父类调用
         MyBase.OnP8Start(Nothing)
         ' mFormInfo is filled between the two base calls, and only the second call receives it.
-        mFormInfo.eCollectType = eCollectType.Export
+        mFormInfo.eCollectType = eCollectType.DataBase
 
-        mFormInfo.IntArrDataBaseType = New Integer() {CType(eDataBaseType.Type_SQL, Integer)}
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.GL, clsComm.eExportInfo.IC}
+        mFormInfo.IntArrDataBaseType = New Integer() {CType(eDataBaseType.eDB_SQLServer, Integer)}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin, clsComm.eExportInfo.iExportInfo_Inv}
 
         ' 赋值
-        m_DataBaseType = eDataBaseType.Type_SQL
+        m_DataBaseType = eDataBaseType.eDB_SQLServer
 
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -183,7 +182,7 @@ Handler:
         Dim dtResult As System.Data.DataTable = Nothing
         OnLoadDB = Nothing
         ' Only databases that contain T_CC_StockBill are listed.
-        alFindDB = CommLib.DBExpand.xSQL_FindDB(eDataBaseType.Type_SQL, mFormInfo.MyP8Client, "T_CC_StockBill", 0)
+        alFindDB = CommLib.DBExpand.xSQL_FindDB(eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "T_CC_StockBill", 0)
         ' When none is found, the message shows, the Item(0) access below raises, and Handler
         ' shows a second message and returns Nothing.
         If alFindDB.Count = 0 Then
@@ -328,9 +327,9 @@ Handler:
         Dim iBegPeriod As Integer
         Dim iPeriodCount As Integer
         Dim arrPeriodOut As New ArrayList
-        iPeriodCount = xFormat(OnGetKingDeeOption(m_Curdbname, "GL", "PeriodCount"), iDataFormat.IsInt, 0, 0)
-        Dim iStartYear As Integer = xFormat(OnGetKingDeeOption(m_Curdbname, "GL", "StartYear"), iDataFormat.IsInt, 0, 0)
-        iBegPeriod = xFormat(OnGetKingDeeOption(m_Curdbname, "GL", "StartPeriod"), iDataFormat.IsInt, 0, 0)
+        iPeriodCount = xFormat(OnGetKingDeeOption(m_Curdbname, "GL", "PeriodCount"), iDataFormat.iInteger, 0, 0)
+        Dim iStartYear As Integer = xFormat(OnGetKingDeeOption(m_Curdbname, "GL", "StartYear"), iDataFormat.iInteger, 0, 0)
+        iBegPeriod = xFormat(OnGetKingDeeOption(m_Curdbname, "GL", "StartPeriod"), iDataFormat.iInteger, 0, 0)
         ' A missing or non-positive period count is taken as 12.
         If iPeriodCount <= 0 Then iPeriodCount = 12
         If iStartYear <= 0 Then iStartYear = mFormInfo.iBegYear
@@ -385,9 +384,9 @@ Handler:
         Dim StartYear As Integer
 
         '接下来要读金蝶系统选项
-        MaxPeriod = CInt(xFormat(OnGetKingDeeOption(m_Curdbname, "GL", "PeriodCount"), clsComm.iDataFormat.IsInt, 0, 0))
-        StartYear = CInt(xFormat(OnGetKingDeeOption(m_Curdbname, "GL", "StartYear"), clsComm.iDataFormat.IsInt, 0, 0))
-        StartPeriod = CInt(xFormat(OnGetKingDeeOption(m_Curdbname, "GL", "StartPeriod"), clsComm.iDataFormat.IsInt, 0, 0))
+        MaxPeriod = CInt(xFormat(OnGetKingDeeOption(m_Curdbname, "GL", "PeriodCount"), clsComm.iDataFormat.iInteger, 0, 0))
+        StartYear = CInt(xFormat(OnGetKingDeeOption(m_Curdbname, "GL", "StartYear"), clsComm.iDataFormat.iInteger, 0, 0))
+        StartPeriod = CInt(xFormat(OnGetKingDeeOption(m_Curdbname, "GL", "StartPeriod"), clsComm.iDataFormat.iInteger, 0, 0))
         If MaxPeriod <= 0 Then MaxPeriod = 12
         If StartYear <= 0 Then StartYear = TmpYear
 
@@ -425,7 +424,7 @@ Handler:
 
         ' Each run gets a new helper with its own handlers. It is stored in mFormInfo so the
         ' export steps report progress to it.
-        TranPgr = New AsyncHelper(Me, FormStyle.FromLeft, AviType.smoothslide)
+        TranPgr = New AsyncHelper(Me, FormStyle.iLeft_Right Or FormStyle.iShowTime Or FormStyle.iShowProg Or FormStyle.iShowStop Or FormStyle.iShowStep, AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(ProgStepManage.GetStep(Me), 0)
@@ -514,14 +513,14 @@ Handler:
         Dim YearDifference As Integer
         On Error GoTo Handler
         InitData = False
-        PeriodCount = xFormat(OnGetKingDeeOption(m_Curdbname, "GL", "PeriodCount"), clsComm.iDataFormat.IsInt, 0, 0)
-        strDate = xFormat(OnGetKingDeeOption(m_Curdbname, "GL", "PeriodDates"), clsComm.iDataFormat.IsString, Nothing, 0)
+        PeriodCount = xFormat(OnGetKingDeeOption(m_Curdbname, "GL", "PeriodCount"), clsComm.iDataFormat.iInteger, 0, 0)
+        strDate = xFormat(OnGetKingDeeOption(m_Curdbname, "GL", "PeriodDates"), clsComm.iDataFormat.iString, Nothing, 0)
         If PeriodCount <= 0 Then PeriodCount = 12
         ' ReDim with PeriodCount gives PeriodCount + 1 slots. The extra slot holds the start of
         ' the next year so that the last period has an end date.
         ReDim m_vBegDate(PeriodCount)
 
-        YearDifference = xFormat(OnGetKingDeeOption(m_Curdbname, "GL", "YearDifference"), clsComm.iDataFormat.IsInt, Nothing, 0)
+        YearDifference = xFormat(OnGetKingDeeOption(m_Curdbname, "GL", "YearDifference"), clsComm.iDataFormat.iInteger, Nothing, 0)
         '接下来要生成会计期间
         For idx = 0 To PeriodCount - 1
             ' YearDifference moves the ledger year back to the calendar year of the first period
@@ -539,12 +538,12 @@ Handler:
         ' day before the year repeats.
         m_vBegDate(PeriodCount) = DateAdd("yyyy", 1, m_vBegDate(0))
         '接下来再生成开始日期、结束日期
-        sBegDate = xFormat(m_vBegDate(BegPeriod - 1), clsComm.iDataFormat.IsDate, Nothing, 0)
+        sBegDate = xFormat(m_vBegDate(BegPeriod - 1), clsComm.iDataFormat.iDate, Nothing, 0)
         ' BegPeriod is 1-based, so its start is at index BegPeriod - 1, and the end of EndPeriod
         ' is the day before the next start. With BegPeriod 1 and EndPeriod 3, the range runs from
         ' m_vBegDate(0) to m_vBegDate(3) minus one day. Both values must lie within 1..PeriodCount
         ' or the index fails into Handler.
-        sEndDate = xFormat(m_vBegDate(EndPeriod).AddDays(-1), clsComm.iDataFormat.IsDate, Nothing, 0)
+        sEndDate = xFormat(m_vBegDate(EndPeriod).AddDays(-1), clsComm.iDataFormat.iDate, Nothing, 0)
         '接下来生成核算项目类别
         Return OnGetProjectType(vProject, iProjectCount)
 ' Any error is logged to mPath and returns False, and OnMyTranProc then stops before the define
@@ -606,7 +605,7 @@ Handler:
         strSql += " And FType=1 "
         strSql += " ORDER BY 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.IsProject, mFormInfo.MyP8Client, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, _
             strSql, TranPgr, , 1) Then Exit Function
         ' A stop request after the file is written makes the step return False, which ends the
         ' run.
@@ -635,7 +634,7 @@ Handler:
         strSql += " and c.FType=1"
         strSql += " and ((t.FLevel>1 and t.FParentID <>0) or (t.FLevel=1 and t.FParentID =0))"
         strSql += " order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.IsXMMX, mFormInfo.MyP8Client, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, _
             strSql, TranPgr, , 1) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -675,7 +674,7 @@ Handler:
         ' null.
         strSql += " LEFT JOIN t_ItemDetail d ON d.fDetailID=a.FDetailID "
         strSql += " ORDER BY fNumber"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.IsKMYE, mFormInfo.MyP8Client, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, _
                                            strSql, TranPgr, , iProjectCount) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -733,7 +732,7 @@ Handler:
             strSql += " ) b " + vbCr
             strSql += " group by FNumber,FPeriod " + vbCr
             strSql += " order by 1,2"
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.IsGLBal, mFormInfo.MyP8Client, _
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, _
                  strSql, TranPgr, , 1) Then Exit Function
         Else
             strSql = "select FNumber"
@@ -801,7 +800,7 @@ Handler:
             For idx = 1 To iProjectCount
                 strSql += ", " + (1 + idx).ToString
             Next
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.IsGLBal, mFormInfo.MyP8Client, _
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, _
               strSql, TranPgr, , iProjectCount) Then Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -857,7 +856,7 @@ Handler:
         ' Entries stay grouped by voucher and in entry order.
         strSql = strSql + " ORDER BY e.FVoucherID, e.FEntryID"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.IsGLVch, mFormInfo.MyP8Client, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, _
             strSql, TranPgr, , iProjectCount) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -880,7 +879,7 @@ Handler:
         strSql = strSql & " Where FItemClassID=4 and fItemID<>0 and fDetail=0  and FDeleted=0 "
         strSql = strSql & " Order by fNumber"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.IsICSort, mFormInfo.MyP8Client, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICCate, mFormInfo.MyP8Client, _
                 strSql, TranPgr, , 1) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -895,7 +894,7 @@ Handler:
         OnTranICType = False
 
         strSql = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.IsICMix, mFormInfo.MyP8Client, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICType, mFormInfo.MyP8Client, _
             strSql, TranPgr, , 1) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -927,7 +926,7 @@ Handler:
         strSql = strSql & "  left join t_MeasureUnit on t_ICItem.fUnitID = t_MeasureUnit.FMeasureUnitID "
         strSql = strSql & "  left join t_Item on t_ICItem.fParentID =t_Item.fItemID"
         strSql = strSql & " Order by t_ICItem.fNumber"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.IsICItem, mFormInfo.MyP8Client, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICItem, mFormInfo.MyP8Client, _
                strSql, TranPgr, , 1) Then Exit Function
 
         If TranPgr.Stoped Then Exit Function
@@ -946,7 +945,7 @@ Handler:
         strSql = strSql & " FROM t_Stock"
         strSql = strSql & " where FDeleted=0 "
         strSql = strSql & " Order by fNumber "
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.IsICStock, mFormInfo.MyP8Client, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICStock, mFormInfo.MyP8Client, _
             strSql, TranPgr, , 1) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -971,7 +970,7 @@ Handler:
         strSql = strSql & " else 2 end"
         strSql = strSql & " from ICClassType "
         strSql = strSql & " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.IsICBusTyp, mFormInfo.MyP8Client, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICBussType, mFormInfo.MyP8Client, _
             strSql, TranPgr, , 1) Then Exit Function
         If TranPgr.Stoped Then Exit Function
 
@@ -1023,7 +1022,7 @@ Handler:
         strSql = strSql & " GROUP BY b.FPeriod,i.FNumber "
         strSql = strSql & " ORDER BY 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.IsICBal, mFormInfo.MyP8Client, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICBal, mFormInfo.MyP8Client, _
             strSql, TranPgr, , 1) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1080,7 +1079,7 @@ Handler:
         strSql = strSql & " where year(tSB.Fdate)=" + CurYear.ToString
         strSql = strSql & " and month(tSB.Fdate) between " & BegPeriod & " and " & EndPeriod
         strSql = strSql & " order by tSB.FID, tSBE.FEntryID"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.IsICList, mFormInfo.MyP8Client, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICList, mFormInfo.MyP8Client, _
             strSql, TranPgr, , 1) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1133,7 +1132,7 @@ Handler:
         ' class type name matches exactly.
         strSql = strSql & " and rtrim(ICCT.FName_CHS)='购货单' "
         strSql = strSql & " order by tSB.FID, tSBE.FEntryID"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.IsCGD, mFormInfo.MyP8Client, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportIC_Buy, mFormInfo.MyP8Client, _
             strSql, TranPgr, , 1) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1181,7 +1180,7 @@ Handler:
         ' Keeps only bills whose trimmed class type name matches the sales bill name exactly.
         strSql = strSql & " and rtrim(ICCT.FName_CHS)='销售单' "
         strSql = strSql & " order by tSB.FID, tSBE.FEntryID"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.IsXSD, mFormInfo.MyP8Client, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportIC_Sale, mFormInfo.MyP8Client, _
             strSql, TranPgr, , 1) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1198,7 +1197,7 @@ Handler:
         If TranPgr.Stoped Then Exit Function
 
         ' lPeriodCount comes from InitData, so this step must run after it.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Monthly, lPeriodCount, 0, _
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, lPeriodCount, 0, _
                                           CurYear, TranPgr, mFormInfo.MyP8Client) Then Exit Function
         TranPgr.AddStep()
 
@@ -1227,7 +1226,7 @@ Handler:
         BegPeriod = Me.iBegPeriod
         EndPeriod = Me.iEndPeriod
         sExportPath = sTmpExportPath
-        m_DataBaseType = eDataBaseType.Type_SQL
+        m_DataBaseType = eDataBaseType.eDB_SQLServer
 
         iExportInfo = mArrExportInfo
         '-----------------------------------------------------
@@ -1254,66 +1253,66 @@ Handler:
         TranPgr.AddStep()
         '-----------------------------------------------------
 
-        If iExportInfo.Contains(clsComm.eExportInfo.GL) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             ' Each step runs only if its file type is selected. A step that returns False,
             ' including after a stop in the progress window, jumps to LOOPEnd and skips all later
             ' steps in both groups.
-            If CheckExportFile(eExportFileType.IsPeriod) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 If Not OnTranPeriod() Then GoTo LOOPEnd
             End If
-            If CheckExportFile(eExportFileType.IsProject) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 If Not OnTranProjectType() Then GoTo LOOPEnd
             End If
 
-            If CheckExportFile(eExportFileType.IsXMMX) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 If Not OnTranProject() Then GoTo LOOPEnd
             End If
 
-            If CheckExportFile(eExportFileType.IsKMYE) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 If Not OnTranAccount() Then GoTo LOOPEnd
             End If
 
-            If CheckExportFile(eExportFileType.IsGLBal) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 If Not OnTranGLBal() Then GoTo LOOPEnd
             End If
 
-            If CheckExportFile(eExportFileType.IsGLVch) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 If Not OnTranGLVoucher() Then GoTo LOOPEnd
             End If
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.IC) Then
-            If CheckExportFile(eExportFileType.IsICSort) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
+            If CheckExportFile(eExportFileType.iExportICCate) Then
                 If Not OnTranICCate() Then GoTo LOOPEnd
             End If
-            If CheckExportFile(eExportFileType.IsICMix) Then
+            If CheckExportFile(eExportFileType.iExportICType) Then
                 If Not OnTranICType() Then GoTo LOOPEnd
             End If
 
-            If CheckExportFile(eExportFileType.IsICItem) Then
+            If CheckExportFile(eExportFileType.iExportICItem) Then
                 If Not OnTranICItem() Then GoTo LOOPEnd
             End If
 
-            If CheckExportFile(eExportFileType.IsICStock) Then
+            If CheckExportFile(eExportFileType.iExportICStock) Then
                 If Not OnTranICStock() Then GoTo LOOPEnd
             End If
 
-            If CheckExportFile(eExportFileType.IsICBusTyp) Then
+            If CheckExportFile(eExportFileType.iExportICBussType) Then
                 If Not OnTranICBussType() Then GoTo LOOPEnd
             End If
 
-            If CheckExportFile(eExportFileType.IsICBal) Then
+            If CheckExportFile(eExportFileType.iExportICBal) Then
                 If Not OnTranICBal() Then GoTo LOOPEnd
             End If
 
-            If CheckExportFile(eExportFileType.IsICList) Then
+            If CheckExportFile(eExportFileType.iExportICList) Then
                 If Not OnTranICList() Then GoTo LOOPEnd
             End If
 
-            If CheckExportFile(eExportFileType.IsCGD) Then
+            If CheckExportFile(eExportFileType.iExportIC_Buy) Then
                 If Not OnTranIC_Buy() Then GoTo LOOPEnd
             End If
-            If CheckExportFile(eExportFileType.IsXSD) Then
+            If CheckExportFile(eExportFileType.iExportIC_Sale) Then
                 If Not OnTranIC_Sale() Then GoTo LOOPEnd
             End If
         End If
@@ -1351,15 +1350,15 @@ LOOPEnd:
         For tmpIdx = 0 To lPeriodCount - 1
             pRow = pTable.NewRow
             pRow.Item("fPeriod") = tmpIdx + 1
-            pRow.Item("fBegDate") = xFormat(vBegDate(tmpIdx), clsComm.iDataFormat.IsDate, Nothing, 0)
-            pRow.Item("fEndDate") = xFormat(vBegDate(tmpIdx + 1).AddDays(-1), clsComm.iDataFormat.IsDate, Nothing, 0)
+            pRow.Item("fBegDate") = xFormat(vBegDate(tmpIdx), clsComm.iDataFormat.iDate, Nothing, 0)
+            pRow.Item("fEndDate") = xFormat(vBegDate(tmpIdx + 1).AddDays(-1), clsComm.iDataFormat.iDate, Nothing, 0)
             ' 添加到表中
             pTable.Rows.Add(pRow)
         Next tmpIdx
         FileDataSet.Tables.Add(pTable)
         Dim sFile As String = IO.Path.GetTempFileName
         FileDataSet.WriteXml(sFile, XmlWriteMode.WriteSchema)
-        bolResult = mExportClass.xExport_ToFile(sPath, eExportFileType.IsPeriod, mFormInfo.MyP8Client, sFile, objAvi)
+        bolResult = mExportClass.xExport_ToFile(sPath, eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sFile, objAvi)
         IO.File.Delete(sFile)
         Return bolResult
     End Function
@@ -1449,7 +1448,7 @@ Handler:
 
         If IsNothing(RdrTemp) OrElse RdrTemp.Rows.Count = 0 Then Return Nothing
         If Not IsDBNull(RdrTemp.Rows(0).Item("fValue")) Then
-            Return xFormat(RdrTemp.Rows(0).Item("fValue"), iDataFormat.IsString, Nothing, 0)
+            Return xFormat(RdrTemp.Rows(0).Item("fValue"), iDataFormat.iString, Nothing, 0)
         End If
         Exit Function
 Handler:
@@ -1468,11 +1467,11 @@ Handler:
 
         '选择-帐套
         mIsKdSvrMgrFinded = False
-        accCtlAccessConn = New CommLib.P8Client(eDataBaseType.Type_Access)
+        accCtlAccessConn = New CommLib.P8Client(eDataBaseType.eDB_Access)
         AcctCtlFilePath = Environment.GetFolderPath(Environment.SpecialFolder.System) + "\KDCom\AcctCtl.dat"
         If IO.File.Exists(AcctCtlFilePath) Then
             AcctCtlConnStr = _
-                xGetConntionString(ConfigData, eDataBaseType.Type_Access, AcctCtlFilePath, AcctCtlFilePath, , , "ACCTCTL_USER", "ACCTCTL_PASSWORD", , , )
+                xGetConntionString(ConfigData, eDataBaseType.eDB_Access, AcctCtlFilePath, AcctCtlFilePath, , , "ACCTCTL_USER", "ACCTCTL_PASSWORD", , , )
 
             strSql = "SELECT fAcctNumber"
             strSql += ",fAcctNumber + '(' + FAcctName + ')'"

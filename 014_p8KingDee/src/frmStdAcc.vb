@@ -13,6 +13,7 @@ Public Class frmStdAcc
     Dim lDays As Integer '每期天数
     Dim CurYear, BegPeriod, EndPeriod As Integer
     Dim iExportInfo As ArrayList
+    Private Const gsAt As String = "@" '名称与版本之间的分隔符(App 列表把 @ 显示为换行)
 
     Public Sub New()
         CurYear = iCurYear
@@ -27,9 +28,9 @@ Public Class frmStdAcc
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         ' The base start-up is run once with Nothing, then again after mFormInfo is filled in.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.Standard
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.Asset, clsComm.eExportInfo.Basic, clsComm.eExportInfo.Wage, clsComm.eExportInfo.Inventory}
-        mFormInfo.IntArrDataBaseType = New Integer() {clsComm.eDataBaseType.Acc}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_FA, clsComm.eExportInfo.iExportInfo_Fin, clsComm.eExportInfo.iExportInfo_Wag, clsComm.eExportInfo.iExportInfo_Inv}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.AcctUsePath = False '账套文件名不缀加路径
         mFormInfo.AcctFile = "KdAisMng.KAM"
         mFormInfo.AcctFileCaption = "金蝶帐套文件 (KdAisMng.KAM)"
@@ -186,34 +187,34 @@ L0:
         Dim oStepValue As Integer
         Dim ArrTmp As New ArrayList
         Dim iInfo As ArrayList = mArrExportInfo
-        If iInfo.Contains(clsComm.eExportInfo.Basic) Then
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.GLPeriod))
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.GLCls))
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.GLObj))
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.GLAcct))
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.GLBal))
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.GLVch))
+        If iInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportPeriod))
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportProjectType))
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportProject))
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportAccount))
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportGLBal))
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportGLVoucher))
         End If
-        If iInfo.Contains(clsComm.eExportInfo.Inventory) Then
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.ICCate))
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.ICType))
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.ICItem))
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.ICStock))
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.ICBussType))
+        If iInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportICCate))
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportICType))
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportICItem))
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportICStock))
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportICBussType))
 
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.ICBal))
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.ICVch))
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.IC_Buy))
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.IC_Sale))
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportICBal))
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportICList))
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportIC_Buy))
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportIC_Sale))
         End If
-        If iInfo.Contains(clsComm.eExportInfo.Wage) Then
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.Wage))
+        If iInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag) Then
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportWage))
         End If
-        If iInfo.Contains(clsComm.eExportInfo.Asset) Then
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.FA_Cate))
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.FA_Card))
+        If iInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportFA_Cate))
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportFA_Card))
 
-            ArrTmp.Add(Val(clsExportTran.eExportFileType.FA_Depreciation))
+            ArrTmp.Add(Val(clsExportTran.eExportFileType.iExportFA_Depreciation))
         End If
         oStepValue = ArrTmp.Count
         For i As Integer = 0 To ArrTmp.Count - 1
@@ -315,17 +316,17 @@ L0:
             iMonth1 = iMonth1 + arrRet(0)
             iMonth2 = iMonth2 + arrRet(1)
         Next
-        If m_CurCollectFormat = clsMenu.eCollectFormat.ByMonth Then
+        If m_CurCollectFormat = clsMenu.eCollectFormat.Month Then
             xStep = xStep * iMonth1
-        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.BySeason Then
+        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.Quarter Then
             xStep = xStep * iMonth2
-        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.ByYear Then
+        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.Year Then
             ' With an empty year range j is 0, and the multiplier is skipped rather than zeroing
             ' the total.
             If j <> 0 Then
                 xStep = xStep * j
             End If
-        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.ByAll Then
+        ElseIf m_CurCollectFormat = clsMenu.eCollectFormat.Period Then
             xStep = xStep * 1
         End If
 
@@ -346,7 +347,7 @@ L0:
         ' function returns.
         EnableTranStatus(False)
 
-        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.Gradient, SysProgress.AviType.CopyFile)
+        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.iLeft_Right Or SysProgress.FormStyle.iShowTime Or SysProgress.FormStyle.iShowProg Or SysProgress.FormStyle.iShowStop Or SysProgress.FormStyle.iShowStep, SysProgress.AviType.iCopy)
 
         AddHandler TranPgr.DoWork, New DoWorkEventHandler(AddressOf WorkProc)
         AddHandler TranPgr.RunWorkerCompleted, New RunWorkerCompletedEventHandler(AddressOf CompleteProc)
@@ -408,7 +409,7 @@ L0:
             Exit Sub
         Else
             m_sFile = CStr(sFile)
-            If mFormInfo.eCollectStyle = clsComm.eCollectStyle.AutoCollect Then
+            If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
                 sTmp = "SELECT FAisNo"
                 sTmp = sTmp & ",FAisName + '(' + CStr(FAisYear) + ')'"
                 sTmp = sTmp & ",FAisYear,FAisName,FFullPath "
@@ -496,9 +497,9 @@ L0:
         End If
         '如果使用了供应链则显示所有的导出内容
         If OnExistIC() Then
-            mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.Asset, clsComm.eExportInfo.Basic, clsComm.eExportInfo.Wage, clsComm.eExportInfo.Inventory}
+            mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_FA, clsComm.eExportInfo.iExportInfo_Fin, clsComm.eExportInfo.iExportInfo_Wag, clsComm.eExportInfo.iExportInfo_Inv}
         Else
-            mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.Asset, clsComm.eExportInfo.Basic, clsComm.eExportInfo.Wage}
+            mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_FA, clsComm.eExportInfo.iExportInfo_Fin, clsComm.eExportInfo.iExportInfo_Wag}
         End If
 
         Call MyBase.initChkExportInfo(mFormInfo.IntArrExportInfo)
@@ -563,7 +564,7 @@ L0:
         ' Period scheme from GLPref.FPeriodByMonth. 1 means periods defined row by row in
         ' GLPeriod, -1 means twelve calendar months, and anything else means fixed-length periods
         ' counted in days.
-        Select Case clsComm.xFormat(OnGetKingDeeOption("FPeriodByMonth"), clsComm.iDataFormat.Int32, 0)
+        Select Case clsComm.xFormat(OnGetKingDeeOption("FPeriodByMonth"), clsComm.iDataFormat.iInteger, 0)
             Case 1 '期间重新计算
                 sTmp = "Select fPeriod"
                 sTmp = sTmp & ",fStartDate"
@@ -574,15 +575,15 @@ L0:
                 sTmp = sTmp & " and (not fStartDate is null)"
                 sTmp = sTmp & " and (not fEndDate is null) "
                 sTmp = sTmp & " Order by fPeriod"
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLPeriod, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
             Case -1 '自然期间
                 lPeriodCount = 12
-                If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Month, lPeriodCount, lDays, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then Exit Function
+                If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, lPeriodCount, lDays, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then Exit Function
             Case Else '根据起用年度自然顺延
-                lDays = clsComm.xFormat(OnGetKingDeeOption("FDaysPerPeriod"), clsComm.iDataFormat.Int32, 0)
+                lDays = clsComm.xFormat(OnGetKingDeeOption("FDaysPerPeriod"), clsComm.iDataFormat.iInteger, 0)
                 ' A missing or non-positive day count falls back to 25 days per period.
                 If lDays <= 0 Then lDays = 25
-                If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Day, lPeriodCount, lDays, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then Exit Function
+                If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodDay, lPeriodCount, lDays, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then Exit Function
         End Select
 
         ' Stoped is checked after the file is written. A stop request ends the batch through the
@@ -602,7 +603,7 @@ L0:
         sTmp = sTmp & " FROM GLCls "
         sTmp = sTmp & " Where FClsID>0 "
         sTmp = sTmp & " ORDER BY 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLCls, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
         Call TranPgr.AddStep()
@@ -625,7 +626,7 @@ L0:
         ' '*' is the placeholder object ID, so it is left out of the object list.
         sTmp = sTmp & " and FObjID <> '*'"
         sTmp = sTmp & " order by 1,2"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLObj, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
         Call TranPgr.AddStep()
@@ -647,7 +648,7 @@ L0:
         sTmp = sTmp & ",fClsID"
         sTmp = sTmp & " FROM GLAcct"
         sTmp = sTmp & " Order By 1 "
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLAcct, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
         Call TranPgr.AddStep()
@@ -698,7 +699,7 @@ L0:
             sTmp = sTmp & " and b.fCyID='*' and (b.fObjID<>'*' or b.fClsID=0) "
             sTmp = sTmp & " ORDER BY 1,2"
         End If
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
         Call TranPgr.AddStep()
@@ -732,7 +733,7 @@ L0:
         sTmp = sTmp & " and v.FDeleted=0 "
         sTmp = sTmp & " Order by v.fPeriod,v.FGroup,v.FNum,v.FEntryID"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVch, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
         Call TranPgr.AddStep()
@@ -750,7 +751,7 @@ L0:
         sTmp = sTmp & " From ICItem inner join  GLAcct on GLAcct.FAcctID = ICItem.FAcctID "
         sTmp = sTmp & " WHERE ICItem.FAcctID<>'' "
         sTmp = sTmp & " Order by ICItem.FAcctID "
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICCate, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICCate, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
         Call TranPgr.AddStep()
@@ -763,7 +764,7 @@ L0:
         OnTranICType = False
 
         sTmp = ""
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICType, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICType, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
         Call TranPgr.AddStep()
@@ -795,7 +796,7 @@ L0:
         sTmp = sTmp & " FROM ICItem "
         sTmp = sTmp & " WHERE ICItem.FItemID<>'' "
         sTmp = sTmp & " Order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICItem, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICItem, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
         Call TranPgr.AddStep()
@@ -813,7 +814,7 @@ L0:
         sTmp = sTmp & " FROM ICStock  "
         sTmp = sTmp & " Where FStockID<>0 "
         sTmp = sTmp & " Order by FStockID"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICStock, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICStock, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
         Call TranPgr.AddStep()
@@ -843,7 +844,7 @@ L0:
         sTmp = sTmp & ",iif(fType=0 ,2 ,iif(fType>0,0,1))"
         sTmp = sTmp & " from ICVch"
         sTmp = sTmp & " group by fType"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICBussType, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBussType, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
         Call TranPgr.AddStep()
@@ -885,7 +886,7 @@ L0:
         sTmp = sTmp & ",ICBal.FItemID "
         sTmp = sTmp & " ORDER BY ICBal.FPeriod"
         sTmp = sTmp & ",ICBal.FItemID "
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICBal, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBal, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
         Call TranPgr.AddStep()
@@ -923,7 +924,7 @@ L0:
         sTmp = sTmp & " INNER JOIN ICVchEntry ON (ICVch.FNum = ICVchEntry.FNum) AND (ICVch.FPeriod = ICVchEntry.FPeriod) "
         sTmp = sTmp & " WHERE (ICVch.fPeriod between " & BegPeriod & " and " & EndPeriod & ") "
         sTmp = sTmp & " Order by ICVch.FPeriod, ICVch.FNum,ICVchEntry.FEntryID"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICVch, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICList, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
         Call TranPgr.AddStep()
@@ -964,7 +965,7 @@ L0:
         sTmp = sTmp & " Left Join GLObj o ON (o.FObjID = m.FVendorID) AND (o.FClsID = m.FVendorClsID)"
         sTmp = sTmp & " WHERE m.fPeriod between " & BegPeriod & " and " & EndPeriod
         sTmp = sTmp & " Order by m.FPeriod, m.FBillID,b.FEntryID"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.IC_Buy, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Buy, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
         Call TranPgr.AddStep()
@@ -1002,7 +1003,7 @@ L0:
         sTmp = sTmp & " Left Join GLObj o ON (o.FObjID = m.FCustID) AND (o.FClsID = m.FCustClsID)"
         sTmp = sTmp & " WHERE m.fPeriod between " & BegPeriod & " and " & EndPeriod
         sTmp = sTmp & " Order by m.FPeriod, m.FInvoiceID,b.FEntryID"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.IC_Sale, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Sale, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
         Call TranPgr.AddStep()
@@ -1034,7 +1035,7 @@ L0:
         sTmp = sTmp & " and not i.FSNO Is Null"
         sTmp = sTmp & " order by 1,2,3,4,5,i.FSNO"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Wage, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportWage, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
         Call TranPgr.AddStep()
@@ -1054,7 +1055,7 @@ L0:
         sTmp = sTmp & " from FAGroup"
         sTmp = sTmp & " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FA_Cate, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Cate, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
         Call TranPgr.AddStep()
@@ -1089,7 +1090,7 @@ L0:
         sTmp = sTmp & " Where b.fPeriod =0"
         sTmp = sTmp & " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FA_Card, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Card, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
         Call TranPgr.AddStep()
@@ -1117,7 +1118,7 @@ L0:
         sTmp = sTmp & " FPeriod between " & BegPeriod & " and " & EndPeriod
         sTmp = sTmp & " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FA_Depreciation, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Depreciation, mFormInfo.MyP8Client, sTmp, TranPgr) = False Then Exit Function
 
         If TranPgr.Stoped = True Then Exit Function
         Call TranPgr.AddStep()
@@ -1150,36 +1151,36 @@ L0:
             TranPgr.AddStep()
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.Basic) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             ' A step that fails or is stopped returns False and aborts every later step. The
             ' remaining files are then not written and OnExportOK is skipped.
-            If CheckExportFile(clsExportTran.eExportFileType.GLPeriod) Then If OnTranPeriod() = False Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.GLCls) Then If OnTranProjectType() = False Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.GLObj) Then If OnTranProject() = False Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.GLAcct) Then If OnTranAccount() = False Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) Then If OnTranGLBal() = False Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.GLVch) Then If OnTranGLVoucher() = False Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then If OnTranPeriod() = False Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then If OnTranProjectType() = False Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then If OnTranProject() = False Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then If OnTranAccount() = False Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then If OnTranGLBal() = False Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then If OnTranGLVoucher() = False Then Exit Function
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.Inventory) Then
-            If CheckExportFile(clsExportTran.eExportFileType.ICCate) Then If OnTranICCate() = False Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.ICType) Then If OnTranICType() = False Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.ICItem) Then If OnTranICItem() = False Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.ICStock) Then If OnTranICStock() = False Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.ICBussType) Then If OnTranICBussType() = False Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.ICBal) Then If OnTranICBal() = False Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.ICVch) Then If OnTranICList() = False Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.IC_Buy) Then If OnTranIC_Buy() = False Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.IC_Sale) Then If OnTranIC_Sale() = False Then Exit Function
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then If OnTranICCate() = False Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) Then If OnTranICType() = False Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) Then If OnTranICItem() = False Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) Then If OnTranICStock() = False Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) Then If OnTranICBussType() = False Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) Then If OnTranICBal() = False Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) Then If OnTranICList() = False Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) Then If OnTranIC_Buy() = False Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) Then If OnTranIC_Sale() = False Then Exit Function
         End If
 
-        If iExportInfo.Contains(clsComm.eExportInfo.Wage) Then
-            If CheckExportFile(clsExportTran.eExportFileType.Wage) Then If OnTranWage() = False Then Exit Function
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportWage) Then If OnTranWage() = False Then Exit Function
         End If
-        If iExportInfo.Contains(clsComm.eExportInfo.Asset) Then
-            If CheckExportFile(clsExportTran.eExportFileType.FA_Cate) Then If OnTranFA_Cate() = False Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.FA_Card) Then If OnTranFA_Card() = False Then Exit Function
-            If CheckExportFile(clsExportTran.eExportFileType.FA_Depreciation) Then If OnTranFA_Depreciation() = False Then Exit Function
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then If OnTranFA_Cate() = False Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then If OnTranFA_Card() = False Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then If OnTranFA_Depreciation() = False Then Exit Function
         End If
 ' Reached by falling through after the last category. It finalises the export only when every
 ' selected step returned True.

@@ -43,10 +43,10 @@ Public Class frmDBBack
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
         With mFormInfo
-            .eCollectType = eCollectType.Tran
-            .IntArrDataBaseType = New Integer() {eDataBaseType.ESS}
+            .eCollectType = eCollectType.LocalFile
+            .IntArrDataBaseType = New Integer() {eDataBaseType.eDB_TextCVS}
             .IntArrExportInfo = New Integer() {1}
-            .eDataBaseType = eDataBaseType.ESS
+            .eDataBaseType = eDataBaseType.eDB_TextCVS
             m_DataBaseType = .eDataBaseType
             .DataUsePath = False
             .DataFile = "LSTABLE.TXT"
@@ -225,7 +225,7 @@ Errhand:
 
         Dim mTable As DataTable = Nothing '存放表头文件列表
         ' For BinData the account file comes from mFormInfo, not from sFile.
-        If mFormInfo.eCollectStyle = eCollectStyle.BinData Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             mTable = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             mTable = OnLoadDataFile(sFile)
@@ -314,7 +314,7 @@ Errhand:
             Return False
         Else
             Call EnableTranStatus(False)
-            TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.AviProg, SysProgress.AviType.SmileyFace)
+            TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProgress.AviType.iCopy)
             ' WorkProc runs on a background thread; CompleteProc runs when it ends.
             AddHandler TranPgr.DoWork, AddressOf WorkProc '这个事件会自动绑定一个后台线程
             AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
@@ -392,25 +392,25 @@ Errhand:
 
         ' Each export's result is ignored here, so a failed step skips only its own AddStep and
         ' the later exports still run.
-        If iExportInfo.Contains(clsComm.eExportInfo.数据) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             '导出期间信息
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
 
             '导出项目类型信息
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
 
             '导出项目信息
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
 
             '导出科目的起初信息
-            If CheckExportFile(clsExportTran.eExportFileType.Account) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
 
             '导出科目余额
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
 
             '导出凭证信息
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         Call mExportClass.OnExportOK()
@@ -426,7 +426,7 @@ Errhand:
         OnTranPeriod = False
 
         ' Always writes 12 monthly periods for the year, whatever range is selected.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.PkMonth, _
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, _
                                         12, 0, CurYear, _
                                         TranPgr, mFormInfo.MyP8Client) Then Exit Function
         If TranPgr.Stoped Then Exit Function
@@ -442,7 +442,7 @@ Errhand:
         Dim sSQL As String = ""
         OnTranProjectType = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
                                       mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         Call TranPgr.AddStep()
@@ -455,7 +455,7 @@ Errhand:
         Dim sSQL As String = ""
         OnTranProject = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
                                         mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         Call TranPgr.AddStep()
@@ -478,7 +478,7 @@ Errhand:
         sSQL += ",0"
         sSQL += " FROM " & fn_TBName("ZWKMZD")
         sSQL += " Order By 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, _
                                          mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         Call TranPgr.AddStep()
@@ -494,7 +494,7 @@ Errhand:
         If clsFormExpand.OnIsZZGLBal(mFormInfo) Then
             For i = BegPeriod To EndPeriod '逐月导出存量数据
                 sSQL = ""
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, _
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                               mFormInfo.MyP8Client, sSQL, TranPgr, (i > BegPeriod), 1, "") Then Exit Function
                 If TranPgr.Stoped Then Exit Function
             Next
@@ -520,7 +520,7 @@ Errhand:
             ' Accounts whose opening amount and quantity are both zero are left out.
             sSQL += " WHERE CDBL(QCYE)<>0 OR CDBL(QCSL)<>0"       '期初数不为0 期初数量不为0
             sSQL += " ORDER BY 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
             If TranPgr.Stoped Then Exit Function
         End If
         Call TranPgr.AddStep()
@@ -562,7 +562,7 @@ Errhand:
         sSQL += " and b.ZWPZK_KJQJ between '" & BegPeriod.ToString("00") & "' and '" & EndPeriod.ToString("00") & "'"
         sSQL += " order by 3,4,5,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function

@@ -47,11 +47,11 @@ Public Class frmGS
 
         '进行相应设置
         '支持的数据库类型
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.Oracle, eDataBaseType.SqlServer}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_Oracle, eDataBaseType.eDB_SQLServer}
         '设置支持单位编号和年度编号
-        mFormInfo.eCollectType = clsComm.eCollectType.ByCompanyAndYear
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.ExportBasicInfo}
-        mFormInfo.eDataBaseType = eDataBaseType.Oracle
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -115,8 +115,8 @@ ErrorHandler:
 
             ' OnLoadYear must run first: it sets m_AcctNO and the connection string that
             ' OnLoadPeriod reuses.
-            OnLoadYear()
-            OnLoadPeriod()
+            OnLoadYear(0, 0)
+            OnLoadPeriod(Nothing)
         Else
 
         End If
@@ -176,7 +176,7 @@ Err_Ex:
         Else
             m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
         End If
-        If m_DataBaseType = eDataBaseType.SqlServer Then
+        If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             ' On SQL Server the owner is the user that owns the LSDWCN table. On Oracle the
             ' database name is used as the owner.
             sSQL = "select u.name "
@@ -193,11 +193,11 @@ Err_Ex:
         End If
 
         sSQL = "Select LSBZDW_DWBH"
-        If m_DataBaseType = eDataBaseType.SqlServer Then
+        If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             ' The node text is number|name. OnLoadTreeItem and iniTranPar split on '|' to recover
             ' the name.
             sSQL &= " ,LSBZDW_DWBH + '|' + LSBZDW_DWMC"
-        ElseIf m_DataBaseType = eDataBaseType.Oracle Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_Oracle Then
             sSQL &= " ,LSBZDW_DWBH || '|' ||  LSBZDW_DWMC"
         End If
         sSQL &= " ,LSBZDW_DWMC "
@@ -217,9 +217,9 @@ Err_Ex:
         Return Nothing
     End Function
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         Dim iMaxYear As Integer, iMinYear As Integer
-        MyBase.OnLoadYear()
+        MyBase.OnLoadYear(0, 0)
         On Error GoTo Err_Ex
         ' The first column of the company row is LSBZDW_DWBH.
         m_AcctNO = vAcct.Item(0)
@@ -243,9 +243,9 @@ Err_Ex:
         MsgBox(Err.Description, MsgBoxStyle.Critical)
     End Function
 
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As ArrayList = Nothing) As Boolean
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As ArrayList) As Boolean
         On Error GoTo Err_Ex
-        MyBase.OnLoadPeriod()
+        MyBase.OnLoadPeriod(Nothing)
         Dim sSQL As String
         Dim TmpData As DataTable = Nothing
         Dim arr As New ArrayList
@@ -265,8 +265,8 @@ Err_Ex:
         End If
         ' Only in the company's starting year does the export begin at the configured start
         ' period. A missing or non-positive value falls back to 1.
-        If CurYear = xFormat(LC_Option("LS_DWQYND"), clsComm.iDataFormat.eNum) Then
-            iBegPeriod = xFormat(LC_Option("LS_DWQYQJ"), clsComm.iDataFormat.eNum)
+        If CurYear = xFormat(LC_Option("LS_DWQYND"), clsComm.iDataFormat.iInteger) Then
+            iBegPeriod = xFormat(LC_Option("LS_DWQYQJ"), clsComm.iDataFormat.iInteger)
             If iBegPeriod <= 0 Then
                 iBegPeriod = 1
             End If
@@ -346,7 +346,7 @@ Err_Ex:
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput() Then Exit Function
         Me.EnableTranStatus(False)
-        TranPgr = New AsyncHelper(Me, SysProg.SysProgress.FormStyle.A7, SysProg.SysProgress.AviType.FilAndFol)
+        TranPgr = New AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
         AddHandler Me.TranPgr.DoWork, AddressOf Me.WorkProc '开始传输
         AddHandler Me.TranPgr.RunWorkerCompleted, AddressOf Me.CompleteProc '传输结束
         TranPgr.SetProgressStep(p8Form.ProgStepManage.GetStep(Me))
@@ -382,7 +382,7 @@ Err_Ex:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
-        If m_DataBaseType = eDataBaseType.SqlServer Then
+        If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             ' Counts the '-' separators in each item code and adds one, giving the largest number
             ' of segments. "A-B-C" gives 5-3+1 = 3. Only the start period of this company's
             ' auxiliary balances is scanned.
@@ -406,21 +406,21 @@ Err_Ex:
         mFormInfo.MyP8Client.CommandText = sql
         ' iMaxCount sets how many segment columns the balance and voucher queries emit, so it must
         ' be read before either runs.
-        iMaxCount = xFormat(mFormInfo.MyP8Client.GetValue(), clsComm.iDataFormat.eNum)
+        iMaxCount = xFormat(mFormInfo.MyP8Client.GetValue(), clsComm.iDataFormat.iInteger)
         Tmpbool = False
         TranPgr.SetTipText("正在创建主文件...")
         ' The period count is inclusive: periods 3 to 12 give 10.
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) Then Exit Function
         TranPgr.AddStep()
-        If iExportInfo.Contains(eExportInfo.ExportBasicInfo) Then
-            If Me.CheckExportFile(eExportFileType.eConfigRLDM) Then Call OnTranPeriod()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If Me.CheckExportFile(eExportFileType.iExportPeriod) Then Call OnTranPeriod()
             ' iMaxProjectCount and vProj are set only in OnTranProjectType. If that file type is
             ' not picked, OnTranAccount emits no item columns and passes 0 as the count.
-            If Me.CheckExportFile(eExportFileType.eConfigXMLB) Then Call OnTranProjectType()
-            If Me.CheckExportFile(eExportFileType.eConfigXMZD) Then Call OnTranProject()
-            If Me.CheckExportFile(eExportFileType.eAccount) Then Call OnTranAccount()
-            If Me.CheckExportFile(eExportFileType.eGlAmount) Then Call OnTranGLBal()
-            If Me.CheckExportFile(eExportFileType.eGLVoucher) Then Call OnTranGLVoucher()
+            If Me.CheckExportFile(eExportFileType.iExportProjectType) Then Call OnTranProjectType()
+            If Me.CheckExportFile(eExportFileType.iExportProject) Then Call OnTranProject()
+            If Me.CheckExportFile(eExportFileType.iExportAccount) Then Call OnTranAccount()
+            If Me.CheckExportFile(eExportFileType.iExportGLBal) Then Call OnTranGLBal()
+            If Me.CheckExportFile(eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         Return True
@@ -430,19 +430,19 @@ Err_Ex:
         Dim Sql As String = ""
         OnTranPeriod = False
         Sql = "SELECT LSKJQJ_QJXH"
-        If m_DataBaseType = eDataBaseType.SqlServer Then
+        If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             ' Start and end dates are stored as four-character month-day text and are rebuilt as
             ' year-month-day.
             Sql &= ",'" & CurYear & "' + '-' + left(LSKJQJ_QSRQ,2) + '-' + right(LSKJQJ_QSRQ,2)"
             Sql &= ",'" & CurYear & "' + '-' + left(LSKJQJ_ZZRQ,2) + '-' + right(LSKJQJ_ZZRQ,2)"
-        ElseIf m_DataBaseType = eDataBaseType.Oracle Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_Oracle Then
             Sql &= ",'" & CurYear & "' || '-' || substr(LSKJQJ_QSRQ,1,2) || '-' || substr(LSKJQJ_QSRQ,3,2)"
             Sql &= ",'" & CurYear & "' || '-' || substr(LSKJQJ_ZZRQ,1,2) || '-' || substr(LSKJQJ_ZZRQ,3,2)"
         End If
         Sql &= " From " & fn_TBName("LSKJQJ", CurYear)
         Sql &= " Where LSKJQJ_RLDM='" & m_KJRL & "'"
         Sql &= " Order by LSKJQJ_QJXH "
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eConfigRLDM, mFormInfo.MyP8Client, Sql, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, Sql, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -473,7 +473,7 @@ Err_Ex:
         Sql &= ",'产品核算'"
         Sql &= " FROM " & fn_TBName("LSCP", CurYear)
         Sql &= vbCrLf & " union all " & vbCrLf
-        If m_DataBaseType = eDataBaseType.Oracle Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             ' The 'X' prefix here must match the prefix used for item categories in OnTranProject
             ' and OnTranAccount.
             Sql &= " SELECT '" & "X" & "'||LSXMLB_LBBH"
@@ -483,7 +483,7 @@ Err_Ex:
         Sql &= ",LSXMLB_LBMC"
         Sql &= " FROM " & fn_TBName("LSXMLB", CurYear)
         Sql &= " Order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eConfigXMLB, mFormInfo.MyP8Client, Sql, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, Sql, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -507,7 +507,7 @@ Err_Ex:
         Sql &= ",LSBMZD_BMBH"
         Sql &= ",LSBMZD_BMMC"
         Sql &= "," & xGetParentCode(m_DataBaseType, "LSBMZD_BMBH", LC_Option("ZW_BMSTRU", True))
-        If m_DataBaseType = eDataBaseType.Oracle Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             ' Oracle columns are converted to numbers so this branch's type matches the literal 1
             ' in the other branches of the UNION ALL.
             Sql &= ",to_number(LSBMZD_JS)"
@@ -537,7 +537,7 @@ Err_Ex:
         Sql &= " FROM " & fn_TBName("LSCP", CurYear)
         Sql &= " Where (LSCP_DWBH='" & m_AcctNO & "' or " & xSQL_IsNull(m_DataBaseType, "LSCP_DWBH", "' '") & " = ' ')"
         Sql &= vbCrLf & " union all " & vbCrLf
-        If m_DataBaseType = eDataBaseType.Oracle Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             Sql &= " SELECT 'X'||x.LSHSXM_LBBH"
         Else
             Sql &= " SELECT 'X'+x.LSHSXM_LBBH"
@@ -545,7 +545,7 @@ Err_Ex:
         Sql &= ",x.LSHSXM_XMBH"
         Sql &= ",x.LSHSXM_XMMC"
         Sql &= ",p.LSHSXM_XMBH"
-        If m_DataBaseType = eDataBaseType.Oracle Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             Sql &= ",to_number(x.LSHSXM_JS)"
             Sql &= ",to_number(x.LSHSXM_MX)"
         Else
@@ -560,7 +560,7 @@ Err_Ex:
         Sql &= " and p.LSHSXM_XMNM= " & xGetParentCode(m_DataBaseType, "x.LSHSXM_XMNM", LC_Option("LS_XMSTRU", True))
         Sql &= " where (x.LSHSXM_DWBH='" & m_AcctNO & "' or " & xSQL_IsNull(m_DataBaseType, "x.LSHSXM_DWBH", "' '") & " = ' ')"
         Sql &= " ORDER BY 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eConfigXMZD, mFormInfo.MyP8Client, Sql, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, Sql, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -617,7 +617,7 @@ Err_Ex:
         Sql &= " and g.ZWHSGX_ZJBH='%'"
         Sql &= " and k.ZWKMZD_TX='" & m_KMTX & "' "
         Sql &= " Order by k.ZWKMZD_KMBH"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAccount, mFormInfo.MyP8Client, Sql, TranPgr, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, Sql, TranPgr, , iMaxProjectCount) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -650,7 +650,7 @@ Err_Ex:
             ' The movement columns are selected unaggregated, so they must also be grouped on.
             Sql &= " Group By a.ZWKMYE_KMBH,a.ZWKMYE_KJQJ,a.ZWKMYE_JFFS,a.ZWKMYE_DFFS,a.ZWKMYE_SLJFFS,a.ZWKMYE_SLDFFS"
             Sql &= " order By a.ZWKMYE_KMBH,a.ZWKMYE_KJQJ"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGlAmount, mFormInfo.MyP8Client, Sql, TranPgr) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, Sql, TranPgr) Then Exit Function
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
         Else
@@ -703,7 +703,7 @@ Err_Ex:
             If Sql <> "" Then
                 Sql &= ",paixu"
             End If
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGlAmount, mFormInfo.MyP8Client, Sql, TranPgr, , iMaxCount + 4) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, Sql, TranPgr, , iMaxCount + 4) Then Exit Function
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
         End If
@@ -755,7 +755,7 @@ Err_Ex:
         Sql &= " and p.ZWPZK_KJQJ between '" & Format(BegPeriod, "00") & "' and '" & Format(EndPeriod, "00") & "' "
         Sql &= " and p.ZWPZK_ZFF='0' "
         Sql &= " Order by p.ZWPZK_KJND,p.ZWPZK_KJQJ,p.ZWPZK_PZBH,f.ZWPZFL_FLBH,y.ZWFZYS_YSBH"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLVoucher, mFormInfo.MyP8Client, Sql, TranPgr, , iMaxCount + 4) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, Sql, TranPgr, , iMaxCount + 4) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -810,7 +810,7 @@ ErrorHandler:
     '重写日期函数
     Private Function LC_Date(ByVal sFiled As String) As String
         Select Case m_DataBaseType
-            Case eDataBaseType.Oracle
+            Case eDataBaseType.eDB_Oracle
                 ' ZWPZK_PZRQ is split as 4, 2 and 2 characters into year-month-day.
                 Return xSQL_SubString(m_DataBaseType, sFiled, 1, 4) & " || '-' || " & xSQL_SubString(m_DataBaseType, sFiled, 5, 2) & " || '-' || " & xSQL_SubString(m_DataBaseType, sFiled, 7, 2)
             Case Else

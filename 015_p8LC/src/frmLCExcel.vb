@@ -35,10 +35,10 @@ Public Class frmLCExcel : Inherits frmP8Form
     '
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.BasData 'S8001
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.DBExcel}
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.GL} '可不定义，系统缺省月度数
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.DBExcel
+        mFormInfo.eCollectType = eCollectType.LocalFile 'S8001
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Excel}
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin} '可不定义，系统缺省月度数
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Excel
         '模拟登陆后操作▲
         m_DataBaseType = mFormInfo.eDataBaseType '
         mFormInfo.DataUsePath = False
@@ -183,8 +183,8 @@ EndProc:
         If IsNothing(vTable) = True OrElse vTable.Rows.Count = 0 Then
             CommLib.ModPub.MsgBox("财务软件年度信息丢失!", MsgBoxStyle.Critical, "")
         Else
-            iStartYear = CommLib.clsComm.xFormat((vTable.Rows(0).Item(0)), clsComm.iDataFormat.Int_Value, Nothing, 0)
-            iEndYear = CommLib.clsComm.xFormat((vTable.Rows(0).Item(1)), clsComm.iDataFormat.Int_Value, Nothing, 0)
+            iStartYear = CommLib.clsComm.xFormat((vTable.Rows(0).Item(0)), clsComm.iDataFormat.iInteger, Nothing, 0)
+            iEndYear = CommLib.clsComm.xFormat((vTable.Rows(0).Item(1)), clsComm.iDataFormat.iInteger, Nothing, 0)
             vTable = Nothing
         End If
         '
@@ -233,7 +233,7 @@ EndProc:
         m_DataBaseType = mFormInfo.eDataBaseType
         TVItems.Nodes.Clear()
         Dim dt As DataTable = Nothing
-        If mFormInfo.eCollectStyle = eCollectStyle.SingleZT Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             dt = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             dt = OnLoadDataFile(sFile)
@@ -323,7 +323,7 @@ EndProc:
         '
         If OnCheckInput() = False Then Exit Function
         EnableTranStatus(False)
-        TranPgr = New SysProg.AsyncHelper(Me, FormStyle.AutoCloseInfoOK Or FormStyle.DisplayCancel, AviType.FileCopy)
+        TranPgr = New SysProg.AsyncHelper(Me, FormStyle.iLeft_Right Or FormStyle.iShowTime Or FormStyle.iShowProg Or FormStyle.iShowStop Or FormStyle.iShowStep, AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(ProgStepManage.GetStep(Me), 0)
@@ -388,23 +388,23 @@ EndProc:
         TranPgr.AddStep()
         ' Exports run in this order only when GL is selected. Each one is skipped unless its file
         ' type is enabled.
-        If iExportInfo.Contains(clsComm.eExportInfo.GL) Then
-            If CheckExportFile(eExportFileType.f5_Accper_1_3) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(eExportFileType.BD_ProjClass) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(eExportFileType.BD_Project) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(eExportFileType.M4_GLAcct) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(eExportFileType.M5_glbal) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(eExportFileType.M6_GL_detail) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -428,7 +428,7 @@ EndProc:
     Private Function OnTranProjectType() As Boolean
         Dim sSQL As String = ""
         OnTranProjectType = False
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.BD_ProjClass, mFormInfo.MyP8Client, sSQL, TranPgr, 0, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, TranPgr, 0, 1, "") = False Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         '
         TranPgr.AddStep()
@@ -438,7 +438,7 @@ EndProc:
         Dim sSQL As String = ""
         OnTranProject = False
         '
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.BD_Project, mFormInfo.MyP8Client, sSQL, TranPgr, 0, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, TranPgr, 0, iMaxProjectCount, "") = False Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         '
         TranPgr.AddStep()
@@ -481,7 +481,7 @@ EndProc:
         sSQL += vbCr & "and [F" & VchRow("colAcctName") & "]<>''"
         sSQL += vbCr & "and [F" & VchRow("colAcctNo") & "]<>[F" & VchRow("colAcctName") & "]"
         sSQL += vbCr & "and [F" & VchRow("colAcctNo") & "]<>'科目编号') a"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.M4_GLAcct, mFormInfo.MyP8Client, sSQL, TranPgr, 0, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, TranPgr, 0, iMaxProjectCount, "") = False Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         '
@@ -495,7 +495,7 @@ EndProc:
             For i As Integer = BegPeriod To EndPeriod
                 sSQL = ""
                 ' One export per period. The flag is False only for the first period.
-                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.M5_glbal, mFormInfo.MyP8Client, sSQL, TranPgr, i > BegPeriod, 1, "") = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, i > BegPeriod, 1, "") = False Then Exit Function
                 If TranPgr.Stoped = True Then Exit Function
             Next
         Else
@@ -517,7 +517,7 @@ EndProc:
             sSQL += vbCr & "and [F" & AcctRow("colAcctName") & "]<>''"
             sSQL += vbCr & "and [F" & AcctRow("colAcctNo") & "]<>[F" & AcctRow("colAcctName") & "]"
             sSQL += vbCr & "and rtrim([F" & AcctRow("colAcctNo") & "])<>'科目编号'"
-            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.M5_glbal, mFormInfo.MyP8Client, sSQL, TranPgr, 0, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, 0, iMaxProjectCount, "") = False Then Exit Function
             If TranPgr.Stoped = True Then Exit Function
         End If
         TranPgr.AddStep()
@@ -566,7 +566,7 @@ EndProc:
         sSQL += vbCr & " and rtrim([F" & VchRow("colAcctNo") & "])<>''"
         sSQL += vbCr & " and rtrim([F" & VchRow("colAcctName") & "])<>''"
         sSQL += vbCr & " and rtrim([F" & VchRow("colAcctNo") & "])<>rtrim([F" & VchRow("colAcctName") & "])"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.M6_GL_detail, mFormInfo.MyP8Client, sSQL, TranPgr, 0, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, TranPgr, 0, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If TranPgr.Stoped = True Then Exit Function

@@ -42,10 +42,10 @@ Public Class frmLCZT
         MyBase.OnP8Start(Nothing)
         '设置系统信息
         With mFormInfo
-            .IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.UFDB}
+            .IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
             .eCollectType = 5
             .IntArrExportInfo = New Integer() {1}     '导出类型
-            .eDataBaseType = DBExpand.eDataBaseType.UFDB
+            .eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         End With
         '向窗口写入菜单
         MyBase.OnP8Start(mFormInfo)
@@ -111,8 +111,8 @@ Err1:
             End If
             ' OnLoadPeriod reuses the connection string OnLoadYear assigns to the shared client,
             ' so the year must load first.
-            OnLoadYear()
-            OnLoadPeriod()
+            OnLoadYear(0, 0)
+            OnLoadPeriod(Nothing)
         End If
     End Sub
     Private Function OnLoadDB() As ArrayList
@@ -163,7 +163,7 @@ Err1:
             m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, mDBName, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
         End If
         ' The owner of the A0Orgn user table becomes the schema prefix for every later table name.
-        If m_DataBaseType = DBExpand.eDataBaseType.UFDB Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             sSQL = "select u.name "
             sSQL = sSQL & " from sysusers u "
             sSQL = sSQL & " inner join sysobjects o on u.uid=o.uid"
@@ -193,10 +193,10 @@ Err1:
         ModPub.MsgBox(Err.Description, MsgBoxStyle.Critical, "")
     End Function
 
-    Public Overrides Function OnLoadYear(Optional iStartYear As Integer = 0, Optional iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(iStartYear As Integer, iEndYear As Integer) As Boolean
         Dim BegYear As Integer
         Dim EndYear As Integer
-        MyBase.OnLoadYear()
+        MyBase.OnLoadYear(0, 0)
         On Error GoTo Err1
         m_AcctNO = vAcct(0)
         sCompanyName = vAcct(2)
@@ -216,9 +216,9 @@ Err1:
 Err1:
         ModPub.MsgBox(Err.Description, MsgBoxStyle.Critical, "")
     End Function
-    Public Overrides Function OnLoadPeriod(Optional arrPeriod As ArrayList = Nothing) As Boolean
+    Public Overrides Function OnLoadPeriod(arrPeriod As ArrayList) As Boolean
         On Error GoTo Err1
-        MyBase.OnLoadPeriod()
+        MyBase.OnLoadPeriod(Nothing)
         Dim sql As String
         Dim TempData As DataTable = Nothing
         Dim ArrPeriod1 As New ArrayList()
@@ -298,7 +298,7 @@ Err1:
         EnableTranStatus(False)
         ' The export runs on a background worker, and this function returns False immediately
         ' without waiting.
-        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.ProgressBar, SysProgress.AviType.FileCopy)
+        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.iLeft_Right Or SysProgress.FormStyle.iShowTime Or SysProgress.FormStyle.iShowProg Or SysProgress.FormStyle.iShowStop Or SysProgress.FormStyle.iShowStep, SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(ProgStepManage.GetStep(Me), 0)
@@ -344,30 +344,30 @@ Err1:
         TranPgr.AddStep()
         ' The tables are written in dependency order: periods, categories, items, accounts,
         ' balances, vouchers. Each is gated by its own file type setting.
-        If iExportInfo.Contains(clsComm.eExportInfo.账) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             '期间表
-            If CheckExportFile(clsExportTran.eExportFileType.ZZ期间表) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
             '辅助项码表
-            If CheckExportFile(clsExportTran.eExportFileType.ZZ辅助项码表) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
             '辅助项表
-            If CheckExportFile(clsExportTran.eExportFileType.ZZ辅助项表) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
             '科目表
-            If CheckExportFile(clsExportTran.eExportFileType.ZZ会计科目) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
             '科目余额表
-            If CheckExportFile(clsExportTran.eExportFileType.ZZ科目余额表) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
             '账套凭证表
-            If CheckExportFile(clsExportTran.eExportFileType.ZZ凭证表) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -386,7 +386,7 @@ Err1:
         sql = sql & " From " & fn_TBName("A2CorpPeriod")
         sql = sql & " Where year(StartDate)='" & CurYear & "'"
         sql = sql & " Order by CorpPeriod "
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZZ期间表, mFormInfo.MyP8Client, sql, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sql, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function '返回，不执行后面的操作
         TranPgr.AddStep()
         OnTranPeriod = True
@@ -414,7 +414,7 @@ Err1:
         sql = sql & " where  f.FiscalYear='" & CurYear & "'  "
         sql = sql & " and aa.OrgnID ='public'"
         sql = sql & " Order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZZ辅助项码表, mFormInfo.MyP8Client, sql, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function '返回，不执行后面的操作
         TranPgr.AddStep()
         OnTranProjectType = True
@@ -456,7 +456,7 @@ Err1:
 
         sql = sql & " ORDER BY 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZZ辅助项表, mFormInfo.MyP8Client, sql, TranPgr) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function '返回，不执行后面的操作
         TranPgr.AddStep()
         OnTranProject = True
@@ -473,7 +473,7 @@ Err1:
         sql = sql & " and co.OrgnID ='" & vAcct(0) & "'"
         mFormInfo.MyP8Client.CommandText = sql
         Dim iMaxRow As Int64
-        iMaxRow = clsComm.xFormat(DBExpand.xSQL_GetValue(mFormInfo.MyP8Client), clsComm.iDataFormat.Int64)
+        iMaxRow = clsComm.xFormat(DBExpand.xSQL_GetValue(mFormInfo.MyP8Client), clsComm.iDataFormat.iInteger)
         sql = "select aa.AcctNO "
         sql = sql & ",aa.AcctName"
         sql = sql & ",left(aa.AcctNO,1)"
@@ -501,7 +501,7 @@ Err1:
         sql = sql & " order by 1"
         ' The column count passed here is iMaxProjectCount, which only OnTranProjectType sets to
         ' 20. If the category export is skipped, it stays 0.
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZZ会计科目, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount) Then Exit Function
         If TranPgr.Stoped Then Exit Function '返回，不执行后面的操作
         TranPgr.AddStep()
         OnTranAccount = True
@@ -515,7 +515,7 @@ Err1:
             ' With this option the SQL is left empty, and what the balance file gets is decided
             ' inside xExport_ToFile.
             sql = ""
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZZ科目余额表, mFormInfo.MyP8Client, sql, TranPgr) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, TranPgr) Then
                 Exit Function
             End If
             If TranPgr.Stoped Then Exit Function '返回，不执行后面的操作
@@ -572,7 +572,7 @@ Err1:
             For i = 1 To 20
                 sql = sql & "," & i + 1
             Next
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZZ科目余额表, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxCount + 4) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxCount + 4) Then
                 Exit Function
             End If
             If TranPgr.Stoped Then Exit Function '返回，不执行后面的操作
@@ -666,7 +666,7 @@ Err1:
         sql = sql & " and (MONTH(V.VchDate) between '" & BegPeriod & "' and '" & EndPeriod & "') "
         ' Sorted by month, voucher type short name, voucher number, then date.
         sql = sql & " Order by 3,4,5,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZZ凭证表, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxCount + 4) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxCount + 4) Then Exit Function
         If TranPgr.Stoped Then Exit Function '返回，不执行后面的操作
         TranPgr.AddStep()
 

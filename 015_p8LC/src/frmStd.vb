@@ -63,10 +63,10 @@ Public Class frmStd
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        Me.mFormInfo.eCollectType = clsComm.eCollectType.icolcAcct
-        Me.mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.idbtSQLServer, eDataBaseType.idbtOracle, eDataBaseType.idbtSybase, eDataBaseType.idbtAnyWhere}
-        Me.mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iexpGL, eExportInfo.iexpFA, eExportInfo.iexpWage, eExportInfo.iexpIC}
-        Me.mFormInfo.eDataBaseType = eDataBaseType.idbtSQLServer
+        Me.mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        Me.mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_SQLServer, eDataBaseType.eDB_Oracle, eDataBaseType.eDB_Sybase, eDataBaseType.eDB_AnyWhere}
+        Me.mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin, eExportInfo.iExportInfo_FA, eExportInfo.iExportInfo_Wag, eExportInfo.iExportInfo_Inv}
+        Me.mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer
         Me.mFormInfo.AcctUsePath = False
         Me.mFormInfo.AcctFile = "lscw.ini"
         Me.mFormInfo.AcctFileCaption = "浪潮软件帐套文件(lscw.ini)"
@@ -237,23 +237,23 @@ L0:
                 sDatabaseType = UCase(Strings.Left(sBYFType, 3))
 
                 If sDatabaseType = "SYC" Then
-                    iRow("DBType") = eDataBaseType.idbtSybase
-                    mFormInfo.eDataBaseType = eDataBaseType.idbtSybase
+                    iRow("DBType") = eDataBaseType.eDB_Sybase
+                    mFormInfo.eDataBaseType = eDataBaseType.eDB_Sybase
                     iRow("UID") = "sa"
                     iRow("PWD") = ""
                 ElseIf sDatabaseType = "ORA" Then
-                    iRow("DBType") = eDataBaseType.idbtOracle
-                    mFormInfo.eDataBaseType = eDataBaseType.idbtOracle
+                    iRow("DBType") = eDataBaseType.eDB_Oracle
+                    mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle
                     iRow("UID") = "system"
                     iRow("PWD") = "manager"
                 ElseIf sDatabaseType = "MSS" Then
-                    iRow("DBType") = eDataBaseType.idbtSQLServer
-                    mFormInfo.eDataBaseType = eDataBaseType.idbtSQLServer
+                    iRow("DBType") = eDataBaseType.eDB_SQLServer
+                    mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer
                     iRow("UID") = "sa"
                     iRow("PWD") = ""
                 Else
-                    iRow("DBType") = eDataBaseType.idbtAnyWhere
-                    mFormInfo.eDataBaseType = eDataBaseType.idbtAnyWhere
+                    iRow("DBType") = eDataBaseType.eDB_AnyWhere
+                    mFormInfo.eDataBaseType = eDataBaseType.eDB_AnyWhere
                     iRow("UID") = "dba"
                     iRow("PWD") = "sql"
                 End If
@@ -361,7 +361,7 @@ goToNextAcct:
         mDt1.Columns.Add("PWD")
         mDt1.Columns.Add("DispName")
 
-        If m_DataBaseType = eDataBaseType.idbtAnyWhere Then
+        If m_DataBaseType = eDataBaseType.eDB_AnyWhere Then
             If LC_V8Anywhere(sFile) Then
                 m_sConn = xGetConntionString(ConfigData, m_DataBaseType, sFile, _
                     "", "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
@@ -379,18 +379,18 @@ goToNextAcct:
                 Dim i As Integer
                 For i = 0 To mDt.Rows.Count - 1
                     ' Rows with an empty code are skipped.
-                    If clsComm.xFormat(mDt.Rows(i).Item(0), clsComm.iDataFormat.xFrmtText, Nothing, 0) <> "" Then
+                    If clsComm.xFormat(mDt.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
 
                         iRow = mDt1.NewRow
-                        iRow("ZtBh") = clsComm.xFormat(mDt.Rows(i).Item(0), clsComm.iDataFormat.xFrmtText, Nothing, 0)
-                        iRow("ZtName") = clsComm.xFormat(mDt.Rows(i).Item(1), clsComm.iDataFormat.xFrmtText, Nothing, 0)
+                        iRow("ZtBh") = clsComm.xFormat(mDt.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                        iRow("ZtName") = clsComm.xFormat(mDt.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
                         iRow("ServerName") = sFile
                         iRow("Database") = sFile
                         iRow("DBType") = m_DataBaseType
                         iRow("UID") = Me.txtUID.Text
                         iRow("PWD") = Me.txtPWD.Text
 
-                        iRow("DispName") = clsComm.xFormat(mDt.Rows(i).Item(0), clsComm.iDataFormat.xFrmtText, Nothing, 0) & "|" & clsComm.xFormat(mDt.Rows(i).Item(1), clsComm.iDataFormat.xFrmtText, Nothing, 0)
+                        iRow("DispName") = clsComm.xFormat(mDt.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) & "|" & clsComm.xFormat(mDt.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
 
                         mDt1.Rows.Add(iRow)
                     End If
@@ -433,9 +433,9 @@ goToNextAcct:
 
         Dim sCorpDB As String = ""
         Select Case m_DataBaseType
-            Case eDataBaseType.idbtOracle
+            Case eDataBaseType.eDB_Oracle
                 sCorpDB = "system"
-            Case eDataBaseType.idbtSQLServer, eDataBaseType.idbtSybase
+            Case eDataBaseType.eDB_SQLServer, eDataBaseType.eDB_Sybase
                 sCorpDB = "cwmaster"
         End Select
 
@@ -470,17 +470,17 @@ goToNextAcct:
         Dim iRow As DataRow
         Dim i As Integer
         For i = 0 To mDt.Rows.Count - 1
-            If clsComm.xFormat(mDt.Rows(i).Item(0), clsComm.iDataFormat.xFrmtText, Nothing, 0) <> "" Then
+            If clsComm.xFormat(mDt.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 iRow = mDt1.NewRow
-                iRow("ZtBh") = clsComm.xFormat(mDt.Rows(i).Item(0), clsComm.iDataFormat.xFrmtText, Nothing, 0)
-                iRow("ZtName") = clsComm.xFormat(mDt.Rows(i).Item(1), clsComm.iDataFormat.xFrmtText, Nothing, 0)
+                iRow("ZtBh") = clsComm.xFormat(mDt.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                iRow("ZtName") = clsComm.xFormat(mDt.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
                 iRow("ServerName") = cobServer.Text
-                iRow("Database") = clsComm.xFormat(mDt.Rows(i).Item(2), clsComm.iDataFormat.xFrmtText, Nothing, 0)
+                iRow("Database") = clsComm.xFormat(mDt.Rows(i).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
                 iRow("DBType") = m_DataBaseType
                 iRow("UID") = txtUID.Text
                 iRow("PWD") = txtPWD.Text
 
-                iRow("DispName") = clsComm.xFormat(mDt.Rows(i).Item(0), clsComm.iDataFormat.xFrmtText, Nothing, 0) & "|" & clsComm.xFormat(mDt.Rows(i).Item(1), clsComm.iDataFormat.xFrmtText, Nothing, 0)
+                iRow("DispName") = clsComm.xFormat(mDt.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) & "|" & clsComm.xFormat(mDt.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
 
                 mDt1.Rows.Add(iRow)
             End If
@@ -499,7 +499,7 @@ goToNextAcct:
 
         Me.EnableTranStatus(False)
 
-        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.fprAviByPos, SysProg.SysProgress.AviType.reread)
+        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
         AddHandler DirectCast(TranPgr, System.ComponentModel.BackgroundWorker).DoWork, AddressOf WorkProc
         AddHandler DirectCast(TranPgr, System.ComponentModel.BackgroundWorker).RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(GetStep(Me), 0)
@@ -561,25 +561,25 @@ goToNextAcct:
         TVItems.Nodes.Clear()
         mDt = Nothing
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.ColCAcctFile Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             If System.IO.File.Exists(vData) Then
                 mFormInfo.mAcctFile = vData
             End If
             mDt = OnLoadAcctFile(mFormInfo.mAcctFile)
 
         Else
-            If m_DataBaseType = eDataBaseType.idbtAnyWhere Then
+            If m_DataBaseType = eDataBaseType.eDB_AnyWhere Then
                 mDt = OnLoadDataFile(vData)
             Else
 
 
-                If m_DataBaseType = eDataBaseType.idbtSybase Then
+                If m_DataBaseType = eDataBaseType.eDB_Sybase Then
                     mDt = OnLoadAcctMore()
 
                 Else
-                    If m_eLoadType = eLoadType.loTest Then  '文件
+                    If m_eLoadType = eLoadType.Acct Then  '文件
                         mDt = OnLoadAcct()
-                    ElseIf m_eLoadType = eLoadType.loContinuedOldAcct Then   '新版
+                    ElseIf m_eLoadType = eLoadType.AcctMore Then   '新版
                         mDt = OnLoadAcctMore()
                     End If
 
@@ -625,7 +625,7 @@ L0:
             sCompanyName = Trim(e.Text)
         End If
 
-        OnLoadYear()
+        OnLoadYear(0, 0)
         OnLoadPeriod(Nothing)
 
         MyBase.OnLoadTreeItem(Nothing)
@@ -640,9 +640,9 @@ L0:
     ''' Reads the tree row by position: 0 ZtBh, 2 Database, 3 ServerName, 4 DBType, 5 UID, 6 PWD. A
     ''' default login is filled in only while the user box is empty.
     ''' </summary>
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         On Error GoTo L0
-        MyBase.OnLoadYear()
+        MyBase.OnLoadYear(0, 0)
         Dim sServer As String
         Dim sDBName, sOwner As String
         Dim sUID As String, sPwd As String
@@ -656,11 +656,11 @@ L0:
 
 
         If Me.txtUID.Text = "" Then
-            If m_DataBaseType = eDataBaseType.idbtAnyWhere Then
+            If m_DataBaseType = eDataBaseType.eDB_AnyWhere Then
                 Me.txtUID.Text = "dba"
                 Me.txtPWD.Text = "sql"
             Else
-                If m_DataBaseType = eDataBaseType.idbtOracle Then
+                If m_DataBaseType = eDataBaseType.eDB_Oracle Then
                     Me.txtUID.Text = "system"
                     Me.txtPWD.Text = "manager"
                 Else
@@ -754,7 +754,7 @@ L0:
         If mLC_Version > 6 Then
             strSQL = "select LSKJQJ_QJBH "
 
-            If Me.m_DataBaseType = eDataBaseType.idbtOracle Then
+            If Me.m_DataBaseType = eDataBaseType.eDB_Oracle Then
                 ' Oracle joins text with || and the others with +. The year prefix turns the
                 ' stored start and end into full date strings.
                 strSQL = strSQL & ",'" & lYear & "' || LSKJQJ_QSRQ"
@@ -825,7 +825,7 @@ L0:
         OnTranPeriod = False
 
         ' Periods are written as 12 per year.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.pdAcct, _
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodAcct, _
             12, 0, CurYear, TranPgr, Me.mFormInfo.MyP8Client) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -845,7 +845,7 @@ L0:
 
         '1.定义辅助核算项目类别
         msg = ""
-        If m_DataBaseType = eDataBaseType.idbtOracle Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             ' The 'P' prefix keeps project category codes apart from C, E and D.
             msg = msg & " SELECT 'P'||ZWXMLB_LBBH"
         Else
@@ -856,7 +856,7 @@ L0:
         msg = msg & " union all"
 
         '2.定义三种辅助核算项目-往来单位、部门、个人
-        If m_DataBaseType = eDataBaseType.idbtAnyWhere Then
+        If m_DataBaseType = eDataBaseType.eDB_AnyWhere Then
             msg = msg & " SELECT distinct 'C','Customer'"
             msg = msg & " from " + Me.fn_TBName("ZWWLDW")
             msg = msg & " union all"
@@ -888,7 +888,7 @@ L0:
 
         End If
         msg = msg & " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.acct_check, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
             mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -946,7 +946,7 @@ L0:
         msg = msg & " FROM  " + Me.fn_TBName("ZWZGZD")
 
         msg = msg & " union all"
-        If m_DataBaseType = eDataBaseType.idbtOracle Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             msg = msg & " SELECT 'P'||ZWHSXM_LBBH"
         Else
             msg = msg & " SELECT 'P'+ZWHSXM_LBBH"
@@ -959,7 +959,7 @@ L0:
         msg = msg & ",ZWHSXM_MX"
         msg = msg & " FROM  " + Me.fn_TBName("ZWHSXM")
         msg = msg & " ORDER BY 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.acct_project, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
             mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1009,7 +1009,7 @@ L0:
 
         Dim dt1 As New DataTable
         Dim msg1 As String = ""
-        If m_DataBaseType = eDataBaseType.idbtOracle Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             msg1 = msg1 & " SELECT ZWXMLB_LBBH"
         Else
             msg1 = msg1 & " SELECT ZWXMLB_LBBH"
@@ -1025,14 +1025,14 @@ L0:
         For i = 0 To dt1.Rows.Count - 1
             If i = 5 Then Exit For
             msg = msg & ",("
-            If m_DataBaseType = eDataBaseType.idbtOracle Then
+            If m_DataBaseType = eDataBaseType.eDB_Oracle Then
                 msg = msg & " select 'P' || ZWKMZX_LBBH "
             Else
                 msg = msg & " select 'P' + ZWKMZX_LBBH "
             End If
             msg = msg & " from " + Me.fn_TBName("ZWKMZX")
             msg = msg & " where ZWKMZX_KMBH= a.ZWKMZD_KMBH"
-            msg = msg & " and ZWKMZX_XMSX= '" & i & "' and ZWKMZX_LBBH = '" & clsComm.xFormat(dt1.Rows(i).Item(0), clsComm.iDataFormat.xFrmtText, Nothing, 0) & "'"
+            msg = msg & " and ZWKMZX_XMSX= '" & i & "' and ZWKMZX_LBBH = '" & clsComm.xFormat(dt1.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) & "'"
 
             If bolUseAcctAssCode Then
                 msg = msg & " and ZWKMZX_XMNM='*'"
@@ -1051,7 +1051,7 @@ L0:
         Next
 
         If bIsAll Then
-            If m_DataBaseType = eDataBaseType.idbtOracle Then
+            If m_DataBaseType = eDataBaseType.eDB_Oracle Then
                 ' The parent is the account whose code is a prefix of this one and whose level is
                 ' one less. Top-level accounts get NULL.
                 msg = msg & ",(select zwkmzd_kmbh from " + Me.fn_TBName("ZWKMZD", "z") + "  where a.zwkmzd_kmbh like z.zwkmzd_kmbh||'%' and a.zwkmzd_js=z.zwkmzd_js+1) "
@@ -1065,7 +1065,7 @@ L0:
         msg = msg & " FROM  " + Me.fn_TBName("ZWKMZD", "a")
         msg = msg & " Order by a.ZWKMZD_KMBH"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, IIf(bIsAll, clsExportTran.eExportFileType.acct_old_all, clsExportTran.eExportFileType.acct_old), _
+        If Not mExportClass.xExport_ToFile(sExportPath, IIf(bIsAll, clsExportTran.eExportFileType.iExportAccount2, clsExportTran.eExportFileType.iExportAccount), _
             mFormInfo.MyP8Client, msg, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1104,10 +1104,10 @@ L0:
                 msg = msg & " and b.ZWKMJE_KJQJ='" & Format(i, "00") & "'"
                 ' The first period creates the file and later periods append to it.
                 If i = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_bal, _
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                         Me.mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
                 Else
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_bal, _
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                         Me.mFormInfo.MyP8Client, msg, TranPgr, True, 1, "") Then Exit Function
                 End If
             Next
@@ -1136,7 +1136,7 @@ L0:
             Next
 
             '导期初余额
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_bal, _
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                 Me.mFormInfo.MyP8Client, msg, TranPgr, False, iMaxProjectCount, "") Then Exit Function
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
@@ -1205,7 +1205,7 @@ L0:
         '增加科目方向，去掉汇总
         msg = msg & " Order by p.ZWPZK_PZNM,f.ZWPZFL_FLBH,y.ZWFZYS_YSBH"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_voucher, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
             Me.mFormInfo.MyP8Client, msg, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1225,7 +1225,7 @@ L0:
         msg = msg & " FROM " + fn_TBName("LSWLLB")
         msg = msg & " Order by LSWLLB_LBBH"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_ic_catg, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICCate, _
             Me.mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1238,12 +1238,12 @@ L0:
         OnTranICType = False
 
         ' Oracle needs FROM dual for a SELECT of constants.
-        msg = "SELECT '1' fCode,'原材料' fName" & IIf(Me.m_DataBaseType = eDataBaseType.idbtOracle, " from dual", "")
-        msg = msg & " UNION ALL SELECT '2','半成品'" & IIf(Me.m_DataBaseType = eDataBaseType.idbtOracle, " from dual", "")
-        msg = msg & " UNION ALL SELECT '3','产成品'" & IIf(Me.m_DataBaseType = eDataBaseType.idbtOracle, " from dual", "")
-        msg = msg & " UNION ALL SELECT '4','劳务费用'" & IIf(Me.m_DataBaseType = eDataBaseType.idbtOracle, " from dual", "")
+        msg = "SELECT '1' fCode,'原材料' fName" & IIf(Me.m_DataBaseType = eDataBaseType.eDB_Oracle, " from dual", "")
+        msg = msg & " UNION ALL SELECT '2','半成品'" & IIf(Me.m_DataBaseType = eDataBaseType.eDB_Oracle, " from dual", "")
+        msg = msg & " UNION ALL SELECT '3','产成品'" & IIf(Me.m_DataBaseType = eDataBaseType.eDB_Oracle, " from dual", "")
+        msg = msg & " UNION ALL SELECT '4','劳务费用'" & IIf(Me.m_DataBaseType = eDataBaseType.eDB_Oracle, " from dual", "")
         msg = msg & " Order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_ic_item_type, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICType, _
             Me.mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1280,7 +1280,7 @@ L0:
         msg = msg & " Where j.JSJLDW_DWDM = w.LSWLZD_JLDW"
         msg = msg & " Order by w.LSWLZD_WLBH"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_ic_item, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICItem, _
             Me.mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1293,7 +1293,7 @@ L0:
         OnTranICStock = False
 
         msg = "SELECT LSCKZD_CKBH"
-        If Me.m_DataBaseType = eDataBaseType.idbtOracle Then
+        If Me.m_DataBaseType = eDataBaseType.eDB_Oracle Then
             msg = msg & ",LSCKZD_CKBH || '-' || LSCKZD_CKMC"
         Else
             msg = msg & ",LSCKZD_CKBH + '-' + LSCKZD_CKMC"
@@ -1303,7 +1303,7 @@ L0:
         msg = msg & " Where LSCKZD_MX=1"
         msg = msg & " Order by LSCKZD_CKBH "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_ic_stock, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICStock, _
             Me.mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1317,19 +1317,19 @@ L0:
 
         ' The third column is 0 for receipt types and 1 for issue types. F and R are the same
         ' adjustment, one per side.
-        msg = "SELECT 'F' fCode, '金额调整单' fName, 0 fInvTypeID " & IIf(Me.m_DataBaseType = eDataBaseType.idbtOracle, " from dual", "")
-        msg = msg & " UNION ALL SELECT 'G','采购入库单',0" & IIf(Me.m_DataBaseType = eDataBaseType.idbtOracle, " from dual", "")
-        msg = msg & " UNION ALL SELECT 'H','盘盈入库单',0" & IIf(Me.m_DataBaseType = eDataBaseType.idbtOracle, " from dual", "")
-        msg = msg & " UNION ALL SELECT 'I','其他入库单',0" & IIf(Me.m_DataBaseType = eDataBaseType.idbtOracle, " from dual", "")
-        msg = msg & " UNION ALL SELECT 'J','生产入库单',0" & IIf(Me.m_DataBaseType = eDataBaseType.idbtOracle, " from dual", "")
-        msg = msg & " UNION ALL SELECT 'N','销售出库单',1" & IIf(Me.m_DataBaseType = eDataBaseType.idbtOracle, " from dual", "")
-        msg = msg & " UNION ALL SELECT 'O','生产领料单',1" & IIf(Me.m_DataBaseType = eDataBaseType.idbtOracle, " from dual", "")
-        msg = msg & " UNION ALL SELECT 'P','盘亏出库单',1" & IIf(Me.m_DataBaseType = eDataBaseType.idbtOracle, " from dual", "")
-        msg = msg & " UNION ALL SELECT 'Q','其他出库单',1" & IIf(Me.m_DataBaseType = eDataBaseType.idbtOracle, " from dual", "")
-        msg = msg & " UNION ALL SELECT 'R','金额调整单',1" & IIf(Me.m_DataBaseType = eDataBaseType.idbtOracle, " from dual", "")
+        msg = "SELECT 'F' fCode, '金额调整单' fName, 0 fInvTypeID " & IIf(Me.m_DataBaseType = eDataBaseType.eDB_Oracle, " from dual", "")
+        msg = msg & " UNION ALL SELECT 'G','采购入库单',0" & IIf(Me.m_DataBaseType = eDataBaseType.eDB_Oracle, " from dual", "")
+        msg = msg & " UNION ALL SELECT 'H','盘盈入库单',0" & IIf(Me.m_DataBaseType = eDataBaseType.eDB_Oracle, " from dual", "")
+        msg = msg & " UNION ALL SELECT 'I','其他入库单',0" & IIf(Me.m_DataBaseType = eDataBaseType.eDB_Oracle, " from dual", "")
+        msg = msg & " UNION ALL SELECT 'J','生产入库单',0" & IIf(Me.m_DataBaseType = eDataBaseType.eDB_Oracle, " from dual", "")
+        msg = msg & " UNION ALL SELECT 'N','销售出库单',1" & IIf(Me.m_DataBaseType = eDataBaseType.eDB_Oracle, " from dual", "")
+        msg = msg & " UNION ALL SELECT 'O','生产领料单',1" & IIf(Me.m_DataBaseType = eDataBaseType.eDB_Oracle, " from dual", "")
+        msg = msg & " UNION ALL SELECT 'P','盘亏出库单',1" & IIf(Me.m_DataBaseType = eDataBaseType.eDB_Oracle, " from dual", "")
+        msg = msg & " UNION ALL SELECT 'Q','其他出库单',1" & IIf(Me.m_DataBaseType = eDataBaseType.eDB_Oracle, " from dual", "")
+        msg = msg & " UNION ALL SELECT 'R','金额调整单',1" & IIf(Me.m_DataBaseType = eDataBaseType.eDB_Oracle, " from dual", "")
         msg = msg & " Order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_ic_bus_type, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBussType, _
             Me.mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1378,7 +1378,7 @@ L0:
         ' Sums run over all warehouses, giving one row per period and item.
         msg = msg & " GROUP BY k.KCCKYE_KJQJ,k.KCCKYE_WLBH "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_ic_prebal, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBal, _
             Me.mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1451,7 +1451,7 @@ L0:
         ' Sorted by document type, document number, date and entry number.
         msg = msg & " ORDER BY 2,3,4,16"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_ic_list, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICList, _
             Me.mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1504,7 +1504,7 @@ L0:
 
             msg = msg & " Order by m.CGFP1_DJRQ, m.CGFP1_LSBH,b.CGFP2_FLH"
         End If
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_ic_exbuy, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Buy, _
             Me.mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1559,7 +1559,7 @@ L0:
             msg = msg & " Order by m.XSFP_ZDRQ, m.XSFP_FPLS,b.XSFPMX_FPFL"
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_ic_exsale, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Sale, _
             Me.mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1590,7 +1590,7 @@ L0:
             If arr.Count <> 0 Then
                 strGzjgzdField = "case GZJGZD_DYLM "
                 For i = 0 To arr.Count - 1
-                    strGzjgzdField = strGzjgzdField & " when '" & clsComm.xFormat(arr(i), clsComm.iDataFormat.xFrmtText, Nothing, 0) & "' then " & clsComm.xFormat(arr(i), clsComm.iDataFormat.xFrmtText, Nothing, 0)
+                    strGzjgzdField = strGzjgzdField & " when '" & clsComm.xFormat(arr(i), clsComm.iDataFormat.iString, Nothing, 0) & "' then " & clsComm.xFormat(arr(i), clsComm.iDataFormat.iString, Nothing, 0)
                 Next
                 strGzjgzdField = strGzjgzdField & " else 0 end"
             Else
@@ -1622,7 +1622,7 @@ L0:
             msg = ""
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_wage_Anywhere, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportWage, _
             Me.mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1646,7 +1646,7 @@ L0:
         msg = msg & " from " + fn_TBName("GDZCLB") + " m"
         msg = msg & " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_FA_cate, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Cate, _
             Me.mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1680,7 +1680,7 @@ L0:
         msg = msg & " Where c.GDZCZY_ZJBH=z.GDZJFF_ZJBH"
         msg = msg & " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_FA_card, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Card, _
             Me.mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1704,7 +1704,7 @@ L0:
         msg = msg & " Where GDZCMX_KJQJ between '" & Format(BegPeriod, "00") & "' and '" & Format(EndPeriod, "00") & "'"
         msg = msg & " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_FA_depreciation, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Depreciation, _
             Me.mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1725,7 +1725,7 @@ L0:
         iMaxProjectCount = 4
 
         msg = ""
-        If m_DataBaseType = eDataBaseType.idbtAnyWhere Then
+        If m_DataBaseType = eDataBaseType.eDB_AnyWhere Then
             msg = msg & " SELECT distinct 'C','Customer'"
             msg = msg & " from " + Me.fn_TBName("LSWLDW")
             msg = msg & " union all"
@@ -1746,7 +1746,7 @@ L0:
         End If
 
         msg = msg & " union all"
-        If m_DataBaseType = eDataBaseType.idbtOracle Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             msg = msg & " SELECT 'P'||F_FLBH"
         Else
             msg = msg & " SELECT 'P'+F_FLBH"
@@ -1754,7 +1754,7 @@ L0:
         msg = msg & ",F_FLMC"
         msg = msg & " from " + Me.fn_TBName("LSHSFL")
         msg = msg & " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.acct_check, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
             Me.mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1795,7 +1795,7 @@ L0:
         msg = msg & " from " + fn_TBName("LSDWZD")
 
         msg = msg & " union all"
-        If m_DataBaseType = eDataBaseType.idbtOracle Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             msg = msg & " SELECT 'P'||F_FLBH"
         Else
             msg = msg & " SELECT 'P'+F_FLBH"
@@ -1810,7 +1810,7 @@ L0:
         msg = msg & ",F_MX"
         msg = msg & " FROM  " + fn_TBName("LSHSZD")
         msg = msg & " ORDER BY 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.acct_project, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
             Me.mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1839,7 +1839,7 @@ L0:
         msg = msg & ",case when F_GR=1 then 'E' else NULL end "
         msg = msg & ",case when F_GR=1 then 'D' else NULL end "
         msg = msg & ",case when F_FLBH<> '' then "
-        If m_DataBaseType = eDataBaseType.idbtOracle Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             msg = msg & " 'P'||F_FLBH"
         Else
             msg = msg & " 'P'+F_FLBH"
@@ -1848,7 +1848,7 @@ L0:
         msg = msg & " FROM  " + fn_TBName("LSKMZD")
         msg = msg & " Order by F_KMBH"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.acct_old, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, _
             Me.mFormInfo.MyP8Client, msg, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -1893,7 +1893,7 @@ L0:
                 msg = msg & ",s.F_ds" & Format(i, "00")
                 msg = msg & " FROM  " + fn_TBName("LSKMZD") + " b"
                 msg = msg & ", " + fn_TBName("LSKMSL") + " s"
-                If m_DataBaseType = eDataBaseType.idbtOracle Then
+                If m_DataBaseType = eDataBaseType.eDB_Oracle Then
                     msg = msg & " where b.F_KMBH = s.F_KMBH(+)"
                 Else
                     ' *= is the older outer-join form of SQL Server and Sybase, and (+) is
@@ -1904,10 +1904,10 @@ L0:
                 msg = msg & " order by 1,2"
 
                 If i = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_bal, _
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                         Me.mFormInfo.MyP8Client, msg, TranPgr, False, 1, "") Then Exit Function
                 Else
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_bal, _
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                         Me.mFormInfo.MyP8Client, msg, TranPgr, True, 1, "") Then Exit Function
                 End If
             Next
@@ -1939,7 +1939,7 @@ L0:
             msg = msg & " * (case when b.F_KMSX='01' or b.F_KMSX='04' then 1 else -1 end)"
             msg = msg & " FROM  " + fn_TBName("LSKMZD") + " b"
             msg = msg & ", " + fn_TBName("LSKMSL") + " s"
-            If m_DataBaseType = eDataBaseType.idbtOracle Then
+            If m_DataBaseType = eDataBaseType.eDB_Oracle Then
                 msg = msg & " where b.F_KMBH = s.F_KMBH(+)"
             Else
                 msg = msg & " where b.F_KMBH *= s.F_KMBH"
@@ -1972,7 +1972,7 @@ L0:
             msg = msg & " where b.F_DW=1"
             msg = msg & " and a.F_KMBH = b.F_KMBH"
             '增加数量单位的解决方法
-            If m_DataBaseType = eDataBaseType.idbtOracle Then
+            If m_DataBaseType = eDataBaseType.eDB_Oracle Then
                 msg = msg & " and a.F_KMBH = s.F_KMBH(+)"
                 msg = msg & " and a.F_DWBH = s.F_DWBH(+)"
             Else
@@ -2041,7 +2041,7 @@ L0:
             msg = msg & ", " + fn_TBName("LSHSJE") + " a"
             msg = msg & ", " + fn_TBName("LSHSSL") + " s"
             msg = msg & " where b.F_FLBH <> ''"
-            If m_DataBaseType = eDataBaseType.idbtOracle Then
+            If m_DataBaseType = eDataBaseType.eDB_Oracle Then
                 msg = msg & " and b.F_KMBH = a.F_KMBH(+)"
                 msg = msg & " and b.F_HSBH = a.F_HSBH(+)"
                 msg = msg & " and b.F_KMBH = s.F_KMBH(+)"
@@ -2060,7 +2060,7 @@ L0:
                 msg = msg & "," & i + 1
             Next
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_bal, _
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                 Me.mFormInfo.MyP8Client, msg, TranPgr, False, iMaxProjectCount, "") Then Exit Function
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
@@ -2150,7 +2150,7 @@ L0:
 
         msg = msg & " And ( p.F_PZLX = g.F_PZLX) "
         msg = msg & " and ( p.F_DATE between '" & sBegDate & "' and '" & sEndDate & "') "
-        If m_DataBaseType = eDataBaseType.idbtOracle Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             msg = msg & " and p.F_DATE = h.F_DATE(+)"
             msg = msg & " and p.F_PZBH = h.F_PZBH(+)"
             msg = msg & " and p.F_FLBH = h.F_FLBH(+)"
@@ -2168,7 +2168,7 @@ L0:
         msg = msg & ",h.F_HSBH"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.frm_voucher, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
             Me.mFormInfo.MyP8Client, msg, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
@@ -2262,75 +2262,75 @@ L0:
         End If
 
         '1.帐务处理
-        If iExportInfo.Contains(eExportInfo.iexpGL) Then
-            If CheckExportFile(clsExportTran.eExportFileType.frm_per) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
             ' acct_check is where iMaxProjectCount is set, and the account, balance and voucher
             ' steps read it. It must stay ahead of them.
-            If CheckExportFile(clsExportTran.eExportFileType.acct_check) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectTypeV8()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.acct_project) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProjectV8()
             End If
             '科目
-            If CheckExportFile(clsExportTran.eExportFileType.acct_old) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccountV8()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.frm_bal) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBalV8()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.frm_voucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucherV8()
             End If
         End If
         '3.存货核算
-        If iExportInfo.Contains(eExportInfo.iexpIC) Then
-            If CheckExportFile(clsExportTran.eExportFileType.frm_ic_catg) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Inv) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then
                 OnTranICCate()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.frm_ic_item_type) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) Then
                 OnTranICType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.frm_ic_item) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) Then
                 OnTranICItem()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.frm_ic_stock) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) Then
                 OnTranICStock()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.frm_ic_bus_type) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) Then
                 OnTranICBussType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.frm_ic_prebal) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) Then
                 OnTranICBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.frm_ic_list) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) Then
                 OnTranICList()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.frm_ic_exbuy) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) Then
                 OnTranIC_Buy()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.frm_ic_exsale) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) Then
                 OnTranIC_Sale()
             End If
         End If
         '4.工资
-        If iExportInfo.Contains(eExportInfo.iexpWage) Then
-            If CheckExportFile(clsExportTran.eExportFileType.frm_wage_Anywhere) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Wag) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportWage) Then
                 OnTranWage()
             End If
         End If
         '5.固定资产
-        If iExportInfo.Contains(eExportInfo.iexpFA) Then
-            If CheckExportFile(clsExportTran.eExportFileType.frm_FA_cate) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_FA) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then
                 OnTranFA_Cate()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.frm_FA_card) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then
                 OnTranFA_Card()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.frm_FA_depreciation) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then
                 OnTranFA_Depreciation()
             End If
 
@@ -2354,25 +2354,25 @@ L0:
         sEndDate = CDate(clsComm.xOnGetEndDate(CurYear, EndPeriod, lDayOfMonth)).ToString("yyyyMMdd")
 
         '1.帐务处理
-        If iExportInfo.Contains(eExportInfo.iexpGL) Then
-            If CheckExportFile(clsExportTran.eExportFileType.frm_per) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.acct_check) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectTypeV5()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.acct_project) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProjectV5()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.acct_old) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccountV5()
             End If
             '加载期初余额
-            If CheckExportFile(clsExportTran.eExportFileType.frm_bal) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBalV5()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.frm_voucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucherV5()
             End If
         End If
@@ -2434,7 +2434,7 @@ L0:
     ''' Turns yyyyMMdd text into yyyy-MM-dd, so "20090315" gives "2009-03-15".
     ''' </summary>
     Private Function fn_ToDate(ByVal sField As String) As String
-        If m_DataBaseType = eDataBaseType.idbtOracle Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             fn_ToDate = "substr(" & sField & ",1,4) || '-' || substr(" & sField & ",5,2) || '-' || substr(" & sField & ",7,2)"
         Else
             fn_ToDate = "left(" & sField & ",4) +'-' + substring(" & sField & ",5,2) + '-' + substring(" & sField & ",7,2)"
@@ -2447,9 +2447,9 @@ L0:
     ''' </summary>
     Private Function LC_V8Anywhere(ByVal sFile As String) As Boolean
         On Error GoTo L0
-        Dim cmd As New P8Client(eDataBaseType.idbtAnyWhere)
+        Dim cmd As New P8Client(eDataBaseType.eDB_AnyWhere)
         Dim Conn As String
-        Conn = xGetConntionString(ConfigData, eDataBaseType.idbtAnyWhere, sFile, "", "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Conn = xGetConntionString(ConfigData, eDataBaseType.eDB_AnyWhere, sFile, "", "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
         LC_V8Anywhere = False
 
         Dim sTmp As String
@@ -2486,7 +2486,7 @@ L0:
 
         If sAcctCode = "" Then
 
-            If m_DataBaseType = eDataBaseType.idbtOracle Then
+            If m_DataBaseType = eDataBaseType.eDB_Oracle Then
                 If bolConWithServer Then
                     m_sConn = xGetConntionString(ConfigData, m_DataBaseType, sDBName, sServer, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
                 Else
@@ -2515,7 +2515,7 @@ L0:
                 cmd.ConnectionString = m_sConn
                 ' The owner of LSCONF, found through sysobjects and sysusers, prefixes every table
                 ' name from here on.
-                m_sOwner = xFormat(cmd.GetValue(), clsComm.iDataFormat.xFrmtText, Nothing, 0)
+                m_sOwner = xFormat(cmd.GetValue(), clsComm.iDataFormat.iString, Nothing, 0)
 
             End If
 
@@ -2523,7 +2523,7 @@ L0:
 
             ' The master table lives in the system schema on Oracle and in cwmaster on SQL Server
             ' and Sybase. On Anywhere it lives in the data file itself.
-            If m_DataBaseType = eDataBaseType.idbtOracle Then
+            If m_DataBaseType = eDataBaseType.eDB_Oracle Then
                 If bolConWithServer Then
                     sConn0 = xGetConntionString(ConfigData, m_DataBaseType, "system", sServer, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
                 Else
@@ -2532,7 +2532,7 @@ L0:
 
             Else    'SQLServer
 
-                If m_DataBaseType = eDataBaseType.idbtAnyWhere Then
+                If m_DataBaseType = eDataBaseType.eDB_AnyWhere Then
                     sConn0 = xGetConntionString(ConfigData, m_DataBaseType, sDBName, "", "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
                 Else
                     If bolConWithServer Then
@@ -2553,17 +2553,17 @@ L0:
             ' An unknown code returns no row, and Rows(0) then raises. The handler shows the
             ' message and the function returns False. A row with an empty owner leaves m_sConn
             ' empty but still reaches the version step and returns True.
-            If xFormat(mDt.Rows(0).Item(0), clsComm.iDataFormat.xFrmtText, Nothing, 0) <> "" Then
-                m_sOwner = xFormat(mDt.Rows(0).Item(0), clsComm.iDataFormat.xFrmtText, Nothing, 0)
+            If xFormat(mDt.Rows(0).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
+                m_sOwner = xFormat(mDt.Rows(0).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
 
                 ' gsdbztxx_base names the ledger's own database, so the working connection is
                 ' rebuilt against it. An Anywhere file already holds the ledger, so its connection
                 ' is kept.
-                If m_DataBaseType <> eDataBaseType.idbtAnyWhere Then
+                If m_DataBaseType <> eDataBaseType.eDB_AnyWhere Then
                     If bolConWithServer Then
-                        m_sConn = xGetConntionString(ConfigData, m_DataBaseType, xFormat(mDt.Rows(0).Item(1), clsComm.iDataFormat.xFrmtText, Nothing, 0), sServer, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+                        m_sConn = xGetConntionString(ConfigData, m_DataBaseType, xFormat(mDt.Rows(0).Item(1), clsComm.iDataFormat.iString, Nothing, 0), sServer, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
                     Else
-                        m_sConn = xGetConntionString(ConfigData, m_DataBaseType, xFormat(mDt.Rows(0).Item(1), clsComm.iDataFormat.xFrmtText, Nothing, 0), Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+                        m_sConn = xGetConntionString(ConfigData, m_DataBaseType, xFormat(mDt.Rows(0).Item(1), clsComm.iDataFormat.iString, Nothing, 0), Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
                     End If
                 Else
                     '如果是ANYWHERE库，则m_sConn=sConn0
@@ -2591,9 +2591,9 @@ L0:
         ' Releases after 6 offer all four export groups and older ones offer only the general
         ' ledger. The checkboxes are rebuilt to match.
         If mLC_Version > 6 Then
-            mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iexpGL, eExportInfo.iexpFA, eExportInfo.iexpWage, eExportInfo.iexpIC}
+            mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin, eExportInfo.iExportInfo_FA, eExportInfo.iExportInfo_Wag, eExportInfo.iExportInfo_Inv}
         Else
-            mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iexpGL}
+            mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
         End If
         initChkExportInfo(mFormInfo.IntArrExportInfo)
 
@@ -2661,7 +2661,7 @@ L0:
         cmd.CommandText = s
         cmd.ConnectionString = m_sConn
 
-        LC_Option = xFormat(cmd.GetValue(), clsComm.iDataFormat.xFrmtText, Nothing, 0)
+        LC_Option = xFormat(cmd.GetValue(), clsComm.iDataFormat.iString, Nothing, 0)
 
     End Function
 
@@ -2800,13 +2800,13 @@ L0:
         ' The result goes after FROM, so its form depends on the database: a view on Anywhere, a
         ' tempdb table on Sybase, and an inline table aliased v elsewhere. The view and the table
         ' share the fixed name tmp_pGetData, so LC_DROP_BAL must run before this is called again.
-        If m_DataBaseType = eDataBaseType.idbtAnyWhere Then
+        If m_DataBaseType = eDataBaseType.eDB_AnyWhere Then
             sCreateDB = "Create view tmp_pGetData as " & vbCrLf & s
             cmd.ConnectionString = m_sConn
             cmd.CommandText = sCreateDB
             cmd.Exec()
             s = "tmp_pGetData"
-        ElseIf m_DataBaseType = eDataBaseType.idbtSybase Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_Sybase Then
 
             Dim ss As String
             ' These widths bound what the insert can hold: account codes up to 30 characters and
@@ -2850,11 +2850,11 @@ L0:
         On Error GoTo L0
         Dim cmd As New P8Client(m_DataBaseType)
 
-        If m_DataBaseType = eDataBaseType.idbtAnyWhere Then
+        If m_DataBaseType = eDataBaseType.eDB_AnyWhere Then
             cmd.CommandText = "drop view tmp_pGetData"
             cmd.ConnectionString = m_sConn
             cmd.Exec()
-        ElseIf m_DataBaseType = eDataBaseType.idbtSybase Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_Sybase Then
 
             cmd.CommandText = "drop table tempdb..tmp_pGetData"
             cmd.ConnectionString = m_sConn
@@ -2869,7 +2869,7 @@ L0:
     ''' </summary>
     Private Function LC_Date(ByVal sFiled As String) As String
         Select Case m_DataBaseType
-            Case eDataBaseType.idbtOracle
+            Case eDataBaseType.eDB_Oracle
 
                 LC_Date = xSQL_SubString(m_DataBaseType, sFiled, 1, 4) + " || '-' || " + xSQL_SubString(m_DataBaseType, sFiled, 5, 2) + " || '-' || " + xSQL_SubString(m_DataBaseType, sFiled, 7, 2)
             Case Else
@@ -2907,7 +2907,7 @@ L0:
 
         s = s & " from " + Me.fn_TBName("ZWFZYS") + " y"
 
-        If m_DataBaseType = eDataBaseType.idbtOracle Or m_DataBaseType = eDataBaseType.idbtSQLServer Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             s = "(" & s & ") y"
         Else
 
@@ -2935,7 +2935,7 @@ L0:
         Dim cmd As New P8Client(m_DataBaseType)
 
 
-        If m_DataBaseType <> eDataBaseType.idbtOracle Then
+        If m_DataBaseType <> eDataBaseType.eDB_Oracle Then
             cmd.CommandText = "drop view tmp_pGetData_ZWFZYS"
             cmd.ConnectionString = m_sConn
             cmd.Exec()
@@ -3001,7 +3001,7 @@ L0:
             sName = "tmp_pGetData"
         End If
 
-        If m_DataBaseType = eDataBaseType.idbtAnyWhere Or m_DataBaseType = eDataBaseType.idbtSybase Then
+        If m_DataBaseType = eDataBaseType.eDB_AnyWhere Or m_DataBaseType = eDataBaseType.eDB_Sybase Then
 
             cmd.CommandText = "drop view " & sName
             cmd.ConnectionString = m_sConn
@@ -3025,7 +3025,7 @@ L0:
             sName = "tmp_pGetData"
         End If
 
-        If m_DataBaseType = eDataBaseType.idbtAnyWhere Or m_DataBaseType = eDataBaseType.idbtSybase Then
+        If m_DataBaseType = eDataBaseType.eDB_AnyWhere Or m_DataBaseType = eDataBaseType.eDB_Sybase Then
 
             cmd.CommandText = "create view tmp_pGetData as " & sql
             cmd.ConnectionString = m_sConn

@@ -327,8 +327,8 @@ L0:
                     mFormInfo.AcctFile = "ZWSET.MDB"
                     Exit Function
                 Else
-                    iBegYear = clsComm.xFormat(rsPeriod.Rows(0).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
-                    iLastYear = clsComm.xFormat(rsPeriod.Rows(0).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
+                    iBegYear = clsComm.xFormat(rsPeriod.Rows(0).Item(0), clsComm.iDataFormat.iInteger, Nothing, 0)
+                    iLastYear = clsComm.xFormat(rsPeriod.Rows(0).Item(1), clsComm.iDataFormat.iInteger, Nothing, 0)
                 End If
             Else
                 Exit Function

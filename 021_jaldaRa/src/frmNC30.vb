@@ -100,7 +100,7 @@ Public Class frmNC30
     End Function
     ''' <summary>
     ''' Steps = (file types + 1) × format factor × checked ledgers. With six file types the base is
-    ''' 7; the year format with one year multiplies by 13, and two ledgers give 7 × 13 × 2 = 182. A
+    ''' 7; the month format over one year multiplies by 13, and two ledgers give 7 × 13 × 2 = 182. A
     ''' zero ledger count leaves the product unchanged.
     ''' </summary>
     Private Function OnGetSetp() As Integer

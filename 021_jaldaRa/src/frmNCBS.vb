@@ -909,7 +909,7 @@ L1:
         sql += " select pk_accsubj from " & sBD_Accsubj
         sql += ")"
         mFormInfo.MyP8Client.CommandText = sql
-        iMaxProjectCount = clsComm.xFormat(mFormInfo.MyP8Client.GetValue, clsComm.iDataFormat.iString, Nothing, 0)
+        iMaxProjectCount = clsComm.xFormat(mFormInfo.MyP8Client.GetValue, clsComm.iDataFormat.iInteger, Nothing, 0)
 
         sql = "SELECT a.subjcode"
         sql += ",a.subjname"
