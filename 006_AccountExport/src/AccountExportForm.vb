@@ -31,9 +31,9 @@ Public Class AccountExportForm
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         ' The base is started once without settings and again after mFormInfo is filled.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.FileCollect
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.Wage_Maint}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDataBase_Access}
+        mFormInfo.eCollectType = eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Wag}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_DBaseIII}
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "g_dwdm.DBF"
         mFormInfo.AcctFileCaption = "安易帐套文件 (g_dwdm.DBF)"
@@ -77,7 +77,7 @@ errH:
         ' Controls stay disabled until CompleteProc calls EnableTranStatus(1).
         EnableTranStatus(0)
 
-        TranPgr = New AsyncHelper(Me, FormStyle.smallProgress, SysProg.SysProgress.AviType.ReportCopy)
+        TranPgr = New AsyncHelper(Me, FormStyle.iLeft_Right Or FormStyle.iShowTime Or FormStyle.iShowProg Or FormStyle.iShowStop Or FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(ProgStepManage.GetStep(Me))
@@ -156,7 +156,7 @@ errH:
         ' unchanged.
         If Not CommLib.FileExist(m_sFile & "\g_cz.DBF") Then
 
-            If mFormInfo.eCollectStyle = eCollectStyle.ChildPathCollect Then
+            If mFormInfo.eCollectStyle = eCollectStyle.ePeriod Then
                 CommLib.ModPub.MsgBox("请最下级文件夹，或其他文件夹！", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "")
             Else
                 CommLib.ModPub.MsgBox("该账套下无数据，请选择其他账套！", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "")
@@ -321,8 +321,8 @@ errH:
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, (EndPeriod - BegPeriod + 1), CurYear, BegPeriod, EndPeriod) Then Exit Function
 
         TranPgr.AddStep()
-        If iExportInfo.Contains(eExportInfo.Wage_Maint) Then
-            If CheckExportFile(eExportFileType.f_801wages) Then OnTranWage()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Wag) Then
+            If CheckExportFile(eExportFileType.iExportWage) Then OnTranWage()
 
         End If
         mExportClass.OnExportOK()
@@ -335,7 +335,7 @@ errH:
         xWriteLogs(sExportPath, "导出数据失败:" & Err.Description)
     End Function
     Private Function fn_TbName(ByVal sTbName As String, Optional sAlias As String = "") As String
-        Return sTbName & Format(CurYear, "0000") & IIf(sAlias <> "", " " & sAlias, "")
+        Return sTbName & Strings.Format(CurYear, "0000") & IIf(sAlias <> "", " " & sAlias, "")
     End Function
 
     Function CheckExportFile(ByVal i As eExportFileType) As Boolean
@@ -384,7 +384,7 @@ errH:
                 If sSql <> "" Then sSql += " ORDER BY 1,4,2"
 
                 ' The last argument is False for BegPeriod and True for every later period.
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.f_801wages, mFormInfo.MyP8Client, sSql, TranPgr, (i > BegPeriod)) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportWage, mFormInfo.MyP8Client, sSql, TranPgr, (i > BegPeriod)) Then Exit Function
                 If TranPgr.Stoped Then Exit Function
                 TranPgr.AddStep()
 

@@ -39,8 +39,8 @@ Public Class AccountExportForm2
 
         ' This limits collection to file mode and Access, with the account file anyisys.sys and
         ' the data file data.mdb.
-        mFormInfo.eCollectType = eCollectType.File '采集类型
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.帐簿事务}
+        mFormInfo.eCollectType = eCollectType.LocalFile '采集类型
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_ACCESS}
 
         mFormInfo.AcctUsePath = False
@@ -118,7 +118,7 @@ L0:
         If (Not Me.OnCheckInput) Then Exit Function
 
         Me.EnableTranStatus(False)
-        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.All, SysProgress.AviType.FileCopy)
+        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.iLeft_Right Or SysProgress.FormStyle.iShowTime Or SysProgress.FormStyle.iShowProg Or SysProgress.FormStyle.iShowStop Or SysProgress.FormStyle.iShowStep, SysProgress.AviType.iCopy)
 
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
@@ -179,7 +179,7 @@ L0:
         Dim Obj As Object
         ' Column order matters. Item(1), Item(2) and Item(4) are read from node tags elsewhere. In
         ' NET style column 2 is the unit name; in file style column 1 (Fname) holds the name.
-        If (mFormInfo.eCollectStyle = eCollectStyle.NET) Then
+        If (mFormInfo.eCollectStyle = eCollectStyle.eAcct) Then
             Dim StrSql As String
             '====================================================
             StrSql = "SELECT dwdm"
@@ -307,10 +307,10 @@ L0:
             ModPub.MsgBox("财务软件年度信息丢失!", MsgBoxStyle.Critical, "")
             cobServer.Text = ""
         Else
-            iSYear = xFormat(mTable.Rows(0).Item(0), iDataFormat.NONE, Nothing, 0)
-            iEYear = xFormat(mTable.Rows(0).Item(1), iDataFormat.NONE, Nothing, 0)
+            iSYear = xFormat(mTable.Rows(0).Item(0), iDataFormat.iInteger, Nothing, 0)
+            iEYear = xFormat(mTable.Rows(0).Item(1), iDataFormat.iInteger, Nothing, 0)
         End If
-        If (mFormInfo.eCollectStyle = eCollectStyle.NET) Then
+        If (mFormInfo.eCollectStyle = eCollectStyle.eAcct) Then
             ' NET style stores the unit name in column 2 and file style in column 1, matching the
             ' row layouts built in OnLoadTree.
             sCompany = vAcct.Item(2) '2：单位名称；1：单位编号
@@ -387,7 +387,7 @@ L0:
         str += " where left(b.ny,4) like '" & CurYear & "'"
         str += " order by b.ny"
 
-        If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.期间, mFormInfo.MyP8Client, str, TranPgr, False, 1, "")) Then
+        If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportPeriod, mFormInfo.MyP8Client, str, TranPgr, False, 1, "")) Then
             Exit Function
         End If
 
@@ -427,7 +427,7 @@ L0:
         '====================================================
         str += " ORDER BY 1"
 
-        If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.帐簿核算, mFormInfo.MyP8Client, str, TranPgr, False, 1, "")) Then
+        If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, str, TranPgr, False, 1, "")) Then
             Exit Function
         End If
 
@@ -479,7 +479,7 @@ L0:
         '====================================================
         str += " order by 1,2"
 
-        If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.帐簿核算属性, mFormInfo.MyP8Client, str, TranPgr, False, 1, "")) Then
+        If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, str, TranPgr, False, 1, "")) Then
             Exit Function
         End If
 
@@ -517,7 +517,7 @@ L0:
         str += " Order By kmdm"
         '====================================================
 
-        If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.科目, mFormInfo.MyP8Client, str, TranPgr, False, iMaxProjectCount, "")) Then
+        If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, str, TranPgr, False, iMaxProjectCount, "")) Then
             Exit Function
         End If
 
@@ -576,7 +576,7 @@ L0:
                 sSql += " WHERE y.yr=" & CurYear
                 '======================================================================
                 If (i = BegPeriod) Then
-                    If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.科目余额, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "")) Then
+                    If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "")) Then
                         Exit Function
                     End If
                     If (TranPgr.Stoped) Then
@@ -584,7 +584,7 @@ L0:
                     End If
                     TranPgr.AddStep()
                 Else
-                    If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.科目余额, mFormInfo.MyP8Client, sSql, TranPgr, True, 1, "")) Then
+                    If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, TranPgr, True, 1, "")) Then
                         Exit Function
                     End If
                     If (TranPgr.Stoped) Then
@@ -761,7 +761,7 @@ L0:
                 sSql += "," & i + 1
             Next
 
-            If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.科目余额, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "")) Then
+            If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "")) Then
                 Exit Function
             End If
 
@@ -805,7 +805,7 @@ L0:
         ' and in entry order.
         str += " order by m.pzrq,m.pzh,b.seq"
 
-        If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.会计凭证, mFormInfo.MyP8Client, str, TranPgr, False, iMaxProjectCount, "")) Then
+        If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, str, TranPgr, False, iMaxProjectCount, "")) Then
             Exit Function
         End If
 
@@ -833,7 +833,7 @@ L0:
 
         mFormInfo.MyP8Client.ConnectionString = m_DataConn
 
-        If (mFormInfo.eCollectStyle = eCollectStyle.NET) Then
+        If (mFormInfo.eCollectStyle = eCollectStyle.eAcct) Then
             sCompanyName = vAcct.Item(2).ToString.Trim
         Else
             sCompanyName = vAcct.Item(1).ToString.Trim
@@ -853,13 +853,13 @@ L0:
 
         ' Each file type is exported only if it was selected. OnTranProjectType sets the auxiliary
         ' count used by the steps after it.
-        If (iExportInfo.Contains(eExportInfo.帐簿事务)) Then
-            If (CheckExportFile(eExportFileType.期间)) Then OnTranPeriod()
-            If (CheckExportFile(eExportFileType.帐簿核算)) Then OnTranProjectType()
-            If (CheckExportFile(eExportFileType.帐簿核算属性)) Then OnTranProject()
-            If (CheckExportFile(eExportFileType.科目)) Then OnTranAccount()
-            If (CheckExportFile(eExportFileType.科目余额)) Then OnTranGLBal()
-            If (CheckExportFile(eExportFileType.会计凭证)) Then OnTranGLVoucher()
+        If (iExportInfo.Contains(eExportInfo.iExportInfo_Fin)) Then
+            If (CheckExportFile(eExportFileType.iExportPeriod)) Then OnTranPeriod()
+            If (CheckExportFile(eExportFileType.iExportProjectType)) Then OnTranProjectType()
+            If (CheckExportFile(eExportFileType.iExportProject)) Then OnTranProject()
+            If (CheckExportFile(eExportFileType.iExportAccount)) Then OnTranAccount()
+            If (CheckExportFile(eExportFileType.iExportGLBal)) Then OnTranGLBal()
+            If (CheckExportFile(eExportFileType.iExportGLVoucher)) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()

@@ -27,10 +27,10 @@ Public Class frm2kSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.enum_AccountName
-        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.SQLServer, DBExpand.eDataBaseType.Oracle}
-        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.enum_BasicFile, clsComm.eExportInfo.enum_FAFile}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SQLServer
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_Oracle}
+        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin, clsComm.eExportInfo.iExportInfo_FA}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         ' The base form is called a second time with the filled descriptor. mFormInfo must be
         ' complete before this call.
         MyBase.OnP8Start(mFormInfo)
@@ -121,7 +121,7 @@ EndLine:
         EnableTranStatus(False)
         ' The export runs on a background worker. Controls stay disabled until CompleteProc
         ' re-enables them.
-        TranPgr = New AsyncHelper(Me, SysProg.SysProgress.FormStyle.style_BackGroundWorker, SysProg.SysProgress.AviType.copyfiles)
+        TranPgr = New AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(p8Form.ProgStepManage.GetStep(Me), 0)
@@ -144,7 +144,7 @@ EndLine:
                 sCompanyName = TVItems.Nodes(i).Tag.item(2).ToString.Trim
                 ' The built-in '系统账套' row is excluded from the company-name lookup.
                 strsql = "select ZTMC from " & fn_TbName("GL_ZTCS") & " where rtrim(ztmc)<>'系统账套'"
-                If mFormInfo.eCollectStyle = clsComm.eCollectStyle.enum_Acct Then
+                If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
                     '如果账套类型是帐套,取数据库名
                     m_Curdbname = vAcct(3).ToString.Trim
                 Else
@@ -199,7 +199,7 @@ nextdbname:
         Else
             m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, "anyisys", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
         End If
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.enum_Acct Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             _d = OnLoadAcct()
             ' When that list is empty or cannot be read, the code connects to master instead and
             ' searches for databases that contain GL_ZTCS.
@@ -269,8 +269,8 @@ ErrLine:
         vAcct = IIf(IsNothing(e.Tag), "", e.Tag)
         e.Nodes.Clear()
 
-        sCompanyName = xFormat(vAcct.Item(2).ToString.Trim, clsComm.iDataFormat.T, Nothing, 0)
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.enum_Acct Then
+        sCompanyName = xFormat(vAcct.Item(2).ToString.Trim, clsComm.iDataFormat.iString, Nothing, 0)
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             '如果账套类型是帐套,取数据库名
             m_Curdbname = vAcct(3).ToString.Trim
         Else
@@ -322,7 +322,7 @@ ErrLine:
         ' doubled.
         sKmdm = Replace(DBExpand.xSQL_GetValue(mFormInfo.MyP8Client, ""), "'", "''")
 
-        If m_DataBaseType = DBExpand.eDataBaseType.SQLServer Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             ' The year range is the smallest and largest first four characters of kjqj among
             ' vouchers with zt other than 0. Only kjqj values longer than four characters count.
             sSQL = "select distinct min(Left(kjqj,4)),max(Left(kjqj,4)) "
@@ -351,8 +351,8 @@ ErrLine:
         If IsNothing(_d) OrElse _d.Rows.Count = 0 Then
             ModPub.MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, "")
         Else
-            TmpBegYear = xFormat(_d.Rows(0).Item(0), clsComm.iDataFormat.I, Nothing, 0)
-            TmpEndyear = xFormat(_d.Rows(0).Item(1), clsComm.iDataFormat.I, Nothing, 0)
+            TmpBegYear = xFormat(_d.Rows(0).Item(0), clsComm.iDataFormat.iInteger, Nothing, 0)
+            TmpEndyear = xFormat(_d.Rows(0).Item(1), clsComm.iDataFormat.iInteger, Nothing, 0)
         End If
 
         ' When no years are found, TmpBegYear stays 0 and the base form is still called with the
@@ -382,7 +382,7 @@ ErrLine:
         mFormInfo.MyP8Client.CommandText = sSQL
         sKmdm = Replace(DBExpand.xSQL_GetValue(mFormInfo.MyP8Client, ""), "'", "''")
 
-        If m_DataBaseType = DBExpand.eDataBaseType.SQLServer Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             ' Periods are the last two characters of kjqj for the selected start year, kept as
             ' text such as '01'.
             sSQL = "select distinct right(kjqj,2) "
@@ -426,7 +426,7 @@ ErrLine:
     Private Function OnTranPeriod() As Boolean
         Dim sSQL As String = ""
         OnTranPeriod = False
-        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.M, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         ' Every export step follows the same pattern. It returns False on a failed export or when
@@ -471,7 +471,7 @@ ErrLine:
         sSQL &= " FROM " & fn_TbName("PubKszl")
         sSQL &= " where (gsdm='' or gsdm='_')"
         sSQL &= " ORDER BY 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_Fzxlb, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -525,7 +525,7 @@ ErrLine:
         sSQL &= " FROM " & fn_TbName("PubKszl")
         sSQL &= " where (gsdm='' or gsdm='_')"
         sSQL &= " order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_Fzxzl, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -561,7 +561,7 @@ ErrLine:
         sSQL &= " where (gsdm='' or gsdm='_')"
         sSQL &= " Order By kmdm"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_Kmxx, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -651,7 +651,7 @@ ErrLine:
                 ' Only the first period's call passes False and every later period passes True, so
                 ' the BegPeriod iteration must stay first in the loop.
                 If i = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_LsyeB, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
                         Exit Function
                     End If
                     If TranPgr.Stoped Then
@@ -661,7 +661,7 @@ ErrLine:
                         TranPgr.AddStep()
                     End If
                 Else
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_LsyeB, mFormInfo.MyP8Client, sSQL, TranPgr, True, 1, "") Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, True, 1, "") Then
                         Exit Function
                     End If
                     If TranPgr.Stoped Then
@@ -736,7 +736,7 @@ ErrLine:
             sSQL &= " and w.KMDM=k.KMDM and w.kjnd='" & CurYear & "'"
             ' The auxiliary balance type is the first two characters of fzhs followed by 'B' for
             ' amounts or 'S' for quantities. For example, fzhs '03' matches yeblx '03B'.
-            If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL &= " and w.yeblx= substr(k.fzhs,1,2) ||'B'"
             Else
                 sSQL &= " and w.yeblx= left(k.fzhs,2) +'B'"
@@ -758,7 +758,7 @@ ErrLine:
             sSQL &= "," & fn_TbName("GL_fzye s")
             sSQL &= " where s.gsdm=k.gsdm"
             sSQL &= " and s.KMDM=k.KMDM and s.kjnd='" & CurYear & "'"
-            If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 sSQL &= " and s.yeblx=substr(k.fzhs,1,2) ||'S'"
             Else
                 sSQL &= " and s.yeblx=left(k.fzhs,2) +'S'"
@@ -767,7 +767,7 @@ ErrLine:
             sSQL &= vbNewLine & " ) a"
             sSQL &= " group by fAcctCode,fzdm1,fzdm2"
             sSQL &= " order by 1,2,3"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_LsyeB, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If TranPgr.Stoped Then
@@ -787,7 +787,7 @@ ErrLine:
         ' The first column is always NULL.
         sSQL = "SELECT NULL"
         sSQL &= "," & fn_ToDate("m.pzrq")
-        If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL &= ",substr(m.kjqj,5,2)"
             ' pzh is split into its first four characters and the rest, both trimmed. The period
             ' comes from characters 5 and 6 of kjqj.
@@ -832,7 +832,7 @@ ErrLine:
         ' stay together.
         sSQL &= " order by m.pzrq,m.pzh,b.flh"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_PzData, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -856,7 +856,7 @@ ErrLine:
         sSQL &= " from " & fn_TbName("FA_Gdlb")
         sSQL &= " where gsdm=''"
         sSQL &= " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FA_Gdlb, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Cate, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -892,7 +892,7 @@ ErrLine:
         sSQL &= " where c.zjff=z.zjffdm and c.gsdm=z.gsdm"
         sSQL &= " and c.gsdm='' "
         sSQL &= " order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FA_kp, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Card, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -947,7 +947,7 @@ ErrLine:
         Next
         ' Rows are ordered by month number and then card number.
         sSQL &= vbNewLine & " order by 1,3"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FA_Zjfp, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Depreciation, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -1034,7 +1034,7 @@ ErrLine:
         End If
         sSQL &= " and SFQY =1"
         sSQL &= " ORDER BY 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_Fzxlb, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -1114,7 +1114,7 @@ ErrLine:
         sSQL &= " SELECT distinct " & "lbdm"
         sSQL &= ",fzdm"
         sSQL &= ",fzmc"
-        If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' Parent is the largest other code in the same type that is a prefix of this one.
             ' Level counts prefixes including the code itself. The leaf flag is 1 only when no
             ' other code in the type starts with this one.
@@ -1165,7 +1165,7 @@ ErrLine:
 
         sSQL &= " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_Fzxzl, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -1241,7 +1241,7 @@ ErrLine:
         ' which is why the other columns are wrapped in max().
         sSQL &= " group by b.kmdm "
         sSQL &= " Order By 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_KmxxEx, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -1335,11 +1335,11 @@ ErrLine:
                 ' Only the first period's call passes False and later periods pass True, so the
                 ' BegPeriod iteration must stay first.
                 If i = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_LsyeB, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
                         Exit Function
                     End If
                 Else
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_LsyeB, mFormInfo.MyP8Client, sSQL, TranPgr, True, 1, "") Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, True, 1, "") Then
                         Exit Function
                     End If
                 End If
@@ -1502,7 +1502,7 @@ ErrLine:
             For i = 0 To 10
                 sSQL &= ",fzdm" & i
             Next
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_LsyeB, mFormInfo.MyP8Client, sSQL, TranPgr, False, 11, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, 11, "") Then
                 Exit Function
             End If
             If TranPgr.Stoped Then
@@ -1520,7 +1520,7 @@ ErrLine:
 
         sSQL = "SELECT NULL"
         sSQL &= "," & fn_ToDate("m.pzrq")
-        If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL &= ",substr(m.kjqj,5,2)"
             sSQL &= ",trim(substr(m.pzh,1,4))"
             sSQL &= ",trim(substr(m.pzh,5))"
@@ -1563,7 +1563,7 @@ ErrLine:
 
         End If
         sSQL &= " order by m.pzrq,m.pzh,b.flh"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_PzData, mFormInfo.MyP8Client, sSQL, TranPgr, False, 11, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, TranPgr, False, 11, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -1604,7 +1604,7 @@ ErrLine:
         sSQL &= " from " & fn_TbName("FA_Gdlb o")
         sSQL &= " where (gsdm='' or gsdm='_' or gsdm='" & m_PK_Corp & "')"
         sSQL &= " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FA_Gdlb, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Cate, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -1639,7 +1639,7 @@ ErrLine:
         sSQL &= " where c.zjff=z.zjffdm and c.gsdm=z.gsdm"
         sSQL &= " and (c.gsdm='' or z.gsdm='_' or z.gsdm='" & m_PK_Corp & "')"
         sSQL &= " order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FA_kp, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Card, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -1687,7 +1687,7 @@ ErrLine:
             sSQL &= " and z.zj" & Format(lMonth, "00") & " <> 0 "
         Next
         sSQL &= vbNewLine & " order by 1,3"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.FA_Zjfp, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Depreciation, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") Then
             Exit Function
         End If
         If TranPgr.Stoped Then
@@ -1718,7 +1718,7 @@ ErrLine:
         ' Periods are counted inclusively, so periods 3 to 5 give 3.
         lPeriodCount = Me.EndPeriod - Me.BegPeriod + 1
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.enum_Acct Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             '如果账套类型是帐套,取数据库名
             m_Curdbname = vAcct(3).ToString.Trim
         Else
@@ -1756,7 +1756,7 @@ ErrLine:
             ' 9.5-layout path.
             If sReturn > "9.5" Or sReturn = "" Then
                 '检查科目
-                If m_DataBaseType = DBExpand.eDataBaseType.SQLServer Then
+                If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                     sSQL = " select name from sysobjects where name='GL_Yeb' and xtype='U'"
                 Else
                     sSQL = " select table_name from all_tables where upper(table_name)='GL_YEB' and OWNER='" & Replace(vAcct(2).ToString.Trim, "'", "''") & "'"
@@ -1775,7 +1775,7 @@ ErrLine:
             End If
         Else
             '检查科目
-            If m_DataBaseType = DBExpand.eDataBaseType.SQLServer Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 sSQL = " select name from sysobjects where name='GL_Yeb' and xtype='U'"
             Else
                 sSQL = " select table_name from all_tables where upper(table_name)='GL_YEB' and OWNER='" & Replace(vAcct(2).ToString.Trim, "'", "''") & "'"
@@ -1821,34 +1821,34 @@ ErrLine:
         ' Steps run in a fixed order, each only when its file type is selected. The 95 account,
         ' balance and voucher steps rely on the auxiliary-type step for the value of
         ' iMaxProjectCount.
-        If iExportInfo.Contains(clsComm.eExportInfo.enum_BasicFile) Then
-            If CheckExportFile(clsExportTran.eExportFileType.B_Qijian) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GL_Fzxlb) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType95()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GL_Fzxzl) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject95()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GL_Kmxx) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount95()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GL_LsyeB) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal95()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GL_PzData) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher95()
             End If
         End If
-        If iExportInfo.Contains(clsComm.eExportInfo.enum_FAFile) Then
-            If CheckExportFile(clsExportTran.eExportFileType.FA_Gdlb) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then
                 OnTranFA_Cate95()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FA_kp) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then
                 OnTranFA_Card95()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FA_Zjfp) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then
                 OnTranFA_Depreciation95()
             End If
         End If
@@ -1880,35 +1880,35 @@ ErrLine:
         ' Quotes are doubled because the value is pasted inside SQL string literals.
         m_PK_Corp = Replace(Me.mFormInfo.MyP8Client.GetValue.ToString.Trim, "'", "''")
 
-        If iExportInfo.Contains(clsComm.eExportInfo.enum_BasicFile) Then
-            If CheckExportFile(clsExportTran.eExportFileType.B_Qijian) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GL_Fzxlb) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType97()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GL_Fzxzl) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject97()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GL_Kmxx) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount97()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GL_LsyeB) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal97()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GL_PzData) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher97()
             End If
 
         End If
-        If iExportInfo.Contains(clsComm.eExportInfo.enum_FAFile) Then
-            If CheckExportFile(clsExportTran.eExportFileType.FA_Gdlb) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then
                 OnTranFA_Cate97()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FA_kp) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then
                 OnTranFA_Card97()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.FA_Zjfp) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then
                 OnTranFA_Depreciation97()
             End If
 
@@ -1928,7 +1928,7 @@ ErrLine:
     ''' </summary>
     Private Function fn_TbName(ByVal sTable As String, Optional ByVal sAliasName As String = "") As String
         On Error Resume Next
-        If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             fn_TbName = m_Curdbname & "." & Trim(sTable)
         Else
             fn_TbName = Trim(sTable)
@@ -1944,7 +1944,7 @@ ErrLine:
     ''' substring and concatenation.
     ''' </summary>
     Private Function fn_ToDate(ByVal sField As String) As String
-        If m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             fn_ToDate = "substr(" & sField & ",1,4) || '-' || substr(" & sField & ",5,2) || '-' || substr(" & sField & ",7,2)"
         Else
             fn_ToDate = "left(" & sField & ",4) +'-' + substring(" & sField & ",5,2) + '-' + substring(" & sField & ",7,2)"
@@ -1964,7 +1964,7 @@ ErrLine:
 
 
         If Not Client.GetValue() Is DBNull.Value Then
-            Dim sReturn As String = xFormat(Client.GetValue.ToString, clsComm.iDataFormat.T, Nothing, 0)
+            Dim sReturn As String = xFormat(Client.GetValue.ToString, clsComm.iDataFormat.iString, Nothing, 0)
             If sReturn <> "" Then Return sReturn
         End If
 

@@ -42,11 +42,11 @@ Public Class frm3xDBF
         MyBase.OnP8Start(Nothing)
 
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eMulti
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
 
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.eAll}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
 
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDBF} '0-sql 1-oledb 2-access 3-sqlserver 4-dbf 5-fox 
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_DBaseIII} '0-sql 1-oledb 2-access 3-sqlserver 4-dbf 5-fox 
 
         mFormInfo.AcctUsePath = False
 
@@ -71,14 +71,14 @@ Public Class frm3xDBF
         Dim sDWLJ As String
         Dim sPara As String = ""
 
-        Dim mAcctData1 As String() = clsReg.RegEnumKey(clsReg.eHKEY_Area.eLocalMachine, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", "")
+        Dim mAcctData1 As String() = clsReg.RegEnumKey(clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", "")
 
         For i As Integer = 0 To mAcctData1.Length - 1
 
             ' Only the first uninstall key whose first 8 characters match is used.
             If Strings.Left(mAcctData1(i), 8) = "安易账务集成系统" Then
                 sDWLJ = mAcctData1(i)
-                sPara = clsReg.RegGetValue(clsReg.eHKEY_Area.eLocalMachine, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & sDWLJ, "UninstallString", "")
+                sPara = clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & sDWLJ, "UninstallString", "")
 
                 If sDWLJ <> "" Then
 
@@ -137,7 +137,7 @@ lErr:
 
         EnableTranStatus(False)
 
-        TranPgr = New AsyncHelper(Me, FormStyle.Pager Or FormStyle.Cancel, AviType.Copy)
+        TranPgr = New AsyncHelper(Me, FormStyle.iLeft_Right Or FormStyle.iShowTime Or FormStyle.iShowProg Or FormStyle.iShowStop Or FormStyle.iShowStep, AviType.iCopy)
 
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
@@ -207,7 +207,7 @@ lErr:
         m_sFile = CStr(sFile)
 
 
-        If mFormInfo.eCollectStyle = eCollectStyle.eData Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             dt = OnLoadAcctFile(m_sFile)
         Else
             dt = OnLoadDataFile(m_sFile)
@@ -398,7 +398,7 @@ lErr:
         sSql &= " On val(right(b.NY,2)) + 1 = val(right(e.NY,2)) "
         sSql &= " order by b.NY"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ePeriod, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -420,7 +420,7 @@ lErr:
         sSql = sSql & " FROM " & fn_TbName("wldm")
         sSql &= " ORDER BY 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eProjectType, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -442,7 +442,7 @@ lErr:
         sSql &= " where WLMX='1'"
         sSql &= " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eProject, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -465,7 +465,7 @@ lErr:
         sSql = sSql & " FROM " & fn_TbName("a_km", "k")
         sSql &= " Order By 1 "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eAccount, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -517,9 +517,9 @@ lErr:
                 ' passes True. All periods are written as eGLBal in one loop, so changing where
                 ' the loop starts changes which period gets the False call.
                 If i = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eGLBal, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "") Then Exit Function
+                    If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, TranPgr, False, 1, "") Then Exit Function
                 Else
-                    If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eGLBal, mFormInfo.MyP8Client, sSql, TranPgr, True, 1, "") Then Exit Function
+                    If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, TranPgr, True, 1, "") Then Exit Function
                 End If
             Next
 
@@ -581,7 +581,7 @@ lErr:
                 sSql = sSql & "," & CStr(i + 1)
             Next
 
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eGLBal, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") Then Exit Function
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
         End If
@@ -624,7 +624,7 @@ lErr:
         sSql &= " and PZRQ is not null"
         sSql &= " order by PZRQ,PZH"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eGLVoucher, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -651,13 +651,13 @@ lErr:
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") Then Exit Function
         TranPgr.AddStep()
 
-        If iExportInfo.Contains(eExportInfo.eAll) Then
-            If CheckExportFile(eExportFileType.ePeriod) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.eProjectType) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.eProject) Then OnTranProject()
-            If CheckExportFile(eExportFileType.eAccount) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.eGLBal) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.eGLVoucher) Then OnTranGLVoucher()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()

@@ -47,9 +47,9 @@ Public Class frm6xSQL
 
         ' Settings for this interface: software collection, the custom export set only, and
         ' SQL Server as the only database type.
-        mFormInfo.eCollectType = clsComm.eCollectType.eSoft
-        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.eMyDefine}
-        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eSqlServer}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
     ''' <summary>
@@ -146,7 +146,7 @@ ErrL:
 
         '建立一个后台过程来执行跨库数据拷贝工作
         '这节要讲的执行SQL的过程关联到BackgroundWorker的DoWork事件
-        TranPgr = New SysProg.AsyncHelper(Me, FormStyle.eProgressIndeterminate, AviType.eAviCopy)
+        TranPgr = New SysProg.AsyncHelper(Me, FormStyle.iLeft_Right Or FormStyle.iShowTime Or FormStyle.iShowProg Or FormStyle.iShowStop Or FormStyle.iShowStep, AviType.iCopy)
         ' Both handlers are attached before RunWorkerAsync, so completion is always observed.
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
@@ -203,7 +203,7 @@ ErrL:
         MyBase.OnLoadTree(Nothing)
 
         mySql = ""
-        If mFormInfo.eCollectStyle = eCollectStyle.eVF Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             If bolConWithServer Then
                 ' In this style the company list comes from the anyisysdb database.
                 m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "anyisysdb", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
@@ -236,7 +236,7 @@ ErrL:
             Else
                 mFormInfo.MyP8Client.ConnectionString = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
             End If
-            rsData = xSQL_FindDB(eDataBaseType.eSqlServer, mFormInfo.MyP8Client, "A_QJ", 0)
+            rsData = xSQL_FindDB(eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "A_QJ", 0)(0)
         End If
 
         MyBase.OnLoadTree(rsData)
@@ -260,7 +260,7 @@ ErrL:
         MsgBox(Err.Description, MsgBoxStyle.Critical, "")
     End Sub
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         Dim yearBeg As Integer
         Dim mySql, CompanyName As String
         Dim rsData As DataTable
@@ -270,7 +270,7 @@ ErrL:
 
         ' The eVF style connects to the database named in column 3, the other style to column
         ' 0.
-        If mFormInfo.eCollectStyle = eCollectStyle.eVF Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             If bolConWithServer Then
                 m_DataConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(3), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
             Else
@@ -302,8 +302,8 @@ ErrL:
             cobServer.Text = ""
             Exit Function
         Else
-            yearBeg = xFormat(rsData.Rows(0)(0), iDataFormat.eInteger, Nothing, 0)
-            yearEnd = xFormat(rsData.Rows(0)(1), iDataFormat.eInteger, Nothing, 0)
+            yearBeg = xFormat(rsData.Rows(0)(0), iDataFormat.iInteger, Nothing, 0)
+            yearEnd = xFormat(rsData.Rows(0)(1), iDataFormat.iInteger, Nothing, 0)
         End If
 
         CompanyName = vAcct(2)
@@ -318,7 +318,7 @@ ErrL:
         MsgBox(Err.Description, MsgBoxStyle.Critical, "")
     End Function
 
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As System.Collections.ArrayList = Nothing) As Boolean
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
         Dim mySql As String
         Dim yearSelected As Integer
         Dim rsData As Object
@@ -330,7 +330,7 @@ ErrL:
 
         yearSelected = mFormInfo.iBegYear
 
-        If mFormInfo.eCollectStyle = eCollectStyle.eVF Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             If bolConWithServer Then
                 m_DataConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(3), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
             Else
@@ -393,7 +393,7 @@ ErrL:
         mySql += " where b.ny like '" & CurYear & "%'"
         mySql += " order by b.ny"
 
-        bRet = mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExportPriod, mFormInfo.MyP8Client, mySql,
+        bRet = mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportPeriod, mFormInfo.MyP8Client, mySql,
                                         TranPgr, False, 1, "")
         ' A failed or stopped export returns False without advancing the progress step.
         If Not bRet Then
@@ -429,7 +429,7 @@ ErrL:
         mySql += " where yr = " & CurYear
         mySql += " ORDER BY 1"
 
-        bRet = mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExportProjectType, mFormInfo.MyP8Client, mySql,
+        bRet = mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, mySql,
                                            TranPgr, False, 1, "")
         If Not bRet Then
         Else
@@ -486,7 +486,7 @@ ErrL:
         mySql += " and XMMX='1'"
         mySql += " order by 1,2"
 
-        bret = mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExportProject, mFormInfo.MyP8Client, mySql,
+        bret = mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, mySql,
                                            TranPgr, False, 1, "")
         If Not bret Then
         Else
@@ -516,7 +516,7 @@ ErrL:
         mySql += " FROM a_km "
         mySql += " where yr=" & CurYear
         mySql += " Order By kmdm"
-        bret = mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExportAccount, mFormInfo.MyP8Client, mySql,
+        bret = mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, mySql,
                                            TranPgr, False, iMaxProjectCount, "")
         If Not bret Then
         Else
@@ -572,7 +572,7 @@ ErrL:
                 ' Only the first period passes False as the sixth argument. Every later period
                 ' passes True.
                 If iBegPeriod = BegPeriod Then
-                    bEnd = mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExportGLBal, mFormInfo.MyP8Client, mySql,
+                    bEnd = mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mySql,
                                                        TranPgr, False, 1, "")
                     If Not bEnd Then
                         Exit Function
@@ -582,7 +582,7 @@ ErrL:
                         TranPgr.AddStep()
                     End If
                 Else
-                    bEnd = mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExportGLBal, mFormInfo.MyP8Client, mySql,
+                    bEnd = mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mySql,
                                                        TranPgr, True, 1, "")
                     If Not bEnd Then
                         Exit Function
@@ -724,7 +724,7 @@ ErrL:
             For i = 1 To iMaxProjectCount
                 mySql += "," & i + 1
             Next
-            bEnd = mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExportGLBal, mFormInfo.MyP8Client, mySql,
+            bEnd = mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mySql,
                                                TranPgr, False, iMaxProjectCount, "")
             If Not bEnd Then
                 Exit Function
@@ -773,7 +773,7 @@ ErrL:
         ' Sorting by date, voucher number and seq keeps each voucher's lines together and in
         ' entry order.
         mySql += " order by m.pzrq,m.pzh,b.seq"
-        bret = mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExportGLVoucher, mFormInfo.MyP8Client, mySql,
+        bret = mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, mySql,
                                            TranPgr, False, iMaxProjectCount, "")
         If Not bret Then
         Else
@@ -814,23 +814,23 @@ ErrL:
         ' Steps run in a fixed order. OnTranProjectType has to come before the account,
         ' balance and voucher steps because it sets iMaxProjectCount. Their return values
         ' aren't checked, so one failing step does not stop the later ones.
-        If iExportInfo.Contains(eExportInfo.eMyDefine) Then
-            If CheckExportFile(eExportFileType.eExportPriod) Then '期间导出
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then '期间导出
                 OnTranPeriod()
             End If
-            If CheckExportFile(eExportFileType.eExportProjectType) Then '项目类型导出
+            If CheckExportFile(eExportFileType.iExportProjectType) Then '项目类型导出
                 OnTranProjectType()
             End If
-            If CheckExportFile(eExportFileType.eExportProject) Then '项目导出
+            If CheckExportFile(eExportFileType.iExportProject) Then '项目导出
                 OnTranProject()
             End If
-            If CheckExportFile(eExportFileType.eExportAccount) Then '科目导出
+            If CheckExportFile(eExportFileType.iExportAccount) Then '科目导出
                 OnTranAccount()
             End If
-            If CheckExportFile(eExportFileType.eExportGLBal) Then '总账余额导出
+            If CheckExportFile(eExportFileType.iExportGLBal) Then '总账余额导出
                 OnTranGLBal()
             End If
-            If CheckExportFile(eExportFileType.eExportGLVoucher) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If

@@ -7,7 +7,7 @@ Public Class clsSAPInfo
    ''' table name is empty, nothing matches, the call fails (sErr gets the exception) or an error
    ''' occurs (sErr gets its description).
    ''' </summary>
-   Public Function xGetRfcVar(ByRef v As Object, oConn As Object, sTableName As String, ByRef sErr As String, ByRef iUnCode As Long, Optional vWhere = Nothing, Optional vField = Nothing) As Long
+   Public Function xGetRfcVar(ByRef v As Object, oConn As Object, sTableName As String, ByRef sErr As String, ByRef iUnCode As Long, Optional vWhere As Object = Nothing, Optional vField As Object = Nothing) As Long
       On Error GoTo L0
       Dim RFC_READ_TABLE, BAPIReturn, rs, Exports, Delimiter, options, fields
       Dim i As Integer
@@ -262,8 +262,8 @@ L0:
 
    End Function
 
-   Public Function xExportFile(sFile As String, RFC_READ_TABLE, sTableName As String, ByRef sErr As String,
-   pAvi As SysProg.AsyncHelper, Optional vWhere = Nothing, Optional vField = Nothing, Optional iType As Long = 99) As Long
+   Public Function xExportFile(sFile As String, RFC_READ_TABLE As Object, sTableName As String, ByRef sErr As String,
+   pAvi As SysProg.AsyncHelper, Optional vWhere As Object = Nothing, Optional vField As Object = Nothing, Optional iType As Long = 99) As Long
       On Error GoTo L0
 
       Dim i As Long, iRem As Long, f As Long, iRow As Long, iCol As Long

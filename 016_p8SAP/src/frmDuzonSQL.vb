@@ -250,7 +250,7 @@ Err1:
         CommLib.ModPub.MsgBox(Err.Description, MsgBoxStyle.Critical, "")
     End Function
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         Dim sSQL As String
         Dim DtAcct As DataTable
         MyBase.OnLoadYear(0, 0)
@@ -280,7 +280,7 @@ Err1:
     End Function
 
 
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As System.Collections.ArrayList = Nothing) As Boolean
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
         MyBase.OnLoadPeriod(Nothing)
         Dim sSQL As String
         Dim rData As Object

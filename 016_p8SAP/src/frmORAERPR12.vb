@@ -348,7 +348,7 @@ Err_Renamed:
         Return OnLoadAcct
     End Function
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         MyBase.OnLoadYear(0, 0)
         Dim Rs As DataTable
         Dim SQLstr As String
@@ -383,7 +383,7 @@ Err_Renamed:
     ''' <summary>
     ''' arrPeriod is ignored; the list is rebuilt from the database for CurYear.
     ''' </summary>
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As System.Collections.ArrayList = Nothing) As Boolean
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
         Dim SQLstr As String
         Dim Rs As Object
         Dim arrPeriodName As New ArrayList

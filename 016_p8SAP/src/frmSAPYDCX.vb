@@ -515,7 +515,7 @@ L0:
     Private Sub CmbType_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CmbType.SelectedIndexChanged
         mTypePos = CmbType.SelectedIndex
     End Sub
-    Public Function CheckExportFile(ByVal i As clsExportFileType.eExportFileType) As Boolean
+    Public Function CheckExportFile(ByVal i As clsExportTran.eExportFileType) As Boolean
         CheckExportFile = mclsExportFileType.mArrExportFileType.Contains(Val(i))
     End Function
     Public Overrides Function OnMyTranProc() As Boolean

@@ -260,7 +260,7 @@ ErrFor:
 
 
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         MyBase.OnLoadYear(0, 0)
 
         Dim rs As DataTable
@@ -291,7 +291,7 @@ ErrFor:
         MyBase.OnLoadYear(iStartYear, iEndYear)
     End Function
 
-    Public Overrides Function OnLoadPeriod(Optional ByVal arrPeriod As System.Collections.ArrayList = Nothing) As Boolean
+    Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
         MyBase.OnLoadPeriod()
         Dim v
         Dim iCount As Integer

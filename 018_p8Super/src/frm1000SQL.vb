@@ -13,7 +13,7 @@ Public Class frm1000SQL
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQLSERVER
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As System.Collections.ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim iItemCount As Integer
@@ -33,9 +33,9 @@ Public Class frm1000SQL
         ' The collection type, export info and database type are filled in between the two calls,
         ' so the second call receives them.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.Soft
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.ExportZT}
-        mFormInfo.IntArrDataBaseType = New Integer() {clsComm.eDataBaseType.SQLSERVER}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
 
     End Sub
@@ -74,7 +74,7 @@ L0:
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Return False
         EnableTranStatus(False)
-        TranPgr = New SysProg.AsyncHelper(Me, FormStyle.ShowProgress, AviType.UnZip)
+        TranPgr = New SysProg.AsyncHelper(Me, FormStyle.iLeft_Right Or FormStyle.iShowTime Or FormStyle.iShowProg Or FormStyle.iShowStop Or FormStyle.iShowStep, AviType.iCopy)
         ' Each run attaches its handlers to a new helper, so a finished helper's handlers do not
         ' fire again.
         AddHandler Me.TranPgr.DoWork, AddressOf Me.WorkProc
@@ -136,7 +136,7 @@ L0:
 
         Dim TmpDt As Object
         Dim TopCount As Integer
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.MultiDirectory Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             sSQL = " Select name "
             sSQL += " from sysdatabases "
             ' System and sample databases are excluded by their upper-cased names.
@@ -147,7 +147,7 @@ L0:
             mFormInfo.MyP8Client.CommandText = sSQL
             TmpDt = mFormInfo.MyP8Client.GetDataTable()
             If IsNothing(TmpDt) = False AndAlso TmpDt.rows.count = 0 Then
-                MsgBox("当前SQLServer中不存在数据库。", MsgBoxStyle.Critical, p8Form.clsGlobal.P8App.AppTitle)
+                MsgBox("当前SQLServer中不存在数据库。", MsgBoxStyle.Critical)
                 Exit Sub
             End If
             sSQL = ""
@@ -178,13 +178,13 @@ L0:
                     m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
                 End If
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
-                TmpDt = CommLib.DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.SQLSERVER, mFormInfo.MyP8Client, "AA_Credence", 0)
+                TmpDt = CommLib.DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "AA_Credence", 0)
             End If
         Else
-            TmpDt = CommLib.DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.SQLSERVER, mFormInfo.MyP8Client, "AA_Credence", 0)
+            TmpDt = CommLib.DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "AA_Credence", 0)
         End If
 
-        If mFormInfo.eCollectStyle <> clsComm.eCollectStyle.MultiDirectory Then
+        If mFormInfo.eCollectStyle <> clsComm.eCollectStyle.eAcct Then
             sSQL = ""
             For i = 0 To TmpDt.rows.count - 1
                 ' A database is listed only if its AM_SYSPARAM can be queried. Each database name
@@ -211,7 +211,7 @@ L0:
             mFormInfo.MyP8Client.CommandText = sSQL
             TmpDt = mFormInfo.MyP8Client.GetDataTable()
             If IsNothing(TmpDt) = False AndAlso TmpDt.rows.count = 0 Then
-                MsgBox("无速达财务软件帐套信息!", MsgBoxStyle.Critical, p8Form.clsGlobal.P8App.AppTitle)
+                MsgBox("无速达财务软件帐套信息!", MsgBoxStyle.Critical)
                 Exit Sub
             End If
         End If
@@ -219,7 +219,7 @@ L0:
         OnSelectFristAcct(Me.TVItems)
         Exit Sub
 L0:
-        MsgBox(Err.Description, MsgBoxStyle.Critical, p8Form.clsGlobal.P8App.AppTitle)
+        MsgBox(Err.Description, MsgBoxStyle.Critical)
     End Sub
 
     Public Overrides Sub OnLoadTreeItem(ByVal e As System.Windows.Forms.TreeNode)
@@ -240,14 +240,14 @@ L0:
         MyBase.OnLoadTreeItem(Nothing)
         Exit Sub
 L0:
-        MsgBox(Err.Description, MsgBoxStyle.Critical, p8Form.clsGlobal.P8App.AppTitle)
+        MsgBox(Err.Description, MsgBoxStyle.Critical)
     End Sub
 
     Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         On Error GoTo L0
         MyBase.OnLoadYear(0, 0)
         Dim d1, d2 As Integer
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.MultiDirectory Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             m_Curdbname = vAcct(0)
         Else
             m_Curdbname = vAcct(0)
@@ -263,24 +263,24 @@ L0:
         Dim dtTmp As DataTable
         dtTmp = mFormInfo.MyP8Client.GetDataTable()
         If IsNothing(dtTmp) OrElse dtTmp.rows.count = 0 Then
-            MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, p8Form.clsGlobal.P8App.AppTitle)
+            MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical)
             Exit Function
         End If
 
         ' d2 is STARTYEAR and d1 is CURRACCYEAR. The base receives them as the first and last
         ' year.
-        d2 = CommLib.clsComm.xFormat(dtTmp.rows(0)(0), CommLib.clsComm.iDataFormat.eInteger)
-        d1 = CommLib.clsComm.xFormat(SD_Option("CURRACCYEAR", m_DataConn), CommLib.clsComm.iDataFormat.eInteger)
-        BegPeriod = CommLib.clsComm.xFormat(SD_Option("STARTMONTH", m_DataConn), CommLib.clsComm.iDataFormat.eInteger)
+        d2 = CommLib.clsComm.xFormat(dtTmp.rows(0)(0), CommLib.clsComm.iDataFormat.iInteger)
+        d1 = CommLib.clsComm.xFormat(SD_Option("CURRACCYEAR", m_DataConn), CommLib.clsComm.iDataFormat.iInteger)
+        BegPeriod = CommLib.clsComm.xFormat(SD_Option("STARTMONTH", m_DataConn), CommLib.clsComm.iDataFormat.iInteger)
         ' A start year of zero or less is treated as no year data.
         If d2 <= 0 Then
-            MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, p8Form.clsGlobal.P8App.AppTitle)
+            MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical)
             Exit Function
         End If
         MyBase.OnLoadYear(d2, d1)
         Exit Function
 L0:
-        MsgBox(Err.Description, MsgBoxStyle.Critical, p8Form.clsGlobal.P8App.AppTitle)
+        MsgBox(Err.Description, MsgBoxStyle.Critical)
     End Function
 
     Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
@@ -288,12 +288,12 @@ L0:
         MyBase.OnLoadPeriod(Nothing)
         Dim arr As New System.Collections.ArrayList
         Dim iStartYear, iCurrentYear As Integer
-        iStartYear = CommLib.clsComm.xFormat(SD_Option("STARTYEAR", m_DataConn), CommLib.clsComm.iDataFormat.eInteger)
-        iCurrentYear = CommLib.clsComm.xFormat(SD_Option("CURRACCYEAR", m_DataConn), CommLib.clsComm.iDataFormat.eInteger)
+        iStartYear = CommLib.clsComm.xFormat(SD_Option("STARTYEAR", m_DataConn), CommLib.clsComm.iDataFormat.iInteger)
+        iCurrentYear = CommLib.clsComm.xFormat(SD_Option("CURRACCYEAR", m_DataConn), CommLib.clsComm.iDataFormat.iInteger)
         CurYear = mFormInfo.iBegYear
         ' This only warns. The periods are still loaded below.
         If iStartYear > CurYear Or CurYear > iCurrentYear Then
-            MsgBox("该年度期间信息已经丢失!", MsgBoxStyle.Critical, p8Form.clsGlobal.P8App.AppTitle)
+            MsgBox("该年度期间信息已经丢失!", MsgBoxStyle.Critical)
         End If
         Dim i As Integer
         ' In the start year, periods begin at STARTMONTH, so STARTMONTH 4 gives 4 to 12. Every
@@ -310,14 +310,14 @@ L0:
         MyBase.OnLoadPeriod(arr)
         Exit Function
 L0:
-        MsgBox(Err.Description, MsgBoxStyle.Critical, p8Form.clsGlobal.P8App.AppTitle)
+        MsgBox(Err.Description, MsgBoxStyle.Critical)
     End Function
 
     Private Function OnTranPeriod() As Boolean
         Dim sSQL As String = ""
         OnTranPeriod = False
         ' Twelve monthly periods are exported for CurYear.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.ePERIOD_Month, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
         If TranPgr.Stoped() = True Then Exit Function
@@ -328,7 +328,7 @@ L0:
     Private Function OnTranProjectType() As Boolean
         Dim sSQL As String = ""
         OnTranProjectType = False
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped() = True Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -337,7 +337,7 @@ L0:
     Private Function OnTranProject() As Boolean
         Dim sSQL As String = ""
         OnTranProject = False
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectFile, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
         If TranPgr.Stoped() = True Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -357,7 +357,7 @@ L0:
         ' is 'T', otherwise -1) and 0.
         sSQL = " SELECT subid,name,left(subid,1) ,case when dcflag = 'T' then 1 else -1 end,0 FROM subject Order By 1 "
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZTAcctCode, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
         If TranPgr.Stoped() = True Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -399,9 +399,9 @@ L0:
                 If userport = BegPeriod Then
                     ' The first period passes False and every later period passes True in the same
                     ' argument, so the GL_Bal output is built up one period at a time.
-                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_Bal, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
+                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1, "") = False Then Exit Function
                 Else
-                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_Bal, mFormInfo.MyP8Client, sSQL, TranPgr, True, 1, "") = False Then Exit Function
+                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, True, 1, "") = False Then Exit Function
                 End If
             Next
             If TranPgr.Stoped() = True Then Exit Function
@@ -421,7 +421,7 @@ L0:
             sSQL += " where b.yearmon = '" & Format(CurYear, "0000") & Format(BegPeriod, "00") & "'"
             sSQL += " group by s.subcode"
             sSQL += " order by 1"
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_Bal, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
             If TranPgr.Stoped() = True Then Exit Function
             TranPgr.AddStep()
         End If
@@ -453,7 +453,7 @@ L0:
         ' BETWEEN includes both ends: from the start of BegPeriod to the end of EndPeriod in
         ' CurYear.
         sSQL += " where (m.creddate between '" & CommLib.clsComm.xOnGetBegDate(CurYear, BegPeriod, 0) & "' and  '" & CommLib.clsComm.xOnGetEndDate(CurYear, EndPeriod, 0) & "'" & ")"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_Voucher, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount, "") = False Then Exit Function
         If TranPgr.Stoped() = True Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -472,15 +472,15 @@ L0:
         iMaxProjectCount = 0
         ' The period count includes both ends, so periods 3 to 5 give 3.
         lPeriodCount = (EndPeriod - BegPeriod + 1)
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.MultiDirectory Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             m_Curdbname = vAcct(0)
         Else
             m_Curdbname = vAcct(0)
         End If
         If bolConWithServer Then
-            m_DataConn = CommLib.DBExpand.xGetConntionString(ConfigData, CommLib.DBExpand.eDataBaseType.SQLSERVER, m_Curdbname, cobServer.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+            m_DataConn = CommLib.DBExpand.xGetConntionString(ConfigData, CommLib.DBExpand.eDataBaseType.eDB_SQLServer, m_Curdbname, cobServer.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
         Else
-            m_DataConn = CommLib.DBExpand.xGetConntionString(ConfigData, CommLib.DBExpand.eDataBaseType.SQLSERVER, m_Curdbname, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+            m_DataConn = CommLib.DBExpand.xGetConntionString(ConfigData, CommLib.DBExpand.eDataBaseType.eDB_SQLServer, m_Curdbname, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
         End If
 
         ' The later exports all use this shared client. SD_Option also changes its connection
@@ -493,13 +493,13 @@ L0:
       
         ' Each selected export runs whatever the earlier ones returned. Only a raised error skips
         ' the rest and jumps to the log at L0.
-        If iExportInfo.Contains(clsComm.eExportInfo.ExportZT) Then
-            If CheckExportFile(clsExportTran.eExportFileType.PeriodFile) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectFile) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.ZTAcctCode) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.GL_Bal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.GL_Voucher) Then OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         ' This is reached even when a step returned False.
         mExportClass.OnExportOK()

@@ -37,9 +37,9 @@ Public Class frm2000PDX
         ' The base is started once without settings, then again at the end with the filled
         ' mFormInfo.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.TreeTable
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.OpenYear}
-        mFormInfo.IntArrDataBaseType = New Integer() {clsComm.eDataBaseType.Sybase_ASE11}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Paradox}
 
         mFormInfo.AcctUsePath = False '选择文件
         mFormInfo.AcctFile = "ACCSET.DB" '选择ACCSET.db
@@ -79,7 +79,7 @@ Public Class frm2000PDX
         If Not MyBase.OnCheckInput() Then Exit Function
         MyBase.EnableTranStatus(False) '设置使能
 
-        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.SmartToLargeFormStyle, SysProg.SysProgress.AviType.FileAvi)
+        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         ' Each export step calls AddStep once, which advances against this step count.
@@ -133,7 +133,7 @@ Public Class frm2000PDX
         Dim table1 As DataTable = Nothing
         If Not IsNothing(sFile) AndAlso sFile <> "" Then
             m_sFile = sFile
-            If mFormInfo.eCollectStyle = eCollectStyle.BySelectAcctFile Then
+            If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
                 table1 = OnLoadAcctFile(m_sFile)
             Else
                 table1 = OnLoadDataFile(m_sFile)
@@ -166,7 +166,7 @@ Err:
             OnLoadYear(0, 0)
             OnLoadPeriod(Nothing)
         Else
-            If mFormInfo.eCollectStyle = eCollectStyle.BySelectData Then
+            If mFormInfo.eCollectStyle = clsComm.eCollectStyle.ePeriod Then
                 MsgBox("请最下级文件夹，或其他文件夹！", MsgBoxStyle.Critical)
             Else
                 MsgBox("该账套下无数据，请选择其他账套！", MsgBoxStyle.Critical)
@@ -274,7 +274,7 @@ Err:
         Dim sSQL As String = ""
         OnTranPeriod = False
 
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Month, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then
             Exit Function
         End If
 
@@ -292,7 +292,7 @@ Err:
         iMaxProjectCount = 0
 
         ' No ledger data is read for project types or projects.
-        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.ProjectType, TranPgr) Then
+        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, TranPgr) Then
             Exit Function
         End If
 
@@ -307,7 +307,7 @@ Err:
         Dim sSQL As String = ""
         OnTranProject = False
 
-        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.Project, TranPgr) Then
+        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProject, TranPgr) Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -331,7 +331,7 @@ Err:
         sSQL = sSQL & " FROM subject"
         sSQL = sSQL & " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -374,9 +374,9 @@ Err:
                 ' The first period creates the balance file and later periods append to it, so
                 ' BegPeriod must be the loop start.
                 If i = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1) Then Exit Function
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, 1) Then Exit Function
                 Else
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, TranPgr, True, 1) Then Exit Function
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, True, 1) Then Exit Function
                 End If
             Next
             ' The whole monthly loop counts as one progress step, and a stop request is seen only
@@ -397,7 +397,7 @@ Err:
             If fn_FieldExist("balance", "moneyid") Then sSQL = sSQL & " and b.moneyid=99"
             sSQL = sSQL & " order by 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount) Then Exit Function
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
         End If
@@ -436,7 +436,7 @@ Err:
         sSQL = sSQL & " and cdate('" & xOnGetEndDate(CurYear, EndPeriod, 0) & "')"
         sSQL = sSQL & " order by m.creddate,m.credno,b.fenluno"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, TranPgr, False, iMaxProjectCount) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
 
@@ -471,15 +471,15 @@ Err:
 
         ' The data files are written only when OpenYear is among the chosen export kinds.
         ' Otherwise only the main file is made.
-        If iExportInfo.Contains(clsComm.eExportInfo.OpenYear) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             ' The project type step resets iMaxProjectCount, so it must run before the account,
             ' balance and voucher steps.
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then OnTranPeriod()               '期间定义表
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType()       '项目类别
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then OnTranProject()              '项目表
-            If CheckExportFile(clsExportTran.eExportFileType.Account) Then OnTranAccount()               '科目
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) Then OnTranGLBal()                '期末余额
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then OnTranGLVoucher()            '凭证
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()               '期间定义表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()       '项目类别
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()              '项目表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()               '科目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()                '期末余额
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()            '凭证
 
         End If
         mExportClass.OnExportOK()

@@ -32,9 +32,9 @@ Public Class frmE2Int
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.OnAccountDataBase
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eCollectType.OnAccountDataBase}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eInteribase}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_InterBase}
 
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "*ACCSET*.*"
@@ -55,7 +55,7 @@ Public Class frmE2Int
         ' whose SDE2.ini names the remote server that is kept in sServer.
         Dim strRting() As String = clsReg.RegEnumKey(clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "Software\SuperData", "")
         For iDBCounter = 0 To strRting.Length - 1
-            sName = xFormat(strRting(iDBCounter), CommLib.clsComm.iDataFormat.AsString, Nothing, 0)
+            sName = xFormat(strRting(iDBCounter), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
             If sName Like "*E2*" Then
                 sParam = clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\SuperData\" & strRting(iDBCounter) & "\E2.Single", "SetupPath", "") & "\E2AccSet"
                 If System.IO.File.Exists(sParam) Then
@@ -121,7 +121,7 @@ Public Class frmE2Int
         If Not MyBase.OnCheckInput() Then Exit Function
         MyBase.EnableTranStatus(False)
 
-        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.PB_TT_BC, SysProgress.AviType.FileMove)
+        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.iLeft_Right Or SysProgress.FormStyle.iShowTime Or SysProgress.FormStyle.iShowProg Or SysProgress.FormStyle.iShowStop Or SysProgress.FormStyle.iShowStep, SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(ProgStepManage.GetStep(Me), 0)
@@ -175,7 +175,7 @@ Public Class frmE2Int
         If IsNothing(sFile) Or sFile = "" Then Exit Sub
 
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.CollectByAcct Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             vDataTable = OnLoadAcctFile(m_sFile)
         Else
             vDataTable = OnLoadDataFile(m_sFile)
@@ -202,7 +202,7 @@ Err1:
         e.Nodes.Clear()
         m_sFile = vAcct(3)
         If Not System.IO.File.Exists(m_sFile) Then
-            If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.CollectByData Then
+            If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.ePeriod Then
                 CommLib.ModPub.MsgBox("请数据文件！", MsgBoxStyle.Critical, "")
             Else
                 CommLib.ModPub.MsgBox("该账套下无数据，请选择其他账套！", MsgBoxStyle.Critical, "")
@@ -294,8 +294,8 @@ Err1:
 
         MyBase.OnLoadYear(0, 0)
 
-        sAcctFile = CommLib.clsComm.xFormat(vAcct(3), CommLib.clsComm.iDataFormat.AsString, Nothing, 0)
-        sDataFile = CommLib.clsComm.xFormat(vAcct(4), CommLib.clsComm.iDataFormat.AsString, Nothing, 0)
+        sAcctFile = CommLib.clsComm.xFormat(vAcct(3), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+        sDataFile = CommLib.clsComm.xFormat(vAcct(4), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
 
         ' The local file check applies only when no server is given; with a server the database
         ' path is not checked on this machine.
@@ -351,7 +351,7 @@ Err1:
         Dim strGLPeriod As String = ""
         OnTranPeriod = False
         ' Always writes 12 periods for CurYear, whatever range was selected.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.GL, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         OnTranPeriod = True
@@ -372,7 +372,7 @@ Err1:
         strSql &= " FROM Vendor "
         strSql &= " ORDER BY 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, strSql, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSql, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         OnTranProjectType = True
@@ -396,7 +396,7 @@ Err1:
         strSql &= " FROM Vendor "
         strSql &= vbCrLf & " Order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, strSql, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, strSql, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         OnTranProject = True
@@ -416,7 +416,7 @@ Err1:
         strSql &= " FROM subject"
         strSql &= " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, strSql, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, strSql, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         OnTranAccount = True
@@ -449,9 +449,9 @@ Err1:
                 ' passes False and each later month passes True; that flag is the only difference
                 ' between the two calls.
                 If iMonth = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLYearBal, mFormInfo.MyP8Client, strSql, TranPgr, False, 1, "") Then Exit Function
+                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSql, TranPgr, False, 1, "") Then Exit Function
                 Else
-                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLYearBal, mFormInfo.MyP8Client, strSql, TranPgr, True, 1, "") Then Exit Function
+                    If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSql, TranPgr, True, 1, "") Then Exit Function
                 End If
             Next
             If TranPgr.Stoped Then Exit Function
@@ -502,7 +502,7 @@ Err1:
             Next
             strSql &= " "
 
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLYearBal, mFormInfo.MyP8Client, strSql, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSql, TranPgr, False, iMaxProjectCount, "") Then Exit Function
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
         End If
@@ -547,7 +547,7 @@ Err1:
         ' lines together and in entry order.
         strSql &= " order by m.yearmon,m.credtypeid,m.credno,b.fenluno"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, strSql, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSql, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         OnTranGLVoucher = True
@@ -573,13 +573,13 @@ Err1:
         TranPgr.AddStep()
 
         ' Each step runs only if its file type was selected for export.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.ExportData) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Period) Then OnTranPeriod()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Project) Then OnTranProject()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Account) Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLYearBal) Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLVoucher) Then OnTranGLVoucher()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
