@@ -18,10 +18,10 @@ Public Module DBExpand
         eDB_DBaseIII = 4
         eDB_AnyWhere = 5
         eDB_InterBase = 6
-        eDB_ODBC_Drv = 7          '未知(ODBC 驱动)
+        eDB_TextCVS = 7
         eDB_DM = 8
         eDB_DB2 = 9
-        eDB_TextCVS = 10
+        eDB_ODBC_Drv = 10          '未知(ODBC 驱动)
         eDB_Excel = 11
         eDB_Paradox = 12
         eDB_FoxProv = 13

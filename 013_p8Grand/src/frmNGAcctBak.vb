@@ -34,7 +34,7 @@ Public Class frmNGAcctBak
         Call GetTemplate()
         mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_TextCVS}
+        mFormInfo.IntArrDataBaseType = New Integer() {7}
         mFormInfo.DataUsePath = False       '启用数据路径
         mFormInfo.DataFile = "ZWDATA*.VAL"
         mFormInfo.DataFileCaption = "新中大NG账套备份文件(ZWDATA*.VAL)"

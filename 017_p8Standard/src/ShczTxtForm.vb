@@ -441,7 +441,7 @@ L0:
         sText.Close()
         OnReadData = vData
     End Function
-    Private Function OnInitData(ByVal iType As CommLib.clsExportTran.eExportFileType, ByRef sFile As String, ByRef vData, ByRef vCols) As Long
+    Private Function OnInitData(ByVal iType As CommLib.clsExportTran.eExportFileType, ByRef sFile As String, ByRef vData As Object, ByRef vCols As Object) As Long
         On Error GoTo L0
         Dim i As Long
         Dim j As Long

@@ -255,7 +255,7 @@ err_ctrl:
     ''' Relies on the SectionN_KeyM entries that ReadINI2dict writes. Returns "" both when the key
     ''' is missing and when its value is empty.
     ''' </summary>
-    Private Function ReadINI(ByVal dict, ByVal strSection As String, ByVal strKey As String) As String
+    Private Function ReadINI(ByVal dict As Object, ByVal strSection As String, ByVal strKey As String) As String
         Dim i As Long
         Dim m As Long
         For i = 1 To dict("SectionCount")
@@ -449,7 +449,7 @@ hErr:
     ''' <summary>
     ''' True only when the data is an array. 期间 uses vPeriod instead of reading a file.
     ''' </summary>
-    Private Function OnGetData(ByVal iType As eExportFileType, ByVal vReturn) As Boolean
+    Private Function OnGetData(ByVal iType As eExportFileType, ByVal vReturn As Object) As Boolean
         OnGetData = False
         Select Case iType
             Case eExportFileType.期间
@@ -510,7 +510,7 @@ hErr:
     ''' </summary>
     Private Function OnInitData(ByVal iType As eExportFileType, _
             ByRef sFile As String, _
-            ByRef vData, ByRef vCols) As Long
+            ByRef vData As Object, ByRef vCols As Object) As Long
 
         On Error GoTo hErr
         Dim sAsc As String
@@ -597,7 +597,7 @@ hErr:
 hErr:
     End Function
 
-    Private Sub WriteSchemaINI(ByVal strWriteDir As String, ByVal dict)
+    Private Sub WriteSchemaINI(ByVal strWriteDir As String, ByVal dict As Object)
         '写schema.ini文件
         Dim i As Long
         Dim m As Long

@@ -268,7 +268,7 @@ L0:
         Return sRet
     End Function
 
-    Private Function OnGetData(ByVal iType As clsExportTran.eExportFileType, ByRef vReturn) As Boolean
+    Private Function OnGetData(ByVal iType As clsExportTran.eExportFileType, ByRef vReturn As Object) As Boolean
         OnGetData = False
         Select Case iType
             Case clsExportTran.eExportFileType.ePeriod : vReturn = vPeriod
@@ -318,8 +318,8 @@ L0:
 
     End Function
 
-    Private Function OnInitData(ByVal iType As clsExportTran.eExportFileType, ByRef sFile As String, ByRef vData, _
-                                ByRef vCols) As Long
+    Private Function OnInitData(ByVal iType As clsExportTran.eExportFileType, ByRef sFile As String, ByRef vData As Object, _
+                                ByRef vCols As Object) As Long
         On Error GoTo L0
         Dim iMaxCol As Long, i As Long, j As Long
         Dim sIniFile As String, vSect As String, vFileds As Object = Nothing, vMap, vField

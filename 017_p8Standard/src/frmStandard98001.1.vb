@@ -300,7 +300,7 @@ L0:
     ''' Returns the trimmed value of the first matching section and key, or "" when either is
     ''' missing.
     ''' </summary>
-    Private Function ReadINI(ByVal dict, ByVal strSection As String, ByVal strKey As String) As String
+    Private Function ReadINI(ByVal dict As Object, ByVal strSection As String, ByVal strKey As String) As String
         Dim iSectionIndex As Long
         Dim iKeyIndex As Long
         Dim iKeyCount As Long
@@ -500,7 +500,7 @@ L0:
 
     End Function
 
-    Private Function OnGetData(ByVal iType As CommLib.clsExportTran.eExportFileType, ByVal vReturn) As Boolean
+    Private Function OnGetData(ByVal iType As CommLib.clsExportTran.eExportFileType, ByVal vReturn As Object) As Boolean
         Dim bFlag As Boolean = False
 
         Select Case iType
@@ -623,7 +623,7 @@ L0:
     ''' Returns the target column count, or 0 for an unknown type, a missing or outside data file,
     ''' or no fields; callers treat 0 as no data.
     ''' </summary>
-    Private Function OnInitData(ByVal iType As CommLib.clsExportTran.eExportFileType, ByRef sFile As String, ByRef vData, ByRef vCols) As Long
+    Private Function OnInitData(ByVal iType As CommLib.clsExportTran.eExportFileType, ByRef sFile As String, ByRef vData As Object, ByRef vCols As Object) As Long
         On Error GoTo L0
 
         Dim iCols, iFieldCount As Long
@@ -725,7 +725,7 @@ L0:
     End Function
 
 
-    Private Sub WriteSchemaINI(ByVal strWriteDir As String, ByVal dict)
+    Private Sub WriteSchemaINI(ByVal strWriteDir As String, ByVal dict As Object)
         Dim iSectionIndex As Long = 0
         Dim iTableCount As Long = 0
         Dim iKeyValueIndex As Long = 0
