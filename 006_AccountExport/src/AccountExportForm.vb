@@ -216,11 +216,7 @@ errH:
         Dim dtRow As DataRow
         dt = New DataTable
         dt.Columns.Add("Fcode")
-        dt.Columns.Add("Fcode_Py")
-        dt.Columns.Add("Fcode_Custom")
         dt.Columns.Add("Fname")
-        dt.Columns.Add("Fname_Py")
-        dt.Columns.Add("Fname_Short")
         dt.Columns.Add("FDWMC")
         dt.Columns.Add("FPath")
         dt.Columns.Add("FDWRQ")

@@ -25,11 +25,11 @@ Public Class frmYQAny
         ' The base is started once with Nothing, then again after mFormInfo is filled.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.ZiFei
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         ' Only ASE databases and voucher export are offered.
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.ASE}
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.Voucher}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.ASE
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_AnyWhere}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere
 
         m_DataBaseType = mFormInfo.eDataBaseType
 
@@ -130,7 +130,7 @@ EndFunc:
 
         ' The ini's [ztgl_info] count gives the number of sets, and set i lives in DB\quicc_i.db
         ' next to the ini.
-        iMaxFile = clsComm.xFormat(DBExpand.xReadProFile(sFile, "ztgl_info", "count"), clsComm.iDataFormat.mInteger, Nothing, 0)
+        iMaxFile = clsComm.xFormat(DBExpand.xReadProFile(sFile, "ztgl_info", "count"), clsComm.iDataFormat.iInteger, Nothing, 0)
         For i = 1 To iMaxFile
             sDbFile = clsFile.GetParentPath(sFile) & "\DB\quicc_" & i & ".db"
             ' A missing file is skipped without renumbering, so ZtBh can have gaps.
@@ -250,7 +250,7 @@ ErrHand:
         Me.TVItems.Nodes.Clear()
         Dim ObjectTable As DataTable = Nothing
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.Account Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             ObjectTable = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             ObjectTable = OnLoadDataFile(sFile)
@@ -363,7 +363,7 @@ ErrHand:
         If Not MyBase.OnCheckInput() Then Exit Function
         ' Settings stay disabled until CompleteProc enables them again.
         MyBase.EnableTranStatus(False) '转换设置保持不变化
-        TranPgr = New SysProg.AsyncHelper(Me, , SysProg.SysProgress.AviType.EasiestZiping)
+        TranPgr = New SysProg.AsyncHelper(Me, , SysProg.SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(p8Form.ProgStepManage.GetStep(Me), 0)
@@ -428,13 +428,13 @@ ErrHand:
         TranPgr.AddStep()
         ' Order matters: ProjectType fills hTmpTable and iMaxProjectCount, which Account, GLBal
         ' and GLVoucher use.
-        If iExportInfo.Contains(clsComm.eExportInfo.Voucher) Then
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.Account) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         ' Results of the single steps are not checked. Only a failed definition file stops the run
         ' before this call.
@@ -447,7 +447,7 @@ EndFunction:
         Dim sTmpSql As String = "", bResult As Boolean
         bResult = False
 
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Month, _
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, _
             12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then GoTo EndFunction
         ' Leaves bResult False when the run was stopped.
         If TranPgr.Stoped Then Exit Function
@@ -479,7 +479,7 @@ EndFunction:
         sTmpSql = sTmpSql & ",fzmc"
         sTmpSql = sTmpSql & " from fzhsk "
         sTmpSql = sTmpSql & " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sTmpSql, TranPgr, False, 1, "") Then GoTo EndFuntion
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sTmpSql, TranPgr, False, 1, "") Then GoTo EndFuntion
         If TranPgr.Stoped Then GoTo EndFuntion
         TranPgr.AddStep()
         bResult = True
@@ -497,7 +497,7 @@ EndFuntion:
         sTmpSql = sTmpSql & " from fzdmk "
         sTmpSql = sTmpSql & " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sTmpSql, TranPgr, False, 1, "") Then GoTo EndFuntion
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sTmpSql, TranPgr, False, 1, "") Then GoTo EndFuntion
         If TranPgr.Stoped Then GoTo EndFuntion
         TranPgr.AddStep()
         bResult = True
@@ -523,7 +523,7 @@ EndFuntion:
         sTmpSql = sTmpSql & " FROM kmk"
         sTmpSql = sTmpSql & " Order by 1"
         ' iMaxProjectCount must equal the number of case columns added in the loop above.
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sTmpSql, TranPgr, False, iMaxProjectCount, "") Then GoTo EndFuntion
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sTmpSql, TranPgr, False, iMaxProjectCount, "") Then GoTo EndFuntion
         If TranPgr.Stoped Then GoTo EndFuntion
 
         TranPgr.AddStep()
@@ -556,7 +556,7 @@ EndFuntion:
                 sTmpSql = sTmpSql & " and y.month = " & I
                 sTmpSql = sTmpSql & " ORDER BY 1,2 "
                 ' The flag is False only for the first period and True for every later one.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, _
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                 mFormInfo.MyP8Client, sTmpSql, TranPgr, (I > BegPeriod), 1, "") Then GoTo EndFuntion
                 If TranPgr.Stoped Then GoTo EndFuntion
             Next
@@ -589,7 +589,7 @@ EndFuntion:
             For K = 1 To iMaxProjectCount
                 sTmpSql = sTmpSql & "," & (K + 1)
             Next
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, _
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
             mFormInfo.MyP8Client, sTmpSql, TranPgr, False, iMaxProjectCount, "") Then GoTo EndFuntion
             If TranPgr.Stoped Then GoTo EndFuntion
         End If
@@ -649,7 +649,7 @@ EndFuntion:
         ' type.
         sTmpSql = sTmpSql & " order by m.kjmonth,m.pzlh,m.pzh,m.row_sort"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sTmpSql, TranPgr, False, iMaxProjectCount, "") Then GoTo EndFuntion
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sTmpSql, TranPgr, False, iMaxProjectCount, "") Then GoTo EndFuntion
         If TranPgr.Stoped Then GoTo EndFuntion
         TranPgr.AddStep()
         bResult = True
@@ -660,7 +660,7 @@ EndFuntion:
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         ' Only SQL Server names are qualified with the database. Other types get the bare table
         ' name.
-        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SQLSERVER Then
+        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             fn_TBName = mDBName & "." & sTableName
         Else
             fn_TBName = sTableName

@@ -15,7 +15,7 @@ Public Class HaiXinErpExportForm
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.SqlServer2000
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private vItem As DataTable
@@ -33,9 +33,9 @@ Public Class HaiXinErpExportForm
         MyBase.OnP8Start(Nothing)
         ' Collection is by SQL, with base information as the only export item and SQL Server 2000
         ' as the only database type.
-        mFormInfo.eCollectType = clsComm.eCollectType.Sql
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.st_Base}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SqlServer2000}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -294,9 +294,9 @@ Err_:
         m_DataBaseType = mFormInfo.eDataBaseType
         TVItems.Nodes.Clear()
         Dim dt As DataTable = Nothing
-        If m_eLoadType = eLoadType.OnLoadAcct Then
+        If m_eLoadType = eLoadType.Acct Then
             dt = OnLoadAcct()
-        ElseIf m_eLoadType = eLoadType.OnLoadAcctMore Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             dt = OnLoadAcctMore()
         End If
         If IsNothing(dt) Then Exit Sub
@@ -378,7 +378,7 @@ Err_:
     End Function
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.iSubItem, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim clsProStep As New p8Form.clsProStep(Me)
         Call pAvi.xSetProgressStep(clsProStep.OnGetSetp, 0)
@@ -408,25 +408,25 @@ Err_:
         pAvi.xAddStep()
         ' Files are written in this fixed order, each only if selected. Results are ignored, so a
         ' failed file does not stop the later ones.
-        If iExportInfo.Contains(clsComm.eExportInfo.st_Base) = True Then
-            If CheckExportFile(clsExportTran.eExportFileType.type_MonthPeriod) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then
                 Call OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.st_ItemType) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
                 Call OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.st_Item) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then
                 Call OnTranProject()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.TYPE_ACC_CODE) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then
                 Call OnTranAccount()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.TYPE_ACCSHEET) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then
                 Call OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.TYPE_ACC_LIST) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then
                 Call OnTranGLVoucher()
             End If
         End If
@@ -438,7 +438,7 @@ Err_:
         '期间表
         OnTranPeriod = False
         ' Always writes 12 monthly periods for CurYear, whatever range is selected.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.enumTypeMonth, _
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, _
                12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
 
@@ -452,7 +452,7 @@ Err_:
         ' value, starting at 0, for the account, balance and voucher exports.
         iMaxProjectCount = 0
         ' The item type and item files are passed an empty query.
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.st_ItemType, mFormInfo.MyP8Client, sSQL, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, _
                         pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -461,7 +461,7 @@ Err_:
     Private Function OnTranProject() As Boolean
         Dim sSQL As String = ""
         OnTranProject = False
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.st_Item, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
             mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -481,7 +481,7 @@ Err_:
         sSQL += " FROM glAccCode "
         sSQL += " Order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.TYPE_ACC_CODE, mFormInfo.MyP8Client, sSQL, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, _
                     pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
 
@@ -511,7 +511,7 @@ Err_:
                 sSQL += " where nYear=" & CurYear
                 sSQL += " and nPeriod = " & i
                 sSQL += " order by 1,2"
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.TYPE_ACCSHEET, mFormInfo.MyP8Client, sSQL, _
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, _
                                                pAvi, i > BegPeriod, 1, "") = False Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
@@ -526,7 +526,7 @@ Err_:
             ' BegPeriod.
             sSQL += " and nPeriod =1 "
             sSQL += " order by 1"
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.TYPE_ACCSHEET, mFormInfo.MyP8Client, sSQL, _
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, _
                                                pAvi, False, iMaxProjectCount, "") = False Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -554,7 +554,7 @@ Err_:
         sSQL += " FROM glVoucherDetail "
         ' Lines are ordered by period, voucher word and voucher number.
         sSQL += " WHERE nYear = " & CurYear & "  ORDER BY 3,4,5  "
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.TYPE_ACC_LIST, mFormInfo.MyP8Client, sSQL, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, _
                                                pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()

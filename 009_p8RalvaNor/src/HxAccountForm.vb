@@ -45,13 +45,13 @@ Public Class HxAccountForm
         MyBase.OnP8Start(Nothing) '清空数组设置
         '客户端设置
 
-        mFormInfo.eCollectType = clsComm.eCollectType.乾坤FOX
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         '导出信息设置
-        mFormInfo.IntArrExportInfo = New Integer(0) {clsComm.eExportInfo.账务}
+        mFormInfo.IntArrExportInfo = New Integer(0) {clsComm.eExportInfo.iExportInfo_Fin}
 
         '单位选择设置
         mFormInfo.IntArrDataBaseType = New Integer() {0}
-        Me.m_DataBaseType = DBExpand.eDataBaseType.Microsoft_Foxpro
+        Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Access
         ' The user picks a file, not a folder, filtered by the CCERP* pattern.
         mFormInfo.DataUsePath = False '选择数据时,是否选择路径
         mFormInfo.DataFile = "CCERP*"
@@ -339,7 +339,7 @@ err:
 
         If Not Me.OnCheckInput Then Exit Function
         '设置进度条
-        Me.pAvi = New clsProgress(clsProgress.iProgressBarType.记时进度条, Me)
+        Me.pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim i As Integer
@@ -397,19 +397,19 @@ err:
         ' The exports run in this order: periods, project types, projects, accounts, balances,
         ' vouchers. OnTranProjectType resets iMaxProjectCount to 0 before the project export
         ' receives it.
-        If iExportInfo.Contains(clsComm.eExportInfo.账务) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(clsExportTran.eExportFileType.期间) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.项目分类) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.项目) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.科目) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.余额) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.凭证) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -422,7 +422,7 @@ err:
         OnTranPeriod = False
 
         ' Always twelve monthly periods for CurYear, whatever periods were selected.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.月, 12, 0, CurYear, Me.pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, Me.pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
 
@@ -441,7 +441,7 @@ err:
 
         sSql = ""
         ' An empty query is passed, so what gets exported here rests with xExport_ToFile.
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目分类, mFormInfo.MyP8Client, sSql, Me.pAvi, False) Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, Me.pAvi, False) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -456,7 +456,7 @@ err:
         OnTranProject = False
 
         sSql = ""
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目, mFormInfo.MyP8Client, sSql, Me.pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, Me.pAvi, False, iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -482,7 +482,7 @@ err:
         sSql += " order by 1"
 
 
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目, mFormInfo.MyP8Client, sSql, Me.pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, Me.pAvi, False, iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -539,7 +539,7 @@ err:
 
                 ' Later periods append to the same balance file and only the first one starts it:
                 ' with periods 3 to 5, period 3 writes and 4 and 5 append.
-                If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.余额, mFormInfo.MyP8Client, sSql, Me.pAvi, i > BegPeriod, 1) Then Exit Function
+                If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, Me.pAvi, i > BegPeriod, 1) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -557,7 +557,7 @@ err:
             sSql += " order by 1 "
 
 
-            If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.余额, mFormInfo.MyP8Client, sSql, Me.pAvi, False, iMaxProjectCount) Then Exit Function
+            If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, Me.pAvi, False, iMaxProjectCount) Then Exit Function
 
             If pAvi.xStoped Then Exit Function
 
@@ -591,7 +591,7 @@ err:
         ' Sorting by period, voucher word and number keeps each voucher's lines together.
         sSql += " order by 3,4,5"
 
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证, mFormInfo.MyP8Client, sSql, Me.pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, Me.pAvi, False, iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()

@@ -31,10 +31,10 @@ Public Class JinBuAccountExportForm
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.FormClass
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.ExportAcctData}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.ACCESS}
-        m_DataBaseType = DBExpand.eDataBaseType.ACCESS
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access}
+        m_DataBaseType = DBExpand.eDataBaseType.eDB_Access
 
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.mdb"
@@ -249,26 +249,26 @@ ProErr:
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") = False Then GoTo exit_function
         pAvi.xAddStep()
         '*******************************************************************
-        If iExportInfo.Contains(clsComm.eExportInfo.ExportAcctData) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(clsExportTran.eExportFileType.Period) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then
                 OnTranPeriod()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.Project) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then
                 OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.Acct) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then
                 OnTranAccount()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then
                 OnTranGLVoucher()
             End If
         End If
@@ -281,7 +281,7 @@ exit_function:
     Private Function OnTranPeriod() As Boolean
         Dim sSql As String = ""
         Dim bolRet As Boolean = False
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.General, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then GoTo exit_function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then GoTo exit_function
         ' A stop returns False without advancing the progress step.
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -294,7 +294,7 @@ exit_function:
         Dim bolRet As Boolean = False
         iMaxProjectCount = 0
         sSql = ""
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then GoTo exit_function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then GoTo exit_function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bolRet = True
@@ -305,7 +305,7 @@ exit_function:
         Dim sSql As String = ""
         Dim bolRet As Boolean = False
         sSql = ""
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then GoTo exit_function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then GoTo exit_function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bolRet = True
@@ -328,7 +328,7 @@ exit_function:
         sSql += " from account"
         ' Sorting by code text puts 1001 before 100101.
         sSql += " order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Acct, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then GoTo exit_function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then GoTo exit_function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bolRet = True
@@ -383,7 +383,7 @@ exit_function:
                 sSql += " order by 1,2"
                 ' The flag is False only for the first period and True for every later one, so
                 ' only the first call is treated differently.
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") = False Then GoTo exit_function
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") = False Then GoTo exit_function
                 If pAvi.xStoped Then GoTo exit_function
             Next
         Else
@@ -397,7 +397,7 @@ exit_function:
             ' Only the row for BegPeriod supplies opening balances in this schema.
             sSql += " where 会计期间=" & BegPeriod & " "
             sSql += " order by 1"
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then GoTo exit_function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then GoTo exit_function
             If pAvi.xStoped Then GoTo exit_function
             pAvi.xAddStep()
         End If
@@ -431,7 +431,7 @@ exit_function:
         ' period, voucher word, number, then date.
         sSql += vbCr & " order by 3, 4, 5, 2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then GoTo exit_function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then GoTo exit_function
         If pAvi.xStoped Then GoTo exit_function
         pAvi.xAddStep()
         bolRet = True

@@ -17,7 +17,7 @@ Public Class LedgerExportForm
     Private CurYear As Int32 = iCurYear                                 '当前操作年份
     Private BegPeriod As Int32 = iBegPeriod                             '期初期间
     Private EndPeriod As Int32 = iEndPeriod                             '期末期间
-    Private m_DataBaseType As eDataBaseType = eDataBaseType.SqlServer     '记录数据库类型，默认为SQL Server
+    Private m_DataBaseType As eDataBaseType = eDataBaseType.eDB_SQLServer     '记录数据库类型，默认为SQL Server
 
     Private iExportInfo As ArrayList = mArrExportInfo                           '记录要导出的模块信息，默认根据主界面上所选择的模块进行导入
 
@@ -38,9 +38,9 @@ Public Class LedgerExportForm
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.zRZ
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.zXT}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SqlServer}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
 
         ' The base is called first with Nothing and then again once mFormInfo holds the collect
         ' type, export module and database type.
@@ -341,9 +341,9 @@ MErr:
         Me.TVItems.Nodes.Clear()
 
         Dim vData1 As DataTable
-        If m_eLoadType = p8Form.frmP8Form.eLoadType.OneAcct Then
+        If m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             vData1 = OnLoadAcct()
-        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.MoreAcct Then
+        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             vData1 = OnLoadAcctMore()
         End If
 
@@ -441,7 +441,7 @@ OOo:
 
         If Me.OnCheckInput() = False Then Exit Function
         '实例化clsProgress，本窗体名称为Me
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Simple, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim dAvi As New p8Form.clsProStep(Me)                  '创建进度条步数计算类，本窗体名称为Me
@@ -473,13 +473,13 @@ OOo:
         pAvi.xAddStep()
 
         '传送系统数据
-        If iExportInfo.Contains(clsComm.eExportInfo.zXT) = True Then
-            If CheckExportFile(clsExportTran.eExportFileType.zND) = True Then OnTranPeriod()                           '会计年度
-            If CheckExportFile(clsExportTran.eExportFileType.zHSLB) = True Then Call OnTranProjectType()                            '核算类别
-            If CheckExportFile(clsExportTran.eExportFileType.zHSXM) = True Then Call OnTranProject()                                '具体核算项目
-            If CheckExportFile(clsExportTran.eExportFileType.zKM) = True Then OnTranAccount()                          '科目
-            If CheckExportFile(clsExportTran.eExportFileType.kmye) = True Then OnTranGLBal()                                  '余额
-            If CheckExportFile(clsExportTran.eExportFileType.zPZ) = True Then OnTranGLVoucher()             '凭单
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then OnTranPeriod()                           '会计年度
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then Call OnTranProjectType()                            '核算类别
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then Call OnTranProject()                                '具体核算项目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then OnTranAccount()                          '科目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then OnTranGLBal()                                  '余额
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()             '凭单
         End If
 
         '完成导出
@@ -497,7 +497,7 @@ OOo:
         sSQL = sSQL & " FROM 系统日期"
         sSQL = sSQL & " Order By 1"
 
-        If Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.zND, Me.mFormInfo.MyP8Client, sSQL, pAvi, , 1) = False Then Exit Function
+        If Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, Me.mFormInfo.MyP8Client, sSQL, pAvi, , 1) = False Then Exit Function
 
 
         If pAvi.xStoped() = True Then Exit Function
@@ -524,7 +524,7 @@ OOo:
         sSQL = sSQL & ",'往来单位'"
         sSQL = sSQL & " ORDER BY 1"
 
-        If Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.zHSLB, Me.mFormInfo.MyP8Client, sSQL, pAvi, , 1) = False Then Exit Function
+        If Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, Me.mFormInfo.MyP8Client, sSQL, pAvi, , 1) = False Then Exit Function
 
 
         If pAvi.xStoped() = True Then Exit Function
@@ -564,7 +564,7 @@ OOo:
         sSQL = sSQL & " FROM 单位编号"
 
         sSQL = sSQL & " order by 1,2"
-        If Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.zHSXM, Me.mFormInfo.MyP8Client, sSQL, pAvi, , 1) = False Then Exit Function
+        If Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, Me.mFormInfo.MyP8Client, sSQL, pAvi, , 1) = False Then Exit Function
 
 
         If pAvi.xStoped() = True Then Exit Function
@@ -594,7 +594,7 @@ OOo:
         sSQL = sSQL & " Order By 1"
 
 
-        If Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.zKM, Me.mFormInfo.MyP8Client, sSQL, pAvi, , Me.iMaxProjectCount) = False Then Exit Function
+        If Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, Me.mFormInfo.MyP8Client, sSQL, pAvi, , Me.iMaxProjectCount) = False Then Exit Function
 
         If pAvi.xStoped() = True Then Exit Function
 
@@ -650,7 +650,7 @@ OOo:
                 ' The append flag is False only for BegPeriod, so the first period creates the
                 ' balance file and each later period adds to it; the loop stops at the first
                 ' failed or cancelled period.
-                If Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.kmye, Me.mFormInfo.MyP8Client, sSQL, pAvi, (MyI > BegPeriod), 1) = False Then Exit Function
+                If Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sSQL, pAvi, (MyI > BegPeriod), 1) = False Then Exit Function
                 If pAvi.xStoped() = True Then Exit Function
             Next
         Else
@@ -701,7 +701,7 @@ OOo:
             For tmIndex = 1 To iMaxProjectCount
                 sSQL = sSQL & "," & tmIndex + 1
             Next tmIndex
-            If Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.kmye, Me.mFormInfo.MyP8Client, sSQL, pAvi, , Me.iMaxProjectCount) = False Then Exit Function
+            If Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sSQL, pAvi, , Me.iMaxProjectCount) = False Then Exit Function
             If pAvi.xStoped() = True Then Exit Function
             pAvi.xAddStep()
 
@@ -742,7 +742,7 @@ OOo:
         ' together.
         sSQL = sSQL & " Order by 3,4,5"
 
-        If Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.zPZ, Me.mFormInfo.MyP8Client, sSQL, pAvi, , Me.iMaxProjectCount) = False Then Exit Function
+        If Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, sSQL, pAvi, , Me.iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped() = True Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True
@@ -777,7 +777,7 @@ OOo:
         MyProv.ConnectionString = sConn
         MyProv.CommandText = sSQL
         oRs = MyProv.GetValue()
-        sValue = clsComm.xFormat(oRs.ToString, clsComm.iDataFormat.Text)
+        sValue = clsComm.xFormat(oRs.ToString, clsComm.iDataFormat.iString)
         ' Returns "" when the query fails, returns nothing or yields an empty value.
         If sValue <> "" Then Return sValue
         Exit Function

@@ -23,10 +23,10 @@ Public Class LedgerExportForm2
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eCollectData
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
 
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.eParameter}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.Firebird1_5}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_FireBird}
 
 
         mFormInfo.AcctUsePath = False
@@ -64,7 +64,7 @@ Public Class LedgerExportForm2
         ' Controls stay disabled until CompleteProc runs after the background work has finished.
         MyBase.EnableTranStatus(False)
 
-        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.eProcessBarModalForm, SysProg.SysProgress.AviType.eCopyFile)
+        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iShowProg, SysProg.SysProgress.AviType.iCopy)
 
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
@@ -122,7 +122,7 @@ Public Class LedgerExportForm2
         End If
 
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eCollectAccount Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             dbverifyinfo = OnLoadAcctFile(m_sFile)
         Else
             dbverifyinfo = OnLoadDataFile(m_sFile)
@@ -143,7 +143,7 @@ Err_:
         m_sFile = vAcct(3)
         ' A missing file stops loading with a message before any connection string is built.
         If Not System.IO.File.Exists(m_sFile) Then
-            If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eCollectData Then
+            If mFormInfo.eCollectStyle = clsComm.eCollectStyle.ePeriod Then
                 MsgBox("请数据文件！", MsgBoxStyle.Critical, "")
             Else
                 MsgBox("该账套下无数据，请选择其他账套！", MsgBoxStyle.Critical, "")
@@ -271,7 +271,7 @@ Err_:
     Private Function OnTranPeriod() As Boolean
         Dim vsql As String = ""
         OnTranPeriod = False
-        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.eMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then
         Else
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
@@ -286,7 +286,7 @@ Err_:
         ' This value is passed as an argument to the account, balance and voucher exports that
         ' follow.
         iMaxProjectCount = 0
-        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.eProjectTypeFile, TranPgr) Then
+        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, TranPgr) Then
         Else
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
@@ -298,7 +298,7 @@ Err_:
         Dim vsql As String = ""
         OnTranProject = False
 
-        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.eProjectFile, TranPgr) Then
+        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProject, TranPgr) Then
         Else
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
@@ -317,7 +317,7 @@ Err_:
 
         vsql += " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAccountFile, mFormInfo.MyP8Client, vsql, TranPgr, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, vsql, TranPgr, False, iMaxProjectCount, "") Then
         Else
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
@@ -355,11 +355,11 @@ Err_:
                 ' period passes True. With periods 3 to 5, period 3 is exported with False, and
                 ' periods 4 and 5 are exported with True.
                 If i = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLbalFile, mFormInfo.MyP8Client, vsql, TranPgr, False, 1, "") Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vsql, TranPgr, False, 1, "") Then
                         Exit Function
                     End If
                 Else
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLbalFile, mFormInfo.MyP8Client, vsql, TranPgr, True, 1, "") Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vsql, TranPgr, True, 1, "") Then
                         Exit Function
                     End If
                 End If
@@ -377,7 +377,7 @@ Err_:
             vsql += " on a.I_KMNO=b.I_KMNO "
             vsql += " WHERE  a.I_PERIOD = '" & Format(BegPeriod, "0") & "'"
             vsql += " ORDER BY 1 "
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLbalFile, mFormInfo.MyP8Client, vsql, TranPgr, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vsql, TranPgr, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If TranPgr.Stoped Then Exit Function
@@ -417,7 +417,7 @@ Err_:
         ' vouchers are ordered by period and then by voucher number.
         vsql += " order by 3,4,5"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLVoucherFile, mFormInfo.MyP8Client, vsql, TranPgr, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, vsql, TranPgr, False, iMaxProjectCount, "") Then
         Else
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
@@ -446,16 +446,16 @@ Err_:
         End If
         TranPgr.AddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.eParameter) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             ' Each file is exported only if its type is selected. Results are not checked, so a
             ' failed step does not stop the later ones.
-            If CheckExportFile(clsExportTran.eExportFileType.ePeriodFile) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.eProjectTypeFile) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.eProjectFile) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.eAccountFile) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.eGLbalFile) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.eGLVoucherFile) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
         End If
 

@@ -10,7 +10,7 @@ Public Class LedgerExportForm3
     Dim CurYear As Int32 = iCurYear
     Dim BegPeriod As Int32 = iBegPeriod
     Dim EndPeriod As Int32 = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQL
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
 
     Dim m_sConn As String
@@ -23,9 +23,9 @@ Public Class LedgerExportForm3
         ' The first call runs the base start-up without form info. The second passes the collect
         ' type, export info and database type set above.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.Finance
-        mFormInfo.IntArrExportInfo = New Int32() {CommLib.clsComm.eExportInfo.Info}
-        mFormInfo.IntArrDataBaseType = New Int32() {CommLib.DBExpand.eDataBaseType.SQL}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Int32() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Int32() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -74,12 +74,12 @@ L0:
             For i = 0 To DTTmp.Rows.Count - 1
                 ' Empty names are skipped, but ZtBh still follows the row index: if the second row
                 ' is empty, the numbers run "001", "003".
-                If CommLib.clsComm.xFormat(DTTmp.Rows(i).Item(0), CommLib.clsComm.iDataFormat.string_, Nothing, 0) <> "" Then
+                If CommLib.clsComm.xFormat(DTTmp.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                     m_xRow = dtTmp1.NewRow
                     m_xRow.Item("ZtBh") = Format(i + 1, "000")
-                    m_xRow.Item("ZtName") = CommLib.clsComm.xFormat(DTTmp.Rows(i).Item(0), CommLib.clsComm.iDataFormat.string_, Nothing, 0)
+                    m_xRow.Item("ZtName") = CommLib.clsComm.xFormat(DTTmp.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
 
-                    m_xRow.Item("DispName") = CommLib.clsComm.xFormat(DTTmp.Rows(i).Item(0), CommLib.clsComm.iDataFormat.string_, Nothing, 0)
+                    m_xRow.Item("DispName") = CommLib.clsComm.xFormat(DTTmp.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                     m_xRow.Item("Database") = sFile
                     dtTmp1.Rows.Add(m_xRow)
                 End If
@@ -111,8 +111,8 @@ L0:
             For i = 0 To tDT.Rows.Count - 1
                 Dim tRow As DataRow = dtTmp.NewRow
                 tRow.Item("AcctNum") = i + 1
-                tRow.Item("AcctName") = CommLib.clsComm.xFormat(tDT.Rows(i).Item(0), CommLib.clsComm.iDataFormat.string_, Nothing, 0)
-                tRow.Item("DispName") = CommLib.clsComm.xFormat(tDT.Rows(i).Item(0), CommLib.clsComm.iDataFormat.string_, Nothing, 0)
+                tRow.Item("AcctName") = CommLib.clsComm.xFormat(tDT.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                tRow.Item("DispName") = CommLib.clsComm.xFormat(tDT.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 tRow.Item("DBName") = tDT.Rows(i).Item(0)
                 tRow.Item("sConn") = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, tDT.Rows(i).Item(0), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
                 dtTmp.Rows.Add(tRow)
@@ -138,7 +138,7 @@ L0:
         Dim xRow As DataRow
         OnLoadAcctMore = tDT
         Dim sAcct As String = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
-        tDT = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.SQL, mFormInfo.MyP8Client, "001DOC", 0)(0)
+        tDT = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "001DOC", 0)(0)
         If tDT Is Nothing Or tDT.Rows.Count = 0 Then
             CommLib.ModPub.MsgBox("无财务帐套！", vbInformation, "")
             Return OnLoadAcctMore
@@ -160,8 +160,8 @@ L0:
             If IsNothing(ZT) Then
                 xRow = ztTable.NewRow
                 xRow.Item("AcctNum") = Check + 1
-                xRow.Item("AcctName") = CommLib.clsComm.xFormat(tDT.Rows(And0).Item(0), CommLib.clsComm.iDataFormat.string_, Nothing, 0)
-                xRow.Item("DispName") = CommLib.clsComm.xFormat(tDT.Rows(And0).Item(0), CommLib.clsComm.iDataFormat.string_, Nothing, 0)
+                xRow.Item("AcctName") = CommLib.clsComm.xFormat(tDT.Rows(And0).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                xRow.Item("DispName") = CommLib.clsComm.xFormat(tDT.Rows(And0).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 xRow.Item("DBName") = tDT.Rows(And0).Item(0)
                 xRow.Item("sConn") = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, tDT.Rows(And0).Item(0), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
                 ztTable.Rows.Add(xRow)
@@ -257,10 +257,10 @@ L0:
         TVItems.Nodes.Clear()
         DTTMP = Nothing
         m_sFile = CType(sFile, String)
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.File Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             DTTMP = OnLoadAcctFile(CType(sFile, String))
         Else
-            If (m_DataBaseType = CommLib.DBExpand.eDataBaseType.SQL) Then
+            If (m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer) Then
                 DTTMP = OnLoadAcctMore()
             Else
                 DTTMP = OnLoadDataFile(CType(sFile, String))
@@ -300,7 +300,7 @@ L0:
     Public Overrides Function OnTranProc() As Boolean
         ' Invalid input returns before any progress window is created.
         If Not OnCheckInput() Then Return False
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.jdt, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim smpl As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(smpl.OnGetSetp, 0)
@@ -350,16 +350,16 @@ L0:
                                             "", 0L, 0L, "", "") Then Exit Function
         pAvi.xAddStep()
         ' Info is the only export type set in OnP8Start.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.Info) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             ''====财务资料项目信息======================
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Period) Then OnTranPeriod()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
             ' Three matches the three analysis types BM, ZY and KH.
             iMaxProjectCount = 3
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Project) Then OnTranProject()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Account) Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLBal) Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -378,7 +378,7 @@ L0:
         Dim sSQL As String = ""
         OnTranPeriod = False
 
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.本年期间, 12, 0, CurYear, _
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, _
         pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
@@ -400,7 +400,7 @@ L0:
         sSQL += "  Union SELECT distinct 'KH','往来核算' from [" & CurYear & "001K4] K4"
         sSQL += "  order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -419,7 +419,7 @@ L0:
         sSQL += "  Union ALL SELECT 'KH',KHBH,KHName,'',1,1 from [" & CurYear & "001K4] K4"
         sSQL += "  order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -442,7 +442,7 @@ L0:
         sSQL += " FROM [" & CurYear & "001K8] a left join [" & CurYear & "001K0] K0 on K0.DM = a.KMLB"
         sSQL += " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -498,7 +498,7 @@ L0:
                 sSql += "  group  by s.KMBM"
                 sSql += "  order by 1,2"
 
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then Exit Function
@@ -546,7 +546,7 @@ L0:
                 sSql += " AND y.Term=" & BegPeriod - 1
             End If
 
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -578,7 +578,7 @@ L0:
         ' Rows are ordered by month, voucher type name, voucher number, then date.
         sSql += " order by 3,4,5,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function

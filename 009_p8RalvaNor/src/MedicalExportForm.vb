@@ -21,7 +21,7 @@ Public Class MedicalExportForm
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.SqlServer
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private iItemCount As Integer
@@ -39,16 +39,16 @@ Public Class MedicalExportForm
         ' Called first with Nothing, then again with the configured form info.
         MyBase.OnP8Start(Nothing)
         ' Restricts this form to SQL Server and the inventory data export.
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.Srv_KJX
-        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.SqlServer}
-        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.Srv_ICData}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Inv}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
     Public Overrides Function OnP8Search() As ArrayList
         On Error GoTo L0
         Dim Ar As ArrayList
-        m_DataBaseType = CommLib.DBExpand.eDataBaseType.SqlServer
+        m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         Ar = New ArrayList
         Return Ar
 L0:
@@ -138,16 +138,16 @@ L0:
             For j = 0 To AcctCount
                 ' Rows with an empty database name are dropped, since the name becomes the
                 ' connection's database.
-                If CommLib.clsComm.xFormat(dtMain.Rows(j).Item(0), CommLib.clsComm.iDataFormat.sString, Nothing, 0) <> "" Then
+                If CommLib.clsComm.xFormat(dtMain.Rows(j).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                     row = dtData.NewRow
-                    row("ZtBh") = CommLib.clsComm.xFormat(dtMain.Rows(j).Item(1), CommLib.clsComm.iDataFormat.sString, Nothing, 0)
-                    row("ZtName") = CommLib.clsComm.xFormat(dtMain.Rows(j).Item(2), CommLib.clsComm.iDataFormat.sString, Nothing, 0)
-                    row("Database") = CommLib.clsComm.xFormat(dtMain.Rows(j).Item(0), CommLib.clsComm.iDataFormat.sString, Nothing, 0)
+                    row("ZtBh") = CommLib.clsComm.xFormat(dtMain.Rows(j).Item(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                    row("ZtName") = CommLib.clsComm.xFormat(dtMain.Rows(j).Item(2), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                    row("Database") = CommLib.clsComm.xFormat(dtMain.Rows(j).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                     row("ServerName") = cobServer.Text
                     row("DBType") = m_DataBaseType
                     ' DispName is "number|name", for example 001|name. iniTranPar splits on the
                     ' bar to get the name back, and OnLoadTree shows this column.
-                    row("DispName") = CommLib.clsComm.xFormat(dtMain.Rows(j).Item(1), CommLib.clsComm.iDataFormat.sString, Nothing, 0) & "|" & CommLib.clsComm.xFormat(dtMain.Rows(j).Item(2), CommLib.clsComm.iDataFormat.sString, Nothing, 0)
+                    row("DispName") = CommLib.clsComm.xFormat(dtMain.Rows(j).Item(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "|" & CommLib.clsComm.xFormat(dtMain.Rows(j).Item(2), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                     dtData.Rows.Add(row)
                 End If
             Next
@@ -293,7 +293,7 @@ L0:
         If Not MyBase.OnCheckInput() Then Exit Function
 
         ' The progress object must exist before GetNode, because every batch reports through pAvi.
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.Avi, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim mclsProStep As New p8Form.clsProStep(Me)
@@ -323,16 +323,16 @@ L0:
 
         ' Each data file is written only if its type was selected. A function that fails or is
         ' stopped skips its step but does not stop the files after it.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.Srv_ICData) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ICCate) Then OnTranICCate()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ICType) Then OnTranICType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ICItem) Then OnTranICItem()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ICItemStock) Then OnTranICStock()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ICBussType) Then OnTranICBussType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ICBal) Then OnTranICBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ICList) Then OnTranICList()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.IC_Buy) Then OnTranIC_Buy()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.IC_Sale) Then OnTranIC_Sale()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Inv) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICCate) Then OnTranICCate()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICType) Then OnTranICType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICItem) Then OnTranICItem()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICStock) Then OnTranICStock()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBussType) Then OnTranICBussType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBal) Then OnTranICBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICList) Then OnTranICList()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportIC_Buy) Then OnTranIC_Buy()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportIC_Sale) Then OnTranIC_Sale()
         End If
 
         mExportClass.OnExportOK()
@@ -343,7 +343,7 @@ L0:
         Dim sSql As String = ""
         OnTranICType = False
         ' Writes the category-type file with no rows.
-        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.ICType, pAvi) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICType, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -357,7 +357,7 @@ L0:
 
         ' The three trailing constants fill fixed columns of the category layout.
         sSql = "select LBBH,YPLB,'',1,1 from YPLBXXB ORDER BY 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ICCate, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICCate, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -380,7 +380,7 @@ L0:
         sSql &= ",0"
         sSql &= " FROM YPDM "
         sSql &= " Order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ICItem, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICItem, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -396,7 +396,7 @@ L0:
         sSql &= " FROM CCKQ"
         sSql &= " ORDER BY 1 "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ICItemStock, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICStock, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -407,7 +407,7 @@ L0:
         Dim sSql As String = ""
         OnTranICBussType = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ICBussType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICBussType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -418,7 +418,7 @@ L0:
         Dim sSql As String = ""
         OnTranICBal = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ICBal, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICBal, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -451,7 +451,7 @@ L0:
         ' Sorts by receipt date, settlement method, then document number.
         sSql &= " ORDER BY 4,2,3"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ICList, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportICList, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -492,7 +492,7 @@ L0:
         ' Column 3 is a constant, so rows sort by date, then voucher number.
         sSql &= " Order by 3,2,4"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.IC_Buy, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportIC_Buy, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranIC_Buy = True
@@ -529,7 +529,7 @@ L0:
         ' Sorts by sale type, then date, then voucher number.
         sSql &= " Order by 3,2,4"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.IC_Sale, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportIC_Sale, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()

@@ -12,7 +12,7 @@ Public Class OracleDrugExportForm
     Private mFormInfo As New p8Form.clsForm '定制信息
 
     Private m_DataBaseType As CommLib.DBExpand.eDataBaseType
-    Public m_LoadType As eLoadType = eLoadType.SingleAcct '账套加载方式
+    Public m_LoadType As eLoadType = eLoadType.Acct '账套加载方式
     Private vAcct As DataRow
     Private pAvi As clsProgress
     Private CurYear As Integer
@@ -27,10 +27,10 @@ Public Class OracleDrugExportForm
         ' Oracle-only settings. m_DataBaseType copies that type for the connection strings
         ' built later.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.collectCustoms
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.Oracle}
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.ExtInfoTran}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Oracle
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Oracle}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Inv}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle
         m_DataBaseType = mFormInfo.eDataBaseType
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -67,9 +67,9 @@ err:
     End Sub
     Public Overrides Sub OnLoadTree(ByVal vData As Object)
         Dim vAcct As DataTable
-        If Me.m_LoadType = eLoadType.SingleAcct Then
+        If Me.m_LoadType = eLoadType.Acct Then
             vAcct = OnLoadAcct()
-        ElseIf Me.m_LoadType = eLoadType.MultiAcct Then
+        ElseIf Me.m_LoadType = eLoadType.AcctMore Then
             vAcct = OnLoadAcctMore()
         Else
             vAcct = Nothing
@@ -188,7 +188,7 @@ err:
     End Function
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Customer, Me)  '定义进度条
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)  '定义进度条
         mFormInfo.TranPgr = pAvi
 
         Dim mProStep As New clsProStep(Me)
@@ -228,27 +228,27 @@ err:
 
         ' Each data file is written only when its type was selected, and the files are written
         ' in this fixed order.
-        If iExportInfo.Contains(clsComm.eExportInfo.ExtInfoTran) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) = True Then
             '往来数据 
-            If CheckExportFile(clsExportTran.eExportFileType.ICCATE) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) = True Then
                 Call OnTranICCate()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ICITEM) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) = True Then
                 Call OnTranICItem()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ICSTOCK) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) = True Then
                 Call OnTranICStock()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ICUNIT) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) = True Then
                 Call OnTranICBussType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ICLIST) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) = True Then
                 Call OnTranICList()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ICBUY) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) = True Then
                 Call OnTranICBuy()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ICSALE) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) = True Then
                 Call OnTranICSale()
             End If
         End If
@@ -270,7 +270,7 @@ err:
         ' Any aggregate over a table without GROUP BY returns exactly one row, so the fixed
         ' category is written exactly once.
         sSQL = sSQL & "FROM (SELECT COUNT(*) FROM SYS.ALL_TABLES)"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICCATE, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICCate, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
         ' When the user has stopped the progress bar the function returns False without adding
         ' a step.
         If pAvi.xStoped = True Then GoTo repeat
@@ -299,7 +299,7 @@ repeat:
         sSQL = sSQL & "FROM LS_SPZL "
         sSQL = sSQL & "ORDER BY 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICITEM, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICItem, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped = True Then GoTo repeat
         Call pAvi.xAddStep()
         bReturn = True
@@ -314,7 +314,7 @@ repeat:
         sSQL = sSQL & "NAME "         '仓库名称
         sSQL = sSQL & "FROM LS_CK"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICSTOCK, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICStock, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped = True Then GoTo repeat
         bReturn = True
 repeat:
@@ -329,7 +329,7 @@ repeat:
         sSQL = sSQL & "NAME "         '业务类型全称
         sSQL = sSQL & "FROM LS_YWLX"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICBUSSTYPE, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBussType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped = True Then GoTo repeat
         Call pAvi.xAddStep()
         bReturn = True
@@ -375,11 +375,11 @@ repeat:
         sSQL = sSQL & "LEFT JOIN LS_SPZL b ON b.CODE=a.CODE "
         ' The year is compared as four-digit text and the month as a number, so BEGIN 3 and
         ' END 5 take March to May inclusive.
-        sSQL = sSQL & "WHERE TO_CHAR(a.OCCURDATE,'yyyy')='" & clsComm.xFormat(CurYear, clsComm.iDataFormat.Normal, Nothing, 0) & "' "
-        sSQL = sSQL & "AND TO_NUMBER(TO_CHAR(a.OCCURDATE,'MM')) BETWEEN " & clsComm.xFormat(BegPeriod, clsComm.iDataFormat.Normal, Nothing, 0) & " AND " & clsComm.xFormat(EndPeriod, clsComm.iDataFormat.Normal, Nothing, 0)
+        sSQL = sSQL & "WHERE TO_CHAR(a.OCCURDATE,'yyyy')='" & clsComm.xFormat(CurYear, clsComm.iDataFormat.iString, Nothing, 0) & "' "
+        sSQL = sSQL & "AND TO_NUMBER(TO_CHAR(a.OCCURDATE,'MM')) BETWEEN " & clsComm.xFormat(BegPeriod, clsComm.iDataFormat.iString, Nothing, 0) & " AND " & clsComm.xFormat(EndPeriod, clsComm.iDataFormat.iString, Nothing, 0)
         sSQL = sSQL & " ORDER BY a.KPBH,a.OCCURDATE"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICLIST, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICList, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped = True Then GoTo repeat
         Call pAvi.xAddStep()
         bReturn = True
@@ -419,11 +419,11 @@ repeat:
         sSQL = sSQL & "LEFT JOIN LS_YWLX c ON c.CODE=b.YWLX "
         sSQL = sSQL & "LEFT JOIN LS_GYS d ON d.CODE=b.PROVIDE "
         sSQL = sSQL & "LEFT JOIN LS_SPZL e ON e.CODE=a.CODE "
-        sSQL = sSQL & "WHERE TO_CHAR(b.KPRQ,'yyyy')='" & clsComm.xFormat(CurYear, clsComm.iDataFormat.Normal, Nothing, 0) & "' "
-        sSQL = sSQL & "AND TO_NUMBER(TO_CHAR(b.KPRQ,'MM')) BETWEEN " & clsComm.xFormat(BegPeriod, clsComm.iDataFormat.Normal, Nothing, 0) & " AND " & clsComm.xFormat(EndPeriod, clsComm.iDataFormat.Normal, Nothing, 0)
+        sSQL = sSQL & "WHERE TO_CHAR(b.KPRQ,'yyyy')='" & clsComm.xFormat(CurYear, clsComm.iDataFormat.iString, Nothing, 0) & "' "
+        sSQL = sSQL & "AND TO_NUMBER(TO_CHAR(b.KPRQ,'MM')) BETWEEN " & clsComm.xFormat(BegPeriod, clsComm.iDataFormat.iString, Nothing, 0) & " AND " & clsComm.xFormat(EndPeriod, clsComm.iDataFormat.iString, Nothing, 0)
         sSQL = sSQL & " ORDER BY b.KPRQ,b.KPBH"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICBUY, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Buy, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped = True Then GoTo repeat
         Call pAvi.xAddStep()
         bReturn = True
@@ -462,11 +462,11 @@ repeat:
         sSQL = sSQL & "RIGHT JOIN LS_XSDETAIL c ON a.KPBH=c.KPBH "
         sSQL = sSQL & "LEFT JOIN LS_KH d ON d.CODE=a.CUSTOMER "
         sSQL = sSQL & "LEFT JOIN LS_DRUG e ON c.CODE = e.CODE "
-        sSQL = sSQL & "WHERE TO_CHAR(a.KPRQ,'yyyy')='" & clsComm.xFormat(CurYear, clsComm.iDataFormat.Normal, Nothing, 0) & "' "
-        sSQL = sSQL & "AND TO_NUMBER(TO_CHAR(a.KPRQ,'MM')) BETWEEN " & clsComm.xFormat(BegPeriod, clsComm.iDataFormat.Normal, Nothing, 0) & " AND " & clsComm.xFormat(EndPeriod, clsComm.iDataFormat.Normal, Nothing, 0)
+        sSQL = sSQL & "WHERE TO_CHAR(a.KPRQ,'yyyy')='" & clsComm.xFormat(CurYear, clsComm.iDataFormat.iString, Nothing, 0) & "' "
+        sSQL = sSQL & "AND TO_NUMBER(TO_CHAR(a.KPRQ,'MM')) BETWEEN " & clsComm.xFormat(BegPeriod, clsComm.iDataFormat.iString, Nothing, 0) & " AND " & clsComm.xFormat(EndPeriod, clsComm.iDataFormat.iString, Nothing, 0)
         sSQL = sSQL & "ORDER BY a.KPRQ,c.KPBH"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICSALE, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Sale, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped = True Then GoTo repeat
         Call pAvi.xAddStep()
         bReturn = True

@@ -14,7 +14,7 @@ Public Class OracleExportForm
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = DBExpand.eDataBaseType.Oracle
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle
     Dim iExportInfo As System.Collections.ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim mDBName As String = ""
@@ -28,10 +28,10 @@ Public Class OracleExportForm
     ''' </summary>
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.NDBC
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.凭证}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.Oracle}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.Oracle
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Oracle}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -309,7 +309,7 @@ L0:
     ''' </summary>
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iChkSubThread, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim mStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(mStep.OnGetSetp, 0)
@@ -364,13 +364,13 @@ L0:
 
         ' Steps run in this order, and each adds one progress step when it finishes. A step that
         ' fails or is stopped is skipped without ending the rest.
-        If iExportInfo.Contains(clsComm.eExportInfo.凭证) Then
-            If CheckExportFile(clsExportTran.eExportFileType.s期间) Then Call OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.s项目类别) Then Call OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.s项目) Then Call OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.s科目) Then Call OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.s总帐期初) Then Call OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.s总帐凭证) Then Call OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
         End If
 
         Me.mExportClass.OnExportOK()
@@ -386,7 +386,7 @@ L0:
         sSQL = sSQL & " from " & fn_TBName("KJQJ")
         sSQL = sSQL & " where KJQJ_YEAR=" & CurYear
         sSQL = sSQL & " order by KJQJ_MONTH  "
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.s期间, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then
             Exit Function
         End If
@@ -400,7 +400,7 @@ L0:
         ' Reset before the account, balance and voucher exports, which all pass it on.
         iMaxProjectCount = 0
         ' Project types and projects are exported from an empty query.
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.s项目类别, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then
             Exit Function
         End If
@@ -410,7 +410,7 @@ L0:
     Private Function OnTranProject() As Boolean
         Dim sSQL As String = ""
         OnTranProject = False
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.s项目, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then
             Exit Function
         End If
@@ -446,7 +446,7 @@ L0:
         End If
         sSQL &= " Order By 1"
 
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.s帐套科目, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then
             Exit Function
         End If
@@ -483,7 +483,7 @@ L0:
                 sSQL &= " group by b.ZZMX_kmid "
                 sSQL &= " ) v group by v.kmhz_kmid "
                 sSQL &= " order by 1,2"
-                If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.s总帐期初, mFormInfo.MyP8Client, sSQL, pAvi, (I > BegPeriod), 1, "") Then Exit Function
+                If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (I > BegPeriod), 1, "") Then Exit Function
                 If pAvi.xStoped Then
                     Exit Function
                 End If
@@ -521,7 +521,7 @@ L0:
             End If
             sSQL = sSQL & " order by 1"
         End If
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.s总帐期初, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then
             Exit Function
         End If
@@ -572,7 +572,7 @@ L0:
         ' Sorting by month, type, number and line number keeps each voucher's lines together and
         ' in their entered order.
         sSQL = sSQL & " order by m.zzpz_month,m.zzpz_pzlb,m.zzpz_fpzh,s.zzmx_flxh"
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.s总帐凭证, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then
             Exit Function
         End If
@@ -594,13 +594,13 @@ L0:
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         sTableName = Trim(sTableName)
         fn_TBName = ""
-        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.Excel Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Excel Then
             fn_TBName = sTableName
-        ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.Access Then
+        ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             fn_TBName = sTableName
-        ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.Oracle Then
+        ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             fn_TBName = mDBName & "." & sTableName
-        ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.SqlServer Then
+        ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             fn_TBName = sTableName
         End If
         If sAliasName <> "" Then

@@ -19,7 +19,7 @@ Public Class RemoteFinanceSyncForm
     Private CurYear As Int32 = iCurYear                    '当前年度
     Private BegPeriod As Int32 = iBegPeriod                    '起始期间
     Private EndPeriod As Int32 = iEndPeriod                '终止期间
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.SqlServer2000                    '数据库类型
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer                    '数据库类型
     Private iExportInfo As ArrayList = mArrExportInfo               '导出信息
 
     Private iMaxProjectCount As Integer
@@ -323,27 +323,27 @@ lErr:
         pAvi.xAddStep()
         ' Every data file is written only when opening balances are among the chosen export
         ' info. Otherwise only the define file is created before OnExportOK.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.期初余额) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             ' The order counts. OnTranProjectType resets iMaxProjectCount to 0, and the
             ' account, balance and voucher exports then read it. If project types are not
             ' exported, it keeps its earlier value.
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.期间) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.项目大类) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.项目) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.科目信息) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.期初余额) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.记账凭证主表) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
 
@@ -359,7 +359,7 @@ lErr:
 
         ' Twelve monthly periods are always written for CurYear, whatever periods the vouchers
         ' contain.
-        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.月, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -372,7 +372,7 @@ lErr:
         iMaxProjectCount = 0
 
         ' Project types and projects are exported with an empty query string.
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.项目大类, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -382,7 +382,7 @@ lErr:
         Dim sql As String = ""
         OnTranProject = False
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.项目, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -396,7 +396,7 @@ lErr:
         ' direction (1 for DebCre='D', -1 otherwise), and 0.
         sql = "select FCode,FDesc,left(FCode,1),case when DebCre='D' then 1 else -1 end,0 from glacnt order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.科目信息, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -445,7 +445,7 @@ lErr:
 
                 ' Each period is a separate export call. The flag passed is False only for the
                 ' first period (i = BegPeriod) and True for every later one.
-                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.期初余额, mFormInfo.MyP8Client, sql, pAvi, i > BegPeriod, 1, "") = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, i > BegPeriod, 1, "") = False Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
 
@@ -466,7 +466,7 @@ lErr:
             sql += vbNewLine + ",0 from glacnt A"
             sql += vbNewLine + " order by 1"
 
-            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.期初余额, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
             If pAvi.xStoped Then Exit Function
 
             pAvi.xAddStep()
@@ -498,7 +498,7 @@ lErr:
         sql += " and " + CStr(EndPeriod)
         sql += "order by 2,3,4,5"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.记账凭证主表, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()

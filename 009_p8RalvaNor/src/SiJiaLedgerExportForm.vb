@@ -26,12 +26,12 @@ Public Class SiJiaLedgerExportForm
         ' database types and export info are set. The second call must stay last so the base sees
         ' the filled settings.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.eBrandOther
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
 
         '设置数据包含的表
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDataBaseSQL}
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.ePz}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDataBaseSQL
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         '数据库类型SQLServer
 
         m_DataBaseType = mFormInfo.eDataBaseType
@@ -100,19 +100,19 @@ ErrHandler:
 
             Dim drow As DataRow
             For i As Integer = 0 To DTtmp.Rows.Count - 1
-                If clsComm.xFormat(DTtmp.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0) <> "" Then
+                If clsComm.xFormat(DTtmp.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                     drow = tb.NewRow
                     ' The code is the 1-based row position in three digits, so row 0 gives "001".
                     ' A skipped blank name leaves a gap in the numbering.
                     drow("ZtBh") = Format(i + 1, "000")   '返回帐套编码,传入程源需要去掉001,
-                    drow("ZtName") = clsComm.xFormat(DTtmp.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0)
-                    drow("Database") = clsComm.xFormat(DTtmp.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0)
+                    drow("ZtName") = clsComm.xFormat(DTtmp.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
+                    drow("Database") = clsComm.xFormat(DTtmp.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
                     drow("ServerName") = Me.cobServer.Text ' 服务器名称
                     drow("DBType") = m_DataBaseType
                     ' Shown as "001|CompanyName". iniTranPar takes the text after "|" as the
                     ' company name, and OnLoadTree reads this column by index 5, so the column
                     ' order must not change.
-                    drow("DispName") = Format(i + 1, "000") & "|" & clsComm.xFormat(DTtmp.Rows(i)(1), clsComm.iDataFormat.eString, Nothing, 0)
+                    drow("DispName") = Format(i + 1, "000") & "|" & clsComm.xFormat(DTtmp.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
                     tb.Rows.Add(drow)
                 End If
             Next
@@ -155,9 +155,9 @@ ErrHandler:
             End If
             ' Both columns carry the database name, so in multi mode the display name is the
             ' database name, not a company name.
-            strSQL = strSQL & " select '" & Replace(Convert.ToString(clsComm.xFormat(tmpDT.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0)), "'", "''") & "' n1"
-            strSQL = strSQL & ",'" & Replace(Convert.ToString(clsComm.xFormat(tmpDT.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0)), "'", "''") & "' n2"
-            strSQL = strSQL & " from [" & Replace(Convert.ToString(clsComm.xFormat(tmpDT.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0)), "]", "]]") & "].dbo.sysobjects "
+            strSQL = strSQL & " select '" & Replace(Convert.ToString(clsComm.xFormat(tmpDT.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)), "'", "''") & "' n1"
+            strSQL = strSQL & ",'" & Replace(Convert.ToString(clsComm.xFormat(tmpDT.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)), "'", "''") & "' n2"
+            strSQL = strSQL & " from [" & Replace(Convert.ToString(clsComm.xFormat(tmpDT.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)), "]", "]]") & "].dbo.sysobjects "
             ' A database yields a row only when it holds a user table of this name. LIKE without
             ' wildcards acts as a plain comparison here.
             strSQL += " where upper(name) like 'sh_ParameterSet' and type ='U'"
@@ -188,14 +188,14 @@ ErrHandler:
             Exit Function
         End If
         For i As Integer = 0 To tmpDT.Rows.Count - 1
-            If clsComm.xFormat(tmpDT.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0) <> "" Then
+            If clsComm.xFormat(tmpDT.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 Dim drow As DataRow = dt.NewRow
                 drow("ZtBh") = Format(i + 1, "000")
-                drow("ZtName") = clsComm.xFormat(tmpDT.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0)
-                drow("Database") = clsComm.xFormat(tmpDT.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0)
+                drow("ZtName") = clsComm.xFormat(tmpDT.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
+                drow("Database") = clsComm.xFormat(tmpDT.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
                 drow("ServerName") = Me.cobServer.Text
                 drow("DBType") = m_DataBaseType
-                drow("DispName") = Format(i + 1, "000") & "|" & clsComm.xFormat(tmpDT.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0)
+                drow("DispName") = Format(i + 1, "000") & "|" & clsComm.xFormat(tmpDT.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
                 dt.Rows.Add(drow)
             End If
         Next
@@ -269,9 +269,9 @@ ErrHandler:
         Dim dt As DataTable = Nothing
         ' Single mode lists ledgers found through cw_Warrant. Multi mode probes every user
         ' database for sh_ParameterSet.
-        If m_eLoadType = frmP8Form.eLoadType.eSingle Then
+        If m_eLoadType = frmP8Form.eLoadType.Acct Then
             dt = OnLoadAcct()
-        ElseIf m_eLoadType = frmP8Form.eLoadType.eMulti Then
+        ElseIf m_eLoadType = frmP8Form.eLoadType.AcctMore Then
             dt = OnLoadAcctMore()
         End If
         If IsNothing(dt) Then Exit Sub
@@ -364,7 +364,7 @@ ErrHandler:
         End If
 
         ' The progress object must exist before GetNode, because the export steps use pAvi.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eAviFile, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim pcStep As New clsProStep(Me)
         pAvi.xSetProgressStep(pcStep.OnGetSetp(), 0)
@@ -402,24 +402,24 @@ ErrHandler:
         '****************************************************************************************************
 
         '*************************************导出凭证信息*******************************************************
-        If iExportInfo.Contains(clsComm.eExportInfo.ePz) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '1 - 期间
-            If CheckExportFile(clsExportTran.eExportFileType.ePeriod) Then Call OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
 
             '2 - 项目分类 109
-            If CheckExportFile(clsExportTran.eExportFileType.eProjectType) Then Call OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
 
             '3 - 项目 108
-            If CheckExportFile(clsExportTran.eExportFileType.eProject) Then Call OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
 
             '4 - 会计科目 104
-            If CheckExportFile(clsExportTran.eExportFileType.eAccount) Then Call OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
 
             '5 - 科目余额 105
-            If CheckExportFile(clsExportTran.eExportFileType.eGLBal) Then Call OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
 
             '6 - 凭证 106
-            If CheckExportFile(clsExportTran.eExportFileType.eGLVoucher) Then Call OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -436,7 +436,7 @@ ErrHandler:
     Private Function OnTranPeriod() As Boolean
         Dim sSql As String = ""
         OnTranPeriod = False
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.eExportMonth, 12, 0, _
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, _
                 CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         '   撤消导出
         If pAvi.xStoped() Then Exit Function
@@ -452,7 +452,7 @@ ErrHandler:
         iMaxProjectCount = 0
 
         OnTranProjectType = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProjectType, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
              mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         '   撤消导出,,这是外面的进度条
         If pAvi.xStoped() Then Exit Function
@@ -466,7 +466,7 @@ ErrHandler:
         Dim sSql As String = ""
 
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProject, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
              mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         '   撤消导出,,这是外面的进度条
         If pAvi.xStoped() Then Exit Function
@@ -489,7 +489,7 @@ ErrHandler:
         sSql = sSql & " case when ParentCode='0' then '' else ParentCode end , imageindex+1 , EndFlag "
         sSql = sSql & " FROM cw_Subject order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAccount, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, _
              mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         '   撤消导出,,这是外面的进度条
         If pAvi.xStoped() Then Exit Function
@@ -511,7 +511,7 @@ ErrHandler:
             For i = BegPeriod To EndPeriod
                 ' Empty SQL is passed in the monthly path. The flag is False only for the first
                 ' period and True for each later one.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBal, _
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                     mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") Then Exit Function
                 '   撤消导出,,这是外面的进度条
                 If pAvi.xStoped() Then Exit Function
@@ -519,7 +519,7 @@ ErrHandler:
         Else
             ' Opening balances always come from month 1 BeginValue, whatever BegPeriod is.
             sSql = "SELECT SubjectCode, BeginValue,0 FROM cw_SubjectMoth WHERE (MonthName = 1) order by 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBal, _
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
          mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
             '   撤消导出,,这是外面的进度条
             If pAvi.xStoped() Then Exit Function
@@ -560,7 +560,7 @@ ErrHandler:
         ' Sorted by month, voucher type name and voucher code, the third to fifth columns.
         sSql = sSql & " order by 3,4,5"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLVoucher, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
          mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         '   撤消导出,,这是外面的进度条
         If pAvi.xStoped() Then Exit Function

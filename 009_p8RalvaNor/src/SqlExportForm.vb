@@ -31,7 +31,7 @@ Public Class SqlExportForm
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = eDataBaseType.MSAccess
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim mDBName As String = ""
@@ -49,10 +49,10 @@ Public Class SqlExportForm
         ' The base is started first with Nothing and then again once mFormInfo carries the collect
         ' type, export info and database type.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.ZZZY
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.nbwj}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.MSAccess}
-        mFormInfo.eDataBaseType = eDataBaseType.MSAccess
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
 
     End Sub
@@ -339,7 +339,7 @@ Err:
         ' Input is checked before the progress bar is created, so a failed check leaves no
         ' progress shown.
         If OnCheckInput() = False Then Exit Function
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.eProcess, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim pStep As New p8Form.clsProStep(Me)
         ' The total step count comes from clsProStep, and each export step advances it by one with
@@ -367,13 +367,13 @@ Err:
 
 
         'Step 2 内部文件
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.nbwj) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.kjqj) Then OnTranPeriod()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.fzhsxmlx) Then OnTranProjectType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.fzhsxm) Then OnTranProject()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.kjkm) Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.kmye) Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.kmyebk) Then OnTranGLVoucher()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         iRet = True
@@ -394,7 +394,7 @@ Err:
         strSQL = strSQL & "and iyear='" & CurYear & "'" & vbNewLine
         strSQL = strSQL & "order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.kjqj, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then Exit Function
         ' A stop request is checked after each file is written. Returning False leaves the step
         ' count where it is.
         If pAvi.xStoped Then Exit Function
@@ -423,7 +423,7 @@ Err:
 
         strSQL = strSQL & " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.fzhsxmlx, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -470,7 +470,7 @@ Err:
         strSQL = strSQL & "from bd_dwtx "
         strSQL = strSQL & "order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.fzhsxm, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -504,7 +504,7 @@ Err:
         strSQL = strSQL & "from cw_km "
         strSQL = strSQL & "order by 1 "
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.kjkm, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -542,7 +542,7 @@ Err:
                 ' This argument is False only for the first period and True for every later
                 ' period, so the call differs between BegPeriod and the rest. For example, periods
                 ' 3 to 5 give False, True, True.
-                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.kmye, mFormInfo.MyP8Client, strSQL, pAvi, I > BegPeriod, 1, "") = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, I > BegPeriod, 1, "") = False Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else    '月末
@@ -571,7 +571,7 @@ Err:
             strSQL = strSQL & "and mon =" & BegPeriod & vbNewLine
             strSQL = strSQL & "order by 1 "
 
-            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.kmye, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -615,7 +615,7 @@ Err:
         strSQL = strSQL & "order by  2,3,4,5 "
 
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.kmyebk, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -638,13 +638,13 @@ Err:
 
         ' Only Oracle prefixes the table with mDBName. The other types use the bare name. A
         ' non-empty alias is appended after a space.
-        If m_DataBaseType = eDataBaseType.MSAccess Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             fn_TBName = sTableName
-        ElseIf m_DataBaseType = eDataBaseType.MSSQLServer Then
+        ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             fn_TBName = sTableName
-        ElseIf m_DataBaseType = eDataBaseType.Oracle Then
+        ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             fn_TBName = mDBName & "." & sTableName
-        ElseIf m_DataBaseType = eDataBaseType.DB2 Then
+        ElseIf m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_DB2 Then
             fn_TBName = sTableName
         End If
         If sAliasName <> "" Then

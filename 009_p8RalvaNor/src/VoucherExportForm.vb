@@ -40,12 +40,12 @@ Public Class VoucherExportForm
         MyBase.OnP8Start(Nothing)
         '设置窗体属性
         With mFormInfo
-            .eCollectType = eCollectType.本地数据库
+            .eCollectType = eCollectType.DataBase
             .IntArrExportInfo = New Integer() {1}
             .IntArrDataBaseType = New Integer() {1}
         End With
         '
-        m_DataBaseType = eDataBaseType.SqlServer
+        m_DataBaseType = eDataBaseType.eDB_SQLServer
         ' The base is started again once mFormInfo holds the collect type, export choice and
         ' database type.
         MyBase.OnP8Start(mFormInfo)
@@ -97,7 +97,7 @@ ErrPro:
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput Then Exit Function
         '实例化进度条对象
-        pAvi = New clsProgress(clsProgress.iProgressBarType.正在处理数据, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         '设置进度条步长
         Dim p8Step As New clsProStep(Me)        '此行可以设定步长
@@ -290,8 +290,8 @@ ErrPro:
         If IsNothing(ds) OrElse ds.Rows.Count = 0 Then
             MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, "")
         Else
-            iStartYear = xFormat(ds.Rows(0)(0), clsComm.iDataFormat.字符串, Nothing, 0)
-            iEndYear = xFormat(ds.Rows(0)(1), clsComm.iDataFormat.字符串, Nothing, 0)
+            iStartYear = xFormat(ds.Rows(0)(0), clsComm.iDataFormat.iInteger, Nothing, 0)
+            iEndYear = xFormat(ds.Rows(0)(1), clsComm.iDataFormat.iInteger, Nothing, 0)
             MyBase.OnLoadYear(iStartYear, iEndYear)
         End If
     End Function
@@ -331,7 +331,7 @@ ErrPro:
         Dim sSQL As String = ""
         OnTranPeriod = False
         sSQL = ""
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.月度期间, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         ' A stop by the user ends the step before its progress step is counted. OnMyTranProc
@@ -352,7 +352,7 @@ ErrPro:
         ' pass it pass 0.
         iMaxProjectCount = 0
         sSQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -369,7 +369,7 @@ ErrPro:
         OnTranProject = False
 
         sSQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZZProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -396,7 +396,7 @@ ErrPro:
         ' Rows with a NULL OrgCode are codes shared by all organisations and are included.
         sSQL &= " WHERE (OrgCode = '" & Replace(vAcct(0).ToString, "'", "''") & "' OR OrgCode IS NULL) "
         sSQL &= " ORDER BY 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZZAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -429,7 +429,7 @@ ErrPro:
             sSQL &= " AND (A.OrgCode = '" & Replace(vAcct(0).ToString, "'", "''") & "' OR b.OrgCode IS NULL) "
             sSQL &= " ORDER BY 2,1"
             '导出
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZZGLBAL, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then
@@ -451,7 +451,7 @@ ErrPro:
             sSQL &= " AND (A.OrgCode = '" & Replace(vAcct(0).ToString, "'", "''") & "' OR b.OrgCode IS NULL) "
             sSQL &= " ORDER BY 1"
             '导出
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZZGLBAL, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then
@@ -487,7 +487,7 @@ ErrPro:
         sSQL &= " and a.CurrMonth Between " & BegPeriod & " and " & EndPeriod
         sSQL &= " and a.OrgCode= '" & Replace(vAcct(0).ToString, "'", "''") & "'"
         sSQL &= " order by 2,3,4,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ZZVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -516,28 +516,28 @@ ErrPro:
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 1, 0, "", "") Then Exit Function
         pAvi.xAddStep()
         ' Without the organisation-data choice, only the main file is written before OnExportOK.
-        If iExportInfo.Contains(clsComm.eExportInfo.账套数据) Then
-            If CheckExportFile(eExportFileType.ZZMonth) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 '期间
                 Call OnTranPeriod()
             End If
-            If CheckExportFile(eExportFileType.ProjectType) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 '项目类别
                 Call OnTranProjectType()
             End If
-            If CheckExportFile(eExportFileType.ZZProject) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 '项目信息
                 Call OnTranProject()
             End If
-            If CheckExportFile(eExportFileType.ZZCoa) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 '科目编码
                 Call OnTranAccount()
             End If
-            If CheckExportFile(eExportFileType.ZZGLBAL) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 '期初余额
                 Call OnTranGLBal()
             End If
-            If CheckExportFile(eExportFileType.ZZVoucher) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 '本期凭证
                 Call OnTranGLVoucher()
             End If

@@ -9,7 +9,7 @@ Public Class XltExportForm
     Private CurYear As Integer = iCurYear              '当前年度
     Private BegPeriod As Integer = iBegPeriod          '本次导出开始月份
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.xg_Type_XLT
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_FoxProv
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private mDBName As String = ""
@@ -20,9 +20,9 @@ Public Class XltExportForm
         ' in.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.EXPORT
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.年度}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.xg_Type_XLT}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_FoxProv}
         '小灵通帐套文件为文件目录
         mFormInfo.DataUsePath = True
         mFormInfo.DataFile = "*.dbf"
@@ -154,7 +154,7 @@ Err:
         TVItems.Nodes.Clear()
         Dim iTable As DataTable = Nothing
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.DataBase Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             iTable = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             iTable = OnLoadDataFile(sFile)
@@ -239,7 +239,7 @@ Err:
 
         Dim myType As SysProg.IProgress
         ' The progress display must exist before GetNode, since each batch's steps call pAvi.
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.多进度条, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iDoubleBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim iStep As New p8Form.clsProStep(Me)
@@ -270,26 +270,26 @@ Err:
         pAvi.xAddStep()
 
         ' 开始导出
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.年度) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLPeriod) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ProjectType) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Project) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLAccount) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLBal) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLVoucher) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
 
@@ -304,7 +304,7 @@ Err:
         OnTranPeriod = False
         iSql = ""
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLPeriod, mFormInfo.MyP8Client, iSql, pAvi, False, 1L, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, iSql, pAvi, False, 1L, "") = False Then Exit Function
         '判断是否已停止导出
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -319,7 +319,7 @@ Err:
         iMaxProjectCount = 0
         iSql = ""
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, iSql, pAvi, False, 1L, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, iSql, pAvi, False, 1L, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -332,7 +332,7 @@ Err:
         OnTranProject = False
         iSql = ""
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, iSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, iSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -346,7 +346,7 @@ Err:
         ' maps to 1 and any other value to -1.
         iSql = "select jfkm,kmmc,left(jfkm,1),iif(jd='J',1,-1) from " & CurYear & "aakm where jz<>'' order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLAccount, mFormInfo.MyP8Client, iSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, iSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -365,13 +365,13 @@ Err:
 
                 ' The flag is False only for the first period and True for every later one. No
                 ' step is added inside this loop.
-                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, iSql, pAvi, i > BegPeriod, 1L, "") = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, iSql, pAvi, i > BegPeriod, 1L, "") = False Then Exit Function
                 If pAvi.xStoped = True Then Exit Function
             Next
         Else
             ' Opening balances come from the same yearly table, ordered by jfkm.
             iSql = "select jfkm,ycye,ycsl from " & CurYear & "aakm order by 1"
-            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, iSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, iSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
         End If
@@ -399,7 +399,7 @@ Err:
         ' This order applies to the whole union: by the period column, then the blank column, then
         ' bh, then rq.
         iSql = iSql & " order by 3,4,5,2"
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, iSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, iSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

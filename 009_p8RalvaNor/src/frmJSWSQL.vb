@@ -15,7 +15,7 @@ Public Class frmJSWSQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.SQL2000
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
 
@@ -30,11 +30,11 @@ Public Class frmJSWSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
 
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CLSCOMM.eCollectType.System
+        mFormInfo.eCollectType = CLSCOMM.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {1}
         mFormInfo.IntArrDataBaseType = New Integer() {1, 3}
 
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SQL2000
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
 
     End Sub
@@ -374,7 +374,7 @@ L0:
 
         If Not OnCheckInput() Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.oExporting, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
 
         mFormInfo.TranPgr = pAvi
 
@@ -413,13 +413,13 @@ L0:
 
         ' Order matters: the account export sets bVer3 before the balance and voucher exports use
         ' it.
-        If iExportInfo.Contains(clsComm.eExportInfo.DataTranInfo) Then
-            If CheckExportFile(clsExportTran.eExportFileType.JSWPERIOD) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.JSWProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.JSWProject) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.JSWAccount) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.JSWGLBal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.JSWGLVoucher) Then OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
 
@@ -442,7 +442,7 @@ L0:
         sSQL += " where KJQJ_YEAR=" & CurYear
         sSQL += " order by KJQJ_MONTH  "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.JSWPERIOD, mFormInfo.MyP8Client, sSQL, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSQL, pAvi) Then
 
             Exit Function
 
@@ -465,7 +465,7 @@ L0:
         Dim bOK As Boolean = False
         iMaxProjectCount = 0
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.JSWProjectType, mFormInfo.MyP8Client, sSQL, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi) Then
 
             Exit Function
 
@@ -485,7 +485,7 @@ L0:
         Dim bOK As Boolean = False
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.JSWProject, mFormInfo.MyP8Client, sSQL, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi) Then
 
             Exit Function
 
@@ -534,12 +534,12 @@ L0:
 
         ' SQL Server has no substr or ||, so the whole text is rewritten to substring and +. Any
         ' other occurrence of those sequences in this query is rewritten too.
-        If m_DataBaseType = DBExpand.eDataBaseType.SQL2000 Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             sSQL = sSQL.Replace("substr", "substring").Replace("||", "+")
         End If
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.JSWAccount, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
 
             Exit Function
 
@@ -597,7 +597,7 @@ L0:
 
                 ' One query and one export call per month. Only the BegPeriod call passes False as
                 ' this argument; every later month passes True.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.JSWGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod) Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod) Then
 
                     Exit Function
 
@@ -641,7 +641,7 @@ L0:
             sSQL += " order by 1"
 
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.JSWGLBal, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
 
                 Exit Function
 
@@ -721,7 +721,7 @@ L0:
         ' Lines of one voucher stay together in entry order, grouped by month and voucher type.
         sSQL += " order by m.zzpz_month,m.zzpz_pzlb,m.zzpz_fpzh,s.zzmx_flxh"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.JSWGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
 
             Exit Function
 
@@ -754,7 +754,7 @@ L0:
         sTableName = Trim(sTableName)
         fn_TBName = ""
 
-        If m_DataBaseType = DBExpand.eDataBaseType.SQL2000 Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             sSQL = "SELECT u.name"
 
             sSQL += " FROM sysobjects t INNER JOIN sysusers u ON t.uid = u.uid"
@@ -780,11 +780,11 @@ L0:
                 fn_TBName = "dbo." & sTableName
             End If
 
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.Oracle9i Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             fn_TBName = sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.SQL2005 Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             fn_TBName = mDBName & "." & sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.P8Exchange Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLLite Then
             fn_TBName = sTableName
         End If
         If sAliasName <> "" Then
@@ -803,7 +803,7 @@ L0:
 
         fn_ExistTable = False
         sSQL = "select * from all_tables where TABLE_NAME='" & sTbl & "'"
-        If m_DataBaseType = DBExpand.eDataBaseType.SQL2000 Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             sSQL = "select * from sysobjects where NAME='" & sTbl & "' and type in('S','U')"
         End If
 

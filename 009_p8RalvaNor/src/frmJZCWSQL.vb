@@ -13,7 +13,7 @@ Public Class frmJZCWSQL
     Dim CurYear As Integer = iCurYear               '当期会计年
     Dim BegPeriod As Integer = iBegPeriod           '起始会计期
     Dim EndPeriod As Integer = iEndPeriod           '截至会计期
-    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.Access
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim m_sConn As String                '连接数据库信息
@@ -32,7 +32,7 @@ Public Class frmJZCWSQL
         ' The base start runs once with Nothing and again after the collect type, export info and
         ' database type are set.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.专业
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {1}
         mFormInfo.IntArrDataBaseType = New Integer() {1}
         MyBase.OnP8Start(mFormInfo)
@@ -147,9 +147,9 @@ err_:
 
         Me.TVItems.Nodes.Clear()
 
-        If m_eLoadType = eLoadType.Company Then
+        If m_eLoadType = eLoadType.Acct Then
             Rtn = OnLoadAcct()
-        ElseIf m_eLoadType = eLoadType.Menu Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             Rtn = OnLoadAcct()
         End If
         ' If m_eLoadType is neither Company nor Menu, Rtn is still Nothing here and the error
@@ -256,13 +256,13 @@ err_:
 
         Else
             pAvi.xAddStep()
-            If iExportInfo.Contains(CommLib.clsComm.eExportInfo.财务) = True Then
-                If CheckExportFile(eExportFileType.ZZ_期间) = True Then OnTranPeriod()
-                If CheckExportFile(eExportFileType.ZZ_项目大类) = True Then OnTranProjectType()
-                If CheckExportFile(eExportFileType.ZZ_项目) = True Then OnTranProject()
-                If CheckExportFile(eExportFileType.ZZ_会计科目) = True Then OnTranAccount()
-                If CheckExportFile(eExportFileType.ZZ_会计科目余额) = True Then OnTranGLBal()
-                If CheckExportFile(eExportFileType.ZZ_凭证) = True Then OnTranGLVoucher()
+            If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) = True Then
+                If CheckExportFile(eExportFileType.iExportPeriod) = True Then OnTranPeriod()
+                If CheckExportFile(eExportFileType.iExportProjectType) = True Then OnTranProjectType()
+                If CheckExportFile(eExportFileType.iExportProject) = True Then OnTranProject()
+                If CheckExportFile(eExportFileType.iExportAccount) = True Then OnTranAccount()
+                If CheckExportFile(eExportFileType.iExportGLBal) = True Then OnTranGLBal()
+                If CheckExportFile(eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()
             End If
             mExportClass.OnExportOK()
             OnMyTranProc = True
@@ -274,7 +274,7 @@ err_:
         OnTranPeriod = False
         ' The period file always describes 12 periods of CurYear, whatever range was chosen.
         If mExportClass.xExportPeriod(sExportPath, _
-                                            ePeriodType.年度, 12, 0, _
+                                            ePeriodType.iPeriodMonth, 12, 0, _
                                             CurYear, pAvi, mFormInfo.MyP8Client _
                                              ) = False Then
         Else
@@ -293,7 +293,7 @@ err_:
         ' exports. If project categories are not selected, it keeps its earlier value.
         iMaxProjectCount = 0
         ' An empty SQL string is passed for project categories and projects.
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ZZ_项目大类, mFormInfo.MyP8Client, SQL, pAvi, False) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, SQL, pAvi, False) = False Then
         Else
             '3.项目大类
             If pAvi.xStoped = True Then Exit Function
@@ -305,7 +305,7 @@ err_:
     Private Function OnTranProject() As Boolean
         Dim SQL As String = ""
         OnTranProject = False
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ZZ_项目, mFormInfo.MyP8Client, SQL, pAvi, False) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, SQL, pAvi, False) = False Then
         Else
             '4.项目
             If pAvi.xStoped = True Then Exit Function
@@ -327,7 +327,7 @@ err_:
         SQL += " from KMDM "
         SQL += " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ZZ_会计科目, mFormInfo.MyP8Client, SQL, pAvi, False, iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, SQL, pAvi, False, iMaxProjectCount) = False Then
         Else
             '6.会计科目
             If pAvi.xStoped = True Then Exit Function
@@ -371,7 +371,7 @@ err_:
                 SQL += " order by 1"
                 ' Each period in the range runs its own query. Only the first one passes False as
                 ' the last argument, and every later period passes True.
-                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ZZ_会计科目余额, mFormInfo.MyP8Client, SQL, pAvi, i > BegPeriod) = False Then
+                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, SQL, pAvi, i > BegPeriod) = False Then
                     Exit Function
                 Else
                     '8.会计科目余额
@@ -395,7 +395,7 @@ err_:
             SQL += " group by kmbh "
             SQL += " order by 1"
 
-            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ZZ_会计科目余额, mFormInfo.MyP8Client, SQL, pAvi, False, iMaxProjectCount) = False Then
+            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, SQL, pAvi, False, iMaxProjectCount) = False Then
                 Exit Function
             Else
                 '8.会计科目余额
@@ -437,7 +437,7 @@ err_:
         SQL += " order by 2,3,4,5"
 
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ZZ_凭证, mFormInfo.MyP8Client, SQL, pAvi, False, iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, SQL, pAvi, False, iMaxProjectCount) = False Then
         Else
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()

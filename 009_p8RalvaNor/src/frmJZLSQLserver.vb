@@ -16,7 +16,7 @@ Public Class frmJZLSQLserver
     Private CurYear As Integer = iCurYear '年度
     Private BegPeriod As Integer = iBegPeriod '期间
     Private EndPeriod As Integer = iEndPeriod '期间
-    Private m_DataBaseType As eDataBaseType = eDataBaseType.eSQLServer '数据库类型
+    Private m_DataBaseType As eDataBaseType = eDataBaseType.eDB_SQLServer '数据库类型
     Private iExportInfo As ArrayList = mArrExportInfo  '导出信息
     Private iMaxProjectCount As Integer   '导包含往来核算 个人核算 部门核算 共计3个
     Private vItem As DataTable         '科目信息
@@ -37,9 +37,9 @@ Public Class frmJZLSQLserver
         MyBase.OnP8Start(Nothing)
         ' Collection from a database, SQL Server only, exporting to the database. The base method
         ' is then called again with these settings.
-        mFormInfo.eCollectType = clsComm.eCollectType.eCollectFromDB '库外
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.eDataBase}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eSQLServer}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase '库外
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -127,11 +127,11 @@ Err:
             If sSQL <> "" Then
                 sSQL = sSQL & " Union All "
             End If
-            sSQL = sSQL & " select '" & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.str_sql) & "' n1"
-            sSQL = sSQL & ",'" & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.str_sql) & "' n2"
-            sSQL = sSQL & ",'" & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.str_sql) & "' n3"
-            sSQL = sSQL & ",'" & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.str_sql) & "' n4"
-            sSQL = sSQL & " from " & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.str_sql) & ".dbo.sysobjects "
+            sSQL = sSQL & " select '" & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString) & "' n1"
+            sSQL = sSQL & ",'" & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString) & "' n2"
+            sSQL = sSQL & ",'" & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString) & "' n3"
+            sSQL = sSQL & ",'" & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString) & "' n4"
+            sSQL = sSQL & " from " & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString) & ".dbo.sysobjects "
             ' A database with several matching tables returns one row per table.
             sSQL = sSQL & " where upper(name) like 'DBAC%' and type ='U' and (status & 512 = 0) "
 
@@ -158,16 +158,16 @@ Err:
         Dim iAcctRowIndex As Integer
 
         For iAcctRowIndex = 0 To AccttmpTab.Rows.Count - 1
-            If clsComm.xFormat(AccttmpTab.Rows(iAcctRowIndex)(0), clsComm.iDataFormat.str_sql) <> "" Then
+            If clsComm.xFormat(AccttmpTab.Rows(iAcctRowIndex)(0), clsComm.iDataFormat.iString) <> "" Then
                 newRow = acctData.NewRow
                 ' Numbering follows the result row, so row 0 gives "001". Rows with an empty name
                 ' are skipped, which can leave gaps in the numbers.
                 newRow("ZtBh") = Format(iAcctRowIndex + 1, "000")
-                newRow("ZtName") = clsComm.xFormat(AccttmpTab.Rows(iAcctRowIndex)(0), clsComm.iDataFormat.str_sql)
-                newRow("Database") = clsComm.xFormat(AccttmpTab.Rows(iAcctRowIndex)(0), clsComm.iDataFormat.str_sql)
+                newRow("ZtName") = clsComm.xFormat(AccttmpTab.Rows(iAcctRowIndex)(0), clsComm.iDataFormat.iString)
+                newRow("Database") = clsComm.xFormat(AccttmpTab.Rows(iAcctRowIndex)(0), clsComm.iDataFormat.iString)
                 newRow("ServerName") = cobServer.Text
                 newRow("DBType") = m_DataBaseType
-                newRow("DispName") = Format(iAcctRowIndex + 1, "000") & "|" & clsComm.xFormat(AccttmpTab.Rows(iAcctRowIndex)(0), clsComm.iDataFormat.str_sql)
+                newRow("DispName") = Format(iAcctRowIndex + 1, "000") & "|" & clsComm.xFormat(AccttmpTab.Rows(iAcctRowIndex)(0), clsComm.iDataFormat.iString)
                 acctData.Rows.Add(newRow)
             End If
         Next
@@ -359,7 +359,7 @@ Err:
 
         ' The export functions report through pAvi, so it must exist before GetNode starts
         ' exporting accounts.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eExportDBBar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         Dim iStep As p8Form.clsProStep
 
         mFormInfo.TranPgr = pAvi
@@ -400,16 +400,16 @@ Err:
 
             pAvi.xAddStep()
 
-            bolExists = iExportInfo.Contains(clsComm.eExportInfo.eDataBase)
+            bolExists = iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin)
             If bolExists = True Then
                 ' Order matters here: OnTranProjectType sets iMaxProjectCount, which the account,
                 ' balance and voucher exports pass on.
-                If CheckExportFile(clsExportTran.eExportFileType.eExportPeriod) = True Then OnTranPeriod()
-                If CheckExportFile(clsExportTran.eExportFileType.eExportProjectType) = True Then OnTranProjectType()
-                If CheckExportFile(clsExportTran.eExportFileType.eExportProject) = True Then OnTranProject()
-                If CheckExportFile(clsExportTran.eExportFileType.eExportAccount) = True Then OnTranAccount()
-                If CheckExportFile(clsExportTran.eExportFileType.eExportGLBal) = True Then OnTranGLBal()
-                If CheckExportFile(clsExportTran.eExportFileType.eExportGLVoucher) = True Then OnTranGLVoucher()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then OnTranPeriod()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then OnTranProjectType()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then OnTranProject()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then OnTranAccount()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then OnTranGLBal()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()
             End If
             mExportClass.OnExportOK()
             OnMyTranProc = True
@@ -432,7 +432,7 @@ Err:
         ' makes the query fail.
         sSQL = sSQL & " Order by convert(int,TPeriod)"
         If mExportClass.xExport_ToFile(sExportPath, _
-                                        clsExportTran.eExportFileType.eExportPeriod, _
+                                        clsExportTran.eExportFileType.iExportPeriod, _
                                         mFormInfo.MyP8Client, _
                                         sSQL, pAvi, False, 1L, "") = False Then
             Exit Function
@@ -470,7 +470,7 @@ Err:
         sSQL = sSQL & " from TacCalendar"
 
         If mExportClass.xExport_ToFile(sExportPath, _
-                                       clsExportTran.eExportFileType.eExportProjectType, _
+                                       clsExportTran.eExportFileType.iExportProjectType, _
                                         mFormInfo.MyP8Client, _
                                         sSQL, pAvi, False, 1L, "") = False Then
 
@@ -518,7 +518,7 @@ Err:
         ' Sorts by type letter, then by id.
         sSQL = sSQL & " order by 1,2"
         If mExportClass.xExport_ToFile(sExportPath, _
-                                       clsExportTran.eExportFileType.eExportProject, _
+                                       clsExportTran.eExportFileType.iExportProject, _
                                                 mFormInfo.MyP8Client, _
                                                 sSQL, pAvi, False, 1L, "") = False Then
             Exit Function
@@ -554,7 +554,7 @@ Err:
         sSQL = sSQL & " FROM Taccount"
         sSQL = sSQL & " Order By 1"
         If mExportClass.xExport_ToFile(sExportPath, _
-                                        clsExportTran.eExportFileType.eExportAccount, _
+                                        clsExportTran.eExportFileType.iExportAccount, _
                                                 mFormInfo.MyP8Client, _
                                                 sSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
@@ -629,7 +629,7 @@ Err:
                 ' The flag passed here is False only for the first period of the range, so every
                 ' later period goes to the GLBal file with it set.
                 If mExportClass.xExport_ToFile(sExportPath, _
-                            clsExportTran.eExportFileType.eExportGLBal, _
+                            clsExportTran.eExportFileType.iExportGLBal, _
                                     mFormInfo.MyP8Client, _
                                     sSQL, pAvi, (i > BegPeriod), 1L, "") = False Then
                     Exit Function
@@ -692,7 +692,7 @@ Err:
             ' This passes iMaxProjectCount, so it relies on OnTranProjectType having set it in the
             ' same run.
             If mExportClass.xExport_ToFile(sExportPath, _
-                    clsExportTran.eExportFileType.eExportGLBal, _
+                    clsExportTran.eExportFileType.iExportGLBal, _
                      mFormInfo.MyP8Client, _
                       sSQL, pAvi, False, iMaxProjectCount, "") = False Then
                 Exit Function
@@ -744,7 +744,7 @@ Err:
         sSQL = sSQL & " order by m.Iid,l.Iline"
 
         If mExportClass.xExport_ToFile(sExportPath, _
-                                        clsExportTran.eExportFileType.eExportGLVoucher, _
+                                        clsExportTran.eExportFileType.iExportGLVoucher, _
                                         mFormInfo.MyP8Client, _
                                         sSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function

@@ -21,7 +21,7 @@ Public Class frmJyCWSQL
     ''' each export, so the range set in OnLoadPeriod never reaches the export.
     ''' </summary>
     Dim CurYear As Integer = iCurYear, BegPeriod As Integer = iBegPeriod, EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.SqlServer2000
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim vItem As DataTable
@@ -35,8 +35,8 @@ Public Class frmJyCWSQL
     Public Overloads Overrides Sub OnP8Start(ByVal vClsForm As P8Form.clsForm)
 
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.clsJyCW
-        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.Voucher}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = {1}
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -52,11 +52,11 @@ Public Class frmJyCWSQL
             sPara = clsComm.OnlyText(clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & sApp, "UninstallString", ""))
             ' Keeps the text after the first double quote. When there is no quote, InStr gives 0
             ' and the whole string is kept.
-            sPara = Right(sPara, Len(sPara) - InStr(1, sPara, """"))
+            sPara = Strings.Right(sPara, Len(sPara) - InStr(1, sPara, """"))
 
             ' Drops the last 13 characters. The rest is shown as the server and passed on as the
             ' search parameter.
-            sPara = Left(sPara, Len(sPara) - 13)
+            sPara = Strings.Left(sPara, Len(sPara) - 13)
             Me.cobServer.Text = sPara
 
             vDic.Add("sName", DisplayName)
@@ -286,9 +286,9 @@ L0:
         m_DataBaseType = mFormInfo.eDataBaseType
         Me.TVItems.Nodes.Clear()
         Dim vtb As DataTable = Nothing
-        If m_eLoadType = P8Form.frmP8Form.eLoadType.normal Then
+        If m_eLoadType = P8Form.frmP8Form.eLoadType.Acct Then
             vtb = OnLoadAcct()
-        ElseIf m_eLoadType = P8Form.frmP8Form.eLoadType.more Then
+        ElseIf m_eLoadType = P8Form.frmP8Form.eLoadType.AcctMore Then
             vtb = OnLoadAcctMore()
         End If
         Dim i As Integer, newNode As TreeNode
@@ -380,7 +380,7 @@ L0:
     Public Overloads Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.MainAndSecondTip, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iDoubleBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim pMainStep As New clsProStep(Me)
         pAvi.xSetProgressStep(pMainStep.OnGetSetp, 0)
@@ -406,13 +406,13 @@ L0:
 
         ' Steps run in this fixed order, each only when its file type is selected. A failing step
         ' does not stop the ones after it.
-        If iExportInfo.Contains(clsComm.eExportInfo.Voucher) Then
-            If CheckExportFile(clsExportTran.eExportFileType.mf_CN) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.mf_lx) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.mf_Proj) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.fee_km) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.fee_yb) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.fee_zd) Then OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
         End If
         mExportClass.OnExportOK()
@@ -426,7 +426,7 @@ L0:
 
         OnTranPeriod = False
         ' Always writes 12 monthly periods for CurYear, whatever range was chosen.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -440,7 +440,7 @@ L0:
         OnTranProjectType = False
         ' iMaxProjectCount is only ever set to 0 here, so later steps pass 0.
         iMaxProjectCount = 0
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.mf_lx, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -450,7 +450,7 @@ L0:
         Dim sSQL As String = ""
 
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.mf_Proj, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -478,7 +478,7 @@ L0:
         sSQL = sSQL & " Where zth= '" & Replace(m_AcctID, "'", "''") & "' and KMDM<>'0'"
 
         sSQL = sSQL & " Order By 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fee_km, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -510,7 +510,7 @@ L0:
                 sSQL = sSQL & " ORDER BY 1"
                 ' The flag is False only for the first month in range and True for the rest. All
                 ' months use the same export path and file type.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fee_yb, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") Then Exit Function
                 ' This branch adds no progress step.
                 If pAvi.xStoped Then Exit Function
             Next
@@ -527,7 +527,7 @@ L0:
             sSQL = sSQL & " FROM zz" & Format(CurYear, "0000")
             sSQL = sSQL & " Where zth= '" & Replace(m_AcctID, "'", "''") & "' and KMDM<>'0'"
             sSQL = sSQL & " ORDER BY 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fee_yb, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -562,7 +562,7 @@ L0:
         ' May lines of CurYear.
         sSQL = sSQL & " and MONTH(d.px_rq) Between " & BegPeriod & " and " & EndPeriod
         sSQL = sSQL & " and Year(d.px_rq)= '" & CurYear & "'"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fee_zd, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

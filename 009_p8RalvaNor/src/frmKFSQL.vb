@@ -22,7 +22,7 @@ Public Class frmKFSQL
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
 
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.SqlServer
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
 
     Private iExportInfo As ArrayList = mArrExportInfo
 
@@ -41,7 +41,7 @@ Public Class frmKFSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.正账
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         '**导出信息数组
         mFormInfo.IntArrExportInfo = New Integer() {1}
         '**支持数据库类型,和导出类型
@@ -111,12 +111,12 @@ err_Renamed:
 
             ' Each database yields one row only if it has a user table named CWMC. Doubling single
             ' quotes keeps the name valid as a string literal.
-            SQL = SQL & " select '" & Replace(clsComm.xFormat(MyData.Rows(i).Item(0), clsComm.iDataFormat.文本), "'", "''") & "' n1"
-            SQL = SQL & ",'" & Replace(clsComm.xFormat(MyData.Rows(i).Item(0), clsComm.iDataFormat.文本), "'", "''") & "' n2"
+            SQL = SQL & " select '" & Replace(clsComm.xFormat(MyData.Rows(i).Item(0), clsComm.iDataFormat.iString), "'", "''") & "' n1"
+            SQL = SQL & ",'" & Replace(clsComm.xFormat(MyData.Rows(i).Item(0), clsComm.iDataFormat.iString), "'", "''") & "' n2"
 
             ' Doubling "]" keeps a database name containing "]" valid inside the bracketed
             ' identifier.
-            SQL = SQL & " from [" & Replace(clsComm.xFormat(MyData.Rows(i).Item(0), clsComm.iDataFormat.文本), "]", "]]") & "].dbo.sysobjects "
+            SQL = SQL & " from [" & Replace(clsComm.xFormat(MyData.Rows(i).Item(0), clsComm.iDataFormat.iString), "]", "]]") & "].dbo.sysobjects "
             SQL += " where upper(name) ='CWMC' and type ='U'"
         Next
 
@@ -148,19 +148,19 @@ err_Renamed:
         End If
 
         For j = 0 To dtZt.Rows.Count - 1
-            If clsComm.xFormat(dtZt.Rows(j).Item(0), clsComm.iDataFormat.文本) <> "" Then
+            If clsComm.xFormat(dtZt.Rows(j).Item(0), clsComm.iDataFormat.iString) <> "" Then
                 dr = vSave.NewRow
                 ' The number comes from the row position, zero-padded to three digits; the third
                 ' row gives "003". Rows with an empty name are skipped, so the numbers can have
                 ' gaps.
                 dr.Item("ZtBh") = Format(j + 1, "000")
-                dr.Item("ZtName") = clsComm.xFormat(dtZt.Rows(j).Item(0), clsComm.iDataFormat.文本)
-                dr.Item("Database") = clsComm.xFormat(dtZt.Rows(j).Item(0), clsComm.iDataFormat.文本)
+                dr.Item("ZtName") = clsComm.xFormat(dtZt.Rows(j).Item(0), clsComm.iDataFormat.iString)
+                dr.Item("Database") = clsComm.xFormat(dtZt.Rows(j).Item(0), clsComm.iDataFormat.iString)
                 dr.Item("ServerName") = cobServer.Text
                 dr.Item("DBType") = m_DataBaseType
                 ' The display text is "number|name", for example "001|name". iniTranPar splits on
                 ' "|" and takes the second part as the company name.
-                dr.Item("DispName") = Format(j + 1, "000") & "|" & clsComm.xFormat(dtZt.Rows(j).Item(0), clsComm.iDataFormat.文本)
+                dr.Item("DispName") = Format(j + 1, "000") & "|" & clsComm.xFormat(dtZt.Rows(j).Item(0), clsComm.iDataFormat.iString)
                 vSave.Rows.Add(dr)
             End If
         Next
@@ -189,7 +189,7 @@ err_Renamed:
         vDS_Year = mFormInfo.MyP8Client.GetDataTable
         ' mCurrentYear is the first year returned from CWMC. A chosen year that differs from it
         ' sends later queries to a table named with the year appended.
-        mCurrentYear = clsComm.xFormat(vDS_Year.Rows(0).Item(0), clsComm.iDataFormat.Int16)
+        mCurrentYear = clsComm.xFormat(vDS_Year.Rows(0).Item(0), clsComm.iDataFormat.iInteger)
 
         ' Years from CWMC and PreAccount are merged and sorted, so the first and last rows give
         ' the oldest and newest year.
@@ -339,7 +339,7 @@ err_Renamed:
         ' Nothing converts to False for a Boolean result.
         If OnCheckInput() = False Then Return Nothing
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Step3, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim SetpNumber As New p8Form.clsProStep(Me)
@@ -370,30 +370,26 @@ err_Renamed:
         End If
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.数据) = True Then
-            ' The export file codes are the enum value plus 100, the same offset used in every
-            ' xExport_ToFile call.
-            If CheckExportFile(100 + clsExportTran.eExportFileType.frePeriods_Dat) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then
                 Call OnTranPeriod()
             End If
-            If CheckExportFile(100 + clsExportTran.eExportFileType.frePrjType_Dat) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
                 Call OnTranProjectType()
             End If
-            If CheckExportFile(100 + clsExportTran.eExportFileType.fretProject_Dat) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then
                 Call OnTranProject()
             End If
 
-            ' The account export depends on the frePrjTypeMap_Dat file type, not on a separate
-            ' account type.
-            If CheckExportFile(100 + clsExportTran.eExportFileType.frePrjTypeMap_Dat) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then
                 Call OnTranAccount()
             End If
 
-            If CheckExportFile(100 + clsExportTran.eExportFileType.fretPrjMonStaValue_Dat) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then
                 Call OnTranGLBal()
             End If
 
-            If CheckExportFile(100 + clsExportTran.eExportFileType.fretrPrjDaySTAP_Dat) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then
                 Call OnTranGLVoucher()
             End If
         End If
@@ -408,7 +404,7 @@ err_Renamed:
         OnTranPeriod = False
 
 
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.自然期, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -425,7 +421,7 @@ err_Renamed:
         ' count.
         iMaxProjectCount = 0
 
-        If mExportClass.xExport_ToFile(sExportPath, 100 + clsExportTran.eExportFileType.frePrjType_Dat, mFormInfo.MyP8Client, Sql, pAvi, False, , "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, Sql, pAvi, False, , "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -437,7 +433,7 @@ err_Renamed:
 
         OnTranProject = False
 
-        If mExportClass.xExport_ToFile(sExportPath, 100 + clsExportTran.eExportFileType.fretProject_Dat, mFormInfo.MyP8Client, Sql, pAvi, False, , "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, Sql, pAvi, False, , "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -455,11 +451,11 @@ err_Renamed:
         ' For a year other than mCurrentYear the account table name gets the year appended, for
         ' example "cwl" followed by CurYear.
         If CurYear <> mCurrentYear Then
-            Sql &= clsComm.xFormat(CurYear, clsComm.iDataFormat.文本)
+            Sql &= clsComm.xFormat(CurYear, clsComm.iDataFormat.iString)
         End If
         Sql += " order by dm"
 
-        If mExportClass.xExport_ToFile(sExportPath, 100 + clsExportTran.eExportFileType.frePrjTypeMap_Dat, mFormInfo.MyP8Client, Sql, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, Sql, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -486,14 +482,14 @@ err_Renamed:
                 Sql += " ,dfsl"
                 Sql += " from cwl"
                 If CurYear <> mCurrentYear Then
-                    Sql &= clsComm.xFormat(CurYear, clsComm.iDataFormat.文本)
+                    Sql &= clsComm.xFormat(CurYear, clsComm.iDataFormat.iString)
                 End If
 
                 Sql += " order by 1,2 "
 
                 ' The first period creates the file and later periods append to it, because the
                 ' flag is true only after BegPeriod.
-                If mExportClass.xExport_ToFile(sExportPath, 100 + clsExportTran.eExportFileType.fretPrjMonStaValue_Dat, mFormInfo.MyP8Client, Sql, pAvi, i > BegPeriod, , "") = False Then
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, Sql, pAvi, i > BegPeriod, , "") = False Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then Exit Function
@@ -504,12 +500,12 @@ err_Renamed:
             Sql = " SELECT dm,yek" & Format(BegPeriod - 1, "00") & _
                        ",ncsl from cwl"
             If CurYear <> mCurrentYear Then
-                Sql &= clsComm.xFormat(CurYear, clsComm.iDataFormat.文本)
+                Sql &= clsComm.xFormat(CurYear, clsComm.iDataFormat.iString)
             End If
             Sql += " order by dm"
 
 
-            If mExportClass.xExport_ToFile(sExportPath, 100 + clsExportTran.eExportFileType.fretPrjMonStaValue_Dat, mFormInfo.MyP8Client, Sql, pAvi, False, iMaxProjectCount, "") = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, Sql, pAvi, False, iMaxProjectCount, "") = False Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -544,7 +540,7 @@ err_Renamed:
         Sql += ",''"
         Sql += " FROM CWMC"
         If CurYear <> mCurrentYear Then
-            Sql &= clsComm.xFormat(CurYear, clsComm.iDataFormat.文本)
+            Sql &= clsComm.xFormat(CurYear, clsComm.iDataFormat.iString)
         End If
         ' The year and month filter applies even when the year-suffixed table is read.
         Sql += " where year(N3) = " & CurYear
@@ -552,7 +548,7 @@ err_Renamed:
         Sql += " ORDER BY N3, N4"
 
 
-        If mExportClass.xExport_ToFile(sExportPath, 100 + clsExportTran.eExportFileType.fretrPrjDaySTAP_Dat, mFormInfo.MyP8Client, Sql, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, Sql, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function

@@ -32,11 +32,11 @@ Public Class frmKNAcc
         ' The base is started with Nothing first, then again below once mFormInfo is filled.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = eCollectType.金财软件
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.凭证}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
         ' Access is the only database type offered.
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.Access}
-        m_DataBaseType = eDataBaseType.Access
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access}
+        m_DataBaseType = DBExpand.eDataBaseType.eDB_Access
 
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "*.mdb"
@@ -277,7 +277,7 @@ L0:
         If Not MyBase.OnCheckInput Then Exit Function '数据检查
 
         ' The progress object must exist before GetNode, because every batch reports through pAvi.
-        pAvi = New clsProgress(iProgressBarType.ProgressBar_Transfer, Me)
+        pAvi = New clsProgress(iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim mProStep As New clsProStep(Me)
         pAvi.xSetProgressStep(mProStep.OnGetSetp)
@@ -310,15 +310,15 @@ L0:
 
         ' Tables are only written when vouchers are chosen. They are written in this order:
         ' periods, project types, projects, accounts, balances, vouchers.
-        If iExportInfo.Contains(clsComm.eExportInfo.凭证) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
 
-            If CheckExportFile(eExportFileType.GLPeriod) Then OnTranPeriod() '期间数据表
-            If CheckExportFile(eExportFileType.ProjectType) Then OnTranProjectType() '项目类型数据表
-            If CheckExportFile(eExportFileType.Project) Then OnTranProject() '项目数据表
-            If CheckExportFile(eExportFileType.GLAccount) Then OnTranAccount() '科目表
-            If CheckExportFile(eExportFileType.GLBal) Then OnTranGLBal() '科目金额表
-            If CheckExportFile(eExportFileType.GLVoucher) Then OnTranGLVoucher() '凭证数据表
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod() '期间数据表
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType() '项目类型数据表
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject() '项目数据表
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount() '科目表
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal() '科目金额表
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher() '凭证数据表
         End If
 
         mExportClass.OnExportOK()
@@ -338,7 +338,7 @@ L0:
         sSQL = ""
 
         ' Twelve monthly periods are written for CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.月, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -354,7 +354,7 @@ L0:
 
         sSQL = ""
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -369,7 +369,7 @@ L0:
 
         sSQL = ""
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Project, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -403,7 +403,7 @@ L0:
         sSQL += " from balance b "
         sSQL += " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Account, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -479,7 +479,7 @@ L0:
 
                 ' This flag is False only for the first period, BegPeriod, and True for each later
                 ' one.
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, ii > BegPeriod) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, ii > BegPeriod) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -523,7 +523,7 @@ L0:
                 sSQL += " order by 1"
             End If
 
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
 
             pAvi.xAddStep()
@@ -541,7 +541,7 @@ L0:
 
         sSQL = ""
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 

@@ -34,10 +34,10 @@ Public Class frmKYCWAny
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         ' The base start runs once with Nothing and again after mFormInfo is filled.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eGSCase
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.KYDB}
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.data}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.KYDB
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_AnyWhere}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere
         m_DataBaseType = mFormInfo.eDataBaseType
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.db"
@@ -111,8 +111,8 @@ OnError:
         MyBase.OnLoadYear(0, 0)
         On Error GoTo OnError
         ' Columns 2 and 3 are StartYear and EndYear from the AcctData table.
-        Dim iY1 As Integer = xFormat(vAcct(2), clsComm.iDataFormat.iInt, Nothing, 0)
-        Dim iY2 As Integer = xFormat(vAcct(3), clsComm.iDataFormat.iInt, Nothing, 0)
+        Dim iY1 As Integer = xFormat(vAcct(2), clsComm.iDataFormat.iInteger, Nothing, 0)
+        Dim iY2 As Integer = xFormat(vAcct(3), clsComm.iDataFormat.iInteger, Nothing, 0)
         ' When the start year formats to 0, the range collapses to the single end year.
         If iY1 = 0 Then
             iY1 = iY2
@@ -201,7 +201,7 @@ OnError:
 
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput() Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eNumberType, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim oPS As p8Form.clsProStep = New p8Form.clsProStep(Me)
 
@@ -232,13 +232,13 @@ OnError:
         pAvi.xAddStep()
         ' Data files are written only when data export was chosen. Each one is also gated by its
         ' own file-type check.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.data) Then
-            If Me.CheckExportFile(clsExportTran.eExportFileType.Period) Then OnTranPeriod()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.ProjectData) Then OnTranProject()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.Account) Then OnTranAccount()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.GLBal) Then OnTranGLBal()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then OnTranGLVoucher()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         Call mExportClass.OnExportOK()
         tblRet = True
@@ -249,7 +249,7 @@ OnError:
         Dim sql As String = ""
         OnTranPeriod = False
         ' Exports twelve monthly periods of CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.eMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -262,7 +262,7 @@ OnError:
         iMaxProjectCount = 0
         OnTranProjectType = False
         ' The project exports pass an empty query.
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -271,7 +271,7 @@ OnError:
     Private Function OnTranProject() As Boolean
         Dim sql As String = ""
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectData, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -297,7 +297,7 @@ OnError:
         End If
         sql = sql & " Order by 1 "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -378,7 +378,7 @@ OnError:
 
                 ' The flag is False only for BegPeriod and True for every later period. Example:
                 ' periods 3 to 5 pass False, True, True.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, Sql, pAvi, (i > Me.BegPeriod), 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, Sql, pAvi, (i > Me.BegPeriod), 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -402,7 +402,7 @@ OnError:
             End If
             Sql = Sql & " order by 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, Sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, Sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
         End If
         pAvi.xAddStep()
@@ -436,7 +436,7 @@ OnError:
         sql = sql & " and f.ym between " & BegPeriod & " and " & EndPeriod
         sql = sql & " order by 3,4,5,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

@@ -60,10 +60,10 @@ Partial Public Class frmKeNengSQL
         ' The base start runs once with Nothing before mFormInfo is filled, and again with it
         ' afterwards.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.RalvaNor
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.CaiWu}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.ZZ_SQLSERVER}
-        m_DataBaseType = DBExpand.eDataBaseType.ZZ_SQLSERVER
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
+        m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As ArrayList
@@ -89,7 +89,7 @@ hErr:
         If OnCheckInput() = False Then
             Exit Function
         End If
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ProgressBar1, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim pTemp As New clsProStep(Me)
         pAvi.xSetProgressStep(pTemp.OnGetSetp, 0)
@@ -386,8 +386,8 @@ hErr:
             Exit Function
         End If
 
-        iStartYear = clsComm.xFormat(DataTable.Rows(0)(0), clsComm.iDataFormat.Numeric, Nothing, 0)
-        iEndYear = clsComm.xFormat(DataTable.Rows(0)(1), clsComm.iDataFormat.Numeric, Nothing, 0)
+        iStartYear = clsComm.xFormat(DataTable.Rows(0)(0), clsComm.iDataFormat.iInteger, Nothing, 0)
+        iEndYear = clsComm.xFormat(DataTable.Rows(0)(1), clsComm.iDataFormat.iInteger, Nothing, 0)
         MyBase.OnLoadYear(iStartYear, iEndYear)
     End Function
 
@@ -434,7 +434,7 @@ hErr:
         OnTranPeriod = False
         sQuery = ""
         ' Periods are always written as 12 monthly periods of CurYear, whatever range was chosen.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -456,7 +456,7 @@ hErr:
         ' voucher exports receive 0.
         iMaxProjectCount = 0
         sQuery = ""
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project_Type, mFormInfo.MyP8Client, sQuery, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sQuery, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -473,7 +473,7 @@ hErr:
         Dim sQuery As String = ""
         OnTranProject = False
         sQuery = ""
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sQuery, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sQuery, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -509,7 +509,7 @@ hErr:
         sQuery &= ",(select case when count(*)=0 then 1 else 0 end  from balance where 科目编号 like b.科目编号 + '%' and b.科目编号<>科目编号)"
         sQuery &= " from balance b "
         sQuery &= " order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sQuery, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sQuery, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -532,7 +532,7 @@ hErr:
                 sQuery = ""
                 ' One GLBal export runs per period with an empty query. The Boolean argument is
                 ' False only for the first period.
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sQuery, pAvi, iPeriod <> BegPeriod, 1, "") = False Then
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sQuery, pAvi, iPeriod <> BegPeriod, 1, "") = False Then
                     Exit Function
                 End If
             Next
@@ -586,7 +586,7 @@ hErr:
                 sQuery &= " group by vv.科目编号,b.借贷"
                 sQuery &= " order by 1"
             End If
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sQuery, pAvi, False, iMaxProjectCount, "") = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sQuery, pAvi, False, iMaxProjectCount, "") = False Then
                 Exit Function
             End If
             If pAvi.xStoped Then
@@ -625,7 +625,7 @@ hErr:
         ' Between is inclusive, so 3 to 5 exports months 3, 4 and 5.
         sQuery &= " and month(日期) between " & BegPeriod & " and " & EndPeriod
         sQuery &= " order by 2,3,4,5"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Gl_Voucher, mFormInfo.MyP8Client, sQuery, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sQuery, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         If pAvi.xStoped Then
@@ -656,32 +656,32 @@ hErr:
         End If
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.CaiWu) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             '期间
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 ' Step results are ignored, so a failed or stopped step does not prevent the later
                 ' steps from running.
                 OnTranPeriod()
             End If
             '项目大类（新增）
-            If CheckExportFile(clsExportTran.eExportFileType.Project_Type) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
             '项目
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
             '科目
-            If CheckExportFile(clsExportTran.eExportFileType.ChartOfAccounts) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
             '总帐余额
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
             '总帐明细
-            If CheckExportFile(clsExportTran.eExportFileType.Gl_Voucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
 

@@ -11,7 +11,7 @@ Public Class frmLCTYSQL
 
     Dim pAvi As clsProgress
     Dim CurYear As Integer = iCurYear, BegPeriod As Integer = iBegPeriod, EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.单机版
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim m_sConn As String   '连接字符串
     Dim iMaxProjectCount As Integer   '当前帐套内部部门、职员、客户、供应商、存货种类、存货档案、地区档案的最大数目
@@ -30,9 +30,9 @@ Public Class frmLCTYSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.核算主体
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.账套信息}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.单机版}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         ' The base is first started with Nothing, then again once collection type, export info and
         ' database type are filled in.
         MyBase.OnP8Start(mFormInfo)
@@ -87,11 +87,11 @@ ErrHand:
         For i As Integer = 0 To sZt.Rows.Count - 1
             ' Rows with an empty first column are skipped. ZtBh still uses the source row index,
             ' so numbers can have gaps: rows 0 and 2 give "001" and "003".
-            If clsComm.xFormat(sZt.Rows(i)(0), clsComm.iDataFormat.文本型, Nothing, 0) <> "" Then
+            If clsComm.xFormat(sZt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 rw = dtZX.NewRow
                 rw("ZtBh") = Format(i + 1, "000")
-                rw("ZtName") = clsComm.xFormat(sZt.Rows(i)(0), clsComm.iDataFormat.文本型, Nothing, 0)
-                rw("DispName") = clsComm.xFormat(sZt.Rows(i)(0), clsComm.iDataFormat.文本型, Nothing, 0)
+                rw("ZtName") = clsComm.xFormat(sZt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
+                rw("DispName") = clsComm.xFormat(sZt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
                 rw("Database") = sFile
                 dtZX.Rows.Add(rw)
             End If
@@ -115,7 +115,7 @@ ErrHand:
         '连接master
         mLoginConn = CommLib.DBExpand.xGetConntionString(ConfigData, m_DataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
         '查找所有立成帐套
-        dt = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.单机版, mFormInfo.MyP8Client, "10系统设置A", 0)(0)
+        dt = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "10系统设置A", 0)(0)
         If dt Is Nothing Or dt.Rows.Count = 0 Then
             MsgBox("无立成通用财务帐套！", MsgBoxStyle.Information, "")
             Exit Function
@@ -235,10 +235,10 @@ ErrHand:
         Dim dt As DataTable = Nothing
         m_sFile = sFile
 
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.按文件 Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             dt = OnLoadAcctFile(sFile)
         Else
-            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.单机版 Then
+            If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
                 dt = OnLoadAcctMore()
             Else
                 dt = OnLoadDataFile(sFile)
@@ -279,7 +279,7 @@ ErrHand:
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput() Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.自定义数量, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim mProcess As New p8Form.clsProStep(Me)
 
@@ -331,16 +331,16 @@ ErrHand:
         pAvi.xAddStep()
 
 
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.账套信息) Then
-            If CheckExportFile(eExportFileType.期间信息) Then OnTranPeriod()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
             ' The count is reset before the staff-type and staff exports, which both receive it.
             iMaxProjectCount = 0   '最大项目数目
             ' Staff types go out before staff.
-            If CheckExportFile(eExportFileType.职员类型) Then OnTranProjectType() '职员类型
-            If CheckExportFile(eExportFileType.职员) Then OnTranProject()  '职员
-            If CheckExportFile(eExportFileType.会计科目) Then OnTranAccount() '会计科目
-            If CheckExportFile(eExportFileType.科目初始) Then OnTranGLBal() '科目函数余额
-            If CheckExportFile(eExportFileType.凭证信息) Then OnTranGLVoucher() '凭证信息
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType() '职员类型
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()  '职员
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount() '会计科目
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal() '科目函数余额
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher() '凭证信息
         End If
 
         mExportClass.OnExportOK()
@@ -365,7 +365,7 @@ ErrHand:
     Private Function OnTranPeriod() As Boolean
         Dim mSql As String = "", bc As Boolean = False
         ' This writes twelve periods of CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.本年度, 12, 0, Me.CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, Me.CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bc = True
@@ -374,7 +374,7 @@ ErrHand:
     '实现导出项目职员类型
     Private Function OnTranProjectType() As Boolean
         Dim mSql As String = "", bc As Boolean = False
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.职员类型, mFormInfo.MyP8Client, mSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, mSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bc = True
@@ -383,7 +383,7 @@ ErrHand:
     '实现导出项目职员信息
     Private Function OnTranProject() As Boolean
         Dim mSql As String = "", bc As Boolean = False
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.职员, mFormInfo.MyP8Client, mSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, mSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bc = True
@@ -405,7 +405,7 @@ ErrHand:
         mSql += " where 工作年月='" & CurYear & "-" & EndPeriod.ToString("00") & "'"
         mSql += " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.会计科目, mFormInfo.MyP8Client, mSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, mSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bc = True
@@ -431,7 +431,7 @@ ErrHand:
             mSql += " Order By 1 "
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.科目初始, mFormInfo.MyP8Client, mSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bc = True
@@ -462,7 +462,7 @@ ErrHand:
         ' sequence.
         mSql += " order by 凭证连续编号,凭证录入日期,分录顺序号"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.凭证信息, mFormInfo.MyP8Client, mSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, mSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bc = True

@@ -18,7 +18,7 @@ Public Class frmLH2KAcc
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As eDataBaseType = eDataBaseType.Access
+    Dim m_DataBaseType As eDataBaseType = eDataBaseType.eDB_Access
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim mDBName As String = ""
@@ -27,9 +27,9 @@ Public Class frmLH2KAcc
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = eCollectType.一级目录
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.财务数据}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.Access}
+        mFormInfo.eCollectType = eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_Access}
 
         '设置是否用路径
         mFormInfo.AcctUsePath = False
@@ -128,18 +128,18 @@ L0:
         Dim mRow As DataRow
         For i = 0 To myDataTable.Rows.Count - 1
             ' Rows whose first column formats to an empty string are skipped.
-            If xFormat(myDataTable.Rows(i).Item(0), iDataFormat.c, Nothing, 0) = "" Then
+            If xFormat(myDataTable.Rows(i).Item(0), iDataFormat.iString, Nothing, 0) = "" Then
             Else
                 mRow = mDataTable.NewRow()
                 ' Source columns 0 to 3 are the code, '01|' plus the user name, the bare user name
                 ' and the folder of the account file. They land in ZtBh, DispName, ZtName and
                 ' Database.
-                mRow.Item("ZtBh") = xFormat(myDataTable.Rows(i).Item(0), iDataFormat.c, Nothing, 0)
-                mRow.Item("ZtName") = xFormat(myDataTable.Rows(i).Item(2), iDataFormat.c, Nothing, 0)
-                mRow.Item("Database") = xFormat(myDataTable.Rows(i).Item(3), iDataFormat.c, Nothing, 0)
+                mRow.Item("ZtBh") = xFormat(myDataTable.Rows(i).Item(0), iDataFormat.iString, Nothing, 0)
+                mRow.Item("ZtName") = xFormat(myDataTable.Rows(i).Item(2), iDataFormat.iString, Nothing, 0)
+                mRow.Item("Database") = xFormat(myDataTable.Rows(i).Item(3), iDataFormat.iString, Nothing, 0)
                 mRow.Item("ServerName") = cobServer.Text
                 mRow.Item("DBType") = m_DataBaseType
-                mRow.Item("DispName") = xFormat(myDataTable.Rows(i).Item(1), iDataFormat.c, Nothing, 0)
+                mRow.Item("DispName") = xFormat(myDataTable.Rows(i).Item(1), iDataFormat.iString, Nothing, 0)
                 mDataTable.Rows.Add(mRow)
             End If
         Next
@@ -268,7 +268,7 @@ L1:
         Dim myDataTable As DataTable = Nothing
         m_sFile = CStr(sFile)
 
-        If mFormInfo.eCollectStyle = eCollectStyle.账套级 Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             myDataTable = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             myDataTable = OnLoadDataFile(sFile)
@@ -366,7 +366,7 @@ L0:
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.普通进度1, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
 
         mFormInfo.TranPgr = pAvi
         Dim mProStep As New clsProStep(Me)
@@ -398,13 +398,13 @@ L0:
 
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(eExportInfo.财务数据) Then
-            If CheckExportFile(eExportFileType.会计期间) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.项目类型) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.项目) Then OnTranProject()
-            If CheckExportFile(eExportFileType.会计科目) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.科目余额) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.科目凭证) Then OnTranGLVoucher()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -417,7 +417,7 @@ L0:
     Private Function OnTranPeriod() As Boolean
         Dim sSQL As String = ""
         Dim bOK As Boolean = False
-        If mExportClass.xExportPeriod(Me.sExportPath, ePeriodType.标准期间, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(Me.sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -450,7 +450,7 @@ L0:
         sSQL += " FROM 单位编号"
         sSQL += " ORDER BY 1"
 
-        If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.项目类型, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -493,7 +493,7 @@ L0:
         ' OnTranProjectType and the account flags in OnTranAccount.
         sSQL += " order by 1,2"
 
-        If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.项目, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -522,7 +522,7 @@ L0:
         sSQL += " FROM 科目库"
         sSQL += " Order By 1"
 
-        If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.会计科目, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -579,7 +579,7 @@ L0:
 
                 ' The flag passed to the export is False only for the first period and True for
                 ' each later one.
-                If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.科目余额, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") = False Then Exit Function
+                If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") = False Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -634,7 +634,7 @@ L0:
                 sSQL += "," & b + 1
             Next
 
-            If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.科目余额, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
             If pAvi.xStoped Then Exit Function
 
@@ -674,7 +674,7 @@ L0:
         ' both ends.
         sSQL += " Order by 3,4,5"
 
-        If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.科目凭证, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bOK = True
@@ -707,7 +707,7 @@ L0:
         mP8Client.ConnectionString = sConn
         mP8Client.CommandText = sSQL
         ' Any error, including a Nothing result from GetValue, ends with an empty string.
-        sValue = xFormat((mP8Client.GetValue).ToString, iDataFormat.c, Nothing, 0)
+        sValue = xFormat((mP8Client.GetValue).ToString, iDataFormat.iString, Nothing, 0)
 
         If sValue <> "" Then
             GetSQLValues = sValue

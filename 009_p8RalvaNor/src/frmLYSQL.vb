@@ -12,7 +12,7 @@ Public Class frmLYSQL
     Private mFormInfo As New p8Form.clsForm
     Private m_DataBaseType As CommLib.DBExpand.eDataBaseType
     Private m_CollectType As CommLib.clsComm.eCollectType
-    Public m_LoadType As p8Form.frmP8Form.eLoadType = eLoadType.加载账套
+    Public m_LoadType As p8Form.frmP8Form.eLoadType = eLoadType.Acct
     Private vAcct As DataRow
     Private pAvi As CommLib.clsProgress
     Private CurYear As Integer
@@ -24,10 +24,10 @@ Public Class frmLYSQL
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.非连续型_有外币
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SQL2000格式}
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.主数据}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQL2000格式
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType
         MyBase.OnP8Start(mFormInfo)
 
@@ -57,9 +57,9 @@ err:
         Dim iData As DataTable
         ' 加载账套 lists account sets from the TySystem catalogue. 加载帐套 scans the server for databases
         ' that hold Cwzz_AccCode.
-        If m_LoadType = eLoadType.加载账套 Then
+        If m_LoadType = eLoadType.Acct Then
             iData = OnLoadAcct()
-        ElseIf m_LoadType = eLoadType.加载帐套 Then
+        ElseIf m_LoadType = eLoadType.AcctMore Then
             iData = OnLoadAcctMore()
         Else
             iData = Nothing
@@ -87,7 +87,7 @@ err:
         On Error GoTo err
         ' Continuous mode: OnLoadYear and OnMyTranProc then resolve years and per-year databases
         ' through TySystem.AccountYear.
-        m_CollectType = eCollectType.连续型_无外币
+        m_CollectType = eCollectType.AccountFormat_MultiYearPeriod
         Dim iData As DataTable = New DataTable
         iData.TableName = "AcctData"
         iData.Columns.Add("AcctNum")
@@ -125,7 +125,7 @@ err:
     Private Function OnLoadAcctMore() As DataTable
         On Error GoTo err
         ' Non-continuous mode: each database found by GetAcctTable is treated as one account set.
-        m_CollectType = eCollectType.非连续型_无外币
+        m_CollectType = eCollectType.DataBase
         Return GetAcctTable("Cwzz_AccCode")
 
 err:
@@ -136,7 +136,7 @@ err:
         Dim strSQL As String
         Dim strConn As String
         Dim vData As New DataTable
-        If m_CollectType = eCollectType.连续型_无外币 Then
+        If m_CollectType = eCollectType.AccountFormat_MultiYearPeriod Then
             ' Single quotes are doubled so the account number stays inside the SQL literal.
             strSQL = "SELECT MAX(KjYear),MIN(KjYear) FROM AccountYear WHERE Number='" & vAcct(0).ToString().Replace("'", "''") & "'"
             strConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, "TySystem", MyBase.cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
@@ -166,7 +166,7 @@ err:
         Dim iArrPeriod As New ArrayList
         CurYear = mFormInfo.iBegYear
         ' Twelve periods are always offered, whatever the chosen year holds.
-        For i = CommLib.clsComm.ePeriodType.Period1 To CommLib.clsComm.ePeriodType.Period12
+        For i = 1 To 12
             iArrPeriod.Add(i)
         Next
         MyBase.OnLoadPeriod(iArrPeriod)
@@ -175,7 +175,7 @@ err:
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput() Then Exit Function
 
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.单进度, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim iProc As New p8Form.clsProStep(Me)
@@ -211,18 +211,18 @@ err:
         Dim strConn As String
         Dim strSQL As String
         Dim vData As DataTable
-        If m_CollectType = eCollectType.连续型_无外币 Then
+        If m_CollectType = eCollectType.AccountFormat_MultiYearPeriod Then
             strSQL = "SELECT databasesname "
             strSQL += "FROM AccountYear "
             ' AccountYear maps account number plus year to that year's database. If no row
             ' matches, the connection set before this call is kept.
-            strSQL = strSQL & " WHERE Number='" & vAcct(0).ToString().Replace("'", "''") & "' AND KjYear=" & xFormat(CurYear, iDataFormat.字符型, Nothing, 0)
+            strSQL = strSQL & " WHERE Number='" & vAcct(0).ToString().Replace("'", "''") & "' AND KjYear=" & xFormat(CurYear, iDataFormat.iString, Nothing, 0)
             strConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, "TySystem", MyBase.cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
             mFormInfo.MyP8Client.ConnectionString = strConn
             mFormInfo.MyP8Client.CommandText = strSQL
             vData = mFormInfo.MyP8Client.GetDataTable
             If vData.Rows.Count > 0 Then
-                mFormInfo.MyP8Client.ConnectionString = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, xFormat(vData.Rows(0).Item(0), iDataFormat.字符型, Nothing, 0), MyBase.cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+                mFormInfo.MyP8Client.ConnectionString = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, xFormat(vData.Rows(0).Item(0), iDataFormat.iString, Nothing, 0), MyBase.cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
 
             End If
         End If
@@ -237,13 +237,13 @@ err:
 
         ' OnTranPeriod runs first and resets iMaxProjectCount to 0. The account and voucher
         ' exports pass that value on, and so does the opening-balance branch of OnTranGLBal.
-        If iExportInfo.Contains(eExportInfo.主数据) Then
-            If CheckExportFile(clsExportTran.eExportFileType.会计期间文件) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.项目大类文件) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.项目文件) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.会计科目文件) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.科目余额表文件) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.凭证文件) Then OnTranGLVoucher()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -258,7 +258,7 @@ err:
 
     Private Function OnTranPeriod() As Boolean
         OnTranPeriod = False
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.Period0, CommLib.clsComm.ePeriodType.Period12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -270,7 +270,7 @@ err:
     Private Function OnTranProjectType() As Boolean
         OnTranProjectType = False
         ' Project categories and projects are written as empty files.
-        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.项目大类文件, pAvi) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -279,7 +279,7 @@ err:
 
     Private Function OnTranProject() As Boolean
         OnTranProject = False
-        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.项目文件, pAvi) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -303,7 +303,7 @@ err:
         sSQL += "FROM Cwzz_AccCode "
         sSQL += "ORDER BY 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计科目文件, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
         Else
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -324,10 +324,10 @@ err:
             ' A LEFT JOIN keeps balances whose code is missing from Cwzz_AccCode. Their direction
             ' is NULL, so the sign is -1.
             sSQL = sSQL + "LEFT JOIN Cwzz_AccCode b ON a.Ccode=b.Ccode "
-            sSQL = sSQL & "WHERE a.Period=1 AND a.Year=" & xFormat(CurYear, iDataFormat.字符型, Nothing, 0) & " "
+            sSQL = sSQL & "WHERE a.Period=1 AND a.Year=" & xFormat(CurYear, iDataFormat.iString, Nothing, 0) & " "
             sSQL = sSQL & "ORDER BY 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额表文件, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             Else
                 If pAvi.xStoped Then Exit Function
@@ -346,11 +346,11 @@ err:
                 sSQL = sSQL & "Mjsl,"
                 sSQL = sSQL & "Mdsl "
                 sSQL = sSQL & "FROM Cwzz_AccSum "
-                sSQL = sSQL & "WHERE [Year]=" & xFormat(CurYear, iDataFormat.字符型, Nothing, 0) & " AND Period=" & xFormat(i, iDataFormat.字符型, Nothing, 0)
+                sSQL = sSQL & "WHERE [Year]=" & xFormat(CurYear, iDataFormat.iString, Nothing, 0) & " AND Period=" & xFormat(i, iDataFormat.iString, Nothing, 0)
                 sSQL = sSQL & "ORDER BY 1"
 
                 ' The flag is False only for the first period and True for every later one.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额表文件, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") Then
                     Exit Function
                 Else
                     If pAvi.xStoped Then Exit Function
@@ -382,11 +382,11 @@ err:
         ' The WHERE on b.Year drops lines with no matching header, so this LEFT JOIN returns only
         ' lines that have a voucher header.
         sSQL = sSQL + "LEFT JOIN Cwzz_AccVouchMain b ON a.VouchId=b.VouchId "
-        sSQL = sSQL & "WHERE b.Year=" & xFormat(CurYear, iDataFormat.字符型, Nothing, 0) & " AND Period BETWEEN " & xFormat(BegPeriod, iDataFormat.字符型, Nothing, 0) & " AND " & xFormat(EndPeriod, iDataFormat.字符型, Nothing, 0) & " "
+        sSQL = sSQL & "WHERE b.Year=" & xFormat(CurYear, iDataFormat.iString, Nothing, 0) & " AND Period BETWEEN " & xFormat(BegPeriod, iDataFormat.iString, Nothing, 0) & " AND " & xFormat(EndPeriod, iDataFormat.iString, Nothing, 0) & " "
         ' Sorted by period, voucher type, then voucher number.
         sSQL = sSQL & "ORDER BY 3,4,5"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证文件, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
         Else
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -440,7 +440,7 @@ err:
         AccData.Columns.Add("AcctName")
         AccData.Columns.Add("DataBase")
         For i = 0 To vData.Rows.Count - 1
-            Dim strNum As Integer = xFormat(vData.Rows(i).Item(1), iDataFormat.整型, Nothing, 0)
+            Dim strNum As Integer = xFormat(vData.Rows(i).Item(1), iDataFormat.iInteger, Nothing, 0)
             If strNum > 0 Then
                 Dim mRow As DataRow = AccData.NewRow
                 mRow("AcctNum") = vData.Rows(i).Item(0)

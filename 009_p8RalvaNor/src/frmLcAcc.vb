@@ -17,7 +17,7 @@ Public Class frmLcAcc
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.Access
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
 
@@ -30,9 +30,9 @@ Public Class frmLcAcc
         ' again with mFormInfo once they are set.
         MyBase.OnP8Start(Nothing)
         '
-        mFormInfo.eCollectType = clsComm.eCollectType.ct_Single
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.Account_FromDll}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.Access}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access}
 
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "Lccw.ini"
@@ -51,12 +51,12 @@ Public Class frmLcAcc
 
         ' The default value of an App Paths key holds the full path of the registered executable.
         ' The trial build's key is only read when the normal key gives nothing.
-        mPath = clsComm.OnlyText(clsReg.RegGetValue(clsReg.eHKEY_Area.KEY_LOCAL_MACHINE, _
+        mPath = clsComm.OnlyText(clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, _
                                                 "SOFTWARE\Microsoft\Windows\CurrentVersion\App Paths\Lccw.EXE", _
                                                 "", _
                                                 ""))
         If mPath = "" Then
-            mPath = clsComm.OnlyText(clsReg.RegGetValue(clsReg.eHKEY_Area.KEY_LOCAL_MACHINE, _
+            mPath = clsComm.OnlyText(clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, _
                                                     "SOFTWARE\Microsoft\Windows\CurrentVersion\App Paths\Lccw试用版.EXE", _
                                                     "", _
                                                     ""))
@@ -233,8 +233,8 @@ L0:
         If IsNothing(Table) OrElse Table.Rows.Count = 0 Then
             ModPub.MsgBox("财务软件帐套年度信息丢失!", MsgBoxStyle.Critical, "")
         Else
-            mStartYear = clsComm.xFormat(Table.Rows(0).Item(0), clsComm.iDataFormat.Number)
-            mEndYear = clsComm.xFormat(Table.Rows(Table.Rows.Count - 1).Item(0), clsComm.iDataFormat.Number)
+            mStartYear = clsComm.xFormat(Table.Rows(0).Item(0), clsComm.iDataFormat.iInteger)
+            mEndYear = clsComm.xFormat(Table.Rows(Table.Rows.Count - 1).Item(0), clsComm.iDataFormat.iInteger)
         End If
 
         MyBase.OnLoadYear(mStartYear, mEndYear)
@@ -264,8 +264,8 @@ L0:
         If IsNothing(st) OrElse st.Rows.Count = 0 Then
             ModPub.MsgBox("财务软件帐套年度信息丢失!", MsgBoxStyle.Critical, "")
         Else
-            mStartYear = clsComm.xFormat(st.Rows(0).Item(0), clsComm.iDataFormat.Number)
-            mEndYear = clsComm.xFormat(st.Rows(st.Rows.Count - 1).Item(0), clsComm.iDataFormat.Number)
+            mStartYear = clsComm.xFormat(st.Rows(0).Item(0), clsComm.iDataFormat.iInteger)
+            mEndYear = clsComm.xFormat(st.Rows(st.Rows.Count - 1).Item(0), clsComm.iDataFormat.iInteger)
         End If
         ' If no months are found both bounds stay 0, so the list holds the single value 0.
         For loopi = mStartYear To mEndYear
@@ -285,7 +285,7 @@ L0:
 
         Dim dtAcct As DataTable = Nothing
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.ByAcctFile Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             dtAcct = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             dtAcct = OnLoadDataFile(sFile)
@@ -366,7 +366,7 @@ L0:
         If Not OnCheckInput() Then Exit Function
         ' The progress object must exist before GetNode, because every export step reports to
         ' pAvi.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.SimplePrg, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim MyRef As New p8Form.clsProStep(Me)
@@ -420,13 +420,13 @@ L0:
 
             ' OnTranProjectType zeroes iMaxProjectCount, and the project, account, balance and
             ' voucher exports pass that value on. It must run before them.
-            If iExportInfo.Contains(clsComm.eExportInfo.Account_FromDll) Then
-                If CheckExportFile(clsExportTran.eExportFileType.CwPeriod) Then OnTranPeriod()
-                If CheckExportFile(clsExportTran.eExportFileType.CwProjectType) Then OnTranProjectType()
-                If CheckExportFile(clsExportTran.eExportFileType.CwProject) Then OnTranProject()
-                If CheckExportFile(clsExportTran.eExportFileType.CwAccount) Then OnTranAccount()
-                If CheckExportFile(clsExportTran.eExportFileType.CwGLBal) Then OnTranGLBal()
-                If CheckExportFile(clsExportTran.eExportFileType.CwGLVoucher) Then OnTranGLVoucher()
+            If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
             End If
 
             mExportClass.OnExportOK()
@@ -441,7 +441,7 @@ L0:
         OnTranPeriod = False
         ' Always writes twelve monthly periods for CurYear, whatever range was chosen.
         If mExportClass.xExportPeriod(sExportPath, _
-                                clsComm.ePeriodType.ptMonth _
+                                clsComm.ePeriodType.iPeriodMonth _
                                 , 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
@@ -456,7 +456,7 @@ L0:
         OnTranProjectType = False
         iMaxProjectCount = 0
         ' The query text is empty, so this export is driven by the file type alone.
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.CwProjectType, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
                              mFormInfo.MyP8Client, sTemp, pAvi, False, 1, "") = False Then
             Exit Function
         End If
@@ -470,7 +470,7 @@ L0:
         Dim mTable As DataTable = Nothing
         OnTranProject = False
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.CwProject, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
                              mFormInfo.MyP8Client, sTemp, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
@@ -497,7 +497,7 @@ L0:
         sTemp &= " where 工作年月='" & CurYear & "-" & Format(EndPeriod, "00") & "'"
         sTemp &= " Order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.CwAccount, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, _
                              mFormInfo.MyP8Client, sTemp, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
@@ -522,7 +522,7 @@ L0:
                 sTemp &= " FROM 02明细科目"
                 sTemp &= " where 工作年月='" & CurYear & "-" & Format(i, "00") & "'"
                 sTemp &= " Order By 1"
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.CwGLBal, _
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                      mFormInfo.MyP8Client, sTemp, pAvi, _
                                      i > BegPeriod, 1L, "") = False Then Exit Function
                 If pAvi.xStoped Then Exit Function
@@ -535,7 +535,7 @@ L0:
             sTemp &= " FROM 02明细科目"
             sTemp &= " where 工作年月='" & CurYear & "-" & Format(BegPeriod, "00") & "'"
             sTemp &= " Order By 1"
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.CwGLBal, _
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                  mFormInfo.MyP8Client, sTemp, pAvi, _
                                  False, iMaxProjectCount, "") = False Then Exit Function
             If pAvi.xStoped Then Exit Function
@@ -568,7 +568,7 @@ L0:
         '由于源数据文件中存在相同的凭证连续编号混凭证的情况，故将分录顺序号加入排序字段中
         sTemp &= " order by 凭证连续编号,凭证录入日期,分录顺序号"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.CwGLVoucher, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
                              mFormInfo.MyP8Client, sTemp, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If

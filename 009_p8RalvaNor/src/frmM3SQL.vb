@@ -26,7 +26,7 @@ Partial Public Class frmM3SQL
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
 
-    Dim m_DataBaseType As eDataBaseType = DBMSSQL
+    Dim m_DataBaseType As eDataBaseType = eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
 
     Dim iMaxProjectCount As Integer
@@ -40,11 +40,11 @@ Partial Public Class frmM3SQL
         ' The base is started with Nothing before this form's settings are filled in, then started
         ' again with them.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.M3SQL
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         '设置  导出格式
-        mFormInfo.IntArrExportInfo = New Integer() {P8TranOK}
+        mFormInfo.IntArrExportInfo = New Integer() {iExportInfo_Fin}
         '设置  数据库类型
-        mFormInfo.IntArrDataBaseType = New Integer() {DBMSSQL}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDB_SQLServer}
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "Template.db"
         mFormInfo.AcctFileCaption = "M3帐套文件(Template.db)"
@@ -89,7 +89,7 @@ L0:
         dt = New DataTable
         OnLoadAcct = dtAcct
 
-        sConn = xGetConntionString(ConfigData, DBAccess, mFormInfo.AcctFile, "", "", "", _
+        sConn = xGetConntionString(ConfigData, eDB_Access, mFormInfo.AcctFile, "", "", "", _
                           txtUID.Text, txtPWD.Text, "", "", "")
 
         sSQL = "select bh"
@@ -132,19 +132,19 @@ L0:
         For i = 0 To dt.Rows.Count - 1
             ' Columns are read by position from the linkset query: 0 bh, 1 bh|mc, 2 mc, 3 port, 4
             ' server, 5 name, 6 Passkey, 7 dbName. Rows with an empty bh are skipped.
-            If clsComm.xFormat(dt.Rows(i).Item(0), iDataFormat.cString, Nothing, 0) <> "" Then
+            If clsComm.xFormat(dt.Rows(i).Item(0), iDataFormat.iString, Nothing, 0) <> "" Then
                 r = dtAcct.NewRow
-                r.Item("ZtBh") = clsComm.xFormat(dt.Rows(i).Item(0), iDataFormat.cString, Nothing, 0)
-                r.Item("ZtName") = clsComm.xFormat(dt.Rows(i).Item(2), iDataFormat.cString, Nothing, 0)
+                r.Item("ZtBh") = clsComm.xFormat(dt.Rows(i).Item(0), iDataFormat.iString, Nothing, 0)
+                r.Item("ZtName") = clsComm.xFormat(dt.Rows(i).Item(2), iDataFormat.iString, Nothing, 0)
 
-                r.Item("Database") = clsComm.xFormat(dt.Rows(i).Item(7), iDataFormat.cString, Nothing, 0)
-                r.Item("ServerName") = clsComm.xFormat(dt.Rows(i).Item(4), iDataFormat.cString, Nothing, 0)
+                r.Item("Database") = clsComm.xFormat(dt.Rows(i).Item(7), iDataFormat.iString, Nothing, 0)
+                r.Item("ServerName") = clsComm.xFormat(dt.Rows(i).Item(4), iDataFormat.iString, Nothing, 0)
                 r.Item("DBType") = m_DataBaseType
-                r.Item("DispName") = clsComm.xFormat(dt.Rows(i).Item(1), iDataFormat.cString, Nothing, 0)
+                r.Item("DispName") = clsComm.xFormat(dt.Rows(i).Item(1), iDataFormat.iString, Nothing, 0)
 
-                r.Item("Port") = clsComm.xFormat(dt.Rows(i).Item(3), iDataFormat.cString, Nothing, 0)
-                r.Item("Name") = clsComm.xFormat(dt.Rows(i).Item(5), iDataFormat.cString, Nothing, 0)
-                r.Item("Passkey") = clsComm.xFormat(dt.Rows(i).Item(6), iDataFormat.cString, Nothing, 0)
+                r.Item("Port") = clsComm.xFormat(dt.Rows(i).Item(3), iDataFormat.iString, Nothing, 0)
+                r.Item("Name") = clsComm.xFormat(dt.Rows(i).Item(5), iDataFormat.iString, Nothing, 0)
+                r.Item("Passkey") = clsComm.xFormat(dt.Rows(i).Item(6), iDataFormat.iString, Nothing, 0)
                 dtAcct.Rows.Add(r)
             End If
         Next
@@ -187,11 +187,11 @@ L0:
             End If
             ' Database names are embedded in SQL text. Single quotes are doubled inside literals
             ' and ']' is doubled inside the bracketed identifier.
-            sSQL = sSQL & " select '" & Replace(clsComm.xFormat(dtDB.Rows(i).Item(0), iDataFormat.cString, Nothing, 0), "'", "''") & "' n1"
-            sSQL = sSQL & ",'" & Replace(clsComm.xFormat(dtDB.Rows(i).Item(0), iDataFormat.cString, Nothing, 0), "'", "''") & "' n2"
-            sSQL = sSQL & ",'" & Replace(clsComm.xFormat(dtDB.Rows(i).Item(0), iDataFormat.cString, Nothing, 0), "'", "''") & "' n3"
-            sSQL = sSQL & ",'" & Replace(clsComm.xFormat(dtDB.Rows(i).Item(0), iDataFormat.cString, Nothing, 0), "'", "''") & "' n4"
-            sSQL = sSQL & " from [" & Replace(clsComm.xFormat(dtDB.Rows(i).Item(0), iDataFormat.cString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
+            sSQL = sSQL & " select '" & Replace(clsComm.xFormat(dtDB.Rows(i).Item(0), iDataFormat.iString, Nothing, 0), "'", "''") & "' n1"
+            sSQL = sSQL & ",'" & Replace(clsComm.xFormat(dtDB.Rows(i).Item(0), iDataFormat.iString, Nothing, 0), "'", "''") & "' n2"
+            sSQL = sSQL & ",'" & Replace(clsComm.xFormat(dtDB.Rows(i).Item(0), iDataFormat.iString, Nothing, 0), "'", "''") & "' n3"
+            sSQL = sSQL & ",'" & Replace(clsComm.xFormat(dtDB.Rows(i).Item(0), iDataFormat.iString, Nothing, 0), "'", "''") & "' n4"
+            sSQL = sSQL & " from [" & Replace(clsComm.xFormat(dtDB.Rows(i).Item(0), iDataFormat.iString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
             ' A database is listed only if it has a user table named FVOUCHERMST.
             sSQL = sSQL & " where upper(name) ='FVOUCHERMST' and type ='U'"
         Next
@@ -223,16 +223,16 @@ L0:
         Dim r As DataRow
 
         For i = 0 To dtZtFile.Rows.Count - 1
-            If clsComm.xFormat(dtZtFile.Rows(i).Item(0), iDataFormat.cString, Nothing, 0) <> "" Then
+            If clsComm.xFormat(dtZtFile.Rows(i).Item(0), iDataFormat.iString, Nothing, 0) <> "" Then
                 r = dtAcct.NewRow
                 ' Numbers 001, 002, ... follow the position in the sorted result, so they shift
                 ' when databases are added or removed.
-                r.Item("ZtBh") = Format(i + 1, "000")
-                r.Item("ZtName") = clsComm.xFormat(dtZtFile.Rows(i).Item(0), iDataFormat.cString, Nothing, 0)
-                r.Item("Database") = clsComm.xFormat(dtZtFile.Rows(i).Item(0), iDataFormat.cString, Nothing, 0)
+                r.Item("ZtBh") = Strings.Format(i + 1, "000")
+                r.Item("ZtName") = clsComm.xFormat(dtZtFile.Rows(i).Item(0), iDataFormat.iString, Nothing, 0)
+                r.Item("Database") = clsComm.xFormat(dtZtFile.Rows(i).Item(0), iDataFormat.iString, Nothing, 0)
                 r.Item("ServerName") = cobServer.Text
                 r.Item("DBType") = m_DataBaseType
-                r.Item("DispName") = Format(i + 1, "000") & "|" & clsComm.xFormat(dtZtFile.Rows(i).Item(0), iDataFormat.cString, Nothing, 0)
+                r.Item("DispName") = Strings.Format(i + 1, "000") & "|" & clsComm.xFormat(dtZtFile.Rows(i).Item(0), iDataFormat.iString, Nothing, 0)
                 r.Item("Port") = ""
                 r.Item("Name") = ""
                 r.Item("Passkey") = ""
@@ -250,8 +250,8 @@ L0:
         ' FSysParams.
         Call MyBase.OnLoadYear(0, 0)
         On Error GoTo L0
-        Dim iStartYear1 As Integer = xFormat(OnGetOption("StartYear", "GL"), iDataFormat.cInteger, Nothing, 0)
-        Dim iEndYear1 As Integer = xFormat(OnGetOption("CurrentYear", "GL"), iDataFormat.cInteger, Nothing, 0)
+        Dim iStartYear1 As Integer = xFormat(OnGetOption("StartYear", "GL"), iDataFormat.iInteger, Nothing, 0)
+        Dim iEndYear1 As Integer = xFormat(OnGetOption("CurrentYear", "GL"), iDataFormat.iInteger, Nothing, 0)
 
         Call MyBase.OnLoadYear(iStartYear1, iEndYear1)
         Exit Function
@@ -268,7 +268,7 @@ L0:
 
         ' Only the GL start year begins at StartPeriod. Every other year begins at period 1. The
         ' range always ends at 12.
-        If mFormInfo.iBegYear = xFormat(OnGetOption("StartYear", "GL"), iDataFormat.cInteger, Nothing, 0) Then
+        If mFormInfo.iBegYear = xFormat(OnGetOption("StartYear", "GL"), iDataFormat.iInteger, Nothing, 0) Then
             BegPeriod = OnGetOption("StartPeriod", "GL")
         Else
             BegPeriod = 1
@@ -293,9 +293,9 @@ L0:
         TVItems.Nodes.Clear()
 
         Dim dt As DataTable = Nothing
-        If m_eLoadType = eLoadType.LoadOne Then
+        If m_eLoadType = eLoadType.Acct Then
             dt = OnLoadAcct()
-        ElseIf m_eLoadType = eLoadType.LoadMore Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             dt = OnLoadAcctMore()
         End If
 
@@ -388,7 +388,7 @@ L0:
         If Not OnCheckInput() Then Exit Function
 
 
-        pAvi = New clsProgress(Progress_Bar, Me)
+        pAvi = New clsProgress(iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim mStep As New clsProStep(Me)
@@ -424,15 +424,15 @@ L0:
         End If
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(P8TranOK) Then
+        If iExportInfo.Contains(iExportInfo_Fin) Then
             ' Order matters: OnTranProjectType sets iMaxProjectCount before the account, balance
             ' and voucher exports use it.
-            If CheckExportFile(eExportFileType.FiscalPeriod) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.ProjectType) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.Project) Then OnTranProject()
-            If CheckExportFile(eExportFileType.Account) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.GLBAL) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.V) Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -444,11 +444,11 @@ L0:
 
         OnTranPeriod = False
         Dim iperiodcount As Integer = _
-            xFormat(OnGetOption("PeriodCount", "GL"), iDataFormat.cInteger, Nothing, 0)
+            xFormat(OnGetOption("PeriodCount", "GL"), iDataFormat.iInteger, Nothing, 0)
         ' When periods follow calendar months, the export library generates 12 monthly periods
         ' itself and FSysParams is not queried for dates.
         If OnGetOption("PeriodByMonth", "GL") = "1" Then
-            If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.combyMonth, _
+            If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, _
                                         12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         Else
             sSQL = ""
@@ -474,7 +474,7 @@ L0:
                 sSQL = sSQL & " and  KeyNo='PeriodDates'"
             Next
             sSQL = sSQL & " Order By 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.FiscalPeriod, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
         End If
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
@@ -491,7 +491,7 @@ L0:
         sSQL = " SELECT distinct 'W'"
         sSQL = sSQL + ",'往来核算'"
         sSQL = sSQL + " ORDER BY 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -510,7 +510,7 @@ L0:
         sSQL = sSQL & " select 'W','S'+SupNO,SupName,'',1,1"
         sSQL = sSQL & " from FSupplier"
         sSQL = sSQL & " order by 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Project, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -538,7 +538,7 @@ L0:
         sSQL = sSQL & " group by AccountID"
         sSQL = sSQL & " ) p on a.AccountID = p.AccountID"
         sSQL = sSQL & " Order By 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Account, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -575,7 +575,7 @@ L0:
 
                 ' The first period overwrites the balance file and later periods append to it, so
                 ' the loop must start at BegPeriod.
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBAL, mFormInfo.MyP8Client, sSQL, pAvi, iPeriod > BegPeriod, 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, iPeriod > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped() Then Exit Function
             Next
         Else
@@ -598,7 +598,7 @@ L0:
             sSQL = sSQL & " and b.VPeriod= " & BegPeriod
             sSQL = sSQL & " order by 1,2"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBAL, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped() Then Exit Function
             pAvi.xAddStep()
         End If
@@ -644,7 +644,7 @@ L0:
         ' Orders by period, voucher type name, voucher number, then entry ID, so each voucher's
         ' lines stay together and in order.
         sSQL = sSQL & " order by 3,4,5,15"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.V, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

@@ -17,7 +17,7 @@ Public Class frmMFY4
     Private lPeriodCount As Integer
     Private lDays As Integer
     Private CurYear As Integer = iCurYear, BegPeriod As Integer = iBegPeriod, EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = clsExportTran.eDataBaseType.AccessOrSQLServer
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
 
     Private iExportInfo As ArrayList = mArrExportInfo
 
@@ -35,9 +35,9 @@ Public Class frmMFY4
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.eMakeAcctFile
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.IntArrDataBaseType = New Integer() {clsExportTran.eDataBaseType.AccessOrSQLServer}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access}
 
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "BeeAccount*.ini"
@@ -86,8 +86,8 @@ Public Class frmMFY4
                         ' The install folder is read from the Components key and value both named
                         ' by the product key.
                         sPath = clsComm.OnlyText(clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, skey1 & "\Components\" & SK1(V), SK1(V), "")) '获取路径信息
-                        If Right(sPath, 1) = "\" Then
-                            sPath = Left(sPath, Len(sPath) - 1)
+                        If Strings.Right(sPath, 1) = "\" Then
+                            sPath = Strings.Left(sPath, Len(sPath) - 1)
                         End If
                         If IO.Directory.Exists(sPath) Then
                             htPrintPara = New Hashtable
@@ -168,8 +168,8 @@ err_Renamed:
                 vDataBaseName = ""
             End If
             ' The trailing backslash is stripped so joining with "\" below does not double it.
-            If Right(vPath, 1) = "\" Then
-                vPath = Left(vPath, Len(vPath) - 1)
+            If Strings.Right(vPath, 1) = "\" Then
+                vPath = Strings.Left(vPath, Len(vPath) - 1)
             End If
             ' Upper-casing makes the duplicate check on ZtName case-insensitive.
             vPath = UCase(vPath) : vDataBaseName = UCase(vDataBaseName)
@@ -268,7 +268,7 @@ err_Renamed:
         iCur_Year = clsComm.xFormat(mDataTable.Rows(0)(6), clsComm.iDataFormat.iString)
         iBegPrd = clsComm.xFormat(mDataTable.Rows(0)(4), clsComm.iDataFormat.iString)
         iEndPrd = clsComm.xFormat(mDataTable.Rows(0)(7), clsComm.iDataFormat.iString)
-        Me.txtCustName.Text = clsComm.xFormat(mDataTable.Rows(0)(1), clsComm.iDataFormat.iAnsi) '账套名称
+        Me.txtCustName.Text = clsComm.xFormat(mDataTable.Rows(0)(1), clsComm.iDataFormat.iString) '账套名称
 l_exit:
         ' This is also reached when SYS000 returns no rows; the years are then still 0.
         MyBase.OnLoadYear(mEndYear, mStartYear)
@@ -322,7 +322,7 @@ err_Renamed:
         Dim dt1 As DataTable = Nothing
         m_sFile = CType(sFile, String)
 
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eFromAcctFile Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             dt1 = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             dt1 = OnLoadDataFile(CType(sFile, String))
@@ -400,7 +400,7 @@ err_Renamed:
 
     Public Overrides Function OnTranProc() As Boolean
         If Me.OnCheckInput = False Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eCalculate, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim iStepArr As New p8Form.clsProStep(Me)
 
@@ -433,28 +433,28 @@ err_Renamed:
 
         ' Table files are written only when define-file info is selected. Each is then gated on
         ' its own file type, in the order shown.
-        If iExportInfo.Contains(clsComm.eExportInfo.eDefineFileInfo) Then
-            If CheckExportFile(clsExportTran.eExportFileType.ePeriod) Then '期间表    '101
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then '期间表    '101
                 Call OnTranPeriod()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.eProjectType) Then '核算类型表    '109
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then '核算类型表    '109
                 Call OnTranProjectType()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.eProject) Then '项目信息表    '108
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then '项目信息表    '108
                 Call OnTranProject()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.eAccount) Then '会计科目表    '104
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then '会计科目表    '104
                 Call OnTranAccount()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.eGLBal) Then '科目余额表    '105
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then '科目余额表    '105
                 Call OnTranGLBal()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.eVoucher) Then '凭证分录表    '106
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then '凭证分录表    '106
                 Call OnTranGLVoucher()
             End If
         End If
@@ -471,7 +471,7 @@ l_exit:
         Dim str1 As String = ""
         OnTranPeriod = False
         ' Periods are always exported as 12 periods of CurYear, whatever range was chosen.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.eAll, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             GoTo l_exit
         End If
         If pAvi.xStoped Then GoTo l_exit
@@ -501,7 +501,7 @@ l_exit:
         str1 &= ",'个人核算' from sys000"
         str1 &= " ORDER BY 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProjectType, mFormInfo.MyP8Client, str1, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, str1, pAvi) Then
             GoTo l_exit
         End If
         If pAvi.xStoped Then GoTo l_exit
@@ -529,7 +529,7 @@ l_exit:
         str1 = str1 & " from " & m_Table & "K2"
         str1 &= " order by 1,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProject, mFormInfo.MyP8Client, str1, pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, str1, pAvi, False, iMaxProjectCount) Then
             GoTo l_exit
         End If
         If pAvi.xStoped Then GoTo l_exit
@@ -560,7 +560,7 @@ l_exit:
         str1 &= " On a.KMLB = b.dm"
         str1 &= " Order By a.kmbm"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAccount, mFormInfo.MyP8Client, str1, pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, str1, pAvi, False, iMaxProjectCount) Then
             GoTo l_exit
         End If
         If pAvi.xStoped Then GoTo l_exit
@@ -595,7 +595,7 @@ l_exit:
 
                 ' The sixth argument is False only for the first period and True for every later
                 ' one, so the first pass is written differently from the rest.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBal, mFormInfo.MyP8Client, str1, pAvi, i > BegPeriod) Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, str1, pAvi, i > BegPeriod) Then
                     GoTo l_exit
                 End If
                 If pAvi.xStoped Then GoTo l_exit
@@ -664,7 +664,7 @@ l_exit:
             str1 &= " where y.ZZWBZL = '$$$'"
 
             str1 &= " order by 1,2"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBal, mFormInfo.MyP8Client, str1, pAvi, False, iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, str1, pAvi, False, iMaxProjectCount) Then
                 GoTo l_exit
             End If
             If pAvi.xStoped Then GoTo l_exit
@@ -710,7 +710,7 @@ l_exit:
         str1 &= " where m.yue between " & BegPeriod & " and " & EndPeriod
         str1 &= " order by m.yue,m.lb,m.pdh,m.bh"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eVoucher, mFormInfo.MyP8Client, str1, pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, str1, pAvi, False, iMaxProjectCount) Then
             GoTo l_exit
         End If
         If pAvi.xStoped Then GoTo l_exit

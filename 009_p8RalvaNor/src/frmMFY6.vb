@@ -24,9 +24,9 @@ Public Class frmMFY6
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.eCollect_FineAcct
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.eExport_Acct}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.DataBase_Access}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access}
 
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.BAC"
@@ -104,9 +104,9 @@ Err_Handle:
         End If
         For i As Integer = 0 To dt.Rows.Count - 1
             ' Rows whose ID formats as an empty string are skipped.
-            If xFormat(dt.Rows(i)(0), iDataFormat.Format_String, Nothing, 0) <> "" Then
+            If xFormat(dt.Rows(i)(0), iDataFormat.iString, Nothing, 0) <> "" Then
                 Dim row As DataRow = dtAcct.NewRow
-                row("ZtBh") = xFormat(dt.Rows(i)(0), iDataFormat.Format_Int32, Nothing, 0)
+                row("ZtBh") = xFormat(dt.Rows(i)(0), iDataFormat.iInteger, Nothing, 0)
                 row("ZtName") = xGetFileNameWOExt(sFile)
                 row("Database") = sFile
                 row("ServerName") = mFormInfo.AcctServer
@@ -114,7 +114,7 @@ Err_Handle:
                 ' The text before "|" is the account ID and the text after it is the file name.
                 ' iniTranPar takes the part after "|" as the company name, and OnLoadTree shows
                 ' this column (index 5).
-                row("DispName") = xFormat(dt.Rows(i)(0), iDataFormat.Format_String, Nothing, 0) & "|" & xGetFileNameWOExt(sFile)
+                row("DispName") = xFormat(dt.Rows(i)(0), iDataFormat.iString, Nothing, 0) & "|" & xGetFileNameWOExt(sFile)
                 dtAcct.Rows.Add(row)
             End If
         Next
@@ -286,13 +286,13 @@ Err_Handle:
 
         ' The checks run in a fixed order, so types and projects are written before the accounts
         ' that refer to their codes.
-        If iExportInfo.Contains(eExportInfo.eExport_Acct) Then
-            If CheckExportFile(eExportFileType.eExport_Period) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.eExport_ProjectType) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.eExport_Project) Then OnTranProject()
-            If CheckExportFile(eExportFileType.eExport_Account) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.eExport_GLBal) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.eExport_GLVoucher) Then OnTranGLVoucher()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         bSucess = True
@@ -330,7 +330,7 @@ Exit_ProNode:
         sSql += " SELECT distinct '4','往来核算' from " & fn_TbName("K4")
         sSql += " ORDER BY 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExport_ProjectType, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, _
                                         mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then GoTo Exit_ProNode
         pAvi.xAddStep()
@@ -353,7 +353,7 @@ Exit_ProNode:
         sSql += " order by 1,2"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExport_Project, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, _
                                         mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then
             GoTo Exit_ProNode
@@ -381,7 +381,7 @@ Exit_ProNode:
         sSql += " FROM " & fn_TbName("K8 a")
         sSql += " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExport_Account, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, _
                                         mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then
             GoTo Exit_ProNode
@@ -416,7 +416,7 @@ Exit_ProNode:
                 sSql += " where y.ZWBZL = '$$$'"
                 sSql += " order by 1,2"
 
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExport_GLBal, _
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, _
                                         mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped Then
                     GoTo Exit_ProNode
@@ -479,7 +479,7 @@ Exit_ProNode:
 
             sSql += " order by 1,2"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExport_GLBal, _
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, _
                                     mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then
                 GoTo Exit_ProNode
@@ -527,7 +527,7 @@ Exit_ProNode:
         ' and in order.
         sSql += " order by m.yue,m.lb,m.pdh,m.bh"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eExport_GLVoucher, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, _
                                    mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then
             GoTo Exit_ProNode

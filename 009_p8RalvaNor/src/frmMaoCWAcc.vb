@@ -34,9 +34,9 @@ Public Class frmMaoCWAcc
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType._补足帐务信息
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.帐务信息}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.__Access}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "maocw.ma"
         mFormInfo.DataFileCaption = "数据文件 (maocw.ma)"
@@ -118,15 +118,15 @@ Err_Handle:
         End If
         For i = 0 To tmpTable.Rows.Count - 1
             ' Rows whose first column is blank are skipped.
-            If xFormat(tmpTable.Rows(i).Item(0), clsComm.iDataFormat.数值字符型) = "" Then Continue For
+            If xFormat(tmpTable.Rows(i).Item(0), clsComm.iDataFormat.iString) = "" Then Continue For
             vRow = vTable.NewRow
-            vRow("ZtBh") = xFormat(tmpTable.Rows(i).Item(0), clsComm.iDataFormat.数字型)
-            vRow("ZtName") = xFormat(tmpTable.Rows(i).Item(1), clsComm.iDataFormat.数值字符型)
+            vRow("ZtBh") = xFormat(tmpTable.Rows(i).Item(0), clsComm.iDataFormat.iString)
+            vRow("ZtName") = xFormat(tmpTable.Rows(i).Item(1), clsComm.iDataFormat.iString)
             vRow("Database") = sFile
             vRow("ServerName") = cobServer.Text
             vRow("DBType") = m_DataBaseType
             ' This display text is what iniTranPar splits on "|".
-            vRow("DispName") = xFormat(tmpTable.Rows(i).Item(0), clsComm.iDataFormat.数字型) & "|" & xFormat(tmpTable.Rows(i).Item(1), clsComm.iDataFormat.数值字符型)
+            vRow("DispName") = xFormat(tmpTable.Rows(i).Item(0), clsComm.iDataFormat.iString) & "|" & xFormat(tmpTable.Rows(i).Item(1), clsComm.iDataFormat.iString)
 
             vTable.Rows.Add(vRow)
         Next
@@ -285,7 +285,7 @@ ErrHandle:
 
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.格式3, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim i As New clsProStep(Me)
         pAvi.xSetProgressStep(i.OnGetSetp, 0)
@@ -313,15 +313,15 @@ ErrHandle:
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) = False Then Exit Function
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(eExportInfo.帐务信息) = True Then
-            If CheckExportFile(clsExportTran.eExportFileType._01会计期间描述文件period) = True Then Call OnTranPeriod()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then Call OnTranPeriod()
             ' Project types run before projects, because OnTranProjectType resets iMaxProjectCount
             ' and OnTranProject passes that value on.
-            If CheckExportFile(clsExportTran.eExportFileType._09项目分类定义文件pjtype) = True Then Call OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType._08项目描述文件project) = True Then Call OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType._04科目设置文件account) = True Then Call OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType._05科目余额或汇总数文件glbal) = True Then Call OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType._06记账凭证文件glvoucher) = True Then Call OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then Call OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then Call OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then Call OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then Call OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then Call OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -334,7 +334,7 @@ ErrHandle:
         Dim bolret As Boolean = False
 
         ' All 12 periods of CurYear are written, whatever range was chosen.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.本年度, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
 
@@ -346,7 +346,7 @@ ErrHandle:
         Dim bolret As Boolean = False
 
         iMaxProjectCount = 0
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType._09项目分类定义文件pjtype, mFormInfo.MyP8Client, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, _
         sSql, pAvi, False, 1) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -359,7 +359,7 @@ ErrHandle:
         Dim tmpTable As DataTable = Nothing
         Dim bolret As Boolean = False
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType._08项目描述文件project, mFormInfo.MyP8Client, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, _
         sSql, pAvi, False, iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -386,7 +386,7 @@ ErrHandle:
         ' The chart is taken from the table of the last period.
         sSql = sSql & " FROM " & fn_TbName("KM", CurYear, EndPeriod)
         sSql = sSql & " Order By 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType._04科目设置文件account, mFormInfo.MyP8Client, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, _
         sSql, pAvi, False, iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -422,7 +422,7 @@ ErrHandle:
                 sSql = sSql & " FROM " & fn_TbName("KM", CurYear, i)
                 sSql = sSql & " ORDER BY 1,2"
 
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType._05科目余额或汇总数文件glbal, mFormInfo.MyP8Client, _
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, _
                 sSql, pAvi, i > BegPeriod, 1) = False Then Exit Function
                 If pAvi.xStoped = True Then Exit Function
             Next
@@ -439,7 +439,7 @@ ErrHandle:
             sSql = sSql & " FROM " & fn_TbName("KM", CurYear, BegPeriod)
             sSql = sSql & " ORDER BY 1"
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType._05科目余额或汇总数文件glbal, mFormInfo.MyP8Client, _
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, _
             sSql, pAvi, False, iMaxProjectCount) = False Then Exit Function
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
@@ -463,7 +463,7 @@ ErrHandle:
             sSql = sSql & " SELECT ''"
             ' The voucher key joins the year, the two-digit period and the character code of the
             ' header's MZY. For example, 2015 and period 4 give "2015-04-" followed by that code.
-            sSql = sSql & ",'" & CurYear & "'+'-'+'" & xFormat(i, clsComm.iDataFormat.数值字符型, "00") & "'+'-'+cstr(asc(v.MZY))"
+            sSql = sSql & ",'" & CurYear & "'+'-'+'" & xFormat(i, clsComm.iDataFormat.iString, "00") & "'+'-'+cstr(asc(v.MZY))"
             sSql = sSql & "," & i
             sSql = sSql & ",''"
             sSql = sSql & ",v.MPZH"
@@ -488,7 +488,7 @@ ErrHandle:
             sSql = sSql & " and (b.MX mod 10) = 0"
             sSql = sSql & " union all"
             sSql = sSql & " SELECT ''"
-            sSql = sSql & ",'" & CurYear & "'+'-'+'" & xFormat(i, clsComm.iDataFormat.数值字符型, "00") & "'+'-'+cstr(asc(v.MZY))"
+            sSql = sSql & ",'" & CurYear & "'+'-'+'" & xFormat(i, clsComm.iDataFormat.iString, "00") & "'+'-'+cstr(asc(v.MZY))"
             sSql = sSql & "," & i
             sSql = sSql & ",''"
             sSql = sSql & ",v.MPZH"
@@ -524,7 +524,7 @@ ErrHandle:
         ' The ORDER BY is added once, after the loop, so it sorts the whole union. The columns are
         ' the period, the voucher number, b.MX and c.MX, so sub-rows follow their entry line.
         sSql = sSql & " order by 3,5,14,15"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType._06记账凭证文件glvoucher, mFormInfo.MyP8Client, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, _
         sSql, pAvi, False, iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -555,7 +555,7 @@ ErrHandle:
         If IsNothing(tmpTable) = True OrElse tmpTable.Rows.Count = 0 Then
             fn_Option = ""
         Else
-            fn_Option = xFormat(tmpTable.Rows(0).Item(0), clsComm.iDataFormat.数值字符型)
+            fn_Option = xFormat(tmpTable.Rows(0).Item(0), clsComm.iDataFormat.iString)
         End If
     End Function
 

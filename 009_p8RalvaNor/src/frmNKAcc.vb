@@ -44,7 +44,7 @@ Partial Public Class frmNKAcc
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.eAcctData
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = New Integer() {1}
         mFormInfo.IntArrDataBaseType = New Integer() {0}
         mFormInfo.DataUsePath = False
@@ -276,7 +276,7 @@ L0:
     End Function
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Return False
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eMoveStep, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim vProStep As New clsProStep(Me)
@@ -304,18 +304,18 @@ L0:
 
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.eGLFile) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             '期间
-            If CheckExportFile(clsExportTran.eExportFileType.ePeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
 
             ' Order matters. OnTranProjectType resets iMaxProjectCount, and the account, balance
             ' and voucher exports use that value afterwards.
-            If CheckExportFile(clsExportTran.eExportFileType.eProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.eProject) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.eAccount) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.eGLBal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.eGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -326,7 +326,7 @@ L0:
         Dim sSql As String = ""
         OnTranPeriod = False
         ' Exports a fixed 12-period year for CurYear.
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.ePeriodMax, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -339,7 +339,7 @@ L0:
         iMaxProjectCount = 0
 
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProjectType, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
                                        mFormInfo.MyP8Client, sSql, pAvi, False, 1) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -350,7 +350,7 @@ L0:
         OnTranProject = False
         sSql = ""
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eProject, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
                                        mFormInfo.MyP8Client, sSql, pAvi, False, 1) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -381,7 +381,7 @@ L0:
 
         sSql &= " Order By code"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eAccount, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, _
                                        mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -394,7 +394,7 @@ L0:
             ' One export runs per period. The append flag is False only for BegPeriod, so the
             ' first period starts the file and later periods add to it.
             For i As Integer = BegPeriod To EndPeriod
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBal, _
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                                mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1) = False Then Exit Function
                 If pAvi.xStoped = True Then Exit Function
             Next
@@ -416,7 +416,7 @@ L0:
             sSql = sSql & " and pz_code = '" & CurYear & Format(BegPeriod, "00") & "'"
             sSql &= " Order By code"
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLBal, _
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                            mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then Exit Function
             If pAvi.xStoped = True Then Exit Function
         End If
@@ -450,7 +450,7 @@ L0:
         sSql = sSql & " Where year(lr_time) = " & CurYear
         sSql &= " And month(lr_time) between " & BegPeriod & " and " & EndPeriod
         sSql &= " order by jl_code"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGLVoucher, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
                                        mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()

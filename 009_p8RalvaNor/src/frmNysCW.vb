@@ -38,12 +38,12 @@ Public Class frmNysCW
     Public Overloads Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
         With mFormInfo
-            .eCollectType = eCollectType.DBTran
+            .eCollectType = eCollectType.DataBase
             ' Only these two database types are offered, and standalone is the default.
-            .IntArrDataBaseType = New Integer() {eDataBaseType.eAnywhere, eDataBaseType.eSQLServer2000}
-            .IntArrExportInfo = New Integer() {eExportInfo.TwiceLoad}
+            .IntArrDataBaseType = New Integer() {eDataBaseType.eDB_AnyWhere, eDataBaseType.eDB_SQLServer}
+            .IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
 
-            .eDataBaseType = eDataBaseType.eAnywhere
+            .eDataBaseType = eDataBaseType.eDB_AnyWhere
             .AcctUsePath = False
             .AcctFile = "nbuilder.ini"
             .AcctFileCaption = "卓帐财务软件帐套文件(nbuilder.ini)"
@@ -150,10 +150,10 @@ err:
                     ' joined to the ini folder. Any other type text is treated as a SQL Server
                     ' database name.
                     Case "单机版数据库"
-                        dRow("sDBType") = eDataBaseType.eAnywhere
+                        dRow("sDBType") = eDataBaseType.eDB_AnyWhere
                         dRow("sDBName") = xGetPathName(sFile) & "\" & strDwmc
                     Case Else
-                        dRow("sDBType") = eDataBaseType.eSQLServer2000
+                        dRow("sDBType") = eDataBaseType.eDB_SQLServer
                         dRow("sDBName") = strDwmc
                 End Select
 
@@ -218,7 +218,7 @@ err:
         dt.Columns.Add("sMM")
 
         ' Only standalone data files yield a row; other database types get an empty table.
-        If Me.m_DataBaseType = eDataBaseType.eAnywhere Then
+        If Me.m_DataBaseType = eDataBaseType.eDB_AnyWhere Then
             Dim R As DataRow = dt.NewRow
             Dim strConn As String = "", sAcctName As String = ""
 
@@ -243,7 +243,7 @@ err:
     End Function
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput() Then Exit Function
-        Me.pAvi = New clsProgress(clsProgress.iProgressBarType.IProBar, Me)
+        Me.pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         Me.mFormInfo.TranPgr = Me.pAvi
 
         Dim ProStep As New clsProStep(Me)
@@ -289,18 +289,18 @@ err:
         dt = Nothing
         ' For a config-file source, vData replaces the stored ini path only when that file exists;
         ' otherwise the previous path is reused.
-        If Me.mFormInfo.eCollectStyle = clsComm.eCollectStyle.DefineFile Then
+        If Me.mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             If System.IO.File.Exists(vData) Then
                 mFormInfo.mAcctFile = vData
             End If
             dt = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
-            If Me.m_DataBaseType = eDataBaseType.eAnywhere Then
+            If Me.m_DataBaseType = eDataBaseType.eDB_AnyWhere Then
                 dt = OnLoadDataFile(vData)
             Else
-                If Me.m_eLoadType = eLoadType.SingleOnly Then
+                If Me.m_eLoadType = eLoadType.Acct Then
                     dt = OnLoadAcct()
-                ElseIf Me.m_eLoadType = eLoadType.MultiSelect Then
+                ElseIf Me.m_eLoadType = eLoadType.AcctMore Then
                     dt = OnLoadAcctMore()
                 End If
             End If
@@ -400,7 +400,7 @@ err:
     Public Overrides Function OnMyTranProc() As Boolean
         On Error GoTo err
 
-        If Me.m_DataBaseType = eDataBaseType.eAnywhere Then
+        If Me.m_DataBaseType = eDataBaseType.eDB_AnyWhere Then
             Return OnMyTranProcAnywhere()
         Else
             Return OnMyTranProcSQL()
@@ -433,29 +433,29 @@ err:
 
         ' Step files are written only when TwiceLoad is present, each only if its file type was
         ' selected, and always in this order.
-        If Me.iExportInfo.Contains(eExportInfo.TwiceLoad) Then
+        If Me.iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             '账期
-            If CheckExportFile(eExportFileType.Period) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 OnTranPeriodAnywhere()
             End If
             '多核算种类
-            If CheckExportFile(eExportFileType.VATGroup) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 OnTranProjectTypeAnywhere()
             End If
             '多核算
-            If CheckExportFile(eExportFileType.VATCoGroupIDX) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 OnTranProjectAnywhere()
             End If
             '科目管理
-            If CheckExportFile(eExportFileType.Account) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 OnTranAccountAnywhere()
             End If
             '科目余额
-            If CheckExportFile(eExportFileType.GLBal) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 OnTranGLBalAnywhere()
             End If
             '记账凭证
-            If CheckExportFile(eExportFileType.GLVoucherNew) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucherAnywhere()
             End If
 
@@ -486,29 +486,29 @@ err:
                                         1, 0, "", "") Then Exit Function
         pAvi.xAddStep()
 
-        If Me.iExportInfo.Contains(eExportInfo.TwiceLoad) Then
+        If Me.iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             '账期
-            If CheckExportFile(eExportFileType.Period) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 OnTranPeriodSQL()
             End If
             '多核算种类
-            If CheckExportFile(eExportFileType.VATGroup) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 OnTranProjectTypeSQL()
             End If
             '多核算
-            If CheckExportFile(eExportFileType.VATCoGroupIDX) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 OnTranProjectSQL()
             End If
             '科目管理
-            If CheckExportFile(eExportFileType.Account) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 OnTranAccountSQL()
             End If
             '科目余额
-            If CheckExportFile(eExportFileType.GLBal) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 OnTranGLBalSQL()
             End If
             '记账凭证
-            If CheckExportFile(eExportFileType.GLVoucherNew) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucherSQL()
             End If
 
@@ -525,7 +525,7 @@ err:
         Dim vOK As Boolean = False
 
         ' Exports twelve periods for CurYear in year-and-month form.
-        vOK = mExportClass.xExportPeriod(sExportPath, ePeriodType.PeriodYearAndMonth, 12, 0, Me.CurYear, pAvi, Me.mFormInfo.MyP8Client)
+        vOK = mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, Me.CurYear, pAvi, Me.mFormInfo.MyP8Client)
         If Not vOK Then Exit Function
         ' A failed export or a user stop ends the step without advancing the progress bar, and the
         ' function returns False.
@@ -540,7 +540,7 @@ err:
         ' empty file is written, so later exports receive 0 as their dimension count.
         Me.iMaxProjectCount = 0
 
-        vOK = mExportClass.xExportZeroFile(sExportPath, eExportFileType.VATGroup, pAvi)
+        vOK = mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportProjectType, pAvi)
 
 
         If Not vOK Then Exit Function
@@ -551,7 +551,7 @@ err:
     Private Function OnTranProjectAnywhere() As Boolean
         Dim sSQL As String = ""
         Dim vOK As Boolean = False
-        vOK = mExportClass.xExportZeroFile(sExportPath, eExportFileType.VATCoGroupIDX, pAvi)
+        vOK = mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportProject, pAvi)
         If Not vOK Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -577,7 +577,7 @@ err:
         sSQL = sSQL & "(SELECT case when count(*)=0 then 1 else 0 end FROM zwkmzl WHERE kmbh LIKE b.kmbh  + '%' and kmbh>b.kmbh) "
         sSQL = sSQL & "from zwkmzl b "
         sSQL = sSQL & "order by 1"
-        vOK = mExportClass.xExport_ToFile(sExportPath, eExportFileType.AccountNew, Me.mFormInfo.MyP8Client, sSQL, pAvi, False, Me.iMaxProjectCount, "")
+        vOK = mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount2, Me.mFormInfo.MyP8Client, sSQL, pAvi, False, Me.iMaxProjectCount, "")
 
         If Not vOK Then Exit Function
         If pAvi.xStoped Then Exit Function
@@ -614,7 +614,7 @@ err:
             sSQL = sSQL & " where b.kjnd= " & Me.CurYear
             sSQL = sSQL & " group by a.kmbh,a.kmfx,b.kjqj "
             sSQL = sSQL & " order by 2,1"
-            vOK = mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, Me.mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "")
+            vOK = mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "")
 
             If Not vOK Then Exit Function
             If pAvi.xStoped Then Exit Function
@@ -635,7 +635,7 @@ err:
             sSQL = sSQL & " and b.kjqj = " & Me.BegPeriod
             sSQL = sSQL & " group by a.kmbh,a.kmfx "
             sSQL = sSQL & " order by 1 "
-            vOK = mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, Me.mFormInfo.MyP8Client, sSQL, pAvi, False, Me.iMaxProjectCount, "")
+            vOK = mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sSQL, pAvi, False, Me.iMaxProjectCount, "")
 
             If Not vOK Then Exit Function
             If pAvi.xStoped Then Exit Function
@@ -669,7 +669,7 @@ err:
         sSQL = sSQL & " and b.kjqj between " & Me.BegPeriod & " and " & Me.EndPeriod
         ' Sorted by date, period, the empty type column and voucher number.
         sSQL = sSQL & " order by 2,3,4,5 "
-        vOK = mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLVoucherNew, Me.mFormInfo.MyP8Client, sSQL, pAvi, False, Me.iMaxProjectCount, "")
+        vOK = mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, sSQL, pAvi, False, Me.iMaxProjectCount, "")
 
         If Not vOK Then Exit Function
         If pAvi.xStoped Then Exit Function
@@ -680,7 +680,7 @@ err:
         Dim sSQL As String = ""
         Dim vOK As Boolean = False
 
-        vOK = mExportClass.xExportPeriod(sExportPath, ePeriodType.PeriodYearAndMonth, 12, 0, Me.CurYear, pAvi, Me.mFormInfo.MyP8Client)
+        vOK = mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, Me.CurYear, pAvi, Me.mFormInfo.MyP8Client)
         If Not vOK Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -700,7 +700,7 @@ err:
         sSQL = sSQL & "union all select distinct 'C','客户' "
         sSQL = sSQL & "from sys_dwzl "
         sSQL = sSQL & "order by 1"
-        vOK = mExportClass.xExportZeroFile(sExportPath, eExportFileType.VATGroup, pAvi)
+        vOK = mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportProjectType, pAvi)
         If Not vOK Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -731,7 +731,7 @@ err:
         sSQL = sSQL & " 1 "
         sSQL = sSQL & " from sys_dwzl "
         sSQL = sSQL & " order by 1,2"
-        vOK = mExportClass.xExportZeroFile(sExportPath, eExportFileType.VATCoGroupIDX, pAvi)
+        vOK = mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportProject, pAvi)
         If Not vOK Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -751,7 +751,7 @@ err:
         sSQL = sSQL & "(SELECT case when count(*)=0 then 1 else 0 end FROM zwkmzl WHERE kmbh LIKE b.kmbh  + '%' and kmbh>b.kmbh) "
         sSQL = sSQL & "from zwkmzl b "
         sSQL = sSQL & "order by 1"
-        vOK = mExportClass.xExport_ToFile(sExportPath, eExportFileType.AccountNew, Me.mFormInfo.MyP8Client, sSQL, pAvi, False, Me.iMaxProjectCount, "")
+        vOK = mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount2, Me.mFormInfo.MyP8Client, sSQL, pAvi, False, Me.iMaxProjectCount, "")
 
         If Not vOK Then Exit Function
         If pAvi.xStoped Then Exit Function
@@ -780,7 +780,7 @@ err:
             sSQL = sSQL & " where b.kjnd= " & Me.CurYear
             sSQL = sSQL & " group by a.kmbh,a.kmfx,b.kjqj "
             sSQL = sSQL & " order by 2,1"
-            vOK = mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, Me.mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "")
+            vOK = mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "")
 
             If Not vOK Then Exit Function
             If pAvi.xStoped Then Exit Function
@@ -816,7 +816,7 @@ err:
             sSQL = sSQL & "where kjnd = '" & Me.CurYear
             sSQL = sSQL & "' and kjqj = " & Me.BegPeriod
             sSQL = sSQL & " order by 1 "
-            vOK = mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, Me.mFormInfo.MyP8Client, sSQL, pAvi, False, Me.iMaxProjectCount, "")
+            vOK = mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sSQL, pAvi, False, Me.iMaxProjectCount, "")
 
             If Not vOK Then Exit Function
             If pAvi.xStoped Then Exit Function
@@ -865,7 +865,7 @@ err:
         sSQL = sSQL & " and b.kjqj between " & Me.BegPeriod & " and " & Me.EndPeriod
         ' Sorted by date, period, voucher type name and voucher number.
         sSQL = sSQL & " order by 2,3,4,5 "
-        vOK = mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLVoucherNew, Me.mFormInfo.MyP8Client, sSQL, pAvi, False, Me.iMaxProjectCount, "")
+        vOK = mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, sSQL, pAvi, False, Me.iMaxProjectCount, "")
 
         If Not vOK Then Exit Function
         If pAvi.xStoped Then Exit Function

@@ -36,12 +36,12 @@ Public Class frmOLD2SQL
         MyBase.OnP8Start(Nothing)
 
         '输入信息定义
-        mFormInfo.eCollectType = eFuJian
-        mFormInfo.IntArrDataBaseType = {SQL}
-        mFormInfo.IntArrExportInfo = {ACCT_YEAR}
+        mFormInfo.eCollectType = DataBase
+        mFormInfo.IntArrDataBaseType = {eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = {iExportInfo_Fin}
 
         '数据库设置
-        mFormInfo.eDataBaseType = eDataBaseType.SQL2000
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType
 
         MyBase.OnP8Start(mFormInfo)
@@ -107,7 +107,7 @@ errHand:
         Dim dtAcct As DataTable
         If m_LoadType = frmP8Form.eLoadType.ACCT Then
             dtAcct = OnLoadAcct()
-        ElseIf m_LoadType = frmP8Form.eLoadType.ACCTLIST Then
+        ElseIf m_LoadType = frmP8Form.eLoadType.AcctMore Then
             dtAcct = OnLoadAcctMore()
         Else
             dtAcct = Nothing
@@ -231,7 +231,7 @@ errHand:
 
         ' Nothing is exported unless the base input check passes.
         If Not MyBase.OnCheckInput Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.zMoveZXZF, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim mProStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(mProStep.OnGetSetp, 0)
@@ -276,28 +276,28 @@ errHand:
 
         ' Steps run in a fixed order: periods, project types, projects, accounts, balances,
         ' vouchers. Each step runs only if its file type was selected.
-        If iExportInfo.Contains(ACCT_YEAR) Then
-            If CheckExportFile(eFilePeriod) Then
+        If iExportInfo.Contains(iExportInfo_Fin) Then
+            If CheckExportFile(iExportPeriod) Then
                 OnTranPeriod()
             End If
 
-            If CheckExportFile(eFileProjectSortFile) Then
+            If CheckExportFile(iExportProjectType) Then
                 OnTranProjectType()
             End If
 
-            If CheckExportFile(eFileProjectFile) Then
+            If CheckExportFile(iExportProject) Then
                 OnTranProject()
             End If
 
-            If CheckExportFile(eFileAccount) Then
+            If CheckExportFile(iExportAccount) Then
                 OnTranAccount()
             End If
 
-            If CheckExportFile(eFileGLBal) Then
+            If CheckExportFile(iExportGLBal) Then
                 OnTranGLBal()
             End If
 
-            If CheckExportFile(eFileVoucher) Then
+            If CheckExportFile(iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
 
@@ -322,7 +322,7 @@ errHand:
     Private Function OnTranPeriod() As Boolean
         OnTranPeriod = False
 
-        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.Year, 12, _
+        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, _
         0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         ' A stop request ends the step before its progress step is added.
         If pAvi.xStoped() Then Exit Function
@@ -344,7 +344,7 @@ errHand:
         OnTranProjectType = False
 
         ' The project category file is written with no data.
-        If Not mExportClass.xExportZeroFile(sExportPath, eFileProjectSortFile, pAvi) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, iExportProjectType, pAvi) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
 
@@ -361,7 +361,7 @@ errHand:
     Private Function OnTranProject() As Boolean
         OnTranProject = False
 
-        If Not mExportClass.xExportZeroFile(sExportPath, eFileProjectSortFile, pAvi) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, iExportProjectType, pAvi) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
 
@@ -397,7 +397,7 @@ errHand:
         strSQL += "WHERE group_id is not null "
         strSQL += "ORDER BY 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eFileAccountEx, _
+        If Not mExportClass.xExport_ToFile(sExportPath, iExportAccount2, _
         mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
@@ -441,7 +441,7 @@ errHand:
                 strSQL = String.Concat(strSQLArr)
             End If
 
-            If Not mExportClass.xExport_ToFile(sExportPath, eFileGLBal, _
+            If Not mExportClass.xExport_ToFile(sExportPath, iExportGLBal, _
             mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped() Then Exit Function
             pAvi.xAddStep()
@@ -455,7 +455,7 @@ errHand:
             ' later one.
             For iCurInt = BegPeriod To EndPeriod
                 '期间余额
-                If Not mExportClass.xExport_ToFile(sExportPath, eFileGLBal, mFormInfo.MyP8Client, strSQL, pAvi, (iCurInt > BegPeriod), 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, (iCurInt > BegPeriod), 1, "") Then Exit Function
                 If pAvi.xStoped() Then Exit Function
             Next
         End If
@@ -502,7 +502,7 @@ errHand:
         ' together.
         strSQL += "ORDER BY 3,4,5"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eFileVoucher, _
+        If Not mExportClass.xExport_ToFile(sExportPath, iExportGLVoucher, _
         mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
@@ -579,7 +579,7 @@ errHand:
 
         For iRow = 0 To vTable.Rows.Count - 1
 
-            iFieldValue = CType(xFormat(vTable.Rows(iRow).Item(1), iDataFormat.zIntValue, Nothing, 0), Integer)
+            iFieldValue = CType(xFormat(vTable.Rows(iRow).Item(1), iDataFormat.iInteger, Nothing, 0), Integer)
 
             ' Only databases where that count is positive become account sets.
             If iFieldValue > 0 Then
@@ -593,7 +593,7 @@ errHand:
                 vDatarow.Item("AcctName") = sDbName
                 vDatarow.Item("DbName") = sDbName
                 vDatarow.Item("sConn") = xGetConntionString(ConfigData, m_DataBaseType, _
-               xFormat(sDbName, iDataFormat.zNameCorrect, Nothing, 0), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+               xFormat(sDbName, iDataFormat.iString, Nothing, 0), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
                 vDataTable.Rows.Add(vDatarow)
             End If
         Next iRow

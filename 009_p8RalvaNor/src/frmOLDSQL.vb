@@ -11,7 +11,7 @@ Public Class frmOLDSQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQLServer
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private vItem As datatable
@@ -23,7 +23,7 @@ Public Class frmOLDSQL
     Private ztName As String = ""
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.SQL1
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {1}
         mFormInfo.IntArrDataBaseType = New Integer() {1}
         MyBase.OnP8Start(mFormInfo)
@@ -44,7 +44,7 @@ Public Class frmOLDSQL
         ' The product is detected by the display name of its uninstall registry entry. No
         ' directory is reported, so sPara stays empty.
         If uninstall <> "" Then
-            sPath = clsReg.RegGetValue(clsReg.eHKEY_Area.LOCAL_MACHINE, regPath + uninstall, "DisplayName", "")
+            sPath = clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, regPath + uninstall, "DisplayName", "")
             hashACCT.Add("sName", sPath)
             hashACCT.Add("sPara", sDir)
             arrProductInfo.Add(hashACCT)
@@ -246,9 +246,9 @@ Err1:
         m_DataBaseType = mFormInfo.eDataBaseType
         Me.TVItems.Nodes.Clear()
         Dim vAcct As DataTable = Nothing
-        If m_eLoadType = eLoadType.OnAcctSearch Then
+        If m_eLoadType = eLoadType.Acct Then
             vAcct = OnLoadAcct()
-        ElseIf m_eLoadType = eLoadType.OnAcctDirect Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             vAcct = OnLoadAcctMore()
         End If
         For iRow = 0 To vAcct.Rows.Count - 1
@@ -333,7 +333,7 @@ Err1:
             Exit Function
         End If
         '创建相应的文件
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Excel, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         pStep = New p8Form.clsProStep(Me)
 
@@ -365,28 +365,28 @@ Err1:
 
         ' None of the file exports run unless month information was requested. After that, each
         ' file runs only if its type is selected.
-        If iExportInfo.Contains(clsComm.eExportInfo.ExpMonthInfo) Then
-            If CheckExportFile(clsExportTran.eExportFileType.k_Zwdz) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
 
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.k_XMFLZD) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
 
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.k_XMZD) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
 
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.k_Kmzd) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 Call OnTranAccount()
 
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.k_Zwye) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 Call OnTranGLBal()
 
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.k_Ckv) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 Call OnTranGLVoucher()
 
             End If
@@ -409,7 +409,7 @@ Err1:
         ' iMaxProjectCount is reset only here, and the account, balance and voucher exports pass
         ' it on. The project steps must therefore keep their place ahead of them.
         iMaxProjectCount = 0
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.k_XMFLZD, mFormInfo.MyP8Client, sSql, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, _
                            pAvi, False) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
@@ -418,7 +418,7 @@ Err1:
     Private Function OnTranProject() As Boolean
         Dim sSql As String = ""
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.k_XMZD, mFormInfo.MyP8Client, sSql, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, _
                            pAvi, False) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
@@ -437,7 +437,7 @@ Err1:
         sSql = sSql & ",0" '是银行帐则为1
         sSql = sSql & " FROM " & BJ_Table("Kmzd")
         sSql = sSql & " Order By 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.k_Kmzd, mFormInfo.MyP8Client, sSql, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, _
                     pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
@@ -450,7 +450,7 @@ Err1:
         OnTranGLBal = False
         If clsFormExpand.OnIsZZGLBal(Me.mFormInfo) Then
             For i = BegPeriod To EndPeriod
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.k_Zwye, mFormInfo.MyP8Client, sSql, _
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, _
                     pAvi, i > BegPeriod) Then Exit Function
                 If pAvi.xStoped() Then Exit Function
             Next
@@ -473,7 +473,7 @@ Err1:
             sSql = sSql & " where b.yeMonth < '" & Format(BegPeriod, "00") & "'"
             sSql = sSql & " group by a.headCode, a.direction"
             sSql = sSql & " ORDER BY 1,2"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.k_Zwye, mFormInfo.MyP8Client, sSql, _
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, _
                     pAvi, False, iMaxProjectCount) Then Exit Function
             If pAvi.xStoped() Then Exit Function
             pAvi.xAddStep()
@@ -513,7 +513,7 @@ Err1:
         ' The sort goes by month, voucher type name and voucher number, then v_row (column 14),
         ' which keeps the lines of each voucher in order.
         sSql = sSql & " order by 3,4,5,14"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.k_Ckv, mFormInfo.MyP8Client, sSql, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, _
                     pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()

@@ -15,7 +15,7 @@ Public Class frmPSCWSQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.DB_SQLServer
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private m_sConn As String
@@ -31,10 +31,10 @@ Public Class frmPSCWSQL
         ' type, export info and database type are filled in.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.FromP8SoftWare
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
 
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.基础数据}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.DB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
 
         MyBase.OnP8Start(mFormInfo)
 
@@ -72,7 +72,7 @@ Herr:
 
         strSQL = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
 
-        dbdt = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.DB_SQLServer, mFormInfo.MyP8Client, "AAComIn", 0).Item(0)
+        dbdt = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "AAComIn", 0).Item(0)
 
         vdt = New DataTable
         vdt.TableName = "AcctData"
@@ -183,9 +183,9 @@ Herr:
 
         Dim vDT As DataTable = Nothing
 
-        If m_eLoadType = p8Form.frmP8Form.eLoadType.CompID_Km Then
+        If m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             vDT = OnLoadAcct()
-        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.CompID_Km_ZH Then
+        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             vDT = OnLoadAcctMore()
         End If
         Dim vitemc As System.Windows.Forms.TreeNode
@@ -293,7 +293,7 @@ Herr:
 
         ' The progress object must exist before GetNode, because every OnTran* step reports to
         ' pAvi and checks it for a stop request.
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.CHANGE01, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
 
         mFormInfo.TranPgr = pAvi
 
@@ -339,28 +339,28 @@ Herr:
 
         ' The exports run in a fixed order: periods, project types, projects, accounts, balances,
         ' vouchers. A step runs only when its file type was selected.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.基础数据) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Period) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
 
                 OnTranPeriod()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ProjectType) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Project) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Account) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLBal) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
 
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLVoucher) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
 
@@ -381,7 +381,7 @@ Herr:
 
 
         If mExportClass.xExport_ToFile(sExportPath _
-            , clsExportTran.eExportFileType.Period _
+            , clsExportTran.eExportFileType.iExportPeriod _
             , mFormInfo.MyP8Client _
             , strSQL, pAvi, False, 1, "") = False Then
             Exit Function
@@ -407,7 +407,7 @@ Herr:
         strSQL = " "
 
         If mExportClass.xExport_ToFile(sExportPath _
-            , clsExportTran.eExportFileType.ProjectType _
+            , clsExportTran.eExportFileType.iExportProjectType _
             , mFormInfo.MyP8Client _
             , strSQL _
             , pAvi _
@@ -429,7 +429,7 @@ Herr:
         strSQL = ""
 
         If mExportClass.xExport_ToFile(sExportPath _
-           , clsExportTran.eExportFileType.Project _
+           , clsExportTran.eExportFileType.iExportProject _
            , mFormInfo.MyP8Client _
            , strSQL, pAvi, False, 1, "") = False Then
             Exit Function
@@ -461,7 +461,7 @@ Herr:
 
 
         If mExportClass.xExport_ToFile(sExportPath _
-                      , clsExportTran.eExportFileType.Account _
+                      , clsExportTran.eExportFileType.iExportAccount2 _
                       , mFormInfo.MyP8Client _
                       , strSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
@@ -505,7 +505,7 @@ Herr:
                 strSQL = strSQL + " order by 1 "
 
                 If mExportClass.xExport_ToFile(sExportPath _
-                              , clsExportTran.eExportFileType.GLBal _
+                              , clsExportTran.eExportFileType.iExportGLBal _
                               , mFormInfo.MyP8Client _
                               , strSQL, pAvi, iPeriod > BegPeriod, 1, "") = False Then
                     Exit Function
@@ -537,7 +537,7 @@ Herr:
             strSQL = strSQL + " order by 1 "
 
             If mExportClass.xExport_ToFile(sExportPath _
-                          , clsExportTran.eExportFileType.GLBal _
+                          , clsExportTran.eExportFileType.iExportGLBal _
                           , mFormInfo.MyP8Client _
                           , strSQL, pAvi, False, iMaxProjectCount, "") = False Then
                 Exit Function
@@ -588,7 +588,7 @@ Herr:
         strSQL = strSQL & " and  RIGHT(gl.AbsID,2) between '" & BegPeriod.ToString("00") & "' and '" & EndPeriod.ToString("00") & "'"
 
         If mExportClass.xExport_ToFile(sExportPath _
-                                  , clsExportTran.eExportFileType.GLVoucher _
+                                  , clsExportTran.eExportFileType.iExportGLVoucher _
                                   , mFormInfo.MyP8Client _
                                   , strSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function

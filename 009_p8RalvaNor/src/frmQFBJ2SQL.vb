@@ -34,11 +34,11 @@ Public Class frmQFBJ2SQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         ' The base start runs first with Nothing, then again with the filled mFormInfo.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.千方百剂财务软件 '定义用到哪些表
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.SqlServer}
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.基础资料}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase '定义用到哪些表
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Inv}
         ''定义数据库类型
-        mFormInfo.eDataBaseType = eDataBaseType.SqlServer
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer
         ' m_DataBaseType mirrors this setting. It stamps the DBType of account rows and selects
         ' the client type in fn_Execute.
         m_DataBaseType = mFormInfo.eDataBaseType
@@ -69,7 +69,7 @@ ErrHandler:
         dtZt = Nothing
         OnLoadAcct = dtAcct
         strConn = CommLib.DBExpand.xGetConntionString(ConfigData, Me.mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
-        dtAcct = CommLib.DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.SqlServer, mFormInfo.MyP8Client, "ztdb")(0)
+        dtAcct = CommLib.DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "ztdb")(0)
         If dtAcct Is Nothing Or dtAcct.Rows.Count = 0 Then
             MsgBox("无千方百剂财务软件帐套信息!", MsgBoxStyle.Information)
             Return OnLoadAcct
@@ -256,9 +256,9 @@ ErrHandler:
 
         Dim dt As System.Data.DataTable = Nothing
 
-        If m_eLoadType = p8Form.frmP8Form.eLoadType.加载单帐套 Then
+        If m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             dt = OnLoadAcct()
-        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.加载所有帐套 Then
+        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             dt = OnLoadAcctMore()
         End If
         If Not dt Is Nothing Then
@@ -339,7 +339,7 @@ ErrHandler:
     End Function
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput() Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.TaskForm, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim aPro As New clsProStep(Me)
@@ -375,18 +375,18 @@ ErrHandler:
         ' The fifth argument is the month count: periods 3 to 5 give 5 - 3 + 1 = 3.
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) Then Return OnMyTranProc
         pAvi.xAddStep()
-        If iExportInfo.Contains(clsComm.eExportInfo.基础资料) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
             ' Return values are not checked here. Each later step still runs and reads
             ' pAvi.xStoped on its own.
-            If CheckExportFile(clsExportTran.eExportFileType.COA_币种) Then OnTranICCate()
-            If CheckExportFile(clsExportTran.eExportFileType.TypeID_类别) Then OnTranICType()
-            If CheckExportFile(clsExportTran.eExportFileType.商品) Then OnTranICItem()
-            If CheckExportFile(clsExportTran.eExportFileType.仓库) Then OnTranICStock()
-            If CheckExportFile(clsExportTran.eExportFileType.交易类型) Then OnTranICBussType()
-            If CheckExportFile(clsExportTran.eExportFileType.期初库存) Then OnTranICBal()
-            If CheckExportFile(clsExportTran.eExportFileType.出入库单据) Then OnTranICList()
-            If CheckExportFile(clsExportTran.eExportFileType.采购收货单) Then OnTranIC_Buy()
-            If CheckExportFile(clsExportTran.eExportFileType.销售发货单) Then OnTranIC_Sale()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then OnTranICCate()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) Then OnTranICType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) Then OnTranICItem()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) Then OnTranICStock()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) Then OnTranICBussType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) Then OnTranICBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) Then OnTranICList()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) Then OnTranIC_Buy()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) Then OnTranIC_Sale()
 
 
         End If
@@ -403,7 +403,7 @@ ErrHandler:
         Dim bolResult As Boolean = False
         ' Only rows with leveal = 1 and not deleted feed this file.
         sSQL = "SELECT typeId,FullName From ptype Where (leveal = 1) And (deleted = 0)"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.COA_币种, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICCate, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
         ' A stop request exits before xAddStep, so the step is not counted and the function
         ' returns False.
         If pAvi.xStoped Then Exit Function
@@ -417,7 +417,7 @@ ErrHandler:
 
         sSQL = " "
         ' An empty file is written for this type, and no query is run.
-        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.TypeID_类别, pAvi) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportICType, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -444,7 +444,7 @@ ErrHandler:
         ' because a comparison with null is never true.
         sSQL = sSQL & " where ParId <>'root' and deleted=0"
         sSQL = sSQL & " Order by typeId"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.商品, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICItem, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bolResult = True
@@ -458,7 +458,7 @@ ErrHandler:
         sSQL = sSQL & " FROM Stock"
         sSQL = sSQL & " where ParId <>'root' and deleted=0"
         sSQL = sSQL & " Order by typeId "
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.仓库, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICStock, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bolResult = True
@@ -472,7 +472,7 @@ ErrHandler:
         ' 2. A new type needs adding to one of these lists, or it falls to 2.
         sSQL = sSQL & " case when (BillType=34 or BillType=45 or BillType=91) then 0 "
         sSQL = sSQL & " when(BillType=6 or BillType=151 or BillType=11 or BillType=92) then 1 else 2 end  FROM BillType Order by BillType "
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.交易类型, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBussType, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bolResult = True
@@ -483,7 +483,7 @@ ErrHandler:
         Dim bolResult As Boolean = False
         sSQL = ""
         ' An empty file is written for opening stock, and no query is run.
-        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.期初库存, pAvi) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportICBal, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bolResult = True
@@ -546,7 +546,7 @@ ErrHandler:
         ' changes this sort.
         sSQL = sSQL & " order by  2,3,4"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.出入库单据, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICList, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bolResult = True
@@ -595,7 +595,7 @@ ErrHandler:
         ' Here positions 2, 3 and 4 are BillDate, billName and BillCode.
         sSQL = sSQL & " order by  2,3,4"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.采购收货单, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Buy, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bolResult = True
@@ -640,7 +640,7 @@ ErrHandler:
 
         sSQL = sSQL & " order by  2,3,4"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.销售发货单, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Sale, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         bolResult = True
@@ -663,7 +663,7 @@ ErrHandler:
         Dim strTB As String
         ' Only Access gets the database name as a prefix. OnP8Start sets SQL Server, so names pass
         ' through unchanged here.
-        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Access Then
+        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             strTB = mDBName & "." & sTableName
         Else
             strTB = sTableName

@@ -54,10 +54,10 @@ Public Class frmQFBJSQL
 
         '设置窗体属性信息
         With mFormInfo
-            .eCollectType = clsComm.eCollectType.eSql
+            .eCollectType = clsComm.eCollectType.DataBase
             .IntArrDataBaseType = New Integer(0) {1} 'MS SQLServer
             .IntArrExportInfo = New Integer(0) {2} '仅导出电子采集
-            .eDataBaseType = DBExpand.eDataBaseType.MsSql
+            .eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         End With
         m_DataBaseType = mFormInfo.eDataBaseType
 
@@ -131,16 +131,16 @@ L0:
         Dim i As Integer
         For i = 0 To td.Rows.Count - 1
             ' Rows with a blank ztid are skipped.
-            If xFormat(td.Rows(i).Item(0), iDataFormat.sTringType) <> "" Then
+            If xFormat(td.Rows(i).Item(0), iDataFormat.iString) <> "" Then
 
                 Dim row As DataRow
                 row = tbl.NewRow()
-                row("ZtBh") = xFormat(td.Rows(i).Item(0), iDataFormat.sTringType)
-                row("ZtName") = xFormat(td.Rows(i).Item(2), iDataFormat.sTringType)
-                row("Database") = xFormat(td.Rows(i).Item(3), iDataFormat.sTringType)
+                row("ZtBh") = xFormat(td.Rows(i).Item(0), iDataFormat.iString)
+                row("ZtName") = xFormat(td.Rows(i).Item(2), iDataFormat.iString)
+                row("Database") = xFormat(td.Rows(i).Item(3), iDataFormat.iString)
                 row("ServerName") = Me.cobServer.Text
                 row("DBType") = Me.m_DataBaseType
-                row("DispName") = xFormat(td.Rows(i).Item(1), iDataFormat.sTringType)
+                row("DispName") = xFormat(td.Rows(i).Item(1), iDataFormat.iString)
                 tbl.Rows.Add(row)
 
 
@@ -192,11 +192,11 @@ L0:
             ' named BuyBill, so only matching databases come back. Quotes are doubled inside the
             ' literal, and "]" is doubled inside the bracketed name, so unusual names still form
             ' valid SQL.
-            sCmd += " select '" & Replace(xFormat(td2.Rows(i).Item(0), iDataFormat.sTringType), "'", "''") & "' n1"
-            sCmd += ",'" & Replace(xFormat(td2.Rows(i).Item(0), iDataFormat.sTringType), "'", "''") & "' n2"
-            sCmd += ",'" & Replace(xFormat(td2.Rows(i).Item(0), iDataFormat.sTringType), "'", "''") & "' n3"
-            sCmd += ",'" & Replace(xFormat(td2.Rows(i).Item(0), iDataFormat.sTringType), "'", "''") & "' n4"
-            sCmd += " from [" & Replace(xFormat(td2.Rows(i).Item(0), iDataFormat.sTringType), "]", "]]") & "].dbo.sysobjects "
+            sCmd += " select '" & Replace(xFormat(td2.Rows(i).Item(0), iDataFormat.iString), "'", "''") & "' n1"
+            sCmd += ",'" & Replace(xFormat(td2.Rows(i).Item(0), iDataFormat.iString), "'", "''") & "' n2"
+            sCmd += ",'" & Replace(xFormat(td2.Rows(i).Item(0), iDataFormat.iString), "'", "''") & "' n3"
+            sCmd += ",'" & Replace(xFormat(td2.Rows(i).Item(0), iDataFormat.iString), "'", "''") & "' n4"
+            sCmd += " from [" & Replace(xFormat(td2.Rows(i).Item(0), iDataFormat.iString), "]", "]]") & "].dbo.sysobjects "
             sCmd += " where name ='BuyBill' and type ='U'"
 
         Next
@@ -228,19 +228,19 @@ L0:
         End If
 
         For i = 0 To td.Rows.Count - 1
-            If xFormat(td.Rows(i).Item(0), iDataFormat.sTringType) <> "" Then
+            If xFormat(td.Rows(i).Item(0), iDataFormat.iString) <> "" Then
                 Dim row As DataRow
                 row = tbl.NewRow()
                 ' ZtBh comes from the row position in td, so the first row becomes "001". A row
                 ' skipped for a blank name still uses up its number and leaves a gap.
                 row("ZtBh") = Format(i + 1, "000")
-                row("ZtName") = xFormat(td.Rows(i).Item(0), iDataFormat.sTringType)
-                row("Database") = xFormat(td.Rows(i).Item(0), iDataFormat.sTringType)
+                row("ZtName") = xFormat(td.Rows(i).Item(0), iDataFormat.iString)
+                row("Database") = xFormat(td.Rows(i).Item(0), iDataFormat.iString)
                 row("ServerName") = Me.cobServer.Text
                 row("DBType") = Me.m_DataBaseType
                 ' DispName is "number|database". iniTranPar splits on "|" and keeps only the
                 ' second segment as the company name.
-                row("DispName") = Format(i + 1, "000") & "|" & xFormat(td.Rows(i).Item(0), iDataFormat.sTringType)
+                row("DispName") = Format(i + 1, "000") & "|" & xFormat(td.Rows(i).Item(0), iDataFormat.iString)
                 tbl.Rows.Add(row)
 
 
@@ -304,10 +304,10 @@ L0:
         Dim tb As DataTable = Nothing
         ' Load types other than eStand and eMoreMer leave tb as Nothing, which leaves the tree
         ' empty.
-        If Me.m_eLoadType = p8Form.frmP8Form.eLoadType.eStand Then
+        If Me.m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             tb = OnLoadAcct()
         Else
-            If Me.m_eLoadType = p8Form.frmP8Form.eLoadType.eMoreMer Then
+            If Me.m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
                 tb = OnLoadAcctMore()
             End If
 
@@ -423,7 +423,7 @@ L0:
         End If
         '------------------------------------------------------
 
-        Me.pAvi = New clsProgress(clsProgress.iProgressBarType.eLoadProgress, Me)
+        Me.pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = Me.pAvi
         '设置共享对象
         Dim pExp As New p8Form.clsProStep(Me)
@@ -474,32 +474,32 @@ L0:
         End If
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(eExportInfo.eICData) Then
-            If CheckExportFile(eExportFileType.eIC_Cate) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Inv) Then
+            If CheckExportFile(eExportFileType.iExportICCate) Then
                 OnTranICCate()
             End If
-            If CheckExportFile(eExportFileType.eIC_Type) Then
+            If CheckExportFile(eExportFileType.iExportICType) Then
                 OnTranICType()
             End If
-            If CheckExportFile(eExportFileType.eIC_Item) Then
+            If CheckExportFile(eExportFileType.iExportICItem) Then
                 OnTranICItem()
             End If
-            If CheckExportFile(eExportFileType.eIC_Stock) Then
+            If CheckExportFile(eExportFileType.iExportICStock) Then
                 OnTranICStock()
             End If
-            If CheckExportFile(eExportFileType.eIC_BussType) Then
+            If CheckExportFile(eExportFileType.iExportICBussType) Then
                 OnTranICBussType()
             End If
-            If CheckExportFile(eExportFileType.eIC_BAL) Then
+            If CheckExportFile(eExportFileType.iExportICBal) Then
                 OnTranICBal()
             End If
-            If CheckExportFile(eExportFileType.eIC_List) Then
+            If CheckExportFile(eExportFileType.iExportICList) Then
                 OnTranICList()
             End If
-            If CheckExportFile(eExportFileType.eIC_Buy) Then
+            If CheckExportFile(eExportFileType.iExportIC_Buy) Then
                 OnTranIC_Buy()
             End If
-            If CheckExportFile(eExportFileType.eIC_Sale) Then
+            If CheckExportFile(eExportFileType.iExportIC_Sale) Then
                 OnTranIC_Sale()
             End If
         End If
@@ -522,7 +522,7 @@ L0:
         ' Only undeleted top-level categories (leveal = 1) are exported.
         sql = "SELECT typeId,FullName From ptype Where (leveal = 1) And (deleted = 0)"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eIC_Cate, mFormInfo.MyP8Client, sql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICCate, mFormInfo.MyP8Client, sql, pAvi) Then
             Exit Function
         End If
         ' After a stop request the step is not counted and the function returns False.
@@ -543,7 +543,7 @@ L0:
         sql = " "
 
         ' This file is written without any query; the sql text is never passed on.
-        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.eIC_Type, pAvi) Then
+        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportICType, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -577,7 +577,7 @@ L0:
             " where ParId <>'root' and deleted=0" & _
             " Order by typeId"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eIC_Item, mFormInfo.MyP8Client, sql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICItem, mFormInfo.MyP8Client, sql, pAvi) Then
             Exit Function
         End If
 
@@ -603,7 +603,7 @@ L0:
               " where ParId <>'root' and deleted=0" & _
               " Order by typeId "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eIC_Stock, mFormInfo.MyP8Client, sql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICStock, mFormInfo.MyP8Client, sql, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -627,7 +627,7 @@ L0:
        " case when (BillType=34 or BillType=45 or BillType=91) then 0 " & _
        " when(BillType=6 or BillType=151 or BillType=11 or BillType=92) then 1 else 2 end  FROM BillType Order by BillType "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eIC_BussType, mFormInfo.MyP8Client, sql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICBussType, mFormInfo.MyP8Client, sql, pAvi) Then
             Exit Function
         End If
 
@@ -647,7 +647,7 @@ L0:
         sql = ""
 
         ' The balance file is also written without a query.
-        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.eIC_BAL, pAvi) Then
+        If Not mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportICBal, pAvi) Then
             Exit Function
         End If
 
@@ -814,7 +814,7 @@ L0:
         ' still follows 2023-9-30, which a text sort would reverse.
         sql += " order by billdate,billcode,billtype"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eIC_List, mFormInfo.MyP8Client, sql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICList, mFormInfo.MyP8Client, sql, pAvi) Then
             Exit Function
         End If
 
@@ -864,7 +864,7 @@ L0:
              " where  RedWord = 0 and (month(h.BillDate)  BETWEEN " & Format(BegPeriod, "00") & " AND " & Format(EndPeriod, "00") & ") and  year(h.BillDate)=" & CurYear
         sql += " order by billdate,billcode,billtype"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eIC_Buy, mFormInfo.MyP8Client, sql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportIC_Buy, mFormInfo.MyP8Client, sql, pAvi) Then
             Exit Function
         End If
 
@@ -914,7 +914,7 @@ L0:
              " where  RedWord = 0 and (month(h.BillDate)  BETWEEN " & Format(BegPeriod, "00") & " AND " & Format(EndPeriod, "00") & ") and  year(h.BillDate)=" & CurYear
         sql += " order by billdate,billcode,billtype"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.eIC_Sale, mFormInfo.MyP8Client, sql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportIC_Sale, mFormInfo.MyP8Client, sql, pAvi) Then
             Exit Function
         End If
 
@@ -928,7 +928,7 @@ L0:
     End Function
 
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
-        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.Sybase Then
+        If mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Sybase Then
             ' Under Sybase the table is prefixed with the database name. For example, "ptype"
             ' becomes "dbname.ptype" on Sybase and stays "ptype" otherwise.
             fn_TBName = mDBName & "." & sTableName

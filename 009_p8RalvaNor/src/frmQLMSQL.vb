@@ -18,7 +18,7 @@ Public Class frmQLMSQL
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.Eight_QLM
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim vItem As DataTable
@@ -32,9 +32,9 @@ Public Class frmQLMSQL
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.Six_Qlm
-        mFormInfo.IntArrExportInfo = New Integer() {CInt(CommLib.clsComm.eExportInfo.Account)}
-        mFormInfo.IntArrDataBaseType = New Integer() {CInt(DBExpand.eDataBaseType.Eight_QLM)}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {CInt(CommLib.clsComm.eExportInfo.iExportInfo_Fin)}
+        mFormInfo.IntArrDataBaseType = New Integer() {CInt(DBExpand.eDataBaseType.eDB_SQLServer)}
 
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -253,9 +253,9 @@ L1:
         m_DataBaseType = mFormInfo.eDataBaseType
         TVItems.Nodes.Clear()
         Dim vAcctData As DataTable = Nothing
-        If m_eLoadType = frmP8Form.eLoadType.SingleAcct Then
+        If m_eLoadType = frmP8Form.eLoadType.Acct Then
             vAcctData = OnLoadAcct()
-        ElseIf m_eLoadType = frmP8Form.eLoadType.MulitiAcct Then
+        ElseIf m_eLoadType = frmP8Form.eLoadType.AcctMore Then
             vAcctData = OnLoadAcctMore()
         End If
         For i As Integer = 0 To vAcctData.Rows.Count - 1
@@ -329,7 +329,7 @@ L1:
     Public Overrides Function OnTranProc() As Boolean
         ' Nothing is exported when the input check fails.
         If Not OnCheckInput() Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.FreeBar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim mProStep As New clsProStep(Me)
         pAvi.xSetProgressStep(mProStep.OnGetSetp, 0)
@@ -362,23 +362,23 @@ L1:
         ' Every step needs the Account export. The steps run in a fixed order: periods, item
         ' types, items, accounts, balances, vouchers. Each one runs only if its file type is
         ' ticked.
-        If iExportInfo.Contains(eExportInfo.Account) Then
-            If CheckExportFile(eExportFileType.PERIOD) Then '期间
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then '期间
                 OnTranPeriod()
             End If
-            If CheckExportFile(eExportFileType.ITEMTYPE) Then '核算项目类别 
+            If CheckExportFile(eExportFileType.iExportProjectType) Then '核算项目类别 
                 OnTranProjectType()
             End If
-            If CheckExportFile(eExportFileType.ITEM) Then '核算项目
+            If CheckExportFile(eExportFileType.iExportProject) Then '核算项目
                 OnTranProject()
             End If
-            If CheckExportFile(eExportFileType.Account) Then '科目信息
+            If CheckExportFile(eExportFileType.iExportAccount) Then '科目信息
                 OnTranAccount()
             End If
-            If CheckExportFile(eExportFileType.VoucherBal) Then '科目余额
+            If CheckExportFile(eExportFileType.iExportGLBal) Then '科目余额
                 OnTranGLBal()
             End If
-            If CheckExportFile(eExportFileType.Voucher) Then '凭证   
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then '凭证   
                 OnTranGLVoucher()
             End If
         End If
@@ -396,7 +396,7 @@ L1:
         OnTranPeriod = False
 
         ' Always writes 12 monthly periods for CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         ' A stop from the progress bar ends the step with False and skips the step count.
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -412,7 +412,7 @@ L1:
         iMaxProjectCount = 0
         sSql = " "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ITEMTYPE, mFormInfo.MyP8Client, sSql, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -424,7 +424,7 @@ L1:
         OnTranProject = False
         sSql = ""
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ITEM, mFormInfo.MyP8Client, sSql, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -448,7 +448,7 @@ L1:
         sSql = sSql & "  from acc b left join (select distinct len(a_no) as c,a_b from acc) C on b.a_b-1=c.a_b"
         sSql = sSql & "  where len(a_no)<>1  order by 1 "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Account, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -464,7 +464,7 @@ L1:
             For i = BegPeriod To EndPeriod
                 sSql = " "
                 ' The flag is False only for the first period and True for each later one.
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.VoucherBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod)) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod)) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -476,7 +476,7 @@ L1:
             sSql = sSql & "and convert(int,right(a_yymm,2))=" & CStr(BegPeriod)
             sSql = sSql & " order by 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.VoucherBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -497,7 +497,7 @@ L1:
         ' Sorted by month, then t_class, then t_no, so all lines of one voucher stay together.
         sSql = sSql & " order by 3,4,5"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Voucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 

@@ -37,12 +37,12 @@ Public Class frmQMXSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         ' The base is called once empty, then again with the filled form settings.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.启明星
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SQL2000}
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.余额 _
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin _
                                                      }
 
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQL2000
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
 
         ' Kept so each account row can be tagged with its database type.
         m_DataBaseType = mFormInfo.eDataBaseType
@@ -110,17 +110,17 @@ ProcError:
             End If
             For j = 0 To vData.Rows.Count - 1
                 ' Rows with an empty database name are skipped.
-                If CommLib.clsComm.xFormat(vData.Rows(j)(0), CommLib.clsComm.iDataFormat.cString, Nothing, 0) <> "" Then
+                If CommLib.clsComm.xFormat(vData.Rows(j)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                     dr = dt.NewRow()
-                    dr("ZtBh") = CommLib.clsComm.xFormat(vData.Rows(j)(1), CommLib.clsComm.iDataFormat.cString, Nothing, 0)
-                    dr("ZtName") = CommLib.clsComm.xFormat(vData.Rows(j)(2), CommLib.clsComm.iDataFormat.cString, Nothing, 0)
-                    dr("Database") = CommLib.clsComm.xFormat(vData.Rows(j)(0), CommLib.clsComm.iDataFormat.cString, Nothing, 0)
+                    dr("ZtBh") = CommLib.clsComm.xFormat(vData.Rows(j)(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                    dr("ZtName") = CommLib.clsComm.xFormat(vData.Rows(j)(2), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                    dr("Database") = CommLib.clsComm.xFormat(vData.Rows(j)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                     dr("ServerName") = cobServer.Text
                     dr("DBType") = m_DataBaseType
                     ' DispName is "number|name". OnLoadTree shows column 5 and iniTranPar takes
                     ' the text after "|" as the company name, so column order and the separator
                     ' must stay.
-                    dr("DispName") = CommLib.clsComm.xFormat(vData.Rows(j)(1), CommLib.clsComm.iDataFormat.cString, Nothing, 0) & "|" & CommLib.clsComm.xFormat(vData.Rows(j)(2), CommLib.clsComm.iDataFormat.cString, Nothing, 0)
+                    dr("DispName") = CommLib.clsComm.xFormat(vData.Rows(j)(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "|" & CommLib.clsComm.xFormat(vData.Rows(j)(2), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                     dt.Rows.Add(dr)
                 End If
             Next
@@ -177,9 +177,9 @@ ProcError:
             End If
             ' A database yields a row only if it has a user table named KJSNUA. LIKE with no
             ' wildcard acts as equality.
-            sCommand &= " select '" & Replace(CommLib.clsComm.xFormat(AllDBDT.Rows(j)(0), CommLib.clsComm.iDataFormat.cString, Nothing, 0), "'", "''") & "' n1"
-            sCommand &= ",'" & Replace(CommLib.clsComm.xFormat(AllDBDT.Rows(j)(0), CommLib.clsComm.iDataFormat.cString, Nothing, 0), "'", "''") & "' n2"
-            sCommand &= " from [" & Replace(CommLib.clsComm.xFormat(AllDBDT.Rows(j)(0), CommLib.clsComm.iDataFormat.cString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
+            sCommand &= " select '" & Replace(CommLib.clsComm.xFormat(AllDBDT.Rows(j)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n1"
+            sCommand &= ",'" & Replace(CommLib.clsComm.xFormat(AllDBDT.Rows(j)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n2"
+            sCommand &= " from [" & Replace(CommLib.clsComm.xFormat(AllDBDT.Rows(j)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
             sCommand += " where upper(name) like 'KJSNUA' and type ='U'"
 
         Next
@@ -209,16 +209,16 @@ ProcError:
             Return rData
         End If
         For j = 0 To AcctDT.Rows.Count - 1
-            If CommLib.clsComm.xFormat(AcctDT.Rows(j)(0), CommLib.clsComm.iDataFormat.cString, Nothing, 0) <> "" Then
+            If CommLib.clsComm.xFormat(AcctDT.Rows(j)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 dr = dt.NewRow()
                 ' Numbers follow position in AcctDT, so j=0 gives "001", and a skipped row leaves
                 ' a gap.
                 dr("ZtBh") = Format(j + 1, "000")
-                dr("ZtName") = CommLib.clsComm.xFormat(AcctDT.Rows(j)(0), CommLib.clsComm.iDataFormat.cString, Nothing, 0)
-                dr("Database") = CommLib.clsComm.xFormat(AcctDT.Rows(j)(0), CommLib.clsComm.iDataFormat.cString, Nothing, 0)
+                dr("ZtName") = CommLib.clsComm.xFormat(AcctDT.Rows(j)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                dr("Database") = CommLib.clsComm.xFormat(AcctDT.Rows(j)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 dr("ServerName") = cobServer.Text
                 dr("DBType") = m_DataBaseType
-                dr("DispName") = Format(j + 1, "000") & "|" & CommLib.clsComm.xFormat(AcctDT.Rows(j)(0), CommLib.clsComm.iDataFormat.cString, Nothing, 0)
+                dr("DispName") = Format(j + 1, "000") & "|" & CommLib.clsComm.xFormat(AcctDT.Rows(j)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 dt.Rows.Add(dr)
             End If
         Next
@@ -299,9 +299,9 @@ ProcError:
         MyBase.OnLoadTree(Nothing)
 
         Dim dt As DataTable = Nothing
-        If m_eLoadType = eLoadType.OnlyGz Then
+        If m_eLoadType = eLoadType.Acct Then
             dt = OnLoadAcct()
-        ElseIf m_eLoadType = eLoadType.More Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             dt = OnLoadAcctMore()
         End If
         ' Loaders return Nothing on error or when no account set is found, leaving the tree empty.
@@ -383,7 +383,7 @@ ProcError:
         If Not OnCheckInput() Then Exit Function
         ' Input is checked before the progress bar is created, so an invalid entry exits with no
         ' progress shown.
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.cExportType, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim pStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(pStep.OnGetSetp(), 0)
@@ -409,26 +409,26 @@ ProcError:
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0L, 0L, "", "") Then Exit Function
         pAvi.xAddStep()
         '查询取数
-        If iExportInfo.Contains(clsComm.eExportInfo.余额) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             ' OnTranProjectType resets iMaxProjectCount to 0, and the account, balance and voucher
             ' exports read it. If it is not selected, they get whatever value is left from an
             ' earlier run.
-            If CheckExportFile(clsExportTran.eExportFileType.coPeriodFileType) Then '0.期间定义
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then '0.期间定义
                 OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.coProjectTypeFileType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.coProjectFileType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.coAccountFileType) Then '4.科目 
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then '4.科目 
                 OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.coGLBalFileType) Then '5.余额
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then '5.余额
                 OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.coGLVoucherFileType) Then '6.凭证
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then '6.凭证
                 OnTranGLVoucher()
             End If
 
@@ -445,7 +445,7 @@ ProcError:
 
 
         ' The period file always describes 12 periods of the annual type for CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.年度, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then GoTo Line999
         pAvi.xAddStep()
         bOK = True
@@ -461,7 +461,7 @@ Line999:
 
         iMaxProjectCount = 0
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.coProjectTypeFileType, mFormInfo.MyP8Client, sSqlcmd, pAvi, False, 1L, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSqlcmd, pAvi, False, 1L, "") Then Exit Function
         If pAvi.xStoped Then GoTo Line999
         pAvi.xAddStep()
         bOK = True
@@ -479,7 +479,7 @@ Line999:
         '-----ProjectDescr 2-项目名称
         '-----TypeNo 3-项目分类
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.coProjectFileType, mFormInfo.MyP8Client, sSqlcmd, pAvi, False, 1L, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSqlcmd, pAvi, False, 1L, "") Then Exit Function
         If pAvi.xStoped Then GoTo Line999
         pAvi.xAddStep()
         bOK = True
@@ -529,7 +529,7 @@ Line999:
         sSqlcmd += " Order By 1"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.coAccountFileType, mFormInfo.MyP8Client, sSqlcmd, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSqlcmd, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then GoTo Line999
         pAvi.xAddStep()
         bOK = True
@@ -597,7 +597,7 @@ Line999:
 
                 ' Only the first period writes the balance file fresh (i > BegPeriod is False);
                 ' every later period appends to it.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.coGLBalFileType, mFormInfo.MyP8Client, sSqlcmd, pAvi, i > BegPeriod, 1L, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSqlcmd, pAvi, i > BegPeriod, 1L, "") Then Exit Function
                 If pAvi.xStoped Then GoTo Line999
             Next
 
@@ -611,7 +611,7 @@ Line999:
             sSqlcmd += " WHERE A.NFA001=B.NBA001 AND  A.NFA003=00 AND A.NFA002=" + CStr(CurYear)
             sSqlcmd += " ORDER  BY 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.coGLBalFileType, mFormInfo.MyP8Client, sSqlcmd, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSqlcmd, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then GoTo Line999
 
         End If
@@ -653,7 +653,7 @@ Line999:
         ' Sorted by month, NUA002 and NDB002, so vouchers come out in period order.
         sSqlcmd += " WHERE A.NUA001=B.NDB001 AND B.NDB002=C.NDA002 AND B.NDB001=C.NDA001 AND YEAR(C.NDA003)=" + CStr(CurYear) + "    ORDER BY 3,4,5  "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.coGLVoucherFileType, mFormInfo.MyP8Client, sSqlcmd, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSqlcmd, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then GoTo Line999
         pAvi.xAddStep()
         bOK = True

@@ -25,10 +25,10 @@ Public Class frmQY3eSQL
         ' Called first with Nothing, then again once mFormInfo has been filled in.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.QY3eSQL
-        mFormInfo.IntArrDataBaseType = (New Integer() {CommLib.DBExpand.eDataBaseType.SQL})
-        mFormInfo.IntArrExportInfo = (New Integer() {CommLib.clsComm.eExportInfo.Finance})
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQL
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = (New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer})
+        mFormInfo.IntArrExportInfo = (New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin})
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         '默认数据库类型
         m_DataBaseType = mFormInfo.eDataBaseType
 
@@ -100,19 +100,19 @@ Err:
             Dim rowDB As DataRow
             For i As Integer = 0 To dt.Rows.Count - 1
                 ' Rows with an empty database name are skipped.
-                If CommLib.clsComm.xFormat(dt.Rows(i).Item(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0) <> "" Then
+                If CommLib.clsComm.xFormat(dt.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
 
                     rowDB = PAcct.NewRow
-                    rowDB.Item("ZtBh") = CommLib.clsComm.xFormat(dt.Rows(i).Item(1), CommLib.clsComm.iDataFormat.Text, Nothing, 0)
-                    rowDB.Item("ZtName") = CommLib.clsComm.xFormat(dt.Rows(i).Item(2), CommLib.clsComm.iDataFormat.Text, Nothing, 0)
-                    rowDB.Item("Database") = CommLib.clsComm.xFormat(dt.Rows(i).Item(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0)
+                    rowDB.Item("ZtBh") = CommLib.clsComm.xFormat(dt.Rows(i).Item(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                    rowDB.Item("ZtName") = CommLib.clsComm.xFormat(dt.Rows(i).Item(2), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                    rowDB.Item("Database") = CommLib.clsComm.xFormat(dt.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                     rowDB.Item("ServerName") = cobServer.Text
                     rowDB.Item("DBType") = m_DataBaseType
                     ' DispName is code and name joined by a bar, e.g. "001|Demo". iniTranPar takes
                     ' the part after the first bar as the company name, so a name that itself
                     ' contains a bar is cut at that bar.
-                    rowDB.Item("DispName") = CommLib.clsComm.xFormat(dt.Rows(i).Item(1), CommLib.clsComm.iDataFormat.Text, Nothing, 0) & "|" & CommLib.clsComm.xFormat(dt.Rows(i).Item(2), CommLib.clsComm.iDataFormat.Text, Nothing, 0)
-                    rowDB.Item("CustName") = CommLib.clsComm.xFormat(dt.Rows(i).Item(3), CommLib.clsComm.iDataFormat.Text, Nothing, 0)
+                    rowDB.Item("DispName") = CommLib.clsComm.xFormat(dt.Rows(i).Item(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "|" & CommLib.clsComm.xFormat(dt.Rows(i).Item(2), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                    rowDB.Item("CustName") = CommLib.clsComm.xFormat(dt.Rows(i).Item(3), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                     PAcct.Rows.Add(rowDB)
                 End If
             Next
@@ -157,9 +157,9 @@ Err:
             If SQL <> "" Then
                 SQL += vbCrLf + "union all" + vbCrLf
             End If
-            SQL = SQL & " select '" & CommLib.clsComm.xFormat(CurDb.Rows(i).Item(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0) & "' n1"
-            SQL = SQL & ",'" & CommLib.clsComm.xFormat(CurDb.Rows(i).Item(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0) & "' n2"
-            SQL = SQL & " from [" & CommLib.clsComm.xFormat(CurDb.Rows(i).Item(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0) & "].dbo.sysobjects "
+            SQL = SQL & " select '" & CommLib.clsComm.xFormat(CurDb.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "' n1"
+            SQL = SQL & ",'" & CommLib.clsComm.xFormat(CurDb.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "' n2"
+            SQL = SQL & " from [" & CommLib.clsComm.xFormat(CurDb.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "].dbo.sysobjects "
             ' Keeps only databases that have a user table matching PZ_MAIN. In LIKE the underscore
             ' matches any one character.
             SQL += " where upper(name) like 'PZ_MAIN' and type ='U'"
@@ -194,17 +194,17 @@ Err:
 
         Dim rowDB As DataRow
         For i As Integer = 0 To dt.Rows.Count - 1
-            If CommLib.clsComm.xFormat(dt.Rows(i).Item(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0) <> "" Then
+            If CommLib.clsComm.xFormat(dt.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 rowDB = PAcct.NewRow
                 ' The number comes from the position in dt, e.g. i = 0 gives "001". A skipped row
                 ' therefore leaves a gap in the numbering.
                 rowDB.Item("ZtBh") = Format(i + 1, "000")
-                rowDB.Item("ZtName") = CommLib.clsComm.xFormat(dt.Rows(i).Item(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0)
-                rowDB.Item("Database") = CommLib.clsComm.xFormat(dt.Rows(i).Item(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0)
+                rowDB.Item("ZtName") = CommLib.clsComm.xFormat(dt.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                rowDB.Item("Database") = CommLib.clsComm.xFormat(dt.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 rowDB.Item("ServerName") = cobServer.Text
                 rowDB.Item("DBType") = m_DataBaseType
-                rowDB.Item("DispName") = Format(i + 1, "000") & "|" & CommLib.clsComm.xFormat(dt.Rows(i).Item(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0)
-                rowDB.Item("CustName") = CommLib.clsComm.xFormat(dt.Rows(i).Item(0), CommLib.clsComm.iDataFormat.Text, Nothing, 0)
+                rowDB.Item("DispName") = Format(i + 1, "000") & "|" & CommLib.clsComm.xFormat(dt.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                rowDB.Item("CustName") = CommLib.clsComm.xFormat(dt.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 PAcct.Rows.Add(rowDB)
             End If
         Next
@@ -281,9 +281,9 @@ Err:
         MyBase.OnLoadTree(Nothing)
         vPAcct = Nothing
         ' Single reads the Sys_Zt lists. More scans every user database on the server for pz_main.
-        If m_eLoadType = p8Form.frmP8Form.eLoadType.[Single] Then
+        If m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             vPAcct = OnLoadAcct()
-        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.More Then
+        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             vPAcct = OnLoadAcctMore()
         End If
         ' If the load type is neither Single nor More, or the load fails, the tree stays empty.
@@ -373,7 +373,7 @@ Err:
         ' If the input check fails, no progress bar is created.
         If Not MyBase.OnCheckInput Then Exit Function
 
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.Run, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         proStep = New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(proStep.OnGetSetp, 0)
@@ -399,16 +399,16 @@ Err:
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, (EndPeriod - BegPeriod + 1), CurYear, BegPeriod, EndPeriod, "-", 0, 0, "", "") Then Exit Function
         pAvi.xAddStep()
         '财务信息
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.Finance) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Kjqj_dm) Then OnTranPeriod()
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
             ' OnTranProjectType resets iMaxProjectCount to 0 and the account, balance and voucher
             ' exports below pass it on, so this call must come before them. If pzfl is not
             ' selected, the field keeps whatever value it already held.
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.pzfl) Then OnTranProjectType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Kjqj) Then OnTranProject()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Gl_Acct) Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Gl_Bal) Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Gl_Voucher) Then OnTranGLVoucher()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -422,7 +422,7 @@ Err:
         Dim sSql As String = ""
         OnTranPeriod = False
         ' Periods are calendar months, twelve per year.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.ByCalendar, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -433,7 +433,7 @@ Err:
         Dim sSql As String = ""
         iMaxProjectCount = 0
         OnTranProjectType = False
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.pzfl, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -442,7 +442,7 @@ Err:
     Private Function OnTranProject() As Boolean
         Dim sSql As String = ""
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Kjqj, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -457,7 +457,7 @@ Err:
         sSql = "select kmdm,kmmc,kmlb,yefx,0"
         sSql += " FROM dbo.zh_kjkm  "
         sSql += " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Gl_Acct, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -481,7 +481,7 @@ Err:
 
                 ' False only for the first period, so the exporter is told whether this pass is
                 ' the first one or a later one.
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Gl_Bal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -489,7 +489,7 @@ Err:
             sSql += " From dbo.zh_kjkm "
             sSql += " order by 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Gl_Bal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
         End If
         pAvi.xAddStep()
@@ -510,7 +510,7 @@ Err:
         sSql += " WHERE a.pzid=b.pzid and a.kjnd=" & CurYear & " and  a.kjqj between " & BegPeriod & " and " & EndPeriod
         ' Sorts by kjqj, pzlx and pzh, so each voucher's lines stay together.
         sSql += " order by 3,4,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Gl_Voucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

@@ -60,11 +60,11 @@ Public Class frmQiFangERPSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         ' The base start runs twice, first with Nothing and then with the configured form info.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.InvSale
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
 
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.Voucher}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.SQLServer}
-        Me.m_DataBaseType = eDataBaseType.SQLServer
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
+        Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -89,7 +89,7 @@ Err:
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput() Then Exit Function
 
-        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.ProgressBarOnly, Me)
+        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim ProStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(ProStep.OnGetSetp, 0)
@@ -288,8 +288,8 @@ Err:
         ' null min and max reach xFormat with 0 as the fallback.
         If IsNothing(pDt) OrElse pDt.Rows.Count = 0 Then MsgBox("该帐套无年度信息!", vbCritical, "") : Exit Function
 
-        iStartYear = xFormat(pDt.Rows(0).Item(0), iDataFormat.Integer, Nothing, 0)
-        iEndYear = xFormat(pDt.Rows(0).Item(1), iDataFormat.Integer, Nothing, 0)
+        iStartYear = xFormat(pDt.Rows(0).Item(0), iDataFormat.iInteger, Nothing, 0)
+        iEndYear = xFormat(pDt.Rows(0).Item(1), iDataFormat.iInteger, Nothing, 0)
 
         MyBase.OnLoadYear(iStartYear, iEndYear)
     End Function
@@ -326,7 +326,7 @@ Err:
         SQL = ""
 
         ' The period export is always asked for 12 periods of CurYear, whatever range was chosen.
-        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.CurYEar, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -343,7 +343,7 @@ Err:
         iMaxProjectCount = 0
         SQL = ""
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.pElementType, mFormInfo.MyP8Client, SQL, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, SQL, _
                                            pAvi, False, 1, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
@@ -357,7 +357,7 @@ Err:
         Dim SQL As String = ""
         OnTranProject = False
         SQL = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.pElement, mFormInfo.MyP8Client, SQL, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, SQL, _
                                            pAvi, False, 1, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
@@ -389,7 +389,7 @@ Err:
         SQL = SQL & " select distinct FAccountid from ZZ_BalanceYear)"
         SQL = SQL & " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.pAccount, mFormInfo.MyP8Client, SQL, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, SQL, _
                                            pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -425,7 +425,7 @@ Err:
                 SQL = SQL & " order by 1"
                 ' The flag is False only for the first period and True for the later ones. For
                 ' periods 3 to 5, period 3 passes False and periods 4 and 5 pass True.
-                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, SQL, _
+                If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, SQL, _
                                                    pAvi, CBool(i <> BegPeriod), 1, "") Then Exit Function
             Next
             If pAvi.xStoped Then Exit Function
@@ -443,7 +443,7 @@ Err:
             SQL = SQL & " and zby.FPeriod=" & BegPeriod & ""
             SQL = SQL & " order by 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, SQL, _
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, SQL, _
                        pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -486,7 +486,7 @@ Err:
         ' voucher stay together.
         SQL = SQL & " order by 3,4,5,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLVoucher, mFormInfo.MyP8Client, SQL, _
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, SQL, _
                                            pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -513,13 +513,13 @@ Err:
         pAvi.xAddStep()
         ' The order matters because the project type step resets iMaxProjectCount. Step results
         ' are not checked, so a failed step does not stop the later ones.
-        If iExportInfo.Contains(eExportInfo.Voucher) Then
-            If CheckExportFile(eExportFileType.PeriodType) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.pElementType) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.pElement) Then OnTranProject()
-            If CheckExportFile(eExportFileType.pAccount) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.GLBal) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.GLVoucher) Then OnTranGLVoucher()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         ' This is reached only when no error was raised.

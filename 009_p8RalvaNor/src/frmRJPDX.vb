@@ -18,7 +18,7 @@ Public Class frmRJPDX
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
 
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.otAccess
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Paradox
     Private iExportInfo As ArrayList = mArrExportInfo
 
     Private iMaxProjectCount As Integer
@@ -38,10 +38,10 @@ Public Class frmRJPDX
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.ctFinace
-        mFormInfo.IntArrExportInfo = New Integer() {DBExpand.eExportType.etGL}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
 
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.otParadox}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Paradox}
 
         mFormInfo.DataUsePath = True
         mFormInfo.DataFileCaption = "润嘉数据文件"
@@ -208,7 +208,7 @@ L0:
         Dim arrPer As New ArrayList
         Dim iYear As Integer = mFormInfo.iBegYear
 
-        If Not OnGet_RJ_Info(clsComm.xFormat(mDBName, clsComm.iDataFormat.ifNumber, Nothing, 0), clsComm.xFormat(iYear, clsComm.iDataFormat.ifLong, Nothing, 0)) Then
+        If Not OnGet_RJ_Info(clsComm.xFormat(mDBName, clsComm.iDataFormat.iString, Nothing, 0), clsComm.xFormat(iYear, clsComm.iDataFormat.iInteger, Nothing, 0)) Then
             Exit Function
         End If
 
@@ -232,7 +232,7 @@ L0:
 
         m_sFile = CStr(sFile)
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.csAcctFile Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             vAcctFile = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             vAcctFile = OnLoadDataFile(CStr(sFile))
@@ -317,7 +317,7 @@ L0:
             Return Nothing
         End If
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.iPGBar_OutlookColor, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim vClsPro_RJPDX As New p8Form.clsProStep(Me)
@@ -349,28 +349,28 @@ L0:
         End If
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.iGLVoucher) Then
-            If CheckExportFile(clsExportTran.eExportFileType.gl_period) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 Call OnTranPeriod()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.gl_itemclass) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 Call OnTranProjectType()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.gl_item) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 Call OnTranProject()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.gl_account) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 Call OnTranAccount()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.gl_accsum) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 Call OnTranGLBal()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.gl_accvouch) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 Call OnTranGLVoucher()
             End If
         End If
@@ -406,7 +406,7 @@ L0:
         Dim sTempFile As String = System.IO.Path.GetTempFileName()
         dtPeriod.WriteXml(sTempFile)
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.gl_period, mFormInfo.MyP8Client, sTempFile, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sTempFile, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -431,7 +431,7 @@ L0:
         strSQL &= ",'往来核算'"
         strSQL &= " from " & RJ_Table("HD", CurYear)
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.gl_itemclass, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -457,7 +457,7 @@ L0:
         " from " & RJ_Table("HD", CurYear) & _
         " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.gl_item, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -507,7 +507,7 @@ L0:
         strSQL &= " Order By 1"
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.gl_account, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -548,7 +548,7 @@ L0:
 
                 ' The first period creates the file and later periods append to it, because the
                 ' append flag is IntI > BegPeriod.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.gl_accsum, mFormInfo.MyP8Client, strSQL, pAvi, (IntI > BegPeriod), 1, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, (IntI > BegPeriod), 1, "") Then
                     GoTo L0
                 End If
                 If pAvi.xStoped Then GoTo L0
@@ -571,7 +571,7 @@ L0:
 
             strSQL &= " order by 1,2"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.gl_accsum, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then
                 GoTo L0
             End If
             If pAvi.xStoped Then GoTo L0
@@ -656,7 +656,7 @@ L0:
         ' Sorts by date (2), voucher type (4), voucher number (5) and VOUCHER_R (15).
         strSQL &= " order by 2,4,5,15"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.gl_accvouch, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function

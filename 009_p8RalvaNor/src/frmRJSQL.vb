@@ -16,7 +16,7 @@ Public Class frmRJSQL
     Private lPeriodCount As Integer
     Private lDays As Integer
     Private CurYear As Integer = iCurYear, BegPeriod As Integer = iBegPeriod, EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As eDataBaseType = eDataBaseType.bkMsSql
+    Private m_DataBaseType As eDataBaseType = eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private vItem As DataTable, sItemValue As String
@@ -33,9 +33,9 @@ Public Class frmRJSQL
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.NoType
-        mFormInfo.IntArrExportInfo = New Integer() {eDataBaseType.bkMsSql}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.bkMsSql}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -298,7 +298,7 @@ Err:
         '加载所有可用的帐套年度信息
         iYear = mFormInfo.iBegYear
         ' Periods start at the BegMonth setting of the first selected year.
-        iBegMonth = xFormat(RJ_Option("BegMonth", ZHTH, iYear), clsComm.iDataFormat.iNum_2_2, Nothing)
+        iBegMonth = xFormat(RJ_Option("BegMonth", ZHTH, iYear), clsComm.iDataFormat.iInteger, Nothing)
         sTmp = Split(xFormat(RJ_Option("KjqEndMonth", ZHTH, iYear)), ",")
 
         iEndMonth = 0
@@ -334,7 +334,7 @@ Err:
         Me.TVItems.Nodes.Clear()
 
         vAcct = Nothing
-        If m_eLoadType = eLoadType.AcctSingle Then
+        If m_eLoadType = eLoadType.Acct Then
             vAcct = Me.OnLoadAcct()
         ElseIf m_eLoadType = eLoadType.AcctMore Then
             vAcct = Me.OnLoadAcctMore()
@@ -421,7 +421,7 @@ Err:
             Exit Function
         End If
         ' The progress object must exist before the tree walk, as every export step reports to it.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.All, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
         Dim MyClsProGress As New clsProStep(Me)
         pAvi.xSetProgressStep(MyClsProGress.OnGetSetp())
@@ -450,7 +450,7 @@ Err:
         pAvi.xAddStep()
         ' Each file is written only when voucher data is in the export info and its file type is
         ' selected.
-        If iExportInfo.Contains(clsComm.eExportInfo.出账信息) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(101) Then
                 OnTranPeriod()
             End If

@@ -10,7 +10,7 @@ Public Class frmRSSQL
         Me.BegPeriod = iBegPeriod
         Me.EndPeriod = iEndPeriod
         ' This starting value is replaced in OnLoadTree by mFormInfo.eDataBaseType.
-        Me.m_DataBaseType = DBExpand.eDataBaseType.Access
+        Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         Me.iExportInfo = mArrExportInfo
         Me.mDBName = ""
         SvAcct = New ArrayList()
@@ -58,11 +58,11 @@ Public Class frmRSSQL
         '-----------------------------------------------
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.Asset
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         ' GLBal is the only export info offered. Every file export in OnMyTranProc sits inside the
         ' GLBal check.
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.GLBal}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.Access}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
 
         MyBase.OnP8Start(mFormInfo)
 
@@ -96,9 +96,9 @@ Err_Handle:
 
         '取得帐套信息
         Dim vAcct As DataTable = Nothing
-        If m_eLoadType = p8Form.frmP8Form.eLoadType.One Then
+        If m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             vAcct = OnLoadAcct()
-        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.More Then
+        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             vAcct = OnLoadAcctMore()
         End If
 
@@ -207,15 +207,15 @@ Err_Handle:
             End If
 
             For i = 0 To vRS.Rows.Count - 1
-                If clsComm.xFormat(vRS.Rows(i).Item(0), clsComm.iDataFormat.Str, Nothing, 0) <> "" Then
+                If clsComm.xFormat(vRS.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
 
                     Dim newrow As DataRow = vData.NewRow()
-                    newrow("ZtBh") = clsComm.xFormat(vRS.Rows(i).Item(1), clsComm.iDataFormat.Str, Nothing, 0) ' UI中显示的账套编号
-                    newrow("ZtName") = clsComm.xFormat(vRS.Rows(i).Item(2), clsComm.iDataFormat.Str, Nothing, 0)
-                    newrow("Database") = clsComm.xFormat(vRS.Rows(i).Item(0), clsComm.iDataFormat.Str, Nothing, 0)
+                    newrow("ZtBh") = clsComm.xFormat(vRS.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0) ' UI中显示的账套编号
+                    newrow("ZtName") = clsComm.xFormat(vRS.Rows(i).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
+                    newrow("Database") = clsComm.xFormat(vRS.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                     newrow("ServerName") = Me.cobServer.Text
                     newrow("DBType") = Me.m_DataBaseType
-                    newrow("DispName") = clsComm.xFormat(vRS.Rows(i).Item(1), clsComm.iDataFormat.Str, Nothing, 0) & "|" & clsComm.xFormat(vRS.Rows(i).Item(2), clsComm.iDataFormat.Str, Nothing, 0)
+                    newrow("DispName") = clsComm.xFormat(vRS.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0) & "|" & clsComm.xFormat(vRS.Rows(i).Item(2), clsComm.iDataFormat.iString, Nothing, 0)
                     vData.Rows.Add(newrow)
                 End If
             Next
@@ -267,10 +267,10 @@ Err_Handle:
             ' A database yields a row only if it has a user table named SYS_Knowledge, because
             ' like without a wildcard matches the whole name. All three columns carry the database
             ' name.
-            sSQL = sSQL & " select '" & SqlText(clsComm.xFormat(rDB.Rows(i).Item(0), clsComm.iDataFormat.Str, Nothing, 0)) & "' n1"
-            sSQL = sSQL & ",'" & SqlText(clsComm.xFormat(rDB.Rows(i).Item(0), clsComm.iDataFormat.Str, Nothing, 0)) & "' n2"
-            sSQL = sSQL & ",'" & SqlText(clsComm.xFormat(rDB.Rows(i).Item(0), clsComm.iDataFormat.Str, Nothing, 0)) & "' n3"
-            sSQL = sSQL & " from [" & SqlName(clsComm.xFormat(rDB.Rows(i).Item(0), clsComm.iDataFormat.Str, Nothing, 0)) & "].dbo.sysobjects "
+            sSQL = sSQL & " select '" & SqlText(clsComm.xFormat(rDB.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & "' n1"
+            sSQL = sSQL & ",'" & SqlText(clsComm.xFormat(rDB.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & "' n2"
+            sSQL = sSQL & ",'" & SqlText(clsComm.xFormat(rDB.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & "' n3"
+            sSQL = sSQL & " from [" & SqlName(clsComm.xFormat(rDB.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & "].dbo.sysobjects "
             sSQL += " where upper(name) like 'SYS_Knowledge' and type ='U'"
         Next
         If sSQL <> "" Then
@@ -302,16 +302,16 @@ Err_Handle:
         End If
 
         For i = 0 To vRS.Rows.Count - 1
-            If clsComm.xFormat(vRS.Rows(i).Item(0), clsComm.iDataFormat.Str, Nothing, 0) <> "" Then
+            If clsComm.xFormat(vRS.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 newrow = vData.NewRow()
                 '- 考虑数据库较多 不太合适 改为显示顺序号 然后加一良好的名称
                 newrow("ZtBh") = Format(i + 1, "000") ' UI中显示的账套编号
 
-                newrow("ZtName") = clsComm.xFormat(vRS.Rows(i).Item(0), clsComm.iDataFormat.Str, Nothing, 0)
-                newrow("Database") = clsComm.xFormat(vRS.Rows(i).Item(0), clsComm.iDataFormat.Str, Nothing, 0)
+                newrow("ZtName") = clsComm.xFormat(vRS.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                newrow("Database") = clsComm.xFormat(vRS.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 newrow("ServerName") = Me.cobServer.Text
                 newrow("DBType") = Me.m_DataBaseType
-                newrow("DispName") = Format(i + 1, "000") & "|" & clsComm.xFormat(vRS.Rows(i).Item(0), clsComm.iDataFormat.Str, Nothing, 0)
+                newrow("DispName") = Format(i + 1, "000") & "|" & clsComm.xFormat(vRS.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 vData.Rows.Add(newrow)
             End If
         Next
@@ -412,24 +412,24 @@ Err_Handle:
         End If
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.GLBal) Then   ' 科目余额
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then                   ' 导出期间文件
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then   ' 科目余额
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then                   ' 导出期间文件
                 OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then              ' 导出项目大类文件
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then              ' 导出项目大类文件
                 OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.Account) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GL) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.Voucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -456,7 +456,7 @@ Err_Handle:
         Dim sSql As String = ""
         '20.导出项目大类文件
         iMaxProjectCount = 0
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -468,7 +468,7 @@ Err_Handle:
         OnTranProject = False
         Dim sSQL As String = ""
         '30.导出项目文件
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -489,7 +489,7 @@ Err_Handle:
         sSQL += "0 "
         sSQL += "from ACC_Subject "
         sSQL += "order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -509,7 +509,7 @@ Err_Handle:
                 sSQL = ""
                 ' The flag is False only for the first period and True for every later period in
                 ' the range.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then Exit Function
@@ -519,9 +519,9 @@ Err_Handle:
             ' The additive branch runs when the AccountsDate year equals CurYear or formats to 0.
             ' Any other year takes the subtracting branch below.
             If (CurYear = clsComm.xFormat(DBExpand.xSQL_GetValue(mFormInfo.MyP8Client, "select year(sys_knowledge_content) from SYS_Knowledge " & _
-                                "where sys_knowledge_code='AccountsDate'"), clsComm.iDataFormat.Number, Nothing, 0)) Or _
+                                "where sys_knowledge_code='AccountsDate'"), clsComm.iDataFormat.iInteger, Nothing, 0)) Or _
                 clsComm.xFormat(DBExpand.xSQL_GetValue(mFormInfo.MyP8Client, "select year(sys_knowledge_content) from SYS_Knowledge " & _
-                                "where sys_knowledge_code='AccountsDate'"), clsComm.iDataFormat.Number, Nothing, 0) = 0 Then
+                                "where sys_knowledge_code='AccountsDate'"), clsComm.iDataFormat.iInteger, Nothing, 0) = 0 Then
                 ' For period 1 there are no earlier months to add, so the stored subject value is
                 ' exported unchanged.
                 If BegPeriod = 1 Then
@@ -585,7 +585,7 @@ Err_Handle:
                 sSQL += " group by k.acc_subject_code ,k.acc_subject_value ,k.acc_subject_lending"
             End If
             sSQL += vbNewLine + "order by 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -621,7 +621,7 @@ Err_Handle:
         sSQL += " and b.acc_voucher_modify=0 "
         ' Sorted by date, month, type column, then voucher number.
         sSQL += " order by 2,3,4,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Voucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -658,7 +658,7 @@ Err_Handle:
         If Not OnCheckInput() Then Exit Function
         ' One progress object is shared by every account set in the batch and is created before
         ' the tree walk.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Avi, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim TranStep As New clsProStep(Me)
         pAvi.xSetProgressStep(TranStep.OnGetSetp, 0)

@@ -19,7 +19,7 @@ Public Class frmSCCWAcc
         MyBase.OnP8Start(Nothing)
         '需要设置的"导出选项"有（eCollectType，eDataBaseType, DataUsePath, DataFile, DataFileCaption, AcctUid, AcctPwd, AcctServer, IntArrExportInfo）  
         With mFormInfo
-            .eCollectType = CommLib.clsComm.eCollectType.Access_File
+            .eCollectType = CommLib.clsComm.eCollectType.LocalFile
             .IntArrExportInfo = {4, 1, 3, 2}
             .IntArrDataBaseType = {0}
             .DataUsePath = False
@@ -62,7 +62,7 @@ L0:
         ' When the input check fails, no background work starts.
         If Not MyBase.OnCheckInput() Then Exit Function
         Me.EnableTranStatus(False) '造数状态，Button、选择框等控件不可用
-        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.VATAudit, SysProg.SysProgress.AviType.FilesCopy)
+        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
         AddHandler Me.TranPgr.DoWork, AddressOf WorkProc
         AddHandler Me.TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         Me.TranPgr.SetProgressStep(p8Form.ProgStepManage.GetStep(Me), 0)
@@ -201,7 +201,7 @@ L0:
     Private Function OnTranPeriod() As Boolean
         Dim strSql As String = ""
         OnTranPeriod = False
-        If Not mExportClass.xExportPeriod(Me.sExportPath, clsComm.ePeriodType.Uf, 12, 0, CurYear, Me.TranPgr, Me.mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(Me.sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, Me.TranPgr, Me.mFormInfo.MyP8Client) Then
             Exit Function
         End If
         ' On cancel the step returns False without adding a progress step.
@@ -215,7 +215,7 @@ L0:
         ' Only this method resets iMaxProjectCount, and the balance and voucher exports read it.
         ' If the project type file is not supported, the value set at construction is kept.
         iMaxProjectCount = 0
-        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.tProjectType, Me.mFormInfo.MyP8Client, strSql, Me.TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportProjectType, Me.mFormInfo.MyP8Client, strSql, Me.TranPgr, False, 1, "") Then
             Exit Function
         End If
         If Me.TranPgr.Stoped Then Exit Function
@@ -225,7 +225,7 @@ L0:
     Private Function OnTranProject() As Boolean
         Dim strSql As String = ""
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.tProject, Me.mFormInfo.MyP8Client, strSql, Me.TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportProject, Me.mFormInfo.MyP8Client, strSql, Me.TranPgr, False, 1, "") Then
             Exit Function
         End If
         If Me.TranPgr.Stoped Then Exit Function
@@ -247,7 +247,7 @@ L0:
         strSql = strSql + ",IsDetailSub"
         strSql = strSql + " FROM tc_SubCode "
         strSql = strSql + " Order By 1 "
-        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.tAccount, Me.mFormInfo.MyP8Client, strSql, Me.TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportAccount2, Me.mFormInfo.MyP8Client, strSql, Me.TranPgr, False, 1, "") Then
             Exit Function
         End If
         If Me.TranPgr.Stoped Then Exit Function
@@ -285,7 +285,7 @@ L0:
             strSql = strSql + " and b.cPeriod=" & BegPeriod
             strSql = strSql + " ORDER by 1,2"
         End If
-        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.tGLBal, Me.mFormInfo.MyP8Client, strSql, Me.TranPgr, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, strSql, Me.TranPgr, False, iMaxProjectCount, "") Then
 
             Exit Function
         End If
@@ -318,7 +318,7 @@ L0:
         strSql = strSql + " and p.cAcctYear=  " & CurYear
         ' Entry lines are ordered by date, period, voucher word, voucher number and account code.
         strSql = strSql + " Order by 2,3,4,5,7"
-        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.tGLVoucher, Me.mFormInfo.MyP8Client, strSql, Me.TranPgr, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, strSql, Me.TranPgr, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If Me.TranPgr.Stoped Then Exit Function
@@ -344,31 +344,31 @@ L0:
         Me.TranPgr.AddStep()
         ' Without AccountingInitalize nothing is exported, yet the code still reaches L0 and
         ' reports completion.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.AccountingInitalize) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.tPeriod) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
                 ' A failed or cancelled step jumps to L0. The remaining steps are skipped, but
                 ' OnExportOK still runs and True is still returned.
                 If Not OnTranPeriod() Then GoTo L0
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.tProjectType) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
                 If Not OnTranProjectType() Then GoTo L0
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.tProject) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 If Not OnTranProject() Then GoTo L0
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.tAccount) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
                 If Not OnTranAccount() Then GoTo L0
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.tGLBal) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
                 If Not OnTranGLBal() Then GoTo L0
                 '需要注意的是，后台管理器将跳过既有期间又有期初值的情况
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.tGLVoucher) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
                 If Not OnTranGLVoucher() Then GoTo L0
             End If
 

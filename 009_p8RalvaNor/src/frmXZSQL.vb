@@ -11,7 +11,7 @@ Public Class frmXZSQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.MSSqlServer2000
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private vItem As DataTable
@@ -26,7 +26,7 @@ Public Class frmXZSQL
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.MSSQL_BDEDGE
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {1}
         mFormInfo.IntArrDataBaseType = New Integer() {1}
         MyBase.OnP8Start(mFormInfo)
@@ -78,11 +78,11 @@ errProc:
             ' Each database contributes one SELECT that returns its name only if it holds a user
             ' table named pzdeta, so the combined query lists only ledger databases. Single quotes
             ' are doubled for the string literal and "]" is doubled for the bracketed identifier.
-            sSql = sSql & " select '" & Replace(CommLib.clsComm.xFormat((AllAcctDT.Rows(i)(0)), CommLib.clsComm.iDataFormat._String), "'", "''") & "' n1"
-            sSql = sSql & ",'" & Replace(CommLib.clsComm.xFormat((AllAcctDT.Rows(i)(0)), CommLib.clsComm.iDataFormat._String), "'", "''") & "' n2"
-            sSql = sSql & ",'" & Replace(CommLib.clsComm.xFormat((AllAcctDT.Rows(i)(0)), CommLib.clsComm.iDataFormat._String), "'", "''") & "' n3"
+            sSql = sSql & " select '" & Replace(CommLib.clsComm.xFormat((AllAcctDT.Rows(i)(0)), CommLib.clsComm.iDataFormat.iString), "'", "''") & "' n1"
+            sSql = sSql & ",'" & Replace(CommLib.clsComm.xFormat((AllAcctDT.Rows(i)(0)), CommLib.clsComm.iDataFormat.iString), "'", "''") & "' n2"
+            sSql = sSql & ",'" & Replace(CommLib.clsComm.xFormat((AllAcctDT.Rows(i)(0)), CommLib.clsComm.iDataFormat.iString), "'", "''") & "' n3"
             '---------------------------------
-            sSql = sSql & " from [" & Replace(CommLib.clsComm.xFormat((AllAcctDT.Rows(i)(0)), CommLib.clsComm.iDataFormat._String), "]", "]]") & "].dbo.sysobjects "
+            sSql = sSql & " from [" & Replace(CommLib.clsComm.xFormat((AllAcctDT.Rows(i)(0)), CommLib.clsComm.iDataFormat.iString), "]", "]]") & "].dbo.sysobjects "
             sSql = sSql & " where upper(name) like 'pzdeta' and type ='U'"
 
         Next
@@ -118,17 +118,17 @@ errProc:
         For j = 0 To AllAcctDT.Rows.Count - 1
             ' Databases without pzdeta produce no row, so this only drops rows whose name is
             ' empty.
-            If CommLib.clsComm.xFormat(AllAcctDT.Rows(j)(0), CommLib.clsComm.iDataFormat._String) <> "" Then
+            If CommLib.clsComm.xFormat(AllAcctDT.Rows(j)(0), CommLib.clsComm.iDataFormat.iString) <> "" Then
                 vRow = tDataTable.NewRow
                 ' The number comes from the row index j. A row skipped for an empty name still
                 ' uses up its number, so index 0 gives "001" and DispName "001|name".
                 vRow("ZtBh") = Format(j + 1, "000")
-                vRow("ZtName") = CommLib.clsComm.xFormat(AllAcctDT.Rows(j)(0), CommLib.clsComm.iDataFormat._String)
-                vRow("Database") = CommLib.clsComm.xFormat(AllAcctDT.Rows(j)(0), CommLib.clsComm.iDataFormat._String)
+                vRow("ZtName") = CommLib.clsComm.xFormat(AllAcctDT.Rows(j)(0), CommLib.clsComm.iDataFormat.iString)
+                vRow("Database") = CommLib.clsComm.xFormat(AllAcctDT.Rows(j)(0), CommLib.clsComm.iDataFormat.iString)
                 vRow("ServerName") = cobServer.Text
                 vRow("DBType") = m_DataBaseType
-                vRow("DispName") = Format(j + 1, "000") & "|" & CommLib.clsComm.xFormat(AllAcctDT.Rows(j)(0), CommLib.clsComm.iDataFormat._String)
-                vRow("EntName") = CommLib.clsComm.xFormat(AllAcctDT.Rows(j)(0), CommLib.clsComm.iDataFormat._String)
+                vRow("DispName") = Format(j + 1, "000") & "|" & CommLib.clsComm.xFormat(AllAcctDT.Rows(j)(0), CommLib.clsComm.iDataFormat.iString)
+                vRow("EntName") = CommLib.clsComm.xFormat(AllAcctDT.Rows(j)(0), CommLib.clsComm.iDataFormat.iString)
                 tDataTable.Rows.Add(vRow)
             End If
         Next
@@ -203,9 +203,9 @@ errProc:
         m_DataBaseType = mFormInfo.eDataBaseType
         TVItems.Nodes.Clear()
         Dim vDt As DataTable = Nothing
-        If m_eLoadType = p8Form.frmP8Form.eLoadType.iLocal Then
+        If m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             vDt = OnLoadAcct()
-        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.iServer Then
+        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             vDt = OnLoadAcctMore()
         End If
         Dim vNode As TreeNode
@@ -286,7 +286,7 @@ errProc:
         End If
         ' The progress object must exist before GetNode, because each ledger's export reports
         ' through pAvi.
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.All, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim cProStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(cProStep.OnGetSetp)
@@ -316,15 +316,15 @@ errProc:
         '----------------------------------------------------------------------------------------------
         pAvi.xAddStep()
         '---------------------------------------------------'导出会计信息
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.mKJXX) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             ' Exports run in this order and only for the file types that were selected.
             ' OnTranProjectType resets iMaxProjectCount, which later exports receive.
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.aPeriod) Then OnTranPeriod()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.aProjectType) Then OnTranProjectType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.aProject) Then OnTranProject()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.aAccount) Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.aGLBal) Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.aGLVou) Then OnTranGLVoucher()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         bolTran = True
@@ -336,7 +336,7 @@ errProc:
         Dim sSql As String = ""
         OnTranPeriod = False
         ' This always writes 12 CNMonth periods for CurYear, whatever period range was chosen.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.CNMonth, 12 _
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12 _
                                           , 0, CurYear _
                                           , pAvi, mFormInfo.MyP8Client) Then
             Exit Function
@@ -352,7 +352,7 @@ errProc:
         iMaxProjectCount = 0
         ' An empty query string is passed for project types.
         If Not mExportClass.xExport_ToFile(sExportPath _
-                                           , CommLib.clsExportTran.eExportFileType.aProjectType _
+                                           , CommLib.clsExportTran.eExportFileType.iExportProjectType _
                                            , mFormInfo.MyP8Client _
                                            , sSql _
                                            , pAvi, False _
@@ -368,7 +368,7 @@ errProc:
         Dim sSql As String = ""
         OnTranProject = False
         If Not mExportClass.xExport_ToFile(sExportPath _
-                                           , CommLib.clsExportTran.eExportFileType.aProject _
+                                           , CommLib.clsExportTran.eExportFileType.iExportProject _
                                            , mFormInfo.MyP8Client _
                                            , sSql _
                                            , pAvi, False _
@@ -387,7 +387,7 @@ errProc:
         ' year-opening debit balance is nonzero and -1 otherwise, and 0.
         sSql = " select kmdm,kmmc,left(kmdm,1),case when ncjye<>0 then 1 else -1 end ,0 from kmk order by 1"
         If Not mExportClass.xExport_ToFile(sExportPath _
-                                           , CommLib.clsExportTran.eExportFileType.aAccount _
+                                           , CommLib.clsExportTran.eExportFileType.iExportAccount _
                                            , mFormInfo.MyP8Client _
                                            , sSql _
                                            , pAvi, False _
@@ -446,7 +446,7 @@ errProc:
                 ' The Boolean is False only for the first period of the range, so every later
                 ' period passes True to the same file type.
                 If Not mExportClass.xExport_ToFile(sExportPath _
-                                                   , CommLib.clsExportTran.eExportFileType.aGLBal _
+                                                   , CommLib.clsExportTran.eExportFileType.iExportGLBal _
                                                    , mFormInfo.MyP8Client _
                                                    , sSql _
                                                    , pAvi, (i > BegPeriod) _
@@ -480,7 +480,7 @@ errProc:
                 sSql = sSql & " order by 1 "
             End If
             If Not mExportClass.xExport_ToFile(sExportPath _
-                                               , CommLib.clsExportTran.eExportFileType.aGLBal _
+                                               , CommLib.clsExportTran.eExportFileType.iExportGLBal _
                                                , mFormInfo.MyP8Client _
                                                , sSql _
                                                , pAvi, False _
@@ -506,7 +506,7 @@ errProc:
         ' Sorting by pz_id and then flh keeps each voucher's lines together and in line order.
         sSql = sSql & " order by h.pz_id,d.flh"
         If Not mExportClass.xExport_ToFile(sExportPath _
-                                           , CommLib.clsExportTran.eExportFileType.aGLVou _
+                                           , CommLib.clsExportTran.eExportFileType.iExportGLVoucher _
                                            , mFormInfo.MyP8Client _
                                            , sSql _
                                            , pAvi, False _

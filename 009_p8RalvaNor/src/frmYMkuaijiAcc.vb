@@ -24,9 +24,9 @@ Partial Public Class frmYMkuaijiAcc
         ' the settings must be set before the second call.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType._YMKuaiji
-        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo._HESUANKEMU}
-        mFormInfo.IntArrDataBaseType = {eDataBaseType.Access}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = {eDataBaseType.eDB_Access}
 
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "X*.mdb"
@@ -78,9 +78,9 @@ L0:
             rowNew = tblAcct.NewRow
             ' One account set per file: the file name without extension serves as number, name and
             ' display name.
-            rowNew("ZtBh") = xGetFileNameWOExt(sFile)
-            rowNew("ZtName") = xGetFileNameWOExt(sFile)
-            rowNew("DispName") = xGetFileNameWOExt(sFile)
+            rowNew("ZtBh") = clsComm.xGetFileNameWOExt(sFile)
+            rowNew("ZtName") = clsComm.xGetFileNameWOExt(sFile)
+            rowNew("DispName") = clsComm.xGetFileNameWOExt(sFile)
             rowNew("Database") = sFile
 
             sUID = Nothing
@@ -172,7 +172,7 @@ L0:
         Dim tblAcct As DataTable = Nothing
         m_sFile = CStr(sFile)
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.Acct Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             tblAcct = OnLoadAcctFile(CStr(sFile))
         Else
             tblAcct = OnLoadDataFile(CStr(sFile))
@@ -205,7 +205,7 @@ L0:
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput() Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType._FrameProgress, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
 
@@ -249,19 +249,19 @@ L0:
         pAvi.xAddStep()
 
 
-        If iExportInfo.Contains(clsComm.eExportInfo._HESUANKEMU) Then
-            If CheckExportFile(clsExportTran.eExportFileType._Period) Then OnTranPeriod()  '时间文件
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()  '时间文件
             ' Reset for every account set before the exports that receive it.
             iMaxProjectCount = 0
-            If CheckExportFile(clsExportTran.eExportFileType._ProjectType) Then OnTranProjectType() '项目分类
-            If CheckExportFile(clsExportTran.eExportFileType._Project) Then OnTranProject() '项目
-            If CheckExportFile(clsExportTran.eExportFileType._Account) Then OnTranAccount() '科目
-            If CheckExportFile(clsExportTran.eExportFileType._GLBal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType._GLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType() '项目分类
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject() '项目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount() '科目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
 
-        OnTranProc = True
+        OnMyTranProc = True
     End Function
 
     Public Function CheckExportFile(ByVal i As commlib.clsExportTran.eExportFileType) As Boolean
@@ -273,7 +273,7 @@ L0:
         OnTranPeriod = False
         ' Always writes 12 monthly periods for CurYear, whatever range was chosen.
         If Not mExportClass.xExportPeriod(sExportPath,
-                                          clsComm.ePeriodType._Month,
+                                          clsComm.ePeriodType.iPeriodMonth,
                                           12, 0, CurYear,
                                           pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
@@ -284,7 +284,7 @@ L0:
     Private Function OnTranProjectType() As Boolean
         Dim sSql As String = ""
         OnTranProjectType = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType._ProjectType,
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType,
                                            mFormInfo.MyP8Client, sSql,
                                            pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
@@ -315,7 +315,7 @@ L0:
         sSql = sSql & " from iteminfo"
         sSql = sSql & " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType._Account,
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount,
                                            mFormInfo.MyP8Client, sSql,
                                            pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
@@ -357,7 +357,7 @@ L0:
 
             End If
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType._GLBal,
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal,
                                                mFormInfo.MyP8Client, sSql,
                                                pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
@@ -391,7 +391,7 @@ L0:
                 sSql = sSql & " where tb.kjnf=" & CurYear
                 sSql = sSql & " order by 1"
 
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType._GLBal,
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal,
                                                            mFormInfo.MyP8Client, sSql,
                                                            pAvi, i > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
@@ -426,7 +426,7 @@ L0:
         ' column 4 is a constant and does not affect the order.
         sSql = sSql & " order by 3,4,5,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType._GLVoucher,
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher,
                                            mFormInfo.MyP8Client, sSql,
                                            pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function

@@ -28,10 +28,10 @@ Public Class frmYQJASQL
         ' The base is started with Nothing first, and again below once mFormInfo has been filled
         ' in.
         Call MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.YQJA_V7 '20130720
-        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.SQLServer} '20120823
-        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.竖版} '20121027
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQLServer
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase '20130720
+        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.eDB_SQLServer} '20120823
+        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin} '20121027
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
 
         ' This copy must follow the assignment above, because it is what goes into each row's
         ' DBType.
@@ -287,9 +287,9 @@ l1:
         TVItems.Nodes.Clear()
         MyBase.OnLoadTree(Nothing)
         Dim dt1 As DataTable = Nothing
-        If m_eLoadType = p8Form.frmP8Form.eLoadType.按账套 Then
+        If m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             dt1 = OnLoadAcct()
-        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.按多个账套导出 Then
+        ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             dt1 = OnLoadAcctMore()
         End If
         ' Index 5 is DispName, given the Columns.Add order in both load functions. Keep those
@@ -370,7 +370,7 @@ l1:
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput() Then Exit Function ''帐套信息有效性检查
 
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.单体导出, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
 
         mFormInfo.TranPgr = pAvi
 
@@ -407,14 +407,14 @@ l1:
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, , , , , "") Then Exit Function
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.基本数据) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.gl_mend) Then OnTranPeriod()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.gl_accvouch) Then OnTranProjectType() '科目类别
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.gl_accsum) Then OnTranProject() '科目属性
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType() '科目类别
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject() '科目属性
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.code) Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.glb) Then OnTranGLBal() '总帐余额表
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.gl_accvchhead) Then OnTranGLVoucher() '总帐凭证表
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal() '总帐余额表
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher() '总帐凭证表
         End If
         mExportClass.OnExportOK() '20121226
 
@@ -438,7 +438,7 @@ l1:
         ' receive whatever value it held before.
         iMaxProjectCount = 0
         OnTranProjectType = False
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.gl_accvouch, mFormInfo.MyP8Client, sSQL, pAvi, False) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -448,7 +448,7 @@ l1:
     Private Function OnTranProject() As Boolean
         Dim sSQL As String = ""
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.gl_accsum, mFormInfo.MyP8Client, sSQL, pAvi, False) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -477,7 +477,7 @@ l1:
         ' Sorting by code puts each prefix ahead of the longer codes that begin with it.
         sSQL += "  order by 1 "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.code, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
 
         pAvi.xAddStep()
@@ -530,7 +530,7 @@ l1:
                 sSQL += " order by 1,2"
                 ' This flag is False only for BegPeriod and True for every later period written to
                 ' the same file.
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.glb, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -539,7 +539,7 @@ l1:
             ' This path exports only the year-opening row '<year>00' and no monthly movements.
             sSQL += " where A.ITEM_CD=B.ITEM_CD AND  A.DAT ='" & Format(CurYear, "0000") & "00' group by A.ITEM_CD "
             sSQL += " order by 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.glb, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
         End If
 
@@ -562,7 +562,7 @@ l1:
         ' Rows are ordered by month, then the constant empty column, then VO_NO.
         sSQL += " order by 3,4,5"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.gl_accvchhead, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

@@ -22,8 +22,8 @@ Public Class frmYQSQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As eDataBaseType = eDataBaseType.p8DataBase
-    Private iExportInfo As ArrayList = p8Form.mArrExportInfo
+    Private m_DataBaseType As eDataBaseType = eDataBaseType.eDB_SQLServer
+    Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private vItem As DataTable
     Private sItemValue As String
@@ -39,9 +39,9 @@ Public Class frmYQSQL
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing) '注意:一定要调用
-        mFormInfo.eCollectType = eCollectType.eTree  '数据采集类型
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.eDbfFile}    '导出信息
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.p8DataBase}  '数据库类型
+        mFormInfo.eCollectType = eCollectType.DataBase  '数据采集类型
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}    '导出信息
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_SQLServer}  '数据库类型
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -107,11 +107,11 @@ L0:
             ' Each database contributes a row only if it holds a user table named cditem, so the
             ' union returns just the account-set databases. Single quotes are doubled for the
             ' string literals, and ] is doubled for the bracketed database name.
-            sSQL += " select '" & Replace(xFormat(vDB.Rows(i)(0), iDataFormat.eString, Nothing, 0), "'", "''") & "' n1"
-            sSQL += ",'" & Replace(xFormat(vDB.Rows(i)(0), iDataFormat.eString, Nothing, 0), "'", "''") & "' n2"
-            sSQL += ",'" & Replace(xFormat(vDB.Rows(i)(0), iDataFormat.eString, Nothing, 0), "'", "''") & "' n3"
-            sSQL += ",'" & Replace(xFormat(vDB.Rows(i)(0), iDataFormat.eString, Nothing, 0), "'", "''") & "' n4"
-            sSQL += " from [" & Replace(xFormat(vDB.Rows(i)(0), iDataFormat.eString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
+            sSQL += " select '" & Replace(xFormat(vDB.Rows(i)(0), iDataFormat.iString, Nothing, 0), "'", "''") & "' n1"
+            sSQL += ",'" & Replace(xFormat(vDB.Rows(i)(0), iDataFormat.iString, Nothing, 0), "'", "''") & "' n2"
+            sSQL += ",'" & Replace(xFormat(vDB.Rows(i)(0), iDataFormat.iString, Nothing, 0), "'", "''") & "' n3"
+            sSQL += ",'" & Replace(xFormat(vDB.Rows(i)(0), iDataFormat.iString, Nothing, 0), "'", "''") & "' n4"
+            sSQL += " from [" & Replace(xFormat(vDB.Rows(i)(0), iDataFormat.iString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
             sSQL += " where name ='cditem' and type ='U'"
         Next
 
@@ -149,20 +149,20 @@ L0:
         Dim vrow As DataRow
 
         For i = 0 To vServer.Rows.Count - 1
-            If xFormat(vServer.Rows(i)(0), iDataFormat.eString, Nothing, 0) <> "" Then
+            If xFormat(vServer.Rows(i)(0), iDataFormat.iString, Nothing, 0) <> "" Then
 
                 vrow = vAcct.NewRow
                 ' The number comes from the row position in vServer, formatted to three digits
                 ' (row 0 gives "001"). Rows with an empty name are skipped, so numbers can have
                 ' gaps.
                 vrow("ZtBh") = Format(i + 1, "000")
-                vrow("ZtName") = xFormat(vServer.Rows(i)(0), iDataFormat.eString, Nothing, 0)
-                vrow("Database") = xFormat(vServer.Rows(i)(0), iDataFormat.eString, Nothing, 0)
+                vrow("ZtName") = xFormat(vServer.Rows(i)(0), iDataFormat.iString, Nothing, 0)
+                vrow("Database") = xFormat(vServer.Rows(i)(0), iDataFormat.iString, Nothing, 0)
                 vrow("ServerName") = cobServer.Text
                 vrow("DBType") = m_DataBaseType
                 ' The display text is "number|database", for example "001|abc". iniTranPar splits
                 ' on "|" and keeps the second part as the company name.
-                vrow("DispName") = Format(i + 1, "000") & "|" & xFormat(vServer.Rows(i)(0), iDataFormat.eString, Nothing, 0)
+                vrow("DispName") = Format(i + 1, "000") & "|" & xFormat(vServer.Rows(i)(0), iDataFormat.iString, Nothing, 0)
                 vAcct.Rows.Add(vrow)
             End If
         Next
@@ -329,7 +329,7 @@ L0:
             Exit Function
         End If
 
-        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.eRadioBar, Me)
+        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         Me.mFormInfo.TranPgr = pAvi
         Dim onSteper As New clsProStep(Me)
         pAvi.xSetProgressStep(onSteper.OnGetSetp, 0)
@@ -351,7 +351,7 @@ L0:
         BegPeriod = iBegPeriod
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
-        iExportInfo = p8Form.mArrExportInfo
+        iExportInfo = mArrExportInfo
 
         OnMyTranProc = False
 
@@ -361,36 +361,36 @@ L0:
         '创建主文件
         pAvi.xSetTipText("正在创建主文件...")
         ' The period count is EndPeriod - BegPeriod + 1, so periods 3 to 5 give 3.
-        If Not mExportClass.xExportDefineFile(p8Form.m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") Then
+        If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") Then
             Exit Function
         End If
         pAvi.xAddStep()
 
         ' bolTranOK is reassigned by every CheckExportFile call. Each step therefore runs whenever
         ' its own file type is selected, whatever the result of the step before it.
-        If iExportInfo.Contains(eExportInfo.eDbfFile) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             '导出会计期间
-            bolTranOK = CheckExportFile(clsExportTran.eExportFileType.fileAccPeriod)
+            bolTranOK = CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)
             If bolTranOK Then bolTranOK = OnTranPeriod()
 
-            bolTranOK = CheckExportFile(clsExportTran.eExportFileType.fileProjectType)
+            bolTranOK = CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)
             If bolTranOK Then bolTranOK = OnTranProjectType()
 
-            bolTranOK = CheckExportFile(clsExportTran.eExportFileType.fileProject)
+            bolTranOK = CheckExportFile(clsExportTran.eExportFileType.iExportProject)
             If bolTranOK Then bolTranOK = OnTranProject()
 
             '导出帐户信息
-            bolTranOK = CheckExportFile(clsExportTran.eExportFileType.fileAccount)
+            bolTranOK = CheckExportFile(clsExportTran.eExportFileType.iExportAccount)
             If bolTranOK Then bolTranOK = OnTranAccount()
 
             '导出发生金额
-            bolTranOK = CheckExportFile(clsExportTran.eExportFileType.fileGLTran)
+            bolTranOK = CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)
             If bolTranOK Then bolTranOK = OnTranGLBal()
 
 
 
             '导出凭证
-            bolTranOK = CheckExportFile(clsExportTran.eExportFileType.fileGLVoucher)
+            bolTranOK = CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)
             If bolTranOK Then bolTranOK = OnTranGLVoucher()
         End If
         '完成转换
@@ -406,7 +406,7 @@ L0:
         OnTranPeriod = False
 
         ' The period file always holds 12 monthly periods for CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.eMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
 
@@ -432,7 +432,7 @@ L0:
         iMaxProjectCount = 0
 
         ' An empty SQL string is passed for this file type.
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fileProjectType, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then
             Exit Function
         End If
 
@@ -449,7 +449,7 @@ L0:
         Dim strSQL As String = ""
         OnTranProject = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fileProject, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then
             Exit Function
         End If
 
@@ -477,7 +477,7 @@ L0:
         strSQL += " FROM cditem "
         strSQL += " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fileAccount, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
 
@@ -510,8 +510,8 @@ L0:
                 strSQL += " order by 1"
 
                 ' The flag is False only for the first period and True for every later one, so all
-                ' periods go to the same fileGLTran output.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fileGLTran, mFormInfo.MyP8Client, strSQL, pAvi, i > BegPeriod, 1, "") Then
+                ' periods go to the same iExportGLBal output.
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, i > BegPeriod, 1, "") Then
                     Exit Function
                 End If
 
@@ -527,7 +527,7 @@ L0:
             strSQL += " group by item_cd"
             strSQL += " order by 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fileGLTran, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
 
@@ -575,7 +575,7 @@ L0:
         ' Reordering the columns changes the sort.
         strSQL += vbCrLf & " order by 3,4,5"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.fileGLVoucher, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
 

@@ -19,7 +19,7 @@ Public Class frmYRDCWSQL
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
 
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQL
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
 
     Dim m_sConn As String
@@ -35,9 +35,9 @@ Public Class frmYRDCWSQL
     End Sub
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         Call MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.pzxxCL
-        mFormInfo.IntArrExportInfo = {eExportInfo.kmye}
-        mFormInfo.IntArrDataBaseType = {eDataBaseType.SQL}
+        mFormInfo.eCollectType = eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = {eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = {eDataBaseType.eDB_SQLServer}
 
         ' mFormInfo must be filled before this second base call, which receives it.
         Call MyBase.OnP8Start(mFormInfo)
@@ -130,7 +130,7 @@ L0:
         dt = Nothing
 
         sOpenConn = xGetConntionString(ConfigData, m_DataBaseType, "master", MyBase.cobServer.Text, "", "", MyBase.txtUID.Text, MyBase.txtPWD.Text)
-        dt = xSQL_FindDB(eDataBaseType.SQL, mFormInfo.MyP8Client, "TZW_DWBHK", 0)(0)
+        dt = xSQL_FindDB(eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "TZW_DWBHK", 0)(0)
 
         ' dt being Nothing or having no rows means no database holds TZW_DWBHK, so no account sets
         ' are listed.
@@ -266,10 +266,10 @@ L0:
         Dim NewNode As TreeNode
         Dim mDataT As DataTable = Nothing
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.pzwjCJ Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             mDataT = OnLoadAcctFile(CStr(sFile))
         Else
-            If m_DataBaseType = eDataBaseType.SQL Then
+            If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
                 mDataT = OnLoadAcctMore()
             Else
                 mDataT = OnLoadDataFile(CStr(sFile))
@@ -304,7 +304,7 @@ L0:
 
         If Not MyBase.OnCheckInput() Then Exit Function
 
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iProgressNo3, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
 
         mFormInfo.TranPgr = pAvi
 
@@ -356,18 +356,18 @@ L0:
         pAvi.xAddStep()
 
         ''''开始导出科目余额
-        If iExportInfo.Contains(eExportInfo.kmye) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             ' The order is periods, project types, projects, accounts, balances, then vouchers.
             ' Each step runs only when its file type is enabled.
-            If CheckExportFile(eExportFileType.Period) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
             ' Reset for each account set before the project exports pass it along, so one set's
             ' count does not carry into the next.
             iMaxProjectCount = 0
-            If CheckExportFile(eExportFileType.Project_Type) Then Call OnTranProjectType()
-            If CheckExportFile(eExportFileType.Project) Then Call OnTranProject()
-            If CheckExportFile(eExportFileType.Account) Then Call OnTranAccount()
-            If CheckExportFile(eExportFileType.GLBal) Then Call OnTranGLBal()
-            If CheckExportFile(eExportFileType.GLVoucher) Then Call OnTranGLVoucher()        ''''凭证
+            If CheckExportFile(eExportFileType.iExportProjectType) Then Call OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then Call OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then Call OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then Call OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()        ''''凭证
         End If
 
         Call mExportClass.OnExportOK()
@@ -383,7 +383,7 @@ L0:
         OnTranPeriod = False
 
         ' Exports 12 accounting periods for CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.Accounting, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodAcct, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
 
         ' The progress step is advanced only when the export succeeded and the user has not
         ' stopped it.
@@ -397,7 +397,7 @@ L0:
         Dim sCondition As String = ""
 
         OnTranProjectType = False
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Project_Type, mFormInfo.MyP8Client, sCondition, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sCondition, pAvi, False, iMaxProjectCount) Then Exit Function
 
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -410,7 +410,7 @@ L0:
 
         OnTranProject = False
         ''''导出项目信息表
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Project, mFormInfo.MyP8Client, sCondition, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sCondition, pAvi, False, iMaxProjectCount) Then Exit Function
 
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -431,7 +431,7 @@ L0:
 
         sCondition += " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Account, mFormInfo.MyP8Client, sCondition, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sCondition, pAvi, False, iMaxProjectCount) Then Exit Function
 
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -483,7 +483,7 @@ L0:
             sCondition += " Order by 1,2"
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sCondition, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sCondition, pAvi, False, iMaxProjectCount) Then Exit Function
 
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -524,7 +524,7 @@ L0:
         ' Vouchers are ordered by month, then voucher type, then voucher number, then date.
         sCondition += " order by 3,4,5,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLVoucher, mFormInfo.MyP8Client, sCondition, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sCondition, pAvi, False, iMaxProjectCount) Then Exit Function
 
         If Me.pAvi.xStoped Then Exit Function
         pAvi.xAddStep()

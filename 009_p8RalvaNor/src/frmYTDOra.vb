@@ -37,10 +37,10 @@ Public Class frmYTDOra
 
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.MIS
-        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.GL}
-        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.eOracle}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eOracle
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.eDB_Oracle}
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle
 
         ' The collect type, export list and database type are filled in between the two base
         ' calls, and this second call passes them on.
@@ -380,7 +380,7 @@ err_Renamed:
     '数据处理函数
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.TranFile, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim av As New clsProStep(Me)
@@ -417,27 +417,27 @@ err_Renamed:
 
         Dim bolExport As Boolean
 
-        bolExport = iExportInfo.Contains(clsComm.eExportInfo.GL)
+        bolExport = iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin)
         If bolExport Then '总帐
-            bolExport = CheckExportFile(clsExportTran.eExportFileType.t01_gl_period)
+            bolExport = CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)
             If bolExport Then Call OnTranPeriod()
 
             ' Project types run before projects because OnTranProjectType resets iMaxProjectCount
             ' to 0, and that value is then passed to the later exports.
-            bolExport = CheckExportFile(clsExportTran.eExportFileType.t09_gl_project_type)
+            bolExport = CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)
             If bolExport Then Call OnTranProjectType()
 
-            bolExport = CheckExportFile(clsExportTran.eExportFileType.t08_gl_project)
+            bolExport = CheckExportFile(clsExportTran.eExportFileType.iExportProject)
             If bolExport Then Call OnTranProject()
 
 
-            bolExport = CheckExportFile(clsExportTran.eExportFileType.t04_gl_account)
+            bolExport = CheckExportFile(clsExportTran.eExportFileType.iExportAccount)
             If bolExport Then Call OnTranAccount()
 
-            bolExport = CheckExportFile(clsExportTran.eExportFileType.t05_gl_gl_bal)
+            bolExport = CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)
             If bolExport Then Call OnTranGLBal()
 
-            bolExport = CheckExportFile(clsExportTran.eExportFileType.t06_gl_gl_voucher)
+            bolExport = CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)
             If bolExport Then Call OnTranGLVoucher()
 
         End If
@@ -456,7 +456,7 @@ err_Renamed:
         OnTranPeriod = False
 
 
-        If Not Me.mExportClass.xExportPeriod(Me.sExportPath, clsComm.ePeriodType.ptMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not Me.mExportClass.xExportPeriod(Me.sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -469,7 +469,7 @@ err_Renamed:
         OnTranProjectType = False
         iMaxProjectCount = 0
         ' An empty SQL string is passed for this file type.
-        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.t09_gl_project_type, mFormInfo.MyP8Client, sSql, pAvi, False) Then Exit Function
+        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi, False) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -481,7 +481,7 @@ err_Renamed:
         Dim sSql As String = ""
         OnTranProject = False
 
-        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.t08_gl_project, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -507,7 +507,7 @@ err_Renamed:
         sSql = sSql & " and   BMNO='00' "
         sSql = sSql & " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.t04_gl_account, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -547,7 +547,7 @@ err_Renamed:
                 ' The append flag is False only for the first period, so the first pass starts the
                 ' balance file and later passes add to it. For example, periods 3 to 5 give 3 =
                 ' new file, 4 and 5 = append.
-                If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.t05_gl_gl_bal, mFormInfo.MyP8Client, sSql, pAvi, I > BegPeriod) Then Exit Function
+                If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, I > BegPeriod) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -559,7 +559,7 @@ err_Renamed:
             sSql = sSql & " and NF=" & CurYear
             sSql = sSql & " ORDER BY 1"
 
-            If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.t05_gl_gl_bal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
 
@@ -603,7 +603,7 @@ err_Renamed:
         ' result is ordered by period, then voucher number.
         sSql = sSql & " order by 3,4,5"
 
-        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.t06_gl_gl_voucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
@@ -622,16 +622,16 @@ err_Renamed:
         sTableName = Trim(sTableName)
         Dim sTable As String = ""
 
-        If m_DataBaseType = DBExpand.eDataBaseType.eMysql Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_MySQL Then
             sTable = sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eMsserver2005 Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             sTable = sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eOracle Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' On Oracle every table name is prefixed with mDBName as the schema, so mDBName must
             ' be set before any SQL here is built. For example, "ZW_PZML" becomes
             ' "<mDBName>.ZW_PZML".
             sTable = mDBName & "." & sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eXls Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Excel Then
             sTable = sTableName
         End If
 

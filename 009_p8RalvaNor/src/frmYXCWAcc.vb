@@ -18,7 +18,7 @@ Public Class frmYXCWAcc
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
 
-    Private m_DataBaseType As eDataBaseType = eDataBaseType.eAccess
+    Private m_DataBaseType As eDataBaseType = eDataBaseType.eDB_Access
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer     '项目的最大位数(用于不足的补0)
     Private vItem As DataTable
@@ -31,10 +31,10 @@ Public Class frmYXCWAcc
         ' The base is called once with Nothing before the settings are filled, then again with
         ' them.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.eDataImport
+        mFormInfo.eCollectType = eCollectType.LocalFile
 
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.基础信息}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eAccess}
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_Access}
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "*.mdb"
         mFormInfo.AcctFileCaption = "帐套文件"
@@ -100,16 +100,16 @@ L0:
         For i = 0 To vResult.Rows.Count - 1
             ' Rows with an empty company name are skipped. ZtBh comes from the row index, so
             ' skipped rows leave gaps in the numbering.
-            If xFormat(vResult.Rows(i).Item(0), iDataFormat.eString, Nothing, 0) <> "" Then
+            If xFormat(vResult.Rows(i).Item(0), iDataFormat.iString, Nothing, 0) <> "" Then
                 vTmpRow = vData.NewRow
                 vTmpRow("ZtBh") = Format(i + 1, "000")
-                vTmpRow("ZtName") = xFormat(vResult.Rows(i).Item(0), iDataFormat.eString, Nothing, 0)
-                vTmpRow("Database") = xFormat(vResult.Rows(i).Item(1), iDataFormat.eString, Nothing, 0)
+                vTmpRow("ZtName") = xFormat(vResult.Rows(i).Item(0), iDataFormat.iString, Nothing, 0)
+                vTmpRow("Database") = xFormat(vResult.Rows(i).Item(1), iDataFormat.iString, Nothing, 0)
                 vTmpRow("ServerName") = cobServer.Text
                 vTmpRow("DBType") = m_DataBaseType
                 ' DispName has the form "001|name". iniTranPar splits on "|" to recover the
                 ' company name.
-                vTmpRow("DispName") = Format(i + 1, "000") & "|" & xFormat(vResult.Rows(i).Item(0), iDataFormat.eString, Nothing, 0)
+                vTmpRow("DispName") = Format(i + 1, "000") & "|" & xFormat(vResult.Rows(i).Item(0), iDataFormat.iString, Nothing, 0)
                 vData.Rows.Add(vTmpRow)
             End If
         Next
@@ -221,7 +221,7 @@ L0:
         TVItems.Nodes.Clear()
         Dim vData As DataTable = Nothing
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = eCollectStyle.eAcctFile Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             vData = OnLoadAcctFile(sFile)
         Else
             vData = OnLoadDataFile(sFile)
@@ -307,7 +307,7 @@ L0:
         If OnCheckInput() = False Then
             Exit Function
         End If
-        pAvi = New clsProgress(clsProgress.iProgressBarType.ePrgStyleGrid, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim iProStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(iProStep.OnGetSetp, 0)
@@ -334,19 +334,19 @@ L0:
         pAvi.xAddStep()
         ' Files are written in this order: periods, project types, projects, accounts, balances,
         ' vouchers.
-        If iExportInfo.Contains(eExportInfo.基础信息) Then  '基础信息
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then  '基础信息
             ''期间
-            If CheckExportFile(eExportFileType.期间) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
             ''项目大类
-            If CheckExportFile(eExportFileType.辅助核算项目大类) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
             ''项目档案
-            If CheckExportFile(eExportFileType.辅助核算项目档案) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
             ''科目
-            If CheckExportFile(eExportFileType.会计科目) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
             ''科目余额
-            If CheckExportFile(eExportFileType.会计科目余额文件) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
             ''凭证
-            If CheckExportFile(eExportFileType.凭证) Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         isOK = True
@@ -359,7 +359,7 @@ L0:
         Dim sSql As String = ""
         OnTranPeriod = False
         ' Periods are exported as 12 per year for CurYear.
-        If mExportClass.xExportPeriod(sExportPath, ePeriodType.年期, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             Exit Function
         Else
             If pAvi.xStoped Then Exit Function
@@ -374,7 +374,7 @@ L0:
         ' Project files are written empty, and iMaxProjectCount stays 0 for the account, balance
         ' and voucher exports that take it.
         iMaxProjectCount = 0
-        If mExportClass.xExportZeroFile(sExportPath, eExportFileType.辅助核算项目大类, pAvi) = False Then
+        If mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportProjectType, pAvi) = False Then
             Exit Function
         Else
             If pAvi.xStoped Then Exit Function
@@ -386,7 +386,7 @@ L0:
         Dim sSql As String = ""
 
         OnTranProject = False
-        If mExportClass.xExportZeroFile(sExportPath, eExportFileType.辅助核算项目档案, pAvi) = False Then
+        If mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportProject, pAvi) = False Then
             Exit Function
         Else
             If pAvi.xStoped Then Exit Function
@@ -418,7 +418,7 @@ L0:
         sSql = sSql & " FROM 科目 b"
         sSql = sSql & " Order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.会计科目定义文件, mFormInfo.MyP8Client, _
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount2, mFormInfo.MyP8Client, _
                                     sSql, _
                                     pAvi, _
                                     False, _
@@ -494,7 +494,7 @@ L0:
                 ' The flag is False only for the first period in the range and True for every
                 ' later one, so all periods go into the same balance file. This branch never calls
                 ' xAddStep.
-                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.会计科目余额文件, mFormInfo.MyP8Client, _
+                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, _
                                               sSql, pAvi, (i > BegPeriod), 1, "") = False Then
                     Exit Function
                 Else
@@ -522,7 +522,7 @@ L0:
                 sSql = sSql & " and a.年月='" & CurYear & Format(BegPeriod - 1, "00") & "'"
                 sSql = sSql & " ORDER BY 1"
             End If
-            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.会计科目余额文件, mFormInfo.MyP8Client, _
+            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, _
                                 sSql, _
                                 pAvi, False, iMaxProjectCount, "") = False Then
                 Exit Function
@@ -565,7 +565,7 @@ L0:
         sSql = sSql & " and right(凭证年月,2) between " & BegPeriod & " and " & EndPeriod
         sSql = sSql & " order by 3,4,5"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.凭证, mFormInfo.MyP8Client, _
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, _
                                     sSql, _
                                     pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function

@@ -22,10 +22,10 @@ Public Class frmYXDBF
 
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.ctOne
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
 
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.eFullCent}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.clsComm.eDataBaseType.ctVFP}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_FoxProv}
 
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "yxcwuser.dbf"
@@ -262,7 +262,7 @@ ErrHand:
             Exit Function
         End If
 
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.AviCopyFile, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim clsProStep As New p8Form.clsProStep(Me)
@@ -318,31 +318,31 @@ ErrHand:
         pAvi.xAddStep()
 
 
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.eFullCent) Then '财务核算数据
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then '财务核算数据
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.RunDate) Then '年度期间
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then '年度期间
                 OnTranPeriod()
             End If
 
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ProjectType) Then '核算项目分类
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then '核算项目分类
                 OnTranProjectType()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Project) Then '核算项目表
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then '核算项目表
                 OnTranProject()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Account) Then '会计科目表
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then '会计科目表
                 OnTranAccount()
             End If
 
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLBalFile) Then '科目余额表
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then '科目余额表
                 OnTranGLBal()
             End If
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.GLVoucherFile) Then '会计凭证表
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then '会计凭证表
                 OnTranGLVoucher()
             End If
         End If
@@ -357,7 +357,7 @@ ErrHand:
         Dim bOK As Boolean = False
 
         ' The year always has 12 periods, whatever periods the user picked.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.Days365, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -373,7 +373,7 @@ ErrHand:
         ' iMaxProjectCount is reset before any project file is written and is then passed to every
         ' later export.
         iMaxProjectCount = 0
-        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectType, pAvi) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -386,7 +386,7 @@ ErrHand:
 
     Private Function OnTranProject() As Boolean
         Dim bOK As Boolean = False
-        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.Project, pAvi) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -405,7 +405,7 @@ ErrHand:
         ' The third column is the first character of the account code, and the fourth is 1 or -1
         ' from the sign of the opening balance NCS.
         sSQL = "select KMA,KMM,left(KMA,1),iif(NCS>=0,1,-1),0 from KM12 order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -423,7 +423,7 @@ ErrHand:
             ' Multiplying by the sign of NCS gives its absolute value, which pairs with the
             ' direction column of the account export: NCS = -150 exports as 150 with direction -1.
             sSQL = "select KMA,NCS*iif(NCS>=0,1,-1),0 from KM12 order by 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBalFile, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
             If pAvi.xStoped Then Exit Function
 
@@ -434,7 +434,7 @@ ErrHand:
 
                 ' The append argument is False only for the first period, so each later period is
                 ' added after it.
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBalFile, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") Then Exit Function
 
                 If pAvi.xStoped Then Exit Function
 
@@ -454,7 +454,7 @@ ErrHand:
         ' Only rows with a voucher number are exported. The period is the calendar month of RQ,
         ' and rows are ordered by month and then voucher number.
         sSQL = "select null,RQ,MONTH(RQ),'记账凭证',PZHM,0,KMA,ZY,JJ,DD,0,0,'' from MXZ_0 where PZHM is not null and MONTH(RQ) between " & BegPeriod & " and " & EndPeriod & " order by 3,4,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLVoucherFile, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 

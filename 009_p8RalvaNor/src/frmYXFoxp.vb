@@ -18,7 +18,7 @@ Public Class frmYXFoxp
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.印信财务软件
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_FoxProv
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
 
@@ -29,9 +29,9 @@ Public Class frmYXFoxp
         '窗体初始化函数
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.数据报账
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.全部账户和个性信息}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.印信财务软件}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_FoxProv}
         ' A single .dbf file is chosen, not a folder.
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.dbf"
@@ -159,7 +159,7 @@ Err1:
         Dim DT As DataTable = Nothing
         m_sFile = sFile
 
-        If mFormInfo.eCollectStyle = eCollectStyle.按帐套收集 Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             DT = OnLoadAcctFile(mFormInfo.mAcctFile)
         Else
             DT = OnLoadDataFile(sFile)
@@ -252,7 +252,7 @@ Err1:
 
         ' The progress object must exist before GetNode, because every per-account export step
         ' reports to pAvi.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.记录进度, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim vProStep As New clsProStep(Me)
@@ -289,23 +289,23 @@ Err1:
 
         ' Each export runs only if its file type is selected. Project types run before projects
         ' because that step resets iMaxProjectCount, which the project export reads.
-        If iExportInfo.Contains(clsComm.eExportInfo.全部账户和个性信息) Then
-            If (CheckExportFile(clsExportTran.eExportFileType.会计期)) Then '1.	会计期
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If (CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)) Then '1.	会计期
                 OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.自定义项目类型) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.自定义项目) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.会计科目ET104) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.科目余额表) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.会计凭证) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
 
@@ -324,7 +324,7 @@ Err1:
         blnEnd = False
 
         ' Twelve monthly periods are always exported for CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.月度, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -345,7 +345,7 @@ Err1:
 
 
         sSQLCom = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.自定义项目类型, mFormInfo.MyP8Client, sSQLCom, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQLCom, pAvi, False, 1, "") Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -363,7 +363,7 @@ Err1:
         Dim blnEnd As Boolean = False
         blnEnd = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.自定义项目, mFormInfo.MyP8Client, sSQLCom, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQLCom, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -384,7 +384,7 @@ Err1:
         ' Direction is 1 when the account code starts with 1 or 4 and -1 otherwise. For example,
         ' '1001' gives 1 and '2201' gives -1.
         sSQLCom = "select kma,kmm,left(kma,1),str(iif(left(kma,1)='1' or left(kma,1)='4',1,-1)),0 from kmk order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计科目ET104, mFormInfo.MyP8Client, sSQLCom, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQLCom, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped() Then
@@ -419,7 +419,7 @@ Err1:
 
                 ' The flag is False only on the first pass and True for every later period, so
                 ' only the first period's call differs from the rest.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额表, mFormInfo.MyP8Client, sSQLCom, pAvi, (VPeriod > BegPeriod), 1, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQLCom, pAvi, (VPeriod > BegPeriod), 1, "") Then
                     Exit Function
                 End If
                 If pAvi.xStoped() Then
@@ -432,7 +432,7 @@ Err1:
             ' account is sent.
             sSQLCom = "select kma,qcs*iif(left(kma,1)='1' or left(kma,1)='4',1,-1),0 from kmk order by 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额表, mFormInfo.MyP8Client, sSQLCom, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQLCom, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped() Then
@@ -473,7 +473,7 @@ Err1:
         ' voucher number.
         sSQLCom += " order by 2,3,4,5"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计凭证, mFormInfo.MyP8Client, sSQLCom, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQLCom, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped() Then

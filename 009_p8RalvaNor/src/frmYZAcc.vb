@@ -33,10 +33,10 @@ Public Class frmYZAcc
         ' again with them.
         MyBase.OnP8Start(Nothing)
 
-        Me.mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eAccount
+        Me.mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
 
-        Me.mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.eGLInfo}
-        Me.mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SQLServer}
+        Me.mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        Me.mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access}
 
         Me.mFormInfo.DataUsePath = False
         Me.mFormInfo.DataFile = "*.efd"
@@ -247,7 +247,7 @@ err_line:
         Dim myData As DataTable = Nothing
 
         m_sFile = sFile
-        If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eFromAcctFile Then
+        If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             myData = OnLoadAcctFile(Me.mFormInfo.mAcctFile)
         Else
             myData = OnLoadDataFile(sFile)
@@ -343,7 +343,7 @@ err_line:
         Dim vStep As p8Form.clsProStep
 
 
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iNew_ProgressBar, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         ' The progress object has to exist before GetNode runs, because every export step reports
         ' to pAvi.
         Me.mFormInfo.TranPgr = pAvi
@@ -380,29 +380,29 @@ err_line:
 
         ' Each export below runs only if its file type is selected. A failing step does not stop
         ' the steps after it.
-        If Me.iExportInfo.Contains(CommLib.clsComm.eExportInfo.eGLInfo) Then
+        If Me.iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.期间) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
                 Call Me.OnTranPeriod()
             End If
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.项目种类) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
                 Call Me.OnTranProjectType()
             End If
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.项目档案) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 Call Me.OnTranProject()
             End If
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.会计科目余额表) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
                 Call Me.OnTranAccount()
             End If
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.总帐) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
                 Call Me.OnTranGLBal()
             End If
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.凭证) Then
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
                 Call Me.OnTranGLVoucher()
             End If
 
@@ -421,7 +421,7 @@ err_line:
         OnTranPeriod = False
 
         ' Always twelve monthly periods for CurYear, whatever range is chosen.
-        If Me.mExportClass.xExportPeriod(Me.sExportPath, CommLib.clsComm.ePeriodType.ePeriodMonth, 12, 0, Me.CurYear, Me.pAvi, Me.mFormInfo.MyP8Client) = False Then GoTo err_line
+        If Me.mExportClass.xExportPeriod(Me.sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, Me.CurYear, Me.pAvi, Me.mFormInfo.MyP8Client) = False Then GoTo err_line
         If pAvi.xStoped Then GoTo err_line
         pAvi.xAddStep()
 
@@ -437,7 +437,7 @@ err_line:
         Me.iMaxProjectCount = 0
 
         ' The SQL text is empty, so the query for this type comes from the export class.
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.项目种类, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, 1, "") = False Then GoTo err_line
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, 1, "") = False Then GoTo err_line
         If pAvi.xStoped Then GoTo err_line
         pAvi.xAddStep()
 
@@ -449,7 +449,7 @@ err_line:
         Dim sSQL As String = ""
         OnTranProject = False
 
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.项目档案, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, Me.iMaxProjectCount, "") = False Then GoTo err_line
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, Me.iMaxProjectCount, "") = False Then GoTo err_line
         If pAvi.xStoped Then GoTo err_line
         pAvi.xAddStep()
 
@@ -473,7 +473,7 @@ err_line:
         sSQL = sSQL & " Order by 1"
 
 
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.会计科目余额表, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, Me.iMaxProjectCount, "") = False Then GoTo err_line
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, Me.iMaxProjectCount, "") = False Then GoTo err_line
         If pAvi.xStoped Then GoTo err_line
         pAvi.xAddStep()
 
@@ -551,7 +551,7 @@ err_line:
 
                 ' Only the first period in the range passes False for this flag; every later
                 ' period passes True into the same 总帐 export.
-                If Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.总帐, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, i > Me.BegPeriod, 1, "") = False Then GoTo err_line
+                If Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, i > Me.BegPeriod, 1, "") = False Then GoTo err_line
                 If pAvi.xStoped Then GoTo err_line
 
             Next
@@ -567,7 +567,7 @@ err_line:
             sSQL = sSQL & " And a.strAccountID= b.strCode"
             sSQL = sSQL & " ORDER BY 1"
 
-            If Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.总帐, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, Me.iMaxProjectCount, "") = False Then GoTo err_line
+            If Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, Me.iMaxProjectCount, "") = False Then GoTo err_line
             If pAvi.xStoped Then GoTo err_line
             pAvi.xAddStep()
         End If
@@ -604,7 +604,7 @@ err_line:
         ' together.
         sSQL = sSQL & " order by 2,3,4,5"
 
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.凭证, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, Me.iMaxProjectCount, "") = False Then GoTo err_line
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, False, Me.iMaxProjectCount, "") = False Then GoTo err_line
         If pAvi.xStoped Then GoTo err_line
         pAvi.xAddStep()
 

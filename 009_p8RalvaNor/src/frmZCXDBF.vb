@@ -33,9 +33,9 @@ Public Class frmZCXDBF
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eCollectDataFile
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.eExportData}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eSQLDataBase}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_FoxProv}
         '帐套选择
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "UNIT.DBF"
@@ -115,14 +115,14 @@ ErrHandle:
         Dim Row As DataRow
         For i = 0 To acctInfo.Rows.Count - 1 Step 1
             ' Rows with an empty DWDM are skipped.
-            If clsComm.xFormat(acctInfo.Rows(i)(0), clsComm.iDataFormat.eString) <> "" Then
+            If clsComm.xFormat(acctInfo.Rows(i)(0), clsComm.iDataFormat.iString) <> "" Then
                 Row = acct.NewRow
-                Row("ZtBh") = clsComm.xFormat(acctInfo.Rows(i)(0), clsComm.iDataFormat.eString)
-                Row("ZtName") = clsComm.xFormat(acctInfo.Rows(i)(2), clsComm.iDataFormat.eString)
-                Row("Database") = clsComm.xFormat(acctInfo.Rows(i)(3), clsComm.iDataFormat.eString)
+                Row("ZtBh") = clsComm.xFormat(acctInfo.Rows(i)(0), clsComm.iDataFormat.iString)
+                Row("ZtName") = clsComm.xFormat(acctInfo.Rows(i)(2), clsComm.iDataFormat.iString)
+                Row("Database") = clsComm.xFormat(acctInfo.Rows(i)(3), clsComm.iDataFormat.iString)
                 Row("ServerName") = cobServer.Text
                 Row("DBType") = m_DataBaseType
-                Row("DispName") = clsComm.xFormat(acctInfo.Rows(i)(1), clsComm.iDataFormat.eString)
+                Row("DispName") = clsComm.xFormat(acctInfo.Rows(i)(1), clsComm.iDataFormat.iString)
                 acct.Rows.Add(Row)
             End If
         Next
@@ -223,7 +223,7 @@ ErrHandle:
         Dim acct As DataTable = Nothing
 
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eCollectAcctMode Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             acct = OnLoadAcctFile(sFile)
         Else
             acct = OnLoadDataFile(sFile)
@@ -303,7 +303,7 @@ ErrHandle:
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput Then Exit Function
         '初始化计数大小
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eEasyProgress, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim proStep As New clsProStep(Me)
         '开始提取临时分录数据
@@ -332,13 +332,13 @@ ErrHandle:
         '导出选择的数据 当前导出为全部导出
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) Then GoTo Over
         pAvi.xAddStep()
-        If iExportInfo.Contains(clsComm.eExportInfo.eExportData) Then
-            If CheckExportFile(clsExportTran.eExportFileType.ExportFile_Period) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.ExportFile_ProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.ExportFile_Project) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.ExportFile_Account) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.ExportFile_Glbal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.ExportFile_GLVouchers) Then OnTranGLVoucher()
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -361,7 +361,7 @@ Over:
         sSql &= " where year(MAXPZRQ)='" & CurYear & "'"
         sSql &= " ORDER BY 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportFile_Period, mFormInfo.MyP8Client, sSql, pAvi, False) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSql, pAvi, False) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -377,7 +377,7 @@ Over:
         iMaxProjectCount = 0
 
         ' No project types are read from the source; an empty file is written.
-        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.ExportFile_ProjectType, pAvi) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -388,7 +388,7 @@ Over:
         OnTranProject = False
 
         ' No projects are read from the source; an empty file is written.
-        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.ExportFile_Project, pAvi) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProject, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -412,7 +412,7 @@ Over:
         sSql &= " FROM KM"
         sSql &= " Order By 1 "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportFile_Account, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -445,7 +445,7 @@ Over:
 
                 ' The flag is False only for the first period of the range and True for every
                 ' later one, so periods 3 to 5 pass False, True, True.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportFile_Glbal, _
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                         mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod)) Then Exit Function
 
                 If pAvi.xStoped Then Exit Function
@@ -458,7 +458,7 @@ Over:
             sSql &= " from HZ "
             sSql &= " order by 1 "
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportFile_Glbal, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then Exit Function
 
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -499,7 +499,7 @@ Over:
         ' Sorts the whole union by month, voucher type and voucher number; column 1 is the NULL
         ' placeholder.
         sSql &= " order by 3,4,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ExportFile_GLVouchers, _
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
                 mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function

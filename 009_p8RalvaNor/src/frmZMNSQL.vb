@@ -15,7 +15,7 @@ Public Class frmZMNSQL
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
 
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.SqlServer
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private mDBName As String = ""
@@ -27,10 +27,10 @@ Public Class frmZMNSQL
         ' The base is first started with Nothing and then again once mFormInfo holds the collect
         ' type, export info and database type.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.SJ_ZMN
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.ZW_ZZ}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SqlServer}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SqlServer
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
 
     End Sub
@@ -355,7 +355,7 @@ Err:
 
         ' On invalid input, the method returns before any progress window exists.
         If Not OnCheckInput() Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.viOutlook, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim pStep As New clsProStep(Me)
@@ -386,13 +386,13 @@ Err:
         End If
 
         pAvi.xAddStep()
-        If iExportInfo.Contains(clsComm.eExportInfo.ZW_ZZ) Then
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.Account) Then OnTranAccount() '科目对照表
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) Then OnTranGLBal() '期初
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then OnTranGLVoucher()  '会计分录
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount() '科目对照表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal() '期初
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()  '会计分录
         End If
         mExportClass.OnExportOK()
 
@@ -404,7 +404,7 @@ Err:
         Dim sSQL As String = ""
 
         OnTranPeriod = False
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.viMon, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
 
         bStoped = pAvi.xStoped()
         If bStoped Then Exit Function
@@ -418,7 +418,7 @@ Err:
         iMaxProjectCount = 0
         OnTranProjectType = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
 
         bStoped = pAvi.xStoped()
         If bStoped Then Exit Function
@@ -430,7 +430,7 @@ Err:
         Dim bStoped As Boolean, sSQL As String = ""
         OnTranProject = False
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
 
         bStoped = pAvi.xStoped()
         If bStoped Then Exit Function
@@ -455,7 +455,7 @@ Err:
         sSQL &= " where is_used='Y' "
 
         sSQL &= " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
         bStoped = pAvi.xStoped()
         If bStoped Then Exit Function
         pAvi.xAddStep()
@@ -517,7 +517,7 @@ Err:
                 sSQL &= " order by 1,2"
                 ' The flag is False only on the first period of the loop and True for every later
                 ' one.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod) Then Exit Function
                 If pAvi.xStoped() Then Exit Function
             Next
         Else
@@ -537,7 +537,7 @@ Err:
             sSQL &= " group by a.km_id,b.km_sign,a.jiedai"
             sSQL &= " order by 1"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
 
             If pAvi.xStoped() Then Exit Function
             pAvi.xAddStep()
@@ -574,7 +574,7 @@ Err:
         sSQL &= " and b.book_type <> '汇总凭证' and b.sign_id='" & Replace(m_PK_Acct, "'", "''") & "'"
         sSQL &= " order by 3,4,5"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
@@ -591,15 +591,15 @@ Err:
         sTableName = Trim(sTableName)
         fn_TBName = ""
 
-        If Me.m_DataBaseType = DBExpand.eDataBaseType.SqlServer Then
+        If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             fn_TBName = sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.Access Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             fn_TBName = sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.MSDE Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             ' Only MSDE qualifies the table with the database name. A database type not listed
             ' here returns an empty name, plus the alias if one is given.
             fn_TBName = mDBName & "." & sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.OleDb Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Drv Then
             fn_TBName = sTableName
         End If
         ' "account_km" with alias "b" becomes "account_km b".

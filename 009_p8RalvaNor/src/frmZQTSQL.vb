@@ -8,7 +8,7 @@ Public Class frmZQTSQL
 
     Private mFormInfo As New clsForm
     Private m_DataBaseType As DBExpand.eDataBaseType
-    Public m_LoadType As frmP8Form.eLoadType = eLoadType.OneAcct
+    Public m_LoadType As frmP8Form.eLoadType = eLoadType.Acct
     Private vAcct As DataRow
     Private pAvi As clsProgress
 
@@ -32,10 +32,10 @@ Public Class frmZQTSQL
         ' The base start is called twice: first with Nothing, then with the filled form info.
         ' m_DataBaseType is copied before the second call.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.CustFile_Acc
-        mFormInfo.IntArrDataBaseType = New Integer() {clsComm.eDataBaseType.SQLServer}
-        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.NewBuild}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SQLServer
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
 
         m_DataBaseType = mFormInfo.eDataBaseType
         MyBase.OnP8Start(mFormInfo)
@@ -63,7 +63,7 @@ ErrRoutine:
         If vTreeNode.Tag.GetType Is GetType(DataRow) Then
             Dim vData As DataRow = vTreeNode.Tag
             vAcct = vData
-            OnLoadYear()
+            OnLoadYear(0, 0)
             txtCustName.Text = vData.Item(1)
 
         End If
@@ -72,9 +72,9 @@ ErrRoutine:
     Public Overrides Sub OnLoadTree(ByVal vData As Object)
         '加载树节点
         Dim tb As DataTable
-        If m_LoadType = eLoadType.OneAcct Then
+        If m_LoadType = eLoadType.Acct Then
             tb = OnLoadAcct()
-        ElseIf m_LoadType = eLoadType.MoreAcct Then
+        ElseIf m_LoadType = eLoadType.AcctMore Then
             tb = OnLoadAcctMore()
         Else
             tb = Nothing
@@ -91,7 +91,7 @@ ErrRoutine:
         If TVItems.Nodes.Count > 0 Then
             TVItems.Nodes.Item(0).Checked = True
             vAcct = tb.Rows(0)
-            OnLoadYear()
+            OnLoadYear(0, 0)
             txtCustName.Text = vAcct.Item(1)
         End If
         TVItems.ExpandAll()
@@ -120,7 +120,7 @@ errRoutine:
     End Function
 
     Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
-        MyBase.OnLoadYear()
+        MyBase.OnLoadYear(0, 0)
 
         Dim vMaxYear As Integer
         Dim vMinYear As Integer
@@ -156,7 +156,7 @@ errRoutine:
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Normal, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim vStep As clsProStep = New clsProStep(Me)
@@ -196,23 +196,23 @@ errRoutine:
         pAvi.xAddStep()
         ' The exports below run only for NewBuild, which OnP8Start sets as the only export option.
         ' Project types come before projects, and accounts before balances and vouchers.
-        If iExportInfo.Contains(eExportInfo.NewBuild) = True Then
-            If CheckExportFile(clsExportTran.eExportFileType.tPeriod) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.tProjectType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.tProject) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.tAccount) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.tGLBal) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.tGLVoucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -229,7 +229,7 @@ errRoutine:
 
     Private Function OnTranPeriod() As Boolean
         OnTranPeriod = False
-        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.P12, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         ' Project count is 0 here, and the account, balance and voucher exports below pass this
@@ -241,14 +241,14 @@ errRoutine:
     Private Function OnTranProjectType() As Boolean
         OnTranProjectType = False
 
-        If mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.tProjectType, pAvi) = False Then Exit Function
+        If mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, pAvi) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
     End Function
     Private Function OnTranProject() As Boolean
         OnTranProject = False
-        If mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.tProject, pAvi) = False Then Exit Function
+        If mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProject, pAvi) = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -271,7 +271,7 @@ errRoutine:
         sSQL = sSQL & " and deleted=0 "
         sSQL = sSQL & "ORDER BY 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.tAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -291,12 +291,12 @@ errRoutine:
             sSQL = sSQL & "FROM BasSubject "
             sSQL = sSQL & "WHERE LEN(UserCode)>2 "
             sSQL = sSQL & "ORDER BY 1"
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.tGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         Else
             For i = BegPeriod To EndPeriod
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.tGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") = False Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         End If
@@ -325,11 +325,11 @@ errRoutine:
         ' LEFT JOIN keeps voucher lines with no matching subject; their KMDM comes out NULL.
         sSQL = sSQL & "LEFT JOIN BasSubject b ON a.atypeid=b.typeid "
         ' BETWEEN is inclusive, so both the begin and end periods are exported.
-        sSQL = sSQL & "WHERE a.period BETWEEN " & xFormat(BegPeriod, clsComm.iDataFormat.eString, Nothing, 0) & " AND " & xFormat(EndPeriod, clsComm.iDataFormat.eString, Nothing, 0) & " "
+        sSQL = sSQL & "WHERE a.period BETWEEN " & xFormat(BegPeriod, clsComm.iDataFormat.iString, Nothing, 0) & " AND " & xFormat(EndPeriod, clsComm.iDataFormat.iString, Nothing, 0) & " "
         ' PZLX is always 1, so rows are in effect sorted by period and then voucher number.
         sSQL = sSQL & "ORDER BY 3,4,5"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.tGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True
@@ -381,12 +381,12 @@ errRoutine:
         ' take the database name. Column 2 holds a connection string for that database, which
         ' other methods read as Item(2).
         For i As Integer = 0 To tblSrc.Rows.Count - 1
-            iCheck = clsComm.xFormat(tblSrc.Rows(i).Item(1), clsComm.iDataFormat.eInteger, Nothing, 0)
+            iCheck = clsComm.xFormat(tblSrc.Rows(i).Item(1), clsComm.iDataFormat.iInteger, Nothing, 0)
             If iCheck > 0 Then
                 Dim tbRow As DataRow = tb.NewRow
                 tbRow("AcctNum") = tblSrc.Rows(i).Item(0)
                 tbRow("AcctName") = tblSrc.Rows(i).Item(0)
-                tbRow("sConn") = DBExpand.xGetConntionString(ConfigData, m_DataBaseType, clsComm.xFormat(tblSrc.Rows(i).Item(0), clsComm.iDataFormat.eString, Nothing, 0), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+                tbRow("sConn") = DBExpand.xGetConntionString(ConfigData, m_DataBaseType, clsComm.xFormat(tblSrc.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
                 tb.Rows.Add(tbRow)
             End If
         Next

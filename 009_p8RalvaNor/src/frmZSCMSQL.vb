@@ -14,7 +14,7 @@ Public Class frmZSCMSQL
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.SqlServer2000
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private m_sConn As String
     Private iMaxProjectCount As Integer
@@ -22,12 +22,12 @@ Public Class frmZSCMSQL
     Private mZTNO As String
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.ZSCMSQL
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
 
         ' Only the Account export group is offered, so OnMyTranProc runs only the account-group
         ' exports.
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.Account}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SqlServer2000}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As System.Collections.ArrayList
@@ -67,14 +67,14 @@ L0:
             Exit Function
         End If
         For i As Integer = 0 To DestDt.Rows.Count - 1
-            If clsComm.xFormat(DestDt.Rows(i)(0), clsComm.iDataFormat.Text, Nothing, 0) <> "" Then
+            If clsComm.xFormat(DestDt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 Dim DestRow As DataRow
                 DestRow = destnionDate.NewRow()
                 ' The number comes from the source row position, padded to three digits (index 0
                 ' gives "001"). Skipped blank rows leave gaps in the numbering.
                 DestRow("ZtBh") = Format(i + 1, "000")
-                DestRow("ZtName") = clsComm.xFormat(DestDt.Rows(i)(0), clsComm.iDataFormat.Text, Nothing, 0)
-                DestRow("DispName") = clsComm.xFormat(DestDt.Rows(i)(0), clsComm.iDataFormat.Text, Nothing, 0)
+                DestRow("ZtName") = clsComm.xFormat(DestDt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
+                DestRow("DispName") = clsComm.xFormat(DestDt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
                 DestRow("Database") = sFile
                 destnionDate.Rows.Add(DestRow)
 
@@ -96,7 +96,7 @@ L0:
         Dim vRows As Object
         sConn = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
         ' The first column of each returned row is used as a database name.
-        oTable = CType(DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.SqlServer2000, mFormInfo.MyP8Client, "AccVoucherMaster", 0)(0), DataTable)
+        oTable = CType(DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "AccVoucherMaster", 0)(0), DataTable)
         If oTable Is Nothing Or oTable.Rows.Count = 0 Then
             ModPub.MsgBox("无财务帐套！", MsgBoxStyle.Information, "")
             Return dt
@@ -198,10 +198,10 @@ L0:
         Dim oTable As DataTable = Nothing
         m_sFile = sFile
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.FileType Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             oTable = OnLoadAcctFile(sFile)
         Else
-            If m_DataBaseType = DBExpand.eDataBaseType.SqlServer2000 Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 oTable = OnLoadAcctMore()
             Else
                 oTable = OnLoadDataFile(sFile)
@@ -239,7 +239,7 @@ L0:
     Public Overrides Function OnTranProc() As Boolean
 
         If Not MyBase.OnCheckInput Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.p8ProgressBar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
 
         mFormInfo.TranPgr = pAvi
 
@@ -274,19 +274,19 @@ L0:
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") Then Exit Function
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.Account) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             ' Periods are written before the auxiliary categories, accounts, balances and
             ' vouchers.
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
             ' A limit of 5 matches the five categories B, C, P, C2 and I. It must be set before
             ' the exports that pass it.
             iMaxProjectCount = 5
 
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.Account) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.SubjectBalance) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.Voucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
         End If
 
@@ -307,7 +307,7 @@ L0:
         ' Only periods whose StartDate falls in the chosen year are exported.
         strSQL += " where year(StartDate)=" & CurYear
         strSQL += " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Period, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -332,7 +332,7 @@ L0:
         strSQL += " union all"
         strSQL += " select distinct 'I','项目核算'"
         strSQL += " from itemsinfo "
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProjectType = True
@@ -354,7 +354,7 @@ L0:
         strSQL += " union all "
         strSQL += " select 'I',selfid,longname,parentid,nodeindex,case when nodesum=0 then 1 else 0 end from itemsinfo"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranProject = True
@@ -407,7 +407,7 @@ L0:
         strSQL += " t2 on t1.selfid=t2.accountid" & vbCr
         strSQL += " where t1.NodeIndex>1 and t1.deleted = 0 "
         strSQL += " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranAccount = True
@@ -478,7 +478,7 @@ L0:
             strSQL += " Order by 1,2"
 
         End If
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.SubjectBalance, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLBal = True
@@ -516,7 +516,7 @@ L0:
         strSQL += " and left(t1.[date],4) = " & CurYear
         ' Output is ordered by period, voucher-type short name, then voucher number.
         strSQL += " order by 3,4,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Voucher, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

@@ -13,7 +13,7 @@ Public Class frmZW300Acc
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
 
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eTOledb
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access
 
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
@@ -30,7 +30,7 @@ Public Class frmZW300Acc
         ' The base is started once without settings and again below with the filled-in settings,
         ' so only the second call carries them.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eAccData
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = {1}
         mFormInfo.IntArrDataBaseType = {0}
         mFormInfo.DataUsePath = False
@@ -262,7 +262,7 @@ Err:
         If Not OnCheckInput() Then Exit Function
 
         '创建滚动条窗体
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.eProBarAcct, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim clsAccPgrSetp As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(clsAccPgrSetp.OnGetSetp(), 0)
@@ -289,19 +289,19 @@ Err:
             Exit Function
         End If
         pAvi.xAddStep()
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.eExportTables) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             ' Exports run in this order, and each one runs only if its file type is selected.
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.ePeriod) Then Call OnTranPeriod() '子表期间
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod() '子表期间
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eProjectType) Then Call OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eProject) Then Call OnTranProject()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eAccount) Then Call OnTranAccount() '科目表
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount() '科目表
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eGLBal) Then Call OnTranGLBal() '总帐余额表
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal() '总帐余额表
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.eGLVoucher) Then Call OnTranGLVoucher() '凭证表, 凭证分录表，科目表，总帐余额表都记录有科目信息
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher() '凭证表, 凭证分录表，科目表，总帐余额表都记录有科目信息
         End If
         Call mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -312,7 +312,7 @@ Err:
         Dim sSQL As String = ""
         OnTranPeriod = False
         ' The period file is always written as 12 monthly periods of CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.ePeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -326,7 +326,7 @@ Err:
         ' Reset here, then passed on by the project, account, balance and voucher exports. If this
         ' export is skipped, the value from an earlier run stays.
         iMaxProjectCount = 0
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eProjectType, _
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, _
                                            mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
             Exit Function
         End If
@@ -338,7 +338,7 @@ Err:
     Private Function OnTranProject() As Boolean
         Dim sSQL As String = ""
         OnTranProject = False
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eProject, _
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, _
                                            mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
@@ -362,7 +362,7 @@ Err:
         sSQL &= " where 科目代码<>''"
         sSQL &= " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eAccount, _
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, _
                                            mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
@@ -427,7 +427,7 @@ Err:
                 sSQL &= " order by 1,2"
                 ' The flag is False only for the first period in the range, so that call is the
                 ' only one treated differently by the export.
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
         Else
@@ -460,7 +460,7 @@ Err:
             sSQL &= "-(select sum(贷方金额) from 凭证表 where 科目ID=A.科目ID and month(日期) between " & 1 & " and " & BegPeriod - 1 & ")"
             sSQL &= " <> 0 "
 
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -496,7 +496,7 @@ Err:
         ' Ordered by date, month, type and voucher number.
         sSQL &= " order by 2,3,4,5"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.eGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function

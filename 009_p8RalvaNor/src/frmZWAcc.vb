@@ -30,9 +30,9 @@ Public Class frmZWAcc
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
         '提取信息
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.单目录帐套文件
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.单位核算信息}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.Access}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access}
         '帐套文件信息
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "ztb.mdb"
@@ -134,17 +134,17 @@ ErrorHandle:
         Dim Row As DataRow
         For i = 0 To AcctFileData.Rows.Count - 1
             ' Rows with an empty code are skipped.
-            If CommLib.clsComm.xFormat(AcctFileData.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iVarchar, Nothing, 0) <> "" Then
+            If CommLib.clsComm.xFormat(AcctFileData.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 Row = AcctData.NewRow
-                Row.Item("ZtBh") = CommLib.clsComm.xFormat(AcctFileData.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iVarchar, Nothing, 0)
-                Row.Item("ZtName") = CommLib.clsComm.xFormat(AcctFileData.Rows(i).Item(1), CommLib.clsComm.iDataFormat.iVarchar, Nothing, 0)
-                Row.Item("Database") = CommLib.clsComm.xFormat(AcctFileData.Rows(i).Item(3), CommLib.clsComm.iDataFormat.iVarchar, Nothing, 0)
+                Row.Item("ZtBh") = CommLib.clsComm.xFormat(AcctFileData.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                Row.Item("ZtName") = CommLib.clsComm.xFormat(AcctFileData.Rows(i).Item(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                Row.Item("Database") = CommLib.clsComm.xFormat(AcctFileData.Rows(i).Item(3), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 Row.Item("ServerName") = Me.cobServer.Text
                 Row.Item("DBType") = m_DataBaseType
                 ' DispName has the form "code|name". iniTranPar splits it on "|" to get the
                 ' company name.
-                Row.Item("DispName") = CommLib.clsComm.xFormat(AcctFileData.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iVarchar, Nothing, 0) & "|" & CommLib.clsComm.xFormat(AcctFileData.Rows(i).Item(1), CommLib.clsComm.iDataFormat.iVarchar, Nothing, 0)
-                Row.Item("Unit") = CommLib.clsComm.xFormat(AcctFileData.Rows(i).Item(2), CommLib.clsComm.iDataFormat.iVarchar, Nothing, 0)
+                Row.Item("DispName") = CommLib.clsComm.xFormat(AcctFileData.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "|" & CommLib.clsComm.xFormat(AcctFileData.Rows(i).Item(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                Row.Item("Unit") = CommLib.clsComm.xFormat(AcctFileData.Rows(i).Item(2), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 AcctData.Rows.Add(Row)
             End If
         Next
@@ -253,7 +253,7 @@ ErrorHandle:
         m_sFile = sFile
         ' The default style lists ledgers from ztb.mdb. Any other style treats the chosen file as
         ' one ledger.
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.默认 Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             '取得DataTable
             AcctData = Me.OnLoadAcctFile(sFile)
         Else
@@ -362,7 +362,7 @@ ErrorHandle:
         ' Input is validated before the progress bar exists. Every conversion step adds a step to
         ' pAvi.
         If Not OnCheckInput() Then Exit Function
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iSinProgBar, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim stepCt As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(stepCt.OnGetSetp, 0)
@@ -389,27 +389,27 @@ ErrorHandle:
         pAvi.xAddStep()
 
         '转换单位核算信息
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.单位核算信息) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.期间档) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.项目属性档) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
             '转换项目信息
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.辅助账档) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
             '转换科目信息
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.科目档) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
             '转换总账期初
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.总账期初档) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
             '转换总账凭证
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.总账凭证档) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
 
                 OnTranGLVoucher()
             End If
@@ -431,7 +431,7 @@ ErrorHandle:
 
         ' The period file always covers 12 natural months of CurYear, whatever periods are
         ' selected.
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.自然月, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         ElseIf pAvi.xStoped Then
             Exit Function
@@ -456,7 +456,7 @@ ErrorHandle:
         SelStr += ",hs_name"
         SelStr += " from z_hs "
         SelStr += " order by 1"
-        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.项目属性档, pAvi) Then
+        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, pAvi) Then
             Exit Function
         ElseIf pAvi.xStoped Then
             Exit Function
@@ -482,7 +482,7 @@ ErrorHandle:
             SqlStr &= " from z_hs_" & TmpTable_P.Rows(i).Item(0)
         Next
         SqlStr &= " order by 1,2"
-        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.辅助账档, pAvi) Then
+        If Not mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, pAvi) Then
             Exit Function
         ElseIf pAvi.xStoped Then
             Exit Function
@@ -514,7 +514,7 @@ ErrorHandle:
         SqlStr &= " FROM z_kemu"
         SqlStr &= " Order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.科目档, mFormInfo.MyP8Client, SqlStr, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, SqlStr, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         ElseIf pAvi.xStoped Then
             Exit Function
@@ -552,7 +552,7 @@ ErrorHandle:
                 SqlStr &= " inner join z_kemu k on y.code = k.code"
                 SqlStr &= " where y.month = " & i
                 SqlStr &= " ORDER BY 1"
-                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.总账期初档, mFormInfo.MyP8Client, SqlStr, pAvi, i > BegPeriod, 1, "") Then
+                If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, SqlStr, pAvi, i > BegPeriod, 1, "") Then
                     Exit Function
                 Else
                     If pAvi.xStoped Then
@@ -579,7 +579,7 @@ ErrorHandle:
             For i = 1 To iMaxProjectCount
                 SqlStr &= "," & i + 1
             Next
-            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.总账期初档, mFormInfo.MyP8Client, SqlStr, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, SqlStr, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             ElseIf pAvi.xStoped Then
                 Exit Function
@@ -627,7 +627,7 @@ ErrorHandle:
         SqlStr &= " and m.month between " & BegPeriod & " and " & EndPeriod
         ' Records_no keeps the lines of one voucher in their stored order.
         SqlStr &= " order by v.Year,v.Month,v.sign,v.Number,v.Records_no"
-        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.总账凭证档, mFormInfo.MyP8Client, SqlStr, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, SqlStr, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         ElseIf pAvi.xStoped Then
             Exit Function

@@ -15,7 +15,7 @@ Public Class frmZWSQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.SQL
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
 
     Private m_sConn As String
@@ -32,10 +32,10 @@ Public Class frmZWSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.XTGL
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
 
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.Business}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SQL}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
 
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -91,13 +91,13 @@ errH:
         Dim vRow As DataRow
         For I As Integer = 0 To vTmp.Rows.Count - 1
             ' Rows with a blank first column are left out.
-            If CommLib.clsComm.xFormat(vTmp.Rows(I).Item(0), clsComm.iDataFormat.xString, Nothing, 0) <> "" Then
+            If CommLib.clsComm.xFormat(vTmp.Rows(I).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 vRow = vData.NewRow
                 ' Numbering follows the source row index, so skipped blank rows leave gaps (001,
                 ' 003).
                 vRow.Item("ZtBh") = Format$(I + 1, "000")
-                vRow.Item("ZtName") = CommLib.clsComm.xFormat(vTmp.Rows(I).Item(0), clsComm.iDataFormat.xString, Nothing, 0)
-                vRow.Item("DispName") = CommLib.clsComm.xFormat(vTmp.Rows(I).Item(0), clsComm.iDataFormat.xString, Nothing, 0)
+                vRow.Item("ZtName") = CommLib.clsComm.xFormat(vTmp.Rows(I).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                vRow.Item("DispName") = CommLib.clsComm.xFormat(vTmp.Rows(I).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
                 vRow.Item("Database") = sFile
 
                 vData.Rows.Add(vRow)
@@ -125,7 +125,7 @@ errH:
         Dim sConn As String
 
         sConn = CommLib.DBExpand.xGetConntionString(ConfigData, m_DataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
-        vTable = DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.SQL, mFormInfo.MyP8Client, "xtcs", 0)(0)
+        vTable = DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "xtcs", 0)(0)
         If vTable Is Nothing Or vTable.Rows.Count = 0 Then MsgBox("无财务帐套！", MsgBoxStyle.Information, "") : Exit Function
 
         vDt.TableName = "AcctData"
@@ -245,10 +245,10 @@ errH:
         Dim oNode As TreeNode
         Dim vTable As DataTable = Nothing
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.XTGL Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             vTable = OnLoadAcctFile(sFile)
         Else
-            If m_DataBaseType = DBExpand.eDataBaseType.SQL Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 vTable = OnLoadAcctMore()
             Else
                 vTable = OnLoadDataFile(sFile)
@@ -288,7 +288,7 @@ errH:
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput() Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Multi, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iDoubleBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim pStep As New clsProStep(Me)
         pAvi.xSetProgressStep(pStep.OnGetSetp, 0)
@@ -324,33 +324,33 @@ errH:
         pAvi.xAddStep()
 
 
-        If iExportInfo.Contains(clsComm.eExportInfo.Business) Then
-            If Me.CheckExportFile(clsExportTran.eExportFileType.Period) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If  ''期间
             ' This is reset before the project exports, which receive it as an argument.
             iMaxProjectCount = 0
 
-            If Me.CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If  ''项目类别
 
 
-            If Me.CheckExportFile(clsExportTran.eExportFileType.Project) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If  ''项目
 
-            If Me.CheckExportFile(clsExportTran.eExportFileType.AccountType) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If  ''科目
 
             ''科目余额
-            If Me.CheckExportFile(clsExportTran.eExportFileType.GLBal) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
 
             ''凭证
-            If Me.CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -370,7 +370,7 @@ errH:
         OnTranPeriod = False
         ' Periods are always exported as 12 terms of CurYear, whatever BegPeriod and EndPeriod
         ' are.
-        If Not Me.mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Term, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not Me.mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -383,7 +383,7 @@ errH:
         OnTranProjectType = False
         Dim sSQL As String = ""
 
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -393,7 +393,7 @@ errH:
         OnTranProject = False
         Dim sSQL As String = ""
 
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -429,7 +429,7 @@ errH:
         sSQL = sSQL & " and kh <>''"
         sSQL = sSQL & " order by 1"
 
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Return True
@@ -464,7 +464,7 @@ errH:
             sSQL = sSQL & " group by a.kh,a.jdfx"
             sSQL = sSQL & " order by 1"
 
-            If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
@@ -497,7 +497,7 @@ errH:
         ' This keeps each voucher's lines together and in line order (hc).
         sSQL = sSQL & " order by v.zth,v.kjqj,v.pzlbbh,v.pzh,v.hc"
 
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 

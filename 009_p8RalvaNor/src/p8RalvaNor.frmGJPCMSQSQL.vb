@@ -20,7 +20,7 @@ Public Class frmGJPCMSQSQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.K3
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private iItemCount As Integer
@@ -33,9 +33,9 @@ Public Class frmGJPCMSQSQL
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsform)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.ePathDB
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         mFormInfo.IntArrDataBaseType = New Integer() {1}
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.eCW, eExportInfo.eIC}
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin, eExportInfo.iExportInfo_Inv}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -101,11 +101,11 @@ error1:
             If strSQL <> "" Then
                 strSQL = strSQL & " Union All "
             End If
-            strSQL = strSQL & " select '" & xFormat(vData1.Rows(i)(0), clsComm.iDataFormat.IsStr, Nothing, 0) & "' n1"
-            strSQL = strSQL & ",'" & xFormat(vData1.Rows(i)(0), clsComm.iDataFormat.IsStr, Nothing, 0) & "' n2"
-            strSQL = strSQL & ",'" & xFormat(vData1.Rows(i)(0), clsComm.iDataFormat.IsStr, Nothing, 0) & "' n3"
-            strSQL = strSQL & ",'" & xFormat(vData1.Rows(i)(0), clsComm.iDataFormat.IsStr, Nothing, 0) & "' n4"
-            strSQL = strSQL & " from [" & xFormat(vData1.Rows(i)(0), clsComm.iDataFormat.IsStr, Nothing, 0) & "].dbo.sysobjects "
+            strSQL = strSQL & " select '" & xFormat(vData1.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "' n1"
+            strSQL = strSQL & ",'" & xFormat(vData1.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "' n2"
+            strSQL = strSQL & ",'" & xFormat(vData1.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "' n3"
+            strSQL = strSQL & ",'" & xFormat(vData1.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "' n4"
+            strSQL = strSQL & " from [" & xFormat(vData1.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "].dbo.sysobjects "
             strSQL = strSQL & " where name ='Dlyndx' and type ='U'"
         Next
         If strSQL <> "" Then
@@ -136,18 +136,18 @@ error1:
         End If
 
         For i As Integer = 0 To vData.Rows.Count - 1
-            If xFormat(vData.Rows(i)(0), clsComm.iDataFormat.IsStr, Nothing, 0) <> "" Then
+            If xFormat(vData.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 vAcctTemp = VacctMore.NewRow
                 ' The number comes from the row index, so "001" is the first row and a skipped
                 ' blank name leaves a gap.
                 vAcctTemp.Item("ZtBh") = Format(i + 1, "000")
-                vAcctTemp.Item("ZtName") = xFormat(vData.Rows(i)(0), clsComm.iDataFormat.IsStr, Nothing, 0)
-                vAcctTemp.Item("Database") = xFormat(vData.Rows(i)(0), clsComm.iDataFormat.IsStr, Nothing, 0)
+                vAcctTemp.Item("ZtName") = xFormat(vData.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
+                vAcctTemp.Item("Database") = xFormat(vData.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
                 vAcctTemp.Item("ServerName") = cobServer.Text
                 vAcctTemp.Item("DBType") = m_DataBaseType
                 ' The display text is "number|database". iniTranPar takes the part after "|" as
                 ' the company name.
-                vAcctTemp.Item("DispName") = Format(i + 1, "000") & "|" & xFormat(vData.Rows(i)(0), clsComm.iDataFormat.IsStr, Nothing, 0)
+                vAcctTemp.Item("DispName") = Format(i + 1, "000") & "|" & xFormat(vData.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
                 VacctMore.Rows.Add(vAcctTemp)
             End If
         Next
@@ -315,7 +315,7 @@ error1:
         End If
         ' One progress object is created before the tree walk, and every account exported in this
         ' run shares it.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Itfv, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim D = New clsProStep(Me)
         pAvi.xSetProgressStep(D.OnGetSetp, 0)
@@ -353,83 +353,83 @@ error1:
         End If
         pAvi.xAddStep()
         '财务信息导出
-        If iExportInfo.Contains(eExportInfo.eCW) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             '导出时间信息
-            If CheckExportFile(eExportFileType.ePeriod) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
 
             '导出项目类型信息
-            If CheckExportFile(eExportFileType.eProjectType) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
 
             '导出项目信息
-            If CheckExportFile(eExportFileType.eProject) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
             '导出科目信息
-            If CheckExportFile(eExportFileType.eAccount) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
 
             '导出科目余额信息
-            If CheckExportFile(eExportFileType.eGLBal) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
 
             '导出记帐凭证信息
-            If CheckExportFile(eExportFileType.eGLVoucher) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
 
 
         '进销存信息导出
-        If iExportInfo.Contains(eExportInfo.eIC) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Inv) Then
             '导出商品分类信息
-            If CheckExportFile(eExportFileType.eICCate) Then
+            If CheckExportFile(eExportFileType.iExportICCate) Then
                 OnTranICCate()
             End If
 
             '导出商品类型信息
-            If CheckExportFile(eExportFileType.eICType) Then
+            If CheckExportFile(eExportFileType.iExportICType) Then
                 OnTranICType()
             End If
 
             '导出商品信息
-            If CheckExportFile(eExportFileType.eICItem) Then
+            If CheckExportFile(eExportFileType.iExportICItem) Then
                 OnTranICItem()
             End If
 
             '导出仓库信息
-            If CheckExportFile(eExportFileType.eIC_Stock) Then
+            If CheckExportFile(eExportFileType.iExportICStock) Then
                 OnTranICStock()
             End If
 
             '导出业务类型信息
-            If CheckExportFile(eExportFileType.eICBussType) Then
+            If CheckExportFile(eExportFileType.iExportICBussType) Then
                 OnTranICBussType()
             End If
 
             '导出期初库存信息
-            If CheckExportFile(eExportFileType.eICBal) Then
+            If CheckExportFile(eExportFileType.iExportICBal) Then
                 OnTranICBal()
             End If
 
             '导出库存流水账
-            If CheckExportFile(eExportFileType.eICList) Then
+            If CheckExportFile(eExportFileType.iExportICList) Then
                 OnTranICList()
             End If
 
             '导出采购发票账
-            If CheckExportFile(eExportFileType.eIC_Buy) Then
+            If CheckExportFile(eExportFileType.iExportIC_Buy) Then
                 OnTranIC_Buy()
             End If
 
             '导出销售发票账
-            If CheckExportFile(eExportFileType.eIC_Sale) Then
+            If CheckExportFile(eExportFileType.iExportIC_Sale) Then
                 OnTranIC_Sale()
             End If
         End If
@@ -451,7 +451,7 @@ error1:
         strSQL = strSQL & " from T_GBL_MonthProc "
         strSQL = strSQL & " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.ePeriod, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportPeriod, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
 
@@ -487,7 +487,7 @@ error1:
         strSQL = strSQL & ",'往来核算' "
         strSQL = strSQL & " ORDER BY 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eProjectType, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
 
@@ -537,7 +537,7 @@ error1:
         strSQL = strSQL & " and deleted=0"
         strSQL = strSQL & " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eProject, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
 
@@ -584,7 +584,7 @@ error1:
 
         strSQL = strSQL & " Order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eAccount, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount2, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
 
@@ -626,7 +626,7 @@ error1:
 
                 ' This flag is False only for BegPeriod and True for every later period, so each
                 ' pass of the loop targets the same eGLBal file.
-                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eGLBal, mFormInfo.MyP8Client, strSQL, pAvi, (i > BegPeriod), 1, "") = False Then
+                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, (i > BegPeriod), 1, "") = False Then
                     Exit Function
                 End If
                 '判断用户是否点击停止按钮
@@ -685,7 +685,7 @@ error1:
         strSQL = strSQL & ") v on v.atypeid=a.typeid"
         strSQL = strSQL & " order by 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eGLBal, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
         '判断用户是否点击停止按钮
@@ -734,7 +734,7 @@ error1:
         ' Sorted by month, the blank column, voucher number, then date.
         strSQL = strSQL & " order by 3,4,5,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eGLVoucher, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
 
@@ -756,7 +756,7 @@ error1:
         strSQL = strSQL & " where sonnum = 0 "
         strSQL = strSQL & " order by 1"
 
-        If mExportClass.xExportZeroFile(sExportPath, eExportFileType.eICType, pAvi) = False Then
+        If mExportClass.xExportZeroFile(sExportPath, eExportFileType.iExportICType, pAvi) = False Then
             Exit Function
         End If
         '判断用户是否点击停止按钮
@@ -769,7 +769,7 @@ error1:
     Private Function OnTranICCate() As Boolean
         Dim strSQL As String = ""
         OnTranICCate = False
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eICCate, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICCate, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         '判断用户是否点击停止按钮
@@ -800,7 +800,7 @@ error1:
         strSQL = strSQL & " Order by 1"
 
         '-调用有关的导出函数
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eICItem, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICItem, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         '判断用户是否点击停止按钮
@@ -820,7 +820,7 @@ error1:
         strSQL = strSQL & " FROM Stock"
         strSQL = strSQL & " WHERE sonnum = 0 "
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eIC_Stock, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICStock, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
             Exit Function
 
         End If
@@ -847,7 +847,7 @@ error1:
         strSQL = strSQL & " where sonnum =0 "
         strSQL = strSQL & " order by 1 "
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eICBussType, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICBussType, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         '判断用户是否点击停止按钮
@@ -862,7 +862,7 @@ error1:
         Dim strSQL As String = ""
         OnTranICBal = False
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eICBal, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICBal, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         '判断用户是否点击停止按钮
@@ -903,7 +903,7 @@ error1:
         ' Sorted by date, type name, then voucher number.
         strSQL = strSQL & " ORDER BY 4,2,3"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eICList, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportICList, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         '判断用户是否点击停止按钮
@@ -952,7 +952,7 @@ error1:
         strSQL = strSQL & " WHERE S.VchType in ('6','34','37','82','142','150') "
         strSQL = strSQL & " Order by 3,2,4"
 
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eIC_Buy, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportIC_Buy, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         '判断用户是否点击停止按钮
@@ -996,7 +996,7 @@ error1:
         strSQL = strSQL & " LEFT JOIN Ptype  Q  ON Q.Typeid=S.Ptypeid "
         strSQL = strSQL & " WHERE S.VchType in  ('11','12','13','18','45','81','89','139','151')"
         strSQL = strSQL & " Order by 3,2,4"
-        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.eIC_Sale, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportIC_Sale, mFormInfo.MyP8Client, strSQL, pAvi, False, 1, "") = False Then
             Exit Function
         End If
         '判断用户是否点击停止按钮

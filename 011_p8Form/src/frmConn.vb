@@ -196,8 +196,7 @@ Public Class frmConn
         Try
             ' The OLE DB data link dialog is late-bound through its ProgID. PromptNew returns
             ' Nothing when the user cancels, and PromptEdit returns False.
-            Dim DataLinkClass As System.Type = System.Type.GetTypeFromProgID("DataLinks")
-            Dim DataLink As Object = System.Activator.CreateInstance(DataLinkClass)
+            Dim DataLink As Object = CreateObject("DataLinks")
             Dim objConn As Object
             If txtConn.Text = "" Then
                 objConn = DataLink.PromptNew
@@ -207,7 +206,7 @@ Public Class frmConn
             Else
                 ' PromptEdit needs an ADO Connection object carrying the existing string so the
                 ' dialog opens pre-filled.
-                objConn = System.Activator.CreateInstance(System.Type.GetTypeFromProgID("ADODB.Connection"))
+                objConn = CreateObject("ADODB.Connection")
                 objConn.ConnectionString = txtConn.Text
                 If DataLink.PromptEdit(objConn) Then
                     txtConn.Text = objConn.ConnectionString

@@ -28,13 +28,13 @@ Public Class frmDuzonSQL
         MyBase.OnP8Start(Nothing)
         '在这里设置P8需要的特殊功能
 
-        Me.mFormInfo.eCollectType = eCollectType.eCollectDBData
-        Me.mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.eExportTran}
-        Me.mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eSqlServer2000BegYear}
+        Me.mFormInfo.eCollectType = eCollectType.DataBase
+        Me.mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        Me.mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
 
 
         ' sGetOwner builds its own client from this field, so it must match IntArrDataBaseType.
-        m_DataBaseType = CommLib.DBExpand.eDataBaseType.eSqlServer2000BegYear
+        m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
 
         MyBase.OnP8Start(Me.mFormInfo)
     End Sub
@@ -58,7 +58,7 @@ Errhand:
     Public Overrides Function OnTranProc() As Boolean
         '刷新进度条
         If Not MyBase.OnCheckInput Then Exit Function
-        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iSingleProgressBar, Me)
+        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         '计算进度条步长
         Dim mProStep As New p8Form.clsProStep(Me)
@@ -177,8 +177,8 @@ Err1:
                 End If
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
                 ' Years load first, because OnLoadPeriod takes its year from mFormInfo.iBegYear.
-                OnLoadYear()
-                OnLoadPeriod()
+                OnLoadYear(0, 0)
+                OnLoadPeriod(Nothing)
             End If
         End If
 
@@ -274,8 +274,8 @@ Err1:
             CommLib.ModPub.MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, "")
             Exit Function
         End If
-        iStartYear = CommLib.clsComm.xFormat(DtAcct.Rows(0)(0), iDataFormat.iInt, Nothing, 0)
-        iEndYear = CommLib.clsComm.xFormat(DtAcct.Rows(0)(1), iDataFormat.iInt, Nothing, 0)
+        iStartYear = CommLib.clsComm.xFormat(DtAcct.Rows(0)(0), iDataFormat.iInteger, Nothing, 0)
+        iEndYear = CommLib.clsComm.xFormat(DtAcct.Rows(0)(1), iDataFormat.iInteger, Nothing, 0)
         MyBase.OnLoadYear(iStartYear, iEndYear)
     End Function
 
@@ -337,7 +337,7 @@ Err1:
         sSQL = "SELECT 'A'"
         sSQL = sSQL & ",'往来账'"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iTranTypeCode, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
             Exit Function
         Else
             If pAvi.xStoped Then Exit Function
@@ -354,7 +354,7 @@ Err1:
         sSQL = sSQL & " WHERE S1.CO_CD = '" & vAcct(0) & "'"
         sSQL = sSQL & " ORDER BY 1,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iTranCode, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
             Exit Function
         Else
             If pAvi.xStoped Then Exit Function
@@ -379,7 +379,7 @@ Err1:
         sSQL = sSQL & " WHERE CO_CD = '" & vAcct(0) & "'"
         sSQL = sSQL & " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iTranAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         Else
             If pAvi.xStoped Then Exit Function
@@ -515,11 +515,11 @@ Err1:
                 ' Only the first period's call passes False. Every later period in the loop passes
                 ' True for the same iTranGLBal file.
                 If i = BegPeriod Then
-                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iTranGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
+                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then
                         Exit Function
                     End If
                 Else
-                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iTranGLBal, mFormInfo.MyP8Client, sSQL, pAvi, True, 1, "") = False Then
+                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, True, 1, "") = False Then
                         Exit Function
                     End If
                 End If
@@ -655,7 +655,7 @@ Err1:
             sSQL = sSQL & " order by 1,2"
 
             ' This mode passes iMaxProjectCount, while the per-period mode passes 1.
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iTranGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -711,7 +711,7 @@ Err1:
         sSQL = sSQL & " order by A.ISU_DT,F.CTD_NM,A.ISU_SQ,A.LN_SQ "
 
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iTranGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         Else
             If pAvi.xStoped Then Exit Function
@@ -735,16 +735,16 @@ Err1:
         ' The period count is EndPeriod - BegPeriod + 1; periods 3 to 5 give 3.
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") = False Then Exit Function
         pAvi.xAddStep()
-        If iExportInfo.Contains(eExportInfo.eExportTran) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             ' Steps run in this fixed order, each only if chosen on the page. A failed step does
             ' not stop later ones. OnTranAccount runs before the balance and voucher steps because
             ' it sets iMaxProjectCount.
-            If CheckExportFile(clsExportTran.eExportFileType.iTranPeriod) = True Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.iTranTypeCode) = True Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.iTranCode) = True Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.iTranAccount) = True Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.iTranGLBal) = True Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iTranGLVoucher) = True Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         Return True
@@ -780,6 +780,6 @@ Err1:
 
         Cip.ConnectionString = m_sConn
         Cip.CommandText = sSQL
-        sGetOwner = xFormat(Cip.GetValue, iDataFormat.iObjToString, Nothing, 0)
+        sGetOwner = xFormat(Cip.GetValue, iDataFormat.iString, Nothing, 0)
     End Function
 End Class

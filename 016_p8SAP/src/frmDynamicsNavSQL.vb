@@ -17,7 +17,7 @@ Public Class frmDynamicsNavSQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.SqlServer7_0
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
 
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
@@ -41,11 +41,11 @@ Public Class frmDynamicsNavSQL
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.eDataBase
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
 
         ' Only account data and the SQL Server 7.0 type are registered with the base form.
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.eExportAcct}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SqlServer7_0}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -106,18 +106,18 @@ Label_Err:
                 Return dt
             End If
             For i = 0 To vAcct.Rows.Count - 1
-                If xFormat(vAcct.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0) <> "" Then
+                If xFormat(vAcct.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                     dr = dt.NewRow()
                     dr("ZtBh") = (i + 1).ToString("000")
-                    dr("ZtName") = xFormat(vAcct.Rows(i)(1), clsComm.iDataFormat.eString, Nothing, 0)
-                    dr("Database") = xFormat(vAcct.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0)
+                    dr("ZtName") = xFormat(vAcct.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
+                    dr("Database") = xFormat(vAcct.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
                     dr("ServerName") = MyBase.cobServer.Text
                     dr("DBType") = Me.m_DataBaseType
                     ' ZtBh and DispName come from the row position, so a skipped row leaves a gap:
                     ' the third row always gets "003". iniTranPar splits DispName on "|", and
                     ' OnLoadTree reads it as column 5, so neither the column order nor the
                     ' separator may change.
-                    dr("DispName") = (i + 1).ToString("000") + "|" + xFormat(vAcct.Rows(i)(1), clsComm.iDataFormat.eString, Nothing, 0)
+                    dr("DispName") = (i + 1).ToString("000") + "|" + xFormat(vAcct.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
                     dt.Rows.Add(dr)
                 End If
             Next
@@ -162,10 +162,10 @@ Label_Err:
             End If
             ' A user database contributes a row only if its sysobjects holds a user table named
             ' Company. The database name fills all three columns.
-            sSQL &= " select '" & CommLib.clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0) & "' n1"
-            sSQL &= ",'" & CommLib.clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0) & "' n2"
-            sSQL &= ",'" & CommLib.clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0) & "' n3"
-            sSQL &= " from [" & CommLib.clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0) & "].dbo.sysobjects "
+            sSQL &= " select '" & CommLib.clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "' n1"
+            sSQL &= ",'" & CommLib.clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "' n2"
+            sSQL &= ",'" & CommLib.clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "' n3"
+            sSQL &= " from [" & CommLib.clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "].dbo.sysobjects "
             sSQL &= " where upper(name) like 'Company' and type ='U'"
         Next
         If sSQL <> "" Then
@@ -192,16 +192,16 @@ Label_Err:
             Return vRetrun
         End If
         For i = 0 To vAcct.Rows.Count - 1
-            If xFormat(vAcct.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0) <> "" Then
+            If xFormat(vAcct.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 dr = vRetrun.NewRow()
                 dr("ZtBh") = Format(i + 1, "000")
                 ' In this mode the database name doubles as ZtName, so the company prefix for
                 ' table names is the database name.
-                dr("ZtName") = xFormat(vAcct.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0)
-                dr("Database") = xFormat(vAcct.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0)
+                dr("ZtName") = xFormat(vAcct.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
+                dr("Database") = xFormat(vAcct.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
                 dr("ServerName") = MyBase.cobServer.Text
                 dr("DBType") = Me.m_DataBaseType
-                dr("DispName") = Format(i + 1, "000") + "|" + xFormat(vAcct.Rows(i)(0), clsComm.iDataFormat.eString, Nothing, 0)
+                dr("DispName") = Format(i + 1, "000") + "|" + xFormat(vAcct.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
                 vRetrun.Rows.Add(dr)
             End If
         Next
@@ -263,9 +263,9 @@ Label_Err:
         Dim i As Integer
         Dim vTreeNode As Windows.Forms.TreeNode
         Dim vAcctData As DataTable = Nothing
-        If m_eLoadType = eLoadType.eNormal Then
+        If m_eLoadType = eLoadType.Acct Then
             vAcctData = OnLoadAcct()
-        ElseIf m_eLoadType = eLoadType.eMore Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             vAcctData = OnLoadAcctMore()
         End If
         For i = 0 To vAcctData.Rows.Count - 1
@@ -349,7 +349,7 @@ ErrLabel:
         '检查必须项
 
         If MyBase.OnCheckInput() = False Then Exit Function
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.eShowTip, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim vProStep As New clsProStep(Me)
@@ -373,14 +373,14 @@ ErrLabel:
         If Not mExportClass.xExportDefineFile(Me.m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") Then
         Else
             pAvi.xAddStep()
-            If iExportInfo.Contains(CommLib.clsComm.eExportInfo.eExportAcct) = True Then
+            If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) = True Then
                 '会计分录
-                If CheckExportFile(clsExportTran.eExportFileType.eGlPeriod) = True Then OnTranPeriod() '会计期间文件;
-                If CheckExportFile(clsExportTran.eExportFileType.eGlProType) = True Then OnTranProjectType() '项目分类
-                If CheckExportFile(clsExportTran.eExportFileType.eGlPrj) = True Then OnTranProject() '项目
-                If CheckExportFile(clsExportTran.eExportFileType.eGlAcct) = True Then OnTranAccount() ' 科目文件;
-                If CheckExportFile(clsExportTran.eExportFileType.eGlBal) = True Then OnTranGLBal() '科目余额;
-                If CheckExportFile(clsExportTran.eExportFileType.eGlDetail) = True Then OnTranGLVoucher() '凭证文件;
+                If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then OnTranPeriod() '会计期间文件;
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then OnTranProjectType() '项目分类
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then OnTranProject() '项目
+                If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then OnTranAccount() ' 科目文件;
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then OnTranGLBal() '科目余额;
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher() '凭证文件;
             End If
             mExportClass.OnExportOK()
             bok = True
@@ -394,7 +394,7 @@ ErrLabel:
         Dim sSQL As String = ""
         Dim bok As Boolean = False
         '"DOCTYPE,PROJECTTYPE; "年", "会计年", "数字12表示一年的会计期间12个月"
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.eYear, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped = True Then Return bok
         pAvi.xAddStep()
         bok = True
@@ -405,7 +405,7 @@ ErrLabel:
         Dim sSQL As String = ""
         Dim bok As Boolean = False
         iMaxProjectCount = 0
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGlProType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped = True Then Return bok
         pAvi.xAddStep()
         bok = True
@@ -415,7 +415,7 @@ ErrLabel:
     Private Function OnTranProject() As Boolean
         Dim sSQL As String = ""
         Dim bok As Boolean = False
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGlPrj, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then Exit Function
         If pAvi.xStoped = True Then Return bok
         pAvi.xAddStep()
         bok = True
@@ -436,7 +436,7 @@ ErrLabel:
         sSQL &= " from " + fn_TBName("G_L Account", Me.sCompanyName)
         sSQL &= " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGlAcct, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped = True Then Return bok
         pAvi.xAddStep()
         bok = True
@@ -451,7 +451,7 @@ ErrLabel:
                 sSQL = ""
                 ' The sixth argument is False only for the first period and True for every later
                 ' one.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGlBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") Then Exit Function
                 If pAvi.xStoped = True Then Return bok
             Next
         Else
@@ -481,7 +481,7 @@ ErrLabel:
                 sSQL &= "  group by [g_l account no_]"
             End If
             sSQL = sSQL + vbNewLine + "order by 1"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGlBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped = True Then Return bok
 
             pAvi.xAddStep()
@@ -519,7 +519,7 @@ ErrLabel:
         '按期间,类型,单据号,流水号排序'
         sSQL &= " order by 3,4,5,7,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eGlDetail, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped = True Then Return bok
 
         pAvi.xAddStep()

@@ -50,12 +50,12 @@ Public Class frmFS7SQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.桌面日志
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.GL_Other}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.SQLServer}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_SQLServer}
 
         '======================================================================================
-        m_DataBaseType = eDataBaseType.SQLServer
+        m_DataBaseType = eDataBaseType.eDB_SQLServer
 
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -89,7 +89,7 @@ ErrHand:
         ' Nothing is exported when the input check fails.
         If Not OnCheckInput() Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.单进度条, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim vProStep As New p8Form.clsProStep(Me)
@@ -433,8 +433,8 @@ ErrHand:
         If IsNothing(vTable) OrElse vTable.Rows.Count = 0 Then
             MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, "")
         Else
-            iStartYear = CInt(xFormat(vTable.Rows(0)(0), iDataFormat.iInt))
-            iEndYear = CInt(xFormat(vTable.Rows(0)(1), iDataFormat.iInt))
+            iStartYear = CInt(xFormat(vTable.Rows(0)(0), iDataFormat.iInteger))
+            iEndYear = CInt(xFormat(vTable.Rows(0)(1), iDataFormat.iInteger))
             'Call Base
             Call MyBase.OnLoadYear(iStartYear, iEndYear)
         End If
@@ -519,7 +519,7 @@ ErrHand:
         sSQL = sSQL & " ) p"
 
         If Not mExportClass.xExport_ToFile _
-                            (sExportPath, clsExportTran.eExportFileType.AccountingPeriod, _
+                            (sExportPath, clsExportTran.eExportFileType.iExportPeriod, _
                             mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
             Exit Function
         End If
@@ -547,7 +547,7 @@ ErrHand:
         sSQL = sSQL & ",N'组织机构'"
 
         If Not mExportClass.xExport_ToFile _
-          (sExportPath, clsExportTran.eExportFileType.ProjectType, _
+          (sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
           mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
             Exit Function
         End If
@@ -596,7 +596,7 @@ ErrHand:
         sSQL = sSQL & " order by 1,2"
 
         If Not mExportClass.xExport_ToFile _
-            (sExportPath, clsExportTran.eExportFileType.AccountingProject, _
+            (sExportPath, clsExportTran.eExportFileType.iExportProject, _
             mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
             Exit Function
         End If
@@ -645,7 +645,7 @@ ErrHand:
         sSQL = sSQL & " Order by 1"
 
         If Not mExportClass.xExport_ToFile _
-               (sExportPath, clsExportTran.eExportFileType.AccountingAccountProject, _
+               (sExportPath, clsExportTran.eExportFileType.iExportAccount2, _
                mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
@@ -679,7 +679,7 @@ ErrHand:
         sEndDate = mFormInfo.MyP8Client.GetValue
         ' LastGLPostedDate is read as MMDDYY text. Left 2 is the month, Mid(3, 2) is the day, and
         ' Right 2 is a two-digit year passed to DateSerial.
-        sEndDate = xFormat(DateSerial(CInt(Strings.Right(sEndDate, 2)), CInt(Strings.Left(sEndDate, 2)), CInt((Mid(sEndDate, 3, 2)))), iDataFormat.iLongDate)
+        sEndDate = xFormat(DateSerial(CInt(Strings.Right(sEndDate, 2)), CInt(Strings.Left(sEndDate, 2)), CInt((Mid(sEndDate, 3, 2)))), iDataFormat.iDate)
 
 
         ' With OnIsZZGLBal, each period in BegPeriod..EndPeriod becomes one block of rows with its
@@ -859,14 +859,14 @@ ErrHand:
                 ' to it, so BegPeriod must stay the first loop value.
                 If i = BegPeriod Then
                     If Not mExportClass.xExport_ToFile _
-                        (sExportPath, clsExportTran.eExportFileType.GLBalance, _
+                        (sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                         mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
                         GoTo ErrHand
                     End If
                 Else
 
                     If Not mExportClass.xExport_ToFile _
-                        (sExportPath, clsExportTran.eExportFileType.GLBalance, _
+                        (sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                         mFormInfo.MyP8Client, sSQL, pAvi, True, 1, "") Then
                         GoTo ErrHand
                     End If
@@ -1028,7 +1028,7 @@ ErrHand:
             Next
 
             If Not mExportClass.xExport_ToFile _
-                (sExportPath, clsExportTran.eExportFileType.GLBalance, _
+                (sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                 mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
                 GoTo ErrHand
             End If
@@ -1082,7 +1082,7 @@ ErrHand:
 
 
         If Not mExportClass.xExport_ToFile _
-          (sExportPath, clsExportTran.eExportFileType.GLVoucher, _
+          (sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
           mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
@@ -1124,23 +1124,23 @@ ErrHand:
         ' The steps run in this order, and a step that returns False does not stop the ones after
         ' it. OnTranAccount must come before OnTranGLBal and OnTranGLVoucher because they use
         ' iMaxProjectCount.
-        If iExportInfo.Contains(clsComm.eExportInfo.GL_Other) Then
-            If CheckExportFile(clsExportTran.eExportFileType.AccountingPeriod) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 Call Me.OnTranPeriod()  '期间信息
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 Call Me.OnTranProjectType() '导入科目序列
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.AccountingProject) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 Call Me.OnTranProject()    '导入核算项目
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.AccountingAccount) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 Call Me.OnTranAccount()  '导入科目信息
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GLBalance) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 Call Me.OnTranGLBal()    '导入试算平衡表
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 Call Me.OnTranGLVoucher() '导入凭证
             End If
         End If
@@ -1196,7 +1196,7 @@ ErrHand:
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         ' Only Oracle gets the m_DBName prefix. This form sets SQL Server, so names stay bare, and
         ' an alias passed inside sTableName is kept as it is.
-        If m_DataBaseType = eDataBaseType.Oracle Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             fn_TBName = m_DBName & "." & sTableName
         Else
             fn_TBName = sTableName

@@ -14,7 +14,7 @@ Public Class frmJDESQL
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.MSSQL
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim mDBName As String = ""
@@ -25,10 +25,10 @@ Public Class frmJDESQL
         ' The base is called once with Nothing, then again with mFormInfo after its collect type,
         ' export info and database types have been set.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DBMap
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.NormalSubject}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.MSSQL, DBExpand.eDataBaseType.DB2}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.MSSQL
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_DB2}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As System.Collections.ArrayList
@@ -63,7 +63,7 @@ Err:
                        txtPWD.Text)
         End If
         Dim sSQL As String
-        If m_DataBaseType = DBExpand.eDataBaseType.MSSQL Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             sSQL = " select CCCO,CCCO + '|'+ CCNAME,CCNAME"
             ' CCDFYJ is read as CYYDDD: 1900 plus the thousands gives the year, and the remainder
             ' is the day of that year. For example 117032 gives year 2017 and day 32, so
@@ -120,7 +120,7 @@ Err:
         ' With a blank server name, MSSQL falls back to "." and every other database type stops
         ' with a message.
         If cobServer.Text = "" Then
-            If m_DataBaseType = DBExpand.eDataBaseType.MSSQL Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 cobServer.Text = "."
             Else
                 ModPub.MsgBox("未输入服务器名！", MsgBoxStyle.Information)
@@ -351,20 +351,20 @@ Err:
         pAvi.xAddStep()
         ' Each file is written only if its type is selected, and only when NormalSubject is part
         ' of the export info.
-        If iExportInfo.Contains(clsComm.eExportInfo.NormalSubject) Then
-            If CheckExportFile(clsExportTran.eExportFileType.MD_TimeSet) Then OnTranPeriod() '期间文件
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod() '期间文件
 
             ' iMaxProjectCount is set only in OnTranProjectType. Account, balance and voucher
             ' export pass it on, so when JC_BU is not selected they receive 0.
-            If CheckExportFile(clsExportTran.eExportFileType.JC_BU) Then OnTranProjectType() '科目段分文件
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType() '科目段分文件
 
-            If CheckExportFile(clsExportTran.eExportFileType.MD_Unit) Then OnTranProject() '账套信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject() '账套信息
 
-            If CheckExportFile(clsExportTran.eExportFileType.BD_Subject) Then OnTranAccount() '会计科目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount() '会计科目
 
-            If CheckExportFile(clsExportTran.eExportFileType.GL_BEGINEND) Then OnTranGLBal() '总帐期初期末余额表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal() '总帐期初期末余额表
 
-            If CheckExportFile(clsExportTran.eExportFileType.GL_VOUCHMAIN) Then OnTranGLVoucher() '凭证主数据
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher() '凭证主数据
         End If
         mExportClass.OnExportOK()
         bolTran = True
@@ -374,7 +374,7 @@ Err:
     Private Function OnTranPeriod() As Boolean
         Dim sSQL As String = ""
         Dim bolOK As Boolean = False
-        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.Monthly,
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth,
                      12, _
                     0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped() Then Exit Function
@@ -386,14 +386,14 @@ Err:
         Dim sSQL As String = ""
         iMaxProjectCount = 1
         Dim bolOK As Boolean = False
-        If m_DataBaseType = DBExpand.eDataBaseType.MSSQL Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             ' Other databases need a FROM clause to select a constant row, so they use dual.
             sSQL = "select 'BU','Bussiness Unit'"
         Else
             sSQL = "select 'BU','Bussiness Unit' from dual"
         End If
 
-        If Not (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.JC_BU, _
+        If Not (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
                                             mFormInfo.MyP8Client, sSQL, pAvi, False, _
                                             1)) Then Exit Function
         If pAvi.xStoped() Then Exit Function
@@ -413,7 +413,7 @@ Err:
         sSQL &= " from " & fn_TBName("F0006")
         sSQL &= " where MCCO='" & Replace(vAcct(0).ToString, "'", "''") & "' "
         sSQL &= " order by 1,2"
-        If Not (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.MD_Unit, _
+        If Not (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
                                             mFormInfo.MyP8Client, sSQL, pAvi, False, _
                                             1)) Then Exit Function
         If pAvi.xStoped() Then Exit Function
@@ -424,7 +424,7 @@ Err:
     Private Function OnTranAccount() As Boolean
         Dim sSQL As String = ""
         Dim bolOK As Boolean = False
-        If m_DataBaseType = DBExpand.eDataBaseType.MSSQL Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             ' The account code is the object, with '.' and the subsidiary appended when the
             ' subsidiary is not blank. For example, 1001 and 01 give 1001.01.
             sSQL = "select  distinct case when gmsub is null or ltrim(rtrim(gmsub))='' then ltrim(rtrim(GMOBJ)) else ltrim(rtrim(GMOBJ)) + N'.'+ ltrim(rtrim(gmsub)) end" '科目代码
@@ -447,7 +447,7 @@ Err:
         sSQL &= " where GMCO='" & Replace(vAcct(0).ToString, "'", "''") & "' "
         sSQL &= " and GMOBJ is not null and rtrim(GMOBJ)<>''" '必须有导出一级科目，顺便测试表是否存在，偷懒，少建些变量
         sSQL &= " order by 1 "
-        If Not (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.BD_Subject, _
+        If Not (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, _
                                                  mFormInfo.MyP8Client, sSQL, pAvi, False, _
                                                  iMaxProjectCount)) Then Exit Function
         If pAvi.xStoped() Then Exit Function
@@ -496,7 +496,7 @@ Err:
                 sSQL &= " order by 1,2"
                 ' The sixth argument is False only for the first period and True for every later
                 ' period in this loop.
-                If Not (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_BEGINEND, _
+                If Not (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                                     mFormInfo.MyP8Client, sSQL, pAvi, y > BegPeriod, _
                                                      1)) Then Exit Function
                 ' This mode checks for a stop after each period but never calls xAddStep.
@@ -507,7 +507,7 @@ Err:
             ' where a subsidiary is present), and object.subsidiary totals per business unit. The
             ' first part's aliases name the columns that the outer WHERE uses.
             sSQL = "select * from ("
-            If m_DataBaseType = DBExpand.eDataBaseType.MSSQL Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 sSQL &= "select rtrim(GMOBJ) as kmdm"
             Else
                 sSQL &= "select rtrim(GMOBJ) as kmdm"
@@ -528,13 +528,13 @@ Err:
             sSQL &= " where b.GBCO='" & Replace(vAcct(0).ToString, "'", "''") & "' and a.GMCO='" & Replace(vAcct(0).ToString, "'", "''") & "'"
             sSQL &= "  and b.GBFY=" & Me.CurYear Mod 1000
             sSQL &= "  and b.gblt='AA' "
-            If m_DataBaseType = DBExpand.eDataBaseType.MSSQL Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 sSQL &= " group by rtrim(GMOBJ)"
             Else
                 sSQL &= " group by rtrim(GMOBJ)"
             End If
             sSQL &= " union all "
-            If m_DataBaseType = DBExpand.eDataBaseType.MSSQL Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 sSQL &= "select case when gmsub is null or ltrim(rtrim(gmsub))='' then ltrim(rtrim(GMOBJ)) else ltrim(rtrim(GMOBJ)) + N'.'+ ltrim(rtrim(gmsub)) end"
             Else
                 sSQL &= "select case when trim(gmsub) is not null then trim(GMOBJ) || N'.'|| trim(gmsub) else trim(GMOBJ) end "
@@ -552,7 +552,7 @@ Err:
             sSQL &= "  and b.GBFY=" & Me.CurYear Mod 1000
             sSQL &= "  and b.gblt='AA' "
 
-            If m_DataBaseType = DBExpand.eDataBaseType.MSSQL Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 sSQL &= " and gmsub is not null and rtrim(gmsub)<>''"
                 sSQL &= " group by case when gmsub is null or ltrim(rtrim(gmsub))='' then ltrim(rtrim(GMOBJ)) else ltrim(rtrim(GMOBJ)) + N'.'+ ltrim(rtrim(gmsub)) end"
             Else
@@ -562,7 +562,7 @@ Err:
 
             '带部门单位
             sSQL &= " union all "
-            If m_DataBaseType = DBExpand.eDataBaseType.MSSQL Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 sSQL &= "select case when gmsub is null or ltrim(rtrim(gmsub))='' then ltrim(rtrim(GMOBJ)) else ltrim(rtrim(GMOBJ)) + N'.'+ ltrim(rtrim(gmsub)) end"
             Else
                 sSQL &= "select case when trim(gmsub) is not null then trim(GMOBJ) || N'.'|| trim(gmsub) else trim(GMOBJ) end "
@@ -579,7 +579,7 @@ Err:
             sSQL &= " where b.GBCO='" & Replace(vAcct(0).ToString, "'", "''") & "' and a.GMCO='" & Replace(vAcct(0).ToString, "'", "''") & "'"
             sSQL &= "  and b.GBFY=" & Me.CurYear Mod 1000
             sSQL &= "  and b.gblt='AA' "
-            If m_DataBaseType = DBExpand.eDataBaseType.MSSQL Then
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
                 sSQL &= " group by case when gmsub is null or ltrim(rtrim(gmsub))='' then ltrim(rtrim(GMOBJ)) else ltrim(rtrim(GMOBJ)) + N'.'+ ltrim(rtrim(gmsub)) end,a.GMMCU"
             Else
                 sSQL &= " group by case when trim(gmsub) is not null then trim(GMOBJ) || N'.'|| trim(gmsub) else trim(GMOBJ) end,a.GMMCU"
@@ -589,7 +589,7 @@ Err:
             ' file.
             sSQL &= " where not (tb.qcye=0 and tb.qcsl=0)"
             sSQL &= " order by 1,2"
-            If Not (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_BEGINEND, _
+            If Not (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                                     mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount)) Then Exit Function
             If pAvi.xStoped() Then Exit Function
             pAvi.xAddStep()
@@ -602,7 +602,7 @@ Err:
         Dim sSQL As String = ""
         Dim bolTran As Boolean = False
         bolTran = False
-        If m_DataBaseType = DBExpand.eDataBaseType.MSSQL Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             ' gldgj uses the same CYYDDD conversion as CCDFYJ. The third column takes characters
             ' 6-7 of the yyyy-mm-dd text as the month, so 2017-02-01 gives 02.
             sSQL = " select N''" & _
@@ -619,7 +619,7 @@ Err:
         sSQL &= " , ''" '摘要在第二步插入
         sSQL &= " , GLDOC" '凭证号
         sSQL &= " ,0" '行号，暂时不分析
-        If m_DataBaseType = DBExpand.eDataBaseType.MSSQL Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             sSQL &= " ,case when GLsub is null or ltrim(rtrim(GLsub))='' then ltrim(rtrim(GLOBJ)) else ltrim(rtrim(GLOBJ)) + N'.'+ ltrim(rtrim(GLsub)) end" '科目代码
             sSQL &= ",rtrim(GLMCU)" '单位
             sSQL &= " ,rtrim(GLEXA)+N' '+rtrim(GLEXR)" '业务单号
@@ -645,7 +645,7 @@ Err:
         ' Column 4 is always empty, so the rows sort by date, month, document number and then
         ' GLJELN.
         sSQL &= " order by 2,3,4,5,GLJELN"
-        If Not (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_VOUCHMAIN, _
+        If Not (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
                                             mFormInfo.MyP8Client, sSQL, pAvi, False, _
                                             iMaxProjectCount)) Then Exit Function
         If pAvi.xStoped() Then Exit Function
@@ -661,15 +661,15 @@ Err:
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         sTableName = Trim(sTableName)
         Dim sDBTBName As String = ""
-        If Me.m_DataBaseType = DBExpand.eDataBaseType.MSSQL Then
+        If Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             sDBTBName = sTableName
-        ElseIf Me.m_DataBaseType = DBExpand.eDataBaseType.ORACLE Then
+        ElseIf Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sDBTBName = sTableName
-        ElseIf Me.m_DataBaseType = DBExpand.eDataBaseType.DB2 Then
+        ElseIf Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_DB2 Then
             ' Only DB2 qualifies table names with mDBName. mDBName must therefore name the
             ' selected database before any query is built.
             sDBTBName = mDBName & "." & sTableName
-        ElseIf Me.m_DataBaseType = DBExpand.eDataBaseType.MySQL Then
+        ElseIf Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_MySQL Then
             sDBTBName = sTableName
         End If
         If sAliasName <> "" Then

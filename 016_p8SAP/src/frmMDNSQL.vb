@@ -15,7 +15,7 @@ Public Class frmMDNSQL
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.SQLServer
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As System.Collections.ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Private vItem As DataTable
@@ -35,9 +35,9 @@ Public Class frmMDNSQL
         ' type, export info and database type.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.MDNSQL
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.会计科目}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.SQLServer}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As System.Collections.ArrayList
@@ -116,14 +116,14 @@ Err_Renamed:
                 ' Rows with an empty database name are skipped, but numbering follows the row
                 ' index, so ZtBh can have gaps. Index 0 becomes "001" and DispName becomes
                 ' "001|name".
-                If (CommLib.clsComm.xFormat(DataTable.Rows(i).Item(0), CommLib.clsComm.iDataFormat.表中显示, Nothing, 0) <> "") Then
+                If (CommLib.clsComm.xFormat(DataTable.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "") Then
                     dr = vData.NewRow
                     dr("ZtBh") = (i + 1).ToString("000")
-                    dr("ZtName") = CommLib.clsComm.xFormat(DataTable.Rows(i).Item(1), CommLib.clsComm.iDataFormat.表中显示, Nothing, 0)
-                    dr("Database") = CommLib.clsComm.xFormat(DataTable.Rows(i).Item(0), CommLib.clsComm.iDataFormat.表中显示, Nothing, 0)
+                    dr("ZtName") = CommLib.clsComm.xFormat(DataTable.Rows(i).Item(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                    dr("Database") = CommLib.clsComm.xFormat(DataTable.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                     dr("ServerName") = Me.cobServer.Text
                     dr("DBType") = m_DataBaseType
-                    dr("DispName") = (i + 1).ToString("000") & "|" & CommLib.clsComm.xFormat(DataTable.Rows(i).Item(1), CommLib.clsComm.iDataFormat.表中显示, Nothing, 0)
+                    dr("DispName") = (i + 1).ToString("000") & "|" & CommLib.clsComm.xFormat(DataTable.Rows(i).Item(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                     vData.Rows.Add(dr)
                 End If
                 i += 1
@@ -168,11 +168,11 @@ Err_Renamed:
         Dim x As Integer = 0
         Do While (x <= num2)
             If (sSQL <> "") Then sSQL = sSQL & ControlChars.CrLf & " union all "
-            sSQL = sSQL & " select '" & CommLib.clsComm.xFormat(CompanyDataTable.Rows(x).Item(0), CommLib.clsComm.iDataFormat.表中显示, Nothing, 0) & "' n1"
-            sSQL = sSQL & ",'" & CommLib.clsComm.xFormat(CompanyDataTable.Rows(x).Item(0), CommLib.clsComm.iDataFormat.表中显示, Nothing, 0) & "' n2"
-            sSQL = sSQL & ",'" & CommLib.clsComm.xFormat(CompanyDataTable.Rows(x).Item(0), CommLib.clsComm.iDataFormat.表中显示, Nothing, 0) & "' n3"
+            sSQL = sSQL & " select '" & CommLib.clsComm.xFormat(CompanyDataTable.Rows(x).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "' n1"
+            sSQL = sSQL & ",'" & CommLib.clsComm.xFormat(CompanyDataTable.Rows(x).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "' n2"
+            sSQL = sSQL & ",'" & CommLib.clsComm.xFormat(CompanyDataTable.Rows(x).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "' n3"
             ' A database with several matching tables yields one row per table.
-            sSQL = sSQL & " from [" & CommLib.clsComm.xFormat(CompanyDataTable.Rows(x).Item(0), CommLib.clsComm.iDataFormat.表中显示, Nothing, 0) & "].dbo.sysobjects "
+            sSQL = sSQL & " from [" & CommLib.clsComm.xFormat(CompanyDataTable.Rows(x).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "].dbo.sysobjects "
             sSQL = sSQL & " where upper(name) like '%Company Information%' and type ='U'"
             x += 1
         Loop
@@ -200,14 +200,14 @@ Err_Renamed:
         Dim num3 As Integer = (CompanyDataTable.Rows.Count - 1)
         Dim i As Integer = 0
         Do While (i <= num3)
-            If (CommLib.clsComm.xFormat(CompanyDataTable.Rows(i).Item(0), CommLib.clsComm.iDataFormat.表中显示, Nothing, 0) <> "") Then
+            If (CommLib.clsComm.xFormat(CompanyDataTable.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "") Then
                 dr = vData.NewRow
                 dr("ZtBh") = Format((i + 1), "000")
-                dr("ZtName") = CommLib.clsComm.xFormat(CompanyDataTable.Rows(i).Item(0), CommLib.clsComm.iDataFormat.表中显示, Nothing, 0)
-                dr("Database") = CommLib.clsComm.xFormat(CompanyDataTable.Rows(i).Item(0), CommLib.clsComm.iDataFormat.表中显示, Nothing, 0)
+                dr("ZtName") = CommLib.clsComm.xFormat(CompanyDataTable.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                dr("Database") = CommLib.clsComm.xFormat(CompanyDataTable.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 dr("ServerName") = Me.cobServer.Text
                 dr("DBType") = m_DataBaseType
-                dr("DispName") = Format((i + 1), "000") & "|" & CommLib.clsComm.xFormat(CompanyDataTable.Rows(i).Item(0), CommLib.clsComm.iDataFormat.表中显示, Nothing, 0)
+                dr("DispName") = Format((i + 1), "000") & "|" & CommLib.clsComm.xFormat(CompanyDataTable.Rows(i).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 vData.Rows.Add(dr)
             End If
             i += 1
@@ -274,9 +274,9 @@ Err_Renamed:
         vAcct = Nothing
         ' If neither load type matches, or loading returns Nothing, reading vAcct.Rows raises an
         ' error and the handler shows its message.
-        If m_eLoadType = eLoadType.单帐套选择 Then
+        If m_eLoadType = eLoadType.Acct Then
             vAcct = OnLoadAcct()
-        ElseIf m_eLoadType = eLoadType.多帐套选择 Then
+        ElseIf m_eLoadType = eLoadType.AcctMore Then
             vAcct = OnLoadAcctMore()
         End If
         Dim i As Integer
@@ -354,7 +354,7 @@ Err_Renamed:
         End If
         ' The progress bar must exist before GetNode, because each batch reports through
         ' mFormInfo.TranPgr.
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.一维进度条, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim vStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(vStep.OnGetSetp, 0)
@@ -382,23 +382,23 @@ Err_Renamed:
         pAvi.xAddStep()
         ' Every file type depends on 会计科目 being in the export list. The order is periods, project
         ' types, projects, accounts, balances, then vouchers.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.会计科目) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.会计期间) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.项目类别) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.项目) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.会计科目) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.科目余额) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.会计凭证) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -425,7 +425,7 @@ Err_Renamed:
         ' iMaxProjectCount is reset only here. It is later passed to the account, balance and
         ' voucher exports, so it keeps its earlier value when this file type is not selected.
         iMaxProjectCount = 0
-        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.项目类别, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "")) Then
+        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "")) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -437,7 +437,7 @@ Err_Renamed:
         Dim sSQL As String = ""
 
         OnTranProject = False
-        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.项目, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "")) Then
+        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "")) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -456,7 +456,7 @@ Err_Renamed:
         sSQL = sSQL & ",case when left(no_,1)=1 OR LEFT(no_,1)=4 then 1 else -1 end "
         sSQL = sSQL & ",0 "
         sSQL = sSQL & " from " & fn_TBName("G_L Account", m_CompanyName)
-        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.会计科目, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "")) Then
+        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "")) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -475,7 +475,7 @@ Err_Renamed:
             Dim num2 As Integer = EndPeriod
             Do While (b <= num2)
                 sSQL = ""
-                If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.科目余额, mFormInfo.MyP8Client, sSQL, pAvi, (b > BegPeriod), 1, "")) Then
+                If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (b > BegPeriod), 1, "")) Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then
@@ -506,7 +506,7 @@ Err_Renamed:
                 sSQL = sSQL & "  group by [g_l account no_]"
             End If
             sSQL = sSQL & ControlChars.CrLf & "order by 1"
-            If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.科目余额, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "")) Then
+            If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "")) Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -540,7 +540,7 @@ Err_Renamed:
         ' Sorts by month, the empty column, voucher number, account and posting date, so the lines
         ' of one voucher stay together within a period.
         sSQL = sSQL & " order by 3,4,5,7,2"
-        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.会计凭证, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "")) Then
+        If Not (mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "")) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function

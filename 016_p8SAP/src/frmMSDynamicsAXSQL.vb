@@ -39,10 +39,10 @@ Public Class frmMSDynamicsAXSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = clsComm.eCollectType.Interface
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.BaseInfo}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.SqlServer}
-        m_DataBaseType = eDataBaseType.SqlServer
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
+        m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         ' The second base call carries the collect type, export info and database type set above.
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -72,7 +72,7 @@ err:
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
 
-        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.BaseInfo, Me)
+        pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim pStep As clsProStep = New clsProStep(Me)
         pAvi.xSetProgressStep(pStep.OnGetSetp)
@@ -281,8 +281,8 @@ err:
             Exit Function
         End If
 
-        iStartYear = xFormat(dtYear.Rows(0)(0), clsComm.iDataFormat.Integer, Nothing)
-        iEndYear = xFormat(dtYear.Rows(0)(1), clsComm.iDataFormat.Integer, Nothing)
+        iStartYear = xFormat(dtYear.Rows(0)(0), clsComm.iDataFormat.iInteger, Nothing)
+        iEndYear = xFormat(dtYear.Rows(0)(1), clsComm.iDataFormat.iInteger, Nothing)
 
 
         MyBase.OnLoadYear(iStartYear, iEndYear)
@@ -324,7 +324,7 @@ err:
         Strsql = ""
 
         ' The period export always passes 12 and 0, whatever periods were selected.
-        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.Account, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
 
@@ -342,7 +342,7 @@ err:
         iMaxProjectCount = 0
         Strsql = ""
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, Strsql, pAvi) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, Strsql, pAvi) = False Then
             Exit Function
         End If
 
@@ -358,7 +358,7 @@ err:
         OnTranProject = False
         Strsql = ""
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, Strsql, pAvi) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, Strsql, pAvi) = False Then
             Exit Function
         End If
         If pAvi.xStoped = True Then Exit Function
@@ -393,7 +393,7 @@ err:
         Strsql = Strsql & "where t1.dataareaid='" & Replace(CStr(vAcct(0)), "'", "''") & "' "
         Strsql = Strsql & "order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.AccountInfo, mFormInfo.MyP8Client, Strsql, pAvi, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, Strsql, pAvi, , iMaxProjectCount) = False Then
             Exit Function
         End If
         If pAvi.xStoped = True Then Exit Function
@@ -460,7 +460,7 @@ err:
 
                 ' The first period passes False and every later period passes True, all into the
                 ' same GLBal export type.
-                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, Strsql, pAvi, iPeriod <> BegPeriod) = False Then
+                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, Strsql, pAvi, iPeriod <> BegPeriod) = False Then
                     Exit Function
                 End If
             Next iPeriod
@@ -482,7 +482,7 @@ err:
             Strsql = Strsql & " group by t2.accountnum,t2.debcredproposal " & Chr(13)
             Strsql = Strsql & " order by 1"
 
-            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, Strsql, pAvi, , iMaxProjectCount) = False Then
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, Strsql, pAvi, , iMaxProjectCount) = False Then
                 Exit Function
             End If
 
@@ -524,7 +524,7 @@ err:
         ' of one voucher stay together within a month.
         Strsql = Strsql & "order by 3,4,5"
 
-        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, Strsql, pAvi, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, Strsql, pAvi, , iMaxProjectCount) = False Then
             Exit Function
         End If
         If pAvi.xStoped = True Then Exit Function
@@ -554,23 +554,23 @@ err:
 
         ' The return value of each step is not checked, so a step that returns False does not stop
         ' the later ones.
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.BaseInfo) = True Then
-            If CheckExportFile(clsExportTran.eExportFileType.Period) = True Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.Project) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then
                 OnTranProject()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.Account) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then
                 OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) = True Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then
                 OnTranGLVoucher()
             End If
 

@@ -49,10 +49,10 @@ Public Class frmORAERP
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         Call MyBase.OnP8Start(Nothing)
         With mFormInfo
-            .IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eOracle}
-            .eCollectType = clsComm.eCollectType.SetBook            '数据采集方式
-            .IntArrExportInfo = New Integer() {clsComm.eExportInfo.eAccId}
-            .eDataBaseType = DBExpand.eDataBaseType.eOracle      '数据库类型
+            .IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Oracle}
+            .eCollectType = clsComm.eCollectType.DataBase            '数据采集方式
+            .IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+            .eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle      '数据库类型
         End With
         Call MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -94,7 +94,7 @@ Public Class frmORAERP
             ' An unset or dotless NLS_LANG splits into one element and changes nothing.
             If UBound(arrNLSLang) >= 1 Then WinNLSLang = arrNLSLang(1)
             If WinNLSLang.ToUpper = "WE8DEC" Then
-                Call DBExpand.xSetOracleLinkType(DBExpand.eOracleLinkType.WE8DEC)
+                Call DBExpand.xSetOracleLinkType(DBExpand.eOracleLinkType.ODP)
             End If
         End If
         ' Each tree load replaces the client, and every later query except fn_Execute shares this
@@ -141,15 +141,15 @@ Public Class frmORAERP
 
             m_tBook.ID = CLng(dtCorp.Rows(I).Item(0))
             m_tBook.NAME = dtCorp.Rows(I).Item(1)
-            m_tBook.DESCRIPTION = xFormat(dtCorp.Rows(I).Item(2), iDataFormat.StrFormat, Nothing, 0)
-            m_tBook.CURRENCY_CODE = xFormat(dtCorp.Rows(I).Item(3), iDataFormat.StrFormat, Nothing, 0)
-            m_tBook.CHART_OF_ACCOUNTS_ID = CLng(xFormat(dtCorp.Rows(I).Item(4), iDataFormat.StrFormat, Nothing, 0))
+            m_tBook.DESCRIPTION = xFormat(dtCorp.Rows(I).Item(2), iDataFormat.iString, Nothing, 0)
+            m_tBook.CURRENCY_CODE = xFormat(dtCorp.Rows(I).Item(3), iDataFormat.iString, Nothing, 0)
+            m_tBook.CHART_OF_ACCOUNTS_ID = CLng(xFormat(dtCorp.Rows(I).Item(4), iDataFormat.iString, Nothing, 0))
 
             For I1 = 0 To dtAcct.Rows.Count - 1
                 ' A value goes under every book whose chart of accounts id matches its
                 ' id_flex_num, so books sharing a chart list the same values.
-                If xFormat(dtAcct.Rows(I1).Item(4), iDataFormat.StrFormat, Nothing, 0) = m_tBook.CHART_OF_ACCOUNTS_ID Then
-                    ttn1 = ttn.Nodes.Add(xFormat(dtAcct.Rows(I1).Item(1), iDataFormat.StrFormat, Nothing, 0))
+                If xFormat(dtAcct.Rows(I1).Item(4), iDataFormat.iString, Nothing, 0) = m_tBook.CHART_OF_ACCOUNTS_ID Then
+                    ttn1 = ttn.Nodes.Add(xFormat(dtAcct.Rows(I1).Item(1), iDataFormat.iString, Nothing, 0))
 
                     ttn1.Tag = dtAcct.Rows(I1)
                 End If
@@ -176,9 +176,9 @@ L1:
                 vAcct = e.Tag
                 m_tBook.ID = CLng(CType(e.Parent.Tag, DataRow).Item(0))
                 m_tBook.NAME = CType(e.Parent.Tag, DataRow).Item(1)
-                m_tBook.DESCRIPTION = xFormat(CType(e.Parent.Tag, DataRow).Item(2), iDataFormat.StrFormat, Nothing, 0)
-                m_tBook.CURRENCY_CODE = xFormat(CType(e.Parent.Tag, DataRow).Item(3), iDataFormat.StrFormat, Nothing, 0)
-                m_tBook.CHART_OF_ACCOUNTS_ID = CLng(xFormat(CType(e.Parent.Tag, DataRow).Item(4), iDataFormat.StrFormat, Nothing, 0))
+                m_tBook.DESCRIPTION = xFormat(CType(e.Parent.Tag, DataRow).Item(2), iDataFormat.iString, Nothing, 0)
+                m_tBook.CURRENCY_CODE = xFormat(CType(e.Parent.Tag, DataRow).Item(3), iDataFormat.iString, Nothing, 0)
+                m_tBook.CHART_OF_ACCOUNTS_ID = CLng(xFormat(CType(e.Parent.Tag, DataRow).Item(4), iDataFormat.iString, Nothing, 0))
                 mDBName = e.Parent.Parent.Text
                 ' sCompanyName joins the parts after "|" of the book text and the value text. Book
                 ' "7|Main" and value "01|HQ" give "Main-HQ". Only the second piece of each split
@@ -364,8 +364,8 @@ L0:
             Exit Function
         End If
 
-        iStartYear = xFormat(Result.Rows(0)(0), iDataFormat.NumberFormat, Nothing, 0)
-        iEndYear = xFormat(Result.Rows(0)(1), iDataFormat.NumberFormat, Nothing, 0)
+        iStartYear = xFormat(Result.Rows(0)(0), iDataFormat.iInteger, Nothing, 0)
+        iEndYear = xFormat(Result.Rows(0)(1), iDataFormat.iInteger, Nothing, 0)
         Call MyBase.OnLoadYear(iStartYear, iEndYear)
 
     End Function
@@ -453,9 +453,9 @@ L0:
         vAcct = e.Tag
         m_tBook.ID = CLng(CType(e.Parent.Tag, DataRow).Item(0))
         m_tBook.NAME = CType(e.Parent.Tag, DataRow).Item(1)
-        m_tBook.DESCRIPTION = xFormat(CType(e.Parent.Tag, DataRow).Item(2), iDataFormat.StrFormat, Nothing, 0)
-        m_tBook.CURRENCY_CODE = xFormat(CType(e.Parent.Tag, DataRow).Item(3), iDataFormat.StrFormat, Nothing, 0)
-        m_tBook.CHART_OF_ACCOUNTS_ID = CLng(xFormat(CType(e.Parent.Tag, DataRow).Item(4), iDataFormat.StrFormat, Nothing, 0))
+        m_tBook.DESCRIPTION = xFormat(CType(e.Parent.Tag, DataRow).Item(2), iDataFormat.iString, Nothing, 0)
+        m_tBook.CURRENCY_CODE = xFormat(CType(e.Parent.Tag, DataRow).Item(3), iDataFormat.iString, Nothing, 0)
+        m_tBook.CHART_OF_ACCOUNTS_ID = CLng(xFormat(CType(e.Parent.Tag, DataRow).Item(4), iDataFormat.iString, Nothing, 0))
         mDBName = e.Parent.Parent.Text
         If InStr(e.Parent.Text, "|") > 0 Then
             sCompanyName = Trim(Split(e.Parent.Text, "|")(1))
@@ -479,7 +479,7 @@ L0:
         If Not OnCheckInput() Then Exit Function
         ' pAvi is created here, and OnMyTranProc uses it without creating one, so it must exist
         ' before GetNode starts the batches.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.NewUI, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim vSetp As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(vSetp.OnGetSetp, 0)
@@ -528,24 +528,24 @@ L0:
         ' Every export below reads sBD_Accsubj, so the view is created first. The drop at the end
         ' runs only when no step raises an error. Each step runs whether or not the one before it
         ' wrote its file.
-        If iExportInfo.Contains(clsComm.eExportInfo.eAccId) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '创建科目组合视图
             sBD_Accsubj = fn_create_gl_code()
             '期间
-            If CheckExportFile(clsExportTran.eExportFileType.TranAcctPeriod) Then Call OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
             '项目大类
-            If CheckExportFile(clsExportTran.eExportFileType.TranProBig) Then Call OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
             '项目
-            If CheckExportFile(clsExportTran.eExportFileType.TranProData) Then Call OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
             '会计科目
-            If CheckExportFile(clsExportTran.eExportFileType.TranAcctSubj) Then Call OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
 
             '年初余额
-            If CheckExportFile(clsExportTran.eExportFileType.TranInitBal) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 Call OnTranGLBal()
             End If
             '金额式账
-            If CheckExportFile(clsExportTran.eExportFileType.TranMoneyDetail) Then Call OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
             '删除创建的view
             Call fn_Execute("drop view " & sBD_Accsubj)
         End If
@@ -584,7 +584,7 @@ L0:
         Sql = Sql & " order by 1"
 
         '导出期间文件
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.TranProBig, mFormInfo.MyP8Client, Sql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, Sql, pAvi, False, 1, "") Then
         Else
             If pAvi.xStoped Then GoTo L0
             Call pAvi.xAddStep()
@@ -621,7 +621,7 @@ L0:
         Sql = Sql & " ORDER BY 1"
 
         '导出项目大类文件
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.TranProBig, mFormInfo.MyP8Client, Sql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, Sql, pAvi, False, 1, "") Then
         Else
             If pAvi.xStoped Then GoTo L0
             Call pAvi.xAddStep()
@@ -673,7 +673,7 @@ L0:
         Sql = Sql & " ORDER BY 1, 2"
 
         '导出项目文件
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.TranProData, mFormInfo.MyP8Client, Sql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, Sql, pAvi, False, 1, "") Then
         Else
             If pAvi.xStoped Then GoTo L0
             Call pAvi.xAddStep()
@@ -815,7 +815,7 @@ L0:
         Sql = Sql & " ORDER BY 1 "
 
         '导出科目文件
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.TranAcctSubj_P, mFormInfo.MyP8Client, Sql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, Sql, pAvi, False, iMaxProjectCount, "") Then
         Else
             If pAvi.xStoped Then GoTo L0
             Call pAvi.xAddStep()
@@ -898,7 +898,7 @@ L0:
             Sql = Sql & " Order BY 1,2"
 
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.TranInitBal, mFormInfo.MyP8Client, Sql, pAvi, False, 1, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, Sql, pAvi, False, 1, "") Then
                 GoTo L0
             Else
                 If pAvi.xStoped Then GoTo L0
@@ -996,7 +996,7 @@ L0:
             ' come before its total row.
             Sql = Sql & " ORDER BY 1, 2, 3, 4, 5, 6, 7"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.TranInitBal, mFormInfo.MyP8Client, Sql, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, Sql, pAvi, False, iMaxProjectCount, "") Then
                 GoTo L0
             Else
                 If pAvi.xStoped Then GoTo L0
@@ -1074,7 +1074,7 @@ L0:
         ' order.
         Sql = Sql & " ORDER BY GPS.PERIOD_NUM, GH.JE_HEADER_ID, GL.JE_LINE_NUM"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.TranMoneyDetail, mFormInfo.MyP8Client, Sql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, Sql, pAvi, False, iMaxProjectCount, "") Then
         Else
             If pAvi.xStoped Then GoTo L0
             Call pAvi.xAddStep()

@@ -64,10 +64,10 @@ Partial Public Class frmORAERPR12
     ''' </summary>
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.Oracle}
-        mFormInfo.eCollectType = clsComm.eCollectType.eCollectData
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Oracle}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.eDataBaseType = eDataBaseType.Oracle
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -101,7 +101,7 @@ Partial Public Class frmORAERPR12
             ' and the link type is left alone.
             Dim arrNlsLang() As String = Split(System.Environment.GetEnvironmentVariable("nls_lang"), ".")
             If UBound(arrNlsLang) >= 1 AndAlso arrNlsLang(1).ToUpper = "WE8DEC" Then
-                Call xSetOracleLinkType(eOracleLinkType.ENUM_ORACLE_ODP_DLL)
+                Call xSetOracleLinkType(eOracleLinkType.ODP)
             End If
         End If
 
@@ -147,16 +147,16 @@ Partial Public Class frmORAERPR12
             ' until a node is selected.
             m_tBook.ID = CLng(sCorpTable.Rows(i)(0))
             m_tBook.NAME = sCorpTable.Rows(i)(1)
-            m_tBook.DESCRIPTION = xFormat(sCorpTable.Rows(i)(2), iDataFormat.iDF_TEXT)
-            m_tBook.CURRENCY_CODE = xFormat(sCorpTable.Rows(i)(3), iDataFormat.iDF_TEXT)
-            m_tBook.CHART_OF_ACCOUNTS_ID = CLng(xFormat(sCorpTable.Rows(i)(4), iDataFormat.iDF_TEXT))
+            m_tBook.DESCRIPTION = xFormat(sCorpTable.Rows(i)(2), iDataFormat.iString)
+            m_tBook.CURRENCY_CODE = xFormat(sCorpTable.Rows(i)(3), iDataFormat.iString)
+            m_tBook.CHART_OF_ACCOUNTS_ID = CLng(xFormat(sCorpTable.Rows(i)(4), iDataFormat.iString))
 
             For j = 0 To sAcctTable.Rows.Count - 1
                 ' Segments attach to a ledger when their flex structure number equals the ledger's
                 ' chart of accounts id. Under Option Strict Off the text is converted to a number
                 ' for this comparison; non-numeric text raises and ends in the error handler.
-                If xFormat(sAcctTable.Rows(j)(4), iDataFormat.iDF_TEXT) = m_tBook.CHART_OF_ACCOUNTS_ID Then
-                    SubItemNode = ItemNode.Nodes.Add(xFormat(sAcctTable.Rows(j)(1), iDataFormat.iDF_TEXT))
+                If xFormat(sAcctTable.Rows(j)(4), iDataFormat.iString) = m_tBook.CHART_OF_ACCOUNTS_ID Then
+                    SubItemNode = ItemNode.Nodes.Add(xFormat(sAcctTable.Rows(j)(1), iDataFormat.iString))
                     SubItemNode.Tag = sAcctTable.Rows(j)
                 End If
             Next
@@ -182,9 +182,9 @@ Err_Renamed:
 
                 m_tBook.ID = CLng(CType(e.Parent.Tag, DataRow)(0))
                 m_tBook.NAME = CType(e.Parent.Tag, DataRow)(1)
-                m_tBook.DESCRIPTION = xFormat(CType(e.Parent.Tag, DataRow)(2), iDataFormat.iDF_TEXT)
-                m_tBook.CURRENCY_CODE = xFormat(CType(e.Parent.Tag, DataRow)(3), iDataFormat.iDF_TEXT)
-                m_tBook.CHART_OF_ACCOUNTS_ID = CLng(xFormat(CType(e.Parent.Tag, DataRow)(4), iDataFormat.iDF_TEXT))
+                m_tBook.DESCRIPTION = xFormat(CType(e.Parent.Tag, DataRow)(2), iDataFormat.iString)
+                m_tBook.CURRENCY_CODE = xFormat(CType(e.Parent.Tag, DataRow)(3), iDataFormat.iString)
+                m_tBook.CHART_OF_ACCOUNTS_ID = CLng(xFormat(CType(e.Parent.Tag, DataRow)(4), iDataFormat.iString))
 
                 mDBName = e.Parent.Parent.Text
                 ' Example: ledger "1-Main" and segment "01|Head Office" give "1-Main-Head Office".
@@ -209,8 +209,8 @@ Err_Renamed:
                 ' OnLoadPeriod sets no connection string of its own, so OnLoadYear must run first
                 ' to point the client at m_sConn. OnLoadPeriod also reads mFormInfo.iBegYear after
                 ' the year list is loaded.
-                OnLoadYear()
-                OnLoadPeriod()
+                OnLoadYear(0, 0)
+                OnLoadPeriod(Nothing)
             End If
         Else
 
@@ -373,8 +373,8 @@ Err_Renamed:
         End If
 
         ' Both ends of the range are handed to the base class to build the year list.
-        iStartYear = xFormat(Rs.Rows(0).Item(0), iDataFormat.iDF_NUMBER)
-        iEndYear = xFormat(Rs.Rows(0).Item(1), iDataFormat.iDF_NUMBER)
+        iStartYear = xFormat(Rs.Rows(0).Item(0), iDataFormat.iInteger)
+        iEndYear = xFormat(Rs.Rows(0).Item(1), iDataFormat.iInteger)
 
         MyBase.OnLoadYear(iStartYear, iEndYear)
 
@@ -389,7 +389,7 @@ Err_Renamed:
         Dim arrPeriodName As New ArrayList
         Dim i As Integer
 
-        MyBase.OnLoadPeriod()
+        MyBase.OnLoadPeriod(Nothing)
         CurYear = mFormInfo.iBegYear
 
         ' Only period numbers are passed on; PERIOD_NAME is selected but not used. DISTINCT keeps
@@ -469,9 +469,9 @@ Err_Renamed:
 
         m_tBook.ID = CLng(CType(e.Parent.Tag, DataRow)(0))
         m_tBook.NAME = CType(e.Parent.Tag, DataRow)(1)
-        m_tBook.DESCRIPTION = xFormat(CType(e.Parent.Tag, DataRow)(2), iDataFormat.iDF_TEXT)
-        m_tBook.CURRENCY_CODE = xFormat(CType(e.Parent.Tag, DataRow)(3), iDataFormat.iDF_TEXT)
-        m_tBook.CHART_OF_ACCOUNTS_ID = CLng(xFormat(CType(e.Parent.Tag, DataRow)(4), iDataFormat.iDF_TEXT))
+        m_tBook.DESCRIPTION = xFormat(CType(e.Parent.Tag, DataRow)(2), iDataFormat.iString)
+        m_tBook.CURRENCY_CODE = xFormat(CType(e.Parent.Tag, DataRow)(3), iDataFormat.iString)
+        m_tBook.CHART_OF_ACCOUNTS_ID = CLng(xFormat(CType(e.Parent.Tag, DataRow)(4), iDataFormat.iString))
 
         mDBName = e.Parent.Parent.Text
         If InStr(e.Parent.Text, "|") > 0 Then
@@ -498,7 +498,7 @@ Err_Renamed:
         If OnCheckInput() = False Then Exit Function
         ' The progress object must exist before GetNode, because every export step reports through
         ' pAvi.
-        pAvi = New clsProgress(clsProgress.iProgressBarType.iPG_N_N, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim vProStep As New clsProStep(Me)
@@ -533,7 +533,7 @@ Err_Renamed:
         End If
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.账簿信息_基本信息) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             ' The view is built for the chart of accounts now in m_tBook. OnTranGLBal and
             ' OnTranGLVoucher read it, so it must exist before them and be dropped only after
             ' them.
@@ -541,12 +541,12 @@ Err_Renamed:
 
             ' Run order matters: OnTranPeriod sets iMaxProjectCount, which the account, balance
             ' and voucher exports use.
-            If CheckExportFile(clsExportTran.eExportFileType.期间信息_主文件_FI) = True Then Call OnTranPeriod()                       '期间信息
-            If CheckExportFile(clsExportTran.eExportFileType.项目类别_辅文件_FI1) = True Then Call OnTranProjectType()                  '项目类别信息
-            If CheckExportFile(clsExportTran.eExportFileType.项目信息_辅文件_FI2) = True Then Call OnTranProject()                      '项目信息
-            If CheckExportFile(clsExportTran.eExportFileType.科目信息_主文件_GL) = True Then Call OnTranAccount()                       '科目信息
-            If CheckExportFile(clsExportTran.eExportFileType.科目余额_GL1) = True Then Call OnTranGLBal()                               '科目余额
-            If CheckExportFile(clsExportTran.eExportFileType.会计凭证_辅文件_GL2) = True Then Call OnTranGLVoucher()                    '会计凭证信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then Call OnTranPeriod()                       '期间信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then Call OnTranProjectType()                  '项目类别信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then Call OnTranProject()                      '项目信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then Call OnTranAccount()                       '科目信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then Call OnTranGLBal()                               '科目余额
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then Call OnTranGLVoucher()                    '会计凭证信息
 
             Call fn_Execute("drop view " & sBD_Accsubj)
 
@@ -577,7 +577,7 @@ err_handle:
         SQLstr = SQLstr & " and GPS.PERIOD_YEAR = " & CurYear
         SQLstr = SQLstr & " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.期间信息_主文件_FI, mFormInfo.MyP8Client, SQLstr, Me.pAvi, False) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, SQLstr, Me.pAvi, False) Then
             Exit Function
         End If
         ' A stop requested in the progress dialog after the file is written returns False without
@@ -615,7 +615,7 @@ Err_Renamed:
         SQLstr = SQLstr & " AND FIFS.ID_FLEX_NUM = " & m_tBook.CHART_OF_ACCOUNTS_ID
         SQLstr = SQLstr & " ORDER BY 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目类别_辅文件_FI1, mFormInfo.MyP8Client, SQLstr, Me.pAvi, False) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, SQLstr, Me.pAvi, False) Then
             Exit Function
         End If
         If pAvi.xStoped() Then GoTo Err_Renamed
@@ -665,7 +665,7 @@ Err_Renamed:
         SQLstr = SQLstr & " AND FIFS.ID_FLEX_NUM =" & m_tBook.CHART_OF_ACCOUNTS_ID
         SQLstr = SQLstr & " ORDER BY 1, 2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目信息_辅文件_FI2, mFormInfo.MyP8Client, SQLstr, Me.pAvi, False) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, SQLstr, Me.pAvi, False) Then
             Exit Function
         End If
         If pAvi.xStoped() Then GoTo Err_Renamed
@@ -810,7 +810,7 @@ Err_Renamed:
         SQLstr = SQLstr & " AND FIFS.ID_FLEX_NUM = " & m_tBook.CHART_OF_ACCOUNTS_ID
         SQLstr = SQLstr & " ORDER BY 1 "
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目信息_辅文件_GL3, mFormInfo.MyP8Client, SQLstr, Me.pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, SQLstr, Me.pAvi, False, iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped() Then GoTo Err_Renamed
@@ -891,7 +891,7 @@ Err_Renamed:
             SQLstr = SQLstr & " GROUP BY GCC.ACCOUNT_CODE ,GB.PERIOD_NUM,GCC.DRCR"
             SQLstr = SQLstr & " Order BY 1,2"
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额_GL1, mFormInfo.MyP8Client, SQLstr, Me.pAvi, False) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, SQLstr, Me.pAvi, False) Then
                 Exit Function
             End If
             If pAvi.xStoped() Then GoTo Err_Renamed
@@ -977,7 +977,7 @@ Err_Renamed:
 
             ' The seven leading columns line up with iMaxProjectCount segment slots, which is 6
             ' once OnTranPeriod has run.
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额_GL1, mFormInfo.MyP8Client, SQLstr, Me.pAvi, False, iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, SQLstr, Me.pAvi, False, iMaxProjectCount) Then
                 Exit Function
             End If
             If pAvi.xStoped() Then GoTo Err_Renamed
@@ -1048,7 +1048,7 @@ Err_Renamed:
         ' journal.
         SQLstr = SQLstr & " ORDER BY GPS.PERIOD_NUM, GH.JE_HEADER_ID, GL.JE_LINE_NUM"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计凭证_辅文件_GL2, mFormInfo.MyP8Client, SQLstr, Me.pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, SQLstr, Me.pAvi, False, iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped() Then GoTo Err_Renamed

@@ -34,9 +34,9 @@ Public Class frmORAERPRZennoNor
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
         mFormInfo.IntArrDataBaseType = {3}
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.方正账套
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = {1}
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.Oracle11
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -82,7 +82,7 @@ Public Class frmORAERPRZennoNor
             ' Only the part of nls_lang after the first '.' is checked. A value without '.' makes
             ' tmpStr(1) raise, and the jump to err ends the tree load without a message.
             If tmpStr(1).ToUpper() = "WE8DEC" Then
-                CommLib.DBExpand.xSetOracleLinkType(CommLib.DBExpand.eOracleLinkType.cltEN_CN)
+                CommLib.DBExpand.xSetOracleLinkType(CommLib.DBExpand.eOracleLinkType.ODP)
             End If
         End If
         mFormInfo.MyP8Client = New CommLib.P8Client(mFormInfo.eDataBaseType)
@@ -128,16 +128,16 @@ Public Class frmORAERPRZennoNor
                 CurItem.Text = dtChildOne.Rows(j).Item(1)
                 m_tBook.ID = dtChildOne.Rows(j).Item(0)
                 m_tBook.NAME = dtChildOne.Rows(j).Item(1)
-                m_tBook.DESCRIPTION = CommLib.clsComm.xFormat(dtChildOne.Rows(j).Item(2), CommLib.clsComm.iDataFormat.String, Nothing, 0)
-                m_tBook.CURRENCY_CODE = CommLib.clsComm.xFormat(dtChildOne.Rows(j).Item(3), CommLib.clsComm.iDataFormat.String, Nothing, 0)
-                m_tBook.CHART_OF_ACCOUNTS_ID = CommLib.clsComm.xFormat(dtChildOne.Rows(j).Item(4), CommLib.clsComm.iDataFormat.String, Nothing, 0)
+                m_tBook.DESCRIPTION = CommLib.clsComm.xFormat(dtChildOne.Rows(j).Item(2), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                m_tBook.CURRENCY_CODE = CommLib.clsComm.xFormat(dtChildOne.Rows(j).Item(3), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                m_tBook.CHART_OF_ACCOUNTS_ID = CommLib.clsComm.xFormat(dtChildOne.Rows(j).Item(4), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
 
                 For k As Integer = 0 To dtChildTwo.Rows.Count - 1
                     ' A segment row goes under a ledger only when its id_flex_num equals the
                     ' ledger's chart of accounts id. Ledgers that share a chart therefore get the
                     ' same segments.
-                    If CommLib.clsComm.xFormat(dtChildTwo.Rows(k).Item(4), CommLib.clsComm.iDataFormat.String, Nothing, 0) = m_tBook.CHART_OF_ACCOUNTS_ID Then
-                        ChildItem = CurItem.Nodes.Add(CommLib.clsComm.xFormat(dtChildTwo.Rows(k).Item(1), CommLib.clsComm.iDataFormat.String, Nothing, 0))
+                    If CommLib.clsComm.xFormat(dtChildTwo.Rows(k).Item(4), CommLib.clsComm.iDataFormat.iString, Nothing, 0) = m_tBook.CHART_OF_ACCOUNTS_ID Then
+                        ChildItem = CurItem.Nodes.Add(CommLib.clsComm.xFormat(dtChildTwo.Rows(k).Item(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0))
                         ChildItem.Tag = dtChildTwo.Rows(k)
                     End If
                 Next
@@ -169,9 +169,9 @@ err:
                 ' is given in OnLoadTree.
                 m_tBook.ID = CType(e.Parent.Tag, DataRow).Item(0)
                 m_tBook.NAME = CType(e.Parent.Tag, DataRow).Item(1)
-                m_tBook.DESCRIPTION = CommLib.clsComm.xFormat(CType(e.Parent.Tag, DataRow).Item(2), CommLib.clsComm.iDataFormat.String, Nothing, 0)
-                m_tBook.CURRENCY_CODE = CommLib.clsComm.xFormat(CType(e.Parent.Tag, DataRow).Item(3), CommLib.clsComm.iDataFormat.String, Nothing, 0)
-                m_tBook.CHART_OF_ACCOUNTS_ID = CommLib.clsComm.xFormat(CType(e.Parent.Tag, DataRow).Item(4), CommLib.clsComm.iDataFormat.String, Nothing, 0)
+                m_tBook.DESCRIPTION = CommLib.clsComm.xFormat(CType(e.Parent.Tag, DataRow).Item(2), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                m_tBook.CURRENCY_CODE = CommLib.clsComm.xFormat(CType(e.Parent.Tag, DataRow).Item(3), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                m_tBook.CHART_OF_ACCOUNTS_ID = CommLib.clsComm.xFormat(CType(e.Parent.Tag, DataRow).Item(4), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 ' The grandparent is the database node. Its text becomes the schema prefix added
                 ' by fn_TBName.
                 mDBName = e.Parent.Parent.Text
@@ -376,8 +376,8 @@ err:
         If IsNothing(dtMain) = True OrElse dtMain.Rows.Count = 0 Then
             CommLib.ModPub.MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, "")
         Else
-            iStartYear = CommLib.clsComm.xFormat(dtMain.Rows(0).Item(0), CommLib.clsComm.iDataFormat.Integer, Nothing, 0)
-            iEndYear = CommLib.clsComm.xFormat(dtMain.Rows(0).Item(1), CommLib.clsComm.iDataFormat.Integer, Nothing, 0)
+            iStartYear = CommLib.clsComm.xFormat(dtMain.Rows(0).Item(0), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+            iEndYear = CommLib.clsComm.xFormat(dtMain.Rows(0).Item(1), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
             MyBase.OnLoadYear(iStartYear, iEndYear)
         End If
     End Function
@@ -466,9 +466,9 @@ err:
         vAcct = CType(e.Tag, DataRow)
         m_tBook.ID = CType(e.Parent.Tag, DataRow).Item(0)
         m_tBook.NAME = CType(e.Parent.Tag, DataRow).Item(1)
-        m_tBook.DESCRIPTION = CommLib.clsComm.xFormat(CType(e.Parent.Tag, DataRow).Item(2), CommLib.clsComm.iDataFormat.String, Nothing, 0)
-        m_tBook.CURRENCY_CODE = CommLib.clsComm.xFormat(CType(e.Parent.Tag, DataRow).Item(3), CommLib.clsComm.iDataFormat.String, Nothing, 0)
-        m_tBook.CHART_OF_ACCOUNTS_ID = CommLib.clsComm.xFormat(CType(e.Parent.Tag, DataRow).Item(4), CommLib.clsComm.iDataFormat.String, Nothing, 0)
+        m_tBook.DESCRIPTION = CommLib.clsComm.xFormat(CType(e.Parent.Tag, DataRow).Item(2), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+        m_tBook.CURRENCY_CODE = CommLib.clsComm.xFormat(CType(e.Parent.Tag, DataRow).Item(3), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+        m_tBook.CHART_OF_ACCOUNTS_ID = CommLib.clsComm.xFormat(CType(e.Parent.Tag, DataRow).Item(4), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
         mDBName = e.Parent.Parent.Text
         sCompanyName = If(InStr(e.Parent.Text, "|") > 0, Trim(Split(e.Parent.Text, "|")(1)), Trim(e.Parent.Text))
         sCompanyName = sCompanyName & If(InStr(e.Text, "|") > 0, "-" & Trim(Split(e.Text, "|")(1)), "-" & Trim(e.Text))
@@ -494,7 +494,7 @@ err:
             Exit Function
         End If
 
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.PercentBar, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         ' The progress object is set up before GetNode, because every export adds steps to pAvi
         ' and checks it for a stop request.
         mFormInfo.TranPgr = pAvi
@@ -550,38 +550,38 @@ err:
         End If
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.BBS_数据) Then
+        If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             '创建所需的结果集
             sBD_Accsubj = fn_create_gl_code()
 
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Export_Period_TB) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) = True Then
                 OnTranPeriod()
             End If
             '成本中心
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Export_ProjectType_TB) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) = True Then
                 OnTranProjectType()
             End If
 
             '成本中心具体信息
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Export_Project_TB) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) = True Then
                 OnTranProject()
             End If
 
             '科目
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Export_Account_TB) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) = True Then
                 OnTranAccount()
             End If
 
             '科目余额
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Export_GLBal_TB) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) = True Then
                 OnTranGLBal()
             End If
 
             '凭证
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.Export_Gl_TB) = True Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) = True Then
                 OnTranGLVoucher()
             End If
             fn_Execute("drop view " & sBD_Accsubj)
@@ -620,7 +620,7 @@ err:
 
 
         With mExportClass
-            If .xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Export_ProjectType_TB, _
+            If .xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportPeriod, _
                                mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then Exit Function
             ' A stop request ends this export without counting a progress step. The other exports
             ' follow the same pattern.
@@ -657,7 +657,7 @@ err:
 
 
         With mExportClass
-            If .xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Export_ProjectType_TB, _
+            If .xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, _
                                mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then Exit Function
             If pAvi.xStoped() = True Then Exit Function
             pAvi.xAddStep()
@@ -703,7 +703,7 @@ err:
         sSql &= " ORDER BY 1, 2"
 
         With mExportClass
-            If .xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Export_Project_TB, _
+            If .xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, _
                                mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then Exit Function
             If pAvi.xStoped() = True Then Exit Function
             pAvi.xAddStep()
@@ -843,7 +843,7 @@ err:
 
 
         With mExportClass
-            If .xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Export_AccountEx_TB, _
+            If .xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount2, _
                                mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
             If pAvi.xStoped() = True Then Exit Function
             pAvi.xAddStep()
@@ -917,7 +917,7 @@ err:
 
 
             With mExportClass
-                If .xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Export_GLBal_TB, _
+                If .xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                                    mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") = False Then Exit Function
                 If pAvi.xStoped() = True Then Exit Function
                 pAvi.xAddStep()
@@ -1000,7 +1000,7 @@ err:
 
 
             With mExportClass
-                If .xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Export_GLBal_TB, _
+                If .xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                                    mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
                 If pAvi.xStoped() = True Then Exit Function
                 pAvi.xAddStep()
@@ -1074,7 +1074,7 @@ err:
 
 
         With mExportClass
-            If .xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.Export_Gl_TB, _
+            If .xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, _
                                mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
             If pAvi.xStoped() = True Then Exit Function
             pAvi.xAddStep()

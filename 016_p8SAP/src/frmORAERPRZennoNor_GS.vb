@@ -50,11 +50,11 @@ Partial Public Class frmORAERPRZennoNor_GS
     ''' <param name="vClsForm">主界面传入的类对象</param>
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)   '基类的初始化方法
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.RAC_ERP}
-        mFormInfo.eCollectType = clsComm.eCollectType.Customer
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Oracle}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {1}
 
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.RAC_ERP
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
     End Sub
 
@@ -95,7 +95,7 @@ Partial Public Class frmORAERPRZennoNor_GS
         If PROCESS_FLAG = "" Then
             Dim sNlsLang() As String = Split(Environment.GetEnvironmentVariable("nls_lang"), ".")
             If UBound(sNlsLang) >= 1 AndAlso sNlsLang(1).ToUpper() = "WE8DEC" Then
-                DBExpand.xSetOracleLinkType(DBExpand.eOracleLinkType.OracleNetOledb)
+                DBExpand.xSetOracleLinkType(DBExpand.eOracleLinkType.ODP)
             End If
         End If
 
@@ -375,8 +375,8 @@ ErrorHandle:
         If IsNothing(dt) OrElse dt.Rows.Count = 0 Then
             ModPub.MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, "")
         Else
-            iStartYear = clsComm.xFormat(dt.Rows(0)(0), clsComm.iDataFormat.YEAR)
-            iEndYear = clsComm.xFormat(dt.Rows(0)(1), clsComm.iDataFormat.YEAR)
+            iStartYear = clsComm.xFormat(dt.Rows(0)(0), clsComm.iDataFormat.iInteger)
+            iEndYear = clsComm.xFormat(dt.Rows(0)(1), clsComm.iDataFormat.iInteger)
             Call MyBase.OnLoadYear(iStartYear, iEndYear)
         End If
 
@@ -497,7 +497,7 @@ ErrorHandle:
     ''' </summary>
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Classify, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim vProStep As New clsProStep(Me)
         pAvi.xSetProgressStep(vProStep.OnGetSetp, 0)
@@ -545,33 +545,33 @@ ErrorHandle:
         '创建主文件
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.GLInfo) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             ' The view is created before any export that joins it as GCC. It depends on
             ' m_tBook.CHART_OF_ACCOUNTS_ID of the current leaf.
             sBD_Accsubj = fn_create_gl_code()
 
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 Call OnTranPeriod()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.ReportProgect) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 Call OnTranProjectType()    '导出项目类型信息
 
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.InAcct) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 Call OnTranProject()   '导出具体的项目信息
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.ACCT) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 Call OnTranAccount()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.GLBal) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 Call OnTranGLBal()
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 Call OnTranGLVoucher()
             End If
 
@@ -609,7 +609,7 @@ ErrorHandle:
         sqlexp = sqlexp & " and GPS.PERIOD_YEAR = " & CurYear
         sqlexp = sqlexp & " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ReportProgect, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, _
                                        mFormInfo.MyP8Client, sqlexp, pAvi) = False Then Exit Function
 
         If pAvi.xStoped = True Then Exit Function
@@ -647,7 +647,7 @@ ErrorHandle:
         sqlexp = sqlexp & " AND FIFS.ID_FLEX_NUM = " & m_tBook.CHART_OF_ACCOUNTS_ID
         sqlexp = sqlexp & " ORDER BY 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ReportProgect, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, _
                                        mFormInfo.MyP8Client, sqlexp, pAvi) = False Then Exit Function
 
         If pAvi.xStoped = True Then Exit Function
@@ -697,7 +697,7 @@ ErrorHandle:
         sqlexp = sqlexp & " AND FIFS.ID_FLEX_NUM =" & m_tBook.CHART_OF_ACCOUNTS_ID
         sqlexp = sqlexp & " ORDER BY 1, 2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.InAcct, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, _
                                    mFormInfo.MyP8Client, sqlexp, pAvi) = False Then Exit Function
 
         If pAvi.xStoped = True Then Exit Function
@@ -858,7 +858,7 @@ ErrorHandle:
         sqlexp = sqlexp & " ORDER BY 1 "
 
         ' The exporter receives iMaxProjectCount as the number of segment columns.
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ACCTEx, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, _
                                       mFormInfo.MyP8Client, sqlexp, pAvi _
                                       , , iMaxProjectCount, "") = False Then Exit Function
 
@@ -941,7 +941,7 @@ ErrorHandle:
             sqlexp = sqlexp & " AND GB.PERIOD_YEAR = " & CurYear
             sqlexp = sqlexp & " GROUP BY GCC.ACCOUNT_CODE ,GB.PERIOD_NUM,GCC.DRCR"
             sqlexp = sqlexp & " Order BY 1,2"
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, _
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                    mFormInfo.MyP8Client, sqlexp, pAvi) = False Then Exit Function
 
             If pAvi.xStoped Then Exit Function
@@ -1042,7 +1042,7 @@ ErrorHandle:
             ' combination therefore come before its total row with NULL codes.
             sqlexp = sqlexp & " ORDER BY 1, 2, 3, 4, 5, 6, 7"
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, _
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                    mFormInfo.MyP8Client, sqlexp, pAvi _
                                    , , iMaxProjectCount) = False Then Exit Function
 
@@ -1114,7 +1114,7 @@ ErrorHandle:
         ' Sorted by period number, category, voucher number, then effective date.
         sqlexp = sqlexp & " ORDER BY 3,4,5,2"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, _
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, _
                                    mFormInfo.MyP8Client, sqlexp, pAvi, , iMaxProjectCount) = False Then Exit Function
 
         If pAvi.xStoped = True Then Exit Function

@@ -52,10 +52,10 @@ Public Class frmSAPECC
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
         ' The supported database types; Oracle ODP is the default.
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.ORACLE_ODP, DBExpand.eDataBaseType.MS_SQL, DBExpand.eDataBaseType.CACHE, DBExpand.eDataBaseType.IBM_DB2}
-        mFormInfo.eCollectType = clsComm.eCollectType.N_ERPType
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.Fic, clsComm.eExportInfo.Ars}
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.ORACLE_ODP
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Oracle, DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_ODBC_Dns, DBExpand.eDataBaseType.eDB_DB2}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin, clsComm.eExportInfo.iExportInfo_Inv}
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle
         ' The first export method is preselected, so mTypePos 0 sends voucher export to
         ' OnTranGLVoucher.
         Me.CmbType.SelectedIndex = 0
@@ -270,7 +270,7 @@ L0:
         ' fn_TBName prefixes every table with m_Owner, so the owner must be set here before any
         ' other query. For Oracle and Caché the owner is the database name; otherwise it is the
         ' owner of T000 found in sysusers.
-        If m_DataBaseType = DBExpand.eDataBaseType.ORACLE_ODP Or m_DataBaseType = DBExpand.eDataBaseType.CACHE Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Or m_DataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Dns Then
             m_Owner = mDBName
         Else
             sSQL = "select name from sysusers where uid in (select uid from sysobjects where name ='T000' and type ='U')"
@@ -280,7 +280,7 @@ L0:
         End If
 
 
-        If m_DataBaseType = DBExpand.eDataBaseType.ORACLE_ODP Or m_DataBaseType = DBExpand.eDataBaseType.CACHE Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Or m_DataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Dns Then
             ' Builds the display text "MANDT(MTEXT)" for the tree, with || or + concatenation
             ' depending on the database.
             sSQL = "Select MANDT, MANDT || '(' || MTEXT || ')'"
@@ -311,7 +311,7 @@ L0:
         OnLoadComp = tmpData
 
 
-        If m_DataBaseType = DBExpand.eDataBaseType.ORACLE_ODP Or m_DataBaseType = DBExpand.eDataBaseType.CACHE Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Or m_DataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Dns Then
             sSQL = "Select BUKRS , BUKRS || '(' || BUTXT || ')', KTOPL,SPRAS,MANDT"
         Else
             sSQL = "Select BUKRS , BUKRS + '(' + BUTXT + ')', KTOPL,SPRAS,MANDT"
@@ -478,7 +478,7 @@ L0:
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
         ' The export routines all report to pAvi, so it is created before any leaf is processed.
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.DotNetFramework_ProgressBar, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim ProStep As New p8Form.clsProStep(Me)
@@ -525,14 +525,14 @@ L0:
             Return bol
         Else
             pAvi.xAddStep()
-            If iExportInfo.Contains(clsComm.eExportInfo.Fic) Then
-                If CheckExportFile(clsExportTran.eExportFileType.Period) Then OnTranPeriod()
-                If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType()
-                If CheckExportFile(clsExportTran.eExportFileType.Project) Then OnTranProject()
-                If CheckExportFile(clsExportTran.eExportFileType.Account) Then OnTranAccount()
-                If CheckExportFile(clsExportTran.eExportFileType.GLBal) Then OnTranGLBal()
+            If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
 
-                If CheckExportFile(clsExportTran.eExportFileType.GLVoucher) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                     ' Index 0 (方式一) uses one query; any other index uses the segmented export
                     ' driven by p8sap.ini.
                     If mTypePos = 0 Then
@@ -543,18 +543,18 @@ L0:
                 End If
             End If
 
-            If iExportInfo.Contains(clsComm.eExportInfo.Ars) Then
-                If CheckExportFile(clsExportTran.eExportFileType.ICCate) Then OnTranICCate()
-                If CheckExportFile(clsExportTran.eExportFileType.ICType) Then OnTranICType()
-                If CheckExportFile(clsExportTran.eExportFileType.ICItem) Then OnTranICItem()
-                If CheckExportFile(clsExportTran.eExportFileType.ICStock) Then OnTranICStock()
-                If CheckExportFile(clsExportTran.eExportFileType.ICBussType) Then OnTranICBussType()
-                If CheckExportFile(clsExportTran.eExportFileType.ICBal) Then OnTranICBal()
-                If CheckExportFile(clsExportTran.eExportFileType.ICList) Then OnTranICList()
+            If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then OnTranICCate()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICType) Then OnTranICType()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) Then OnTranICItem()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) Then OnTranICStock()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) Then OnTranICBussType()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) Then OnTranICBal()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICList) Then OnTranICList()
 
-                If CheckExportFile(clsExportTran.eExportFileType.IC_Buy) Then OnTranIC_Buy()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) Then OnTranIC_Buy()
 
-                If CheckExportFile(clsExportTran.eExportFileType.IC_Sale) Then OnTranIC_Sale()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) Then OnTranIC_Sale()
 
             End If
 
@@ -577,7 +577,7 @@ L0:
 
         '---------------------------------------------------------------------------
 
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.AllBalanceZero, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
 
@@ -611,7 +611,7 @@ L0:
         tmpSql = tmpSql & " FROM  " & fn_TBName("LFB1")
         tmpSql = tmpSql & " where MANDT = '" & m_MANDT & "'"
         tmpSql = tmpSql & " and BUKRS = '" & m_BUKRS & "'"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then
             Exit Function
         End If
 
@@ -663,7 +663,7 @@ L0:
         tmpSql = tmpSql & " ORDER BY 1,2"
 
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then
             Exit Function
         End If
 
@@ -721,7 +721,7 @@ L0:
         tmpSql = tmpSql & " group by b.SAKNR,a.XBILK,a.GVTYP,b.MITKZ"
         tmpSql = tmpSql & " Order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client, tmpSql, pAvi, False, iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, tmpSql, pAvi, False, iMaxProjectCount) = False Then
             Exit Function
         End If
 
@@ -783,11 +783,11 @@ L0:
                 ' period passes True. Keep BegPeriod as the switch point if the loop bounds
                 ' change.
                 If i = BegPeriod Then
-                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.glbal, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then
+                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then
                         Exit Function
                     End If
                 Else
-                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.glbal, mFormInfo.MyP8Client, tmpSql, pAvi, True) = False Then
+                    If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, tmpSql, pAvi, True) = False Then
                         Exit Function
                     End If
                 End If
@@ -820,7 +820,7 @@ L0:
             For i = 1 To iMaxProjectCount
                 tmpSql = tmpSql & "," & i + 1
             Next
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.glbal, mFormInfo.MyP8Client, tmpSql, pAvi, False, iMaxProjectCount) = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, tmpSql, pAvi, False, iMaxProjectCount) = False Then
                 Exit Function
             End If
 
@@ -924,12 +924,12 @@ L0:
         If mTypePos = 0 Then tmpSql = tmpSql & " group by BUDAT,MONAT,BLART,BELNR,BUZEI,HKONT,SGTXT,SHKZG,DMBTR"
         ' Columns 3, 4 and 5 are MONAT, BLART and BELNR, followed by the line number.
         tmpSql = tmpSql & vbCrLf & " order by 3,4,5,v.BUZEI"
-        If m_DataBaseType = eDataBaseType.MS_SQL Then
+        If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             tmpSql = Replace(tmpSql, "||", "+")
         End If
 
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, tmpSql, pAvi, False, iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, tmpSql, pAvi, False, iMaxProjectCount) = False Then
             Exit Function
         End If
 
@@ -959,10 +959,10 @@ L0:
         pAvi.xSetProgressValue(0)
         ' Number of BELNR prefix segments, read from p8sap.ini section 分段 key 段数; 0 when the key
         ' is missing. With 0 the segment loop below never runs and Voucher.txt gets no rows.
-        ySetp = clsComm.xFormat(DBExpand.xReadProFile(clsFile.SupportPath() + "\p8sap.ini", "分段", "段数"), clsComm.iDataFormat.Val, , 0)
+        ySetp = clsComm.xFormat(DBExpand.xReadProFile(clsFile.SupportPath() + "\p8sap.ini", "分段", "段数"), clsComm.iDataFormat.iInteger, , 0)
         If ySetp <> 0 Then
             For i = 1 To ySetp
-                ExportDataList.Add(clsComm.xFormat(DBExpand.xReadProFile(clsFile.SupportPath() + "\p8sap.ini", "分段", "段" & i), clsComm.iDataFormat.str, , 0))
+                ExportDataList.Add(clsComm.xFormat(DBExpand.xReadProFile(clsFile.SupportPath() + "\p8sap.ini", "分段", "段" & i), clsComm.iDataFormat.iString, , 0))
             Next
         End If
         sFileName = sExportPath & "\Voucher.txt"
@@ -1067,7 +1067,7 @@ L0:
             ' Columns 5, 14 and 15 of this select are BELNR, the constant '' and buzei. The rows
             ' therefore arrive grouped by document, which the voucher break below relies on.
             tmpSql = tmpSql & vbCrLf & " order by 5,14,15"
-            If m_DataBaseType = eDataBaseType.MS_SQL Then
+            If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
                 tmpSql = Replace(tmpSql, "||", "+")
             End If
             pAvi.xSetTipText("正在导出会计凭证 " & ExportDataList.Item(i) & " (" & yiCount & ") ...")
@@ -1081,12 +1081,12 @@ L0:
             Dim vchsjnum As String
             vchsjnum = ""
             For iRow = 0 To MyData.Rows.Count - 1
-                vchnum = clsComm.xFormat(MyData.Rows(iRow).Item(2), clsComm.iDataFormat.Val, , 0)
-                vchtxt = clsComm.xFormat(MyData.Rows(iRow).Item(3), clsComm.iDataFormat.str, , 0)
+                vchnum = clsComm.xFormat(MyData.Rows(iRow).Item(2), clsComm.iDataFormat.iInteger, , 0)
+                vchtxt = clsComm.xFormat(MyData.Rows(iRow).Item(3), clsComm.iDataFormat.iString, , 0)
                 If vchtxt = "" Then
                     vchtxt = "记帐"
                 End If
-                vchdate = IIf(IsDBNull(MyData.Rows(iRow).Item(4)), "", clsComm.xFormat(MyData.Rows(iRow).Item(4), clsComm.iDataFormat.str, , 255))
+                vchdate = IIf(IsDBNull(MyData.Rows(iRow).Item(4)), "", clsComm.xFormat(MyData.Rows(iRow).Item(4), clsComm.iDataFormat.iString, , 255))
                 ' A new voucher starts whenever Item(2) MONAT, Item(3) BLART or Item(4) BELNR
                 ' changes. jzlx is reset to "" for each segment and vchtxt is never empty, so the
                 ' first row of every segment always opens a new voucher.
@@ -1095,35 +1095,35 @@ L0:
                     iVoucherNum = vchnum
                     jzlx = vchtxt
                     vchhead = vchdate
-                    vchsjnum = clsComm.xFormat(MyData.Rows(iRow).Item(14), clsComm.iDataFormat.str, "", 255)
+                    vchsjnum = clsComm.xFormat(MyData.Rows(iRow).Item(14), clsComm.iDataFormat.iString, "", 255)
                 Else
                     ' Inside one voucher, a row whose Item(14) BUZEI equals the previous row's is
                     ' skipped. A skipped row is not counted in yiCount and does not move the
                     ' progress bar.
-                    If clsComm.xFormat(MyData.Rows(iRow).Item(14), clsComm.iDataFormat.str, "", 255) = vchsjnum Then
+                    If clsComm.xFormat(MyData.Rows(iRow).Item(14), clsComm.iDataFormat.iString, "", 255) = vchsjnum Then
                         '如果排序号相同,则跳过该行
                         GoTo L3
                     End If
-                    vchsjnum = clsComm.xFormat(MyData.Rows(iRow).Item(14), clsComm.iDataFormat.str, "", 255)
+                    vchsjnum = clsComm.xFormat(MyData.Rows(iRow).Item(14), clsComm.iDataFormat.iString, "", 255)
                 End If
                 ' yCount is a running voucher sequence over all segments, so every line of one
                 ' voucher carries the same number.
                 vSql = yCount
-                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(1), clsComm.iDataFormat.Date) 'voucher.cdate  
+                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(1), clsComm.iDataFormat.iDate) 'voucher.cdate  
                 vSql = vSql & vbTab & vchnum
                 vSql = vSql & vbTab & Strings.Left(vchtxt, 255) 'voucher.ctype 
                 vSql = vSql & vbTab & vchdate
-                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(5), clsComm.iDataFormat.Val, 0)
-                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(6), clsComm.iDataFormat.str, , 255) 'docu.ckemu  科目编码
-                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(7), clsComm.iDataFormat.str, , 255) 'docu.ckems  科目名称
+                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(5), clsComm.iDataFormat.iInteger, 0)
+                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(6), clsComm.iDataFormat.iString, , 255) 'docu.ckemu  科目编码
+                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(7), clsComm.iDataFormat.iString, , 255) 'docu.ckems  科目名称
                 ' Five empty fields are written between the DWLNR column and the text.
                 vSql = vSql & Replace(Space(5), " ", vbTab)
-                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(8), clsComm.iDataFormat.str, , 255) '  摘要
-                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(9), clsComm.iDataFormat.Dot, 0, 2)
-                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(10), clsComm.iDataFormat.Dot, 0, 2)
-                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(11), clsComm.iDataFormat.Dot, 0, 4) 'F21-原币借方金额
-                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(12), clsComm.iDataFormat.Dot, 0, 4) 'F22-原币贷方金额
-                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(13), clsComm.iDataFormat.str, , 255) 'f52=图片保存地址
+                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(8), clsComm.iDataFormat.iString, , 255) '  摘要
+                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(9), clsComm.iDataFormat.iDouble, 0, 2)
+                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(10), clsComm.iDataFormat.iDouble, 0, 2)
+                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(11), clsComm.iDataFormat.iDouble, 0, 4) 'F21-原币借方金额
+                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(12), clsComm.iDataFormat.iDouble, 0, 4) 'F22-原币贷方金额
+                vSql = vSql & vbTab & clsComm.xFormat(MyData.Rows(iRow).Item(13), clsComm.iDataFormat.iString, , 255) 'f52=图片保存地址
                 SaveFile.WriteLine(vSql)
                 yiCount = yiCount + 1
                 ' The tip text is refreshed every 1000 written lines.
@@ -1158,7 +1158,7 @@ L3:
 
         tmpSql = "select t.MTART,tt.MTBEZ,'',1,1 from " & fn_TBName("T134", "t") & " ," & fn_TBName("T134T", "tt") & " where t.MTART = tt.MTART and t.MANDT=tt.MANDT and t.MANDT='" & m_MANDT & "'and tt.SPRAS='" & m_SPRAS & "' order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICCate, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then 'ICCATE2.PRG
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICCate, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then 'ICCATE2.PRG
             Exit Function
         End If
 
@@ -1174,7 +1174,7 @@ L3:
 
         tmpSql = " "
         ' No query is run for this file type; it is produced only through xExportZeroFile.
-        If mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.ICType, pAvi) = False Then
+        If mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportICType, pAvi) = False Then
             Exit Function
         End If
 
@@ -1187,7 +1187,7 @@ L3:
     Private Function OnTranICItem() As Boolean
         Dim tmpSql As String = ""
         OnTranICItem = False
-        If m_DataBaseType = eDataBaseType.MS_SQL Then
+        If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             tmpSql = "SELECT M.MATNR,T.MAKTX,M.MTART,'','',TT.MSEHL,0,0,0,3 "
             tmpSql = tmpSql & " FROM " & fn_TBName("MARA", "M")
             tmpSql = tmpSql & " LEFT JOIN " & fn_TBName("MAKT", "T")
@@ -1203,7 +1203,7 @@ L3:
             tmpSql = "select m.matnr,t.maktx,m.mtart,'','',tt.msehl,0,0,0,3 "
             tmpSql = tmpSql & " from " & fn_TBName("mara", "m") & " ," & fn_TBName("makt", "t") & " ," & fn_TBName("t006A", "tt")
             tmpSql = tmpSql & " where m.matnr = t.matnr "
-            If m_DataBaseType = eDataBaseType.ORACLE_ODP Or m_DataBaseType = eDataBaseType.CACHE Then
+            If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
 
                 tmpSql = tmpSql & " and  m.meins = tt.msehi(+) "
             Else
@@ -1215,7 +1215,7 @@ L3:
             tmpSql = tmpSql & " and m.mandt='" & m_MANDT & "'  order by 1"
         End If
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICItem, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICItem, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then
             Exit Function
         End If
 
@@ -1232,7 +1232,7 @@ L3:
         tmpSql = "SELECT DISTINCT LGORT"
         ' MAX picks one description when the same LGORT exists more than once for the client.
         tmpSql = tmpSql & ",MAX(LGOBE) FROM " & fn_TBName("T001L") & " WHERE MANDT='" & m_MANDT & "' GROUP BY LGORT ORDER BY 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICStock, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICStock, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then
             Exit Function
         End If
 
@@ -1247,7 +1247,7 @@ L3:
         OnTranICBussType = False
 
         tmpSql = " select ywlx"
-        If m_DataBaseType = eDataBaseType.ORACLE_ODP Or m_DataBaseType = eDataBaseType.CACHE Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
 
             ' The business type is BWART followed by SHKZG. For example, "101" with S gives
             ' "101S", and its text gets "-0" with flag 0; H gives "-1" with flag 1.
@@ -1264,7 +1264,7 @@ L3:
         tmpSql = tmpSql & " Where mg.bwart = t156ht.bwart And mg.mandt = t156ht.mandt"
         tmpSql = tmpSql & " and mg.mandt='" & m_MANDT & "' and t156ht.SPRAS='" & m_SPRAS & "'"
         tmpSql = tmpSql & " order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICBussType, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBussType, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then
             Exit Function
         End If
 
@@ -1278,7 +1278,7 @@ L3:
         Dim tmpSql As String = ""
         OnTranICBal = False
 
-        If mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.ICBal, pAvi) = False Then
+        If mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportICBal, pAvi) = False Then
             Exit Function
         End If
 
@@ -1294,7 +1294,7 @@ L3:
 
 
         tmpSql = "select ''"
-        If m_DataBaseType = eDataBaseType.ORACLE_ODP Or m_DataBaseType = eDataBaseType.CACHE Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
 
             tmpSql = tmpSql & ",m.bwart || shkzg,p.mblnr,to_date(p.bldat,'YYYY-MM-DD')"
         Else
@@ -1309,7 +1309,7 @@ L3:
         tmpSql = tmpSql & " m.erfmg , m.dmbtr, 0, 0, m.sgtxt, p.usnam, m.ZEILE"
         tmpSql = tmpSql & " from " & fn_TBName("mkpf", "p") & " ," & fn_TBName("mseg", "m")
         tmpSql = tmpSql & " where p.mandt=m.mandt and p.mblnr=m.mblnr and m.MJAHR=p.MJAHR and m.BUKRS='" & m_BUKRS & "' and p.mandt='" & m_MANDT & "' and m.MJAHR='" & CurYear & "'"
-        If m_DataBaseType = eDataBaseType.ORACLE_ODP Or m_DataBaseType = eDataBaseType.CACHE Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
 
             ' The month filter uses characters 5–6 of the document date BLDAT, while the year
             ' filter uses MJAHR.
@@ -1319,7 +1319,7 @@ L3:
         End If
         ' Columns 3 and 16 are MBLNR and ZEILE.
         tmpSql = tmpSql & " order by 3,16"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICList, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICList, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then
             Exit Function
         End If
 
@@ -1335,7 +1335,7 @@ L3:
 
 
         tmpSql = " select ''"
-        If m_DataBaseType = eDataBaseType.ORACLE_ODP Or m_DataBaseType = eDataBaseType.CACHE Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             tmpSql = tmpSql & ",to_date(ko.bedat,'YYYY-MM-DD')"
         Else
             tmpSql = tmpSql & ",substring(ko.bedat,1,4) + '-'+ substring(ko.bedat,5,2) + '-' + substring(ko.bedat,7,2)"
@@ -1348,7 +1348,7 @@ L3:
         tmpSql = tmpSql & " from " & fn_TBName("ekko", "ko") & "," & fn_TBName("ekpo", "po")
         tmpSql = tmpSql & " where ko.ebeln = po.ebeln and ko.bukrs = po.bukrs and ko.mandt = po.mandt"
         tmpSql = tmpSql & " and po.bukrs='" & m_BUKRS & "'and ko.mandt='" & m_MANDT & "' and ko.bstyp='F'"
-        If m_DataBaseType = eDataBaseType.ORACLE_ODP Or m_DataBaseType = eDataBaseType.CACHE Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             ' Year and month are cut from BEDAT characters 1–4 and 5–6, so BEDAT must be YYYYMMDD
             ' text.
             tmpSql = tmpSql & " and substr(ko.bedat,1,4)='" & CurYear & "'"
@@ -1359,7 +1359,7 @@ L3:
         End If
         tmpSql = tmpSql & " order by ko.ebeln"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.IC_Buy, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Buy, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then
             Exit Function
         End If
 
@@ -1375,7 +1375,7 @@ L3:
 
 
         tmpSql = " select ''"
-        If m_DataBaseType = eDataBaseType.ORACLE_ODP Or m_DataBaseType = eDataBaseType.CACHE Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             tmpSql = tmpSql & ",to_date(k.audat,'YYYY-MM-DD')"
         Else
             tmpSql = tmpSql & ",substring(k.audat,1,4) + '-'+ substring(k.audat,5,2) + '-' + substring(k.audat,7,2)"
@@ -1390,7 +1390,7 @@ L3:
         tmpSql = tmpSql & " from " & fn_TBName("vbak", "k") & " ," & fn_TBName("vbap", "p") & " ," & fn_TBName("tvko", "o")
         tmpSql = tmpSql & " where k.vbeln = p.vbeln and k.mandt = p.mandt "
         tmpSql = tmpSql & " and o.vkorg=k.vkorg and o.mandt = k.mandt and o.bukrs='" & m_BUKRS & "' and k.mandt='" & m_MANDT & "'and k.vbtyp='C'"
-        If m_DataBaseType = eDataBaseType.ORACLE_ODP Or m_DataBaseType = eDataBaseType.CACHE Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             tmpSql = tmpSql & " and substr(k.audat,1,4)='" & CurYear & "'"
             tmpSql = tmpSql & " and substr(k.audat,5,2) between '" & Format(BegPeriod, "00") & "' and '" & Format(EndPeriod, "00") & "'"
         Else
@@ -1399,7 +1399,7 @@ L3:
         End If
         tmpSql = tmpSql & "  order by k.vbeln,p.posnr"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.IC_Sale, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Sale, mFormInfo.MyP8Client, tmpSql, pAvi, False) = False Then
             Exit Function
         End If
 
@@ -1411,21 +1411,21 @@ L3:
 
     Private Function fn_Right(ByVal sFiledName As String, ByVal iLen As Integer) As String
         fn_Right = ""
-        If m_DataBaseType = eDataBaseType.ORACLE_ODP Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             ' Takes the last iLen characters of the value. For a 12-character value and iLen 10
             ' this builds substr(x, length(x) - 9, 10), which starts at position 3.
             fn_Right = "substr(" & sFiledName & ", length(" & sFiledName & ") - " & (iLen - 1) & ", " & iLen & ")"
-        ElseIf m_DataBaseType = eDataBaseType.MS_SQL Or m_DataBaseType = eDataBaseType.CACHE Or m_DataBaseType = eDataBaseType.IBM_DB2 Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_SQLServer Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Or m_DataBaseType = eDataBaseType.eDB_DB2 Then
             fn_Right = "right(" & sFiledName & " , " & iLen & ")"
         End If
     End Function
 
     Private Function fn_ToDate(ByVal sFiledName As String) As Object
         fn_ToDate = ""
-        If m_DataBaseType = eDataBaseType.ORACLE_ODP Or m_DataBaseType = eDataBaseType.CACHE Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             ' Turns YYYYMMDD text into YYYY-MM-DD. Caché uses the same || form as Oracle.
             fn_ToDate = "substr(" & sFiledName & ", 1,4) || '-' || substr(" & sFiledName & ", 5,2) || '-' || substr(" & sFiledName & ", 7,2)"
-        ElseIf m_DataBaseType = eDataBaseType.MS_SQL Or m_DataBaseType = eDataBaseType.IBM_DB2 Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_SQLServer Or m_DataBaseType = eDataBaseType.eDB_DB2 Then
             fn_ToDate = "left(" & sFiledName & ",4) + '-' + substring(" & sFiledName & ", 5,2) + '-' + substring(" & sFiledName & ",7,2)"
         End If
     End Function

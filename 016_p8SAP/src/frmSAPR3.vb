@@ -42,10 +42,10 @@ Public Class frmSAPR3
         ' The base start runs once with Nothing, then again after mFormInfo is filled with
         ' database types, collect type and export info.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.ORACLE, eDataBaseType.SQLSERVER, eDataBaseType.MSDASQL, eDataBaseType.SYBASE}
-        mFormInfo.eCollectType = clsComm.eCollectType.NO_ENCRYPT_NO_TRAN_MODAL_ACCT
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.GL}
-        mFormInfo.eDataBaseType = eDataBaseType.ORACLE
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_Oracle, eDataBaseType.eDB_SQLServer, eDataBaseType.eDB_ODBC_Dns, eDataBaseType.eDB_Sybase}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle
         Me.CmbType.SelectedIndex = 0
         mTypePos = 0
         MyBase.OnP8Start(mFormInfo)
@@ -78,7 +78,7 @@ Public Class frmSAPR3
             Dim NLS_LANG() As String = Split(System.Environment.GetEnvironmentVariable("nls_lang"), ".")
             If NLS_LANG.Length > 1 Then
                 If NLS_LANG(1).ToUpper = "WE8DEC" Then
-                    xSetOracleLinkType(eOracleLinkType.P6)
+                    xSetOracleLinkType(eOracleLinkType.ODP)
                 End If
             End If
         End If
@@ -246,7 +246,7 @@ L0:
         End If
         ' Oracle and MSDASQL use the database name as the table owner. Other types look up the
         ' user that owns table T000.
-        If m_DataBaseType = eDataBaseType.ORACLE Or m_DataBaseType = eDataBaseType.MSDASQL Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             m_Owner = mDBName
         Else
             sSQL = "select name from sysusers where uid in (select uid from sysobjects where name ='T000' and type ='U')"
@@ -255,7 +255,7 @@ L0:
             m_Owner = CStr(mFormInfo.MyP8Client.GetValue)
         End If
 
-        If m_DataBaseType = eDataBaseType.ORACLE Or m_DataBaseType = eDataBaseType.MSDASQL Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             sSQL = "Select MANDT, MANDT || '(' || MTEXT || ')'"
         Else
             sSQL = "Select MANDT, MANDT + '(' + MTEXT + ')'"
@@ -281,7 +281,7 @@ L0:
         Dim sSQL As String
         Dim DT As DataTable = Nothing
         OnLoadComp = DT
-        If m_DataBaseType = eDataBaseType.ORACLE Or m_DataBaseType = eDataBaseType.MSDASQL Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             sSQL = "Select BUKRS , BUKRS || '(' || BUTXT || ')', KTOPL,SPRAS,MANDT"
         Else
             sSQL = "Select BUKRS , BUKRS + '(' + BUTXT + ')', KTOPL,SPRAS,MANDT"
@@ -434,7 +434,7 @@ L0:
         End If
         ' Controls stay disabled until CompleteProc re-enables them after the worker ends.
         EnableTranStatus(False)
-        TranPgr = New AsyncHelper(Me, SysProg.SysProgress.FormStyle.vbExp_08, SysProg.SysProgress.AviType.FileCopy)
+        TranPgr = New AsyncHelper(Me, SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(ProgStepManage.GetStep(Me), 0)
@@ -491,13 +491,13 @@ L0:
         ' The period count passed is EndPeriod - BegPeriod + 1, e.g. 12 for periods 1 to 12.
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, s, 0, 0, "", "") Then Exit Function
         TranPgr.AddStep()
-        If iExportInfo.Contains(clsComm.eExportInfo.GL) Then
-            If CheckExportFile(clsExportTran.eExportFileType.ACCPERIOD) AndAlso Not OnTranPeriod() Then GoTo L10 '会计期间
-            If CheckExportFile(clsExportTran.eExportFileType.CUSSUPGROUP) AndAlso Not OnTranProjectType() Then GoTo L10 '项目类别
-            If CheckExportFile(clsExportTran.eExportFileType.CUSSUP) AndAlso Not OnTranProject() Then GoTo L10 '项目
-            If CheckExportFile(clsExportTran.eExportFileType.ACCOUNT) AndAlso Not OnTranAccount() Then GoTo L10 '科目
-            If CheckExportFile(clsExportTran.eExportFileType.GLBAL) AndAlso Not OnTranGLBal() Then GoTo L10 '总帐余额
-            If CheckExportFile(clsExportTran.eExportFileType.VOUCHER) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then GoTo L10 '会计期间
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then GoTo L10 '项目类别
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then GoTo L10 '项目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then GoTo L10 '科目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then GoTo L10 '总帐余额
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 ' CmbType index 0 ("方式一") uses one query for all vouchers. Any other index uses
                 ' OnTranGLVoucher1, which splits the export by document number prefixes.
                 If Me.mTypePos = 0 Then
@@ -507,16 +507,16 @@ L0:
                 End If
             End If
         End If
-        If iExportInfo.Contains(clsComm.eExportInfo.IC) Then
-            If CheckExportFile(clsExportTran.eExportFileType.PRODUCTTYPE) AndAlso Not OnTranICCate() Then GoTo L10 '存货分类
-            If CheckExportFile(clsExportTran.eExportFileType.SALEOPER) AndAlso Not OnTranICType() Then GoTo L10 '销售方式
-            If CheckExportFile(clsExportTran.eExportFileType.INVENTORY) AndAlso Not OnTranICItem() Then GoTo L10 '存货档案
-            If CheckExportFile(clsExportTran.eExportFileType.STORAGE) AndAlso Not OnTranICStock() Then GoTo L10 '仓库档案
-            If CheckExportFile(clsExportTran.eExportFileType.BUSTYPE) AndAlso Not OnTranICBussType() Then GoTo L10 '业务类型
-            If CheckExportFile(clsExportTran.eExportFileType.ICBAL) AndAlso Not OnTranICBal() Then GoTo L10 '进销存余额表 
-            If CheckExportFile(clsExportTran.eExportFileType.ICLIST) AndAlso Not OnTranICList() Then GoTo L10 '进销存流水帐 
-            If CheckExportFile(clsExportTran.eExportFileType.BUY) AndAlso Not OnTranIC_Buy() Then GoTo L10 '采购订货单 
-            If CheckExportFile(clsExportTran.eExportFileType.SALE) AndAlso Not OnTranIC_Sale() Then GoTo L10 '销售订货单 
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) AndAlso Not OnTranICCate() Then GoTo L10 '存货分类
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) AndAlso Not OnTranICType() Then GoTo L10 '销售方式
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) AndAlso Not OnTranICItem() Then GoTo L10 '存货档案
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) AndAlso Not OnTranICStock() Then GoTo L10 '仓库档案
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) AndAlso Not OnTranICBussType() Then GoTo L10 '业务类型
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) AndAlso Not OnTranICBal() Then GoTo L10 '进销存余额表 
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) AndAlso Not OnTranICList() Then GoTo L10 '进销存流水帐 
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) AndAlso Not OnTranIC_Buy() Then GoTo L10 '采购订货单 
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) AndAlso Not OnTranIC_Sale() Then GoTo L10 '销售订货单 
         End If
 L10:
         mExportClass.OnExportOK()
@@ -558,7 +558,7 @@ L1:
         SQL = SQL & " FROM  " & fn_TBName("LFB1")
         SQL = SQL & " where MANDT = '" & m_MANDT & "'"
         SQL = SQL & " and BUKRS = '" & m_BUKRS & "'"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.CUSSUPGROUP, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -599,7 +599,7 @@ L1:
         SQL = SQL & " and b.MANDT = '" & m_MANDT & "'"
         SQL = SQL & " and b.BUKRS = '" & m_BUKRS & "'"
         SQL = SQL & " ORDER BY 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.CUSSUP, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -647,7 +647,7 @@ L1:
         SQL = SQL & " group by b.SAKNR,a.XBILK,a.GVTYP,b.MITKZ"
         SQL = SQL & " Order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ACCOUNT, mFormInfo.MyP8Client, SQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, SQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -714,9 +714,9 @@ L1:
                 ' Only the first period's call passes False for this flag. Every later period
                 ' passes True with the same GLBAL file type.
                 If i = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBAL, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
                 Else
-                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBAL, mFormInfo.MyP8Client, SQL, TranPgr, True, 1, "") Then Exit Function
+                    If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, SQL, TranPgr, True, 1, "") Then Exit Function
                 End If
             Next
             If TranPgr.Stoped Then Exit Function
@@ -746,7 +746,7 @@ L1:
             For i = 1 To iMaxProjectCount
                 SQL = SQL & "," & i + 1
             Next
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBAL, mFormInfo.MyP8Client, SQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, SQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
         End If
@@ -848,10 +848,10 @@ L1:
         ' number and then line.
         SQL = SQL & vbNewLine & " order by 3,4,5,v.BUZEI"
         ' Only SQL Server gets || rewritten to +. fn_ToDate already emits + for SQL Server.
-        If m_DataBaseType = eDataBaseType.SQLSERVER Then
+        If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             SQL = Replace(SQL, "||", "+")
         End If
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.VOUCHER, mFormInfo.MyP8Client, SQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, SQL, TranPgr, False, iMaxProjectCount, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -881,10 +881,10 @@ L1:
         OnTranGLVoucher1 = False
         TranPgr.SetTipText("正在搜索会计凭证...")
         TranPgr.SetProgressValue(0)
-        j = xFormat(xReadProFile(clsFile.SupportPath & "\p8sap.ini", "分段", "段数"), clsComm.iDataFormat.LongType, Nothing, 0)
+        j = xFormat(xReadProFile(clsFile.SupportPath & "\p8sap.ini", "分段", "段数"), clsComm.iDataFormat.iInteger, Nothing, 0)
         If j <> 0 Then
             For k = 1 To j
-                arrVoucher.Add(xFormat(xReadProFile(clsFile.SupportPath & "\p8sap.ini", "分段", "段" & CStr(k)), clsComm.iDataFormat.String, Nothing, 0))
+                arrVoucher.Add(xFormat(xReadProFile(clsFile.SupportPath & "\p8sap.ini", "分段", "段" & CStr(k)), clsComm.iDataFormat.iString, Nothing, 0))
             Next
         End If
         sOutFile = sExportPath & "\Voucher.txt"
@@ -993,7 +993,7 @@ L1:
             ' document number and then by line. The duplicate check in the loop depends on this
             ' order.
             SQL = SQL & vbNewLine & " order by 5,14,15"
-            If m_DataBaseType = eDataBaseType.SQLSERVER Then
+            If m_DataBaseType = eDataBaseType.eDB_SQLServer Then
                 SQL = Replace(SQL, "||", "+")
             End If
 
@@ -1004,12 +1004,12 @@ L1:
             strovoucherNo = ""
             strBuzei = ""
             For ll As Long = 0 To TmpData.Rows.Count - 1
-                ilcvoucher = xFormat(TmpData.Rows(ll).Item(2), clsComm.iDataFormat.LongType, Nothing, 0)
-                strcvoucher = xFormat(TmpData.Rows(ll).Item(3), clsComm.iDataFormat.String, Nothing, 0)
+                ilcvoucher = xFormat(TmpData.Rows(ll).Item(2), clsComm.iDataFormat.iInteger, Nothing, 0)
+                strcvoucher = xFormat(TmpData.Rows(ll).Item(3), clsComm.iDataFormat.iString, Nothing, 0)
                 If strcvoucher = "" Then
                     strcvoucher = "记帐"
                 End If
-                strcvoucherNo = CStr(IIf(IsDBNull(TmpData.Rows(ll).Item(4)), "", xFormat(TmpData.Rows(ll).Item(4), clsComm.iDataFormat.String, Nothing, 255)))
+                strcvoucherNo = CStr(IIf(IsDBNull(TmpData.Rows(ll).Item(4)), "", xFormat(TmpData.Rows(ll).Item(4), clsComm.iDataFormat.iString, Nothing, 255)))
                 ' A new voucher number k starts whenever the period, the type or the document
                 ' number differs from the previous row. strovoucher is reset to "" for each
                 ' segment and strcvoucher is never empty here, so the first row of every segment
@@ -1019,35 +1019,35 @@ L1:
                     ilovoucher = ilcvoucher
                     strovoucher = strcvoucher
                     strovoucherNo = strcvoucherNo
-                    strBuzei = xFormat(TmpData.Rows(ll).Item(14), clsComm.iDataFormat.String, "", 255)
+                    strBuzei = xFormat(TmpData.Rows(ll).Item(14), clsComm.iDataFormat.iString, "", 255)
                 Else
                     ' Within one voucher, a row whose BUZEI equals the previous row's BUZEI is
                     ' skipped, so a line read from two of the six tables is written once. This
                     ' only catches adjacent repeats, and the sort order below provides them.
-                    If xFormat(TmpData.Rows(ll).Item(14), clsComm.iDataFormat.String, "", 255) = strBuzei Then
+                    If xFormat(TmpData.Rows(ll).Item(14), clsComm.iDataFormat.iString, "", 255) = strBuzei Then
                         Continue For
                     Else
-                        strBuzei = xFormat(TmpData.Rows(ll).Item(14), clsComm.iDataFormat.String, "", 255)
+                        strBuzei = xFormat(TmpData.Rows(ll).Item(14), clsComm.iDataFormat.iString, "", 255)
                     End If
                 End If
                 strvoucher = CStr(k)
-                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(1), clsComm.iDataFormat.Date, Nothing, 0)
+                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(1), clsComm.iDataFormat.iDate, Nothing, 0)
                 strvoucher = strvoucher & vbTab & ilcvoucher
                 strvoucher = strvoucher & vbTab & Strings.Left(strcvoucher, 255)
                 strvoucher = strvoucher & vbTab & strcvoucherNo
-                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(5), clsComm.iDataFormat.LongType, 0, 0)
-                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(6), clsComm.iDataFormat.String, Nothing, 255)
-                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(7), clsComm.iDataFormat.String, Nothing, 255)
+                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(5), clsComm.iDataFormat.iInteger, 0, 0)
+                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(6), clsComm.iDataFormat.iString, Nothing, 255)
+                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(7), clsComm.iDataFormat.iString, Nothing, 255)
 
                 ' Space(5) becomes five tabs. With the tab before SGTXT, this leaves five empty
                 ' fields between the DWLNR value and the text.
                 strvoucher = strvoucher & Replace(Space(5), " ", vbTab)
-                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(8), clsComm.iDataFormat.String, Nothing, 255)
-                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(9), clsComm.iDataFormat.Double, 0, 2)
-                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(10), clsComm.iDataFormat.Double, 0, 2)
-                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(11), clsComm.iDataFormat.Double, 0, 4)
-                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(12), clsComm.iDataFormat.Double, 0, 4)
-                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(13), clsComm.iDataFormat.String, Nothing, 255)
+                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(8), clsComm.iDataFormat.iString, Nothing, 255)
+                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(9), clsComm.iDataFormat.iDouble, 0, 2)
+                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(10), clsComm.iDataFormat.iDouble, 0, 2)
+                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(11), clsComm.iDataFormat.iDouble, 0, 4)
+                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(12), clsComm.iDataFormat.iDouble, 0, 4)
+                strvoucher = strvoucher & vbTab & xFormat(TmpData.Rows(ll).Item(13), clsComm.iDataFormat.iString, Nothing, 255)
                 oFile.WriteLine(strvoucher)
                 i = i + 1
                 ' The tip text is refreshed only every 1000 rows (1000, 2000, ...), while the
@@ -1086,7 +1086,7 @@ L1:
            " order by 1"
         '开始执行查询
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.PRODUCTTYPE, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICCate, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -1096,7 +1096,7 @@ L1:
         OnTranICType = False
         SQL = " "
         ' This file type is written through xExportZeroFile, with no query.
-        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.SALEOPER, TranPgr) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportICType, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -1110,7 +1110,7 @@ L1:
         SQL = SQL & " where m.matnr = t.matnr "
         ' The unit join is written in each database type's own outer-join syntax: (+) for Oracle
         ' and MSDASQL, *= for the others.
-        If m_DataBaseType = eDataBaseType.ORACLE OrElse m_DataBaseType = eDataBaseType.MSDASQL Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle OrElse m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             SQL = SQL & " and  m.meins = tt.msehi(+) "
         Else
             SQL = SQL & " and  m.meins *= tt.msehi "
@@ -1119,7 +1119,7 @@ L1:
         SQL = SQL & " and t.SPRAS='" & m_SPRAS & "' "
         SQL = SQL & " and t.SPRAS=tt.SPRAS and m.mandt=t.mandt and m.mandt=tt.mandt "
         SQL = SQL & " and m.mandt='" & m_MANDT & "'  order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.INVENTORY, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICItem, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -1129,7 +1129,7 @@ L1:
         Dim SQL As String = ""
         OnTranICStock = False
         SQL = "select lgort,lgobe from " & fn_TBName("t001l") & " where mandt='" & m_MANDT & "' order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.STORAGE, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICStock, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -1138,7 +1138,7 @@ L1:
         Dim SQL As String = ""
         OnTranICBussType = False
         SQL = " select ywlx"
-        If m_DataBaseType = eDataBaseType.ORACLE Or m_DataBaseType = eDataBaseType.MSDASQL Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             ' The code is bwart followed by shkzg. The text gets "-0" for 'S' and "-1" otherwise,
             ' and the third column is 0 or 1 to match.
             SQL = SQL & ",t156ht.btext || decode(shkzg,'S','-0','-1'),decode(shkzg,'S',0,1) from"
@@ -1153,7 +1153,7 @@ L1:
         SQL = SQL & " Where mg.bwart = t156ht.bwart And mg.mandt = t156ht.mandt"
         SQL = SQL & " and mg.mandt='" & m_MANDT & "' and t156ht.SPRAS='" & m_SPRAS & "'"
         SQL = SQL & " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.BUSTYPE, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBussType, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -1163,7 +1163,7 @@ L1:
         Dim SQL As String = ""
         OnTranICBal = False
         ' This file type is written through xExportZeroFile, with no query.
-        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.ICBAL, TranPgr) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportICBal, TranPgr) Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -1173,7 +1173,7 @@ L1:
         Dim SQL As String = ""
         OnTranICList = False
         SQL = "select ''"
-        If m_DataBaseType = eDataBaseType.ORACLE Or m_DataBaseType = eDataBaseType.MSDASQL Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             SQL = SQL & ",m.bwart || shkzg,p.mblnr,to_date(p.bldat,'YYYY-MM-DD')"
         Else
             SQL = SQL & ",m.bwart + shkzg,p.mblnr,substring(p.bldat,1,4) + '-'+ substring(p.bldat,5,2) + '-' + substring(p.bldat,7,2)"
@@ -1187,7 +1187,7 @@ L1:
         SQL = SQL & " m.erfmg , m.dmbtr, 0, 0, m.sgtxt, p.usnam, m.ZEILE"
         SQL = SQL & " from " & fn_TBName("mkpf", "p") & " ," & fn_TBName("mseg", "m")
         SQL = SQL & " where p.mandt=m.mandt and p.mblnr=m.mblnr and m.MJAHR=p.MJAHR and m.BUKRS='" & m_BUKRS & "' and p.mandt='" & m_MANDT & "' and m.MJAHR='" & CurYear & "'"
-        If m_DataBaseType = eDataBaseType.ORACLE Or m_DataBaseType = eDataBaseType.MSDASQL Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             ' The month filter uses characters 5-6 of bldat, while the year filter uses MJAHR.
             SQL = SQL & " and substr(p.bldat,5,2)  between '" & Format(BegPeriod, "00") & "' and '" & Format(EndPeriod, "00") & "'" '过滤期间
         Else
@@ -1195,7 +1195,7 @@ L1:
         End If
         ' Columns 3 and 16 are mblnr and ZEILE, so output follows document and then line.
         SQL = SQL & " order by 3,16"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ICLIST, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICList, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -1208,7 +1208,7 @@ L1:
         '币种,行号,物料号,数量,单位,原币单价,原币金额,本位币单价,本位币金额
         '预计入库日期,累计入库量，已开票数量,收料单号,备注,录单人员
         SQL = " select ''"
-        If m_DataBaseType = eDataBaseType.ORACLE Or m_DataBaseType = eDataBaseType.MSDASQL Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             SQL = SQL & ",to_date(ko.bedat,'YYYY-MM-DD')"
         Else
             SQL = SQL & ",substring(ko.bedat,1,4) + '-'+ substring(ko.bedat,5,2) + '-' + substring(ko.bedat,7,2)"
@@ -1223,7 +1223,7 @@ L1:
         ' Only orders with bstyp 'F' are exported. Year and month are taken from characters 1-4
         ' and 5-6 of bedat.
         SQL = SQL & " and po.bukrs='" & m_BUKRS & "'and ko.mandt='" & m_MANDT & "' and ko.bstyp='F'"
-        If m_DataBaseType = eDataBaseType.ORACLE Or m_DataBaseType = eDataBaseType.MSDASQL Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             SQL = SQL & " and substr(ko.bedat,1,4)='" & CurYear & "'"
             SQL = SQL & " and substr(ko.bedat,5,2)  between '" & Format(BegPeriod, "00") & "' and '" & Format(EndPeriod, "00") & "'" '过滤期间
         Else
@@ -1231,7 +1231,7 @@ L1:
             SQL = SQL & " and substring(ko.bedat,5,2)  between '" & Format(BegPeriod, "00") & "' and '" & Format(EndPeriod, "00") & "'" '过滤期间
         End If
         SQL = SQL & " order by ko.ebeln"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.BUY, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Buy, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -1240,7 +1240,7 @@ L1:
         Dim SQL As String = ""
         OnTranIC_Sale = False
         SQL = " select ''"
-        If m_DataBaseType = eDataBaseType.ORACLE Or m_DataBaseType = eDataBaseType.MSDASQL Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             SQL = SQL & ",to_date(k.audat,'YYYY-MM-DD')"
         Else
             SQL = SQL & ",substring(k.audat,1,4) + '-'+ substring(k.audat,5,2) + '-' + substring(k.audat,7,2)"
@@ -1254,7 +1254,7 @@ L1:
         SQL = SQL & " where k.vbeln = p.vbeln and k.mandt = p.mandt "
         ' Orders reach the company through tvko, matched on vkorg, and only vbtyp 'C' is exported.
         SQL = SQL & " and o.vkorg=k.vkorg and o.mandt = k.mandt and o.bukrs='" & m_BUKRS & "' and k.mandt='" & m_MANDT & "'and k.vbtyp='C'"
-        If m_DataBaseType = eDataBaseType.ORACLE Or m_DataBaseType = eDataBaseType.MSDASQL Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             SQL = SQL & " and substr(k.audat,1,4)='" & CurYear & "'"
             SQL = SQL & " and substr(k.audat,5,2) between '" & Format(BegPeriod, "00") & "' and '" & Format(EndPeriod, "00") & "'" '过滤期间
         Else
@@ -1262,7 +1262,7 @@ L1:
             SQL = SQL & " and substring(k.audat,5,2) between '" & Format(BegPeriod, "00") & "' and '" & Format(EndPeriod, "00") & "'" '过滤期间
         End If
         SQL = SQL & "  order by k.vbeln,p.posnr"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.SALE, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Sale, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then Exit Function
         If TranPgr.Stoped Then Exit Function
         TranPgr.AddStep()
         Return True
@@ -1272,9 +1272,9 @@ L1:
         fn_Right = ""
         ' The Oracle branch builds the start position as length minus iLen plus one. With iLen 10
         ' and a 16-character value, substr(x, 7, 10) returns characters 7 to 16.
-        If m_DataBaseType = eDataBaseType.ORACLE Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             fn_Right = "substr(" & sFiledName & ", length(" & sFiledName & ") - " & iLen - 1 & ", " & iLen & ")"
-        ElseIf m_DataBaseType = eDataBaseType.SQLSERVER Or m_DataBaseType = eDataBaseType.MSDASQL Or m_DataBaseType = eDataBaseType.SYBASE Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_SQLServer Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Or m_DataBaseType = eDataBaseType.eDB_Sybase Then
             fn_Right = "right(" & sFiledName & " , " & iLen & ")"
         End If
     End Function
@@ -1283,9 +1283,9 @@ L1:
     Private Function fn_ToDate(ByVal sFiledName As String)
         fn_ToDate = ""
         ' This turns YYYYMMDD text into YYYY-MM-DD from characters 1-4, 5-6 and 7-8.
-        If m_DataBaseType = eDataBaseType.ORACLE Or m_DataBaseType = eDataBaseType.MSDASQL Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             fn_ToDate = "substr(" & sFiledName & ", 1,4) || '-' || substr(" & sFiledName & ", 5,2) || '-' || substr(" & sFiledName & ", 7,2)"
-        ElseIf m_DataBaseType = eDataBaseType.SQLSERVER Or m_DataBaseType = eDataBaseType.SYBASE Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_SQLServer Or m_DataBaseType = eDataBaseType.eDB_Sybase Then
             fn_ToDate = "left(" & sFiledName & ",4) + '-' + substring(" & sFiledName & ", 5,2) + '-' + substring(" & sFiledName & ",7,2)"
         End If
     End Function
@@ -1293,6 +1293,6 @@ L1:
 
     Private Sub frmSAPR3_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         ' This restores the link type that OnLoadTree may have switched to P6.
-        xSetOracleLinkType(eOracleLinkType.P3)
+        xSetOracleLinkType(eOracleLinkType.None)
     End Sub
 End Class

@@ -51,13 +51,13 @@ Public Class frmSAPRFC
     ''' <remarks></remarks>
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.clsComm.eDataBaseType.Access}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_TextCVS}
         ''txt数据
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.文本
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
         ''导出类型
-        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.Tables}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         ''数据库类型 
-        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.Access
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_TextCVS
         ''使用数据文件和路径
         mFormInfo.DataUsePath = True
         ''数据文件和路径属性
@@ -180,7 +180,7 @@ L0:
         Dim OrgData As DataTable = New DataTable
         Dim i As Integer
         Dim ORG As Object = Nothing, FIELDPARAM As Object = Nothing, QUERYCONDITION As Object = Nothing
-        If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.ODBC采集 Then
+        If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             ' Any earlier session is logged off before a new logon, so reloading the tree does not
             ' leave sessions open.
             If TypeName(sSapConn) = "Nothing" Or TypeName(sSapConn) = "Empty" Then
@@ -268,7 +268,7 @@ L0:
         Dim strSQL As String
         Dim CompData As DataTable = New DataTable
         Dim ORG As Object = Nothing, FIELDPARAM As Object = Nothing, QUERYCONDITION As Object = Nothing
-        If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.ODBC采集 Then
+        If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             ReDim QUERYCONDITION(4)
             QUERYCONDITION(0) = "MANDT"
             QUERYCONDITION(1) = "BUKRS"
@@ -312,7 +312,7 @@ L0:
         Dim AcctData As DataTable = New DataTable
         Dim Count As Object, Count1 As Integer
         Dim ORG As Object = Nothing, FIELDPARAM As Object = Nothing, QUERYCONDITION As Object = Nothing
-        If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.ODBC采集 Then
+        If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             ReDim QUERYCONDITION(2)
             QUERYCONDITION(0) = "MANDT"
             QUERYCONDITION(1) = "KTOPL"
@@ -357,7 +357,7 @@ L0:
         Dim LangData = Nothing
         Dim LangTable As ArrayList
         Dim ORG As Object = Nothing, FIELDPARAM As Object = Nothing, QUERYCONDITION As Object = Nothing
-        If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.ODBC采集 Then
+        If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             ReDim QUERYCONDITION(1)
             QUERYCONDITION(0) = "SPRAS"
             QUERYCONDITION(1) = "LAISO"
@@ -641,13 +641,13 @@ L0:
         Dim strErr As String = ""
         bReturn = False
         ''采集主文件
-        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.ODBC采集 Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             TranPgr.SetTipText("正在创建主文件...")
             ' Each company and year gets its own temporary folder. The connection below points the
             ' text driver at it, so the files exported there become the query tables.
             mExportPath = System.IO.Path.GetTempPath & sCompanyName & "_RFC\" & CurYear
             m_sConn = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & Me.mExportPath & ";" & "Extended Properties=""text;HDR=Yes;IMEX=1;FMT=Delimited(,)"""
-            m_DataBaseType = CommLib.DBExpand.eDataBaseType.Access
+            m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_TextCVS
             mFormInfo.MyP8Client.ConnectionString = m_sConn
             ' Files left in the folder by an earlier run are removed first, so stale tables cannot
             ' be queried.
@@ -701,32 +701,32 @@ L0:
 
 
         ''判断是否选择导出数据表
-        If iExportInfo.Contains(clsComm.eExportInfo.Tables) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             ' The loop body runs once. Exit Do skips the remaining exports after the first
             ' failure, and execution then continues at OnExportOK.
             Do
                 ''期间表
-                If CheckExportFile(clsExportTran.eExportFileType.期间) AndAlso Not OnTranPeriod() Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then
                     Exit Do
                 End If
                 ''项目分类
-                If CheckExportFile(clsExportTran.eExportFileType.项目分类) AndAlso Not OnTranProjectType() Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then
                     Exit Do
                 End If
                 ''项目档案
-                If CheckExportFile(clsExportTran.eExportFileType.项目档案) AndAlso Not OnTranProject() Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then
                     Exit Do
                 End If
                 ''科目表
-                If CheckExportFile(clsExportTran.eExportFileType.科目表) AndAlso Not OnTranAccount() Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then
                     Exit Do
                 End If
                 ''科目余额表
-                If CheckExportFile(clsExportTran.eExportFileType.科目余额表) AndAlso Not OnTranGLBal() Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then
                     Exit Do
                 End If
                 ''序时账表
-                If CheckExportFile(clsExportTran.eExportFileType.序时账) AndAlso Not OnTranGLVoucher() Then
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then
                     Exit Do
                 End If
             Loop While False
@@ -749,7 +749,7 @@ L1:
         OnTranPeriod = False
         ' The period table is always written as twelve months, January to December, whatever
         ' periods were selected.
-        If Not mExportClass.xExportPeriod(Me.sExportPath, clsComm.ePeriodType.一月到十二月, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(Me.sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then
             Exit Function
         Else
             If TranPgr.Stoped Then Exit Function
@@ -780,7 +780,7 @@ L1:
         strSQL = strSQL & " FROM  " & fn_TBName("LFB1")
         strSQL = strSQL & " where MANDT = '" & m_MANDT & "'"
         strSQL = strSQL & " and BUKRS = '" & m_BUKRS & "'"
-        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.项目分类, mFormInfo.MyP8Client, strSQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSQL, TranPgr, False, 1, "") Then
             Exit Function
         Else
             If TranPgr.Stoped Then Exit Function
@@ -824,7 +824,7 @@ L1:
         strSQL = strSQL & " and b.BUKRS = '" & m_BUKRS & "'"
         ' In Jet, ORDER BY after UNION ALL sorts the combined result by kind, then by number.
         strSQL = strSQL & " ORDER BY 1,2"
-        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.项目档案, mFormInfo.MyP8Client, strSQL, TranPgr, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, strSQL, TranPgr, False, 1, "") Then
             Exit Function
         Else
             If TranPgr.Stoped Then Exit Function
@@ -870,7 +870,7 @@ L1:
         strSQL = strSQL & " and a.KTOPL=t.KTOPL"
         strSQL = strSQL & " group by b.SAKNR,a.XBILK,a.GVTYP,b.MITKZ"
         strSQL = strSQL & " Order by 1"
-        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.科目表, mFormInfo.MyP8Client, strSQL, TranPgr, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, strSQL, TranPgr, False, iMaxProjectCount, "") Then
             Exit Function
         Else
             If TranPgr.Stoped Then Exit Function
@@ -976,11 +976,11 @@ L1:
                 ' Only the first period creates the balance file (append False); every later
                 ' period appends. BegPeriod must therefore be exported before the others.
                 If i = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.科目余额表, mFormInfo.MyP8Client, strSQL, TranPgr, False, 1, "") Then
+                    If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, TranPgr, False, 1, "") Then
                         Exit Function
                     End If
                 Else
-                    If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.科目余额表, mFormInfo.MyP8Client, strSQL, TranPgr, True, 1, "") Then
+                    If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, TranPgr, True, 1, "") Then
                         Exit Function
                     End If
                 End If
@@ -1064,7 +1064,7 @@ L1:
             strSQL = strSQL & " and a.gjahr='" & CurYear & "'"
             strSQL = strSQL & " group by b.akont,b.lifnr"
             strSQL = strSQL & " Order By 1,2"
-            If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.科目余额表, mFormInfo.MyP8Client, strSQL, TranPgr, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, TranPgr, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             ''判断是否终止
@@ -1114,7 +1114,7 @@ L1:
                     strSQL = strSQL & " order by 2,3,4,5"
                     ' Only the first day of the first period starts a new journal file; every
                     ' other query appends to it.
-                    If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.序时账, mFormInfo.MyP8Client, strSQL, TranPgr, IIf(i = BegPeriod And iday = 1, False, True), iMaxProjectCount, "") Then
+                    If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSQL, TranPgr, IIf(i = BegPeriod And iday = 1, False, True), iMaxProjectCount, "") Then
                         Exit Function
                     Else
                         If TranPgr.Stoped Then Exit Function
@@ -1140,7 +1140,7 @@ L1:
                 strSQL = strSQL & " where a.GJAHR='" & CurYear & "' "
                 strSQL = strSQL & " and a.MONAT = '" & i.ToString("00") & "'"
                 strSQL = strSQL & " order by 2,3,4,5"
-                If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.序时账, mFormInfo.MyP8Client, strSQL, TranPgr, IIf(i = BegPeriod, False, True), iMaxProjectCount, "") Then
+                If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSQL, TranPgr, IIf(i = BegPeriod, False, True), iMaxProjectCount, "") Then
                     Exit Function
                 Else
                     If TranPgr.Stoped Then Exit Function

@@ -70,12 +70,12 @@ Public Class frmSAPRFCnew
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.IntArrDataBaseType = New Int32() {eDataBaseType.Access}
+        mFormInfo.IntArrDataBaseType = New Int32() {eDataBaseType.eDB_TextCVS}
 
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.Auto
-        mFormInfo.IntArrExportInfo = New Int32() {eExportInfo.T101Table}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Int32() {eExportInfo.iExportInfo_Fin}
 
-        mFormInfo.eDataBaseType = eDataBaseType.Access
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_TextCVS
         '添加取数据目录功能
         mFormInfo.DataUsePath = True
         ' The *.txt filter matches the file names that hand mode writes, such as T000.txt and
@@ -213,7 +213,7 @@ L0:
         Dim xSPSData As Object = Nothing
         Dim dt As DataTable = Nothing
         Dim Rowdt As DataRow
-        If Me.mFormInfo.eCollectStyle = eCollectStyle.HandCollect Then
+        If Me.mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             ' Any earlier session is logged off first, so a changed DDLType only takes effect
             ' through this new logon.
             If TypeName(sSapConn) = "Nothing" Or TypeName(sSapConn) = "Empty" Then
@@ -332,7 +332,7 @@ L0:
         Dim xSPSData As Object = Nothing
         Dim dt As DataTable = Nothing
         Dim Rowdt As DataRow
-        If Me.mFormInfo.eCollectStyle = eCollectStyle.HandCollect Then
+        If Me.mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             pCompData = New Object(4) {}
 
             pCompData(0) = "MANDT"
@@ -394,7 +394,7 @@ L0:
         Dim xSPSData As Object = Nothing
         Dim dt As DataTable = Nothing
         Dim Rowdt As DataRow
-        If Me.mFormInfo.eCollectStyle = eCollectStyle.HandCollect Then
+        If Me.mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             pProviData = New Object(2) {}
 
 
@@ -454,7 +454,7 @@ L0:
 
         Dim item As ListItem
 
-        If Me.mFormInfo.eCollectStyle = eCollectStyle.HandCollect Then
+        If Me.mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
 
 
             pTrancknm = New Object(1) {}
@@ -697,7 +697,7 @@ L0:
         MyBase.EnableTranStatus(False)
 
 
-        TranPgr = New SysProg.AsyncHelper(Me, SysProgress.FormStyle.ShowProgBar_ShowSeconds, SysProgress.AviType.FileCopy)
+        TranPgr = New SysProg.AsyncHelper(Me, SysProgress.FormStyle.iShowStep, SysProgress.AviType.iCopy)
         AddHandler DirectCast(TranPgr, System.ComponentModel.BackgroundWorker).DoWork, AddressOf WorkProc
         AddHandler DirectCast(TranPgr, System.ComponentModel.BackgroundWorker).RunWorkerCompleted, AddressOf CompleteProc
 
@@ -779,7 +779,7 @@ L0:
 
         OnMyTranProc = False
 
-        If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.HandCollect Then
+        If Me.mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             Me.TranPgr.SetTipText("正在创建主文件...")
             ' Hand collection writes one text file per SAP table into a folder per company and
             ' year under the temp path. m_sConn then points Jet at that folder, so every later SQL
@@ -788,7 +788,7 @@ L0:
 
             m_sConn = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & mExportPath & ";Extended Properties=""text;HDR=Yes;IMEX=1;FMT=Delimited(,)"""
 
-            m_DataBaseType = eDataBaseType.Access
+            m_DataBaseType = eDataBaseType.eDB_TextCVS
 
             Me.mFormInfo.MyP8Client.ConnectionString = m_sConn
 
@@ -864,24 +864,24 @@ L0:
         ' The order matters. ProjectType sets iMaxProjectCount to 1, which Account and GLVoucher
         ' pass on; if ProjectType is not selected, the field keeps its previous value, which is 0
         ' on the first run. Any failed step ends the batch with False.
-        If iExportInfo.Contains(eExportInfo.T101Table) Then
-            If CheckExportFile(eExportFileType.Period) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 If Not OnTranPeriod() Then Exit Function
             End If
 
-            If CheckExportFile(eExportFileType.ProjectType) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 If Not OnTranProjectType() Then Exit Function
             End If
-            If CheckExportFile(eExportFileType.Project) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 If Not OnTranProject() Then Exit Function
             End If
-            If CheckExportFile(eExportFileType.Account) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 If Not OnTranAccount() Then Exit Function
             End If
-            If CheckExportFile(eExportFileType.GLBal) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 If Not OnTranGLBal() Then Exit Function
             End If
-            If CheckExportFile(eExportFileType.GLVoucher) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
@@ -902,7 +902,7 @@ L1:
         OnTranPeriod = False
 
         ' Passes 12 as the period count, whatever range is selected.
-        If Not Me.mExportClass.xExportPeriod(Me.sExportPath, ePeriodType.FrPeriod, 12, 0, Me.CurYear, TranPgr, mFormInfo.MyP8Client) Then
+        If Not Me.mExportClass.xExportPeriod(Me.sExportPath, ePeriodType.iPeriodMonth, 12, 0, Me.CurYear, TranPgr, mFormInfo.MyP8Client) Then
             Exit Function
         End If
 
@@ -939,7 +939,7 @@ L1:
         sStr = sStr & " where MANDT = '" & fn_SQLStr(m_MANDT) & "'"
         sStr = sStr & " and BUKRS = '" & fn_SQLStr(m_BUKRS) & "'"
 
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.ProjectType, Me.mFormInfo.MyP8Client, sStr, Me.TranPgr, False, 1, "") Then
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportProjectType, Me.mFormInfo.MyP8Client, sStr, Me.TranPgr, False, 1, "") Then
             Exit Function
         End If
 
@@ -999,7 +999,7 @@ L1:
         sStr = sStr & " ORDER BY 1,2"
 
 
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.Project, Me.mFormInfo.MyP8Client, sStr, Me.TranPgr, False, 1, "") Then
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportProject, Me.mFormInfo.MyP8Client, sStr, Me.TranPgr, False, 1, "") Then
             Exit Function
         End If
 
@@ -1052,7 +1052,7 @@ L1:
         sStr = sStr & " group by b.SAKNR,a.XBILK,a.GVTYP,b.MITKZ"
         sStr = sStr & " Order by 1"
 
-        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.Account, Me.mFormInfo.MyP8Client, sStr, Me.TranPgr, False, iMaxProjectCount, "") Then
+        If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportAccount, Me.mFormInfo.MyP8Client, sStr, Me.TranPgr, False, iMaxProjectCount, "") Then
             Exit Function
         End If
 
@@ -1179,9 +1179,9 @@ L1:
                 ' The first period creates the GLBal file with append False, and later periods
                 ' append to it.
                 If i = Me.BegPeriod Then
-                    If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.GLBal, Me.mFormInfo.MyP8Client, sStr, Me.TranPgr, False, 1, "") Then Exit Function
+                    If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sStr, Me.TranPgr, False, 1, "") Then Exit Function
                 Else
-                    If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.GLBal, Me.mFormInfo.MyP8Client, sStr, Me.TranPgr, True, 1, "") Then Exit Function
+                    If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sStr, Me.TranPgr, True, 1, "") Then Exit Function
                 End If
 
 
@@ -1273,7 +1273,7 @@ L1:
 
             sStr = sStr & " Order By 1,2"
 
-            If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.GLBal, Me.mFormInfo.MyP8Client, sStr, Me.TranPgr, False, iMaxProjectCount, "") Then Exit Function
+            If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sStr, Me.TranPgr, False, iMaxProjectCount, "") Then Exit Function
 
             If Me.TranPgr.Stoped Then
                 Exit Function
@@ -1310,7 +1310,7 @@ L1:
         sRFC_BIN = Nothing
         rs = Nothing
 
-        mP8Client = New CommLib.P8Client(eDataBaseType.SAPR3)
+        mP8Client = New CommLib.P8Client(eDataBaseType.eDB_TextCVS)
         mP8Client.ConnectionString = m_sConn
         For intfse = Me.BegPeriod To Me.EndPeriod
             dict = Nothing
@@ -1536,7 +1536,7 @@ L1:
                 ' runs after each whole document, so a batch can exceed 5000 by that document's
                 ' items.
                 If sdict("rowCount") >= 5000 Then
-                    If Not Me.mExportClass.xExport_ToFile2(Me.sExportPath, eExportFileType.GLVoucher, Me.mFormInfo.MyP8Client, sdict, Me.TranPgr, True, iMaxProjectCount, "") Then
+                    If Not Me.mExportClass.xExport_ToFile2(Me.sExportPath, eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, sdict, Me.TranPgr, True, iMaxProjectCount, "") Then
                         Exit Function
                     End If
                     sdict = Nothing
@@ -1558,7 +1558,7 @@ L1:
             ' Any rows left at the end of the period are written here, so no row is carried into
             ' the next period.
             If sdict("rowCount") > 0 Then
-                If Not Me.mExportClass.xExport_ToFile2(Me.sExportPath, eExportFileType.GLVoucher, Me.mFormInfo.MyP8Client, sdict, Me.TranPgr, True, iMaxProjectCount, "") Then
+                If Not Me.mExportClass.xExport_ToFile2(Me.sExportPath, eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, sdict, Me.TranPgr, True, iMaxProjectCount, "") Then
                     Exit Function
                 End If
                 sdict = Nothing

@@ -68,10 +68,10 @@ Public Class frmSAPYDCX
         ' are filled and CmbType is set.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.Ora}
-        mFormInfo.eCollectType = eCollectType.eCollectSAPYDCX
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.eTran}
-        mFormInfo.eDataBaseType = eDataBaseType.Ora
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_Oracle}
+        mFormInfo.eCollectType = eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle
 
         Me.CmbType.SelectedIndex = 0
         mTypePos = 0
@@ -110,7 +110,7 @@ Public Class frmSAPYDCX
             sOracleLinkType = Split(Environment.GetEnvironmentVariable("nls_lang"), ".")
             If sOracleLinkType.Length > 1 Then
                 If sOracleLinkType(1).ToUpper = "WE8DEC" Then
-                    xSetOracleLinkType(eOracleLinkType.Dec)
+                    xSetOracleLinkType(eOracleLinkType.ODP)
                 End If
             End If
         End If
@@ -290,7 +290,7 @@ L0:
 
         ' On Oracle the table owner is the schema, which is the database node name. Other
         ' databases look up the owner of T000.
-        If m_DataBaseType = eDataBaseType.Ora Or m_DataBaseType = eDataBaseType.OraAL32UTF8 Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             m_Owner = mDBName
         Else
             sql = "select name from sysusers where uid in (select uid from sysobjects where name ='T000' and type ='U')"
@@ -299,7 +299,7 @@ L0:
             m_Owner = mFormInfo.MyP8Client.GetValue
         End If
 
-        If m_DataBaseType = eDataBaseType.Ora Or m_DataBaseType = eDataBaseType.OraAL32UTF8 Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             sql = "Select MANDT, MANDT || '(' || MTEXT || ')'"
         Else
             sql = "Select MANDT, MANDT + '(' + MTEXT + ')'"
@@ -324,7 +324,7 @@ L0:
 
         OnLoadComp = TmpData
         '加载帐套
-        If m_DataBaseType = eDataBaseType.Ora Or m_DataBaseType = eDataBaseType.OraAL32UTF8 Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             sql = "Select BUKRS , BUKRS || '(' || BUTXT || ')', KTOPL,SPRAS,MANDT"
         Else
             sql = "Select BUKRS , BUKRS + '(' + BUTXT + ')', KTOPL,SPRAS,MANDT"
@@ -479,7 +479,7 @@ L0:
         If Not OnCheckInput() Then Exit Function
 
         EnableTranStatus(False)
-        TranPgr = New AsyncHelper(Me, SysProg.SysProgress.FormStyle.dpTranProgress, SysProg.SysProgress.AviType.aviCopyFile)
+        TranPgr = New AsyncHelper(Me, SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
 
         ' Handlers are attached to the new helper before RunWorkerAsync. mFormInfo.TranPgr is set
         ' so the base class uses the same progress.
@@ -545,23 +545,23 @@ L0:
         ' The order matters: ProjectType must run before Account, GLBal and GLVoucher because it
         ' sets iMaxProjectCount. The first export that returns False ends the run, and the later
         ' ones are skipped.
-        If iExportInfo.Contains(eExportInfo.eTran) Then
-            If CheckExportFile(eExportFileType.Period) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 If Not OnTranPeriod() Then Exit Function
             End If
-            If CheckExportFile(eExportFileType.ProjectType) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 If Not OnTranProjectType() Then Exit Function
             End If
-            If CheckExportFile(eExportFileType.Project) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 If Not OnTranProject() Then Exit Function
             End If
-            If CheckExportFile(eExportFileType.Account) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 If Not OnTranAccount() Then Exit Function
             End If
-            If CheckExportFile(eExportFileType.GLBal) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 If Not OnTranGLBal() Then Exit Function
             End If
-            If CheckExportFile(eExportFileType.GLVoucher) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
@@ -574,7 +574,7 @@ L1:
     Private Function OnTranPeriod() As Boolean
         Dim sql As String = ""
         OnTranPeriod = False
-        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.Month, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -603,7 +603,7 @@ L1:
         sql &= " FROM  " & fn_TBName("LFB1")
         sql &= " where MANDT = '" & fn_SqlStr(m_MANDT) & "'"
         sql &= " and BUKRS = '" & fn_SqlStr(m_BUKRS) & "'"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.ProjectType, mFormInfo.MyP8Client, sql, TranPgr) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, TranPgr) Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -642,7 +642,7 @@ L1:
         sql &= " and b.BUKRS = '" & fn_SqlStr(m_BUKRS) & "'"
 
         sql &= " ORDER BY 1,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Project, mFormInfo.MyP8Client, sql, TranPgr) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, sql, TranPgr) Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -688,7 +688,7 @@ L1:
         sql &= " and a.KTOPL=t.KTOPL"
         sql &= " group by b.SAKNR,a.XBILK,a.GVTYP,b.mitkz"
         sql &= " Order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Account, mFormInfo.MyP8Client, sql, TranPgr, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, TranPgr, , iMaxProjectCount) Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -755,11 +755,11 @@ L1:
                 ' One query is run per period. Only the first period's call omits the trailing
                 ' True; every later period passes True to the same GLBal export.
                 If i = BegPeriod Then
-                    If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sql, TranPgr) Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, TranPgr) Then
                         Exit Function
                     End If
                 Else
-                    If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sql, TranPgr, True) Then
+                    If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, TranPgr, True) Then
                         Exit Function
                     End If
                 End If
@@ -813,7 +813,7 @@ L1:
             For i = 1 To iMaxProjectCount  '核算主体
                 sql &= "," & i + 1
             Next
-            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLBal, mFormInfo.MyP8Client, sql, TranPgr, , iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, TranPgr, , iMaxProjectCount) Then
                 Exit Function
             End If
             If TranPgr.Stoped Then Exit Function
@@ -854,7 +854,7 @@ L1:
         sql &= " and POPER BETWEEN '" & BegPeriod.ToString("000") & "' AND '" & EndPeriod.ToString("000") & "'"
         ' Rows sort by column 3 (POPER), column 5 (DOCNR) and column 7 (account).
         sql &= vbCrLf & " ORDER BY 3,5,7"
-        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.GLVoucher, mFormInfo.MyP8Client, sql, TranPgr, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, TranPgr, , iMaxProjectCount) Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
@@ -864,22 +864,22 @@ L1:
 
     Private Function fn_Right(ByVal sFiledName As String, ByVal iLen As Integer) As String
         fn_Right = ""
-        If m_DataBaseType = eDataBaseType.Ora Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Then
             ' Oracle has no right(), so the last iLen characters are taken with substr. For a
             ' 10-character SAKNR and iLen 6, this gives substr(x, 5, 6), which is characters 5 to
             ' 10. Any database type not listed in either branch gets an empty string.
             fn_Right = "substr(" & sFiledName & ", length(" & sFiledName & ") - " & iLen - 1 & ", " & iLen & ")"
-        ElseIf m_DataBaseType = eDataBaseType.Sybase Or m_DataBaseType = eDataBaseType.OraAL32UTF8 Or m_DataBaseType = eDataBaseType.MSSQL Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_Sybase Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Or m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             fn_Right = "right(" & sFiledName & " , " & iLen & ")"
         End If
     End Function
 
     Private Function fn_ToDate(ByVal sFiledName As String)
         fn_ToDate = ""
-        If m_DataBaseType = eDataBaseType.Ora Or m_DataBaseType = eDataBaseType.OraAL32UTF8 Then
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
             ' Turns YYYYMMDD text into YYYY-MM-DD.
             fn_ToDate = "substr(" & sFiledName & ", 1,4) || '-' || substr(" & sFiledName & ", 5,2) || '-' || substr(" & sFiledName & ", 7,2)"
-        ElseIf m_DataBaseType = eDataBaseType.Sybase Or m_DataBaseType = eDataBaseType.MSSQL Then
+        ElseIf m_DataBaseType = eDataBaseType.eDB_Sybase Or m_DataBaseType = eDataBaseType.eDB_SQLServer Then
             fn_ToDate = "left(" & sFiledName & ",4) + '-' + substring(" & sFiledName & ", 5,2) + '-' + substring(" & sFiledName & ",7,2)"
         End If
     End Function

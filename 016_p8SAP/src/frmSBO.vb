@@ -41,10 +41,10 @@ Public Class frmSBO
         ' database type are set.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = eCollectType.diyUI 
+        mFormInfo.eCollectType = eCollectType.DataBase 
         ' This form offers only original data export on MS SQL.
-        mFormInfo.IntArrExportInfo = {CInt(eExportInfo.paraOriginal)}
-        mFormInfo.IntArrDataBaseType = {CInt(eDataBaseType.MsSql)}
+        mFormInfo.IntArrExportInfo = {CInt(eExportInfo.iExportInfo_Fin)}
+        mFormInfo.IntArrDataBaseType = {CInt(eDataBaseType.eDB_SQLServer)}
         MyBase.OnP8Start(mFormInfo)
     End Sub 
 
@@ -91,7 +91,7 @@ Err_Handle:
         '检查输入文件的有效性
         If (Not MyBase.OnCheckInput) Then Exit Function
 
-        pAvi = New clsProgress(clsProgress.iProgressBarType.diyUI, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
 
         '参照基类函数
         mFormInfo.TranPgr = pAvi
@@ -111,9 +111,9 @@ Err_Handle:
                 ' Server mode takes the host from cobServer. Otherwise the IP, instance and port
                 ' fields are used.
                 If bolConWithServer Then 
-                    m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, CStr(xFormat(vAcct(0), clsComm.iDataFormat.StrType)), cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+                    m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, CStr(xFormat(vAcct(0), clsComm.iDataFormat.iString)), cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
                 Else 
-                    m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, CStr(xFormat(vAcct(0), clsComm.iDataFormat.StrType)), txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+                    m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, CStr(xFormat(vAcct(0), clsComm.iDataFormat.iString)), txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
                 End If 
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
                 sCompanyName = Trim(TVItems.Nodes(iCount).Text)
@@ -133,7 +133,7 @@ Err_Handle:
 
         Dim vTab As DataTable = Nothing
 
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.single Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             vTab = OnLoadAcct()
         Else
             vTab = OnLoadAcctMore()
@@ -157,9 +157,9 @@ Err_Handle:
 
         iMaxProjectCount = 1
         If bolConWithServer Then 
-            m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, CStr(xFormat(vAcct(0), clsComm.iDataFormat.StrType)), cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+            m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, CStr(xFormat(vAcct(0), clsComm.iDataFormat.iString)), cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
         Else 
-            m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, CStr(xFormat(vAcct(0), clsComm.iDataFormat.StrType)), txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+            m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, CStr(xFormat(vAcct(0), clsComm.iDataFormat.iString)), txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
         End If 
         mFormInfo.MyP8Client.ConnectionString = m_sConn
 
@@ -243,9 +243,9 @@ Err_Handle:
         MyBase.OnLoadYear(0, 0)
 
         If bolConWithServer Then 
-            m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, CStr(xFormat(vAcct(0), clsComm.iDataFormat.StrType)), cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+            m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, CStr(xFormat(vAcct(0), clsComm.iDataFormat.iString)), cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
         Else 
-            m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, CStr(xFormat(vAcct(0), clsComm.iDataFormat.StrType)), txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+            m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, CStr(xFormat(vAcct(0), clsComm.iDataFormat.iString)), txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
         End If 
 
 
@@ -266,8 +266,8 @@ Err_Handle:
             Exit Function
         End If
 
-        iStartYear = CInt(xFormat(vTab.Rows(0).Item(0), clsComm.iDataFormat.intType))
-        iEndYear = CInt(xFormat(vTab.Rows(0).Item(1), clsComm.iDataFormat.intType))
+        iStartYear = CInt(xFormat(vTab.Rows(0).Item(0), clsComm.iDataFormat.iInteger))
+        iEndYear = CInt(xFormat(vTab.Rows(0).Item(1), clsComm.iDataFormat.iInteger))
 
         MyBase.OnLoadYear(iStartYear, iEndYear)
     End Function
@@ -313,7 +313,7 @@ Err_Handle:
         xSQL = ""
 
         ' Always exports 12 monthly periods of CurYear, whatever periods are selected.
-        If (Not mExportClass.xExportPeriod(sExportPath, ePeriodType.MonthPeriod, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client)) Then
+        If (Not mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client)) Then
             Exit Function
         ElseIf pAvi.xStoped Then
             Exit Function
@@ -334,7 +334,7 @@ Err_Handle:
         xSQL &= " FROM OCRD"
         xSQL &= " ORDER BY 1"
 
-        If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Project_Sort, mFormInfo.MyP8Client, xSQL, pAvi, False)) Then
+        If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, xSQL, pAvi, False)) Then
             Exit Function
         ElseIf pAvi.xStoped Then
             Exit Function
@@ -360,7 +360,7 @@ Err_Handle:
         xSQL &= " FROM OCRD"
         xSQL &= " order by 1,2"
 
-        If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Project_Info, mFormInfo.MyP8Client, xSQL, pAvi, False)) Then
+        If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, xSQL, pAvi, False)) Then
             Exit Function
         ElseIf pAvi.xStoped Then
             Exit Function
@@ -390,7 +390,7 @@ Err_Handle:
         xSQL &= " FROM " & sTempAcct & " a"
         xSQL &= " order by 1"
 
-        If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Account_InfoEx, mFormInfo.MyP8Client, xSQL, pAvi, False, iMaxProjectCount)) Then
+        If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount2, mFormInfo.MyP8Client, xSQL, pAvi, False, iMaxProjectCount)) Then
             Exit Function
         ElseIf pAvi.xStoped Then
             Exit Function
@@ -499,11 +499,11 @@ Err_Handle:
                 ' Only the first period is exported without the trailing True argument. Every
                 ' later period passes True.
                 If iPeriod = BegPeriod Then
-                    If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Account_Balance, mFormInfo.MyP8Client, xSQL, pAvi)) Then
+                    If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, xSQL, pAvi)) Then
                         Exit Function
                     End If
                 Else
-                    If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Account_Balance, mFormInfo.MyP8Client, xSQL, pAvi, True)) Then
+                    If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, xSQL, pAvi, True)) Then
                         Exit Function
                     End If
                 End If
@@ -558,7 +558,7 @@ Err_Handle:
                 xSQL &= "," & i + 1
             Next i
 
-            If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Account_Balance, mFormInfo.MyP8Client, xSQL, pAvi, False, iMaxProjectCount)) Then
+            If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, xSQL, pAvi, False, iMaxProjectCount)) Then
                 Exit Function
             ElseIf pAvi.xStoped Then
                 Exit Function
@@ -598,7 +598,7 @@ Err_Handle:
         ' Keeps all lines of one journal entry together and in line order.
         xSQL &= " Order by m.FinncPriod, m.RefDate, m.TransID,p.Line_ID"
 
-        If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.Account_Voucher, mFormInfo.MyP8Client, xSQL, pAvi, False, iMaxProjectCount)) Then
+        If (Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, xSQL, pAvi, False, iMaxProjectCount)) Then
             Exit Function
         ElseIf pAvi.xStoped Then
             Exit Function
@@ -638,17 +638,17 @@ Err_Handle:
 
         '+++ Tran File To Disk +++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         '导出账套信息
-        If iExportInfo.Contains(eExportInfo.paraOriginal) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             'TMP表
             sTempAcct = OnTranAcct()
 
             ' Each step runs only if its file type is in the selected export list.
-            If CheckExportFile(eExportFileType.Account_Period) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.Project_Sort) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.Project_Info) Then OnTranProject()
-            If CheckExportFile(eExportFileType.Account_Info) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.Account_Balance) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.Account_Voucher) Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
             If sTempAcct <> "" Then
                 fn_Execute("Drop Table " & sTempAcct)
@@ -682,7 +682,7 @@ Err_Handle:
         pClient.ConnectionString = mFormInfo.MyP8Client.ConnectionString
         pClient.CommandText = xSql
 
-        Dim sTemp As String = CStr(xFormat(pClient.GetValue.ToString, clsComm.iDataFormat.StrType))
+        Dim sTemp As String = CStr(xFormat(pClient.GetValue.ToString, clsComm.iDataFormat.iString))
         ' Returns "" when CINF gives no name, and Nothing on error.
         If sTemp <> "" Then
             Return sTemp

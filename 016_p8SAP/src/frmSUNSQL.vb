@@ -27,11 +27,11 @@ Public Class frmSUNSQL
     End Sub
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.元数据库
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.管账基本信息}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SQLServer}
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
 
-        m_DataBaseType = eDataBaseType.SQLServer
+        m_DataBaseType = eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As ArrayList
@@ -50,7 +50,7 @@ ErrFor:
     End Sub
     Public Overrides Function OnTranProc() As Boolean
         If MyBase.OnCheckInput() = False Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.g_ProGressBar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
 
         mFormInfo.TranPgr = pAvi
 
@@ -189,8 +189,8 @@ ErrFor:
                 End If
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
 
-                OnLoadYear()
-                OnLoadPeriod()
+                OnLoadYear(0, 0)
+                OnLoadPeriod(Nothing)
             End If
         End If
 
@@ -285,14 +285,14 @@ ErrFor:
 
         ' An aggregate without GROUP BY returns one row even when nothing matches. An empty range
         ' therefore arrives here as NULLs rather than through the check above.
-        iStartYear = clsComm.xFormat(rs.Rows(0).Item(0), clsComm.iDataFormat.Number)
-        iEndYear = clsComm.xFormat(rs.Rows(0).Item(1), clsComm.iDataFormat.Number)
+        iStartYear = clsComm.xFormat(rs.Rows(0).Item(0), clsComm.iDataFormat.iInteger)
+        iEndYear = clsComm.xFormat(rs.Rows(0).Item(1), clsComm.iDataFormat.iInteger)
 
         MyBase.OnLoadYear(iStartYear, iEndYear)
     End Function
 
     Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
-        MyBase.OnLoadPeriod()
+        MyBase.OnLoadPeriod(Nothing)
         Dim v
         Dim iCount As Integer
         Dim ary As New ArrayList
@@ -324,7 +324,7 @@ ErrFor:
         sFileLogs = ""
 
         ' Always exports 12 periods for CurYear.
-        If Not MyBase.mExportClass.xExportPeriod(MyBase.sExportPath, clsComm.ePeriodType.资产期间, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not MyBase.mExportClass.xExportPeriod(MyBase.sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         ' Stopping after the export leaves through ExitFor and returns False.
@@ -341,7 +341,7 @@ ExitFor:
         OnTranProjectType = False
         sFileLogs = ""
 
-        If Not MyBase.mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.ProjectType,
+        If Not MyBase.mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportProjectType,
                                    mFormInfo.MyP8Client, sFileLogs, pAvi, False) Then Exit Function
         If pAvi.xStoped Then GoTo ExitFor
         pAvi.xAddStep()
@@ -355,7 +355,7 @@ ExitFor:
         OnTranProject = False
         sFileLogs = ""
 
-        If Not MyBase.mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.Project,
+        If Not MyBase.mExportClass.xExport_ToFile(MyBase.sExportPath, clsExportTran.eExportFileType.iExportProject,
                                    mFormInfo.MyP8Client, sFileLogs, pAvi, False) Then Exit Function
         If pAvi.xStoped Then GoTo ExitFor
         pAvi.xAddStep()
@@ -515,7 +515,7 @@ ExitFor:
             sSQL &= " order by 1"
         End If
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Account,
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2,
                                 mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
 
 
@@ -561,7 +561,7 @@ ExitFor:
                 sSQL &= " group by a.ACCNT_CODE"
                 sSQL &= " order by 1"
 
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GeneralLedger,
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal,
                                         mFormInfo.MyP8Client, sSQL, pAvi, i <> BegPeriod) Then Exit Function
             Next
             If pAvi.xStoped Then GoTo ExitFor
@@ -619,7 +619,7 @@ ExitFor:
                     dictData("row" & i & "col" & 3) = 0
                 Next
 
-                If Not mExportClass.xExport_ToFile2(sExportPath, clsExportTran.eExportFileType.GeneralLedger,
+                If Not mExportClass.xExport_ToFile2(sExportPath, clsExportTran.eExportFileType.iExportGLBal,
                                      mFormInfo.MyP8Client, dictData, pAvi, False, iMaxProjectCount) Then GoTo ExitFor
                 dictData = Nothing
             Else
@@ -634,7 +634,7 @@ ExitFor:
                 sSQL &= " order by 1"
 
 
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GeneralLedger,
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal,
                                         mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then GoTo ExitFor
             End If
 
@@ -668,7 +668,7 @@ ExitFor:
         ' Sorts by period, then the null column, then journal number, then entry date.
         sSQL &= " order by 3,4,5,2"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GeneralJournal,
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher,
                                    mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then GoTo ExitFor
@@ -697,16 +697,16 @@ ExitFor:
                                     EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) Then Exit Function
         pAvi.xAddStep()
 
-        If iExportInfo.Contains(clsComm.eExportInfo.管账基本信息) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(clsExportTran.eExportFileType.Period) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.ProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.Project) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
             ' OnTranAccount must run before OnTranGLBal, because it sets colParent, strCATEGORY
             ' and dictData, which the balance export reads.
-            If CheckExportFile(clsExportTran.eExportFileType.TrialBalance) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.GeneralLedger) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.GeneralJournal) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -750,7 +750,7 @@ ErrFor:
         Dim sResult As String = ""
         rs.ConnectionString = m_sConn
         rs.CommandText = sSQL
-        str = clsComm.xFormat(rs.GetValue, clsComm.iDataFormat.Characters)
+        str = clsComm.xFormat(rs.GetValue, clsComm.iDataFormat.iString)
 
         If str <> "" Then Return str
 

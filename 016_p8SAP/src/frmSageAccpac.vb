@@ -17,7 +17,7 @@ Public Class frmSageAccpac
     ''' <summary>
     ''' fn_TBName reads this value. OnLoadTree resets it from the form settings.
     ''' </summary>
-    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.MsSqlServer ''DataBase的类型
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer ''DataBase的类型
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim mDBName As String = ""
@@ -32,10 +32,10 @@ Public Class frmSageAccpac
     ''' <remarks></remarks>
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.DataBaseApp ''本表单的帐套类型
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.XinXi} ''SAP支持的导出数据
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.MsSqlServer} ''SAP支持的数据库类型
-        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.MsSqlServer ''SAP的默认数据库
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase ''本表单的帐套类型
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin} ''SAP支持的导出数据
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer} ''SAP支持的数据库类型
+        mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer ''SAP的默认数据库
         MyBase.OnP8Start(mFormInfo) ''初始控件信息
     End Sub
     ''' <summary>
@@ -97,14 +97,14 @@ Err:
             Dim r As Integer
             For r = lCount To DtTemp.Rows.Count - 1
                 ' Rows with an empty ORGID are skipped and never appear in the tree.
-                If CommLib.clsComm.xFormat(DtTemp.Rows(r).Item(0), clsComm.iDataFormat.StrType) <> "" Then
+                If CommLib.clsComm.xFormat(DtTemp.Rows(r).Item(0), clsComm.iDataFormat.iString) <> "" Then
                     Dim Row As DataRow = dt.NewRow
-                    Row("ZtBh") = CommLib.clsComm.xFormat(DtTemp.Rows(r).Item(0), clsComm.iDataFormat.StrType)
-                    Row("ZtName") = CommLib.clsComm.xFormat(DtTemp.Rows(r).Item(1), clsComm.iDataFormat.StrType)
+                    Row("ZtBh") = CommLib.clsComm.xFormat(DtTemp.Rows(r).Item(0), clsComm.iDataFormat.iString)
+                    Row("ZtName") = CommLib.clsComm.xFormat(DtTemp.Rows(r).Item(1), clsComm.iDataFormat.iString)
                     Row("Database") = mDBName
                     Row("ServerName") = cobServer.Text
                     Row("DBType") = m_DataBaseType
-                    Row("DispName") = CommLib.clsComm.xFormat(DtTemp.Rows(r).Item(0), clsComm.iDataFormat.StrType) & "|" & CommLib.clsComm.xFormat(DtTemp.Rows(r).Item(1), clsComm.iDataFormat.StrType)
+                    Row("DispName") = CommLib.clsComm.xFormat(DtTemp.Rows(r).Item(0), clsComm.iDataFormat.iString) & "|" & CommLib.clsComm.xFormat(DtTemp.Rows(r).Item(1), clsComm.iDataFormat.iString)
                     dt.Rows.Add(Row)
                 End If
             Next
@@ -360,7 +360,7 @@ Err:
         If Not OnCheckInput() Then
             Exit Function
         End If
-        pAvi = New clsProgress(clsProgress.iProgressBarType.Base64_Display, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim clsPS As New clsProStep(Me)
         ''Applly的设置步长
@@ -397,26 +397,26 @@ Err:
 
         ' The GL files are written only when the financial-info export is chosen. Each file is
         ' also gated by its own checkbox.
-        If iExportInfo.Contains(clsComm.eExportInfo.XinXi) Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             pAvi.xSetTipText("正在处理财务信息...")
             ''创建期间
-            If CheckExportFile(clsExportTran.eExportFileType.期间信息) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 Call OnTranPeriod()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.项目类型) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 Call OnTranProjectType()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.项目主文件) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 Call OnTranProject()
             End If
             ''创建科目表
-            If CheckExportFile(clsExportTran.eExportFileType.GLC科目表) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 Call OnTranAccount()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GLC科目余额) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 Call OnTranGLBal()
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.GLC科目凭证) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 Call OnTranGLVoucher()
             End If
 
@@ -435,7 +435,7 @@ Err:
         Dim strSQL As String = "" ''查询语句
         OnTranPeriod = False ''表示出错
         ' The period file is always 12 monthly periods for CurYear, whatever range was chosen.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function ''如果FROM窗体不为空 并用户点击取消按钮，中止操作
@@ -457,7 +457,7 @@ Err:
         OnTranProjectType = False ''表示出错
 
         ' These two files are produced with an empty query string.
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目类型, mFormInfo.MyP8Client, strSQL, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, strSQL, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function ''如果FROM窗体不为空 并用户点击取消按钮，中止操作
@@ -473,7 +473,7 @@ Err:
     Private Function OnTranProject() As Boolean
         Dim strSQL As String = "" ''查询语句
         OnTranProject = False ''表示出错
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目主文件, mFormInfo.MyP8Client, strSQL, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, strSQL, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function ''如果FROM窗体不为空 并用户点击取消按钮，中止操作
@@ -500,7 +500,7 @@ Err:
         ' Every query here filters on AUDTORG, which is the company picked in the tree.
         strSQL = strSQL & " where AUDTORG='" & fn_SqlStr(ORGID) & "'"
         strSQL = strSQL & " ORDER BY acctid"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLC科目表, mFormInfo.MyP8Client, strSQL, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, strSQL, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function ''如果FROM窗体不为空 并用户点击取消按钮，中止操作
@@ -544,7 +544,7 @@ Err:
                 strSQL = strSQL & " and glafs.AUDTORG='" & fn_SqlStr(ORGID) & "'"
                 ' The flag is False only on the first pass (BegPeriod) and True for every later
                 ' period, so all periods go into the same balance file.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLC科目余额, mFormInfo.MyP8Client, strSQL, pAvi, i > BegPeriod) Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, i > BegPeriod) Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then Exit Function ''如果FROM窗体不为空 并用户点击取消按钮，中止操作
@@ -564,7 +564,7 @@ Err:
             strSQL = strSQL & " AND glafs.ACTIVITYSW <> 0 "
             strSQL = strSQL & " and glafs.fscsyr=" & CurYear
             strSQL = strSQL & " and glafs.AUDTORG='" & fn_SqlStr(ORGID) & "'"
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLC科目余额, mFormInfo.MyP8Client, strSQL, pAvi, , iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, , iMaxProjectCount) Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function ''如果FROM窗体不为空 并用户点击取消按钮，中止操作
@@ -613,7 +613,7 @@ Err:
         ' Rows are ordered by the text key, so "10-1" sorts before "2-1".
         strSQL = strSQL & " order by 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLC科目凭证, mFormInfo.MyP8Client, strSQL, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSQL, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function ''如果FROM窗体不为空 并用户点击取消按钮，中止操作
@@ -640,15 +640,15 @@ Err:
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         sTableName = Trim$(sTableName)
         Dim sRetVar As String = "" ''SQL 构成的表名称
-        If m_DataBaseType = DBExpand.eDataBaseType.MsSqlServer Then
+        If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             sRetVar = sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.Oracle Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sRetVar = sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.Access Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             ' Only Access gets the database name as a prefix. The other types use the bare table
             ' name.
             sRetVar = mDBName & "." & sTableName
-        ElseIf m_DataBaseType = DBExpand.eDataBaseType.SQLAnyWhere Then
+        ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
             sRetVar = sTableName
         End If
         If sAliasName <> "" Then sRetVar = sRetVar & " " & sAliasName

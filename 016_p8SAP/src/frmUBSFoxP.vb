@@ -20,7 +20,7 @@ Partial Public Class frmUBSFoxP
     Dim EndPeriod As Integer = iEndPeriod
 
 
-    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.UBSFOXP
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_FoxProv
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim iItemCount As Integer
@@ -30,9 +30,9 @@ Partial Public Class frmUBSFoxP
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         ' The base is started once with Nothing and then again with the filled settings below.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.PeriodCollect
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.Tran}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.UBSFOXP}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_FoxProv}
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "COMPANY.DBF"
         mFormInfo.AcctFileCaption = "帐套文件(COMPANY.DBF)"
@@ -246,7 +246,7 @@ Err_Renamed:
     End Function
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.MarqueeProgressBar, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim bc As New p8Form.clsProStep(Me)
@@ -261,7 +261,7 @@ Err_Renamed:
         m_DataBaseType = mFormInfo.eDataBaseType
         TVItems.Nodes.Clear()
         Dim vTmp As DataTable = Nothing
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.DBAcct Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             vTmp = OnLoadAcctFile(mFormInfo.AcctFile)
         Else
             vTmp = OnLoadDataFile(vData)
@@ -321,26 +321,26 @@ Err_Renamed:
 
         ' The exports run in this order, and each one runs only if its file type is selected in
         ' the export file type list.
-        If iExportInfo.Contains(clsComm.eExportInfo.Tran) = True Then
+        If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
 
             Dim bOK As Boolean
 
-            bOK = CheckExportFile(clsExportTran.eExportFileType.Period)
+            bOK = CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)
             If bOK = True Then OnTranPeriod()
 
-            bOK = CheckExportFile(clsExportTran.eExportFileType.ProjectType)
+            bOK = CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)
             If bOK = True Then OnTranProjectType()
 
-            bOK = CheckExportFile(clsExportTran.eExportFileType.Project)
+            bOK = CheckExportFile(clsExportTran.eExportFileType.iExportProject)
             If bOK = True Then OnTranProject()
 
-            bOK = CheckExportFile(clsExportTran.eExportFileType.HDAcct)
+            bOK = CheckExportFile(clsExportTran.eExportFileType.iExportAccount)
             If bOK = True Then OnTranAccount()
 
-            bOK = CheckExportFile(clsExportTran.eExportFileType.GLBal)
+            bOK = CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)
             If bOK = True Then OnTranGLBal()
 
-            bOK = CheckExportFile(clsExportTran.eExportFileType.GLVoucher)
+            bOK = CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)
             If bOK = True Then OnTranGLVoucher()
 
 
@@ -362,7 +362,7 @@ Err_Renamed:
         ' and end dates.
         sSQL = " select fperiod,min(date),max(date) from glpost  group by fperiod order by 1 "
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Period, mFormInfo.MyP8Client, sSQL, pAvi, False) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, sSQL, pAvi, False) = False Then
             Exit Function
         End If
 
@@ -382,7 +382,7 @@ Err_Renamed:
         ' iMaxProjectCount is reset here and later passed to the account, balance and voucher
         ' exports; it is reset only when the ProjectType file is selected.
         iMaxProjectCount = 0
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False) = False Then
             Exit Function
         End If
 
@@ -398,7 +398,7 @@ Err_Renamed:
         Dim sSQL As String = ""
         mOK = False
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.Project, mFormInfo.MyP8Client, sSQL, pAvi, False) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False) = False Then
             Exit Function
         End If
 
@@ -426,7 +426,7 @@ Err_Renamed:
         sSQL = sSQL & " Order By accno"
 
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.HDAcct, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then
             Exit Function
         End If
 
@@ -500,7 +500,7 @@ Err_Renamed:
 
                 ' Only the first period creates the GLBal file; every later period is appended to
                 ' it (i > BegPeriod), so one file holds all periods.
-                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1) = False Then
+                If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1) = False Then
                     Return False
                 End If
 
@@ -516,7 +516,7 @@ Err_Renamed:
             sSQL = sSQL & " Order By accno"
 
 
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then
                 Exit Function
             End If
 
@@ -557,7 +557,7 @@ Err_Renamed:
         ' entry order.
         sSQL = sSQL & vbNewLine & " order by 3,4,5"
 
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) = False Then
             Exit Function
         End If
 

@@ -25,10 +25,10 @@ Public Class frmUniErp
     Public Overloads Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
         ' One database per account set, general ledger only, SQL Server only.
-        mFormInfo.eCollectType = clsComm.eCollectType.eOneZTDB
-        mFormInfo.IntArrExportInfo = {eExportInfo.eGL}
-        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eMsSQL}
-        m_DataBaseType = DBExpand.eDataBaseType.eMsSQL
+        mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+        mFormInfo.IntArrExportInfo = {eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eDB_SQLServer}
+        m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As ArrayList
@@ -51,7 +51,7 @@ Err:
         Dim pStep As clsProStep
         '进入数据采集类型选择
         If Not OnCheckInput() Then Exit Function
-        pAvi = New clsProgress(clsProgress.iProgressBarType.eOurCommon, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         pStep = New clsProStep(Me)
         pAvi.xSetProgressStep(pStep.OnGetSetp, 0)
@@ -229,8 +229,8 @@ ErrP:
         If IsNothing(rsYear) OrElse rsYear.Rows.Count = 0 Then
             MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical)
         Else
-            iStartYear = xFormat(rsYear.Rows(0)(0), clsComm.iDataFormat.eInt)
-            iEndYear = xFormat(rsYear.Rows(0)(1), clsComm.iDataFormat.eInt)
+            iStartYear = xFormat(rsYear.Rows(0)(0), clsComm.iDataFormat.iInteger)
+            iEndYear = xFormat(rsYear.Rows(0)(1), clsComm.iDataFormat.iInteger)
             MyBase.OnLoadYear(iStartYear, iEndYear)
         End If
 
@@ -265,7 +265,7 @@ ErrP:
         Dim sSql As String = ""
         sSql = ""
         ' The calendar is exported as 12 periods of CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.eOurCommon, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -275,7 +275,7 @@ ErrP:
     Private Function OnTranProjectType() As Boolean
         Dim sSql As String = ""
         sSql = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目类别, mFormInfo.MyP8Client, sSql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSql, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -285,7 +285,7 @@ ErrP:
     Private Function OnTranProject() As Boolean
         Dim sSql As String = ""
         sSql = ""
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目, mFormInfo.MyP8Client, sSql, pAvi) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSql, pAvi) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -318,7 +318,7 @@ ErrP:
         sSql = sSql & " FROM " & fn_TBName("FAA040T", "b")
         sSql = sSql & " where len(accnt)<>1 "
         sSql = sSql & " order by 1"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.会计科目表, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -463,7 +463,7 @@ ErrP:
                 End If
                 ' The flag is False only for BegPeriod and True for each later period, so the
                 ' first call differs from the rest.
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额表, mFormInfo.MyP8Client, sSql, pAvi, i <> BegPeriod) Then
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, i <> BegPeriod) Then
                     Exit Function
                 End If
             Next
@@ -522,7 +522,7 @@ ErrP:
                 sSql = sSql & " group by v.accnt,a.baln_fg"
                 sSql = sSql & " order by 1"
             End If
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额表, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -555,7 +555,7 @@ ErrP:
         ' Lines are sorted by date, month, the empty column and then asl_no, so lines of one
         ' voucher number stay together within a day.
         sSql = sSql & " order by 2,3,4,5"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.凭证, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -582,13 +582,13 @@ ErrP:
             Exit Function
         End If
         pAvi.xAddStep()
-        If iExportInfo.Contains(eExportInfo.eGL) Then
-            If CheckExportFile(clsExportTran.eExportFileType.会计日历) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.项目类别) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.项目) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.会计科目) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.科目余额表) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.凭证) Then OnTranGLVoucher()
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         Return True

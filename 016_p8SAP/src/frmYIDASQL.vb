@@ -19,7 +19,7 @@ Public Class frmYIDASQL
 	Private CurYear As Integer = iCurYear                       '当前年度
 	Private BegPeriod As Integer = iBegPeriod                   '会计期间
 	Private EndPeriod As Integer = iEndPeriod                   '会计期间
-	Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.SqlServer8  '数据库类型
+	Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer  '数据库类型
 	Private iExportInfo As ArrayList = mArrExportInfo
 	''' <summary>
 	''' This stays 0 until OnTranProjectType runs.
@@ -33,10 +33,10 @@ Public Class frmYIDASQL
 	Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
 		MyBase.OnP8Start(Nothing)
 		'初始化访问基础数据库
-		mFormInfo.eCollectType = clsComm.eCollectType.ByActZT
-		mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.BaseInfo}
-		mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.SqlServer8}
-		mFormInfo.eDataBaseType = DBExpand.eDataBaseType.SqlServer8
+		mFormInfo.eCollectType = clsComm.eCollectType.DataBase
+		mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+		mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
+		mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
 		MyBase.OnP8Start(mFormInfo)
 	End Sub
 	Public Overrides Function OnP8Search() As ArrayList
@@ -312,7 +312,7 @@ Public Class frmYIDASQL
 	Public Overrides Function OnTranProc() As Boolean
 		If Not MyBase.OnCheckInput() Then Exit Function
 		'进度指示器设置
-		pAvi = New clsProgress(clsProgress.iProgressBarType.NoTipText, Me)
+		pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
 		mFormInfo.TranPgr = pAvi          '保存接口
 		Dim FProStep As New p8Form.clsProStep(Me)
 		pAvi.xSetProgressStep(FProStep.OnGetSetp, 0)
@@ -340,17 +340,17 @@ Public Class frmYIDASQL
 		pAvi.xAddStep()
 
 		'' 如果导定义文件，则需要导基础数据
-		If iExportInfo.Contains(clsComm.eExportInfo.BaseInfo) Then
+		If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
-			If CheckExportFile(clsExportTran.eExportFileType.GL_Period) Then OnTranPeriod()
+			If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
 			' This must run before the account, balance and voucher exports, because it is the
 			' only place that sets iMaxProjectCount to 2. If it is skipped, those exports get 0.
-			If CheckExportFile(clsExportTran.eExportFileType.GL_SYSXM_DictDES_View) Then OnTranProjectType()
-			If CheckExportFile(clsExportTran.eExportFileType.GL_SYSXM_DictValue_View) Then OnTranProject()
+			If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+			If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
 
-			If CheckExportFile(clsExportTran.eExportFileType.GL_Account) Then OnTranAccount()
-			If CheckExportFile(clsExportTran.eExportFileType.GL_Balance) Then OnTranGLBal()
-			If CheckExportFile(clsExportTran.eExportFileType.GL_Voucher) Then OnTranGLVoucher()
+			If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+			If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+			If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 		End If
 
 		mExportClass.OnExportOK()
@@ -362,7 +362,7 @@ Public Class frmYIDASQL
 		Dim sCondition As String = ""
 		OnTranPeriod = False   ''设置过程为错误处理
 
-		If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.Month, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+		If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
 			Exit Function
 		End If
 		'检查一次是否被踩,使返回函数马上得到返回值
@@ -381,7 +381,7 @@ Public Class frmYIDASQL
 		sCondition = "select  distinct 'D','部门' from " & fn_TBName("Department", "")
 		sCondition &= " UNION ALL "
 		sCondition &= " select  distinct 'W','往来单位' from  " & fn_TBName("Customer", "")
-		If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_SYSXM_DictDES_View, mFormInfo.MyP8Client _
+		If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client _
 				, sCondition, pAvi, False, 1, "") = False Then Exit Function
 		If pAvi.xStoped Then Exit Function
 		pAvi.xAddStep()
@@ -426,7 +426,7 @@ Public Class frmYIDASQL
 
 
 		sCondition &= " order by 1,2"
-		If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_SYSXM_DictValue_View, mFormInfo.MyP8Client _
+		If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client _
 				, sCondition, pAvi, False, 1, "") = False Then Exit Function
 
 		If pAvi.xStoped Then Exit Function
@@ -473,7 +473,7 @@ Public Class frmYIDASQL
 		If clsFormExpand.OnIsZZGLBal(mFormInfo) Then
 			For i As Integer = BegPeriod To EndPeriod
 				If mExportClass.xExport_ToFile(sExportPath _
-					, clsExportTran.eExportFileType.GL_Balance _
+					, clsExportTran.eExportFileType.iExportGLBal _
 					, mFormInfo.MyP8Client, sCondition, pAvi, i > BegPeriod, 1, "") = False _
 					Then Exit Function
 				If pAvi.xStoped Then Exit Function
@@ -522,7 +522,7 @@ Public Class frmYIDASQL
 			sCondition &= "  GROUP BY a.AccCode,b.DrCr,a.CVCode"
 
 			sCondition &= " ORDER BY 1,2"
-			If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_Balance _
+			If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal _
 			, mFormInfo.MyP8Client, sCondition, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
 			If pAvi.xStoped Then Exit Function
@@ -570,7 +570,7 @@ Public Class frmYIDASQL
 		' The order is month, journal description, voucher number, then date.
 		sCondition &= " order by 3,4,5,2"
 
-		If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.GL_Voucher _
+		If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher _
 			, mFormInfo.MyP8Client, sCondition, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 		If pAvi.xStoped Then Exit Function
 		pAvi.xAddStep()
@@ -584,7 +584,7 @@ Public Class frmYIDASQL
 	Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
 		sTableName = Trim(sTableName)
 		Dim sDBTableName As String = ""
-		If m_DataBaseType = DBExpand.eDataBaseType.SqlServer8 Then
+		If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
 			sDBTableName = sTableName
 		ElseIf m_DataBaseType = CType(2, DBExpand.eDataBaseType) Then
 			sDBTableName = sTableName

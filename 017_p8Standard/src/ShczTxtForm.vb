@@ -17,9 +17,9 @@ Public Class ShczTxtForm
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         ' The base is first called with Nothing, then again with the filled form info.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.建账
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.凭证}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.dBase4}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_TextCVS}
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "shcz.txt"
         mFormInfo.DataFileCaption = "上海市财政标准txt(*.txt)"
@@ -48,7 +48,7 @@ L0:
         If Not OnCheckInput() Then Exit Function
         ''使能现实
         EnableTranStatus(False)
-        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.ProgressBar, SysProg.SysProgress.AviType.ComputerFiles)
+        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(p8Form.ProgStepManage.GetStep(Me), 0)
@@ -275,8 +275,8 @@ L0:
         End If
         TranPgr.AddStep()
         ' Account, balance and voucher exports all run only inside this branch.
-        If (arrExportInfo.Contains(clsComm.eExportInfo.期间)) Then
-            If Not mExportClass.xExportPeriod(strExport, clsComm.ePeriodType.所有, 12, 0, iCurYear, TranPgr, Me.mFormInfo.MyP8Client()) Then
+        If (arrExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin)) Then
+            If Not mExportClass.xExportPeriod(strExport, clsComm.ePeriodType.iPeriodMonth, 12, 0, iCurYear, TranPgr, Me.mFormInfo.MyP8Client()) Then
                 Exit Function
             End If
             If TranPgr.Stoped Then Exit Function
@@ -294,7 +294,7 @@ L0:
             sSqlCmd += ",0"
             sSqlCmd += " from account.txt "
             sSqlCmd += " where rtrim(科目代码)<>''"
-            If Not mExportClass.xExport_ToFile(strExport, CommLib.clsExportTran.eExportFileType.Account, mFormInfo.MyP8Client(), sSqlCmd, TranPgr, bCancel, nTotal, "") Then
+            If Not mExportClass.xExport_ToFile(strExport, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client(), sSqlCmd, TranPgr, bCancel, nTotal, "") Then
                 Exit Function
             End If
             If TranPgr.Stoped Then Exit Function
@@ -305,7 +305,7 @@ L0:
             sSqlCmd += ",0"
             sSqlCmd += " from balance.txt "
             sSqlCmd += " where rtrim(科目代码)<>''"
-            If Not mExportClass.xExport_ToFile(strExport, CommLib.clsExportTran.eExportFileType.Balance, mFormInfo.MyP8Client(), sSqlCmd, TranPgr, bCancel, nTotal, "") Then
+            If Not mExportClass.xExport_ToFile(strExport, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client(), sSqlCmd, TranPgr, bCancel, nTotal, "") Then
                 Exit Function
             End If
             If TranPgr.Stoped Then Exit Function
@@ -329,7 +329,7 @@ L0:
             ' are ordered by date, month, type and number.
             sSqlCmd += " where month(凭证日期) between " & iBegPeriod & " and " & iEndPeriod & ""
             sSqlCmd += " order by 2,3,4,5"
-            If Not mExportClass.xExport_ToFile(strExport, CommLib.clsExportTran.eExportFileType.Voucher, mFormInfo.MyP8Client(), sSqlCmd, TranPgr, bCancel, nTotal, "") Then
+            If Not mExportClass.xExport_ToFile(strExport, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client(), sSqlCmd, TranPgr, bCancel, nTotal, "") Then
                 Exit Function
             End If
             If TranPgr.Stoped Then Exit Function
@@ -346,9 +346,9 @@ L0:
         Dim v
         TO_Date = ""
         If IsDate(vDate) Then
-            TO_Date = xFormat(vDate, iDataFormat.短日期样式3, Nothing, 0)
+            TO_Date = xFormat(vDate, iDataFormat.iDate, Nothing, 0)
         Else
-            v = xFormat(vDate, iDataFormat.长日期样式, Nothing, 0)
+            v = xFormat(vDate, iDataFormat.iString, Nothing, 0)
             ' A long-date result of eight characters YYYYMMDD is returned as YYYY-MM-DD. Any other
             ' length gives "".
             If Len(v) = 8 Then
@@ -378,7 +378,7 @@ L0:
                 If IsNothing(vData(i, j)) Then
                     dr(i) = Nothing
                 Else
-                    dr(i) = xFormat(vData(i, j), iDataFormat.长日期样式, Nothing, 0)
+                    dr(i) = xFormat(vData(i, j), iDataFormat.iString, Nothing, 0)
                 End If
             Next i
             dt.Rows.Add(dr)
@@ -396,7 +396,7 @@ L0:
     Private Function OnGetData(ByVal iType As CommLib.clsExportTran.eExportFileType, ByVal vReturn As Object) As Boolean
         OnGetData = False
         Select Case iType
-            Case CommLib.clsExportTran.eExportFileType.Period
+            Case CommLib.clsExportTran.eExportFileType.iExportPeriod
                 vReturn = vPeriod
             Case Else
                 vReturn = OnReadData(iType)
@@ -453,7 +453,7 @@ L0:
         Dim vItem
         OnInitData = 0
         Select Case iType
-            Case CommLib.clsExportTran.eExportFileType.Account
+            Case CommLib.clsExportTran.eExportFileType.iExportAccount
                 strSec = "科目"
                 iCols = 5
                 ReDim v(iCols - 1)
@@ -462,14 +462,14 @@ L0:
                 v(2) = "科目类别"
                 v(3) = "借贷方向"
                 v(4) = ""
-            Case CommLib.clsExportTran.eExportFileType.Balance
+            Case CommLib.clsExportTran.eExportFileType.iExportGLBal
                 strSec = "余额"
                 iCols = 3
                 ReDim v(iCols - 1)
                 v(0) = "科目代码"
                 v(1) = ""
                 v(2) = ""
-            Case CommLib.clsExportTran.eExportFileType.Voucher
+            Case CommLib.clsExportTran.eExportFileType.iExportGLVoucher
                 strSec = "凭证"
                 iCols = 13
                 ' These 13 slots line up with the 13 columns of the voucher query in OnMyTranProc.
@@ -509,7 +509,7 @@ L0:
             vItem = Split(Strings.Right(sFiled, Len(vTemp(j)) - 3), ",")
             For c = 0 To iCols - 1
                 If vItem(0) = v(c) Then
-                    vCols(c) = xFormat(vItem(1), CommLib.clsComm.iDataFormat.工军样式2, Nothing, 0)
+                    vCols(c) = xFormat(vItem(1), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
                     Exit For
                 End If
             Next c

@@ -209,7 +209,7 @@ Public Class frmDBExport
         OnLoadServer()
 
         '仅ACCESS时可以导入附加数据库
-        cmdAcctMore.Enabled = m_eDataBaseType = DBExpand.eDataBaseType.Access
+        cmdAcctMore.Enabled = m_eDataBaseType = DBExpand.eDataBaseType.eDB_Access
     End Sub
 
     '取得所有服务器
@@ -223,12 +223,12 @@ Public Class frmDBExport
             Select Case m_eDataBaseType
                 ' File-based types have no server list. aryItems stays an empty list, so
                 ' LoadServer just clears the combo.
-                Case DBExpand.eDataBaseType.Access, DBExpand.eDataBaseType.AnyWhere, DBExpand.eDataBaseType.DBaseIII, DBExpand.eDataBaseType.DBF, DBExpand.eDataBaseType.InterBase, DBExpand.eDataBaseType.Paradox, DBExpand.eDataBaseType.FIREBIRD
+                Case DBExpand.eDataBaseType.eDB_Access, DBExpand.eDataBaseType.eDB_AnyWhere, DBExpand.eDataBaseType.eDB_DBaseIII, DBExpand.eDataBaseType.eDB_FoxProv, DBExpand.eDataBaseType.eDB_InterBase, DBExpand.eDataBaseType.eDB_Paradox, DBExpand.eDataBaseType.eDB_FireBird
                 ' ODBC sets aryItems to Nothing so LoadServer is skipped. OnLoadDSN fills the
                 ' combo with plain DSN strings, not ClsServerData, which
                 ' cobServer_SelectedIndexChanged then ignores.
-                Case DBExpand.eDataBaseType.ODBC : aryItems = Nothing : OnLoadDSN()
-                Case DBExpand.eDataBaseType.ORACLE
+                Case DBExpand.eDataBaseType.eDB_ODBC_Dns : aryItems = Nothing : OnLoadDSN()
+                Case DBExpand.eDataBaseType.eDB_Oracle
                     aryActives = DBExpand.xGetOracleServer()
                     For I As Integer = 0 To aryActives.Count - 1
                         srvData = New ClsServerData
@@ -240,7 +240,7 @@ Public Class frmDBExport
                         srvData.sPwd = "manager"
                         aryItems.Add(srvData)
                     Next
-                Case DBExpand.eDataBaseType.SYBASE
+                Case DBExpand.eDataBaseType.eDB_Sybase
                     aryActives = DBExpand.xGetSybaseServer()
                     For I As Integer = 0 To aryActives.Count - 1
                         srvData = New ClsServerData
@@ -252,7 +252,7 @@ Public Class frmDBExport
                         srvData.sPwd = ""
                         aryItems.Add(srvData)
                     Next
-                Case DBExpand.eDataBaseType.SQLServer
+                Case DBExpand.eDataBaseType.eDB_SQLServer
                     dtActives = DBExpand.xGetSQLInstance()
                     For I As Integer = 0 To dtActives.Rows.Count - 1
                         srvData = New ClsServerData
@@ -339,7 +339,7 @@ Public Class frmDBExport
             ' Only these network types offer the server-name/IP toggle. All others force
             ' server-name mode and show the server combo, so their connection strings use
             ' cobServer.Text.
-            Case DBExpand.eDataBaseType.DB2, DBExpand.eDataBaseType.SYBASE, DBExpand.eDataBaseType.ORACLE, DBExpand.eDataBaseType.SQLServer
+            Case DBExpand.eDataBaseType.eDB_DB2, DBExpand.eDataBaseType.eDB_Sybase, DBExpand.eDataBaseType.eDB_Oracle, DBExpand.eDataBaseType.eDB_SQLServer
                 cmbDisplayCheck.Visible = True
             Case Else
                 cmbDisplayCheck.Visible = False
@@ -363,15 +363,15 @@ Public Class frmDBExport
         TVItems.Items.Clear()
         Try
             Select Case m_eDataBaseType
-                Case DBExpand.eDataBaseType.ODBC
+                Case DBExpand.eDataBaseType.eDB_ODBC_Dns
                     If cobServer.Text = "" Then Exit Sub
                     cobDB.Items.Add(cobServer.Text)
-                Case DBExpand.eDataBaseType.Access, DBExpand.eDataBaseType.AnyWhere, DBExpand.eDataBaseType.DBaseIII, DBExpand.eDataBaseType.DBF, DBExpand.eDataBaseType.InterBase, DBExpand.eDataBaseType.Paradox, DBExpand.eDataBaseType.FIREBIRD
+                Case DBExpand.eDataBaseType.eDB_Access, DBExpand.eDataBaseType.eDB_AnyWhere, DBExpand.eDataBaseType.eDB_DBaseIII, DBExpand.eDataBaseType.eDB_FoxProv, DBExpand.eDataBaseType.eDB_InterBase, DBExpand.eDataBaseType.eDB_Paradox, DBExpand.eDataBaseType.eDB_FireBird
                     If cobServer.Text = "" Then Exit Sub
                     cobDB.Items.Add(cobServer.Text)
                 Case Else
                     m_P8Client = New P8Client(m_eDataBaseType)
-                    If m_eDataBaseType = DBExpand.eDataBaseType.SQLServer OrElse m_eDataBaseType = DBExpand.eDataBaseType.SYBASE Then
+                    If m_eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer OrElse m_eDataBaseType = DBExpand.eDataBaseType.eDB_Sybase Then
                         sSQL = "master"
                     Else
                         sSQL = cobServer.Text
@@ -410,7 +410,7 @@ Public Class frmDBExport
         Dim bolResult As Boolean = False
         Dim I As Integer
         Try
-            If m_eDataBaseType <> DBExpand.eDataBaseType.ORACLE OrElse Not bolConWithServer Then GoTo OOO
+            If m_eDataBaseType <> DBExpand.eDataBaseType.eDB_Oracle OrElse Not bolConWithServer Then GoTo OOO
             If cobServer.Items.Count = 0 OrElse cobServer.Text = "" Then GoTo OOO
             For I = 0 To cobServer.Items.Count - 1
                 If cobServer.Items(I).GetType IsNot GetType(ClsServerData) Then GoTo OOO
@@ -446,7 +446,7 @@ OOO:
                 m_P8Client.ConnectionString = DBExpand.xGetConntionString(ConfigData, m_eDataBaseType, sDB, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
             End If
             ' Only Oracle passes the database text as a schema filter; other types pass "".
-            DtTab = DBExpand.xSQL_GetTables(m_P8Client, IIf(m_P8Client.CurDataBaseType = DBExpand.eDataBaseType.ORACLE, cobDB.Text, ""))
+            DtTab = DBExpand.xSQL_GetTables(m_P8Client, IIf(m_P8Client.CurDataBaseType = DBExpand.eDataBaseType.eDB_Oracle, cobDB.Text, ""))
             '-----------------------------------------------------------
             If IsNothing(DtTab) OrElse DtTab.Rows.Count = 0 Then Exit Sub
             ' The progress window is created only when the form is visible, since OnStart can load
@@ -488,34 +488,34 @@ OOO:
         ' read.
         m_CtrlItemHas.Clear()
 
-        tsItemODBC.Tag = DBExpand.eDataBaseType.ODBC
+        tsItemODBC.Tag = DBExpand.eDataBaseType.eDB_ODBC_Dns
         m_CtrlItemHas.Add(tsItemODBC, tsItemODBC.Text)
-        tsItemSQL.Tag = DBExpand.eDataBaseType.SQLServer
+        tsItemSQL.Tag = DBExpand.eDataBaseType.eDB_SQLServer
         m_CtrlItemHas.Add(tsItemSQL, tsItemSQL.Text)
-        tsItemSybase.Tag = DBExpand.eDataBaseType.SYBASE
+        tsItemSybase.Tag = DBExpand.eDataBaseType.eDB_Sybase
         m_CtrlItemHas.Add(tsItemSybase, tsItemSybase.Text)
-        tsItemOracle.Tag = DBExpand.eDataBaseType.ORACLE
+        tsItemOracle.Tag = DBExpand.eDataBaseType.eDB_Oracle
         m_CtrlItemHas.Add(tsItemOracle, tsItemOracle.Text)
-        tsItemAccess.Tag = DBExpand.eDataBaseType.Access
+        tsItemAccess.Tag = DBExpand.eDataBaseType.eDB_Access
         m_CtrlItemHas.Add(tsItemAccess, tsItemAccess.Text)
         tsItemOther.Tag = -1
         m_CtrlItemHas.Add(tsItemOther, tsItemOther.Text)
 
-        tsItemAnyWhere.Tag = DBExpand.eDataBaseType.AnyWhere
+        tsItemAnyWhere.Tag = DBExpand.eDataBaseType.eDB_AnyWhere
         m_CtrlItemHas.Add(tsItemAnyWhere, tsItemAnyWhere.Text)
-        tsItemDB2.Tag = DBExpand.eDataBaseType.DB2
+        tsItemDB2.Tag = DBExpand.eDataBaseType.eDB_DB2
         m_CtrlItemHas.Add(tsItemDB2, tsItemDB2.Text)
-        tsItemDBaseIII.Tag = DBExpand.eDataBaseType.DBaseIII
+        tsItemDBaseIII.Tag = DBExpand.eDataBaseType.eDB_DBaseIII
         m_CtrlItemHas.Add(tsItemDBaseIII, tsItemDBaseIII.Text)
-        tsItemFoxProv.Tag = DBExpand.eDataBaseType.DBF
+        tsItemFoxProv.Tag = DBExpand.eDataBaseType.eDB_FoxProv
         m_CtrlItemHas.Add(tsItemFoxProv, tsItemFoxProv.Text)
-        tsItemInterBase.Tag = DBExpand.eDataBaseType.InterBase
+        tsItemInterBase.Tag = DBExpand.eDataBaseType.eDB_InterBase
         m_CtrlItemHas.Add(tsItemInterBase, tsItemInterBase.Text)
-        tsItemParadox.Tag = DBExpand.eDataBaseType.Paradox
+        tsItemParadox.Tag = DBExpand.eDataBaseType.eDB_Paradox
         m_CtrlItemHas.Add(tsItemParadox, tsItemParadox.Text)
-        tsItemFireBird.Tag = DBExpand.eDataBaseType.FIREBIRD
+        tsItemFireBird.Tag = DBExpand.eDataBaseType.eDB_FireBird
         m_CtrlItemHas.Add(tsItemFireBird, tsItemFireBird.Text)
-        tsItemDM.Tag = DBExpand.eDataBaseType.DM
+        tsItemDM.Tag = DBExpand.eDataBaseType.eDB_DM
         m_CtrlItemHas.Add(tsItemDM, tsItemDM.Text)
     End Sub
 
@@ -549,7 +549,7 @@ OOO:
                 cobDB.Enabled = True
             End If
         Else
-            m_eDataBaseType = DBExpand.eDataBaseType.ODBC
+            m_eDataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Dns
         End If
         If IsNothing(ConfigData) AndAlso Not IsNothing(_clsMenu) Then ConfigData = _clsMenu.fConfigData
 
@@ -594,13 +594,13 @@ OOO:
     Private Sub cmdServer_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdServer.Click
         Dim sServer As String
         Select Case m_eDataBaseType
-            Case DBExpand.eDataBaseType.ODBC : OnConfigDSN()
-            Case DBExpand.eDataBaseType.Access : sServer = clsComm.xGetOpenFileName("*.mdb", "Access文件(*.mdb)|*.mdb|所有文件(*.*)|*.*||", "Access")
-            Case DBExpand.eDataBaseType.AnyWhere : sServer = clsComm.xGetOpenFileName("*.db", "AnyWhere文件(*.db)|*.db|所有文件(*.*)|*.*||", "AnyWhere")
-            Case DBExpand.eDataBaseType.InterBase : sServer = clsComm.xGetOpenFileName("*.gdb", "InterBase文件(*.gdb)|*.gdb|所有文件(*.*)|*.*||", "InterBase")
-            Case DBExpand.eDataBaseType.FIREBIRD : sServer = clsComm.xGetOpenFileName("*.ib", "FireBird文件(*.ib)|*.ib|所有文件(*.*)|*.*||", "FireBird")
+            Case DBExpand.eDataBaseType.eDB_ODBC_Dns : OnConfigDSN()
+            Case DBExpand.eDataBaseType.eDB_Access : sServer = clsComm.xGetOpenFileName("*.mdb", "Access文件(*.mdb)|*.mdb|所有文件(*.*)|*.*||", "Access")
+            Case DBExpand.eDataBaseType.eDB_AnyWhere : sServer = clsComm.xGetOpenFileName("*.db", "AnyWhere文件(*.db)|*.db|所有文件(*.*)|*.*||", "AnyWhere")
+            Case DBExpand.eDataBaseType.eDB_InterBase : sServer = clsComm.xGetOpenFileName("*.gdb", "InterBase文件(*.gdb)|*.gdb|所有文件(*.*)|*.*||", "InterBase")
+            Case DBExpand.eDataBaseType.eDB_FireBird : sServer = clsComm.xGetOpenFileName("*.ib", "FireBird文件(*.ib)|*.ib|所有文件(*.*)|*.*||", "FireBird")
             ' These types use a folder, not a single file, as their data location.
-            Case DBExpand.eDataBaseType.DBaseIII, DBExpand.eDataBaseType.DBF, DBExpand.eDataBaseType.Paradox
+            Case DBExpand.eDataBaseType.eDB_DBaseIII, DBExpand.eDataBaseType.eDB_FoxProv, DBExpand.eDataBaseType.eDB_Paradox
                 '-----------------------------------------------------------------------------
                 sServer = xGetSearchPath(DBExpand.xGetDatabaseTypeName(m_eDataBaseType))
                 '-----------------------------------------------------------------------------
@@ -626,6 +626,13 @@ OOO:
         Return ""
     End Function
 
+    '打开 ODBC 数据源管理器，关闭后重新加载数据源列表(同 frmP8Form.OnConfigDSN)
+    Private Sub OnConfigDSN()
+        Dim p As Process = Process.Start("odbcad32.exe")
+        If Not IsNothing(p) Then p.WaitForExit()
+        OnLoadDSN(cobServer.Text)
+    End Sub
+
     Private Sub cmdAcct_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdAcct.Click
         If cobServer.Text = "" AndAlso bolConWithServer Then
             MsgBox("请选择" & lblServer.Text & "!", MsgBoxStyle.Information)
@@ -637,7 +644,7 @@ OOO:
     Private Sub cmdAcctMore_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdAcctMore.Click
         Dim sTmp As String
         '----------------------------------------------------------------
-        If m_eDataBaseType = DBExpand.eDataBaseType.Access Then
+        If m_eDataBaseType = DBExpand.eDataBaseType.eDB_Access Then
             sTmp = clsComm.xGetOpenFileName("*.mdb", "Access文件(*.mdb)|*.mdb|所有文件(*.*)|*.*||", "Access")
             If sTmp <> "" Then
                 cobDB.Items.Clear()

@@ -23,8 +23,8 @@ Public Class frmDataView
         ' no focus.
         If IsNothing(tmpdt) OrElse tmpdt.Rows.Count = 0 Then Exit Sub
         For i As Integer = 0 To tmpdt.Rows.Count - 1
-            Dim tmpTable As String = clsComm.xFormat(tmpdt.Rows(i)(2), clsComm.iDataFormat.String, vbNullString, 0)
-            Dim tmpOwner As String = clsComm.xFormat(tmpdt.Rows(i)(1), clsComm.iDataFormat.String, vbNullString, 0)
+            Dim tmpTable As String = clsComm.xFormat(tmpdt.Rows(i)(2), clsComm.iDataFormat.iString, vbNullString, 0)
+            Dim tmpOwner As String = clsComm.xFormat(tmpdt.Rows(i)(1), clsComm.iDataFormat.iString, vbNullString, 0)
 
             Dim tmpItm As TreeNode
 

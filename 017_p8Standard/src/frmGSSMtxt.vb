@@ -30,9 +30,9 @@ Public Class frmGSSMtxt
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = eCollectType.年月
-        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.科目}
-        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.MSTxt}
+        mFormInfo.eCollectType = eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_TextCVS}
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "GSSM.TXT"
         mFormInfo.DataFileCaption = "国家标准GB/T 19581-2004(*.txt)"
@@ -61,7 +61,7 @@ hErr:
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput Then Exit Function
         MyBase.EnableTranStatus(False)
-        TranPgr = New SysProg.AsyncHelper(Me, FormStyle.Progress, AviType.FileCopy)
+        TranPgr = New SysProg.AsyncHelper(Me, FormStyle.iLeft_Right Or FormStyle.iShowTime Or FormStyle.iShowProg Or FormStyle.iShowStop Or FormStyle.iShowStep, AviType.iCopy)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(GetStep(Me), 0)
@@ -286,7 +286,7 @@ err_ctrl:
         iBegPeriod = Me.iBegPeriod
         iEndPeriod = Me.iEndPeriod
         strFolder = sTmpExportPath
-        eType = eDataBaseType.MSAccess
+        eType = eDataBaseType.eDB_Access
         arrPeriod = mArrExportInfo
 
         '将ini内容写入数据库***************************************
@@ -302,9 +302,9 @@ err_ctrl:
             "", "") Then Exit Function
         TranPgr.AddStep()
         '创建表
-        If arrPeriod.Contains(eExportInfo.科目) Then
+        If arrPeriod.Contains(eExportInfo.iExportInfo_Fin) Then
             If Not mExportClass.xExportPeriod(strFolder, _
-                    ePeriodType.会计期间, 12, 0, _
+                    ePeriodType.iPeriodAcct, 12, 0, _
                     iYear, TranPgr, mFormInfo.MyP8Client) Then Exit Function
             If TranPgr.Stoped = True Then Exit Function
             TranPgr.AddStep()
@@ -325,7 +325,7 @@ err_ctrl:
             strSql = strSql & " from kjkm.txt "
             strSql = strSql & " where rtrim(科目编号)<>''"
             If Not mExportClass.xExport_ToFile(strFolder, _
-                                  eExportFileType.科目, mFormInfo.MyP8Client, _
+                                  eExportFileType.iExportAccount, mFormInfo.MyP8Client, _
                                    strSql, TranPgr, False, iTmpPeriod, "") Then Exit Function
             If TranPgr.Stoped = True Then Exit Function
             '余额
@@ -341,7 +341,7 @@ err_ctrl:
             strSql = strSql & " and rtrim(会计月度)='" & Format(iBegPeriod, "00") & "'"
             strSql = strSql & " and (辅助核算组 is null or rtrim(辅助核算组 )='')"
             If Not mExportClass.xExport_ToFile(strFolder, _
-                                   eExportFileType.余额, mFormInfo.MyP8Client, _
+                                   eExportFileType.iExportGLBal, mFormInfo.MyP8Client, _
                                     strSql, TranPgr, False, iTmpPeriod, "") Then Exit Function
             If TranPgr.Stoped = True Then Exit Function
             TranPgr.AddStep()
@@ -369,7 +369,7 @@ err_ctrl:
             strSql = strSql & " where mid(rtrim(凭证日期),5,2) between '" & Format(iBegPeriod, "00") & "' and '" & Format(iEndPeriod, "00") & "'"
             ' Sorting by date, period, type and number keeps the lines of one voucher together.
             strSql = strSql & " order by 2,3,4,5"
-            If Not mExportClass.xExport_ToFile(strFolder, eExportFileType.凭证, mFormInfo.MyP8Client, strSql, TranPgr, False, iTmpPeriod, "") Then Exit Function
+            If Not mExportClass.xExport_ToFile(strFolder, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strSql, TranPgr, False, iTmpPeriod, "") Then Exit Function
             If TranPgr.Stoped = True Then Exit Function
             TranPgr.AddStep()
         End If
@@ -390,7 +390,7 @@ hErr:
         Dim vData
         TO_Date = ""
         If IsDate(vDate) Then
-            TO_Date = CommLib.clsComm.xFormat(vDate, CommLib.clsComm.iDataFormat.CommDate)
+            TO_Date = CommLib.clsComm.xFormat(vDate, CommLib.clsComm.iDataFormat.iDate)
         Else
             vData = CommLib.clsComm.xFormat(vDate, , , 0)
             If Len(vData) = 8 Then
@@ -452,7 +452,7 @@ hErr:
     Private Function OnGetData(ByVal iType As eExportFileType, ByVal vReturn As Object) As Boolean
         OnGetData = False
         Select Case iType
-            Case eExportFileType.期间
+            Case eExportFileType.iExportPeriod
                 vReturn = vPeriod
             Case Else
                 vReturn = OnReadData(iType)
@@ -526,7 +526,7 @@ hErr:
         '初始化
         Dim keyValue As String
         Select Case iType
-            Case eExportFileType.科目 '科目
+            Case eExportFileType.iExportAccount '科目
                 keyValue = "科目"
                 iFieldsCount = 5
                 ReDim vFields(iFieldsCount - 1)
@@ -535,14 +535,14 @@ hErr:
                 vFields(2) = "科目类别"
                 vFields(3) = "借贷方向"
                 vFields(4) = ""
-            Case eExportFileType.余额 '期初余额
+            Case eExportFileType.iExportGLBal '期初余额
                 keyValue = "余额"
                 iFieldsCount = 3
                 ReDim vFields(iFieldsCount - 1)
                 vFields(0) = "科目代码"
                 vFields(1) = ""
                 vFields(2) = ""
-            Case eExportFileType.凭证 '凭证
+            Case eExportFileType.iExportGLVoucher '凭证
                 keyValue = "凭证"
                 iFieldsCount = 13
                 ReDim vFields(iFieldsCount - 1)

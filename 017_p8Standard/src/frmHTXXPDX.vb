@@ -11,9 +11,9 @@ Public Class frmHTXXPDX
 
   Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
     MyBase.OnP8Start(Nothing)
-    mFormInfo.eCollectType = CommLib.clsComm.eCollectType.eTranMDB
-    mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.eExp_Setup}
-    mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDBT_DBF}
+    mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
+    mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Inv}
+    mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Paradox}
     mFormInfo.DataUsePath = False
     mFormInfo.DataFile = "销项发票明细.db"
     mFormInfo.DataFileCaption = "防伪开票数据(*.db)"
@@ -34,7 +34,7 @@ L0:
   Public Overrides Function OnTranProc() As Boolean
     If MyBase.OnCheckInput = False Then Exit Function
     MyBase.EnableTranStatus(False)
-    TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.ShowDetail, SysProg.SysProgress.AviType.CopyFile)
+    TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
     AddHandler TranPgr.DoWork, AddressOf WorkProc
     AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
     Me.TranPgr.SetProgressStep(p8Form.ProgStepManage.GetStep(Me), 0)
@@ -144,7 +144,7 @@ L0:
     Dim iEndPeriod As Integer = Me.iEndPeriod
 
     Dim sPath As String = sTmpExportPath
-    Dim eDataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDBT_PDX
+    Dim eDataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Paradox
     Dim arrExport As ArrayList = mArrExportInfo
 
     Dim vMenu = Nothing
@@ -161,7 +161,7 @@ L0:
       Return vTmp
     End If
     TranPgr.AddStep()
-    If arrExport.Contains(CommLib.clsComm.eExportInfo.eExp_Setup) Then
+    If arrExport.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Inv) Then
       xExportDefineFile()
     End If
     Return True

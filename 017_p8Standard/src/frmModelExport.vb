@@ -16,7 +16,7 @@ Public Class frmModelExport
     Dim mAcctPos As Long
     Dim m_sConn As String = ""
     Dim mDBName As String = ""
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = eDataBaseType.Oracle
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = eDataBaseType.eDB_Oracle
     ''' <summary>
     ''' Taken at construction and refreshed at the start of each OnMyTranProc run.
     ''' </summary>
@@ -51,7 +51,7 @@ Public Class frmModelExport
         MyBase.OnP8Start(Nothing)
         AutoCollectVisible = False
 
-        mFormInfo.eCollectType = eCollectType.hand
+        mFormInfo.eCollectType = eCollectType.DataBase
         ' Placeholder selection; OnLoadTree replaces it from the template's flags.
         mFormInfo.IntArrExportInfo = {1}
 
@@ -133,7 +133,7 @@ error_Renamed:
     Public Overrides Function OnTranProc() As Boolean
         If Not OnCheckInput() Then Exit Function
         '设置进度条
-        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.OnlyProgress, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         Dim pStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(pStep.OnGetSetp, 0)
@@ -210,7 +210,7 @@ ErrorH:
 
         '取值到处理类，以明细账套方式进行
         mAcct = Nothing
-        If mFormInfo.eCollectStyle = eCollectStyle.one Then
+        If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
             mAcct = OnLoadAcct()
         Else
             mAcct = OnLoadAcctMore()
@@ -236,10 +236,10 @@ ErrorH:
         ' Always four entries. Each holds its export type when the template flag is "1", otherwise
         ' 0.
         mFormInfo.IntArrExportInfo = {
-            IIf(xReadProFile(mModelFile, "基础信息", "财务标志") = "1", CommLib.clsComm.eExportInfo.财务, 0),
-            IIf(xReadProFile(mModelFile, "基础信息", "存货标志") = "1", CommLib.clsComm.eExportInfo.存货, 0),
-            IIf(xReadProFile(mModelFile, "基础信息", "工资标志") = "1", CommLib.clsComm.eExportInfo.工资, 0),
-            IIf(xReadProFile(mModelFile, "基础信息", "固资标志") = "1", CommLib.clsComm.eExportInfo.固定资产, 0)
+            IIf(xReadProFile(mModelFile, "基础信息", "财务标志") = "1", CommLib.clsComm.eExportInfo.iExportInfo_Fin, 0),
+            IIf(xReadProFile(mModelFile, "基础信息", "存货标志") = "1", CommLib.clsComm.eExportInfo.iExportInfo_Inv, 0),
+            IIf(xReadProFile(mModelFile, "基础信息", "工资标志") = "1", CommLib.clsComm.eExportInfo.iExportInfo_Wag, 0),
+            IIf(xReadProFile(mModelFile, "基础信息", "固资标志") = "1", CommLib.clsComm.eExportInfo.iExportInfo_FA, 0)
             }
 
         '设置可选托收内容信息
@@ -303,19 +303,19 @@ ErrorH:
             If mVoucSQL = "起至年度" Then
                 mVoucSQL = xReadProFile(mModelFile, "基础信息", "会计年度起")
                 If IsNumeric(mVoucSQL) Then
-                    i = xFormat(mVoucSQL, iDataFormat.longtype)
+                    i = xFormat(mVoucSQL, iDataFormat.iInteger)
                 Else
                     mFormInfo.MyP8Client.CommandText = mVoucSQL
-                    i = xFormat(xSQL_GetValue(mFormInfo.MyP8Client), iDataFormat.longtype)
+                    i = xFormat(xSQL_GetValue(mFormInfo.MyP8Client), iDataFormat.iInteger)
                 End If
 
 
                 mVoucSQL = xReadProFile(mModelFile, "基础信息", "会计年度至")
                 If IsNumeric(mVoucSQL) Then
-                    mTmpYear = xFormat(mVoucSQL, iDataFormat.longtype)
+                    mTmpYear = xFormat(mVoucSQL, iDataFormat.iInteger)
                 Else
                     mFormInfo.MyP8Client.CommandText = mVoucSQL
-                    mTmpYear = xFormat(xSQL_GetValue(mFormInfo.MyP8Client), iDataFormat.longtype)
+                    mTmpYear = xFormat(xSQL_GetValue(mFormInfo.MyP8Client), iDataFormat.iInteger)
                 End If
 
                 MyBase.OnLoadYear(i, mTmpYear)
@@ -331,8 +331,8 @@ ErrorH:
                 ' count.
                 iMax = UBound(mData, 2) + 1
                 If iMax > 0 Then
-                    i = xFormat(mData(0, 0), iDataFormat.longtype)
-                    mTmpYear = xFormat(mData(0, UBound(mData, 2)), iDataFormat.longtype)
+                    i = xFormat(mData(0, 0), iDataFormat.iInteger)
+                    mTmpYear = xFormat(mData(0, UBound(mData, 2)), iDataFormat.iInteger)
                     MyBase.OnLoadYear(i, mTmpYear)
                 End If
             End If
@@ -403,7 +403,7 @@ error_Renamed:
         ' be created, the function returns False without reaching OnExportOK.
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, m_DataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod _
         , xReadProFile(mModelFile, "财务", "科目分割符") _
-        , xFormat(xReadProFile(mModelFile, "财务", "科目代码方式"), iDataFormat.longtype) _
+        , xFormat(xReadProFile(mModelFile, "财务", "科目代码方式"), iDataFormat.iInteger) _
         , 0 _
         , xReadProFile(mModelFile, "存货", "存货分割符") _
         , "") Then
@@ -412,85 +412,85 @@ error_Renamed:
         pAvi.xAddStep()
 
         '开始导入数据
-        If iExportInfo.Contains(eExportInfo.财务) Then
-            If CheckExportFile(clsExportTran.eExportFileType.期间) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 If Not OnTranPeriod() Then GoTo ExportOK
             End If
             ' Project types must be exported before accounts, balances and vouchers.
             ' OnTranProjectType sets iMaxProjectCount, which those three exports receive. If this
             ' type is not selected, the count keeps its previous value, which starts at 0.
-            If CheckExportFile(clsExportTran.eExportFileType.项目类型) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 If Not OnTranProjectType() Then GoTo ExportOK
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.项目) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 If Not OnTranProject() Then GoTo ExportOK
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.科目) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 If Not OnTranAccount() Then GoTo ExportOK
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.科目余额) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 If Not OnTranGLBal() Then GoTo ExportOK
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.科目凭证) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 If Not OnTranGLVoucher() Then GoTo ExportOK
             End If
 
         End If
 
-        If iExportInfo.Contains(eExportInfo.存货) Then
-            If CheckExportFile(clsExportTran.eExportFileType.存货分类) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Inv) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then
                 If Not OnTranICCate() Then GoTo ExportOK
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.存货类别) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) Then
                 If Not OnTranICType() Then GoTo ExportOK
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.存货明细) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) Then
                 If Not OnTranICItem() Then GoTo ExportOK
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.存货明细仓库) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) Then
                 If Not OnTranICStock() Then GoTo ExportOK
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.存货明细业务类型) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) Then
                 If Not OnTranICBussType() Then GoTo ExportOK
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.存货余额) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) Then
                 If Not OnTranICBal() Then GoTo ExportOK
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.存货单据) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) Then
                 If Not OnTranICList() Then GoTo ExportOK
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.采购单据) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) Then
                 If Not OnTranIC_Buy() Then GoTo ExportOK
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.销售单据) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) Then
                 If Not OnTranIC_Sale() Then GoTo ExportOK
             End If
         End If
 
-        If iExportInfo.Contains(eExportInfo.工资) Then
-            If CheckExportFile(clsExportTran.eExportFileType.工资明细) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_Wag) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportWage) Then
                 If Not OnTranWage() Then GoTo ExportOK
             End If
         End If
 
-        If iExportInfo.Contains(eExportInfo.固定资产) Then
+        If iExportInfo.Contains(eExportInfo.iExportInfo_FA) Then
 
-            If CheckExportFile(clsExportTran.eExportFileType.固定资产分类) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then
                 If Not OnTranFA_Cate() Then GoTo ExportOK
             End If
 
 
-            If CheckExportFile(clsExportTran.eExportFileType.固定资产卡片) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then
                 If Not OnTranFA_Card() Then GoTo ExportOK
             End If
 
-            If CheckExportFile(clsExportTran.eExportFileType.固定资产折旧明细) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then
                 If Not OnTranFA_Depreciation() Then GoTo ExportOK
             End If
         End If
@@ -511,10 +511,10 @@ ExportOK:
         ' The period mode is read from 基础信息 and the period query from 财务. In month mode, 12
         ' monthly periods are always written, whatever BegPeriod and EndPeriod are.
         If xReadProFile(mModelFile, "基础信息", "会计期间") = "自然月" Then
-            If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.月, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+            If Not mExportClass.xExportPeriod(sExportPath, ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         Else
             mSQL = OnMakeSQL(xReadProFile(mModelFile, "财务", "会计期间"), CurYear, BegPeriod, EndPeriod)
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.期间, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
         End If
 
 
@@ -539,7 +539,7 @@ ExportOK:
         iMaxProjectCount = Val(xReadProFile(mModelFile, "财务", "可用项目数"))
 
         mSQL = OnMakeSQL(xReadProFile(mModelFile, "财务", "项目类型"), CurYear, BegPeriod, EndPeriod)
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目类型, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -556,7 +556,7 @@ ExportOK:
         Dim bolHaveData As Boolean = False
 
         mSQL = OnMakeSQL(xReadProFile(mModelFile, "财务", "核算项目"), CurYear, BegPeriod, EndPeriod)
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.项目, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -576,7 +576,7 @@ ExportOK:
 
         ' A 科目代码方式 value of "1" selects the alternate account file type. Any other value,
         ' including empty, uses the plain account file.
-        If Not mExportClass.xExport_ToFile(sExportPath, IIf(xReadProFile(mModelFile, "财务", "科目代码方式") = "1", clsExportTran.eExportFileType.科目代码方式1科目, clsExportTran.eExportFileType.科目), mFormInfo.MyP8Client, mSQL, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, IIf(xReadProFile(mModelFile, "财务", "科目代码方式") = "1", clsExportTran.eExportFileType.iExportAccount2, clsExportTran.eExportFileType.iExportAccount), mFormInfo.MyP8Client, mSQL, pAvi, , iMaxProjectCount) Then Exit Function
 
 
         If pAvi.xStoped Then Exit Function
@@ -596,7 +596,7 @@ ExportOK:
         Dim bolHaveData As Boolean = False
         If Not OnIsZZGLBal(mFormInfo) Then
             mSQL = OnMakeSQL(xReadProFile(mModelFile, "财务", "科目余额"), CurYear, BegPeriod, EndPeriod)
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额, mFormInfo.MyP8Client, mSQL, pAvi, , iMaxProjectCount) Then Exit Function
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mSQL, pAvi, , iMaxProjectCount) Then Exit Function
 
             If pAvi.xStoped Then Exit Function
 
@@ -609,7 +609,7 @@ ExportOK:
             ' branch does not advance the progress step.
             For iStep = BegPeriod To EndPeriod
                 mSQL = ""
-                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目余额, mFormInfo.MyP8Client, mSQL, pAvi, iStep > BegPeriod, iMaxProjectCount) Then Exit Function
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mSQL, pAvi, iStep > BegPeriod, iMaxProjectCount) Then Exit Function
 
 
                 If pAvi.xStoped Then Exit Function
@@ -629,7 +629,7 @@ ExportOK:
         '生成SQL语句
         mSQL = OnMakeSQL(xReadProFile(mModelFile, "财务", "会计凭证"), CurYear, BegPeriod, EndPeriod)
 
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.科目凭证, mFormInfo.MyP8Client, mSQL, pAvi, , iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, mSQL, pAvi, , iMaxProjectCount) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -647,7 +647,7 @@ ExportOK:
         Dim bolHaveData As Boolean = False
         '生成SQL语句
         mSQL = OnMakeSQL(xReadProFile(mModelFile, "存货", "存货性质"), CurYear, BegPeriod, EndPeriod)
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.存货分类, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICCate, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
 
 
         If pAvi.xStoped Then Exit Function
@@ -664,7 +664,7 @@ ExportOK:
         Dim bolHaveData As Boolean = False
         '生成SQL语句
         mSQL = OnMakeSQL(xReadProFile(mModelFile, "存货", "存货类别"), CurYear, BegPeriod, EndPeriod)
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.存货类别, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICType, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
 
 
         If pAvi.xStoped Then Exit Function
@@ -682,7 +682,7 @@ ExportOK:
         Dim bolHaveData As Boolean = False
         '生成SQL语句
         mSQL = OnMakeSQL(xReadProFile(mModelFile, "存货", "存货"), CurYear, BegPeriod, EndPeriod)
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.存货明细, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICItem, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -697,7 +697,7 @@ ExportOK:
         Dim bolHaveData As Boolean = False
         '生成SQL语句
         mSQL = OnMakeSQL(xReadProFile(mModelFile, "存货", "仓库"), CurYear, BegPeriod, EndPeriod)
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.存货明细仓库, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICStock, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -712,7 +712,7 @@ ExportOK:
         Dim bolHaveData As Boolean = False
         '生成SQL语句
         mSQL = OnMakeSQL(xReadProFile(mModelFile, "存货", "业务类型"), CurYear, BegPeriod, EndPeriod)
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.存货明细业务类型, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBussType, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -727,7 +727,7 @@ ExportOK:
         Dim bolHaveData As Boolean = False
         '生成SQL语句
         mSQL = OnMakeSQL(xReadProFile(mModelFile, "存货", "存货余额"), CurYear, BegPeriod, EndPeriod)
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.存货余额, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICBal, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -742,7 +742,7 @@ ExportOK:
         Dim bolHaveData As Boolean = False
         '生成SQL语句
         mSQL = OnMakeSQL(xReadProFile(mModelFile, "存货", "存货单据"), CurYear, BegPeriod, EndPeriod)
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.存货单据, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportICList, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -757,7 +757,7 @@ ExportOK:
         Dim bolHaveData As Boolean = False
         '生成SQL语句
         mSQL = OnMakeSQL(xReadProFile(mModelFile, "存货", "采购单据"), CurYear, BegPeriod, EndPeriod)
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.采购单据, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Buy, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -772,7 +772,7 @@ ExportOK:
         Dim bolHaveData As Boolean = False
         '生成SQL语句
         mSQL = OnMakeSQL(xReadProFile(mModelFile, "存货", "销售单据"), CurYear, BegPeriod, EndPeriod)
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.销售单据, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportIC_Sale, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -788,7 +788,7 @@ ExportOK:
         Dim bolHaveData As Boolean = False
         '生成SQL语句
         mSQL = OnMakeSQL(xReadProFile(mModelFile, "工资", "工资明细"), CurYear, BegPeriod, EndPeriod)
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.工资明细, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportWage, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -804,7 +804,7 @@ ExportOK:
         Dim bolHaveData As Boolean = False
         '生成SQL语句
         mSQL = OnMakeSQL(xReadProFile(mModelFile, "固定资产", "固定资产类别"), CurYear, BegPeriod, EndPeriod)
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.固定资产分类, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Cate, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -819,7 +819,7 @@ ExportOK:
         Dim bolHaveData As Boolean = False
         '生成SQL语句
         mSQL = OnMakeSQL(xReadProFile(mModelFile, "固定资产", "固定资产卡片"), CurYear, BegPeriod, EndPeriod)
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.固定资产卡片, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Card, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 
@@ -834,7 +834,7 @@ ExportOK:
         Dim bolHaveData As Boolean = False
         '生成SQL语句
         mSQL = OnMakeSQL(xReadProFile(mModelFile, "固定资产", "固定资产折旧明细"), CurYear, BegPeriod, EndPeriod)
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.固定资产折旧明细, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportFA_Depreciation, mFormInfo.MyP8Client, mSQL, pAvi) Then Exit Function
 
         If pAvi.xStoped Then Exit Function
 

@@ -13,9 +13,9 @@ Public Class frmNational
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = clsComm.eCollectType.eNationalStands
-        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.eKmYe}
-        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.ePRO}
+        mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_TextCVS}
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "FORMAT.INI"
         mFormInfo.DataFileCaption = "中国财务软件数据接口标准数据文件"
@@ -39,7 +39,7 @@ L0:
         If MyBase.OnCheckInput = False Then Exit Function
 
         MyBase.EnableTranStatus(False)
-        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.NoCloseAllBar, SysProg.SysProgress.AviType.FileCopy)
+        TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
 
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
@@ -78,7 +78,7 @@ L0:
         If IsNothing(sFile) = True OrElse sFile = "" Then Exit Sub
         m_sFile = sFile
         ' In other collect styles m_clsdbset is not assigned here and the base receives Nothing.
-        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAutoCollect Then
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
             If System.IO.File.Exists(sFile) = False Then Exit Sub
             Dim vSets As New ArrayList
             m_clsdbset = New CommLib.clsDBset
@@ -99,25 +99,25 @@ L0:
 
         e.Nodes.Clear()
         m_sFile = sFile
-        Me.OnLoadYear(0)
+        Me.OnLoadYear(0, 0)
         Me.OnLoadPeriod(Nothing)
         MyBase.OnLoadTreeItem(Nothing)
     End Sub
 
-    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, Optional ByVal iEndYear As Integer = 0) As Boolean
-        MyBase.OnLoadYear(0)
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
+        MyBase.OnLoadYear(0, 0)
         Dim sCompName As String = m_clsdbset.info1
         If sCompanyName = "" Then sCompanyName = sCompName
         ' Val gives 0 when the fiscal year entry is missing or not numeric.
         Dim iYear As Integer = Val(m_clsdbset.info2)
         iEndYear = iYear
-        MyBase.OnLoadYear(iYear, 0)
+        MyBase.OnLoadYear(iYear, iEndYear)
     End Function
 
     Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
         MyBase.OnLoadPeriod(Nothing)
 
-        Dim iCNT As Integer = clsComm.xFormat(CommLib.DBExpand.xReadProFile(m_sFile, "会计月历", "期间数"), clsComm.iDataFormat.eInteger, Nothing, 0)
+        Dim iCNT As Integer = clsComm.xFormat(CommLib.DBExpand.xReadProFile(m_sFile, "会计月历", "期间数"), clsComm.iDataFormat.iInteger, Nothing, 0)
         ' A zero or unreadable period count leaves vPeriod as it was.
         If iCNT <= 0 Then Exit Function
 
@@ -127,7 +127,7 @@ L0:
         Dim curPeriod As Integer
         Dim arrTimes As New ArrayList
         For curPeriod = 0 To iCNT - 1
-            vTime = clsComm.xFormat(CommLib.DBExpand.xReadProFile(m_sFile, "会计月历", "期间" & curPeriod + 1), clsComm.iDataFormat.eString, Nothing, 0)
+            vTime = clsComm.xFormat(CommLib.DBExpand.xReadProFile(m_sFile, "会计月历", "期间" & curPeriod + 1), clsComm.iDataFormat.iString, Nothing, 0)
             vPeriods = Split(vTime, ",", -1, CompareMethod.Binary)
             ' Needs at least four comma fields, or indexing raises an error. A period is kept only
             ' when its fourth field is "1" and its start is not before the start period. This is a
@@ -158,7 +158,7 @@ L0:
         Dim iEndPeriod As Integer = Me.iEndPeriod
         Dim sExportPath As String = Me.sTmpExportPath
         ' Export files are always written as Access, whatever database type OnP8Start declares.
-        Dim eDBType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eAccess
+        Dim eDBType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access
         Dim vExportInfo As ArrayList = Me.mArrExportInfo
 
         Dim vData = Nothing, vXMLFile As String
@@ -170,10 +170,10 @@ L0:
             iEndPeriod, "", 0, 0, "", "") = False Then Exit Function
 
         TranPgr.AddStep()
-        If vExportInfo.Contains(clsComm.eExportInfo.eKmYe) = True Then
-            If OnGetData(clsExportTran.eExportFileType.ePeriod, vData) = False Then Exit Function
+        If vExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
+            If OnGetData(clsExportTran.eExportFileType.iExportPeriod, vData) = False Then Exit Function
             vXMLFile = OnCreateXML(vData)
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ePeriod, Me.mFormInfo.MyP8Client, vXMLFile, TranPgr, False, 1, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, Me.mFormInfo.MyP8Client, vXMLFile, TranPgr, False, 1, "") = False Then Exit Function
             Kill(vXMLFile)
             ' Cancellation is checked only between files, so a file already started is finished
             ' first.
@@ -181,28 +181,28 @@ L0:
             TranPgr.AddStep()
             i = 0
             ' These two files are written without data from the source.
-            If mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.eYed, TranPgr) = False Then Exit Function
+            If mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, TranPgr) = False Then Exit Function
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
-            If mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.eKmChk, TranPgr) = False Then Exit Function
+            If mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProject, TranPgr) = False Then Exit Function
 
-            If OnGetData(clsExportTran.eExportFileType.eKmk, vData) = False Then Exit Function
+            If OnGetData(clsExportTran.eExportFileType.iExportAccount, vData) = False Then Exit Function
             vXMLFile = OnCreateXML(vData)
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eKmk, Me.mFormInfo.MyP8Client, vXMLFile, TranPgr, False, i, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, Me.mFormInfo.MyP8Client, vXMLFile, TranPgr, False, i, "") = False Then Exit Function
             Kill(vXMLFile)
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
 
-            If OnGetData(clsExportTran.eExportFileType.eKmye, vData) = False Then Exit Function
+            If OnGetData(clsExportTran.eExportFileType.iExportGLBal, vData) = False Then Exit Function
             vXMLFile = OnCreateXML(vData)
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.eKmye, Me.mFormInfo.MyP8Client, vXMLFile, TranPgr, False, i, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, vXMLFile, TranPgr, False, i, "") = False Then Exit Function
             Kill(vXMLFile)
             If TranPgr.Stoped Then Exit Function
             TranPgr.AddStep()
 
-            If OnGetData(clsExportTran.eExportFileType.ePzEntry, vData) = False Then Exit Function
+            If OnGetData(clsExportTran.eExportFileType.iExportGLVoucher, vData) = False Then Exit Function
             vXMLFile = OnCreateXML(vData)
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.ePzEntry, Me.mFormInfo.MyP8Client, vXMLFile, TranPgr, False, i, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, vXMLFile, TranPgr, False, i, "") = False Then Exit Function
             Kill(vXMLFile)
             If TranPgr.Stoped Then Exit Function
 
@@ -217,9 +217,9 @@ L0:
     Private Function TO_Date(ByVal vDate) As String
         Dim vTime As Object, sDateTime As String = ""
         If IsDate(vDate) = True Then
-            sDateTime = clsComm.xFormat(vDate, clsComm.iDataFormat.eYYYY_MM_DD, Nothing, 0)
+            sDateTime = clsComm.xFormat(vDate, clsComm.iDataFormat.iDate, Nothing, 0)
         Else
-            vTime = clsComm.xFormat(vDate, clsComm.iDataFormat.eString, Nothing, 0)
+            vTime = clsComm.xFormat(vDate, clsComm.iDataFormat.iString, Nothing, 0)
             ' An eight-character value such as 20240131 becomes 2024-01-31; any other non-date
             ' gives "".
             If Len(vTime) = 8 Then sDateTime = Strings.Left(vTime, 4) & "-" & Mid(vTime, 5, 2) & "-" & Strings.Right(vTime, 2)
@@ -250,7 +250,7 @@ L0:
                 If IsNothing(vData(i, iR)) = True Then
                     vDataRow(i) = Nothing
                 Else
-                    vDataRow(i) = clsComm.xFormat(vData(i, iR), clsComm.iDataFormat.eString, Nothing, 0)
+                    vDataRow(i) = clsComm.xFormat(vData(i, iR), clsComm.iDataFormat.iString, Nothing, 0)
                 End If
             Next
             vDataTable.Rows.Add(vDataRow)
@@ -271,7 +271,7 @@ L0:
     Private Function OnGetData(ByVal iType As clsExportTran.eExportFileType, ByRef vReturn As Object) As Boolean
         OnGetData = False
         Select Case iType
-            Case clsExportTran.eExportFileType.ePeriod : vReturn = vPeriod
+            Case clsExportTran.eExportFileType.iExportPeriod : vReturn = vPeriod
             Case Else : vReturn = OnReadData(iType)
         End Select
         ' Success means an array came back; OnReadData returns Nothing for an unknown type, a
@@ -325,7 +325,7 @@ L0:
         Dim sIniFile As String, vSect As String, vFileds As Object = Nothing, vMap, vField
         Dim iSectCnt As Long = 0
         Select Case iType
-            Case clsExportTran.eExportFileType.eKmk
+            Case clsExportTran.eExportFileType.iExportAccount
 
                 vSect = "科目"
                 ' The order of vMap fixes the output column order; blank entries are columns with
@@ -338,7 +338,7 @@ L0:
                 vMap(3) = "借贷方向"
                 vMap(4) = ""
 
-            Case clsExportTran.eExportFileType.eKmye
+            Case clsExportTran.eExportFileType.iExportGLBal
 
                 vSect = "余额"
                 iMaxCol = 3
@@ -348,7 +348,7 @@ L0:
                 vMap(2) = ""
 
 
-            Case clsExportTran.eExportFileType.ePzEntry
+            Case clsExportTran.eExportFileType.iExportGLVoucher
 
                 vSect = "凭证"
                 iMaxCol = 13
@@ -391,7 +391,7 @@ L0:
             vField = Split(Strings.Right(vFileds(i), Len(vFileds(i)) - 3), ",")
             For j = 0 To iMaxCol - 1
                 If vField(0) = vMap(j) Then
-                    vCols(j) = clsComm.xFormat(vField(1), clsComm.iDataFormat.eInteger, Nothing, 0)
+                    vCols(j) = clsComm.xFormat(vField(1), clsComm.iDataFormat.iInteger, Nothing, 0)
                     ' The first matching map position wins.
                     Exit For
                 End If

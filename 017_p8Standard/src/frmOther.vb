@@ -152,38 +152,38 @@ Public Class frmOther
 
     Private Sub refreshControl()
         Select Case m_eDataBaseType
-            Case DBExpand.eDataBaseType.ODBC
+            Case DBExpand.eDataBaseType.eDB_ODBC_Dns
                 lblServer.Text = "数据源名:"
                 txtUID.Text = ""
                 txtPWD.Text = ""
                 cobDB.Enabled = True
-            Case DBExpand.eDataBaseType.SQLServer
+            Case DBExpand.eDataBaseType.eDB_SQLServer
                 lblServer.Text = "服务器名:"
                 ' A local server gets an empty user name, any other server gets "sa".
                 txtUID.Text = IIf(clsComm.xCheckIsLocal(cobServer.Text), "", "sa")
                 txtPWD.Text = ""
                 cobDB.Enabled = True
-            Case DBExpand.eDataBaseType.Oracle
+            Case DBExpand.eDataBaseType.eDB_Oracle
                 lblServer.Text = "服 务 名:"
                 txtUID.Text = "system"
                 txtPWD.Text = "manager"
                 cobDB.Enabled = True
-            Case DBExpand.eDataBaseType.Sybase
+            Case DBExpand.eDataBaseType.eDB_Sybase
                 lblServer.Text = "服务器名:"
                 txtUID.Text = IIf(clsComm.xCheckIsLocal(cobServer.Text), "", "sa")
                 txtPWD.Text = ""
                 cobDB.Enabled = True
-            Case DBExpand.eDataBaseType.Access
+            Case DBExpand.eDataBaseType.eDB_Access
                 lblServer.Text = "工作组库:"
                 txtUID.Text = ""
                 txtPWD.Text = ""
                 cobDB.Enabled = True
-            Case DBExpand.eDataBaseType.AnyWhere, DBExpand.eDataBaseType.InterBase
+            Case DBExpand.eDataBaseType.eDB_AnyWhere, DBExpand.eDataBaseType.eDB_InterBase
                 lblServer.Text = "数据库名:"
                 txtUID.Text = ""
                 txtPWD.Text = ""
                 cobDB.Enabled = False
-            Case DBExpand.eDataBaseType.DB2
+            Case DBExpand.eDataBaseType.eDB_DB2
                 lblServer.Text = "数据库名:"
                 txtUID.Text = ""
                 txtPWD.Text = ""
@@ -197,7 +197,7 @@ Public Class frmOther
         End Select
         OnLoadServer()
         ' The extra file picker applies only to Access.
-        cmdAcctMore.Enabled = m_eDataBaseType = DBExpand.eDataBaseType.Access
+        cmdAcctMore.Enabled = m_eDataBaseType = DBExpand.eDataBaseType.eDB_Access
 
 
     End Sub
@@ -214,12 +214,12 @@ Public Class frmOther
             Select Case m_eDataBaseType
                 ' File-based types have no servers to list. The empty aryItem makes LoadServer
                 ' just clear the combo.
-                Case DBExpand.eDataBaseType.Access, DBExpand.eDataBaseType.AnyWhere, DBExpand.eDataBaseType.DBaseIII, DBExpand.eDataBaseType.FoxProv, DBExpand.eDataBaseType.InterBase, DBExpand.eDataBaseType.Paradox
-                Case DBExpand.eDataBaseType.ODBC
+                Case DBExpand.eDataBaseType.eDB_Access, DBExpand.eDataBaseType.eDB_AnyWhere, DBExpand.eDataBaseType.eDB_DBaseIII, DBExpand.eDataBaseType.eDB_FoxProv, DBExpand.eDataBaseType.eDB_InterBase, DBExpand.eDataBaseType.eDB_Paradox
+                Case DBExpand.eDataBaseType.eDB_ODBC_Dns
                     ' For ODBC, LoadServer is skipped because OnLoadDSN fills the combo itself.
                     aryItem = Nothing
                     OnLoadDSN()
-                Case DBExpand.eDataBaseType.Oracle
+                Case DBExpand.eDataBaseType.eDB_Oracle
                     aryInstance = DBExpand.xGetOracleServer
                     For i As Integer = 0 To aryInstance.Count - 1
                         SD = New ClsServerData
@@ -231,7 +231,7 @@ Public Class frmOther
                         SD.sPwd = "manage"
                         aryItem.Add(SD)
                     Next
-                Case DBExpand.eDataBaseType.Sybase
+                Case DBExpand.eDataBaseType.eDB_Sybase
                     aryInstance = DBExpand.xGetSybaseServer
                     For i As Integer = 0 To aryInstance.Count - 1
                         SD = New ClsServerData
@@ -243,7 +243,7 @@ Public Class frmOther
                         SD.sPwd = ""
                         aryItem.Add(SD)
                     Next
-                Case DBExpand.eDataBaseType.SQLServer
+                Case DBExpand.eDataBaseType.eDB_SQLServer
                     dt = DBExpand.xGetSQLInstance
                     For i As Integer = 0 To dt.Rows.Count - 1
                         SD = New ClsServerData
@@ -333,7 +333,7 @@ Public Class frmOther
         Select Case CType(m_eDataBaseType, DBExpand.eDataBaseType)
             ' Only server-based types get the toggle between server list and manual IP entry. All
             ' others are forced to server-list mode with the combo shown.
-            Case DBExpand.eDataBaseType.SQLServer, DBExpand.eDataBaseType.Sybase, DBExpand.eDataBaseType.Oracle, DBExpand.eDataBaseType.DB2
+            Case DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_Sybase, DBExpand.eDataBaseType.eDB_Oracle, DBExpand.eDataBaseType.eDB_DB2
                 Me.cmbDisplayCheck.Visible = True
             Case Else
                 Me.cmbDisplayCheck.Visible = False
@@ -349,18 +349,18 @@ Public Class frmOther
         Try
             Select Case m_eDataBaseType
 
-                Case DBExpand.eDataBaseType.ODBC
+                Case DBExpand.eDataBaseType.eDB_ODBC_Dns
                     ' Exiting here skips the end of the method, so cobDB stays empty and disabled.
                     If Me.cobServer.Text = "" Then Exit Sub
                     cobDB.Items.Add(Me.cobServer.Text)
-                Case DBExpand.eDataBaseType.Access, DBExpand.eDataBaseType.AnyWhere, DBExpand.eDataBaseType.DBaseIII, DBExpand.eDataBaseType.FoxProv, DBExpand.eDataBaseType.InterBase, DBExpand.eDataBaseType.Paradox
+                Case DBExpand.eDataBaseType.eDB_Access, DBExpand.eDataBaseType.eDB_AnyWhere, DBExpand.eDataBaseType.eDB_DBaseIII, DBExpand.eDataBaseType.eDB_FoxProv, DBExpand.eDataBaseType.eDB_InterBase, DBExpand.eDataBaseType.eDB_Paradox
                     If Me.cobServer.Text = "" Then Exit Sub
                     cobDB.Items.Add(Me.cobServer.Text)
                 Case Else
                     m_P8Client = New CommLib.P8Client(m_eDataBaseType)
                     ' SQL Server and Sybase connect to "master" to list databases. Other types use
                     ' the server text as the database.
-                    If m_eDataBaseType = CommLib.DBExpand.eDataBaseType.SQLServer OrElse m_eDataBaseType = CommLib.DBExpand.eDataBaseType.Sybase Then
+                    If m_eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer OrElse m_eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Sybase Then
                         sDBCode = "master"
                     Else
                         sDBCode = cobServer.Text
@@ -398,7 +398,7 @@ Public Class frmOther
         Try
             ' True only for Oracle in server-list mode when the combo text equals the display name
             ' of a loaded entry. The loop stops at the first item that is not a ClsServerData.
-            If m_eDataBaseType <> CommLib.DBExpand.eDataBaseType.Oracle OrElse Not bolConWithServer OrElse cobServer.Items.Count = 0 OrElse cobServer.Text = "" Then Exit Function
+            If m_eDataBaseType <> CommLib.DBExpand.eDataBaseType.eDB_Oracle OrElse Not bolConWithServer OrElse cobServer.Items.Count = 0 OrElse cobServer.Text = "" Then Exit Function
             For i As Integer = 0 To cobServer.Items.Count - 1
                 If Not cobServer.Items(i).GetType Is GetType(ClsServerData) Then Exit Function
                 If CType(cobServer.Items(i), ClsServerData).sDisplay = cobServer.Text Then
@@ -430,7 +430,7 @@ Public Class frmOther
             End If
 
             ' Oracle passes the selected database name; every other type passes an empty string.
-            dt = CommLib.DBExpand.xSQL_GetTables(m_P8Client, IIf(m_P8Client.CurDataBaseType = CommLib.DBExpand.eDataBaseType.Oracle, cobDB.Text, ""))
+            dt = CommLib.DBExpand.xSQL_GetTables(m_P8Client, IIf(m_P8Client.CurDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle, cobDB.Text, ""))
 
             If IsNothing(dt) OrElse dt.Rows.Count = 0 Then
                 Exit Sub
@@ -453,32 +453,32 @@ Public Class frmOther
 
     Private Sub loadCtrlDict()
         m_CtrlItemHas.Clear()
-        tsItemODBC.Tag = CommLib.DBExpand.eDataBaseType.ODBC
+        tsItemODBC.Tag = CommLib.DBExpand.eDataBaseType.eDB_ODBC_Dns
         m_CtrlItemHas.Add(tsItemODBC, tsItemODBC.Text)
-        tsItemSQL.Tag = CommLib.DBExpand.eDataBaseType.SQLServer
+        tsItemSQL.Tag = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         m_CtrlItemHas.Add(tsItemSQL, tsItemSQL.Text)
-        tsItemSybase.Tag = CommLib.DBExpand.eDataBaseType.Sybase
+        tsItemSybase.Tag = CommLib.DBExpand.eDataBaseType.eDB_Sybase
         m_CtrlItemHas.Add(tsItemSybase, tsItemSybase.Text)
-        tsItemOracle.Tag = CommLib.DBExpand.eDataBaseType.Oracle
+        tsItemOracle.Tag = CommLib.DBExpand.eDataBaseType.eDB_Oracle
         m_CtrlItemHas.Add(tsItemOracle, tsItemOracle.Text)
-        tsItemAccess.Tag = CommLib.DBExpand.eDataBaseType.Access
+        tsItemAccess.Tag = CommLib.DBExpand.eDataBaseType.eDB_Access
         m_CtrlItemHas.Add(tsItemAccess, tsItemAccess.Text)
         ' The "Other" drop-down is tagged -1. Clicking it on the strip sets the type to -1, which
         ' refreshControl leaves as is and AdvSet_EventClick refuses.
         tsItemOther.Tag = -1
         m_CtrlItemHas.Add(tsItemOther, tsItemOther.Text)
 
-        tsItemAnyWhere.Tag = CommLib.DBExpand.eDataBaseType.AnyWhere
+        tsItemAnyWhere.Tag = CommLib.DBExpand.eDataBaseType.eDB_AnyWhere
         m_CtrlItemHas.Add(tsItemAnyWhere, tsItemAnyWhere.Text)
-        tsItemDB2.Tag = CommLib.DBExpand.eDataBaseType.DB2
+        tsItemDB2.Tag = CommLib.DBExpand.eDataBaseType.eDB_DB2
         m_CtrlItemHas.Add(tsItemDB2, tsItemDB2.Text)
-        tsItemDBaseIII.Tag = CommLib.DBExpand.eDataBaseType.DBaseIII
+        tsItemDBaseIII.Tag = CommLib.DBExpand.eDataBaseType.eDB_DBaseIII
         m_CtrlItemHas.Add(tsItemDBaseIII, tsItemDBaseIII.Text)
-        tsItemFoxProv.Tag = CommLib.DBExpand.eDataBaseType.FoxProv
+        tsItemFoxProv.Tag = CommLib.DBExpand.eDataBaseType.eDB_FoxProv
         m_CtrlItemHas.Add(tsItemFoxProv, tsItemFoxProv.Text)
-        tsItemInterBase.Tag = CommLib.DBExpand.eDataBaseType.InterBase
+        tsItemInterBase.Tag = CommLib.DBExpand.eDataBaseType.eDB_InterBase
         m_CtrlItemHas.Add(tsItemInterBase, tsItemInterBase.Text)
-        tsItemParadox.Tag = CommLib.DBExpand.eDataBaseType.Paradox
+        tsItemParadox.Tag = CommLib.DBExpand.eDataBaseType.eDB_Paradox
         m_CtrlItemHas.Add(tsItemParadox, tsItemParadox.Text)
 
     End Sub
@@ -506,7 +506,7 @@ Public Class frmOther
             m_eDataBaseType = CInt(b(0))
             mCode = b(1)
         Else
-            m_eDataBaseType = CommLib.DBExpand.eDataBaseType.ODBC
+            m_eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_ODBC_Dns
         End If
         ' An existing ConfigData is kept. The menu's ConfigData is used only when none is set yet
         ' and a menu is passed.
@@ -554,17 +554,17 @@ Public Class frmOther
     Private Sub cmdServer_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdServer.Click
         Dim str As String = ""
         Select Case m_eDataBaseType
-            Case DBExpand.eDataBaseType.ODBC
+            Case DBExpand.eDataBaseType.eDB_ODBC_Dns
                 OnConfigDSN()
 
-            Case DBExpand.eDataBaseType.Access
+            Case DBExpand.eDataBaseType.eDB_Access
                 str = clsComm.xGetOpenFileName("*.mdb", "Access文件(*.mdb)|*.mdb|所有文件(*.*)|*.*||", "Access")
-            Case DBExpand.eDataBaseType.AnyWhere
+            Case DBExpand.eDataBaseType.eDB_AnyWhere
                 str = clsComm.xGetOpenFileName("*.db", "AnyWhere文件(*.db)|*.db|所有文件(*.*)|*.*||", "AnyWhere")
-            Case DBExpand.eDataBaseType.InterBase
+            Case DBExpand.eDataBaseType.eDB_InterBase
                 str = clsComm.xGetOpenFileName("*.gdb", "InterBase文件(*.gdb)|*.gdb|所有文件(*.*)|*.*||", "InterBase")
 
-            Case DBExpand.eDataBaseType.DBaseIII, DBExpand.eDataBaseType.FoxProv, DBExpand.eDataBaseType.Paradox
+            Case DBExpand.eDataBaseType.eDB_DBaseIII, DBExpand.eDataBaseType.eDB_FoxProv, DBExpand.eDataBaseType.eDB_Paradox
                 str = xGetSearchPath(DBExpand.xGetDatabaseTypeName(m_eDataBaseType))
             Case Else
                 m_ComputersDialog = New ComputersDialog
@@ -590,6 +590,13 @@ Public Class frmOther
         End If
     End Function
 
+    '打开 ODBC 数据源管理器，关闭后重新加载数据源列表(同 frmP8Form.OnConfigDSN)
+    Private Sub OnConfigDSN()
+        Dim p As Process = Process.Start("odbcad32.exe")
+        If Not IsNothing(p) Then p.WaitForExit()
+        OnLoadDSN(cobServer.Text)
+    End Sub
+
     Private Sub cmdAcct_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdAcct.Click
         ' In manual mode the server combo may stay empty, because the IP fields are used instead.
         If cobServer.Text = "" AndAlso bolConWithServer Then
@@ -604,7 +611,7 @@ Public Class frmOther
     Private Sub cmdAcctMore_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdAcctMore.Click
         Dim str As String
 
-        If m_eDataBaseType = CommLib.DBExpand.eDataBaseType.Access Then
+        If m_eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             str = clsComm.xGetOpenFileName("*.mdb", "Access文件(*.mdb)|*.mdb|所有文件(*.*)|*.*||", "Access")
             If str <> "" Then
                 cobDB.Items.Clear()
@@ -646,7 +653,7 @@ Public Class frmOther
         ' The panels stay disabled until CompleteProc re-enables them, so settings cannot change
         ' mid-export.
         EnableTranStatus(False)
-        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.ProgressBar, SysProgress.AviType.AviFile)
+        TranPgr = New AsyncHelper(Me, SysProgress.FormStyle.iShowProg, SysProgress.AviType.iFind)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressValue(iTranCount, 0)

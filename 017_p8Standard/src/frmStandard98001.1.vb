@@ -33,11 +33,11 @@ Partial Public Class frmStandard98001
         MyBase.OnP8Start(Nothing)
 
         '导入一种数据库类型
-        mFormInfo.eCollectType = eCollectType.File
+        mFormInfo.eCollectType = eCollectType.LocalFile
         '导出一种数据库类型
-        mFormInfo.IntArrExportInfo = {eExportType.normal_标准}
+        mFormInfo.IntArrExportInfo = {eExportInfo.iExportInfo_Fin}
         '设置迁移目标数据库类型
-        mFormInfo.IntArrDataBaseType = {eDataBaseType.STD_98001}
+        mFormInfo.IntArrDataBaseType = {eDataBaseType.eDB_TextCVS}
         '采用文件路径
         mFormInfo.DataUsePath = False
         '文件类型
@@ -75,8 +75,8 @@ L0:
             ' The work runs on the helper's background worker; CompleteProc re-enables the
             ' controls when it ends.
             TranPgr = New SysProg.AsyncHelper(Me, _
-                 SysProg.SysProgress.FormStyle.MainLoopWork, _
-                 SysProg.SysProgress.AviType.CopyFiles)
+                 SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, _
+                 SysProg.SysProgress.AviType.iCopy)
             AddHandler TranPgr.DoWork, AddressOf WorkProc
             AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
 
@@ -215,14 +215,14 @@ L0:
         End If
 
         '加载帐套的数据
-        OnLoadYear()
+        OnLoadYear(0, 0)
         OnLoadPeriod(Nothing)
 
     End Sub
 
 
-    Public Overrides Function OnLoadYear(Optional ByVal iStartYear As Integer = 0, Optional ByVal iEndYear As Integer = 0) As Boolean
-        MyBase.OnLoadYear()
+    Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
+        MyBase.OnLoadYear(0, 0)
         Dim iYear As Integer
 
         Dim s As String
@@ -252,7 +252,7 @@ L0:
 
         Dim strDB As String = vAcct(3).ToString
 
-        iSheetCount = CLng(xFormat(ReadINI(dictINI, "会计月历", "期间数"), iDataFormat.integer, Nothing, 0))
+        iSheetCount = CLng(xFormat(ReadINI(dictINI, "会计月历", "期间数"), iDataFormat.iInteger, Nothing, 0))
         ' Without a positive 期间数 no periods are loaded.
         If iSheetCount <= 0 Then
             Exit Function
@@ -267,7 +267,7 @@ L0:
         iCol = 0
         Dim s
         For iRow = 0 To iSheetCount - 1
-            qj = xFormat(ReadINI(dictINI, "会计月历", "期间" & iRow + 1), iDataFormat.Text, Nothing, 0)
+            qj = xFormat(ReadINI(dictINI, "会计月历", "期间" & iRow + 1), iDataFormat.iString, Nothing, 0)
 
             s = Split(qj, ",")
             ' Each period entry is split on commas as number, start, end, flag. It is kept only
@@ -332,7 +332,7 @@ L0:
         Dim ieType As CommLib.DBExpand.eDataBaseType
         Dim arr As ArrayList
         iYear = iCurYear : iBegP = iBegPeriod : iEndP = iEndPeriod
-        sDBPath = sTmpExportPath : ieType = eDataBaseType.Access : arr = mArrExportInfo
+        sDBPath = sTmpExportPath : ieType = eDataBaseType.eDB_Access : arr = mArrExportInfo
 
         Dim sSQL As String = Nothing
 
@@ -361,9 +361,9 @@ L0:
         TranPgr.AddStep()
 
         '导出基础数据
-        If arr.Contains(eExportInfo.basic_基础信息) Then
+        If arr.Contains(eExportInfo.iExportInfo_Fin) Then
             '导出期间
-            If mExportClass.xExportPeriod(sDBPath, ePeriodType.eP_FiscalMonth, 12, 0, iYear, TranPgr, mFormInfo.MyP8Client) = False Then Return bFlag
+            If mExportClass.xExportPeriod(sDBPath, ePeriodType.iPeriodMonth, 12, 0, iYear, TranPgr, mFormInfo.MyP8Client) = False Then Return bFlag
             If TranPgr.Stoped() = True Then Return bFlag
             TranPgr.AddStep()
 
@@ -384,7 +384,7 @@ L0:
             sSQL = sSQL & ",iif(借贷方向='D',1,-1)"
             sSQL = sSQL & ",0"
             sSQL = sSQL & " from account.txt "
-            If mExportClass.xExport_ToFile(sDBPath, CommLib.clsExportTran.eExportFileType.e_科目, mFormInfo.MyP8Client, sSQL, TranPgr, False, lTotalRows, "") = False Then Return bFlag
+            If mExportClass.xExport_ToFile(sDBPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, TranPgr, False, lTotalRows, "") = False Then Return bFlag
             If TranPgr.Stoped() = True Then Return bFlag
             TranPgr.AddStep()
 
@@ -401,7 +401,7 @@ L0:
             ' values are compared as text, so trailing blanks are trimmed first.
             sSQL = sSQL & " where rtrim(会计期间)='" & iBegP & "'"
             sSQL = sSQL & " and rtrim(货币代码)='*'"
-            If mExportClass.xExport_ToFile(sDBPath, CommLib.clsExportTran.eExportFileType.e_余额, mFormInfo.MyP8Client, sSQL, TranPgr, False, lTotalRows, "") = False Then Return bFlag
+            If mExportClass.xExport_ToFile(sDBPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, TranPgr, False, lTotalRows, "") = False Then Return bFlag
             If TranPgr.Stoped() = True Then Return bFlag
             TranPgr.AddStep()
 
@@ -426,7 +426,7 @@ L0:
             ' Ordered by date, period, voucher word and voucher number, so the lines of one
             ' voucher come out together.
             sSQL = sSQL & " order by 2,3,4,5"
-            If mExportClass.xExport_ToFile(sDBPath, CommLib.clsExportTran.eExportFileType.e_凭证, mFormInfo.MyP8Client, sSQL, TranPgr, False, lTotalRows, "") = False Then Return bFlag
+            If mExportClass.xExport_ToFile(sDBPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, TranPgr, False, lTotalRows, "") = False Then Return bFlag
             If TranPgr.Stoped() = True Then Return bFlag
             TranPgr.AddStep()
 
@@ -448,9 +448,9 @@ L0:
         TO_Date = ""
         Dim s
         If IsDate(vDate) = True Then
-            TO_Date = xFormat(vDate, iDataFormat.AllDate, Nothing, 0)
+            TO_Date = xFormat(vDate, iDataFormat.iDate, Nothing, 0)
         Else
-            s = xFormat(vDate, iDataFormat.Text, Nothing, 0)
+            s = xFormat(vDate, iDataFormat.iString, Nothing, 0)
             If Len(s) = 8 Then
                 TO_Date = Strings.Left(s, 4) & "-" & Mid(s, 5, 2) & "-" & Strings.Right(s, 2)
             End If
@@ -485,7 +485,7 @@ L0:
                 If IsNothing(vData(iCol, iRow)) Then
                     dr(iCol) = Nothing
                 Else
-                    dr(iCol) = xFormat(vData(iCol, iRow), iDataFormat.Text, Nothing, 0)
+                    dr(iCol) = xFormat(vData(iCol, iRow), iDataFormat.iString, Nothing, 0)
                 End If
             Next
             dt.Rows.Add(dr)
@@ -504,7 +504,7 @@ L0:
         Dim bFlag As Boolean = False
 
         Select Case iType
-            Case CommLib.clsExportTran.eExportFileType.i_null_期间
+            Case CommLib.clsExportTran.eExportFileType.iExportPeriod
                 vReturn = vPeriod
             Case Else
                 vReturn = OnReadData(iType)
@@ -636,7 +636,7 @@ L0:
         OnInitData = 0
         '创建目标表格
         Select Case iType
-            Case CommLib.clsExportTran.eExportFileType.e_科目
+            Case CommLib.clsExportTran.eExportFileType.iExportAccount
                 sTableCaption = "科目"
                 iCols = 5
                 vFieldList = New Object(iCols - 1) {}
@@ -646,7 +646,7 @@ L0:
                 vFieldList(3) = "借贷方向"
                 vFieldList(4) = ""
 
-            Case CommLib.clsExportTran.eExportFileType.e_余额
+            Case CommLib.clsExportTran.eExportFileType.iExportGLBal
                 sTableCaption = "余额"
                 iCols = 3
                 vFieldList = New Object(iCols - 1) {}
@@ -654,7 +654,7 @@ L0:
                 vFieldList(1) = ""
                 vFieldList(2) = ""
 
-            Case CommLib.clsExportTran.eExportFileType.e_凭证
+            Case CommLib.clsExportTran.eExportFileType.iExportGLVoucher
                 sTableCaption = "凭证"
                 iCols = 13
                 vFieldList = New Object(iCols - 1) {}
@@ -710,7 +710,7 @@ L0:
                 ' The first target column with the same name takes the index; unmatched target
                 ' columns keep -1 and are read as Nothing.
                 If v(0) = vFieldList(j) Then
-                    vCols(j) = xFormat(v(1), iDataFormat.integer, Nothing, 0)
+                    vCols(j) = xFormat(v(1), iDataFormat.iInteger, Nothing, 0)
                     Exit For
                 End If
             Next

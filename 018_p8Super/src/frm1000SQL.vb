@@ -178,10 +178,10 @@ L0:
                     m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
                 End If
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
-                TmpDt = CommLib.DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "AA_Credence", 0)
+                TmpDt = CommLib.DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "AA_Credence", 0)(0)
             End If
         Else
-            TmpDt = CommLib.DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "AA_Credence", 0)
+            TmpDt = CommLib.DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "AA_Credence", 0)(0)
         End If
 
         If mFormInfo.eCollectStyle <> clsComm.eCollectStyle.eAcct Then

@@ -131,6 +131,15 @@ Public Class StandInConnection
         Return mSqlite.BeginTransaction()
     End Function
 
+    ' 元数据 (表、视图、列 ...; DBExpand.xSQL_GetTables 与 ADO OpenSchema 所用) 由 SQLite 给出
+    Public Overrides Function GetSchema(ByVal collectionName As String) As DataTable
+        Return mSqlite.GetSchema(collectionName)
+    End Function
+
+    Public Overrides Function GetSchema(ByVal collectionName As String, ByVal restrictionValues() As String) As DataTable
+        Return mSqlite.GetSchema(collectionName, restrictionValues)
+    End Function
+
     Protected Overrides Function CreateDbCommand() As DbCommand
         Return New StandInCommand(Me)
     End Function
