@@ -19,12 +19,16 @@ Public Class AccountExportTests
         Next
         Dim f As Form = p8FormTests.Start(GetType(AccountExport.AccountExportForm), "Year", Path.Combine(sDir, "out"))
         Using d As New p8FormTests.Dialogs
-            CType(Find(f, "tsTab"), ToolStrip).Items("tsItemhand").PerformClick()
+            ' The data tab, as a click on it raises tsTab.ItemClicked (Mono's PerformClick raises Click only).
+            Dim ts As ToolStrip = Find(f, "tsTab")
+            GetType(p8Form.frmP8Form).GetMethod("tsTab_ItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
+                .Invoke(f, {ts, New ToolStripItemClickedEventArgs(ts.Items("tsItemhand"))})
             Find(f, "cobServer").Text = sDir
             CType(Find(f, "btnloadAcct"), Button).PerformClick()
             Assert.Equal("ZT001", CType(Find(f, "TVItems"), TreeView).Nodes(0).Text)
             Assert.Equal("2020", Find(f, "cobYear").Text)
-            Assert.Equal({"1", "2", "3"}, CType(Find(f, "cobBegPeriod"), ComboBox).Items.Cast(Of String)())
+            ' Listed in the order Dir returns the files (directory order).
+            Assert.Equal({"1", "2", "3"}, CType(Find(f, "cobBegPeriod"), ComboBox).Items.Cast(Of String)().OrderBy(Function(x) x))
             Assert.Empty(d.Texts)
         End Using
         f.Dispose()

@@ -54,6 +54,7 @@ Public Class p8StandardTests
             Dim lv As ListView = Find(f, "TVItems")
             Dim it = lv.Items.Cast(Of ListViewItem).Single(Function(x) x.Text.EndsWith("km"))
             it.Checked = True
+            Find(f, "txtCustName").Text = "acct"
             CType(Find(f, "btnTran"), Button).PerformClick()
             WaitForLog(d)
             Dim sPath = Path.Combine(sOut, "acct")
@@ -85,6 +86,7 @@ Public Class p8StandardTests
                 f.Show()
                 Find(f, "cobServer").Text = sMdb
                 CType(Find(f, "cmdAcct"), Button).PerformClick()
+                Find(f, "txtCustName").Text = "acct"
                 CType(Find(f, "btnTran"), Button).PerformClick()
                 WaitForLog(d)
                 Dim sPath = Path.Combine(sOut, "acct")
@@ -112,10 +114,13 @@ Public Class p8StandardTests
             Dim grid As DataGridView = Find(f, "GridTable")
             Dim tool As ToolStrip = Find(f, "tsTool")
             Dim iCount = Function() CType(grid.DataSource, DataTable).Rows.Count
+            ' A click on a tool button as the mouse gives it (Mono's PerformClick raises no ItemClicked).
+            Dim Click = Sub(sTag As String) tool.GetType.GetMethod("OnItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(tool,
+                            {New ToolStripItemClickedEventArgs(tool.Items.Cast(Of ToolStripItem).Single(Function(x) "" & x.Tag = sTag))})
             Assert.Equal(20, iCount())
-            tool.Items.Cast(Of ToolStripItem).Single(Function(x) "" & x.Tag = "morerecords").PerformClick()
+            Click("morerecords")
             Assert.Equal(40, iCount())
-            tool.Items.Cast(Of ToolStripItem).Single(Function(x) "" & x.Tag = "allrecords").PerformClick()
+            Click("allrecords")
             Assert.Equal(45, iCount())
         End Using
     End Sub

@@ -268,7 +268,7 @@ L0:
             m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
         End If
         ' fn_TBName prefixes every table with m_Owner, so the owner must be set here before any
-        ' other query. For Oracle and Caché the owner is the database name; otherwise it is the
+        ' other query. For Oracle and an ODBC data source the owner is the database name; otherwise it is the
         ' owner of T000 found in sysusers.
         If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Or m_DataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Dns Then
             m_Owner = mDBName
@@ -1423,7 +1423,7 @@ L3:
     Private Function fn_ToDate(ByVal sFiledName As String) As Object
         fn_ToDate = ""
         If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
-            ' Turns YYYYMMDD text into YYYY-MM-DD. Caché uses the same || form as Oracle.
+            ' Turns YYYYMMDD text into YYYY-MM-DD. An ODBC data source uses the same || form as Oracle.
             fn_ToDate = "substr(" & sFiledName & ", 1,4) || '-' || substr(" & sFiledName & ", 5,2) || '-' || substr(" & sFiledName & ", 7,2)"
         ElseIf m_DataBaseType = eDataBaseType.eDB_SQLServer Or m_DataBaseType = eDataBaseType.eDB_DB2 Then
             fn_ToDate = "left(" & sFiledName & ",4) + '-' + substring(" & sFiledName & ", 5,2) + '-' + substring(" & sFiledName & ",7,2)"

@@ -72,7 +72,7 @@ Public Class frmSAPR3
         Dim sPort As String = ""
         xReadSystemProFileWithComment(ConfigData, "数据链接", xGetDatabaseTypeName(m_DataBaseType), sUrl, sPort)
         ' When no URL is configured and the NLS_LANG character set after the dot is WE8DEC, the
-        ' Oracle link type is switched to P6. frmSAPR3_FormClosing sets it back to P3. An unset
+        ' Oracle link type is switched to ODP. frmSAPR3_FormClosing sets it back to None. An unset
         ' variable splits into a single element and is skipped.
         If sUrl = "" Then
             Dim NLS_LANG() As String = Split(System.Environment.GetEnvironmentVariable("nls_lang"), ".")
@@ -1292,7 +1292,7 @@ L1:
 
 
     Private Sub frmSAPR3_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
-        ' This restores the link type that OnLoadTree may have switched to P6.
+        ' This restores the link type that OnLoadTree may have switched to ODP.
         xSetOracleLinkType(eOracleLinkType.None)
     End Sub
 End Class

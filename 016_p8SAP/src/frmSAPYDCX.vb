@@ -104,7 +104,7 @@ Public Class frmSAPYDCX
         Dim sOracleLinkType As String()
         Dim ISType As String = "", ISValue As String = ""
         ' NLS_LANG is consulted only when no link type is configured. The character set after the
-        ' first dot selects the Dec link type, which FormClosing resets.
+        ' first dot selects the ODP link type, which FormClosing resets.
         xReadSystemProFileWithComment(ConfigData, "数据链接", xGetDatabaseTypeName(m_DataBaseType), ISType, ISValue)
         If ISType = "" Then
             sOracleLinkType = Split(Environment.GetEnvironmentVariable("nls_lang"), ".")
