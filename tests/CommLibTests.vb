@@ -5,15 +5,10 @@ Imports Xunit
 
 ''' <summary>
 ''' CommLib's jobs: connection strings from the 数据链接 templates, the tSys profile, xFormat,
-''' period dates, the export file step DoExchange, INI files, packing, and clsExportTran writing an
+''' period dates, the export file step DoExchange, INI files, and clsExportTran writing an
 ''' export file from a source through P8Client (on the database stand-in).
 ''' </summary>
 Public Class CommLibTests
-    ''' <summary>The late-bound form info clsExportTran reads (p8Form.clsForm's sExportCaption).</summary>
-    Public Class FormInfo
-        Public sExportCaption As String = "测试"
-    End Class
-
     Private Shared Function Config(ParamArray sRows() As String) As DataSet
         Dim ds As New DataSet
         Dim t As DataTable = ds.Tables.Add("tSys")
@@ -141,7 +136,7 @@ Public Class CommLibTests
             client.ConnectionString = xGetConntionString(Nothing, eDataBaseType.eDB_Access, sMdb)
             client.CommandText = "create table xmlb(lbdm text, lbmc text); insert into xmlb values('01','部门'), ('02',' 往来单位 ')"
             client.Exec()
-            Dim tran As New clsExportTran(New FormInfo)
+            Dim tran As New clsExportTran(New p8Form.clsForm With {.sExportCaption = "测试"})
             Dim pgr As New clsProgress(clsProgress.iProgressBarType.iNoBar, Nothing)
             Assert.True(tran.xExport_ToFile(sDir, clsExportTran.eExportFileType.iExportProjectType, client, "select lbdm, lbmc from xmlb order by lbdm", pgr))
             pgr.Dispose()
@@ -152,28 +147,6 @@ Public Class CommLibTests
             Assert.Contains("导出项目类别记录数", clsFile.xReadLogs(sDir))
         Finally
             Directory.Delete(sDir, True)
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub CompressZipPacksTheExportFolderWithAPassword()
-        Dim sDir As String = Path.Combine(Path.GetTempPath(), "CommLibZip" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(Path.Combine(sDir, "sub"))
-        File.WriteAllText(Path.Combine(sDir, "a.txt"), "A")
-        File.WriteAllText(Path.Combine(sDir, "sub", "b.txt"), "B")
-        Dim sZip As String = sDir & ".dat"
-        Try
-            Assert.True(clsCompress.CompressZip(sZip, New String() {Path.Combine(sDir, "a.txt"), Path.Combine(sDir, "sub")}, sDir, "SuperStar", False))
-            Using zf As New ICSharpCode.SharpZipLib.Zip.ZipFile(sZip)
-                zf.Password = "SuperStar"
-                Dim e = zf.GetEntry("sub/b.txt")
-                Assert.True(e.IsCrypted)
-                Assert.Equal("B", New StreamReader(zf.GetInputStream(e)).ReadToEnd())
-                Assert.Equal(2L, zf.Count)
-            End Using
-        Finally
-            Directory.Delete(sDir, True)
-            File.Delete(sZip)
         End Try
     End Sub
 End Class

@@ -148,7 +148,7 @@ Partial Public Class frmP8Form
         Return Activator.CreateInstance(objAsm.GetType(sNameSpace & "." & sFormName, True))
     End Function
 
-    '(CommLib 尚无 clsComm.xGetANYParas 时的替代，见 REQUEST-commlib.md) 从 SQL Anywhere 连接字符串取数据库文件(DBF)、用户(UID)、密码(PWD)
+    '从 SQL Anywhere 连接字符串取数据库文件(DBF)、用户(UID)、密码(PWD)
     Private Sub xGetANYParas(ByVal sCon As String, ByRef sPara As String, ByRef sUid As String, ByRef sPwd As String)
         For Each sItem As String In Split(sCon & "", ";")
             Dim iPos As Integer = InStr(sItem, "=")

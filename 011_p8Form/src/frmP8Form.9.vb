@@ -17,7 +17,7 @@ Partial Public Class frmP8Form
         Dim sANY_ID As String = ""
         Dim sANY_Pass As String = ""
         Dim sANY_Para As String = ""
-        ' Returns early when the connection string is unchanged or the database type is not eAny.
+        ' Returns early when the connection string is unchanged or the database type is not SQL Anywhere.
         ' Both operands of Or are always evaluated.
         If mANYCurrentDbCon = sCon Or m_ClsForm.eDataBaseType <> eDataBaseType.eDB_AnyWhere Then
             Exit Sub

@@ -1,4 +1,4 @@
-﻿Imports System.ComponentModel
+Imports System.ComponentModel
 
 ''' <summary>
 ''' Lets a worker thread drive the progress window through IProgress. Each call becomes a

@@ -1,7 +1,8 @@
 ' Stand-in for the commands of the providers that can't be had here (OleDbCommand, OracleCommand,
 ' AseCommand, DmCommand): runs the command text, as given, on the connection's SQLite file. The one
 ' server procedure the callers run (Sybase ASE: sp_configure "default character set", P8Client
-' OnSybaseConvertEncode) is answered from the SQLite file's own text encoding.
+' OnSybaseConvertEncode) is answered with 190 (utf8) for every file: SQLite hands text to .NET already
+' decoded, so that is the charset under which P8Client converts nothing.
 Imports System.Data.Common
 Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite

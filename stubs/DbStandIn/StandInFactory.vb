@@ -1,8 +1,9 @@
 ' Stand-in for the ADO.NET provider factories that can't be had here: System.Data.OleDb (SQL Server,
-' Access, Excel, text, FoxPro, Paradox, InterBase through OLE DB), Oracle.DataAccess.Client,
-' Sybase.Data.AseClient and Dm. The test and run configuration registers them under those invariant
-' names (stubs/App.exe.config, tests/App.config). The SQL goes, as given, to SQLite through
-' Mono.Data.Sqlite; StandInSource says which SQLite file a connection string names.
+' Access, Excel, text, FoxPro, Paradox, InterBase through OLE DB), Oracle.DataAccess.Client and
+' Dm (Sybase.Data.AseClient: stubs/Sybase.Data.AseClient, on this base). The test and run
+' configuration registers them under those invariant names (stubs/App.exe.config, tests/App.config).
+' The SQL goes, as given, to SQLite through Mono.Data.Sqlite; StandInSource says which SQLite file
+' a connection string names.
 Imports System.Data.Common
 Imports Mono.Data.Sqlite
 
@@ -55,15 +56,6 @@ Public Class OracleStandInFactory
     Public Shared Shadows ReadOnly Instance As New OracleStandInFactory()
     Private Sub New()
         MyBase.New(eStandInDialect.Oracle)
-    End Sub
-End Class
-
-''' <summary>Stand-in of Sybase.Data.AseClient.AseClientFactory.</summary>
-Public Class AseStandInFactory
-    Inherits StandInFactory
-    Public Shared Shadows ReadOnly Instance As New AseStandInFactory()
-    Private Sub New()
-        MyBase.New(eStandInDialect.Ase)
     End Sub
 End Class
 

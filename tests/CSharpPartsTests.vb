@@ -1,0 +1,105 @@
+Imports System.IO
+Imports Microsoft.SqlServer.Dts.Pipeline
+Imports Microsoft.SqlServer.Dts.Pipeline.Wrapper
+Imports Microsoft.SqlServer.Dts.Runtime.Wrapper
+Imports Microsoft.VisualStudio.Data
+Imports Sybase.Data.AseClient
+Imports Xunit
+
+''' <summary>
+''' The C# parts, each run as its host runs it: 001's destination by the SSIS stand-in's steps, 023's
+''' enumerator by Visual Studio's (stand-in) data connection, 004 as a program. The ASE server is the
+''' database stand-in: bin/StandInTestData/&lt;server&gt;/&lt;database&gt;.db (bin/Tests.dll.config).
+''' </summary>
+Public Class CSharpPartsTests
+    Implements IDisposable
+
+    Private mServer As String = "ase" & Guid.NewGuid.ToString("N")
+    Private mConn As String = "Data Source=" & mServer & ";Port=5000;Database=acct;UID=sa;PWD="
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Dim sFolder = Path.Combine(DbStandIn.StandInSource.xDataFolder(), mServer)
+        If Directory.Exists(sFolder) Then Directory.Delete(sFolder, True)
+    End Sub
+
+    ''' <summary>The ASE database acct of the server, with the tables of sSql; returns rows of sQuery.</summary>
+    Private Function Ase(sSql As String, Optional sQuery As String = "") As String
+        Dim sFile = Path.Combine(DbStandIn.StandInSource.xDataFolder(), mServer, "acct.db")
+        If Not File.Exists(sFile) Then
+            Directory.CreateDirectory(Path.GetDirectoryName(sFile))
+            File.WriteAllBytes(sFile, New Byte() {})
+        End If
+        Using cn As New AseConnection With {.ConnectionString = mConn}
+            cn.Open()
+            Dim cmd = cn.CreateCommand()
+            If sSql <> "" Then cmd.CommandText = sSql : cmd.ExecuteNonQuery()
+            If sQuery = "" Then Return ""
+            cmd.CommandText = sQuery
+            Dim dt As New DataTable
+            dt.Load(cmd.ExecuteReader())
+            Return String.Join(";", dt.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub DestinationWritesTheInputRows()
+        DbStandIn.StandInHost.xRegister()
+        Ase("create table km(kmdm varchar(20), kmmc varchar(60), je numeric(18,2))")
+
+        ' The host: component properties, the table and the ADO.NET connection manager, the input
+        ' columns (lineage IDs 1-3) and a buffer whose columns come in another order (je, kmdm, kmmc).
+        Dim c As New Sybase.AdoNet2.AseDestination.BatchDestination With {.ComponentMetaData = New IDTSComponentMetaData100 With {.Name = "AseDestination"}}
+        c.ProvideComponentProperties()
+        c.ComponentMetaData.CustomPropertyCollection(0).Value = "km"
+        c.ComponentMetaData.RuntimeConnectionCollection(0).ConnectionManager = New IDTSConnectionManager100 With {
+            .Name = "ase", .InnerObject = New ConnectionManagerAdoNet With {.ProviderInvariantName = "Sybase.Data.AseClient", .ConnectionString = mConn}}
+        Dim input = c.ComponentMetaData.InputCollection(0)
+        For Each col In {("kmdm", DataType.DT_WSTR, 1), ("kmmc", DataType.DT_WSTR, 2), ("je", DataType.DT_NUMERIC, 3)}
+            Dim ic = input.InputColumnCollection.New()
+            ic.Name = col.Item1 : ic.DataType = col.Item2 : ic.LineageID = col.Item3
+        Next
+        c.BufferManager = New IDTSBufferManager100
+        input.Buffer = c.BufferManager.RegisterBufferType({3, 1, 2})
+
+        c.AcquireConnections(Nothing)
+        Assert.Equal(DTSValidationStatus.VS_ISVALID, c.Validate())
+        c.PreExecute()
+        c.ProcessInput(input.ID, New PipelineBuffer({New Object() {1234.5D, "1001", "现金"}, New Object() {DBNull.Value, "2001", "短期借款"}}))
+        c.PostExecute()
+        c.ReleaseConnections()
+
+        ' A missing decimal is written as 0
+        Assert.Equal("1001|现金|1234.5;2001|短期借款|0", Ase("", "select kmdm, kmmc, je from km order by kmdm"))
+    End Sub
+
+    <Fact>
+    Public Sub EnumeratorListsTheTables()
+        Ase("create table km(kmdm text); create table pz(pzh text); create view v_km as select * from km")
+
+        ' The host: the plug-in's enumerator on a data connection to the database acct
+        Dim en As DataObjectEnumerator = Activator.CreateInstance(Type.GetType("Sybase.VSIntegration.ASE.AseDataObjectEnumerator, SybaseVSIntegrationASE", True))
+        Dim cn As New AseConnection With {.ConnectionString = mConn}
+        en.Site = New DataConnection(cn)
+        Dim arrNames As New List(Of String)
+        Using r = en.EnumerateObjects("Table", Nothing, New Object() {"acct", Nothing, Nothing}, Nothing, Nothing)
+            While r.Read()
+                arrNames.Add(r.GetItem("Catalog") & "." & r.GetItem("Schema") & "." & r.GetItem("Name"))
+            End While
+        End Using
+        cn.Close()
+
+        Assert.Equal({"acct.dbo.km", "acct.dbo.pz"}, arrNames.OrderBy(Function(s) s))
+    End Sub
+
+    <Fact>
+    Public Sub GacUtilityRefusesAnAssemblyWithoutAStrongName()
+        Dim sw As New StringWriter, old = Console.Out
+        Console.SetOut(sw)
+        Try
+            Reflection.Assembly.Load("AseGacUtility").EntryPoint.Invoke(Nothing, New Object() {New String() {"/i", GetType(CSharpPartsTests).Assembly.Location}})
+        Finally
+            Console.SetOut(old)
+        End Try
+        Assert.Equal("Error installing " & GetType(CSharpPartsTests).Assembly.Location & " to gac: Attempt to install an assembly without a strong name.", sw.ToString().Trim())
+    End Sub
+End Class
