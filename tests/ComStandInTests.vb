@@ -70,7 +70,7 @@ Public Class ComStandInTests
         ' Voucher tables 凭证分录<year>; a view of that name is no table and is left out.
         Dim sMdb = Path.Combine(mFolder, "ante.mdb")
         NewDb(sMdb, "create table 凭证分录2022(月 int); create table 凭证分录2023(月 int); create table 凭证分录0000(月 int);" &
-            "create table kmb(kmdm text); create view 凭证分录2030 as select 1 as 月; insert into 凭证分录2022 values(11),(12)")
+            "create table kmb(kmdm text); create view 凭证分录2030 as select 1 as 月; insert into 凭证分录2022 values(11),(12); insert into 凭证分录2023 values(1)")
         Assert.Equal("2022,2023", LoadedYears(GetType(p8RalvaNor.frmAnTeAcc), sMdb))
     End Sub
 

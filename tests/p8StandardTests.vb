@@ -28,10 +28,20 @@ Public Class p8StandardTests
         db.ConnectionString = xGetConntionString(Nothing, eDataBaseType.eDB_Access, sMdb)
         db.CommandText = "create table km(kmdm text, kmmc text, jd int)"
         db.Exec()
-        For i = 1 To iRows
-            db.CommandText = "insert into km values('" & (1000 + i) & "','科目" & i & "'," & i & ")"
-            db.Exec()
-        Next
+        db.P8Connection.Open()
+        Using cmd = db.P8Connection.CreateCommand()
+            cmd.CommandText = "insert into km values(@dm, @mc, @jd)"
+            For i = 1 To iRows
+                cmd.Parameters.Clear()
+                For Each p In {New Object() {"@dm", CStr(1000 + i)}, New Object() {"@mc", "科目" & i}, New Object() {"@jd", i}}
+                    Dim prm = cmd.CreateParameter()
+                    prm.ParameterName = p(0) : prm.Value = p(1)
+                    cmd.Parameters.Add(prm)
+                Next
+                cmd.ExecuteNonQuery()
+            Next
+        End Using
+        db.P8Connection.Close()
         Return sMdb
     End Function
 

@@ -279,7 +279,7 @@ Quit:
         ' A missing balance direction defaults to 1, and a constant 0 fills the last column. Rows
         ' are ordered by account number.
         Dim sSql As String = "select kmnumber,longname,kmtype,nvl(remaindir,1),0 " + _
-                " from zw_km where useyear=" + CommLib.clsComm.xFormat(CurYear, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) + _
+                " from zw_km where useyear=" & CommLib.clsComm.xFormat(CurYear, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) & _
                 " order by 1"
         If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then GoTo Quit
         If pAvi.xStoped Then GoTo Quit
@@ -299,7 +299,7 @@ Quit:
             sSql = "select a.kmnumber,(sum(nvl(b.begmondebit,0)*nvl(a.remaindir,1))-sum(nvl(b.begmonlender,0)*nvl(a.remaindir,1))) as ncye,(sum(nvl(b.begmondebitqty,0))-sum(nvl(b.begmonlenderqty,0))) as ncsl from zw_km a "
             ' The b.useyear and b.usemonth tests sit in WHERE, so accounts with no month-1 row for
             ' the year are left out of the result.
-            sSql = sSql + "left join zw_acc_cutdate b on b.kmnumber like to_char(a.kmnumber) || '%' where a.useyear=" + CommLib.clsComm.xFormat(CurYear, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) + " and b.useyear=" + CommLib.clsComm.xFormat(CurYear, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) + " and b.usemonth=1 group by a.kmnumber order by a.kmnumber"
+            sSql = sSql + "left join zw_acc_cutdate b on b.kmnumber like to_char(a.kmnumber) || '%' where a.useyear=" & CommLib.clsComm.xFormat(CurYear, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) & " and b.useyear=" & CommLib.clsComm.xFormat(CurYear, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) & " and b.usemonth=1 group by a.kmnumber order by a.kmnumber"
             If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then GoTo Quit
             If pAvi.xStoped Then GoTo Quit
             pAvi.xAddStep()
@@ -324,8 +324,8 @@ Quit:
         Dim sSql As String = "select null,credate,usemonth,certtype,certseq,0," + _
         "detailcertnumber,summary,nvl(debit,0),nvl(lender,0),nvl(debitqty,0),nvl(lenderqty,0),inputmanname" + _
                 " from zw_account" + _
-                " where useyear=" + CommLib.clsComm.xFormat(CurYear, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) + _
-                 " and usemonth between " + CommLib.clsComm.xFormat(BegPeriod, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) + " and " + CommLib.clsComm.xFormat(EndPeriod, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) + _
+                " where useyear=" & CommLib.clsComm.xFormat(CurYear, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) & _
+                 " and usemonth between " & CommLib.clsComm.xFormat(BegPeriod, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) & " and " & CommLib.clsComm.xFormat(EndPeriod, CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) & _
                  " order by usemonth,certtype,certseq"
 
         If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then GoTo Quit

@@ -15,6 +15,13 @@ Partial Public Class frmP8Form
             TVItems.Nodes.Clear()
             Exit Sub
         End If
+        If TypeOf vData Is ArrayList Then
+            ' 帐套列表 (CommLib.clsDBset)：显示 帐套号|单位名称，Tag 为数据文件
+            For Each o As CommLib.clsDBset In CType(vData, ArrayList)
+                TVItems.Nodes.Add(New TreeNode(o.zt & "|" & o.info1) With {.Tag = o.db})
+            Next
+            Exit Sub
+        End If
         If Not TypeOf vData Is DataTable Then Exit Sub
         Dim dt As DataTable = CType(vData, DataTable)
         ' OnSelectFristAcct and OnInitDictAcct only take rows of table "AcctData".

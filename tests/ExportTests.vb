@@ -1,0 +1,182 @@
+Imports System.IO
+Imports CommLib
+Imports CommLib.DBExpand
+Imports Xunit
+
+''' <summary>
+''' The collect jobs end to end: one collector of each database kind, created and started as App
+''' starts it (behind the licence check), reads its package's data from a small SQLite file in that
+''' package's own schema through the database stand-in and exports; the package in the export
+''' folder (&lt;company&gt;\&lt;year&gt;.dat) holds the input's rows in its Account, Balance and
+''' Voucher files, and Export.log tells of the export.
+''' </summary>
+Public Class ExportTests
+    Implements IDisposable
+
+    Private mFolder As String = Path.Combine(Path.GetTempPath, "ExportTests" & Guid.NewGuid.ToString("N"))
+    Private mServerFiles As New List(Of String)
+
+    Public Sub New()
+        DbStandIn.StandInHost.xRegister()
+        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext)
+        Directory.CreateDirectory(mFolder)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each s In mServerFiles
+            File.Delete(s)
+        Next
+        Directory.Delete(mFolder, True)
+    End Sub
+
+    Private Shared Function Find(f As Form, sName As String) As Control
+        Return f.Controls.Find(sName, True)(0)
+    End Function
+
+    ''' <summary>A SQLite file made from the SQL (the input a test makes for its collector).</summary>
+    Private Function MakeDb(sFile As String, sSql As String) As String
+        Directory.CreateDirectory(Path.GetDirectoryName(sFile))
+        File.WriteAllBytes(sFile, New Byte() {})
+        Dim db As New P8Client(eDataBaseType.eDB_Access)
+        db.ConnectionString = xGetConntionString(Nothing, eDataBaseType.eDB_Access, sFile)
+        db.CommandText = sSql
+        db.Exec()
+        db.DisposeCon()
+        Return sFile
+    End Function
+
+    ''' <summary>A server's database file in the stand-in's data folder (bin/StandInTestData).</summary>
+    Private Function MakeServerDb(sName As String, sSql As String) As String
+        Dim sFile = Path.Combine(DbStandIn.StandInSource.xDataFolder(), sName)
+        mServerFiles.Add(sFile)
+        Return MakeDb(sFile, sSql)
+    End Function
+
+    ''' <summary>
+    ''' Drives the collector as a user does: the tab (Nothing = the one it opens on), the server or
+    ''' file box, the login, 装载账套, the first account set checked, 导出, and waits for the log
+    ''' window; returns the files of the package (their lines as the export wrote them, exchanged
+    ''' back) and Export.log.
+    ''' </summary>
+    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "") As Dictionary(Of String, String())
+        Dim sOut = Path.Combine(mFolder, "out")
+        Dim f As Form = p8FormTests.Start(t, "Year", sOut)
+        Using d As New p8FormTests.Dialogs
+            If sTab IsNot Nothing Then
+                Dim ts As ToolStrip = Find(f, "tsTab")
+                GetType(p8Form.frmP8Form).GetMethod("tsTab_ItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
+                    .Invoke(f, {ts, New ToolStripItemClickedEventArgs(ts.Items(sTab))})
+            End If
+            Find(f, "cobServer").Text = sServer
+            If sUid <> "" Then Find(f, "txtUID").Text = sUid
+            If sPwd <> "" Then Find(f, "txtPWD").Text = sPwd
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Dim n = CType(Find(f, "TVItems"), TreeView).Nodes(0)
+            Do While n.Nodes.Count > 0
+                n = n.Nodes(0)
+            Loop
+            n.Checked = True
+            For Each s In {"chkExportInfo_Inv", "chkExportInfo_Wag", "chkExportInfo_FA"}
+                CType(Find(f, s), CheckBox).Checked = False
+            Next
+            CType(Find(f, "btnTran"), Button).PerformClick()
+            Dim t0 = Date.Now
+            Do Until d.Shown.Contains("frmLog") OrElse (Date.Now - t0).TotalSeconds > 60
+                Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            Loop
+            Assert.Empty(d.Texts.Where(Function(s) s <> "是否确认开始导出数据?"))
+        End Using
+        f.Dispose()
+        Dim files As New Dictionary(Of String, String())
+        files("Export.log") = File.ReadAllLines(Path.Combine(sOut, "Export.log"), Text.Encoding.Default)
+        For Each sDat In Directory.GetFiles(sOut, "*.dat", SearchOption.AllDirectories)
+            files("dat") = {sDat.Substring(sOut.Length + 1).Replace("\", "/")}
+            Using zf As New ICSharpCode.SharpZipLib.Zip.ZipFile(sDat)
+                zf.Password = "SuperStar"
+                For Each e As ICSharpCode.SharpZipLib.Zip.ZipEntry In zf
+                    Dim sTmp = Path.Combine(mFolder, e.Name)
+                    Using fs = File.Create(sTmp)
+                        zf.GetInputStream(e).CopyTo(fs)
+                    End Using
+                    If e.Name <> "Export.log" Then clsComm.DoExchange(sTmp)
+                    files(Path.GetFileNameWithoutExtension(e.Name)) = File.ReadAllLines(sTmp, Text.Encoding.Default)
+                Next
+            End Using
+        Next
+        Return files
+    End Function
+
+    ''' <summary>The given columns of each line, "|" between columns and ";" between lines.</summary>
+    Private Shared Function Cols(lines() As String, ParamArray idx() As Integer) As String
+        Return String.Join(";", lines.Select(Function(l) String.Join("|", idx.Select(Function(i) l.Split(vbTab)(i)))))
+    End Function
+
+    ''' <summary>What every package holds, as the export writes it.</summary>
+    Private Shared Sub AssertPackage(files As Dictionary(Of String, String()), sDat As String)
+        Assert.Equal(sDat, files("dat")(0))
+        For Each s In {"MainDefine", "FinDefine", "Period", "Account", "Balance", "Voucher"}
+            Assert.True(files.ContainsKey(s), s)
+        Next
+        Assert.Contains("[版本]", files("MainDefine"))
+        Assert.Contains("导出数据成功!", files("Export.log"))
+    End Sub
+
+    <Fact>
+    Public Sub Oracle_ExportsTheLoginsSchema()
+        MakeServerDb("EXPORA_1521.db",
+            "create table ZW_KM(useyear int, kmnumber text, longname text, kmtype int, remaindir int);" &
+            "insert into ZW_KM values(2020,'1001','现金',1,1),(2020,'2202','应付账款',2,-1);" &
+            "create table ZW_ACC_CUTDATE(useyear int, usemonth int, kmnumber text, begmondebit real, begmonlender real, begmondebitqty real, begmonlenderqty real);" &
+            "insert into ZW_ACC_CUTDATE values(2020,1,'1001',500,0,0,0),(2020,1,'2202',0,300,0,0);" &
+            "create table ZW_ACCOUNT(useyear int, usemonth int, credate text, certtype text, certseq int, detailcertnumber text, summary text, debit real, lender real, debitqty real, lenderqty real, inputmanname text);" &
+            "insert into ZW_ACCOUNT values(2020,1,'2020-01-15','记',1,'1001','购货',null,200,0,0,'张三'),(2020,1,'2020-01-15','记',1,'2202','购货',200,null,0,0,'张三');")
+        ' A TNS name: CommLib adds the default port, the stand-in reads EXPORA_1521.db as the login's schema.
+        Dim files = Export(GetType(pelroLix.VelvevikOracleForm), Nothing, "EXPORA", "zw", "zw")
+        AssertPackage(files, "ZW/2020.dat")
+        Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
+        Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
+        Assert.Equal("2020-01-15|1|1001|购货|0|200;2020-01-15|1|2202|购货|200|0", Cols(files("Voucher"), 1, 4, 6, 13, 14, 15))
+        Assert.Contains("导出会计凭证记录数: 2", files("Export.log"))
+    End Sub
+
+    <Fact>
+    Public Sub Access_ExportsTheDataFile()
+        Dim sFile = MakeDb(Path.Combine(mFolder, "demo.efd"),
+            "create table aGlPeriod(dtmStartDate text); insert into aGlPeriod values('2020-01-01'),('2020-02-01');" &
+            "create table aGLCode(strCode text, strCodeName text, intCodeClassID int, fProperty int, dblYearInitial real);" &
+            "insert into aGLCode values('1001','现金',1,1,500),('2202','应付账款',2,0,300);" &
+            "create table aGLSummary(strAccountID text, dblInitialBalance real, dtmperiodstartdate text);" &
+            "insert into aGLSummary values('1001',500,'2020-01-01'),('2202',300,'2020-01-01');" &
+            "create table aGLJournal(strJournalID text, dtmDate text, dtmRST text, intAttachVoucherNumber int, strDocMaker text);" &
+            "insert into aGLJournal values('J001','2020-01-15','2020-01-15',1,'张三');" &
+            "create table aGLJournalDetail(strJournalID text, strAccountID text, strDigest text, dblDebit real, dblCredit real);" &
+            "insert into aGLJournalDetail values('J001','1001','购货',0,200),('J001','2202','购货',200,0);")
+        ' The data tab (手工采集): the data file itself is the account set.
+        Dim files = Export(GetType(p8RalvaNor.frmYZAcc), "tsItemhand", sFile)
+        AssertPackage(files, "demo/2020.dat")
+        Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
+        Assert.Equal("1001|500;2202|-300", Cols(files("Balance"), 0, 7))
+        Assert.Equal("2020-01-15|J001|1001|购货|0|200;2020-01-15|J001|2202|购货|200|0", Cols(files("Voucher"), 1, 4, 6, 13, 14, 15))
+    End Sub
+
+    <Fact>
+    Public Sub AnyWhere_StartsTheEngineAndExportsTheDataFile()
+        Dim sFile = MakeDb(Path.Combine(mFolder, "quicc_1.DB"),
+            "create table fzhsk(fzbz text, fzmc text); insert into fzhsk values('bm','部门');" &
+            "create table fzdmk(fzbz text, fzdm text, fzmc text); insert into fzdmk values('bm','01','财务部');" &
+            "create table kmk(kmdm text, kmmc text, km int, yefx text, fzbz text);" &
+            "insert into kmk values('1001','现金',1,'0',''),('2202','应付账款',2,'1','*bm*');" &
+            "create table yek(year int, month int, kmdm text, qcye real, qcysl real, jje real, dje real, ssl real, fsl real, fzbz text, fzdm text);" &
+            "insert into yek values(2020,1,'1001',500,0,0,200,0,0,'',''),(2020,1,'2202',-300,0,200,0,0,0,'bm','01'),(2020,2,'1001',300,0,0,0,0,0,'','');" &
+            "create table pzlk(pzlh int, pzlmc text); insert into pzlk values(1,'记');" &
+            "create table pzk(kjyear int, kjmonth int, rq text, pzlh int, pzh int, fjs int, kmdm text, fzdm text, zy text, jje real, dje real, sl real, lry text, row_sort int);" &
+            "insert into pzk values(2020,1,'2020-01-15',1,1,1,'1001','','购货',0,200,0,'张三',1),(2020,1,'2020-01-15',1,1,1,'2202','*bm-01*','购货',200,0,0,'张三',2);")
+        ' Through ODBC: p8Form starts Support\Anywhere\dbeng9.exe on the file (the engine stand-in).
+        Dim files = Export(GetType(p8RalvaNor.frmGXAny), "tsItemhand", sFile)
+        AssertPackage(files, "quicc_1/2020.dat")
+        Assert.Equal("1001|现金|0|;2202|应付账款|1|bm", Cols(files("Account"), 0, 1, 4, 5))
+        Assert.Equal("1001||500;2202|01|-300", Cols(files("Balance"), 0, 1, 7))
+        Assert.Equal("2020-01-15|记|1001||0|200;2020-01-15|记|2202|01|200|0", Cols(files("Voucher"), 1, 3, 6, 7, 14, 15))
+    End Sub
+End Class
