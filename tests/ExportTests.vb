@@ -179,4 +179,70 @@ Public Class ExportTests
         Assert.Equal("1001||500;2202|01|-300", Cols(files("Balance"), 0, 1, 7))
         Assert.Equal("2020-01-15|记|1001||0|200;2020-01-15|记|2202|01|200|0", Cols(files("Voucher"), 1, 3, 6, 7, 14, 15))
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_ExportsTheYearDatabaseOfTheAccountSet()
+        MakeServerDb("expsql/TySystem.db",
+            "create table HDSystem_DataBases(Number text, CountingRoomName text, DataBasesName text); insert into HDSystem_DataBases values('001','演示单位','ly001');" &
+            "create table AccountYear(Number text, KjYear int, databasesname text); insert into AccountYear values('001',2020,'ly0012020');")
+        MakeServerDb("expsql/ly0012020.db",
+            "create table Cwzz_AccCode(Ccode text, Cname text, BalanceOri text, ParentCode text, CodeLevel int, EndFlag int);" &
+            "insert into Cwzz_AccCode values('1001','现金','借','',1,1),('2202','应付账款','贷','',1,1);" &
+            "create table Cwzz_AccSum(Ccode text, Year int, Period int, Ycye real);" &
+            "insert into Cwzz_AccSum values('1001',2020,1,500),('2202',2020,1,300);" &
+            "create table Cwzz_AccVouchMain(VouchId int, Year int, Ddate text, Period int, VouchNo int, Doc int);" &
+            "insert into Cwzz_AccVouchMain values(1,2020,'2020-01-15',1,1,1);" &
+            "create table Cwzz_AccVouchSub(VouchId int, Ccode text, Digest text, Jfje real, Dfje real, Jfsl real, Dfsl real);" &
+            "insert into Cwzz_AccVouchSub values(1,'1001','购货',0,200,0,0),(1,'2202','购货',200,0,0,0);")
+        ' The catalogue TySystem names the year's database (expsql/ly0012020.db).
+        Dim files = Export(GetType(p8RalvaNor.frmLYSQL), Nothing, "expsql", "sa", "sa")
+        AssertPackage(files, "演示单位/2020.dat")
+        Assert.Equal("1001|500;2202|-300", Cols(files("Balance"), 0, 7))
+        Assert.Equal("2020-01-15|记账凭证|1001|购货|0|200;2020-01-15|记账凭证|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
+        ' Its account query is SQL Server's own (CONVERT(int, LEFT(...)), ISNULL), which SQLite can't run.
+        Assert.Empty(files("Account"))
+        Assert.Contains("导出会计科目出错: SQLite error", files("Export.log"))
+    End Sub
+
+    <Fact>
+    Public Sub FoxPro_ExportsTheYearFolderOfTheDataFolder()
+        Dim sDir = Path.Combine(mFolder, "ZT001")
+        MakeDb(Path.Combine(sDir, "2020", "uf.db"),
+            "create table za20(科目编码 text, 科目名称 text, 中性 text, 类型 text, 帐类 text);" &
+            "insert into za20 values('1001','现金','资产','占用',''),('2202','应付账款','负债','来源','B');" &
+            "create table zb20(科目编码 text, 年初 real); insert into zb20 values('1001',500),('2202',300);" &
+            "create table sb20(科目编码 text, 年初 real); insert into sb20 values('1001',0),('2202',0);" &
+            "create table bb20(科目编码 text, 往来 text, 年初 real); insert into bb20 values('2202','C01',300);" &
+            "create table MB20(往来单位 text); insert into MB20 values('C01');" &
+            "create table zl20(类别 text, 类别名 text); insert into zl20 values('1','记');" &
+            "create table zh20(月 text, 日 text, 期间 int, 类别 text, 凭证号 int, 单据 int, 科目编码 text, 往来 text, 摘要 text, 方向 int, 金额 real, 数量 real, 制单 text, 行号 int);" &
+            "insert into zh20 values('01','15',1,'1',1,1,'1001','','购货',1,200,0,'张三',1),('01','15',1,'1',1,1,'2202','C01','购货',0,200,0,'张三',2);")
+        ' The data tab: a folder whose year folders (2020) hold the year's tables.
+        Dim files = Export(GetType(jaldaRa.frm6xDBF), "tsItemhand", sDir)
+        AssertPackage(files, "ZT001/2020.dat")
+        Assert.Equal("1001|现金|1|1|0;2202|应付账款|2|-1|1", Cols(files("Account"), 0, 1, 2, 3, 4))
+        Assert.Equal("1001||500;2202||300;2202|C01|300", Cols(files("Balance"), 0, 1, 7))
+        ' The date is built with + between strings, which SQLite adds as numbers: it stays empty.
+        Assert.Equal("|记|1001||0|200;|记|2202|C01|200|0", Cols(files("Voucher"), 1, 3, 6, 7, 14, 15))
+    End Sub
+
+    <Fact>
+    Public Sub Paradox_ExportsTheDataFolder()
+        Dim sDir = Path.Combine(mFolder, "ZW0001")
+        MakeDb(Path.Combine(sDir, "bj.db"),
+            "create table KMZD2020(HEADCODE text, HEADNAME text, ITEMTYPE int, REMAIN_D text);" &
+            "insert into KMZD2020 values('1001','现金',1,'D'),('2202','应付账款',2,'C');" &
+            "create table ZWYE2020(HEADCODE text, ATTRIB int, VALUE real, YEMONTH text);" &
+            "insert into ZWYE2020 values('1001',0,500,'00'),('2202',1,300,'00');" &
+            "create table PZFL2020(VOUCHER_T text, VOUCHER_NAME text); insert into PZFL2020 values('1','记');" &
+            "create table CKV2020(PZMONTH text, PZDAY text, VOUCHER_T text, VOUCHER_N int, ATTEST_N int, HEADCODE text, ABSTRACT text, AMOUNT_D_C text, AMOUNT_M real, QUANTITY real, MARK_C text, V_ROW int);" &
+            "insert into CKV2020 values('01','15','1',1,1,'1001','购货','C',200,0,'张三',1),('01','15','1',1,1,'2202','购货','D',200,0,'张三',2);")
+        ' The folder's CFG<year>.BJ files give the years.
+        File.WriteAllBytes(Path.Combine(sDir, "CFG2020.BJ"), New Byte() {})
+        Dim files = Export(GetType(pelroLix.frmBJ6xPDX), "tsItemhand", sDir)
+        AssertPackage(files, "ZW0001/2020.dat")
+        Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
+        Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
+        Assert.Equal("|记|1001|购货|0|200;|记|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
+    End Sub
 End Class

@@ -219,7 +219,8 @@ ErrProc:
             tmpYear = clsComm.xFormat(Mid(sFName, 4, 4), iDataFormat.iInteger)
             If tmpYear < iMinYear Then
                 iMinYear = tmpYear
-            ElseIf tmpYear > iMaxYear Then
+            End If
+            If tmpYear > iMaxYear Then
                 iMaxYear = tmpYear
             End If
             iCount = iCount + 1
