@@ -184,6 +184,10 @@ Public Class AppTests
                 d.Shown.Clear()
                 d.Texts.Clear()
                 open.Invoke(f, {Nothing, EventArgs.Empty})
+                ' The closed forms' fonts are freed here, not by the finalizer thread while the next form
+                ' makes its own: libgdiplus on Mono corrupts its heap when the two overlap.
+                GC.Collect()
+                GC.WaitForPendingFinalizers()
                 Dim sType As String = Split(Split(r("fClass"), "#")(0), "|")(0)
                 If Not d.Shown.Any(Function(x) x.GetType.FullName = sType) Then bad.Add(sType & ": [" & String.Join("] [", d.Texts) & "]")
             Next

@@ -24,22 +24,40 @@ Public Class ComStandInTests
         Return f.Controls.Find(sName, True)(0)
     End Function
 
-    ''' <summary>A SQLite file (the database stand-in's form of a data file) with the tables of sSql.</summary>
-    Private Shared Sub NewDb(sFile As String, sSql As String)
+    ''' <summary>
+    ''' A SQLite file (the database stand-in's form of a data file) with the tables of sCreate and
+    ''' the rows given as {table, value, value ...}.
+    ''' </summary>
+    Private Shared Sub NewDb(sFile As String, sCreate As String, ParamArray arrRows As Object()())
         DbStandIn.StandInHost.xRegister()
         Directory.CreateDirectory(Path.GetDirectoryName(sFile))
         File.WriteAllBytes(sFile, New Byte() {})
         Dim db As New P8Client(eDataBaseType.eDB_Access)
         db.ConnectionString = xGetConntionString(Nothing, eDataBaseType.eDB_Access, sFile)
-        db.CommandText = sSql
+        db.CommandText = sCreate
         db.Exec()
+        db.P8Connection.Open()
+        For Each arrRow In arrRows
+            Using cmd = db.P8Connection.CreateCommand()
+                cmd.CommandText = "insert into " & arrRow(0) & " values(" & String.Join(",", Enumerable.Range(1, arrRow.Length - 1).Select(Function(i) "@p" & i)) & ")"
+                For i = 1 To arrRow.Length - 1
+                    Dim prm = cmd.CreateParameter()
+                    prm.ParameterName = "@p" & i : prm.Value = arrRow(i)
+                    cmd.Parameters.Add(prm)
+                Next
+                cmd.ExecuteNonQuery()
+            End Using
+        Next
+        db.P8Connection.Close()
     End Sub
 
     ''' <summary>Opens the collector as App does, loads the data file and returns the years offered.</summary>
     Private Shared Function LoadedYears(t As Type, sFile As String) As String
         Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext)
-        Dim f As Form = p8FormTests.Start(t, "Year", Path.Combine(Path.GetDirectoryName(sFile), "out"))
         Using d As New p8FormTests.Dialogs
+            ' Opening already loads with the empty path (an error box, closed here).
+            Dim f As Form = p8FormTests.Start(t, "Year", Path.Combine(Path.GetDirectoryName(sFile), "out"))
+            d.Texts.Clear()
             Find(f, "cobServer").Text = sFile
             CType(Find(f, "btnloadAcct"), Button).PerformClick()
             Dim s = String.Join(",", CType(Find(f, "cobYear"), ComboBox).Items.Cast(Of Object))
@@ -62,6 +80,7 @@ Public Class ComStandInTests
             Assert.False(Directory.Exists("C:/tempsyb"))
         Finally
             Process.Start("rm", "-rf C:/tempsyb C:\\tempsyb").WaitForExit()
+            If Not Directory.EnumerateFileSystemEntries("C:").Any() Then Directory.Delete("C:")
         End Try
     End Sub
 
@@ -70,7 +89,7 @@ Public Class ComStandInTests
         ' Voucher tables 凭证分录<year>; a view of that name is no table and is left out.
         Dim sMdb = Path.Combine(mFolder, "ante.mdb")
         NewDb(sMdb, "create table 凭证分录2022(月 int); create table 凭证分录2023(月 int); create table 凭证分录0000(月 int);" &
-            "create table kmb(kmdm text); create view 凭证分录2030 as select 1 as 月; insert into 凭证分录2022 values(11),(12); insert into 凭证分录2023 values(1)")
+            "create table kmb(kmdm text); create view 凭证分录2030 as select 1 as 月", {"凭证分录2022", 11}, {"凭证分录2023", 1})
         Assert.Equal("2022,2023", LoadedYears(GetType(p8RalvaNor.frmAnTeAcc), sMdb))
     End Sub
 
@@ -87,26 +106,64 @@ Public Class ComStandInTests
         ' The SAP system "sapsys": StandInTestData/sapsys.db (bin/Tests.dll.config), with the SAP
         ' tables that the collector reads through RFC_READ_TABLE.
         Dim sDb = Path.Combine(DbStandIn.StandInSource.xDataFolder(), "sapsys.db")
-        NewDb(sDb, "create table T000(MANDT text, MTEXT text, LOGSYS text); insert into T000 values('800','生产','P'),('100','测试','T');" &
-            "create table T001(MANDT text, BUKRS text, BUTXT text, KTOPL text, SPRAS text, WAERS text);" &
-            "insert into T001 values('800','1000','演示公司','CN01','1','CNY'),('100','2000','测试公司','CN02','1','CNY');" &
-            "create table T004(MANDT text, KTOPL text, SAKLN text); insert into T004 values('800','CN01','10'),('100','CN02','8');" &
-            "create table T002(SPRAS text, LAISO text); insert into T002 values('1','ZH'),('E','EN')")
+        NewDb(sDb, "create table T000(MANDT text, MTEXT text, LOGSYS text); create table T004(MANDT text, KTOPL text, SAKLN text);" &
+            "create table T001(MANDT text, BUKRS text, BUTXT text, KTOPL text, SPRAS text, WAERS text); create table T002(SPRAS text, LAISO text)",
+            {"T000", "800", "生产", "P"}, {"T000", "100", "测试", "T"},
+            {"T001", "800", "1000", "演示公司", "CN01", "1", "CNY"}, {"T001", "100", "2000", "测试公司", "CN02", "1", "CNY"},
+            {"T004", "800", "CN01", "10"}, {"T004", "100", "CN02", "8"}, {"T002", "1", "ZH"}, {"T002", "E", "EN"})
         Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext)
+        Dim d As New SapLogon("sapsys")
         Dim f As Form = p8FormTests.Start(GetType(p8SAP.frmSAPRFC), "Year", Path.Combine(mFolder, "out"))
         Try
-            Using d As New SapLogon("sapsys")
-                CType(Find(f, "btnloadAcct"), Button).PerformClick()
-                Assert.Equal({}, d.Texts)
-            End Using
+            d.Texts.Clear()
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Assert.Equal({}, d.Texts)
             Dim tv As TreeView = Find(f, "TVItems")
             Assert.Equal({"800(生产)", "100(测试)"}, tv.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
             Assert.Equal("1000(演示公司)/CN01", tv.Nodes(0).Nodes(0).Text & "/" & tv.Nodes(0).Nodes(0).Nodes(0).Text)
             Assert.Equal("sapsys", Find(f, "cobServer").Text)
         Finally
+            d.Dispose()
             f.Dispose()
             File.Delete(sDb)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Loads a text-standard file in the collector opened as App opens it; returns the tree's first
+    ''' node, the years and the start periods offered, and any message. The collectors take the
+    ''' file's folder up to its last "\", so the path is written with one (MONO_IOMAP).
+    ''' </summary>
+    Private Function LoadedTextFile(t As Type, sName As String, sText As String) As String
+        Directory.CreateDirectory(mFolder)
+        File.WriteAllText(Path.Combine(mFolder, sName), sText, Text.Encoding.Default)
+        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext)
+        Using d As New p8FormTests.Dialogs
+            Dim f As Form = p8FormTests.Start(t, "Year", Path.Combine(mFolder, "out"))
+            d.Texts.Clear()
+            Find(f, "cobServer").Text = mFolder & "\" & sName
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Dim tv As TreeView = Find(f, "TVItems")
+            Dim s = If(tv.Nodes.Count > 0, tv.Nodes(0).Text, "") & "|" & String.Join(",", CType(Find(f, "cobYear"), ComboBox).Items.Cast(Of Object)) &
+                "|" & String.Join(",", CType(Find(f, "cobBegPeriod"), ComboBox).Items.Cast(Of Object))
+            f.Dispose()
+            Return s & String.Join("", d.Texts.Select(Function(x) " [" & x & "]"))
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub ShczTxt_LoadsTheAccountSetOfTheStandardFile()
+        Dim sText = "[帐套]" & vbCrLf & "帐套名称=001" & vbCrLf & "单位名称=演示单位" & vbCrLf & "会计年度=2021" & vbCrLf
+        Assert.Equal("演示单位|2021|1,2,3,4,5,6,7,8,9,10,11,12", LoadedTextFile(GetType(p8Standard.ShczTxtForm), "shcz.txt", sText))
+    End Sub
+
+    <Fact>
+    Public Sub Standard98001_LoadsTheAccountSetAndThePeriodsFromItsCalendar()
+        ' Periods flagged 1 from the first period on or after 启用会计期 are offered.
+        Dim sText = "[账套]" & vbCrLf & "帐套名称=001" & vbCrLf & "单位名称=演示单位" & vbCrLf & "会计年度=2021" & vbCrLf & "启用会计期=202103" & vbCrLf &
+            "[会计月历]" & vbCrLf & "期间数=5" & vbCrLf & "期间1=1,20210101,20210131,1" & vbCrLf & "期间2=2,20210201,20210228,1" & vbCrLf &
+            "期间3=3,20210301,20210331,1" & vbCrLf & "期间4=4,20210401,20210430,1" & vbCrLf & "期间5=5,20210501,20210531,0" & vbCrLf
+        Assert.Equal("演示单位|2021|3,4", LoadedTextFile(GetType(p8Standard.frmStandard98001), "format.ini", sText))
     End Sub
 
     ''' <summary>Answers the SAP logon dialog with the system name; closes message boxes (texts kept).</summary>

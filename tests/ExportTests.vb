@@ -15,6 +15,8 @@ Public Class ExportTests
 
     Private mFolder As String = Path.Combine(Path.GetTempPath, "ExportTests" & Guid.NewGuid.ToString("N"))
     Private mServerFiles As New List(Of String)
+    ' Server names of this test's own (bin/ and its stand-in data folder may be shared by other runs).
+    Private mServer As String = "exp" & Guid.NewGuid.ToString("N").Substring(0, 8)
 
     Public Sub New()
         DbStandIn.StandInHost.xRegister()
@@ -26,6 +28,7 @@ Public Class ExportTests
         For Each s In mServerFiles
             File.Delete(s)
         Next
+        If Directory.Exists(Path.Combine(DbStandIn.StandInSource.xDataFolder(), mServer)) Then Directory.Delete(Path.Combine(DbStandIn.StandInSource.xDataFolder(), mServer))
         Directory.Delete(mFolder, True)
     End Sub
 
@@ -58,7 +61,7 @@ Public Class ExportTests
     ''' window; returns the files of the package (their lines as the export wrote them, exchanged
     ''' back) and Export.log.
     ''' </summary>
-    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "") As Dictionary(Of String, String())
+    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False) As Dictionary(Of String, String())
         Dim sOut = Path.Combine(mFolder, "out")
         Dim f As Form = p8FormTests.Start(t, "Year", sOut)
         Using d As New p8FormTests.Dialogs
@@ -75,6 +78,8 @@ Public Class ExportTests
             Do While n.Nodes.Count > 0
                 n = n.Nodes(0)
             Loop
+            ' A click on the set (the tree's AfterSelect) where loading selects none.
+            If bSelect Then n.TreeView.SelectedNode = n
             n.Checked = True
             For Each s In {"chkExportInfo_Inv", "chkExportInfo_Wag", "chkExportInfo_FA"}
                 CType(Find(f, s), CheckBox).Checked = False
@@ -124,15 +129,15 @@ Public Class ExportTests
 
     <Fact>
     Public Sub Oracle_ExportsTheLoginsSchema()
-        MakeServerDb("EXPORA_1521.db",
+        MakeServerDb(mServer & "_1521.db",
             "create table ZW_KM(useyear int, kmnumber text, longname text, kmtype int, remaindir int);" &
             "insert into ZW_KM values(2020,'1001','现金',1,1),(2020,'2202','应付账款',2,-1);" &
             "create table ZW_ACC_CUTDATE(useyear int, usemonth int, kmnumber text, begmondebit real, begmonlender real, begmondebitqty real, begmonlenderqty real);" &
             "insert into ZW_ACC_CUTDATE values(2020,1,'1001',500,0,0,0),(2020,1,'2202',0,300,0,0);" &
             "create table ZW_ACCOUNT(useyear int, usemonth int, credate text, certtype text, certseq int, detailcertnumber text, summary text, debit real, lender real, debitqty real, lenderqty real, inputmanname text);" &
             "insert into ZW_ACCOUNT values(2020,1,'2020-01-15','记',1,'1001','购货',null,200,0,0,'张三'),(2020,1,'2020-01-15','记',1,'2202','购货',200,null,0,0,'张三');")
-        ' A TNS name: CommLib adds the default port, the stand-in reads EXPORA_1521.db as the login's schema.
-        Dim files = Export(GetType(pelroLix.VelvevikOracleForm), Nothing, "EXPORA", "zw", "zw")
+        ' A TNS name: CommLib adds the default port, the stand-in reads <tns>_1521.db as the login's schema.
+        Dim files = Export(GetType(pelroLix.VelvevikOracleForm), Nothing, mServer, "zw", "zw")
         AssertPackage(files, "ZW/2020.dat")
         Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
         Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
@@ -182,10 +187,10 @@ Public Class ExportTests
 
     <Fact>
     Public Sub SqlServer_ExportsTheYearDatabaseOfTheAccountSet()
-        MakeServerDb("expsql/TySystem.db",
+        MakeServerDb(mServer & "/TySystem.db",
             "create table HDSystem_DataBases(Number text, CountingRoomName text, DataBasesName text); insert into HDSystem_DataBases values('001','演示单位','ly001');" &
             "create table AccountYear(Number text, KjYear int, databasesname text); insert into AccountYear values('001',2020,'ly0012020');")
-        MakeServerDb("expsql/ly0012020.db",
+        MakeServerDb(mServer & "/ly0012020.db",
             "create table Cwzz_AccCode(Ccode text, Cname text, BalanceOri text, ParentCode text, CodeLevel int, EndFlag int);" &
             "insert into Cwzz_AccCode values('1001','现金','借','',1,1),('2202','应付账款','贷','',1,1);" &
             "create table Cwzz_AccSum(Ccode text, Year int, Period int, Ycye real);" &
@@ -194,8 +199,8 @@ Public Class ExportTests
             "insert into Cwzz_AccVouchMain values(1,2020,'2020-01-15',1,1,1);" &
             "create table Cwzz_AccVouchSub(VouchId int, Ccode text, Digest text, Jfje real, Dfje real, Jfsl real, Dfsl real);" &
             "insert into Cwzz_AccVouchSub values(1,'1001','购货',0,200,0,0),(1,'2202','购货',200,0,0,0);")
-        ' The catalogue TySystem names the year's database (expsql/ly0012020.db).
-        Dim files = Export(GetType(p8RalvaNor.frmLYSQL), Nothing, "expsql", "sa", "sa")
+        ' The catalogue TySystem names the year's database (<server>/ly0012020.db).
+        Dim files = Export(GetType(p8RalvaNor.frmLYSQL), Nothing, mServer, "sa", "sa")
         AssertPackage(files, "演示单位/2020.dat")
         Assert.Equal("1001|500;2202|-300", Cols(files("Balance"), 0, 7))
         Assert.Equal("2020-01-15|记账凭证|1001|购货|0|200;2020-01-15|记账凭证|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
@@ -244,5 +249,46 @@ Public Class ExportTests
         Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
         Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
         Assert.Equal("|记|1001|购货|0|200;|记|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
+    End Sub
+
+    <Fact>
+    Public Sub Text_ExportsTheFilesTheDescriptorNames()
+        Dim sDir = Path.Combine(mFolder, "GB")
+        Directory.CreateDirectory(sDir)
+        File.WriteAllText(Path.Combine(sDir, "FORMAT.INI"), String.Join(vbCrLf,
+            "[账套]", "帐套号=001", "单位名称=演示单位", "会计年度=2020", "启用会计期=2020-01-01",
+            "[会计月历]", "期间数=2", "期间1=1,2020-01-01,2020-01-31,1", "期间2=2,2020-02-01,2020-02-29,1",
+            "[科目]", "文件名=km.txt", "字段01=科目代码,0", "字段02=科目名称,1", "字段03=科目类别,2", "字段04=借贷方向,3",
+            "[余额]", "文件名=ye.txt", "字段01=科目代码,0", "字段02=,1",
+            "[凭证]", "文件名=pz.txt", "字段01=凭证日期,0", "字段02=期间,1", "字段03=凭证字,2", "字段04=凭证号,3", "字段05=附单据数,4",
+            "字段06=科目代码,5", "字段07=摘要,6", "字段08=借方金额,7", "字段09=贷方金额,8", "字段10=制单人,9") & vbCrLf, Text.Encoding.Default)
+        ' Tab-separated files, each with a heading line.
+        File.WriteAllText(Path.Combine(sDir, "km.txt"), "代码	名称	类别	方向" & vbCrLf & "1001	现金	1	1" & vbCrLf & "2202	应付账款	2	-1" & vbCrLf, Text.Encoding.Default)
+        File.WriteAllText(Path.Combine(sDir, "ye.txt"), "代码	余额" & vbCrLf & "1001	500" & vbCrLf & "2202	-300" & vbCrLf, Text.Encoding.Default)
+        File.WriteAllText(Path.Combine(sDir, "pz.txt"), "日期	期间	字	号	附	科目	摘要	借	贷	人" & vbCrLf &
+            "2020-01-15	1	记	1	1	1001	购货	0	200	张三" & vbCrLf & "2020-01-15	1	记	1	1	2202	购货	200	0	张三" & vbCrLf, Text.Encoding.Default)
+        Dim files = Export(GetType(p8Standard.frmNational), Nothing, Path.Combine(sDir, "FORMAT.INI"), bSelect:=True)
+        AssertPackage(files, "演示单位/2020.dat")
+        Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
+        Assert.Equal("1001|500;2202|-300", Cols(files("Balance"), 0, 7))
+        Assert.Equal("2020-01-15|记|1001|购货|0|200;2020-01-15|记|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
+    End Sub
+
+    <Fact>
+    Public Sub InterBase_ExportsTheDataFile()
+        Dim sFile = MakeDb(Path.Combine(mFolder, "demo.ib"),
+            "create table PERIOD(I_YEAR int); insert into PERIOD values(2020);" &
+            "create table SUBJECT(I_KMNO text, I_KMNAME text, I_JD text); insert into SUBJECT values('1001','现金','借'),('2202','应付账款','贷');" &
+            "create table BG(I_KMNO text, I_L real, I_JD text, I_PERIOD text); insert into BG values('1001',500,'借','1'),('2202',300,'贷','1');" &
+            "create table PZH(I_PZH int, I_PERIOD int, I_DATE text, I_MAKE text); insert into PZH values(1,1,'2020-01-15','张三');" &
+            "create table PZ(I_PZH int, I_PERIOD int, I_KMNO text, I_MEM text, I_J real, I_D real); insert into PZ values(1,1,'1001','购货',0,200),(1,1,'2202','购货',200,0);")
+        Dim files = Export(GetType(p8RalvaNor.LedgerExportForm2), "tsItemhand", sFile)
+        AssertPackage(files, "demo/2020.dat")
+        Assert.Equal("1001|现金|1;2202|应付账款|-1", Cols(files("Account"), 0, 1, 3))
+        Assert.Equal("2020-01-15|1001|购货|0|200;2020-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
+        ' Its balance query names I_JD of both joined tables unqualified, which the old engine let
+        ' pass and SQLite refuses.
+        Assert.Empty(files("Balance"))
+        Assert.Contains("ambiguous column name: I_JD", files("Export.log"))
     End Sub
 End Class

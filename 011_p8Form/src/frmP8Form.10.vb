@@ -16,7 +16,8 @@ Partial Public Class frmP8Form
             Exit Sub
         End If
         If TypeOf vData Is ArrayList Then
-            ' 帐套列表 (CommLib.clsDBset)：显示 帐套号|单位名称，Tag 为数据文件
+            ' 帐套列表 (CommLib.clsDBset)：显示 帐套号|单位名称，Tag 为数据文件；导出时取勾选的帐套节点(第 0 层)
+            iCompanyLevel = 0
             For Each o As CommLib.clsDBset In CType(vData, ArrayList)
                 TVItems.Nodes.Add(New TreeNode(o.zt & "|" & o.info1) With {.Tag = o.db})
             Next

@@ -380,7 +380,7 @@ L0:
         sIniFile = m_sFile
         sFile = CommLib.DBExpand.xReadProFile(sIniFile, vSect, "文件名")
         ' The data file name from the descriptor is resolved against the descriptor's own folder.
-        sFile = clsFile.GetParentPath(sIniFile) & sFile
+        sFile = clsFile.GetParentPath(sIniFile) & "\" & sFile
         If System.IO.File.Exists(sFile) = False Then Exit Function
         iSectCnt = CommLib.DBExpand.xReadProFileSection(sIniFile, vSect, vFileds, "字段")
         If (iSectCnt) = 0 Then Exit Function

@@ -7,7 +7,6 @@
 ' Members: those the callers use (CommLib clsAdoCon, p8Form frmConn and the collectors'
 ' CreateObject("ADODB.*") sites).
 Imports System.Data.Common
-Imports System.Globalization
 Imports System.Runtime.InteropServices
 
 <ProgId("ADODB.Connection")>
@@ -136,11 +135,16 @@ Public Class AdoRecordset
             cn.Open(CStr(ActiveConnection))
             mOwnConnection = cn
         End If
-        Using cmd As DbCommand = cn.xCommand(Source)
-            Using r As DbDataReader = cmd.ExecuteReader()
-                xLoad(r)
+        Try
+            Using cmd As DbCommand = cn.xCommand(Source)
+                Using r As DbDataReader = cmd.ExecuteReader()
+                    xLoad(r)
+                End Using
             End Using
-        End Using
+        Catch
+            Close()
+            Throw
+        End Try
     End Sub
 
     Public Sub Close()
@@ -151,6 +155,7 @@ Public Class AdoRecordset
 
     Friend Sub xLoad(ByVal r As DbDataReader)
         Dim dt As New DataTable
+        mNames.Clear()
         For i As Integer = 0 To r.FieldCount - 1
             mNames.Add(r.GetName(i))
             ' 没有列名或列名重复的列在表里另起名 (Field.Name 仍是提供程序给的名称)
@@ -165,6 +170,7 @@ Public Class AdoRecordset
     End Sub
 
     Friend Sub xLoad(ByVal dt As DataTable)
+        mNames.Clear()
         For Each c As DataColumn In dt.Columns
             mNames.Add(c.ColumnName)
         Next
