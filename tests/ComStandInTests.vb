@@ -166,6 +166,20 @@ Public Class ComStandInTests
         Assert.Equal("演示单位|2021|3,4", LoadedTextFile(GetType(p8Standard.frmStandard98001), "format.ini", sText))
     End Sub
 
+    <Fact>
+    Public Sub GSSMtxt_LoadsTheAccountSetsFromTheTextFolder()
+        ' The text driver reads DZZB.txt through the schema.ini that the collector writes from
+        ' GSSM.TXT: tab-delimited, no header row, UTF-16 (Characterset=unicode).
+        DbStandIn.StandInHost.xRegister()
+        Directory.CreateDirectory(mFolder)
+        File.WriteAllText(Path.Combine(mFolder, "DZZB.txt"), "002" & vbTab & "第二账簿" & vbTab & "二号单位" & vbTab & "2022" & vbCrLf &
+            "001" & vbTab & "演示账簿" & vbTab & "演示单位" & vbTab & "2021" & vbCrLf, Text.Encoding.Unicode)
+        Dim sText = "[电子账簿]" & vbCrLf & "DZZB.txt" & vbCrLf & "电子账簿编号,C,30" & vbCrLf & "电子账簿名称,C,60" & vbCrLf & "会计核算单位,C,60" & vbCrLf & "年度,C,4" & vbCrLf
+        ' "order by 1" puts 001 first; its year gives the periods.
+        Assert.Equal("演示账簿|2021|1,2,3,4,5,6,7,8,9,10,11,12", LoadedTextFile(GetType(p8Standard.frmGSSMtxt), "GSSM.TXT", sText))
+        Assert.False(File.Exists(Path.Combine(mFolder, "schema.ini")))
+    End Sub
+
     ''' <summary>Answers the SAP logon dialog with the system name; closes message boxes (texts kept).</summary>
     Private Class SapLogon
         Implements IDisposable

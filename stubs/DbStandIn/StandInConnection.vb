@@ -2,7 +2,7 @@
 ' OracleConnection, AseConnection, DmConnection): opens the SQLite file that StandInSource finds for
 ' the connection string, through Mono.Data.Sqlite, with the owners' names attached (dbo, the login)
 ' and the engine's own objects that the callers read (Oracle/DM dual, ALL_TABLES, Oracle
-' nls_database_parameters).
+' nls_database_parameters, the text files of a Jet text folder).
 Imports System.Data.Common
 Imports Mono.Data.Sqlite
 
@@ -65,7 +65,7 @@ Public Class StandInConnection
         If State = ConnectionState.Open Then Throw New InvalidOperationException("连接已打开")
         Dim sUser As String = ""
         mFile = StandInSource.xGetSqliteFile(mConnectionString, sUser)
-        If Not IO.File.Exists(mFile) Then Throw New IO.FileNotFoundException("数据库文件不存在: " & mFile, mFile)
+        If mFile <> ":memory:" AndAlso Not IO.File.Exists(mFile) Then Throw New IO.FileNotFoundException("数据库文件不存在: " & mFile, mFile)
 
         mSqlite = New SqliteConnection("Data Source=" & mFile & ";Version=3;FailIfMissing=True")
         mSqlite.Open()
@@ -93,6 +93,42 @@ Public Class StandInConnection
         If mDialect = eStandInDialect.Oracle Then
             Dim sCharset As String = If(CStr(xScalar("PRAGMA encoding")) = "UTF-8", "AL32UTF8", "AL16UTF16")
             xExec("CREATE TEMP VIEW nls_database_parameters AS SELECT 'NLS_CHARACTERSET' AS parameter, '" & sCharset & "' AS value", "")
+        End If
+
+        ' Jet 文本驱动 (文件夹): 每个 <名>.txt / <名>.csv 即表, 调用方写作 from <名>.txt, SQLite 读作库 <名>
+        ' 的表 txt; 故每个文件附加为内存库 <名>, 内建表 txt/csv (列与行见 StandInSource.xReadTextFile)。
+        ' SQLite 最多附加 10 个库: 超出的文件不可用。
+        Dim sTextFolder As String = StandInSource.xTextFolder(mConnectionString)
+        If sTextFolder <> "" Then
+            Dim arrFiles() As String = IO.Directory.GetFiles(sTextFolder)
+            Array.Sort(arrFiles, StringComparer.Ordinal)
+            Dim setName As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            For Each sTextFile As String In arrFiles
+                Dim sExt As String = IO.Path.GetExtension(sTextFile).TrimStart("."c).ToLower()
+                If sExt <> "txt" And sExt <> "csv" Then Continue For
+                Dim sName As String = """" & IO.Path.GetFileNameWithoutExtension(sTextFile).Replace("""", """""") & """"
+                Dim lstRows As List(Of Object()) = StandInSource.xReadTextFile(mConnectionString, sTextFile)
+                If lstRows(0).Length = 0 Then Continue For
+                If setName.Add(sName) Then
+                    Try
+                        xExec("ATTACH DATABASE ':memory:' AS " & sName, "")
+                    Catch ex As SqliteException
+                        Exit For
+                    End Try
+                End If
+                xExec("CREATE TABLE " & sName & "." & sExt & "(" & String.Join(",", lstRows(0).Select(Function(x) """" & CStr(x).Replace("""", """""") & """")) & ")", "")
+                Using tr As SqliteTransaction = mSqlite.BeginTransaction(), cmd As SqliteCommand = mSqlite.CreateCommand()
+                    cmd.CommandText = "INSERT INTO " & sName & "." & sExt & " VALUES(" & String.Join(",", Enumerable.Range(0, lstRows(0).Length).Select(Function(i) "@p" & i)) & ")"
+                    For i As Integer = 1 To lstRows.Count - 1
+                        cmd.Parameters.Clear()
+                        For j As Integer = 0 To lstRows(0).Length - 1
+                            cmd.Parameters.Add(New SqliteParameter("@p" & j, If(j < lstRows(i).Length, lstRows(i)(j), Nothing)))
+                        Next
+                        cmd.ExecuteNonQuery()
+                    Next
+                    tr.Commit()
+                End Using
+            Next
         End If
     End Sub
 

@@ -3,6 +3,7 @@
 '  - a file data source (.mdb, .db, .gdb, .xls ...: Data Source / DBQ / DBF / DatabaseFile /
 '    Database naming a file) is itself the SQLite file;
 '  - a folder data source (DBF, Paradox, text) holds one: the first SQLite file in it by name;
+'    a Jet text folder without one is an in-memory database (its text files: StandInConnection);
 '  - a server and database map to <StandInDataFolder>\<server>\<database>.db, a server alone (an
 '    Oracle TNS name) to <StandInDataFolder>\<server>.db. StandInDataFolder is an appSettings key
 '    (relative to the program's folder).
@@ -52,7 +53,7 @@ Public Module StandInSource
         For Each sKey As String In arrFileKeys
             Dim sPath As String = xValue(b, sKey)
             If xIsPath(sPath) Then
-                If Directory.Exists(sPath) Then Return xFolderFile(sPath)
+                If Directory.Exists(sPath) Then Return xFolderFile(sPath, xTextFolder(sConn) <> "")
                 Return sPath
             End If
         Next
@@ -88,14 +89,78 @@ Public Module StandInSource
         Return s
     End Function
 
-    ' 文件夹数据源: 其中第一个 SQLite 文件 (按文件名)
-    Private Function xFolderFile(ByVal sFolder As String) As String
+    ' 文件夹数据源: 其中第一个 SQLite 文件 (按文件名); Jet 文本文件夹没有时为内存库 (表即其中的文本文件)
+    Private Function xFolderFile(ByVal sFolder As String, ByVal bText As Boolean) As String
         Dim arrFiles() As String = Directory.GetFiles(sFolder)
         Array.Sort(arrFiles, StringComparer.Ordinal)
         For Each sFile As String In arrFiles
             If xIsSqlite(sFile) Then Return sFile
         Next
+        If bText Then Return ":memory:"
         Throw New FileNotFoundException("文件夹中没有 SQLite 数据库文件: " & sFolder)
+    End Function
+
+    ''' <summary>Jet 文本驱动的连接 (Extended Properties='text;...') 所指的文件夹; 其他连接为空。</summary>
+    Public Function xTextFolder(ByVal sConn As String) As String
+        Dim b As DbConnectionStringBuilder = xBuilder(sConn)
+        Dim sPath As String = xValue(b, "Data Source", "DBQ", "DefaultDir")
+        If Not Regex.IsMatch(xValue(b, "Extended Properties"), "^\s*text\s*(;|$)", RegexOptions.IgnoreCase) OrElse Not Directory.Exists(sPath) Then Return ""
+        Return sPath
+    End Function
+
+    ''' <summary>
+    ''' Jet 文本驱动读一个文本文件: 首项为列名, 其后为数据行 (空字段为 Nothing, 即 NULL)。
+    ''' 文件夹的 schema.ini 中以文件名为节者优先 (Format、ColNameHeader、CharacterSet、ColN=名 类型),
+    ''' 否则按 Extended Properties (HDR; FMT=Delimited 为逗号); 无列名时为 F1..Fn, 与 Jet 相同。
+    ''' 编码: CharacterSet=Unicode 为 UTF-16, 数字为代码页, 其他为 Encoding.Default (GBK); 有 BOM 时依 BOM。
+    ''' </summary>
+    Public Function xReadTextFile(ByVal sConn As String, ByVal sFile As String) As List(Of Object())
+        Dim sExt As String = xValue(xBuilder(sConn), "Extended Properties")
+        Dim bHeader As Boolean = Not Regex.IsMatch(sExt, "HDR\s*=\s*No", RegexOptions.IgnoreCase)
+        Dim cDelim As Char = ","c
+        Dim fmt As Match = Regex.Match(sExt, "FMT\s*=\s*Delimited\((.)\)", RegexOptions.IgnoreCase)
+        If fmt.Success Then cDelim = fmt.Groups(1).Value(0)
+        Dim enc As Text.Encoding = Text.Encoding.Default
+        Dim dictCol As New SortedDictionary(Of Integer, String)
+        Dim sIni As String = Path.Combine(Path.GetDirectoryName(sFile), "schema.ini")
+        If File.Exists(sIni) Then
+            Dim bMine As Boolean = False
+            For Each sLine As String In File.ReadAllLines(sIni, Text.Encoding.Default)
+                Dim m As Match = Regex.Match(sLine.Trim(), "^\[(.*)\]$|^([^=]+?)\s*=\s*(.*)$")
+                If m.Groups(1).Success Then bMine = String.Compare(m.Groups(1).Value.Trim(), Path.GetFileName(sFile), True) = 0 : Continue For
+                If Not bMine OrElse Not m.Groups(2).Success Then Continue For
+                Dim sKey As String = m.Groups(2).Value.ToLower(), sVal As String = m.Groups(3).Value.Trim()
+                If sKey = "format" Then
+                    cDelim = If(sVal.ToLower() = "tabdelimited", ControlChars.Tab, If(sVal.ToLower().StartsWith("delimited(") AndAlso sVal.Length > 10, sVal(10), ","c))
+                ElseIf sKey = "colnameheader" Then
+                    bHeader = (sVal.ToLower() = "true")
+                ElseIf sKey = "characterset" Then
+                    enc = If(sVal.ToLower() = "unicode", Text.Encoding.Unicode, If(IsNumeric(sVal), Text.Encoding.GetEncoding(CInt(sVal)), Text.Encoding.Default))
+                ElseIf Regex.IsMatch(sKey, "^col\d+$") Then
+                    dictCol(CInt(sKey.Substring(3))) = Regex.Match(sVal, "^""[^""]*""|^\S+").Value.Trim(""""c)
+                End If
+            Next
+        End If
+
+        Dim lstRows As New List(Of Object())
+        For Each sLine As String In File.ReadAllLines(sFile, enc)
+            If sLine.Trim() = "" Then Continue For
+            lstRows.Add(sLine.Split(cDelim).Select(Function(x) If(x.Length > 1 AndAlso x.StartsWith("""") AndAlso x.EndsWith(""""), x.Substring(1, x.Length - 2).Replace("""""", """"), x)).
+                        Select(Function(x) If(x = "", Nothing, CObj(x))).ToArray())
+        Next
+        Dim arrHead() As Object = If(bHeader AndAlso lstRows.Count > 0, lstRows(0), New Object() {})
+        If bHeader AndAlso lstRows.Count > 0 Then lstRows.RemoveAt(0)
+        Dim iCols As Integer = Math.Max(arrHead.Length, If(dictCol.Count = 0, 0, dictCol.Keys.Max()))
+        If lstRows.Count > 0 Then iCols = Math.Max(iCols, lstRows.Max(Function(r) r.Length))
+        ' 列名: schema.ini 的 ColN, 否则首行; 空的或重复的为 Fn
+        Dim arrName(iCols - 1) As Object
+        For i As Integer = 0 To iCols - 1
+            Dim sName As String = If(dictCol.ContainsKey(i + 1), dictCol(i + 1), If(i < arrHead.Length, CStr(arrHead(i)), ""))
+            If sName = "" OrElse arrName.Take(i).Any(Function(x) String.Compare(CStr(x), sName, True) = 0) Then sName = "F" & (i + 1)
+            arrName(i) = sName
+        Next
+        lstRows.Insert(0, arrName)
+        Return lstRows
     End Function
 
     Private Function xIsSqlite(ByVal sFile As String) As Boolean
