@@ -179,7 +179,7 @@ Public Class clsComm
         Dim vArgs As New List(Of Object)
         For i As Integer = 0 To lstLen.Count - 2
             vArgs.Add(DBExpand.xSQL_Len(iDBType, sField) & "<=" & lstLen(i))
-            vArgs.Add(IIf(i = 0, "''", DBExpand.xSQL_SubString(iDBType, sField, 1, lstLen(i - 1))))
+            vArgs.Add(If(i = 0, "''", DBExpand.xSQL_SubString(iDBType, sField, 1, lstLen(i - 1))))
         Next
         vArgs.Add(DBExpand.xSQL_SubString(iDBType, sField, 1, lstLen(lstLen.Count - 2)))
         Return DBExpand.xSQL_Case(iDBType, vArgs.ToArray())
