@@ -152,8 +152,7 @@ Partial Public Class frmP8Form
 
     '从 DLL 中创建窗体，例如 xLoadForm(AppPath() & "\p8Tool.dll", "p8Tool", "frmFileSearch")
     Private Function xLoadForm(ByVal sDllFile As String, ByVal sNameSpace As String, ByVal sFormName As String) As Object
-        Dim objAsm As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(sDllFile)
-        Return Activator.CreateInstance(objAsm.GetType(sNameSpace & "." & sFormName, True))
+        Return Activator.CreateInstance(clsComm.xCreateObject(sDllFile, sNameSpace, sNameSpace & "." & sFormName))
     End Function
 
     '从 SQL Anywhere 连接字符串取数据库文件(DBF)、用户(UID)、密码(PWD)
