@@ -204,9 +204,8 @@ Public Class ExportTests
         AssertPackage(files, "演示单位/2020.dat")
         Assert.Equal("1001|500;2202|-300", Cols(files("Balance"), 0, 7))
         Assert.Equal("2020-01-15|记账凭证|1001|购货|0|200;2020-01-15|记账凭证|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
-        ' Its account query is SQL Server's own (CONVERT(int, LEFT(...)), ISNULL), which SQLite can't run.
-        Assert.Empty(files("Account"))
-        Assert.Contains("导出会计科目出错: SQLite error", files("Export.log"))
+        ' Its account query is SQL Server's own (CONVERT(int, LEFT(...)), ISNULL, CHARINDEX, REVERSE).
+        Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
     End Sub
 
     <Fact>

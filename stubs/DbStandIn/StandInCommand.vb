@@ -1,5 +1,6 @@
 ' Stand-in for the commands of the providers that can't be had here (OleDbCommand, OracleCommand,
-' AseCommand, DmCommand): runs the command text, as given, on the connection's SQLite file. The one
+' AseCommand, DmCommand, OdbcCommand): runs the command text on the connection's SQLite file, read
+' as the connection's engine reads it (StandInSql; the text itself stays as given). The one
 ' server procedure the callers run (Sybase ASE: sp_configure "default character set", P8Client
 ' OnSybaseConvertEncode) is answered with 190 (utf8) for every file: SQLite hands text to .NET already
 ' decoded, so that is the charset under which P8Client converts nothing.
@@ -12,6 +13,7 @@ Public Class StandInCommand
 
     Private mConnection As StandInConnection
     Private mSqlite As New SqliteCommand()
+    Private mText As String = ""
 
     Public Sub New(ByVal vConnection As StandInConnection)
         mConnection = vConnection
@@ -19,10 +21,10 @@ Public Class StandInCommand
 
     Public Overrides Property CommandText() As String
         Get
-            Return mSqlite.CommandText
+            Return mText
         End Get
         Set(ByVal value As String)
-            mSqlite.CommandText = value
+            mText = value
         End Set
     End Property
 
@@ -101,7 +103,7 @@ Public Class StandInCommand
 
     Protected Overrides Function ExecuteDbDataReader(ByVal behavior As CommandBehavior) As DbDataReader
         xBind()
-        Dim m As Match = Regex.Match(mSqlite.CommandText, "^\s*(exec(ute)?\s+)?sp_configure\s+([""'])(.+)\3\s*$", RegexOptions.IgnoreCase)
+        Dim m As Match = Regex.Match(mText, "^\s*(exec(ute)?\s+)?sp_configure\s+([""'])(.+)\3\s*$", RegexOptions.IgnoreCase)
         If m.Success AndAlso mConnection.Dialect = eStandInDialect.Ase Then Return xSpConfigure(m.Groups(4).Value, behavior)
         Return mSqlite.ExecuteReader(behavior)
     End Function
@@ -116,10 +118,11 @@ Public Class StandInCommand
         Return mSqlite.ExecuteScalar()
     End Function
 
-    ' 每次执行前把 SQLite 命令挂到连接当前打开的 SQLite 连接上
+    ' 每次执行前把 SQLite 命令挂到连接当前打开的 SQLite 连接上, 命令文本按连接的引擎读
     Private Sub xBind()
         If mConnection Is Nothing OrElse mConnection.mSqlite Is Nothing Then Throw New InvalidOperationException("连接未打开")
         mSqlite.Connection = mConnection.mSqlite
+        mSqlite.CommandText = StandInSql.xRead(mText, mConnection.Engine, mConnection)
     End Sub
 
     ''' <summary>

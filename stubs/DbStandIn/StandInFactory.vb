@@ -1,8 +1,9 @@
 ' Stand-in for the ADO.NET provider factories that can't be had here: System.Data.OleDb (SQL Server,
 ' Access, Excel, text, FoxPro, Paradox, InterBase through OLE DB), Oracle.DataAccess.Client and
 ' Dm (Sybase.Data.AseClient: stubs/Sybase.Data.AseClient, on this base). The test and run
-' configuration registers them under those invariant names (stubs/App.exe.config, tests/App.config).
-' The SQL goes, as given, to SQLite through Mono.Data.Sqlite; StandInSource says which SQLite file
+' configuration registers them under those invariant names (stubs/App.exe.config, tests/App.config),
+' and System.Data.Odbc (SQL Anywhere, DB2, dBase, Informix drivers). The SQL goes to SQLite through
+' Mono.Data.Sqlite, read as each engine reads it (StandInSql); StandInSource says which SQLite file
 ' a connection string names.
 Imports System.Data.Common
 Imports Mono.Data.Sqlite
@@ -15,6 +16,7 @@ Public Enum eStandInDialect
     Oracle
     Ase
     Dm
+    Odbc
 End Enum
 
 ''' <summary>Stand-in of System.Data.OleDb.OleDbFactory.</summary>
@@ -26,15 +28,10 @@ Public Class StandInFactory
     Private mDialect As eStandInDialect
 
     Shared Sub New()
-        ' 只注册采集程序 SQL 中用到、SQLite 没有的方言函数
-        SqliteFunction.RegisterFunction(GetType(fnNvl))
-        SqliteFunction.RegisterFunction(GetType(fnDecode))
-        SqliteFunction.RegisterFunction(GetType(fnToChar))
-        SqliteFunction.RegisterFunction(GetType(fnYear))
-        SqliteFunction.RegisterFunction(GetType(fnMonth))
-        SqliteFunction.RegisterFunction(GetType(fnLen))
-        SqliteFunction.RegisterFunction(GetType(fnMid))
-        SqliteFunction.RegisterFunction(GetType(fnCharIndex))
+        ' 注册本程序集中的方言函数 (StandInFunctions 等: 采集程序 SQL 中用到、SQLite 没有的)
+        For Each t As Type In GetType(StandInFactory).Assembly.GetTypes()
+            If t.IsSubclassOf(GetType(SqliteFunction)) AndAlso t.IsDefined(GetType(SqliteFunctionAttribute), False) Then SqliteFunction.RegisterFunction(t)
+        Next
     End Sub
 
     Protected Sub New(ByVal vDialect As eStandInDialect)
@@ -65,6 +62,15 @@ Public Class DmStandInFactory
     Public Shared Shadows ReadOnly Instance As New DmStandInFactory()
     Private Sub New()
         MyBase.New(eStandInDialect.Dm)
+    End Sub
+End Class
+
+''' <summary>Stand-in of System.Data.Odbc.OdbcFactory (SQL Anywhere, DB2, dBase, Informix drivers).</summary>
+Public Class OdbcStandInFactory
+    Inherits StandInFactory
+    Public Shared Shadows ReadOnly Instance As New OdbcStandInFactory()
+    Private Sub New()
+        MyBase.New(eStandInDialect.Odbc)
     End Sub
 End Class
 

@@ -1,5 +1,6 @@
 ' Stand-in for the machine-wide registration of the OLE DB .NET provider (System.Data.OleDb) that
-' Windows has and Mono lacks. Mono's DbProviderFactories always puts its own System.Data.OleDb row
+' Windows has and Mono lacks, and of the ODBC drivers (System.Data.Odbc) that can't be had here.
+' Mono's DbProviderFactories always puts its own System.Data.OleDb row
 ' (a factory without an Instance field) before the configuration's rows, so a configuration entry
 ' for that invariant name is dropped. xRegister applies the running configuration's
 ' DbProviderFactories entries over such built-in rows. DbStandIn.exe App.exe runs App in an
@@ -13,11 +14,9 @@ Public Module StandInHost
 
     ''' <summary>
     ''' 把当前配置 (system.data/DbProviderFactories) 中的提供程序登记到 DbProviderFactories,
-    ''' 覆盖 Mono 内置的同名条目 (System.Data.OleDb); 并把 StandInDataFolder 设为同名环境变量。
+    ''' 覆盖 Mono 内置的同名条目 (System.Data.OleDb, System.Data.Odbc)。
     ''' </summary>
     Public Sub xRegister()
-        ' 数据文件夹也给 ODBC 驱动替身 (odbc/DbStandInOdbc.c) 用
-        If xDataFolder() <> "" Then Environment.SetEnvironmentVariable("StandInDataFolder", xDataFolder())
         Dim ds As DataSet = TryCast(ConfigurationManager.GetSection("system.data"), DataSet)
         If ds Is Nothing OrElse Not ds.Tables.Contains("DbProviderFactories") Then Exit Sub
         DbProviderFactories.GetFactoryClasses()

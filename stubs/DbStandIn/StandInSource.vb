@@ -5,8 +5,9 @@
 '  - a folder data source (DBF, Paradox, text) holds one: the first SQLite file in it by name;
 '    a Jet text folder without one is an in-memory database (its text files: StandInConnection);
 '  - a server and database map to <StandInDataFolder>\<server>\<database>.db, a server alone (an
-'    Oracle TNS name) to <StandInDataFolder>\<server>.db. StandInDataFolder is an appSettings key
-'    (relative to the program's folder).
+'    Oracle TNS name) to <StandInDataFolder>\<server>.db (SQL Server and ASE: its master). The
+'    ODBC drivers' keys count too (DBF, DBQ, Hostname, Host, UID). StandInDataFolder is an
+'    appSettings key (relative to the program's folder).
 Imports System.Configuration
 Imports System.Data.Common
 Imports System.IO
@@ -14,7 +15,7 @@ Imports System.Text.RegularExpressions
 
 Public Module StandInSource
 
-    Private ReadOnly arrFileKeys() As String = {"DBQ", "DBF", "DatabaseFile", "Data Source", "Database"}
+    Private ReadOnly arrFileKeys() As String = {"DBQ", "DBF", "DatabaseFile", "DefaultDir", "Data Source", "Database"}
 
     Private Function xValue(ByVal b As DbConnectionStringBuilder, ByVal ParamArray arrKeys() As String) As String
         For Each sKey As String In arrKeys
@@ -46,7 +47,7 @@ Public Module StandInSource
     ''' <summary>
     ''' 连接串 -> SQLite 文件的完整路径; sUser 返回登录用户 (User ID / UID)。
     ''' </summary>
-    Public Function xGetSqliteFile(ByVal sConn As String, ByRef sUser As String) As String
+    Public Function xGetSqliteFile(ByVal sConn As String, ByRef sUser As String, Optional ByVal sDefaultDb As String = "") As String
         Dim b As DbConnectionStringBuilder = xBuilder(sConn)
         sUser = xValue(b, "User ID", "UID", "User")
 
@@ -58,8 +59,9 @@ Public Module StandInSource
             End If
         Next
 
-        Dim sServer As String = xValue(b, "Data Source", "Server", "Host", "DataSource")
+        Dim sServer As String = xValue(b, "Data Source", "Hostname", "Host", "Server", "DataSource")
         Dim sDataBase As String = xValue(b, "Initial Catalog", "Database", "DBN")
+        If sDataBase = "" Then sDataBase = sDefaultDb
         ' Oracle: Data Source=(DESCRIPTION=...(HOST=h)...(SERVICE_NAME=s))
         If sServer.StartsWith("(") Then
             sDataBase = Regex.Match(sServer, "\((SERVICE_NAME|SID)\s*=\s*([^)\s]+)", RegexOptions.IgnoreCase).Groups(2).Value

@@ -1,8 +1,8 @@
 // Stand-in for the Sybase ASE ADO.NET provider's connection, factory, data adapter and exception
 // (Sybase.Data.AseClient.AseConnection, AseClientFactory, AseDataAdapter, AseException), which
 // can't be had here. The connection is the database stand-in's (DbStandIn.StandInConnection, ASE
-// dialect): a server and database name the SQLite file StandInDataFolder/<server>/<database>.db.
-// It adds the ASE catalog tables that callers read (sysobjects, sysusers), taken from that file.
+// dialect): a server and database name the SQLite file StandInDataFolder/<server>/<database>.db;
+// its commands' Transact-SQL and the ASE catalog are read by DbStandIn (StandInSql, StandInCatalog).
 using System;
 using System.Data;
 using System.Data.Common;
@@ -32,21 +32,6 @@ namespace Sybase.Data.AseClient
             string entry = "  <add name=\"Sybase ASE stand-in\" invariant=\"Sybase.Data.AseClient\" description=\"SQLite stand-in\" type=\""
                 + typeof(AseClientFactory).AssemblyQualifiedName + "\" />\n\t  ";
             File.WriteAllText(file, text.Insert(text.IndexOf("</DbProviderFactories>"), entry));
-        }
-
-        // ASE 的系统表: sysobjects (表 U, 视图 V, 属主 dbo) 与 sysusers, 取自 SQLite 文件本身
-        public override void Open()
-        {
-            base.Open();
-            using (DbCommand cmd = CreateCommand())
-            {
-                cmd.CommandText = "CREATE TEMP VIEW sysobjects AS SELECT rowid AS id, name, 1 AS uid, "
-                    + "CASE type WHEN 'view' THEN 'V' ELSE 'U' END AS type, 0 AS sysstat2 "
-                    + "FROM main.sqlite_master WHERE type IN ('table', 'view') AND name NOT LIKE 'sqlite\\_%' ESCAPE '\\'";
-                cmd.ExecuteNonQuery();
-                cmd.CommandText = "CREATE TEMP VIEW sysusers AS SELECT 1 AS uid, 0 AS gid, 'dbo' AS name";
-                cmd.ExecuteNonQuery();
-            }
         }
 
         protected override DbCommand CreateDbCommand()
