@@ -64,8 +64,8 @@ Public Class AppTests
     End Sub
 
     ''' <summary>
-    ''' Shows frmMain. Its load starts the automatic search, which creates every plug-in form on a
-    ''' worker thread; only the search's own test lets it run (the mark of a running search stops it).
+    ''' Shows frmMain. Its load starts the automatic search, which creates every plug-in form; only
+    ''' the search's own test lets it run (the mark of a running search stops it).
     ''' </summary>
     Private Shared Function OpenMain(Optional bSearch As Boolean = False) As frmMain
         ' As on App's UI thread, the search's completion comes back through the WinForms context.
@@ -136,16 +136,23 @@ Public Class AppTests
         End Using
     End Sub
 
+    Private Delegate Sub GLogFunc(domain As IntPtr, level As Integer, message As IntPtr, data As IntPtr)
+    <Runtime.InteropServices.DllImport("libglib-2.0.so.0")>
+    Private Shared Function g_log_set_handler(domain As String, levels As Integer, f As GLogFunc, data As IntPtr) As UInteger
+    End Function
+    <Runtime.InteropServices.DllImport("libglib-2.0.so.0")>
+    Private Shared Sub g_log_remove_handler(domain As String, id As UInteger)
+    End Sub
+
     <Fact>
     Public Sub AutoSearchAddsPluginAndListHits()
         AppInit()
-        ' One plug-in row per part: the search makes each plug-in form on a worker thread, and many
-        ' made so corrupt libgdiplus's heap under Mono.
-        For Each g In Config.Tables("tMenu").Select("fIsDetail = 1").GroupBy(Function(r) r("fParent"))
-            For Each r In g.Skip(1) : r.Delete() : Next
-        Next
-        Dim sTmp = IO.Path.GetTempPath() & "zt.tmp"
-        If IO.File.Exists(sTmp) Then IO.File.Delete(sTmp)
+        ' A zt.tmp left over from an earlier run.
+        IO.File.WriteAllText(IO.Path.GetTempPath() & "zt.tmp", "")
+        ' GLib's warnings (level 16) during the search tell of a corrupted libgdiplus heap.
+        Dim iWarn As Integer
+        Dim fLog As GLogFunc = Sub(d, l, m, u) iWarn += 1
+        Dim iHandler = g_log_set_handler("GLib", 16, fLog, IntPtr.Zero)
         ' C:\as.xml is stored in the exchanged form that App's DoExchange turns back into lines.
         ' Mono looks it up under the literal name "C:\as.xml" in the working folder but opens it with
         ' "\" as a folder separator (MONO_IOMAP), so the list lies in C:/as.xml and the name links to it.
@@ -163,7 +170,10 @@ Public Class AppTests
                 Assert.Contains("列表软件", Items(f))
                 f.Close()
             End Using
+            Assert.Equal(0, iWarn)
         Finally
+            g_log_remove_handler("GLib", iHandler)
+            GC.KeepAlive(fLog)
             Process.Start("rm", "-r C: C:\\as.xml").WaitForExit()
         End Try
     End Sub

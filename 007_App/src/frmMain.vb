@@ -174,8 +174,8 @@ Public Class frmMain
                 DirectCast(o, AsyncHelper).SetTipText("正在搜索 " & sDllFile & " ... ")
 
                 ' Nothing here means no DLL, no type, no OnP8Search, or an error, and the entry is
-                ' skipped.
-                aryReturn = Me.LoadSearchData(Application.StartupPath & "\" & Split(sClass, ".")(0) & ".dll", sClass)
+                ' skipped. The plug-in form is made on the UI thread (Invoke), like every other form.
+                aryReturn = Me.Invoke(New Func(Of String, String, ArrayList)(AddressOf LoadSearchData), Application.StartupPath & "\" & Split(sClass, ".")(0) & ".dll", sClass)
                 If Not IsNothing(aryReturn) Then
                     ' With one hit, "|sPara" goes onto the '#'-stripped class. With several, each
                     ' hit starts again from the full fClass, '#' part included.
@@ -217,9 +217,8 @@ Public Class frmMain
             If IO.File.Exists(sFileName) Then
                 If IO.File.Exists(sTmpXML) Then
                     System.IO.File.Delete(sTmpXML)
-                Else
-                    clsFile.xCopy(sFileName, sTmpXML)
                 End If
+                clsFile.xCopy(sFileName, sTmpXML)
                 If DoExchange(sTmpXML) Then
 
                     ' Encoding.Default is the system ANSI code page.
