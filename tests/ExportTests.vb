@@ -291,4 +291,34 @@ Public Class ExportTests
         Assert.Empty(files("Balance"))
         Assert.Contains("ambiguous column name: I_JD", files("Export.log"))
     End Sub
+
+    <Fact>
+    Public Sub TextBackup_UnpacksTheTablesAndExports()
+        ' A year's backup: the header ZWDATA<year>.VAL and each table a tab-separated text packed by
+        ' `compress -b 15` into <table>.tx_, which the form unpacks through GrandZip.dll (the stand-in).
+        Dim sDir = Path.Combine(mFolder, "备份")
+        Directory.CreateDirectory(sDir)
+        File.WriteAllLines(Path.Combine(sDir, "ZWDATA2019.VAL"), {"001", "演示单位 2019", "6.0", "Message = 年度备份"}, Text.Encoding.Default)
+        Dim tables As New Dictionary(Of String, String) From {
+            {"km", "1001	现金	1	1	1		0	0	0" & vbCrLf & "2202	应付账款	2	1	2		0	0	0"}, {"z_proj", ""}, {"z_projkm", ""}}
+        For i = 1 To 12
+            tables("z_pz" & i.ToString("00")) = ""
+        Next
+        For Each kv In tables
+            File.WriteAllText(Path.Combine(sDir, kv.Key), kv.Value, Text.Encoding.Default)
+        Next
+        Process.Start(New ProcessStartInfo("compress", "-b 15 -f " & String.Join(" ", tables.Keys)) With {.WorkingDirectory = sDir, .UseShellExecute = False}).WaitForExit()
+        For Each s In tables.Keys
+            File.Move(Path.Combine(sDir, s & ".Z"), Path.Combine(sDir, s & ".tx_"))
+        Next
+        Dim files = Export(GetType(p8Grand.frmNGAcctBak), Nothing, sDir & "\ZWDATA2019.VAL")
+        AssertPackage(files, "演示单位/2019.dat")
+        Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
+        ' Its balance query's Jet IIF(ISNULL(x),0,x) is a syntax error to SQLite, and its voucher query
+        ' names the twelve months' tables: the database stand-in attaches ten text files at most.
+        Assert.Empty(files("Balance"))
+        Assert.Contains("near ""ISNULL"": syntax error", files("Export.log"))
+        Assert.Empty(files("Voucher"))
+        Assert.Contains("no such table: Z_PZ12.CSV", files("Export.log"))
+    End Sub
 End Class

@@ -5,7 +5,8 @@ Imports Xunit
 
 ''' <summary>
 ''' p8XmlObject's balance XML: OnBuildGLXML writes one XmlFina/FinanceData/Record per entry, with
-''' the row's KMMC…QMYE fields as attributes, in key order 1..Count.
+''' the row's KMMC…QMYE fields as attributes, in key order 1..Count. Its folder manifest: OnBuildFile
+''' writes FileData.xml with each file's MD5 (MD5.dll: the stand-in stubs/NativeStandIn/MD5.c).
 ''' </summary>
 Public Class p8XmlObjectTests
     <Fact>
@@ -30,6 +31,25 @@ Public Class p8XmlObjectTests
             Assert.Null(recs(0).Attribute("File_Name"))
         Finally
             File.Delete(sFile)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub BuildFileWritesEachFilesMD5()
+        Dim sDir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N"), "清单")
+        Directory.CreateDirectory(sDir)
+        File.WriteAllText(Path.Combine(sDir, "甲.txt"), "abc")
+        File.WriteAllBytes(Path.Combine(sDir, "b.bin"), Enumerable.Range(0, 100000).Select(Function(i) CByte(i Mod 251)).ToArray)
+        File.WriteAllBytes(Path.Combine(sDir, "empty"), New Byte() {})
+        Try
+            XmlHelper.OnBuildFile(sDir)
+
+            ' The values md5sum gives for these files.
+            Dim recs = XDocument.Load(Path.Combine(sDir, "FileData.xml")).Root.Element("FileData").Elements("Record")
+            Assert.Equal({"b.bin 28cb595c158e9b74e34ae9e8da710fff", "empty d41d8cd98f00b204e9800998ecf8427e", "甲.txt 900150983cd24fb0d6963f7d28e17f72"},
+                         recs.Select(Function(r) r.@File_Name & " " & r.@File_MD5).OrderBy(Function(x) x, StringComparer.Ordinal))
+        Finally
+            Directory.Delete(Path.GetDirectoryName(sDir), True)
         End Try
     End Sub
 End Class
