@@ -3,10 +3,10 @@
 # Mono and Xvfb in a GBK locale. The last line is "N passed, N failed".
 set -e
 cd "$(dirname "$0")"
-# native stand-ins (stubs/NativeStandIn): MD5.dll and GrandZip.dll as bin/libMD5.so, bin/libGrandZip.so
+# native stand-ins (stubs/NativeStandIn): MD5.dll and GrandZip.dll, shared objects under the DLLs' names
 mkdir -p bin
-gcc -shared -fPIC -O2 -o bin/libMD5.so stubs/NativeStandIn/MD5.c -lcrypto
-gcc -shared -fPIC -O2 -o bin/libGrandZip.so stubs/NativeStandIn/GrandZip.c
+gcc -shared -fPIC -O2 -o bin/MD5.dll stubs/NativeStandIn/MD5.c -lcrypto
+gcc -shared -fPIC -O2 -o bin/GrandZip.dll stubs/NativeStandIn/GrandZip.c
 dotnet build All.slnx -nologo -v q
 dotnet build tests/Tests.vbproj -nologo -v q
 cp -u "$HOME"/.nuget/packages/xunit.runner.console/2.9.3/tools/net452/* bin/

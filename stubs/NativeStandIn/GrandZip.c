@@ -8,7 +8,8 @@
  * the packed file can't be unpacked. Mono hands the Declare's Ansi strings over in UTF-8, as it
  * names files; "\" is taken as the folder separator, as on Windows. The names are cut to whole
  * characters on return for Mono's read-back (MonoByRefStr.h).
- * Built by .ci/run into bin/libGrandZip.so; bin/p8Grand.dll.config maps GrandZip.dll to it.
+ * Built by test.sh into bin/GrandZip.dll (an ELF shared object under the DLL's name, which Mono's
+ * DllImport finds beside the assembly).
  */
 #include <errno.h>
 #include <fcntl.h>

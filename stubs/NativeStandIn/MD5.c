@@ -7,7 +7,8 @@
  * The hashing is OpenSSL's libcrypto. Mono hands the Declare's Ansi strings over in UTF-8, as it
  * names files; "\" is taken as the folder separator, as on Windows. The name is cut to whole
  * characters on return for Mono's read-back (MonoByRefStr.h).
- * Built by .ci/run into bin/libMD5.so; bin/p8XmlObject.dll.config maps MD5.dll to it.
+ * Built by test.sh into bin/MD5.dll (an ELF shared object under the DLL's name, which Mono's
+ * DllImport finds beside the assembly).
  */
 #include <stdio.h>
 #include <stdlib.h>
