@@ -92,6 +92,7 @@ Public Class frmJBHAcc
             If sFile <> "" Then
                 vDisplay.Add("sName", sName & "@(SQL Server)")
                 vDisplay.Add("sPara", eDataBaseType.eDB_SQLServer & "|" & xReadProFile(strFileName, "init", "系统库连接串"))
+                arrvDisp.Add(vDisplay)
             End If
         End If
 
@@ -103,8 +104,10 @@ Public Class frmJBHAcc
         End If
 
         If File.Exists(sFile) Then
+            vDisplay = New System.Collections.Hashtable
             vDisplay.Add("sName", sName & "@(Access)")
             vDisplay.Add("sPara", eDataBaseType.eDB_Access & "|" & sFile)
+            arrvDisp.Add(vDisplay)
         End If
 
         '=========================================================
