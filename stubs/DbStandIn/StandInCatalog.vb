@@ -3,6 +3,7 @@
 ' of the server's folder), and per database sysobjects, syscolumns, sysusers, systypes, sysxtypes,
 ' syscomments and sysprocedures, taken from that database's SQLite file. Each is a temporary table
 ' of the connection, made when a statement first names it (StandInSql, StandInConnection.xCatalog).
+' sysaltfiles (p8Tool's frmBackup): each database's data and log file (StandInServerCommands).
 Imports System.IO
 Imports Mono.Data.Sqlite
 
@@ -29,6 +30,21 @@ Friend Module StandInCatalog
                     iId += 1
                     xExec(con, "INSERT INTO " & sTemp & " VALUES(@p0, @p1, NULL, 0, 0, 0, @p2, 0, 80, @p3)",
                           Path.GetFileNameWithoutExtension(s), iId, File.GetCreationTime(s).ToString("yyyy-MM-dd HH:mm:ss"), s)
+                Next
+            Case "sysaltfiles"
+                ' 每个库的数据文件 (groupid 1) 与日志文件 (groupid 0), 库号同 sysdatabases; 文件为链接所指的 (StandInServerCommands)
+                xExec(con, "CREATE TEMP TABLE " & sTemp & "(dbid INTEGER, fileid INTEGER, groupid INTEGER, size INTEGER, maxsize INTEGER, growth INTEGER, status INTEGER, name TEXT, filename TEXT)")
+                Dim iId As Integer = 0
+                Dim sServer As String = Path.GetDirectoryName(sFile)
+                Dim arrFile() As String = If(Directory.Exists(sServer), Directory.GetFiles(sServer, "*.db"), New String() {})
+                Array.Sort(arrFile, StringComparer.OrdinalIgnoreCase)
+                For Each s As String In arrFile
+                    iId += 1
+                    Dim sDb As String = Path.GetFileNameWithoutExtension(s)
+                    If Not File.Exists(s) Then Continue For
+                    Dim sData As String = StandInServerCommands.xPhysical(s), sLog As String = StandInServerCommands.xLogFile(sServer, sDb)
+                    xExec(con, "INSERT INTO " & sTemp & " VALUES(@p0, 1, 1, @p1, -1, 10, 2, @p2, @p3)", iId, (New FileInfo(sData).Length + 8191) \ 8192, sDb, sData)
+                    xExec(con, "INSERT INTO " & sTemp & " VALUES(@p0, 2, 0, @p1, -1, 10, 66, @p2, @p3)", iId, (New FileInfo(sLog).Length + 8191) \ 8192, sDb & "_log", sLog)
                 Next
             Case "sysobjects"
                 xExec(con, "CREATE TEMP TABLE " & sTemp & "(id INTEGER, name TEXT, uid INTEGER, type TEXT, xtype TEXT, crdate TEXT, sysstat2 INTEGER, userstat INTEGER, status INTEGER, parent_obj INTEGER, deltrig INTEGER, category INTEGER)")

@@ -3,7 +3,9 @@
 ' as the connection's engine reads it (StandInSql; the text itself stays as given). The one
 ' server procedure the callers run (Sybase ASE: sp_configure "default character set", P8Client
 ' OnSybaseConvertEncode) is answered with 190 (utf8) for every file: SQLite hands text to .NET already
-' decoded, so that is the charset under which P8Client converts nothing.
+' decoded, so that is the charset under which P8Client converts nothing. The statements the SQL
+' Server and ASE servers run on their database files themselves (backup, restore, attach, drop ...)
+' are StandInServerCommands'.
 Imports System.Data.Common
 Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
@@ -105,11 +107,14 @@ Public Class StandInCommand
         xBind()
         Dim m As Match = Regex.Match(mText, "^\s*(exec(ute)?\s+)?sp_configure\s+([""'])(.+)\3\s*$", RegexOptions.IgnoreCase)
         If m.Success AndAlso mConnection.Dialect = eStandInDialect.Ase Then Return xSpConfigure(m.Groups(4).Value, behavior)
+        Dim t As DataTable = StandInServerCommands.xRun(mText, mConnection)
+        If t IsNot Nothing Then Return t.CreateDataReader()
         Return mSqlite.ExecuteReader(behavior)
     End Function
 
     Public Overrides Function ExecuteNonQuery() As Integer
         xBind()
+        If StandInServerCommands.xRun(mText, mConnection) IsNot Nothing Then Return -1
         Return mSqlite.ExecuteNonQuery()
     End Function
 

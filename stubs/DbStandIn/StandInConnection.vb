@@ -204,11 +204,11 @@ Public Class StandInConnection
 
     ''' <summary>
     ''' 库 sDb (空为当前库) 的系统表 sTable 所在的临时表, 连接打开后第一次用到时由 StandInCatalog 建立;
-    ''' sysdatabases 为服务器的 (master 的)。
+    ''' sysdatabases、sysaltfiles 为服务器的 (master 的)。
     ''' </summary>
     Friend Function xCatalog(ByVal sDb As String, ByVal sTable As String) As String
         If sDb = "" Then sDb = Database
-        If String.Compare(sTable, "sysdatabases", True) = 0 Then sDb = "master"
+        If String.Compare(sTable, "sysdatabases", True) = 0 OrElse String.Compare(sTable, "sysaltfiles", True) = 0 Then sDb = "master"
         Dim sName As String = sDb & "." & sTable.ToLower()
         If mCatalog.Add(sName) Then
             Dim sFile As String = If(String.Compare(sDb, Database, True) = 0, mFile, IO.Path.Combine(IO.Path.GetDirectoryName(mFile), sDb & ".db"))

@@ -92,7 +92,7 @@ Public Module StandInSql
 
     ''' <summary>SQL Server、Sybase ASE 的系统表 (StandInCatalog 给出)。</summary>
     Friend ReadOnly setCatalog As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
-        "sysdatabases", "sysobjects", "syscolumns", "sysusers", "systypes", "sysxtypes", "syscomments", "sysprocedures"}
+        "sysdatabases", "sysaltfiles", "sysobjects", "syscolumns", "sysusers", "systypes", "sysxtypes", "syscomments", "sysprocedures"}
 
     ''' <summary>
     ''' 把 sSql 按 vEngine 的方言读成 SQLite 的 SQL; vConn 给出库名 (db..t) 与系统表。
