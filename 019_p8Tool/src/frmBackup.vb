@@ -365,9 +365,9 @@ L2:
                     txtFile.Focus()
                     Exit Sub
                 End If
-                If m_edb = CommLib.DBExpand.eDataBaseType.eDB_SQLServer And txtFile.Text = "" And m_Option = eOption.iOption_Copy Then
+                If m_edb = CommLib.DBExpand.eDataBaseType.eDB_SQLServer And txtDir.Text = "" And m_Option = eOption.iOption_Restore Then
                     ModPub.MsgBox("请输入数据库恢复目录!", MsgBoxStyle.Information)
-                    txtFile.Focus()
+                    txtDir.Focus()
                     Exit Sub
                 End If
                 ' No is the default button, so pressing Enter cancels.
@@ -794,9 +794,9 @@ l:
         If IsFull Then '全库备份
             ' full=y exports the whole database. The other branch exports only the objects owned
             ' by the selected user.
-            CommLib.clsComm.xShellProc("exp.exe", True, Trim(txtUID.Text) & "/" & Trim(txtPWD.Text) & "@" & Trim(cobServer.Text) & " full=y file=" & sBackupFile)
+            CommLib.clsComm.xShellProc("exp.exe", True, Trim(txtUID.Text) & "/" & Trim(txtPWD.Text) & "@" & Trim(cobServer.Text) & " full=y file=""" & sBackupFile & """")
         Else
-            CommLib.clsComm.xShellProc("exp.exe", True, Trim(txtUID.Text) & "/" & Trim(txtPWD.Text) & "@" & Trim(cobServer.Text) & " file=" & sBackupFile & " owner=(" & sDatabaseName & ")")
+            CommLib.clsComm.xShellProc("exp.exe", True, Trim(txtUID.Text) & "/" & Trim(txtPWD.Text) & "@" & Trim(cobServer.Text) & " file=""" & sBackupFile & """ owner=(" & sDatabaseName & ")")
         End If
         Return sBak
 L:
@@ -810,7 +810,7 @@ L:
         ' fromuser is the backup file's name without extension, so Sales.dmp imports objects owned
         ' by Sales into the chosen user. Files from the full-export branch are named with a "Full"
         ' suffix, which becomes part of fromuser.
-        CommLib.clsComm.xShellProc("imp.exe", True, Trim(txtUID.Text) & "/" & Trim(txtPWD.Text) & "@" & Trim(cobServer.Text) & " file=" & sBackupFile & " fromuser=" & CommLib.clsComm.xGetFileNameWOExt(sBackupFile) & " touser=" & sDatabaseName & " ignore=y")
+        CommLib.clsComm.xShellProc("imp.exe", True, Trim(txtUID.Text) & "/" & Trim(txtPWD.Text) & "@" & Trim(cobServer.Text) & " file=""" & sBackupFile & """ fromuser=" & CommLib.clsComm.xGetFileNameWOExt(sBackupFile) & " touser=" & sDatabaseName & " ignore=y")
         Return sBak
 L:
         Return Err.Description
