@@ -37,7 +37,7 @@ Public Class ExportTests
     End Function
 
     ''' <summary>A SQLite file made from the SQL (the input a test makes for its collector).</summary>
-    Private Function MakeDb(sFile As String, sSql As String) As String
+    Friend Shared Function MakeDb(sFile As String, sSql As String) As String
         Directory.CreateDirectory(Path.GetDirectoryName(sFile))
         File.WriteAllBytes(sFile, New Byte() {})
         Dim db As New P8Client(eDataBaseType.eDB_Access)

@@ -3,8 +3,8 @@ Imports p8Tool
 Imports Xunit
 
 ''' <summary>
-''' p8Tool's jobs that run without a database server: the backup-set picker (frmSQL) and the
-''' collectors' file search (frmFileSearch).
+''' p8Tool's jobs: the backup-set picker (frmSQL), the collectors' file search (frmFileSearch) and
+''' the database backup tool (frmBackup) on the database stand-in's SQL Server.
 ''' </summary>
 Public Class p8ToolTests
 
@@ -85,6 +85,50 @@ Public Class p8ToolTests
             End Using
         Finally
             Directory.Delete(sRoot, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub BackupThenRestoreBringsTheRowsBack()
+        DbStandIn.StandInHost.xRegister()
+        Dim sServer = "bk" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim sFolder = Path.Combine(DbStandIn.StandInSource.xDataFolder(), sServer)
+        Dim sWork = Path.Combine(Path.GetTempPath(), sServer)
+        Directory.CreateDirectory(sWork)
+        Dim sDb = ExportTests.MakeDb(Path.Combine(sFolder, "acct.db"), "create table km(code text, name text); insert into km values('1001','现金'),('2202','应付账款');")
+        Dim db As New CommLib.P8Client(CommLib.DBExpand.eDataBaseType.eDB_Access)
+        db.ConnectionString = CommLib.DBExpand.xGetConntionString(Nothing, CommLib.DBExpand.eDataBaseType.eDB_Access, sDb)
+        Try
+            ' Created as App's tool label 数据备份 creates it (frmMain.picBorder_Click).
+            Dim t = Reflection.Assembly.LoadFrom(Path.Combine(Application.StartupPath, "p8Tool.dll")).GetType("p8Tool.frmBackup")
+            Dim f As Form = Activator.CreateInstance(t)
+            f.ShowInTaskbar = False
+            CObj(f).m_ConfigData = New DataSet
+            Using d As New p8FormTests.Dialogs With {.Answer = DialogResult.Yes}
+                f.Show()
+                Find(Of ComboBox)(f, "cobServer").Text = sServer
+                Find(Of Button)(f, "cmdFindDB").PerformClick()
+                Assert.Equal({"acct"}, Find(Of ComboBox)(f, "cobDB").Items.Cast(Of String))
+                Find(Of TextBox)(f, "txtDir").Text = sWork
+                Find(Of Button)(f, "btnBackUp").PerformClick()
+                Dim sBak = Directory.GetFiles(sWork, "acct_*.bak").Single
+
+                db.CommandText = "delete from km"
+                Assert.Equal("", db.Exec())
+                Dim ts = Find(Of ToolStrip)(f, "tsOp")
+                t.GetMethod("tsTab_ItemClicked", NP).Invoke(f, {ts, New ToolStripItemClickedEventArgs(ts.Items("tsItemRestore"))})
+                Find(Of TextBox)(f, "txtFile").Text = sBak
+                Find(Of TextBox)(f, "txtDir").Text = sWork
+                Find(Of Button)(f, "btnBackUp").PerformClick()
+                f.Close()
+                Assert.Equal({"数据库<acct>备份完成!", "是否确认恢复数据库<acct>?", "数据库<acct>恢复完成!"}, d.Texts.Select(Function(s) s.Split(vbLf)(0)))
+            End Using
+            db.CommandText = "select code, name from km order by code"
+            Assert.Equal({"1001|现金", "2202|应付账款"}, db.GetDataTable.Rows.Cast(Of DataRow).Select(Function(r) r(0) & "|" & r(1)))
+        Finally
+            db.DisposeCon()
+            Directory.Delete(sFolder, True)
+            Directory.Delete(sWork, True)
         End Try
     End Sub
 End Class
