@@ -82,7 +82,7 @@ Friend Module StandInServerCommands
             p.Need("database") : Dim sDb As String = p.Name()
             p.Options()
             If Not xExists(sServer, sDb) Then Throw New StandInServerException(xNoDb(sDb, True))
-        ElseIf p.Word("drop") AndAlso p.Word("database") Then
+        ElseIf p.Words("drop", "database") Then
             Dim lst As New List(Of String) From {p.Name()}
             Do While p.Comma()
                 lst.Add(p.Name())
@@ -91,7 +91,7 @@ Friend Module StandInServerCommands
             For Each sDb As String In lst
                 xDrop(sServer, sDb, con.Database, bAse)
             Next
-        ElseIf (p.Word("exec") OrElse p.Word("execute") OrElse True) AndAlso p.Word("sp_attach_db") AndAlso Not bAse Then
+        ElseIf Not bAse AndAlso (p.Words("sp_attach_db") OrElse p.Words("exec", "sp_attach_db") OrElse p.Words("execute", "sp_attach_db")) Then
             Dim lstArg As New List(Of String)
             Do
                 Dim sParam As String = p.Param()
@@ -351,6 +351,15 @@ Friend Module StandInServerCommands
         Public Function Word(ByVal s As String) As Boolean
             If Cur.IsWord(s) Then mPos += 1 : Return True
             Return False
+        End Function
+
+        ''' <summary>当前起为关键字 arrWords 时读过它们; 否则不动。</summary>
+        Public Function Words(ByVal ParamArray arrWords() As String) As Boolean
+            Dim iStart As Integer = mPos
+            For Each s As String In arrWords
+                If Not Word(s) Then mPos = iStart : Return False
+            Next
+            Return True
         End Function
 
         ''' <summary>读一个关键字 (小写)。</summary>
