@@ -64,7 +64,7 @@ Public Class ExportTests
     Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False) As Dictionary(Of String, String())
         Dim sOut = Path.Combine(mFolder, "out")
         Dim f As Form = p8FormTests.Start(t, "Year", sOut)
-        Using d As New p8FormTests.Dialogs
+        Using d As New p8FormTests.Dialogs With {.Logon = sServer}
             If sTab IsNot Nothing Then
                 Dim ts As ToolStrip = Find(f, "tsTab")
                 GetType(p8Form.frmP8Form).GetMethod("tsTab_ItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
@@ -80,7 +80,11 @@ Public Class ExportTests
             Loop
             ' A click on the set (the tree's AfterSelect) where loading selects none.
             If bSelect Then n.TreeView.SelectedNode = n
-            n.Checked = True
+            ' Ticked as a click ticks it: the node and the nodes above it.
+            Do While n IsNot Nothing
+                n.Checked = True
+                n = n.Parent
+            Loop
             For Each s In {"chkExportInfo_Inv", "chkExportInfo_Wag", "chkExportInfo_FA"}
                 CType(Find(f, s), CheckBox).Checked = False
             Next
@@ -292,6 +296,49 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub Excel_ReadsTheSheetRangesOfTheTwoWorkbooks()
+        ' Each workbook a SQLite file: a sheet is the table "<sheet>$", columns A, B ... a row per sheet row.
+        Dim sDir = Path.Combine(mFolder, "EAS")
+        MakeDb(Path.Combine(sDir, "2020年科目余额表.xls"), "create table ""科目余额表$""(A,B,C,D,E,F,G,H);" &
+            "insert into ""科目余额表$"" values('科目编号','科目名称','期初余额',null,'本期借方','本期贷方','期末余额',null)," &
+            "(null,null,'方向','金额','金额','金额','方向','金额'),('1001','现金','借',500,0,200,'借',300),('2202','应付账款','贷',300,200,0,'贷',100);")
+        ' The journal's heading: names, then 原币/本位币 under 借方 and 贷方; its lines start at row 4.
+        MakeDb(Path.Combine(sDir, "2020年序时账.xls"), "create table ""序时账$""(A,B,C,D,E,F,G,H,I);" &
+            "insert into ""序时账$"" values('日期','凭证字号','科目编号','科目名称','摘要','借方',null,'贷方',null)," &
+            "(null,null,null,null,null,'原币','本位币','原币','本位币'),(null,null,null,null,null,null,null,null,null)," &
+            "('2020-01-15','记-1','1001','现金','购货',0,0,200,200),('2020-01-15','记-1','2202','应付账款','购货',200,200,0,0);")
+        Dim files = Export(GetType(p8LC.frmLCExcel), "tsItemhand", sDir & "\2020年序时账.xls")
+        AssertPackage(files, "2020年/2020.dat")
+        Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
+        Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
+        Assert.Equal("2020-01-15|记-1|1001|购货|0|200;2020-01-15|记-1|2202|购货|200|0", Cols(files("Voucher"), 1, 4, 6, 13, 14, 15))
+    End Sub
+
+    <Fact>
+    Public Sub SapRfc_DumpsTheTablesAndExports()
+        ' The SAP system <server>.db; the collector offers the years up to five ahead and takes the last.
+        Dim y = Date.Today.Year + 5, fn = Function(f As String) String.Join(",", Enumerable.Range(1, 16).Select(Function(i) String.Format(f, i)))
+        MakeServerDb(mServer & ".db", "create table T000(MANDT,MTEXT); insert into T000 values('800','生产');" &
+            "create table T001(MANDT,BUKRS,BUTXT,KTOPL,SPRAS); insert into T001 values('800','1000','演示公司','CN01','1');" &
+            "create table T002(SPRAS,LAISO); insert into T002 values('1','ZH'); create table T004(MANDT,KTOPL,SAKLN); insert into T004 values('800','CN01','10');" &
+            "create table SKA1(MANDT,KTOPL,SAKNR,XBILK,GVTYP); insert into SKA1 values('800','CN01','1001','X',''),('800','CN01','2202','X','');" &
+            "create table SKAT(MANDT,KTOPL,SPRAS,SAKNR,TXT50); insert into SKAT values('800','CN01','1','1001','现金'),('800','CN01','1','2202','应付账款');" &
+            "create table SKB1(MANDT,BUKRS,SAKNR,MITKZ); insert into SKB1 values('800','1000','1001',''),('800','1000','2202','');" &
+            $"create table GLT0(RACCT,HSLVT,RCLNT,BUKRS,RRCTY,RYEAR,RLDNR,{fn("HSL{0:00}")}); insert into GLT0(RACCT,HSLVT,RCLNT,BUKRS,RRCTY,RYEAR) values('1001',500,'800','1000','0','{y}'),('2202',-300,'800','1000','0','{y}');" &
+            "create table KNA1(MANDT,KUNNR,NAME1); create table KNB1(MANDT,KUNNR,BUKRS,AKONT); create table LFA1(MANDT,NAME1,LIFNR); create table LFB1(MANDT,BUKRS,LIFNR,AKONT);" &
+            $"create table KNC1(MANDT,KUNNR,BUKRS,GJAHR,UMSAV,{fn("UM{0:00}S")},{fn("UM{0:00}H")}); create table LFC1(MANDT,BUKRS,LIFNR,GJAHR,UMSAV,{fn("UM{0:00}S")},{fn("UM{0:00}H")});" &
+            $"create table BKPF(BUDAT,MONAT,BLART,BELNR,BKTXT,USNAM,MANDT,BUKRS text,GJAHR text,BSTAT); insert into BKPF values('{y}0115','01','SA','0100000001','购货','张三','800','1000','{y}','');" &
+            "create table BSEG(MANDT,BUKRS text,GJAHR text,BELNR,HKONT,KUNNR,SGTXT,SHKZG,DMBTR);" &
+            $"insert into BSEG values('800','1000','{y}','0100000001','1001','','付现','H',200),('800','1000','{y}','0100000001','2202','','应付','S',200);")
+        ' The logon dialog names the system; the tables RFC_READ_TABLE reads are dumped as Jet text files.
+        Dim files = Export(GetType(p8SAP.frmSAPRFC), Nothing, mServer)
+        AssertPackage(files, $"1000(演示公司)/{y}.dat")
+        Assert.Equal("1001|现金|1|1;2202|应付账款|1|1", Cols(files("Account"), 0, 1, 2, 3))
+        Assert.Equal("1001|500;2202|-300", Cols(files("Balance"), 0, 7))
+        Assert.Equal($"{y}-01-15|SA|1001|购货 付现|0|200;{y}-01-15|SA|2202|购货 应付|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
+    End Sub
+
+    <Fact>
     Public Sub TextBackup_UnpacksTheTablesAndExports()
         ' A year's backup: the header ZWDATA<year>.VAL and each table a tab-separated text packed by
         ' `compress -b 15` into <table>.tx_, which the form unpacks through GrandZip.dll (the stand-in).
@@ -299,10 +346,15 @@ Public Class ExportTests
         Directory.CreateDirectory(sDir)
         File.WriteAllLines(Path.Combine(sDir, "ZWDATA2019.VAL"), {"001", "演示单位 2019", "6.0", "Message = 年度备份"}, Text.Encoding.Default)
         Dim tables As New Dictionary(Of String, String) From {
-            {"km", "1001	现金	1	1	1		0	0	0" & vbCrLf & "2202	应付账款	2	1	2		0	0	0"}, {"z_proj", ""}, {"z_projkm", ""}}
+            {"km", "1001	现金	1	1	1		0	0	0" & vbCrLf & "2202	应付账款	2	1	2		0	0	0"},
+            {"hz", "1001	现金	1	500	0	0" & vbCrLf & "2202	应付账款	2	300	0	0"}}
+        For Each s In {"z_proj", "z_projkm", "slhz", "bmhz", "z_dwwl", "z_grwl", "z_gr", "z_bmry", "z_items", "dwtx"}
+            tables(s) = ""
+        Next
         For i = 1 To 12
             tables("z_pz" & i.ToString("00")) = ""
         Next
+        tables("z_pz01") = "1	1	2019-01-15	3	1	1	购货	1001		200" & vbCrLf & "2	1	2019-01-15	3	1	1	购货	2202	200	"
         For Each kv In tables
             File.WriteAllText(Path.Combine(sDir, kv.Key), kv.Value, Text.Encoding.Default)
         Next
@@ -310,14 +362,11 @@ Public Class ExportTests
         For Each s In tables.Keys
             File.Move(Path.Combine(sDir, s & ".Z"), Path.Combine(sDir, s & ".tx_"))
         Next
+        ' It reads the unpacked tables as CSV files through the Jet text driver, more than ten of them.
         Dim files = Export(GetType(p8Grand.frmNGAcctBak), Nothing, sDir & "\ZWDATA2019.VAL")
         AssertPackage(files, "演示单位/2019.dat")
         Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
-        ' Its balance query's Jet IIF(ISNULL(x),0,x) is a syntax error to SQLite, and its voucher query
-        ' names the twelve months' tables: the database stand-in attaches ten text files at most.
-        Assert.Empty(files("Balance"))
-        Assert.Contains("near ""ISNULL"": syntax error", files("Export.log"))
-        Assert.Empty(files("Voucher"))
-        Assert.Contains("no such table: Z_PZ12.CSV", files("Export.log"))
+        Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
+        Assert.Equal("2019-01-15|1|2202|购货|200|0;2019-01-15|1|1001|购货|0|200", Cols(files("Voucher"), 1, 4, 6, 13, 14, 15))
     End Sub
 End Class

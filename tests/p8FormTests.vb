@@ -17,6 +17,8 @@ Public Class p8FormTests
         Public Texts As New List(Of String)
         Public Shown As New List(Of String)
         Public Answer As DialogResult = DialogResult.OK
+        ' The system a SAP logon dialog (ComStandIn) names.
+        Public Logon As String
         Private WithEvents mTimer As New Timer With {.Interval = 50, .Enabled = True}
 
         Private Sub Tick(sender As Object, e As EventArgs) Handles mTimer.Tick
@@ -24,6 +26,9 @@ Public Class p8FormTests
                 If Not f.Modal OrElse Not f.Visible Then Continue For
                 Dim fText = f.GetType.GetField("msgbox_text", NP)
                 If fText IsNot Nothing Then Texts.Add(fText.GetValue(f)) Else Shown.Add(f.GetType.Name)
+                For Each c In f.Controls.Find("cobApplicationServer", True)
+                    c.Text = Logon
+                Next
                 f.DialogResult = Answer
             Next
         End Sub

@@ -687,7 +687,7 @@ EndInstance:
             ' the array. vValue is indexed (column, row), so UBound(vValue, 2) is the last row.
             For iRow = 0 To UBound(vValue, 2) - iReadHeadRow
                 For iCol = 0 To UBound(vValue, 1)
-                    sValue = Trim(vValue(iCol, iRow))
+                    sValue = Trim(vValue(iCol, iRow) & "")
                     If sValue = "科目编号" Then
                         ' Column numbers are stored 1-based because with HDR=NO the provider names
                         ' columns F1, F2 and so on. The queries build "[F" & n & "]" from these
@@ -720,7 +720,7 @@ EndInstance:
 
             For iRow = 0 To UBound(vValue, 2) - iReadHeadRow
                 For iCol = 0 To UBound(vValue, 1)
-                    sValue = Trim(vValue(iCol, iRow))
+                    sValue = Trim(vValue(iCol, iRow) & "")
                     If sValue = "科目编号" Then
                         xGetRowInfo.Add("colAcctNo", iCol + 1)
                         xGetRowInfo.Add("rowStart", iRow + 2)

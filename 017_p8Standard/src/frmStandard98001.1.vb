@@ -784,10 +784,10 @@ L0:
 
     Private Function IsInsideFolder(ByVal sBaseDir As String, ByVal sPath As String) As Boolean
         Try
-            ' The base gets exactly one trailing backslash, so "C:\data" does not accept
+            ' The base gets exactly one trailing separator, so "C:\data" does not accept
             ' "C:\database\x". An empty base means the current directory, and any path error
             ' returns False.
-            Dim sBase As String = Path.GetFullPath(If(Trim(sBaseDir) = "", ".", sBaseDir)).TrimEnd("\"c) & "\"
+            Dim sBase As String = Path.GetFullPath(If(Trim(sBaseDir) = "", ".", sBaseDir)).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
             Dim sFull As String = Path.GetFullPath(sPath)
             Return sFull.StartsWith(sBase, StringComparison.OrdinalIgnoreCase)
         Catch

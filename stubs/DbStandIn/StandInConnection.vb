@@ -2,9 +2,10 @@
 ' OracleConnection, AseConnection, DmConnection, OdbcConnection): opens the SQLite file that
 ' StandInSource finds for the connection string, through Mono.Data.Sqlite, with the owners' names
 ' attached (dbo, the login) and the engine's own objects that the callers read (Oracle/DM dual,
-' ALL_TABLES, Oracle nls_database_parameters, the text files of a Jet text folder). It names the
-' engine whose SQL the commands read (StandInSql) and gives that reading the other databases of
-' the same server (attached under their names) and the server's catalog (StandInCatalog).
+' ALL_TABLES, Oracle nls_database_parameters; the text files of a Jet text folder and Excel sheets
+' are read in StandInSqlJetTables). It names the engine whose SQL the commands read (StandInSql)
+' and gives that reading the other databases of the same server (attached under their names) and
+' the server's catalog (StandInCatalog).
 Imports System.Data.Common
 Imports Mono.Data.Sqlite
 
@@ -140,41 +141,7 @@ Public Class StandInConnection
             xExec("CREATE TEMP VIEW nls_database_parameters AS SELECT 'NLS_CHARACTERSET' AS parameter, '" & sCharset & "' AS value", "")
         End If
 
-        ' Jet 文本驱动 (文件夹): 每个 <名>.txt / <名>.csv 即表, 调用方写作 from <名>.txt, SQLite 读作库 <名>
-        ' 的表 txt; 故每个文件附加为内存库 <名>, 内建表 txt/csv (列与行见 StandInSource.xReadTextFile)。
-        ' SQLite 最多附加 10 个库: 超出的文件不可用。
-        Dim sTextFolder As String = StandInSource.xTextFolder(mConnectionString)
-        If sTextFolder <> "" Then
-            Dim arrFiles() As String = IO.Directory.GetFiles(sTextFolder)
-            Array.Sort(arrFiles, StringComparer.Ordinal)
-            Dim setName As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-            For Each sTextFile As String In arrFiles
-                Dim sExt As String = IO.Path.GetExtension(sTextFile).TrimStart("."c).ToLower()
-                If sExt <> "txt" And sExt <> "csv" Then Continue For
-                Dim sName As String = """" & IO.Path.GetFileNameWithoutExtension(sTextFile).Replace("""", """""") & """"
-                Dim lstRows As List(Of Object()) = StandInSource.xReadTextFile(mConnectionString, sTextFile)
-                If lstRows(0).Length = 0 Then Continue For
-                If setName.Add(sName) Then
-                    Try
-                        xExec("ATTACH DATABASE ':memory:' AS " & sName, "")
-                    Catch ex As SqliteException
-                        Exit For
-                    End Try
-                End If
-                xExec("CREATE TABLE " & sName & "." & sExt & "(" & String.Join(",", lstRows(0).Select(Function(x) """" & CStr(x).Replace("""", """""") & """")) & ")", "")
-                Using tr As SqliteTransaction = mSqlite.BeginTransaction(), cmd As SqliteCommand = mSqlite.CreateCommand()
-                    cmd.CommandText = "INSERT INTO " & sName & "." & sExt & " VALUES(" & String.Join(",", Enumerable.Range(0, lstRows(0).Length).Select(Function(i) "@p" & i)) & ")"
-                    For i As Integer = 1 To lstRows.Count - 1
-                        cmd.Parameters.Clear()
-                        For j As Integer = 0 To lstRows(0).Length - 1
-                            cmd.Parameters.Add(New SqliteParameter("@p" & j, If(j < lstRows(i).Length, lstRows(i)(j), Nothing)))
-                        Next
-                        cmd.ExecuteNonQuery()
-                    Next
-                    tr.Commit()
-                End Using
-            Next
-        End If
+        ' Jet 文本驱动 (文件夹) 的文本文件: 语句用到时读入为临时表 (StandInSqlJetTables)
     End Sub
 
     ''' <summary>库的所有者名 (db.owner.t 的中间一段, owner.t 的前一段): dbo、登录用户 (SQL Anywhere 还有 DBA)。</summary>
