@@ -191,7 +191,7 @@ L0:
 
         EndYear = Year(Now) - 15
 
-        EndYear = Year(Now) + 1
+        BegYear = Year(Now) + 1
 
 
         MyBase.OnLoadYear(EndYear, BegYear)

@@ -109,6 +109,8 @@ Public Module StandInSql
                 xOuterJoins(toks)
                 xChains(toks, New Dictionary(Of String, String) From {{"+", "sql_add"}})
                 xNumericCompare(toks)
+            Case eStandInEngine.Jet, eStandInEngine.FoxPro
+                toks = xReadJet(sSql, vEngine)
         End Select
         Return String.Concat(toks.Select(Function(t) t.Text))
     End Function
@@ -355,7 +357,7 @@ Public Module StandInSql
     End Sub
 
     ''' <summary>SELECT [DISTINCT] TOP n [PERCENT] ...: 去掉 TOP n, 在该查询末尾加 LIMIT n。</summary>
-    Private Sub xTop(ByVal toks As List(Of SqlTok))
+    Friend Sub xTop(ByVal toks As List(Of SqlTok))
         For i As Integer = toks.Count - 1 To 0 Step -1
             If Not toks(i).IsWord("select") Then Continue For
             Dim k As Integer = xNext(toks, i)

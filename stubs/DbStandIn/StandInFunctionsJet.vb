@@ -1,0 +1,118 @@
+' Stand-in for the functions and operators of Jet (Access, Paradox, dBase, text, Excel) and Visual
+' FoxPro that the collectors' SQL calls and SQLite lacks, registered as SQLite functions: the
+' operators & (jet_concat), + (jet_add) and - (jet_sub) as StandInSqlJet writes them, and Val, CDate.
+' Null in gives Null out, but where Jet raises "Invalid use of Null" (Val, CDate).
+' Dates are held as text in the SQLite files; text of the form yyyy-MM-dd [HH:mm:ss[.fff]] is a date
+' here, and a date result is written that way (without the time when it is midnight).
+Imports System.Globalization
+Imports Mono.Data.Sqlite
+
+Friend Module StandInJetValue
+    Private ReadOnly arrDateForm() As String = {"yyyy-MM-dd", "yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd HH:mm:ss.fff", "yyyy-MM-ddTHH:mm:ss"}
+
+    ''' <summary>日期 (DateTime 或上述形式的文本); 不是日期时为 Nothing。</summary>
+    Friend Function xJetDate(ByVal o As Object) As Object
+        If TypeOf o Is DateTime Then Return o
+        If TypeOf o IsNot String Then Return Nothing
+        Dim d As DateTime
+        If DateTime.TryParseExact(CStr(o).Trim(), arrDateForm, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d
+        Return Nothing
+    End Function
+
+    ''' <summary>日期写成文本: yyyy-MM-dd, 有时间时 yyyy-MM-dd HH:mm:ss。</summary>
+    Friend Function xJetDateText(ByVal d As DateTime) As String
+        Return d.ToString(If(d.TimeOfDay = TimeSpan.Zero, "yyyy-MM-dd", "yyyy-MM-dd HH:mm:ss"), CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>数字, 或可读作数字的文本。</summary>
+    Friend Function xJetNumber(ByVal o As Object, ByRef d As Double) As Boolean
+        If TypeOf o Is Long OrElse TypeOf o Is Integer OrElse TypeOf o Is Double OrElse TypeOf o Is Decimal Then d = CDbl(o) : Return True
+        If TypeOf o Is String Then Return Double.TryParse(CStr(o).Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, d)
+        Return False
+    End Function
+
+    ''' <summary>值的文本 (数字至多 15 位有效数字, 如 Jet 的 CStr)。</summary>
+    Friend Function xJetText(ByVal o As Object) As String
+        If xIsNull(o) Then Return ""
+        If TypeOf o Is Double Then Return CDbl(o).ToString("G15", CultureInfo.InvariantCulture)
+        If TypeOf o Is DateTime Then Return xJetDateText(CDate(o))
+        Return xText(o)
+    End Function
+
+    ''' <summary>两个数的和或差: 都是整数时为整数。</summary>
+    Friend Function xJetArith(ByVal a As Object, ByVal b As Object, ByVal da As Double, ByVal db As Double, ByVal iSign As Integer) As Object
+        Dim r As Double = da + iSign * db
+        If (TypeOf a Is Long Or TypeOf a Is Integer) AndAlso (TypeOf b Is Long Or TypeOf b Is Integer) Then Return CLng(r)
+        Return r
+    End Function
+
+    Friend Sub xJetNullError(ByVal o As Object)
+        If xIsNull(o) Then Throw New InvalidCastException("无效使用 Null")
+    End Sub
+End Module
+
+' jet_concat(a, b): Jet 的 a & b
+<SqliteFunction(Name:="jet_concat", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Friend Class fnJetConcat
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        If xIsNull(args(0)) And xIsNull(args(1)) Then Return DBNull.Value
+        Return xJetText(args(0)) & xJetText(args(1))
+    End Function
+End Class
+
+' jet_add(a, b): Jet / FoxPro 的 a + b: 两个字符串相连; 日期加天数为日期; 数 (或数字文本) 相加
+<SqliteFunction(Name:="jet_add", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Friend Class fnJetAdd
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        Dim a As Object = args(0), b As Object = args(1)
+        If xIsNull(a) Or xIsNull(b) Then Return DBNull.Value
+        If TypeOf a Is String And TypeOf b Is String Then Return CStr(a) & CStr(b)
+        Dim da As Double, db As Double
+        If xJetDate(a) IsNot Nothing AndAlso xJetNumber(b, db) Then Return xJetDateText(CDate(xJetDate(a)).AddDays(db))
+        If xJetDate(b) IsNot Nothing AndAlso xJetNumber(a, da) Then Return xJetDateText(CDate(xJetDate(b)).AddDays(da))
+        If xJetNumber(a, da) AndAlso xJetNumber(b, db) Then Return xJetArith(a, b, da, db, 1)
+        Throw New InvalidCastException("类型不匹配: " & xJetText(a) & " + " & xJetText(b))
+    End Function
+End Class
+
+' jet_sub(a, b): Jet / FoxPro 的 a - b: 日期减天数为日期, 日期相减为天数; 数 (或数字文本) 相减
+<SqliteFunction(Name:="jet_sub", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Friend Class fnJetSub
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        Dim a As Object = args(0), b As Object = args(1)
+        If xIsNull(a) Or xIsNull(b) Then Return DBNull.Value
+        Dim da As Double, db As Double
+        Dim dtA As Object = xJetDate(a), dtB As Object = xJetDate(b)
+        If dtA IsNot Nothing AndAlso dtB IsNot Nothing Then Return (CDate(dtA) - CDate(dtB)).TotalDays
+        If dtA IsNot Nothing AndAlso xJetNumber(b, db) Then Return xJetDateText(CDate(dtA).AddDays(-db))
+        If xJetNumber(a, da) AndAlso xJetNumber(b, db) Then Return xJetArith(a, b, da, db, -1)
+        Throw New InvalidCastException("类型不匹配: " & xJetText(a) & " - " & xJetText(b))
+    End Function
+End Class
+
+' val(s): 开头可读作数字的部分 (VB 的 Val), 读不出为 0
+<SqliteFunction(Name:="val", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Friend Class fnJetVal
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        xJetNullError(args(0))
+        Return Val(xJetText(args(0)))
+    End Function
+End Class
+
+' cdate(x): 日期 (文本按当地习惯读, 数为 1899-12-30 后的天数)
+<SqliteFunction(Name:="cdate", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Friend Class fnJetCDate
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        xJetNullError(args(0))
+        If xJetDate(args(0)) IsNot Nothing Then Return xJetDateText(CDate(xJetDate(args(0))))
+        If TypeOf args(0) Is Long OrElse TypeOf args(0) Is Double Then Return xJetDateText(DateTime.FromOADate(CDbl(args(0))))
+        Dim d As DateTime
+        If DateTime.TryParse(xJetText(args(0)), CultureInfo.CurrentCulture, DateTimeStyles.None, d) Then Return xJetDateText(d)
+        Throw New InvalidCastException("类型不匹配: " & xJetText(args(0)))
+    End Function
+End Class
