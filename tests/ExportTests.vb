@@ -226,8 +226,8 @@ Public Class ExportTests
         AssertPackage(files, "ZT001/2020.dat")
         Assert.Equal("1001|现金|1|1|0;2202|应付账款|2|-1|1", Cols(files("Account"), 0, 1, 2, 3, 4))
         Assert.Equal("1001||500;2202||300;2202|C01|300", Cols(files("Balance"), 0, 1, 7))
-        ' The date is built with + between strings, which SQLite adds as numbers: it stays empty.
-        Assert.Equal("|记|1001||0|200;|记|2202|C01|200|0", Cols(files("Voucher"), 1, 3, 6, 7, 14, 15))
+        ' The date is built with + between strings, which FoxPro joins.
+        Assert.Equal("2020-01-15|记|1001||0|200;2020-01-15|记|2202|C01|200|0", Cols(files("Voucher"), 1, 3, 6, 7, 14, 15))
     End Sub
 
     <Fact>
@@ -247,7 +247,32 @@ Public Class ExportTests
         AssertPackage(files, "ZW0001/2020.dat")
         Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
         Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
-        Assert.Equal("|记|1001|购货|0|200;|记|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
+        Assert.Equal("2020-01-15|记|1001|购货|0|200;2020-01-15|记|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
+    End Sub
+
+    <Fact>
+    Public Sub DBase_ExportsTheDataFolder()
+        Dim sDir = Path.Combine(mFolder, "AY")
+        MakeDb(Path.Combine(sDir, "ay.db"),
+            "create table a_yj2020(NY text, KJBEGIN text); insert into a_yj2020 values('202001','2020-01-01'),('202002','2020-02-01');" &
+            "create table wldm2020(DWBH text, DWMC text, WLMX text); insert into wldm2020 values('C01','甲公司','1');" &
+            "create table a_km2020(KMDM text, KMMC text, KMXZ text, KMLB text); insert into a_km2020 values('1001','现金','1','0'),('2202','应付账款','2','1');" &
+            "create table kmye2020(KMDM text, KMYEFX text, WBDM text, KMNCYE real); insert into kmye2020 values('1001','借',null,500),('2202','贷','',300);" &
+            "create table kmsl2020(KMDM text, KMSLYE real); create table wlsl2020(KMDM text, DWBH text, NCJFSL real, NCDFSL real);" &
+            "create table wlkm2020(KMDM text, DWBH text, NCJFYE real, NCDFYE real); insert into wlkm2020 values('2202','C01',0,300);" &
+            "create table a_pz2020(PZRQ text, PZH text, FJZS int, KMDM text, WLDM text, ZY text, JD text, RMB real, SL real, SR text);" &
+            "insert into a_pz2020 values('010115','记账凭证12',1,'1001','','购货','贷',200,0,'张三'),('010115','记账凭证12',1,'2202','C01','购货','借',200,0,'张三');")
+        ' Through the ODBC dBase driver; the folder's a_km<year>.dbf files give the years.
+        File.WriteAllBytes(Path.Combine(sDir, "a_cz.DBF"), New Byte() {})
+        File.WriteAllBytes(Path.Combine(sDir, "a_km2020.dbf"), New Byte() {})
+        Dim files = Export(GetType(AccountExport.frm3xDBF), "tsItemhand", sDir)
+        AssertPackage(files, "AY/2020.dat")
+        ' Periods end the day before the next one begins (Jet's date minus a day).
+        Assert.Equal("1|2020-01-01|2020-01-31;2|2020-02-01|2020-12-31", Cols(files("Period"), 0, 1, 2))
+        Assert.Equal("1001|现金|1|1|0;2202|应付账款|2|-1|1", Cols(files("Account"), 0, 1, 2, 3, 4))
+        Assert.Equal("1001||500;2202||300;2202|C01|300", Cols(files("Balance"), 0, 1, 7))
+        ' The date is joined with + from the period and day in PZRQ.
+        Assert.Equal("2020-01-15|记账凭证|12|1001||0|200;2020-01-15|记账凭证|12|2202|C01|200|0", Cols(files("Voucher"), 1, 3, 4, 6, 7, 14, 15))
     End Sub
 
     <Fact>
@@ -313,10 +338,10 @@ Public Class ExportTests
         Dim files = Export(GetType(p8Grand.frmNGAcctBak), Nothing, sDir & "\ZWDATA2019.VAL")
         AssertPackage(files, "演示单位/2019.dat")
         Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
-        ' Its balance query's Jet IIF(ISNULL(x),0,x) is a syntax error to SQLite, and its voucher query
-        ' names the twelve months' tables: the database stand-in attaches ten text files at most.
+        ' Its balance query (eight tables) and voucher query (the twelve months' tables) name more text
+        ' files than the database stand-in attaches: ten at most, the export's own files counted.
         Assert.Empty(files("Balance"))
-        Assert.Contains("near ""ISNULL"": syntax error", files("Export.log"))
+        Assert.Contains("no such table: BMHZ.CSV", files("Export.log"))
         Assert.Empty(files("Voucher"))
         Assert.Contains("no such table: Z_PZ12.CSV", files("Export.log"))
     End Sub

@@ -489,7 +489,7 @@ ErrHand:
                 sSql = sSql & " union all "
                 sSql = sSql & " select '" & tmpStr & "'+iif(MEJKM is null,'',MEJKM) "
                 sSql = sSql & " ,MYUE"
-                sSql = sSql & " ,(select MYE*iif(Mjdbz = '借',1,-1) from M" & tmpyue & " where iif(MEJKM is null,'',MEJKM)=iif(b.MEJKM is null,'',b.MEJKM) and MYUE=b.MYUE-1 and MRI=99) *(select iif(EMX='√',-1,01) from bez " & CurYear & " where ZHH='" & tmpStr & "' and EZHH=b.MEJKM)"
+                sSql = sSql & " ,(select MYE*iif(Mjdbz = '借',1,-1) from M" & tmpyue & " where iif(MEJKM is null,'',MEJKM)=iif(b.MEJKM is null,'',b.MEJKM) and MYUE=b.MYUE-1 and MRI=99) *(select iif(EMX='√',-1,01) from bez" & CurYear & " where ZHH='" & tmpStr & "' and EZHH=b.MEJKM)"
                 sSql = sSql & " ,0"
                 sSql = sSql & " ,MJFJE"
                 sSql = sSql & " ,MDFJE"
@@ -531,7 +531,7 @@ ErrHand:
                 sSql = sSql & " select '" & tmpStr & "'+iif(mejkm is null,'',mejkm)"
                 ' Rows without a sub-account take the bzz ZMX sign. Rows with one take the EMX
                 ' sign of that sub-account.
-                sSql = sSql & " ,iif(Mjdbz = '借',1,-1)*MYE*iif(mejkm is null, (select iif(ZMX='√',-1,01) from bzz where zhh='" & tmpStr & "') ,(select iif(EMX='√',-1,01) from bez " & CurYear & " where ZHH='" & tmpStr & "' and EZHH=a.mejkm))"
+                sSql = sSql & " ,iif(Mjdbz = '借',1,-1)*MYE*iif(mejkm is null, (select iif(ZMX='√',-1,01) from bzz where zhh='" & tmpStr & "') ,(select iif(EMX='√',-1,01) from bez" & CurYear & " where ZHH='" & tmpStr & "' and EZHH=a.mejkm))"
                 sSql = sSql & ",0"
                 sSql = sSql & " FROM m"
                 sSql = sSql & CInt(Microsoft.VisualBasic.Right(CurYear, 2)).ToString("00") & tmpStr & " a"

@@ -1,7 +1,8 @@
 ' Stand-in for the functions and operators of Jet (Access, Paradox, dBase, text, Excel) and Visual
 ' FoxPro that the collectors' SQL calls and SQLite lacks, registered as SQLite functions: the
-' operators & (jet_concat), + (jet_add) and - (jet_sub) as StandInSqlJet writes them, and Val, CDate.
-' Null in gives Null out, but where Jet raises "Invalid use of Null" (Val, CDate).
+' operators & (jet_concat), + (jet_add) and - (jet_sub) as StandInSqlJet writes them, Val, CDate, CInt,
+' Format (jet_format) and Str (jet_str).
+' Null in gives Null out, but where Jet raises "Invalid use of Null" (Val, CDate, CInt, Str).
 ' Dates are held as text in the SQLite files; text of the form yyyy-MM-dd [HH:mm:ss[.fff]] is a date
 ' here, and a date result is written that way (without the time when it is midnight).
 Imports System.Globalization
@@ -114,5 +115,58 @@ Friend Class fnJetCDate
         Dim d As DateTime
         If DateTime.TryParse(xJetText(args(0)), CultureInfo.CurrentCulture, DateTimeStyles.None, d) Then Return xJetDateText(d)
         Throw New InvalidCastException("类型不匹配: " & xJetText(args(0)))
+    End Function
+End Class
+
+' cint(x): 四舍六入五成双取整 (VB 的 CInt)
+<SqliteFunction(Name:="cint", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Friend Class fnJetCInt
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        xJetNullError(args(0))
+        Dim d As Double
+        If Not xJetNumber(args(0), d) Then Throw New InvalidCastException("类型不匹配: " & xJetText(args(0)))
+        Return CLng(Math.Round(d, MidpointRounding.ToEven))
+    End Function
+End Class
+
+' jet_format(x, 格式): Jet 的 Format (StandInSqlJet 把 format 写成 jet_format, SQLite 自有 format):
+' 数按 0 # , . 的格式; 日期按 yyyy yy mm m dd d hh nn ss (mm 在 h 之后为分); 其余原样
+<SqliteFunction(Name:="jet_format", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Friend Class fnJetFormat
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        If xIsNull(args(0)) Then Return DBNull.Value
+        Dim sFmt As String = xJetText(args(1)), d As Double
+        If xJetNumber(args(0), d) Then Return d.ToString(sFmt, CultureInfo.InvariantCulture)
+        Dim dt As Object = xJetDate(args(0))
+        If dt Is Nothing Then Return xJetText(args(0))
+        ' 日期格式的记号写成 .NET 的: m/mm 紧跟 h/hh 之后为分, 否则为月; n 为分; 其余字符原样
+        Dim sb As New Text.StringBuilder, bAfterHour As Boolean = False
+        For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(sFmt, "y+|m+|d+|h+|n+|s+|.", Text.RegularExpressions.RegexOptions.IgnoreCase)
+            Dim sTok As String = m.Value.ToLower()
+            Select Case sTok(0)
+                Case "y"c, "d"c, "s"c : sb.Append(sTok) : bAfterHour = False
+                Case "h"c : sb.Append(sTok.ToUpper()) : bAfterHour = True
+                Case "n"c : sb.Append(sTok.Replace("n"c, "m"c)) : bAfterHour = False
+                Case "m"c : sb.Append(If(bAfterHour AndAlso sTok.Length <= 2, sTok, sTok.ToUpper())) : bAfterHour = False
+                Case Else : sb.Append("\" & m.Value)
+            End Select
+        Next
+        Return CDate(dt).ToString(sb.ToString(), CultureInfo.InvariantCulture)
+    End Function
+End Class
+
+' jet_str(x): Jet 的 Str (StandInSqlJet 把 Jet 的 str 写成 jet_str; FoxPro 的 STR 即已注册的 str):
+' 数的文本, 非负数前留一个符号位空格
+<SqliteFunction(Name:="jet_str", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Friend Class fnJetStr
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        xJetNullError(args(0))
+        Dim d As Double
+        If Not xJetNumber(args(0), d) Then Throw New InvalidCastException("类型不匹配: " & xJetText(args(0)))
+        Dim s As String = d.ToString("G15", CultureInfo.InvariantCulture)
+        Return If(d < 0, s, " " & s)
     End Function
 End Class

@@ -6,8 +6,10 @@
 '  - + joins two strings and adds numbers; a date plus or minus a number of days is a date, a date
 '    minus a date the days between: jet_add, jet_sub (StandInFunctionsJet);
 '  - IsNull(x) with one argument is "x IS NULL"; Left/Right (SQLite keywords) are sql_left/sql_right;
-'    the other functions the collectors' SQL calls are registered (StandInFunctionsJet);
-'  - TOP n is LIMIT n.
+'    Jet's Format and Str (SQLite has a format, T-SQL a str) are jet_format, jet_str; the other
+'    functions the collectors' SQL calls are registered under their names (StandInFunctionsJet);
+'  - TOP n is LIMIT n; a function's result compared with a number (=, <, >, BETWEEN ...) is compared
+'    as a number, as Jet converts the text.
 ' The SQLite files hold dates as text (yyyy-MM-dd [HH:mm:ss]); such text is a date to + and -.
 ' &, + and - are read left to right at one level (Jet binds & after + and -).
 Imports System.Globalization
@@ -26,11 +28,13 @@ Friend Module StandInSqlJet
                 toks(i) = New SqlTok(eTok.Str, xQuote(toks(i).Bare.Replace("""""", """")))
             End If
         Next
-        xJetFunctions(toks)
+        xJetFunctions(toks, vEngine)
         xTop(toks)
         Dim dictOp As New Dictionary(Of String, String) From {{"+", "jet_add"}, {"-", "jet_sub"}}
         If vEngine = eStandInEngine.Jet Then dictOp.Add("&", "jet_concat")
         xChains(toks, dictOp)
+        xNumericCompare(toks)
+        xNumericBetween(toks)
         Return toks
     End Function
 
@@ -69,9 +73,9 @@ Friend Module StandInSqlJet
     End Function
 
     ''' <summary>
-    ''' 函数: IsNull(x) 为 ((x) IS NULL); Left/Right 为 sql_left/sql_right。
+    ''' 函数: IsNull(x) 为 ((x) IS NULL); Left/Right 为 sql_left/sql_right; Jet 的 Format、Str 为 jet_format、jet_str。
     ''' </summary>
-    Private Sub xJetFunctions(ByVal toks As List(Of SqlTok))
+    Private Sub xJetFunctions(ByVal toks As List(Of SqlTok), ByVal vEngine As eStandInEngine)
         For i As Integer = toks.Count - 1 To 0 Step -1
             Dim t As SqlTok = toks(i)
             If t.Kind <> eTok.Word OrElse (i > 0 AndAlso toks(i - 1).Kind = eTok.Dot) Then Continue For
@@ -84,7 +88,18 @@ Friend Module StandInSqlJet
                 toks.Insert(i, New SqlTok(eTok.Open, "("))
             ElseIf t.IsWord("left", "right") Then
                 toks(i) = New SqlTok(eTok.Word, "sql_" & t.Text.ToLower())
+            ElseIf t.IsWord("format", "str") AndAlso vEngine = eStandInEngine.Jet Then
+                toks(i) = New SqlTok(eTok.Word, "jet_" & t.Text.ToLower())
             End If
+        Next
+    End Sub
+
+    ''' <summary>函数或括号的结果 BETWEEN 数字 AND ...: 按数字比较, 同 xNumericCompare。</summary>
+    Private Sub xNumericBetween(ByVal toks As List(Of SqlTok))
+        For i As Integer = toks.Count - 1 To 0 Step -1
+            If Not toks(i).IsWord("between") Then Continue For
+            Dim a As Integer = xPrev(toks, i), b As Integer = xNext(toks, i)
+            If a >= 0 AndAlso b < toks.Count AndAlso toks(a).Kind = eTok.Close AndAlso toks(b).Kind = eTok.Num Then toks.Insert(a + 1, New SqlTok(eTok.Word, " + 0"))
         Next
     End Sub
 End Module
