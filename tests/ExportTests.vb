@@ -278,17 +278,16 @@ Public Class ExportTests
         Dim sFile = MakeDb(Path.Combine(mFolder, "demo.ib"),
             "create table PERIOD(I_YEAR int); insert into PERIOD values(2020);" &
             "create table SUBJECT(I_KMNO text, I_KMNAME text, I_JD text); insert into SUBJECT values('1001','现金','借'),('2202','应付账款','贷');" &
-            "create table BG(I_KMNO text, I_L real, I_JD text, I_PERIOD text); insert into BG values('1001',500,'借','1'),('2202',300,'贷','1');" &
+            "create table BG(I_KMNO text, I_L real, I_JD text, I_PERIOD text); insert into BG values('1001',500,'借','1'),('2202',300,'借','1');" &
             "create table PZH(I_PZH int, I_PERIOD int, I_DATE text, I_MAKE text); insert into PZH values(1,1,'2020-01-15','张三');" &
             "create table PZ(I_PZH int, I_PERIOD int, I_KMNO text, I_MEM text, I_J real, I_D real); insert into PZ values(1,1,'1001','购货',0,200),(1,1,'2202','购货',200,0);")
         Dim files = Export(GetType(p8RalvaNor.LedgerExportForm2), "tsItemhand", sFile)
         AssertPackage(files, "demo/2020.dat")
         Assert.Equal("1001|现金|1;2202|应付账款|-1", Cols(files("Account"), 0, 1, 3))
         Assert.Equal("2020-01-15|1001|购货|0|200;2020-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
-        ' Its balance query names I_JD of both joined tables unqualified, which the old engine let
-        ' pass and SQLite refuses.
-        Assert.Empty(files("Balance"))
-        Assert.Contains("ambiguous column name: I_JD", files("Export.log"))
+        ' Its balance query names I_JD of both joined tables unqualified: InterBase reads the
+        ' table named last (SUBJECT's), so a debit balance of a credit account counts negative.
+        Assert.Equal("1001|500;2202|-300", Cols(files("Balance"), 0, 7))
     End Sub
 
     <Fact>

@@ -404,7 +404,7 @@ HError:
         ' iMaxProjectCount is the number of project category columns used by the account, balance
         ' and voucher exports. It must be set here before they run, and OnTranProjectType resets
         ' it to 0.
-        iMaxProjectCount = vRet.Length
+        iMaxProjectCount = If(IsNothing(vItem), 0, UBound(vItem, 2) + 1)
 
         strSql = ""
         Dim i As Integer

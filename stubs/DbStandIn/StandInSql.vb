@@ -109,6 +109,10 @@ Public Module StandInSql
                 xOuterJoins(toks)
                 xChains(toks, New Dictionary(Of String, String) From {{"+", "sql_add"}})
                 xNumericCompare(toks)
+            Case eStandInEngine.Oracle
+                StandInSqlOracle.xRead(toks)
+            Case eStandInEngine.InterBase
+                StandInSqlInterBase.xRead(toks, vConn)
         End Select
         Return String.Concat(toks.Select(Function(t) t.Text))
     End Function
