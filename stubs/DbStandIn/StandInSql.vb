@@ -111,6 +111,10 @@ Public Module StandInSql
                 xNumericCompare(toks)
             Case eStandInEngine.Jet, eStandInEngine.FoxPro
                 toks = xReadJet(sSql, vEngine)
+            Case eStandInEngine.Oracle
+                StandInSqlOracle.xRead(toks)
+            Case eStandInEngine.InterBase
+                StandInSqlInterBase.xRead(toks, vConn)
         End Select
         Return String.Concat(toks.Select(Function(t) t.Text))
     End Function
