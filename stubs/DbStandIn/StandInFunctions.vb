@@ -1,9 +1,9 @@
 ' Stand-in for the dialect functions of the database engines that can't be had here, registered as
 ' SQLite functions: only those that the collectors' SQL calls and SQLite lacks (Oracle nvl, decode,
 ' to_char; Jet/SQL Server year, month, len, mid, charindex; Transact-SQL convert, dateadd, datediff,
-' datepart, datalength; SQL Anywhere db_property; ASE get_xtypename). SQLite parses ISNULL, LEFT and
-' RIGHT as keywords, so StandInSql reads isnull(a, b) as SQLite's ifnull and left()/right() as
-' sql_left()/sql_right(); Transact-SQL's "+" is sql_add.
+' datepart, datalength; SQL Anywhere db_property; ASE get_xtypename, char_length). SQLite parses
+' ISNULL, LEFT and RIGHT as keywords, so StandInSql reads isnull(a, b) as SQLite's ifnull and
+' left()/right() as sql_left()/sql_right(); Transact-SQL's "+" and "-" are sql_add and sql_sub.
 Imports System.Globalization
 Imports Mono.Data.Sqlite
 
@@ -156,23 +156,46 @@ Friend Class fnRight
     End Function
 End Class
 
-' sql_add(a, b): Transact-SQL 的 +: 两个字符串相连, 数字相加 (字符串与数字时字符串转为数字), NULL 得 NULL
+' sql_add(a, b): Transact-SQL 的 +: 两个字符串相连, 数字相加 (字符串与数字时字符串转为数字), 日期加数字为加天数, NULL 得 NULL
 <SqliteFunction(Name:="sql_add", Arguments:=2, FuncType:=FunctionType.Scalar)>
 Friend Class fnAdd
     Inherits SqliteFunction
     Public Overrides Function Invoke(ByVal args() As Object) As Object
-        Dim a As Object = args(0), b As Object = args(1)
+        Return StandInArith.xAddSub(args(0), args(1), 1)
+    End Function
+End Class
+
+' sql_sub(a, b): Transact-SQL 的 -: 数字相减 (字符串转为数字), 日期减数字为减天数, NULL 得 NULL
+<SqliteFunction(Name:="sql_sub", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Friend Class fnSub
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        Return StandInArith.xAddSub(args(0), args(1), -1)
+    End Function
+End Class
+
+Friend Module StandInArith
+    ''' <summary>
+    ''' a + b (iSign 1) 或 a - b (iSign -1), 如 Transact-SQL: 两个字符串相加为相连; 日期时间 (StandInDatePart
+    ''' 写出的 yyyy-MM-dd[ HH:mm:ss] 文本) 加减数字为加减天数; 其余转为数字计算, 转不成时出错。
+    ''' </summary>
+    Friend Function xAddSub(ByVal a As Object, ByVal b As Object, ByVal iSign As Integer) As Object
         If xIsNull(a) Or xIsNull(b) Then Return DBNull.Value
         Dim bTextA As Boolean = TypeOf a Is String OrElse TypeOf a Is Byte(), bTextB As Boolean = TypeOf b Is String OrElse TypeOf b Is Byte()
-        If bTextA And bTextB Then Return xText(a) & xText(b)
+        If iSign > 0 And bTextA And bTextB Then Return xText(a) & xText(b)
         Dim da As Double, db As Double
+        If bTextA And Not bTextB AndAlso Text.RegularExpressions.Regex.IsMatch(xText(a), "^\d{4}-\d{2}-\d{2}( \d{2}:\d{2}(:\d{2}(\.\d+)?)?)?$") Then
+            Return xDateText(CDate(xDate(a)).AddDays(iSign * CDbl(b)))
+        ElseIf iSign > 0 And bTextB And Not bTextA AndAlso Text.RegularExpressions.Regex.IsMatch(xText(b), "^\d{4}-\d{2}-\d{2}( \d{2}:\d{2}(:\d{2}(\.\d+)?)?)?$") Then
+            Return xDateText(CDate(xDate(b)).AddDays(CDbl(a)))
+        End If
         If Not Double.TryParse(xText(a).Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, da) OrElse Not Double.TryParse(xText(b).Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, db) Then
             Throw New InvalidCastException("转换为数字时出错: " & xText(If(bTextA, a, b)))
         End If
-        If (TypeOf a Is Long Or bTextA) And (TypeOf b Is Long Or bTextB) AndAlso da = Math.Floor(da) AndAlso db = Math.Floor(db) Then Return CLng(da) + CLng(db)
-        Return da + db
+        If (TypeOf a Is Long Or bTextA) And (TypeOf b Is Long Or bTextB) AndAlso da = Math.Floor(da) AndAlso db = Math.Floor(db) Then Return CLng(da) + iSign * CLng(db)
+        Return da + iSign * db
     End Function
-End Class
+End Module
 
 ''' <summary>Transact-SQL 的日期部分名 (dateadd/datediff/datepart 的第一个参数)。</summary>
 Friend Module StandInDatePart
@@ -338,6 +361,16 @@ Friend Class fnDataLength
         If TypeOf args(0) Is Long Then Return 4L
         If TypeOf args(0) Is Double Then Return 8L
         Return CLng(Text.Encoding.Default.GetByteCount(xText(args(0))))
+    End Function
+End Class
+
+' char_length(s) (ASE): 字符数
+<SqliteFunction(Name:="char_length", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Friend Class fnCharLength
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        If xIsNull(args(0)) Then Return DBNull.Value
+        Return CLng(xText(args(0)).Length)
     End Function
 End Class
 

@@ -7,10 +7,11 @@
 '    [, style]) and the date functions (their first argument handed as text) as registered
 '    functions (StandInFunctions); "db..t", "db.dbo.t", "[db].dbo.t" as the database db of the
 '    same server (StandInConnection.xSchema), the catalog sysdatabases/sysobjects/syscolumns ...
-'    (StandInCatalog); TOP n as LIMIT n; select items "alias = expr"; "+" as Transact-SQL adds
-'    (two strings join, numbers add, NULL gives NULL); "*=" / "=*" as LEFT JOIN where the FROM list
-'    is plain tables and the WHERE conditions are joined by AND; a string compared with a number
-'    is read as a number.
+'    (StandInCatalog); TOP n as LIMIT n (of its own member in a UNION); select items "alias =
+'    expr"; "+" and "-" as Transact-SQL adds and subtracts (two strings join, numbers add, a
+'    datetime plus or minus a number moves by days, NULL gives NULL); "*=" / "=*" as LEFT JOIN
+'    where the FROM list is plain tables and the WHERE conditions are joined by AND; a string
+'    compared with a number is read as a number.
 Imports System.Text
 
 ''' <summary>数据库引擎: 决定 SQL 按哪一种方言读。</summary>
@@ -107,7 +108,7 @@ Public Module StandInSql
                 xTop(toks)
                 xSelectAlias(toks)
                 xOuterJoins(toks)
-                xChains(toks, New Dictionary(Of String, String) From {{"+", "sql_add"}})
+                xChains(toks, New Dictionary(Of String, String) From {{"+", "sql_add"}, {"-", "sql_sub"}})
                 xNumericCompare(toks)
         End Select
         Return String.Concat(toks.Select(Function(t) t.Text))
@@ -354,7 +355,10 @@ Public Module StandInSql
         Next
     End Sub
 
-    ''' <summary>SELECT [DISTINCT] TOP n [PERCENT] ...: 去掉 TOP n, 在该查询末尾加 LIMIT n。</summary>
+    ''' <summary>
+    ''' SELECT [DISTINCT] TOP n [PERCENT] ...: 去掉 TOP n, 在该查询末尾加 LIMIT n。UNION 等复合查询中的
+    ''' 一项只取该项的 n 行 (末尾的 ORDER BY 属于整个复合查询): 该项写成 SELECT * FROM (... LIMIT n)。
+    ''' </summary>
     Private Sub xTop(ByVal toks As List(Of SqlTok))
         For i As Integer = toks.Count - 1 To 0 Step -1
             If Not toks(i).IsWord("select") Then Continue For
@@ -372,15 +376,24 @@ Public Module StandInSql
                 Continue For
             End If
             If xNext(toks, iLast) < toks.Count AndAlso toks(xNext(toks, iLast)).IsWord("percent") Then iLast = xNext(toks, iLast)
-            ' 查询的末尾: 同层的 ) 或 ;, 否则语句末尾
+            ' 查询的末尾: 同层的 ) 或 ;, 否则语句末尾; 复合查询的一项到同层的 UNION/EXCEPT/INTERSECT
+            ' (前面有这些词时也到同层的 ORDER BY)
+            Dim p As Integer = xPrev(toks, i)
+            Dim bMember As Boolean = p >= 0 AndAlso (toks(p).IsWord("union", "except", "intersect") OrElse
+                (toks(p).IsWord("all", "distinct") AndAlso xPrev(toks, p) >= 0 AndAlso toks(xPrev(toks, p)).IsWord("union", "except", "intersect")))
             Dim iEnd As Integer = toks.Count, iDepth As Integer = 0
             For j As Integer = iLast + 1 To toks.Count - 1
                 If toks(j).Kind = eTok.Open Then iDepth += 1
                 If toks(j).Kind = eTok.Close Then iDepth -= 1
                 If iDepth < 0 OrElse (iDepth = 0 AndAlso toks(j).Kind = eTok.Semi) Then iEnd = j : Exit For
+                If iDepth = 0 AndAlso (toks(j).IsWord("union", "except", "intersect") OrElse (bMember AndAlso toks(j).IsWord("order"))) Then
+                    bMember = True : iEnd = j : Exit For
+                End If
             Next
             toks.InsertRange(iEnd, {New SqlTok(eTok.Space, " "), New SqlTok(eTok.Word, "LIMIT"), New SqlTok(eTok.Space, " "), New SqlTok(eTok.Num, sCount), New SqlTok(eTok.Space, " ")})
+            If bMember Then toks.Insert(iEnd + 4, New SqlTok(eTok.Close, ")"))
             toks.RemoveRange(k, iLast - k + 1)
+            If bMember Then toks.InsertRange(i, xTokens("SELECT * FROM (", eStandInEngine.Sqlite))
         Next
     End Sub
 
