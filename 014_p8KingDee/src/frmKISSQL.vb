@@ -582,7 +582,7 @@ Handler:
         mFormInfo.MyP8Client.CommandText = sql
         Dim rdr As System.Data.DataTable = mFormInfo.MyP8Client.GetDataTable
         If Not (IsNothing(rdr) OrElse rdr.Rows.Count = 0) Then
-            iProjectCount = rdr.Rows.Count - 1
+            iProjectCount = rdr.Rows.Count
             For tmpIdx = 0 To rdr.Rows.Count - 1
                 ' IDs are kept in ascending order, and every export query loops over them in that
                 ' order, so all files agree on column positions.

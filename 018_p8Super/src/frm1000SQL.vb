@@ -152,7 +152,6 @@ L0:
             End If
             sSQL = ""
             For TopCount = 0 To TmpDt.rows.count - 1
-                If TopCount <> 0 Then
                     If sSQL <> "" Then
                         sSQL += vbCrLf & " union all "
                     End If
@@ -160,7 +159,6 @@ L0:
                     ' SELECT repeats the name in three columns, n1 to n3.
                     sSQL += " select '" & TmpDt.rows(TopCount).item("name") & "' n1" & ",'" & TmpDt.rows(TopCount).item("name") & "' n2" & ",'" & TmpDt.rows(TopCount).item("name") & "' n3 from " & TmpDt.rows(TopCount).item("name") & ".dbo.sysobjects "
                     sSQL += " where lower(name) ='AA_Credence' and type ='U'"
-                End If
             Next
             If sSQL <> "" Then
                 sSQL = sSQL & " order by 1"
