@@ -74,7 +74,7 @@ Public Class CSharpPartsTests
 
     <Fact>
     Public Sub EnumeratorListsTheTables()
-        Ase("create table km(kmdm text); create table pz(pzh text); create view v_km as select * from km")
+        Ase("create table km(kmdm varchar(20), je numeric(18,2)); create table pz(pzh text); create view v_km as select * from km")
 
         ' The host: the plug-in's enumerator on a data connection to the database acct
         Dim en As DataObjectEnumerator = Activator.CreateInstance(Type.GetType("Sybase.VSIntegration.ASE.AseDataObjectEnumerator, SybaseVSIntegrationASE", True))
@@ -86,9 +86,17 @@ Public Class CSharpPartsTests
                 arrNames.Add(r.GetItem("Catalog") & "." & r.GetItem("Schema") & "." & r.GetItem("Name"))
             End While
         End Using
+        ' and a table's columns
+        Dim arrCols As New List(Of String)
+        Using r = en.EnumerateObjects("Column", Nothing, New Object() {"acct", "dbo", "km"}, Nothing, Nothing)
+            While r.Read()
+                arrCols.Add(r.GetItem("Name") & " " & r.GetItem("SystemType") & " " & r.GetItem("Ordinal"))
+            End While
+        End Using
         cn.Close()
 
         Assert.Equal({"acct.dbo.km", "acct.dbo.pz"}, arrNames.OrderBy(Function(s) s))
+        Assert.Equal({"je numeric 2", "kmdm varchar 1"}, arrCols.OrderBy(Function(s) s))
     End Sub
 
     <Fact>

@@ -209,6 +209,29 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub Sybase_ExportsTheDatabaseOfTheServer()
+        MakeServerDb(mServer & "/ZD_JXC.db",
+            "create table WLDW(CODE varchar(20), NAME varchar(60)); insert into WLDW values('C01','甲公司');" &
+            "create table RYXX(PERSON_ID int, PERSON_NAME varchar(20));")
+        MakeServerDb(mServer & "/CYSY.db",
+            "create table JZBZ(NIAN int, YUE int, KSRQ datetime, JSRQ datetime); insert into JZBZ values(2020,1,'2020-01-01','2020-01-31');" &
+            "create table KM2020(KMDM varchar(20), MC varchar(60), FL int); insert into KM2020 values('1001','现金',1),('2202','应付账款',2);" &
+            "create table ZZ2020(KMDM varchar(20), NCJDFX int, NCYE money); insert into ZZ2020 values('1001',1,500),('2202',2,300);" &
+            "create table DWWLMXZ2020(KMDM varchar(20), WLDW varchar(20), JFJE money, DFJE money, QCBZ int); insert into DWWLMXZ2020 values('2202','C01',0,300,1);" &
+            "create table GRWLZZ2020(KMDM varchar(20)); create table GRWLMXZ2020(KMDM varchar(20), RYDM int, JFJE money, DFJE money, QCBZ int);" &
+            "create table PZLB(DM int, MC varchar(20)); insert into PZLB values(1,'记');" &
+            "create table GZPZITEM2020(PZRQ datetime, YUE int, PZLB int, PZBH int, KMDM varchar(20), WLDW varchar(20), RYDM int, ZY varchar(60), JFJE money, DFJE money);" &
+            "insert into GZPZITEM2020 values('2020-01-15',1,1,1,'1001',null,null,'购货',0,200),('2020-01-15',1,1,1,'2202','C01',null,'购货',200,0);")
+        ' The server's databases (sysdatabases) are the account sets; its partners are in ZD_JXC..WLDW.
+        Dim files = Export(GetType(pelroLix.SybaseExportForm), Nothing, mServer, "sa")
+        AssertPackage(files, "CYSY/2020.dat")
+        Assert.Equal("D|C01|甲公司", Cols(files("Project"), 0, 1, 2))
+        Assert.Equal("1001|现金|1|1|0|;2202|应付账款|2|-1|1|D", Cols(files("Account"), 0, 1, 2, 3, 4, 5))
+        Assert.Equal("1001||500;2202||300;2202|C01|-300", Cols(files("Balance"), 0, 1, 7))
+        Assert.Equal("2020-01-15|记|1001||0|200;2020-01-15|记|2202|C01|200|0", Cols(files("Voucher"), 1, 3, 6, 7, 14, 15))
+    End Sub
+
+    <Fact>
     Public Sub FoxPro_ExportsTheYearFolderOfTheDataFolder()
         Dim sDir = Path.Combine(mFolder, "ZT001")
         MakeDb(Path.Combine(sDir, "2020", "uf.db"),
