@@ -213,6 +213,29 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub Sybase_ExportsTheDatabaseOfTheServer()
+        MakeServerDb(mServer & "/ZD_JXC.db",
+            "create table WLDW(CODE varchar(20), NAME varchar(60)); insert into WLDW values('C01','甲公司');" &
+            "create table RYXX(PERSON_ID int, PERSON_NAME varchar(20));")
+        MakeServerDb(mServer & "/CYSY.db",
+            "create table JZBZ(NIAN int, YUE int, KSRQ datetime, JSRQ datetime); insert into JZBZ values(2020,1,'2020-01-01','2020-01-31');" &
+            "create table KM2020(KMDM varchar(20), MC varchar(60), FL int); insert into KM2020 values('1001','现金',1),('2202','应付账款',2);" &
+            "create table ZZ2020(KMDM varchar(20), NCJDFX int, NCYE money); insert into ZZ2020 values('1001',1,500),('2202',2,300);" &
+            "create table DWWLMXZ2020(KMDM varchar(20), WLDW varchar(20), JFJE money, DFJE money, QCBZ int); insert into DWWLMXZ2020 values('2202','C01',0,300,1);" &
+            "create table GRWLZZ2020(KMDM varchar(20)); create table GRWLMXZ2020(KMDM varchar(20), RYDM int, JFJE money, DFJE money, QCBZ int);" &
+            "create table PZLB(DM int, MC varchar(20)); insert into PZLB values(1,'记');" &
+            "create table GZPZITEM2020(PZRQ datetime, YUE int, PZLB int, PZBH int, KMDM varchar(20), WLDW varchar(20), RYDM int, ZY varchar(60), JFJE money, DFJE money);" &
+            "insert into GZPZITEM2020 values('2020-01-15',1,1,1,'1001',null,null,'购货',0,200),('2020-01-15',1,1,1,'2202','C01',null,'购货',200,0);")
+        ' The server's databases (sysdatabases) are the account sets; its partners are in ZD_JXC..WLDW.
+        Dim files = Export(GetType(pelroLix.SybaseExportForm), Nothing, mServer, "sa")
+        AssertPackage(files, "CYSY/2020.dat")
+        Assert.Equal("D|C01|甲公司", Cols(files("Project"), 0, 1, 2))
+        Assert.Equal("1001|现金|1|1|0|;2202|应付账款|2|-1|1|D", Cols(files("Account"), 0, 1, 2, 3, 4, 5))
+        Assert.Equal("1001||500;2202||300;2202|C01|-300", Cols(files("Balance"), 0, 1, 7))
+        Assert.Equal("2020-01-15|记|1001||0|200;2020-01-15|记|2202|C01|200|0", Cols(files("Voucher"), 1, 3, 6, 7, 14, 15))
+    End Sub
+
+    <Fact>
     Public Sub FoxPro_ExportsTheYearFolderOfTheDataFolder()
         Dim sDir = Path.Combine(mFolder, "ZT001")
         MakeDb(Path.Combine(sDir, "2020", "uf.db"),
@@ -230,8 +253,8 @@ Public Class ExportTests
         AssertPackage(files, "ZT001/2020.dat")
         Assert.Equal("1001|现金|1|1|0;2202|应付账款|2|-1|1", Cols(files("Account"), 0, 1, 2, 3, 4))
         Assert.Equal("1001||500;2202||300;2202|C01|300", Cols(files("Balance"), 0, 1, 7))
-        ' The date is built with + between strings, which SQLite adds as numbers: it stays empty.
-        Assert.Equal("|记|1001||0|200;|记|2202|C01|200|0", Cols(files("Voucher"), 1, 3, 6, 7, 14, 15))
+        ' The date is built with + between strings, which FoxPro joins.
+        Assert.Equal("2020-01-15|记|1001||0|200;2020-01-15|记|2202|C01|200|0", Cols(files("Voucher"), 1, 3, 6, 7, 14, 15))
     End Sub
 
     <Fact>
@@ -251,7 +274,32 @@ Public Class ExportTests
         AssertPackage(files, "ZW0001/2020.dat")
         Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
         Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
-        Assert.Equal("|记|1001|购货|0|200;|记|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
+        Assert.Equal("2020-01-15|记|1001|购货|0|200;2020-01-15|记|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
+    End Sub
+
+    <Fact>
+    Public Sub DBase_ExportsTheDataFolder()
+        Dim sDir = Path.Combine(mFolder, "AY")
+        MakeDb(Path.Combine(sDir, "ay.db"),
+            "create table a_yj2020(NY text, KJBEGIN text); insert into a_yj2020 values('202001','2020-01-01'),('202002','2020-02-01');" &
+            "create table wldm2020(DWBH text, DWMC text, WLMX text); insert into wldm2020 values('C01','甲公司','1');" &
+            "create table a_km2020(KMDM text, KMMC text, KMXZ text, KMLB text); insert into a_km2020 values('1001','现金','1','0'),('2202','应付账款','2','1');" &
+            "create table kmye2020(KMDM text, KMYEFX text, WBDM text, KMNCYE real); insert into kmye2020 values('1001','借',null,500),('2202','贷','',300);" &
+            "create table kmsl2020(KMDM text, KMSLYE real); create table wlsl2020(KMDM text, DWBH text, NCJFSL real, NCDFSL real);" &
+            "create table wlkm2020(KMDM text, DWBH text, NCJFYE real, NCDFYE real); insert into wlkm2020 values('2202','C01',0,300);" &
+            "create table a_pz2020(PZRQ text, PZH text, FJZS int, KMDM text, WLDM text, ZY text, JD text, RMB real, SL real, SR text);" &
+            "insert into a_pz2020 values('010115','记账凭证12',1,'1001','','购货','贷',200,0,'张三'),('010115','记账凭证12',1,'2202','C01','购货','借',200,0,'张三');")
+        ' Through the ODBC dBase driver; the folder's a_km<year>.dbf files give the years.
+        File.WriteAllBytes(Path.Combine(sDir, "a_cz.DBF"), New Byte() {})
+        File.WriteAllBytes(Path.Combine(sDir, "a_km2020.dbf"), New Byte() {})
+        Dim files = Export(GetType(AccountExport.frm3xDBF), "tsItemhand", sDir)
+        AssertPackage(files, "AY/2020.dat")
+        ' Periods end the day before the next one begins (Jet's date minus a day).
+        Assert.Equal("1|2020-01-01|2020-01-31;2|2020-02-01|2020-12-31", Cols(files("Period"), 0, 1, 2))
+        Assert.Equal("1001|现金|1|1|0;2202|应付账款|2|-1|1", Cols(files("Account"), 0, 1, 2, 3, 4))
+        Assert.Equal("1001||500;2202||300;2202|C01|300", Cols(files("Balance"), 0, 1, 7))
+        ' The date is joined with + from the period and day in PZRQ.
+        Assert.Equal("2020-01-15|记账凭证|12|1001||0|200;2020-01-15|记账凭证|12|2202|C01|200|0", Cols(files("Voucher"), 1, 3, 4, 6, 7, 14, 15))
     End Sub
 
     <Fact>
@@ -282,17 +330,16 @@ Public Class ExportTests
         Dim sFile = MakeDb(Path.Combine(mFolder, "demo.ib"),
             "create table PERIOD(I_YEAR int); insert into PERIOD values(2020);" &
             "create table SUBJECT(I_KMNO text, I_KMNAME text, I_JD text); insert into SUBJECT values('1001','现金','借'),('2202','应付账款','贷');" &
-            "create table BG(I_KMNO text, I_L real, I_JD text, I_PERIOD text); insert into BG values('1001',500,'借','1'),('2202',300,'贷','1');" &
+            "create table BG(I_KMNO text, I_L real, I_JD text, I_PERIOD text); insert into BG values('1001',500,'借','1'),('2202',300,'借','1');" &
             "create table PZH(I_PZH int, I_PERIOD int, I_DATE text, I_MAKE text); insert into PZH values(1,1,'2020-01-15','张三');" &
             "create table PZ(I_PZH int, I_PERIOD int, I_KMNO text, I_MEM text, I_J real, I_D real); insert into PZ values(1,1,'1001','购货',0,200),(1,1,'2202','购货',200,0);")
         Dim files = Export(GetType(p8RalvaNor.LedgerExportForm2), "tsItemhand", sFile)
         AssertPackage(files, "demo/2020.dat")
         Assert.Equal("1001|现金|1;2202|应付账款|-1", Cols(files("Account"), 0, 1, 3))
         Assert.Equal("2020-01-15|1001|购货|0|200;2020-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
-        ' Its balance query names I_JD of both joined tables unqualified, which the old engine let
-        ' pass and SQLite refuses.
-        Assert.Empty(files("Balance"))
-        Assert.Contains("ambiguous column name: I_JD", files("Export.log"))
+        ' Its balance query names I_JD of both joined tables unqualified: InterBase reads the
+        ' table named last (SUBJECT's), so a debit balance of a credit account counts negative.
+        Assert.Equal("1001|500;2202|-300", Cols(files("Balance"), 0, 7))
     End Sub
 
     <Fact>
