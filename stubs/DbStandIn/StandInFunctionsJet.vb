@@ -1,8 +1,8 @@
 ' Stand-in for the functions and operators of Jet (Access, Paradox, dBase, text, Excel) and Visual
 ' FoxPro that the collectors' SQL calls and SQLite lacks, registered as SQLite functions: the
 ' operators & (jet_concat), + (jet_add) and - (jet_sub) as StandInSqlJet writes them, Val, CDate, CInt,
-' Format (jet_format) and Str (jet_str).
-' Null in gives Null out, but where Jet raises "Invalid use of Null" (Val, CDate, CInt, Str).
+' CLng, CDbl, CStr, Format (jet_format) and Str (jet_str).
+' Null in gives Null out, but where Jet raises "Invalid use of Null" (Val, CDate, CInt, CLng, CDbl, CStr, Str).
 ' Dates are held as text in the SQLite files; text of the form yyyy-MM-dd [HH:mm:ss[.fff]] is a date
 ' here, and a date result is written that way (without the time when it is midnight).
 Imports System.Globalization
@@ -127,6 +127,40 @@ Friend Class fnJetCInt
         Dim d As Double
         If Not xJetNumber(args(0), d) Then Throw New InvalidCastException("类型不匹配: " & xJetText(args(0)))
         Return CLng(Math.Round(d, MidpointRounding.ToEven))
+    End Function
+End Class
+
+' clng(x): 同 cint, 长整数
+<SqliteFunction(Name:="clng", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Friend Class fnJetCLng
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        xJetNullError(args(0))
+        Dim d As Double
+        If Not xJetNumber(args(0), d) Then Throw New InvalidCastException("类型不匹配: " & xJetText(args(0)))
+        Return CLng(Math.Round(d, MidpointRounding.ToEven))
+    End Function
+End Class
+
+' cdbl(x): 双精度数; Null 与不是数的文本为错误
+<SqliteFunction(Name:="cdbl", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Friend Class fnJetCDbl
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        xJetNullError(args(0))
+        Dim d As Double
+        If Not xJetNumber(args(0), d) Then Throw New InvalidCastException("类型不匹配: " & xJetText(args(0)))
+        Return d
+    End Function
+End Class
+
+' cstr(x): 文本; Null 为错误
+<SqliteFunction(Name:="cstr", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Friend Class fnJetCStr
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        xJetNullError(args(0))
+        Return xJetText(args(0))
     End Function
 End Class
 
