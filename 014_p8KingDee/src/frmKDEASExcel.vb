@@ -600,7 +600,7 @@ L0:
 
             For row = 0 To IIf(rowCount < max_row, rowCount, max_row) - 1
                 For col = 0 To UBound(rs, 1)
-                    colName = Trim(rs(col, row))
+                    colName = Trim(rs(col, row) & "")
                     If colName = "科目代码" Then
                         '开始提取数据的位置
                         dictTable("colAcctNo") = col + 1
@@ -635,7 +635,7 @@ L0:
                         If row >= 1 Then
                             ' Merged header text sits in the leftmost cell of the merged block, so
                             ' the cell above-left is checked as well.
-                            If Trim(rs(col, row - 1)) Like "[年期]初余额" Or Trim(rs(col - 1, row - 1)) Like "[年期]初余额" Then
+                            If Trim(rs(col, row - 1) & "") Like "[年期]初余额" Or Trim(rs(col - 1, row - 1) & "") Like "[年期]初余额" Then
                                 dictTable("colBegBalCredit") = col + 1
                             End If
                         End If
@@ -843,7 +843,7 @@ L0:
 
             For row = 0 To IIf(colCount < iReadHeadRow, colCount, iReadHeadRow) - 1
                 For col = 0 To UBound(rs, 1)
-                    colName = Trim(rs(col, row))
+                    colName = Trim(rs(col, row) & "")
                     If colName = "科目代码" Then
                         dictTable("colAcctNo") = col + 1
                         If IsDBNull(rs(col, row + 1)) Then
@@ -862,7 +862,7 @@ L0:
                         End If
                     ElseIf colName = "贷方" Then
                         If row >= 1 Then
-                            If Trim(rs(col, row - 1)) Like "[年期]初余额" Or Trim(rs(col - 1, row - 1)) Like "[年期]初余额" Then
+                            If Trim(rs(col, row - 1) & "") Like "[年期]初余额" Or Trim(rs(col - 1, row - 1) & "") Like "[年期]初余额" Then
                                 dictTable("colBegBalCredit") = col + 1
                             End If
                         End If
@@ -1037,7 +1037,7 @@ L0:
                 dictTable = New Generic.Dictionary(Of String, Object)
                 For row = 0 To IIf(rowCount < iReadHeadRow, rowCount, iReadHeadRow) - 1
                     For col = 0 To UBound(rs, 1)
-                        Dim colName As String = Trim(rs(col, row))
+                        Dim colName As String = Trim(rs(col, row) & "")
                         If colName = "公司" Then
                             dictTable("colCompanyName") = col + 1
                         ElseIf colName = "科目编码" OrElse colName = "科目代码" Then
@@ -1306,7 +1306,7 @@ nextLoop:
                     '-----------<文件查找封装
                     For i As Long = 0 To UBound(rs1, 1)
                         '判断EAS数据表的开始数据所在位置
-                        If Trim(rs1(0, 0)) = "EAS" And Trim(rs1(0, 1)) = "accountview" And Trim(rs1(1, 1)) = "会计科目" Then
+                        If Trim(rs1(0, 0) & "") = "EAS" And Trim(rs1(0, 1) & "") = "accountview" And Trim(rs1(1, 1) & "") = "会计科目" Then
                             '取到了会计科目，暂停所有循环
                             strAcctFile = filePath & fileRaw
                             bolHasDataFile = True

@@ -106,6 +106,7 @@ Public Class StandInConnection
         mFile = StandInSource.xGetSqliteFile(mConnectionString, sUser, If(bTSql, "master", ""))
         Dim sOpen As String = mFile
         If bTSql AndAlso Not IO.File.Exists(mFile) AndAlso String.Compare(IO.Path.GetFileName(mFile), "master.db", True) = 0 Then sOpen = ":memory:"
+        If xIsNewWorkbook() Then sOpen = ":memory:"
         If sOpen <> ":memory:" AndAlso Not IO.File.Exists(mFile) Then Throw New IO.FileNotFoundException("数据库文件不存在: " & mFile, mFile)
         mUser = sUser
         mAttached.Clear()

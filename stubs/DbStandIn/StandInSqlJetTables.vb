@@ -11,6 +11,8 @@
 '    from its first row and column A, [Sheet$A1:Q4] (also unbracketed) the range; with HDR=Yes
 '    (Jet's default) the first row of either names the columns (F<n> where empty or repeated),
 '    with HDR=No the columns are F1, F2 ... from the first column read;
+'    a workbook that doesn't exist opens as an empty database (Jet opens it and writes the file
+'    when a table is created; no table is written here);
 '  - FROM t IN '<file>' ['<type>;...'] reads the FROM's tables from that file, attached to the
 '    connection; HDR in the type string counts for its sheets.
 ' Also Jet's IsDate, which the Excel collectors call and SQLite lacks.
@@ -103,7 +105,7 @@ Friend Module StandInSqlJetTables
         Return t.Text.Substring(1, t.Text.Length - 2).Replace("''", "'")
     End Function
 
-    Private Function xExtendedProperties(ByVal sConn As String) As String
+    Friend Function xExtendedProperties(ByVal sConn As String) As String
         Dim b As New Data.Common.DbConnectionStringBuilder()
         b.ConnectionString = sConn
         Return If(b.ContainsKey("Extended Properties"), CStr(b("Extended Properties")), "")
@@ -153,6 +155,15 @@ Partial Public Class StandInConnection
         End Using
         mTextStamp(fi.Name) = sStamp
         Return sName
+    End Function
+
+    ''' <summary>
+    ''' Excel 连接 (Extended Properties 'Excel ...') 所指的工作簿不存在: Jet 照样打开连接 (建表时才写出文件),
+    ''' 此处打开为空的内存库。
+    ''' </summary>
+    Friend Function xIsNewWorkbook() As Boolean
+        Return Engine = eStandInEngine.Jet AndAlso Not IO.File.Exists(mFile) AndAlso
+            xExtendedProperties(mConnectionString).TrimStart().StartsWith("Excel", StringComparison.OrdinalIgnoreCase)
     End Function
 
     ''' <summary>
