@@ -80,7 +80,9 @@ Public Class ExportTests
             Loop
             ' A click on the set (the tree's AfterSelect) where loading selects none.
             If bSelect Then n.TreeView.SelectedNode = n
+            ' Ticked as a click on its box ticks it: the form ticks its parents too (two-level trees).
             n.Checked = True
+            CType(f, p8Form.frmP8Form).TVItems_AfterCheck(n.TreeView, New TreeViewEventArgs(n, TreeViewAction.ByMouse))
             For Each s In {"chkExportInfo_Inv", "chkExportInfo_Wag", "chkExportInfo_FA"}
                 CType(Find(f, s), CheckBox).Checked = False
             Next
@@ -319,5 +321,26 @@ Public Class ExportTests
         Assert.Contains("near ""ISNULL"": syntax error", files("Export.log"))
         Assert.Empty(files("Voucher"))
         Assert.Contains("no such table: Z_PZ12.CSV", files("Export.log"))
+    End Sub
+
+    <Fact>
+    Public Sub Db2_ListsTheDatabaseAndExportsTheCompany()
+        ' JDE's tables in the database the form connects to (master), read as that schema's tables.
+        MakeServerDb(mServer & "/master.db",
+            "create table F0010(CCCO text, CCNAME text, CCDFYJ int); insert into F0010 values('00001','演示公司',120001);" &
+            "create table F0901(GMCO text, GMAID text, GMMCU text, GMOBJ text, GMSUB text, GMDL01 text);" &
+            "insert into F0901 values('00001','1','       100','1001','01','现金'),('00001','2','       100','2202','01','应付账款');" &
+            "create table F0902(GBAID text, GBCO text, GBFY int, GBLT text, GBAPYC real);" &
+            "insert into F0902 values('1','00001',20,'AA',50000),('2','00001',20,'AA',-30000);" &
+            "create table F0006(MCMCU text, MCDC text, MCCO text, MCSTYL text); insert into F0006 values('       100','总部','00001','BS');" &
+            "create table F0911(GLCO text, GLDGJ int, GLDOC int, GLJELN int, GLOBJ text, GLSUB text, GLMCU text, GLEXA text, GLEXR text, GLAA real, GLU real, GLUSER text, GLFY int, GLCTRY int, GLPN int, GLLT text);" &
+            "insert into F0911 values('00001',120015,1,1,'1001','01','       100','购货','',20000,0,'ZHANG',20,20,1,'AA'),('00001',120015,1,2,'2202','01','       100','购货','',-20000,0,'ZHANG',20,20,1,'AA');")
+        ' The DB2 tab lists the databases through DBExpand.xSQL_FindDB; the company is the tree's leaf.
+        Dim files = Export(GetType(p8SAP.frmJDESQL), "tsItemDB2", mServer, "db2admin", "db2admin")
+        AssertPackage(files, "演示公司/2020.dat")
+        Assert.Equal("1001.01|现金;2202.01|应付账款", Cols(files("Account"), 0, 1))
+        Assert.Equal("1001||500;1001.01||500;1001.01|100|500;2202||-300;2202.01||-300;2202.01|100|-300", Cols(files("Balance"), 0, 1, 7))
+        ' The date is DB2's TO_DATE(...) + days of the Julian date 120015.
+        Assert.Equal("2020-01-15|1001.01|100|购货|200|0;2020-01-15|2202.01|100|购货|0|200", Cols(files("Voucher"), 1, 6, 7, 13, 14, 15))
     End Sub
 End Class

@@ -166,7 +166,7 @@ ErrProc:
             sCommand = "SELECT MIN(SLIP_PERIOD)"
             sCommand = sCommand & ",MAX(SLIP_PERIOD)"
             sCommand = sCommand & " FROM SLIP_MAIN"
-            sCommand = sCommand & " WHERE SLIP_YEAR = " & Str(startYear)
+            sCommand = sCommand & " WHERE SLIP_YEAR = " & Str(CurYear)
             sCommand = sCommand & " AND ACCOUNT_BOOK_CODE = '" & Replace(acctCode, "'", "''") & "'"
             sCommand = sCommand & " ORDER BY 1"
 

@@ -109,6 +109,8 @@ Public Module StandInSql
                 xOuterJoins(toks)
                 xChains(toks, New Dictionary(Of String, String) From {{"+", "sql_add"}})
                 xNumericCompare(toks)
+            Case eStandInEngine.Db2
+                StandInSqlDb2.xDb2(toks)
         End Select
         Return String.Concat(toks.Select(Function(t) t.Text))
     End Function
