@@ -29,7 +29,7 @@ Friend Module StandInSqlDb2
             If t.Kind <> eTok.Word OrElse (i > 0 AndAlso toks(i - 1).Kind = eTok.Dot) Then Continue For
             Dim n As Integer = xNext(toks, i)
             If n >= toks.Count OrElse toks(n).Kind <> eTok.Open Then Continue For
-            If t.IsWord("to_date", "timestamp_format") Then toks(i) = New SqlTok(eTok.Word, "db2_to_date")
+            If t.IsWord(arrDateFunc) Then toks(i) = New SqlTok(eTok.Word, "db2_to_date")
             If t.IsWord("to_number", "decfloat_format") Then toks(i) = New SqlTok(eTok.Word, "db2_to_number")
         Next
     End Sub
@@ -45,7 +45,7 @@ Friend Module StandInSqlDb2
     Private Sub xTables(ByVal toks As List(Of SqlTok))
         ' 从后往前: 改写只在该 FROM/JOIN 之后
         For i As Integer = toks.Count - 1 To 0 Step -1
-            If Not toks(i).IsWord("from", "join") Then Continue For
+            If Not toks(i).IsWord("from", "join") OrElse (toks(i).IsWord("from") AndAlso Not xIsClause(toks, i)) Then Continue For
             Dim bList As Boolean = toks(i).IsWord("from")
             Dim k As Integer = xNext(toks, i)
             Do While k < toks.Count
@@ -78,6 +78,20 @@ Friend Module StandInSqlDb2
             Loop
         Next
     End Sub
+
+    ' 位置 i 的 FROM 属于同层的 SELECT/DELETE (不是 TRIM(... FROM x)、EXTRACT(... FROM x) 中的)
+    Private Function xIsClause(ByVal toks As List(Of SqlTok), ByVal i As Integer) As Boolean
+        Dim iDepth As Integer = 0
+        For j As Integer = i - 1 To 0 Step -1
+            If toks(j).Kind = eTok.Close Then iDepth += 1
+            If toks(j).Kind = eTok.Open Then
+                If iDepth = 0 Then Return False
+                iDepth -= 1
+            End If
+            If iDepth = 0 AndAlso toks(j).IsWord("select", "delete") Then Return True
+        Next
+        Return False
+    End Function
 
     ''' <summary>日期 + n - m ...: 写成 db2_add_days(日期, 0 + n - m ...)。</summary>
     Private Sub xDateArith(ByVal toks As List(Of SqlTok))
