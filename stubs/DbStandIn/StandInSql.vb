@@ -117,6 +117,8 @@ Public Module StandInSql
                 StandInSqlOracle.xRead(toks)
             Case eStandInEngine.InterBase
                 StandInSqlInterBase.xRead(toks, vConn)
+            Case eStandInEngine.Db2
+                StandInSqlDb2.xDb2(toks)
         End Select
         Return String.Concat(toks.Select(Function(t) t.Text))
     End Function
