@@ -11,7 +11,10 @@
 '    expr"; "+" and "-" as Transact-SQL adds and subtracts (two strings join, numbers add, a
 '    datetime plus or minus a number moves by days, NULL gives NULL); "*=" / "=*" as LEFT JOIN
 '    where the FROM list is plain tables and the WHERE conditions are joined by AND; a string
-'    compared with a number is read as a number.
+'    compared with a number is read as a number; N'...' as '...'.
+'  - Jet and FoxPro: StandInSqlJet (expressions) and StandInSqlJetTables (text files, Excel sheets
+'    and ranges, IN '<file>'); Oracle: StandInSqlOracle; InterBase/FireBird: StandInSqlInterBase;
+'    DB2: StandInSqlDb2.
 Imports System.Text
 
 ''' <summary>数据库引擎: 决定 SQL 按哪一种方言读。</summary>
@@ -143,6 +146,10 @@ Public Module StandInSql
                 j = s.IndexOf("*/", i + 2)
                 j = If(j < 0, s.Length, j + 2)
                 lst.Add(New SqlTok(eTok.Space, s.Substring(i, j - i)))
+            ElseIf (c = "N"c Or c = "n"c) AndAlso j < s.Length AndAlso s(j) = "'"c AndAlso xIsTSql(vEngine) AndAlso (i = 0 OrElse Not (xIsWordChar(s(i - 1)) Or Char.IsDigit(s(i - 1)))) Then
+                ' Transact-SQL 的 N'...' 即 '...'
+                i += 1
+                Continue Do
             ElseIf c = "'"c OrElse c = """"c Then
                 ' '' 或 "" 为引号本身
                 Do While j < s.Length
