@@ -14,7 +14,9 @@ mkdir -p TestResults
 rm -f TestResults/results.xml
 export MONO_IOMAP=all LANG=zh_CN.GBK LC_ALL=zh_CN.GBK
 set +e
-xvfb-run -a -s "-screen 0 1280x1024x24" mono bin/xunit.console.exe bin/Tests.dll -noshadow -parallel none -xml TestResults/results.xml
+# from bin/, App's own working folder (Mono looks there for the native stand-ins of a plug-in
+# loaded by its backslash path)
+(cd bin && xvfb-run -a -s "-screen 0 1280x1024x24" mono xunit.console.exe Tests.dll -noshadow -parallel none -xml ../TestResults/results.xml)
 rc=$?
 set -e
 python3 - <<'PY'
