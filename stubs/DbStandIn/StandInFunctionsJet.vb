@@ -130,16 +130,10 @@ Friend Class fnJetCInt
     End Function
 End Class
 
-' clng(x): 同 cint, 长整数
+' clng(x): 同 cint
 <SqliteFunction(Name:="clng", Arguments:=1, FuncType:=FunctionType.Scalar)>
 Friend Class fnJetCLng
-    Inherits SqliteFunction
-    Public Overrides Function Invoke(ByVal args() As Object) As Object
-        xJetNullError(args(0))
-        Dim d As Double
-        If Not xJetNumber(args(0), d) Then Throw New InvalidCastException("类型不匹配: " & xJetText(args(0)))
-        Return CLng(Math.Round(d, MidpointRounding.ToEven))
-    End Function
+    Inherits fnJetCInt
 End Class
 
 ' cdbl(x): 双精度数; Null 与不是数的文本为错误

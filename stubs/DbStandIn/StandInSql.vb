@@ -462,22 +462,90 @@ Public Module StandInSql
         Next
     End Sub
 
-    Private Sub xOuterJoin(ByVal toks As List(Of SqlTok), ByVal iSelect As Integer)
-        ' 本查询同层的 FROM、WHERE 与条件的结束
-        Dim iFrom As Integer = -1, iWhere As Integer = -1, iEnd As Integer = toks.Count, iDepth As Integer = 0
+    ''' <summary>
+    ''' 位置 iSelect 的查询同层的 FROM、WHERE 与条件的结束 (同层的 ; 或 arrEnd 中的词, 或外层的 ));
+    ''' 没有 FROM 或 WHERE 时返回 False。
+    ''' </summary>
+    Friend Function xQueryRange(ByVal toks As List(Of SqlTok), ByVal iSelect As Integer, ByVal arrEnd() As String, ByRef iFrom As Integer, ByRef iWhere As Integer, ByRef iEnd As Integer) As Boolean
+        Dim iDepth As Integer = 0
+        iFrom = -1 : iWhere = -1 : iEnd = toks.Count
         For j As Integer = iSelect + 1 To toks.Count - 1
             Dim t As SqlTok = toks(j)
             If t.Kind = eTok.Open Then iDepth += 1
             If t.Kind = eTok.Close Then iDepth -= 1
-            If iDepth < 0 OrElse (iDepth = 0 AndAlso (t.Kind = eTok.Semi Or t.IsWord("group", "order", "having", "union", "select"))) Then iEnd = j : Exit For
+            If iDepth < 0 OrElse (iDepth = 0 AndAlso (t.Kind = eTok.Semi Or t.IsWord(arrEnd))) Then iEnd = j : Exit For
             If iDepth = 0 AndAlso t.IsWord("from") AndAlso iFrom < 0 Then iFrom = j
             If iDepth = 0 AndAlso t.IsWord("where") AndAlso iWhere < 0 Then iWhere = j
         Next
-        If iFrom < 0 OrElse iWhere < 0 Then Exit Sub
+        Return iFrom >= 0 AndAlso iWhere >= 0
+    End Function
+
+    ''' <summary>
+    ''' FROM 与 WHERE 之间的表: (表的文本, 别名), 各为 名称 [AS] [别名]; 不是单纯的表时为 Nothing。
+    ''' </summary>
+    Friend Function xFromTables(ByVal toks As List(Of SqlTok), ByVal iFrom As Integer, ByVal iWhere As Integer) As List(Of Tuple(Of String, String))
+        Dim lstTable As New List(Of Tuple(Of String, String))
+        Dim item As New List(Of SqlTok)
+        For j As Integer = iFrom + 1 To iWhere
+            Dim t As SqlTok = toks(j)
+            If j = iWhere OrElse t.Kind = eTok.Comma Then
+                Dim arr As List(Of SqlTok) = item.Where(Function(x) x.Kind <> eTok.Space).ToList()
+                Dim iName As Integer = 0
+                Do While iName + 2 < arr.Count AndAlso arr(iName + 1).Kind = eTok.Dot
+                    iName += 2
+                Loop
+                If arr.Count = 0 OrElse arr.Take(iName + 1).Any(Function(x) x.Kind <> eTok.Word And x.Kind <> eTok.Name And x.Kind <> eTok.Dot) OrElse xIsKeyword(arr(0)) Then Return Nothing
+                Dim rest As List(Of SqlTok) = arr.Skip(iName + 1).Where(Function(x) Not x.IsWord("as")).ToList()
+                If rest.Count > 1 OrElse (rest.Count = 1 AndAlso (rest(0).Kind <> eTok.Word And rest(0).Kind <> eTok.Name)) OrElse (rest.Count = 1 AndAlso xIsKeyword(rest(0))) Then Return Nothing
+                lstTable.Add(Tuple.Create(String.Concat(item.Select(Function(x) x.Text)).Trim(), If(rest.Count = 1, rest(0).Bare, arr(iName).Bare)))
+                item = New List(Of SqlTok)
+            Else
+                item.Add(t)
+            End If
+        Next
+        Return lstTable
+    End Function
+
+    ''' <summary>记号中限定名 x.列 的 x (条件涉及的表)。</summary>
+    Friend Function xRefs(ByVal lst As List(Of SqlTok)) As HashSet(Of String)
+        Dim hs As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        For k As Integer = 0 To lst.Count - 2
+            If (lst(k).Kind = eTok.Word Or lst(k).Kind = eTok.Name) AndAlso lst(k + 1).Kind = eTok.Dot AndAlso (k = 0 OrElse lst(k - 1).Kind <> eTok.Dot) Then hs.Add(lst(k).Bare)
+        Next
+        Return hs
+    End Function
+
+    ''' <summary>
+    ''' 外连接写成的 FROM 之后的文本: 外表在前 (以逗号分开), 内表 (dictOn 的键, 值为其 ON 的条件) 依其 ON
+    ''' 所涉及的表排在后面作 LEFT JOIN, 再接 WHERE 与其余条件。有内表而没有外表时为 Nothing。
+    ''' </summary>
+    Friend Function xJoinedFrom(ByVal lstTable As List(Of Tuple(Of String, String)), ByVal dictOn As Dictionary(Of String, List(Of String)), ByVal lstWhere As List(Of String)) As String
+        Dim sb As New StringBuilder(" ")
+        Dim setDone As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        For Each tb In lstTable.Where(Function(x) Not dictOn.ContainsKey(x.Item2))
+            sb.Append(If(setDone.Count > 0, ", ", "") & tb.Item1)
+            setDone.Add(tb.Item2)
+        Next
+        Dim lstLeft As List(Of Tuple(Of String, String)) = lstTable.Where(Function(x) dictOn.ContainsKey(x.Item2)).ToList()
+        If lstLeft.Count > 0 AndAlso setDone.Count = 0 Then Return Nothing
+        Do While lstLeft.Count > 0
+            Dim tb As Tuple(Of String, String) = lstLeft.FirstOrDefault(Function(x) xRefs(xTokens(String.Join(" ", dictOn(x.Item2)), eStandInEngine.Sqlite)).All(Function(r) setDone.Contains(r) Or String.Compare(r, x.Item2, True) = 0))
+            If tb Is Nothing Then tb = lstLeft(0)
+            sb.Append(" LEFT JOIN " & tb.Item1 & " ON " & String.Join(" AND ", dictOn(tb.Item2)))
+            setDone.Add(tb.Item2)
+            lstLeft.Remove(tb)
+        Loop
+        If lstWhere.Count > 0 Then sb.Append(" WHERE " & String.Join(" AND ", lstWhere))
+        Return sb.Append(" ").ToString()
+    End Function
+
+    Private Sub xOuterJoin(ByVal toks As List(Of SqlTok), ByVal iSelect As Integer)
+        Dim iFrom, iWhere, iEnd As Integer
+        If Not xQueryRange(toks, iSelect, {"group", "order", "having", "union", "select"}, iFrom, iWhere, iEnd) Then Exit Sub
 
         ' 条件 (以同层 AND 分开; BETWEEN 的 AND 不算), 有同层 OR 时不改
         Dim lstCond As New List(Of List(Of SqlTok)), cur As New List(Of SqlTok), bBetween As Boolean = False, bOuter As Boolean = False
-        iDepth = 0
+        Dim iDepth As Integer = 0
         For j As Integer = iWhere + 1 To iEnd - 1
             Dim t As SqlTok = toks(j)
             If t.Kind = eTok.Open Then iDepth += 1
@@ -494,49 +562,24 @@ Public Module StandInSql
         lstCond.Add(cur)
         If Not bOuter Then Exit Sub
 
-        ' FROM 中的表: 名称 [AS] [别名]
-        Dim lstTable As New List(Of Tuple(Of String, String)) ' (表的文本, 别名)
-        Dim item As New List(Of SqlTok)
-        For j As Integer = iFrom + 1 To iWhere
-            Dim t As SqlTok = toks(j)
-            If j = iWhere OrElse t.Kind = eTok.Comma Then
-                Dim arr As List(Of SqlTok) = item.Where(Function(x) x.Kind <> eTok.Space).ToList()
-                Dim iName As Integer = 0
-                Do While iName + 2 < arr.Count AndAlso arr(iName + 1).Kind = eTok.Dot
-                    iName += 2
-                Loop
-                If arr.Count = 0 OrElse arr.Take(iName + 1).Any(Function(x) x.Kind <> eTok.Word And x.Kind <> eTok.Name And x.Kind <> eTok.Dot) Then Exit Sub
-                Dim rest As List(Of SqlTok) = arr.Skip(iName + 1).Where(Function(x) Not x.IsWord("as")).ToList()
-                If rest.Count > 1 OrElse (rest.Count = 1 AndAlso (rest(0).Kind <> eTok.Word And rest(0).Kind <> eTok.Name)) Then Exit Sub
-                lstTable.Add(Tuple.Create(String.Concat(item.Select(Function(x) x.Text)).Trim(), If(rest.Count = 1, rest(0).Bare, arr(iName).Bare)))
-                item = New List(Of SqlTok)
-            Else
-                item.Add(t)
-            End If
-        Next
+        Dim lstTable As List(Of Tuple(Of String, String)) = xFromTables(toks, iFrom, iWhere)
+        If lstTable Is Nothing Then Exit Sub
 
-        ' 各条件涉及的表 (限定名 x.列 的 x)
-        Dim fnRefs = Function(lst As List(Of SqlTok)) As HashSet(Of String)
-                         Dim hs As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-                         For k As Integer = 0 To lst.Count - 2
-                             If (lst(k).Kind = eTok.Word Or lst(k).Kind = eTok.Name) AndAlso lst(k + 1).Kind = eTok.Dot AndAlso (k = 0 OrElse lst(k - 1).Kind <> eTok.Dot) Then hs.Add(lst(k).Bare)
-                         Next
-                         Return hs
-                     End Function
+        ' *= 右边 (=* 左边) 所涉及的表为内表, 条件作其 ON; 只涉及一个内表的其他条件也作其 ON
         Dim dictOn As New Dictionary(Of String, List(Of String))(StringComparer.OrdinalIgnoreCase)
         Dim lstWhere As New List(Of String)
         Dim lstPlain As New List(Of List(Of SqlTok))
         For Each c As List(Of SqlTok) In lstCond
             Dim iOp As Integer = c.FindIndex(Function(x) x.IsOp("*=", "=*"))
             If iOp < 0 Then lstPlain.Add(c) : Continue For
-            Dim inner As HashSet(Of String) = fnRefs(If(c(iOp).Text = "*=", c.Skip(iOp + 1).ToList(), c.Take(iOp).ToList()))
+            Dim inner As HashSet(Of String) = xRefs(If(c(iOp).Text = "*=", c.Skip(iOp + 1).ToList(), c.Take(iOp).ToList()))
             If inner.Count <> 1 OrElse Not lstTable.Any(Function(x) String.Compare(x.Item2, inner.First, True) = 0) Then Exit Sub
             Dim sInner As String = lstTable.First(Function(x) String.Compare(x.Item2, inner.First, True) = 0).Item2
             If Not dictOn.ContainsKey(sInner) Then dictOn(sInner) = New List(Of String)
             dictOn(sInner).Add(String.Concat(c.Take(iOp).Select(Function(x) x.Text)).Trim() & " = " & String.Concat(c.Skip(iOp + 1).Select(Function(x) x.Text)).Trim())
         Next
         For Each c As List(Of SqlTok) In lstPlain
-            Dim refs As HashSet(Of String) = fnRefs(c)
+            Dim refs As HashSet(Of String) = xRefs(c)
             Dim sText As String = String.Concat(c.Select(Function(x) x.Text)).Trim()
             If refs.Count = 1 AndAlso dictOn.ContainsKey(refs.First) Then
                 dictOn.First(Function(x) String.Compare(x.Key, refs.First, True) = 0).Value.Add(sText)
@@ -545,26 +588,10 @@ Public Module StandInSql
             End If
         Next
 
-        ' 外表在前, 内表依其 ON 所涉及的表排在后面
-        Dim sb As New StringBuilder(" ")
-        Dim setDone As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-        For Each tb In lstTable.Where(Function(x) Not dictOn.ContainsKey(x.Item2))
-            sb.Append(If(setDone.Count > 0, ", ", "") & tb.Item1)
-            setDone.Add(tb.Item2)
-        Next
-        Dim lstLeft As List(Of Tuple(Of String, String)) = lstTable.Where(Function(x) dictOn.ContainsKey(x.Item2)).ToList()
-        Do While lstLeft.Count > 0
-            Dim tb As Tuple(Of String, String) = lstLeft.FirstOrDefault(Function(x) fnRefs(xTokens(String.Join(" ", dictOn(x.Item2)), eStandInEngine.Sqlite)).All(Function(r) setDone.Contains(r) Or String.Compare(r, x.Item2, True) = 0))
-            If tb Is Nothing Then tb = lstLeft(0)
-            If setDone.Count = 0 Then Exit Sub
-            sb.Append(" LEFT JOIN " & tb.Item1 & " ON " & String.Join(" AND ", dictOn(tb.Item2)))
-            setDone.Add(tb.Item2)
-            lstLeft.Remove(tb)
-        Loop
-        If lstWhere.Count > 0 Then sb.Append(" WHERE " & String.Join(" AND ", lstWhere))
-        sb.Append(" ")
+        Dim sFrom As String = xJoinedFrom(lstTable, dictOn, lstWhere)
+        If sFrom Is Nothing Then Exit Sub
         toks.RemoveRange(iFrom + 1, iEnd - iFrom - 1)
-        toks.InsertRange(iFrom + 1, xTokens(sb.ToString(), eStandInEngine.Sqlite))
+        toks.InsertRange(iFrom + 1, xTokens(sFrom, eStandInEngine.Sqlite))
     End Sub
 
     ''' <summary>
@@ -629,7 +656,7 @@ Public Module StandInSql
     End Sub
 
     ' CASE 所配的 END 的位置
-    Private Function xCaseEnd(ByVal toks As List(Of SqlTok), ByVal i As Integer) As Integer
+    Friend Function xCaseEnd(ByVal toks As List(Of SqlTok), ByVal i As Integer) As Integer
         Dim iDepth As Integer = 0
         For j As Integer = i To toks.Count - 1
             If toks(j).IsWord("case") Then iDepth += 1

@@ -144,14 +144,4 @@ Friend Module StandInSqlDb2
             k = xNext(toks, iNext)
         Loop
     End Function
-
-    ' CASE 所配的 END 的位置
-    Private Function xCaseEnd(ByVal toks As List(Of SqlTok), ByVal i As Integer) As Integer
-        Dim iDepth As Integer = 0
-        For j As Integer = i To toks.Count - 1
-            If toks(j).IsWord("case") Then iDepth += 1
-            If toks(j).IsWord("end") Then iDepth -= 1 : If iDepth = 0 Then Return j
-        Next
-        Return toks.Count
-    End Function
 End Module

@@ -8,7 +8,6 @@
 '  - a character value compared with a number is compared as a number, as Oracle converts it
 '    (to_char(d,'yyyy') = 2018, to_char(d,'mm') between 01 and 12);
 '  - Oracle's functions SQLite lacks are registered in StandInFunctionsOracle.vb.
-Imports System.Text
 
 Friend Module StandInSqlOracle
 
@@ -36,31 +35,13 @@ Friend Module StandInSqlOracle
         Return c
     End Function
 
-    ' 限定名 x.列 的 x
-    Private Function xRefs(ByVal lst As List(Of SqlTok)) As HashSet(Of String)
-        Dim hs As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-        For k As Integer = 0 To lst.Count - 2
-            If (lst(k).Kind = eTok.Word Or lst(k).Kind = eTok.Name) AndAlso lst(k + 1).Kind = eTok.Dot AndAlso (k = 0 OrElse lst(k - 1).Kind <> eTok.Dot) Then hs.Add(lst(k).Bare)
-        Next
-        Return hs
-    End Function
-
     Private Sub xOuterJoin(ByVal toks As List(Of SqlTok), ByVal iSelect As Integer)
-        ' 本查询同层的 FROM、WHERE 与条件的结束
-        Dim iFrom As Integer = -1, iWhere As Integer = -1, iEnd As Integer = toks.Count, iDepth As Integer = 0
-        For j As Integer = iSelect + 1 To toks.Count - 1
-            Dim t As SqlTok = toks(j)
-            If t.Kind = eTok.Open Then iDepth += 1
-            If t.Kind = eTok.Close Then iDepth -= 1
-            If iDepth < 0 OrElse (iDepth = 0 AndAlso (t.Kind = eTok.Semi Or t.IsWord("group", "order", "having", "union", "minus", "intersect", "select", "connect", "start"))) Then iEnd = j : Exit For
-            If iDepth = 0 AndAlso t.IsWord("from") AndAlso iFrom < 0 Then iFrom = j
-            If iDepth = 0 AndAlso t.IsWord("where") AndAlso iWhere < 0 Then iWhere = j
-        Next
-        If iFrom < 0 OrElse iWhere < 0 Then Exit Sub
+        Dim iFrom, iWhere, iEnd As Integer
+        If Not xQueryRange(toks, iSelect, {"group", "order", "having", "union", "minus", "intersect", "select", "connect", "start"}, iFrom, iWhere, iEnd) Then Exit Sub
 
         ' 条件 (以同层 AND 分开; BETWEEN 的 AND 不算), 有同层 OR 时不改; 各条件中 (+) 的位置
         Dim lstCond As New List(Of List(Of SqlTok)), cur As New List(Of SqlTok), bBetween As Boolean = False, bOuter As Boolean = False
-        iDepth = 0
+        Dim iDepth As Integer = 0
         Dim j2 As Integer = iWhere + 1
         Do While j2 < iEnd
             Dim t As SqlTok = toks(j2)
@@ -87,26 +68,8 @@ Friend Module StandInSqlOracle
         lstCond.Add(cur)
         If Not bOuter Then Exit Sub
 
-        ' FROM 中的表: 名称 [AS] [别名] (表的文本, 别名)
-        Dim lstTable As New List(Of Tuple(Of String, String))
-        Dim item As New List(Of SqlTok)
-        For j As Integer = iFrom + 1 To iWhere
-            Dim t As SqlTok = toks(j)
-            If j = iWhere OrElse t.Kind = eTok.Comma Then
-                Dim arr As List(Of SqlTok) = item.Where(Function(x) x.Kind <> eTok.Space).ToList()
-                Dim iName As Integer = 0
-                Do While iName + 2 < arr.Count AndAlso arr(iName + 1).Kind = eTok.Dot
-                    iName += 2
-                Loop
-                If arr.Count = 0 OrElse arr.Take(iName + 1).Any(Function(x) x.Kind <> eTok.Word And x.Kind <> eTok.Name And x.Kind <> eTok.Dot) OrElse xIsKeyword(arr(0)) Then Exit Sub
-                Dim rest As List(Of SqlTok) = arr.Skip(iName + 1).Where(Function(x) Not x.IsWord("as")).ToList()
-                If rest.Count > 1 OrElse (rest.Count = 1 AndAlso (rest(0).Kind <> eTok.Word And rest(0).Kind <> eTok.Name)) OrElse (rest.Count = 1 AndAlso xIsKeyword(rest(0))) Then Exit Sub
-                lstTable.Add(Tuple.Create(String.Concat(item.Select(Function(x) x.Text)).Trim(), If(rest.Count = 1, rest(0).Bare, arr(iName).Bare)))
-                item = New List(Of SqlTok)
-            Else
-                item.Add(t)
-            End If
-        Next
+        Dim lstTable As List(Of Tuple(Of String, String)) = xFromTables(toks, iFrom, iWhere)
+        If lstTable Is Nothing Then Exit Sub
         Dim fnTable = Function(s As String) lstTable.FirstOrDefault(Function(x) String.Compare(x.Item2, s, True) = 0)
 
         ' 带 (+) 的条件: (+) 所在列的表为内表, 条件 (去掉 (+)) 作其 ON; 其余条件留在 WHERE
@@ -137,30 +100,13 @@ Friend Module StandInSqlOracle
             dictOn(sInner).Add(sText)
         Next
 
-        ' 外表在前, 内表依其 ON 所涉及的表排在后面; 没有外表时 (+) 无所连接, 条件照常
-        Dim sb As New StringBuilder(" ")
-        Dim setDone As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-        For Each tb In lstTable.Where(Function(x) Not dictOn.ContainsKey(x.Item2))
-            sb.Append(If(setDone.Count > 0, ", ", "") & tb.Item1)
-            setDone.Add(tb.Item2)
-        Next
-        If setDone.Count = 0 Then
+        ' 没有外表时 (+) 无所连接, 条件照常
+        If lstTable.All(Function(x) dictOn.ContainsKey(x.Item2)) Then
             lstWhere = dictOn.Values.SelectMany(Function(x) x).Concat(lstWhere).ToList()
             dictOn.Clear()
-            sb.Append(String.Join(", ", lstTable.Select(Function(x) x.Item1)))
         End If
-        Dim lstLeft As List(Of Tuple(Of String, String)) = lstTable.Where(Function(x) dictOn.ContainsKey(x.Item2)).ToList()
-        Do While lstLeft.Count > 0
-            Dim tb As Tuple(Of String, String) = lstLeft.FirstOrDefault(Function(x) xRefs(xTokens(String.Join(" ", dictOn(x.Item2)), eStandInEngine.Oracle)).All(Function(r) setDone.Contains(r) Or String.Compare(r, x.Item2, True) = 0))
-            If tb Is Nothing Then tb = lstLeft(0)
-            sb.Append(" LEFT JOIN " & tb.Item1 & " ON " & String.Join(" AND ", dictOn(tb.Item2)))
-            setDone.Add(tb.Item2)
-            lstLeft.Remove(tb)
-        Loop
-        If lstWhere.Count > 0 Then sb.Append(" WHERE " & String.Join(" AND ", lstWhere))
-        sb.Append(" ")
         toks.RemoveRange(iFrom + 1, iEnd - iFrom - 1)
-        toks.InsertRange(iFrom + 1, xTokens(sb.ToString(), eStandInEngine.Oracle))
+        toks.InsertRange(iFrom + 1, xTokens(xJoinedFrom(lstTable, dictOn, lstWhere), eStandInEngine.Oracle))
     End Sub
 
     ''' <summary>
