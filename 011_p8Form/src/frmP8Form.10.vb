@@ -15,6 +15,8 @@ Partial Public Class frmP8Form
             TVItems.Nodes.Clear()
             Exit Sub
         End If
+        ' DBExpand.xSQL_FindDB's list: one DataTable (DBname, Name, DataBase), shown as a DataTable.
+        If TypeOf vData Is ArrayList AndAlso vData.Count > 0 AndAlso TypeOf vData(0) Is DataTable Then vData = vData(0)
         If TypeOf vData Is ArrayList Then
             ' 帐套列表 (CommLib.clsDBset)：显示 帐套号|单位名称，Tag 为数据文件；导出时取勾选的帐套节点(第 0 层)
             iCompanyLevel = 0
