@@ -2,10 +2,10 @@
 ' OracleConnection, AseConnection, DmConnection, OdbcConnection): opens the SQLite file that
 ' StandInSource finds for the connection string, through Mono.Data.Sqlite, with the owners' names
 ' attached (dbo, the login) and the engine's own objects that the callers read (Oracle/DM dual,
-' ALL_TABLES, Oracle nls_database_parameters; the text files of a Jet text folder and Excel sheets
-' are read in StandInSqlJetTables). It names the engine whose SQL the commands read (StandInSql)
-' and gives that reading the other databases of the same server (attached under their names) and
-' the server's catalog (StandInCatalog).
+' ALL_TABLES, ALL_USERS, Oracle nls_database_parameters; the text files of a Jet text folder and
+' Excel sheets are read in StandInSqlJetTables). It names the engine whose SQL the commands read
+' (StandInSql) and gives that reading the other databases of the same server (attached under their
+' names) and the server's catalog (StandInCatalog).
 Imports System.Data.Common
 Imports Mono.Data.Sqlite
 
@@ -129,12 +129,14 @@ Public Class StandInConnection
             End If
         Next
 
-        ' Oracle/DM 自带的 dual 与 SYS.ALL_TABLES (登录用户的表, 取自 SQLite 文件)
+        ' Oracle/DM 自带的 dual 与 SYS.ALL_TABLES、SYS.ALL_USERS (登录用户的表与登录用户, 取自 SQLite 文件)
         If mDialect = eStandInDialect.Oracle Or mDialect = eStandInDialect.Dm Then
             xExec("CREATE TEMP VIEW dual AS SELECT 'X' AS dummy", "")
             xExec("ATTACH DATABASE ':memory:' AS SYS", "")
             xExec("CREATE TABLE SYS.all_tables AS SELECT upper(@value) AS owner, upper(name) AS table_name FROM main.sqlite_master WHERE type = 'table'", sUser)
             xExec("CREATE TEMP VIEW all_tables AS SELECT * FROM SYS.all_tables", "")
+            xExec("CREATE TABLE SYS.all_users AS SELECT upper(name) AS username, seq AS user_id FROM pragma_database_list WHERE name = @value", sUser)
+            xExec("CREATE TEMP VIEW all_users AS SELECT * FROM SYS.all_users", "")
         End If
         ' Oracle 的数据字典视图 nls_database_parameters: 字符集取自 SQLite 文件本身的编码
         If mDialect = eStandInDialect.Oracle Then
