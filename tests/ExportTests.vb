@@ -131,14 +131,14 @@ Public Class ExportTests
 
     <Fact>
     Public Sub Oracle_ExportsTheLoginsSchema()
-        MakeServerDb(mServer & "_1521.db",
+        MakeServerDb(mServer & ".db",
             "create table ZW_KM(useyear int, kmnumber text, longname text, kmtype int, remaindir int);" &
             "insert into ZW_KM values(2020,'1001','现金',1,1),(2020,'2202','应付账款',2,-1);" &
             "create table ZW_ACC_CUTDATE(useyear int, usemonth int, kmnumber text, begmondebit real, begmonlender real, begmondebitqty real, begmonlenderqty real);" &
             "insert into ZW_ACC_CUTDATE values(2020,1,'1001',500,0,0,0),(2020,1,'2202',0,300,0,0);" &
             "create table ZW_ACCOUNT(useyear int, usemonth int, credate text, certtype text, certseq int, detailcertnumber text, summary text, debit real, lender real, debitqty real, lenderqty real, inputmanname text);" &
             "insert into ZW_ACCOUNT values(2020,1,'2020-01-15','记',1,'1001','购货',null,200,0,0,'张三'),(2020,1,'2020-01-15','记',1,'2202','购货',200,null,0,0,'张三');")
-        ' A TNS name: CommLib adds the default port, the stand-in reads <tns>_1521.db as the login's schema.
+        ' A TNS name: the stand-in reads <tns>.db as the login's schema.
         Dim files = Export(GetType(pelroLix.VelvevikOracleForm), Nothing, mServer, "zw", "zw")
         AssertPackage(files, "ZW/2020.dat")
         Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))

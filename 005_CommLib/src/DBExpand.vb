@@ -349,7 +349,7 @@ Public Module DBExpand
                 Case eDataBaseType.eDB_Oracle
                     '只有服务名(TNS 名)时直接作为数据源
                     If sInstance = "" Then sTemplate = "Data Source={SRV};User Id={UID};Password={PWD}"
-                    If sPort = "" Then sPort = "1521"
+                    If sPort = "" And sInstance <> "" Then sPort = "1521"
                 Case eDataBaseType.eDB_Access
                     If sServer <> "" Then sTemplate &= ";Jet OLEDB:System Database={SRV}"
                     If sUID = "" Then sUID = "Admin"
