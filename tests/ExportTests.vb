@@ -453,4 +453,27 @@ Public Class ExportTests
         ' The date is DB2's TO_DATE(...) + days of the Julian date 120015.
         Assert.Equal("2020-01-15|1001.01|100|购货|200|0;2020-01-15|2202.01|100|购货|0|200", Cols(files("Voucher"), 1, 6, 7, 13, 14, 15))
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_DataTabListsTheDatabasesHoldingAccInformation()
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/UFDATA_001_2020.db",
+            "create table AccInformation(cSysID text, cName text, cValue text); insert into AccInformation values('AA','VersionFlag','8.5');" &
+            "create table Vendor(cVenCode text, cVenName text); create table Customer(cCusCode text, cCusName text); create table Person(cPersonCode text, cPersonName text);" &
+            "create table Department(cDepCode text, cDepName text, iDepGrade int, bDepEnd int); create table fItem(citem_class text, citem_name text, ctable text);" &
+            "create table code(ccode text, ccode_name text, cclass text, bproperty int, bsup int, bcus int, bdept int, bperson int, bitem int, cass_item text);" &
+            "insert into code values('1001','现金','资产',1,0,0,0,0,0,null),('2202','应付账款','负债',0,0,0,0,0,0,null);" &
+            "create table GL_accsum(ccode text, iperiod int, cbegind_c text, mb real, nb_s real, md real, mc real, nd_s real, nc_s real);" &
+            "insert into GL_accsum values('1001',1,'借',500,0,0,200,0,0),('2202',1,'贷',300,0,200,0,0,0);" &
+            "create table GL_accass(ccode text, iperiod int, cbegind_c text, mb real, nb_s real, csup_id text, ccus_id text, cdept_id text, cperson_id text, citem_id text);" &
+            "create table GL_accvouch(iperiod int, dbill_date text, csign text, ino_id int, idoc int, ccode text, csup_id text, ccus_id text, cdept_id text, cperson_id text, citem_id text, cdigest text, md real, mc real, nd_s real, nc_s real, cbill text, inid int, iflag int);" &
+            "insert into GL_accvouch values(1,'2020-01-15','记',1,1,'1001',null,null,null,null,null,'购货',0,200,0,0,'张三',1,null),(1,'2020-01-15','记',1,1,'2202',null,null,null,null,null,'购货',200,0,0,0,'张三',2,null);")
+        ' The data tab: the sets are the server's databases holding AccInformation, listed by
+        ' DBExpand.xSQL_FindDB (an ArrayList holding its DataTable) through master.
+        Dim files = Export(GetType(jaldaRa.frmU8SQL), "tsItemhand", mServer, "sa", "sa")
+        AssertPackage(files, "UFDATA_001_2020/2020.dat")
+        Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
+        Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
+        Assert.Equal("2020-01-15|记|1001|购货|0|200;2020-01-15|记|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
+    End Sub
 End Class
