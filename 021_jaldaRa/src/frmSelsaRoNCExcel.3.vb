@@ -54,7 +54,7 @@ Partial Public Class frmSelsaRoNCExcel
         readRows = UBound(m_RS, 2) + 1
         For i = 0 To IIf(readRows < lngReadCount, readRows, lngReadCount) - 1
             For j = 0 To UBound(m_RS, 1)
-                strTmp = Trim(m_RS(j, i))
+                strTmp = Trim(m_RS(j, i) & "")
                 ' Data starts two rows below the header; when the 15-row window returns fewer
                 ' rows, the shortfall is added, e.g. header at index 3 with 15 rows gives rowStart
                 ' 5, and with 13 rows gives 7.

@@ -54,7 +54,7 @@ Partial Public Class frmSelsaRoNCExcel
 
             For r As Integer = 0 To IIf(rowCount < iReadHeadRow, rowCount, iReadHeadRow) - 1
                 For c = 0 To UBound(vData, 1)
-                    Dim strtitle As String = Trim(vData(c, r))
+                    Dim strtitle As String = Trim(vData(c, r) & "")
                     If strtitle = "科目编码" Then
                         dictindex.Item("colAcctNo") = c + 1
                         ' HDR=NO makes r a 0-based sheet row, so the data starts at r + 2 (the row

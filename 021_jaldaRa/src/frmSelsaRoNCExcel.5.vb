@@ -51,7 +51,7 @@ Partial Public Class frmSelsaRoNCExcel
                 dictCell = New Dictionary(Of String, Object)
                 For row = 0 To IIf(recCount < iReadHeadRow, recCount, iReadHeadRow) - 1
                     For col = 0 To UBound(rsExcel, 1)
-                        valueLine = Trim(rsExcel(col, row))
+                        valueLine = Trim(rsExcel(col, row) & "")
                         Select Case valueLine
                             Case "科目编码"
                                 ' The array is 0-based but the F column names are 1-based.

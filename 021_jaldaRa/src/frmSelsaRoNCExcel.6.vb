@@ -60,11 +60,11 @@ Partial Public Class frmSelsaRoNCExcel
                     ' Each match ends the scan of this sheet, so one sheet is registered under at
                     ' most one role.
                     For Col = 0 To UBound(AllData, 1)     '' AllData[col, row]
-                        If (Trim(AllData(Col, Row)) = "科目表") And (InStr(Trim(AllData(Col, Row + 1)), "期间") > 0) Then
+                        If (Trim(AllData(Col, Row) & "") = "科目表") And (InStr(Trim(AllData(Col, Row + 1) & ""), "期间") > 0) Then
                             strAcctFile = (strPath & ifileName)
                             isAcct = True
                         End If
-                        If (Trim(AllData(Col, Row)) Like "*余额表*") And (Mid(Trim(AllData(Col, Row + 1)), 1, 2) = "期间") Then
+                        If (Trim(AllData(Col, Row) & "") Like "*余额表*") And (Mid(Trim(AllData(Col, Row + 1) & ""), 1, 2) = "期间") Then
                             ' Balance sheets are stored under numbered keys t_bal1, t_bal2, and so
                             ' on, with TableCount as the running number.
                             dictBalFile("TableCount") = dictBalFile("TableCount") + 1
@@ -93,7 +93,7 @@ Partial Public Class frmSelsaRoNCExcel
                         End If
                         ' And binds tighter than Or, so this matches "序时账", or "年" with "日" or "月"
                         ' directly below it.
-                        If ((Trim(AllData(Col, Row))) = "序时账") Or (Trim(AllData(Col, Row)) = "年") And ((Trim(AllData(Col, Row + 1)) = "日") Or (Trim(AllData(Col, Row + 1)) = "月")) Then
+                        If ((Trim(AllData(Col, Row) & "")) = "序时账") Or (Trim(AllData(Col, Row) & "") = "年") And ((Trim(AllData(Col, Row + 1) & "") = "日") Or (Trim(AllData(Col, Row + 1) & "") = "月")) Then
                             dictVchFile("TableCount") = dictVchFile("TableCount") + 1
                             dictVchFile("t_vch" & dictVchFile("TableCount")) = strPath + ifileName
                             dictVchFile("t_vch" & dictVchFile("TableCount") & "_SheetName") = TableName
