@@ -1,7 +1,7 @@
 ' Stand-in for the functions and operators of Jet (Access, Paradox, dBase, text, Excel) and Visual
 ' FoxPro that the collectors' SQL calls and SQLite lacks, registered as SQLite functions: the
 ' operators & (jet_concat), + (jet_add) and - (jet_sub) as StandInSqlJet writes them, Val, CDate, CInt,
-' CLng, CDbl, CStr, Format (jet_format) and Str (jet_str).
+' CLng, CDbl, CStr, Format (jet_format), Str (jet_str) and InStr with a start (instr of 3 arguments).
 ' Null in gives Null out, but where Jet raises "Invalid use of Null" (Val, CDate, CInt, CLng, CDbl, CStr, Str).
 ' Dates are held as text in the SQLite files; text of the form yyyy-MM-dd [HH:mm:ss[.fff]] is a date
 ' here, and a date result is written that way (without the time when it is midnight).
@@ -196,5 +196,15 @@ Friend Class fnJetStr
         If Not xJetNumber(args(0), d) Then Throw New InvalidCastException("类型不匹配: " & xJetText(args(0)))
         Dim s As String = d.ToString("G15", CultureInfo.InvariantCulture)
         Return If(d < 0, s, " " & s)
+    End Function
+End Class
+
+' instr(起始, s1, s2): Jet 的 InStr 带起始位置 (两个参数的 instr 为 SQLite 自带的): 位置从 1 计, 找不到为 0
+<SqliteFunction(Name:="instr", Arguments:=3, FuncType:=FunctionType.Scalar)>
+Friend Class fnJetInStr
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        If xIsNull(args(1)) Or xIsNull(args(2)) Then Return DBNull.Value
+        Return InStr(CInt(args(0)), xJetText(args(1)), xJetText(args(2)), CompareMethod.Text)
     End Function
 End Class

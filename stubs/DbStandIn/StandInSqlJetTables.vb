@@ -8,7 +8,8 @@
 '  - an Excel workbook (.xls, .xlsx) is a SQLite file; its sheet <sheet> is the table "<sheet>$"
 '    whose columns A, B, C ... are the sheet's columns and whose rows are the sheet's rows in order
 '    (rowid = row number; an empty row between others is a row of NULLs). [Sheet$] reads the sheet
-'    from its first row and column A, [Sheet$A1:Q4] (also unbracketed) the range; with HDR=Yes
+'    from its first row and column A, [Sheet$A1:Q4] (also unbracketed) the range, [Sheet$A5:Z] from
+'    A5 to the sheet's last row; with HDR=Yes
 '    (Jet's default) the first row of either names the columns (F<n> where empty or repeated),
 '    with HDR=No the columns are F1, F2 ... from the first column read;
 '    a workbook that doesn't exist opens as an empty database (Jet opens it and writes the file
@@ -41,7 +42,7 @@ Friend Module StandInSqlJetTables
                 sName &= ":" & toks(i + 2).Text : iLast = i + 2
             End If
             Dim sNew As String = Nothing
-            Dim m As Match = Regex.Match(sName, "^(.+)\$([A-Za-z]+\d+(:[A-Za-z]+\d+)?)?$")
+            Dim m As Match = Regex.Match(sName, "^(.+)\$([A-Za-z]+\d+(:[A-Za-z]+\d*)?)?$")
             If m.Success Then
                 sNew = vConn.xSheetQuery(src.Item1, m.Groups(1).Value, m.Groups(2).Value, Not Regex.IsMatch(src.Item2, "HDR\s*=\s*No", RegexOptions.IgnoreCase))
             ElseIf bText Then
@@ -208,10 +209,10 @@ Partial Public Class StandInConnection
         End Using
         If dictCol.Count = 0 Then Return Nothing
         Dim iC1, iC2 As Integer, iR1, iR2 As Long
-        Dim m As Match = Regex.Match(sRange, "^([A-Za-z]+)(\d+)(?::([A-Za-z]+)(\d+))?$")
+        Dim m As Match = Regex.Match(sRange, "^([A-Za-z]+)(\d+)(?::([A-Za-z]+)(\d*))?$")
         If m.Success Then
             iC1 = xColumnNumber(m.Groups(1).Value) : iR1 = CLng(m.Groups(2).Value)
-            iC2 = If(m.Groups(3).Success, xColumnNumber(m.Groups(3).Value), iC1) : iR2 = If(m.Groups(4).Success, CLng(m.Groups(4).Value), iR1)
+            iC2 = If(m.Groups(3).Success, xColumnNumber(m.Groups(3).Value), iC1) : iR2 = If(m.Groups(4).Value <> "", CLng(m.Groups(4).Value), If(m.Groups(3).Success, CLng(xScalar("SELECT ifnull(max(rowid), 0) FROM " & sTable)), iR1))
         Else
             iC1 = 1 : iC2 = dictCol.Keys.Max()
             Dim o As Object = xScalar("SELECT min(rowid) FROM " & sTable)
