@@ -50,7 +50,7 @@ ErrorExit:
 
     Private Function OnLoadAcct() As DataTable
         On Error GoTo ErrorExit
-        OnLoadAcct = OnLoadAcct()
+        OnLoadAcct = OnLoadAcctMore()
         Exit Function
 ErrorExit:
         ModPub.MsgBox(Err.Description, MsgBoxStyle.OkOnly + MsgBoxStyle.Critical, "")
