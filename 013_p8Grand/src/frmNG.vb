@@ -438,7 +438,7 @@ ErrorHandler:
                     sConnect = xGetConntionString(ConfigData, m_ClsForm.eDataBaseType, "PUBDATA", txtIP.Text, _
                                                           txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
                 End If
-                m_DBName = "PUBDATA"
+                mDBName = "PUBDATA"
             Else
                 If cobServer.Text = "" Then Exit Function
                 sSearchSerName = "PUBDATA"

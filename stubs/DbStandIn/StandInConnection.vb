@@ -153,13 +153,14 @@ Public Class StandInConnection
 
     ''' <summary>
     ''' 同一服务器上的库 sDb 在 SQLite 中的名称: 当前库 (或空) 为 main; 其他库的文件 (服务器文件夹中
-    ''' 的 &lt;库&gt;.db) 以库名附加。SQLite 至多附加 10 个库, 满了先分离最早附加的。
+    ''' 的 &lt;库&gt;.db; Oracle 其他用户的方案为服务器文件旁同名文件夹中的 &lt;用户&gt;.db) 以库名附加。
+    ''' SQLite 至多附加 10 个库, 满了先分离最早附加的。
     ''' </summary>
     Friend Function xSchema(ByVal sDb As String) As String
         If sDb = "" OrElse String.Compare(sDb, Database, True) = 0 Then Return "main"
         Dim sName As String = """" & sDb.Replace("""", """""") & """"
         If mAttached.Contains(sDb, StringComparer.OrdinalIgnoreCase) Then Return sName
-        Dim sFile As String = IO.Path.Combine(IO.Path.GetDirectoryName(mFile), sDb & ".db")
+        Dim sFile As String = IO.Path.Combine(If(Engine = eStandInEngine.Oracle, IO.Path.ChangeExtension(mFile, Nothing), IO.Path.GetDirectoryName(mFile)), sDb & ".db")
         If Not IO.File.Exists(sFile) Then Return sName
         If CInt(xScalar("SELECT count(*) FROM pragma_database_list")) >= 12 AndAlso mAttached.Count > 0 Then
             xExec("DETACH DATABASE """ & mAttached(0).Replace("""", """""") & """", "")

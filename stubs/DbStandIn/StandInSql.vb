@@ -117,7 +117,7 @@ Public Module StandInSql
                 toks = xReadJet(sSql, vEngine)
                 If vEngine = eStandInEngine.Jet Then xJetTables(toks, vConn)
             Case eStandInEngine.Oracle
-                StandInSqlOracle.xRead(toks)
+                StandInSqlOracle.xRead(toks, vConn)
             Case eStandInEngine.InterBase
                 StandInSqlInterBase.xRead(toks, vConn)
             Case eStandInEngine.Db2

@@ -1,6 +1,8 @@
 ' Stand-in for the reading of Oracle's SQL (ODP.NET, DM, OraOLEDB/MSDAORA connections) by the
 ' Oracle engine that can't be had here: StandInSql.xRead hands the statement's tokens to xRead,
 ' which writes what Oracle reads its own way in SQLite's words:
+'  - another user's table "owner.t": that user's schema, the file <OWNER>.db in the folder named
+'    as the server's file (<StandInDataFolder>/<tns>_1521/), attached under the user's name;
 '  - the old outer join "a.x = b.y(+)" (b the inner table; also "b.z(+) = 1"): where the FROM
 '    list is plain tables and the WHERE conditions are joined by AND, the conditions that carry
 '    (+) on a table's columns become that table's LEFT JOIN ... ON, the others stay in WHERE (as
@@ -12,10 +14,23 @@
 Friend Module StandInSqlOracle
 
     ''' <summary>Oracle 的 SQL 读作 SQLite 的 SQL (见文件头)。</summary>
-    Friend Sub xRead(ByVal toks As List(Of SqlTok))
+    Friend Sub xRead(ByVal toks As List(Of SqlTok), ByVal vConn As StandInConnection)
+        xOwners(toks, vConn)
         xOuterJoins(toks)
         xNumericCompare(toks)
         xNumericBetween(toks)
+    End Sub
+
+    ''' <summary>
+    ''' 其他用户的表 owner.t: 该用户的方案 (StandInConnection.xSchema) 以用户名附加; 不加引号的名称
+    ''' 如 Oracle 读作大写。
+    ''' </summary>
+    Private Sub xOwners(ByVal toks As List(Of SqlTok), ByVal vConn As StandInConnection)
+        For i As Integer = 0 To toks.Count - 2
+            If (toks(i).Kind = eTok.Word Or toks(i).Kind = eTok.Name) AndAlso toks(i + 1).Kind = eTok.Dot AndAlso (i = 0 OrElse toks(i - 1).Kind <> eTok.Dot) AndAlso Not vConn.xIsOwner(toks(i).Bare) Then
+                vConn.xSchema(If(toks(i).Kind = eTok.Word, toks(i).Text.ToUpper(), toks(i).Bare))
+            End If
+        Next
     End Sub
 
     ''' <summary>各查询 (从后往前, 子查询先于外层) 的 (+) 外连接写成 LEFT JOIN。</summary>
