@@ -13,9 +13,11 @@ cp -u "$HOME"/.nuget/packages/xunit.runner.console/2.9.3/tools/net452/* bin/
 mkdir -p TestResults
 rm -f TestResults/results.xml
 export MONO_IOMAP=all LANG=zh_CN.GBK LC_ALL=zh_CN.GBK
+# bin/ in the library path: a plug-in loaded by its backslash path (App's StartupPath\p8Grand.dll)
+# has Mono look for its native DLLs in the folder above bin/, then in the library path
+export LD_LIBRARY_PATH="$PWD/bin${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}"
 set +e
-# from bin/, App's own working folder (Mono looks there for the native stand-ins of a plug-in
-# loaded by its backslash path)
+# from bin/, App's own working folder
 (cd bin && xvfb-run -a -s "-screen 0 1280x1024x24" mono xunit.console.exe Tests.dll -noshadow -parallel none -xml ../TestResults/results.xml)
 rc=$?
 set -e

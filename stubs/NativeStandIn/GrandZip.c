@@ -9,7 +9,7 @@
  * names files; "\" is taken as the folder separator, as on Windows. The names are cut to whole
  * characters on return for Mono's read-back (MonoByRefStr.h).
  * Built by test.sh into bin/GrandZip.dll (an ELF shared object under the DLL's name, which Mono's
- * DllImport finds beside the assembly, or in the working folder bin/ for a plug-in that App
+ * DllImport finds beside the assembly, or through LD_LIBRARY_PATH=bin for a plug-in that App
  * loads by its backslash path).
  */
 #include <errno.h>
