@@ -39,14 +39,10 @@ Friend Class fnPfnNvn
     End Function
 End Class
 
-' pfn_GetMonth(日期)
+' pfn_GetMonth(日期): 同 month
 <SqliteFunction(Name:="pfn_GetMonth", Arguments:=1, FuncType:=FunctionType.Scalar)>
 Friend Class fnPfnGetMonth
-    Inherits SqliteFunction
-    Public Overrides Function Invoke(ByVal args() As Object) As Object
-        Dim d As Object = xDate(args(0))
-        Return If(d Is Nothing, DBNull.Value, CObj(CLng(CDate(d).Month)))
-    End Function
+    Inherits fnMonth
 End Class
 
 ' pfn_DC(借贷标志): 借 1, 贷 -1

@@ -50,6 +50,14 @@ Friend Module StandInJetValue
     Friend Sub xJetNullError(ByVal o As Object)
         If xIsNull(o) Then Throw New InvalidCastException("无效使用 Null")
     End Sub
+
+    ''' <summary>转换函数 (CInt、CDbl、Str) 的数: Null 为无效使用 Null, 读不作数为类型不匹配。</summary>
+    Friend Function xJetConvNumber(ByVal o As Object) As Double
+        xJetNullError(o)
+        Dim d As Double
+        If Not xJetNumber(o, d) Then Throw New InvalidCastException("类型不匹配: " & xJetText(o))
+        Return d
+    End Function
 End Module
 
 ' jet_concat(a, b): Jet 的 a & b
@@ -123,10 +131,7 @@ End Class
 Friend Class fnJetCInt
     Inherits SqliteFunction
     Public Overrides Function Invoke(ByVal args() As Object) As Object
-        xJetNullError(args(0))
-        Dim d As Double
-        If Not xJetNumber(args(0), d) Then Throw New InvalidCastException("类型不匹配: " & xJetText(args(0)))
-        Return CLng(Math.Round(d, MidpointRounding.ToEven))
+        Return CLng(Math.Round(xJetConvNumber(args(0)), MidpointRounding.ToEven))
     End Function
 End Class
 
@@ -141,10 +146,7 @@ End Class
 Friend Class fnJetCDbl
     Inherits SqliteFunction
     Public Overrides Function Invoke(ByVal args() As Object) As Object
-        xJetNullError(args(0))
-        Dim d As Double
-        If Not xJetNumber(args(0), d) Then Throw New InvalidCastException("类型不匹配: " & xJetText(args(0)))
-        Return d
+        Return xJetConvNumber(args(0))
     End Function
 End Class
 
@@ -191,9 +193,7 @@ End Class
 Friend Class fnJetStr
     Inherits SqliteFunction
     Public Overrides Function Invoke(ByVal args() As Object) As Object
-        xJetNullError(args(0))
-        Dim d As Double
-        If Not xJetNumber(args(0), d) Then Throw New InvalidCastException("类型不匹配: " & xJetText(args(0)))
+        Dim d As Double = xJetConvNumber(args(0))
         Dim s As String = d.ToString("G15", CultureInfo.InvariantCulture)
         Return If(d < 0, s, " " & s)
     End Function
