@@ -220,6 +220,14 @@ Public Module StandInSql
         Return i
     End Function
 
+    ''' <summary>位置 i 是函数调用 (不在 . 之后的词, 其后为 "(") 时为其 "(" 的位置, 否则 -1。</summary>
+    Friend Function xCallOpen(ByVal toks As List(Of SqlTok), ByVal i As Integer) As Integer
+        If toks(i).Kind <> eTok.Word OrElse (i > 0 AndAlso toks(i - 1).Kind = eTok.Dot) Then Return -1
+        Dim iOpen As Integer = xNext(toks, i)
+        If iOpen >= toks.Count OrElse toks(iOpen).Kind <> eTok.Open Then Return -1
+        Return iOpen
+    End Function
+
     ''' <summary>i 之前第一个非空白记号的位置 (没有时为 -1)。</summary>
     Friend Function xPrev(ByVal toks As List(Of SqlTok), ByVal i As Integer) As Integer
         i -= 1
@@ -347,9 +355,8 @@ Public Module StandInSql
     Private Sub xFunctions(ByVal toks As List(Of SqlTok), ByVal vConn As StandInConnection)
         For i As Integer = toks.Count - 1 To 0 Step -1
             Dim t As SqlTok = toks(i)
-            If t.Kind <> eTok.Word OrElse (i > 0 AndAlso toks(i - 1).Kind = eTok.Dot) Then Continue For
-            Dim iOpen As Integer = xNext(toks, i)
-            If iOpen >= toks.Count OrElse toks(iOpen).Kind <> eTok.Open Then Continue For
+            Dim iOpen As Integer = xCallOpen(toks, i)
+            If iOpen < 0 Then Continue For
             Dim lstArg As List(Of Tuple(Of Integer, Integer)) = xArgs(toks, iOpen)
             If t.IsWord("object_id") AndAlso lstArg.Count = 1 AndAlso lstArg(0).Item1 = lstArg(0).Item2 AndAlso toks(lstArg(0).Item1).Kind = eTok.Str Then
                 ' object_id('db.dbo.t'): 该库 sysobjects 中 t 的 id

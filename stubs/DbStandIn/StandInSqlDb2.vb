@@ -26,9 +26,7 @@ Friend Module StandInSqlDb2
         xDateArith(toks)
         For i As Integer = 0 To toks.Count - 1
             Dim t As SqlTok = toks(i)
-            If t.Kind <> eTok.Word OrElse (i > 0 AndAlso toks(i - 1).Kind = eTok.Dot) Then Continue For
-            Dim n As Integer = xNext(toks, i)
-            If n >= toks.Count OrElse toks(n).Kind <> eTok.Open Then Continue For
+            If xCallOpen(toks, i) < 0 Then Continue For
             If t.IsWord(arrDateFunc) Then toks(i) = New SqlTok(eTok.Word, "db2_to_date")
             If t.IsWord("to_number", "decfloat_format") Then toks(i) = New SqlTok(eTok.Word, "db2_to_number")
         Next
@@ -96,9 +94,9 @@ Friend Module StandInSqlDb2
     ''' <summary>日期 + n - m ...: 写成 db2_add_days(日期, 0 + n - m ...)。</summary>
     Private Sub xDateArith(ByVal toks As List(Of SqlTok))
         For i As Integer = toks.Count - 1 To 0 Step -1
-            If Not toks(i).IsWord(arrDateFunc) OrElse (i > 0 AndAlso toks(i - 1).Kind = eTok.Dot) Then Continue For
-            Dim iOpen As Integer = xNext(toks, i)
-            If iOpen >= toks.Count OrElse toks(iOpen).Kind <> eTok.Open Then Continue For
+            If Not toks(i).IsWord(arrDateFunc) Then Continue For
+            Dim iOpen As Integer = xCallOpen(toks, i)
+            If iOpen < 0 Then Continue For
             Dim iClose As Integer = xClose(toks, iOpen)
             If iClose >= toks.Count Then Continue For
             ' 其后同层的 +/- 各项

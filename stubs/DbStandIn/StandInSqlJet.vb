@@ -78,9 +78,8 @@ Friend Module StandInSqlJet
     Private Sub xJetFunctions(ByVal toks As List(Of SqlTok), ByVal vEngine As eStandInEngine)
         For i As Integer = toks.Count - 1 To 0 Step -1
             Dim t As SqlTok = toks(i)
-            If t.Kind <> eTok.Word OrElse (i > 0 AndAlso toks(i - 1).Kind = eTok.Dot) Then Continue For
-            Dim iOpen As Integer = xNext(toks, i)
-            If iOpen >= toks.Count OrElse toks(iOpen).Kind <> eTok.Open Then Continue For
+            Dim iOpen As Integer = xCallOpen(toks, i)
+            If iOpen < 0 Then Continue For
             If t.IsWord("isnull") AndAlso xArgs(toks, iOpen).Count = 1 Then
                 Dim iClose As Integer = xClose(toks, iOpen)
                 toks.InsertRange(iClose + 1, xTokens(" IS NULL)", eStandInEngine.Sqlite))
