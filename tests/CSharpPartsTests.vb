@@ -73,6 +73,36 @@ Public Class CSharpPartsTests
     End Sub
 
     <Fact>
+    Public Sub DestinationWritesTextAndTimeColumnsAndFailsWhenTheServerRefusesTheRows()
+        DbStandIn.StandInHost.xRegister()
+        Ase("create table memo(bz text, nbz text, sj datetime)")
+
+        Dim c As New Sybase.AdoNet2.AseDestination.BatchDestination With {.ComponentMetaData = New IDTSComponentMetaData100 With {.Name = "AseDestination"}}
+        c.ProvideComponentProperties()
+        c.ComponentMetaData.CustomPropertyCollection(0).Value = "memo"
+        c.ComponentMetaData.RuntimeConnectionCollection(0).ConnectionManager = New IDTSConnectionManager100 With {
+            .Name = "ase", .InnerObject = New ConnectionManagerAdoNet With {.ProviderInvariantName = "Sybase.Data.AseClient", .ConnectionString = mConn}}
+        Dim input = c.ComponentMetaData.InputCollection(0)
+        For Each col In {("bz", DataType.DT_TEXT, 1), ("nbz", DataType.DT_NTEXT, 2), ("sj", DataType.DT_DBTIME, 3)}
+            Dim ic = input.InputColumnCollection.New()
+            ic.Name = col.Item1 : ic.DataType = col.Item2 : ic.LineageID = col.Item3
+        Next
+        c.BufferManager = New IDTSBufferManager100
+        input.Buffer = c.BufferManager.RegisterBufferType({1, 2, 3})
+        c.AcquireConnections(Nothing)
+        c.PreExecute()
+
+        ' Text columns arrive as blobs: text in the system code page, ntext in UTF-16; a time as a time span
+        c.ProcessInput(input.ID, New PipelineBuffer({New Object() {Text.Encoding.Default.GetBytes("memo text"), Text.Encoding.Unicode.GetBytes("凭证摘要"), New TimeSpan(9, 30, 0)}}))
+        Assert.Equal("memo text|凭证摘要|" & New DateTime(1, 1, 1, 9, 30, 0).ToString(), Ase("", "select bz, nbz, sj from memo"))
+
+        ' A table the server lacks: the rows are not written, and the run fails
+        c.ComponentMetaData.CustomPropertyCollection(0).Value = "nosuch"
+        Assert.ThrowsAny(Of Exception)(Sub() c.ProcessInput(input.ID, New PipelineBuffer({New Object() {Text.Encoding.Default.GetBytes("x"), Text.Encoding.Unicode.GetBytes("y"), New TimeSpan(0)}})))
+        c.ReleaseConnections()
+    End Sub
+
+    <Fact>
     Public Sub EnumeratorListsTheTables()
         Ase("create table km(kmdm varchar(20), je numeric(18,2)); create table pz(pzh text); create view v_km as select * from km")
 

@@ -155,6 +155,7 @@ namespace Sybase.AdoNet2.AseDestination
 				{
 					Console.WriteLine(e.Message);
 					Console.WriteLine(e.StackTrace);
+					throw;
 				}
 			}
 			
@@ -287,7 +288,7 @@ namespace Sybase.AdoNet2.AseDestination
 
 				case DataType.DT_DBTIME:
 				case DataType.DT_DBTIME2:
-					return buffer.GetTime(inputCol.BufferIdx);
+					return DateTime.MinValue.Add(buffer.GetTime(inputCol.BufferIdx));
 
 				case DataType.DT_DATE:
 				case DataType.DT_FILETIME:
@@ -317,11 +318,15 @@ namespace Sybase.AdoNet2.AseDestination
 					return buffer.GetBytes(inputCol.BufferIdx);
 
 				case DataType.DT_IMAGE:
-				case DataType.DT_TEXT:
-				case DataType.DT_NTEXT:
 					// Blob columns are read whole, from offset 0 to the reported length; the
 					// length is cast to int, so values longer than int.MaxValue bytes do not fit.
 					return buffer.GetBlobData(inputCol.BufferIdx, 0, (int)buffer.GetBlobLength(inputCol.BufferIdx));
+
+				case DataType.DT_TEXT:
+					return System.Text.Encoding.Default.GetString(buffer.GetBlobData(inputCol.BufferIdx, 0, (int)buffer.GetBlobLength(inputCol.BufferIdx)));
+
+				case DataType.DT_NTEXT:
+					return System.Text.Encoding.Unicode.GetString(buffer.GetBlobData(inputCol.BufferIdx, 0, (int)buffer.GetBlobLength(inputCol.BufferIdx)));
  
 				case DataType.DT_STR:
 				case DataType.DT_WSTR:
