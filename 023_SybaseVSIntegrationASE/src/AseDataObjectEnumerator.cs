@@ -384,7 +384,7 @@ namespace Sybase.VSIntegration.ASE {
       for (int i = 1; i <= keyCount; i++) {
         cmd.CommandText = FormatSQL2(restrictions, "SELECT index_col('{1}.{2}', i.indid, " + i + ") FROM {0}.dbo.sysindexes i WHERE id = object_id('{1}.{2}') AND name = '{3}'");
         object obj = cmd.ExecuteScalar();
-        if (obj != null) {
+        if (!String.IsNullOrEmpty(obj as string)) {
           al.Add(obj);
         }
       }
