@@ -7,8 +7,8 @@ Imports Sybase.Data.AseClient
 Imports Xunit
 
 ''' <summary>
-''' The C# parts, each run as its host runs it: 001's destination by the SSIS stand-in's steps, 023's
-''' enumerator by Visual Studio's (stand-in) data connection, 004 as a program. The ASE server is the
+''' The C# parts, each run as its host runs it: SybaseAdoNet2AseDestination by the SSIS stand-in's steps,
+''' SybaseVSIntegrationASE by Visual Studio's (stand-in) data connection, AseGacUtility as a program. The ASE server is the
 ''' database stand-in: bin/StandInTestData/&lt;server&gt;/&lt;database&gt;.db (bin/Tests.dll.config).
 ''' </summary>
 Public Class CSharpPartsTests

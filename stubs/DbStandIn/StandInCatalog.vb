@@ -1,5 +1,5 @@
 ' Stand-in for the system tables of the SQL Server and Sybase ASE servers that can't be had here,
-' as the collectors and the ASE data enumerator (023) read them: sysdatabases (the database files
+' as the collectors and the ASE data enumerator (SybaseVSIntegrationASE) read them: sysdatabases (the database files
 ' of the server's folder), and per database sysobjects, syscolumns, sysusers, systypes, sysxtypes,
 ' syscomments and sysprocedures, taken from that database's SQLite file. Each is a temporary table
 ' of the connection, made when a statement first names it (StandInSql, StandInConnection.xCatalog).
