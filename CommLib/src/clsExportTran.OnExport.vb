@@ -605,9 +605,9 @@ Partial Public Class clsExportTran
             ' value drops it silently.
             If sRow <> "" Then
                 Select Case m_ExportType
-                    Case 0
+                    Case eExportType.iExportType_File
                         m_ExportStream.WriteLine(sRow)
-                    Case 1
+                    Case eExportType.iExportType_Class
                         sExportMsg = m_ExportClass.OnExport6(ExportFileType, sRow)
                 End Select
 
