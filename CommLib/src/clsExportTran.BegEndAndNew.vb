@@ -21,7 +21,7 @@ Partial Public Class clsExportTran
 			End If
 		Next i
 
-        If itemnum2 > 6 Then itemnum2 = 6
+        If itemnum2 > m_iMaxProjects Then itemnum2 = m_iMaxProjects
         OnGetProjectCount = CInt(itemnum2)
 	End Function
 	
@@ -52,10 +52,10 @@ Partial Public Class clsExportTran
                     End If
                 End If
                 ' Stops as soon as 6 fields are written, even if more columns remain in the group.
-                If itemnum = 6 Then GoTo L1
+                If itemnum = m_iMaxProjects Then GoTo L1
             Next iCol
 L1:
-            If itemnum < 6 Then
+            If itemnum < m_iMaxProjects Then
                 For iCol = itemnum To 5
                     OnGetProject = OnGetProject & vbTab
                 Next 
@@ -71,8 +71,8 @@ L1:
                 UBound_newnum = UBound(newnum) + 1
             End If
             ' For example "A|B" split by "|" gives tab A, tab B, then 4 bare tabs.
-            If UBound_newnum > 6 Then UBound_newnum = 6
-            For iCol = 1 To 6  '最多只有6个取值
+            If UBound_newnum > m_iMaxProjects Then UBound_newnum = m_iMaxProjects
+            For iCol = 1 To m_iMaxProjects  '最多只有6个取值
                 If iCol > UBound_newnum Then
                     OnGetProject = OnGetProject & vbTab
                 Else
@@ -107,10 +107,10 @@ L1:
 						itemnum = itemnum + 1
 					End If
 				End If
-				If itemnum = 6 Then GoTo L1
+				If itemnum = m_iMaxProjects Then GoTo L1
 			Next iCol
 L1: 
-            If itemnum < 6 Then
+            If itemnum < m_iMaxProjects Then
                 For iCol = itemnum To 5
                     OnGetProject2 = OnGetProject2 & vbTab
                 Next 
@@ -123,8 +123,8 @@ L1:
 				newnum = Split(CStr(clsComm.xFormat(dict("row" & iRow & "col" & (iNext + 1)), clsComm.iDataFormat.iString)), sSplitKey)
 				UBound_newnum = UBound(newnum) + 1
 			End If
-			If UBound_newnum > 6 Then UBound_newnum = 6
-            For iCol = 1 To 6  '最多只有6个取值
+			If UBound_newnum > m_iMaxProjects Then UBound_newnum = m_iMaxProjects
+            For iCol = 1 To m_iMaxProjects  '最多只有6个取值
 				If iCol > UBound_newnum Then
 					OnGetProject2 = OnGetProject2 & vbTab
 				Else

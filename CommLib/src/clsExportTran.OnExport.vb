@@ -103,7 +103,7 @@ Partial Public Class clsExportTran
                     sRow = sRow & vbTab & clsComm.xFormat(Rec.Current.item(3), clsComm.iDataFormat.iInteger, 0)
                     If sProjSplitKey = "" Then
                         ' The count in item(4) is capped at 6 before it is written.
-                        sRow = sRow & vbTab & IIf(clsComm.xFormat(Rec.Current.item(4), clsComm.iDataFormat.iInteger, 0) > 6, 6, clsComm.xFormat(Rec.Current.item(4), clsComm.iDataFormat.iInteger, 0))
+                        sRow = sRow & vbTab & IIf(clsComm.xFormat(Rec.Current.item(4), clsComm.iDataFormat.iInteger, 0) > m_iMaxProjects, m_iMaxProjects, clsComm.xFormat(Rec.Current.item(4), clsComm.iDataFormat.iInteger, 0))
                         iNum = 5
                         ' Columns after the project block are read relative to iNum once
                         ' OnGetProject has returned.

@@ -66,7 +66,7 @@ Partial Public Class clsExportTran
                     sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 4), clsComm.iDataFormat.iInteger, 0, 0)
                     If sProjSplitKey = "" Then
                         ' Column 5 is written capped at 6.
-                        sType = sType & vbTab & IIf(clsComm.xFormat(dict("row" & iRow & "col" & 5), clsComm.iDataFormat.iInteger, 0, 0) > 6, 6, clsComm.xFormat(dict("row" & iRow & "col" & 5), clsComm.iDataFormat.iInteger, 0, 0))
+                        sType = sType & vbTab & IIf(clsComm.xFormat(dict("row" & iRow & "col" & 5), clsComm.iDataFormat.iInteger, 0, 0) > m_iMaxProjects, m_iMaxProjects, clsComm.xFormat(dict("row" & iRow & "col" & 5), clsComm.iDataFormat.iInteger, 0, 0))
                         iProjectStartCol = 5
                         sType += OnGetProject2(iProjectStartCol, iProjectCount, dict, iRow, "")
                     Else
