@@ -11,7 +11,6 @@ Public Class InterbaseInit
     ''' </summary>
     Public Function OnAddUDF(ByVal sConn As String) As Boolean
         tmpP8.ConnectionString = sConn
-        Dim rtn As Boolean = False
         '开始添加函数
         Dim sSql As String
         sSql = "DECLARE EXTERNAL FUNCTION PFN_BOOL "
@@ -91,8 +90,7 @@ Public Class InterbaseInit
         sSql = sSql + " MODULE_NAME 'pIBUDF'"
         tmpP8.CommandText = sSql
         tmpP8.Exec()
-        rtn = True
-        Return rtn
+        Return True
     End Function
 
     ''' <summary>

@@ -1277,11 +1277,10 @@ Public Class P8Client
     Private Function OnGetEncodName(ByVal sCharset As String) As String
         ' Encoding.GetEncoding throws for an unknown name. This turns that case into an empty
         ' string.
-        Dim s As String = ""
         On Error GoTo L0
         Return System.Text.Encoding.GetEncoding(sCharset).BodyName
 L0:
-        Return s
+        Return ""
     End Function
 
     ''' <summary>
@@ -1320,9 +1319,7 @@ L0:
         Dim bdest As Byte() = Encoding.Convert(gb2312, unicode, bSource)
         Dim ichars(unicode.GetCharCount(bdest, 0, bdest.Length)) As Char
         unicode.GetChars(bdest, 0, bdest.Length, ichars, 0)
-        Dim sResult As New String(ichars)
-
-        Return sResult
+        Return New String(ichars)
 
     End Function
 

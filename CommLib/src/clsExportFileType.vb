@@ -90,8 +90,7 @@ Public Class clsExportFileType
         Return mArrExportFileType.Contains(Val(i))
     End Function
     Public Function CheckExportInfo(ByVal i As clsExportTran.eExportFileType) As Boolean
-        Dim flg As Boolean = mArrExportFileType.Contains(Val(i))
-        Return flg
+        Return mArrExportFileType.Contains(Val(i))
     End Function
     Public Function SetExportInfo(ByVal ctrlGB As System.Windows.Forms.GroupBox) As Boolean
         Dim GB_Fin As Boolean = False, GB_Inv As Boolean = False, GB_Wag As Boolean = False, GB_FA As Boolean = False

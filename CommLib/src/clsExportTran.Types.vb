@@ -151,13 +151,10 @@ Public Class clsFormExpand
     End Sub
 
     Public Shared Function getBackgroundImage() As Image
-        Dim imgResult As Image = Nothing
-
         ' The image is cached in ModPub.imgBackground, so only the first call reads the
         ' configuration.
         If Not IsNothing(ModPub.imgBackground) Then
-            imgResult = ModPub.imgBackground
-            Return imgResult
+            Return ModPub.imgBackground
         End If
 
         Dim sFilePath As String = IO.Path.GetTempFileName
@@ -175,9 +172,7 @@ Public Class clsFormExpand
             End If
         End If
 
-        imgResult = ModPub.imgBackground
-
-        Return imgResult
+        Return ModPub.imgBackground
     End Function
 
 

@@ -80,7 +80,6 @@ Public Class clsSysbase
     ''' instead of raising.
     ''' </summary>
     Private Function CheckPar() As Boolean
-        Dim mRet As Boolean = False
         '检查当前的连接是否合法
         If IsNothing(mP8Connection) Then
             MsgBox("当前提供的数据库程序名无效或不支持该数据库 ! ", MsgBoxStyle.Exclamation, "") : Exit Function
@@ -95,8 +94,7 @@ Public Class clsSysbase
         End If
 
 
-        mRet = True
-        Return mRet
+        Return True
     End Function
 
     Public Function GetDataReader() As System.Data.Common.DbDataReader

@@ -30,11 +30,9 @@ Friend Class FrmProgress
     End Sub
 
     Private Function CheckFormStyle(ByVal _FormStyle As FormStyle) As Boolean
-        Dim res As Boolean
         ' True only when every bit of _FormStyle is set, so a combined flag needs all of its
         ' parts.
-        res = ((mFormStyle And _FormStyle) = _FormStyle)
-        Return res
+        Return ((mFormStyle And _FormStyle) = _FormStyle)
     End Function
 
     Private Sub ResizeForm()
