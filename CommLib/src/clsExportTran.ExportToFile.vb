@@ -29,9 +29,9 @@ Partial Public Class clsExportTran
         ' into LErr1, so the error is logged and OnExportEnd still runs.
         On Error GoTo LErr
 
-        Dim iNode As Integer, iPhyId As Long
+        Dim iCount As Integer
         Dim Rec As Object = Nothing
-        Dim sDescriptor As String
+        Dim sResult As String
 
         xExport_ToFile = True
         If mSupportPgr Then
@@ -47,68 +47,68 @@ Partial Public Class clsExportTran
 
         m_ExportPath = sPath
 
-        sDescriptor = OnExportBeg(iExportFileType, bAppend)
-        If sDescriptor <> "" Then GoTo LErr1
+        sResult = OnExportBeg(iExportFileType, bAppend)
+        If sResult <> "" Then GoTo LErr1
 
         objAvi.SetTipText(m_ClsForm.sExportCaption & vbNewLine & "正在搜索" & m_ExportCaption & "...")
         OnOutputDebugInfo(sSQL)
-        sDescriptor = OnOpenRecordset(sSQL, vP8Client, Rec)
-        If sDescriptor <> "" Then GoTo LErr1
+        sResult = OnOpenRecordset(sSQL, vP8Client, Rec)
+        If sResult <> "" Then GoTo LErr1
 
-        iNode = 0
+        iCount = 0
         Dim iStep As Long
         If Rec.GetType Is GetType(DataSet) Then
             If Not (IsNothing(Rec) OrElse Rec.Tables.Count = 0 OrElse Rec.Tables(0).Rows.Count = 0) Then
-                iNode = Rec.Tables(0).Rows.Count
+                iCount = Rec.Tables(0).Rows.Count
                 ' The progress step scales with the row count. Below 100 rows every row is
                 ' reported, below 10000 every 100th row, and otherwise every 1000th row. For
                 ' example, 2500 rows give a step of 100.
-                If iNode = -1 Then iStep = 1000 Else If iNode < 100 Then iStep = 1 Else If iNode < 10000 Then iStep = 100 Else iStep = 1000
-                objAvi.SetTipText(m_ClsForm.sExportCaption & vbNewLine & "正在导出" & m_ExportCaption & "(" & iNode & ")...")
-                objAvi.SetProgressValue(iNode, 0)
-                sDescriptor = OnExport(iExportFileType, New ExportRecorder(Rec.Tables(0).Rows.GetEnumerator, ExportRecorder.RecType.iDataRowReader), iProjectCount, objAvi, iStep, sProjSplitKey, iNode)
-                If sDescriptor <> "" Then GoTo LErr1
+                If iCount = -1 Then iStep = 1000 Else If iCount < 100 Then iStep = 1 Else If iCount < 10000 Then iStep = 100 Else iStep = 1000
+                objAvi.SetTipText(m_ClsForm.sExportCaption & vbNewLine & "正在导出" & m_ExportCaption & "(" & iCount & ")...")
+                objAvi.SetProgressValue(iCount, 0)
+                sResult = OnExport(iExportFileType, New ExportRecorder(Rec.Tables(0).Rows.GetEnumerator, ExportRecorder.RecType.iDataRowReader), iProjectCount, objAvi, iStep, sProjSplitKey, iCount)
+                If sResult <> "" Then GoTo LErr1
             End If
         Else
             If Not (Rec Is Nothing OrElse Not Rec.HasRows) Then
                 ' A data reader cannot report its row count up front, so the progress range is
                 ' fixed at 10000 with a step of 1000.
-                iNode = 10000
+                iCount = 10000
                 iStep = 1000
                 objAvi.SetTipText(m_ClsForm.sExportCaption & vbNewLine & "正在导出" & m_ExportCaption & "...")
-                objAvi.SetProgressValue(iNode, 0)
+                objAvi.SetProgressValue(iCount, 0)
 
-                sDescriptor = OnExport(iExportFileType, Rec, iProjectCount, objAvi, iStep, sProjSplitKey, iNode)
-                If sDescriptor <> "" Then GoTo LErr1
+                sResult = OnExport(iExportFileType, Rec, iProjectCount, objAvi, iStep, sProjSplitKey, iCount)
+                If sResult <> "" Then GoTo LErr1
             End If
         End If
 
-        sDescriptor = OnExportEnd()
-        If sDescriptor <> "" Then GoTo LErr1
+        sResult = OnExportEnd()
+        If sResult <> "" Then GoTo LErr1
 
         ' Only class-based GL voucher exports run this extra calculation step. On failure the
         ' caption is replaced so the log shows which stage failed.
         If m_ExportType = eExportType.iExportType_Class And iExportFileType = eExportFileType.iExportGLVoucher Then '爲成本 增加的計算數據，卻著該 數據沒有版本更新號
-            sDescriptor = m_ExportClass.OnCalcData6(objAvi)
-            If sDescriptor <> "" Then
+            sResult = m_ExportClass.OnCalcData6(objAvi)
+            If sResult <> "" Then
                 m_ExportCaption = "过程(计算数据)中"
                 GoTo LErr1
             End If
         End If
 
-        ' For reader exports iNode still holds the fixed progress range of 10000, not the number
+        ' For reader exports iCount still holds the fixed progress range of 10000, not the number
         ' of rows.
-        clsFile.xWriteLogs(sPath, "导出" + m_ExportCaption + "记录数: " + CStr(iNode), True)
+        clsFile.xWriteLogs(sPath, "导出" + m_ExportCaption + "记录数: " + CStr(iCount), True)
 
         DisposeRec(Rec)
         Exit Function
 LErr:
         xExport_ToFile = False
-        sDescriptor = Err.Description
+        sResult = Err.Description
         DisposeRec(Rec)
 LErr1:
         DisposeRec(Rec)
-        clsFile.xWriteLogs(sPath, "导出" + m_ExportCaption + "出错: " + sDescriptor, True)
+        clsFile.xWriteLogs(sPath, "导出" + m_ExportCaption + "出错: " + sResult, True)
         OnExportEnd()
     End Function
     Private Sub DisposeRec(ByVal rec As Object)
