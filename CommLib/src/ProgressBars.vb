@@ -293,7 +293,7 @@ Public Class ProgressBars '具有时间
         End If
         bBox = False
     End Sub
-    Private Sub ProgresBars_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub ProgressBars_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' This shared setting applies to every control in the process, not only this form.
         Control.CheckForIllegalCrossThreadCalls = False '不处理Control.CheckForIllegalCrossThreadCalls=True时可能产生的效率问题
 

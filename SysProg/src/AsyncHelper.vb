@@ -183,8 +183,8 @@ Public Class AsyncHelper
         If mProgress Is Nothing Then Exit Sub
         ' Reports made with any other user state are left to outside handlers only.
         If e.UserState.GetType IsNot GetType(NoticeInfo) Then Exit Sub
-        Dim cCaption As NoticeInfo = CType(e.UserState, NoticeInfo)
-        Select Case cCaption.iMethod
+        Dim cNotice As NoticeInfo = CType(e.UserState, NoticeInfo)
+        Select Case cNotice.iMethod
             Case MethodType.AddProgress
                 mProgress.AddProgress()
             Case MethodType.AddStep

@@ -87,7 +87,7 @@ Friend Class FrmProgress
         On Error Resume Next
     End Sub
 
-    Private Sub ProgresBars_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub FrmProgress_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Control.CheckForIllegalCrossThreadCalls = False
     End Sub
 

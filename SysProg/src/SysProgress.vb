@@ -42,10 +42,10 @@ Public Class SysProgress
         mFrmParent = _FrmPara
         mFormStyle = iFormStyle
         mAviType = iAviType
-        RunProgerss()
+        RunProgress()
     End Sub
 
-    Private Sub RunProgerss()
+    Private Sub RunProgress()
         Try
             If CheckProgressObjExists() = False Then
                 mFrmProgress = New FrmProgress(mFormStyle, mAviType)
