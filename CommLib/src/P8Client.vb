@@ -110,15 +110,15 @@ Public Class P8Client
 
             '加载程序集
             Dim mProviderType As String = ""
-            Dim mdatabasetype1 As String = ""
-            DBExpand.xReadSystemProFileWithComment(ModPub.ConfigData, "数据链接", DBExpand.xGetDatabaseTypeName(Me.mDataBaseType), mProviderType, mdatabasetype1)
+            Dim mProviderComment As String = ""
+            DBExpand.xReadSystemProFileWithComment(ModPub.ConfigData, "数据链接", DBExpand.xGetDatabaseTypeName(Me.mDataBaseType), mProviderType, mProviderComment)
             ' The provider comment read from the configuration decides the path. "ADO" gives ado
             ' and "ADO.NET" gives ado_net. Any other comment with a non-empty provider gives ado.
             ' An empty provider gives ado_net. The result is written to the shared
             ' ModPub.dbConnectType.
-            If mProviderType <> "" AndAlso mdatabasetype1 = "ADO" Then
+            If mProviderType <> "" AndAlso mProviderComment = "ADO" Then
                 ModPub.dbConnectType = ModPub.eDBConnectType.ado
-            ElseIf mProviderType <> "" AndAlso mdatabasetype1 = "ADO.NET" Then
+            ElseIf mProviderType <> "" AndAlso mProviderComment = "ADO.NET" Then
                 ModPub.dbConnectType = ModPub.eDBConnectType.ado_net
             Else
                 If mProviderType = "" Then
@@ -140,7 +140,7 @@ Public Class P8Client
                     ' On the ADO path, the Oracle factory and ORACLE_HOME follow the configured
                     ' comment. "P8ODBC" gives Odbc, while "OracleOleDb" and "MSOleDb" give OleDb.
                     ' Every Sybase value ends on Odbc, and every Informix value ends on OleDb.
-                    Select Case mdatabasetype1
+                    Select Case mProviderComment
                         Case "OracleOleDb"
                             Environment.SetEnvironmentVariable("ORACLE_HOME", DBExpand.xGetOraclePath)
                             mDbProviderFactory = System.Data.Common.DbProviderFactories.GetFactory("System.Data.OleDb")
@@ -154,14 +154,14 @@ Public Class P8Client
                             mDbProviderFactory = System.Data.Common.DbProviderFactories.GetFactory("System.Data.Odbc")
                     End Select
                 ElseIf mDataBaseType = DBExpand.eDataBaseType.eDB_Sybase Then
-                    Select Case mdatabasetype1
+                    Select Case mProviderComment
                         Case "ADO"
                             mDbProviderFactory = System.Data.Common.DbProviderFactories.GetFactory("System.Data.Odbc")
                         Case Else
                             mDbProviderFactory = System.Data.Common.DbProviderFactories.GetFactory("System.Data.Odbc")
                     End Select
                 ElseIf mDataBaseType = DBExpand.eDataBaseType.eDB_DB2 Then
-                    Select Case mdatabasetype1
+                    Select Case mProviderComment
                         Case "ADO.NET Odbc"
                             mDbProviderFactory = System.Data.Common.DbProviderFactories.GetFactory("System.Data.Odbc")
                         Case "ADO.NET OleDb"
@@ -170,7 +170,7 @@ Public Class P8Client
                             mDbProviderFactory = System.Data.Common.DbProviderFactories.GetFactory("System.Data.Odbc")
                     End Select
                 ElseIf mDataBaseType = DBExpand.eDataBaseType.eDB_Informix Then
-                    Select Case mdatabasetype1
+                    Select Case mProviderComment
                         Case "ADO"
                             mDbProviderFactory = System.Data.Common.DbProviderFactories.GetFactory("System.Data.OleDb")
                         Case Else
