@@ -9,7 +9,7 @@ Imports SysProg
 ''' </summary>
 Public Class clsAdoCon
     Private mP8Connection As Object
-    Private mP8DataAdapter As Object
+    Private mRecordset As Object
     Private mCommandText As String
     Private mConnectionString As String
 
@@ -58,7 +58,7 @@ Public Class clsAdoCon
         mP8Connection.CursorLocation = 3
         mP8Connection.CommandTimeout = 0
 
-        mP8DataAdapter = CreateObject("ADODB.Recordset")
+        mRecordset = CreateObject("ADODB.Recordset")
     End Sub
 
     Function GetDataReader() As DbDataReader
@@ -105,13 +105,13 @@ ExitF:
                 If .State <> 1 Then
                     ' Opens a static (3), read-only (1) recordset. While the connection is
                     ' closed, the recordset opens its own connection from the string.
-                    mP8DataAdapter.Open(CommandText, ConnectionString, 3, 1)
+                    mRecordset.Open(CommandText, ConnectionString, 3, 1)
                 Else
-                    mP8DataAdapter.Open(CommandText, mP8Connection, 3, 1)
+                    mRecordset.Open(CommandText, mP8Connection, 3, 1)
                 End If
             End With
             Dim D As New DataSet
-            D.Tables.Add(OnGetTable(mP8DataAdapter))
+            D.Tables.Add(OnGetTable(mRecordset))
             DtS = D
         Catch ex As Exception
             ' Raises the caught error again with its original number, source and description.
@@ -123,7 +123,7 @@ ExitF:
                     ' original error.
                     If .State = 1 Then mP8Connection.Close()
                 End With
-                mP8Connection = Nothing : mP8DataAdapter = Nothing
+                mP8Connection = Nothing : mRecordset = Nothing
             Catch ex As Exception
             End Try
         End Try
@@ -137,12 +137,12 @@ ExitF:
             If Not CheckPar() Then GetDataTable = Nothing : Exit Function
             With mP8Connection
                 If .State <> 1 Then
-                    mP8DataAdapter.Open(CommandText, ConnectionString, 3, 1)
+                    mRecordset.Open(CommandText, ConnectionString, 3, 1)
                 Else
-                    mP8DataAdapter.Open(CommandText, mP8Connection, 3, 1)
+                    mRecordset.Open(CommandText, mP8Connection, 3, 1)
                 End If
             End With
-            DtT = OnGetTable(mP8DataAdapter)
+            DtT = OnGetTable(mRecordset)
         Catch ex As Exception
             Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
@@ -150,7 +150,7 @@ ExitF:
                 With mP8Connection
                     If .State = 1 Then mP8Connection.Close()
                 End With
-                mP8DataAdapter = Nothing : mP8Connection = Nothing
+                mRecordset = Nothing : mP8Connection = Nothing
             Catch ex As Exception
             End Try
         End Try
@@ -178,7 +178,7 @@ ExitF:
                 With mP8Connection
                     If .State = 1 Then .Close()
                 End With
-                mP8Connection = Nothing : mP8DataAdapter = Nothing
+                mP8Connection = Nothing : mRecordset = Nothing
             Catch ex As Exception
             End Try
         End Try
@@ -194,13 +194,13 @@ ExitF:
             If Not CheckPar() Then GetValue = Nothing : Exit Function
             With mP8Connection
                 If .State <> 1 Then
-                    mP8DataAdapter.Open(mCommandText, mConnectionString, 3, 1)
+                    mRecordset.Open(mCommandText, mConnectionString, 3, 1)
                 Else
-                    mP8DataAdapter.Open(mCommandText, mP8Connection, 3, 1)
+                    mRecordset.Open(mCommandText, mP8Connection, 3, 1)
                 End If
             End With
-            If Not mP8DataAdapter.EOF Then
-                GetValue = mP8DataAdapter.Fields(0).Value
+            If Not mRecordset.EOF Then
+                GetValue = mRecordset.Fields(0).Value
             End If
         Catch ex As Exception
             ModPub.MsgBox(Err.Description, MsgBoxStyle.OkOnly, "")
@@ -225,12 +225,12 @@ ExitF:
             If Not CheckPar() Then GetValues = Nothing : Exit Function
             With mP8Connection
                 If .State <> 1 Then
-                    mP8DataAdapter.Open(CommandText, ConnectionString, 3, 1)
+                    mRecordset.Open(CommandText, ConnectionString, 3, 1)
                 Else
-                    mP8DataAdapter.Open(CommandText, mP8Connection, 3, 1)
+                    mRecordset.Open(CommandText, mP8Connection, 3, 1)
                 End If
             End With
-            Dim Dvs As DataTable = OnGetTable(mP8DataAdapter)
+            Dim Dvs As DataTable = OnGetTable(mRecordset)
             If Not IsNothing(Dvs) AndAlso Dvs.Rows.Count <> 0 Then
                 For mI As Integer = 0 To Dvs.Rows.Count - 1
                     GetValues.Add(Dvs.Rows(mI).Item(0))
@@ -243,7 +243,7 @@ ExitF:
                 With mP8Connection
                     If .State = 1 Then mP8Connection.Close()
                 End With
-                mP8Connection = Nothing : mP8DataAdapter = Nothing
+                mP8Connection = Nothing : mRecordset = Nothing
             Catch ex As Exception
 
             End Try
@@ -272,7 +272,7 @@ ExitF:
                     If .State = 1 Then .Close()
                 End With
                 mP8Connection = Nothing
-                mP8DataAdapter = Nothing
+                mRecordset = Nothing
             Catch ex As Exception
             End Try
         End Try
@@ -298,7 +298,7 @@ ExitF:
                 With mP8Connection
                     If .State = 1 Then .Close()
                 End With
-                mP8Connection = Nothing : mP8DataAdapter = Nothing
+                mP8Connection = Nothing : mRecordset = Nothing
             Catch ex As Exception
 
             End Try
