@@ -25,12 +25,12 @@ Partial Public Class clsExportTran
 
         Dim bNeedModNum As Boolean = False
         Dim bModNumFixed As Boolean
-        Dim cut As Integer
+        Dim iProgress As Integer
         Dim iRow As Integer, sInfo As String, iBxfw As Integer
         Dim iCount As Integer, iRq_Pre As Object, sGyy_Pre As Object, sZy_Pre As Object
         Dim iProjectStartCol As Integer, iPzzh As Integer, iRq As Integer
         Dim sGyy As String, sZy As Object
-        Dim sType As String
+        Dim sRow As String
 
         iRq_Pre = Nothing
         sGyy_Pre = Nothing
@@ -44,7 +44,7 @@ Partial Public Class clsExportTran
         iRecord = 0
         For iRow = 1 To dict("rowCount")
 
-            sType = ""
+            sRow = ""
 
             Select Case ExportFileType
                 Case eExportFileType.iExportProjectType, eExportFileType.iExportProject
@@ -53,34 +53,34 @@ Partial Public Class clsExportTran
                     iBxfw = clsComm.xFormat(dict("row" & iRow & "col" & 3), clsComm.iDataFormat.iInteger, Nothing, 0)
                     ' Values outside 1 to 5 are all written as 6.
                     If iBxfw > 5 Or iBxfw < 1 Then iBxfw = 6
-                    sType = clsComm.xFormat(dict("row" & iRow & "col" & 1), clsComm.iDataFormat.iString, Nothing, 255)
+                    sRow = clsComm.xFormat(dict("row" & iRow & "col" & 1), clsComm.iDataFormat.iString, Nothing, 255)
                     ' When mEncoding is set, the name's bytes in that encoding are read back as
                     ' gb2312 before they are written.
                     If clsComm.mEncoding = "" Then
-                        sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 2), clsComm.iDataFormat.iString, Nothing, 255)
+                        sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 2), clsComm.iDataFormat.iString, Nothing, 255)
                     Else
-                        sType = sType & vbTab & _
+                        sRow = sRow & vbTab & _
                                 clsComm.xFormat(System.Text.Encoding.GetEncoding("gb2312").GetString(System.Text.Encoding.GetEncoding(clsComm.mEncoding).GetBytes(dict("row" & iRow & "col" & 2))), clsComm.iDataFormat.iString, Nothing, 255)
                     End If
-                    sType = sType & vbTab & iBxfw
-                    sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 4), clsComm.iDataFormat.iInteger, 0, 0)
+                    sRow = sRow & vbTab & iBxfw
+                    sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 4), clsComm.iDataFormat.iInteger, 0, 0)
                     If sProjSplitKey = "" Then
                         ' Column 5 is written capped at 6.
-                        sType = sType & vbTab & IIf(clsComm.xFormat(dict("row" & iRow & "col" & 5), clsComm.iDataFormat.iInteger, 0, 0) > m_iMaxProjects, m_iMaxProjects, clsComm.xFormat(dict("row" & iRow & "col" & 5), clsComm.iDataFormat.iInteger, 0, 0))
+                        sRow = sRow & vbTab & IIf(clsComm.xFormat(dict("row" & iRow & "col" & 5), clsComm.iDataFormat.iInteger, 0, 0) > m_iMaxProjects, m_iMaxProjects, clsComm.xFormat(dict("row" & iRow & "col" & 5), clsComm.iDataFormat.iInteger, 0, 0))
                         iProjectStartCol = 5
-                        sType += OnGetProject2(iProjectStartCol, iProjectCount, dict, iRow, "")
+                        sRow += OnGetProject2(iProjectStartCol, iProjectCount, dict, iRow, "")
                     Else
                         ' With a split key, the project count comes from splitting column 5, and
                         ' project columns are read from column 4.
                         iProjectStartCol = 4
-                        sType += vbTab & OnGetProjectCount(dict("row" & iRow & "col" & iProjectStartCol + 1), sProjSplitKey)
-                        sType += OnGetProject2(iProjectStartCol, iProjectCount, dict, iRow, sProjSplitKey)
+                        sRow += vbTab & OnGetProjectCount(dict("row" & iRow & "col" & iProjectStartCol + 1), sProjSplitKey)
+                        sRow += OnGetProject2(iProjectStartCol, iProjectCount, dict, iRow, sProjSplitKey)
                     End If
 
                     If ExportFileType = eExportFileType.iExportAccount2 Then
-                        sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 2), clsComm.iDataFormat.iString, Nothing, 255)
-                        sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 3), clsComm.iDataFormat.iInteger, 0, 0)
-                        sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 4), clsComm.iDataFormat.iBit, 0, 0)
+                        sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 2), clsComm.iDataFormat.iString, Nothing, 255)
+                        sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 3), clsComm.iDataFormat.iInteger, 0, 0)
+                        sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 4), clsComm.iDataFormat.iBit, 0, 0)
                         iProjectStartCol = iProjectStartCol + 3
                     End If
 
@@ -88,20 +88,20 @@ Partial Public Class clsExportTran
                     ' The two ledger layouts differ in column count, so the file reader must match
                     ' OnIsZZGLBal.
                     If Not clsFormExpand.OnIsZZGLBal(m_ClsForm) Then
-                        sType = clsComm.xFormat(dict("row" & iRow & "col" & 1), clsComm.iDataFormat.iString, Nothing, 255)
+                        sRow = clsComm.xFormat(dict("row" & iRow & "col" & 1), clsComm.iDataFormat.iString, Nothing, 255)
                         iProjectStartCol = 1
-                        sType += OnGetProject2(iProjectStartCol, iProjectCount, dict, iRow, sProjSplitKey)
-                        sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 2), clsComm.iDataFormat.iDouble, 0, 2)
-                        sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 3), clsComm.iDataFormat.iDouble, 0, 4)
+                        sRow += OnGetProject2(iProjectStartCol, iProjectCount, dict, iRow, sProjSplitKey)
+                        sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 2), clsComm.iDataFormat.iDouble, 0, 2)
+                        sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 3), clsComm.iDataFormat.iDouble, 0, 4)
                     Else
-                        sType = clsComm.xFormat(dict("row" & iRow & "col" & 1), clsComm.iDataFormat.iString, Nothing, 255)
-                        sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 2), clsComm.iDataFormat.iString, Nothing, 255)
-                        sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 3), clsComm.iDataFormat.iDouble, 0, 2)
-                        sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 4), clsComm.iDataFormat.iDouble, 0, 4)
-                        sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 5), clsComm.iDataFormat.iDouble, 0, 2)
-                        sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 6), clsComm.iDataFormat.iDouble, 0, 2)
-                        sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 7), clsComm.iDataFormat.iDouble, 0, 4)
-                        sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 8), clsComm.iDataFormat.iDouble, 0, 4)
+                        sRow = clsComm.xFormat(dict("row" & iRow & "col" & 1), clsComm.iDataFormat.iString, Nothing, 255)
+                        sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 2), clsComm.iDataFormat.iString, Nothing, 255)
+                        sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 3), clsComm.iDataFormat.iDouble, 0, 2)
+                        sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 4), clsComm.iDataFormat.iDouble, 0, 4)
+                        sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 5), clsComm.iDataFormat.iDouble, 0, 2)
+                        sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 6), clsComm.iDataFormat.iDouble, 0, 2)
+                        sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 7), clsComm.iDataFormat.iDouble, 0, 4)
+                        sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 8), clsComm.iDataFormat.iDouble, 0, 4)
                     End If
                 Case eExportFileType.iExportGLVoucher
                     If IsDBNull(dict("row" & iRow & "col" & 3)) OrElse IsNothing(dict("row" & iRow & "col" & 3)) Then
@@ -138,41 +138,41 @@ Partial Public Class clsExportTran
                         End If
                     End If
 
-                    sType = iPzzh
-                    sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 2), clsComm.iDataFormat.iDate, Nothing, 0)
-                    sType = sType & vbTab & iRq
-                    sType = sType & vbTab & Left(sGyy, 255)
-                    sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 5), clsComm.iDataFormat.iString, Nothing, 255)
-                    sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 6), clsComm.iDataFormat.iInteger, 0, 0)
-                    sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 7), clsComm.iDataFormat.iString, Nothing, 255)
+                    sRow = iPzzh
+                    sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 2), clsComm.iDataFormat.iDate, Nothing, 0)
+                    sRow = sRow & vbTab & iRq
+                    sRow = sRow & vbTab & Left(sGyy, 255)
+                    sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 5), clsComm.iDataFormat.iString, Nothing, 255)
+                    sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 6), clsComm.iDataFormat.iInteger, 0, 0)
+                    sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 7), clsComm.iDataFormat.iString, Nothing, 255)
                     iProjectStartCol = 7
-                    sType = sType & OnGetProject2(iProjectStartCol, iProjectCount, dict, iRow, sProjSplitKey)
+                    sRow = sRow & OnGetProject2(iProjectStartCol, iProjectCount, dict, iRow, sProjSplitKey)
                     If clsComm.mEncoding = "" Then
-                        sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 2), clsComm.iDataFormat.iString, Nothing, 255)
+                        sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 2), clsComm.iDataFormat.iString, Nothing, 255)
                     Else
-                        sType = sType & vbTab & clsComm.xFormat(System.Text.Encoding.GetEncoding("gb2312").GetString(System.Text.Encoding.GetEncoding(clsComm.mEncoding).GetBytes(dict("row" & iRow & "col" & iProjectStartCol + 2))), clsComm.iDataFormat.iString, Nothing, 255)
+                        sRow = sRow & vbTab & clsComm.xFormat(System.Text.Encoding.GetEncoding("gb2312").GetString(System.Text.Encoding.GetEncoding(clsComm.mEncoding).GetBytes(dict("row" & iRow & "col" & iProjectStartCol + 2))), clsComm.iDataFormat.iString, Nothing, 255)
                     End If
-                    sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 3), clsComm.iDataFormat.iDouble, 0, 2)
-                    sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 4), clsComm.iDataFormat.iDouble, 0, 2)
-                    sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 5), clsComm.iDataFormat.iDouble, 0, 4)
-                    sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 6), clsComm.iDataFormat.iDouble, 0, 4)
-                    sType = sType & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 7), clsComm.iDataFormat.iString, Nothing, 255)
+                    sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 3), clsComm.iDataFormat.iDouble, 0, 2)
+                    sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 4), clsComm.iDataFormat.iDouble, 0, 2)
+                    sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 5), clsComm.iDataFormat.iDouble, 0, 4)
+                    sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 6), clsComm.iDataFormat.iDouble, 0, 4)
+                    sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 7), clsComm.iDataFormat.iString, Nothing, 255)
                     ' A voucher row whose four amounts all round to 0 is dropped. It has already
                     ' used its voucher number and is still counted in iRecord.
                     If clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 3), clsComm.iDataFormat.iDouble, 0, 2) = 0 And _
                         clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 4), clsComm.iDataFormat.iDouble, 0, 2) = 0 And _
                         clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 5), clsComm.iDataFormat.iDouble, 0, 2) = 0 And _
                         clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 6), clsComm.iDataFormat.iDouble, 0, 2) = 0 _
-                        Then sType = ""
+                        Then sRow = ""
             End Select
 
             ' Rows left empty are skipped but still counted.
-            If sType <> "" Then
+            If sRow <> "" Then
                 Select Case m_ExportType
                     Case eExportType.iExportType_File
-                        m_ExportStream.WriteLine(sType)
+                        m_ExportStream.WriteLine(sRow)
                     Case eExportType.iExportType_Class
-                        sInfo = m_ExportClass.OnExport6(ExportFileType, sType)
+                        sInfo = m_ExportClass.OnExport6(ExportFileType, sRow)
                 End Select
             End If
 
@@ -182,19 +182,19 @@ Partial Public Class clsExportTran
             ' Progress updates every iModeNum rows. If the rows exceed the expected count, the
             ' step grows by 1000 and the total is reset to ten steps. For example, with step 100
             ' and expected 500, after 600 rows the step becomes 1100, the total 11000 and the
-            ' position 0. From then on the bar shows cut instead of iRecord.
+            ' position 0. From then on the bar shows iProgress instead of iRecord.
             If iRecord Mod iModeNum = 0 Then
-                cut = cut + iModeNum
+                iProgress = iProgress + iModeNum
                 If Not bModNumFixed Then
-                    If cut > iCount Then
+                    If iProgress > iCount Then
                         iModeNum = iModeNum + 1000 '1000记录作为一个单位
                         iCount = iModeNum * 10
-                        cut = 0
+                        iProgress = 0
                         bNeedModNum = True
-                        objAvi.SetProgressValue(iCount, cut)
+                        objAvi.SetProgressValue(iCount, iProgress)
                     Else
                         If bNeedModNum Then
-                            objAvi.SetProgressValue(iCount, cut)
+                            objAvi.SetProgressValue(iCount, iProgress)
                         Else
                             objAvi.SetProgressValue(iCount, iRecord)
                         End If
