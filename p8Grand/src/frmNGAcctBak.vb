@@ -33,8 +33,8 @@ Public Class frmNGAcctBak
         MyBase.OnP8Start(Nothing)
         Call GetTemplate()
         mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
-        mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.IntArrDataBaseType = New Integer() {7}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_TextCVS}
         mFormInfo.DataUsePath = False       '启用数据路径
         mFormInfo.DataFile = "ZWDATA*.VAL"
         mFormInfo.DataFileCaption = "新中大NG账套备份文件(ZWDATA*.VAL)"

@@ -45,7 +45,7 @@ Public Class frmDBBack
         With mFormInfo
             .eCollectType = eCollectType.LocalFile
             .IntArrDataBaseType = New Integer() {eDataBaseType.eDB_TextCVS}
-            .IntArrExportInfo = New Integer() {1}
+            .IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
             .eDataBaseType = eDataBaseType.eDB_TextCVS
             m_DataBaseType = .eDataBaseType
             .DataUsePath = False

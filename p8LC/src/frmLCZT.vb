@@ -43,8 +43,8 @@ Public Class frmLCZT
         '设置系统信息
         With mFormInfo
             .IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
-            .eCollectType = 5
-            .IntArrExportInfo = New Integer() {1}     '导出类型
+            .eCollectType = clsComm.eCollectType.AccountFormat_MultiYearPeriod
+            .IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}     '导出类型
             .eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         End With
         '向窗口写入菜单

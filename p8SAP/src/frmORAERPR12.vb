@@ -66,7 +66,7 @@ Partial Public Class frmORAERPR12
         MyBase.OnP8Start(Nothing)
         mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Oracle}
         mFormInfo.eCollectType = clsComm.eCollectType.DataBase
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
     End Sub

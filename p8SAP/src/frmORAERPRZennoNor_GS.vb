@@ -52,7 +52,7 @@ Partial Public Class frmORAERPRZennoNor_GS
         MyBase.OnP8Start(Nothing)   '基类的初始化方法
         mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Oracle}
         mFormInfo.eCollectType = clsComm.eCollectType.DataBase
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
 
         mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
