@@ -116,7 +116,7 @@ Public Class frmEAS60
             ' Database nodes are tagged with the name, company nodes with the company FID, and
             ' ledger nodes with their DataRow. The DataRow tag is how ledger leaves are recognised
             ' elsewhere.
-            NodeDB.Tag = CType(tbdb.Rows(i).Item(0), Object)
+            NodeDB.Tag = tbdb.Rows(i).Item(0)
             Me.TVItems.Nodes.Add(NodeDB)
 
             ' OnLoadCorp and OnLoadAcct read mDBName and m_PK_Corp rather than parameters, so
@@ -132,7 +132,7 @@ Public Class frmEAS60
             For j = 0 To tbCorp.Rows.Count - 1 Step 1
                 NodeCorp = New System.Windows.Forms.TreeNode
                 NodeCorp.Text = CStr(tbCorp.Rows(j).Item(1))
-                NodeCorp.Tag = CType(tbCorp.Rows(j).Item(0), Object)
+                NodeCorp.Tag = tbCorp.Rows(j).Item(0)
                 NodeDB.Nodes.Add(NodeCorp)
 
                 m_PK_Corp = CType(tbCorp.Rows(j).Item(0), String)
@@ -149,7 +149,7 @@ Public Class frmEAS60
                 For k = 0 To tbAcct.Rows.Count - 1
                     NodeAcct = New System.Windows.Forms.TreeNode
                     NodeAcct.Text = CStr(tbAcct.Rows(k).Item(1))
-                    NodeAcct.Tag = CType(tbAcct.Rows(k), Object)
+                    NodeAcct.Tag = tbAcct.Rows(k)
 
                     NodeCorp.Nodes.Add(NodeAcct)
                 Next

@@ -434,7 +434,7 @@ L0:
         AddHandler Me.TranPgr.DoWork, AddressOf Me.WorkProc
         AddHandler Me.TranPgr.RunWorkerCompleted, AddressOf Me.CompleteProc
 
-        Me.TranPgr.SetProgressStep(p8Form.ProgStepManage.GetStep(CType(Me, Object)), 0)
+        Me.TranPgr.SetProgressStep(p8Form.ProgStepManage.GetStep(Me), 0)
         Me.mFormInfo.TranPgr = Me.TranPgr
         Me.TranPgr.RunWorkerAsync()
     End Function

@@ -161,7 +161,7 @@ err:
         On Error GoTo Err
 
 
-        If CType(e.Tag, Object).GetType() Is GetType(System.Data.DataRow) Then
+        If e.Tag.GetType() Is GetType(System.Data.DataRow) Then
             If CType(e.Tag, System.Data.DataRow).Table.TableName = "AcctData" Then
 
                 vAcct = CType(e.Tag, DataRow)
