@@ -80,9 +80,7 @@ Public Class frmEAS60
 
     Public Overrides Function OnP8Search() As ArrayList
         ' No search results are produced; the list is always empty.
-        Dim arr As ArrayList = New ArrayList
-
-        Return arr
+        Return New ArrayList
     End Function
 
     '功能：初始化树型结构,加载数据源数据

@@ -43,9 +43,7 @@ Public Class frmK3CloudSQL
     End Sub
 
     Public Overrides Function OnP8Search() As ArrayList
-        Dim arr As ArrayList = New ArrayList
-
-        Return arr
+        Return New ArrayList
     End Function
     Public Overrides Function OnAutoSearch(StartPara As String) As Boolean
 

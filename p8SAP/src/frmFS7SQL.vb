@@ -1345,9 +1345,7 @@ ErrHand:
         m_enDDateDBClient.ConnectionString = m_sConn
         m_enDDateDBClient.CommandText = sSQL
 
-        Dim sEndDate As String = Trim(m_enDDateDBClient.GetValue)
-
-        Return sEndDate
+        Return Trim(m_enDDateDBClient.GetValue)
 
     End Function
 

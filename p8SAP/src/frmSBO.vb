@@ -213,7 +213,6 @@ Err_Handle:
         vdtb.Columns.Add("dbName")
         vdtb.Columns.Add("cmpName")
         vdtb.Columns.Add("dbUser")
-        Dim Tabc2 As DataTable = vdtb
 
         ' Finds the databases that contain a CINF table.
         myarray = xSQL_FindDB(m_DataBaseType, mFormInfo.MyP8Client, "CINF", 0)
@@ -221,7 +220,7 @@ Err_Handle:
         '初始化临时表
         If CType(myarray(0), DataTable).Rows.Count = 0 Then
             Call MsgBox("无可用帐套信息!", MsgBoxStyle.Critical, "")
-            Return Tabc2
+            Return vdtb
         End If
         Dim I As Integer
         Dim d As DataRow
@@ -236,7 +235,7 @@ Err_Handle:
         Return vdtb
 Err_Handle: 
         MsgBox(Err.Description, MsgBoxStyle.Critical, "")
-        Return Tabc2
+        Return vdtb
     End Function
 
     Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean 
