@@ -77,7 +77,7 @@ Public Class frmAcc
     ''' DATABASE is "ACCESS", and otherwise the list is empty.
     ''' </summary>
     Public Overrides Function OnP8Search() As ArrayList
-        Dim piao As New Hashtable
+        Dim hashPara As New Hashtable
         Dim ret As New ArrayList
         Dim dbname, sdb, Server As String
         dbname = ""
@@ -89,10 +89,10 @@ Public Class frmAcc
         If dbname <> "" Then
             dbname = "金算盘软件@" & dbname
             If Server = "ACCESS" Then
-                piao = New Hashtable
-                piao.Add("sName", dbname)
-                piao.Add("sPara", sdb)
-                ret.Add(piao)
+                hashPara = New Hashtable
+                hashPara.Add("sName", dbname)
+                hashPara.Add("sPara", sdb)
+                ret.Add(hashPara)
             End If
         End If
         Return ret

@@ -773,13 +773,13 @@ Err1:
     Public Function sGetOwner() As String
         Dim sSQL As String
         ' This separate client leaves mFormInfo.MyP8Client's command and connection untouched.
-        Dim Cip As New CommLib.P8Client(m_DataBaseType)
+        Dim vClient As New CommLib.P8Client(m_DataBaseType)
 
         ' Finds the owner of table SCO through the sysobjects and sysusers catalog views.
         sSQL = "select sysusers.name from sysobjects ,sysusers Where sysobjects.uid = sysusers.uid and sysobjects.name ='SCO'"
 
-        Cip.ConnectionString = m_sConn
-        Cip.CommandText = sSQL
-        sGetOwner = xFormat(Cip.GetValue, iDataFormat.iString, Nothing, 0)
+        vClient.ConnectionString = m_sConn
+        vClient.CommandText = sSQL
+        sGetOwner = xFormat(vClient.GetValue, iDataFormat.iString, Nothing, 0)
     End Function
 End Class

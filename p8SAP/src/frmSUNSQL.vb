@@ -112,7 +112,7 @@ ErrFor:
 
         Dim i As Integer
         Dim n As TreeNode
-        Dim cps As TreeNode
+        Dim dbNode As TreeNode
         Dim tbData As DataTable
         Dim tbDB As DataTable
         Dim tbACC As DataTable
@@ -124,11 +124,11 @@ ErrFor:
         If tbDB.Rows.Count = 0 Then Exit Sub
         Dim j As Integer
         For i = 0 To tbDB.Rows.Count - 1
-            cps = TVItems.Nodes.Add(tbDB.Rows(i).Item(0))
+            dbNode = TVItems.Nodes.Add(tbDB.Rows(i).Item(0))
 
             ' The database name kept in this Tag is read back as sDBName when a child node is
             ' chosen.
-            cps.Tag = tbDB.Rows(i).Item(0)
+            dbNode.Tag = tbDB.Rows(i).Item(0)
             sDBName = tbDB.Rows(i).Item(0)
             If MyBase.bolConWithServer Then
                 m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, MyBase.cobServer.Text,
@@ -145,10 +145,10 @@ ErrFor:
             tbData.TableName = "AcctData"
 
             For j = 0 To tbData.Rows.Count - 1
-                n = cps.Nodes.Add(tbData.Rows(j).Item(1))
+                n = dbNode.Nodes.Add(tbData.Rows(j).Item(1))
                 n.Tag = tbData.Rows(j)
             Next
-            cps.Expand()
+            dbNode.Expand()
         Next
         iCompanyLevel = 1
         OnSelectFristAcct(TVItems)
