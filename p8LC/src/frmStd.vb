@@ -500,12 +500,12 @@ goToNextAcct:
         Me.EnableTranStatus(False)
 
         TranPgr = New SysProg.AsyncHelper(Me, SysProg.SysProgress.FormStyle.iLeft_Right Or SysProg.SysProgress.FormStyle.iShowTime Or SysProg.SysProgress.FormStyle.iShowProg Or SysProg.SysProgress.FormStyle.iShowStop Or SysProg.SysProgress.FormStyle.iShowStep, SysProg.SysProgress.AviType.iCopy)
-        AddHandler DirectCast(TranPgr, System.ComponentModel.BackgroundWorker).DoWork, AddressOf WorkProc
-        AddHandler DirectCast(TranPgr, System.ComponentModel.BackgroundWorker).RunWorkerCompleted, AddressOf CompleteProc
+        AddHandler TranPgr.DoWork, AddressOf WorkProc
+        AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(GetStep(Me), 0)
         Me.mFormInfo.TranPgr = TranPgr
 
-        DirectCast(TranPgr, System.ComponentModel.BackgroundWorker).RunWorkerAsync()
+        TranPgr.RunWorkerAsync()
 
     End Function
 
