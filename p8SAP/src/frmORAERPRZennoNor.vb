@@ -35,7 +35,7 @@ Public Class frmORAERPRZennoNor
         MyBase.OnP8Start(Nothing)
         mFormInfo.IntArrDataBaseType = {3}
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
-        mFormInfo.IntArrExportInfo = {1}
+        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
     End Sub
@@ -161,7 +161,7 @@ err:
         On Error GoTo Err
 
 
-        If CType(e.Tag, Object).GetType() Is GetType(System.Data.DataRow) Then
+        If e.Tag.GetType() Is GetType(System.Data.DataRow) Then
             If CType(e.Tag, System.Data.DataRow).Table.TableName = "AcctData" Then
 
                 vAcct = CType(e.Tag, DataRow)
