@@ -586,7 +586,7 @@ hErr:
             varTemp = Split(Microsoft.VisualBasic.Right(vKY(iptr), Len(vKY(iptr)) - 3), ",")
             For i = 0 To iFieldsCount - 1
                 If varTemp(0) = vFields(i) Then
-                    vCols(i) = xFormat(varTemp(1), 2)
+                    vCols(i) = xFormat(varTemp(1), iDataFormat.iInteger)
                     Exit For
                 End If
             Next

@@ -243,12 +243,12 @@ Err:
         m_sConn = xGetConntionString(ConfigData, m_DataBaseType, sPath)
 
         '开始年份与年度
-        iBegYear = xFormat(SD_Option("STARTYEAR"), 2, Nothing, 0)
+        iBegYear = xFormat(SD_Option("STARTYEAR"), iDataFormat.iInteger, Nothing, 0)
         ' If STARTYEAR gives 0, the year of startdate is used instead. If that is also 0, the year
         ' list is not loaded.
-        iCurYear = xFormat(SD_Option("CURRYEAR"), 2, Nothing, 0)
+        iCurYear = xFormat(SD_Option("CURRYEAR"), iDataFormat.iInteger, Nothing, 0)
         If iBegYear = 0 Then
-            iBegYear = Year(xFormat(SD_Option("startdate"), 6, Nothing, 0))
+            iBegYear = Year(xFormat(SD_Option("startdate"), iDataFormat.iDate, Nothing, 0))
         End If
         If iBegYear <> 0 Then
             MyBase.OnLoadYear(iBegYear, iCurYear)

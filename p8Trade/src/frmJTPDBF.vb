@@ -716,7 +716,7 @@ Err:
         ssql = ssql & " from " & sTable
         p8.ConnectionString = m_sConn
         p8.CommandText = ssql
-        Return CStr(clsComm.xFormat(p8.GetValue.ToString, 1))
+        Return CStr(clsComm.xFormat(p8.GetValue.ToString, clsComm.iDataFormat.iString))
 
 Err:
     End Function

@@ -677,7 +677,7 @@ errHandle:
 
 
         ' Only the first value of the result is used. Any failure returns "".
-        Dim strResult As String = CommLib.clsComm.xFormat(p3c.GetValue().ToString(), 1)
+        Dim strResult As String = CommLib.clsComm.xFormat(p3c.GetValue().ToString(), CommLib.clsComm.iDataFormat.iString)
         If strResult <> "" Then Return strResult
 
         Return GetSQLValues

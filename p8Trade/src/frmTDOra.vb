@@ -75,7 +75,7 @@ err_:
         For i = 0 To Me.TVItems.Nodes.Count - 1
             If Me.TVItems.Nodes(i).Checked Then
                 Me.vAcct = IIf(IsNothing(Me.TVItems.Nodes(i).Tag), "", Me.TVItems.Nodes(i).Tag)
-                sDBName = CommLib.clsComm.xFormat(vAcct(0), 1)
+                sDBName = CommLib.clsComm.xFormat(vAcct(0), CommLib.clsComm.iDataFormat.iString)
 
                 If Me.bolConWithServer Then
                     m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
@@ -138,7 +138,7 @@ err_:
             sCompanyName = Trim(e.Text)
         End If
 
-        sDBName = CommLib.clsComm.xFormat(vAcct(0), 1)
+        sDBName = CommLib.clsComm.xFormat(vAcct(0), CommLib.clsComm.iDataFormat.iString)
         If Me.bolConWithServer Then
             m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
         Else
@@ -271,8 +271,8 @@ err_:
         mRs = mFormInfo.MyP8Client.GetDataTable
         If mRs Is Nothing Or mRs.Rows.Count = 0 Then
         Else
-            iLocalMin = CommLib.clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0)(0), 2)
-            iLocalMax = CommLib.clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0)(1), 2)
+            iLocalMin = CommLib.clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0)(0), CommLib.clsComm.iDataFormat.iInteger)
+            iLocalMax = CommLib.clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0)(1), CommLib.clsComm.iDataFormat.iInteger)
         End If
         ' If the year range cannot be read, it falls back to 20 years before through 5 years after
         ' the current year.

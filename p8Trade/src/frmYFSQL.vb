@@ -121,9 +121,9 @@ Err:
                 ' bolConWithServer chooses between the server-name box and the IP, instance and
                 ' port boxes; the same choice is repeated wherever a connection is built.
                 If bolConWithServer = True Then
-                    m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, CommLib.clsComm.xFormat(vAcct(3), 1), cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+                    m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, CommLib.clsComm.xFormat(vAcct(3), CommLib.clsComm.iDataFormat.iString), cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
                 Else
-                    m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, CommLib.clsComm.xFormat(vAcct(3), 1), txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+                    m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, CommLib.clsComm.xFormat(vAcct(3), CommLib.clsComm.iDataFormat.iString), txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
                 End If
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
                 If InStr(TVItems.Nodes(i).Text, "|") > 0 Then
@@ -174,9 +174,9 @@ Err:
         ' of OnLoadAcct.
         sCompanyName = vAcct(2)
         If bolConWithServer = True Then
-            m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, CommLib.clsComm.xFormat(vAcct(3), 1), cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+            m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, CommLib.clsComm.xFormat(vAcct(3), CommLib.clsComm.iDataFormat.iString), cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
         Else
-            m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, CommLib.clsComm.xFormat(vAcct(3), 1), txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+            m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, CommLib.clsComm.xFormat(vAcct(3), CommLib.clsComm.iDataFormat.iString), txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
         End If
         mFormInfo.MyP8Client.ConnectionString = m_sConn
 
@@ -265,9 +265,9 @@ Err:
     Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         Call MyBase.OnLoadYear(0, 0)
         If bolConWithServer = True Then
-            m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, CommLib.clsComm.xFormat(vAcct(3), 1), cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+            m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, CommLib.clsComm.xFormat(vAcct(3), CommLib.clsComm.iDataFormat.iString), cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
         Else
-            m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, CommLib.clsComm.xFormat(vAcct(3), 1), txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+            m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, CommLib.clsComm.xFormat(vAcct(3), CommLib.clsComm.iDataFormat.iString), txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
         End If
         Dim vSQL As String
         ' The lowest and highest CURACYEAR values across the account set give the selectable year
@@ -284,8 +284,8 @@ Err:
             CommLib.ModPub.MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical, "")
             Exit Function
         End If
-        iStartYear = CommLib.clsComm.xFormat(vData.Rows(0).Item(0), 2)
-        iEndYear = CommLib.clsComm.xFormat(vData.Rows(0).Item(1), 2)
+        iStartYear = CommLib.clsComm.xFormat(vData.Rows(0).Item(0), CommLib.clsComm.iDataFormat.iInteger)
+        iEndYear = CommLib.clsComm.xFormat(vData.Rows(0).Item(1), CommLib.clsComm.iDataFormat.iInteger)
         Call MyBase.OnLoadYear(iStartYear, iEndYear)
         Exit Function
     End Function
@@ -377,8 +377,8 @@ Err:
                 vSQL = vSQL & ",SIO_SIACOBJNAME"
                 ' Parent code and level are derived from each type's code-structure string, so
                 ' each auxiliary type needs its own SELECT joined by union all.
-                vSQL = vSQL & "," & CommLib.clsComm.xGetParentCode(m_DataBaseType, "SIO_SIACOBJCODE", CommLib.clsComm.xFormat(CType(sProjClass(i), DataRow)(1), 1))
-                vSQL = vSQL & "," & CommLib.clsComm.xGetCodeLevel(m_DataBaseType, "SIO_SIACOBJCODE", CommLib.clsComm.xFormat(CType(sProjClass(i), DataRow)(1), 1))
+                vSQL = vSQL & "," & CommLib.clsComm.xGetParentCode(m_DataBaseType, "SIO_SIACOBJCODE", CommLib.clsComm.xFormat(CType(sProjClass(i), DataRow)(1), CommLib.clsComm.iDataFormat.iString))
+                vSQL = vSQL & "," & CommLib.clsComm.xGetCodeLevel(m_DataBaseType, "SIO_SIACOBJCODE", CommLib.clsComm.xFormat(CType(sProjClass(i), DataRow)(1), CommLib.clsComm.iDataFormat.iString))
                 vSQL = vSQL & ",SIO_FLOORSIGN"
                 vSQL = vSQL & " FROM SIACOBJ"
                 vSQL = vSQL & " where SIO_SIACTYPEID = " & CType(sProjClass(i), DataRow)(0)
