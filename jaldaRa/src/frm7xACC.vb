@@ -36,7 +36,7 @@ Public Class frm7xACC
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         ' The base is started with Nothing before the settings below are filled in, then started
         ' again with the completed set.
-        MyBase.OnP8Start(CType(Nothing, clsForm))
+        MyBase.OnP8Start(Nothing)
 
         mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin}

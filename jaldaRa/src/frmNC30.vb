@@ -31,7 +31,7 @@ Public Class frmNC30
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         ' The first call passes no form info; the supported databases, collect type and export
         ' sections are filled in before the second call hands mFormInfo to the base.
-        MyBase.OnP8Start(CType(Nothing, p8Form.clsForm))
+        MyBase.OnP8Start(Nothing)
         mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Oracle, DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_DB2}
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin, CommLib.clsComm.eExportInfo.iExportInfo_Inv}

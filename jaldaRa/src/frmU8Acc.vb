@@ -1692,7 +1692,7 @@ sError:
         clsP8Client.ConnectionString = sConn
         clsP8Client.CommandText = xSQL
         ' If GetValue returns Nothing, ToString raises and the handler turns that into "".
-        vOption = xFormat(CStr(clsP8Client.GetValue.ToString), clsComm.iDataFormat.iString)
+        vOption = xFormat(clsP8Client.GetValue.ToString, clsComm.iDataFormat.iString)
         If vOption <> "" Then
             Return vOption
         End If
@@ -1724,7 +1724,7 @@ get_error:
 
         clsP8Client.ConnectionString = sConn
         clsP8Client.CommandText = xSQL
-        vOption = xFormat(CStr(clsP8Client.GetValue.ToString), clsComm.iDataFormat.iString)
+        vOption = xFormat(clsP8Client.GetValue.ToString, clsComm.iDataFormat.iString)
         If vOption <> "" Then
             Return vOption
         End If

@@ -188,7 +188,7 @@ ErrHandle:
             vAcct = CType(e.Tag, DataRow)
             ' The parent node's text is the database name, and it must be set before OnLoadYear
             ' builds table names.
-            mDBName = CType(e.Parent.Text, String)
+            mDBName = e.Parent.Text
             OnLoadYear(0, 0)
             OnLoadPeriod(Nothing)
         Else

@@ -330,7 +330,7 @@ Public Class frmOther
 
     End Sub
     Private Sub initserverbtn()
-        Select Case CType(m_eDataBaseType, DBExpand.eDataBaseType)
+        Select Case m_eDataBaseType
             ' Only server-based types get the toggle between server list and manual IP entry. All
             ' others are forced to server-list mode with the combo shown.
             Case DBExpand.eDataBaseType.eDB_SQLServer, DBExpand.eDataBaseType.eDB_Sybase, DBExpand.eDataBaseType.eDB_Oracle, DBExpand.eDataBaseType.eDB_DB2
@@ -338,7 +338,7 @@ Public Class frmOther
             Case Else
                 Me.cmbDisplayCheck.Visible = False
                 bolConWithServer = True
-                Me.cmbDisplayCheck.BackgroundImage = CType(CType(clsFormExpand.ResourceManager.GetObject("press"), Icon).ToBitmap, Bitmap)
+                Me.cmbDisplayCheck.BackgroundImage = CType(clsFormExpand.ResourceManager.GetObject("press"), Icon).ToBitmap
                 Me.pnCtrlServerSet2.Visible = True
         End Select
     End Sub
@@ -748,11 +748,11 @@ Public Class frmOther
     Private Sub cmbDisplayCheck_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbDisplayCheck.Click
         If bolConWithServer Then
             bolConWithServer = False
-            Me.cmbDisplayCheck.BackgroundImage = CType(CType(clsFormExpand.ResourceManager.GetObject("press"), Icon).ToBitmap, Bitmap)
+            Me.cmbDisplayCheck.BackgroundImage = CType(clsFormExpand.ResourceManager.GetObject("press"), Icon).ToBitmap
             Me.pnCtrlServerSet2.Visible = False
         Else
             bolConWithServer = True
-            Me.cmbDisplayCheck.BackgroundImage = CType(CType(clsFormExpand.ResourceManager.GetObject("press"), Icon).ToBitmap, Bitmap)
+            Me.cmbDisplayCheck.BackgroundImage = CType(clsFormExpand.ResourceManager.GetObject("press"), Icon).ToBitmap
             Me.pnCtrlServerSet2.Visible = True
         End If
     End Sub

@@ -315,7 +315,7 @@ ErrHandler:
             If System.IO.File.Exists(m_AcctNo) Then
                 m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, m_AcctNo, "", "", "", "", "", "", "", "")
             Else
-                m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "htkj_" & CStr(m_AcctNo), "", "", "", "", "", "", "", "")
+                m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "htkj_" & m_AcctNo, "", "", "", "", "", "", "", "")
             End If
 
             mFormInfo.MyP8Client.ConnectionString = m_sConn
@@ -361,7 +361,7 @@ ErrHandler:
         If System.IO.File.Exists(m_AcctNo) Then
             m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, m_AcctNo, "", "", "", "", "", "", "", "")
         Else
-            m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "htkj_" & CStr(m_AcctNo), "", "", "", "", "", "", "", "")
+            m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "htkj_" & m_AcctNo, "", "", "", "", "", "", "", "")
         End If
 
 
