@@ -48,24 +48,24 @@ Partial Public Class frmSelsaRoNCExcel
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
 
             '期间表
-            If CheckExportFile(101) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
 
-            If CheckExportFile(109) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
             End If
             '项目
-            If CheckExportFile(108) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
             End If
 
-            If CheckExportFile(104) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
 
-            If CheckExportFile(105) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
-            If CheckExportFile(106) Then
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
 
@@ -118,7 +118,7 @@ Partial Public Class frmSelsaRoNCExcel
         iMaxProjectCount = 0
 
         iwhere = ""
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, 109, mFormInfo.MyP8Client, iwhere, pAvi, False, 1, "") Then
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, iwhere, pAvi, False, 1, "") Then
             Exit Function
         End If
 
@@ -143,7 +143,7 @@ Partial Public Class frmSelsaRoNCExcel
 
 
         iwhere = ""
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, 108, mFormInfo.MyP8Client, iwhere, pAvi, False, iMaxProjectCount, "") Then
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, iwhere, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
 

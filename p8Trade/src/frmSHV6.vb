@@ -675,7 +675,7 @@ L0:
             & " ,F_FLMC" _
                     & " from " & fn_TBName("LSHSFL")
         sSQL += " order by 1"
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, 109, Me.mFormInfo.MyP8Client, _
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, Me.mFormInfo.MyP8Client, _
                     sSQL, pAvi) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
@@ -754,7 +754,7 @@ L0:
 
             sSQL += vbCrLf & " order by 1,2 "
         End If
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, 108, Me.mFormInfo.MyP8Client, _
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, Me.mFormInfo.MyP8Client, _
             sSQL, pAvi) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
@@ -808,7 +808,7 @@ L0:
 
         End If
         sSQL += " Order by 1"       '科目排序
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, 104, Me.mFormInfo.MyP8Client, _
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, Me.mFormInfo.MyP8Client, _
             sSQL, pAvi, , CType(iMaxProjectCount, Long)) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
@@ -883,9 +883,9 @@ L0:
                 ' Only the first period's call omits the extra True argument; every later period
                 ' passes it while writing the same file 105.
                 If l = BegPeriod Then
-                    If Not Me.mExportClass.xExport_ToFile(sExportPath, 105, Me.mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+                    If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
                 Else
-                    If Not Me.mExportClass.xExport_ToFile(sExportPath, 105, Me.mFormInfo.MyP8Client, sSQL, pAvi, True) Then Exit Function
+                    If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sSQL, pAvi, True) Then Exit Function
                 End If
             Next
             If pAvi.xStoped() Then Exit Function
@@ -1185,7 +1185,7 @@ L0:
                 sSQL += "," & CType(i + 1, String)
             Next
 
-            If Not Me.mExportClass.xExport_ToFile(sExportPath, 105, Me.mFormInfo.MyP8Client, _
+            If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, _
                 sSQL, pAvi, , CType(iMaxProjectCount, Long), "") Then Exit Function
             If pAvi.xStoped() Then Exit Function
             pAvi.xAddStep()
@@ -1276,7 +1276,7 @@ L0:
         ' the file.
         sSQL += " Order by p.F_DATE,p.F_PZBH,p.F_FLBH,h.F_FZBH"
 
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, 106, Me.mFormInfo.MyP8Client, sSQL, pAvi, , CType(iMaxProjectCount, Long)) Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, sSQL, pAvi, , CType(iMaxProjectCount, Long)) Then Exit Function
 
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()

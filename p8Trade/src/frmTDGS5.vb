@@ -440,7 +440,7 @@ errHandle:
         sSQL = sSQL + " where FY.FiscalYear=" & CurYear & "and O.OrgnNO='" & Replace(m_AcctNO, "'", "''") & "'"
         sSQL = sSQL + " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CType(107, CommLib.clsExportTran.eExportFileType), mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
 
 
         If pAvi.xStoped Then Exit Function
@@ -594,7 +594,7 @@ errHandle:
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(CType(104, CommLib.clsExportTran.eExportFileType)) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then

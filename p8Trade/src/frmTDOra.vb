@@ -360,7 +360,7 @@ err_:
             s = ""
         End If
 
-        If mExportClass.xExport_ToFile(sExportPath, 109, mFormInfo.MyP8Client, s, pAvi, 0, 1) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, s, pAvi, 0, 1) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
 
@@ -392,7 +392,7 @@ err_:
         s = s & " where ID <>'*'"
         s = s & " order by 1,LEVELID"
 
-        If mExportClass.xExport_ToFile(sExportPath, 108, mFormInfo.MyP8Client, s, pAvi, 0, 1) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, s, pAvi, 0, 1) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
 
@@ -420,7 +420,7 @@ err_:
         s = s & " where NF = '" & CurYear & "'"
         s = s & " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, 104, mFormInfo.MyP8Client, s, pAvi, 0, iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, s, pAvi, 0, iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
 
@@ -448,7 +448,7 @@ err_:
             s = s & " and YF between '" & Format(BegPeriod, "00") & "' and '" & Format(EndPeriod, "00") & "'"
             s = s & " order by 2,1"
 
-            If mExportClass.xExport_ToFile(sExportPath, 105, mFormInfo.MyP8Client, s, pAvi, 0, 1) = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, s, pAvi, 0, 1) = False Then Exit Function
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
 
@@ -489,7 +489,7 @@ err_:
                 s = s & "," & i + 1
             Next
 
-            If mExportClass.xExport_ToFile(sExportPath, 105, mFormInfo.MyP8Client, s, pAvi, 0, iMaxProjectCount) = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, s, pAvi, 0, iMaxProjectCount) = False Then Exit Function
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
         End If
@@ -536,7 +536,7 @@ err_:
         s = s & " order by v.YF,v.PZZLNO,v.PZNO,b.SH"
 
         ' The last argument 3 matches the three FZZCODE columns above.
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, 106, Me.mFormInfo.MyP8Client, s, Me.pAvi, 0, 3) = False Then Exit Function
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, s, Me.pAvi, 0, 3) = False Then Exit Function
         If Me.pAvi.xStoped = True Then Exit Function
         Me.pAvi.xAddStep()
 
