@@ -134,7 +134,7 @@ get_error:
 
         EnableTranStatus(False)
 
-        TranPgr = New AsyncHelper(Me, 31, 102)
+        TranPgr = New AsyncHelper(Me, 31, AviType.iFind)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(ProgStepManage.GetStep(Me))

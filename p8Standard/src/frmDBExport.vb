@@ -452,7 +452,7 @@ OOO:
             ' The progress window is created only when the form is visible, since OnStart can load
             ' tables before the form is shown.
             If Me.Visible Then
-                Pgr = New SysProgress(Me, CType(0, SysProgress.FormStyle), CType(0, SysProgress.AviType))
+                Pgr = New SysProgress(Me, SysProgress.FormStyle.iUp_Down, SysProgress.AviType.iNone)
                 Pgr.SetTipText("正在读取数据,请稍等...")
             End If
             For I = 0 To DtTab.Rows.Count - 1
@@ -745,7 +745,7 @@ OOO:
     Private Sub OnTranProc()
         EnableTranStatus(False)
 
-        TranPgr = New AsyncHelper(Me, CType(7, SysProgress.FormStyle), CType(102, SysProgress.AviType))
+        TranPgr = New AsyncHelper(Me, CType(7, SysProgress.FormStyle), SysProgress.AviType.iFind)
         AddHandler TranPgr.DoWork, AddressOf WorkProc
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressValue(iTranCount, 0)
