@@ -479,10 +479,10 @@ L0:
 
         pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
-        Dim iStepPro As New p8Form.clsProStep(Me)
+        Dim pStep As New p8Form.clsProStep(Me)
         ' The progress bar is attached to mFormInfo before the tree walk so each batch can report
         ' to it.
-        pAvi.xSetProgressStep(iStepPro.OnGetSetp, 0)
+        pAvi.xSetProgressStep(pStep.OnGetSetp, 0)
 
         GetNode(TVItems)
         Me.OnTranBatchOK()

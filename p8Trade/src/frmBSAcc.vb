@@ -80,8 +80,8 @@ L0:
         pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
         '////输入正确
-        Dim clsvTemp As New p8Form.clsProStep(Me)
-        pAvi.xSetProgressStep(clsvTemp.OnGetSetp, 0)
+        Dim pStep As New p8Form.clsProStep(Me)
+        pAvi.xSetProgressStep(pStep.OnGetSetp, 0)
         For jj As Integer = 0 To TVItems.Nodes.Count - 1
             If TVItems.Nodes(jj).Checked = True Then
                 ' fn_TBName, SD_Option and every export step read vAcct, so it must be set before

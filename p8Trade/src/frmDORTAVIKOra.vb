@@ -470,8 +470,8 @@ LoadErr:
         pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
 
-        Dim p As New p8Form.clsProStep(Me) '获取步长
-        pAvi.xSetProgressStep(p.OnGetSetp)
+        Dim pStep As New p8Form.clsProStep(Me) '获取步长
+        pAvi.xSetProgressStep(pStep.OnGetSetp)
 
 
         GetNode(TVItems) '获取所选节点

@@ -57,8 +57,8 @@ Err_Handle:
         pAvi = New CommLib.clsProgress(5, Me)
         mFormInfo.TranPgr = pAvi
 
-        Dim DBProcess As p8Form.clsProStep = New p8Form.clsProStep(Me)
-        pAvi.xSetProgressStep(DBProcess.OnGetSetp(), 0)
+        Dim pStep As p8Form.clsProStep = New p8Form.clsProStep(Me)
+        pAvi.xSetProgressStep(pStep.OnGetSetp(), 0)
         ' Every checked account set is exported in turn before the batch is finished.
         GetNode(TVItems)
         MyBase.OnTranBatchOK()

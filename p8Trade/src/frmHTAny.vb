@@ -382,8 +382,8 @@ ErrHandler:
         ' pAvi.
         pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
-        Dim slt As New p8Form.clsProStep(Me)
-        pAvi.xSetProgressStep(slt.OnGetSetp, 0)
+        Dim pStep As New p8Form.clsProStep(Me)
+        pAvi.xSetProgressStep(pStep.OnGetSetp, 0)
 
         '导出数据！
         GetNode(TVItems)

@@ -83,8 +83,8 @@ err_:
         If Not Me.OnCheckInput Then Exit Function
         pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
-        Dim StpTran As New p8Form.clsProStep(Me)
-        pAvi.xSetProgressStep(StpTran.OnGetSetp, 0)
+        Dim pStep As New p8Form.clsProStep(Me)
+        pAvi.xSetProgressStep(pStep.OnGetSetp, 0)
         ' Each checked account set lives in its own database, so the connection string is rebuilt
         ' for every node before its batch.
         For i = 0 To Me.TVItems.Nodes.Count - 1

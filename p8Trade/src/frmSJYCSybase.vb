@@ -362,8 +362,8 @@ Err_Handle:
         ' advance it.
         pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
-        Dim ster As New p8Form.clsProStep(Me)
-        pAvi.xSetProgressStep(ster.OnGetSetp, 0)
+        Dim pStep As New p8Form.clsProStep(Me)
+        pAvi.xSetProgressStep(pStep.OnGetSetp, 0)
         GetNode(TVItems)
         OnTranBatchOK()
     End Function

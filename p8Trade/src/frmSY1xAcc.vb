@@ -92,15 +92,15 @@ err_err:
         MyBase.OnTranTableProc(arrDbname, v)
     End Sub
     Public Overrides Function OnTranProc() As Boolean
-        Dim iProStep As p8Form.clsProStep
+        Dim pStep As p8Form.clsProStep
         '检查参数设置是否完整，若不完整，则退出程序
         If OnCheckInput() = False Then Exit Function
         pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         '填写数据库附加信息
         mFormInfo.TranPgr = pAvi
         '设置进度条
-        iProStep = New p8Form.clsProStep(Me)
-        pAvi.xSetProgressStep(iProStep.OnGetSetp, 0)
+        pStep = New p8Form.clsProStep(Me)
+        pAvi.xSetProgressStep(pStep.OnGetSetp, 0)
         GetNode(TVItems)
         OnTranBatchOK()
     End Function

@@ -400,8 +400,8 @@ L0:
 
         pAvi = New clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
-        Dim a As New p8Form.clsProStep(Me)
-        pAvi.xSetProgressStep(a.OnGetSetp, 0)
+        Dim pStep As New p8Form.clsProStep(Me)
+        pAvi.xSetProgressStep(pStep.OnGetSetp, 0)
 
         GetNode(TVItems)
         OnTranBatchOK()

@@ -69,8 +69,8 @@ ExitHand:
         '使用的函数所在的窗体，要把pAvi声明成变量，否则不能在函数中使用
         pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
-        Dim y As New p8Form.clsProStep(Me)
-        pAvi.xSetProgressStep(y.OnGetSetp)
+        Dim pStep As New p8Form.clsProStep(Me)
+        pAvi.xSetProgressStep(pStep.OnGetSetp)
         GetNode(TVItems)
 
         OnTranBatchOK()

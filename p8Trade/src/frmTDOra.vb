@@ -61,15 +61,15 @@ err_:
     Public Overrides Function OnTranProc() As Boolean
         If Me.OnCheckInput = False Then Exit Function
 
-        Dim iStep As p8Form.clsProStep
+        Dim pStep As p8Form.clsProStep
         Dim i As Integer
 
         Me.pAvi = New CommLib.clsProgress(5, Me)
         mFormInfo.TranPgr = pAvi
 
         '启动进度
-        iStep = New p8Form.clsProStep(Me)
-        pAvi.xSetProgressStep(iStep.OnGetSetp)
+        pStep = New p8Form.clsProStep(Me)
+        pAvi.xSetProgressStep(pStep.OnGetSetp)
         ' Each checked node is exported in turn with its own schema. The connection string is
         ' rebuilt from the node's first column before the batch runs.
         For i = 0 To Me.TVItems.Nodes.Count - 1

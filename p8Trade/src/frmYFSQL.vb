@@ -111,8 +111,8 @@ Err:
 
         pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
-        Dim OnTranStep As New p8Form.clsProStep(Me)
-        pAvi.xSetProgressStep(OnTranStep.OnGetSetp)
+        Dim pStep As New p8Form.clsProStep(Me)
+        pAvi.xSetProgressStep(pStep.OnGetSetp)
         ' Each checked company gets its own connection and company name before OnTranBatch runs,
         ' so every batch reads from that company's database.
         For i As Integer = 0 To TVItems.Nodes.Count - 1

@@ -101,8 +101,8 @@ L0:
         pAvi = New CommLib.clsProgress(clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.tranPgr = pAvi
 
-        Dim sp As New p8Form.clsProStep(Me)
-        pAvi.xSetProgressStep(sp.OnGetSetp, 0)
+        Dim pStep As New p8Form.clsProStep(Me)
+        pAvi.xSetProgressStep(pStep.OnGetSetp, 0)
 
         Call Me.GetNode(Me.TVItems)
 

@@ -65,8 +65,8 @@ Err_Handle:
         If Not OnCheckInput() Then Exit Function
         pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
-        Dim p As New p8Form.clsProStep(Me)
-        pAvi.xSetProgressStep(p.OnGetSetp, 0)
+        Dim pStep As New p8Form.clsProStep(Me)
+        pAvi.xSetProgressStep(pStep.OnGetSetp, 0)
 
         ' Each checked set is exported in turn, and the batch is completed once afterwards.
         GetNode(TVItems)
