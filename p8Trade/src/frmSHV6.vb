@@ -478,12 +478,12 @@ L0:
             ' all later sets.
             If Me.txtUID.Text = "" Then Me.txtUID.Text = ds.Rows(i)(5)
             If Me.txtPWD.Text = "" Then Me.txtPWD.Text = ds.Rows(i)(6)
-            Dim dfds As DataTable = OnLoadZR()
-            dfds.TableName = "AcctData"
+            Dim dtZR As DataTable = OnLoadZR()
+            dtZR.TableName = "AcctData"
             ' A set without centres keeps its node but gets no leaves, so nothing under it can be
             ' exported.
-            If IsNothing(dfds) OrElse dfds.Rows.Count = 0 Then Continue For
-            For j = 0 To dfds.Rows.Count - 1
+            If IsNothing(dtZR) OrElse dtZR.Rows.Count = 0 Then Continue For
+            For j = 0 To dtZR.Rows.Count - 1
                 Dim zrName As String
                 ' LC_Option uses the connection that OnLoadZR just built.
                 zrName = Me.LC_Option("CW_SYDWMC")
@@ -505,10 +505,10 @@ L0:
                 dtRow.Columns("DBType").DataType = GetType(DBExpand.eDataBaseType)
                 ' The leaf row extends the account row with ZRBH (8), ZRXS (9) and ZRMC (10).
                 ' vAcct(8) is read as the centre code.
-                dtRow.Rows.Add(ds.Rows(i)(0), ds.Rows(i)(1), ds.Rows(i)(2), ds.Rows(i)(3), ds.Rows(i)(4), ds.Rows(i)(5), ds.Rows(i)(6), ds.Rows(i)(7), dfds.Rows(j)(0), dfds.Rows(j)(1) & IIf(zrName = "", "", "(" & zrName & ")"), dfds.Rows(j)(2))
+                dtRow.Rows.Add(ds.Rows(i)(0), ds.Rows(i)(1), ds.Rows(i)(2), ds.Rows(i)(3), ds.Rows(i)(4), ds.Rows(i)(5), ds.Rows(i)(6), ds.Rows(i)(7), dtZR.Rows(j)(0), dtZR.Rows(j)(1) & IIf(zrName = "", "", "(" & zrName & ")"), dtZR.Rows(j)(2))
                 dtTagRow = dtRow.Rows(0)
 
-                n = nFNode.Nodes.Add(dfds.Rows(j)(1) & IIf(zrName = "", "", "(" & zrName & ")"))
+                n = nFNode.Nodes.Add(dtZR.Rows(j)(1) & IIf(zrName = "", "", "(" & zrName & ")"))
                 n.Tag = dtTagRow
             Next
             nFNode.Expand()

@@ -646,7 +646,7 @@ errHandle:
         On Error GoTo errHandle
         Dim sSQL As String
         Dim bSucc As Boolean = False
-        Dim p3c As New CommLib.P8Client(m_DataBaseType)
+        Dim pClient As New CommLib.P8Client(m_DataBaseType)
 
 
         If sField = "" Or sTables = "" Then Exit Function
@@ -654,12 +654,12 @@ errHandle:
         sSQL = sSQL + " from " & fn_TBName(sTables)
 
 
-        p3c.ConnectionString = m_sConn
-        p3c.CommandText = sSQL
+        pClient.ConnectionString = m_sConn
+        pClient.CommandText = sSQL
 
         ' Returns True when the select runs without an error message. Empty table or field
         ' arguments give False.
-        fn_Check = (p3c.Exec = "")
+        fn_Check = (pClient.Exec = "")
 
         Exit Function
 errHandle:
@@ -669,15 +669,15 @@ errHandle:
 
     Private Function GetSQLValues(ByVal sConn As String, ByVal sSQL As String) As String
         On Error GoTo errHandle
-        Dim p3c As New CommLib.P8Client(m_DataBaseType)
+        Dim pClient As New CommLib.P8Client(m_DataBaseType)
         GetSQLValues = ""
 
-        p3c.ConnectionString = sConn
-        p3c.CommandText = sSQL
+        pClient.ConnectionString = sConn
+        pClient.CommandText = sSQL
 
 
         ' Only the first value of the result is used. Any failure returns "".
-        Dim strResult As String = CommLib.clsComm.xFormat(p3c.GetValue().ToString(), CommLib.clsComm.iDataFormat.iString)
+        Dim strResult As String = CommLib.clsComm.xFormat(pClient.GetValue().ToString(), CommLib.clsComm.iDataFormat.iString)
         If strResult <> "" Then Return strResult
 
         Return GetSQLValues

@@ -546,7 +546,7 @@ err_:
     Public Overrides Function OnMyTranProc() As Boolean
         On Error GoTo err_
 
-        Dim Resule As Boolean = False
+        Dim bResult As Boolean = False
 
         ' Year and periods are read again from the shared settings at each export, so values
         ' picked after the form was built are used.
@@ -594,7 +594,7 @@ err_:
 err_:
         ' Any error is written to the export log, and False is returned.
         Call CommLib.clsFile.xWriteLogs(Me.sExportPath, "导出数据失败:" & Err.Description, True)
-        Return Resule
+        Return bResult
     End Function
 
 
