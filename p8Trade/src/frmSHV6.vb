@@ -478,12 +478,12 @@ L0:
             ' all later sets.
             If Me.txtUID.Text = "" Then Me.txtUID.Text = ds.Rows(i)(5)
             If Me.txtPWD.Text = "" Then Me.txtPWD.Text = ds.Rows(i)(6)
-            Dim dfds As DataTable = OnLoadZR()
-            dfds.TableName = "AcctData"
+            Dim dtZR As DataTable = OnLoadZR()
+            dtZR.TableName = "AcctData"
             ' A set without centres keeps its node but gets no leaves, so nothing under it can be
             ' exported.
-            If IsNothing(dfds) OrElse dfds.Rows.Count = 0 Then Continue For
-            For j = 0 To dfds.Rows.Count - 1
+            If IsNothing(dtZR) OrElse dtZR.Rows.Count = 0 Then Continue For
+            For j = 0 To dtZR.Rows.Count - 1
                 Dim zrName As String
                 ' LC_Option uses the connection that OnLoadZR just built.
                 zrName = Me.LC_Option("CW_SYDWMC")
@@ -505,10 +505,10 @@ L0:
                 dtRow.Columns("DBType").DataType = GetType(DBExpand.eDataBaseType)
                 ' The leaf row extends the account row with ZRBH (8), ZRXS (9) and ZRMC (10).
                 ' vAcct(8) is read as the centre code.
-                dtRow.Rows.Add(ds.Rows(i)(0), ds.Rows(i)(1), ds.Rows(i)(2), ds.Rows(i)(3), ds.Rows(i)(4), ds.Rows(i)(5), ds.Rows(i)(6), ds.Rows(i)(7), dfds.Rows(j)(0), dfds.Rows(j)(1) & IIf(zrName = "", "", "(" & zrName & ")"), dfds.Rows(j)(2))
+                dtRow.Rows.Add(ds.Rows(i)(0), ds.Rows(i)(1), ds.Rows(i)(2), ds.Rows(i)(3), ds.Rows(i)(4), ds.Rows(i)(5), ds.Rows(i)(6), ds.Rows(i)(7), dtZR.Rows(j)(0), dtZR.Rows(j)(1) & IIf(zrName = "", "", "(" & zrName & ")"), dtZR.Rows(j)(2))
                 dtTagRow = dtRow.Rows(0)
 
-                n = nFNode.Nodes.Add(dfds.Rows(j)(1) & IIf(zrName = "", "", "(" & zrName & ")"))
+                n = nFNode.Nodes.Add(dtZR.Rows(j)(1) & IIf(zrName = "", "", "(" & zrName & ")"))
                 n.Tag = dtTagRow
             Next
             nFNode.Expand()
@@ -675,7 +675,7 @@ L0:
             & " ,F_FLMC" _
                     & " from " & fn_TBName("LSHSFL")
         sSQL += " order by 1"
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, 109, Me.mFormInfo.MyP8Client, _
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, Me.mFormInfo.MyP8Client, _
                     sSQL, pAvi) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
@@ -754,7 +754,7 @@ L0:
 
             sSQL += vbCrLf & " order by 1,2 "
         End If
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, 108, Me.mFormInfo.MyP8Client, _
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, Me.mFormInfo.MyP8Client, _
             sSQL, pAvi) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
@@ -808,7 +808,7 @@ L0:
 
         End If
         sSQL += " Order by 1"       '科目排序
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, 104, Me.mFormInfo.MyP8Client, _
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, Me.mFormInfo.MyP8Client, _
             sSQL, pAvi, , CType(iMaxProjectCount, Long)) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
@@ -883,9 +883,9 @@ L0:
                 ' Only the first period's call omits the extra True argument; every later period
                 ' passes it while writing the same file 105.
                 If l = BegPeriod Then
-                    If Not Me.mExportClass.xExport_ToFile(sExportPath, 105, Me.mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
+                    If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sSQL, pAvi) Then Exit Function
                 Else
-                    If Not Me.mExportClass.xExport_ToFile(sExportPath, 105, Me.mFormInfo.MyP8Client, sSQL, pAvi, True) Then Exit Function
+                    If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sSQL, pAvi, True) Then Exit Function
                 End If
             Next
             If pAvi.xStoped() Then Exit Function
@@ -1185,7 +1185,7 @@ L0:
                 sSQL += "," & CType(i + 1, String)
             Next
 
-            If Not Me.mExportClass.xExport_ToFile(sExportPath, 105, Me.mFormInfo.MyP8Client, _
+            If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, _
                 sSQL, pAvi, , CType(iMaxProjectCount, Long), "") Then Exit Function
             If pAvi.xStoped() Then Exit Function
             pAvi.xAddStep()
@@ -1276,7 +1276,7 @@ L0:
         ' the file.
         sSQL += " Order by p.F_DATE,p.F_PZBH,p.F_FLBH,h.F_FZBH"
 
-        If Not Me.mExportClass.xExport_ToFile(sExportPath, 106, Me.mFormInfo.MyP8Client, sSQL, pAvi, , CType(iMaxProjectCount, Long)) Then Exit Function
+        If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, sSQL, pAvi, , CType(iMaxProjectCount, Long)) Then Exit Function
 
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()

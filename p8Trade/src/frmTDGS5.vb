@@ -440,7 +440,7 @@ errHandle:
         sSQL = sSQL + " where FY.FiscalYear=" & CurYear & "and O.OrgnNO='" & Replace(m_AcctNO, "'", "''") & "'"
         sSQL = sSQL + " Order By 1"
 
-        If Not mExportClass.xExport_ToFile(sExportPath, CType(107, CommLib.clsExportTran.eExportFileType), mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount) Then Exit Function
 
 
         If pAvi.xStoped Then Exit Function
@@ -594,7 +594,7 @@ errHandle:
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
-            If CheckExportFile(CType(104, CommLib.clsExportTran.eExportFileType)) Then
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
@@ -646,7 +646,7 @@ errHandle:
         On Error GoTo errHandle
         Dim sSQL As String
         Dim bSucc As Boolean = False
-        Dim p3c As New CommLib.P8Client(m_DataBaseType)
+        Dim pClient As New CommLib.P8Client(m_DataBaseType)
 
 
         If sField = "" Or sTables = "" Then Exit Function
@@ -654,12 +654,12 @@ errHandle:
         sSQL = sSQL + " from " & fn_TBName(sTables)
 
 
-        p3c.ConnectionString = m_sConn
-        p3c.CommandText = sSQL
+        pClient.ConnectionString = m_sConn
+        pClient.CommandText = sSQL
 
         ' Returns True when the select runs without an error message. Empty table or field
         ' arguments give False.
-        fn_Check = (p3c.Exec = "")
+        fn_Check = (pClient.Exec = "")
 
         Exit Function
 errHandle:
@@ -669,15 +669,15 @@ errHandle:
 
     Private Function GetSQLValues(ByVal sConn As String, ByVal sSQL As String) As String
         On Error GoTo errHandle
-        Dim p3c As New CommLib.P8Client(m_DataBaseType)
+        Dim pClient As New CommLib.P8Client(m_DataBaseType)
         GetSQLValues = ""
 
-        p3c.ConnectionString = sConn
-        p3c.CommandText = sSQL
+        pClient.ConnectionString = sConn
+        pClient.CommandText = sSQL
 
 
         ' Only the first value of the result is used. Any failure returns "".
-        Dim strResult As String = CommLib.clsComm.xFormat(p3c.GetValue().ToString(), 1)
+        Dim strResult As String = CommLib.clsComm.xFormat(pClient.GetValue().ToString(), CommLib.clsComm.iDataFormat.iString)
         If strResult <> "" Then Return strResult
 
         Return GetSQLValues

@@ -61,21 +61,21 @@ err_:
     Public Overrides Function OnTranProc() As Boolean
         If Me.OnCheckInput = False Then Exit Function
 
-        Dim iStep As p8Form.clsProStep
+        Dim pStep As p8Form.clsProStep
         Dim i As Integer
 
         Me.pAvi = New CommLib.clsProgress(5, Me)
         mFormInfo.TranPgr = pAvi
 
         '启动进度
-        iStep = New p8Form.clsProStep(Me)
-        pAvi.xSetProgressStep(iStep.OnGetSetp)
+        pStep = New p8Form.clsProStep(Me)
+        pAvi.xSetProgressStep(pStep.OnGetSetp)
         ' Each checked node is exported in turn with its own schema. The connection string is
         ' rebuilt from the node's first column before the batch runs.
         For i = 0 To Me.TVItems.Nodes.Count - 1
             If Me.TVItems.Nodes(i).Checked Then
                 Me.vAcct = IIf(IsNothing(Me.TVItems.Nodes(i).Tag), "", Me.TVItems.Nodes(i).Tag)
-                sDBName = CommLib.clsComm.xFormat(vAcct(0), 1)
+                sDBName = CommLib.clsComm.xFormat(vAcct(0), CommLib.clsComm.iDataFormat.iString)
 
                 If Me.bolConWithServer Then
                     m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
@@ -138,7 +138,7 @@ err_:
             sCompanyName = Trim(e.Text)
         End If
 
-        sDBName = CommLib.clsComm.xFormat(vAcct(0), 1)
+        sDBName = CommLib.clsComm.xFormat(vAcct(0), CommLib.clsComm.iDataFormat.iString)
         If Me.bolConWithServer Then
             m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
         Else
@@ -271,8 +271,8 @@ err_:
         mRs = mFormInfo.MyP8Client.GetDataTable
         If mRs Is Nothing Or mRs.Rows.Count = 0 Then
         Else
-            iLocalMin = CommLib.clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0)(0), 2)
-            iLocalMax = CommLib.clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0)(1), 2)
+            iLocalMin = CommLib.clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0)(0), CommLib.clsComm.iDataFormat.iInteger)
+            iLocalMax = CommLib.clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0)(1), CommLib.clsComm.iDataFormat.iInteger)
         End If
         ' If the year range cannot be read, it falls back to 20 years before through 5 years after
         ' the current year.
@@ -360,7 +360,7 @@ err_:
             s = ""
         End If
 
-        If mExportClass.xExport_ToFile(sExportPath, 109, mFormInfo.MyP8Client, s, pAvi, 0, 1) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, s, pAvi, 0, 1) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
 
@@ -392,7 +392,7 @@ err_:
         s = s & " where ID <>'*'"
         s = s & " order by 1,LEVELID"
 
-        If mExportClass.xExport_ToFile(sExportPath, 108, mFormInfo.MyP8Client, s, pAvi, 0, 1) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, s, pAvi, 0, 1) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
 
@@ -420,7 +420,7 @@ err_:
         s = s & " where NF = '" & CurYear & "'"
         s = s & " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, 104, mFormInfo.MyP8Client, s, pAvi, 0, iMaxProjectCount) = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, s, pAvi, 0, iMaxProjectCount) = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
 
@@ -448,7 +448,7 @@ err_:
             s = s & " and YF between '" & Format(BegPeriod, "00") & "' and '" & Format(EndPeriod, "00") & "'"
             s = s & " order by 2,1"
 
-            If mExportClass.xExport_ToFile(sExportPath, 105, mFormInfo.MyP8Client, s, pAvi, 0, 1) = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, s, pAvi, 0, 1) = False Then Exit Function
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
 
@@ -489,7 +489,7 @@ err_:
                 s = s & "," & i + 1
             Next
 
-            If mExportClass.xExport_ToFile(sExportPath, 105, mFormInfo.MyP8Client, s, pAvi, 0, iMaxProjectCount) = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, s, pAvi, 0, iMaxProjectCount) = False Then Exit Function
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
         End If
@@ -536,7 +536,7 @@ err_:
         s = s & " order by v.YF,v.PZZLNO,v.PZNO,b.SH"
 
         ' The last argument 3 matches the three FZZCODE columns above.
-        If Me.mExportClass.xExport_ToFile(Me.sExportPath, 106, Me.mFormInfo.MyP8Client, s, Me.pAvi, 0, 3) = False Then Exit Function
+        If Me.mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, s, Me.pAvi, 0, 3) = False Then Exit Function
         If Me.pAvi.xStoped = True Then Exit Function
         Me.pAvi.xAddStep()
 
@@ -546,7 +546,7 @@ err_:
     Public Overrides Function OnMyTranProc() As Boolean
         On Error GoTo err_
 
-        Dim Resule As Boolean = False
+        Dim bResult As Boolean = False
 
         ' Year and periods are read again from the shared settings at each export, so values
         ' picked after the form was built are used.
@@ -594,7 +594,7 @@ err_:
 err_:
         ' Any error is written to the export log, and False is returned.
         Call CommLib.clsFile.xWriteLogs(Me.sExportPath, "导出数据失败:" & Err.Description, True)
-        Return Resule
+        Return bResult
     End Function
 
 
