@@ -121,7 +121,7 @@ Public Module StandInSql
             Case eStandInEngine.InterBase
                 StandInSqlInterBase.xRead(toks, vConn)
             Case eStandInEngine.Db2
-                StandInSqlDb2.xDb2(toks)
+                StandInSqlDb2.xRead(toks)
         End Select
         Return String.Concat(toks.Select(Function(t) t.Text))
     End Function

@@ -20,7 +20,7 @@ Friend Module StandInSqlDb2
     Private ReadOnly arrDateFunc() As String = {"to_date", "timestamp_format"}
 
     ''' <summary>把 DB2 的 SQL 记号读成 SQLite 的 (StandInSql.xRead 的 Db2 分支)。</summary>
-    Friend Sub xDb2(ByVal toks As List(Of SqlTok))
+    Friend Sub xRead(ByVal toks As List(Of SqlTok))
         xGraphic(toks)
         xTables(toks)
         xDateArith(toks)
