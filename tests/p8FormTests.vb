@@ -5,7 +5,7 @@ Imports Xunit
 
 ''' <summary>
 ''' The rules frmP8Form adds to every collector, run through a minimal collector started as App
-''' starts one (Activator + OnStart), and p8Gas's collector job.
+''' starts one (Activator + OnStart).
 ''' </summary>
 Public Class p8FormTests
     Implements IDisposable
