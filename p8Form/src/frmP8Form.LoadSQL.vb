@@ -437,11 +437,11 @@ Partial Public Class frmP8Form
                 ' end 5 the upper bound goes from 32 to 35, and slots 33 to 35 get z_pz03, z_pz04
                 ' and z_pz05. The end period is expected not to be before the begin period,
                 ' because this same count sizes the array and bounds the loop.
-                ReDim Preserve sNewSQL(iLastIndex + clsComm.xFormat(cobEndPeriod.Text, 2, Nothing, 0) - clsComm.xFormat(cobBegPeriod.Text, 2, Nothing, 0) + 1)
+                ReDim Preserve sNewSQL(iLastIndex + clsComm.xFormat(cobEndPeriod.Text, clsComm.iDataFormat.iInteger, Nothing, 0) - clsComm.xFormat(cobBegPeriod.Text, clsComm.iDataFormat.iInteger, Nothing, 0) + 1)
                 ' The bounds come from the same combo box text used for the resize just above, so
                 ' the loop writes exactly the slots that were added.
-                iBeg = clsComm.xFormat(cobBegPeriod.Text, 2, Nothing, 0)
-                iEnd = clsComm.xFormat(cobEndPeriod.Text, 2, Nothing, 0)
+                iBeg = clsComm.xFormat(cobBegPeriod.Text, clsComm.iDataFormat.iInteger, Nothing, 0)
+                iEnd = clsComm.xFormat(cobEndPeriod.Text, clsComm.iDataFormat.iInteger, Nothing, 0)
                 For i = iBeg To iEnd
                     ' Format pads the period to two digits, so period 3 gives z_pz03 and period 12
                     ' gives z_pz12.
@@ -450,9 +450,9 @@ Partial Public Class frmP8Form
                 ' Reads the upper bound again after the z_pz entries were added, so the kc_mx
                 ' tables land after them. With periods 3 to 5 they fill slots 36 to 38.
                 iLastIndex = UBound(sNewSQL) '取最后一条的索引
-                ReDim Preserve sNewSQL(iLastIndex + clsComm.xFormat(cobEndPeriod.Text, 2, Nothing, 0) - clsComm.xFormat(cobBegPeriod.Text, 2, Nothing, 0) + 1)
-                iBeg = clsComm.xFormat(cobBegPeriod.Text, 2, Nothing, 0)
-                iEnd = clsComm.xFormat(cobEndPeriod.Text, 2, Nothing, 0)
+                ReDim Preserve sNewSQL(iLastIndex + clsComm.xFormat(cobEndPeriod.Text, clsComm.iDataFormat.iInteger, Nothing, 0) - clsComm.xFormat(cobBegPeriod.Text, clsComm.iDataFormat.iInteger, Nothing, 0) + 1)
+                iBeg = clsComm.xFormat(cobBegPeriod.Text, clsComm.iDataFormat.iInteger, Nothing, 0)
+                iEnd = clsComm.xFormat(cobEndPeriod.Text, clsComm.iDataFormat.iInteger, Nothing, 0)
                 For i = iBeg To iEnd
                     sNewSQL(iLastIndex + i - iBeg + 1) = fn_TBName("kc_mx" & Format(i, "00"), "", 0)
                 Next
@@ -507,9 +507,9 @@ Partial Public Class frmP8Form
                 ' Same sizing as the z_pz block: one gl_trn table per period, begin to end
                 ' inclusive, appended after index 33. Periods 1 to 12 add gl_trn01 to gl_trn12 at
                 ' slots 34 to 45.
-                ReDim Preserve sNewSQL(iLastIndex + clsComm.xFormat(cobEndPeriod.Text, 2, Nothing, 0) - clsComm.xFormat(cobBegPeriod.Text, 2, Nothing, 0) + 1)
-                iBeg = clsComm.xFormat(cobBegPeriod.Text, 2, Nothing, 0)
-                iEnd = clsComm.xFormat(cobEndPeriod.Text, 2, Nothing, 0)
+                ReDim Preserve sNewSQL(iLastIndex + clsComm.xFormat(cobEndPeriod.Text, clsComm.iDataFormat.iInteger, Nothing, 0) - clsComm.xFormat(cobBegPeriod.Text, clsComm.iDataFormat.iInteger, Nothing, 0) + 1)
+                iBeg = clsComm.xFormat(cobBegPeriod.Text, clsComm.iDataFormat.iInteger, Nothing, 0)
+                iEnd = clsComm.xFormat(cobEndPeriod.Text, clsComm.iDataFormat.iInteger, Nothing, 0)
                 For i = iBeg To iEnd
                     sNewSQL(iLastIndex + i - iBeg + 1) = fn_TBName("gl_trn" & Format(i, "00"), "", 0)
                 Next
@@ -559,9 +559,9 @@ Partial Public Class frmP8Form
                 iLastIndex = UBound(sNewSQL) '取最后一条的索引
                 ' One gl_trn table per period, appended after index 24. Periods 1 to 3 add
                 ' gl_trn01 to gl_trn03 at slots 25 to 27.
-                ReDim Preserve sNewSQL(iLastIndex + clsComm.xFormat(cobEndPeriod.Text, 2, Nothing, 0) - clsComm.xFormat(cobBegPeriod.Text, 2, Nothing, 0) + 1)
-                iBeg = clsComm.xFormat(cobBegPeriod.Text, 2, Nothing, 0)
-                iEnd = clsComm.xFormat(cobEndPeriod.Text, 2, Nothing, 0)
+                ReDim Preserve sNewSQL(iLastIndex + clsComm.xFormat(cobEndPeriod.Text, clsComm.iDataFormat.iInteger, Nothing, 0) - clsComm.xFormat(cobBegPeriod.Text, clsComm.iDataFormat.iInteger, Nothing, 0) + 1)
+                iBeg = clsComm.xFormat(cobBegPeriod.Text, clsComm.iDataFormat.iInteger, Nothing, 0)
+                iEnd = clsComm.xFormat(cobEndPeriod.Text, clsComm.iDataFormat.iInteger, Nothing, 0)
 
                 For i = iBeg To iEnd
                     sNewSQL(iLastIndex + i - iBeg + 1) = fn_TBName("gl_trn" & Format(i, "00"), "", 0)

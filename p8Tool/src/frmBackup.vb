@@ -633,7 +633,7 @@ L:
         Do While dbR.Read
             ' Rows in group 1 are taken as the data file and every other row as the log. When
             ' there are several files of one kind, the last row read wins.
-            lngGroupId = xFormat(dbR(0), 2)
+            lngGroupId = xFormat(dbR(0), iDataFormat.iInteger)
             If lngGroupId = 1 Then
                 sOldDat = xFormat(dbR(1))
             Else
