@@ -237,8 +237,8 @@ Partial Public Class frmP8Form
                 If m_ClsForm.AcctUid = "" And m_ClsForm.AcctPwd = "" Then
                     m_ClsForm.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ConfigData, m_ClsForm.eDataBaseType, sDataBase, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
                 Else
-                    ' For database type 5, no connection string is set on this path.
-                    If m_ClsForm.eDataBaseType <> 5 Then
+                    ' For SQL Anywhere, no connection string is set on this path.
+                    If m_ClsForm.eDataBaseType <> DBExpand.eDataBaseType.eDB_AnyWhere Then
                         m_ClsForm.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ConfigData, m_ClsForm.eDataBaseType, cobServer.Text, m_ClsForm.AcctServer, txtInstance.Text, txtPort.Text, m_ClsForm.AcctUid, m_ClsForm.AcctPwd)
                     End If
                 End If
