@@ -500,10 +500,10 @@ errHandle:
             cEnum.MoveNext()
             ' For a key with a bar, the part after the first bar is used; otherwise the whole key
             ' is used.
-            If InStr(CType(cEnum.Current, Object).Key, "|") > 0 Then
-                strAcct = Trim(Split(CType(cEnum.Current, Object).Key, "|")(1))
+            If InStr(cEnum.Current.Key, "|") > 0 Then
+                strAcct = Trim(Split(cEnum.Current.Key, "|")(1))
             Else
-                strAcct = Trim(CType(cEnum.Current, Object).Key)
+                strAcct = Trim(cEnum.Current.Key)
             End If
             ' Example: path D:\Out with account key A1 gives D:\Out\A1\ plus the formatted year
             ' plus ".dat".
