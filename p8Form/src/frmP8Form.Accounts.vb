@@ -173,15 +173,12 @@ Partial Public Class frmP8Form
     ''' Looks only at direct children, not deeper levels.
     ''' </summary>
     Private Function HasCheckedChild(ByVal tn As TreeNode) As Boolean
-        Dim nChkCount As Boolean
         Dim I As Integer
-        nChkCount = True
 
         For I = 0 To tn.Nodes.Count - 1
-            If tn.Nodes(I).Checked Then Return nChkCount
+            If tn.Nodes(I).Checked Then Return True
         Next
-        nChkCount = False
-        Return nChkCount
+        Return False
     End Function
 
     Private Sub btnloadAcct_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnloadAcct.Click, btnloadAcctMore.Click
