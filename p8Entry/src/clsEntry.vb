@@ -27,10 +27,8 @@ Public Class clsEntry
         End If
     End Sub
     Private Function OnSearchAuto() As ArrayList
-        Dim retArrSearch As ArrayList
         Dim tempArrSearch As New ArrayList()
         Dim tempArrList As New ArrayList
-        retArrSearch = tempArrList
         Dim OneData As clsMenu
         Dim oRow As DataRowView
 
@@ -49,7 +47,7 @@ Public Class clsEntry
         m_ConfigData.AcceptChanges()
 
         tempArrSearch = OnP8Search()
-        If tempArrSearch.Count <= 0 Then Return retArrSearch
+        If tempArrSearch.Count <= 0 Then Return tempArrList
         dv = m_ConfigData.Tables("tMenu").DefaultView
 
         dv.AllowNew = True
@@ -77,8 +75,7 @@ Public Class clsEntry
             tempArrList.Add(OneData)
         Next
         m_ConfigData.AcceptChanges()
-        retArrSearch = tempArrList
-        Return retArrSearch
+        Return tempArrList
     End Function
     Public Function OnLoadDllAuto(Optional ByVal vOwner As Object = Nothing, Optional vExportClass As Object = Nothing) As Boolean
         Dim Ret As Boolean
