@@ -584,7 +584,6 @@ HError:
             Return Nothing
         End If
 
-        Dim obj As Object
         Dim a As Reflection.Assembly = Reflection.Assembly.LoadFrom(vDll)
         Dim t As Type = a.GetType(vType)
 
@@ -594,8 +593,7 @@ HError:
         End If
 
         ' The type needs a public parameterless constructor.
-        obj = Activator.CreateInstance(t)
-        GetObject = obj
+        GetObject = Activator.CreateInstance(t)
 
         Exit Function
 HError:
