@@ -173,15 +173,12 @@ Partial Public Class frmP8Form
     ''' Looks only at direct children, not deeper levels.
     ''' </summary>
     Private Function HasCheckedChild(ByVal tn As TreeNode) As Boolean
-        Dim nChkCount As Boolean
         Dim I As Integer
-        nChkCount = True
 
         For I = 0 To tn.Nodes.Count - 1
-            If tn.Nodes(I).Checked Then Return nChkCount
+            If tn.Nodes(I).Checked Then Return True
         Next
-        nChkCount = False
-        Return nChkCount
+        Return False
     End Function
 
     Private Sub btnloadAcct_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnloadAcct.Click, btnloadAcctMore.Click
@@ -237,8 +234,8 @@ Partial Public Class frmP8Form
                 If m_ClsForm.AcctUid = "" And m_ClsForm.AcctPwd = "" Then
                     m_ClsForm.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ConfigData, m_ClsForm.eDataBaseType, sDataBase, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
                 Else
-                    ' For database type 5, no connection string is set on this path.
-                    If m_ClsForm.eDataBaseType <> 5 Then
+                    ' For SQL Anywhere, no connection string is set on this path.
+                    If m_ClsForm.eDataBaseType <> DBExpand.eDataBaseType.eDB_AnyWhere Then
                         m_ClsForm.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ConfigData, m_ClsForm.eDataBaseType, cobServer.Text, m_ClsForm.AcctServer, txtInstance.Text, txtPort.Text, m_ClsForm.AcctUid, m_ClsForm.AcctPwd)
                     End If
                 End If
@@ -500,10 +497,10 @@ errHandle:
             cEnum.MoveNext()
             ' For a key with a bar, the part after the first bar is used; otherwise the whole key
             ' is used.
-            If InStr(CType(cEnum.Current, Object).Key, "|") > 0 Then
-                strAcct = Trim(Split(CType(cEnum.Current, Object).Key, "|")(1))
+            If InStr(cEnum.Current.Key, "|") > 0 Then
+                strAcct = Trim(Split(cEnum.Current.Key, "|")(1))
             Else
-                strAcct = Trim(CType(cEnum.Current, Object).Key)
+                strAcct = Trim(cEnum.Current.Key)
             End If
             ' Example: path D:\Out with account key A1 gives D:\Out\A1\ plus the formatted year
             ' plus ".dat".
