@@ -370,16 +370,16 @@ Err:
     pAvi.xAddStep()
     If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
       '期间
-      If CheckExportFile(101) Then Call OnTranPeriod()
+      If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
       '======预收款==============
       iMaxProjectCount = 0
 
       '基本信息
-      If CheckExportFile(109) Then Call OnTranProjectType()  '项目分类
-      If CheckExportFile(108) Then Call OnTranProject()   '项目
-      If CheckExportFile(104) Then Call OnTranAccount() '科目
-      If CheckExportFile(105) Then Call OnTranGLBal() '科目余额
-      If CheckExportFile(106) Then Call OnTranGLVoucher()  '凭证
+      If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()  '项目分类
+      If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()   '项目
+      If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount() '科目
+      If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal() '科目余额
+      If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()  '凭证
     End If
 
     Call mExportClass.OnExportOK()

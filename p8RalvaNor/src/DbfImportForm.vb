@@ -546,15 +546,15 @@ L0:
             End If
 
             If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then '凭证
-                If CheckExportFile(101) Then OnTranPeriod()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
                 ' OnTranProjectType resets iMaxProjectCount to 0. If that export is not selected,
                 ' the account, balance and voucher exports receive whatever value the field
                 ' already holds.
-                If CheckExportFile(109) Then OnTranProjectType()
-                If CheckExportFile(108) Then OnTranProject()
-                If CheckExportFile(104) Then OnTranAccount()
-                If CheckExportFile(105) Then OnTranGLBal()
-                If CheckExportFile(106) Then OnTranGLVoucher()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
             End If
             mExportClass.OnExportOK()

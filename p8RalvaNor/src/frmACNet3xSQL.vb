@@ -183,13 +183,13 @@ OnError:
         End If
         pAvi.xAddStep()
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(101) Then
+            If CheckExportFile(iExportPeriod) Then
                 OnTranPeriod()
             End If
-            If CheckExportFile(109) Then
+            If CheckExportFile(iExportProjectType) Then
                 OnTranProjectType()
             End If
-            If CheckExportFile(108) Then
+            If CheckExportFile(iExportProject) Then
                 OnTranProject()
             End If
 

@@ -604,7 +604,7 @@ L0:
 
             ' Keep this step ahead of the following ones: it sets iMaxProjectCount, which their
             ' column lists depend on.
-            If CheckExportFile(109) = True Then
+            If CheckExportFile(eExportFileType.iExportProjectType) = True Then
                 OnTranProjectType()
             End If
 
@@ -627,7 +627,7 @@ L0:
         '工资数据
         b = iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag)
         If b = True Then
-            If CheckExportFile(301) = True Then
+            If CheckExportFile(eExportFileType.iExportWage) = True Then
                 OnTranWage()
             End If
         End If

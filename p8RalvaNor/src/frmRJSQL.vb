@@ -451,27 +451,27 @@ Err:
         ' Each file is written only when voucher data is in the export info and its file type is
         ' selected.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(101) Then
+            If CheckExportFile(eExportFileType.iExportPeriod) Then
                 OnTranPeriod()
             End If
 
-            If CheckExportFile(109) Then
+            If CheckExportFile(eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
 
-            If CheckExportFile(108) Then
+            If CheckExportFile(eExportFileType.iExportProject) Then
                 OnTranProject()
             End If
 
-            If CheckExportFile(104) Then
+            If CheckExportFile(eExportFileType.iExportAccount) Then
                 OnTranAccount()
             End If
 
-            If CheckExportFile(105) Then
+            If CheckExportFile(eExportFileType.iExportGLBal) Then
                 OnTranGLBal()
             End If
 
-            If CheckExportFile(106) Then
+            If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 OnTranGLVoucher()
             End If
         End If
@@ -510,7 +510,7 @@ Err:
 
         ' The ORDER BY applies to the whole union and sorts by period number.
         SqlStr = SqlStr & " order by 1"
-        If mExportClass.xExport_ToFile(sExportPath, 101, mFormInfo.MyP8Client, SqlStr, pAvi) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportPeriod, mFormInfo.MyP8Client, SqlStr, pAvi) = False Then
             Return False
         End If
         ' On stop the function returns without adding a step, and its result stays False.
@@ -540,7 +540,7 @@ Err:
         SqlStr = SqlStr + " And ND='" & CurYear & "'"
         SqlStr = SqlStr + " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, 109, mFormInfo.MyP8Client, SqlStr, pAvi) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProjectType, mFormInfo.MyP8Client, SqlStr, pAvi) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -565,7 +565,7 @@ Err:
         SqlStr = SqlStr + " order by 1"
 
 
-        If mExportClass.xExport_ToFile(sExportPath, 108, mFormInfo.MyP8Client, SqlStr, pAvi) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, SqlStr, pAvi) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -596,7 +596,7 @@ Err:
         SqlStr = SqlStr + " And ND='" & CurYear & "'"
         SqlStr = SqlStr + " Order By 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, 104, mFormInfo.MyP8Client, SqlStr, pAvi, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount, mFormInfo.MyP8Client, SqlStr, pAvi, , iMaxProjectCount) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function
@@ -612,7 +612,7 @@ Err:
 
         If clsFormExpand.OnIsZZGLBal(mFormInfo) Then
             For i = BegPeriod To EndPeriod
-                If mExportClass.xExport_ToFile(sExportPath, 105, mFormInfo.MyP8Client, SqlStr, pAvi, (i > BegPeriod)) = False Then
+                If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, SqlStr, pAvi, (i > BegPeriod)) = False Then
                     Exit Function
                 End If
                 If pAvi.xStoped Then Exit Function
@@ -650,7 +650,7 @@ Err:
             SqlStr = SqlStr + " and k.ND='" & CurYear & "'"
             SqlStr = SqlStr + " order by 1,2"
 
-            If mExportClass.xExport_ToFile(sExportPath, 105, mFormInfo.MyP8Client, SqlStr, pAvi, False, iMaxProjectCount) = False Then
+            If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, SqlStr, pAvi, False, iMaxProjectCount) = False Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -718,7 +718,7 @@ Err:
         ' Sorted by date, voucher type name, voucher number, then VOUCHER_R.
         SqlStr = SqlStr + " order by 2,4,5,15"
 
-        If mExportClass.xExport_ToFile(sExportPath, 106, mFormInfo.MyP8Client, SqlStr, pAvi, , iMaxProjectCount) = False Then
+        If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, SqlStr, pAvi, , iMaxProjectCount) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function

@@ -412,17 +412,17 @@ err_handle:
         '导出财务数据文件
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             '期间设置
-            If CheckExportFile(101) Then Call OnTranPeriod()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
             '核算项目类型
-            If CheckExportFile(109) Then Call OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
             '核算项目
-            If CheckExportFile(108) Then Call OnTranProject()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
             '科目
-            If CheckExportFile(104) Then Call OnTranAccount()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
             '科目余额
-            If CheckExportFile(105) Then Call OnTranGLBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
             '凭证数据
-            If CheckExportFile(106) Then Call OnTranGLVoucher()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -448,7 +448,7 @@ err_handle:
 
         '导入核算项目(未接数据表结构，先预留)
         sSQL = " "
-        If mExportClass.xExport_ToFile(sExportPath, 109, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
 
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -460,7 +460,7 @@ err_handle:
         OnTranProject = False
         sSQL = ""
 
-        If mExportClass.xExport_ToFile(sExportPath, 108, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") = False Then Exit Function
 
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -474,7 +474,7 @@ err_handle:
         sSQL = "select FCode,FDesc,left(FCode,1),case when FDC='借' then 1 else -1 end,0 from glacnt"
         sSQL &= " order by 1"
 
-        If mExportClass.xExport_ToFile(sExportPath, 104, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
@@ -492,7 +492,7 @@ err_handle:
                 sSQL = ""
 
                 ' The flag is False only for the first period and True for every later one.
-                If mExportClass.xExport_ToFile(sExportPath, 105, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") = False Then Exit Function
+                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") = False Then Exit Function
                 If pAvi.xStoped = True Then Exit Function
             Next
         Else
@@ -506,7 +506,7 @@ err_handle:
             sSQL &= " left join glacnt B on A.kmdm=B.FCode"
             sSQL &= " order by 1,2"
 
-            If mExportClass.xExport_ToFile(sExportPath, 105, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
         End If
@@ -540,7 +540,7 @@ err_handle:
         sSQL &= " from glvch"
         ' Rows are sorted by date, period, voucher type and voucher number.
         sSQL &= " order by 2,3,4,5"
-        If mExportClass.xExport_ToFile(sExportPath, 106, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function
         pAvi.xAddStep()
         OnTranGLVoucher = True

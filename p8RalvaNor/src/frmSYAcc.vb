@@ -232,14 +232,14 @@ L0:
         Call pAvi.xAddStep()
 
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(101) Then OnTranPeriod()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
             ' The project count is reset on every run before the exports that pass it along.
             iMaxProjectCount = 0
-            If CheckExportFile(109) Then OnTranProjectType()
-            If CheckExportFile(108) Then OnTranProject() '项目
-            If CheckExportFile(104) Then OnTranAccount() '科目
-            If CheckExportFile(105) Then OnTranGLBal()
-            If CheckExportFile(106) Then OnTranGLVoucher()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject() '项目
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount() '科目
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
         End If
 
         mExportClass.OnExportOK()
@@ -272,7 +272,7 @@ L1:
     Private Function OnTranProjectType() As Boolean
         Dim bRes As Boolean = False
 
-        If mExportClass.xExportZeroFile(sExportPath, 109, pAvi) = False Then
+        If mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProjectType, pAvi) = False Then
             Exit Function
         End If
         If pAvi.xStoped = True Then GoTo L1
@@ -285,7 +285,7 @@ L1:
     Private Function OnTranProject() As Boolean
         Dim bRes As Boolean = False
 
-        If mExportClass.xExportZeroFile(sExportPath, 108, pAvi) = False Then
+        If mExportClass.xExportZeroFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportProject, pAvi) = False Then
             Exit Function
         End If
         If pAvi.xStoped = True Then GoTo L1
@@ -314,7 +314,7 @@ L1:
         sSql += "SWITCH(LEN(SParentID)=1,1,LEN(SParentID)=4,2,LEN(SParentID)=6,3,LEN(SParentID)=8,4,LEN(SParentID)=10,5,LEN(SParentID)=12,6),"
         sSql += "SDetail "
         sSql += "FROM AAcct ORDER BY 1"
-        If mExportClass.xExport_ToFile(sExportPath, 104, _
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, _
             mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If
@@ -342,7 +342,7 @@ L1:
             ' without period activity.
             sSql = sSql & "WHERE SPeriodYear=" & commLib.clsComm.xFormat(CurYear, commLib.clsComm.iDataFormat.iInteger, Nothing, 0) & " AND SPeriodMonth=1 AND SCyID='RMB' "
             sSql += "ORDER BY 1"
-            If mExportClass.xExport_ToFile(sExportPath, 105, _
+            If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                 mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then
                 Exit Function
             End If
@@ -365,7 +365,7 @@ L1:
                 sSql = sSql & "WHERE SCyID='RMB' AND SPeriodYear=" & commLib.clsComm.xFormat(CurYear, commLib.clsComm.iDataFormat.iInteger, Nothing, 0) & _
                     " AND SPeriodMonth=" & commLib.clsComm.xFormat(i, commLib.clsComm.iDataFormat.iInteger, Nothing, 0) & " ORDER BY 1"
 
-                If mExportClass.xExport_ToFile(sExportPath, 105, _
+                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                     mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") = False Then
                     Exit Function
                 End If
@@ -402,7 +402,7 @@ L1:
         sSql = sSql & "WHERE SPeriodYear=" & commLib.clsComm.xFormat(CurYear, commLib.clsComm.iDataFormat.iInteger, Nothing, 0) & " AND SPeriodMonth BETWEEN " & _
             commLib.clsComm.xFormat(BegPeriod, commLib.clsComm.iDataFormat.iInteger, Nothing, 0) & " AND " & _
             commLib.clsComm.xFormat(EndPeriod, commLib.clsComm.iDataFormat.iInteger, Nothing, 0) & " ORDER BY 3,4,5"
-        If mExportClass.xExport_ToFile(sExportPath, 106, _
+        If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, _
             mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then
             Exit Function
         End If

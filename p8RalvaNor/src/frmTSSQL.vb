@@ -448,22 +448,22 @@ Err_:
         ' earlier value is kept.
         If (iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin)) Then
 
-            If Me.CheckExportFile(101) Then '期间
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then '期间
                 Me.OnTranPeriod()
             End If
-            If Me.CheckExportFile(109) Then '项目分类
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then '项目分类
                 Me.OnTranProjectType()
             End If
-            If Me.CheckExportFile(108) Then '项目
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then '项目
                 Me.OnTranProject()
             End If
-            If Me.CheckExportFile(104) Then '科目
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then '科目
                 Me.OnTranAccount()
             End If
-            If Me.CheckExportFile(105) Then '期初表
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then '期初表
                 Me.OnTranGLBal()
             End If
-            If Me.CheckExportFile(106) Then '凭证
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then '凭证
                 OnTranGLVoucher()
             End If
 

@@ -417,12 +417,12 @@ L0:
         ' OnTranProjectType resets iMaxProjectCount to 0 before OnTranProject. OnTranProject and
         ' the later exports are handed that value, so keep this order.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then   '帐套基本信息
-            If CheckExportFile(101) = True Then OnTranPeriod()       '会计期间
-            If CheckExportFile(109) = True Then OnTranProjectType()  '辅助类别
-            If CheckExportFile(108) = True Then OnTranProject()
-            If CheckExportFile(104) = True Then OnTranAccount()    '科目信息
-            If CheckExportFile(105) = True Then OnTranGLBal()        '科目余额
-            If CheckExportFile(106) = True Then OnTranGLVoucher()               '凭证
+            If CheckExportFile(eExportFileType.iExportPeriod) = True Then OnTranPeriod()       '会计期间
+            If CheckExportFile(eExportFileType.iExportProjectType) = True Then OnTranProjectType()  '辅助类别
+            If CheckExportFile(eExportFileType.iExportProject) = True Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportAccount) = True Then OnTranAccount()    '科目信息
+            If CheckExportFile(eExportFileType.iExportGLBal) = True Then OnTranGLBal()        '科目余额
+            If CheckExportFile(eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()               '凭证
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True

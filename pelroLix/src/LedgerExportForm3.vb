@@ -353,14 +353,14 @@ L0:
         ' over those. If file 109 is not selected, iMaxProjectCount stays 0 and those loops
         ' add nothing.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(101) Then OnTranPeriod()         ''会计期间(期间数据573)
-            If CheckExportFile(109) Then OnTranProjectType()    ''项目类型表
-            If CheckExportFile(108) Then OnTranProject()        ''项目表
-            If CheckExportFile(104) Then OnTranAccount()        ''科目表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()         ''会计期间(期间数据573)
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()    ''项目类型表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()        ''项目表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()        ''科目表
 
             '' 明细账文件 
-            If CheckExportFile(105) Then OnTranGLBal()           ''账户余额
-            If CheckExportFile(106) Then OnTranGLVoucher()       ''记账凭证
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()           ''账户余额
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()       ''记账凭证
         End If
 
         Call mExportClass.OnExportOK()
@@ -401,7 +401,7 @@ L0:
         t_sql = t_sql & " Order by 1 "
         '********************************************************* 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, 101, mFormInfo.MyP8Client, t_sql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportPeriod, mFormInfo.MyP8Client, t_sql, pAvi, False, 1, "") Then
             Exit Function
         End If
 
@@ -447,7 +447,7 @@ L0:
         t_sql = t_sql & vbNewLine & " order by 1"
         '********************************************************* 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, 109, mFormInfo.MyP8Client, t_sql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, t_sql, pAvi, False, 1, "") Then
             Exit Function
         End If
 
@@ -494,7 +494,7 @@ L0:
         ' work in the text above.
         t_sql = Replace(t_sql, "||", "+")
         '********************************************************
-        If Not mExportClass.xExport_ToFile(sExportPath, 108, mFormInfo.MyP8Client, t_sql, pAvi, False, 1, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, t_sql, pAvi, False, 1, "") Then
             Exit Function
         End If
 
@@ -548,7 +548,7 @@ L0:
         t_sql = Replace(t_sql, "||", "+")
         '********************************************************* 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, 107, mFormInfo.MyP8Client, t_sql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client, t_sql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
 
@@ -610,7 +610,7 @@ L0:
                 t_sql = t_sql & " and a.acode = " & xSQL_SubString(m_DataBaseType, "k.acode", 1, xSQL_Len(m_DataBaseType, "a.acode"))
                 t_sql = t_sql & " GROUP BY a.acode,b.month) n  "
                 t_sql = t_sql & vbNewLine & " group by acode order by 1"
-                If Not mExportClass.xExport_ToFile(sExportPath, 105, mFormInfo.MyP8Client, t_sql, pAvi, _
+                If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, t_sql, pAvi, _
                                                    (i > BegPeriod), 1, "") Then
                     Exit Function
                 End If
@@ -664,7 +664,7 @@ L0:
             For i = 1 To iMaxProjectCount
                 t_sql = t_sql & "," & i + 1
             Next i
-            If Not mExportClass.xExport_ToFile(sExportPath, 105, mFormInfo.MyP8Client, t_sql, pAvi, False, iMaxProjectCount, "") Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, t_sql, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
@@ -718,7 +718,7 @@ L0:
         '********************************************************* 
 
 
-        If Not mExportClass.xExport_ToFile(sExportPath, 106, mFormInfo.MyP8Client, t_sql, pAvi, False, iMaxProjectCount, "") Then
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, t_sql, pAvi, False, iMaxProjectCount, "") Then
             Exit Function
         End If
 
