@@ -130,7 +130,7 @@ errH:
         ' With no file chosen, the tree stays as the first base call left it.
         If IsNothing(sFile) OrElse sFile = "" Then Exit Sub
         m_sFile = sFile
-        If mFormInfo.eCollectStyle = 1 Then
+        If mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct Then
             dt = OnLoadAcctFile(m_sFile)
         Else
             dt = OnLoadDataFile(m_sFile)

@@ -41,8 +41,8 @@ Public Class AccountExportForm9
   Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
     MyBase.OnP8Start(Nothing)
     mFormInfo.eCollectType = clsComm.eCollectType.DataBase
-    mFormInfo.IntArrExportInfo = New Integer() {1}
-    mFormInfo.IntArrDataBaseType = New Integer() {1}
+    mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+    mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
     ' mFormInfo settings must be filled in before this second base call.
     MyBase.OnP8Start(mFormInfo)
   End Sub

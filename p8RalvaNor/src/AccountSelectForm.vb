@@ -43,8 +43,8 @@ Public Class AccountSelectForm
 
         With mFormInfo
             .eCollectType = clsComm.eCollectType.DataBase
-            .IntArrExportInfo = New Integer() {1}
-            .IntArrDataBaseType = New Integer() {0, 1}
+            .IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+            .IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access, CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
             ' This is only the initial type; OnLoadTree replaces it with the type chosen on
             ' the form.
             m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer

@@ -23,7 +23,7 @@ Public Class DbfImportForm
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = 13
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_FoxProv
 
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer

@@ -29,7 +29,7 @@ Public Class ErpExportForm
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
-        mFormInfo.IntArrDataBaseType = New Integer() {0}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "(*.mdb)"
         mFormInfo.DataFileCaption = "学者数据文件 (*.mdb)"

@@ -29,8 +29,8 @@ Public Class frmDC
         MyBase.OnP8Start(Nothing)
         'P8FORM 单元 初始化
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
-        mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.IntArrDataBaseType = New Integer() {4}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_DBaseIII}
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "ctz.DBF"
         mFormInfo.AcctFileCaption = "达成帐套文件(ctz.DBF)"

@@ -50,7 +50,7 @@ Public Class HxAccountForm
         mFormInfo.IntArrExportInfo = New Integer(0) {clsComm.eExportInfo.iExportInfo_Fin}
 
         '单位选择设置
-        mFormInfo.IntArrDataBaseType = New Integer() {0}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access}
         Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Access
         ' The user picks a file, not a folder, filtered by the CCERP* pattern.
         mFormInfo.DataUsePath = False '选择数据时,是否选择路径

@@ -32,7 +32,7 @@ Public Class RemoteFinanceSyncForm
         ' settings are filled in.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = 5
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.AccountFormat_MultiYearPeriod
 
         mFormInfo.IntArrExportInfo = {1}
         mFormInfo.IntArrDataBaseType = {1}

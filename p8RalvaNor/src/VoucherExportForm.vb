@@ -41,8 +41,8 @@ Public Class VoucherExportForm
         '设置窗体属性
         With mFormInfo
             .eCollectType = eCollectType.DataBase
-            .IntArrExportInfo = New Integer() {1}
-            .IntArrDataBaseType = New Integer() {1}
+            .IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+            .IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         End With
         '
         m_DataBaseType = eDataBaseType.eDB_SQLServer

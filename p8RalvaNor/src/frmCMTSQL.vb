@@ -32,8 +32,8 @@ Partial Public Class frmCMTSQL
         MyBase.OnP8Start(Nothing)
 
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
-        mFormInfo.IntArrDataBaseType = New Integer() {1}
-        mFormInfo.IntArrExportInfo = New Integer() {2}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Inv}
 
         mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType

@@ -29,7 +29,7 @@ Public Class frmDYCWFoxp
     ''' <summary>
     ''' Overwritten with the form's database type in OnLoadTree.
     ''' </summary>
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = 13
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_FoxProv
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim mDBName As String = ""
@@ -40,7 +40,7 @@ Public Class frmDYCWFoxp
         ' filled in.
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = New Integer() {CInt(DBExpand.eDataBaseType.eDB_FoxProv)}
         mFormInfo.DataUsePath = True
         mFormInfo.DataFile = "*.dbf"

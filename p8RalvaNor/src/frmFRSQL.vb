@@ -35,7 +35,7 @@ Public Class frmFRSQL
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = clsComm.eCollectType.DataBase
 
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer}
         ' mFormInfo is filled in above, before it is passed to the base.
         MyBase.OnP8Start(mFormInfo)

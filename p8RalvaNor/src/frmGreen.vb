@@ -39,7 +39,7 @@ Public Class frmGreen
         ' The base is started once with Nothing, then again after mFormInfo is filled in below.
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = clsComm.eCollectType.DataBase
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_SQLServer, _
                                                     DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.DataUsePath = False

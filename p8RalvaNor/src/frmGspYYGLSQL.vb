@@ -42,8 +42,8 @@ Public Class frmGspYYGLSQL
 
         ' The base start runs first with Nothing, then again once mFormInfo is filled in.
         mFormInfo.eCollectType = clsComm.eCollectType.DataBase
-        mFormInfo.IntArrExportInfo = New Integer() {2}
-        mFormInfo.IntArrDataBaseType = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Inv}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         MyBase.Onp8Start(mFormInfo)
     End Sub

@@ -20,9 +20,9 @@ Public Class frmHFTVfp
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = 3
-        mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.IntArrDataBaseType = New Integer() {13}
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.AccountFormat_YearPeriod
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_FoxProv}
         mFormInfo.DataUsePath = True
         mFormInfo.DataFile = "*.dbf"
         mFormInfo.DataFileCaption = "请选择账套文件(*.dbf)"

@@ -27,9 +27,9 @@ Public Class frmIFCASql
         MyBase.OnP8Start(Nothing)
         ' The base is started once with Nothing. It is then started again after mFormInfo is
         ' filled with the database, collect and export settings.
-        mFormInfo.IntArrDataBaseType = New Integer() {1}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         MyBase.OnP8Start(mFormInfo)
 

@@ -47,7 +47,7 @@ Public Class frmJRPDX
 
         ' AcctUsePath False means the account source is one file (ZWCFG.DB). DataUsePath True
         ' means the data source is a folder, which OnLoadDataFile requires.
-        mFormInfo.eCollectType = 1
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.AccountFormat_Year
         mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
 
         mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Paradox}

@@ -43,9 +43,9 @@ Public Class frmKFSQL
 
         mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         '**导出信息数组
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         '**支持数据库类型,和导出类型
-        mFormInfo.IntArrDataBaseType = New Integer() {1}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
 
     End Sub

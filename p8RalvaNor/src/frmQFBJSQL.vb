@@ -55,8 +55,8 @@ Public Class frmQFBJSQL
         '设置窗体属性信息
         With mFormInfo
             .eCollectType = clsComm.eCollectType.DataBase
-            .IntArrDataBaseType = New Integer(0) {1} 'MS SQLServer
-            .IntArrExportInfo = New Integer(0) {2} '仅导出电子采集
+            .IntArrDataBaseType = New Integer(0) {CommLib.DBExpand.eDataBaseType.eDB_SQLServer} 'MS SQLServer
+            .IntArrExportInfo = New Integer(0) {CommLib.clsComm.eExportInfo.iExportInfo_Inv} '仅导出电子采集
             .eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         End With
         m_DataBaseType = mFormInfo.eDataBaseType

@@ -31,9 +31,9 @@ Public Class frmSD3xAcc
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         '导出信息
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         '现在支持的数据库类型
-        mFormInfo.IntArrDataBaseType = New Integer() {0}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "SdSystem.MDB"
         mFormInfo.AcctFileCaption = "实地帐套文件 (SdSystem.MDB)"

@@ -18,7 +18,7 @@ Public Class frmSWSQL
         MyBase.OnP8Start(Nothing)
         '识别文件类型
         mFormInfo.eCollectType = clsComm.eCollectType.DataBase
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access, 1}
         m_DataBaseType = DBExpand.eDataBaseType.eDB_Access
         '账套

@@ -23,8 +23,8 @@ Public Class frmSYAcc
         MyBase.OnP8Start(Nothing)
         '这里进行参数赋值，将父窗体的变量赋值给子窗体
         mFormInfo.eCollectType = commLib.clsComm.eCollectType.LocalFile
-        mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.IntArrDataBaseType = New Integer() {0}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.acf"
         mFormInfo.DataFileCaption = "商易数据文件(*.acf)"

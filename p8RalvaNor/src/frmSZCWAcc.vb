@@ -34,8 +34,8 @@ Public Class frmSZCWAcc
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = eCollectType.LocalFile
-        mFormInfo.IntArrExportInfo = New Integer(0) {1}
-        mFormInfo.IntArrDataBaseType = New Integer(0) {0}
+        mFormInfo.IntArrExportInfo = New Integer(0) {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer(0) {CommLib.DBExpand.eDataBaseType.eDB_Access}
 
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "*.mdb"

@@ -43,8 +43,8 @@ Public Class frmTcT2SQL
         MyBase.OnP8Start(Nothing)
 
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
-        mFormInfo.IntArrDataBaseType = New Integer() {1}
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer
         ' The database type is kept here because every account row stores it in the DBType column.
         m_DataBaseType = mFormInfo.eDataBaseType

@@ -19,7 +19,7 @@ Public Class frmXJLDBF
         Call MyBase.OnP8Start(Nothing)
         With mFormInfo
             .eCollectType = CommLib.clsComm.eCollectType.LocalFile
-            .IntArrExportInfo = New Integer() {1}
+            .IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
             'xj数据源共用
             .eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_FoxProv
             '账套的指定信息

@@ -54,8 +54,8 @@ Public Class frmXXAcc
 
         mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         ' One export-info choice (1) and one database type (0) are offered.
-        mFormInfo.IntArrExportInfo = New Integer(0) {1}
-        mFormInfo.IntArrDataBaseType = New Integer(0) {0}
+        mFormInfo.IntArrExportInfo = New Integer(0) {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer(0) {CommLib.DBExpand.eDataBaseType.eDB_Access}
 
         '数据文件
         mFormInfo.DataUsePath = False   '是否只按照路径

@@ -34,7 +34,7 @@ Public Class frmGJPCMSQSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsform)
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = clsComm.eCollectType.DataBase
-        mFormInfo.IntArrDataBaseType = New Integer() {1}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin, eExportInfo.iExportInfo_Inv}
         MyBase.OnP8Start(mFormInfo)
     End Sub

@@ -56,7 +56,7 @@ Public Class LedgerExportForm2
         ' must be complete before the second call.
         Call MyBase.OnP8Start(CType(Nothing, p8Form.clsForm))
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
-        mFormInfo.IntArrDataBaseType = New Integer() {3, 1, 2}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Oracle, CommLib.DBExpand.eDataBaseType.eDB_SQLServer, CommLib.DBExpand.eDataBaseType.eDB_Sybase}
         mFormInfo.IntArrExportInfo = New Integer() { _
          1 _
         }

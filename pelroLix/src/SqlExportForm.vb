@@ -34,8 +34,8 @@ Public Class SqlExportForm
         ' export-data mode with one export-info entry and one database-type entry.
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = eCollectType.DataBase
-        mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.IntArrDataBaseType = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
     Public Overrides Function OnP8Search() As ArrayList

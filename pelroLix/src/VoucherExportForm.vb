@@ -37,7 +37,7 @@ Public Class VoucherExportForm
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         ' Only export option 1 is offered to the user.
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Sybase}
         mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Sybase
         MyBase.OnP8Start(mFormInfo)

@@ -54,7 +54,7 @@ Public Class frmHXSQL
     '初始化
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.eCollectType = 5 '帐套文件
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.AccountFormat_MultiYearPeriod '帐套文件
         mFormInfo.IntArrExportInfo = {1} '主文件
         mFormInfo.IntArrDataBaseType = {1} 'Access数据库
         MyBase.OnP8Start(mFormInfo)

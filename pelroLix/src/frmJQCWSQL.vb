@@ -44,10 +44,10 @@ Public Class frmJQCWSQL
         MyBase.OnP8Start(Nothing)
 
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
-        mFormInfo.IntArrDataBaseType = New Integer() {1}
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
 
-        mFormInfo.eDataBaseType = 1
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
 
         m_DataBaseType = mFormInfo.eDataBaseType
 

@@ -48,8 +48,8 @@ Public Class frmRRFundSQL
         ' info and database type are set.
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = clsComm.eCollectType.DataBase
-        mFormInfo.IntArrExportInfo = New Integer() {1}
-        mFormInfo.IntArrDataBaseType = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 #End Region
@@ -370,9 +370,9 @@ Err:
         Dim dt As DataTable = Nothing
         ' Load type 0 lists sets by their zAccountM names, and load type 1 lists them by database
         ' name.
-        If m_eLoadType = 0 Then
+        If m_eLoadType = frmP8Form.eLoadType.Acct Then
             dt = OnLoadAcct()
-        ElseIf m_eLoadType = 1 Then
+        ElseIf m_eLoadType = frmP8Form.eLoadType.AcctMore Then
             dt = OnLoadAcctMore()
         End If
         Dim nod As TreeNode

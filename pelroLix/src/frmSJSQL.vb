@@ -33,8 +33,8 @@ Public Class frmSJSQL
 #Region "设置窗体基本信息"
         '设置窗体基本信息
         mFormInfo.eCollectType = clsComm.eCollectType.DataBase
-        mFormInfo.IntArrDataBaseType = New Integer(0) {1}
-        mFormInfo.IntArrExportInfo = New Integer(0) {1}
+        mFormInfo.IntArrDataBaseType = New Integer(0) {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
+        mFormInfo.IntArrExportInfo = New Integer(0) {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
 
         mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType

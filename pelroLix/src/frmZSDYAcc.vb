@@ -26,7 +26,7 @@ Public Class frmZSDYAcc
         CurYear = iCurYear
         BegPeriod = iBegPeriod
         EndPeriod = iEndPeriod
-        m_DataBaseType = 0
+        m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access
         iExportInfo = mArrExportInfo
 
         'This call is required by the Windows Form Designer.
