@@ -608,7 +608,7 @@ Err_Renamed:
 
         MyP8Client.ConnectionString = sConn
         MyP8Client.CommandText = sSQL
-        iTmp = clsComm.xFormat(CType(MyP8Client.GetValue, Object).ToString, clsComm.iDataFormat.iString, Nothing)
+        iTmp = clsComm.xFormat(MyP8Client.GetValue.ToString, clsComm.iDataFormat.iString, Nothing)
         If iTmp <> "" Then
             GetSQLValues = iTmp
         Else

@@ -114,7 +114,7 @@ Hand:
         sSql = sSql & " Order By 1"
         mFormInfo.MyP8Client.ConnectionString = sConn
         mFormInfo.MyP8Client.CommandText = sSql
-        vDa = CType(mFormInfo.MyP8Client.GetDataTable, DataTable)
+        vDa = mFormInfo.MyP8Client.GetDataTable
 
         vTa = New DataTable
         vTa.TableName = "AcctData"

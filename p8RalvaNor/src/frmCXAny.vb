@@ -63,7 +63,7 @@ Public Class frmCXAny
         OnAutoSearch = False
 
         If StartPara <> "" Then
-            Dim sFile As String = CType(StartPara, String)
+            Dim sFile As String = StartPara
             If System.IO.File.Exists(sFile) Then
                 Me.mFormInfo.mAcctFile = sFile
                 Me.cobServer.Text = sFile

@@ -230,7 +230,7 @@ L0:
         Dim j As Integer
         Dim vYear As Integer
         ' Nodes without a DataRow tag are not ledgers and are ignored.
-        If CType(e.Tag, Object).GetType() = GetType(DataRow) Then
+        If e.Tag.GetType() = GetType(DataRow) Then
             vAcct = CType(e.Tag, DataRow)
             mDBName = vAcct(2)
             '待选择业务主体名称
@@ -261,7 +261,7 @@ mFormInfo.AcctPwd)
         For Each vNode In e.Nodes
             ' Each checked leaf ledger is exported straight away through iniTranPar. Any other
             ' node is searched recursively for checked ledgers below it.
-            bolTmp = vNode.Checked AndAlso vNode.Nodes.Count = 0 AndAlso (CType(vNode.Tag, Object).GetType() = GetType(DataRow))
+            bolTmp = vNode.Checked AndAlso vNode.Nodes.Count = 0 AndAlso (vNode.Tag.GetType() = GetType(DataRow))
             If bolTmp Then
                 GetNode = True
                 Call iniTranPar(vNode)

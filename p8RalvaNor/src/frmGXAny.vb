@@ -33,12 +33,12 @@ Public Class frmGXAny
       Call MyBase.OnP8Start(Nothing)
 
       '采集方式
-      mFormInfo.eCollectType = DirectCast(clsComm.eCollectType.LocalFile, clsComm.eCollectType)
+      mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
       '可行的数据库类型
       mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_AnyWhere}
       '安装信息
       mFormInfo.IntArrExportInfo = New Integer() {clsComm.eExportInfo.iExportInfo_Fin}
-      mFormInfo.eDataBaseType = DirectCast(DBExpand.eDataBaseType.eDB_AnyWhere, DBExpand.eDataBaseType)
+      mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere
       m_DataBaseType = mFormInfo.eDataBaseType
       mFormInfo.AcctUsePath = False
       mFormInfo.AcctFile = "Quicc.ini"

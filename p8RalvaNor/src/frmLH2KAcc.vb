@@ -392,7 +392,7 @@ L0:
 
         pAvi.xSetTipText("正在创建主文件...")
         ' The period count is inclusive: periods 3 to 5 give 3.
-        If mExportClass.xExportDefineFile(Me.m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, CType(iExportInfo, ArrayList), EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") = False Then
+        If mExportClass.xExportDefineFile(Me.m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") = False Then
             Exit Function
         End If
 
@@ -586,7 +586,7 @@ L0:
             ' Without the per-period mode, only BegPeriod opening balances are exported, in three
             ' parts: rolled-up parents, plain per-account sums, and per-item sums.
             sSQL = "SELECT a.科目编号"
-            For e = 1 To CInt(iMaxProjectCount)
+            For e = 1 To iMaxProjectCount
                 sSQL += ",NULL"
             Next e
             sSQL += ",sum(b.月初余额 * IIF(a.余额方向=k.余额方向 , 1 , -1 )) "
@@ -603,7 +603,7 @@ L0:
             sSQL += " SELECT 科目编号"
             ' These NULL placeholders stand for the three item columns (部门编号, 项目编号, 单位编号) of the
             ' third union part. The parts line up only while iMaxProjectCount is 3.
-            For e = 1 To CInt(iMaxProjectCount)
+            For e = 1 To iMaxProjectCount
                 sSQL += ",NULL"
             Next e
             sSQL += ",sum(月初余额)"
@@ -630,7 +630,7 @@ L0:
 
             ' Extends "ORDER BY 1" to sort by the item columns as well. + binds before &, so with
             ' 3 types this appends ",2,3,4".
-            For b = 1 To CInt(iMaxProjectCount)
+            For b = 1 To iMaxProjectCount
                 sSQL += "," & b + 1
             Next
 

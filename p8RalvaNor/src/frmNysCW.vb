@@ -934,7 +934,7 @@ errExit:
         myP8Client.CommandText = sSQL
         ' Any error jumps to the shared return, so the caller gets "" instead of an exception.
         fn_str = xFormat(myP8Client.GetValue.ToString)
-        If Not fn_str = "" Then Return CType(fn_str, String)
+        If Not fn_str = "" Then Return fn_str
 p_Error:
         Return fn_str
     End Function

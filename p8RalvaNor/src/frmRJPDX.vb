@@ -119,7 +119,7 @@ L0:
                 vAcct("ZtName") = DBExpand.xReadProFile(sFile, "帐务" & sSectName(i), "帐套名")
                 vAcct("Database") = DBExpand.xReadProFile(sFile, "帐务" & sSectName(i), "DateBaseName")
                 vAcct("ServerName") = Me.cobServer.Text
-                vAcct("DBType") = CType(m_DataBaseType, DBExpand.eDataBaseType)
+                vAcct("DBType") = m_DataBaseType
                 vAcct("DispName") = sSectName(i) & "|" & DBExpand.xReadProFile(sFile, "帐务" & sSectName(i), "帐套名")
                 vAcctFile.Rows.Add(vAcct)
             Next
@@ -161,7 +161,7 @@ L0:
             vAcct("ZtName") = clsComm.xGetFileNameWOExt(sFile)
             vAcct("Database") = sFile
             vAcct("ServerName") = Me.cobServer.Text
-            vAcct("DBType") = CType(m_DataBaseType, DBExpand.eDataBaseType)
+            vAcct("DBType") = m_DataBaseType
             vAcct("DispName") = "001" & "|" & clsComm.xGetFileNameWOExt(sFile)
             vAcctFile.Rows.Add(vAcct)
         End If

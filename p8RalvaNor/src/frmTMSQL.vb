@@ -495,7 +495,7 @@ err_line:
 
 
         If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, _
-        mFormInfo.MyP8Client, CType(sSQL, String), pAvi, , iMaxProjectCount) Then
+        mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
             Exit Function
         End If
 

@@ -236,9 +236,9 @@ err_:
         For Each n In e.Nodes
             If n.Checked AndAlso n.Nodes.Count = 0 AndAlso n.Tag.GetType Is GetType(DataRow) Then
                 GetNode = True
-                iniTranPar(CType(n, TreeNode))
+                iniTranPar(n)
             Else
-                GetNode(CType(n, TreeNode))
+                GetNode(n)
             End If
         Next
     End Function

@@ -159,7 +159,7 @@ L0:
         If bolConWithServer Then
             '非初始化帐号
             m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, _
-           "master", CType(cobServer.Text, String), "", "", txtUID.Text, txtPWD.Text, "", "", "")
+           "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
         Else
             '初始化帐号
             m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, _
@@ -198,7 +198,7 @@ L0:
         If bolConWithServer Then
             '非初始化帐号
             m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, _
-               m_Curdbname, CType(cobServer.Text, String), "", "", txtUID.Text, txtPWD.Text, "", "", "")
+               m_Curdbname, cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
         Else
             '初始化帐号
             m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, _
@@ -449,7 +449,7 @@ L0:
             m_CompanyCode = CStr(vAcct(0))
         End If
 
-        If CommLib.clsFormExpand.OnIsZZGLBal(CType(mFormInfo, p8Form.clsForm)) Then
+        If CommLib.clsFormExpand.OnIsZZGLBal(mFormInfo) Then
             ' In per-period mode, one query is exported per period. The flag is False only for
             ' the first period of the range, and one progress step is added per period.
             For j As Integer = BegPeriod To EndPeriod

@@ -575,7 +575,7 @@ Over:
 
     End Function
     Private Function OnConvertEncode(ByVal o As Object, ByVal sCharset As String) As Object
-        If CType(o, Object).GetType() Is GetType(DataTable) Then
+        If o.GetType() Is GetType(DataTable) Then
             Dim i As Integer
             Dim j As Integer
             For i = 0 To o.Rows.Count - 1
