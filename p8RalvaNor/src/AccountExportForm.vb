@@ -134,7 +134,6 @@ L0:
     End Function
 
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
-        Dim mData As DataTable = Nothing
 
         Dim newRow As DataRow
 
@@ -161,8 +160,7 @@ L0:
             newRow("DispName") = CommLib.clsComm.xGetFileNameWOExt(sFile)
             mTempData.Rows.Add(newRow)
         End If
-        mData = mTempData
-        Return mData
+        Return mTempData
     End Function
 #Region "年度，月份"
 

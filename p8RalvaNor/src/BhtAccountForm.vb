@@ -269,7 +269,6 @@ ErrProc:
     ''' file gives an empty table with the same columns.
     ''' </summary>
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
-        Dim datAcct As DataTable = Nothing
 
         Dim oNewTable As New DataTable '新帐套信息
 
@@ -295,8 +294,7 @@ ErrProc:
             vDRTemp("DispName") = CommLib.clsComm.xGetFileNameWOExt(sFile)
             oNewTable.Rows.Add(vDRTemp)
         End If
-        datAcct = oNewTable
-        Return datAcct
+        Return oNewTable
 
     End Function
 

@@ -56,7 +56,6 @@ L0:
     End Function
 
     Private Function OnLoadDataFile(sFile As String) As DataTable
-        Dim DBDatatable As DataTable = Nothing
         '----------------------------------------------------------------------------
         If Not System.IO.Directory.Exists(sFile) Then
             Exit Function
@@ -87,8 +86,7 @@ L0:
             newrow.Item("DispName") = "01" & "|" & GetSQLValues(m_sConn, "select fname from kuser")
             DBDist.Rows.Add(newrow)
         End If
-        DBDatatable = DBDist
-        Return DBDatatable
+        Return DBDist
     End Function
 
 

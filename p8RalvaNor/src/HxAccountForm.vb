@@ -77,7 +77,6 @@ err:
     End Function
 
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
-        Dim tbl As DataTable = Nothing
         If Not IO.File.Exists(sFile) Then
             Return Nothing
         End If
@@ -105,8 +104,7 @@ err:
         End If
 
 
-        tbl = dt
-        Return tbl
+        Return dt
     End Function
 
     Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean

@@ -47,10 +47,8 @@ Public Class MedicalExportForm
 
     Public Overrides Function OnP8Search() As ArrayList
         On Error GoTo L0
-        Dim Ar As ArrayList
         m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
-        Ar = New ArrayList
-        Return Ar
+        Return New ArrayList
 L0:
     End Function
 

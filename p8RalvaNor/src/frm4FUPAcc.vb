@@ -44,8 +44,7 @@ Public Class frm4FUPAcc
 
     Public Overrides Function OnP8Search() As System.Collections.ArrayList
         On Error GoTo Err_tag
-        Dim vArr As ArrayList = New ArrayList
-        Return vArr
+        Return New ArrayList
 Err_tag:
         MsgBox(Err.Description, vbCritical)
     End Function

@@ -54,7 +54,6 @@ L0:
         MsgBox(Err.Description, MsgBoxStyle.Critical)
     End Function
     Private Function OnLoadDataFile(sFile As String) As DataTable
-        Dim dtRet As DataTable = Nothing
         If Not File.Exists(sFile) Then Exit Function
         Dim dt As New DataTable
         dt.TableName = "AcctData"
@@ -72,8 +71,7 @@ L0:
             dt.Rows.Add(dr)
         End If
         '=========================================================
-        dtRet = dt
-        Return dtRet
+        Return dt
     End Function
     Public Function OnLoadAcctMore() As DataTable
         On Error GoTo L0
@@ -502,11 +500,9 @@ L0:
         Return bolRet
     End Function
     Public Function CheckExportFile(ByVal i As clsExportTran.eExportFileType) As Boolean
-        Dim bolReturn As Boolean
         ' Val returns a Double, and ArrayList.Contains compares with Equals. An entry therefore
         ' matches only if it was stored as a Double of the same value.
-        bolReturn = mclsExportFileType.mArrExportFileType.Contains(Val(i))
-        Return bolReturn
+        Return mclsExportFileType.mArrExportFileType.Contains(Val(i))
     End Function
 
 End Class

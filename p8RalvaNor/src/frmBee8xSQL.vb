@@ -694,9 +694,7 @@ ErrH:
 
 
     Private Function N2Z(ByVal sField As String, Optional ByVal sDevalutValue As String = "0") As String
-        Dim strOut As String = ""
-        strOut = DBExpand.xSQL_IsNull(m_DataBaseType, sField, sDevalutValue)
-        Return strOut
+        Return DBExpand.xSQL_IsNull(m_DataBaseType, sField, sDevalutValue)
     End Function
 
 End Class

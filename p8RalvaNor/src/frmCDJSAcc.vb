@@ -376,7 +376,6 @@ L0:
         ' trailing backslash is kept, so "C:\JS\DATA" gives "C:\JS\" and a file name can be
         ' appended directly.
         Dim count As Long = InStrRev(str, "\")
-        Dim dir As String = Microsoft.VisualBasic.Mid(str, 1, count)
-        Return dir
+        Return Microsoft.VisualBasic.Mid(str, 1, count)
     End Function
 End Class

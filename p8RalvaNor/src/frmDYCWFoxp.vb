@@ -76,7 +76,6 @@ L0:
         Dim aExportData As Boolean = False
         Dim iYear As Integer
         '账套
-        Dim vTable As DataTable = Nothing
         Dim vAcct = New DataTable
         ' One ledger per selected file. Column 1 is the tree text, and column 2 holds the file
         ' path that later becomes the database name.
@@ -89,8 +88,7 @@ L0:
         vNewRow("ZtName") = xGetFileNameWOExt(sFile)
         vNewRow("ZtFile") = sFile
         vAcct.Rows.Add(vNewRow)
-        vTable = vAcct
-        Return vTable
+        Return vAcct
 
     End Function
 

@@ -65,7 +65,6 @@ L0:
     ''' 从数据库中加载帐套信息
     ''' </summary>
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
-        Dim result As DataTable = Nothing
         ' Returns Nothing when the file is missing. Otherwise the table holds exactly one row for
         ' that file.
         If Not System.IO.File.Exists(sFile) Then
@@ -86,8 +85,7 @@ L0:
             mAcctData.Rows.Add(myr)
 
         End If
-        result = mAcctData
-        Return result
+        Return mAcctData
     End Function
     Public Function OnLoadAcctMore() As DataTable
         Try

@@ -74,8 +74,7 @@ LB:
     Private Function OnLoadAcctFile(ByVal sFile As String) As DataTable
 
         On Error GoTo LB
-        Dim oTable As DataTable = Nothing
-        Return oTable
+        Return Nothing
 
 LB:
         MsgBox(Err.Description, MsgBoxStyle.Critical)

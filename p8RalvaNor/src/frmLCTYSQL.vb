@@ -61,7 +61,6 @@ ErrHand:
     End Function
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
         Dim mLoginDb As String
-        Dim dt As DataTable = Nothing
 
         ' A missing file returns Nothing without a message.
         If Not File.Exists(sFile) Then Exit Function
@@ -96,8 +95,7 @@ ErrHand:
                 dtZX.Rows.Add(rw)
             End If
         Next
-        dt = dtZX
-        Return dt
+        Return dtZX
     End Function
     '重写过程OnLoadAcctMore   外部要求加载多帐套信息
     Private Function OnLoadAcctMore() As DataTable

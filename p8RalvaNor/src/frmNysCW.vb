@@ -99,7 +99,6 @@ err:
 
     End Sub
     Private Function OnLoadAcctFile(ByVal sFile As String) As DataTable
-        Dim rtnVal As DataTable = Nothing
         Dim lNum As Integer
         Dim i As Integer
         Dim dRow As DataRow
@@ -163,8 +162,7 @@ err:
             End If
 
         Next
-        rtnVal = dt
-        Return rtnVal
+        Return dt
     End Function
     Private Function OnLoadAcctMore() As DataTable
         Dim rtnVal As DataTable = Nothing
@@ -206,7 +204,6 @@ err:
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
         Dim dt As DataTable    '临时使用
 
-        Dim rtnVal As DataTable = Nothing
 
         dt = New DataTable
         dt.TableName = "AcctData"
@@ -235,8 +232,7 @@ err:
 
         End If
 
-        rtnVal = dt
-        Return rtnVal
+        Return dt
     End Function
     Private Function OnLoadAcct() As DataTable
         Return OnLoadAcctMore()

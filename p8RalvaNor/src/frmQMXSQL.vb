@@ -663,11 +663,9 @@ Line999:
     End Function
     Function CheckExportFile(ByVal i As CommLib.clsExportTran.eExportFileType) As Boolean
 
-        Dim bok As Boolean = False
 
         ' ArrayList.Contains compares with Equals and Val returns a Double, so this matches only
         ' entries stored as Double.
-        bok = mclsExportFileType.mArrExportFileType.Contains(Val(i))
-        Return bok
+        Return mclsExportFileType.mArrExportFileType.Contains(Val(i))
     End Function
 End Class

@@ -177,7 +177,6 @@ ProvErr:
         Return vReturn
     End Function
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
-        Dim vReturn As DataTable = Nothing
         Dim dtAcct As New DataTable
         dtAcct.TableName = "AcctData"
         dtAcct.Columns.Add("ZtBh")
@@ -209,8 +208,7 @@ ProvErr:
             dr("QYQJ") = ""
             dtAcct.Rows.Add(dr)
         End If
-        vReturn = dtAcct
-        Return vReturn
+        Return dtAcct
     End Function
     Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         MyBase.OnLoadYear(0, 0)

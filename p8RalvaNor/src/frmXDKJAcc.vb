@@ -66,8 +66,7 @@ Public Class frmXDKJAcc
     ''' </summary>
     Public Overrides Function OnP8Search() As ArrayList
         Dim i As Hashtable = New Hashtable()
-        Dim aDir As ArrayList = New ArrayList()
-        Return aDir
+        Return New ArrayList()
     End Function
     Public Overrides Function OnAutoSearch(ByVal StartPara As String) As Boolean
         On Error GoTo PROC_ERR
@@ -119,7 +118,6 @@ PROC_ERR:
 
 
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
-        Dim iDataTab As DataTable = Nothing
         Dim vTab As DataTable
         Dim vRow As DataRow
         If File.Exists(sFile) = False Then Exit Function
@@ -138,8 +136,7 @@ PROC_ERR:
             vRow("Database") = sFile
             vTab.Rows.Add(vRow)
         End If
-        iDataTab = vTab
-        Return iDataTab
+        Return vTab
     End Function
    
     Public Overrides Sub OnLoadTree(ByVal sFile As Object)

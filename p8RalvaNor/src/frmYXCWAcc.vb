@@ -48,8 +48,7 @@ Public Class frmYXCWAcc
     Public Overrides Function OnP8Search() As ArrayList
         Dim tmpDic As New Hashtable
         Dim vTmpArr As New ArrayList
-        Dim OV_Result As ArrayList = vTmpArr
-        Return OV_Result
+        Return vTmpArr
     End Function
     Public Overrides Function OnAutoSearch(ByVal StartPara As String) As Boolean
         On Error GoTo L0
@@ -127,7 +126,6 @@ L0:
     ''' </summary>
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
         Dim vTmp As DataTable = Nothing
-        Dim rValue As DataTable = vTmp
         Dim vTmpRow As DataRow
         Dim vData As New DataTable
         vData.TableName = "AcctData"
@@ -151,8 +149,7 @@ L0:
 
         End If
 
-        rValue = vData
-        Return rValue
+        Return vData
     End Function
     Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         Dim iLastYear As Integer

@@ -164,7 +164,6 @@ ErrorHandle:
         ' table with columns but no rows.
         OnLoadDataFile = Nothing
         Dim Row As DataRow
-        Dim DataTbl As DataTable = Nothing
         Dim AcctData As New DataTable
         AcctData.TableName = "AcctData"
         AcctData.Columns.Add("ZtBh")
@@ -187,8 +186,7 @@ ErrorHandle:
             Row.Item("Unit") = CommLib.clsComm.xGetFileNameWOExt(sFile)
             AcctData.Rows.Add(Row)
         End If
-        DataTbl = AcctData
-        Return DataTbl
+        Return AcctData
     End Function
 #End Region
 #Region "初始加载年份月份"

@@ -88,7 +88,6 @@ err_handle:
     ''' <remarks>load account data list</remarks>
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
         Dim tmpData As New DataTable
-        Dim rtnData As DataTable = Nothing
         CurYear = 0
         Me.dataFilePath = sFile
         Me.m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, clsFile.GetParentPath(sFile), "", "", "", "", "", "", "", "")
@@ -131,8 +130,7 @@ err_handle:
             CurYear = Val(Microsoft.VisualBasic.Right(clsFile.GetParentPath(sFile), 4))
         End If
 
-        rtnData = tmpData
-        Return rtnData
+        Return tmpData
 
     End Function
 

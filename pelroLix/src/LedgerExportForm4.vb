@@ -156,7 +156,6 @@ errHandle:
         On Error GoTo errHandle
         Dim vYearBeg = 0
         Dim vYearEnd = 0
-        Dim vRetValue As Boolean
         ' 年起止区间
         Dim sqlstr As String
 
@@ -186,8 +185,7 @@ errHandle:
         vYearEnd = Table_.Rows(Table_.Rows.Count - 1)(0)
         ' ::::default:::
 L1:
-        vRetValue = MyBase.OnLoadYear(vYearBeg, vYearEnd)
-        Return vRetValue
+        Return MyBase.OnLoadYear(vYearBeg, vYearEnd)
         Exit Function ' Runtime error routine
 errHandle:
         CommLib.ModPub.MsgBox(Err.Description, , "")
@@ -210,7 +208,6 @@ errHandle:
         ' 3.mStartYear+1
         MyBase.OnLoadPeriod(Nothing)
         On Error GoTo errHandle
-        Dim vRetValue As Boolean
 
         Dim sqlstr As String
         Dim Table_ As DataTable = Nothing
@@ -240,8 +237,7 @@ errHandle:
 
 
         ' ::::default:::
-        vRetValue = MyBase.OnLoadPeriod(arrPeriods)
-        Return vRetValue
+        Return MyBase.OnLoadPeriod(arrPeriods)
         Exit Function ' Runtime error routine
 errHandle:
         CommLib.ModPub.MsgBox(Err.Description, , "")

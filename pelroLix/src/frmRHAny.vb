@@ -623,8 +623,7 @@ L0:
     Public Function CheckExportFile(ByVal i As clsExportTran.eExportFileType) As Boolean
         ' Val turns the enum into a Double before the lookup, and ArrayList.Contains compares with
         ' Equals, so only entries stored as Double values can match here.
-        Dim Result As Boolean = mclsExportFileType.mArrExportFileType.Contains(Val(i))
-        Return Result
+        Return mclsExportFileType.mArrExportFileType.Contains(Val(i))
     End Function
 
     ''' <summary>

@@ -178,7 +178,6 @@ ErrHandle:
 
     '==================================================================================================
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
-        Dim tbReturn As DataTable = Nothing
         Dim acctData As DataTable
         Dim rSelect As DataRow
         acctData = New DataTable
@@ -209,8 +208,7 @@ ErrHandle:
             rSelect.Item("DispName") = clsComm.xGetFileNameWOExt(sFile)
             acctData.Rows.Add(rSelect)
         End If
-        tbReturn = acctData
-        Return tbReturn
+        Return acctData
 
     End Function
 

@@ -66,7 +66,6 @@ L0:
     End Function
     '
     Private Function OnLoadDataFile(ByVal sFile As String) As System.Data.DataTable
-        Dim pData As System.Data.DataTable = Nothing
         Dim mTv As DataTable
         Dim mRow As DataRow
         ' A missing file returns Nothing. OnLoadTree then fails on pData.Rows and its handler
@@ -93,8 +92,7 @@ L0:
             mRow("ZtFile") = sFile
             mTv.Rows.Add(mRow)
         End If
-        pData = mTv
-        Return pData
+        Return mTv
     End Function
 
     Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
