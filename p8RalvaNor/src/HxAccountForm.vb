@@ -50,7 +50,7 @@ Public Class HxAccountForm
         mFormInfo.IntArrExportInfo = New Integer(0) {clsComm.eExportInfo.iExportInfo_Fin}
 
         '单位选择设置
-        mFormInfo.IntArrDataBaseType = New Integer() {0}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access}
         Me.m_DataBaseType = DBExpand.eDataBaseType.eDB_Access
         ' The user picks a file, not a folder, filtered by the CCERP* pattern.
         mFormInfo.DataUsePath = False '选择数据时,是否选择路径
@@ -77,7 +77,6 @@ err:
     End Function
 
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
-        Dim tbl As DataTable = Nothing
         If Not IO.File.Exists(sFile) Then
             Return Nothing
         End If
@@ -105,8 +104,7 @@ err:
         End If
 
 
-        tbl = dt
-        Return tbl
+        Return dt
     End Function
 
     Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean

@@ -29,7 +29,7 @@ Public Class frmDYCWFoxp
     ''' <summary>
     ''' Overwritten with the form's database type in OnLoadTree.
     ''' </summary>
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = 13
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_FoxProv
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Dim mDBName As String = ""
@@ -40,7 +40,7 @@ Public Class frmDYCWFoxp
         ' filled in.
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = New Integer() {CInt(DBExpand.eDataBaseType.eDB_FoxProv)}
         mFormInfo.DataUsePath = True
         mFormInfo.DataFile = "*.dbf"
@@ -76,7 +76,6 @@ L0:
         Dim aExportData As Boolean = False
         Dim iYear As Integer
         '账套
-        Dim vTable As DataTable = Nothing
         Dim vAcct = New DataTable
         ' One ledger per selected file. Column 1 is the tree text, and column 2 holds the file
         ' path that later becomes the database name.
@@ -89,8 +88,7 @@ L0:
         vNewRow("ZtName") = xGetFileNameWOExt(sFile)
         vNewRow("ZtFile") = sFile
         vAcct.Rows.Add(vNewRow)
-        vTable = vAcct
-        Return vTable
+        Return vAcct
 
     End Function
 
@@ -230,7 +228,7 @@ L0:
         Dim j As Integer
         Dim vYear As Integer
         ' Nodes without a DataRow tag are not ledgers and are ignored.
-        If CType(e.Tag, Object).GetType() = GetType(DataRow) Then
+        If e.Tag.GetType() = GetType(DataRow) Then
             vAcct = CType(e.Tag, DataRow)
             mDBName = vAcct(2)
             '待选择业务主体名称
@@ -261,7 +259,7 @@ mFormInfo.AcctPwd)
         For Each vNode In e.Nodes
             ' Each checked leaf ledger is exported straight away through iniTranPar. Any other
             ' node is searched recursively for checked ledgers below it.
-            bolTmp = vNode.Checked AndAlso vNode.Nodes.Count = 0 AndAlso (CType(vNode.Tag, Object).GetType() = GetType(DataRow))
+            bolTmp = vNode.Checked AndAlso vNode.Nodes.Count = 0 AndAlso (vNode.Tag.GetType() = GetType(DataRow))
             If bolTmp Then
                 GetNode = True
                 Call iniTranPar(vNode)

@@ -37,7 +37,7 @@ Public Class VoucherExportForm
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         ' Only export option 1 is offered to the user.
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Sybase}
         mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Sybase
         MyBase.OnP8Start(mFormInfo)
@@ -575,7 +575,7 @@ Over:
 
     End Function
     Private Function OnConvertEncode(ByVal o As Object, ByVal sCharset As String) As Object
-        If CType(o, Object).GetType() Is GetType(DataTable) Then
+        If o.GetType() Is GetType(DataTable) Then
             Dim i As Integer
             Dim j As Integer
             For i = 0 To o.Rows.Count - 1
