@@ -15,7 +15,7 @@ Public Class frmNC6x
          CommLib.DBExpand.eDataBaseType.eDB_Sybase,
          CommLib.DBExpand.eDataBaseType.eDB_Oracle}
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
     End Sub

@@ -98,7 +98,7 @@ Partial Public Class frmSelsaRoNCExcel
         '窗体初始化时有效位置 p8Form._Load
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
-        mFormInfo.IntArrExportInfo = {1}
+        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = {DBExpand.eDataBaseType.eDB_Excel}
 
         mFormInfo.DataUsePath = False

@@ -56,7 +56,7 @@ Public Class frmU8Acc
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
-        mFormInfo.IntArrExportInfo = New Integer() {4, 1, 3, 2}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_FA, CommLib.clsComm.eExportInfo.iExportInfo_Fin, CommLib.clsComm.eExportInfo.iExportInfo_Wag, CommLib.clsComm.eExportInfo.iExportInfo_Inv}
         mFormInfo.IntArrDataBaseType = New Integer() {0}
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "UFSystem.MDB"

@@ -37,7 +37,7 @@ Public Class frmU9OrgSQL
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         mFormInfo.IntArrDataBaseType = New Integer() {1}
-        mFormInfo.IntArrExportInfo = New Integer() {1}  '只有业务更新
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}  '只有业务更新
         MyBase.OnP8Start(mFormInfo)
     End Sub
 

@@ -46,7 +46,7 @@ Public Class AccountTransferForm2
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
-        mFormInfo.IntArrExportInfo = {1}
+        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = {0}
 
         m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access

@@ -34,7 +34,7 @@ Public Class RemoteFinanceSyncForm
 
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.AccountFormat_MultiYearPeriod
 
-        mFormInfo.IntArrExportInfo = {1}
+        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = {1}
 
         MyBase.OnP8Start(mFormInfo)

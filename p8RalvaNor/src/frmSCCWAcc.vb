@@ -20,7 +20,7 @@ Public Class frmSCCWAcc
         '需要设置的"导出选项"有（eCollectType，eDataBaseType, DataUsePath, DataFile, DataFileCaption, AcctUid, AcctPwd, AcctServer, IntArrExportInfo）  
         With mFormInfo
             .eCollectType = CommLib.clsComm.eCollectType.LocalFile
-            .IntArrExportInfo = {4, 1, 3, 2}
+            .IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_FA, CommLib.clsComm.eExportInfo.iExportInfo_Fin, CommLib.clsComm.eExportInfo.iExportInfo_Wag, CommLib.clsComm.eExportInfo.iExportInfo_Inv}
             .IntArrDataBaseType = {0}
             .DataUsePath = False
             .DataFile = "*.MDB"

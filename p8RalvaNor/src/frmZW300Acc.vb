@@ -31,7 +31,7 @@ Public Class frmZW300Acc
         ' so only the second call carries them.
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
-        mFormInfo.IntArrExportInfo = {1}
+        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = {0}
         mFormInfo.DataUsePath = False
         ' The file picker is limited to .mde data files.

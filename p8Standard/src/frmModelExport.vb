@@ -53,7 +53,7 @@ Public Class frmModelExport
 
         mFormInfo.eCollectType = eCollectType.DataBase
         ' Placeholder selection; OnLoadTree replaces it from the template's flags.
-        mFormInfo.IntArrExportInfo = {1}
+        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
 
         mFormInfo.IntArrDataBaseType = {1, 9999, 3, 2, 4}
 

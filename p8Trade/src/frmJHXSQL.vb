@@ -40,7 +40,7 @@ Public Class frmJHXSQL
 
         Me.mFormInfo.eCollectType = clsComm.eCollectType.DataBase
 
-        Me.mFormInfo.IntArrExportInfo = New Integer() {1}
+        Me.mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         Me.mFormInfo.IntArrDataBaseType = New Integer() {1}
 
         MyBase.OnP8Start(Me.mFormInfo)

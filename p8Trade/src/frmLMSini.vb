@@ -59,7 +59,7 @@ Public Class frmLMSini
 
         mFormInfo.eCollectType = 1
         '数据采集
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         '导出数据
         mFormInfo.IntArrDataBaseType = New Integer() {4}
         '林木森数据库

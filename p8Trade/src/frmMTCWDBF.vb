@@ -33,7 +33,7 @@ Public Class frmMTCWDBF
         MyBase.OnP8Start(Nothing)
 
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_FoxProv}
         mFormInfo.DataUsePath = True
         mFormInfo.DataFile = "*.DBF"

@@ -57,7 +57,7 @@ Public Class frmSHV7
                                                     DBExpand.eDataBaseType.eDB_Sybase, _
                                                     DBExpand.eDataBaseType.eDB_AnyWhere}
 
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.eDataBaseType = 1
 
         mFormInfo.AcctUsePath = False

@@ -69,7 +69,7 @@ Public Class frmSYV5x
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         mFormInfo.IntArrDataBaseType = New Integer() {1, 3, 2, 5}
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "lscw.ini"
@@ -2333,9 +2333,9 @@ L0:
         ' Versions above 6 use the V8 table set and offer the extra export categories. All others
         ' offer only category 1.
         If mLC_Version > 6 Then
-            mFormInfo.IntArrExportInfo = New Integer() {1, 4, 3, 2}
+            mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin, CommLib.clsComm.eExportInfo.iExportInfo_FA, CommLib.clsComm.eExportInfo.iExportInfo_Wag, CommLib.clsComm.eExportInfo.iExportInfo_Inv}
         Else
-            mFormInfo.IntArrExportInfo = New Integer() {1}
+            mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         End If
 
         Me.initChkExportInfo(mFormInfo.IntArrExportInfo)

@@ -41,7 +41,7 @@ Public Class frmTDGS5
 
         mFormInfo.eCollectType = 5
         mFormInfo.IntArrDataBaseType = {1, 3}
-        mFormInfo.IntArrExportInfo = {1}
+        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.eDataBaseType = 1
         MyBase.OnP8Start(mFormInfo)
 

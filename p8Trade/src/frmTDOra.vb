@@ -31,7 +31,7 @@ Public Class frmTDOra
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = eCollectType.DataBase
         mFormInfo.IntArrDataBaseType = New Integer() {eDataBaseType.eDB_Oracle}
-        mFormInfo.IntArrExportInfo = New Integer() {1}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle
         MyBase.OnP8Start(mFormInfo)
     End Sub

@@ -38,7 +38,7 @@ Public Class frmYYTSQL
         MyBase.OnP8Start(Nothing)
 
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
-        mFormInfo.IntArrExportInfo = New Integer() {2}
+        mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Inv}
         mFormInfo.IntArrDataBaseType = New Integer() {1}
 
         ' mFormInfo is filled in between the two base calls, and only this second call receives

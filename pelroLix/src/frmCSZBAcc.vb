@@ -26,7 +26,7 @@ Public Class frmCSZBAcc
         MyBase.OnP8Start(Nothing)
 
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
-        mFormInfo.IntArrExportInfo = {1}
+        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.IntArrDataBaseType = {0}
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "ASCOWIN*.MDB"

@@ -55,7 +55,7 @@ Public Class frmHXSQL
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.AccountFormat_MultiYearPeriod '帐套文件
-        mFormInfo.IntArrExportInfo = {1} '主文件
+        mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin} '主文件
         mFormInfo.IntArrDataBaseType = {1} 'Access数据库
         MyBase.OnP8Start(mFormInfo)
     End Sub
