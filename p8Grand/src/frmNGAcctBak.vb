@@ -263,12 +263,12 @@ L0:
             ' Order matters: later steps read iMaxProjectCount, which only OnTranProjectType sets
             ' to 4. If that step is not selected, it keeps its default of 0 and the later queries
             ' get no auxiliary columns in their ORDER BY.
-            If CheckExportFile(101) Then OnTranPeriod()              '导出会计期间信息
-            If CheckExportFile(109) Then OnTranProjectType()         '导出项目类型
-            If CheckExportFile(108) Then OnTranProject()             '导出项目
-            If CheckExportFile(104) Then OnTranAccount()             '导出科目
-            If CheckExportFile(105) Then OnTranGLBal()               '导出科目余额
-            If CheckExportFile(106) Then OnTranGLVoucher()           '导出凭证
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()              '导出会计期间信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()         '导出项目类型
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()             '导出项目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()             '导出科目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()               '导出科目余额
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()           '导出凭证
 
         End If
 

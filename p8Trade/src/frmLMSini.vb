@@ -57,7 +57,7 @@ Public Class frmLMSini
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = 1
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.AccountFormat_Year
         '数据采集
         mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         '导出数据

@@ -50,7 +50,7 @@ Public Class frmSHV7
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = 2
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.AccountFormat_Quarters
         mFormInfo.IntArrDataBaseType = New Integer() {
                                                     DBExpand.eDataBaseType.eDB_SQLServer, _
                                                     DBExpand.eDataBaseType.eDB_Oracle, _

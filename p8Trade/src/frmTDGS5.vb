@@ -39,7 +39,7 @@ Public Class frmTDGS5
         ' second call so the base receives the configured mFormInfo.
         MyBase.OnP8Start(Nothing)
 
-        mFormInfo.eCollectType = 5
+        mFormInfo.eCollectType = CommLib.clsComm.eCollectType.AccountFormat_MultiYearPeriod
         mFormInfo.IntArrDataBaseType = {1, 3}
         mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.eDataBaseType = 1
