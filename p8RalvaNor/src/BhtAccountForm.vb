@@ -182,14 +182,14 @@ ErrProc:
         End If
         Dim vDRTemp As DataRow ' 临时变量
         For i = 0 To rs.Rows.Count - 1
-            If CommLib.clsComm.xFormat(rs.Rows(i)(0), 1, Nothing, 0) <> "" Then
+            If CommLib.clsComm.xFormat(rs.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 vDRTemp = oNewTable.NewRow
-                vDRTemp("ZtBh") = CommLib.clsComm.xFormat(rs.Rows(i)(0), 1, Nothing, 0)
-                vDRTemp("ZtName") = CommLib.clsComm.xFormat(rs.Rows(i)(1), 1, Nothing, 0)
-                vDRTemp("Database") = CommLib.clsComm.xFormat(rs.Rows(i)(2), 1, Nothing, 0)
+                vDRTemp("ZtBh") = CommLib.clsComm.xFormat(rs.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                vDRTemp("ZtName") = CommLib.clsComm.xFormat(rs.Rows(i)(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                vDRTemp("Database") = CommLib.clsComm.xFormat(rs.Rows(i)(2), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 vDRTemp("ServerName") = cobServer.Text
                 vDRTemp("DBType") = m_DataBaseType
-                vDRTemp("DispName") = CommLib.clsComm.xFormat(rs.Rows(i)(0), 1, Nothing, 0) & "|" & CommLib.clsComm.xFormat(rs.Rows(i)(1), 1, Nothing, 0)
+                vDRTemp("DispName") = CommLib.clsComm.xFormat(rs.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "|" & CommLib.clsComm.xFormat(rs.Rows(i)(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 oNewTable.Rows.Add(vDRTemp)
             End If
         Next
@@ -245,16 +245,16 @@ ErrProc:
         End If
         Dim vDRTemp As DataRow ' 临时变量
         For i = 0 To rs.Rows.Count - 1
-            If CommLib.clsComm.xFormat(rs.Rows(i)(0), 1, Nothing, 0) <> "" Then
+            If CommLib.clsComm.xFormat(rs.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 vDRTemp = oNewTable.NewRow
                 ' Codes are the row position plus one, zero-padded, so the third row gives
                 ' "003". Skipped blank rows still use up a number.
                 vDRTemp("ZtBh") = Format((i + 1), "000")
-                vDRTemp("ZtName") = CommLib.clsComm.xFormat(rs.Rows(i)(0), 1, Nothing, 0)
-                vDRTemp("Database") = CommLib.clsComm.xFormat(rs.Rows(i)(0), 1, Nothing, 0)
+                vDRTemp("ZtName") = CommLib.clsComm.xFormat(rs.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                vDRTemp("Database") = CommLib.clsComm.xFormat(rs.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 vDRTemp("ServerName") = cobServer.Text
                 vDRTemp("DBType") = m_DataBaseType
-                vDRTemp("DispName") = Format((i + 1), "000") & "|" & CommLib.clsComm.xFormat(rs.Rows(i)(0), 1, Nothing, 0)
+                vDRTemp("DispName") = Format((i + 1), "000") & "|" & CommLib.clsComm.xFormat(rs.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 oNewTable.Rows.Add(vDRTemp)
             End If
         Next
@@ -349,14 +349,14 @@ ErrProc:
             End If
             Dim vDRTemp1 As DataRow ' 临时变量
             For i = 0 To rs.Rows.Count - 1
-                If CommLib.clsComm.xFormat(rs.Rows(i)(1), 1, Nothing, 0) <> "" Then
+                If CommLib.clsComm.xFormat(rs.Rows(i)(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                     vDRTemp1 = oNewTable.NewRow
                     vDRTemp1("ZtBh") = ""
-                    vDRTemp1("ZtName") = CommLib.clsComm.xFormat(rs.Rows(i)(1), 1, Nothing, 0)
+                    vDRTemp1("ZtName") = CommLib.clsComm.xFormat(rs.Rows(i)(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                     vDRTemp1("Database") = sDBName
                     vDRTemp1("ServerName") = cobServer.Text
                     vDRTemp1("DBType") = m_DataBaseType
-                    vDRTemp1("DispName") = CommLib.clsComm.xFormat(rs.Rows(i)(1), 1, Nothing, 0)
+                    vDRTemp1("DispName") = CommLib.clsComm.xFormat(rs.Rows(i)(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
 
                     oNewTable.Rows.Add(vDRTemp1)
                 End If
@@ -368,14 +368,14 @@ ErrProc:
         Dim vDRTemp As DataRow ' 临时变量
         For i = 0 To rs.Rows.Count - 1
             ' Rows with an empty unit code are skipped.
-            If CommLib.clsComm.xFormat(rs.Rows(i)(0), 1, Nothing, 0) <> "" Then
+            If CommLib.clsComm.xFormat(rs.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 vDRTemp = oNewTable.NewRow
-                vDRTemp("ZtBh") = CommLib.clsComm.xFormat(rs.Rows(i)(0), 1, Nothing, 0)
-                vDRTemp("ZtName") = CommLib.clsComm.xFormat(rs.Rows(i)(1), 1, Nothing, 0)
+                vDRTemp("ZtBh") = CommLib.clsComm.xFormat(rs.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
+                vDRTemp("ZtName") = CommLib.clsComm.xFormat(rs.Rows(i)(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
                 vDRTemp("Database") = sDBName
                 vDRTemp("ServerName") = cobServer.Text
                 vDRTemp("DBType") = m_DataBaseType
-                vDRTemp("DispName") = CommLib.clsComm.xFormat(rs.Rows(i)(0), 1, Nothing, 0) & "|" & CommLib.clsComm.xFormat(rs.Rows(i)(1), 1, Nothing, 0)
+                vDRTemp("DispName") = CommLib.clsComm.xFormat(rs.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "|" & CommLib.clsComm.xFormat(rs.Rows(i)(1), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
 
                 oNewTable.Rows.Add(vDRTemp)
             End If
@@ -676,7 +676,7 @@ ErrProc:
             sSQL += " , 1 as nType"
             sSQL += " , '" & CurYear & "' as YY"
             sSQL += ",'" & Format(DateSerial(CurYear, i, 1), "YYYYMMDD") & "' as T0"
-            sSQL += ",'" & Format(CommLib.clsComm.xFormat(DateAdd("m", 1, DateSerial(CurYear, i, 1)), 2, Nothing, 0) - 1, "YYYYMMDD") & "' as T1"
+            sSQL += ",'" & Format(CommLib.clsComm.xFormat(DateAdd("m", 1, DateSerial(CurYear, i, 1)), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) - 1, "YYYYMMDD") & "' as T1"
             sSQL += " from SYSTAB"
             i = i + 1
         Loop Until i > 12
@@ -738,14 +738,14 @@ ErrProc:
         ' With iMaxProjectCount at 0 this loop adds nothing and sSQL stays empty.
         For i = 0 To iMaxProjectCount - 1
             ' There is one item table per group, named by appending the group's code.
-            sTable = "CWPRG_FZ" & CommLib.clsComm.xFormat(vPro(0, i), 2, Nothing, 0)
+            sTable = "CWPRG_FZ" & CommLib.clsComm.xFormat(vPro(0, i), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
             If sSQL <> "" Then
                 sSQL = sSQL & " union all "
             End If
 
             ' Each row starts with the group code as a literal, and "order by 1,2" sorts by
             ' group, then item code.
-            sSQL = sSQL & " select '" & CommLib.clsComm.xFormat(vPro(0, i), 1, Nothing, 0)
+            sSQL = sSQL & " select '" & CommLib.clsComm.xFormat(vPro(0, i), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
             sSQL += "'"
             sSQL += " ,KNO"
             sSQL += " ,NA"
@@ -803,20 +803,20 @@ ErrProc:
         ' the left join, so the count is NULL and every per-group column below is ''.
         For i = 0 To iMaxProjectCount - 1
             If i = 0 Then
-                sSQL = sSQL & " ,b.k" & CommLib.clsComm.xFormat(vPro(0, i), 2, Nothing, 0)
+                sSQL = sSQL & " ,b.k" & CommLib.clsComm.xFormat(vPro(0, i), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
             Else
-                sSQL = sSQL & " +b.k" & CommLib.clsComm.xFormat(vPro(0, i), 2, Nothing, 0)
+                sSQL = sSQL & " +b.k" & CommLib.clsComm.xFormat(vPro(0, i), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
             End If
         Next
         ' One column per group, holding the group code when the account used it and ''
         ' otherwise.
         For i = 0 To iMaxProjectCount - 1
             If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
-                sSQL = sSQL & " ,iif(b.k" & CommLib.clsComm.xFormat(vPro(0, i), 2, Nothing, 0) & _
-                 ">0,'" & CommLib.clsComm.xFormat(vPro(0, i), 1, Nothing, 0) & "','')"
+                sSQL = sSQL & " ,iif(b.k" & CommLib.clsComm.xFormat(vPro(0, i), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) & _
+                 ">0,'" & CommLib.clsComm.xFormat(vPro(0, i), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "','')"
             Else
-                sSQL = sSQL & " ,case when b.k" & CommLib.clsComm.xFormat(vPro(0, i), 2, Nothing, 0) & _
-                 ">0 then '" & CommLib.clsComm.xFormat(vPro(0, i), 1, Nothing, 0) & "' else '' end"
+                sSQL = sSQL & " ,case when b.k" & CommLib.clsComm.xFormat(vPro(0, i), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) & _
+                 ">0 then '" & CommLib.clsComm.xFormat(vPro(0, i), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "' else '' end"
             End If
         Next
         sSQL += " ,a.FNO"
@@ -836,9 +836,9 @@ ErrProc:
             If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
                 ' Per account, the MAX of a 0/1 flag shows whether any entry of CurYear filled
                 ' that group's K column.
-                sSQL += " ,MAX(iif(K" & CommLib.clsComm.xFormat(vPro(0, i), 2, Nothing, 0) & "='',0,1)) as K" & CommLib.clsComm.xFormat(vPro(0, i), 2, Nothing, 0)
+                sSQL += " ,MAX(iif(K" & CommLib.clsComm.xFormat(vPro(0, i), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) & "='',0,1)) as K" & CommLib.clsComm.xFormat(vPro(0, i), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
             Else
-                sSQL += " ,MAX(case when K" & CommLib.clsComm.xFormat(vPro(0, i), 2, Nothing, 0) & "='' then 0 else 1 end) as K" & CommLib.clsComm.xFormat(vPro(0, i), 2, Nothing, 0)
+                sSQL += " ,MAX(case when K" & CommLib.clsComm.xFormat(vPro(0, i), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) & "='' then 0 else 1 end) as K" & CommLib.clsComm.xFormat(vPro(0, i), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
             End If
         Next
         sSQL += " from CWBOOK1 "
@@ -1101,7 +1101,7 @@ ErrProc:
 
         ' Auxiliary columns follow vPro order, the same order used for the account columns.
         For i = 0 To iMaxProjectCount - 1
-            sSQL = sSQL & ",f.K" & CommLib.clsComm.xFormat(vPro(0, i), 2, Nothing, 0)
+            sSQL = sSQL & ",f.K" & CommLib.clsComm.xFormat(vPro(0, i), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
         Next
         If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             ' The summary falls back to MRYCK when MRY is null in Access, or null or empty on
@@ -1168,7 +1168,7 @@ ErrProc:
         mP8Client.ConnectionString = sConn
         mP8Client.CommandText = sSQL
 
-        sTemp = CommLib.clsComm.xFormat(mP8Client.GetValue().ToString(), 1, Nothing, 0)
+        sTemp = CommLib.clsComm.xFormat(mP8Client.GetValue().ToString(), CommLib.clsComm.iDataFormat.iString, Nothing, 0)
         If sTemp <> "" Then
             Return sTemp
         End If

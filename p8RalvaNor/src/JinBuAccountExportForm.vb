@@ -78,17 +78,17 @@ exit_function:
         End If
         For i As Integer = 0 To vDt.Rows.Count - 1
             ' Rows with an empty account-set code are skipped.
-            If clsComm.xFormat(vDt.Rows(i)(0), 1, Nothing, 0) <> "" Then
+            If clsComm.xFormat(vDt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
 
                 Dim vR As DataRow
                 vR = vDataTable.NewRow
-                vR("ZtBh") = clsComm.xFormat(vDt.Rows(i)(0), 1, Nothing, 0)
-                vR("ZtName") = clsComm.xFormat(vDt.Rows(i)(2), 1, Nothing, 0)
+                vR("ZtBh") = clsComm.xFormat(vDt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
+                vR("ZtName") = clsComm.xFormat(vDt.Rows(i)(2), clsComm.iDataFormat.iString, Nothing, 0)
                 ' The Database column holds the .mdb path itself, which later becomes mDBName.
                 vR("Database") = sFile
                 vR("ServerName") = cobServer.Text
                 vR("DBType") = m_DataBaseType
-                vR("DispName") = clsComm.xFormat(vDt.Rows(i)(1), 1, Nothing, 0)
+                vR("DispName") = clsComm.xFormat(vDt.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
                 vDataTable.Rows.Add(vR)
             End If
         Next
@@ -451,7 +451,7 @@ exit_function:
 
         ' An empty string is returned when backupzt has no rows.
         If IsNothing(vDt) OrElse vDt.Rows.Count = 0 Then GoTo exit_function
-        sRet = clsComm.xFormat(vDt.Rows(0)(0), 1, Nothing, 0)
+        sRet = clsComm.xFormat(vDt.Rows(0)(0), clsComm.iDataFormat.iString, Nothing, 0)
 
 exit_function:
         Return sRet

@@ -233,8 +233,8 @@ Err_:
         Dim dt As New DataTable, vsql As String, sDb1 As String, sDb2 As String
         Call MyBase.OnLoadYear(0, 0)
         sCompanyName = vAcct(2)
-        sDb1 = clsComm.xFormat(vAcct.Item(3), 1, Nothing, 0)
-        sDb2 = clsComm.xFormat(vAcct.Item(4), 1, Nothing, 0)
+        sDb1 = clsComm.xFormat(vAcct.Item(3), clsComm.iDataFormat.iString, Nothing, 0)
+        sDb2 = clsComm.xFormat(vAcct.Item(4), clsComm.iDataFormat.iString, Nothing, 0)
 
         m_sConn = DBExpand.xGetConntionString(ConfigData, m_DataBaseType, sDb1, sDb2, "", "", "", "", "", "", "")
 

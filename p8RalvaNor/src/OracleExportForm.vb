@@ -88,15 +88,15 @@ L0:
             Dim iRow As Integer
             For iRow = 0 To dt.Rows.Count - 1
                 ' Rows whose id formats to an empty string are skipped.
-                If clsComm.xFormat(dt.Rows(iRow).Item(0), 1, Nothing, 0) <> "" Then
+                If clsComm.xFormat(dt.Rows(iRow).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                     Dim m_dataNewRow As System.Data.DataRow
                     m_dataNewRow = dtm_Account.NewRow
-                    m_dataNewRow("ZtBh") = clsComm.xFormat(dt.Rows(iRow).Item(0), 1, Nothing, 0)
-                    m_dataNewRow("ZtName") = clsComm.xFormat(dt.Rows(iRow).Item(1), 1, Nothing, 0)
+                    m_dataNewRow("ZtBh") = clsComm.xFormat(dt.Rows(iRow).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                    m_dataNewRow("ZtName") = clsComm.xFormat(dt.Rows(iRow).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
                     m_dataNewRow("Database") = mDBName
                     m_dataNewRow("ServerName") = Me.cobServer.Text
                     m_dataNewRow("DBType") = m_DataBaseType
-                    m_dataNewRow("DispName") = clsComm.xFormat(dt.Rows(iRow).Item(1), 1, Nothing, 0)
+                    m_dataNewRow("DispName") = clsComm.xFormat(dt.Rows(iRow).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
                     dtm_Account.Rows.Add(m_dataNewRow)
                 End If
             Next

@@ -524,7 +524,7 @@ lErr:
         If IsNothing(vc) OrElse vc.Rows.Count = 0 Then
             Return ""
         Else
-            Return clsComm.xFormat(vc.Rows(0).Item(0), 1, Nothing, 0)
+            Return clsComm.xFormat(vc.Rows(0).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
         End If
 
 

@@ -122,14 +122,14 @@ err_Renamed:
         Dim Row_Detail As DataRow
         For iRow = 0 To arrZt.Rows.Count - 1
             ' Rows whose first column formats to empty text are left out of the tree.
-            If clsComm.xFormat(arrZt.Rows(iRow)(0), 1, Nothing, 0) <> "" Then
+            If clsComm.xFormat(arrZt.Rows(iRow)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 Row_Detail = Result.NewRow
-                Row_Detail("ZtBh") = clsComm.xFormat(arrZt.Rows(iRow)(0), 1, Nothing, 0)
-                Row_Detail("ZtName") = clsComm.xFormat(arrZt.Rows(iRow)(1), 1, Nothing, 0)
-                Row_Detail("Database") = clsComm.xFormat(arrZt.Rows(iRow)(2), 1, Nothing, 0)
+                Row_Detail("ZtBh") = clsComm.xFormat(arrZt.Rows(iRow)(0), clsComm.iDataFormat.iString, Nothing, 0)
+                Row_Detail("ZtName") = clsComm.xFormat(arrZt.Rows(iRow)(1), clsComm.iDataFormat.iString, Nothing, 0)
+                Row_Detail("Database") = clsComm.xFormat(arrZt.Rows(iRow)(2), clsComm.iDataFormat.iString, Nothing, 0)
                 Row_Detail("ServerName") = cobServer
                 Row_Detail("DBType") = m_DataBaseType
-                Row_Detail("DispName") = clsComm.xFormat(arrZt.Rows(iRow)(0), 1, Nothing, 0) & "|" & clsComm.xFormat(arrZt.Rows(iRow)(1), 1, Nothing, 0)
+                Row_Detail("DispName") = clsComm.xFormat(arrZt.Rows(iRow)(0), clsComm.iDataFormat.iString, Nothing, 0) & "|" & clsComm.xFormat(arrZt.Rows(iRow)(1), clsComm.iDataFormat.iString, Nothing, 0)
                 Result.Rows.Add(Row_Detail)
             End If
         Next
@@ -174,16 +174,16 @@ err_Renamed:
         Dim iRow As Integer
         Dim Row_Detail As DataRow
         For iRow = 0 To arrZt.Rows.Count - 1
-            If clsComm.xFormat(arrZt.Rows(iRow)(0), 1, Nothing, 0) <> "" Then
+            If clsComm.xFormat(arrZt.Rows(iRow)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 Row_Detail = Result.NewRow
                 ' ZtBh is the row number padded to three digits, so the third row is "003". iRow
                 ' counts skipped rows too, so numbers can have gaps.
                 Row_Detail("ZtBh") = VB.Format(iRow + 1, "000")
-                Row_Detail("ZtName") = clsComm.xFormat(arrZt.Rows(iRow)(0), 1, Nothing, 0)
-                Row_Detail("Database") = clsComm.xFormat(arrZt.Rows(iRow)(0), 1, Nothing, 0)
+                Row_Detail("ZtName") = clsComm.xFormat(arrZt.Rows(iRow)(0), clsComm.iDataFormat.iString, Nothing, 0)
+                Row_Detail("Database") = clsComm.xFormat(arrZt.Rows(iRow)(0), clsComm.iDataFormat.iString, Nothing, 0)
                 Row_Detail("ServerName") = cobServer
                 Row_Detail("DBType") = m_DataBaseType
-                Row_Detail("DispName") = VB.Format(iRow + 1, "000") & "|" & clsComm.xFormat(arrZt.Rows(iRow)(0), 1, Nothing, 0)
+                Row_Detail("DispName") = VB.Format(iRow + 1, "000") & "|" & clsComm.xFormat(arrZt.Rows(iRow)(0), clsComm.iDataFormat.iString, Nothing, 0)
                 Result.Rows.Add(Row_Detail)
             End If
         Next

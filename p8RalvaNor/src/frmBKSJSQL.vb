@@ -93,15 +93,15 @@ err:
         Dim i As Integer
         Dim Row As DataRow
         For i = 0 To DTDB.Rows.Count - 1
-            If clsComm.xFormat((DTDB.Rows(i).Item(0)), 1) <> "" Then
+            If clsComm.xFormat((DTDB.Rows(i).Item(0)), clsComm.iDataFormat.iString) <> "" Then
                 Row = DT.NewRow
-                Row.Item("ZtID") = clsComm.xFormat(DTDB.Rows(i).Item(0), 1)
-                Row.Item("ZtBh") = clsComm.xFormat(DTDB.Rows(i).Item(1), 1)
-                Row.Item("ZtName") = clsComm.xFormat(DTDB.Rows(i).Item(2), 1)
+                Row.Item("ZtID") = clsComm.xFormat(DTDB.Rows(i).Item(0), clsComm.iDataFormat.iString)
+                Row.Item("ZtBh") = clsComm.xFormat(DTDB.Rows(i).Item(1), clsComm.iDataFormat.iString)
+                Row.Item("ZtName") = clsComm.xFormat(DTDB.Rows(i).Item(2), clsComm.iDataFormat.iString)
                 Row.Item("Database") = cobServer.Text
                 Row.Item("DBType") = m_DataBaseType
                 ' DispName is "code|name"; iniTranPar takes the part after the first '|'.
-                Row.Item("DispName") = clsComm.xFormat(DTDB.Rows(i).Item(1), 1) & "|" & clsComm.xFormat(DTDB.Rows(i).Item(2), 1)
+                Row.Item("DispName") = clsComm.xFormat(DTDB.Rows(i).Item(1), clsComm.iDataFormat.iString) & "|" & clsComm.xFormat(DTDB.Rows(i).Item(2), clsComm.iDataFormat.iString)
                 DT.Rows.Add(Row)
             End If
         Next

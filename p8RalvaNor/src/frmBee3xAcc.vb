@@ -122,18 +122,18 @@ L0:
         Dim DataRow As DataRow
         For ni = 0 To DataMgrp.Rows.Count - 1
             ' Rows with a blank ID are skipped.
-            If xFormat(DataMgrp.Rows(ni)(0), 1) <> "" Then
+            If xFormat(DataMgrp.Rows(ni)(0), clsComm.iDataFormat.iString) <> "" Then
                 DataRow = OnLoadAcctFile.NewRow
-                DataRow("ZtBh") = xFormat(DataMgrp.Rows(ni)(0), 1)
-                DataRow("ZtName") = xFormat(DataMgrp.Rows(ni)(1), 1)
-                DataRow("Database") = xFormat(DataMgrp.Rows(ni)(2), 1)
+                DataRow("ZtBh") = xFormat(DataMgrp.Rows(ni)(0), clsComm.iDataFormat.iString)
+                DataRow("ZtName") = xFormat(DataMgrp.Rows(ni)(1), clsComm.iDataFormat.iString)
+                DataRow("Database") = xFormat(DataMgrp.Rows(ni)(2), clsComm.iDataFormat.iString)
                 DataRow("ServerName") = Me.cobServer.Text
                 DataRow("DBType") = m_DataBaseType
-                DataRow("DispName") = xFormat(DataMgrp.Rows(ni)(0), 1) & "|" & xFormat(DataMgrp.Rows(ni)(1), 1)
-                DataRow("Use_Month") = xFormat(DataMgrp.Rows(ni)(4), 2)
-                DataRow("Use_Year") = xFormat(DataMgrp.Rows(ni)(5), 2)
-                DataRow("NIAN") = xFormat(DataMgrp.Rows(ni)(6), 2)
-                DataRow("YUE") = xFormat(DataMgrp.Rows(ni)(7), 2)
+                DataRow("DispName") = xFormat(DataMgrp.Rows(ni)(0), clsComm.iDataFormat.iString) & "|" & xFormat(DataMgrp.Rows(ni)(1), clsComm.iDataFormat.iString)
+                DataRow("Use_Month") = xFormat(DataMgrp.Rows(ni)(4), clsComm.iDataFormat.iInteger)
+                DataRow("Use_Year") = xFormat(DataMgrp.Rows(ni)(5), clsComm.iDataFormat.iInteger)
+                DataRow("NIAN") = xFormat(DataMgrp.Rows(ni)(6), clsComm.iDataFormat.iInteger)
+                DataRow("YUE") = xFormat(DataMgrp.Rows(ni)(7), clsComm.iDataFormat.iInteger)
                 OnLoadAcctFile.Rows.Add(DataRow)
             End If
         Next
@@ -202,13 +202,13 @@ L0:
                 Exit Function
             End If
 
-            iStartYear = CInt(xFormat(dt.Rows(0).Item(5), 2))
-            iEndYear = CInt(xFormat(dt.Rows(0).Item(6), 2))
+            iStartYear = CInt(xFormat(dt.Rows(0).Item(5), clsComm.iDataFormat.iInteger))
+            iEndYear = CInt(xFormat(dt.Rows(0).Item(6), clsComm.iDataFormat.iInteger))
 
-            iUse_Year = xFormat(dt.Rows(0).Item(5), 2)
-            iCur_Year = xFormat(dt.Rows(0).Item(6), 2)
-            iBegPrd = xFormat(dt.Rows(0).Item(4), 2)
-            iEndPrd = xFormat(dt.Rows(0).Item(7), 2)
+            iUse_Year = xFormat(dt.Rows(0).Item(5), clsComm.iDataFormat.iInteger)
+            iCur_Year = xFormat(dt.Rows(0).Item(6), clsComm.iDataFormat.iInteger)
+            iBegPrd = xFormat(dt.Rows(0).Item(4), clsComm.iDataFormat.iInteger)
+            iEndPrd = xFormat(dt.Rows(0).Item(7), clsComm.iDataFormat.iInteger)
         Else
             iStartYear = iUse_Year
             iEndYear = iCur_Year
@@ -347,7 +347,7 @@ L0:
         ' Table names are the year padded to four digits followed by the account set ID padded to
         ' three, plus a suffix such as K8 or P1. For example, year 1 and ID 5 give prefix
         ' "0001005" and table "0001005K8". This only works if sID is numeric.
-        m_Table = Format(CurYear, "0000") & Format(CommLib.clsComm.xFormat(sID, 2), "000")
+        m_Table = Format(CurYear, "0000") & Format(CommLib.clsComm.xFormat(sID, CommLib.clsComm.iDataFormat.iInteger), "000")
         ''创建文件
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) Then
             Exit Function

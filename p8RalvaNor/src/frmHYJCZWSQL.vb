@@ -277,7 +277,7 @@ loadacctErr:
 
         ' The year is the first four characters of the lixtqyrq option. A result of 0 or less
         ' stops here.
-        n = clsComm.xFormat(Strings.Left(fn_Option("lixtqyrq"), 4), 2)
+        n = clsComm.xFormat(Strings.Left(fn_Option("lixtqyrq"), 4), clsComm.iDataFormat.iInteger)
         If n <= 0 Then
             MsgBox("无年度数据!", MsgBoxStyle.Information)
             Exit Function

@@ -156,14 +156,14 @@ ErrorHandler:
             dr = Dtb.NewRow
             ' Result columns are read by position: 0 is the number, 1 the name, 2 the value stored
             ' in Zt.
-            dr("ZtBh") = clsComm.xFormat(dt.Rows(i)(0), 1, Nothing, 0)
-            dr("ZtName") = clsComm.xFormat(dt.Rows(i)(1), 1, Nothing, 0)
+            dr("ZtBh") = clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
+            dr("ZtName") = clsComm.xFormat(dt.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
             dr("Database") = sDB
             dr("ServerName") = Me.cobServer.Text
             dr("DBType") = m_DataBaseType
             ' The display name is "number|name". iniTranPar relies on this format.
-            dr("DispName") = clsComm.xFormat(dt.Rows(i)(0), 1, Nothing, 0) & "|" & clsComm.xFormat(dt.Rows(i)(1), 1, Nothing, 0)
-            dr("Zt") = clsComm.xFormat(dt.Rows(i)(2), 1, Nothing, 0)
+            dr("DispName") = clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "|" & clsComm.xFormat(dt.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
+            dr("Zt") = clsComm.xFormat(dt.Rows(i)(2), clsComm.iDataFormat.iString, Nothing, 0)
             Dtb.Rows.Add(dr)
         Next i
         Return Dtb
@@ -608,7 +608,7 @@ ErrorHandler:
 
     Private Function fn_TBName(ByVal sTableName As String) As String
         ' Table names are qualified with the ledger name as owner.
-        Return CommLib.clsComm.xFormat(sZtName, 1, Nothing, 0) & "." & sTableName
+        Return CommLib.clsComm.xFormat(sZtName, CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "." & sTableName
     End Function
 
     Private Function OnGetOption(ByVal sKey As String) As String
@@ -620,7 +620,7 @@ ErrorHandler:
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         mFormInfo.MyP8Client.CommandText = sSQL
         If Not IsDBNull(mFormInfo.MyP8Client.GetValue) Then
-            OnGetOption = clsComm.xFormat(mFormInfo.MyP8Client.GetValue, 1, Nothing, 0)
+            OnGetOption = clsComm.xFormat(mFormInfo.MyP8Client.GetValue, clsComm.iDataFormat.iString, Nothing, 0)
         Else
             OnGetOption = ""
         End If

@@ -276,8 +276,8 @@ EndHere:
         Else
             ' Rows are ordered by year, so the first row is the earliest year and the last row the
             ' latest.
-            BegYear = CommLib.clsComm.xFormat(Years.Rows(0).Item(0), 2)
-            EndYear = CommLib.clsComm.xFormat(Years.Rows(Years.Rows.Count - 1).Item(0), 2)
+            BegYear = CommLib.clsComm.xFormat(Years.Rows(0).Item(0), CommLib.clsComm.iDataFormat.iInteger)
+            EndYear = CommLib.clsComm.xFormat(Years.Rows(Years.Rows.Count - 1).Item(0), CommLib.clsComm.iDataFormat.iInteger)
         End If
 
         MyBase.OnLoadYear(BegYear, EndYear)

@@ -156,16 +156,16 @@ myError:
         Dim j As Integer, NewRow As DataRow
         For j = 0 To vAcctView.Rows.Count - 1
             ' Rows with a blank ztdm are dropped.
-            If clsComm.xFormat(vAcctView.Rows(j).Item(0), 1) <> "" Then
+            If clsComm.xFormat(vAcctView.Rows(j).Item(0), clsComm.iDataFormat.iString) <> "" Then
                 NewRow = xDataView.NewRow
-                NewRow.Item("ZtBh") = clsComm.xFormat(vAcctView.Rows(j).Item(0), 1)
-                NewRow.Item("ZtName") = clsComm.xFormat(vAcctView.Rows(j).Item(2), 1)
-                NewRow.Item("Database") = clsComm.xFormat(vAcctView.Rows(j).Item(4), 1)
+                NewRow.Item("ZtBh") = clsComm.xFormat(vAcctView.Rows(j).Item(0), clsComm.iDataFormat.iString)
+                NewRow.Item("ZtName") = clsComm.xFormat(vAcctView.Rows(j).Item(2), clsComm.iDataFormat.iString)
+                NewRow.Item("Database") = clsComm.xFormat(vAcctView.Rows(j).Item(4), clsComm.iDataFormat.iString)
                 NewRow.Item("ServerName") = cobServer.Text
                 NewRow.Item("DBType") = m_DataBaseType
-                NewRow.Item("DispName") = clsComm.xFormat(vAcctView.Rows(j).Item(1), 1)
-                NewRow.Item("Year") = clsComm.xFormat(vAcctView.Rows(j).Item(3), 2)
-                NewRow.Item("BMCD") = clsComm.xFormat(vAcctView.Rows(j).Item(5), 1)
+                NewRow.Item("DispName") = clsComm.xFormat(vAcctView.Rows(j).Item(1), clsComm.iDataFormat.iString)
+                NewRow.Item("Year") = clsComm.xFormat(vAcctView.Rows(j).Item(3), clsComm.iDataFormat.iInteger)
+                NewRow.Item("BMCD") = clsComm.xFormat(vAcctView.Rows(j).Item(5), clsComm.iDataFormat.iString)
                 xDataView.Rows.Add(NewRow)
             End If
         Next
@@ -252,16 +252,16 @@ myError:
         End If
 
         For j = 0 To viewTmp.Rows.Count - 1
-            If clsComm.xFormat(viewTmp.Rows(j).Item(0), 1) <> "" Then
+            If clsComm.xFormat(viewTmp.Rows(j).Item(0), clsComm.iDataFormat.iString) <> "" Then
                 NewRow = xDataView.NewRow
-                NewRow.Item("ZtBh") = clsComm.xFormat(viewTmp.Rows(j).Item(0), 1)
-                NewRow.Item("ZtName") = clsComm.xFormat(viewTmp.Rows(j).Item(2), 1)
-                NewRow.Item("Database") = clsComm.xFormat(viewTmp.Rows(j).Item(4), 1)
+                NewRow.Item("ZtBh") = clsComm.xFormat(viewTmp.Rows(j).Item(0), clsComm.iDataFormat.iString)
+                NewRow.Item("ZtName") = clsComm.xFormat(viewTmp.Rows(j).Item(2), clsComm.iDataFormat.iString)
+                NewRow.Item("Database") = clsComm.xFormat(viewTmp.Rows(j).Item(4), clsComm.iDataFormat.iString)
                 NewRow.Item("ServerName") = Me.cobServer.Text
                 NewRow.Item("DBType") = m_DataBaseType
-                NewRow.Item("DispName") = clsComm.xFormat(viewTmp.Rows(j).Item(1), 1)
-                NewRow.Item("Year") = clsComm.xFormat(viewTmp.Rows(j).Item(3), 2)
-                NewRow.Item("BMCD") = clsComm.xFormat(viewTmp.Rows(j).Item(5), 1)
+                NewRow.Item("DispName") = clsComm.xFormat(viewTmp.Rows(j).Item(1), clsComm.iDataFormat.iString)
+                NewRow.Item("Year") = clsComm.xFormat(viewTmp.Rows(j).Item(3), clsComm.iDataFormat.iInteger)
+                NewRow.Item("BMCD") = clsComm.xFormat(viewTmp.Rows(j).Item(5), clsComm.iDataFormat.iString)
                 xDataView.Rows.Add(NewRow)
             End If
         Next

@@ -121,16 +121,16 @@ L0:
             For i As Integer = 0 To vTmp.Rows.Count - 1
                 ' Rows with a blank code are skipped, so every node has an ID that the times and
                 ' kj_km queries can filter on.
-                If clsComm.xFormat(vTmp.Rows(i)(0), 1) <> "" Then
+                If clsComm.xFormat(vTmp.Rows(i)(0), clsComm.iDataFormat.iString) <> "" Then
                     Dim vr As DataRow = vDta.NewRow
-                    vr("ZtBh") = clsComm.xFormat(vTmp.Rows(i)(0), 1)
-                    vr("ZtName") = clsComm.xFormat(vTmp.Rows(i)(1), 1)
+                    vr("ZtBh") = clsComm.xFormat(vTmp.Rows(i)(0), clsComm.iDataFormat.iString)
+                    vr("ZtName") = clsComm.xFormat(vTmp.Rows(i)(1), clsComm.iDataFormat.iString)
                     vr("Database") = sFile
                     vr("ServerName") = cobServer.Text
                     vr("DBType") = m_DataBaseType
                     ' DispName is "code|gs_name". iniTranPar splits on "|" and takes the second
                     ' part as the company name.
-                    vr("DispName") = clsComm.xFormat(vTmp.Rows(i)(0), 1) & "|" & clsComm.xFormat(vTmp.Rows(i)(2), 1)
+                    vr("DispName") = clsComm.xFormat(vTmp.Rows(i)(0), clsComm.iDataFormat.iString) & "|" & clsComm.xFormat(vTmp.Rows(i)(2), clsComm.iDataFormat.iString)
                     vDta.Rows.Add(vr)
                 End If
             Next

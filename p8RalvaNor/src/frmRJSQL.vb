@@ -305,7 +305,7 @@ Err:
         ' Counts entries up to the first one that formats to zero; the count, not the value,
         ' becomes the last period. "1,2,3,0" gives 3, so periods run from BegMonth to 3.
         For i As Integer = 0 To UBound(sTmp)
-            If xFormat(sTmp(i), 2) = 0 Then Exit For
+            If xFormat(sTmp(i), clsComm.iDataFormat.iInteger) = 0 Then Exit For
             iEndMonth = iEndMonth + 1
         Next
 

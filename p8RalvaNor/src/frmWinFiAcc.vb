@@ -127,7 +127,7 @@ L0:
         ' contains that date.
         sSql = sSql & " where (p.strStartDate >= b.StrStartDate"
         sSql = sSql & " or (p.strEndDate >= b.StrStartDate and p.strStartDate <= b.StrStartDate ))"
-        sSql = sSql & " and p.intYear=" & Val(clsComm.xFormat(CurYear, 2))
+        sSql = sSql & " and p.intYear=" & Val(clsComm.xFormat(CurYear, clsComm.iDataFormat.iInteger))
         sSql = sSql & " order by 1"
 
         '创建连接
@@ -706,7 +706,7 @@ L0:
         sSql = sSql & " From AccountPeriod as p, Business as b"
         sSql = sSql & " where (p.strStartDate >= b.StrStartDate"
         sSql = sSql & " or (p.strEndDate >= b.StrStartDate and p.strStartDate <= b.StrStartDate ))"
-        sSql = sSql & " and p.intYear =" & Val(clsComm.xFormat(sYear, 2))
+        sSql = sSql & " and p.intYear =" & Val(clsComm.xFormat(sYear, clsComm.iDataFormat.iInteger))
         ' The same period filter as OnLoadPeriod is applied, so a period outside that list yields
         ' "".
         sSql = sSql & " and p.bytPeriod =" & sPeriod
@@ -730,7 +730,7 @@ L0:
         sSql = sSql & " From AccountPeriod as p, Business as b"
         sSql = sSql & " where (p.strStartDate >= b.StrStartDate"
         sSql = sSql & " or (p.strEndDate >= b.StrStartDate and p.strStartDate <= b.StrStartDate ))"
-        sSql = sSql & " and p.intYear =" & Val(clsComm.xFormat(sYear, 2))
+        sSql = sSql & " and p.intYear =" & Val(clsComm.xFormat(sYear, clsComm.iDataFormat.iInteger))
         sSql = sSql & " and p.bytPeriod =" & sPeriod
         sSql = sSql & " order by 1"
 

@@ -142,15 +142,15 @@ Err:
 
         For I As Integer = 0 To dAcct.Rows.Count - 1
             ' Rows with a blank sign_id are skipped, so they never reach the tree.
-            If clsComm.xFormat(dAcct.Rows(I)(0), 1) <> "" Then
+            If clsComm.xFormat(dAcct.Rows(I)(0), clsComm.iDataFormat.iString) <> "" Then
                 nRow = dBaseAcct.NewRow
 
-                nRow("ZtBh") = clsComm.xFormat(dAcct.Rows(I)(0), 1)
-                nRow("ZtName") = clsComm.xFormat(dAcct.Rows(I)(1), 1)
+                nRow("ZtBh") = clsComm.xFormat(dAcct.Rows(I)(0), clsComm.iDataFormat.iString)
+                nRow("ZtName") = clsComm.xFormat(dAcct.Rows(I)(1), clsComm.iDataFormat.iString)
                 nRow("Database") = mDBName
                 nRow("ServerName") = cobServer.Text
                 nRow("DBType") = m_DataBaseType
-                nRow("DispName") = clsComm.xFormat(dAcct.Rows(I)(0), 1) & "|" & clsComm.xFormat(dAcct.Rows(I)(1), 1)
+                nRow("DispName") = clsComm.xFormat(dAcct.Rows(I)(0), clsComm.iDataFormat.iString) & "|" & clsComm.xFormat(dAcct.Rows(I)(1), clsComm.iDataFormat.iString)
                 dBaseAcct.Rows.Add(nRow)
 
             End If

@@ -139,16 +139,16 @@ ErrProc:
         If dTmp.Rows.Count > 0 Then
             For k = 0 To dTmp.Rows.Count - 1
                 ' Rows with a blank NUMBER are skipped.
-                If CommLib.clsComm.xFormat(dTmp.Rows.Item(k).Item(0), 1) <> "" Then
+                If CommLib.clsComm.xFormat(dTmp.Rows.Item(k).Item(0), CommLib.clsComm.iDataFormat.iString) <> "" Then
                     vrow = OnLoadAcctFile.NewRow
-                    vrow("ZtBh") = CommLib.clsComm.xFormat(dTmp.Rows.Item(k).Item(0), 1)
-                    vrow("ZtName") = CommLib.clsComm.xFormat(dTmp.Rows.Item(k).Item(2), 1)
-                    vrow("Path") = CommLib.clsComm.xFormat(dTmp.Rows.Item(k).Item(3), 1)
-                    vrow("DBName") = CommLib.clsComm.xFormat(dTmp.Rows.Item(k).Item(3), 1)
+                    vrow("ZtBh") = CommLib.clsComm.xFormat(dTmp.Rows.Item(k).Item(0), CommLib.clsComm.iDataFormat.iString)
+                    vrow("ZtName") = CommLib.clsComm.xFormat(dTmp.Rows.Item(k).Item(2), CommLib.clsComm.iDataFormat.iString)
+                    vrow("Path") = CommLib.clsComm.xFormat(dTmp.Rows.Item(k).Item(3), CommLib.clsComm.iDataFormat.iString)
+                    vrow("DBName") = CommLib.clsComm.xFormat(dTmp.Rows.Item(k).Item(3), CommLib.clsComm.iDataFormat.iString)
                     vrow("DBType") = Me.m_DataBaseType
                     vrow("UID") = Me.txtUID.Text
                     vrow("PWD") = Me.txtPWD.Text
-                    vrow("DispName") = CommLib.clsComm.xFormat(dTmp.Rows.Item(k).Item(1), 1)
+                    vrow("DispName") = CommLib.clsComm.xFormat(dTmp.Rows.Item(k).Item(1), CommLib.clsComm.iDataFormat.iString)
                     OnLoadAcctFile.Rows.Add(vrow)
                 End If
             Next

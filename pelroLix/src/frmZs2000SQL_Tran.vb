@@ -187,17 +187,17 @@ ErrExit:
 
         For i = 0 To vTmp.Rows.Count - 1
             ' Rows with an empty ID are skipped. Name and database both come from DBName.
-            If clsComm.xFormat(vTmp.Rows(i).Item(0), 1, Nothing, 0) <> "" Then
+            If clsComm.xFormat(vTmp.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
                 vAcct = vData.NewRow
-                vAcct.Item("ZtBh") = clsComm.xFormat(vTmp.Rows(i).Item(0), 1, Nothing, 0)
-                vAcct.Item("ZtName") = clsComm.xFormat(vTmp.Rows(i).Item(1), 1, Nothing, 0)
-                vAcct.Item("Database") = clsComm.xFormat(vTmp.Rows(i).Item(1), 1, Nothing, 0)
+                vAcct.Item("ZtBh") = clsComm.xFormat(vTmp.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)
+                vAcct.Item("ZtName") = clsComm.xFormat(vTmp.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
+                vAcct.Item("Database") = clsComm.xFormat(vTmp.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
                 vAcct.Item("ServerName") = Me.cobServer.Text
                 vAcct.Item("DBType") = Me.m_DataBaseType
                 vAcct.Item("UID") = Me.txtUID.Text
                 vAcct.Item("PWD") = Me.txtPWD.Text
-                vAcct.Item("DispName") = clsComm.xFormat(vTmp.Rows(i).Item(0), 1, Nothing, 0) & "|" & _
-                clsComm.xFormat(vTmp.Rows(i).Item(1), 1, Nothing, 0)
+                vAcct.Item("DispName") = clsComm.xFormat(vTmp.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0) & "|" & _
+                clsComm.xFormat(vTmp.Rows(i).Item(1), clsComm.iDataFormat.iString, Nothing, 0)
                 vData.Rows.Add(vAcct)
             End If
         Next
