@@ -46,7 +46,7 @@ Public Class frmCJT3SQL
         MyBase.OnP8Start(Nothing)
         ' The base is started once without info, then again below with the filled mFormInfo.
         mFormInfo.eCollectType = eCollectType.DataBase '采集类型
-        mFormInfo.IntArrDataBaseType = New Integer() {1} '数据库数组
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer} '数据库数组
         ' Only opening data is offered, and it is the only info OnMyTranProc handles.
         mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin} '信息数组
         mFormInfo.eDataBaseType = eDataBaseType.eDB_SQLServer '数据库类型

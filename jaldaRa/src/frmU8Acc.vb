@@ -57,7 +57,7 @@ Public Class frmU8Acc
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_FA, CommLib.clsComm.eExportInfo.iExportInfo_Fin, CommLib.clsComm.eExportInfo.iExportInfo_Wag, CommLib.clsComm.eExportInfo.iExportInfo_Inv}
-        mFormInfo.IntArrDataBaseType = New Integer() {0}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "UFSystem.MDB"
         mFormInfo.AcctFileCaption = "用友帐套文件 (UFSystem.MDB)"

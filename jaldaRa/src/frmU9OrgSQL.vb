@@ -36,7 +36,7 @@ Public Class frmU9OrgSQL
         ' types and export info set here.
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
-        mFormInfo.IntArrDataBaseType = New Integer() {1}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}  '只有业务更新
         MyBase.OnP8Start(mFormInfo)
     End Sub

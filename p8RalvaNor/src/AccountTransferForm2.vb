@@ -47,7 +47,7 @@ Public Class AccountTransferForm2
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
-        mFormInfo.IntArrDataBaseType = {0}
+        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.eDB_Access}
 
         m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access
         mFormInfo.AcctUsePath = True

@@ -37,7 +37,7 @@ Public Class frmJyCWSQL
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = {clsComm.eExportInfo.iExportInfo_Fin}
-        mFormInfo.IntArrDataBaseType = {1}
+        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         MyBase.OnP8Start(mFormInfo)
     End Sub
 

@@ -21,7 +21,7 @@ Public Class frmSCCWAcc
         With mFormInfo
             .eCollectType = CommLib.clsComm.eCollectType.LocalFile
             .IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_FA, CommLib.clsComm.eExportInfo.iExportInfo_Fin, CommLib.clsComm.eExportInfo.iExportInfo_Wag, CommLib.clsComm.eExportInfo.iExportInfo_Inv}
-            .IntArrDataBaseType = {0}
+            .IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.eDB_Access}
             .DataUsePath = False
             .DataFile = "*.MDB"
             .DataFileCaption = "速成数据文件 (*.MDB)"

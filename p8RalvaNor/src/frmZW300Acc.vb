@@ -32,7 +32,7 @@ Public Class frmZW300Acc
         MyBase.OnP8Start(Nothing)
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
-        mFormInfo.IntArrDataBaseType = {0}
+        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.DataUsePath = False
         ' The file picker is limited to .mde data files.
         mFormInfo.DataFile = "*.mde"

@@ -33,7 +33,7 @@ Public Class frmORAERPRZennoNor
     ''' <remarks></remarks>
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.IntArrDataBaseType = {3}
+        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.eDB_Oracle}
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle

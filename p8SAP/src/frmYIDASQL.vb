@@ -91,14 +91,14 @@ Public Class frmYIDASQL
 		For i As Integer = 0 To mdtAcct.Rows.Count - 1
 			Dim mdr As DataRow
 			' Rows with an empty NUMBER are skipped, so they never appear in the tree.
-			If clsComm.xFormat(mdtAcct.Rows(i)(0), CType(1, clsComm.iDataFormat), Nothing, 0) <> "" Then
+			If clsComm.xFormat(mdtAcct.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) <> "" Then
 				mdr = mdt.NewRow
-				mdr("ZtBh") = clsComm.xFormat(mdtAcct.Rows(i)(0), CType(1, clsComm.iDataFormat), Nothing, 0)
-				mdr("ZtName") = clsComm.xFormat(mdtAcct.Rows(i)(2), CType(1, clsComm.iDataFormat), Nothing, 0)
+				mdr("ZtBh") = clsComm.xFormat(mdtAcct.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
+				mdr("ZtName") = clsComm.xFormat(mdtAcct.Rows(i)(2), clsComm.iDataFormat.iString, Nothing, 0)
 				mdr("Database") = mDBName
 				mdr("ServerName") = cobServer.Text
 				mdr("DBType") = m_DataBaseType
-				mdr("DispName") = clsComm.xFormat(mdtAcct.Rows(i)(1), CType(1, clsComm.iDataFormat), Nothing, 0)
+				mdr("DispName") = clsComm.xFormat(mdtAcct.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
 				mdt.Rows.Add(mdr)
 			End If
 		Next
@@ -458,7 +458,7 @@ Public Class frmYIDASQL
 		sCondition &= ",(SELECT case when count(*)=0 then 1 else 0 end FROM " & fn_TBName("Account", "") & " where  Code like b.Code +'%' and Code>b.Code )"
 		sCondition &= " FROM " & fn_TBName("Account b", "")
 		sCondition &= " order by 1 "
-		If mExportClass.xExport_ToFile(sExportPath, CType(107, clsExportTran.eExportFileType), mFormInfo.MyP8Client _
+		If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount2, mFormInfo.MyP8Client _
 		, sCondition, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
 
 		If pAvi.xStoped Then Exit Function
@@ -586,14 +586,14 @@ Public Class frmYIDASQL
 		Dim sDBTableName As String = ""
 		If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
 			sDBTableName = sTableName
-		ElseIf m_DataBaseType = CType(2, DBExpand.eDataBaseType) Then
+		ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Sybase Then
 			sDBTableName = sTableName
-		ElseIf m_DataBaseType = CType(3, DBExpand.eDataBaseType) Then
+		ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
 			' Only type 3 qualifies the table with the database name. A type not listed here
 			' returns just the alias part. Callers pass the alias inside sTableName, which is
 			' trimmed.
 			sDBTableName = mDBName & "." & sTableName
-		ElseIf m_DataBaseType = CType(9, DBExpand.eDataBaseType) Then
+		ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_DB2 Then
 			sDBTableName = sTableName
 		End If
 		If sAliasName <> "" Then sDBTableName &= " " & sAliasName

@@ -55,7 +55,7 @@ Public Class frmModelExport
         ' Placeholder selection; OnLoadTree replaces it from the template's flags.
         mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
 
-        mFormInfo.IntArrDataBaseType = {1, 9999, 3, 2, 4}
+        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.eDB_SQLServer, CommLib.DBExpand.eDataBaseType.eDB_ODBC_Dns, CommLib.DBExpand.eDataBaseType.eDB_Oracle, CommLib.DBExpand.eDataBaseType.eDB_Sybase, CommLib.DBExpand.eDataBaseType.eDB_DBaseIII}
 
 
         '设置定义信息

@@ -41,7 +41,7 @@ Public Class frmJHXSQL
         Me.mFormInfo.eCollectType = clsComm.eCollectType.DataBase
 
         Me.mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
-        Me.mFormInfo.IntArrDataBaseType = New Integer() {1}
+        Me.mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
 
         MyBase.OnP8Start(Me.mFormInfo)
     End Sub

@@ -61,7 +61,7 @@ Public Class frmLMSini
         '数据采集
         mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         '导出数据
-        mFormInfo.IntArrDataBaseType = New Integer() {4}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_DBaseIII}
         '林木森数据库
 
         mFormInfo.AcctUsePath = False

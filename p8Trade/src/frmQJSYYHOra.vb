@@ -49,7 +49,7 @@ Public Class frmQJSYYHOra
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         ' The base is started twice, first with Nothing and then with the filled form info.
         MyBase.OnP8Start(Nothing)
-        mFormInfo.IntArrDataBaseType = New Integer() {3, 1, 2, 9}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_Oracle, CommLib.DBExpand.eDataBaseType.eDB_SQLServer, CommLib.DBExpand.eDataBaseType.eDB_Sybase, CommLib.DBExpand.eDataBaseType.eDB_DB2}
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {eExportInfo.iExportInfo_Fin}
 

@@ -40,7 +40,7 @@ Public Class frmTDGS5
         MyBase.OnP8Start(Nothing)
 
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.AccountFormat_MultiYearPeriod
-        mFormInfo.IntArrDataBaseType = {1, 3}
+        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.eDB_SQLServer, CommLib.DBExpand.eDataBaseType.eDB_Oracle}
         mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.eDataBaseType = 1
         MyBase.OnP8Start(mFormInfo)

@@ -39,7 +39,7 @@ Public Class frmYYTSQL
 
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Inv}
-        mFormInfo.IntArrDataBaseType = New Integer() {1}
+        mFormInfo.IntArrDataBaseType = New Integer() {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
 
         ' mFormInfo is filled in between the two base calls, and only this second call receives
         ' it.

@@ -27,7 +27,7 @@ Public Class frmCSZBAcc
 
         mFormInfo.eCollectType = CommLib.clsComm.eCollectType.LocalFile
         mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
-        mFormInfo.IntArrDataBaseType = {0}
+        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.eDB_Access}
         mFormInfo.DataUsePath = False
         mFormInfo.DataFile = "ASCOWIN*.MDB"
         mFormInfo.DataFileCaption = "财神账表数据文件 (ASCOWIN*.MDB)"

@@ -42,7 +42,7 @@ Public Class frmFormWareSQL
         MyBase.OnP8Start(Nothing)
 
         mFormInfo.eCollectType = clsComm.eCollectType.DataBase
-        mFormInfo.IntArrDataBaseType = {1}
+        mFormInfo.IntArrDataBaseType = {CommLib.DBExpand.eDataBaseType.eDB_SQLServer}
         mFormInfo.IntArrExportInfo = {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
         mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
         m_DataBaseType = mFormInfo.eDataBaseType
