@@ -422,9 +422,9 @@ L0:
 
         m_sFile = sFile
 
-        ' Value 0 takes the data-file route. Any other type lists databases according to the
+        ' Access takes the data-file route. Any other type lists databases according to the
         ' load mode, and a mode matching neither branch leaves vTable Nothing.
-        If m_DataBaseType = 0 Then
+        If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access Then
             vTable = OnLoadDataFile(sFile)
         Else
             If m_eLoadType = frmP8Form.eLoadType.Acct Then

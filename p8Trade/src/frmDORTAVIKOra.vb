@@ -17,7 +17,7 @@ Public Class frmDORTAVIKOra
     Dim CurYear As Integer = iCurYear '导出范围--年度
     Dim BegPeriod As Integer = iBegPeriod, EndPeriod As Integer = iEndPeriod '导出范围--开始--结束期间
 
-    Dim m_DataBaseType As DBExpand.eDataBaseType = 1 '数据库类型
+    Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer '数据库类型
     Dim iExportInfo As ArrayList = mArrExportInfo
     Dim iMaxProjectCount As Integer
     Private mDBName As String = "" '库名称

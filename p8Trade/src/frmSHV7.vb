@@ -58,7 +58,7 @@ Public Class frmSHV7
                                                     DBExpand.eDataBaseType.eDB_AnyWhere}
 
         mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
-        mFormInfo.eDataBaseType = 1
+        mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
 
         mFormInfo.AcctUsePath = False
         mFormInfo.AcctFile = "lscw.ini"

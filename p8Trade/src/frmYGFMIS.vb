@@ -534,9 +534,9 @@ l_err:
         Exit Function
     End Function
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
-        ' For type value 3 every table is qualified with m_Curdbname. That owner must therefore be
+        ' For Oracle every table is qualified with m_Curdbname. That owner must therefore be
         ' set for the set being exported before any SQL is built.
-        If mFormInfo.eDataBaseType = 3 Then
+        If mFormInfo.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
             fn_TBName = m_Curdbname & "." & sTableName
         Else
             fn_TBName = sTableName
