@@ -41,26 +41,32 @@ Public Class CSharpPartsTests
         End Using
     End Function
 
+    ''' <summary>The destination as the host sets it up: component properties, the table and the ADO.NET
+    ''' connection manager, the input columns (lineage IDs 1, 2 ...) and a buffer of those lineage IDs.</summary>
+    Private Function Destination(sTable As String, cols As (String, DataType)(), iBufferLineageIds As Integer()) As Sybase.AdoNet2.AseDestination.BatchDestination
+        Dim c As New Sybase.AdoNet2.AseDestination.BatchDestination With {.ComponentMetaData = New IDTSComponentMetaData100 With {.Name = "AseDestination"}}
+        c.ProvideComponentProperties()
+        c.ComponentMetaData.CustomPropertyCollection(0).Value = sTable
+        c.ComponentMetaData.RuntimeConnectionCollection(0).ConnectionManager = New IDTSConnectionManager100 With {
+            .Name = "ase", .InnerObject = New ConnectionManagerAdoNet With {.ProviderInvariantName = "Sybase.Data.AseClient", .ConnectionString = mConn}}
+        Dim input = c.ComponentMetaData.InputCollection(0)
+        For i = 0 To cols.Length - 1
+            Dim ic = input.InputColumnCollection.New()
+            ic.Name = cols(i).Item1 : ic.DataType = cols(i).Item2 : ic.LineageID = i + 1
+        Next
+        c.BufferManager = New IDTSBufferManager100
+        input.Buffer = c.BufferManager.RegisterBufferType(iBufferLineageIds)
+        Return c
+    End Function
+
     <Fact>
     Public Sub DestinationWritesTheInputRows()
         DbStandIn.StandInHost.xRegister()
         Ase("create table km(kmdm varchar(20), kmmc varchar(60), je numeric(18,2))")
 
-        ' The host: component properties, the table and the ADO.NET connection manager, the input
-        ' columns (lineage IDs 1-3) and a buffer whose columns come in another order (je, kmdm, kmmc).
-        Dim c As New Sybase.AdoNet2.AseDestination.BatchDestination With {.ComponentMetaData = New IDTSComponentMetaData100 With {.Name = "AseDestination"}}
-        c.ProvideComponentProperties()
-        c.ComponentMetaData.CustomPropertyCollection(0).Value = "km"
-        c.ComponentMetaData.RuntimeConnectionCollection(0).ConnectionManager = New IDTSConnectionManager100 With {
-            .Name = "ase", .InnerObject = New ConnectionManagerAdoNet With {.ProviderInvariantName = "Sybase.Data.AseClient", .ConnectionString = mConn}}
+        ' A buffer whose columns come in another order (je, kmdm, kmmc)
+        Dim c = Destination("km", {("kmdm", DataType.DT_WSTR), ("kmmc", DataType.DT_WSTR), ("je", DataType.DT_NUMERIC)}, {3, 1, 2})
         Dim input = c.ComponentMetaData.InputCollection(0)
-        For Each col In {("kmdm", DataType.DT_WSTR, 1), ("kmmc", DataType.DT_WSTR, 2), ("je", DataType.DT_NUMERIC, 3)}
-            Dim ic = input.InputColumnCollection.New()
-            ic.Name = col.Item1 : ic.DataType = col.Item2 : ic.LineageID = col.Item3
-        Next
-        c.BufferManager = New IDTSBufferManager100
-        input.Buffer = c.BufferManager.RegisterBufferType({3, 1, 2})
-
         c.AcquireConnections(Nothing)
         Assert.Equal(DTSValidationStatus.VS_ISVALID, c.Validate())
         c.PreExecute()
@@ -77,18 +83,8 @@ Public Class CSharpPartsTests
         DbStandIn.StandInHost.xRegister()
         Ase("create table memo(bz text, nbz text, sj datetime)")
 
-        Dim c As New Sybase.AdoNet2.AseDestination.BatchDestination With {.ComponentMetaData = New IDTSComponentMetaData100 With {.Name = "AseDestination"}}
-        c.ProvideComponentProperties()
-        c.ComponentMetaData.CustomPropertyCollection(0).Value = "memo"
-        c.ComponentMetaData.RuntimeConnectionCollection(0).ConnectionManager = New IDTSConnectionManager100 With {
-            .Name = "ase", .InnerObject = New ConnectionManagerAdoNet With {.ProviderInvariantName = "Sybase.Data.AseClient", .ConnectionString = mConn}}
+        Dim c = Destination("memo", {("bz", DataType.DT_TEXT), ("nbz", DataType.DT_NTEXT), ("sj", DataType.DT_DBTIME)}, {1, 2, 3})
         Dim input = c.ComponentMetaData.InputCollection(0)
-        For Each col In {("bz", DataType.DT_TEXT, 1), ("nbz", DataType.DT_NTEXT, 2), ("sj", DataType.DT_DBTIME, 3)}
-            Dim ic = input.InputColumnCollection.New()
-            ic.Name = col.Item1 : ic.DataType = col.Item2 : ic.LineageID = col.Item3
-        Next
-        c.BufferManager = New IDTSBufferManager100
-        input.Buffer = c.BufferManager.RegisterBufferType({1, 2, 3})
         c.AcquireConnections(Nothing)
         c.PreExecute()
 
