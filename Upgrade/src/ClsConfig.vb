@@ -111,6 +111,7 @@ L0:
         ' Spaces are stripped on both read and write, so "My File.dll" and "MyFile.dll" share one
         ' entry.
         StrKey = Replace(StrKey, " ", "")
+        sTempStr = System.Xml.XmlConvert.EncodeLocalName(sTempStr)
 
         xePath = xmlFile.SelectSingleNode("Config/" & sTempStr & "/" & StrKey)
 
@@ -152,6 +153,7 @@ L0:
         End If
 
         StrKey = Replace(StrKey, " ", "")
+        sTempStr = System.Xml.XmlConvert.EncodeLocalName(sTempStr)
 
         Dim xePath As System.Xml.XmlElement
 
