@@ -33,19 +33,29 @@ Module ModPub
     Public Function xDelOldVersion(ByVal vPath As String) As Boolean
         On Error Resume Next
         System.IO.Directory.Delete(vPath, True)
+        xDelOldVersion = (Err.Number = 0)
     End Function
-    Public Sub xCopyToTmp()
+    Public Function xCopyToTmp() As Boolean
         ' Any command-line argument exits here, so the copy started below with arguments does not
-        ' copy and restart itself again.
-        If Environment.GetCommandLineArgs.Length > 1 Then Exit Sub
+        ' copy and restart itself again. False: the copy or its start failed (the message is shown).
+        If Environment.GetCommandLineArgs.Length > 1 Then Return True
         On Error Resume Next
         '获取当前目录名称
         Dim OldPorPath As String = System.Windows.Forms.Application.StartupPath
         Dim NewProPath As String = System.IO.Path.GetTempPath & xGetParentName(OldPorPath)
         My.Computer.FileSystem.CopyDirectory(OldPorPath, NewProPath, True)
+        If Err.Number <> 0 Then
+            xMessage(Err.Description, MsgBoxStyle.Critical)
+            Exit Function
+        End If
         Dim NewUpExe As String = NewProPath & "\升级程序.exe"
         ' Each argument is wrapped in braces, e.g. "{C:\A\B} {Name}".
         System.Diagnostics.Process.Start(NewUpExe, "{" & OldPorPath & "} {" & sNewProductName & "}")
-    End Sub
+        If Err.Number <> 0 Then
+            xMessage(Err.Description, MsgBoxStyle.Critical)
+            Exit Function
+        End If
+        xCopyToTmp = True
+    End Function
 
 End Module
