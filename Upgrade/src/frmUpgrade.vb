@@ -69,7 +69,7 @@ ErrorHandle:
         ClsDiskOption.OnSetProtect(1, sErr)
         GoTo TheEnd
 EndSub:
-        GoTo TheEnd
+        Resume ErrorHandle
     End Sub
     Private Function OnCheckProc() As Boolean
         On Error GoTo ErrorHandle
@@ -155,9 +155,9 @@ ErrorHandle:
             GoTo TheEnd
         End If
 
-        If sNOProductName.ToLower <> sProductName.ToLower Then
+        If sNOProductName.ToLower <> sProductName.ToLower AndAlso rdoAuto.Checked = False Then
             Call xMessage("产品名称 [" & sNOProductName & "] 与当前产品名称不同,请使用完全升级", MsgBoxStyle.Information, 0)
-        ElseIf sMainVer.ToLower = sNewMainVer.ToLower AndAlso rdoAuto.Checked Then
+        ElseIf sNOProductName.ToLower = sProductName.ToLower AndAlso sMainVer.ToLower = sNewMainVer.ToLower AndAlso rdoAuto.Checked Then
             Call xMessage("当前版本为最新版本,无需升级", MsgBoxStyle.Information, 0)
             Call OnShowStatus("检测升级地址成功")
         Else
@@ -273,9 +273,17 @@ ErrorHandle:
                 If sProductName <> sNewProductName Then
                     On Error GoTo HandleErr
                     bNeedDelOld = True
-                    Call xCopyToTmp()
+                    If xCopyToTmp() = False Then
+                        bNeedDelOld = False
+                        GoTo TheEnd
+                    End If
                     Call OnClose()
 HandleErr:
+                    If Err.Number <> 0 Then
+                        bNeedDelOld = False
+                        Call xMessage(Err.Description, MsgBoxStyle.Exclamation, 0)
+                        GoTo TheEnd
+                    End If
                 End If
             Else
                 sErrMsg = mClsCompress.unZip_Diff(sUpgradeFile, IO.Path.GetPathRoot(Application.StartupPath), "", True)
