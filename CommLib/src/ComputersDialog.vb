@@ -45,12 +45,12 @@ Public Class ComputersDialog
 
     Public Structure BROWSEINFO
         Public hWndOwner As System.IntPtr
-        Public pIDLRoot As Integer
+        Public pIDLRoot As IntPtr
         Public pszDisplayName As String
         Public lpszTitle As String
         Public ulFlags As Integer
-        Public lpfnCallback As Integer
-        Public lParam As Integer
+        Public lpfnCallback As IntPtr
+        Public lParam As IntPtr
         Public iImage As Integer
     End Structure
 
@@ -73,7 +73,7 @@ Public Class ComputersDialog
         bi.hWndOwner = hWndOwner
         bi.lpszTitle = Title
         bi.ulFlags = BrowseFor
-        bi.lpfnCallback = 0
+        bi.lpfnCallback = IntPtr.Zero
 
         Dim sb As New StringBuilder(MAX_PATH)
         sb.Length = MAX_PATH
@@ -83,6 +83,7 @@ Public Class ComputersDialog
 
         Dim id As IntPtr = SHBrowseForFolder(bi)
         MemHandle.Free()
+        CoTaskMemFree(bi.pIDLRoot)
 
         If (id.ToInt64 <> 0) Then
             If BrowseFor = BrowseForTypes.Computers Then
