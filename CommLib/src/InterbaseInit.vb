@@ -20,7 +20,7 @@ Public Class InterbaseInit
         sSql = sSql + " ENTRY_POINT 'pfn_BOOL' "
         sSql = sSql + " MODULE_NAME 'pIBUDF'"
         tmpP8.CommandText = sSql
-        tmpP8.Exec()
+        If tmpP8.Exec() <> "" Then Return False
 
         sSql = "DECLARE EXTERNAL FUNCTION PFN_DC "
         sSql = sSql + " CSTRING(80) CHARACTER SET NONE "
@@ -29,7 +29,7 @@ Public Class InterbaseInit
         sSql = sSql + " ENTRY_POINT 'pfn_DC' "
         sSql = sSql + " MODULE_NAME 'pIBUDF'"
         tmpP8.CommandText = sSql
-        tmpP8.Exec()
+        If tmpP8.Exec() <> "" Then Return False
 
         sSql = "DECLARE EXTERNAL FUNCTION PFN_NVC "
         sSql = sSql + " CSTRING(80) CHARACTER SET NONE "
@@ -39,7 +39,7 @@ Public Class InterbaseInit
         sSql = sSql + " ENTRY_POINT 'pfn_NVC' "
         sSql = sSql + " MODULE_NAME 'pIBUDF'"
         tmpP8.CommandText = sSql
-        tmpP8.Exec()
+        If tmpP8.Exec() <> "" Then Return False
 
         sSql = "DECLARE EXTERNAL FUNCTION PFN_NVN "
         sSql = sSql + " DOUBLE PRECISION "
@@ -48,7 +48,7 @@ Public Class InterbaseInit
         sSql = sSql + " ENTRY_POINT 'pfn_NVN' "
         sSql = sSql + " MODULE_NAME 'pIBUDF'"
         tmpP8.CommandText = sSql
-        tmpP8.Exec()
+        If tmpP8.Exec() <> "" Then Return False
         sSql = "DECLARE EXTERNAL FUNCTION PFN_ISNULL "
         sSql = sSql + " DOUBLE PRECISION "
         sSql = sSql + " RETURNS INTEGER "
@@ -56,7 +56,7 @@ Public Class InterbaseInit
         sSql = sSql + " ENTRY_POINT 'pfn_ISNULL' "
         sSql = sSql + " MODULE_NAME 'pIBUDF'"
         tmpP8.CommandText = sSql
-        tmpP8.Exec()
+        If tmpP8.Exec() <> "" Then Return False
 
         ' Takes a string and two integers, and returns a string of up to 80 characters.
         sSql = "DECLARE EXTERNAL FUNCTION PFN_SUBSTR "
@@ -68,28 +68,28 @@ Public Class InterbaseInit
         sSql = sSql + " ENTRY_POINT 'pfn_SUBSTR' "
         sSql = sSql + " MODULE_NAME 'pIBUDF'"
         tmpP8.CommandText = sSql
-        tmpP8.Exec()
+        If tmpP8.Exec() <> "" Then Return False
         sSql = "DECLARE EXTERNAL FUNCTION PFN_GETYEAR"
         sSql = sSql + " DATE"
         sSql = sSql + " RETURNS INTEGER BY VALUE"
         sSql = sSql + " ENTRY_POINT 'pfn_GetYear'"
         sSql = sSql + " MODULE_NAME 'pIBUDF'"
         tmpP8.CommandText = sSql
-        tmpP8.Exec()
+        If tmpP8.Exec() <> "" Then Return False
         sSql = "DECLARE EXTERNAL FUNCTION PFN_GETMONTH"
         sSql = sSql + " DATE"
         sSql = sSql + " RETURNS INTEGER BY VALUE"
         sSql = sSql + " ENTRY_POINT 'pfn_GetMonth'"
         sSql = sSql + " MODULE_NAME 'pIBUDF'"
         tmpP8.CommandText = sSql
-        tmpP8.Exec()
+        If tmpP8.Exec() <> "" Then Return False
         sSql = "DECLARE EXTERNAL FUNCTION PFN_GETDAY"
         sSql = sSql + " DATE"
         sSql = sSql + " RETURNS INTEGER BY VALUE"
         sSql = sSql + " ENTRY_POINT 'pfn_GetDay'"
         sSql = sSql + " MODULE_NAME 'pIBUDF'"
         tmpP8.CommandText = sSql
-        tmpP8.Exec()
+        If tmpP8.Exec() <> "" Then Return False
         Return True
     End Function
 
