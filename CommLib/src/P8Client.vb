@@ -210,7 +210,7 @@ Public Class P8Client
         Dim nlsParams As Hashtable = GetOraTns()
 
         ' With no rows returned, NLS_LANG is left as it was and False is returned.
-        If nlsParams.Count = 0 Then Return bRet
+        If nlsParams Is Nothing OrElse nlsParams.Count = 0 Then Return bRet
 
         defaultLanguage = nlsParams("NLS_LANGUAGE")
         defaultTerritroy = nlsParams("NLS_TERRITORY")
@@ -259,7 +259,7 @@ Public Class P8Client
             End If
         End Get
         Set(ByVal value As DbConnection)
-            mP8Connection = mDbProviderFactory.CreateConnection()
+            mP8Connection = value
         End Set
     End Property
 
@@ -487,6 +487,10 @@ Public Class P8Client
             ' FillSchema loads column types, read-only flags and keys from the source before Fill.
             ' The conversion passes below rely on the String column types it provides.
             mP8DataAdapter.FillSchema(mDataSet, SchemaType.Source)
+            ' The keys are dropped so that Fill keeps every returned row.
+            For Each tbl As DataTable In mDataSet.Tables
+                tbl.PrimaryKey = Nothing
+            Next
             mP8DataAdapter.Fill(mDataSet)
 
             If mDataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
@@ -546,6 +550,7 @@ Public Class P8Client
                         For j As Integer = 0 To mDataSet.Tables(i).Rows.Count - 1
                             For k As Integer = 0 To mDataSet.Tables(i).Columns.Count - 1
                                 If Not IsDBNull(mDataSet.Tables(i).Rows(j)(k)) Then
+                                    mDataSet.Tables(i).Columns(k).ReadOnly = False
                                     mDataSet.Tables(i).Rows(j)(k) = GetEncodingString(mDataSet.Tables(i).Rows(j)(k))
                                 End If
                             Next
@@ -655,6 +660,7 @@ Public Class P8Client
                     For j As Integer = 0 To mDataTable.Rows.Count - 1
                         For k As Integer = 0 To mDataTable.Columns.Count - 1
                             If Not IsDBNull(mDataTable.Rows(j)(k)) Then
+                                mDataTable.Columns(k).ReadOnly = False
                                 mDataTable.Rows(j)(k) = GetEncodingString(mDataTable.Rows(j)(k))
                             End If
                         Next
@@ -1055,6 +1061,7 @@ Public Class P8Client
     ''' </summary>
     Private Function OnConvertEncode(ByVal o As Object, ByVal sCharset As String, ByVal sConvCharset As String) As Object
         Dim i As Integer, j As Integer
+        If o Is Nothing Then Return o
         If o.GetType() Is GetType(DataTable) Then
             For i = 0 To o.Rows.Count - 1
                 For j = 0 To o.Columns.Count - 1
@@ -1138,6 +1145,7 @@ Public Class P8Client
         dictCount = New Dictionary(Of String, Object)
         dictCount("Charsets") = "iso-8859-1|cp850"
 
+        If o Is Nothing Then Return o
         If (o.GetType() Is GetType(DataTable)) Then
             Dim iRows As Integer, iColumns As Integer
             For iRows = 0 To o.Rows.Count - 1
@@ -1317,7 +1325,7 @@ L0:
 
         Dim bSource As Byte() = iso_8859_1.GetBytes(srcString)
         Dim bdest As Byte() = Encoding.Convert(gb2312, unicode, bSource)
-        Dim ichars(unicode.GetCharCount(bdest, 0, bdest.Length)) As Char
+        Dim ichars(unicode.GetCharCount(bdest, 0, bdest.Length) - 1) As Char
         unicode.GetChars(bdest, 0, bdest.Length, ichars, 0)
         Return New String(ichars)
 
