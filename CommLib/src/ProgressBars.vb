@@ -289,6 +289,7 @@ Public Class ProgressBars '具有时间
         ' DefaultButton2 makes No the default, so Enter does not cancel. Only Yes closes the form.
         If MsgBox("是否确定取消本次操作?", MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, "系统提示") = MsgBoxResult.Yes Then
             bBox = False
+            bolstop = True
             Close()
         End If
         bBox = False
