@@ -22,7 +22,10 @@ Public Class clsEncrypt
         Dim cs As CryptoStream
         Dim icrypt As ICryptoTransform
         Dim reader As StreamReader
-        If Not File.Exists(sPath) Then Exit Sub
+        If Not File.Exists(sPath) Then
+            File.Delete(sTmp)
+            Exit Sub
+        End If
         s = File.OpenRead(sPath)
         r = Rijndael.Create
         Array.Copy(byteKey, 0, bytes, 0, byteKey.Length)
@@ -41,7 +44,17 @@ Public Class clsEncrypt
         Exit Sub
 L0:
         Debug.WriteLine(Err.Description)
+        If Not IsNothing(sTmp) Then File.Delete(sTmp)
         If Not IsNothing(s) Then s.Close()
+        CloseQuietly(reader)
+        CloseQuietly(cs)
+    End Sub
+
+    Private Shared Sub CloseQuietly(ByVal c As IDisposable)
+        Try
+            If Not IsNothing(c) Then c.Dispose()
+        Catch
+        End Try
     End Sub
 
     Public Shared Function EncrptData(ByVal vConfigData As System.Data.DataSet, ByVal sPath As String) As Boolean
@@ -88,6 +101,8 @@ L0:
         If Not IsNothing(writer) Then writer.Close()
         If Not IsNothing(cs) Then cs.Close()
         If Not IsNothing(s) Then s.Close()
+        If Not IsNothing(sTmp) Then File.Delete(sTmp)
+        If Not IsNothing(sXml) Then File.Delete(sXml)
         Return iRet
     End Function
 
