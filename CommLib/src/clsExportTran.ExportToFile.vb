@@ -107,6 +107,7 @@ LErr:
         sResult = Err.Description
         DisposeRec(Rec)
 LErr1:
+        xExport_ToFile = False
         DisposeRec(Rec)
         clsFile.xWriteLogs(sPath, "导出" + m_ExportCaption + "出错: " + sResult, True)
         OnExportEnd()
