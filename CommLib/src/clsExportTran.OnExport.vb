@@ -33,8 +33,8 @@ Partial Public Class clsExportTran
         Dim sFlag As Object
         Dim iMonth As Integer
         ' These are Object and start as Nothing, so the first key comparison is late-bound.
-        ' Nothing equals 0 against a number and "" against a string, so a first row whose keys are
-        ' 0 or empty does not start a new number.
+        ' Nothing equals 0 against a number and "" against a string, so the list case checks for
+        ' Nothing so that a first row whose keys are empty still starts a new number.
         Dim sMsgTMP As Object = Nothing
         Dim sFlagTMP As Object = Nothing
         Dim iVoucherTMP As Object = Nothing
@@ -231,7 +231,7 @@ Partial Public Class clsExportTran
                     ' A line whose four amount columns are all zero is dropped. It has still used
                     ' a voucher number above and is still counted in iRecord.
                     If clsComm.xFormat(Rec.Current.item(iNum + 2), clsComm.iDataFormat.iDouble, 0, 2) = 0 And clsComm.xFormat(Rec.Current.item(iNum + 3), clsComm.iDataFormat.iDouble, 0, 2) = 0 _
-                        And clsComm.xFormat(Rec.Current.item(iNum + 4), clsComm.iDataFormat.iDouble, 0, 2) = 0 And clsComm.xFormat(Rec.Current.item(iNum + 5), clsComm.iDataFormat.iDouble, 0, 2) = 0 Then
+                        And clsComm.xFormat(Rec.Current.item(iNum + 4), clsComm.iDataFormat.iDouble, 0, 4) = 0 And clsComm.xFormat(Rec.Current.item(iNum + 5), clsComm.iDataFormat.iDouble, 0, 4) = 0 Then
                         sRow = ""
                     End If
                 Case eExportFileType.iExportICCate, eExportFileType.iExportICCate2
@@ -353,7 +353,7 @@ Partial Public Class clsExportTran
                         ' A new number starts when item(1) or item(2) differs from the previous
                         ' auto-numbered row, so the rows of one document must be next to each
                         ' other.
-                        If sMsgTMP <> sMsg Or sFlagTMP <> sFlag Then
+                        If sMsgTMP Is Nothing OrElse sMsgTMP <> sMsg Or sFlagTMP <> sFlag Then
                             iVoucher = iVoucher + 1
                             sMsgTMP = sMsg
                             sFlagTMP = sFlag

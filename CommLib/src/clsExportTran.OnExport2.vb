@@ -161,8 +161,8 @@ Partial Public Class clsExportTran
                     ' used its voucher number and is still counted in iRecord.
                     If clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 3), clsComm.iDataFormat.iDouble, 0, 2) = 0 And _
                         clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 4), clsComm.iDataFormat.iDouble, 0, 2) = 0 And _
-                        clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 5), clsComm.iDataFormat.iDouble, 0, 2) = 0 And _
-                        clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 6), clsComm.iDataFormat.iDouble, 0, 2) = 0 _
+                        clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 5), clsComm.iDataFormat.iDouble, 0, 4) = 0 And _
+                        clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 6), clsComm.iDataFormat.iDouble, 0, 4) = 0 _
                         Then sRow = ""
             End Select
 
