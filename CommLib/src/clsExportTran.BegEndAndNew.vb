@@ -392,7 +392,7 @@ L1:
 	''' name.
 	''' </summary>
 	Private Sub InitExportTran()
-		mSupportPgr = True
+		mSupportPgr = False
 		If m_ExportClass Is Nothing Then Exit Sub
 		If m_ExportClass.GetType.GetField(mStrExpPgr) Is Nothing Then
 			Exit Sub
@@ -448,6 +448,7 @@ L0:
         sResult = Err.Description
 ' Logs the error, then ends the export so that no stream is left open.
 L1:
+        bResult = False
         Call clsFile.xWriteLogs(sPath, "导出" & m_ExportCaption & "出错: " & sResult, True)
         OnExportEnd()
         Return bResult
