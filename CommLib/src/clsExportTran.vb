@@ -82,7 +82,7 @@ Partial Public Class clsExportTran
             sPath = sPath.Replace(vbCr, " ") : sPath = sPath.Replace(vbLf, " ")
             sPath = sPath.Replace(Chr(28), " ") : sPath = sPath.Replace(Chr(26), " ")
             sPath = sPath.Replace("'", " ") : sPath = sPath.Replace(Chr(34), " ")
-            sPath = sPath.Replace(vbTab, "?") : sPath = sPath.Replace(vbNullChar, " ")
+            sPath = sPath.Replace(vbTab, " ") : sPath = sPath.Replace(vbNullChar, " ")
             sPath = Trim(sPath)
             tFileName = sPath & "\MainDefine.txt"
             mWriter = New System.IO.StreamWriter(tFileName, False, System.Text.Encoding.Default)
@@ -481,7 +481,7 @@ Partial Public Class clsExportTran
 ErrCallBack:
         clsFile.xWriteLogs(sPath, Err.Description, True)
         If m_ExportType = eExportType.iExportType_File Then
-            If Not IsNothing(mWriter) Then mWriter.Flush() : mWriter.Close()
+            If Not IsNothing(mWriter) AndAlso Not IsNothing(mWriter.BaseStream) Then mWriter.Flush() : mWriter.Close()
             clsComm.DoExchange(tFileName)
         End If
     End Function
