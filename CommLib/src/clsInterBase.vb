@@ -55,7 +55,10 @@ Public Class clsInterBase
             Return mP8Connection
         End Get
         Set(ByVal value As DbConnection)
-            mP8Connection = mDbProviderFactory.CreateConnection()
+            If mP8Connection IsNot value Then
+                DisposeCon()
+            End If
+            mP8Connection = value
 
         End Set
     End Property
