@@ -180,7 +180,7 @@ sError:
 
         lKeyIndex = 0
         lBufLen = 4096
-        If lResult <> 0 Then Exit Function
+        If lResult <> 0 Then RegCloseKey(lHKey1) : Exit Function
 
         sKeyName = Space(lBufLen)
         ' lBufLen is passed by value and stays 4096. The buffer is reused, so xTrim must cut at
