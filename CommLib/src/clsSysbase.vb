@@ -29,8 +29,11 @@ Public Class clsSysbase
             mClientPath = clsFile.GetSupportParentPath() & "\Support\" & "Sybase" & "\ADONET\dll"
 
             ' Adds the client folder to this process's PATH so that libraries beside the provider
-            ' dll can be found. Every new instance appends the folder again.
-            System.Environment.SetEnvironmentVariable("PATH", System.Environment.GetEnvironmentVariable("PATH") + ";" + mClientPath)
+            ' dll can be found. The folder is appended only once per process.
+            Dim mPath As String = System.Environment.GetEnvironmentVariable("PATH")
+            If Not (";" & mPath & ";").ToLower().Contains(";" & mClientPath.ToLower() & ";") Then
+                System.Environment.SetEnvironmentVariable("PATH", mPath + ";" + mClientPath)
+            End If
             mDllPath = mClientPath & "\" & mDllName & ".dll"
 
             mTypeP8Connection = clsComm.xCreateObject(mDllPath, mDllName, "AseConnection")
@@ -55,10 +58,10 @@ Public Class clsSysbase
         Set(ByVal Value As String)
             Me.mConnectionString = Value
             If Not IsNothing(mP8Connection) Then
-                mP8Connection.ConnectionString = Me.mConnectionString
                 If mP8Connection.State = ConnectionState.Open Then
                     mP8Connection.Close()
                 End If
+                mP8Connection.ConnectionString = Me.mConnectionString
             End If
         End Set
     End Property
@@ -331,6 +334,10 @@ Public Class clsSysbase
             Me.mP8Command.ExecuteNonQuery()
         Catch ex As Exception
             Exec = ex.Message
+        Finally
+            If Not IsNothing(mP8Connection) AndAlso mP8Connection.State = ConnectionState.Open Then
+                mP8Connection.Close()
+            End If
         End Try
     End Function
 #End Region
