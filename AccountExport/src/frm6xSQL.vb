@@ -193,6 +193,10 @@ ErrL:
     ''' <remarks>执行结束时会执行这段代码需要改写。</remarks>
     Private Sub CompleteProc(ByVal o As Object, ByVal e As RunWorkerCompletedEventArgs)
         Me.EnableTranStatus(True)
+        If e.Error Is Nothing AndAlso Not IsNothing(e.Result) Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         Me.OnTranBatchOK()
     End Sub
 
