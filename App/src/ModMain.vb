@@ -227,6 +227,7 @@ Module ModMain
         Return TmpObj
 
 L3:
+        If Not IsNothing(sf) Then sf.Dispose()
         Exit Function
     End Function
 
