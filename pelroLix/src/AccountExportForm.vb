@@ -24,7 +24,7 @@ Public Class AccountExportForm
     Private BegPeriod As Integer
     Private EndPeriod As Integer
     Private iExportInfo As ArrayList
-    Private iMaxProjectCount As Integer
+    Private iMaxProjectCount As Integer = 5
     ''' <summary>
     ''' Form-level loop counter. OnTranGLBal loops with this field, not with a local variable.
     ''' </summary>
@@ -275,6 +275,7 @@ L0:
         Dim i As Integer
 
         dt1 = OnLoadAcct()
+        If IsNothing(dt1) Then Exit Sub
 
         For i = 0 To dt1.Rows.Count - 1
             ' Column 7 is DispName. OnLoadTreeItem also reads this row's columns by position
@@ -350,6 +351,8 @@ L0:
     Private Function iniTranPar(ByVal e As TreeNode) As Boolean
         vAcct = e.Tag
 
+        mCompanyCode = vAcct(0)
+        mCurrencyID = vAcct(8)
         mDBName = vAcct(2)
 
         ' Takes the text after the first "|". For example, "(ACC1)001|Main Co" gives "Main
@@ -427,7 +430,7 @@ L0:
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then '导出基本信息
             ' The export order matters. OnTranProjectType sets iMaxProjectCount, which the
             ' account, balance and voucher exports rely on. If that file type is not selected,
-            ' the count keeps its earlier value, 0 at first.
+            ' the count keeps its earlier value, 5 at first.
             Dim bolZZST As Boolean = False
 
             '导出会计期
