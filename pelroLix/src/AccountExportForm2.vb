@@ -596,14 +596,14 @@ L999:
         End If
         sSql = sSql & ",(SELECT MAX(b.acode)"
         sSql = sSql & "FROM " & fn_TBName("ACODE") & " b"
-        sSql = sSql & " WHERE a.acode LIKE b.acode ||'%' AND len(b.acode) < len(a.acode)) AS parent"
+        sSql = sSql & " WHERE a.acode LIKE b.acode ||'%' AND " & DBExpand.xSQL_Len(m_DataBaseType, "b.acode") & " < " & DBExpand.xSQL_Len(m_DataBaseType, "a.acode") & ") AS parent"
         sSql = sSql & ",levl,"
         sSql = sSql & "Case WHEN"
         sSql = sSql & " (SELECT MIN(c.acode)"
         sSql = sSql & " FROM " & fn_TBName("ACODE") & " c"
         ' When an account has no longer code under it, MIN returns NULL and "NULL <> ''" is
         ' not true, so the account falls to ELSE and is marked as detail (1).
-        sSql = sSql & "  WHERE c.acode LIKE a.acode ||'%' AND len(c.acode) > len(a.acode))"
+        sSql = sSql & "  WHERE c.acode LIKE a.acode ||'%' AND " & DBExpand.xSQL_Len(m_DataBaseType, "c.acode") & " > " & DBExpand.xSQL_Len(m_DataBaseType, "a.acode") & ")"
         sSql = sSql & "<> '' THEN 0 ELSE 1 END AS detail"
         If Not m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             ' This replacement must stay before FROM and the other text are appended, or the
