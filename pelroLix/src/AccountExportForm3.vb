@@ -200,7 +200,7 @@ ErrorProc:
         Dim sSql As String
         ' Years are taken from voucher dates. An account set with no vouchers therefore gets
         ' the missing-year message.
-        sSql = "select distinct year(date) from pzbase.cwf "
+        sSql = "select distinct year(date) from pzbase.cwf order by 1"
 
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         mFormInfo.MyP8Client.CommandText = sSql
@@ -543,6 +543,7 @@ ErrorProc:
 
         vSql = vSql & " FROM  Pzbase.cwf "
         vSql = vSql & " where jje<>0"
+        vSql = vSql & " and year(date)=" & CurYear & " and month(date)>=" & BegPeriod & " and month(date)<=" & EndPeriod
 
         vSql = vSql & vbCrLf & " union all " & vbCrLf
 
@@ -563,6 +564,7 @@ ErrorProc:
 
         vSql = vSql & " FROM  Pzbase.cwf "
         vSql = vSql & " where dje<>0"
+        vSql = vSql & " and year(date)=" & CurYear & " and month(date)>=" & BegPeriod & " and month(date)<=" & EndPeriod
 
 
         ' The order-by positions are date (2), pzh (5) and pz_no (14). Both halves must keep
