@@ -142,7 +142,7 @@ L0:
     Public Function OnLoadAcct(ByVal e As System.Windows.Forms.TreeNode) As DataTable
         On Error GoTo L0
 10:     sql = "select distinct bcode,bname "
-20:     sql &= " from " & fn_TBName("bcode")
+20:     sql &= " from " & If(mFormInfo.eDataBaseType = eDataBaseType.eDB_Oracle, CType(e.Tag, DataRow)(2).ToString() & ".bcode", fn_TBName("bcode"))
 
 30:     If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Oracle Then
 40:         sql &= " where bitand(flags,4)= 4 "
@@ -334,7 +334,7 @@ L0:
 
         strSQL = "select distinct month "
         strSQL = strSQL & " from " & fn_TBName("monthlogb")
-        strSQL = strSQL & " where year = " & CurYear
+        strSQL = strSQL & " where year = " & TmpYear
         strSQL &= " and month >0"
         strSQL &= " order by 1"
         mFormInfo.MyP8Client.ConnectionString = m_sConn
@@ -659,7 +659,7 @@ L0:
                 If pAvi.xStoped Then Exit Function
             Next
         Else
-20:         sSql = " SELECT distinct acode,ye,sl from ("
+20:         sSql = " SELECT acode,SUM(ye),SUM(sl) from ("
             sSql &= " SELECT a.acode"
             sSql &= ",SUM(b.rmbbalance * " & xSQL_Case(m_DataBaseType, "k.dc=a.dc", "1", "-1") & ") as ye"
             sSql &= ",SUM(b.qtybalance * " & xSQL_Case(m_DataBaseType, "k.dc=a.dc", "1", "-1") & ") as sl"
@@ -693,7 +693,7 @@ L0:
 430:            sSql &= ")"
             End If
             sSql &= " group by a.acode) aa"
-            sSql &= vbCrLf & " order by 1"
+            sSql &= vbCrLf & " group by acode order by 1"
 
 460:        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
