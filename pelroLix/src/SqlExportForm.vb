@@ -150,9 +150,9 @@ L0:
         Dim dt As New DataTable
         Dim clist As New ArrayList
         Dim retTable As DataTable = dt
-        ' An empty server box ends the lookup silently in both connection modes. The empty
+        ' An empty server box ends the lookup silently when connecting by server name. The empty
         ' table makes OnLoadTree stop.
-        If cobServer.Text = "" Then
+        If bolConWithServer AndAlso cobServer.Text = "" Then
             Return retTable
         End If
         '数据库连接串
@@ -329,7 +329,7 @@ L0:
         sSql = "select min(SUBSTRING(period_code,6,2))"
         sSql = sSql & ",max(SUBSTRING(period_code,6,2))"
         sSql = sSql & " from gl_voucher_head"
-        sSql = sSql & " where SUBSTRING(period_code,1,4)='" & CurYear & "'"
+        sSql = sSql & " where SUBSTRING(period_code,1,4)='" & mFormInfo.iBegYear & "'"
         sSql = sSql & " and company_code='" & Replace(m_CompanyCode, "'", "''") & "'"
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         mFormInfo.MyP8Client.CommandText = sSql
