@@ -128,7 +128,7 @@ Err:
 
         strCmd = " Select name "
         strCmd = strCmd + " from sysdatabases "
-        strCmd = strCmd + " Where upper(name) not in ('MASTER','MODEL','TEMPDB','sybsystemprocs') "
+        strCmd = strCmd + " Where upper(name) not in ('MASTER','MODEL','TEMPDB','SYBSYSTEMPROCS') "
         strCmd = strCmd + " Order by name "
 
         If sConn <> "" Then
@@ -528,7 +528,7 @@ Err:
                     sSql = sSql & "+(case when d.NCJDFX=1 then 1 else -1 end)"
                     ' Month columns are named with two digits, so j = 1 gives JFJE01.
                     sSql = sSql & "*(convert(decimal(20,2),JFJE" & Format(j, "00") & ")"
-                    sSql = sSql & "+ convert(decimal(20,2),DFJE" & Format(j, "00") & "))"
+                    sSql = sSql & "- convert(decimal(20,2),DFJE" & Format(j, "00") & "))"
                 Next
                 sSql = sSql & ",0"
                 sSql = sSql & ",convert(decimal(20,2),JFJE" & Format(i, "00") & ")"
