@@ -195,8 +195,8 @@ ErrorHandler:
         Else
             sBegPeriod = 1
         End If
-        sEndPeriod = DateAndTime.Month(OnGetOption("y_m_d"))
-        If sEndPeriod = "" Then sEndPeriod = "12"
+        sEndPeriod = OnGetOption("y_m_d")
+        If sEndPeriod = "" Then sEndPeriod = "12" Else sEndPeriod = DateAndTime.Month(sEndPeriod)
 
         ' The string operands are converted to numbers here, so an end month of 6 adds periods 1
         ' through 6.
@@ -453,13 +453,11 @@ ErrorHandler:
                 sql = sql & i & " as rmonth "
                 sql = sql & ", 0 as qcye"
                 sql = sql & ", 0 as qcsl"
-                ' Each amount gets a sign from the entry side (c12 = '借' gives 1, else -1) times
-                ' the account side (codes starting 1 or 4 give 1, else -1). A product of 1 goes to
-                ' the debit column and -1 to the credit column. For example, '借' on "1002" gives
-                ' 1, so it is a debit; a non-'借' entry on "2202" gives -1 × -1 = 1, so it is also
-                ' a debit.
-                sql = sql & ", case when ((case when c12='借' then 1 else -1 end) * (case when c10 like '1%' or c10 like '4%' then 1 else -1 end))=1 then n12  else 0 end as ljjfje"
-                sql = sql & ", case when ((case when c12='借' then 1 else -1 end) * (case when c10 like '1%' or c10 like '4%' then 1 else -1 end))=-1 then n12  else 0 end as ljdfje"
+                ' Each amount goes by its entry side: c12 = '借' goes to the debit column and any
+                ' other value to the credit column. For example, '借' on "1002" is a debit; a
+                ' non-'借' entry on "2202" is a credit.
+                sql = sql & ", case when c12='借' then n12  else 0 end as ljjfje"
+                sql = sql & ", case when c12='借' then 0 else n12 end as ljdfje"
                 sql = sql & ", 0 as ljjfsl"
                 sql = sql & ", 0 as ljdfsl"
                 sql = sql & " FROM z120"
