@@ -353,6 +353,7 @@ Public Class frmFormWareSQL
         ' Points the connection at this node's database before OnTranBatch runs the export.
         vAcct = e.Tag
         mDBName = vAcct(2)
+        Company_ID = vAcct(6)
         sCompanyName = vAcct(7)
         If bolConWithServer Then
             m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
@@ -400,6 +401,10 @@ Public Class frmFormWareSQL
     ''' </summary>
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(e.Result, MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         OnTranBatchOK()
     End Sub
     Public Function CheckExportFile(ByVal i As clsExportTran.eExportFileType) As Boolean
@@ -589,6 +594,7 @@ Public Class frmFormWareSQL
                 '0输入;1发生后计算
                 sSql &= " from Vouch_PRCPhaseMoney A, Set_PRCPhase B "
                 sSql &= " Where A.Company_ID =B.Company_ID and A.PRC_PhaseID=B.Phase_ID"
+                sSql &= " and A.Company_ID=" & Company_ID
                 sSql &= " and B.Phase_Year='" & CurYear & "'"
 
                 sSql &= " and  month(B.Phase_BDate)= " & i
@@ -607,6 +613,7 @@ Public Class frmFormWareSQL
             sSql = "select A.PRC_Code,Sum(A.PRC_PhaseBDebit - A.PRC_PhaseBCredit) ,0"
             sSql &= " from Vouch_PRCPhaseMoney A, Set_PRCPhase B "
             sSql &= " Where A.Company_ID =B.Company_ID and A.PRC_PhaseID=B.Phase_ID"
+            sSql &= " and A.Company_ID=" & Company_ID
             sSql &= " and B.Phase_Year='" & CurYear & "'"
 
             sSql &= " and  month(B.Phase_BDate)= " & BegPeriod
