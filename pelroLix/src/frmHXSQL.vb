@@ -160,6 +160,7 @@ LErr:
         OnLoadAcctMore = Nothing
 
         Dim mConn As String = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        mFormInfo.MyP8Client.ConnectionString = mConn
         dtAcct = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "pub_t_userInfo", 0)(0)
 
         If dtAcct Is Nothing Or dtAcct.Rows.Count = 0 Then
@@ -363,11 +364,13 @@ LErr:
                 sCompanyName = vAcct.Item(1)
                 '账套编号
                 mZTNO = vAcct.Item(0)
+                m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, vAcct.Item(3), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
                 OnTranBatch()
             End If
         Next 'Next
         OnTranBatchOK()
+        bTran = True
         Return bTran
     End Function
     Public Overrides Function OnMyTranProc() As Boolean
@@ -599,10 +602,10 @@ LErr:
                 Sql = Sql & " FROM  [fnc_t_evid_detail] a left join [fnc_t_evidence] b"
                 Sql = Sql & " ON a.[evd_id]=b.[evd_id] "
                 Sql = Sql & " where 1=1 "
-                ' The first period takes its opening balance only from rows with evd_id below
+                ' Period 1 takes its opening balance only from rows with evd_id below
                 ' zero. A later period takes it from every row of the year dated before it. For
                 ' example, Period 3 sums January and February, including those opening rows.
-                If Period = BegPeriod Then
+                If Period = 1 Then
                     Sql = Sql & "  and a.[evd_id] < 0"
                 Else
                     Sql = Sql & "  and month(b.[evd_date])<" & Period.ToString("00")
