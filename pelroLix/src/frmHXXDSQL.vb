@@ -340,9 +340,10 @@ L0:
         vSQL += "A.MoneyCR ,"
         vSQL += "0,0,0 "
         vSQL += " from Cwzz_V_Voucher A "
-        ' Vouchers are filtered by the calendar year of VoucherDate, while the period filter uses
-        ' the voucher's Period column.
-        vSQL += " where year(A.VoucherDate)=" & CurYear
+        ' Vouchers are filtered by the fiscal year's date range from the period calendar, while the
+        ' period filter uses the voucher's Period column.
+        vSQL += " where datediff(day,(select min(BeginDate) from Gy_Kjrlb where KjYear='" & CurYear & "'),A.VoucherDate)>=0"
+        vSQL += " and datediff(day,A.VoucherDate,(select max(EndDate) from Gy_Kjrlb where KjYear='" & CurYear & "'))>=0"
         vSQL += " and A.Period between " & BegPeriod & " and " & EndPeriod
         ' Rows are grouped by period, then voucher class, then voucher number.
         vSQL += "order by 3,4,5"
