@@ -27,7 +27,7 @@ Public Class frmJQCWSQL
     Private m_dbArr() As ArrayList = Nothing
     Private sBegDate As String, sEndDate As String, strDate As String
     Private CurYear As Integer, BegPeriod As Integer, EndPeriod As Integer, iExportInfo As ArrayList
-    Private iMaxProjectCount As Integer
+    Private iMaxProjectCount As Integer = 4
     Private i As Integer, s As String, sBegPeriod As String
 #Region " Windows 窗体设计器生成的代码 "
 
@@ -474,28 +474,27 @@ L999:
         Dim sql As String = ""
 
         OnTranProjectType = False
-        ' Later exports read iMaxProjectCount for the accounts, balances and vouchers, and it is
-        ' set only here. If this step is not selected, it keeps its earlier value, which is 0 on a
-        ' fresh form.
+        ' Later exports read iMaxProjectCount for the accounts, balances and vouchers. It starts
+        ' at 4 on a fresh form and is set again here.
         iMaxProjectCount = 4
 
         ' Each part yields one row only when its table has at least one row, so a dimension type
         ' is emitted only if that dimension has data. ORDER BY 1 gives B, D, X, Y.
         sql = "SELECT distinct 'D'"
         sql = sql & ",'单位核算'"
-        sql = sql & " FROM TWL_WLDW"
+        sql = sql & " FROM " & fn_TBName("TWL_WLDW", CurYear)
         sql = sql & " union all"
         sql = sql & " SELECT distinct 'B'"
         sql = sql & ",'部门核算'"
-        sql = sql & " FROM Gd_Sybm"
+        sql = sql & " FROM " & fn_TBName("Gd_Sybm", CurYear)
         sql = sql & " union all"
         sql = sql & " SELECT distinct 'Y'"
         sql = sql & ",'人员核算'"
-        sql = sql & " FROM ZW_MB"
+        sql = sql & " FROM " & fn_TBName("ZW_MB", CurYear)
         sql = sql & " union all"
         sql = sql & " SELECT distinct 'X'"
         sql = sql & ",'项目核算'"
-        sql = sql & " FROM HSXMData"
+        sql = sql & " FROM " & fn_TBName("HSXMData", CurYear)
 
         sql = sql & " ORDER BY 1"
         If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProjectType, mFormInfo.MyP8Client, sql, pAvi, False, 1) Then
