@@ -473,10 +473,10 @@ L0:
                 sSumQty_YE = ""
                 sSQL = "select a.d_kmbm,"
                 sSQL = sSQL & CStr(i)
-                For j = BegPeriod To i - 1
+                For j = 1 To i - 1
                     ' Each step adds one period's movement as N2Z(debit) minus N2Z(credit). With
-                    ' BegPeriod 3 and i = 5 this appends "+ jf03 - df03 + jf04 - df04", using
-                    ' two-digit names such as d_jf03. Periods before BegPeriod are not added in
+                    ' i = 3 this appends "+ jf01 - df01 + jf02 - df02", using
+                    ' two-digit names such as d_jf01. Periods before BegPeriod are also added in
                     ' this branch.
                     sSumQty_Beg = sSumQty_Beg & " + " & N2Z("a.d_jf" & Format(j, "00")) & " - " & N2Z("a.d_df" & Format(j, "00"))
                     sSumQty_YE = sSumQty_YE & " + " & N2Z("a.d_jfsl" & Format(j, "00")) & " - " & N2Z("a.d_dfsl" & Format(j, "00"))
