@@ -73,8 +73,8 @@ Public Class frmZSDYAcc
 
         Sql = "select SID,SCompany,SCurrentYear,SFileName  from SysOption"
 
-        ' vAcct(2) is the DataBase column, the file path of the current account row.
-        mFormInfo.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, vAcct(2), , , UID, PWD)
+        ' sFile is the file path, the same value later stored in the DataBase column.
+        mFormInfo.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, sFile, , , UID, PWD)
         mFormInfo.MyP8Client.CommandText = Sql
         dt = mFormInfo.MyP8Client.GetDataTable
 
