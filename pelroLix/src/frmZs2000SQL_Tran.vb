@@ -703,12 +703,12 @@ ErrExit:
                 ' with one period.
                 sSQL = sSQL & i
 
-                For j = BegPeriod To i - 1
+                For j = 1 To i - 1
 
                     ' Opening balance for period i is the base SumTo plus every SumToNN from
-                    ' BegPeriod up to i-1, each wrapped by N2Z. With BegPeriod=3 and i=5 this adds
-                    ' SumTo03 and SumTo04. For i=BegPeriod the loop adds nothing, so the opening
-                    ' balance is SumTo alone.
+                    ' period 1 up to i-1, each wrapped by N2Z. With i=3 this adds SumTo01 and
+                    ' SumTo02, also when the export starts at a later period. For i=1 the loop adds
+                    ' nothing, so the opening balance is SumTo alone.
                     sSQLAll = sSQLAll & " + " & N2Z("a.SumTo" & Format(j, "00") & "", "0")
 
                 Next
@@ -726,9 +726,9 @@ ErrExit:
                 sSQL = sSQL & " Union All"
                 sSQL = sSQL & " SELECT a.SelfID,"
                 sSQL = sSQL & " MAX(" & i & ")"
-                sSQL = sSQL & ",sum(b.SumTo" & sSQLAll & ")"
+                sSQL = sSQL & ",sum(b.SumTo" & Replace(sSQLAll, "a.SumTo", "b.SumTo") & ")"
                 sSQL = sSQL & ",0"
-                sSQL = sSQL & ",SUM(" & N2Z("a.SumTo" & Format(i, "00"), "0") & ")"
+                sSQL = sSQL & ",SUM(" & N2Z("b.SumTo" & Format(i, "00"), "0") & ")"
                 sSQL = sSQL & ",0"
                 ' The second half rebuilds non-leaf accounts by summing their direct children,
                 ' following only one level of ParentID. MAX wraps the constant period so the
