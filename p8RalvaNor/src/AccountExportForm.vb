@@ -200,7 +200,8 @@ L0:
 
         sSql = "select KJY"
         sSql = sSql & " from " & OnGetTableName("HJQJ")
-        sSql = sSql & " where KJY >= " & iBeginPeriod
+        sSql = sSql & " where KJN = " & CurYear
+        sSql = sSql & " and KJY >= " & iBeginPeriod
         sSql = sSql & " order by 1"
 
         mFormInfo.MyP8Client.ConnectionString = m_sConn
@@ -290,6 +291,7 @@ L0:
         Dim c As DataRow = e.Tag
         vAcct = c
         mDBName = c(2)
+        OnGetZTID(mDBName)
         ' Display text "0001|Name" gives "Name". Text without '|' is used whole.
         If InStr(e.Text, "|") > 0 Then
             sCompanyName = Trim(Split(e.Text, "|")(1))
@@ -332,6 +334,7 @@ L0:
         sExportPath = sTmpExportPath
 
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 4
         OnMyTranProc = False
 
         pAvi.xSetTipText("正在创建主文件...")
@@ -385,8 +388,8 @@ L0:
         OnTranProjectType = False
 
         ' Four matches the four HSXM columns in the balance and voucher queries. iMaxProjectCount
-        ' is set only here, so the later exports that pass it see 4 only after this step has run;
-        ' otherwise it is 0.
+        ' is also set in OnMyTranProc, so the later exports that pass it see 4 even when this step
+        ' is skipped.
         iMaxProjectCount = 4
 
         sSql = "SELECT LBBH"
@@ -505,6 +508,7 @@ L0:
 
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             '期初值
             sSql = "select KMDM"
@@ -600,7 +604,7 @@ L0:
         sSql = sSql & " Where m.KJN = " & CurYear
         ' BETWEEN includes both ends, so periods 3 to 5 export three periods.
         sSql = sSql & " and m.KJY between " & BegPeriod & " and " & EndPeriod
-        sSql = sSql & " order by 3,4,5,15"
+        sSql = sSql & " order by 3,4,5,18"
 
         If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
