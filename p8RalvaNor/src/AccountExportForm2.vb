@@ -222,6 +222,8 @@ L0:
                 End If
             End If
         Next
+        rst.Close()
+        Conn.Close()
 
         MyBase.OnLoadYear(iStartYear, iEndYear)
         ' Nothing converts to False, so this returns False whether or not loading succeeded.
@@ -312,6 +314,7 @@ L0:
                 ' The set number is placed inside single-quoted SQL literals, so any quotes in
                 ' it are doubled.
                 mZTNO = Replace(CStr(vAcct(0)), "'", "''")
+                m_sConn = xGetConntionString(ConfigData, m_DataBaseType, CStr(vAcct(3)), cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
                 OnTranBatch()
             End If
@@ -497,6 +500,7 @@ L0:
                 If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, iPeriod > BegPeriod, 1) = False Then Exit Function
                 If pAvi.xStoped() Then Exit Function
             Next
+            pAvi.xAddStep()
         End If
 
         vResult = True
