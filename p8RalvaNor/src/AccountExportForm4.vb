@@ -156,7 +156,7 @@ err_rtn:
 
 
         '客户名称
-        txtCustName.Text = vAcct(2)
+        txtCustName.Text = vAcct(1)
 
         Dim sSQL As String
         '年度信息
@@ -478,6 +478,7 @@ err_rtn:
                 If pAvi.xStoped Then Exit Function
 
             Next
+            pAvi.xAddStep()
         Else
             '科目编码，期间，期初余额，数量期初余额 ，借方累计金额，贷方累计金额，借方累计数量，贷方累计数量
             sSQL = "SELECT a.cSubjectCode,a.mEndBal*IIf(b.cDC='D',1,-1),0 " & _
