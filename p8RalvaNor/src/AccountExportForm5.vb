@@ -118,11 +118,15 @@ Err_Renamed:
         ' Only the first year found is kept. OnLoadPeriod reads it, so a folder with no kjzb
         ' table leaves "0" here and no periods get loaded.
         Syear = beginyear
+        rs2.Close()
+        tmpADOConn.Close()
 
         MyBase.OnLoadYear(beginyear, endyear)
         Exit Function
 Err_Renamed:
         MsgBox(Err.Description, MsgBoxStyle.Critical, "")
+        If Not rs2 Is Nothing AndAlso rs2.State = 1 Then rs2.Close()
+        If Not tmpADOConn Is Nothing AndAlso tmpADOConn.State = 1 Then tmpADOConn.Close()
     End Function
 
     Public Overrides Function OnLoadPeriod(ByVal arrPeriod As ArrayList) As Boolean
@@ -366,7 +370,7 @@ Err_Renamed:
                 ' still give numbers.
                 jfsj = N2Z("h.rmbjf" & k)
                 dfsj = N2Z("h.rmbdf" & k)
-                sSQL = sSQL & ",(h.rmbncjf-h.rmbncdf) * (iif(a.kmfx = 1,1,-1))" + qccc
+                sSQL = sSQL & ",(" & N2Z("h.rmbncjf") & " - " & N2Z("h.rmbncdf") & qccc & ") * (iif(a.kmfx = 1,1,-1))"
                 sSQL = sSQL & ",0"
                 sSQL = sSQL & "," + jfsj
                 sSQL = sSQL & "," + dfsj
@@ -385,6 +389,7 @@ Err_Renamed:
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
+            pAvi.xAddStep()
         Else
             sSQL = "SELECT a.kmdm"
             If BegPeriod = 1 Then
