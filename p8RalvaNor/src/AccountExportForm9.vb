@@ -342,12 +342,14 @@ Err:
         sCompanyName = vAcct(1)
         mZTNO = vAcct(0)
 
+        m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(3), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         Me.OnTranBatch()
       End If
     Next
 
     Me.OnTranBatchOK()
+    Return True
 
   End Function
 #End Region
@@ -438,12 +440,12 @@ Err:
     Dim sSql As String = ""
 
     OnTranAccount = False
-    sSql = "select t2.kmh"
+    sSql = "select t1.kmh"
     sSql &= ",t2.kmmc"
-    sSql &= ",left(t2.kmh,1)"
+    sSql &= ",left(t1.kmh,1)"
     ' The sign comes only from the first character of kmh: '1' or '4' gives 1, anything else
     ' gives -1. The balance queries below use the same rule, so the two must change together.
-    sSql &= ",case when left(t2.kmh,1)='1' or left(t2.kmh,1)='4' then 1 else -1 end"
+    sSql &= ",case when left(t1.kmh,1)='1' or left(t1.kmh,1)='4' then 1 else -1 end"
     sSql &= ",0 " & vbCr
     ' The parent code is the greatest code in the set that is a strict prefix of this one. All
     ' such codes are prefixes of each other, so the greatest is the longest. For example, for
@@ -466,7 +468,7 @@ Err:
     ' used in zw_mxk. UNION drops duplicates. Both table names end in CurYear, so changing the
     ' year changes which tables are read.
     sSql &= " from (select kmh from zw_mxhz" & CurYear & " where not (yc=0 and jl=0 and dl=0) union select kmh from zw_mxk" & CurYear & ") t1" & vbCr
-    ' A LEFT JOIN keeps codes that have no ZW_XKM row; their kmh-derived columns are then
+    ' A LEFT JOIN keeps codes that have no ZW_XKM row; their name column is then
     ' null.
     sSql &= " left join ZW_XKM t2 on t1.kmh=t2.kmh" & vbCr
     sSql &= " order by 1"
