@@ -361,6 +361,7 @@ Err_Renamed:
         sExportPath = Me.sTmpExportPath
 
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 1
         blnOK = False
 
         pAvi.xSetTipText("正在创建主文件...")
@@ -370,8 +371,8 @@ Err_Renamed:
 
 
         ' Export order is periods, item types, items, accounts, balances, then vouchers.
-        ' iMaxProjectCount is only set in OnTranProjectType; if item types are skipped it keeps
-        ' its earlier value, 0 on a new form.
+        ' iMaxProjectCount is set above as well as in OnTranProjectType, so it is 1 even if item
+        ' types are skipped.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
             'ProjectType
@@ -513,6 +514,7 @@ Err_Renamed:
                 If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSQL = "select a.cAcctCode"
             ' Accounts without items export an empty item code instead of '#'.
@@ -552,7 +554,7 @@ Err_Renamed:
         sSQL = sSQL & ",m.iVoucherNo"
         sSQL = sSQL & ",m.iAttachment"
         sSQL = sSQL & ",b.cAcctCode"
-        sSQL = sSQL & ",iif(b.cItemTypeID='#',b.cItemCode,'')"
+        sSQL = sSQL & ",iif(b.cItemTypeID<>'#',b.cItemCode,'')"
         sSQL = sSQL & ",b.cDigest"
         sSQL = sSQL & ",iif(b.cDC='借',b.yAmount,0)"
         sSQL = sSQL & ",iif(b.cDC='贷',b.yAmount,0)"
@@ -593,9 +595,9 @@ Err_Renamed:
     End Function
 
     Private Function OnGetOption(ByVal sKey As String) As String
-        ' No AccountID filter; the value is read from BaseAccountManage as a whole. sKey is
+        ' The value is read from the BaseAccountManage row of the current AccountID. sKey is
         ' spliced in as a column name.
-        Dim strSql As String = "select " & sKey & " from BaseAccountManage"
+        Dim strSql As String = "select " & sKey & " from BaseAccountManage where AccountID =" & AccountID
         Return GetSQLValues(m_sConn, strSql)
     End Function
 
