@@ -356,6 +356,7 @@ L0:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 3
 
         bOK = False
         pAvi.xSetTipText("正在创建主文件...")
@@ -411,9 +412,9 @@ L0:
 
         OnTranProjectType = False
 
-        ' iMaxProjectCount is assigned only here. The project, account, balance and voucher
-        ' exports pass it on or build columns from it, so they depend on this export having
-        ' run first.
+        ' iMaxProjectCount is also assigned in OnMyTranProc. The project, account, balance and
+        ' voucher exports pass it on or build columns from it, so it is 3 even when this export
+        ' is skipped.
         iMaxProjectCount = 3
 
         ' DISTINCT over a constant gives at most one row per table, so a type code appears
@@ -567,6 +568,7 @@ L0:
             End If
             If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, 1, "") Then Exit Function
             If pAvi.xStoped Then Exit Function
+            pAvi.xAddStep()
         Else
             ' This is the opening balance at BegPeriod: the year-opening amount plus the
             ' movements of periods 1 to BegPeriod-1. With BegPeriod 1 the loop runs zero times
@@ -585,10 +587,9 @@ L0:
 
             '期间数据
             sSql = "SELECT y.kmdm "
-            ' This pads iMaxProjectCount empty dimension columns, but every later block
-            ' hardcodes three dimension columns. The union lines up only when iMaxProjectCount
-            ' is 3, and only OnTranProjectType sets it.
-            For tmpAcct = 1 To iMaxProjectCount
+            ' This pads three empty dimension columns, matching the three dimension columns
+            ' hardcoded in every later block, so the union lines up whatever iMaxProjectCount is.
+            For tmpAcct = 1 To 3
                 sSql = sSql & ",'' "
             Next
             sSql = sSql & "," & mfyeName
