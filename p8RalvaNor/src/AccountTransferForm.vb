@@ -71,7 +71,7 @@ Public Class AccountTransferForm
         ' Returns an empty list when no uninstall entry matches the pattern.
         If sUnName <> "" Then
             sUnName = CommLib.clsComm.OnlyText(CStr(CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & sUnName, "DisplayName", "")))
-            sPath = CommLib.clsComm.OnlyText(CStr(CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\App Paths\E:\Hx_Soft\cw\ckv\CKV.exe", "Path", "")))
+            sPath = CommLib.clsComm.OnlyText(CStr(CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\App Paths\CKV.exe", "Path", "")))
 
 
             mHash.Add("sName", sUnName)
@@ -265,6 +265,7 @@ ErrorHand:
             pTable = OnLoadDataFile(sFile)
         End If
 
+        If IsNothing(pTable) Then Exit Sub
         For i As Integer = 0 To pTable.Rows.Count - 1
             ' Column 5 of the returned table is DispName.
             Dim tnItem As TreeNode = Me.TVItems.Nodes.Add(pTable.Rows(i)(5))
@@ -282,8 +283,8 @@ ErrorHand:
 
             vAcct = e.Tag
             mDBName = vAcct(2) '库名
-            sKJN = vAcct(4) '会计年度
-            sQYKJY = vAcct(5) '启用会计月
+            sKJN = vAcct(6) '会计年度
+            sQYKJY = vAcct(7) '启用会计月
             ' m_sConn must be built before OnLoadYear and OnLoadPeriod, since both read options
             ' through OnGetOption, which connects with m_sConn.
             If Me.bolConWithServer Then
@@ -327,8 +328,8 @@ ErrorHand:
     Private Function iniTranPar(ByVal e As System.Windows.Forms.TreeNode) As Boolean
         vAcct = e.Tag
         mDBName = vAcct(2) '库名
-        sKJN = vAcct(4) '会计年度
-        sQYKJY = vAcct(5) '启用会计月
+        sKJN = vAcct(6) '会计年度
+        sQYKJY = vAcct(7) '启用会计月
         ' Display text is built as F_TZH|F_TZM(F_KJN), so the company name is the second "|"
         ' segment. Text after a further "|" is dropped.
         If InStr(e.Text, "|") > 0 Then
@@ -373,6 +374,7 @@ ErrorHand:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 4
 
         bolRet = False
 
@@ -433,8 +435,8 @@ ErrorHand:
     Private Function OnTranProjectType() As Boolean
         Dim pSql As String = ""   'sql
         Dim bolRet As Boolean = False
-        ' iMaxProjectCount is set only here, but the project, account, balance and voucher exports
-        ' read it. If this step is skipped, it stays at 0.
+        ' iMaxProjectCount is also set in OnMyTranProc, so the project, account, balance and voucher
+        ' exports read it even when this step is skipped.
         iMaxProjectCount = 4
         ' Because of DISTINCT over t_gakm, each category row appears once when t_gakm has rows and
         ' not at all when it is empty.
@@ -578,6 +580,7 @@ ErrorHand:
                 If pAvi.xStoped() Then Exit Function
 
             Next
+            pAvi.xAddStep()
         Else
 
             ' The four empty strings hold the places of the auxiliary code columns, so this
