@@ -517,6 +517,7 @@ Err:
                 If pAvi.xStoped Then Exit Function
 
             Next
+            pAvi.xAddStep()
         Else
             ' Year-start mode takes NC_J and NC_S from the row of the first selected period
             ' only.
