@@ -966,6 +966,7 @@ ErrProc:
                 If pAvi.xStoped() Then Exit Function
                 '处理下一期间
             Next
+            pAvi.xAddStep()
         Else
             If BegPeriod = 1 Then
                 '期初余额表放在第一条记录中
@@ -995,9 +996,9 @@ ErrProc:
 
                 sSQL += " select a.KNO"
                 For i = 1 To iMaxProjectCount
-                    ' Auxiliary columns here are named by position, K0 to K(n-1), where n is
-                    ' iMaxProjectCount.
-                    sSQL += ",b.K" & (i - 1)
+                    ' Auxiliary columns here are named by group code, as in the other
+                    ' queries.
+                    sSQL += ",b.K" & CommLib.clsComm.xFormat(vPro(0, i - 1), 2, Nothing, 0)
                 Next
 
                 sSQL += ",sum(b.MY * b.f * a.F)"
@@ -1010,13 +1011,13 @@ ErrProc:
                 sSQL = sSQL + " and (a.HDO='" & mUnitNo & "' or a.HDO='')"
                 sSQL = sSQL + " and ("
                 For i = 1 To iMaxProjectCount
-                    sSQL = sSQL & IIf(i = 1, "", " or ") & "b.K" & (i - 1) & "<>''"
+                    sSQL = sSQL & IIf(i = 1, "", " or ") & "b.K" & CommLib.clsComm.xFormat(vPro(0, i - 1), 2, Nothing, 0) & "<>''"
                 Next
                 sSQL = sSQL + " )"
                 sSQL = sSQL + " and b.ye='0'"
                 sSQL = sSQL + " group by a.KNO"
                 For i = 1 To iMaxProjectCount
-                    sSQL = sSQL & ",b.K" & (i - 1)
+                    sSQL = sSQL & ",b.K" & CommLib.clsComm.xFormat(vPro(0, i - 1), 2, Nothing, 0)
                 Next
                 sSQL = sSQL & " ORDER BY 1"
                 ' Sorts by KNO, then by each auxiliary column; with three groups this appends
@@ -1045,7 +1046,7 @@ ErrProc:
 
                 sSQL += " select a.KNO"
                 For i = 1 To iMaxProjectCount
-                    sSQL += ",b.K" & (i - 1)
+                    sSQL += ",b.K" & CommLib.clsComm.xFormat(vPro(0, i - 1), 2, Nothing, 0)
                 Next
 
                 sSQL += ",sum(b.MY * b.f * a.F)"
@@ -1058,12 +1059,12 @@ ErrProc:
                 sSQL = sSQL + " and (a.HDO='" & mUnitNo & "' or a.HDO='')"
                 sSQL = sSQL + " and ("
                 For i = 1 To iMaxProjectCount
-                    sSQL = sSQL & IIf(i = 1, "", " or ") & "b.K" & (i - 1) & "<>''"
+                    sSQL = sSQL & IIf(i = 1, "", " or ") & "b.K" & CommLib.clsComm.xFormat(vPro(0, i - 1), 2, Nothing, 0) & "<>''"
                 Next
                 sSQL = sSQL + " )"
                 sSQL = sSQL + " group by a.KNO"
                 For i = 1 To iMaxProjectCount
-                    sSQL = sSQL & ",b.K" & (i - 1)
+                    sSQL = sSQL & ",b.K" & CommLib.clsComm.xFormat(vPro(0, i - 1), 2, Nothing, 0)
                 Next
                 sSQL = sSQL & " ORDER BY 1"
                 For i = 1 To iMaxProjectCount
