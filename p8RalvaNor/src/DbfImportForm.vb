@@ -409,7 +409,7 @@ L0:
             vAcct = e.Tag
             ' Column 2 is Database, column 1 is ZtName and column 0 is ZtBh.
             mDBName = vAcct(2)
-            wsFile = vAcct(1)
+            wsFile = If(mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct, "", CStr(vAcct(1)))
             sID = vAcct(0)
             txtCustName.Text = e.Text
             If bolConWithServer = True Then
@@ -458,7 +458,7 @@ L0:
 
         vAcct = e.Tag
         mDBName = vAcct(2)
-        wsFile = vAcct(1)
+        wsFile = If(mFormInfo.eCollectStyle = CommLib.clsComm.eCollectStyle.eAcct, "", CStr(vAcct(1)))
         sID = vAcct(0)
         If InStr(e.Text, "|") > 0 Then
             sCompanyName = Trim(Split(e.Text, "|")(1))
@@ -511,9 +511,12 @@ L0:
         iExportInfo = mArrExportInfo
         iLastPeriod = 0
         ' B13 is column index 12 and supplies CurGroupType. Y01..Y12 are scanned from the end, and
-        ' the highest period whose column is not Nothing becomes iLastPeriod. When there is no
+        ' the highest period whose column is not a database null becomes iLastPeriod. When there is no
         ' row, iLastPeriod stays 0.
         sSql = "Select Y01,Y02,Y03,Y04,Y05,Y06,Y07,Y08,Y09,Y10,Y11,Y12,B13 from PZRQ" & Microsoft.VisualBasic.Format(CurYear, "0000")
+        If File.Exists(mFormInfo.mAcctFile) Then
+            m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, CommLib.clsFile.GetParentPath(clsFile.GetParentPath(mFormInfo.mAcctFile)) + "\" + Microsoft.VisualBasic.Format(CurYear, "0000") + "CW" + xFormat(sID), "", "", "", txtUID.Text, txtPWD.Text)
+        End If
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         mFormInfo.MyP8Client.CommandText = sSql
         vDr = mFormInfo.MyP8Client.GetDataTable
@@ -523,7 +526,7 @@ L0:
         Else
             CurGroupType = Trim(xFormat(vDr.Rows(0).Item(12), clsComm.iDataFormat.iInteger))
             For i = 12 To 1 Step -1
-                If Not IsNothing(vDr.Rows(0).Item(i - 1)) Then
+                If Not IsDBNull(vDr.Rows(0).Item(i - 1)) Then
                     iLastPeriod = i
                     Exit For
                 End If
@@ -751,6 +754,7 @@ L0:
                     GoTo L0
                 End If
             Next
+            pAvi.xAddStep()
 
         Else
 
