@@ -122,7 +122,7 @@ L0:
             NewRow = tbAcctData.NewRow
             NewRow("ZtBh") = xFormat(tb.Rows(i)(0))
             NewRow("ZtName") = xFormat(tb.Rows(i)(1))
-            NewRow("Database") = sFile
+            NewRow("Database") = xFormat(tb.Rows(i)(3))
             NewRow("ServerName") = mFormInfo.AcctServer
             NewRow("DBType") = m_DataBaseType
             NewRow("DispName") = xFormat(tb.Rows(i)(2))
@@ -311,14 +311,15 @@ L0:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 1
 
         OnMyTranProc = False
         pAvi.xSetTipText("正在创建主文件...")
         ' Period count is EndPeriod - BegPeriod + 1, so periods 3 to 12 give 10.
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") = False Then Exit Function
         pAvi.xAddStep()
-        ' Order matters here. iMaxProjectCount is only set to 1 by the project-type export, so if
-        ' that file type is not selected, the account, balance and voucher exports receive 0.
+        ' iMaxProjectCount is set to 1 above as well as by the project-type export, so the
+        ' account, balance and voucher exports receive 1 even if that file type is not selected.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
             If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
@@ -455,6 +456,7 @@ L0:
                 If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, yy > BegPeriod, 1, "") = False Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSql = "select iif(instr(1,facctid,'-'), left(facctid,instr(1,facctid,'-')-1),facctid)"
             ' When kmbj is set, it is prefixed to the part of the code after the first '-'. For
