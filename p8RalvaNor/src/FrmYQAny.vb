@@ -21,6 +21,7 @@ Public Class frmYQAny
 
     Dim iMaxProjectCount As Integer
     Dim hTmpTable As DataTable
+    Dim m_bChecked() As Boolean
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         ' The base is started once with Nothing, then again after mFormInfo is filled.
         MyBase.OnP8Start(Nothing)
@@ -369,6 +370,10 @@ ErrHand:
         TranPgr.SetProgressStep(p8Form.ProgStepManage.GetStep(Me), 0)
 
         mFormInfo.TranPgr = TranPgr
+        ReDim m_bChecked(Me.TVItems.Nodes.Count - 1)
+        For ii As Integer = 0 To Me.TVItems.Nodes.Count - 1
+            m_bChecked(ii) = Me.TVItems.Nodes.Item(ii).Checked
+        Next
         TranPgr.RunWorkerAsync()
     End Function
 
@@ -378,10 +383,11 @@ ErrHand:
             ' Only top-level nodes are walked. Each checked node sets m_sFile, vAcct, the
             ' connection and the company name before OnTranBatch.
             For ii As Integer = 0 To Me.TVItems.Nodes.Count - 1
-                If Me.TVItems.Nodes.Item(ii).Checked Then
+                If m_bChecked(ii) Then
                     m_sFile = Me.TVItems.Nodes.Item(ii).Tag.item(2)
                     vAcct = IIf(IsNothing(TVItems.Nodes.Item(ii).Tag), "", TVItems.Nodes.Item(ii).Tag)
-                    mFormInfo.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(2), mFormInfo.AcctServer, "", "", mFormInfo.AcctUid, mFormInfo.AcctPwd, "", "", "")
+                    m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(2), mFormInfo.AcctServer, "", "", mFormInfo.AcctUid, mFormInfo.AcctPwd, "", "", "")
+                    mFormInfo.MyP8Client.ConnectionString = m_sConn
                     Me.sCompanyName = Me.TVItems.Nodes.Item(ii).Text
                     Call Me.OnTranBatch()
                 End If
@@ -399,7 +405,11 @@ ErrHand:
 
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         MyBase.EnableTranStatus(True) '转换设置保持不变化
-        MyBase.OnTranBatchOK()
+        If Not e.Cancelled AndAlso e.Error Is Nothing AndAlso e.Result IsNot Nothing Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+        Else
+            MyBase.OnTranBatchOK()
+        End If
     End Sub
 
     Public Function CheckExportFile(ByVal i As clsExportTran.eExportFileType) As Boolean
@@ -469,8 +479,9 @@ EndFunction:
         hTmpTable = mFormInfo.MyP8Client.GetDataTable()
         If IsNothing(hTmpTable) OrElse hTmpTable.Rows.Count = 0 Then
             MsgBox("该核算项目数已经丢失!", MsgBoxStyle.Critical, "")
+            iMaxProjectCount = 0
         Else
-            ' Only set when rows exist. An empty result leaves the earlier value in place.
+            ' Set from the row count when rows exist. An empty result sets it to 0.
             iMaxProjectCount = hTmpTable.Rows.Count
         End If
 
