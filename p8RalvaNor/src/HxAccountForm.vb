@@ -495,9 +495,9 @@ err:
         If OnIsZZGLBal(mFormInfo) Then
             For i As Integer = BegPeriod To EndPeriod
                 ' For each period the outer GROUP BY merges two inner parts into one row per
-                ' account. The opening balance is debit minus credit of undated, F_tyh = 0 lines
-                ' from earlier periods, including '00'. The period totals are debit and credit for
-                ' this period alone.
+                ' account. The opening balance is debit minus credit of the undated, F_tyh = 0
+                ' lines in '00' and of all lines in earlier periods. The period totals are debit
+                ' and credit for this period alone.
                 sSql = " SELECT V.KMDM , MAX(V.QJ), SUM(V.QCYE) , SUM(V.QCSL) , SUM(V.JFLJJE) , SUM(V.DFLJJE) , SUM(JFLJSL) , SUM(DFLJSL) "
                 sSql += " FROM ("
                 sSql += " select a.F_kmbm as KMDM,"
@@ -515,8 +515,8 @@ err:
                 ' Format pads the period to two digits so the text comparison runs in numeric
                 ' order. Unpadded, '3' < '10' would be false.
                 sSql += " where a.F_qj < '" & Format(i, "00") & "'"
-                sSql += " and a.F_tyh=0 "
-                sSql += " and a.F_date=''"
+                sSql += " and ((a.F_tyh=0 "
+                sSql += " and a.F_date='') or a.F_qj<>'00')"
                 sSql += " group by a.F_kmbm,b.F_fx "
                 sSql += " UNION ALL "
                 sSql += " select a.F_kmbm as KMDM,"
@@ -540,6 +540,7 @@ err:
                 If Not Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, Me.pAvi, i > BegPeriod, 1) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' Without period balances, only the undated period '00' lines are exported. They are
             ' not summed, so each line is its own row.
