@@ -386,6 +386,7 @@ exit_function:
                 If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1, "") = False Then GoTo exit_function
                 If pAvi.xStoped Then GoTo exit_function
             Next
+            pAvi.xAddStep()
         Else
             sSql = "select 科目编码"
             ' The opening amount is signed twice, by its own direction and by the account's
@@ -412,9 +413,9 @@ exit_function:
 
         For i As Integer = BegPeriod To EndPeriod
             If i > BegPeriod Then
-                ' UNION drops rows that are identical in every column, across months as well as
+                ' UNION ALL keeps rows that are identical in every column, across months as well as
                 ' within one.
-                sSql += vbCr & " union " & vbCr
+                sSql += vbCr & " union all " & vbCr
             End If
             ' Each month has its own tables, such as 3月分录表 and 3月凭证表. The left join keeps detail
             ' lines that have no voucher header, leaving those header columns null.
