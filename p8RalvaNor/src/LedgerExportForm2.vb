@@ -19,6 +19,7 @@ Public Class LedgerExportForm2
     Private iMaxProjectCount As Integer
     Private m_SD_Ver As String
     Private sPeriod As Integer, ePeriod As Integer
+    Private m_bChecked() As Boolean
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
@@ -70,13 +71,17 @@ Public Class LedgerExportForm2
         AddHandler TranPgr.RunWorkerCompleted, AddressOf CompleteProc
         TranPgr.SetProgressStep(ProgStepManage.GetStep(Me), 0)
         mFormInfo.TranPgr = TranPgr
+        ReDim m_bChecked(TVItems.Nodes.Count - 1)
+        For i As Integer = 0 To TVItems.Nodes.Count - 1
+            m_bChecked(i) = TVItems.Nodes(i).Checked
+        Next
 
         TranPgr.RunWorkerAsync()
     End Function
     Private Sub WorkProc(ByVal o As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
         Try
             For i As Integer = 0 To TVItems.Nodes.Count - 1
-                If TVItems.Nodes(i).Checked = True Then
+                If m_bChecked(i) Then
 
                     m_sFile = TVItems.Nodes(i).Tag.item(3)
                     Me.vAcct = IIf(IsNothing(Me.TVItems.Nodes(i).Tag), "", Me.TVItems.Nodes(i).Tag)
@@ -107,6 +112,10 @@ Public Class LedgerExportForm2
     End Sub
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         MyBase.EnableTranStatus(True)
+        If e.Error Is Nothing AndAlso Not e.Cancelled AndAlso e.Result IsNot Nothing Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Return
+        End If
         MyBase.OnTranBatchOK()
     End Sub
 
@@ -333,14 +342,14 @@ Err_:
             For i As Integer = BegPeriod To EndPeriod
                 vsql = "SELECT a.I_KMNO"
                 vsql += ", " + CStr(i)
-                ' Each amount is multiplied by two sign factors, one from a.I_JD and one from the
-                ' unqualified I_JD, and each factor is 1 for '借' and -1 otherwise. For example,
+                ' Each amount is multiplied by two sign factors, one from a.I_JD and one from
+                ' b.I_JD, and each factor is 1 for '借' and -1 otherwise. For example,
                 ' I_L = 500 gives 500 when both are '借' and -500 when only one of them is.
-                vsql += ",a.I_L * CASE WHEN a.I_JD='借' THEN 1 ELSE -1 END* CASE WHEN I_JD='借' THEN 1 ELSE -1 END"
+                vsql += ",a.I_L * CASE WHEN a.I_JD='借' THEN 1 ELSE -1 END* CASE WHEN b.I_JD='借' THEN 1 ELSE -1 END"
                 vsql += ",0"
 
-                vsql += " ,a.I_JALL * CASE WHEN a.I_JD='借' THEN 1 ELSE -1 END* CASE WHEN I_JD='借' THEN 1 ELSE -1 END"
-                vsql += " ,a.I_DALL * CASE WHEN a.I_JD='借' THEN 1 ELSE -1 END* CASE WHEN I_JD='借' THEN 1 ELSE -1 END"
+                vsql += " ,a.I_JALL * CASE WHEN a.I_JD='借' THEN 1 ELSE -1 END* CASE WHEN b.I_JD='借' THEN 1 ELSE -1 END"
+                vsql += " ,a.I_DALL * CASE WHEN a.I_JD='借' THEN 1 ELSE -1 END* CASE WHEN b.I_JD='借' THEN 1 ELSE -1 END"
                 vsql += " ,0"
                 vsql += " ,0"
 
@@ -371,7 +380,7 @@ Err_:
 
         Else
             vsql = "SELECT a.I_KMNO"
-            vsql += ",a.I_L * CASE WHEN a.I_JD='借' THEN 1 ELSE -1 END* CASE WHEN I_JD='借' THEN 1 ELSE -1 END"
+            vsql += ",a.I_L * CASE WHEN a.I_JD='借' THEN 1 ELSE -1 END* CASE WHEN b.I_JD='借' THEN 1 ELSE -1 END"
             vsql += ",0"
             vsql += " FROM BG a left join SUBJECT b"
             vsql += " on a.I_KMNO=b.I_KMNO "
