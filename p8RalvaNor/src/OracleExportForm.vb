@@ -211,8 +211,8 @@ L0:
             mNodeDB = Me.TVItems.Nodes.Add(m_ds.Rows(iRow).Item(0))
             mNodeDB.Tag = m_ds.Rows(iRow).Item(0)
             ' Must be set before OnLoadAcct, whose table prefix and connection string use it.
-            ' After the loop it keeps the last schema listed, and later connection strings and
-            ' table names use that value.
+            ' After the loop it keeps the last schema listed, until an account node sets it
+            ' again from its parent node.
             mDBName = m_ds.Rows(iRow).Item(0)
             it = OnLoadAcct()
             If IsNothing(it) OrElse it.Rows.Count = 0 Then
@@ -248,6 +248,7 @@ L0:
             vAcct = e.Tag
             mCompanyCode = vAcct(0)
             Me.txtCustName.Text = e.Text
+            mDBName = CStr(e.Parent.Tag)
             If bolConWithServer Then
                 m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, mDBName, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
             Else
@@ -287,6 +288,7 @@ L0:
         vAcct = e.Tag
 
         mCompanyCode = vAcct(0)
+        mDBName = CStr(e.Parent.Tag)
 
         If InStr(e.Text, "|") > 0 Then
             ' The text after the first "|" is used, so "001 | Name" gives "Name".
@@ -320,7 +322,7 @@ L0:
     End Function
     ''' <summary>
     ''' Uses late-bound ADO: client cursor (3), static (3), read-only (1). all_tables is searched
-    ''' across every schema, and any error yields False.
+    ''' in the selected schema, and any error yields False.
     ''' </summary>
     Private Function fn_ExistTable(ByVal sTbl As String) As Boolean
         On Error GoTo L0
@@ -330,7 +332,7 @@ L0:
         cnn1.CursorLocation = 3
 
         Dim strSql As String
-        strSql = "select * from all_tables where TABLE_NAME='" & Replace(sTbl, "'", "''") & "'"
+        strSql = "select * from all_tables where TABLE_NAME='" & Replace(sTbl, "'", "''") & "' and OWNER='" & Replace(mDBName, "'", "''") & "'"
         cnn1.Open(strSql, m_sConn, 3, 1)
         If Not cnn1.EOF Then
             fn_ExistTable = True
@@ -426,16 +428,18 @@ L0:
         ' is the largest shorter code that is a prefix, i.e. the nearest ancestor. Level is the
         ' number of prefix codes plus one: with 1001, 100101 and 10010101, the last has two
         ' prefixes and gets level 3. The last column is 1 when no longer code starts with this
-        ' one, so leaves get 1. The subqueries read JSERP.KJKM directly, not fn_TBName, and match
-        ' on year only.
+        ' one, so leaves get 1. The subqueries read KJKM of the selected schema and match on year,
+        ' and on company when bVer3.
+        Dim sKmWhere As String = ""
+        If bVer3 Then sKmWhere = " and KJKM_KJDWID=b.KJKM_KJDWID"
         sSQL = "SELECT distinct rtrim(b.KJKM_KMID)" _
         & ",rtrim(b.KJKM_MC)" _
         & ",substr(b.KJKM_KMID,1,1)" _
         & ",case when b.KJKM_JD='J' then 1 else -1 end " _
         & ",0" _
-        & ",(SELECT max(KJKM_KMID) as pcode FROM JSERP.KJKM where  b.KJKM_KMID like KJKM_KMID||'%' and b.KJKM_KMID>KJKM_KMID and KJKM_YEAR=b.KJKM_YEAR)" _
-        & ",(SELECT case when count(*)=0 then 1 else count(*)+1 end  as jc  FROM JSERP.KJKM where  b.KJKM_KMID like KJKM_KMID||'%' and b.KJKM_KMID>KJKM_KMID and KJKM_YEAR=b.KJKM_YEAR)" _
-        & ",(SELECT case when count(*)=0 then 1 else 0 end FROM JSERP.KJKM where  KJKM_KMID like b.KJKM_KMID||'%' and KJKM_KMID>b.KJKM_KMID and KJKM_YEAR=b.KJKM_YEAR)"
+        & ",(SELECT max(KJKM_KMID) as pcode FROM " & fn_TBName("KJKM") & " where  b.KJKM_KMID like KJKM_KMID||'%' and b.KJKM_KMID>KJKM_KMID and KJKM_YEAR=b.KJKM_YEAR" & sKmWhere & ")" _
+        & ",(SELECT case when count(*)=0 then 1 else count(*)+1 end  as jc  FROM " & fn_TBName("KJKM") & " where  b.KJKM_KMID like KJKM_KMID||'%' and b.KJKM_KMID>KJKM_KMID and KJKM_YEAR=b.KJKM_YEAR" & sKmWhere & ")" _
+        & ",(SELECT case when count(*)=0 then 1 else 0 end FROM " & fn_TBName("KJKM") & " where  KJKM_KMID like b.KJKM_KMID||'%' and KJKM_KMID>b.KJKM_KMID and KJKM_YEAR=b.KJKM_YEAR" & sKmWhere & ")"
 
         sSQL &= " FROM " & fn_TBName("KJKM", "b")
 
@@ -479,7 +483,7 @@ L0:
                 sSQL &= " and a.ZZPZ_Year=b.zzmx_year "
                 sSQL &= " and a.ZZPZ_month=b.zzmx_month "
                 sSQL &= " and a.ZZPZ_zpzh=b.zzmx_zpzh "
-                sSQL &= " where  rtrim(a.ZZPZ_JZY)<>'作废' and rtrim(a.ZZPZ_SHY)<>'作废' and a.ZZPZ_month=" & I & " and a.ZZPZ_Year=" & CurYear
+                sSQL &= " where  rtrim(a.ZZPZ_JZY)<>'作废' and rtrim(a.ZZPZ_SHY)<>'作废' and a.ZZPZ_month=" & I & " and a.ZZPZ_Year=" & CurYear & " and a.ZZPZ_KJDWID='" & Replace(vAcct(0).ToString, "'", "''") & "'"
                 sSQL &= " group by b.ZZMX_kmid "
                 sSQL &= " ) v group by v.kmhz_kmid "
                 sSQL &= " order by 1,2"
@@ -488,6 +492,9 @@ L0:
                     Exit Function
                 End If
             Next
+            pAvi.xAddStep()
+            OnTranGLBal = True
+            Exit Function
         Else
             If bVer3 Then
 
@@ -502,7 +509,7 @@ L0:
                 sSQL = sSQL & " from ( " & fn_TBName("kmhz") & " b inner join " & fn_TBName("kjkm") & "  "
                 sSQL = sSQL & " a on b.kmhz_kjdwid=a.kjkm_kjdwid and b.kmhz_year=a.kjkm_year and b.kmhz_kmid=a.kjkm_kmid )," & fn_TBName("kjkm") & "  p"
                 sSQL = sSQL & " where p.kjkm_year=a.kjkm_year and p.kjkm_kjdwid=a.kjkm_kjdwid and p.kjkm_year=" & CurYear & " and (rtrim(a.kjkm_kmid) like rtrim(p.kjkm_kmid) || '%') and b.kmhz_kjdwid='" & Replace(vAcct(0).ToString, "'", "''") & "'"
-                sSQL = sSQL & " and b.kmhz_year=" & CurYear & " and b.kmhz_month<" & BegPeriod
+                sSQL = sSQL & " and b.kmhz_year=" & CurYear & " and b.kmhz_month<" & BegPeriod & " and b.kmhz_xmid=' ' and b.kmhz_bmid=' '"
                 sSQL = sSQL & " group by rtrim(p.kjkm_kmid)"
             Else
 
