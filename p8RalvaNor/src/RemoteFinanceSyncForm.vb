@@ -170,6 +170,7 @@ lErr:
                 MsgBox("该年度期间信息已经丢失!", MsgBoxStyle.Critical, "")
             Else
                 For i = 0 To vc.Rows.Count - 1
+                    If IsDBNull(vc.Rows(i).Item(0)) OrElse IsDBNull(vc.Rows(i).Item(1)) Then Continue For
                     lUFBegPeriod = CInt(vc.Rows(i).Item(0))
                     lUFEndPeriod = CInt(vc.Rows(i).Item(1))
                     For j = lUFBegPeriod To lUFEndPeriod
@@ -448,6 +449,7 @@ lErr:
                 If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, i > BegPeriod, 1, "") = False Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
 
         Else
             sql = ""
