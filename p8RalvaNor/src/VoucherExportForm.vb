@@ -420,13 +420,13 @@ ErrPro:
                     " ,0  " &
                     " FROM dbo.FIN_VoucherSum a " &
                     " left join FIN_Codes b on a.Code = b.Code " &
-                    " and (b.OrgCode = '690xv-xa' OR b.OrgCode IS NULL) "
+                    " and (b.OrgCode = '" & Replace(vAcct(0).ToString, "'", "''") & "' OR b.OrgCode IS NULL) "
             ' Monthly mode exports one row per code and month from BegPeriod to EndPeriod, ordered
             ' by month and then code.
             sSQL &= " WHERE CURRYEAR = " & CurYear
             sSQL &= " AND CURRMONTH >= " & BegPeriod
             sSQL &= " AND CURRMONTH <= " & EndPeriod
-            sSQL &= " AND (A.OrgCode = '" & Replace(vAcct(0).ToString, "'", "''") & "' OR b.OrgCode IS NULL) "
+            sSQL &= " AND A.OrgCode = '" & Replace(vAcct(0).ToString, "'", "''") & "' "
             sSQL &= " ORDER BY 2,1"
             '导出
             If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, 1, "") Then
@@ -444,11 +444,11 @@ ErrPro:
                     " ,0  " &
                     " FROM dbo.FIN_VoucherSum a " &
                     " left join FIN_Codes b on a.Code = b.Code " &
-                    " and (b.OrgCode = '690xv-xa' OR b.OrgCode IS NULL) "
+                    " and (b.OrgCode = '" & Replace(vAcct(0).ToString, "'", "''") & "' OR b.OrgCode IS NULL) "
             sSQL &= " WHERE CURRYEAR = " & CurYear
             ' Yearly mode takes only the BegPeriod row as the opening balance.
             sSQL &= " AND CURRMONTH = " & BegPeriod
-            sSQL &= " AND (A.OrgCode = '" & Replace(vAcct(0).ToString, "'", "''") & "' OR b.OrgCode IS NULL) "
+            sSQL &= " AND A.OrgCode = '" & Replace(vAcct(0).ToString, "'", "''") & "' "
             sSQL &= " ORDER BY 1"
             '导出
             If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
