@@ -92,7 +92,11 @@ ErrLine:
         OnLoadAcctMore = Nothing
 
         ' Connects to master, because sysdatabases is read from there.
-        m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        If bolConWithServer Then
+            m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        Else
+            m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+        End If
         sql = " Select name "
         sql = sql & " from sysdatabases "
         ' System and sample databases are left out of the scan.
@@ -266,6 +270,7 @@ ErrLine:
         ElseIf m_eLoadType = eLoadType.AcctMore Then
             dtAcct = OnLoadAcctMore()
         End If
+        If IsNothing(dtAcct) Then Exit Sub
 
         Dim i As Integer
         For i = 0 To dtAcct.Rows.Count - 1
@@ -584,9 +589,8 @@ ErrLine:
         ' A voucher type listed under several PZZ values in pzmb_main emits each of its lines once
         ' per group.
         sql = sql & " FROM pz_main A,pz_mx B,(SELECT DISTINCT PZLX,PZZ FROM pzmb_main) C "
-        ' Only the year is filtered here. Every period of CurYear is exported whatever BegPeriod
-        ' and EndPeriod are.
-        sql = sql & " WHERE A.PZID=B.PZID AND A.PZLX=C.PZLX AND A.KJND= " & CurYear & "  ORDER BY 3,4,5  "
+        ' Filtered by year and by the months BegPeriod to EndPeriod of CurYear.
+        sql = sql & " WHERE A.PZID=B.PZID AND A.PZLX=C.PZLX AND A.KJND= " & CurYear & " AND MONTH(A.PZRQ) BETWEEN " & BegPeriod & " AND " & EndPeriod & "  ORDER BY 3,4,5  "
 
         If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, pAvi, , iMaxProjectCount) Then Exit Function
 
