@@ -114,7 +114,7 @@ L0:
 
         Dim sCon As String = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, Me.m_DataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
         iRet = DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, Me.mFormInfo.MyP8Client, "TZ_XT_ZTXX", 0)(0)
-        If iRet Is Nothing Or iRet.Rows.Count = 0 Then
+        If iRet Is Nothing OrElse iRet.Rows.Count = 0 Then
             MsgBox("无A9财务帐套！", MsgBoxStyle.Information, "")
             Return dtData
         End If
@@ -170,7 +170,11 @@ L0:
         ' reaches the base.
         MyBase.OnLoadYear(0, 0)
         Dim sSQL As String = ""
-        m_sConn = DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, Me.mFormInfo.eDataBaseType, Me.vAcct(3), Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        If bolConWithServer = True Then
+            m_sConn = DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, Me.mFormInfo.eDataBaseType, Me.vAcct(3), Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        Else
+            m_sConn = DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, Me.mFormInfo.eDataBaseType, Me.vAcct(3), Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
+        End If
         Me.mFormInfo.MyP8Client.ConnectionString = m_sConn
 
         sSQL = "select distinct KJN "
@@ -295,6 +299,11 @@ L0:
                 Me.vAcct = CType(IIf(IsNothing(Me.TVItems.Nodes(si).Tag), "", Me.TVItems.Nodes(si).Tag), DataRow)
                 sCompanyName = vAcct(1)
                 mZTNO = vAcct(0)
+                If bolConWithServer = True Then
+                    m_sConn = DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, Me.mFormInfo.eDataBaseType, Me.vAcct(3), Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+                Else
+                    m_sConn = DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, Me.mFormInfo.eDataBaseType, Me.vAcct(3), Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
+                End If
                 Me.mFormInfo.MyP8Client.ConnectionString = m_sConn
                 Me.OnTranBatch()
             End If
