@@ -120,6 +120,7 @@ L0:
             dr.Item("QYBZ") = tmpTab2.Rows(0).Item("QYBZ")
             OnLoadDataFile.Rows.Add(dr)
 L1:
+            On Error GoTo -1
         Next
 
     End Function
@@ -340,7 +341,7 @@ L0:
         sSQL += " union"
         sSQL &= " SELECT DISTINCT KMDM,KMMC,LEFT(KMDM,1),IIF(JDFX='0',1,-1),0 "
         sSQL &= " FROM " & vAcct.Item(0) & "_Ye  WHERE  KMDM not in"
-        sSQL &= " (SELECT KMDM FROM " & vAcct.Item(0) & "_Ye  WHERE KJN=2014)"
+        sSQL &= " (SELECT KMDM FROM " & vAcct.Item(0) & "_Ye  WHERE KJN=" & clsComm.xFormat(CurYear, clsComm.iDataFormat.iString, Nothing, 0) & ")"
 
         sSQL &= " ORDER BY 1"
         If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
@@ -389,6 +390,7 @@ L0:
                 End If
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         End If
         Return True
     End Function
