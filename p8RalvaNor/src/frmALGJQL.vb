@@ -61,7 +61,11 @@ Public Class frmALGJQL
 
         Try
             tmpDt = Nothing
-            tmpConstr = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+            If bolConWithServer = True Then
+                tmpConstr = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+            Else
+                tmpConstr = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+            End If
             mFormInfo.MyP8Client.ConnectionString = tmpConstr
             SvAcct = DBExpand.xSQL_FindDB(mFormInfo.eDataBaseType, mFormInfo.MyP8Client, "WarrentForm")
             count = CType(SvAcct(0), DataTable).Rows.Count
@@ -107,13 +111,13 @@ Public Class frmALGJQL
                     If clsComm.xFormat(tmpDt.Rows(I)(0)) <> "" Then
                         tmpRow = mTclsData.NewRow
                         tmpRow.Item("ZtBh") = "001"
-                        tmpRow.Item("ZtName") = clsComm.xFormat(tmpDt.Rows(I)(2))
-                        tmpRow.Item("Database") = clsComm.xFormat(tmpDt.Rows(I)(1))
+                        tmpRow.Item("ZtName") = clsComm.xFormat(tmpDt.Rows(I)(1))
+                        tmpRow.Item("Database") = clsComm.xFormat(tmpDt.Rows(I)(0))
                         tmpRow.Item("ServerName") = cobServer.Text
                         tmpRow.Item("DBType") = m_DataBaseType
                         ' The part after "|" becomes sCompanyName in iniTranPar. For example,
                         ' "001|abc" gives "abc".
-                        tmpRow.Item("DispName") = "001|" & clsComm.xFormat(tmpDt.Rows(I)(2))
+                        tmpRow.Item("DispName") = "001|" & clsComm.xFormat(tmpDt.Rows(I)(1))
                         mTclsData.Rows.Add(tmpRow)
                     End If
                 Next
@@ -140,7 +144,11 @@ Public Class frmALGJQL
         Try
             mDt = Nothing
             tmpDt = Nothing
-            tmpConstr = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+            If bolConWithServer = True Then
+                tmpConstr = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+            Else
+                tmpConstr = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+            End If
 
             'get DataBase
             tmpSql = " Select name "
@@ -174,7 +182,7 @@ Public Class frmALGJQL
                 ' Each branch returns a row only when that database has a user table of this name,
                 ' so only account set databases are listed. LIKE without wildcards acts as an
                 ' equality test here.
-                tmpSql = tmpSql + " where upper(name) like 'database_inComeAndGo' and type ='U'"
+                tmpSql = tmpSql + " where upper(name) like 'DATABASE_INCOMEANDGO' and type ='U'"
             Next
 
             If tmpSql <> "" Then
@@ -559,6 +567,7 @@ Public Class frmALGJQL
 
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' The first branch gives account-level totals with blank auxiliary columns. The second
             ' gives totals per auxiliary combination. Both are debit minus credit, for example
