@@ -187,9 +187,14 @@ L0:
             End If
         Next i
         MyBase.OnLoadYear(iMin, iMid)
+L1:
+        On Error Resume Next
+        If Not rs Is Nothing Then rs.Close()
+        If Not obj Is Nothing Then obj.Close()
         Exit Function
 L0:
         MsgBox(Err.Description, MsgBoxStyle.Critical)
+        Resume L1
     End Function
     Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
         On Error GoTo L0
@@ -446,8 +451,9 @@ L0:
                                                   mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped = True Then GoTo L0
             Next
+            pAvi.xAddStep()
         Else
-            sSQL = " SELECT tb.科目号"
+            sSQL = " SELECT ta.科目号"
             sSQL = sSQL & ",tb.年初数"
             sSQL = sSQL & ",0"
             sSQL = sSQL & " FROM 科目库" & CurYear & " ta"
