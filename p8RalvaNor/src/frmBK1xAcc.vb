@@ -134,7 +134,7 @@ L0:
                     ' "bkzw0012.mdb" under the section's Path, with its trailing backslash
                     ' removed.
                     tmpDB = tmpZTDir1 & "\bkzw" & Format(i, "0000") & ".mdb"
-                    If System.IO.File.Exists(sFile) Then
+                    If System.IO.File.Exists(tmpDB) Then
                         Dim tmpR As DataRow = tmpDt.NewRow      '新增一行
                         tmpR("ZtBh") = tmpZTDir
                         tmpR("ZtName") = tmpZTName
@@ -620,6 +620,7 @@ L0:
 
                 End If
             Next
+            pAvi.xAddStep()
         Else
             ' In this case only the balance as at BegPeriod − 1 is exported, one row per
             ' account, with no per-period occurrence columns.
