@@ -299,6 +299,7 @@ p_Err:
             vAcct = e.Tag
             ' ID is concatenated into every query as an unquoted number.
             ID = vAcct.Item(0)
+            mDBName = CStr(e.Parent.Tag)
 
 
             txtCustName.Text = e.Text
@@ -341,6 +342,7 @@ p_Err:
     Private Function iniTranPar(ByVal e As TreeNode) As Boolean
         vAcct = e.Tag
         ID = vAcct.Item(0)
+        mDBName = CStr(e.Parent.Tag)
 
 
         If InStr(e.Text, "|") > 0 Then
@@ -715,12 +717,13 @@ p_Err:
                     If pAvi.xStoped Then Exit Function
                 End If
             Next i
+            pAvi.xAddStep()
         Else
             ' Only the opening balance of BegPeriod is exported. The first part gives account
             ' totals with six empty auxiliary codes, and the UNION ALL part adds one row per
             ' balance row.
             strSQLTmp = "select a.code"
-            For i = 1 To iMaxProjectCount
+            For i = 1 To 6
                 strSQLTmp = strSQLTmp & ",''"
             Next i
             strSQLTmp = strSQLTmp & " ,sum(b.fBal * Case when a.DIRECTION = 'D' then 1 else -1 end)"
@@ -777,11 +780,11 @@ p_Err:
 
             ' Adds to the ORDER BY of the whole union. With 6 categories it becomes "order by
             ' 1,2,3,4,5,6,7".
-            For i = 1 To iMaxProjectCount
+            For i = 1 To 6
                 strSQLTmp = strSQLTmp & "," & i + 1
             Next i
 
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQLTmp, pAvi, False, iMaxProjectCount) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQLTmp, pAvi, False, 6) Then
                 Exit Function
             Else
                 If pAvi.xStoped Then Exit Function
