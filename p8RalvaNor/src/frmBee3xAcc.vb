@@ -470,6 +470,7 @@ L0:
                 If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, Sql, pAvi, iPeriod > BegPeriod, 1) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             Sql = "SELECT y.KMBM "
             Sql += ",'' as fCustID"
@@ -528,7 +529,7 @@ L0:
         Sql += " where m.yue between " & BegPeriod & " and " & EndPeriod
         ' This ordering keeps all lines of one voucher together, in month and voucher-number
         ' order.
-        Sql += " order by m.yue,m.pdh,m.bh"
+        Sql += " order by m.yue,m.pdh,m.lb,m.bh"
         If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, Sql, pAvi, , iMaxProjectCount) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
