@@ -194,8 +194,8 @@ hErr:
             sTmp1 = UCase(sTmp1)
             If sTmp1 <> "" Then
                 For lRow = 0 To m - 1
-                    If dtTmp.Rows(lRow).Item("ZtName") <> "" Then
-                        If dtTmp.Rows(lRow).Item("ZtName") = sTmp1 Then
+                    If dtTmp.Rows(lRow).Item("Database") <> "" Then
+                        If dtTmp.Rows(lRow).Item("Database") = sTmp1 Then
                             Exit For
                         End If
                     End If
@@ -252,7 +252,11 @@ hErr:
         If m_DataBaseType <> CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
             Exit Function
         End If
-        sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         sSQL = ""
         sSQL = " Select name "
         sSQL = sSQL & " from sysdatabases "
@@ -344,7 +348,11 @@ hErr:
             Case CommLib.DBExpand.eDataBaseType.eDB_SQLServer
                 sDatabase = "master"
         End Select
-        sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, sDatabase, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, sDatabase, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, sDatabase, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         sSQL = "select ACCOUNTNAME,"
         sSQL = sSQL & " DNAME,"
         sSQL = sSQL & " '',"
@@ -527,6 +535,7 @@ hErr:
             End If
         End If
 
+        If IsNothing(dtAcct) Then Exit Sub
         ' Column 5 is DispName, which becomes the node text. The whole DataRow is kept in Tag for
         ' OnLoadTreeItem and iniTranPar.
         For i = 0 To dtAcct.Rows.Count - 1
@@ -876,9 +885,9 @@ hErr:
                     sSQL = sSQL & " LEFT JOIN " & m_Table & "KA as s on s.KMBM=y.KMBM "
                 Else
                     ' In this branch the balance and quantity columns take their suffix from
-                    ' BegPeriod - 1 on every pass, while the debit and credit columns follow i.
-                    sSQL = sSQL & ",(case when b.YEFX='J' then 1 else -1 end) * y.ZYE" & BegPeriod - 1 & " as Bal"
-                    sSQL = sSQL & ",(case when b.YEFX='J' then 1 else -1 end) * s.SYE" & BegPeriod - 1 & " as Qty"
+                    ' i - 1 on every pass, while the debit and credit columns follow i.
+                    sSQL = sSQL & ",(case when b.YEFX='J' then 1 else -1 end) * y.ZYE" & i - 1 & " as Bal"
+                    sSQL = sSQL & ",(case when b.YEFX='J' then 1 else -1 end) * s.SYE" & i - 1 & " as Qty"
                     sSQL = sSQL & ",y.ZYJ" & i
                     sSQL = sSQL & ",y.ZYD" & i
                     sSQL = sSQL & ",s.SYJ" & i
@@ -894,6 +903,7 @@ hErr:
                 If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSQL = "SELECT y.KMBM "
             ' Plain account rows leave all three auxiliary columns as ''. Each auxiliary part
