@@ -158,14 +158,19 @@ ErrH:
     End Function
     Public Function OnLoadAcctMore() As DataTable
         '1.用于多帐套
-        Dim ds As DataTable = Nothing
+        Dim ds As DataTable = New DataTable()
         Dim rsName As DataTable = Nothing
         Dim DebTable As DataTable = Nothing
         Dim AcctTable As DataTable
         On Error GoTo ErrH
 
         OnLoadAcctMore = ds
-        Dim dataCnString As String = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Dim dataCnString As String
+        If Me.bolConWithServer = True Then
+            dataCnString = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            dataCnString = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         Dim sSQl As String = ""
 
         sSQl = " Select name "
@@ -443,6 +448,7 @@ ErrH:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 1
 
         OnMyTranProc = False
         pAvi.xSetTipText("正在创建主文件...")
@@ -486,9 +492,9 @@ ErrH:
     Private Function OnTranProjectType() As Boolean
         Dim sSql As String = ""
         OnTranProjectType = False
-        ' This count is passed to the account, balance and voucher exports, so it is only set when
-        ' the category file is selected; otherwise those exports get whatever value an earlier run
-        ' left, or 0 on the first run.
+        ' This count is passed to the account, balance and voucher exports. OnMyTranProc also sets
+        ' it before any file is exported, so those exports get it even when the category file is
+        ' not selected.
         iMaxProjectCount = 1
         ' DISTINCT on constants collapses every GLItemCs row of the year into one XM category row.
         ' The result has no rows when the year has no item classes.
@@ -593,6 +599,7 @@ ErrH:
                 If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSql = "select FAcctID,fCustCode,SUM(fBal),SUM(fQty)"
             sSql = sSql & " from ("
