@@ -48,7 +48,11 @@ L0:
         ' hand back Nothing, not an empty table.
         Dim tmpAcct As DataTable = vAcctMaster
         Dim sConn As String
-        sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer = True Then
+            sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         Dim sSql As String = "" '查找帐套信息
 
         sSql = ""
@@ -207,6 +211,7 @@ L0:
         Dim myData As DataTable = Nothing
 
         myData = OnLoadAcctMore()
+        If IsNothing(myData) Then Exit Sub
         For i As Integer = 0 To myData.Rows.Count - 1 Step 1
             Dim mNode As TreeNode = TVItems.Nodes.Add(myData.Rows(i).Item(5))
             mNode.Tag = myData.Rows(i)
@@ -296,7 +301,11 @@ L0:
                     sCompanyName = TVItems.Nodes(i).Text
                     txtCustName.Text = sCompanyName
                 End If
-                mFormInfo.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, vAcct(2), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+                If bolConWithServer = True Then
+                    mFormInfo.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, vAcct(2), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+                Else
+                    mFormInfo.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, vAcct(2), txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+                End If
                 MyBase.OnTranBatch()
             End If
         Next
@@ -445,6 +454,7 @@ L0:
                 End If
                 If pAvi.xStoped() Then Exit Function
             Next
+            pAvi.xAddStep()
 
         Else
 
