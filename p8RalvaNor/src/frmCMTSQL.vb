@@ -169,7 +169,7 @@ err:
             strSQL &= "COUNT(*) as count,"
             strSQL &= "'" & tmpDBName.Replace("'", "''") & "' as account "
             strSQL &= "FROM [" & tmpDBName.Replace("]", "]]") & "].dbo.sysobjects "
-            strSQL &= "WHERE xtype='U' and UPPER(name)='IdxBill'"
+            strSQL &= "WHERE xtype='U' and UPPER(name)='IDXBILL'"
         Next i
         strSQL = "SELECT * FROM (" & strSQL & ") a WHERE a.count>0"
         mFormInfo.MyP8Client.CommandText = strSQL
@@ -211,6 +211,8 @@ err:
         mFormInfo.MyP8Client.ConnectionString = useConn
         mFormInfo.MyP8Client.CommandText = strSQL
         tmpTable = mFormInfo.MyP8Client.GetDataTable
+
+        If IsDBNull(tmpTable.Rows(0).Item(0)) OrElse IsDBNull(tmpTable.Rows(0).Item(1)) Then Exit Function
 
         Dim maxYear As Integer = tmpTable.Rows(0).Item(0)
         Dim minYear As Integer = tmpTable.Rows(0).Item(1)
@@ -255,7 +257,11 @@ err:
             If Me.TVItems.Nodes(i).Checked = True Then
                 vAcct = IIf(IsNothing(Me.TVItems.Nodes(i).Tag), "", Me.TVItems.Nodes(i).Tag)
                 ' Item(2) holds the database name taken from sysdatabases.
-                mFormInfo.MyP8Client.ConnectionString = vAcct.Item(2)
+                If bolConWithServer Then
+                    mFormInfo.MyP8Client.ConnectionString = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct.Item(2), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+                Else
+                    mFormInfo.MyP8Client.ConnectionString = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct.Item(2), txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+                End If
                 sCompanyName = vAcct.Item(1)
 
                 ' Each checked account is exported in turn. OnTranBatchOK runs once after all of
