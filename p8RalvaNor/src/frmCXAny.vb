@@ -211,7 +211,7 @@ ErrHandle:
         If iYear = Nothing Then Exit Function
 
 
-        sSql = "select distinct Month(datedb) from voucher order by 1"
+        sSql = "select distinct Month(datedb) from voucher where Year(datedb)=" & iYear & " order by 1"
 
         Me.mFormInfo.MyP8Client.CommandText = sSql
         ' m_sConn is empty until an account has been selected in OnLoadTreeItem.
@@ -527,6 +527,7 @@ ErrHandle:
                 End If
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' Each opening balance is multiplied by lending, the same field that decides the debit
             ' or credit column in the voucher export.
@@ -556,6 +557,7 @@ ErrHandle:
         sSql &= " from account a ,voucher v ,abstract s,subject b "
         sSql &= " where a.voucher=v.id and a.abstract=s.id "
         sSql &= " and a.subject=b.id "
+        sSql &= " and year(v.datedb)=" & CurYear & " and month(v.datedb) between " & BegPeriod & " and " & EndPeriod
 
         ' Column 4 is a constant empty string, so in practice rows sort by month, voucher number
         ' and line number.
