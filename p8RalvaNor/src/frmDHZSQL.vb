@@ -76,7 +76,11 @@ Err:
         On Error GoTo Err
         Dim dtRet As DataTable = Nothing, dtAcct As DataTable = Nothing
         Dim iCount As Integer, Newrow As DataRow, sSql As String, sMaster As String
-        sMaster = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sMaster = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            sMaster = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         mFormInfo.MyP8Client.ConnectionString = sMaster
 
         SvAcct = CommLib.DBExpand.xSQL_FindDB(mFormInfo.eDataBaseType, mFormInfo.MyP8Client, "CompanyMessage", 0)
@@ -157,7 +161,11 @@ Err:
         Dim dtAcct As DataTable = Nothing, dtRet As DataTable = Nothing
         Dim strTmp As String = "", sSql As String = "", sMaster As String
 
-        sMaster = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sMaster = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            sMaster = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         strTmp = " Select name "
         strTmp &= " from sysdatabases "
         ' System databases are excluded by name, compared in upper case.
@@ -319,6 +327,7 @@ Err:
         ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             dtAcct = OnLoadAcctMore()
         End If
+        If IsNothing(dtAcct) Then Exit Sub
         Dim nNode As TreeNode
         Dim i As Integer
 
@@ -442,27 +451,27 @@ Err:
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             '导出期间信息
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
-                Call OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             '导出项目类型信息
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
-                Call OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             '导出项目档案
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
-                Call OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             '导出科目数据
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
-                Call OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             '导出余额数据
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
-                Call OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             '导出凭证数据
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
-                Call OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
 
@@ -588,7 +597,7 @@ Err:
                 sSql &= i & " AS QJ "
                 sSql &= " ,0 AS QCYE "
                 sSql &= " ,0 AS QCSL"
-                sSql &= " ,ISNUll(B.CreditAmount,0) AS JFLJJE ,ISNULL(B.DebitAmount,0) AS DFLJJE "
+                sSql &= " ,ISNULL(B.DebitAmount,0) AS JFLJJE ,ISNUll(B.CreditAmount,0) AS DFLJJE "
                 sSql &= " ,0 AS JFLJSL ,0 AS DFLJSL "
                 sSql &= " from AccSurplus A LEFT OUTER JOIN "
                 sSql &= " (Select SubjectID,Sum(DebitAmount) As DebitAmount,Sum(CreditAmount) As CreditAmount,1 As IsNowZero "
@@ -608,6 +617,7 @@ Err:
 
                 If pAvi.xStoped() Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSql &= "Select A.SubjectID"
             sSql &= " ,''"
