@@ -142,6 +142,8 @@ txtPWD.Text)
                 End If
             End If
         Next
+        adoRs.Close()
+        adoConn.Close()
         ' Without year-suffixed ZM tables, the year range comes from the distinct voucher years in
         ' pz. Because of the ORDER BY, the first and last rows are the earliest and latest years.
         If iAcctBeg = 0 And iAcctEnd = 0 Then
@@ -419,6 +421,7 @@ mFormInfo.AcctUid, mFormInfo.AcctPwd)
                     mFormInfo.MyP8Client, strSql, pAvi, i > BegPeriod, 1) = False Then GoTo vExit
                 If pAvi.xStoped() = True Then GoTo vExit
             Next
+            pAvi.xAddStep()
         Else
             If CurYear = EndYear Then
                 ' Reads the closing balance of the period before the first one exported. For
