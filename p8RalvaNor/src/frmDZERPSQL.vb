@@ -61,7 +61,11 @@ E:
 
         ' Connects to master only to enumerate databases. Per-ledger connections are built later
         ' in OnLoadTreeItem and iniTranPar.
-        sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        If Me.bolConWithServer = True Then
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        Else
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, txtUID.Text, txtPWD.Text)
+        End If
         mFormInfo.MyP8Client.ConnectionString = sConn
         ' Lists the databases that contain a 会计分录 table. The first column of the first returned
         ' table is used as the database name.
@@ -629,6 +633,7 @@ End_Err:
         strSql = strSql & ",'' AS 制单人"
         strSql = strSql & " FROM dbo.会计分录"
         strSql = strSql & " WHERE 摘要 NOT IN ('上年结转','本月合计','本年合计') AND 年=" & CurYear
+        strSql = strSql & " AND 月 BETWEEN " & BegPeriod & " AND " & EndPeriod
         ' Sorted by period, voucher type and voucher number (columns 3, 4, 5).
         strSql = strSql & "    ORDER BY 3,4,5  "
         '1.导入数据 
