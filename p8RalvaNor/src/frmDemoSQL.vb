@@ -105,7 +105,11 @@ errLine:
         Dim dt, dsSvAcct As DataTable
         Dim vDrow As DataRow
         dsSvAcct = Nothing : OnLoadAcct = (dsSvAcct) : sSvDbName = ""
-        sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        If bolConWithServer = True Then
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        Else
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
+        End If
         mFormInfo.MyP8Client.ConnectionString = sConn
         ' SvAcct(0) lists the databases that contain a ZTInfo table, with the database name in the
         ' first column.
@@ -176,7 +180,11 @@ errLine:
         Dim dtAcct, dt, dsSvAcct As DataTable
         Dim vDrow As DataRow
         dsSvAcct = Nothing : OnLoadAcctMore = (dsSvAcct) : dtAcct = Nothing
-        sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        If bolConWithServer = True Then
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        Else
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
+        End If
         sSql = " Select name "
         sSql += " from sysdatabases "
         ' System databases are excluded. Each remaining database is checked for a ZTInfo user
@@ -198,7 +206,7 @@ errLine:
             sSql += ",'" & SqlText(xFormat(dtAcct.Rows(i)(0))) & "' n2"
             sSql += ",'" & SqlText(xFormat(dtAcct.Rows(i)(0))) & "' n3"
             sSql += " from [" & SqlName(xFormat(dtAcct.Rows(i)(0))) & "].dbo.sysobjects "
-            sSql += " where upper(name) like 'ZTInfo' and type ='U'"
+            sSql += " where upper(name) like 'ZTINFO' and type ='U'"
         Next
         If sSql <> "" Then sSql += " order by 1"
         If sSql = "" Then
@@ -300,12 +308,13 @@ errLine:
         TVItems.Nodes.Clear()
         Dim vData1 As DataTable = Nothing
         Dim vNode As TreeNode
-        ' With neither load type, vData1 stays Nothing and the loop below fails into errLine.
+        ' With neither load type, or when the loader returns Nothing, the tree stays empty.
         If MyBase.m_eLoadType = frmP8Form.eLoadType.Acct Then
             vData1 = OnLoadAcct()
         ElseIf MyBase.m_eLoadType = frmP8Form.eLoadType.AcctMore Then
             vData1 = OnLoadAcctMore()
         End If
+        If IsNothing(vData1) Then Exit Sub
         For i As Integer = 0 To vData1.Rows.Count - 1
             ' Item(5) is DispName, shown as "code|name".
             vNode = (TVItems.Nodes.Add(vData1.Rows(i).Item(5)))
@@ -507,6 +516,7 @@ errLine:
                 If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod)) = False Then Exit Function
                 If pAvi.xStoped = True Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSql = "Select KMDM"
             sSql &= ",PCode1"
@@ -554,6 +564,7 @@ errLine:
         sSql &= ",ZDY"
         sSql &= " from Voucher "
         sSql &= " Where ND=" & CurYear
+        sSql &= " and Period between " & BegPeriod & " and " & EndPeriod
         sSql &= " and ztbh='" & SqlText(vAcct(0)) & "'"
         ' The sort is by period, voucher type, voucher number, account code, then date.
         sSql &= " order by 3,4,5,7,2"
