@@ -64,10 +64,14 @@ err:
         Dim sSql As String
         Dim LocalData As DataTable
         LocalData = Nothing
-        ' Returns Nothing on every early exit and on error. OnLoadTree then fails on
-        ' LocalData.Rows and shows a second message.
+        ' Returns Nothing on every early exit and on error, after its own message. OnLoadTree
+        ' then stops with an empty tree.
         OnLoadAcct = LocalData
-        sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         mFormInfo.MyP8Client.ConnectionString = sConn
 
         SvAcct = DBExpand.xSQL_FindDB(mFormInfo.eDataBaseType, mFormInfo.MyP8Client, "CWMIS_Kzsjk_Kzdm_Info")
@@ -150,7 +154,11 @@ err:
         Dim LocalData2 As DataTable
         LocalData2 = Nothing
         OnLoadAcctMore = LocalData2
-        sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
 
         sSql = " Select name "
         sSql &= " from sysdatabases "
@@ -176,7 +184,7 @@ err:
             sSql &= " from [" & Replace(xFormat(LocalData.Rows(i)(0)), "]", "]]") & "].dbo.sysobjects "
             ' A database is listed only if it has a user table (type 'U') whose name matches
             ' '%Cwyek'.
-            sSql &= " where upper(name) like '%Cwyek' and type ='U'"
+            sSql &= " where upper(name) like '%CWYEK' and type ='U'"
         Next
         If Not sSql = "" Then
             sSql &= " order by 1"
@@ -238,10 +246,10 @@ err:
         If m_Flag = True Then
             ' Union removes duplicate years across the period 01 and period 12 tables.
             sSql = "select distinct ND from (select year(cd1) ND from  CWMIS_Zwsjk_Cwqz01"
-            sSql &= " Union select year(cd1) from  CWMIS_Zwsjk_Cwqz12) a"
+            sSql &= " Union select year(cd1) from  CWMIS_Zwsjk_Cwqz12) a order by ND"
         Else
             sSql = "select distinct ND from (select year(cd1) ND from  Cwqz01"
-            sSql &= " Union select year(cd1) from  Cwqz12) a"
+            sSql &= " Union select year(cd1) from  Cwqz12) a order by ND"
         End If
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         mFormInfo.MyP8Client.CommandText = sSql
@@ -299,6 +307,7 @@ err:
         ElseIf m_eLoadType = eLoadType.AcctMore Then
             LocalData = OnLoadAcctMore()
         End If
+        If IsNothing(LocalData) Then Exit Sub
 
         Dim mNode As TreeNode
         Dim j As Integer
@@ -571,6 +580,7 @@ err:
                     Exit Function
                 End If
             Next
+            pAvi.xAddStep()
         Else
             msSQL = ""
 
@@ -589,7 +599,7 @@ err:
                 msSQL &= " where ck2='' and ck1<>''"
             Else
                 msSQL = "select ck1"
-                msSQL &= ",je30+" & BegPeriod - 1 & " * (case when left(ck1,1)='1' or left(ck1,1)='4' then 1 else -1 end) "
+                msSQL &= ",je3" & Format(BegPeriod - 1, "00") & " * (case when left(ck1,1)='1' or left(ck1,1)='4' then 1 else -1 end) "
                 msSQL &= ",0 "
                 If m_Flag Then
                     msSQL &= " from CWMIS_Zwsjk_Cwyek "
