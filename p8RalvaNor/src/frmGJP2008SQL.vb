@@ -74,6 +74,7 @@ Public Class frmGJP2008SQL
         ' Opening the reader fails for an empty or missing path, and On Error then jumps to
         ' Err_Desc and returns False. The server name is set only when the file opened.
         Dim strReader As New IO.StreamReader(StartPara, System.Text.Encoding.Default)
+        strReader.Close()
         Dim bOK As Boolean = False
 
         If StartPara <> "" Then
@@ -96,7 +97,11 @@ Err_Desc:
         Dim sConn As String
         Dim sSql As String
 
-        sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer = True Then
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         ' Reads the account set list from GraspcwZt in master. Column 1 is built on the server as
         ' order|fullname, so order 2 gives "2|" followed by the full name. The loop below reads 0
         ' as the number, 1 as the display text, 2 as the name and 3 as the database.
@@ -160,7 +165,11 @@ Err_Manage:
         Dim sConn As String
         Dim sSql As String
 
-        sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer = True Then
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         sSql = ""
         sSql = " Select name "
         sSql = sSql & " from sysdatabases "
@@ -308,6 +317,7 @@ Err_Disc:
         ElseIf (Me.m_eLoadType = eLoadType.AcctMore) Then
             mData = OnLoadAcctMore()
         End If
+        If IsNothing(mData) Then Exit Sub
 
         Dim myNode As TreeNode
         Dim iRow As Integer
