@@ -503,6 +503,7 @@ NoProc:
 
       If IsNothing(hTmpTable) OrElse hTmpTable.Rows.Count = 0 Then
          ModPub.MsgBox("该核算项目数已经丢失!", MsgBoxStyle.Critical, "")
+         iMaxProjectCount = 0
       Else
          iMaxProjectCount = hTmpTable.Rows.Count
       End If
