@@ -638,10 +638,11 @@ ErrorHD:
         hTmpTable = mFormInfo.MyP8Client.GetDataTable
         If IsNothing(hTmpTable) OrElse hTmpTable.Rows.Count = 0 Then
             Call ModPub.MsgBox("该核算项目数已经丢失!", MsgBoxStyle.Critical, "")
+            iMaxProjectCount = 0
         Else
             ' Both fzhsk queries order by fzbz, so row j here lines up with auxiliary column j in
             ' the account, balance and voucher exports. If the table is empty, the message is
-            ' shown, the export still goes on, and iMaxProjectCount keeps its earlier value.
+            ' shown, the export still goes on, and iMaxProjectCount is set to 0.
             iMaxProjectCount = hTmpTable.Rows.Count
         End If
 
