@@ -19,7 +19,7 @@ Public Class frmGreen
     Dim EndPeriod As Integer = iEndPeriod
     Private m_DataBaseType As CommLib.DBExpand.eDataBaseType
     Private iExportInfo As ArrayList = mArrExportInfo
-    Private iMaxProjectCount As Integer
+    Private iMaxProjectCount As Integer = 1
     Dim vItem As DataTable
     Private sItemValue As String
     Private m_sConn As String
@@ -177,13 +177,20 @@ L0:
         Dim newTable As DataTable = Nothing '新表
         Dim sConn, SSql As String
 
-        sConn = DBExpand.xGetConntionString(ModPub.ConfigData, _
+        If bolConWithServer Then
+            sConn = DBExpand.xGetConntionString(ModPub.ConfigData, _
                                                              mFormInfo.eDataBaseType, "master", _
                                                              cobServer.Text, _
                                                              "", _
                                                              "", _
                                                              txtUID.Text, _
                                                              txtPWD.Text, "", "", "")
+        Else
+            sConn = DBExpand.xGetConntionString(ModPub.ConfigData, _
+                                                             mFormInfo.eDataBaseType, "master", _
+                                                             txtIP.Text, txtInstance.Text, txtPort.Text, _
+                                                             txtUID.Text, txtPWD.Text, "", "", "")
+        End If
 
         SSql = ""
         SSql = " Select name "
@@ -511,8 +518,8 @@ L0:
                 OnTranPeriod()
             End If
             ' Project types run before accounts because OnTranProjectType sets iMaxProjectCount to
-            ' 1; if PRJTYPE is not selected, the later exports get the field's previous value,
-            ' which is 0 on first use.
+            ' 1; if PRJTYPE is not selected, the later exports get the field's value, which also
+            ' starts at 1.
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 OnTranProjectType()
             End If
@@ -630,16 +637,16 @@ L0:
                                                 "rtrim(left(bh,36))", "bh")
                 sSQL &= "," & lBalYear
                 ' For period p the opening is the year opening plus debit minus credit of periods
-                ' BegPeriod to p-1; with BegPeriod=1 and p=3 that is ncjf-ncdf + jf01-df01 +
+                ' 1 to p-1; with p=3 that is ncjf-ncdf + jf01-df01 +
                 ' jf02-df02.
                 sSQL &= ",(" & NullToZero("ncjf") & " - " & NullToZero("ncdf")
-                For i As Integer = BegPeriod To lBalYear - 1
+                For i As Integer = 1 To lBalYear - 1
                     sSQL &= " + " & NullToZero("jf" & Format(i, "00")) & " - " & NullToZero("df" & Format(i, "00"))
                 Next
                 ' Fx='Y' keeps the debit-minus-credit sign and any other Fx value flips it.
                 sSQL &= " ) * " & MyIIf("Fx= 'Y'", "1", "-1")
                 sSQL &= ",(" & NullToZero("NcSwJf") & " - " & NullToZero("NcSwDf")
-                For i As Integer = BegPeriod To lBalYear - 1
+                For i As Integer = 1 To lBalYear - 1
                     sSQL &= " + " & NullToZero("JfSw" & Format(i, "00")) & " - " & NullToZero("DfSw" & Format(i, "00"))
                 Next
                 sSQL &= " ) * " & MyIIf("Fx= 'Y'", "1", "-1")
