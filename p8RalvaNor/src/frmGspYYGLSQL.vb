@@ -157,6 +157,7 @@ _1:
         OnSelectFristAcct(Me.TVItems)
         Exit Sub
 Err_:
+        CommLib.ModPub.MsgBox(Err.Description, MsgBoxStyle.Critical, "")
     End Sub
     Public Overrides Sub OnLoadTreeItem(ByVal e As System.Windows.Forms.TreeNode)
         Dim tmp As String
@@ -483,6 +484,7 @@ Err_Handler:
     Private Function OnTranICBal() As Boolean
         Dim tmp As String = ""
         OnTranICBal = False
+        Dim iBegPeriod As Integer
         tmp = "select 期间,商品id"
         tmp = tmp & ",sum(期初数量) as 期初数量,sum(期初金额) as 期初金额"
         tmp = tmp & ",sum(本年累计收入数量) as 本年累计收入数量,sum(本年累计收入金额) as 本年累计收入金额"
