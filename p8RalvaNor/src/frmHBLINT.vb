@@ -146,9 +146,9 @@ HError:
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         mFormInfo.MyP8Client.CommandText = vSql
         vDt = mFormInfo.MyP8Client.GetDataTable
-        If IsNothing(vDt) = False AndAlso vDt.Rows.Count <> 0 Then
+        If IsNothing(vDt) = False AndAlso vDt.Rows.Count <> 0 AndAlso Not IsDBNull(vDt.Rows(0)(0)) Then
             vStartYear = vDt.Rows(0)(0)
-            vEndYear = vDt.Rows(vDt.Rows.Count - 1)(0)
+            vEndYear = vDt.Rows(0)(1)
         Else
             CommLib.ModPub.MsgBox("该帐套年度信息已经丢失!", MsgBoxStyle.Critical, "")
         End If
