@@ -105,7 +105,7 @@ ErrorHandle:
         sConn = DBExpand.xGetConntionString(ConfigData, Me.m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
         ' Only the first table returned by the "KMB" lookup is used.
         dtDB = DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "KMB")(0)
-        If dtDB Is Nothing Or dtDB.Rows.Count = 0 Then
+        If dtDB Is Nothing OrElse dtDB.Rows.Count = 0 Then
             MsgBox("无好帮手财务帐套！", MsgBoxStyle.Information)
             Return dtAcct
         End If
@@ -287,6 +287,7 @@ ErrorHandle:
                 sCompanyName = vAcct(1)
                 ' Index 0 is ZtBh or AcctNum, depending on which table filled the tree.
                 mZTNO = vAcct(0)
+                m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(3), cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
                 MyBase.OnTranBatch()
             End If
@@ -446,8 +447,8 @@ ErrorHandle:
             ' Project rows use the same formula, summed per code and period, with the sign taken
             ' from the code's first character.
             sSQL = sSQL & " union all select t2.mx_bh,right(rtrim(t1.timebz),2),sum(t1.yeje-(t1.jfje-t1.dfje)*(case when left(t2.mx_bh,1)='1' or left(t2.mx_bh,1)='4' then 1 else -1 end)),0 "
-            sSQL = sSQL & ",sum(t1.dfje*(case when left(t2.mx_bh,1)='1' or left(t2.mx_bh,1)='4' then 1 else -1 end)) "
             sSQL = sSQL & ",sum(t1.jfje*(case when left(t2.mx_bh,1)='1' or left(t2.mx_bh,1)='4' then 1 else -1 end)) "
+            sSQL = sSQL & ",sum(t1.dfje*(case when left(t2.mx_bh,1)='1' or left(t2.mx_bh,1)='4' then 1 else -1 end)) "
             sSQL = sSQL & ",0 "
             sSQL = sSQL & ",0 "
             sSQL = sSQL & "from fb t1 "
