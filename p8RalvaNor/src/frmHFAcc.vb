@@ -356,7 +356,7 @@ L0:
                 sSql = "select w.科目代码," & iPeriod.ToString("00") & ",sum(w.期初金额),0,sum(w.借方金额),sum(w.贷方金额),0,0 from ("
                 ' Account codes are built from km, with zm and xm appended only when not blank.
                 ' For example, km 1002, zm 01 and an empty xm give "1002.01".
-                sSql += "SELECT km+case when zm<>'' then '.'+zm else '' end + case when xm<>'' then '.'+xm else '' end 科目代码,pzyd as 期间,0 期初金额,SUM(jfje) 借方金额,SUM(dfje) 贷方金额 "
+                sSql += "SELECT km+" & CommLib.DBExpand.xSQL_Case(m_DataBaseType, "zm<>''", "'.'+zm", "''") & " + " & CommLib.DBExpand.xSQL_Case(m_DataBaseType, "xm<>''", "'.'+xm", "''") & " as 科目代码,pzyd as 期间,0 as 期初金额,SUM(jfje) as 借方金额,SUM(dfje) as 贷方金额 "
                 sSql += "FROM Zzk" & CurYear & " "
                 sSql += " where pznd = " & CurYear & " and pzyd=" & iPeriod.ToString("00") & " group by km,zm,xm,pzyd  "
                 '============================================================
@@ -365,9 +365,9 @@ L0:
                 sSql += vbCrLf & " union all" & vbCrLf
                 ' This half supplies the opening amount, taken as debit minus credit over the
                 ' prior year or the earlier periods of this year.
-                sSql += "SELECT km+case when zm<>'' then '.'+zm else '' end + case when xm<>'' then '.'+xm else '' end 科目代码,pzyd as 期间,(SUM(jfje) -SUM(dfje)  ) as 期初金额,0,0 "
+                sSql += "SELECT km+" & CommLib.DBExpand.xSQL_Case(m_DataBaseType, "zm<>''", "'.'+zm", "''") & " + " & CommLib.DBExpand.xSQL_Case(m_DataBaseType, "xm<>''", "'.'+xm", "''") & " as 科目代码,pzyd as 期间,(SUM(jfje) -SUM(dfje)  ) as 期初金额,0,0 "
                 sSql += "FROM Zzk" & CurYear & " "
-                sSql += " where ( pznd = " & CurYear & "-1  or convert(int,pzyd)<" & iPeriod & ")  group by km,zm,xm,pzyd  "
+                sSql += " where ( pznd = " & CurYear & "-1  or cint(pzyd)<" & iPeriod & ")  group by km,zm,xm,pzyd  "
 
                 sSql += " ) w  group by  w.科目代码 order by w.科目代码"
 
@@ -384,9 +384,9 @@ L0:
             ' The amount is multiplied by 1 when the account's direction contains 借, otherwise by
             ' -1.
             sSql += ",sum(" & CommLib.DBExpand.xSQL_Case(m_DataBaseType, "a.余额方向 like '%借%'", "1", "-1") & " * (v.lender_money-v.debit_money))"
-            ' The quantity is counted as positive on lines with a debit_money amount and negative
+            ' The quantity is counted as positive on lines with a lender_money amount and negative
             ' otherwise, and then takes the account-direction sign as well.
-            sSql += ",sum(" & CommLib.DBExpand.xSQL_Case(m_DataBaseType, "a.余额方向 like '%借%'", "1", "-1") & " * (" & CommLib.DBExpand.xSQL_Case(m_DataBaseType, "v.debit_money<>0", "1", "-1") & ") * v.amount)"
+            sSql += ",sum(" & CommLib.DBExpand.xSQL_Case(m_DataBaseType, "a.余额方向 like '%借%'", "1", "-1") & " * (" & CommLib.DBExpand.xSQL_Case(m_DataBaseType, "v.lender_money<>0", "1", "-1") & ") * v.amount)"
             sSql += " FROM D" & CurYear & "Subject a"
             sSql += " , D" & CurYear & "Credence m "
             sSql += " , D" & CurYear & "CredenceItem v "
@@ -400,7 +400,7 @@ L0:
             sSql += " select a.科目代码"
             sSql += ",v.企业代码"
             sSql += ",sum(" & CommLib.DBExpand.xSQL_Case(m_DataBaseType, "a.余额方向 like '%借%'", "1", "-1") & " * (v.lender_money-v.debit_money))"
-            sSql += ",sum(" & CommLib.DBExpand.xSQL_Case(m_DataBaseType, "a.余额方向 like '%借%'", "1", "-1") & " * (" & CommLib.DBExpand.xSQL_Case(m_DataBaseType, "v.debit_money<>0", "1", "-1") & ") * v.amount)"
+            sSql += ",sum(" & CommLib.DBExpand.xSQL_Case(m_DataBaseType, "a.余额方向 like '%借%'", "1", "-1") & " * (" & CommLib.DBExpand.xSQL_Case(m_DataBaseType, "v.lender_money<>0", "1", "-1") & ") * v.amount)"
             sSql += " FROM D" & CurYear & "Subject a"
             sSql += " , D" & CurYear & "Credence m "
             sSql += " , D" & CurYear & "CredenceItem v "
