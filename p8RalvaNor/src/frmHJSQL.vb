@@ -102,7 +102,7 @@ L0:
 
         sCon = xGetConntionString(ModPub.ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
         tbl = xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "hfactory", 0)(0)
-        If tbl Is Nothing Or tbl.Rows.Count = 0 Then
+        If tbl Is Nothing OrElse tbl.Rows.Count = 0 Then
             ModPub.MsgBox("无鸿嘉财务帐套！", MsgBoxStyle.Information, "")
             Return rtn
         End If
@@ -163,7 +163,7 @@ L0:
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         ' Year tables are named zzk followed by a four-digit year. Comparing the suffix with 2008
         ' makes SQL Server convert it to int.
-        sSQL = "select right(name,4) from sysobjects where xtype='U' and name like 'zzk%' and  right(name,4)>=2008 "
+        sSQL = "select right(name,4) from sysobjects where xtype='U' and name like 'zzk%' and  right(name,4)>=2008 order by 1"
 
         mFormInfo.MyP8Client.CommandText = sSQL
         dt = mFormInfo.MyP8Client.GetDataTable()
@@ -260,7 +260,8 @@ L0:
                 vAcct = IIf(IsNothing(TVItems.Nodes(i).Tag), "", TVItems.Nodes(i).Tag)
                 sCompanyName = vAcct(1)
                 mZTNO = vAcct(0)
-                ' m_sConn was built the last time OnLoadYear or OnLoadDataFile ran.
+                ' m_sConn is built for each checked account, as OnLoadYear builds it.
+                m_sConn = xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, vAcct(3), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
                 OnTranBatch()
             End If
@@ -404,9 +405,9 @@ L0:
             Next
         Else
 
-            ' One row per account from the previous year's rows. The debit sum takes its sign from
+            ' One row per account from the previous year's rows. Debit minus credit takes its sign from
             ' the account's first digit: + for 1 or 4, - otherwise.
-            sSQL = "SELECT km+case when zm<>'' then '.'+zm else '' end + case when xm<>'' then '.'+xm else '' end 科目代码,SUM(jfje) * (case when LEFT(km,1)=1 or LEFT(km,1)=4 then 1 else -1 end) ,0"
+            sSQL = "SELECT km+case when zm<>'' then '.'+zm else '' end + case when xm<>'' then '.'+xm else '' end 科目代码,(SUM(jfje)-SUM(dfje)) * (case when LEFT(km,1)=1 or LEFT(km,1)=4 then 1 else -1 end) ,0"
             sSQL &= "FROM Zzk" & CurYear & " "
             sSQL &= " where pznd = " & CurYear & "-1 group by km,zm,xm order by 1"
 
