@@ -25,7 +25,7 @@ Public Class frmHQErpSQL
 
     Private iExportInfo As ArrayList
 
-    Private iMaxProjectCount As Integer
+    Private iMaxProjectCount As Integer = 1
 
     Private vItem As DataTable
 
@@ -95,7 +95,11 @@ Err:
         Dim vData3 As DataTable = Nothing
 
         RtnVal = vData1
-        vConn = xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        If bolConWithServer Then
+            vConn = xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        Else
+            vConn = xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+        End If
         vSql = ""
         vSql = " Select name "
         vSql = vSql & " from sysdatabases "
@@ -411,8 +415,8 @@ ErrHandle:
             If CheckExportFile(eExportFileType.iExportPeriod) Then Call OnTranPeriod()
 
 
-            ' This step is the only place that sets iMaxProjectCount. The account, balance and
-            ' voucher exports pass that value on.
+            ' This step sets iMaxProjectCount, which also starts at 1 where it is declared. The
+            ' account, balance and voucher exports pass that value on.
             If CheckExportFile(eExportFileType.iExportProjectType) Then Call OnTranProjectType()
             If CheckExportFile(eExportFileType.iExportProject) Then Call OnTranProject()
             If CheckExportFile(eExportFileType.iExportAccount) Then Call OnTranAccount()
