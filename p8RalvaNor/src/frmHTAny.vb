@@ -17,7 +17,7 @@ Public Class frmHTAny
     Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = eDataBaseType.eDB_AnyWhere
     Private iExportInfo As ArrayList
     Private m_sConn As String
-    Private iMaxProjectCount As Integer
+    Private iMaxProjectCount As Integer = 8
 
     Public Sub New()
 
@@ -264,7 +264,11 @@ ErrHandle:
                 '一个节点循环一次
                 vAcct = CType(IIf(IsNothing(TVItems.Nodes(i).Tag), "", TVItems.Nodes(i).Tag), DataRow)
                 sCompanyName = vAcct(1)
-                mFormInfo.MyP8Client.ConnectionString = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(0))
+                Dim sDataFile As String = vAcct(0)
+                If IO.File.Exists(sDataFile) = False Then sDataFile = "htkj_" & sDataFile
+                ' m_sConn too, as OnLoadPeriod and OnGetOption set the connection from it.
+                m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDataFile)
+                mFormInfo.MyP8Client.ConnectionString = m_sConn
                 OnTranBatch()
             End If
         Next
