@@ -103,9 +103,7 @@ err:
         TranPgr.SetProgressStep(p8Form.ProgStepManage.GetStep(Me), 0)
         mFormInfo.TranPgr = TranPgr
 
-        ' GetNode runs on the calling thread and starts a batch for each checked set before the
-        ' worker is started.
-        Call GetNode(TVItems)
+        ' The worker starts a batch for each checked set.
         TranPgr.RunWorkerAsync()
     End Function
 
@@ -115,12 +113,12 @@ err:
             Dim i As Int32
             For i = 0 To TVItems.Nodes.Count - 1
                 If TVItems.Nodes(i).Checked = True Then
-                    m_sFile = TVItems.Nodes(i).Tag.item(4)
+                    m_sFile = TVItems.Nodes(i).Tag.item(2)
 
                     '获取账套记录
                     vAcct = IIf(IsNothing(TVItems.Nodes(i).Tag), "", TVItems.Nodes(i).Tag)
 
-                    mFormInfo.MyP8Client.ConnectionString = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(4), mFormInfo.AcctServer, "", "", mFormInfo.AcctUid, mFormInfo.AcctPwd, "", "", "")
+                    mFormInfo.MyP8Client.ConnectionString = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(2) & "\acc" & CurYear & ".mdb", mFormInfo.AcctServer, "", "", mFormInfo.AcctUid, mFormInfo.AcctPwd, "", "", "")
 
                     sCompanyName = TVItems.Nodes(i).Text
                     OnTranBatch()
@@ -138,6 +136,10 @@ err:
 
         EnableTranStatus(True)
 
+        If e.Error Is Nothing AndAlso Not e.Cancelled AndAlso e.Result IsNot Nothing Then
+            MsgBox(e.Result.ToString, MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         OnTranBatchOK()
     End Sub
 
@@ -525,11 +527,13 @@ errProc:
             End If
         End If
 
-ErrorProc:
-        ' Reached both after all steps and after a failed one. The export is closed and True
-        ' returned in both cases.
         mExportClass.OnExportOK()
         Return True
+ErrorProc:
+        ' Reached after a failed or cancelled step. The export is closed and False is
+        ' returned.
+        mExportClass.OnExportOK()
+        Return False
 CloseDB:
         Exit Function
 ErrorProc1:
