@@ -73,8 +73,13 @@ Ope_err:
         Dim ResultDt As DataTable
 
         Dim conn As String
-        conn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, _
-                                            "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        If bolConWithServer Then
+            conn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, _
+                                                "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        Else
+            conn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, _
+                                                Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
+        End If
         Dim sql As String
         sql = " Select name "
         sql += " from sysdatabases "
