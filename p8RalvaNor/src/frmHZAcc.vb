@@ -231,7 +231,7 @@ L0:
         sTmp = "select distinct year(dat) as A"
         sTmp &= " from credence"
         sTmp &= " order by 1"
-        mFormInfo.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(3), cobServer.Text, , , sUser, sPWD)
+        mFormInfo.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(2), cobServer.Text, , , sUser, sPWD)
         mFormInfo.MyP8Client.CommandText = sTmp
         rsTmp = mFormInfo.MyP8Client.GetDataTable
 
@@ -264,18 +264,19 @@ L0:
 
         sSql = "select distinct month(dat)"
         sSql &= " from credence"
+        sSql &= " where year(dat) = " & iEndYear
         sSql &= " order by 1"
-        mFormInfo.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(3), cobServer.Text, , , sUser, sPWD)
+        mFormInfo.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(2), cobServer.Text, , , sUser, sPWD)
         mFormInfo.MyP8Client.CommandText = sSql
         rsTmp = mFormInfo.MyP8Client.GetDataTable
 
-        If IsNothing(rsTmp) = True Or rsTmp.Rows.Count <= 0 Then
+        If IsNothing(rsTmp) = True OrElse rsTmp.Rows.Count <= 0 Then
             ' With no vouchers, twelve periods are offered.
             EndPeriod = 12
         Else
-            ' The period count is the number of distinct voucher months, not the largest month.
-            ' Months 1, 2, 3 give 3; months 1 and 3 only give 2.
-            EndPeriod = rsTmp.Rows.Count
+            ' The period count is the largest voucher month; months come back ascending.
+            ' Months 1, 2, 3 give 3; months 1 and 3 also give 3.
+            EndPeriod = rsTmp.Rows(rsTmp.Rows.Count - 1)(0)
         End If
 
         For i As Integer = BegPeriod To EndPeriod
@@ -488,7 +489,7 @@ L0:
         sSql &= ",iif(iscon=1 , 'C' ,'' )"
         ' Parent subject: the longest shorter key that is a prefix of this key, or '' at top
         ' level. With keys 1002 and 100201, row 100201 gets 1002.
-        sSql &= ",(SELECT iif(MAX(subjkey)=null,'',MAX(subjkey)) FROM subj  WHERE b.subjkey LIKE subjkey + '%' and b.subjkey>subjkey)"
+        sSql &= ",(SELECT iif(IsNull(MAX(subjkey)),'',MAX(subjkey)) FROM subj  WHERE b.subjkey LIKE subjkey + '%' and b.subjkey>subjkey)"
         ' Level is the number of prefix ancestors plus one; both iif branches give count+1. With
         ' keys 1002 and 100201, 100201 is level 2.
         sSql &= ",(SELECT iif( count(*)=0 , 1 , count(*)+1)  FROM subj  WHERE b.subjkey LIKE subjkey + '%' and b.subjkey>subjkey)"
@@ -539,7 +540,7 @@ L0:
                 ' Rolls earlier movement into the opening balance. Each subject sums the debits
                 ' and credits from months before BegPeriod of its own key and every key starting
                 ' with it, signed by its own direct. With BegPeriod 4, months 1 to 3 are summed.
-                sSql &= " ,(select (sum(ljjf)-sum(ljdf))*(iif( t2.direct = '1' , 1 , -1 )) from (select subjkey,sum(iif( dr = null , 0 , dr )) as ljjf ,sum(iif( cr = null , 0 , cr )) as ljdf from credence where mon<" & BegPeriod & " group by subjkey) a where subjkey LIKE t2.subjkey  + '%' and subjkey>=t2.subjkey)"
+                sSql &= " ,(select (sum(ljjf)-sum(ljdf))*(iif( t2.direct = '1' , 1 , -1 )) from (select subjkey,sum(iif( dr = null , 0 , dr )) as ljjf ,sum(iif( cr = null , 0 , cr )) as ljdf from credence where year(dat) = " & CurYear & " and mon<" & BegPeriod & " group by subjkey) a where subjkey LIKE t2.subjkey  + '%' and subjkey>=t2.subjkey)"
                 sSql &= " ,0"
                 sSql &= " ,0 as qcsl "
                 sSql &= " from subj t2"
@@ -554,7 +555,7 @@ L0:
                 sSql &= " ,0"
                 sSql &= " from credence t1"
                 sSql &= " left join subj t2 on t1.subjkey=t2.subjkey"
-                sSql &= " where rtrim(conkey)<>'' and mon<" & BegPeriod & ""
+                sSql &= " where rtrim(conkey)<>'' and year(dat) = " & CurYear & " and mon<" & BegPeriod & ""
                 sSql &= " group by t1.subjkey,t1.conkey,t2.direct"
             End If
             sSql &= " ) b "
