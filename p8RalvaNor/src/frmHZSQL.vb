@@ -90,8 +90,12 @@ EndHere:
         Dim RtnDataTable As DataTable
         RtnDataTable = Accts
         Dim ConnStr_Sql As String
-        ' Always connects to master by the server name box, whatever bolConWithServer says.
-        ConnStr_Sql = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        ' Connects to master by server name or by IP, instance and port, as bolConWithServer says.
+        If bolConWithServer = True Then
+            ConnStr_Sql = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        Else
+            ConnStr_Sql = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+        End If
         mFormInfo.MyP8Client.ConnectionString = ConnStr_Sql
 
         SvAcct = CommLib.DBExpand.xSQL_FindDB(mFormInfo.eDataBaseType, mFormInfo.MyP8Client, "HZCW_ZTML")
@@ -174,7 +178,11 @@ EndHere:
 
 
         '先取出帐套号名称信息
-        ConnStr_Sql = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        If bolConWithServer = True Then
+            ConnStr_Sql = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        Else
+            ConnStr_Sql = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+        End If
         SeletStr = ""
         SeletStr = " Select name "
         SeletStr = SeletStr & " from sysdatabases "
