@@ -183,10 +183,14 @@ LB:
 
         ' The base class was called with 0,0 at the start and is called again here with the years
         ' found.
+        Catalog.Close()
+        Conn.Close()
         MyBase.OnLoadYear(intEndDate, intBegDate)
         Exit Function
 LB:
         MsgBox(Err.Description, MsgBoxStyle.Critical)
+        If Not Catalog Is Nothing AndAlso Catalog.State <> 0 Then Catalog.Close()
+        If Not Conn Is Nothing AndAlso Conn.State <> 0 Then Conn.Close()
     End Function
 
     Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
