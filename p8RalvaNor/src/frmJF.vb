@@ -15,7 +15,7 @@ Public Class frmJF
 	Private EndPeriod As Integer
     Private m_DataBaseType As CommLib.DBExpand.eDataBaseType
 	Private iExportInfo As System.Collections.ArrayList
-	Private iMaxProjectCount As Integer
+	Private iMaxProjectCount As Integer = 3
 	Private vItem As DataTable
 	Private sItemValue As String
 	Private m_sConn As String
@@ -181,7 +181,7 @@ Err_Line:
         myTable.Columns.Add("PassWord")
 
         '判断帐套数据库文件是否存在
-        If System.IO.File.Exists(sFile) Then
+        If System.IO.Directory.Exists(sFile) Then
             myRow = myTable.NewRow
             myRow("ZtBh") = "0001"
             myRow("ZtName") = CommLib.clsComm.xGetFileNameWOExt(sFile)
@@ -216,7 +216,11 @@ Err_Line:
         ' the loop returns the rows added so far.
         OnLoadAcct = Nothing
 
-        sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         mFormInfo.MyP8Client.ConnectionString = sConn
 
         r_DataSet = CommLib.DBExpand.xSQL_FindDB(mFormInfo.eDataBaseType, mFormInfo.MyP8Client, "comsys", 0)
@@ -529,7 +533,7 @@ Err_Line:
         Dim sSql As String = ""
         Dim isBln As Boolean = False
 
-        ' This is the only place iMaxProjectCount is assigned. The account, balance and voucher
+        ' iMaxProjectCount also starts at 3 where it is declared. The account, balance and voucher
         ' exports read it, and 3 matches the three kinds C, D and I.
         iMaxProjectCount = 3
 
