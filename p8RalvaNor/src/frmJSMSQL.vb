@@ -374,7 +374,9 @@ Err:
                 vAcct = IIf(IsNothing(TVItems.Nodes(i).Tag), "", TVItems.Nodes(i).Tag)
                 sCompanyName = vAcct(1)
                 mZTNO = vAcct(0)
-                ' Reuses m_sConn as last built by OnLoadYear or OnLoadDataFile.
+                ' Builds m_sConn on the database of this checked set.
+                m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(3), cobServer.Text, _
+                        "", "", txtUID.Text, txtPWD.Text)
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
                 '执行转换
 
