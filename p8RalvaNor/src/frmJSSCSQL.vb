@@ -103,6 +103,7 @@ L0:
         '判断精算的帐套信息文件
         sSQL = " select * from sysobjects"
         sSQL += " where name='TsAccount'"
+        mFormInfo.MyP8Client.ConnectionString = m_sConn
         mFormInfo.MyP8Client.CommandText = sSQL
         m_rst = mFormInfo.MyP8Client.GetDataTable()
         If IsNothing(m_rst) = True OrElse m_rst.Rows.Count = 0 Then
@@ -142,7 +143,7 @@ L0:
         '得到所有帐套,放到树中
         '得到数据库别的帐套
         m_rst = xSQL_FindDB(eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "sysconfig", 0)(0)
-        If IsNothing(m_rst) = True Or m_rst.Rows.Count = 0 Then
+        If IsNothing(m_rst) = True OrElse m_rst.Rows.Count = 0 Then
             MsgBox("无精算财务帐套信息!", MsgBoxStyle.Information, "")
             Exit Function
         End If
@@ -359,6 +360,7 @@ L0:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 4
         '######################
         bolRet = False
         pAvi.xSetTipText("正在创建主文件...")
@@ -372,22 +374,22 @@ L0:
         ' the progress bar by one step.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(eExportFileType.iExportPeriod) Then '期间表
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportProjectType) Then '辅助核算类型
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportProject) Then '辅助核算
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportAccount) Then '会计科目
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportGLBal) Then '科目余额
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportGLVoucher) Then '原始凭证
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
         mExportClass.OnExportOK()
