@@ -513,15 +513,16 @@ L0:
         sSQL += ",case when b.KJKM_JD='J' then 1 else -1 end "
 
         sSQL += ",0"
-        ' Each account gets three derived columns from other account rows in the same year. The
+        ' Each account gets three derived columns from other account rows of the same company
+        ' and year. The
         ' first is the parent: the longest shorter code that is a prefix of this one. The second
         ' is the level: the number of such prefixes plus one, which both CASE branches produce.
         ' The third is a leaf flag: 1 when no longer code starts with this one. Example: with 1002
         ' and 100201 present, 100201 gets parent 1002, level 2, leaf 1, and 1002 gets level 1,
         ' leaf 0.
-        sSQL += ",(SELECT max(KJKM_KMID) as pcode FROM " & fn_TBName("KJKM") & " where  b.KJKM_KMID like KJKM_KMID||'%' and b.KJKM_KMID>KJKM_KMID and KJKM_YEAR=b.KJKM_YEAR)"
-        sSQL += ",(SELECT case when count(*)=0 then 1 else count(*)+1 end  as jc  FROM " & fn_TBName("KJKM") & " where  b.KJKM_KMID like KJKM_KMID||'%' and b.KJKM_KMID>KJKM_KMID and KJKM_YEAR=b.KJKM_YEAR)"
-        sSQL += ",(SELECT case when count(*)=0 then 1 else 0 end FROM " & fn_TBName("KJKM") & " where KJKM_KMID like b.KJKM_KMID||'%' and KJKM_KMID>b.KJKM_KMID and KJKM_YEAR=b.KJKM_YEAR)"
+        sSQL += ",(SELECT max(KJKM_KMID) as pcode FROM " & fn_TBName("KJKM") & " where  b.KJKM_KMID like KJKM_KMID||'%' and b.KJKM_KMID>KJKM_KMID and KJKM_YEAR=b.KJKM_YEAR and KJKM_KJDWID=b.KJKM_KJDWID)"
+        sSQL += ",(SELECT case when count(*)=0 then 1 else count(*)+1 end  as jc  FROM " & fn_TBName("KJKM") & " where  b.KJKM_KMID like KJKM_KMID||'%' and b.KJKM_KMID>KJKM_KMID and KJKM_YEAR=b.KJKM_YEAR and KJKM_KJDWID=b.KJKM_KJDWID)"
+        sSQL += ",(SELECT case when count(*)=0 then 1 else 0 end FROM " & fn_TBName("KJKM") & " where KJKM_KMID like b.KJKM_KMID||'%' and KJKM_KMID>b.KJKM_KMID and KJKM_YEAR=b.KJKM_YEAR and KJKM_KJDWID=b.KJKM_KJDWID)"
 
         sSQL += " FROM " & fn_TBName("KJKM", "b")
         If bVer3 Then
@@ -589,7 +590,7 @@ L0:
                 sSQL += " and a.ZZPZ_month=b.zzmx_month "
                 sSQL += " and a.ZZPZ_zpzh=b.zzmx_zpzh "
 
-                sSQL += " where a.ZZPZ_month=" & i & " and a.ZZPZ_Year=" & CurYear
+                sSQL += " where a.ZZPZ_month=" & i & " and a.ZZPZ_Year=" & CurYear & " and a.ZZPZ_KJDWID='" & Replace(m_PK_Corp, "'", "''") & "'"
                 sSQL += " group by b.ZZMX_kmid "
                 sSQL += " ) v group by v.kmhz_kmid "
                 sSQL += " order by 1,2"
@@ -616,7 +617,7 @@ L0:
                 sSQL += " a on b.kmhz_kjdwid=a.kjkm_kjdwid and b.kmhz_year=a.kjkm_year and b.kmhz_kmid=a.kjkm_kmid )," & fn_TBName("kjkm") & "  p"
                 ' The prefix LIKE rolls each detail balance into every account whose code starts
                 ' its code, itself included. Balances on 100201 therefore also count toward 1002.
-                sSQL += " where p.kjkm_year=a.kjkm_year and p.kjkm_kjdwid=a.kjkm_kjdwid and p.kjkm_year=" & CurYear & " and (rtrim(a.kjkm_kmid) like rtrim(p.kjkm_kmid) +'%') and b.kmhz_kjdwid='" & Replace(m_PK_Corp, "'", "''") & "'"
+                sSQL += " where p.kjkm_year=a.kjkm_year and p.kjkm_kjdwid=a.kjkm_kjdwid and p.kjkm_year=" & CurYear & " and (rtrim(a.kjkm_kmid) like rtrim(p.kjkm_kmid) " & IIf(m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle, "||", "+") & "'%') and b.kmhz_kjdwid='" & Replace(m_PK_Corp, "'", "''") & "'"
                 ' The opening balance is the signed sum of every month numbered below BegPeriod.
                 ' With BegPeriod 3 that covers months 1 and 2.
                 sSQL += " and b.kmhz_year=" & CurYear & " and b.kmhz_month<" & BegPeriod
