@@ -101,8 +101,8 @@ err_:
         mFormInfo.MyP8Client.CommandText = SQL
         Dim tbl As DataTable = mFormInfo.MyP8Client.GetDataTable
         ' min and max return one row even when PZ is empty, so this fallback to the last ten years
-        ' runs only when no table comes back. NULL years go to err_ through CInt.
-        If IsNothing(tbl) OrElse tbl.Rows.Count = 0 Then
+        ' runs when no table comes back or the years are NULL.
+        If IsNothing(tbl) OrElse tbl.Rows.Count = 0 OrElse IsDBNull(tbl.Rows(0)(0)) OrElse IsDBNull(tbl.Rows(0)(1)) Then
             iMinYear = Year(Now) - 10
             iMaxYear = Year(Now)
         Else
