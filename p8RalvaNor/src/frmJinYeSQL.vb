@@ -318,11 +318,11 @@ L:
         ' Taken from the base form's begin year; OnMyTranProc later replaces it with iCurYear.
         CurYear = mFormInfo.iBegYear
 
-        ' Lists the distinct two-digit period suffixes across every zw_jzpz table of any year,
+        ' Lists the distinct two-digit period suffixes across the zw_jzpz tables of CurYear,
         ' with no row-count filter.
         Dim sSql As String = "select distinct(substring(a.name,12,2))"
         sSql &= " from   sysobjects a"
-        sSql &= " where a.name like 'zw_jzpz[0-9]%'"
+        sSql &= " where a.name like 'zw_jzpz" & CurYear & "[0-9]%'"
         sSql &= " order by 1"
 
 
