@@ -110,7 +110,11 @@ L0:
             ModPub.MsgBox("未找到帐套文件中所对应的数据库，请使用数据库搜索方式采集!", MsgBoxStyle.Information, "")
             Exit Function
         End If
-        sCon = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, mDBName, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sCon = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, mDBName, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            sCon = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, mDBName, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         ' Columns are 0 for the set number, 1 for the "number|name" display text and 2 for the
         ' name. Number 001 with name Sales gives "001|Sales".
         sSQL = "SELECT zth"
@@ -141,7 +145,7 @@ L0:
                 newRow("ZtBh") = clsComm.xFormat(dt.Rows(iRow).Item(0))
                 newRow("ZtName") = clsComm.xFormat(dt.Rows(iRow).Item(2))
                 newRow("Database") = mDBName
-                newRow("ServerName") = Me.cobServer
+                newRow("ServerName") = Me.cobServer.Text
                 newRow("DBType") = Me.m_DataBaseType
                 newRow("DispName") = clsComm.xFormat(dt.Rows(iRow).Item(1))
                 vtb.Rows.Add(newRow)
@@ -168,7 +172,11 @@ L0:
 
         ' The database search runs against master, and the connection then switches to each
         ' account database.
-        sCon = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sCon = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            sCon = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         mFormInfo.MyP8Client.ConnectionString = sCon
 
         SvAcct = DBExpand.xSQL_FindDB(mFormInfo.eDataBaseType, mFormInfo.MyP8Client, "ZTKCNFG", 0)
@@ -187,7 +195,11 @@ L0:
                 ' Column 0 of the first result table is the database name. After the loop, mDBName
                 ' holds the last database scanned.
                 mDBName = CType(SvAcct(0), DataTable).Rows(i).Item(0)
-                sCon = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, mDBName, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+                If bolConWithServer Then
+                    sCon = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, mDBName, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+                Else
+                    sCon = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, mDBName, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+                End If
                 sSQL = "SELECT zth"
                 sSQL = sSQL & ",zth+'|'+ZT_MC"
                 sSQL = sSQL & ",ZT_MC"
@@ -207,7 +219,7 @@ L0:
                             newRow("ZtBh") = clsComm.xFormat(dt.Rows(iRow).Item(0))
                             newRow("ZtName") = clsComm.xFormat(dt.Rows(iRow).Item(2))
                             newRow("Database") = mDBName
-                            newRow("ServerName") = Me.cobServer
+                            newRow("ServerName") = Me.cobServer.Text
                             newRow("DBType") = Me.m_DataBaseType
                             newRow("DispName") = clsComm.xFormat(dt.Rows(iRow).Item(1))
                             vtb.Rows.Add(newRow)
