@@ -163,9 +163,8 @@ OnError:
             vAcct = (e.Tag)
             acctCode = vAcct.Item(0).ToString
             acctName = vAcct.Item(1).ToString
-            ' Short.Parse throws if StartYear is empty or not numeric. There is no error handler
-            ' in this method.
-            startYear = Short.Parse(vAcct.Item(2).ToString)
+            ' An empty or non-numeric StartYear gives 0.
+            Integer.TryParse(vAcct.Item(2).ToString, startYear)
             txtCustName.Text = e.Text
             OnLoadYear(0, 0) '选择年加载
             OnLoadPeriod(Nothing) '选择会仅加载
@@ -193,6 +192,10 @@ OnError:
         Else
             sCompanyName = Trim(e.Text)
         End If
+        vAcct = e.Tag
+        acctCode = vAcct.Item(0).ToString
+        acctName = vAcct.Item(1).ToString
+        Integer.TryParse(vAcct.Item(2).ToString, startYear)
         ' The connection is reset to the loaded data file before each batch.
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         Call OnTranBatch()
@@ -343,12 +346,12 @@ OnError:
                 ' its account code, so parent accounts also carry their children's amounts.
                 Sql = Sql & " inner join CODE_ACNT d on a.acnt_code like d.ACNT_CODE + '%'"
                 ' For period 1 only slips from years before CurYear count. From period 2 on, slips
-                ' up to CurYear with a period below i count.
+                ' from earlier years and slips of CurYear with a period below i count.
                 If i = 1 Then
                     Sql = Sql & " where a.slip_year < " & CurYear
                 Else
-                    Sql = Sql & " where a.slip_year < " & CurYear + 1
-                    Sql = Sql & " and a.slip_period < " & i
+                    Sql = Sql & " where (a.slip_year < " & CurYear
+                    Sql = Sql & " or (a.slip_year = " & CurYear & " and a.slip_period < " & i & "))"
                 End If
                 ' Slips older than the account set's start year are never counted.
                 Sql = Sql & " and a.slip_year >= " & Me.startYear
