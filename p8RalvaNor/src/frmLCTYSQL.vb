@@ -112,9 +112,10 @@ ErrHand:
 
         '连接master
         mLoginConn = CommLib.DBExpand.xGetConntionString(ConfigData, m_DataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        mFormInfo.MyP8Client.ConnectionString = mLoginConn
         '查找所有立成帐套
         dt = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "10系统设置A", 0)(0)
-        If dt Is Nothing Or dt.Rows.Count = 0 Then
+        If dt Is Nothing OrElse dt.Rows.Count = 0 Then
             MsgBox("无立成通用财务帐套！", MsgBoxStyle.Information, "")
             Exit Function
         End If
@@ -289,8 +290,8 @@ ErrHand:
                 vAcct = IIf(IsNothing(TVItems.Nodes(i).Tag), "", TVItems.Nodes(i).Tag)   'Nothing时，出错
                 sCompanyName = vAcct(1)
                 mZTNO = vAcct(0)
-                ' m_sConn is the connection built by the latest OnLoadYear. It is not rebuilt for
-                ' each checked node.
+                ' m_sConn is rebuilt from the database of each checked node, as OnLoadYear does.
+                m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(3), Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
                 OnTranBatch()
             End If
@@ -330,15 +331,15 @@ ErrHand:
 
 
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
             ' The count is reset before the staff-type and staff exports, which both receive it.
             iMaxProjectCount = 0   '最大项目数目
             ' Staff types go out before staff.
-            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType() '职员类型
-            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()  '职员
-            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount() '会计科目
-            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal() '科目函数余额
-            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher() '凭证信息
+            If CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function '职员类型
+            If CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function '职员
+            If CheckExportFile(eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function '会计科目
+            If CheckExportFile(eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function '科目函数余额
+            If CheckExportFile(eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function '凭证信息
         End If
 
         mExportClass.OnExportOK()
