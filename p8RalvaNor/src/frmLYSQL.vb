@@ -65,6 +65,7 @@ err:
             iData = Nothing
         End If
         TVItems.Nodes.Clear()
+        If iData Is Nothing Then Exit Sub
         Dim iNode As TreeNode
         Dim i As Integer
         For i = 0 To iData.Rows.Count - 1
@@ -144,7 +145,7 @@ err:
             ' An aggregate without GROUP BY always returns exactly one row, so Rows(0) exists; on
             ' an empty table both values are NULL.
             strSQL = "SELECT MAX([Year]),MIN([Year]) FROM Cwzz_AccVouchMain ORDER BY 1"
-            strConn = vAcct(2)
+            strConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, vAcct(2).ToString(), MyBase.cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
         End If
         mFormInfo.MyP8Client.ConnectionString = strConn
         mFormInfo.MyP8Client.CommandText = strSQL
@@ -153,6 +154,7 @@ err:
         Dim iEnd As Integer
         Dim iBeg As Integer
 
+        If IsDBNull(vData.Rows(0).Item(0)) OrElse IsDBNull(vData.Rows(0).Item(1)) Then Return False
         ' Column 0 is MAX, the end year; column 1 is MIN, the start year.
         iEnd = vData.Rows(0).Item(0)
         iBeg = vData.Rows(0).Item(1)
@@ -187,7 +189,7 @@ err:
                 ' Each checked node's DataRow becomes the current account set for one batch.
                 ' Column 2 is the DataBase column, column 1 the name.
                 vAcct = IIf(IsNothing(TVItems.Nodes(i).Tag), "", TVItems.Nodes(i).Tag)
-                mFormInfo.MyP8Client.ConnectionString = vAcct(2)
+                mFormInfo.MyP8Client.ConnectionString = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, vAcct(2).ToString(), MyBase.cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
                 sCompanyName = vAcct(1)
                 MyBase.OnTranBatch()
             End If
@@ -238,12 +240,12 @@ err:
         ' OnTranPeriod runs first and resets iMaxProjectCount to 0. The account and voucher
         ' exports pass that value on, and so does the opening-balance branch of OnTranGLBal.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
 
         mExportClass.OnExportOK()
@@ -356,6 +358,7 @@ err:
                     If pAvi.xStoped Then Exit Function
                 End If
             Next i
+            pAvi.xAddStep()
         End If
         Return True
     End Function
