@@ -92,11 +92,11 @@ L0:
         Dim vAcctList As New DataTable
         Dim mPrograSN As String = ""
 
-        Dim st As StreamReader = New StreamReader(sFile, System.Text.Encoding.Default)
         OnLoadAcctFile = vAcctList
         If Not System.IO.File.Exists(sFile) Then
             Exit Function
         End If
+        Dim st As StreamReader = New StreamReader(sFile, System.Text.Encoding.Default)
         Dim tempStr As String
         ' Only the last line read survives, trimmed. If the file ends with a blank line the serial
         ' stays empty and no account set is returned.
@@ -290,6 +290,7 @@ L0:
         Else
             dtAcct = OnLoadDataFile(sFile)
         End If
+        If dtAcct Is Nothing Then dtAcct = New DataTable
 
         Dim New_Node As TreeNode
         Dim mCount As Integer
@@ -421,12 +422,12 @@ L0:
             ' OnTranProjectType zeroes iMaxProjectCount, and the project, account, balance and
             ' voucher exports pass that value on. It must run before them.
             If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-                If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
-                If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
-                If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
-                If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
-                If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
-                If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+                If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
             End If
 
             mExportClass.OnExportOK()
@@ -527,6 +528,7 @@ L0:
                                      i > BegPeriod, 1L, "") = False Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' Otherwise only the opening balances of the begin period are exported.
             sTemp = "SELECT 科目代码"
