@@ -162,8 +162,13 @@ L0:
         Dim sSQL As String
         OnLoadAcctMore = dtAcct
 
-        sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", _
-                          "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", _
+                              "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, _
+                              txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         sSQL = ""
         sSQL = " Select name "
         sSQL = sSQL & " from sysdatabases "
@@ -427,12 +432,12 @@ L0:
         If iExportInfo.Contains(iExportInfo_Fin) Then
             ' Order matters: OnTranProjectType sets iMaxProjectCount before the account, balance
             ' and voucher exports use it.
-            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
-            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -464,9 +469,9 @@ L0:
                 ' 9-10 as the month and 11-12 as the day, in CurYear.
                 sSQL = sSQL & ",convert(datetime, '" & CStr(CurYear) & "-' + substring(KeyValue," & CStr(i * 4 - 3) & ",2) + '-' + substring(KeyValue," & CStr(i * 4 - 1) & ",2))"
                 If i = iperiodcount Then
-                    sSQL = sSQL & ",convert(datetime, '" & CStr(CurYear) & "-' + substring(KeyValue,1,2) + '-' + substring(KeyValue,3,2)) - 1"
+                    sSQL = sSQL & ",convert(datetime, '" & CStr(CurYear + 1) & "-' + substring(KeyValue,1,2) + '-' + substring(KeyValue,3,2)) - 1"
                 Else
-                    sSQL = sSQL & ",convert(datetime, '" & CStr(CurYear) & "-12-31')"
+                    sSQL = sSQL & ",convert(datetime, '" & CStr(CurYear) & "-' + substring(KeyValue," & CStr((i + 1) * 4 - 3) & ",2) + '-' + substring(KeyValue," & CStr((i + 1) * 4 - 1) & ",2)) - 1"
                 End If
 
                 sSQL = sSQL & " from FSysParams"
@@ -578,6 +583,7 @@ L0:
                 If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, iPeriod > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped() Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSQL = " select a.AccountNo"
             sSQL = sSQL & ",case "
