@@ -206,8 +206,8 @@ err_Renamed:
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
         Dim mDataTable As DataTable = Nothing, gvZtRow As DataRow
 
-        ' When the file does not exist, this returns Nothing rather than an empty table.
-        If Not IO.File.Exists(sFile) Then Exit Function
+        ' When the file does not exist, this returns an empty table.
+        If Not IO.File.Exists(sFile) Then Return New DataTable
 
         mDataTable = New DataTable
         mDataTable.TableName = "AcctData"
@@ -395,6 +395,12 @@ err_Renamed:
         End If
         mFormInfo.MyP8Client.ConnectionString = m_sConn
 
+        ' OnLoadYear reads this set's table prefix and years; it and OnLoadPeriod also show the
+        ' set's name and periods, so the name and the periods chosen for the export are put back.
+        Dim sCust As String = sCompanyName, iBegP As Integer = iBegPeriod, iEndP As Integer = iEndPeriod
+        Call OnLoadYear(0, 0)
+        Call OnLoadPeriod(Nothing)
+        sCompanyName = sCust : iBegPeriod = iBegP : iEndPeriod = iEndP
         Call OnTranBatch()
     End Function
 
@@ -435,27 +441,27 @@ err_Renamed:
         ' its own file type, in the order shown.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then '期间表    '101
-                Call OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then '核算类型表    '109
-                Call OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then '项目信息表    '108
-                Call OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then '会计科目表    '104
-                Call OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then '科目余额表    '105
-                Call OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then '凭证分录表    '106
-                Call OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
 
@@ -600,6 +606,7 @@ l_exit:
                 End If
                 If pAvi.xStoped Then GoTo l_exit
             Next
+            pAvi.xAddStep()
         Else
             ' This is the single-query path. Plain account balances are joined by UNION ALL with
             ' per-customer, per-department and per-ZY balances, all taken at the period before
