@@ -111,7 +111,7 @@ Err_Handle:
         vTable.Columns("DBType").DataType = GetType(DBExpand.eDataBaseType)
         vTable.Columns.Add("DispName")
         ' If the file has no set rows, a message is shown and the function returns Nothing.
-        ' OnLoadTree then fails into its error handler.
+        ' OnLoadTree then leaves the tree empty.
         If IsNothing(tmpTable) = True OrElse tmpTable.Rows.Count = 0 Then
             ModPub.MsgBox("无MaoCW软件帐套信息!", MsgBoxStyle.Information)
             Exit Function
@@ -210,6 +210,7 @@ ErrHandle:
         TVItems.Nodes.Clear()
         m_sFile = sFile
         vTable = OnLoadDataFile(sFile)
+        If vTable Is Nothing Then Exit Sub
 
         For i = 0 To vTable.Rows.Count - 1
             tmpNode = TVItems.Nodes.Add(vTable.Rows(i).Item(5))
@@ -265,6 +266,7 @@ ErrHandle:
 
     Private Function iniTranPar(ByVal e As TreeNode) As Boolean
         vAcct = e.Tag
+        ID = vAcct(0)
         mDBName = vAcct(2)
         If InStr(e.Text, "|") > 0 Then
             ' DispName is "number|name", so the company name is the text after "|".
@@ -314,14 +316,14 @@ ErrHandle:
         pAvi.xAddStep()
 
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) = True Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then Call OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True AndAlso Not OnTranPeriod() Then Exit Function
             ' Project types run before projects, because OnTranProjectType resets iMaxProjectCount
             ' and OnTranProject passes that value on.
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then Call OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then Call OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then Call OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then Call OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then Call OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
 
         mExportClass.OnExportOK()
@@ -426,6 +428,7 @@ ErrHandle:
                 sSql, pAvi, i > BegPeriod, 1) = False Then Exit Function
                 If pAvi.xStoped = True Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSql = "SELECT cstr(MK1)"
             sSql = sSql & " +iif(MK2>0, '-'+cstr(MK2),'')"
