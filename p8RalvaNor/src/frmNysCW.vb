@@ -113,8 +113,8 @@ err:
 
         lNum = DBExpand.xReadProFile(sFile, "system", "datacount")
 
-        ' On an empty path, a missing file or a zero count this returns Nothing. OnLoadTree then
-        ' fails on dt.Rows, and its handler shows the error message.
+        ' On an empty path, a missing file or a zero count this returns Nothing, and OnLoadTree
+        ' leaves the tree empty.
         If lNum = 0 Then
             MsgBox("无可用帐套信息!", MsgBoxStyle.Critical, "")
             Exit Function
@@ -301,6 +301,7 @@ err:
                 End If
             End If
         End If
+        If dt Is Nothing Then Exit Sub
 
         For i As Integer = 0 To dt.Rows.Count - 1
             ' Node text is column 0 (sName) and the Tag is the whole row, which OnLoadTreeItem and
@@ -432,27 +433,27 @@ err:
         If Me.iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             '账期
             If CheckExportFile(eExportFileType.iExportPeriod) Then
-                OnTranPeriodAnywhere()
+                If Not OnTranPeriodAnywhere() Then Exit Function
             End If
             '多核算种类
             If CheckExportFile(eExportFileType.iExportProjectType) Then
-                OnTranProjectTypeAnywhere()
+                If Not OnTranProjectTypeAnywhere() Then Exit Function
             End If
             '多核算
             If CheckExportFile(eExportFileType.iExportProject) Then
-                OnTranProjectAnywhere()
+                If Not OnTranProjectAnywhere() Then Exit Function
             End If
             '科目管理
             If CheckExportFile(eExportFileType.iExportAccount) Then
-                OnTranAccountAnywhere()
+                If Not OnTranAccountAnywhere() Then Exit Function
             End If
             '科目余额
             If CheckExportFile(eExportFileType.iExportGLBal) Then
-                OnTranGLBalAnywhere()
+                If Not OnTranGLBalAnywhere() Then Exit Function
             End If
             '记账凭证
             If CheckExportFile(eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucherAnywhere()
+                If Not OnTranGLVoucherAnywhere() Then Exit Function
             End If
 
         End If
@@ -485,27 +486,27 @@ err:
         If Me.iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             '账期
             If CheckExportFile(eExportFileType.iExportPeriod) Then
-                OnTranPeriodSQL()
+                If Not OnTranPeriodSQL() Then Exit Function
             End If
             '多核算种类
             If CheckExportFile(eExportFileType.iExportProjectType) Then
-                OnTranProjectTypeSQL()
+                If Not OnTranProjectTypeSQL() Then Exit Function
             End If
             '多核算
             If CheckExportFile(eExportFileType.iExportProject) Then
-                OnTranProjectSQL()
+                If Not OnTranProjectSQL() Then Exit Function
             End If
             '科目管理
             If CheckExportFile(eExportFileType.iExportAccount) Then
-                OnTranAccountSQL()
+                If Not OnTranAccountSQL() Then Exit Function
             End If
             '科目余额
             If CheckExportFile(eExportFileType.iExportGLBal) Then
-                OnTranGLBalSQL()
+                If Not OnTranGLBalSQL() Then Exit Function
             End If
             '记账凭证
             If CheckExportFile(eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucherSQL()
+                If Not OnTranGLVoucherSQL() Then Exit Function
             End If
 
         End If
