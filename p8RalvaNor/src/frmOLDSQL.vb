@@ -103,7 +103,11 @@ Err1:
         OnLoadAcct = vTemp
         ' The list of account sets comes from the OFIS2SYS database and not from a set's own
         ' database.
-        sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "OFIS2SYS", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        If Me.bolConWithServer Then
+            sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "OFIS2SYS", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        Else
+            sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "OFIS2SYS", Me.txtIP.Text, txtInstance.Text, txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
+        End If
         sSql = "select set_id "
         sSql = sSql & ",set_id + '|'+ set_name"
         sSql = sSql & ",set_name"
@@ -251,6 +255,7 @@ Err1:
         ElseIf m_eLoadType = eLoadType.AcctMore Then
             vAcct = OnLoadAcctMore()
         End If
+        If vAcct Is Nothing Then Exit Sub
         For iRow = 0 To vAcct.Rows.Count - 1
             ' Column 5 is DispName. The whole row goes into Tag so that selecting the node can
             ' recover the database and set name.
@@ -367,27 +372,27 @@ Err1:
         ' file runs only if its type is selected.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
 
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
 
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
 
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                Call OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
 
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                Call OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
 
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                Call OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
 
             End If
         End If
@@ -454,23 +459,23 @@ Err1:
                     pAvi, i > BegPeriod) Then Exit Function
                 If pAvi.xStoped() Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSql = "SELECT a.headCode"
             ' The debit multiplier (b.direction * -2 + 1) turns direction 0 into 1 and 1 into -1,
             ' and the whole sum is then negated for accounts whose direction is not 'D'.
-            sSql = sSql & ",(case when a.direction='D' then 1 else -1 end) * SUM((b.direction*-2 + 1) * b.yeValue) "
+            sSql = sSql & ",(case when a.direction='D' then 1 else -1 end) * SUM(b.yeValue) "
             ' The credit multiplier (s.direction * -2 + 9) turns direction 4 into 1 and 5 into -1,
             ' so a credit-side balance row of 100 with direction 5 adds -100 before the account
             ' sign is applied.
-            sSql = sSql & ",(case when a.direction='D' then 1 else -1 end) * SUM((s.direction*-2 + 9) * s.yeValue)"
+            sSql = sSql & ",(case when a.direction='D' then 1 else -1 end) * SUM(s.yeValue)"
             sSql = sSql & " FROM  " & BJ_Table("Kmzd a")
-            '借方
-            sSql = sSql & " left join " & BJ_Table("Zwye b") & " on (a.headCode = b.headCode and (b.direction =0 or b.direction=1))"
-            '贷方
-            sSql = sSql & " left join " & BJ_Table("Zwye s") & " on (a.headCode = s.headCode and (s.direction =4 or s.direction=5))"
             ' Months are compared as two-digit strings, so BegPeriod 3 becomes '03' and only
             ' months '01' and '02' count; without the padding, '10' would sort before '3'.
-            sSql = sSql & " where b.yeMonth < '" & Format(BegPeriod, "00") & "'"
+            '借方
+            sSql = sSql & " left join (select b.headCode, SUM((b.direction*-2 + 1) * b.yeValue) as yeValue from " & BJ_Table("Zwye b") & " where (b.direction =0 or b.direction=1) and b.yeMonth < '" & Format(BegPeriod, "00") & "' group by b.headCode) b on a.headCode = b.headCode"
+            '贷方
+            sSql = sSql & " left join (select s.headCode, SUM((s.direction*-2 + 9) * s.yeValue) as yeValue from " & BJ_Table("Zwye s") & " where (s.direction =4 or s.direction=5) and s.yeMonth < '" & Format(BegPeriod, "00") & "' group by s.headCode) s on a.headCode = s.headCode"
             sSql = sSql & " group by a.headCode, a.direction"
             sSql = sSql & " ORDER BY 1,2"
             If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, _
