@@ -139,7 +139,7 @@ Herr:
             MsgBox("该帐套年度信息已经丢失!", MsgBoxStyle.Critical, "")
         Else
             BegYear = vDt.Rows(0).Item(0)
-            EndYear = vDt.Rows(vDt.Rows.Count - 1).Item(0)
+            EndYear = vDt.Rows(vDt.Rows.Count - 1).Item(1)
         End If
 
         ' If the empty-result message was shown, both years are still 0 here.
@@ -188,10 +188,11 @@ Herr:
         ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             vDT = OnLoadAcctMore()
         End If
+        ' vDT is Nothing when the load type matches neither branch, or when no ledgers were found;
+        ' the tree then stays empty.
+        If vDT Is Nothing Then Exit Sub
         Dim vitemc As System.Windows.Forms.TreeNode
 
-        ' vDT is Nothing when the load type matches neither branch, or when no ledgers were found.
-        ' Reading Rows then raises and lands in Herr.
         For i As Integer = 0 To vDT.Rows.Count - 1
             ' The node shows the company name. Its Tag keeps the whole row, which OnLoadTreeItem
             ' and GetNode read later.
@@ -343,25 +344,25 @@ Herr:
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
 
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
 
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
 
         End If
@@ -516,6 +517,7 @@ Herr:
                 End If
 
             Next
+            pAvi.xAddStep()
         Else
             strSQL = " select ga.accid"
 
@@ -607,11 +609,16 @@ Herr:
         Return mclsExportFileType.mArrExportFileType.Contains(Val(i))
     End Function
     ''' <summary>
-    ''' This always builds the connection from cobServer, whatever bolConWithServer is. It returns
-    ''' the first CompnyName in sort order, or "" when AAComIn has no rows.
+    ''' This builds the connection from cobServer, or from IP, instance and port, as
+    ''' bolConWithServer says. It returns the first CompnyName in sort order, or "" when AAComIn
+    ''' has no rows.
     ''' </summary>
     Private Function OnGetCompanyName(ByVal sDBName As String) As String
-        m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         Dim strSQL As String
         strSQL = "SELECT CompnyName FROM AAComIn order by 1"
 
