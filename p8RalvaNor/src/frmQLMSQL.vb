@@ -56,7 +56,11 @@ L1:
 
         Dim szConn As String
         ' Connects to master so every database on the server can be searched.
-        szConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, , , txtUID.Text, txtPWD.Text)
+        If bolConWithServer Then
+            szConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, , , txtUID.Text, txtPWD.Text)
+        Else
+            szConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+        End If
         mFormInfo.MyP8Client.ConnectionString = szConn
         SvAcct = DBExpand.xSQL_FindDB(mFormInfo.eDataBaseType, mFormInfo.MyP8Client, "enti")
 
@@ -129,7 +133,11 @@ L1:
         Dim vData As DataTable = Nothing
         OnLoadAcctMore = vUnit
         Dim szConn As String
-        szConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, , , txtUID.Text, txtPWD.Text)
+        If bolConWithServer Then
+            szConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, , , txtUID.Text, txtPWD.Text)
+        Else
+            szConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+        End If
 
         Dim sSql As String = " Select name "
 
@@ -158,7 +166,7 @@ L1:
             sTmp = sTmp & " from [" & Replace(xFormat(vEntiData.Rows(i)(0)), "]", "]]") & "].dbo.sysobjects "
             ' LIKE without wildcards is an exact match, so only databases holding a user table
             ' named enti are listed.
-            sTmp = sTmp & " where upper(name) like 'enti' and type ='U'"
+            sTmp = sTmp & " where upper(name) like 'ENTI' and type ='U'"
             sSql = sSql & sTmp
         Next
         If sSql <> "" Then sSql = sSql & " order by 1"
@@ -258,6 +266,7 @@ L1:
         ElseIf m_eLoadType = frmP8Form.eLoadType.AcctMore Then
             vAcctData = OnLoadAcctMore()
         End If
+        If vAcctData Is Nothing Then Exit Sub
         For i As Integer = 0 To vAcctData.Rows.Count - 1
             ' Column 5 is DispName, "number|name".
             Dim vNode As TreeNode = TVItems.Nodes.Add(vAcctData.Rows(i).Item(5))
@@ -364,22 +373,22 @@ L1:
         ' ticked.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(eExportFileType.iExportPeriod) Then '期间
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportProjectType) Then '核算项目类别 
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportProject) Then '核算项目
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportAccount) Then '科目信息
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportGLBal) Then '科目余额
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportGLVoucher) Then '凭证   
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
 
@@ -467,6 +476,7 @@ L1:
                 If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod)) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSql = " select a_no,a_bal1,0 "
             sSql = sSql & " FROM bal "
