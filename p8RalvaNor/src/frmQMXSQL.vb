@@ -71,7 +71,11 @@ ProcError:
 
         Dim j As Integer
 
-        sConnMaster = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConnMaster = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConnMaster = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         mFormInfo.MyP8Client.ConnectionString = sConnMaster
 
         ' Column 0 of the first table is used as a database name below.
@@ -150,7 +154,11 @@ ProcError:
 
         Dim j As Integer
         '获取所有数据库名
-        sConnMaster = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConnMaster = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConnMaster = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
 
 
         '获取所有帐套
@@ -414,22 +422,22 @@ ProcError:
             ' exports read it. If it is not selected, they get whatever value is left from an
             ' earlier run.
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then '0.期间定义
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then '4.科目 
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then '5.余额
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then '6.凭证
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
 
         End If
@@ -576,7 +584,7 @@ Line999:
                 sSqlcmd += " FROM KJSNFA A,KJSNBA B "
                 sSqlcmd += " WHERE A.NFA001=B.NBA001  AND A.NFA002=" + CStr(CurYear)
                 ' Format pads the period, so i=3 gives NFA003<03.
-                sSqlcmd += " AND  A.NFA003<" + Format(i, "00")
+                sSqlcmd += " AND  A.NFA003>00 AND  A.NFA003<" + Format(i, "00")
                 sSqlcmd += " GROUP BY A.NFA001"
                 sSqlcmd += " UNION ALL "
                 sSqlcmd += " SELECT  A.NFA001 AS KMDM, "
