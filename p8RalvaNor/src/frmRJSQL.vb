@@ -143,7 +143,11 @@ Err:
         Dim Ldr As DataRow
 
         vAcct = GetAcct
-        AcctConnStr = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        If bolConWithServer Then
+            AcctConnStr = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        Else
+            AcctConnStr = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
+        End If
 
         '查找所有的sql帐套
         sSQL = ""
@@ -194,6 +198,7 @@ Err:
                 sSQL = sSQL + "select ZHTH"
                 sSQL = sSQL + ",ZHTH+'|'+ZHTMCH"
                 sSQL = sSQL + ",ZHTMCH"
+                sSQL = sSQL + ",'" & SqlText(xFormat(rs.Rows(i).Item(0))) & "'"
                 sSQL = sSQL + " from " & SqlName(rs.Rows(i).Item(0)) & ".dbo.ZW_ZHT"
             End If
         Next
@@ -229,7 +234,7 @@ Err:
                 ' The number is the row position padded to three digits, so row 0 gives 001.
                 Ldr("ZtBh") = Format(i + 1, "000")
                 Ldr("ZtName") = xFormat(rsData.Rows(i).Item(0))
-                Ldr("Database") = xFormat(rsData.Rows(i).Item(0))
+                Ldr("Database") = xFormat(rsData.Rows(i).Item(3))
                 Ldr("ServerName") = cobServer.Text
                 Ldr("DBType") = m_DataBaseType
                 Ldr("DispName") = Format(i + 1, "000") & "|" & xFormat(rsData.Rows(i).Item(0))
@@ -452,27 +457,27 @@ Err:
         ' selected.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(eExportFileType.iExportPeriod) Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
 
             If CheckExportFile(eExportFileType.iExportProjectType) Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
 
             If CheckExportFile(eExportFileType.iExportProject) Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
 
             If CheckExportFile(eExportFileType.iExportAccount) Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
 
             If CheckExportFile(eExportFileType.iExportGLBal) Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
 
             If CheckExportFile(eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
 
