@@ -347,14 +347,14 @@ L0:
         pAvi.xAddStep()
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '总账的数据导出.导出总账信息时,要重新创建主数据文件的建立方式有点麻烦
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
 
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
 
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -500,7 +500,7 @@ L0:
                 strSql &= " ,0 AS JFLJSL "
                 strSql &= " ,0 AS DFLJSL "
                 strSql &= " From gl_subject as a Inner Join gl_Vouch as b On a.SubjCode = b.SubjCode"
-                strSql &= " where (b.AccoYear < " & CurYear & " or b.AccoPeriod < " & jSubjCode & ")"
+                strSql &= " where (b.AccoYear < " & CurYear & " or (b.AccoYear = " & CurYear & " and b.AccoPeriod < " & jSubjCode & "))"
                 strSql &= " Group By a.SubjCode "
                 strSql &= " )V "
 
@@ -518,13 +518,14 @@ L0:
                     End If
                 End If
             Next
+            pAvi.xAddStep()
         Else
             'V_account_balance , 根据权限处理
             strSql = "select a.SubjCode"
             strSql &= " ,sum((iif(b.DebitAmount is null,0,b.DebitAmount) - iif(b.CreditAmount is null,0,b.CreditAmount))  * iif(a.BalnDire='借',1,-1))"
             strSql &= " ,sum((iif(b.DebitQuantity is null,0,b.DebitQuantity) - iif(b.CreditQuantity is null,0,b.CreditQuantity))  * iif(a.BalnDire='借',1,-1)) "
             strSql &= " From gl_subject as a Inner Join gl_Vouch as b On a.SubjCode = b.SubjCode"
-            strSql &= " where (b.AccoYear < " & CurYear & " or b.AccoPeriod < " & BegPeriod & ")"
+            strSql &= " where (b.AccoYear < " & CurYear & " or (b.AccoYear = " & CurYear & " and b.AccoPeriod < " & BegPeriod & "))"
             strSql &= " Group By a.SubjCode ORDER BY 1, 2"
             If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSql, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
