@@ -71,7 +71,11 @@ err_handle:
         ' therefore returns Nothing, and OnLoadTree stops on that.
         OnLoadAcct = vDataTable
         Dim SourceName As String
-        SourceName = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            SourceName = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            SourceName = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         mFormInfo.MyP8Client.ConnectionString = SourceName
 
         SvAcct = CommLib.DBExpand.xSQL_FindDB(mFormInfo.eDataBaseType, mFormInfo.MyP8Client, "comsys", 0)
@@ -149,7 +153,11 @@ err_handle:
         Dim vDataTable As DataTable = Nothing
         Dim vTMPDT As DataTable = Nothing
         OnLoadAcctMore = vDataTable
-        SourceName = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            SourceName = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            SourceName = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
 
         '先取所有数据库
         sSQL = " Select name "
@@ -178,7 +186,7 @@ err_handle:
             sSQL &= " from [" & Replace(CommLib.clsComm.xFormat(vTMPDT.Rows(i)(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
             ' LIKE without wildcards matches the exact name. A database yields a row only if it
             ' holds a user table called comsys, and that row repeats its own name three times.
-            sSQL &= " where upper(name) like 'comsys' and type ='U'"
+            sSQL &= " where upper(name) like 'COMSYS' and type ='U'"
         Next
         ' Sorting by name fixes the order used for the sequence numbers below.
         If sSQL <> "" Then sSQL &= " order by 1"
@@ -232,7 +240,7 @@ err_handle:
         On Error GoTo err_handle
         Dim sYear As String = ""
         ' The first four characters of Fterm are taken as the year.
-        sYear = "select distinct left(Fterm,4) from glvch"
+        sYear = "select distinct left(Fterm,4) from glvch order by 1"
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         mFormInfo.MyP8Client.CommandText = sYear
         Dim vData As DataTable = mFormInfo.MyP8Client.GetDataTable()
@@ -412,17 +420,17 @@ err_handle:
         '导出财务数据文件
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             '期间设置
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
             '核算项目类型
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
             '核算项目
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
             '科目
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
             '科目余额
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
             '凭证数据
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -495,6 +503,7 @@ err_handle:
                 If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") = False Then Exit Function
                 If pAvi.xStoped = True Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' The sign is flipped for credit-direction accounts, so the example above exports -300
             ' for such an account. Codes missing from glacnt get a null FDC and are treated as -1
