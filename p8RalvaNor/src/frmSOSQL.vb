@@ -88,9 +88,13 @@ Err_Ren:
         Dim rsData3 As System.Data.DataTable = Nothing
         Dim i As Integer
         OnLoadAcctMore = rsData3
-        ' The database list is read from master using the server name only, whereas OnLoadTreeItem
-        ' may use IP, instance and port.
-        sConn = DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        ' The database list is read from master using the same server, or IP, instance and port,
+        ' choice as OnLoadTreeItem.
+        If bolConWithServer = True Then
+            sConn = DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConn = DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         sSQL = ""
         sSQL = " Select name "
         sSQL = sSQL & " from sysdatabases "
@@ -267,6 +271,7 @@ Err_Ren:
 
         Dim rsData As System.Data.DataTable = Nothing
         rsData = OnLoadAcctMore()
+        If rsData Is Nothing Then Exit Sub
         Dim i As Integer
         Dim rowData As System.Data.DataRow
         For i = 0 To rsData.Rows.Count - 1
@@ -407,12 +412,12 @@ Err_Ren:
         ' Data files are written only when CmmInfo_Customer is among the export options. Otherwise
         ' only the define file and OnExportOK run.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
 
         mExportClass.OnExportOK()
@@ -633,9 +638,9 @@ Err_Ren:
 		' LEN ignores trailing spaces, so an all-blank segment adds neither a '.' nor text. For
 		' example, kmbh 1001 with km2 01 and blank km3 to km5 gives 1001.01.
 		sSQL = sSQL & " rtrim(kmbh)+case when LEN(km2) = 0 then '' else '.'"
-		sSQL = sSQL & " +rtrim(km2) end + case when len(km3) = 0 then '' else '.'"
-		sSQL = sSQL & " +rtrim(km3) end + case when len(km4) = 0 then '' else '.'"
-        sSQL = sSQL & " +rtrim(km4) end + case when len(km5) = 0 then '' else '.'"
+		sSQL = sSQL & " +rtrim(km2) end + case when len(km3) = 0 or rtrim(km3) = '.' then '' else '.'"
+		sSQL = sSQL & " +rtrim(km3) end + case when len(km4) = 0 or rtrim(km4) = '.' then '' else '.'"
+        sSQL = sSQL & " +rtrim(km4) end + case when len(km5) = 0 or rtrim(km5) = '.' then '' else '.'"
         sSQL = sSQL & " +rtrim(km5) end,"
 		sSQL = sSQL & " sm,"
 		sSQL = sSQL & " jfje,"
