@@ -54,8 +54,7 @@ L0:
         Dim dtTable As DataTable = Nothing
         Dim R As DataRow
 
-        ' A missing file returns Nothing. OnLoadTree then fails on Rows and reports the error
-        ' through its handler.
+        ' A missing file returns Nothing, and OnLoadTree leaves the tree empty.
         If IO.File.Exists(sFile) = False Then Return Nothing
 
         '初始化单位列表
@@ -148,6 +147,7 @@ L0:
         Else
             vGLTable = OnLoadDataFile(sFile)
         End If
+        If vGLTable Is Nothing Then Exit Sub
 
         Dim TV As TreeNode
         For j = 0 To vGLTable.Rows.Count - 1
@@ -232,14 +232,14 @@ L0:
         Call pAvi.xAddStep()
 
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
             ' The project count is reset on every run before the exports that pass it along.
             iMaxProjectCount = 0
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject() '项目
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount() '科目
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function '项目
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function '科目
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
 
         mExportClass.OnExportOK()
@@ -371,6 +371,7 @@ L1:
                 End If
                 If pAvi.xStoped = True Then GoTo L1
             Next
+            Call pAvi.xAddStep()
         End If
 
         bRes = True
