@@ -182,8 +182,9 @@ Public Overrides Sub OnLoadTree(ByVal sFile As Object)
     Dim i As Integer
     Dim n As TreeNode
     m_sFile = sFile
-    ' A missing file returns Nothing, so d.Rows raises and ErrHand shows the message.
+    ' A missing file returns Nothing, and the tree stays empty.
     d = Me.OnLoadDataFile(sFile)
+    If d Is Nothing Then Exit Sub
     For i = 0 To d.Rows.Count - 1
         n = TVItems.Nodes.Add(d.Rows(i)(5))
         n.Tag = d.Rows(i)
@@ -302,16 +303,16 @@ End Function
 
         '初始数据采集包
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
-            ' The results of these exports are not checked, so later files are still attempted
-            ' after one returns False.
-            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            ' An export that returns False (failed or stopped) ends the run before the later files
+            ' and OnExportOK.
+            If CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
             ' OnTranProjectType resets iMaxProjectCount to 0, and every later export passes it on,
             ' so it must run before them.
-            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
-            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
 
         End If
 
@@ -394,8 +395,8 @@ End Function
 
 
         If CommLib.clsFormExpand.OnIsZZGLBal(mFormInfo) Then
-            ' Each period is exported as its own query; no progress step is added here, unlike the
-            ' opening-balance branch.
+            ' Each period is exported as its own query; the progress step is added once, after the
+            ' last period.
             For i As Integer = BegPeriod To EndPeriod
                 sSql = " SELECT kjdm AS KMDM, "
                 ' The loop counter itself is written as the period column QJ.
@@ -404,7 +405,7 @@ End Function
                 sSql = sSql & " ,SL AS QCSL "
                 sSql = sSql & " ,jfjeLJ AS JFLJJE "
                 sSql = sSql & " ,dfjeLJ AS DFLJJE "
-                sSql = sSql & " ,jfsjLJ AS JFLJSL "
+                sSql = sSql & " ,jfslLJ AS JFLJSL "
                 sSql = sSql & " ,dfslLJ AS DFLJSL "
                 sSql = sSql & " FROM yeGL "
                 sSql = sSql & " where year=" & CurYear & " and month = " & i
@@ -417,6 +418,7 @@ End Function
 
                 If pAvi.xStoped() Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' Opening balances come only from month 1, whatever period range is chosen.
             sSql = " select kjdm,je "
