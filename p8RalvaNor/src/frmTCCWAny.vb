@@ -280,6 +280,7 @@ PROC_ERR:
         Dim i As Integer
 
         m_dbTable = OnLoadDataFile(vData)
+        If m_dbTable Is Nothing Then Exit Sub
 
         For i = 0 To m_dbTable.Rows.Count - 1
             ' The node shows the set name; its Tag holds the whole row, which OnLoadTreeItem and
@@ -333,6 +334,10 @@ PROC_ERR:
 
     Private Function iniTranPar(ByVal e As TreeNode) As Boolean
         '在这里定义连接字符串等初始化信息
+        ' The export queries read this set's row, code and start year, as OnLoadTreeItem sets them.
+        vAcct = CType(e.Tag, DataRow)
+        acctCode = vAcct(0).ToString
+        startYear = CType(vAcct(2).ToString, Short)
         If InStr(e.Text, "|") > 0 Then
             sCompanyName = Trim(Split(e.Text, "|")(1))
         Else
@@ -414,27 +419,27 @@ PROC_ERR:
 
             '导出期间
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) = True Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             '导出一级项目类型
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) = True Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             '导出一级项目
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) = True Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             '导出科目
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) = True Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             '导出总帐余额
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) = True Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             '导出总帐凭证
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) = True Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
 
         End If
@@ -568,14 +573,14 @@ PROC_ERR:
                 ' The join matches on code prefix, so a posting rolls up into every account whose
                 ' code starts its own: a posting on 100201 counts toward both 1002 and 100201.
                 sSQL = sSQL & " inner join CODE_ACNT d on a.acnt_code like d.ACNT_CODE + '%'"
-                ' Period 1 takes every year before CurYear. Later periods take years up to CurYear
-                ' with slip_period below i: for CurYear 2020 and i = 3, slip_year < 2021 and
-                ' slip_period < 3.
+                ' Period 1 takes every year before CurYear. Later periods also take CurYear with
+                ' slip_period below i: for CurYear 2020 and i = 3, slip_year < 2020, or
+                ' slip_year = 2020 and slip_period < 3.
                 If i = 1 Then '由于起始年份可能出现数据有问题的情况，所以期初的时候自动找最前一年。
                     sSQL = sSQL & " where a.slip_year < " & CurYear
                 Else
-                    sSQL = sSQL & " where a.slip_year < " & CurYear + 1
-                    sSQL = sSQL & " and a.slip_period < " & i
+                    sSQL = sSQL & " where (a.slip_year < " & CurYear
+                    sSQL = sSQL & " or (a.slip_year = " & CurYear & " and a.slip_period < " & i & "))"
                 End If
                 ' startYear comes from the selected set's StartYear, so postings before the set's
                 ' first year never count.
