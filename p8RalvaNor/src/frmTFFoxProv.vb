@@ -261,8 +261,12 @@ ProvErr:
         i = mFormInfo.iBegYear
         j = m_BngPeriod
         k = m_EndPeriod
-        ' Lists periods from begin to latest. When the begin period is after the latest period the
-        ' list is empty.
+        If m_BngYear < m_EndYear Then
+            If i > m_BngYear Then j = 1
+            If i < m_EndYear Then k = 12
+        End If
+        ' Lists periods from begin to latest. When the ledger spans years, a year after the begin
+        ' year starts at period 1 and a year before the latest year runs to period 12.
         For v As Integer = j To k
             vDataProject.Add(v)
         Next
@@ -316,6 +320,22 @@ ProvErr:
             m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
         End If
         mFormInfo.MyP8Client.ConnectionString = m_sConn
+        mFormInfo.MyP8Client.CommandText = "select cTf_Set_1 from tfztinfo.ini  where cTf_id = '03' "
+        Dim dtYear As DataTable = mFormInfo.MyP8Client.GetDataTable
+        If IsNothing(dtYear) OrElse dtYear.Rows.Count = 0 Then
+            m_EndYear = 0 : m_EndPeriod = 0
+        Else
+            m_EndYear = xFormat(Microsoft.VisualBasic.Left(dtYear.Rows(0)(0), 4), clsComm.iDataFormat.iInteger, Nothing, 0)
+            m_EndPeriod = xFormat(Microsoft.VisualBasic.Mid(dtYear.Rows(0)(0), 7, 2), clsComm.iDataFormat.iInteger, Nothing, 0)
+        End If
+        ' The begin year and period come from this ledger's QYQJ, as in OnLoadYear.
+        If mFormInfo.mAcctFile <> "" And m_QYQJ <> "" Then
+            m_BngYear = xFormat(Microsoft.VisualBasic.Left(m_QYQJ, 4), clsComm.iDataFormat.iInteger, Nothing, 0)
+            m_BngPeriod = xFormat(Microsoft.VisualBasic.Right(m_QYQJ, 2), clsComm.iDataFormat.iInteger, Nothing, 0)
+        Else
+            m_BngYear = m_EndYear
+            m_BngPeriod = m_EndPeriod
+        End If
         If Not mFormInfo.mAcctFile = "" Then
             wsPath = clsFile.GetParentPath(clsFile.GetParentPath(Trim(mFormInfo.mAcctFile))) + "\tf" + Format(vAcct(0), "000")
         Else
@@ -426,26 +446,26 @@ ProvErr:
             '二、基础信息ok
             '期间表
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             '核算项目类别
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then '09
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             '核算项目
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then '08
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             '科目表
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then '04
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             '科目期初数据
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then '05
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then '06
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
         mExportClass.OnExportOK()
@@ -514,17 +534,17 @@ ProvErr:
         Dim vReturn As Boolean = False
         Dim bol As Boolean
         '----------------------------
-        bol = File.Exists(wsPath + "\" & TF_TableName(CurYear, BegPeriod, "tf_bmbm") + ".dbf")
+        bol = File.Exists(wsPath + "\tf_bmbm.dbf")
         strSQL = ""
         If bol Then
             strSQL = " SELECT 'BM',nvl(ccode,'') ,nvl(cname,''),'',1,1 from tf_bmbm where cclas='BM' Union All "
             strSQL += " SELECT 'GR',nvl(ccode,'') ,nvl(cname,''),'',1,1 from tf_bmbm where cclas='GR' Union All "
         End If
-        bol = File.Exists(wsPath + "\" & TF_TableName(CurYear, BegPeriod, "tf_khbm") + ".dbf")
+        bol = File.Exists(wsPath + "\tf_khbm.dbf")
         If bol Then
             strSQL += " SELECT 'KH',nvl(ccode,'') ,nvl(cname,''),'',1,1 from tf_khbm  Union All "
         End If
-        bol = File.Exists(wsPath + "\" & TF_TableName(CurYear, BegPeriod, "tf_slhs") + ".dbf")
+        bol = File.Exists(wsPath + "\tf_slhs.dbf")
         If bol Then
             strSQL += " SELECT 'SL',nvl(trim(ckema)+trim(ccode),'') ,nvl(trim(cname)+trim(cggxh),''),'',1,1 from tf_slhs "
         End If
@@ -614,6 +634,7 @@ ProvErr:
                            strSQL, pAvi, (i > BegPeriod), 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' Without the per-period summary, opening balances come only from BegPeriod. Rows for
             ' customer, department and quantity items are added only when that table's .dbf
