@@ -79,12 +79,21 @@ err_:
         ' The return value starts as Nothing, so every early exit below returns Nothing.
         OnLoadAcctMore = ds
 
-        sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", _
-                                             Me.cobServer.Text, _
-                                             "", _
-                                             "", _
-                                             Me.txtUID.Text, _
-                                             Me.txtPWD.Text)
+        If bolConWithServer = True Then
+            sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", _
+                                                 Me.cobServer.Text, _
+                                                 "", _
+                                                 "", _
+                                                 Me.txtUID.Text, _
+                                                 Me.txtPWD.Text)
+        Else
+            sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", _
+                                                 Me.txtIP.Text, _
+                                                 Me.txtInstance.Text, _
+                                                 Me.txtPort.Text, _
+                                                 Me.txtUID.Text, _
+                                                 Me.txtPWD.Text)
+        End If
 
         sSQL = ""
 
@@ -262,6 +271,7 @@ out_LoadPeriod:
         Dim tmpData As DataTable = Nothing
 
         tmpData = OnLoadAcctMore()
+        If IsNothing(tmpData) = True Then Exit Sub
 
         Dim tmpRoot As TreeNode
         Dim i As Integer
@@ -435,17 +445,17 @@ err_:
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             '开始转出账套数据
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
 
             ' OnTranProjectType resets iMaxProjectCount to 0. The account, voucher and
             ' single-opening exports pass that value on.
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
 
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
 
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
 
         mExportClass.OnExportOK()
