@@ -100,7 +100,7 @@ err_line:
             ' twice: quotes are doubled inside the literal and ] is doubled inside the bracketed
             ' identifier.
             sSQL &= " from [" & Replace(xFormat(vAcct.Rows(i)(0), iDataFormat.iString), "]", "]]") & "].dbo.sysobjects "
-            sSQL &= " where upper(name) like 't_qbkm' and type ='U'"
+            sSQL &= " where upper(name) like 'T_QBKM' and type ='U'"
         Next
         If sSQL <> "" Then
             ' This is appended once, after the last branch, so it orders the whole union rather
@@ -159,7 +159,7 @@ err_line:
         Dim sSQL As String = ""
 
         ' Column 1 (ZtName) holds the database name, so it selects the database. The connection
-        ' string kept here is the one OnTranProc later reuses.
+        ' string kept here is the one used to read the years.
         m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(1), Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         sSQL = "select  distinct year(dpzday) from t_pz ORDER BY year(dpzday) "
@@ -270,6 +270,7 @@ err_line:
                 sCompanyName = vAcct(1)
                 ' Column 0 is the generated ZtBh number, not the database name.
                 mZTNO = vAcct(0)
+                m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(1), Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
                 Call MyBase.OnTranBatch()
 
@@ -400,7 +401,7 @@ err_line:
         sSQL &= "select k.ckmno,k.ckmna,t.cname,case when b.ncrje1<>0 then -1	 "
         sSQL &= " when b.ndbje1<>0 then 1	 "
         sSQL &= " when c.ncrje1<>0 then -1	 "
-        sSQL &= " when c.ndbje2<>0 then 1      "
+        sSQL &= " when c.ndbje1<>0 then 1      "
         sSQL &= " when k.ckmtype='10' then 1 "
         sSQL &= " else -1 end as fDC,"
         ' This counts the category codes found in the account's cgroup. The five columns that
@@ -411,7 +412,7 @@ err_line:
         sSQL &= " + case when charindex('cempno',x.cgroup,0)>0 then 1 else 0 end "
         sSQL &= " + case when charindex('cgcno',x.cgroup,0)>0 then 1 else 0 end "
         sSQL &= " + case when charindex('cspno',x.cgroup,0)>0 then 1 else 0 end "
-        sSQL &= " + case when charindex('cprno',x.cgroup,0)>0 then 1 else 0 end as fProjCount, "
+        sSQL &= " as fProjCount, "
         sSQL &= "case when charindex('cwkno',x.cgroup,0)>0 then 'cwkno' else '' end,"
         sSQL &= "case when charindex('cdpno',x.cgroup,0)>0 then 'cdpno' else '' end,"
         sSQL &= "case when charindex('cempno',x.cgroup,0)>0 then 'cempno' else '' end,"
@@ -454,7 +455,7 @@ err_line:
             sSQL &= " where cpzyea=" & CurYear
             sSQL &= " union All select ckmno,month(dmxday) as qj,(ndbje+ncrje)qc,ndbje2 as jf,ncrje2 as df"
             sSQL &= "  from t_mx"
-            sSQL &= " where year(dmxday)=" & CurYear & "  and (cwkno<>'' or cdpno<>'' and cempno<>'' and cgcno<>'' and cspno<>''))"
+            sSQL &= " where year(dmxday)=" & CurYear & "  and (cwkno<>'' or cdpno<>'' or cempno<>'' or cgcno<>'' or cspno<>''))"
             sSQL &= " as s"
             sSQL &= " group  by s.ckmno,s.qj"
             sSQL &= " Order by 1,2"
@@ -465,7 +466,7 @@ err_line:
             sSQL &= "where cpzyea=" & CurYear & "  and cpzmon=1 "
             sSQL &= "union All select ckmno,cwkno as f1,cdpno as f2,cempno as f3,cgcno as f4,cspno as f5,ndbje+ncrje,0 as fQty "
             sSQL &= "from t_mx"
-            sSQL &= " where year(dmxday)=" & CurYear & "  and month(dmxday) =1 and (cwkno<>'' or cdpno<>'' and cempno<>'' and cgcno<>'' and cspno<>'') Order by 1"
+            sSQL &= " where year(dmxday)=" & CurYear & "  and month(dmxday) =1 and (cwkno<>'' or cdpno<>'' or cempno<>'' or cgcno<>'' or cspno<>'') Order by 1"
         End If
         If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, _
          mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
