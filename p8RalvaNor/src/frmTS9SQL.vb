@@ -549,33 +549,33 @@ Err:
         ' iMaxProjectCount.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                Call OnTranPeriod()    '1. 导入期间表文件
+                If OnTranPeriod() = False Then Exit Function    '1. 导入期间表文件
 
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                Call OnTranProjectType()   '2. 导入核算项目类型总表
+                If OnTranProjectType() = False Then Exit Function   '2. 导入核算项目类型总表
 
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                Call OnTranProject()   '3. 导入基本档案文件
+                If OnTranProject() = False Then Exit Function   '3. 导入基本档案文件
 
             End If
 
             ' The selection is tested against KJKM, while the file written is KJKM_FZ.
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                Call OnTranAccount()   '4. 导入会计科目
+                If OnTranAccount() = False Then Exit Function   '4. 导入会计科目
 
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                Call OnTranGLBal()     '5. 导入会计科目余额
+                If OnTranGLBal() = False Then Exit Function     '5. 导入会计科目余额
 
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                Call OnTranGLVoucher() '8. 导入凭证文件
+                If OnTranGLVoucher() = False Then Exit Function '8. 导入凭证文件
 
             End If
         End If
