@@ -76,7 +76,12 @@ Err_:
         ' The empty table is the return value on every early exit, including errors, so callers
         ' get an empty table rather than Nothing. OnLoadTree then adds no nodes.
         OnLoadAcct = ldt
-        Dim tmpconn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, Me.mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, , , "")
+        Dim tmpconn As String
+        If Me.bolConWithServer Then
+            tmpconn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, Me.mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, , , "")
+        Else
+            tmpconn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, Me.mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, , , "")
+        End If
 
         Me.mFormInfo.MyP8Client.ConnectionString = tmpconn
         SvAcct = CommLib.DBExpand.xSQL_FindDB(Me.mFormInfo.eDataBaseType, Me.mFormInfo.MyP8Client, "SDEP", 0)
@@ -120,7 +125,7 @@ Err_:
         Me.mFormInfo.MyP8Client.ConnectionString = tmpconn
         Me.mFormInfo.MyP8Client.CommandText = sSQL
 
-        ldt = Me.mFormInfo.MyP8Client.GetValue
+        ldt = Me.mFormInfo.MyP8Client.GetDataTable
         Dim ldt_Sub As New DataTable
         ldt_Sub.TableName = "AcctData"
 
@@ -166,7 +171,12 @@ Err_:
 
         Dim ldt As DataTable = Nothing
         Dim ldt_Sub As DataTable = Nothing
-        Dim tmpconn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, Me.mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, , , "")
+        Dim tmpconn As String
+        If Me.bolConWithServer Then
+            tmpconn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, Me.mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, , , "")
+        Else
+            tmpconn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, Me.mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, , , "")
+        End If
 
         Dim sSQL As String = " Select name "
         sSQL = sSQL & " from sysdatabases "
