@@ -283,6 +283,9 @@ L0:
         ' Project types must be exported before projects, accounts, balances and vouchers, because
         ' OnTranProjectType sets iMaxProjectCount, which those exports use for their column
         ' counts.
+        ' Customers are the only dimension, so the later exports read one dimension column even
+        ' when the project types are not exported.
+        iMaxProjectCount = 1
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(eExportFileType.iExportPeriod) Then
                 Call OnTranPeriod()
@@ -495,14 +498,15 @@ L0:
             For i As Integer = 1 To iMaxProjectCount
                 sSql = sSql & ",NULL"
             Next
-            sSql = sSql & ",Sum(iif(a.intDirection=p.intDirection,1,-1)*p.intDirection * (b.dblPostedDebit - b.dblPostedCredit)) as fAmt"
-            sSql = sSql & ",Sum(iif(a.intDirection=p.intDirection,1,-1)*p.intDirection * (b.dblQuantityPostedDebit - b.dblQuantityPostedCredit)) as fQty"
+            sSql = sSql & ",Sum(iif(a.intDirection=p.intDirection,1,-1)*iif(p.intDirection=1,1,-1) * (b.dblPostedDebit - b.dblPostedCredit)) as fAmt"
+            sSql = sSql & ",Sum(iif(a.intDirection=p.intDirection,1,-1)*iif(p.intDirection=1,1,-1) * (b.dblQuantityPostedDebit - b.dblQuantityPostedCredit)) as fQty"
             sSql = sSql & " FROM (AccountDaily b"
             sSql = sSql & " Inner Join Account a on b.lngAccountID = a.lngAccountID)"
             sSql = sSql & " ,Account as p"
             sSql = sSql & " Where b.strDate < '" & OnGetStrDate(CurYear, BegPeriod) & "'"
-            ' Unlike the per-period branch, a parent here also matches its own code.
-            sSql = sSql & " and (a.strAccountCode Like p.strAccountCode + '-%' or a.strAccountCode = p.strAccountCode)"
+            ' As in the per-period branch, a parent matches only its sub-accounts; its own amounts
+            ' come from the next part.
+            sSql = sSql & " and a.strAccountCode Like p.strAccountCode + '-%'"
             sSql = sSql & " Group By p.strAccountCode"
             sSql = sSql & " Union All"
             sSql = sSql & " select a.strAccountCode as fAcctCode"
