@@ -104,7 +104,7 @@ PROC_ERR:
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         mFormInfo.MyP8Client.CommandText = sSQL
         vTab = mFormInfo.MyP8Client.GetDataTable()
-        If vTab.Rows.Count = 0 Or vTab Is Nothing Then
+        If vTab Is Nothing OrElse vTab.Rows.Count = 0 Then
             MsgBox("无可用帐套信息!", MsgBoxStyle.Critical)
             Exit Function
         End If
