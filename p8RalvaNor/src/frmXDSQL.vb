@@ -58,8 +58,12 @@ Err:
 
         OnLoadAcct = Nothing
 
-        ' Books are listed through the master database on the server named in cobServer.
-        TmpConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        ' Books are listed through the master database of the chosen server.
+        If bolConWithServer Then
+            TmpConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            TmpConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         mFormInfo.MyP8Client.ConnectionString = TmpConn
 
         SvAcct = DBExpand.xSQL_FindDB(mFormInfo.eDataBaseType, mFormInfo.MyP8Client, "Pz_Fb", 0)
@@ -90,7 +94,7 @@ Err:
                 TmpSQL = TmpSQL & "  select distinct '" & SqlText(CType(SvAcct(0), DataTable).Rows(i).Item(0)) & "'"
                 ' ZtBh is the book's position in the list found by xSQL_FindDB, zero-padded, e.g.
                 ' position 7 gives "007". It is not its place in the sorted result.
-                TmpSQL = TmpSQL & ",  " & i.ToString("000")
+                TmpSQL = TmpSQL & ",  '" & i.ToString("000") & "'"
                 TmpSQL = TmpSQL & ", d_s_Dwmc"
                 TmpSQL = TmpSQL & " FROM [" & SqlName(CType(SvAcct(0), DataTable).Rows(i).Item(0)) & "].dbo.Bbdw"
             Next
@@ -144,7 +148,11 @@ Err:
         Dim TmpSQL As String
 
         OnLoadAcctMore = Nothing
-        TmpConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            TmpConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            TmpConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         TmpSQL = " Select name "
         TmpSQL = TmpSQL & " from sysdatabases "
         TmpSQL = TmpSQL & " Where upper(name) not in ('MASTER','PUBS','NORTHWIND','MSDB','MODEL','TEMPDB') "
@@ -168,7 +176,7 @@ Err:
             ' three columns hold the database name. A database the login cannot read makes the
             ' whole statement fail, and the error handler reports it.
             TmpSQL = TmpSQL & " from [" & SqlName(clsComm.xFormat(vData2.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & "].dbo.sysobjects "
-            TmpSQL = TmpSQL & " where upper(name) like 'Pz_Fb' and type ='U'"
+            TmpSQL = TmpSQL & " where upper(name) like 'PZ_FB' and type ='U'"
         Next
         If TmpSQL <> "" Then
             TmpSQL = TmpSQL & " order by 1"
@@ -293,6 +301,7 @@ Err:
         ElseIf m_eLoadType = eLoadType.AcctMore Then
             vData2 = OnLoadAcctMore()
         End If
+        If IsNothing(vData2) Then Exit Sub
 
         Dim TNode As TreeNode
         For i As Integer = 0 To vData2.Rows.Count - 1
