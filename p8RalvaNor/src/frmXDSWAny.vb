@@ -127,8 +127,8 @@ Err:
         Dim hTable As New DataTable, i As Integer
 
 
-        ' Returns Nothing when the file is missing or holds no ledgers; OnLoadTree then fails on
-        ' Rows and its error handler shows the message.
+        ' Returns Nothing when the file is missing or holds no ledgers; OnLoadTree then leaves the
+        ' tree empty.
         OnLoadDataFile = Nothing
         If Not IO.File.Exists(sFile) Then
             Exit Function
@@ -151,6 +151,11 @@ Err:
         If mFormInfo.MyP8Client.CheckSQL = True Then
             hTable = mFormInfo.MyP8Client.GetDataTable()
         Else
+            If sPWD = "<DB_PASSWORD_1>" Then
+                sPWD = "<DB_PASSWORD_2>"
+            Else
+                sPWD = "<DB_PASSWORD_1>"
+            End If
             sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sFile, Me.cobServer.Text, , , sUser, sPWD)
             mFormInfo.MyP8Client.ConnectionString = sConn
             mFormInfo.MyP8Client.CommandText = vSQL
@@ -264,6 +269,7 @@ Err:
         Else
             vTable2 = OnLoadDataFile(sFile)
         End If
+        If IsNothing(vTable2) Then Exit Sub
 
         ' Column 5 is DispName ("ZtBh|ZtName"); the whole row goes in Tag so OnLoadTreeItem can
         ' read Database (2) and Zt (6).
