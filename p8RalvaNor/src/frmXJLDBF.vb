@@ -121,7 +121,7 @@ Err0:
         tmpTable.Columns.Add("DataBase")
 
         If Not File.Exists(sFile) Then
-            MsgBox(Err.Description, MsgBoxStyle.Critical, "")
+            MsgBox("账套文件不存在: " & sFile, MsgBoxStyle.Critical, "")
             Return tmpTable
         End If
 
@@ -183,7 +183,7 @@ Err0:
         tmpTable.Columns.Add("DataBase")
 
         If Not Directory.Exists(sFile) Then
-            MsgBox(Err.Description, MsgBoxStyle.Critical, "")
+            MsgBox("数据目录不存在: " & sFile, MsgBoxStyle.Critical, "")
             Return tmpTable
         End If
 
@@ -330,7 +330,11 @@ Err0:
                     ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         '如果需要记录到操作日志，请重载方法，不要直接修改这个
         MyBase.EnableTranStatus(True)
-        Call MyBase.OnTranBatchOK()
+        If e.Result IsNot Nothing Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+        Else
+            Call MyBase.OnTranBatchOK()
+        End If
     End Sub
 
 
