@@ -152,6 +152,7 @@ L0:
         Objreader.Close()
         Exit Function
 L0:
+        If Objreader IsNot Nothing Then Objreader.Close()
         MsgBox(Err.Description, vbCritical, "")
     End Function
 
@@ -189,6 +190,7 @@ L0:
             nRow = dtData.NewRow()
             ' Removes the "AC" file-name prefix to get the number, so AC001.mdb gives ZtBh "001".
             nRow("ZtBh") = Mid(xGetFileNameWOExt(sFile), 3)
+            sCode = nRow("ZtBh")
             nRow("ZtName") = xGetFileNameWOExt(sFile)
             nRow("Database") = sFile
             nRow("ServerName") = cobServer.Text
@@ -683,7 +685,7 @@ L0:
                     GetItem = Trim(Microsoft.VisualBasic.Left(sID, lPos - 1))
                     bolRet = True
                 Else
-                    sID = Mid(sID, lPos + 2, Len(sID) - lPos - 2)
+                    sID = Mid(sID, lPos + 2, Len(sID) - lPos - 1)
                     lIndex = lIndex + 1
                 End If
             Else
