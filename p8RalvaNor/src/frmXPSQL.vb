@@ -61,7 +61,12 @@ MyERR:
         Dim sSQL As String
         Dim iCount As Integer
 
-        Dim m_sConnAll As String = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Dim m_sConnAll As String
+        If Me.bolConWithServer = True Then
+            m_sConnAll = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            m_sConnAll = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         mFormInfo.MyP8Client.ConnectionString = m_sConnAll
         SvAcct = DBExpand.xSQL_FindDB(mFormInfo.eDataBaseType, mFormInfo.MyP8Client, "cw_分录", 0)
         iCount = CType(SvAcct(0), DataTable).Rows.Count
@@ -130,7 +135,12 @@ MyERR:
         Dim dtData As DataTable = Nothing
         Dim vData As DataTable = Nothing
         Dim sSQL As String
-        Dim m_sConnAll As String = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Dim m_sConnAll As String
+        If Me.bolConWithServer = True Then
+            m_sConnAll = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            m_sConnAll = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         sSQL = " Select name "
         sSQL += " from sysdatabases "
         ' System and sample databases are excluded by their upper-case names.
@@ -153,8 +163,8 @@ MyERR:
             'Acct_name
             sSQL = sSQL & ",'" & clsComm.xFormat(vData.Rows(i).Item(0)) & "' n2"
             sSQL = sSQL & ",'" & clsComm.xFormat(vData.Rows(i).Item(0)) & "' n3"
-            sSQL = sSQL & " from " & clsComm.xFormat(vData.Rows(i).Item(0)) & ".dbo.sysobjects "
-            sSQL += " where upper(name) like 'cw_凭证%' and type ='U'"
+            sSQL = sSQL & " from [" & clsComm.xFormat(vData.Rows(i).Item(0)) & "].dbo.sysobjects "
+            sSQL += " where upper(name) like 'CW_凭证%' and type ='U'"
         Next
         If sSQL <> "" Then
             sSQL += " order by 1"
@@ -282,6 +292,7 @@ MyERR:
         ElseIf Me.m_eLoadType = eLoadType.AcctMore Then
             dtAcct = Me.OnLoadAcctMore
         End If
+        If IsNothing(dtAcct) Then Exit Sub
 
         For i As Integer = 0 To dtAcct.Rows.Count - 1
             ' Column 5 is DispName, the sixth column added to the table.
