@@ -504,7 +504,7 @@ L0:
                 ' Activity for period am comes from the monthly table with the same number, so am
                 ' 3 reads mxk03. Every table from BegPeriod to EndPeriod has to exist, or the
                 ' query for that period fails.
-                sSelectStr = sSelectStr & " FROM mxk" & Format(am, "00")
+                sSelectStr = sSelectStr & " FROM mxk" & Format(am, "00") & " GROUP BY KMH"
 
                 sSelectStr = sSelectStr & " )V "
                 sSelectStr = sSelectStr & " GROUP BY V.KMDM"
@@ -554,7 +554,7 @@ L0:
         ' Every branch selects the same thirteen columns in the same order, because the union and
         ' the voucher export match them by position. The two NULLs and the 0 fill slots this file
         ' has no data for.
-        sSelectStr = "SELECT NULL"
+        sSelectStr = "SELECT * FROM (SELECT NULL"
         sSelectStr = sSelectStr & ",RQ "
         sSelectStr = sSelectStr & ",MONTH(RQ)"
         sSelectStr = sSelectStr & ",NULL"
@@ -567,8 +567,8 @@ L0:
         sSelectStr = sSelectStr & ",JFSL"
         sSelectStr = sSelectStr & ",DFSL"
         sSelectStr = sSelectStr & ",MC"
-        ' All twelve monthly tables are read whatever BegPeriod and EndPeriod are. If any one is
-        ' missing from the data file, the whole union fails.
+        ' All twelve monthly tables are read, and only rows whose month lies from BegPeriod to
+        ' EndPeriod are kept. If any one is missing from the data file, the whole union fails.
         sSelectStr = sSelectStr & " FROM mxk01 "
         sSelectStr = sSelectStr & " UNION ALL "
         sSelectStr = sSelectStr & " SELECT NULL"
@@ -738,6 +738,7 @@ L0:
 
         ' Column 3 is MONTH(RQ) and column 5 is PZH, so rows come out by month and then by voucher
         ' number. Column 4 is NULL in every branch and adds no order.
+        sSelectStr = sSelectStr & " ) V WHERE MONTH(V.RQ) BETWEEN " & BegPeriod & " AND " & EndPeriod
         sSelectStr = sSelectStr & " Order by 3,4,5"
 
 
