@@ -52,7 +52,11 @@ errProc:
         AllAcctDT = Nothing
         vDataTable = tDataTable
         ' The connection goes to master to list every database on the server.
-        sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         sSql = " Select name "
         sSql = sSql & " from sysdatabases "
         ' These fixed names are never probed for ledger tables.
@@ -83,7 +87,7 @@ errProc:
             sSql = sSql & ",'" & Replace(CommLib.clsComm.xFormat((AllAcctDT.Rows(i)(0)), CommLib.clsComm.iDataFormat.iString), "'", "''") & "' n3"
             '---------------------------------
             sSql = sSql & " from [" & Replace(CommLib.clsComm.xFormat((AllAcctDT.Rows(i)(0)), CommLib.clsComm.iDataFormat.iString), "]", "]]") & "].dbo.sysobjects "
-            sSql = sSql & " where upper(name) like 'pzdeta' and type ='U'"
+            sSql = sSql & " where upper(name) like 'PZDETA' and type ='U'"
 
         Next
         If sSql <> "" Then
@@ -208,6 +212,7 @@ errProc:
         ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             vDt = OnLoadAcctMore()
         End If
+        If IsNothing(vDt) Then Exit Sub
         Dim vNode As TreeNode
         Dim i As Integer
         For i = 0 To vDt.Rows.Count - 1
@@ -412,10 +417,10 @@ errProc:
             For i = BegPeriod To EndPeriod
                 sSql = "select k.kmdm "
                 sSql = sSql & "," & i
-                ' The first period of the range takes the year-opening debit balance ncjye as its
-                ' opening value.
-                If i = BegPeriod Then
-                    sSql = sSql & ",k.ncjye"
+                ' Period 1 takes the year-opening balance, ncjye when it is nonzero and otherwise
+                ' ncdye, as its opening value.
+                If i = 1 Then
+                    sSql = sSql & ",case when k.ncjye<>0 then k.ncjye else k.ncdye end"
                 Else
                     sjSql = ""
                     sdSql = ""
