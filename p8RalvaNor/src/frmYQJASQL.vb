@@ -61,7 +61,11 @@ l1:
 
         ' The connection goes to master, because the account sets are reached through three-part
         ' names across databases.
-        sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        If bolConWithServer Then
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        Else
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+        End If
         mFormInfo.MyP8Client.ConnectionString = sConn
         ' Column 0 of the first returned table is taken as a database name in the query below.
         SvAcct = CommLib.DBExpand.xSQL_FindDB(mFormInfo.eDataBaseType, mFormInfo.MyP8Client, "VODB", 0)
@@ -140,7 +144,11 @@ l1:
         Dim sConn As String, sSQL As String
         Dim dt2 As DataTable = Nothing
         OnLoadAcctMore = dt2
-        sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        If bolConWithServer Then
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        Else
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+        End If
 
         '查找所有的帐套 
         sSQL = ""
@@ -292,6 +300,7 @@ l1:
         ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             dt1 = OnLoadAcctMore()
         End If
+        If IsNothing(dt1) Then Exit Sub
         ' Index 5 is DispName, given the Columns.Add order in both load functions. Keep those
         ' column lists in step with this index and with vAcct(1) and vAcct(2).
         For i As Integer = 0 To dt1.Rows.Count - 1
