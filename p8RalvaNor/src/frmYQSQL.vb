@@ -74,7 +74,12 @@ L0:
 
         OnLoadAcctMore = vAcct
         ' The listing connects to master, because sysdatabases is read from there.
-        Dim strDatabase As String = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Dim strDatabase As String = ""
+        If bolConWithServer = True Then
+            strDatabase = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            strDatabase = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         Dim sSQL As String = ""
 
 
@@ -236,6 +241,7 @@ L0:
         Dim arr As DataTable = Nothing
 
         arr = OnLoadAcctMore()
+        If IsNothing(arr) Then Exit Sub
 
         Dim n As TreeNode
         For i As Integer = 0 To arr.Rows.Count - 1
