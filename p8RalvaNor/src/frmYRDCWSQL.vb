@@ -134,7 +134,7 @@ L0:
 
         ' dt being Nothing or having no rows means no database holds TZW_DWBHK, so no account sets
         ' are listed.
-        If dt Is Nothing Or dt.Rows.Count = 0 Then
+        If dt Is Nothing OrElse dt.Rows.Count = 0 Then
             MsgBox("无易容达财务帐套！", MsgBoxStyle.Information, "")
             Exit Function
         End If
@@ -226,10 +226,14 @@ L0:
                 End If
             End If
         Next
+        vTables.Close()
+        vConnection.Close()
         ' If no numeric TZW_KMK table exists, both years stay 0.
         MyBase.OnLoadYear(iStartYear2, iEndYear2)
         Exit Function
 L0:
+        If vTables IsNot Nothing AndAlso vTables.State <> 0 Then vTables.Close()
+        If vConnection IsNot Nothing AndAlso vConnection.State <> 0 Then vConnection.Close()
         Call MsgBox(Err.Description, MsgBoxStyle.Critical, "")
 
 
@@ -324,7 +328,7 @@ L0:
                 ' the batch filter on it.
                 mZTNO = vAcct(5)
 
-                mFormInfo.MyP8Client.ConnectionString = m_sConn
+                mFormInfo.MyP8Client.ConnectionString = vAcct(4).ToString()
 
                 Call MyBase.OnTranBatch()
 
