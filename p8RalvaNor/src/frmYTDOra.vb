@@ -281,7 +281,7 @@ err_Renamed:
             DBNode.Tag = dtDBInfo.Rows(j)(0)
             ' mDBName must hold this database before OnLoadAcct runs, because both its connection
             ' string and fn_TBName use it. After the loop it holds the last database listed, and
-            ' OnLoadTreeItem and iniTranPar build their connections from that value.
+            ' OnLoadTreeItem and iniTranPar set it again from the selected row's Database column.
             mDBName = dtDBInfo.Rows(j)(0)
 
             dtAcct = OnLoadAcct()
@@ -312,6 +312,7 @@ err_Renamed:
 
         If e.Tag.GetType Is GetType(DataRow) Then
             vAcct = e.Tag
+            mDBName = xFormat(vAcct.Item("Database"))
             txtCustName.Text = e.Text
 
             If bolConWithServer Then
@@ -357,6 +358,7 @@ err_Renamed:
 
     Private Function iniTranPar(ByVal e As TreeNode) As Boolean
         vAcct = e.Tag
+        mDBName = xFormat(vAcct.Item("Database"))
 
         If InStr(e.Text, "|") > 0 Then
             ' Takes the text after the first "|", which is the name part of "number|name".
