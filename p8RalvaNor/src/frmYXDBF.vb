@@ -66,7 +66,7 @@ ErrHand:
 
         ' An empty table with its three columns lets OnLoadTree add no nodes instead of failing.
         If System.IO.File.Exists(sFile) = False Then
-            CommLib.ModPub.MsgBox(Err.Description, MsgBoxStyle.Critical, "")
+            CommLib.ModPub.MsgBox("账套文件不存在: " & sFile, MsgBoxStyle.Critical, "")
             Return AcctDataTable
         End If
 
