@@ -378,37 +378,37 @@ err_line:
         pAvi.xAddStep()
 
 
-        ' Each export below runs only if its file type is selected. A failing step does not stop
-        ' the steps after it.
+        ' Each export below runs only if its file type is selected. A failing step stops the
+        ' steps after it and the function returns False.
         If Me.iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
-                Call Me.OnTranPeriod()
+                If Me.OnTranPeriod() = False Then GoTo err_line
             End If
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
-                Call Me.OnTranProjectType()
+                If Me.OnTranProjectType() = False Then GoTo err_line
             End If
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
-                Call Me.OnTranProject()
+                If Me.OnTranProject() = False Then GoTo err_line
             End If
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
-                Call Me.OnTranAccount()
+                If Me.OnTranAccount() = False Then GoTo err_line
             End If
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
-                Call Me.OnTranGLBal()
+                If Me.OnTranGLBal() = False Then GoTo err_line
             End If
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
-                Call Me.OnTranGLVoucher()
+                If Me.OnTranGLVoucher() = False Then GoTo err_line
             End If
 
         End If
 
-        ' Called once every selected export has run, even if some of them returned False.
+        ' Called once every selected export has run successfully.
         Call Me.mExportClass.OnExportOK()
         bolRet = True
         Return bolRet
@@ -522,8 +522,8 @@ err_line:
                 sSQL = sSQL & " ,-2 AS FX"
                 sSQL = sSQL & " FROM aGLJournal a,aGLJournalDetail b"
                 sSQL = sSQL & " where a.strJournalID=b.strJournalID"
-                ' Only the month of dtmRST is compared, so journals from any year fall into the
-                ' same month bucket.
+                ' Only journals of CurYear are counted, bucketed by the month of dtmRST.
+                sSQL = sSQL & " and year(a.dtmRST)=" & Me.CurYear
                 sSQL = sSQL & " and month(a.dtmRST)<" & i
                 sSQL = sSQL & " group by b.strAccountID"
 
@@ -541,6 +541,7 @@ err_line:
                 sSQL = sSQL & " ,-2 AS FX"
                 sSQL = sSQL & " FROM aGLJournal a,aGLJournalDetail b"
                 sSQL = sSQL & " where a.strJournalID=b.strJournalID"
+                sSQL = sSQL & " and year(a.dtmRST)=" & Me.CurYear
                 sSQL = sSQL & " and month(a.dtmRST)=" & i
                 sSQL = sSQL & " group by b.strAccountID"
 
