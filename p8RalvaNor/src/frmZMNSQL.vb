@@ -304,9 +304,9 @@ Err:
             m_PK_Acct = vAcct(0)
             txtCustName.Text = e.Text
             If bolConWithServer Then
-                m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, Me.mDBName, cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+                m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, CStr(vAcct("Database")), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
             Else
-                m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, Me.mDBName, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+                m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, CStr(vAcct("Database")), txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
             End If
             mFormInfo.MyP8Client.ConnectionString = Me.m_sConn
             OnLoadYear(0, 0)
@@ -343,9 +343,9 @@ Err:
             sCompanyName = Trim(e.Text)
         End If
         If bolConWithServer Then
-            m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, Me.mDBName, cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+            m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, CStr(vAcct("Database")), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
         Else
-            m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, Me.mDBName, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+            m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, CStr(vAcct("Database")), txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
         End If
         mFormInfo.MyP8Client.ConnectionString = Me.m_sConn
         MyBase.OnTranBatch()
