@@ -80,6 +80,7 @@ ErrRoutine:
             tb = Nothing
         End If
         TVItems.Nodes.Clear()
+        If tb Is Nothing Then Exit Sub
         Dim i As Integer
         Dim n As TreeNode
         For i = 0 To tb.Rows.Count - 1
