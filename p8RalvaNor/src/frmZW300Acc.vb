@@ -403,8 +403,8 @@ Err:
                 sSQL &= ",sum(B.借方金额)"
                 ' The opening balance for period i is the carried-forward debit plus debits minus
                 ' credits of months 1 to i-1. For period 3 that is months 1 and 2.
-                sSQL &= "+(select sum(借方金额) from 凭证表 where 科目ID=A.科目ID and month(日期) between " & 1 & " and " & i - 1 & ")"
-                sSQL &= "-(select sum(贷方金额) from 凭证表 where 科目ID=A.科目ID and month(日期) between " & 1 & " and " & i - 1 & ") AS QCYE"
+                sSQL &= "+(select iif(sum(借方金额) is null,0,sum(借方金额)) from 凭证表 where 科目ID=A.科目ID and month(日期) between " & 1 & " and " & i - 1 & ")"
+                sSQL &= "-(select iif(sum(贷方金额) is null,0,sum(贷方金额)) from 凭证表 where 科目ID=A.科目ID and month(日期) between " & 1 & " and " & i - 1 & ") AS QCYE"
                 sSQL &= " ,0 AS QCSL "
                 sSQL &= " ,(select sum(借方金额) from 凭证表 where 科目ID=A.科目ID and month(日期) = " & i & ") AS JFLJJE "
                 sSQL &= " ,(select sum(贷方金额) from 凭证表 where 科目ID=A.科目ID and month(日期) = " & i & ") AS DFLJJE "
@@ -417,8 +417,8 @@ Err:
                 sSQL &= "group by A.科目代码,A.科目ID "
                 sSQL &= "having "
                 sSQL &= "sum(B.借方金额)"
-                sSQL &= "+(select sum(借方金额) from 凭证表 where 科目ID=A.科目ID and month(日期) between " & 1 & " and " & i - 1 & ")"
-                sSQL &= "-(select sum(贷方金额) from 凭证表 where 科目ID=A.科目ID and month(日期) between " & 1 & " and " & i - 1 & ")"
+                sSQL &= "+(select iif(sum(借方金额) is null,0,sum(借方金额)) from 凭证表 where 科目ID=A.科目ID and month(日期) between " & 1 & " and " & i - 1 & ")"
+                sSQL &= "-(select iif(sum(贷方金额) is null,0,sum(贷方金额)) from 凭证表 where 科目ID=A.科目ID and month(日期) between " & 1 & " and " & i - 1 & ")"
                 sSQL &= " <> 0 "
                 sSQL &= " )V "
                 ' Rows are regrouped by account code, and QJ is the same literal on every row, so
@@ -441,12 +441,11 @@ Err:
             sSQL &= " on A.科目ID=B.科目ID "
             sSQL &= " where " & BegPeriod & " = 1 "
             sSQL &= " group by B.科目代码 "
-            sSQL &= " order by 1"
             sSQL &= " UNION ALL "
             sSQL &= "select A.科目代码"
             sSQL &= ",sum(B.借方金额)"
-            sSQL &= "+(select sum(借方金额) from 凭证表 where 科目ID=A.科目ID and month(日期) between " & 1 & " and " & BegPeriod - 1 & ")"
-            sSQL &= "-(select sum(贷方金额) from 凭证表 where 科目ID=A.科目ID and month(日期) between " & 1 & " and " & BegPeriod - 1 & ")"
+            sSQL &= "+(select iif(sum(借方金额) is null,0,sum(借方金额)) from 凭证表 where 科目ID=A.科目ID and month(日期) between " & 1 & " and " & BegPeriod - 1 & ")"
+            sSQL &= "-(select iif(sum(贷方金额) is null,0,sum(贷方金额)) from 凭证表 where 科目ID=A.科目ID and month(日期) between " & 1 & " and " & BegPeriod - 1 & ")"
             sSQL &= ",0 "
 
             sSQL &= "from 科目表 A "
@@ -456,9 +455,10 @@ Err:
             sSQL &= "group by A.科目代码,A.科目ID "
             sSQL &= "having "
             sSQL &= "sum(B.借方金额)"
-            sSQL &= "+(select sum(借方金额) from 凭证表 where 科目ID=A.科目ID and month(日期) between " & 1 & " and " & BegPeriod - 1 & ")"
-            sSQL &= "-(select sum(贷方金额) from 凭证表 where 科目ID=A.科目ID and month(日期) between " & 1 & " and " & BegPeriod - 1 & ")"
+            sSQL &= "+(select iif(sum(借方金额) is null,0,sum(借方金额)) from 凭证表 where 科目ID=A.科目ID and month(日期) between " & 1 & " and " & BegPeriod - 1 & ")"
+            sSQL &= "-(select iif(sum(贷方金额) is null,0,sum(贷方金额)) from 凭证表 where 科目ID=A.科目ID and month(日期) between " & 1 & " and " & BegPeriod - 1 & ")"
             sSQL &= " <> 0 "
+            sSQL &= " order by 1"
 
             If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then
                 Exit Function
