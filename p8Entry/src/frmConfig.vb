@@ -41,8 +41,11 @@ Public Class frmConfig
         Else
             m_SelectMenu = TVMenu.SelectedNode.Tag
             '将用户选择的信息写入到配置文件
-            Call xSetSystemProFile(m_ConfigData, "FormFormat", "RunForm", m_SelectMenu.fID)
-            ' Set even when saving failed, because the result of xSetSystemProFile is not checked.
+            If Not xSetSystemProFile(m_ConfigData, "FormFormat", "RunForm", m_SelectMenu.fID) Then
+                MsgBox("保存配置失败", MsgBoxStyle.Exclamation, "")
+                Exit Sub
+            End If
+            ' Set only when saving succeeded.
             Me.DialogResult = Windows.Forms.DialogResult.OK
         End If
     End Sub
