@@ -61,7 +61,7 @@ Err:
 
     ''' <summary>
     ''' Example: starting at period 4 with 6 periods gives 6 months. The first quarter end is 6 and
-    ''' the bound 4+6=10 maps to 12, so (12-6)/3+1 = 3 quarters.
+    ''' the last period 4+6-1=9 maps to 9, so (9-6)/3+1 = 2 quarters.
     ''' </summary>
     Private Function OnCalcPeriodCount(ByVal lPeriodCount As Integer, ByVal BegPeriod As Integer) As ArrayList
         Dim arr As New ArrayList
@@ -96,13 +96,13 @@ Err:
             fromSeason = 12
         End If
 
-        ' The sum is one past the last period, and each bucket is named by its quarter's end
+        ' The sum minus one is the last period, and each bucket is named by its quarter's end
         ' month.
-        If BegPeriod + lPeriodCount <= 3 Then
+        If BegPeriod + lPeriodCount - 1 <= 3 Then
             toSeason = 3
-        ElseIf BegPeriod + lPeriodCount <= 6 Then
+        ElseIf BegPeriod + lPeriodCount - 1 <= 6 Then
             toSeason = 6
-        ElseIf BegPeriod + lPeriodCount <= 9 Then
+        ElseIf BegPeriod + lPeriodCount - 1 <= 9 Then
             toSeason = 9
         Else
             toSeason = 12
