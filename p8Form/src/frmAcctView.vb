@@ -24,11 +24,11 @@ Partial Public Class frmAcctView
     ' 公开方法
     Public Sub OnStart(ByVal _TreeView As TreeView)
         mTreeView = _TreeView
-        ' The original parent is kept so the tree can be handed back on close.
-        mTreeParent = _TreeView.Parent
         If mTreeView Is Nothing Then
             Throw New Exception("必须指定数！")
         End If
+        ' The original parent is kept so the tree can be handed back on close.
+        mTreeParent = _TreeView.Parent
         InitItems(mTreeView)
         Me.ShowDialog()
     End Sub
@@ -124,7 +124,14 @@ Partial Public Class frmAcctView
             Return
         End If
         For Each n As TreeNode In e.Nodes
-            If n.Text Like sKey Then
+            ' A key that is not a valid pattern (an unbalanced "[") is compared as plain text.
+            Dim bLike As Boolean
+            Try
+                bLike = n.Text Like sKey
+            Catch ex As ArgumentException
+                bLike = (n.Text = sKey)
+            End Try
+            If bLike Then
                 n.Checked = True
             End If
             TreenCheckKey(n, sKey)
@@ -260,12 +267,12 @@ Partial Public Class frmAcctView
             End If
         Else
             If bSize Then
-                If sn.Text Like "*" & sValue & "*" Then
+                If TextLike(sn.Text, sValue) Then
                     SelectNode(sn)
                     Return bRs
                 End If
             Else
-                If sn.Text.ToUpper Like "*" & sValue.ToUpper & "*" Then
+                If TextLike(sn.Text.ToUpper, sValue.ToUpper) Then
                     SelectNode(sn)
                     Return bRs
                 End If
@@ -273,6 +280,17 @@ Partial Public Class frmAcctView
         End If
         bRs = False ' 没有找到匹配项
         Return bRs
+    End Function
+
+    ''' <summary>
+    ''' Like match inside the text; a value that is not a valid pattern is compared as plain text.
+    ''' </summary>
+    Private Function TextLike(ByVal sText As String, ByVal sValue As String) As Boolean
+        Try
+            Return sText Like "*" & sValue & "*"
+        Catch ex As ArgumentException
+            Return sText.Contains(sValue)
+        End Try
     End Function
 
     ''' <summary>
@@ -305,7 +323,7 @@ Partial Public Class frmAcctView
                 End If
             Next
         End If
-        If mCurIndex > 0 Then
+        If mCurIndex >= 0 Then
             For i As Integer = 0 To mCurIndex
                 If CheckNodeValue(mArrayItems(i), sValue, bAll, bSize) Then
                     Exit Sub
