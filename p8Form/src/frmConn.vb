@@ -220,14 +220,14 @@ Public Class frmConn
     Private Sub cobDataBase_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cobDataBase.SelectedIndexChanged
         ' The box is cleared first so that a type with no saved entry shows an empty string.
         ' OnInitDriverType then resets the driver list. For informix this selects "OracleOleDb",
-        ' which overwrites the string just loaded with the template.
+        ' which fills in the template; a saved string is applied after it.
         txtConn.Text = ""
-        Dim strConn As String
+        Dim strConn As String = ""
         If IsNothing(m_ConfigData) = False Then
             strConn = xReadSystemProFile(m_ConfigData, "数据链接", cobDataBase.Text)
-            If (strConn <> "") Then txtConn.Text = strConn
         End If
         OnInitDriverType()
+        If (strConn <> "") Then txtConn.Text = strConn
     End Sub
     Private Sub OnInitDriverType()
         ' While initCob binds the DataSource, SelectedIndexChanged fires before ValueMember is
@@ -261,12 +261,17 @@ Public Class frmConn
     End Sub
 
     Private Sub btnReset_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnReset.Click
-        ' Every error is ignored, so the message and the close run even if the write fails.
+        ' Errors are ignored; a failed write leaves bOk False, so no success message is shown.
         On Error Resume Next
+        Dim bOk As Boolean = False
         ' An empty string and an empty driver are what reset a type to its default link.
-        xSetSystemProFile(m_ConfigData, "数据链接", cobDataBase.Text, "", "")
-        ModPub.MsgBox("数据库 [" & cobDataBase.Text & "]已恢复到默认链接方式!", MsgBoxStyle.Information, "系统提示")
-        Me.Close()
+        bOk = xSetSystemProFile(m_ConfigData, "数据链接", cobDataBase.Text, "", "")
+        If bOk Then
+            ModPub.MsgBox("数据库 [" & cobDataBase.Text & "]已恢复到默认链接方式!", MsgBoxStyle.Information, "系统提示")
+            Me.Close()
+        Else
+            ModPub.MsgBox("保存数据失败!", MsgBoxStyle.Critical, "系统提示")
+        End If
     End Sub
 
     Private Sub cobLinkType_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cobLinkType.SelectedIndexChanged
