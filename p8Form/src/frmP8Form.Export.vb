@@ -108,18 +108,21 @@ Partial Public Class frmP8Form
                 If m_CureExportClass Is Nothing Then
                     If OnPackage(sTmpExportPath, sName) = False Then
                         clsFile.xWriteLogs(sTmpExportPath, "导出失败,压缩数据出错!")
-                        ' Skips the success log, the batch log append and temp folder deletion, so
-                        ' a failed package leaves its temp folder in place.
-                        GoTo Exits
+                        ' Skips the success log; the log is still appended to the batch log and
+                        ' the temp folder is deleted below.
+                        GoTo LogAndClean
                     End If
                 End If
                 clsFile.xWriteLogs(sTmpExportPath, "导出数据成功!")
                 OnTranOne = True
             End If
+LogAndClean:
             Dim strLogTmp As String
             strLogTmp = clsFile.xReadLogs(sTmpExportPath)
             If m_BatchMode = True Then
                 If m_CureExportClass Is Nothing Then
+                    ' A failed first export has not made the export folder yet.
+                    System.IO.Directory.CreateDirectory(txtExportPath.Text)
                     ' Each export's log is appended to the batch log in the system ANSI code page,
                     ' followed by a blank line as a separator.
                     System.IO.File.AppendAllText(txtExportPath.Text & "\Export.log", strLogTmp, System.Text.Encoding.Default)
@@ -136,6 +139,14 @@ Partial Public Class frmP8Form
 Exits:
         Catch ex As Exception
             Debug.WriteLine(ex.Message)
+            If m_BatchMode = True AndAlso m_CureExportClass Is Nothing Then
+                Try
+                    System.IO.Directory.CreateDirectory(txtExportPath.Text)
+                    System.IO.File.AppendAllText(txtExportPath.Text & "\Export.log", "导出失败 " & txtCustName.Text & "(" & sName & "): " & ex.Message & vbCrLf & vbCrLf, System.Text.Encoding.Default)
+                Catch ex2 As Exception
+                    Debug.WriteLine(ex2.Message)
+                End Try
+            End If
         End Try
     End Function
     Public Function SaveForm() As Boolean
