@@ -211,9 +211,9 @@ Partial Public Class frmP8Form
             Case "010206"
                 m_DBName = ""
                 If Not m_GetTableConn = "" Then
-                    ' This case splits on every call, so m_GetTableConn must still contain "||"
-                    ' when it gets here, or vRet(1) is out of range.
-                    vRet = Split(m_GetTableConn, "||")
+                    ' Splits only while vRet is Nothing, so a later call reuses the parts taken
+                    ' from the first split instead of splitting the already cut string.
+                    If IsNothing(vRet) Then vRet = Split(m_GetTableConn, "||")
                     m_GetTableConn = vRet(0)
                     m_DBName = vRet(1)
                 Else
