@@ -275,7 +275,9 @@ errHandle:
         If Me.ActiveControl.GetType Is GetType(TextBox) And _
                  keyData = Keys.Enter Then
             SendKeys.Send("{Tab}")
+            Return True
         End If
+        Return MyBase.ProcessCmdKey(msg, keyData)
     End Function
 
     ''' <summary>
@@ -451,7 +453,7 @@ errHandle:
 
             If iBegYear > iEndYear Then
                 MsgBox("起始年度不能大于截止年度!", MsgBoxStyle.Information + MsgBoxStyle.OkOnly)
-                cobEndPeriod.Focus()
+                cobEndYear.Focus()
                 Exit Function
             End If
         Else
