@@ -19,7 +19,7 @@ Public Class frmNGAcctBak
     Dim CurYear As Integer = iCurYear, BegPeriod As Integer = iBegPeriod, EndPeriod As Integer = iEndPeriod
     Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_TextCVS
     Dim iExportInfo As ArrayList = mArrExportInfo
-    Dim iMaxProjectCount As Integer
+    Dim iMaxProjectCount As Integer = 4
     Dim mDBName As String = ""
     Dim m_sConn As String
     Dim mZTID As String = ""
@@ -243,7 +243,7 @@ L0:
 
         ' The CSVs must exist before the connection below points at the export folder, because
         ' every later query reads them as tables.
-        Txt2Csv(sExportPath)
+        If Not Txt2Csv(sExportPath) Then Exit Function
         dict("strReadFileDir") = sExportPath
         ' The export folder itself is the data source. HDR=Yes takes the header row written by
         ' Txt2Csv as column names, and IMEX=1 reads mixed-type columns as text.
@@ -260,9 +260,8 @@ L0:
         '导出科目信息
 
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-            ' Order matters: later steps read iMaxProjectCount, which only OnTranProjectType sets
-            ' to 4. If that step is not selected, it keeps its default of 0 and the later queries
-            ' get no auxiliary columns in their ORDER BY.
+            ' Later steps read iMaxProjectCount, which starts at 4 and is set to 4 again by
+            ' OnTranProjectType, so the later queries always get four auxiliary columns.
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()              '导出会计期间信息
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()         '导出项目类型
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()             '导出项目
@@ -679,7 +678,7 @@ L0:
             If Me.m_DataBaseType <> DBExpand.eDataBaseType.eDB_TextCVS Then
                 ' When a voucher line is split by project in z_pzxm, the split's project and
                 ' amounts replace the line's own. An unsplit line keeps p.proj, p.j and p.d.
-                sql &= " ," & N2Z("p.proj", "x.proj")
+                sql &= " ," & N2Z("x.proj", "p.proj")
             Else
                 sql &= " ,p.proj"
             End If
@@ -726,7 +725,7 @@ L0:
                 sql &= " and x.mon(+)=" & i
                 sql &= " and p.pzlx=t.dm(+)"
             Else
-                sql &= " left join " & fn_TBName("z_pzxm.csv", "x")
+                sql &= " left join (select * from " & fn_TBName("z_pzxm.csv") & " where mon='" & i & "') x"
                 sql &= " on p.pzh=x.pzh"
                 sql &= " and p.pzlx=x.pzlx"
                 sql &= " and p.id2=x.id2"
@@ -916,6 +915,7 @@ L0:
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
+            If mStreamReader IsNot Nothing Then mStreamReader.Close()
             mStreamReader = Nothing
         End Try
     End Sub
@@ -941,8 +941,8 @@ L0:
             ' below, which jumps to L0 and stops the remaining files.
             lzw15_Decompress(strReadFile, sExportPath & "\" & Replace(strReadfileFind, ".tx_", ".txt"))
 
-            ' Doubled backslashes are collapsed because sExportPath may already end with one.
-            strReadFile = Replace(sExportPath & "\" & Replace(strReadfileFind, ".tx_", ".txt"), "\\", "\")
+            ' The path is joined so that a trailing backslash on sExportPath is not doubled.
+            strReadFile = System.IO.Path.Combine(sExportPath, Replace(strReadfileFind, ".tx_", ".txt"))
             dict("strWriteFile") = Replace(strReadFile, ".txt", ".csv")
 
             '读文件
@@ -990,7 +990,7 @@ L0:
                 ' joined on until enough fields exist. For example, with 31 fields in the first
                 ' record (iColCount 30), a 20-field line is extended, while a 27-field line is
                 ' written as it is. The joined text loses the original line break.
-                Do While UBound(vArr) < iColCount - 5
+                Do While UBound(vArr) < iColCount - 5 AndAlso Not mStreamReader.EndOfStream
                     strReadText &= mStreamReader.ReadLine()
                     vArr = Split(strReadText, dict("strSplit"))
                 Loop
@@ -998,7 +998,7 @@ L0:
 
                 For mD = 0 To UBound(vArr)
                     If mD = 0 Then
-                        sData = vArr(mD)
+                        sData = Replace(vArr(mD), """", """""")
                     Else
                         ' Embedded quotes are doubled so the whole record can be wrapped in quotes
                         ' with "," between fields.
@@ -1031,9 +1031,12 @@ L0:
         End While
         vArr = Nothing
         vArrTmp = Nothing
+        Txt2Csv = True
         Exit Function
 L0:
         MsgBox(Err.Description)
+        If mStreamReader IsNot Nothing Then mStreamReader.Close()
+        If mstreamwriter IsNot Nothing Then mstreamwriter.Close()
         vArr = Nothing
         vArrTmp = Nothing
     End Function
