@@ -407,15 +407,15 @@ L0:
         sql = "SELECT FPeriodNumber "
         sql += " from " & fn_TBName("T_BD_Period", "")
         sql += " where FTypeID = '" & vAcct(6) & "'"
-        sql += " and FPeriodYear = " & mFormInfo.iBegYear
+        sql += " and FPeriodYear = " & TmpYear
 
         ' In the start year, periods before the start period are excluded; in the current year,
         ' periods after the current period are excluded. Both apply when the two years are equal.
-        If mFormInfo.iBegYear = vAcct(2) Then
+        If TmpYear = vAcct(2) Then
             sql += " and FPeriodNumber >= " & vAcct(4)
         End If
 
-        If mFormInfo.iBegYear = vAcct(3) Then
+        If TmpYear = vAcct(3) Then
             sql += " and FPeriodNumber <= " & vAcct(5)
         End If
 
@@ -581,6 +581,10 @@ L0:
     Private Sub CompleteProc(ByVal o As System.Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         ' Runs whether the work succeeded or not.
         Me.EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         Me.OnTranBatchOK()
     End Sub
 
@@ -676,9 +680,11 @@ L0:
             End If
 
         End If
-' A failed or stopped step jumps here and skips the remaining steps, yet the define file is still
-' finished and True is returned.
+        OnMyTranProcOK = True
+' A failed or stopped step jumps here and skips the remaining steps; the define file is then not
+' finished and False is returned.
 L2:
+        If OnMyTranProcOK = False Then Exit Function
         mExportClass.OnExportOK()
 
         OnMyTranProc = True
@@ -773,11 +779,13 @@ L1:
         Next
 
 L1:
-        ' When no type passes the check, iMaxProjectCount keeps its earlier value and TmpData
-        ' stays the unfiltered query result.
+        ' When no type passes the check, iMaxProjectCount is 0 and TmpData is the empty table.
         If Not (IsNothing(tmpTable) OrElse tmpTable.Rows.Count = 0) Then
             iMaxProjectCount = tmpTable.Rows.Count
 
+            TmpData = tmpTable
+        Else
+            iMaxProjectCount = 0
             TmpData = tmpTable
         End If
 
@@ -807,6 +815,13 @@ L2:
     Private Function OnTranProject() As Boolean
         Dim sql As String = ""
         OnTranProject = False
+
+        If iMaxProjectCount = 0 Then
+            If mExportClass.xExportZeroFile(sExportPath, clsExportTran.eExportFileType.iExportProject, TranPgr) = False Then GoTo L2
+            TranPgr.AddStep()
+            OnTranProject = True
+            Exit Function
+        End If
 
         sql = ""
         ' One SELECT per kept type, joined by UNION, which also drops duplicate rows. Columns:
@@ -839,7 +854,7 @@ L2:
             sql += " where 1=1"
             If clsComm.xFormat(TmpData.Rows(i).Item(5), clsComm.iDataFormat.iInteger) = 1 Then
                 If fn_Check(CStr(clsComm.xFormat(TmpData.Rows(i).Item(3))), "FCompanyID") = True Then
-                    sql += " and FCompanyID = '" & m_PK_Corp & "' or (FControlUnitID = '" & vAcct(0) & "'and (FCompanyID is null or FCompanyID=''))"
+                    sql += " and (FCompanyID = '" & m_PK_Corp & "' or (FControlUnitID = '" & vAcct(0) & "'and (FCompanyID is null or FCompanyID='')))"
                 Else
                     sql += " and FControlUnitID = '" & m_PK_Corp & "'"
                 End If
