@@ -311,11 +311,11 @@ L0:
         sSql = "SELECT FPeriodNumber "
         sSql = sSql & " from " & fn_TBName("T_BD_Period")
         sSql = sSql & " where FTypeID = '" & vAcct.Item(6) & "'"
-        sSql = sSql & " and FPeriodYear = " & mFormInfo.iBegYear
+        sSql = sSql & " and FPeriodYear = " & TmpYear
         ' In the start year periods before the start period are dropped, and in the current year
         ' periods after the current one.
-        If mFormInfo.iBegYear = vAcct.Item(2) Then sSql = sSql & " and FPeriodNumber >= " & vAcct.Item(4)
-        If mFormInfo.iBegYear = vAcct.Item(3) Then sSql = sSql & " and FPeriodNumber <= " & vAcct.Item(5)
+        If TmpYear = vAcct.Item(2) Then sSql = sSql & " and FPeriodNumber >= " & vAcct.Item(4)
+        If TmpYear = vAcct.Item(3) Then sSql = sSql & " and FPeriodNumber <= " & vAcct.Item(5)
         sSql = sSql & " order by 1"
         Me.mFormInfo.MyP8Client.ConnectionString = Me.m_sConn
         Me.mFormInfo.MyP8Client.CommandText = sSql
@@ -456,6 +456,10 @@ L0:
     '转换完成
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         Me.EnableTranStatus(True)
+        If TypeOf e.Result Is String Then
+            modPub.MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         MyBase.OnTranBatchOK()
     End Sub
     Public Function CheckExportFile(ByVal i As clsExportTran.eExportFileType) As Boolean
@@ -535,12 +539,14 @@ L0:
                 If bResult = False Then GoTo L0
             End If
 
+        Else
+            bResult = True
         End If
 ' A failing step jumps here, skipping the later steps; OnExportOK runs in every case once the
 ' define file exists.
 L0:
         Me.mExportClass.OnExportOK()
-        OnMyTranProc = True
+        OnMyTranProc = bResult
     End Function
     '期间--------------------------------------------------------------------
     Private Function OnTranPeriod() As Boolean
