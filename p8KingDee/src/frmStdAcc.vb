@@ -245,7 +245,7 @@ L0:
         Dim iYear1, iMonth2 As Integer
         iCount = 0
         iPerQuantum = 0
-        iYear1 = iBegYear
+        iYear1 = TmpYear
         If iYear1 = Val(clsComm.xFormat(OnGetKingDeeOption("FStartYear"))) Then
             iStartPeriod = Val(clsComm.xFormat(OnGetKingDeeOption("FStartPeriod")))
         Else
@@ -313,8 +313,10 @@ L0:
         For i = iBegYear To iEndYear
             j = j + 1
             arrRet = OnGetPeriodCount(i)
-            iMonth1 = iMonth1 + arrRet(0)
-            iMonth2 = iMonth2 + arrRet(1)
+            If arrRet.Count >= 2 Then
+                iMonth1 = iMonth1 + arrRet(0)
+                iMonth2 = iMonth2 + arrRet(1)
+            End If
         Next
         If m_CurCollectFormat = clsMenu.eCollectFormat.Month Then
             xStep = xStep * iMonth1
@@ -391,7 +393,11 @@ L0:
     ''' </summary>
     Private Sub CompleteProc(ByVal o As Object, ByVal e As RunWorkerCompletedEventArgs)
         EnableTranStatus(True)
-        MyBase.OnTranBatchOK()
+        If e.Error Is Nothing AndAlso Not e.Cancelled AndAlso Not IsNothing(e.Result) Then
+            Call ModPub.MsgBox(CStr(e.Result), MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "")
+        Else
+            MyBase.OnTranBatchOK()
+        End If
     End Sub
 
     Public Overrides Sub OnLoadTree(ByVal sFile As Object)
@@ -480,7 +486,7 @@ L0:
 
         MyBase.OnLoadYear(0, 0)
 
-        If My.Computer.FileSystem.FileExists(m_sFile) = False Then
+        If My.Computer.FileSystem.FileExists(CStr(vAcct(4))) = False Then
             Call ModPub.MsgBox("该帐套信息已经丢失!", MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "")
             Exit Function
         End If
