@@ -149,4 +149,61 @@ Public Class CommLibTests
             Directory.Delete(sDir, True)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ExportTranReportsAFailedExportAsFalse()
+        DbStandIn.StandInHost.xRegister()
+        Dim sDir As String = Path.Combine(Path.GetTempPath(), "CommLibExport" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sDir)
+        Dim sMdb As String = Path.Combine(sDir, "acct.mdb")
+        File.WriteAllBytes(sMdb, New Byte() {})
+        Try
+            Dim client As New P8Client(eDataBaseType.eDB_Access)
+            client.ConnectionString = xGetConntionString(Nothing, eDataBaseType.eDB_Access, sMdb)
+            Dim tran As New clsExportTran(New p8Form.clsForm With {.sExportCaption = "测试"})
+            Dim pgr As New clsProgress(clsProgress.iProgressBarType.iNoBar, Nothing)
+            ' A query on a table the source lacks: the error is logged and the export reports False.
+            Assert.False(tran.xExport_ToFile(sDir, clsExportTran.eExportFileType.iExportProjectType, client, "select lbdm, lbmc from xmlb", pgr))
+            Assert.Contains("导出项目类别出错", clsFile.xReadLogs(sDir))
+            ' The rows of a collection into a folder that is gone: the file can't be made.
+            Dim dict As New Dictionary(Of String, Object) From {{"rowCount", 0}}
+            Assert.False(tran.xExport_ToFile2(Path.Combine(sDir, "gone"), clsExportTran.eExportFileType.iExportAccount, client, dict, pgr))
+            pgr.Dispose()
+        Finally
+            Directory.Delete(sDir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ExportTranWritesQuantityOnlyLinesAndNumbersTheFirstDocument()
+        DbStandIn.StandInHost.xRegister()
+        Dim sDir As String = Path.Combine(Path.GetTempPath(), "CommLibExport" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sDir)
+        Dim sMdb As String = Path.Combine(sDir, "acct.mdb")
+        File.WriteAllBytes(sMdb, New Byte() {})
+        Try
+            Dim client As New P8Client(eDataBaseType.eDB_Access)
+            client.ConnectionString = xGetConntionString(Nothing, eDataBaseType.eDB_Access, sMdb)
+            client.CommandText = "create table pz(bz int, rq text, qj int, pzlx text, pzh int, fjs int, km text, xm text, zy text, jje real, dje real, jsl real, dsl real, zd text);" &
+                "insert into pz values(null,'2020-01-15',1,'记',1,1,'1403','','盘盈',0,0,0.003,0,'张三');" &
+                "create table dj(dh int, lx text, bh text, rq text, ck text, fck text, kh text, ch text, dj real, sl real, je real, jhj real, jhje real, zy text, zd text);" &
+                "insert into dj values(null,'','','2020-01-15','01','','','A01',2,1,2,0,0,'','张三'),(null,'采购入库','R002','2020-01-16','01','','','A01',2,1,2,0,0,'','张三')"
+            client.Exec()
+            Dim tran As New clsExportTran(New p8Form.clsForm With {.sExportCaption = "测试"})
+            Dim pgr As New clsProgress(clsProgress.iProgressBarType.iNoBar, Nothing)
+            Assert.True(tran.xExport_ToFile(sDir, clsExportTran.eExportFileType.iExportGLVoucher, client, "select * from pz", pgr))
+            Assert.True(tran.xExport_ToFile(sDir, clsExportTran.eExportFileType.iExportICList, client, "select * from dj order by rq", pgr))
+            pgr.Dispose()
+            ' A line whose only amount is a quantity below 0.005 (written with four decimals) is kept.
+            Dim sFile As String = Path.Combine(sDir, "Voucher.txt")
+            clsComm.DoExchange(sFile)
+            Assert.Equal(New String() {"1403|0|0|0.003|0"}, File.ReadAllLines(sFile, Encoding.Default).Select(Function(l) String.Join("|", {6, 14, 15, 16, 17}.Select(Function(i) l.Split(vbTab)(i)))).ToArray())
+            ' The first auto-numbered document, whose type and number are empty, gets number 1.
+            sFile = Path.Combine(sDir, "ICList.txt")
+            clsComm.DoExchange(sFile)
+            Assert.Equal(New String() {"1", "2"}, File.ReadAllLines(sFile, Encoding.Default).Select(Function(l) l.Split(vbTab)(0)).ToArray())
+        Finally
+            Directory.Delete(sDir, True)
+        End Try
+    End Sub
 End Class
