@@ -476,4 +476,42 @@ Public Class ExportTests
         Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
         Assert.Equal("2020-01-15|记|1001|购货|0|200;2020-01-15|记|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
     End Sub
+
+    <Fact>
+    Public Sub TextBackup_ATableThatCannotBeUnpackedStopsTheExport()
+        ' A backup whose km.tx_ is damaged (not an LZW file): the export stops with the unpack
+        ' error, and no package is made and logged as a success without the tables.
+        Dim sDir = Path.Combine(mFolder, "备份")
+        Directory.CreateDirectory(sDir)
+        File.WriteAllLines(Path.Combine(sDir, "ZWDATA2019.VAL"), {"001", "演示单位 2019", "6.0", "Message = 年度备份"}, Text.Encoding.Default)
+        File.WriteAllText(Path.Combine(sDir, "hz"), "1001	现金	1	500	0	0", Text.Encoding.Default)
+        Process.Start(New ProcessStartInfo("compress", "-b 15 -f hz") With {.WorkingDirectory = sDir, .UseShellExecute = False}).WaitForExit()
+        File.Move(Path.Combine(sDir, "hz.Z"), Path.Combine(sDir, "hz.tx_"))
+        File.WriteAllText(Path.Combine(sDir, "km.tx_"), "damaged")
+        Dim sOut = Path.Combine(mFolder, "out")
+        Dim f As Form = p8FormTests.Start(GetType(p8Grand.frmNGAcctBak), "Year", sOut)
+        Using d As New p8FormTests.Dialogs
+            Find(f, "cobServer").Text = sDir & "\ZWDATA2019.VAL"
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Dim n = CType(Find(f, "TVItems"), TreeView).Nodes(0)
+            Do While n.Nodes.Count > 0
+                n = n.Nodes(0)
+            Loop
+            n.Checked = True
+            CType(f, p8Form.frmP8Form).TVItems_AfterCheck(n.TreeView, New TreeViewEventArgs(n, TreeViewAction.ByMouse))
+            CType(Find(f, "btnTran"), Button).PerformClick()
+            Dim t0 = Date.Now
+            Do Until d.Shown.Contains("frmLog") OrElse (Date.Now - t0).TotalSeconds > 60
+                Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            Loop
+            ' The unpack error is shown.
+            Assert.NotEmpty(d.Texts.Where(Function(s) s <> "是否确认开始导出数据?"))
+        End Using
+        f.Dispose()
+        Assert.False(Directory.Exists(sOut) AndAlso Directory.GetFiles(sOut, "*.dat", SearchOption.AllDirectories).Any())
+        If File.Exists(Path.Combine(sOut, "Export.log")) Then
+            Assert.DoesNotContain("导出数据成功!", File.ReadAllText(Path.Combine(sOut, "Export.log"), Text.Encoding.Default))
+        End If
+    End Sub
 End Class

@@ -175,4 +175,28 @@ Public Class p8FormTests
         End Using
         f.Dispose()
     End Sub
+
+    ''' <summary>A collector whose export of a chunk fails with an IO error.</summary>
+    Public Class FailingCollector
+        Inherits TestCollector
+        Public Overrides Function OnMyTranProc() As Boolean
+            Throw New IO.IOException("磁盘空间不足")
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub OnTranOne_LogsAnExportThatFails()
+        ' The first export into a new export folder.
+        Dim sOut = IO.Path.Combine(NewFolder(), "数据导出")
+        Dim f As FailingCollector = Start(GetType(FailingCollector), "year", sOut)
+        f.Periods.AddRange({1, 2})
+        f.CustName = "ABD"
+        f.iBegYear = 2021
+        f.iEndYear = 2021
+        f.OnTranBatch()
+        ' No package, and the batch log tells which export failed and why.
+        Assert.False(IO.File.Exists(IO.Path.Combine(sOut, "ABD", "2021.dat")))
+        Assert.Contains("导出失败 ABD(2021): 磁盘空间不足", IO.File.ReadAllText(IO.Path.Combine(sOut, "Export.log"), Text.Encoding.Default))
+        f.Dispose()
+    End Sub
 End Class
