@@ -514,4 +514,47 @@ Public Class ExportTests
             Assert.DoesNotContain("导出数据成功!", File.ReadAllText(Path.Combine(sOut, "Export.log"), Text.Encoding.Default))
         End If
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_ExportsTheBalancesOfTheCheckedCompanyOnly()
+        ' One database holds two companies; each table keeps its rows by Company_ID.
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/FW.db",
+            "create table Set_Company(Company_ID int, Company_Name text, Account_Name text); insert into Set_Company values(1,'甲公司','总账'),(2,'乙公司','分账');" &
+            "create table Set_PRCPhase(Company_ID int, Phase_ID int, Phase_Year int, Phase_BDate text, Phase_EDate text);" &
+            "insert into Set_PRCPhase values(1,1,2020,'2020-01-01','2020-01-31'),(2,1,2020,'2020-01-01','2020-01-31');" &
+            "create table Vouch_PRCPhaseMoney(Company_ID int, PRC_PhaseID int, PRC_Code text, PRC_PhaseBDebit real, PRC_PhaseBCredit real);" &
+            "insert into Vouch_PRCPhaseMoney values(1,1,'1001',500,0),(1,1,'2202',0,300),(2,1,'1001',800,0),(2,1,'2202',0,800);" &
+            "create table Tmp_Mapping(PRC_Code1 text, PRC_Name1 text, PRC_Code2 text, PRC_Name2 text, PRC_Code3 text, PRC_Name3 text);" &
+            "insert into Tmp_Mapping values('1001','现金','','','',''),('2202','应付账款','','','','');" &
+            "create table Vouch_Head(VouCh_ID int, Company_ID int, Vouch_Year int, Vouch_Month int, Vouch_Date text, Vouch_Type text, Vouch_No2 int, Vouch_Status int, Create_By text);" &
+            "insert into Vouch_Head values(1,1,2020,1,'2020-01-15','记',1,0,'张三'),(2,2,2020,1,'2020-01-20','记',1,0,'李四');" &
+            "create table Vouch_Detail(Vouch_ID int, Vouch_PRCAcccode text, Vouch_des text, Vouch_Debit real, Vouch_Credit real);" &
+            "insert into Vouch_Detail values(1,'1001','购货',0,200),(1,'2202','购货',200,0),(2,'1001','收款',100,0),(2,'2202','收款',0,100);" &
+            "create table Vouch_Head2(VouCh_ID int, Company_ID int, Vouch_Year int, Vouch_Month int, Vouch_Date text, Vouch_Type text, Vouch_No2 int, Vouch_Status int, Create_By text);" &
+            "create table Vouch_Detail2(Vouch_ID int, Vouch_PRCAcccode text, Vouch_des text, Vouch_Debit real, Vouch_Credit real);")
+        ' The first company (1|总账) is the one checked.
+        Dim files = Export(GetType(pelroLix.frmFormWareSQL), Nothing, mServer, "sa", "sa")
+        AssertPackage(files, "甲公司/2020.dat")
+        Assert.Equal("1001|500;2202|-300", Cols(files("Balance"), 0, 7))
+        Assert.Equal("2020-01-15|1001|购货|0|200;2020-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
+    End Sub
+
+    <Fact>
+    Public Sub SqlServer_ExportsTheVouchersOfTheFiscalYearByItsCalendar()
+        ' The fiscal year 2020 begins on 2019-12-26: a voucher of its first period is dated in 2019.
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/HX.db",
+            "create table Cwzz_VoucherMain(VoucherID int);" &
+            "create table Gy_Kjrlb(KjYear int, Period int, BeginDate text, EndDate text); insert into Gy_Kjrlb values(2020,1,'2019-12-26','2020-01-25'),(2020,2,'2020-01-26','2020-02-25');" &
+            "create table Cwzz_AccCode(AccCode text, AccName text, AccClassCode int, BalanceOri text); insert into Cwzz_AccCode values('1001','现金',11,'DR'),('2202','应付账款',21,'CR');" &
+            "create table Cwzz_AccSum(AccCode text, KjYear int, Period int, MoneyStart real, MoneyDR real, MoneyCR real); insert into Cwzz_AccSum values('1001',2020,1,500,100,200),('2202',2020,1,300,200,100);" &
+            "create table Cwzz_V_Voucher(VoucherDate text, Period int, VouchClassName text, VouchClassCodeVoucherCode text, AccCode text, digest text, MoneyDR real, MoneyCR real);" &
+            "insert into Cwzz_V_Voucher values('2019-12-28',1,'记','1','1001','购货',0,200),('2019-12-28',1,'记','1','2202','购货',200,0)," &
+            "('2020-01-15',1,'记','2','1001','收款',100,0),('2020-01-15',1,'记','2','2202','收款',0,100);")
+        Dim files = Export(GetType(pelroLix.frmHXXDSQL), Nothing, mServer, "sa", "sa")
+        AssertPackage(files, "HX/2020.dat")
+        Assert.Equal("2019-12-28|1|1001|购货|0|200;2019-12-28|1|2202|购货|200|0;2020-01-15|2|1001|收款|100|0;2020-01-15|2|2202|收款|0|100",
+                     Cols(files("Voucher"), 1, 4, 6, 13, 14, 15))
+    End Sub
 End Class
