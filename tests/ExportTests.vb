@@ -537,6 +537,26 @@ Public Class ExportTests
         Dim files = Export(GetType(pelroLix.frmFormWareSQL), Nothing, mServer, "sa", "sa")
         AssertPackage(files, "甲公司/2020.dat")
         Assert.Equal("1001|500;2202|-300", Cols(files("Balance"), 0, 7))
+    End Sub
+
+    <Fact>
+    Public Sub SqlServer_ExportsTheOrganisationsOwnBalancesAndChart()
+        ' Two organisations share the database; codes are charted per organisation (another's chart
+        ' says 2202 is a debit account) and the other one has balances too, one under a code of its own.
+        MakeServerDb(mServer & "/FIN.db",
+            "create table AS_Orgs(OrgCode text, OrgName text); insert into AS_Orgs values('A01','演示公司'),('B02','另一公司');" &
+            "create table FIN_Codes(OrgCode text, Code text, CodeName text, CodeDirection int, FATHERCODE text, CODEGRADE int, HASNEXT text);" &
+            "insert into FIN_Codes values('A01','1001','现金',1,'0',1,'0'),('A01','2202','应付账款',0,'0',1,'0'),('B02','2202','应付账款',1,'0',1,'0'),('B02','1002','银行存款',1,'0',1,'0');" &
+            "create table FIN_VoucherSum(OrgCode text, Code text, CURRYEAR int, CURRMONTH int, BeginSum real, BeginDirection int, DebitSum real, LendSum real);" &
+            "insert into FIN_VoucherSum values('A01','1001',2020,1,500,1,0,200),('A01','2202',2020,1,300,0,200,0),('B02','1002',2020,1,900,1,0,0),('B02','2202',2020,1,700,0,0,0);" &
+            "create table FIN_Voucher(SysID int, OrgCode text, CurrYear int, CurrMonth int, VoucherDate text, VoucherSign text, VoucherNo int, DocNum int, VoucherPsn text);" &
+            "insert into FIN_Voucher values(1,'A01',2020,1,'2020-01-15','记',1,1,'张三');" &
+            "create table FIN_VoucherDetail(SysID int, Code text, Digest text, DebitSum real, LendSum real, DebitQty real, LendQty real);" &
+            "insert into FIN_VoucherDetail values(1,'1001','购货',0,200,0,0),(1,'2202','购货',200,0,0,0);")
+        Dim files = Export(GetType(p8RalvaNor.VoucherExportForm), Nothing, mServer, "sa", "sa")
+        AssertPackage(files, "演示公司/2020.dat")
+        Assert.Equal("1001|现金;2202|应付账款", Cols(files("Account"), 0, 1))
+        Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
         Assert.Equal("2020-01-15|1001|购货|0|200;2020-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
     End Sub
 
@@ -556,5 +576,27 @@ Public Class ExportTests
         AssertPackage(files, "HX/2020.dat")
         Assert.Equal("2019-12-28|1|1001|购货|0|200;2019-12-28|1|2202|购货|200|0;2020-01-15|2|1001|收款|100|0;2020-01-15|2|2202|收款|0|100",
                      Cols(files("Voucher"), 1, 4, 6, 13, 14, 15))
+    End Sub
+
+    <Fact>
+    Public Sub SqlServer_ListsTheSetsOfTheDatabasesHoldingVouchers()
+        ' 装载账套 (one set per database holding WarrentForm): the set is the main company of its
+        ' database_inComeAndGo, and its database is the one the export reads.
+        MakeServerDb(mServer & "/ALGJ.db",
+            "create table database_inComeAndGo(name text, maincrop int); insert into database_inComeAndGo values('演示公司',1),('分公司',0);" &
+            "create table Goods(gcode text, gname text); create table Department(DepCode text, DepName text); create table Substance(csetcode text, csetname text);" &
+            "create table Custom(ccode text, cname text); create table Employee(empcode text, empname text);" &
+            "create table FSubject(subcode text, subname text, group_id int, PriorCode text, grade int);" &
+            "insert into FSubject values('1001','现金',1,'',1),('2202','应付账款',2,'',1);" &
+            "create table SubjectWarrent(Subject text, fieldname text, display int);" &
+            "create table subjectinit(subcode text, gcode text, depcode text, csetcode text, comcode text, empcode text, dmon real, cmon real, dat datetime);" &
+            "insert into subjectinit values('1001',null,null,null,null,null,500,0,'2020-01-01'),('2202',null,null,null,null,null,0,300,'2020-01-01');" &
+            "create table WarrentForm(dat datetime, ""char"" text, num int, marker text); insert into WarrentForm values('2020-01-15','记',1,'张三');" &
+            "create table Warrent(dat datetime, ""char"" text, num int, SubCode text, gcode text, depcode text, csetcode text, comcode text, empcode text, ext text, dmon real, cmon real);" &
+            "insert into Warrent values('2020-01-15','记',1,'1001',null,null,null,null,null,'购货',0,200),('2020-01-15','记',1,'2202',null,null,null,null,null,'购货',200,0);")
+        Dim files = Export(GetType(p8RalvaNor.frmALGJQL), Nothing, mServer, "sa", "sa")
+        AssertPackage(files, "演示公司/2020.dat")
+        Assert.Equal("1001|现金;2202|应付账款", Cols(files("Account"), 0, 1))
+        Assert.Equal("2020-01-15|记|1001|购货|0|200;2020-01-15|记|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
     End Sub
 End Class
