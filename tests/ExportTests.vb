@@ -599,4 +599,50 @@ Public Class ExportTests
         Assert.Equal("1001|现金;2202|应付账款", Cols(files("Account"), 0, 1))
         Assert.Equal("2020-01-15|记|1001|购货|0|200;2020-01-15|记|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_OpeningBalanceSumsEachSideOfTheAccountOnce()
+        MakeServerDb(mServer & "/OFIS2SYS.db",
+            "create table ACCOUNT_SET(set_id text, set_name text, set_dbname text); insert into ACCOUNT_SET values('01','demo','olddb');")
+        ' The set's tables are named zwtbl<set name><year><table>. Zwye direction 0/1 rows are the
+        ' amount (1 counts negative), 4/5 rows the quantity (5 counts negative), per month.
+        MakeServerDb(mServer & "/olddb.db",
+            "create table FISCAL_YEAR(year_id int); insert into FISCAL_YEAR values(2020);" &
+            "create table FISCAL_PERIOD(year_id int, period_id int); insert into FISCAL_PERIOD values(2020,1);" &
+            "create table zwtbldemo2020Zwcs(keyName text, keyChrVal text); insert into zwtbldemo2020Zwcs values('UnitName','演示单位');" &
+            "create table zwtbldemo2020Kmzd(headCode text, headName text, itemType int, direction text);" &
+            "insert into zwtbldemo2020Kmzd values('1001','现金',1,'D'),('2202','应付账款',2,'C');" &
+            "create table zwtbldemo2020Zwye(headCode text, direction int, yeValue real, yeMonth text);" &
+            "insert into zwtbldemo2020Zwye values('1001',0,500,'00'),('1001',1,100,'00'),('1001',4,10,'00'),('1001',5,2,'00'),('1001',4,7,'02'),('2202',1,300,'00');" &
+            "create table zwtbldemo2020Pzfl(voucher_type int, voucher_name text); insert into zwtbldemo2020Pzfl values(1,'记');" &
+            "create table zwtbldemo2020Ckv(pzMonth text, pzDay text, voucher_t int, voucher_n int, attest_n int, headCode text, pzAbstract text, direction text, jeMoney real, quantity real, make_c text, v_row int);" &
+            "insert into zwtbldemo2020Ckv values('01','15',1,1,1,'1001','购货','C',200,0,'张三',1),('01','15',1,1,1,'2202','购货','D',200,0,'张三',2);")
+        Dim files = Export(GetType(p8RalvaNor.frmOLDSQL), Nothing, mServer, "sa", "sa")
+        AssertPackage(files, "demo/2020.dat")
+        ' 1001: 500 - 100 and 10 - 2 before period 1 (month 02 comes later); 2202 has no quantity.
+        Assert.Equal("1001|400|8;2202|300|0", Cols(files("Balance"), 0, 7, 8))
+        Assert.Equal("2020-01-15|记|1001|购货|0|200;2020-01-15|记|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
+    End Sub
+
+    <Fact>
+    Public Sub SqlServer_OffersTheYearsUpToTheLatestVoucher()
+        ' The set is a database holding AAComIn; its years run from its first voucher's to its last's.
+        MakeServerDb(mServer & "/pscw.db",
+            "create table AAComIn(CompnyName text); insert into AAComIn values('演示公司');" &
+            "create table GLVouSe(VouSeriesID int, VouSeriesName text); insert into GLVouSe values(1,'记');" &
+            "create table GLVou(DocEntry int, DocDate text, AbsID text, VouSeriesID int, OwnerName text);" &
+            "insert into GLVou values(1,'2019-06-15','201906',1,'张三'),(2,'2020-01-15','202001',1,'张三');" &
+            "create table GLVoua(DocEntry int, DocNum int, AtteNum int, AccID text, SumInfo text, Debit real, Credit real, Qty real);" &
+            "insert into GLVoua values(1,1,1,'1001','提现',100,0,0),(1,1,1,'1002','提现',0,100,0),(2,1,1,'1001','购货',0,200,0),(2,1,1,'2202','购货',200,0,0);" &
+            "create table GLAccHi(PeriodYear text, AccID text, AccName text, AccTypeID int, AccDirect int, ParentID text, NLevel int, IsDetail text);" &
+            "insert into GLAccHi values('2020','1001','现金',1,1,'1',1,'Y'),('2020','2202','应付账款',2,-1,'2',1,'Y');" &
+            "create table GLAcc(AccID text); insert into GLAcc values('1001'),('2202');" &
+            "create table AAFinFa(AccID text, PeriodYear text, ABSID text, OrignBalance real, OrignQty real);" &
+            "insert into AAFinFa values('1001','2020','2020',500,0),('2202','2020','2020',-300,0);")
+        Dim files = Export(GetType(p8RalvaNor.frmPSCWSQL), Nothing, mServer, "sa", "sa")
+        ' The year exported is the last one offered.
+        AssertPackage(files, "演示公司/2020.dat")
+        Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
+        Assert.Equal("1001|500;2202|-300", Cols(files("Balance"), 0, 7))
+    End Sub
 End Class
