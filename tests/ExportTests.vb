@@ -645,4 +645,53 @@ Public Class ExportTests
         Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
         Assert.Equal("1001|500;2202|-300", Cols(files("Balance"), 0, 7))
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_ExportsTheCheckedSetFromItsOwnDatabase()
+        ' Two databases each hold a set: the tree lists both, and the set checked (the first) is
+        ' read from its own database, not from the one listed last.
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        For Each db In {"zmn1", "zmn2"}
+            Dim i = If(db = "zmn1", 1, 2)
+            MakeServerDb(mServer & "/" & db & ".db",
+                $"create table dinner(dinnername text); insert into dinner values('啄木鸟{i}');" &
+                "create table account_sign(sign_id text, sign_name text); insert into account_sign values('001','演示单位');" &
+                "create table account_km(km_id text, km_name text, km_sign int, is_used text); insert into account_km values('1001','现金',1,'Y'),('2202','应付账款',-1,'Y');" &
+                "create table account_register(km_id text, reg_type text, ye real, jiedai text, jfje real, dfje real, FiscalYear text, sign_id text);" &
+                $"insert into account_register values('1001','年初余额',{500 * i},'借',0,0,'202000','001'),('2202','年初余额',{300 * i},'贷',0,0,'202000','001');" &
+                "create table operator(operator_id int, operator_name text); insert into operator values(1,'张三');" &
+                "create table account_book(Book_id int, sign_id text, account_date text, book_type text, account_no int, operator_id int); insert into account_book values(1,'001','2020-01-15','记',1,1);" &
+                "create table account_book_detail(Book_id int, km_id text, remark text, jiedai text, amount real);" &
+                $"insert into account_book_detail values(1,'1001','购货','贷',{200 * i}),(1,'2202','购货','借',{200 * i});")
+        Next
+        Dim files = Export(GetType(p8RalvaNor.frmZMNSQL), Nothing, mServer, "sa", "sa")
+        AssertPackage(files, "啄木鸟1(演示单位)/2020.dat")
+        Assert.Equal("1001|500;2202|-300", Cols(files("Balance"), 0, 7))
+        Assert.Equal("2020-01-15|记|1001|购货|0|200;2020-01-15|记|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
+    End Sub
+
+    <Fact>
+    Public Sub Access_OpeningBalanceCountsEachPostingOnceWithTheParentsSign()
+        ' The opening balance: a parent takes its sub-accounts' postings (signed by its direction,
+        ' 1 or not 1) and every account its own postings, each once.
+        Dim sFile = MakeDb(Path.Combine(mFolder, "demo.gdb"),
+            "create table Business(StrStartDate text, strUserName text); insert into Business values('2020-01-01','演示单位');" &
+            "create table AccountYear(intYear int); insert into AccountYear values(2020);" &
+            "create table AccountPeriod(intYear int, bytPeriod int, strStartDate text, strEndDate text); insert into AccountPeriod values(2020,1,'2020-01-01','2020-01-31');" &
+            "create table Customer(lngCustomerID int, strCustomerCode text, strCustomerName text); insert into Customer values(1,'C01','甲公司');" &
+            "create table Account(lngAccountID int, strAccountCode text, strAccountName text, lngAccountTypeID int, intDirection int, blnIsCustomer int, blnIsDetail int);" &
+            "insert into Account values(1,'1001','现金',1,1,0,1),(2,'2202','应付账款',2,2,0,0),(3,'2202-01','甲公司',2,2,1,1);" &
+            "create table AccountDaily(lngAccountID int, strDate text, dblPostedDebit real, dblPostedCredit real, dblQuantityPostedDebit real, dblQuantityPostedCredit real, lngCustomerID int);" &
+            "insert into AccountDaily values(1,'2019-12-31',500,0,0,0,null),(3,'2019-12-31',0,300,0,0,1);" &
+            "create table VoucherType(lngVoucherTypeID int, strVoucherTypeName text); insert into VoucherType values(1,'记');" &
+            "create table Employee(lngEmployeeID int, strEmployeeName text); insert into Employee values(1,'张三');" &
+            "create table Voucher(lngVoucherID int, strDate text, bytPeriod int, lngVoucherTypeID int, intVoucherNO int, intNumber int, intYear int, blnIsVoid int, lngOperatorID int);" &
+            "insert into Voucher values(1,'2020-01-15',1,1,1,1,2020,0,1);" &
+            "create table VoucherDetail(lngVoucherID int, lngRowID int, lngAccountID int, lngCustomerID int, strRemark text, intDirection int, dblAmount real, dblQuantity real);" &
+            "insert into VoucherDetail values(1,1,1,null,'购货',2,200,0),(1,2,3,1,'购货',1,200,0);")
+        Dim files = Export(GetType(p8RalvaNor.frmWinFiAcc), "tsItemhand", sFile)
+        AssertPackage(files, "demo/2020.dat")
+        Assert.Equal("1001||500;2202||300;2202-01|C01|300", Cols(files("Balance"), 0, 1, 7))
+        Assert.Equal("2020-01-15|记|1001||0|200;2020-01-15|记|2202-01|C01|200|0", Cols(files("Voucher"), 1, 3, 6, 7, 14, 15))
+    End Sub
 End Class
