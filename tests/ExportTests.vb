@@ -694,4 +694,26 @@ Public Class ExportTests
         Assert.Equal("1001||500;2202||300;2202-01|C01|300", Cols(files("Balance"), 0, 1, 7))
         Assert.Equal("2020-01-15|记|1001||0|200;2020-01-15|记|2202-01|C01|200|0", Cols(files("Voucher"), 1, 3, 6, 7, 14, 15))
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_OpeningBalanceKeepsADetailRowWithOneCategoryCode()
+        ' A detail row of month 1 that carries only its department code is an opening balance too.
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/tm1.db",
+            "create table t_qbkm(ckmno text, ckmna text, ckmtype text, cmxzm text, year int); insert into t_qbkm values('1001','现金','10','',2020),('2202','应付账款','20','Z1',2020);" &
+            "create table t_zzzb(ckmno text, cpzyea int, cpzmon int, ndbje1 real, ncrje1 real, ndbje real, ncrje real); insert into t_zzzb values('1001',2020,1,500,0,0,200),('2202',2020,1,0,-300,200,0);" &
+            "create table t_table_type(cno text, cname text, ckind text); insert into t_table_type values('10','1','001'),('20','2','001');" &
+            "create table t_zm(cmxzm text, cgroup text); insert into t_zm values('Z1','cdpno');" &
+            "create table t_mx(ckmno text, dmxday text, cwkno text, cdpno text, cempno text, cgcno text, cspno text, ndbje real, ncrje real, ndbje2 real, ncrje2 real);" &
+            "insert into t_mx values('2202','2020-01-01','','D01','','','',0,-300,0,0);" &
+            "create table t_wk(cwkno text, cwkna text); create table t_emp(cempno text, cempna text); create table t_gc(cgcno text, cgcna text); create table t_sp(cspno text, cspna text);" &
+            "create table t_dp(cdpno text, cdpna text); insert into t_dp values('D01','财务部');" &
+            "create table t_pz(dpzday text, cpzno int, cfjno int, ckmno text, cwkno text, cdpno text, cempno text, cgcno text, cspno text, czy text, ndbje real, ncrje real, crdno int);" &
+            "insert into t_pz values('2020-01-15',1,1,'1001','','','','','','购货',0,200,1),('2020-01-15',1,1,'2202','','D01','','','','购货',200,0,2);")
+        Dim files = Export(GetType(p8RalvaNor.frmTMSQL), "tsItemhand", mServer, "sa", "sa")
+        AssertPackage(files, "tm1/2020.dat")
+        Dim bal = Cols(files("Balance"), 0, 1, 7).Split(";"c)
+        Assert.Equal(3, bal.Length)
+        Assert.Contains("2202|D01|-300", bal)
+    End Sub
 End Class
