@@ -621,6 +621,22 @@ Public Class ExportTests
         AssertPackage(files, "demo/2020.dat")
         ' 1001: 500 - 100 and 10 - 2 before period 1 (month 02 comes later); 2202 has no quantity.
         Assert.Equal("1001|400|8;2202|300|0", Cols(files("Balance"), 0, 7, 8))
+    End Sub
+
+    <Fact>
+    Public Sub SqlServer_ExportsAccountsUsedInTheYearButMissingFromTheChart()
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        ' The year's accounts are those with a balance (zw_mxhz<year>) or a voucher line
+        ' (zw_mxk<year>); 2202 has no row in the chart ZW_XKM.
+        MakeServerDb(mServer & "/ZW001.db",
+            "create table P_ZXTQY_ZT(zcmc text, qyrq text, zxtmc text, zcm text, zcrq text); insert into P_ZXTQY_ZT values('演示单位','2020-01-01','总账','001','2020-01-01');" &
+            "create table ZW_XKM(kmh text, kmmc text, KSND int); insert into ZW_XKM values('1001','现金',2020);" &
+            "create table zw_mxhz2020(kmh text, rq text, yc real, jl real, dl real, JH real, DH real); insert into zw_mxhz2020 values('1001','202001',500,0,0,0,200);" &
+            "create table zw_mxk2020(rq text, pzh int, kmh text, zy text, jfje real, dfje real, mc text);" &
+            "insert into zw_mxk2020 values('2020-01-15',1,'1001','购货',0,200,'张三'),('2020-01-15',1,'2202','购货',200,0,'张三');")
+        Dim files = Export(GetType(p8RalvaNor.AccountExportForm9), "tsItemhand", mServer, "sa", "sa")
+        AssertPackage(files, "演示单位/2020.dat")
+        Assert.Equal("1001|现金|1|1;2202||2|-1", Cols(files("Account"), 0, 1, 2, 3))
         Assert.Equal("2020-01-15|记|1001|购货|0|200;2020-01-15|记|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
     End Sub
 
@@ -715,5 +731,29 @@ Public Class ExportTests
         Dim bal = Cols(files("Balance"), 0, 1, 7).Split(";"c)
         Assert.Equal(3, bal.Length)
         Assert.Contains("2202|D01|-300", bal)
+    End Sub
+
+    <Fact>
+    Public Sub Oracle_ReadsTheAccountsOfTheSchemaOfTheSet()
+        ' The login's schema (ZW) holds the sets (KJDW); the account query's parent, level and leaf
+        ' columns read KJKM of that schema too.
+        MakeServerDb(mServer & ".db",
+            "create table KJDW(KJDW_KJDWID text, KJDW_QC text); insert into KJDW values('001','演示单位');" &
+            "create table KJQJ(KJQJ_YEAR int, KJQJ_MONTH int, KJQJ_START text, KJQJ_END text); insert into KJQJ values(2020,1,'2020-01-01','2020-01-31');" &
+            "create table KJKM(KJKM_YEAR int, KJKM_KMID text, KJKM_MC text, KJKM_JD text);" &
+            "insert into KJKM values(2020,'1001','现金','J'),(2020,'100101','库存现金','J'),(2020,'2202','应付账款','D');" &
+            "create table KMHZ(KMHZ_KJDWID text, KMHZ_YEAR int, KMHZ_MONTH text, KMHZ_KMID text, KMHZ_XMID text, KMHZ_BMID text, KMHZ_JFJE real, KMHZ_DFJE real);" &
+            "insert into KMHZ values('001',2020,'00','100101',' ',' ',500,0),('001',2020,'00','2202',' ',' ',0,300);" &
+            "create table PZLB(PZLB_PZLB text, PZLB_MC text); insert into PZLB values('1','记');" &
+            "create table ZZPZ(ZZPZ_KJDWID text, ZZPZ_YEAR int, ZZPZ_MONTH text, ZZPZ_ZPZH int, ZZPZ_JZY text, ZZPZ_SHY text, ZZPZ_JZRQ text, ZZPZ_PZLB text, ZZPZ_FPZH int, ZZPZ_FDJS int, ZZPZ_LRY text);" &
+            "insert into ZZPZ values('001',2020,'01',1,'李四','王五','2020-01-15','1',1,1,'张三');" &
+            "create table ZZMX(ZZMX_KJDWID text, ZZMX_YEAR int, ZZMX_MONTH text, ZZMX_ZPZH int, ZZMX_KMID text, ZZMX_ZY text, ZZMX_JFJE real, ZZMX_DFJE real, ZZMX_FLXH int);" &
+            "insert into ZZMX values('001',2020,'01',1,'100101','购货',0,200,1),('001',2020,'01',1,'2202','购货',200,0,2);")
+        Dim files = Export(GetType(p8RalvaNor.OracleExportForm), Nothing, mServer, "zw", "zw")
+        AssertPackage(files, "演示单位/2020.dat")
+        Assert.Equal("1001|现金|1||1|0;100101|库存现金|1|1001|2|1;2202|应付账款|-1||1|1", Cols(files("Account"), 0, 1, 3, 11, 12, 13))
+        Assert.Equal("100101|500;2202|300", Cols(files("Balance"), 0, 7))
+        ' Without the XMLB table of the newer version the voucher word is the type code.
+        Assert.Equal("2020-01-15|1|100101|购货|0|200;2020-01-15|1|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
     End Sub
 End Class
