@@ -756,4 +756,41 @@ Public Class ExportTests
         ' Without the XMLB table of the newer version the voucher word is the type code.
         Assert.Equal("2020-01-15|1|100101|购货|0|200;2020-01-15|1|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
     End Sub
+
+    <Fact>
+    Public Sub FoxPro_ListsTheDataFolderAsTheSet()
+        ' The FoxPro tab's data folder is itself the one account set (glsys's TERMCUR gives the year).
+        Dim sDir = Path.Combine(mFolder, "JF001")
+        MakeDb(Path.Combine(sDir, "jf.db"),
+            "create table glsys(FCode text, FValue text); insert into glsys values('TERMCUR','2020.12');" &
+            "create table glcus(FCode text, FDesc text); insert into glcus values('C01','甲公司');" &
+            "create table gldpt(FCode text, FDesc text); create table glitm(FCode text, FDesc text);" &
+            "create table glacnt(FCode text, FDesc text, FQULT text, FDC text, FlCus text, FlDpt text, FlItm text);" &
+            "insert into glacnt values('1001','现金','1','借','F','F','F'),('2202','应付账款','2','贷','T','F','F');" &
+            "create table glacntr(FCode text, FMonth text, FMD real, FMC real, FQD real, FQC real, FCusco text, FDptco text, FItmco text);" &
+            "insert into glacntr values('1001','00',500,0,0,0,'','',''),('2202','00',0,300,0,0,'C01','','');" &
+            "create table glvch(FTerm text, FDay text, FNo text, FSeq int, FAtt int, FCode text, FCusco text, FDptco text, FItmco text, FDig text, FMD real, FMC real, FQTY real, FMaker text);" &
+            "insert into glvch values('2020.01','15','00010000',1,1,'1001','','','','购货',0,200,0,'张三'),('2020.01','15','00010000',2,1,'2202','C01','','','购货',200,0,0,'张三');")
+        Dim files = Export(GetType(p8RalvaNor.frmJF), "tsItemFoxPro", sDir)
+        AssertPackage(files, "JF001/2020.dat")
+        Assert.Equal("1001||500;2202||300;2202|C01|300", Cols(files("Balance"), 0, 1, 7))
+        Assert.Equal("2020-01-15|1001||0|200;2020-01-15|2202|C01|200|0", Cols(files("Voucher"), 1, 6, 7, 14, 15))
+    End Sub
+
+    <Fact>
+    Public Sub Access_OffersThePeriodsUpToTheLastVoucherMonth()
+        ' Vouchers in months 1 and 3 only: the periods run to 3, so March's voucher is exported too.
+        Dim sFile = MakeDb(Path.Combine(mFolder, "hz.mdb"),
+            "create table para(c1 text, c2 text); insert into para values('001','演示单位');" &
+            "create table subj(subjkey text, subject text, direct int, iscon int); insert into subj values('1001','现金',1,0),('2202','应付账款',0,0);" &
+            "create table sumer(subjkey text, origm real); insert into sumer values('1001',500),('2202',300);" &
+            "create table conbill(subjkey text, conkey text, drcr int, dr real, cr real); create table cons(conkey text, contract text);" &
+            "create table credence(dat text, mon int, num int, acce int, subjkey text, conkey text, describe text, dr real, cr real, chalker text);" &
+            "insert into credence values('2020-01-15',1,1,1,'1001','','购货',0,200,'张三'),('2020-01-15',1,1,1,'2202','','购货',200,0,'张三')," &
+            "('2020-03-10',3,1,1,'1001','','付款',0,100,'张三'),('2020-03-10',3,1,1,'2202','','付款',100,0,'张三');")
+        Dim files = Export(GetType(p8RalvaNor.frmHZAcc), "tsItemhand", sFile)
+        AssertPackage(files, "演示单位/2020.dat")
+        Assert.Contains("截止期间=3", files("MainDefine"))
+        Assert.Equal("2020-01-15|1|1001|0|200;2020-01-15|1|2202|200|0;2020-03-10|3|1001|0|100;2020-03-10|3|2202|100|0", Cols(files("Voucher"), 1, 2, 6, 14, 15))
+    End Sub
 End Class
