@@ -816,26 +816,26 @@ ErrL:
         TranPgr.AddStep()
 
         ' Steps run in a fixed order. OnTranProjectType has to come before the account,
-        ' balance and voucher steps because it sets iMaxProjectCount. Their return values
-        ' aren't checked, so one failing step does not stop the later ones.
+        ' balance and voucher steps because it sets iMaxProjectCount. A failed or stopped step
+        ' ends the export before the later ones.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(eExportFileType.iExportPeriod) Then '期间导出
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportProjectType) Then '项目类型导出
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportProject) Then '项目导出
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportAccount) Then '科目导出
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportGLBal) Then '总账余额导出
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
         mExportClass.OnExportOK()

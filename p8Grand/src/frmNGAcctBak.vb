@@ -262,18 +262,18 @@ L0:
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             ' Later steps read iMaxProjectCount, which starts at 4 and is set to 4 again by
             ' OnTranProjectType, so the later queries always get four auxiliary columns.
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()              '导出会计期间信息
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()         '导出项目类型
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()             '导出项目
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()             '导出科目
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()               '导出科目余额
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()           '导出凭证
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function              '导出会计期间信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function         '导出项目类型
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function             '导出项目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function             '导出科目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function               '导出科目余额
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function           '导出凭证
 
         End If
 
 
         ' Every *.csv in the export folder is removed, not only those made by Txt2Csv. This point
-        ' is not reached when the define-file export fails.
+        ' is not reached when the define-file export or a step fails.
         DeleteCsv(sExportPath)
         mExportClass.OnExportOK()
 

@@ -346,22 +346,22 @@ L0:
 
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             '账套基本信息表
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
 
             '工时项目基本信息表
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
 
             '工时明细科目信息表
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
 
             '科目余额及变动表
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
 
             '期初余额表
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
 
             '凭证表
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True

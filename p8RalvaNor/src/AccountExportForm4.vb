@@ -338,29 +338,29 @@ err_rtn:
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then       '基础信息
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 '会计期间
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 '辅助项类别
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 '辅助项
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                 '科目信息
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                 '科目余额
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 '会计凭证
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
 

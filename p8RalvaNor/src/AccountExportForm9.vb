@@ -372,16 +372,16 @@ Err:
     pAvi.xAddStep()
     If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
       '期间
-      If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
+      If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
       '======预收款==============
       iMaxProjectCount = 0
 
       '基本信息
-      If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()  '项目分类
-      If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()   '项目
-      If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount() '科目
-      If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal() '科目余额
-      If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()  '凭证
+      If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function  '项目分类
+      If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function   '项目
+      If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function '科目
+      If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function '科目余额
+      If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function  '凭证
     End If
 
     Call mExportClass.OnExportOK()

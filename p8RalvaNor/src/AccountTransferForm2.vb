@@ -344,16 +344,16 @@ Err:
         '
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             'do export period
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod() '期间
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function '期间
 
 
             'do export Project   //项目类
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject() '目录
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function '目录
 
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount() '会计科目清单
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal() '期初余额
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher() '会计分录
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function '会计科目清单
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function '期初余额
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function '会计分录
         End If
 
 

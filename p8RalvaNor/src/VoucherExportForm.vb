@@ -334,8 +334,8 @@ ErrPro:
         If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
-        ' A stop by the user ends the step before its progress step is counted. OnMyTranProc
-        ' ignores every step's result, so a failed step does not stop the steps after it.
+        ' A stop by the user ends the step before its progress step is counted, and a failed
+        ' step ends OnMyTranProc before the steps after it.
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True
@@ -519,27 +519,27 @@ ErrPro:
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(eExportFileType.iExportPeriod) Then
                 '期间
-                Call OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportProjectType) Then
                 '项目类别
-                Call OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportProject) Then
                 '项目信息
-                Call OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportAccount) Then
                 '科目编码
-                Call OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportGLBal) Then
                 '期初余额
-                Call OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportGLVoucher) Then
                 '本期凭证
-                Call OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
         mExportClass.OnExportOK()

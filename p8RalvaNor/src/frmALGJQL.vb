@@ -412,32 +412,32 @@ Public Class frmALGJQL
         End If
         pAvi.xAddStep()
 
-        ' The results of the steps are not checked. A step that returns False does not stop the
-        ' later ones, and the method still returns True.
+        ' A step that returns False ends the export before the later ones, and the method
+        ' returns False.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
 
         End If

@@ -410,31 +410,31 @@ L0:
             ' the later steps read it.
             If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
                 If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                    OnTranPeriod()
+                    If Not OnTranPeriod() Then Exit Function
                 End If
 
                 If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                     '科目类别导出
-                    OnTranProjectType()
+                    If Not OnTranProjectType() Then Exit Function
                 End If
 
                 If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                     '将辅助核算项目作为科目处理
-                    OnTranProject()
+                    If Not OnTranProject() Then Exit Function
                 End If
 
                 If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
                     '科目
-                    OnTranAccount()
+                    If Not OnTranAccount() Then Exit Function
                 End If
                 If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
                     '科目数据
-                    OnTranGLBal()
+                    If Not OnTranGLBal() Then Exit Function
                 End If
 
                 If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                     '凭证数据
-                    OnTranGLVoucher()
+                    If Not OnTranGLVoucher() Then Exit Function
                 End If
             End If
             mExportClass.OnExportOK()

@@ -716,29 +716,29 @@ hErr:
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") = False Then Exit Function
 		pAvi.xAddStep()
 		' The export order is periods, auxiliary categories, auxiliary items, accounts, opening
-		' balances, then vouchers. Each step runs only if its file type was selected, and the step
-		' results are not checked here.
+		' balances, then vouchers. Each step runs only if its file type was selected, and a failed
+		' step ends the export.
 		If (iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin)) Then
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             '会计科目
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             '初期余额
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             '凭证
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
         mExportClass.OnExportOK()

@@ -443,32 +443,32 @@ err:
 
             '创建文件期间        
             If CheckExportFile(eExportFileType.iExportPeriod) Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
 
             '文件类型
             If CheckExportFile(eExportFileType.iExportProjectType) Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
 
             '项目文件
             If CheckExportFile(eExportFileType.iExportProject) Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
 
             '科目文件
             If CheckExportFile(eExportFileType.iExportAccount) Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
 
             '科目内容
             If CheckExportFile(eExportFileType.iExportGLBal) Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
 
             '凭证文件
             If CheckExportFile(eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
 
         End If

@@ -391,15 +391,15 @@ Err_:
         ' The period count includes both ends. For example, periods 3 to 5 give 3.
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") Then Exit Function
         pAvi.xAddStep()
-        ' Ledger steps go on after a failed step. Stock steps stop at the first failure, so
-        ' OnExportOK is not reached and the result stays False.
+        ' Ledger and stock steps stop at the first failure, so OnExportOK is not reached and the
+        ' result stays False.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then If Not OnTranICCate() Then Exit Function

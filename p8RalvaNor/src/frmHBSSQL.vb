@@ -315,22 +315,21 @@ ErrorHandle:
 
         pAvi.xAddStep()
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
-            ' The later exports still run when an earlier one returns False, because the results
-            ' are not checked.
-            If CheckExportFile(eExportFileType.iExportPeriod) Then Call OnTranPeriod()
+            ' A step that returns False ends the export before the later ones.
+            If CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
             ' Reset before the project exports that receive it, so each account set starts from
             ' zero.
             iMaxProjectCount = 0
             '项目大类
-            If CheckExportFile(eExportFileType.iExportProjectType) Then Call OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
             '项目辅助账
-            If CheckExportFile(eExportFileType.iExportProject) Then Call OnTranProject()
+            If CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
             '写科目
-            If CheckExportFile(eExportFileType.iExportAccount) Then Call OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
             '导出期初数
-            If CheckExportFile(eExportFileType.iExportGLBal) Then Call OnTranGLBal()
+            If CheckExportFile(eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
             '导出凭证数据
-            If CheckExportFile(eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
 
         End If
 

@@ -292,14 +292,14 @@ L0:
         ' Nothing is exported unless All is among the chosen items, yet OnExportOK still runs.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '************************科目**********************
-            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
             ' This is reset on every export run, before the project files.
             iMaxProjectCount = 0
-            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()  '项目大类
-            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject() '项目
-            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount() '科目表
-            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal() ' 期初科目余额
-            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher() ' 凭证表
+            If CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function  '项目大类
+            If CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function '项目
+            If CheckExportFile(eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function '科目表
+            If CheckExportFile(eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function ' 期初科目余额
+            If CheckExportFile(eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function ' 凭证表
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True

@@ -409,19 +409,18 @@ ErrHandle:
         pAvi.xAddStep()
 
         ' Files are written only when Account_1 is selected, and each one only if its type is in
-        ' the chosen file list. Step results are not checked, so a step returning False does not
-        ' stop the next one.
+        ' the chosen file list. A step returning False ends the export before the next one.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(eExportFileType.iExportPeriod) Then Call OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
 
 
             ' This step sets iMaxProjectCount, which also starts at 1 where it is declared. The
             ' account, balance and voucher exports pass that value on.
-            If CheckExportFile(eExportFileType.iExportProjectType) Then Call OnTranProjectType()
-            If CheckExportFile(eExportFileType.iExportProject) Then Call OnTranProject()
-            If CheckExportFile(eExportFileType.iExportAccount) Then Call OnTranAccount()
-            If CheckExportFile(eExportFileType.iExportGLBal) Then Call OnTranGLBal()
-            If CheckExportFile(eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
 
         mExportClass.OnExportOK()

@@ -296,13 +296,13 @@ ErrHandle:
         ' Keep this order. OnTranProjectType sets iMaxProjectCount, which the account, balance and
         ' voucher exports pass on.
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()  '会计期间文件
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()  '项目大类文件
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()  '项目代码文件
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()  '会计科目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function  '会计期间文件
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function  '项目大类文件
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function  '项目代码文件
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function  '会计科目
 
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()  '科目余额表
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()  '记账凭证
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function  '科目余额表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function  '记账凭证
         End If
         mExportClass.OnExportOK()
         Return True

@@ -493,19 +493,19 @@ Err_Line:
         ' The steps run in a fixed order: periods, auxiliary types, auxiliary items, accounts,
         ' balances, vouchers.
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
 
         '====================================================================================
         mExportClass.OnExportOK()
 
-        ' The return values of the individual steps are not checked, so this reports True once the
-        ' steps have run.
+        ' A step that returns False ends the export, so this reports True only once every
+        ' step has run.
         Cancel = True
         Return Cancel
 

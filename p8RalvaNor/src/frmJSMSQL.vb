@@ -417,7 +417,7 @@ Err:
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             '选择导出期间信息
             If CheckExportFile(eExportFileType.iExportPeriod) Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
 
 
@@ -425,28 +425,28 @@ Err:
             iMaxProjectCount = 0
 
             If CheckExportFile(eExportFileType.iExportProjectType) Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
 
             '项目信息
             If CheckExportFile(eExportFileType.iExportProject) Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
 
 
             '导出科目信息
             If CheckExportFile(eExportFileType.iExportAccount) Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
 
             '导出科目余额信息
             If CheckExportFile(eExportFileType.iExportGLBal) Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
 
 
             If CheckExportFile(eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
 
         End If

@@ -363,15 +363,15 @@ L0:
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             ' The order is periods, project types, projects, accounts, balances, then vouchers.
             ' Each step runs only when its file type is enabled.
-            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
             ' Reset for each account set before the project exports pass it along, so one set's
             ' count does not carry into the next.
             iMaxProjectCount = 0
-            If CheckExportFile(eExportFileType.iExportProjectType) Then Call OnTranProjectType()
-            If CheckExportFile(eExportFileType.iExportProject) Then Call OnTranProject()
-            If CheckExportFile(eExportFileType.iExportAccount) Then Call OnTranAccount()
-            If CheckExportFile(eExportFileType.iExportGLBal) Then Call OnTranGLBal()
-            If CheckExportFile(eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()        ''''凭证
+            If CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function        ''''凭证
         End If
 
         Call mExportClass.OnExportOK()

@@ -417,24 +417,24 @@ err_:
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then '基础数据  
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                OnTranPeriod()            '导出期间信息
+                If Not OnTranPeriod() Then Exit Function            '导出期间信息
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
 
-                OnTranProjectType()      '导出核算类别信息
+                If Not OnTranProjectType() Then Exit Function      '导出核算类别信息
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
 
-                OnTranProject()               '导出核算项目信息
+                If Not OnTranProject() Then Exit Function               '导出核算项目信息
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                OnTranAccount()               '导出科目表(包含核算项目信息)
+                If Not OnTranAccount() Then Exit Function               '导出科目表(包含核算项目信息)
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBal()              '导出科目期初余额表
+                If Not OnTranGLBal() Then Exit Function              '导出科目期初余额表
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()          '导出会计凭证信息
+                If Not OnTranGLVoucher() Then Exit Function          '导出会计凭证信息
 
 
             End If

@@ -279,26 +279,26 @@ L0:
         ' Each step runs only if its file type is selected. A step returning False does not
         ' stop the later steps.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
             ' The account, balance, voucher and wage exports all pass this value. It is only
             ' assigned inside the account branch, so a run without accounts leaves it
             ' unchanged.
             iMaxProjectCount = 3
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
 
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportWage) Then Call OnTranWage()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportWage) AndAlso Not OnTranWage() Then Exit Function
         End If
 
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then Call OnTranCate()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then Call OnTranCard()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then Call OnTranDepreciation()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) AndAlso Not OnTranCate() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) AndAlso Not OnTranCard() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) AndAlso Not OnTranDepreciation() Then Exit Function
         End If
 
         ' Runs once after all selected steps.
