@@ -526,28 +526,31 @@ L0:
         Call pAvi.xAddStep()
 
         ' Every export below reads sBD_Accsubj, so the view is created first. The drop at the end
-        ' runs only when no step raises an error. Each step runs whether or not the one before it
-        ' wrote its file.
+        ' runs only when no step raises an error. A step that returns False skips the later ones,
+        ' and after the drop False is returned without OnExportOK.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '创建科目组合视图
             sBD_Accsubj = fn_create_gl_code()
             '期间
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then GoTo L1
             '项目大类
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then GoTo L1
             '项目
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then GoTo L1
             '会计科目
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then GoTo L1
 
             '年初余额
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                Call OnTranGLBal()
+                If Not OnTranGLBal() Then GoTo L1
             End If
             '金额式账
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then GoTo L1
+            OnMyTranProc = True
+L1:
             '删除创建的view
             Call fn_Execute("drop view " & sBD_Accsubj)
+            If Not OnMyTranProc Then Exit Function
         End If
 
         Call mExportClass.OnExportOK()

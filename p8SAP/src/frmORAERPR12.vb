@@ -541,15 +541,18 @@ Err_Renamed:
 
             ' Run order matters: OnTranPeriod sets iMaxProjectCount, which the account, balance
             ' and voucher exports use.
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then Call OnTranPeriod()                       '期间信息
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then Call OnTranProjectType()                  '项目类别信息
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then Call OnTranProject()                      '项目信息
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then Call OnTranAccount()                       '科目信息
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then Call OnTranGLBal()                               '科目余额
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then Call OnTranGLVoucher()                    '会计凭证信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True AndAlso Not OnTranPeriod() Then GoTo L1                       '期间信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True AndAlso Not OnTranProjectType() Then GoTo L1                  '项目类别信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True AndAlso Not OnTranProject() Then GoTo L1                      '项目信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True AndAlso Not OnTranAccount() Then GoTo L1                       '科目信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True AndAlso Not OnTranGLBal() Then GoTo L1                               '科目余额
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True AndAlso Not OnTranGLVoucher() Then GoTo L1                    '会计凭证信息
 
+            OnMyTranProc = True
+L1:
             Call fn_Execute("drop view " & sBD_Accsubj)
-
+            ' A step that returned False skipped the later ones; the view is still dropped.
+            If Not OnMyTranProc Then Exit Function
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True

@@ -556,35 +556,39 @@ err:
 
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) = True Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then GoTo L1
             End If
             '成本中心
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) = True Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then GoTo L1
             End If
 
             '成本中心具体信息
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) = True Then
-                OnTranProject()
+                If Not OnTranProject() Then GoTo L1
             End If
 
             '科目
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) = True Then
-                OnTranAccount()
+                If Not OnTranAccount() Then GoTo L1
             End If
 
             '科目余额
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) = True Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then GoTo L1
             End If
 
             '凭证
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) = True Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then GoTo L1
             End If
+            bSuccess = True
+L1:
+            ' A step that returned False skipped the later ones; the view is still dropped.
             fn_Execute("drop view " & sBD_Accsubj)
+            If Not bSuccess Then Exit Function
         End If
 
 

@@ -551,32 +551,36 @@ ErrorHandle:
             sBD_Accsubj = fn_create_gl_code()
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                Call OnTranPeriod()
+                If Not OnTranPeriod() Then GoTo L1
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                Call OnTranProjectType()    '导出项目类型信息
+                If Not OnTranProjectType() Then GoTo L1    '导出项目类型信息
 
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                Call OnTranProject()   '导出具体的项目信息
+                If Not OnTranProject() Then GoTo L1   '导出具体的项目信息
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                Call OnTranAccount()
+                If Not OnTranAccount() Then GoTo L1
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                Call OnTranGLBal()
+                If Not OnTranGLBal() Then GoTo L1
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                Call OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then GoTo L1
             End If
 
-            ' The view is dropped only after the last query that joins it.
+            vOK = True
+L1:
+            ' The view is dropped only after the last query that joins it, also when a step
+            ' returned False and skipped the later ones.
             Call fn_Execute("drop view " & sBD_Accsubj)
+            If Not vOK Then Exit Function
         End If
         '导出数据
         mExportClass.OnExportOK()

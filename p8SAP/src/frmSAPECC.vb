@@ -526,35 +526,35 @@ L0:
         Else
             pAvi.xAddStep()
             If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-                If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
-                If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
-                If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
-                If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
-                If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+                If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
 
                 If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                     ' Index 0 (方式一) uses one query; any other index uses the segmented export
                     ' driven by p8sap.ini.
                     If mTypePos = 0 Then
-                        OnTranGLVoucher()
+                        If Not OnTranGLVoucher() Then Exit Function
                     Else
-                        OnTranGLVoucher1()
+                        If Not OnTranGLVoucher1() Then Exit Function
                     End If
                 End If
             End If
 
             If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
-                If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then OnTranICCate()
-                If CheckExportFile(clsExportTran.eExportFileType.iExportICType) Then OnTranICType()
-                If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) Then OnTranICItem()
-                If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) Then OnTranICStock()
-                If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) Then OnTranICBussType()
-                If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) Then OnTranICBal()
-                If CheckExportFile(clsExportTran.eExportFileType.iExportICList) Then OnTranICList()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) AndAlso Not OnTranICCate() Then Exit Function
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICType) AndAlso Not OnTranICType() Then Exit Function
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) AndAlso Not OnTranICItem() Then Exit Function
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) AndAlso Not OnTranICStock() Then Exit Function
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) AndAlso Not OnTranICBussType() Then Exit Function
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) AndAlso Not OnTranICBal() Then Exit Function
+                If CheckExportFile(clsExportTran.eExportFileType.iExportICList) AndAlso Not OnTranICList() Then Exit Function
 
-                If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) Then OnTranIC_Buy()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) AndAlso Not OnTranIC_Buy() Then Exit Function
 
-                If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) Then OnTranIC_Sale()
+                If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) AndAlso Not OnTranIC_Sale() Then Exit Function
 
             End If
 

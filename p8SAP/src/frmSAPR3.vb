@@ -518,9 +518,11 @@ L0:
             If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) AndAlso Not OnTranIC_Buy() Then GoTo L10 '采购订货单 
             If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) AndAlso Not OnTranIC_Sale() Then GoTo L10 '销售订货单 
         End If
-L10:
         mExportClass.OnExportOK()
         Return True
+' A failed or stopped step jumps here; the export is not finished and False is returned.
+L10:
+        Exit Function
 L1:
         clsFile.xWriteLogs(sTmpExportPath, "导出数据失败:" & Err.Description, True)
         Exit Function

@@ -702,32 +702,32 @@ L0:
 
         ''判断是否选择导出数据表
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-            ' The loop body runs once. Exit Do skips the remaining exports after the first
-            ' failure, and execution then continues at OnExportOK.
+            ' The loop body runs once. The first failure skips the remaining exports and returns
+            ' False without OnExportOK.
             Do
                 ''期间表
                 If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then
-                    Exit Do
+                    Exit Function
                 End If
                 ''项目分类
                 If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then
-                    Exit Do
+                    Exit Function
                 End If
                 ''项目档案
                 If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then
-                    Exit Do
+                    Exit Function
                 End If
                 ''科目表
                 If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then
-                    Exit Do
+                    Exit Function
                 End If
                 ''科目余额表
                 If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then
-                    Exit Do
+                    Exit Function
                 End If
                 ''序时账表
                 If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then
-                    Exit Do
+                    Exit Function
                 End If
             Loop While False
         End If

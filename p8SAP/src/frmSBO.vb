@@ -641,17 +641,21 @@ Err_Handle:
             'TMP表
             sTempAcct = OnTranAcct()
 
-            ' Each step runs only if its file type is in the selected export list.
-            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
-            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+            ' Each step runs only if its file type is in the selected export list. A step that
+            ' returns False skips the later ones; the temporary table is still dropped.
+            If CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then GoTo L1
+            If CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then GoTo L1
+            If CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then GoTo L1
+            If CheckExportFile(eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then GoTo L1
+            If CheckExportFile(eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then GoTo L1
+            If CheckExportFile(eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then GoTo L1
 
+            OnMyTranProc = True
+L1:
             If sTempAcct <> "" Then
                 fn_Execute("Drop Table " & sTempAcct)
             End If
+            If Not OnMyTranProc Then Exit Function
         End If
 
         mExportClass.OnExportOK()

@@ -326,22 +326,22 @@ Err_Renamed:
             Dim bOK As Boolean
 
             bOK = CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)
-            If bOK = True Then OnTranPeriod()
+            If bOK = True AndAlso Not OnTranPeriod() Then Exit Function
 
             bOK = CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)
-            If bOK = True Then OnTranProjectType()
+            If bOK = True AndAlso Not OnTranProjectType() Then Exit Function
 
             bOK = CheckExportFile(clsExportTran.eExportFileType.iExportProject)
-            If bOK = True Then OnTranProject()
+            If bOK = True AndAlso Not OnTranProject() Then Exit Function
 
             bOK = CheckExportFile(clsExportTran.eExportFileType.iExportAccount)
-            If bOK = True Then OnTranAccount()
+            If bOK = True AndAlso Not OnTranAccount() Then Exit Function
 
             bOK = CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)
-            If bOK = True Then OnTranGLBal()
+            If bOK = True AndAlso Not OnTranGLBal() Then Exit Function
 
             bOK = CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)
-            If bOK = True Then OnTranGLVoucher()
+            If bOK = True AndAlso Not OnTranGLVoucher() Then Exit Function
 
 
         End If

@@ -494,11 +494,11 @@ error_Renamed:
                 If Not OnTranFA_Depreciation() Then GoTo ExportOK
             End If
         End If
-' Every failed or stopped step jumps here, so all remaining export types are skipped. OnExportOK
-' still runs and the function still returns True.
-ExportOK:
         mExportClass.OnExportOK()
         OnMyTranProc = True
+' Every failed or stopped step jumps here, so all remaining export types are skipped, the
+' export is not finished and False is returned.
+ExportOK:
     End Function
 
     Public Function CheckExportFile(ByVal i As clsExportTran.eExportFileType) As Boolean
