@@ -508,6 +508,7 @@ L0:
         sExportPath = sTmpExportPath
 
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 6
 
         OnMyTranProc = False
         pAvi.xSetTipText("正在创建主文件...")
@@ -572,8 +573,8 @@ L0:
 
         ' iMaxProjectCount is set only here, and the account, balance and journal exports pass it
         ' on as the number of extra segment columns; 6 matches SEGMENT_NUM1..6 and
-        ' SEGMENT_CODE1..6 in those queries. When the period file is not chosen it keeps its
-        ' earlier value, which is 0 on a first run.
+        ' SEGMENT_CODE1..6 in those queries. OnMyTranProc also sets it, for runs without the
+        ' period file.
         iMaxProjectCount = 6
 
         Sql = "SELECT DISTINCT GPS.PERIOD_NUM, START_DATE,END_DATE"

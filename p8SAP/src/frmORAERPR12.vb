@@ -525,6 +525,7 @@ Err_Renamed:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 6
         OnMyTranProc = False
         pAvi.xSetTipText("正在创建主文件...")
         ' The period count is inclusive: periods 3 to 5 give 5 - 3 + 1 = 3.
@@ -539,8 +540,8 @@ Err_Renamed:
             ' them.
             sBD_Accsubj = fn_create_gl_code()
 
-            ' Run order matters: OnTranPeriod sets iMaxProjectCount, which the account, balance
-            ' and voucher exports use.
+            ' Run order matters: OnTranPeriod sets iMaxProjectCount (also set above), which the
+            ' account, balance and voucher exports use.
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True AndAlso Not OnTranPeriod() Then GoTo L1                       '期间信息
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True AndAlso Not OnTranProjectType() Then GoTo L1                  '项目类别信息
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True AndAlso Not OnTranProject() Then GoTo L1                      '项目信息
@@ -566,8 +567,7 @@ err_handle:
         Dim SQLstr As String
         OnTranPeriod = False
         ' Six matches the six segment columns of the account, balance and voucher queries, which
-        ' pass this value on. It is set only here, so those exports receive 6 only after this
-        ' method has run.
+        ' pass this value on. OnMyTranProc also sets it, for runs without the period file.
         iMaxProjectCount = 6
 
         SQLstr = "SELECT DISTINCT GPS.PERIOD_NUM, START_DATE,END_DATE"
@@ -978,8 +978,7 @@ Err_Renamed:
             ' per-combination rows come before the total row whose segment codes are null.
             SQLstr = SQLstr & " ORDER BY 1, 2, 3, 4, 5, 6, 7"
 
-            ' The seven leading columns line up with iMaxProjectCount segment slots, which is 6
-            ' once OnTranPeriod has run.
+            ' The seven leading columns line up with iMaxProjectCount segment slots, which is 6.
             If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, SQLstr, Me.pAvi, False, iMaxProjectCount) Then
                 Exit Function
             End If

@@ -536,6 +536,7 @@ err:
 
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 6
         bSuccess = False
 
 
@@ -606,7 +607,7 @@ err:
         Dim sSql As String = ""
         Dim bolReturn As Boolean = False
 
-        ' This is the only place iMaxProjectCount is given a value. The account, balance and
+        ' OnMyTranProc also gives iMaxProjectCount this value. The account, balance and
         ' voucher exports pass it as their segment column count, matching the six segment columns
         ' they select.
         iMaxProjectCount = 6

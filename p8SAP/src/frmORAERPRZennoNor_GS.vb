@@ -532,6 +532,7 @@ ErrorHandle:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 6
         vOK = False
 
         pAvi.xSetTipText("正在创建主文件...")
@@ -601,7 +602,7 @@ ErrorHandle:
         vOK = False
 
         ' Later exports pass iMaxProjectCount as the number of segment columns, six as in the
-        ' queries. It is set only here, so they rely on this method having run.
+        ' queries. OnMyTranProc also sets it, for runs without the period file.
         iMaxProjectCount = 6
         sqlexp = "SELECT DISTINCT GPS.PERIOD_NUM, START_DATE,END_DATE"
         sqlexp = sqlexp & " from " & fn_TBName("GL_PERIOD_STATUSES GPS")

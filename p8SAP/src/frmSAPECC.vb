@@ -498,9 +498,8 @@ L0:
 
     ''' <summary>
     ''' ProjectType runs before Account, GLBal and GLVoucher because OnTranProjectType sets
-    ''' iMaxProjectCount to 2, and those three size their blank project columns from it. If
-    ''' ProjectType is not selected, iMaxProjectCount keeps its earlier value, which is 0 on the
-    ''' first run.
+    ''' iMaxProjectCount to 2, and those three size their blank project columns from it. It is
+    ''' set to 2 here too, for runs without ProjectType.
     ''' </summary>
     Public Overrides Function OnMyTranProc() As Boolean
 
@@ -516,6 +515,7 @@ L0:
         sExportPath = sTmpExportPath
 
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 2
         bol = False
 
         pAvi.xSetTipText("正在创建主文件...")

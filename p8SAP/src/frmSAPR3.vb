@@ -483,6 +483,7 @@ L0:
         EndPeriod = Me.iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 2
 
         ' The steps run in this fixed order. OnTranProjectType must run before the account,
         ' balance and voucher steps because it sets iMaxProjectCount.
@@ -543,9 +544,8 @@ L1:
 
         Dim SQL As String = ""
         OnTranProjectType = False
-        ' iMaxProjectCount is set only here, yet OnTranAccount, OnTranGLBal and OnTranGLVoucher
-        ' size their blank project columns by it. When this step is not selected, the value stays
-        ' whatever it was, which is 0 on a new form.
+        ' OnTranAccount, OnTranGLBal and OnTranGLVoucher size their blank project columns by
+        ' iMaxProjectCount. OnMyTranProc also sets it, for runs without this step.
         iMaxProjectCount = 2
         ' This returns at most two rows: 'C','KH' when the company has any KNB1 row, and 'S','GYS'
         ' when it has any LFB1 row.

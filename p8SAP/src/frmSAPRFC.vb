@@ -638,6 +638,7 @@ L0:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 1
         Dim strErr As String = ""
         bReturn = False
         ''采集主文件
@@ -764,8 +765,8 @@ L1:
     Private Function OnTranProjectType() As Boolean
         Dim strSQL As String = ""
         OnTranProjectType = False
-        ' iMaxProjectCount is set only here. The account, balance and journal exports read it, so
-        ' they depend on this step having run first.
+        ' The account, balance and journal exports read iMaxProjectCount. OnMyTranProc also sets
+        ' it, for runs without this step.
         iMaxProjectCount = 1
         ' DISTINCT on a constant yields at most one row per side. A company with customers but no
         ' vendors produces only the 'C' row.

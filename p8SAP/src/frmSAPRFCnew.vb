@@ -774,6 +774,7 @@ L0:
         EndPeriod = Me.iEndPeriod
         Me.sExportPath = Me.sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 1
         bTest = chkTest.Checked
         sStr = ""
 
@@ -861,9 +862,8 @@ L0:
         If Not Me.mExportClass.xExportDefineFile(m_ClsMenu, Me.sExportPath, Me.mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") Then Exit Function
         TranPgr.AddStep()
 
-        ' The order matters. ProjectType sets iMaxProjectCount to 1, which Account and GLVoucher
-        ' pass on; if ProjectType is not selected, the field keeps its previous value, which is 0
-        ' on the first run. Any failed step ends the batch with False.
+        ' ProjectType sets iMaxProjectCount to 1, as above, which Account and GLVoucher pass on.
+        ' Any failed step ends the batch with False.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(eExportFileType.iExportPeriod) Then
                 If Not OnTranPeriod() Then Exit Function

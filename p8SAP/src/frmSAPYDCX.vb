@@ -531,6 +531,7 @@ L0:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 2
 
         OnMyTranProc = False
 
@@ -585,9 +586,8 @@ L1:
         Dim sql As String = ""
         OnTranProjectType = False
 
-        ' iMaxProjectCount is set only here, yet the account, balance and voucher queries use it
-        ' to decide how many auxiliary columns to emit. If the ProjectType file is not selected,
-        ' it keeps its earlier value, which is 0 on a fresh form.
+        ' The account, balance and voucher queries use iMaxProjectCount to decide how many
+        ' auxiliary columns to emit. OnMyTranProc also sets it, for runs without this file.
         iMaxProjectCount = 2
 
         ' DISTINCT on a constant returns one row when the company has any KNB1 (or LFB1) rows and

@@ -331,6 +331,7 @@ Public Class frmYIDASQL
 		EndPeriod = iEndPeriod                   '会计期间
 		sExportPath = sTmpExportPath
 		iExportInfo = mArrExportInfo
+		iMaxProjectCount = 2
 
 		'' 导定义文件
 		pAvi.xSetTipText("正在创建主文件...")
@@ -343,8 +344,8 @@ Public Class frmYIDASQL
 		If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
 			If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
-			' This must run before the account, balance and voucher exports, because it is the
-			' only place that sets iMaxProjectCount to 2. If it is skipped, those exports get 0.
+			' This sets iMaxProjectCount to 2, as above, for the account, balance and voucher
+			' exports.
 			If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
 			If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
 

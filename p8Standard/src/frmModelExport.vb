@@ -397,6 +397,7 @@ error_Renamed:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = Val(xReadProFile(mModelFile, "财务", "可用项目数"))
         '创建主文件
         pAvi.xSetTipText("正在创建主文件...")
         ' Period count is EndPeriod - BegPeriod + 1, e.g. 3 to 5 gives 3. If the main file cannot
@@ -417,8 +418,8 @@ error_Renamed:
                 If Not OnTranPeriod() Then GoTo ExportOK
             End If
             ' Project types must be exported before accounts, balances and vouchers.
-            ' OnTranProjectType sets iMaxProjectCount, which those three exports receive. If this
-            ' type is not selected, the count keeps its previous value, which starts at 0.
+            ' OnTranProjectType sets iMaxProjectCount, which those three exports receive; it is
+            ' read from the template above too, for runs without this type.
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 If Not OnTranProjectType() Then GoTo ExportOK
             End If
