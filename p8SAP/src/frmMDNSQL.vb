@@ -68,7 +68,11 @@ Err_Renamed:
         Dim DataTable1 As DataTable = Nothing
         OnLoadAcct = DataTable1
         ' Connects to master so one query can read every database through three-part names.
-        sDBName = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "auto translate=false")
+        If bolConWithServer Then
+            sDBName = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "auto translate=false")
+        Else
+            sDBName = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "auto translate=false")
+        End If
         mFormInfo.MyP8Client.ConnectionString = sDBName
         ' Element 0 of the result is a table whose first column holds the database names that are
         ' matched against "%Company Information".
@@ -92,7 +96,11 @@ Err_Renamed:
                 ' m_sConn must point at this database before fn_CompanyName runs, because that
                 ' function opens its own client on m_sConn. After the loop, m_sConn and
                 ' m_CompanyName still hold the last database's values, and OnLoadYear reuses them.
-                m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, CType(CType(SvAcct(0), DataTable).Rows(x).Item(0), String), Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "auto translate=false")
+                If bolConWithServer Then
+                    m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, CType(CType(SvAcct(0), DataTable).Rows(x).Item(0), String), Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "auto translate=false")
+                Else
+                    m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, CType(CType(SvAcct(0), DataTable).Rows(x).Item(0), String), Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "auto translate=false")
+                End If
                 m_CompanyName = fn_CompanyName(CType(CType(SvAcct(0), DataTable).Rows(x).Item(0), String))
                 ' " Union All " is placed only between selects, never before the first one.
                 If (x <> 0) Then CompanySQL = CompanySQL & ControlChars.CrLf & " Union All " & ControlChars.CrLf
@@ -151,7 +159,11 @@ Err_Renamed:
         Dim DataTable As DataTable = Nothing
         Dim CompanyDataTable As DataTable = Nothing
         OnLoadAcctMore = DataTable
-        sDBName = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "auto translate=false")
+        If bolConWithServer Then
+            sDBName = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "auto translate=false")
+        Else
+            sDBName = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "auto translate=false")
+        End If
         sSQL = " Select name "
         sSQL = sSQL & " from sysdatabases "
         sSQL = sSQL & " Where upper(name) not in ('MASTER','PUBS','NORTHWIND','MSDB','MODEL','TEMPDB') "
