@@ -481,7 +481,7 @@ Err_Renamed:
         sSQL = ""
         OnTranGLBal = False
         ' In this branch the balance file is exported once per period. The boolean argument is
-        ' False only for the first period. No progress step is added here.
+        ' False only for the first period. One progress step is added after the last period.
         If CommLib.clsFormExpand.OnIsZZGLBal(mFormInfo) Then
             b = BegPeriod
             Dim num2 As Integer = EndPeriod
@@ -495,6 +495,7 @@ Err_Renamed:
                 End If
                 b += 1
             Loop
+            pAvi.xAddStep()
         Else
             sSQL = ""
             ' Opening balance is debit minus credit before the export start. With BegPeriod = 1

@@ -549,6 +549,7 @@ Err:
                 End If
                 If pAvi.xStoped Then Exit Function ''如果FROM窗体不为空 并用户点击取消按钮，中止操作
             Next
+            pAvi.xAddStep() ''前进一个步长
         Else
             ' Without per-period balances, only the balance at the start of BegPeriod is written.
             ' With BegPeriod = 1 this is openbal alone.

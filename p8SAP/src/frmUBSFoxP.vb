@@ -507,6 +507,7 @@ Err_Renamed:
                 If pAvi.xStoped Then Return False
 
             Next
+            pAvi.xAddStep()
         Else
             ' Without period balances, only the opening balance of each account is written, once.
             sSQL = "SELECT accno"

@@ -479,6 +479,7 @@ Public Class frmYIDASQL
 					Then Exit Function
 				If pAvi.xStoped Then Exit Function
 			Next
+			pAvi.xAddStep()
 		Else
 			sCondition = " Select  a.AccCode"
 			sCondition &= " ,NULL"

@@ -606,8 +606,8 @@ ExportOK:
 
         Else
             ' One balance export is written per period, each with an empty SQL. The flag is False
-            ' only for the first period. For example, periods 3 to 5 pass False, True, True. This
-            ' branch does not advance the progress step.
+            ' only for the first period. For example, periods 3 to 5 pass False, True, True. The
+            ' progress step advances once after the last period.
             For iStep = BegPeriod To EndPeriod
                 mSQL = ""
                 If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mSQL, pAvi, iStep > BegPeriod, iMaxProjectCount) Then Exit Function
@@ -616,6 +616,7 @@ ExportOK:
                 If pAvi.xStoped Then Exit Function
 
             Next
+            pAvi.xAddStep()
         End If
 
         bolHaveData = True
