@@ -284,13 +284,14 @@ Err_Renamed:
 
         TVItems.Nodes.Clear()
         vAcct = Nothing
-        ' If neither load type matches, or loading returns Nothing, reading vAcct.Rows raises an
-        ' error and the handler shows its message.
+        ' If neither load type matches, or loading returns Nothing after its own message, the tree
+        ' stays empty.
         If m_eLoadType = eLoadType.Acct Then
             vAcct = OnLoadAcct()
         ElseIf m_eLoadType = eLoadType.AcctMore Then
             vAcct = OnLoadAcctMore()
         End If
+        If IsNothing(vAcct) Then Exit Sub
         Dim i As Integer
         Dim nodX As TreeNode
         For i = 0 To vAcct.Rows.Count - 1

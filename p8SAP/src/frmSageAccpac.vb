@@ -239,8 +239,9 @@ Err:
         ''加载帐套,用表数据类型存放，可以通过数据表行列操作帐套信息
         Dim arrDB As ArrayList = OnLoadDB()
 
-        ' OnLoadDB returns an empty list when no server is entered or it fails. Indexing item 0
-        ' then raises, and the handler shows the message.
+        ' OnLoadDB returns an empty list when no server is entered or it fails, and the tree then
+        ' stays empty.
+        If arrDB.Count = 0 Then Exit Sub
         Dim dtDB As DataTable = arrDB(0)
         Dim i, j As Integer
         For i = 0 To dtDB.Rows.Count - 1
