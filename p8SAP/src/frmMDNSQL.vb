@@ -185,7 +185,7 @@ Err_Renamed:
             sSQL = sSQL & ",'" & CommLib.clsComm.xFormat(CompanyDataTable.Rows(x).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "' n3"
             ' A database with several matching tables yields one row per table.
             sSQL = sSQL & " from [" & CommLib.clsComm.xFormat(CompanyDataTable.Rows(x).Item(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "].dbo.sysobjects "
-            sSQL = sSQL & " where upper(name) like '%Company Information%' and type ='U'"
+            sSQL = sSQL & " where upper(name) like '%COMPANY INFORMATION%' and type ='U'"
             x += 1
         Loop
         If (sSQL <> "") Then sSQL = sSQL & " order by 1"

@@ -158,7 +158,7 @@ L0:
                     ' This builds one SELECT per database against that database's sysobjects. Each
                     ' SELECT repeats the name in three columns, n1 to n3.
                     sSQL += " select '" & TmpDt.rows(TopCount).item("name") & "' n1" & ",'" & TmpDt.rows(TopCount).item("name") & "' n2" & ",'" & TmpDt.rows(TopCount).item("name") & "' n3 from " & TmpDt.rows(TopCount).item("name") & ".dbo.sysobjects "
-                    sSQL += " where lower(name) ='AA_Credence' and type ='U'"
+                    sSQL += " where lower(name) ='aa_credence' and type ='U'"
             Next
             If sSQL <> "" Then
                 sSQL = sSQL & " order by 1"
