@@ -609,7 +609,11 @@ L0:
 
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         EnableTranStatus(True)
-        OnTranBatchOK()
+        If Not IsNothing(e.Result) Then
+            MsgBox(e.Result.ToString, MsgBoxStyle.Critical, "")
+        Else
+            OnTranBatchOK()
+        End If
         ' Removes the RFC text files from the temporary folder once the batch has finished.
         If xGetFolderName(mExportPath) <> "" Then
             Dim ztmp As Object = Split(xGetFolderName(mExportPath), strSeperator)

@@ -732,7 +732,11 @@ L0:
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         MyBase.EnableTranStatus(True)
 
-        MyBase.OnTranBatchOK()
+        If Not IsNothing(e.Result) Then
+            MsgBox(e.Result.ToString, MsgBoxStyle.Critical, "")
+        Else
+            MyBase.OnTranBatchOK()
+        End If
 
         Dim vitem As String
         ' In test mode the export folder is opened so the sampled files can be inspected;

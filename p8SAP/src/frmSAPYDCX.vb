@@ -509,6 +509,10 @@ L0:
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         ' The controls are re-enabled whether the work succeeded or failed.
         EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(e.Result.ToString, MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         OnTranBatchOK()
     End Sub
 

@@ -89,6 +89,10 @@ hErr:
 
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         MyBase.EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(e.Result.ToString, MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         OnTranBatchOK()
 
     End Sub

@@ -67,6 +67,10 @@ L0:
     End Sub
     Private Sub CompleteProc(ByVal o As System.Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         MyBase.EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(e.Result.ToString, MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         MyBase.OnTranBatchOK()
     End Sub
 
