@@ -238,9 +238,9 @@ Err_Renamed:
         MyBase.OnLoadYear(0, 0)
         On Error GoTo Err_Renamed
         Dim sSQL As String = ""
-        ' The year range is taken from the first and last rows. When the table is empty, both
-        ' years stay 0.
-        sSQL = "select  distinct year([Starting Date]) from " & fn_TBName("Accounting Period", m_CompanyName)
+        ' The years are sorted, so the first and last rows give the range. When the table is
+        ' empty, both years stay 0.
+        sSQL = "select  distinct year([Starting Date]) from " & fn_TBName("Accounting Period", m_CompanyName) & " order by 1"
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         mFormInfo.MyP8Client.CommandText = sSQL
         Dim mTp As DataTable = mFormInfo.MyP8Client.GetDataTable
