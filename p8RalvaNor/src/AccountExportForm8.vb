@@ -442,17 +442,16 @@ ErrHand:
         pAvi.xAddStep()
 
         ' The export order matters. OnTranProjectType resets iMaxProjectCount to 0, and the
-        ' account, balance and voucher exports pass that value on. The result of each step is
-        ' ignored, so a failed or stopped step does not skip the later ones. OnExportOK also
-        ' runs regardless.
+        ' account, balance and voucher exports pass that value on. A failed or stopped step
+        ' skips the later ones and OnExportOK, and the function returns False.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()      'OK
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()    'OK
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()    'OK
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()     'OK
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()    'OK
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function      'OK
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function    'OK
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function    'OK
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function     'OK
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function    'OK
         End If
 
         mExportClass.OnExportOK()

@@ -282,12 +282,12 @@ Err_H:
         ' The steps run in a fixed order: periods, project types, projects, accounts, balances,
         ' vouchers.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(iExportPeriod) Then OnTranPeriod()
-            If CheckExportFile(iExportProjectType) Then OnTranProjectType()
-            If CheckExportFile(iExportProject) Then OnTranProject()
-            If CheckExportFile(iExportAccount) Then OnTranAccount()
-            If CheckExportFile(iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(iExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+            If CheckExportFile(iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True
@@ -303,11 +303,11 @@ Err_H:
         If mExportClass.xExportPeriod(sExportPath, iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
-        ' After a stop the step is not counted and later exports still run.
+        ' After a stop the step is not counted and the function returns False.
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         Is_OK = True
-
+        Return Is_OK
     End Function
 
     '// 项目类别
@@ -326,7 +326,7 @@ Err_H:
         pAvi.xAddStep()
 
         Is_OK = True
-
+        Return Is_OK
     End Function
 
     '// 项目
@@ -342,7 +342,7 @@ Err_H:
         pAvi.xAddStep()
 
         Is_OK = True
-
+        Return Is_OK
     End Function
 
 
@@ -372,7 +372,7 @@ Err_H:
         pAvi.xAddStep()
 
         Is_OK = True
-
+        Return Is_OK
     End Function
 
     '// 会计科目余额
@@ -427,7 +427,7 @@ Err_H:
         pAvi.xAddStep()
 
         Is_OK = True
-
+        Return Is_OK
     End Function
     Private Function OnTranGLVoucher() As Boolean
         ' 凭证
@@ -466,7 +466,7 @@ Err_H:
         pAvi.xAddStep()
 
         Is_OK = True
-
+        Return Is_OK
     End Function
     '------------------------------------------------------------------------------------------------
 #End Region

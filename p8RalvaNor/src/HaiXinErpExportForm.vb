@@ -406,28 +406,28 @@ Err_:
             Exit Function
         End If
         pAvi.xAddStep()
-        ' Files are written in this fixed order, each only if selected. Results are ignored, so a
-        ' failed file does not stop the later ones.
+        ' Files are written in this fixed order, each only if selected. A failed or stopped file
+        ' ends the export before the later ones, and False is returned.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then
-                Call OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
-                Call OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then
-                Call OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then
-                Call OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then
-                Call OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then
-                Call OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
         mExportClass.OnExportOK()

@@ -474,12 +474,12 @@ OOo:
 
         '传送系统数据
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then OnTranPeriod()                           '会计年度
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then Call OnTranProjectType()                            '核算类别
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then Call OnTranProject()                                '具体核算项目
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then OnTranAccount()                          '科目
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then OnTranGLBal()                                  '余额
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()             '凭单
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True AndAlso Not OnTranPeriod() Then Exit Function                           '会计年度
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True AndAlso Not OnTranProjectType() Then Exit Function                            '核算类别
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True AndAlso Not OnTranProject() Then Exit Function                                '具体核算项目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True AndAlso Not OnTranAccount() Then Exit Function                          '科目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True AndAlso Not OnTranGLBal() Then Exit Function                                  '余额
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True AndAlso Not OnTranGLVoucher() Then Exit Function             '凭单
         End If
 
         '完成导出

@@ -320,17 +320,17 @@ L0:
         pAvi.xAddStep()
 
         ' Each data file is written only if its type was selected. A function that fails or is
-        ' stopped skips its step but does not stop the files after it.
+        ' stopped ends the export before the files after it, and False is returned.
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Inv) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICCate) Then OnTranICCate()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICType) Then OnTranICType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICItem) Then OnTranICItem()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICStock) Then OnTranICStock()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBussType) Then OnTranICBussType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBal) Then OnTranICBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICList) Then OnTranICList()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportIC_Buy) Then OnTranIC_Buy()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportIC_Sale) Then OnTranIC_Sale()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICCate) AndAlso Not OnTranICCate() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICType) AndAlso Not OnTranICType() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICItem) AndAlso Not OnTranICItem() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICStock) AndAlso Not OnTranICStock() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBussType) AndAlso Not OnTranICBussType() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBal) AndAlso Not OnTranICBal() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICList) AndAlso Not OnTranICList() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportIC_Buy) AndAlso Not OnTranIC_Buy() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportIC_Sale) AndAlso Not OnTranIC_Sale() Then Exit Function
         End If
 
         mExportClass.OnExportOK()

@@ -231,25 +231,25 @@ err:
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) = True Then
             '往来数据 
             If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) = True Then
-                Call OnTranICCate()
+                If Not OnTranICCate() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) = True Then
-                Call OnTranICItem()
+                If Not OnTranICItem() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) = True Then
-                Call OnTranICStock()
+                If Not OnTranICStock() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) = True Then
-                Call OnTranICBussType()
+                If Not OnTranICBussType() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportICList) = True Then
-                Call OnTranICList()
+                If Not OnTranICList() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) = True Then
-                Call OnTranICBuy()
+                If Not OnTranICBuy() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) = True Then
-                Call OnTranICSale()
+                If Not OnTranICSale() Then Exit Function
             End If
         End If
         Call mExportClass.OnExportOK()

@@ -443,21 +443,21 @@ err_Renamed:
         End If
         pAvi.xAddStep()
 
-        ' The step results are not checked here. Each step returns early on its own failure or
-        ' stop, and the later steps still run.
+        ' Each step returns False on its own failure or stop, and that ends the export before
+        ' the later steps.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then Call OnTranPeriod() '系统期间信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True AndAlso Not OnTranPeriod() Then Exit Function '系统期间信息
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
-                Call OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then Call OnTranProject() '核算项目
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then Call OnTranAccount() '会计科目
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then Call OnTranGLBal() '发生额及余额表
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then Call OnTranGLVoucher() '凭证
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True AndAlso Not OnTranProject() Then Exit Function '核算项目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True AndAlso Not OnTranAccount() Then Exit Function '会计科目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True AndAlso Not OnTranGLBal() Then Exit Function '发生额及余额表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True AndAlso Not OnTranGLVoucher() Then Exit Function '凭证
         End If
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag) = True Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportWage) Then
-                OnTranWage()
+                If Not OnTranWage() Then Exit Function
             End If
         End If
         mExportClass.OnExportOK()

@@ -599,28 +599,28 @@ L0:
         b = iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin)
         If b = True Then
             If CheckExportFile(eExportFileType.iExportPeriod) = True Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
 
             ' Keep this step ahead of the following ones: it sets iMaxProjectCount, which their
             ' column lists depend on.
             If CheckExportFile(eExportFileType.iExportProjectType) = True Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
 
             If CheckExportFile(eExportFileType.iExportProject) = True Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportAccount) = True Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
 
             If CheckExportFile(eExportFileType.iExportGLBal) = True Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
 
             If CheckExportFile(eExportFileType.iExportGLVoucher) = True Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
 
@@ -628,7 +628,7 @@ L0:
         b = iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag)
         If b = True Then
             If CheckExportFile(eExportFileType.iExportWage) = True Then
-                OnTranWage()
+                If Not OnTranWage() Then Exit Function
             End If
         End If
         mExportClass.OnExportOK()

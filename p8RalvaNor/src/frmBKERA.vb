@@ -401,22 +401,22 @@ Err_:
         ' sets iMaxProjectCount for the steps after it.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then      '全科目获取
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then                                           '会计期间
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then '核算类型
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then     '核算内容
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then               '科目
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
         mExportClass.OnExportOK()
