@@ -439,9 +439,9 @@ L0:
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) Then Exit Function
         pAvi.xAddStep()
 
-        ' Order matters here. OnTranProjectType sets iMaxProjectCount to 1, and the account,
-        ' balance and voucher exports pass that value on. If the type export is not selected,
-        ' those exports get whatever value iMaxProjectCount last held.
+        ' The account, balance and voucher exports pass iMaxProjectCount on. Their queries carry
+        ' one client column, so it is 1 even when the type export is not selected.
+        iMaxProjectCount = 1
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function

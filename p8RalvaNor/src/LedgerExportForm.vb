@@ -472,6 +472,8 @@ OOo:
 
         pAvi.xAddStep()
 
+        ' The account, balance and voucher queries always carry the three item columns.
+        iMaxProjectCount = 3
         '传送系统数据
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True AndAlso Not OnTranPeriod() Then Exit Function                           '会计年度
@@ -509,9 +511,8 @@ OOo:
 
         Dim sSQL As String = ""
         OnTranProjectType = False
-        ' Later steps pass iMaxProjectCount to the exporter as the item column count; it is only
-        ' set here, so when this step is not selected it keeps its previous value, 0 on a new
-        ' form.
+        ' Later steps pass iMaxProjectCount to the exporter as the item column count; it is also
+        ' set to 3 in OnMyTranProc, so the count holds when this step is not selected.
         iMaxProjectCount = 3
 
         sSQL = "SELECT distinct 'B'"

@@ -366,6 +366,8 @@ Err:
         pAvi.xAddStep()
 
 
+        ' The account, balance and voucher queries always carry the three auxiliary columns.
+        iMaxProjectCount = 3
         'Step 2 内部文件
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
@@ -410,8 +412,7 @@ Err:
     Private Function OnTranProjectType() As Boolean
         Dim strSQL As String = ""
         ' The account, balance and voucher exports read this value as the auxiliary column count.
-        ' If this step is not selected, the field keeps its earlier value, which is 0 until this
-        ' method first runs.
+        ' OnMyTranProc also sets it to 3, so it holds when this step is not selected.
         iMaxProjectCount = 3
         OnTranProjectType = False
 

@@ -387,6 +387,8 @@ Err_tag:
         End If
         pAvi.xAddStep()
 
+        ' The account, balance and voucher queries always carry the six category columns.
+        iMaxProjectCount = 6
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
             If CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
@@ -414,8 +416,8 @@ Err_tag:
         Dim sSQL As String = ""
         OnTranProjectType = False
 
-        ' The count matches the six categories C, D, P, DD, G and S. It is set only here, so the
-        ' account, balance and voucher steps see 6 only after this step has run.
+        ' The count matches the six categories C, D, P, DD, G and S. OnMyTranProc also sets it, so
+        ' the account, balance and voucher steps see 6 when this step is not selected.
         iMaxProjectCount = 6
         ' DISTINCT gives at most one row per category. A category appears only if its table has a
         ' non-group row with Id other than 1.

@@ -33,9 +33,8 @@ Public Class frmBHT5x
     Dim iExportInfo As ArrayList = mArrExportInfo
 
     ''' <summary>
-    ''' Set only in OnTranProjectType. Until that runs it is 0, and every loop over it adds no
-    ''' columns. The project-type export therefore has to run before the account, balance and
-    ''' voucher exports.
+    ''' Set to 5 in OnMyTranProc and again in OnTranProjectType, so the account, balance and
+    ''' voucher exports get their five item columns when the project types are not exported.
     ''' </summary>
     Dim iMaxProjectCount As Integer
     Dim mDBName As String = ""
@@ -596,6 +595,8 @@ L0:
         End If
         '普通信息
         pAvi.xAddStep()
+        ' The account, balance and voucher queries read the five item columns K0 to K4.
+        iMaxProjectCount = 5
         b = iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin)
         If b = True Then
             If CheckExportFile(eExportFileType.iExportPeriod) = True Then

@@ -397,8 +397,9 @@ Err_:
         End If
         pAvi.xAddStep()
 
-        ' Periods, types, items, accounts, balances and vouchers run in this order. The type step
-        ' sets iMaxProjectCount for the steps after it.
+        ' Periods, types, items, accounts, balances and vouchers run in this order. The account
+        ' and voucher queries always carry the six item columns.
+        iMaxProjectCount = 6
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then      '全科目获取
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then                                           '会计期间
                 If Not OnTranPeriod() Then Exit Function
@@ -461,8 +462,8 @@ Err_:
         Dim m_Sql As String = ""
         Dim m_Fail As Boolean = False
 
-        ' iMaxProjectCount is only set here. The item, account, balance and voucher exports read
-        ' it, so they see 0 when the type file is not selected for export.
+        ' The item, account, balance and voucher exports read iMaxProjectCount. OnMyTranProc
+        ' also sets it, so they see 6 when the type file is not selected for export.
         iMaxProjectCount = 6
 
         ' Each branch yields at most one row, and only when its source table has a row for this
