@@ -312,8 +312,8 @@ L0:
                 ' Column 1 is AcctName and column 0 is AcctNum in the rows placed in node tags.
                 sCompanyName = vAcct(1)
                 mZTNO = vAcct.Item(0)
-                ' m_sConn holds the connection built for the account set loaded last by OnLoadYear
-                ' or OnLoadDataFile.
+                ' The connection is built from this set's database or file, as OnLoadYear does.
+                m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, vAcct.Item(3), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
                 OnTranBatch()
             End If

@@ -283,6 +283,7 @@ Err:
             ' Columns 0 and 1 of the AcctData row are ZtBh and ZtName.
             mGSNo = vAcct(0)
             mZTNo = vAcct(1)
+            mDBName = vAcct(2)
             txtCustName.Text = e.Text
             If bolConWithServer Then
                 m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
@@ -319,6 +320,7 @@ Err:
         vAcct = e.Tag
         mGSNo = vAcct(0)
         mZTNo = vAcct(1)
+        mDBName = vAcct(2)
         ' The display name is built as code | name, so the company name is the part after the bar.
         ' For example, "01 | ABC" gives "ABC". Text without a bar is used whole.
         If InStr(e.Text, "|") > 0 Then

@@ -310,6 +310,7 @@ Err_:
 
             ' Column 0 is ZtBh, the GP_CORPORATION ID used as CorpID in every query.
             ID = vAcct(0)
+            mDBName = CStr(e.Parent.Tag)
             txtCustName.Text = e.Text
 
             If bolConWithServer = True Then
@@ -342,6 +343,7 @@ Err_:
     Private Function iniTranPar(ByVal e As System.Windows.Forms.TreeNode) As Boolean
         vAcct = e.Tag
         ID = vAcct(0)
+        mDBName = CStr(e.Parent.Tag)
 
         '创建转换目录
         If InStr(e.Text, "|") > 0 Then
