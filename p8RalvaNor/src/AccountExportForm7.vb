@@ -68,7 +68,11 @@ ErrHandler:
 
         '先判断帐套信息文件存在？
 
-        sConnstring = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer = True Then
+            sConnstring = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConnstring = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         ' First checks that the account information database exists on the server before
         ' connecting to it.
         sSQL = " Select name "
@@ -83,9 +87,12 @@ ErrHandler:
             Exit Function
         End If
 
-        ' Reads the unit list from that database; this path always uses the server name box, never
-        ' the IP, instance and port fields.
-        sConnstring = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "wzxdbase", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        ' Reads the unit list from that database, connected in the same way.
+        If bolConWithServer = True Then
+            sConnstring = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "wzxdbase", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConnstring = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "wzxdbase", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         sSQL = "SELECT pw_dw"
         sSQL &= ",pw_zt"
         sSQL &= " FROM UnitTable"
@@ -151,7 +158,11 @@ ErrHandler:
 
         '先判断帐套信息文件存在？
         '加载帐套信息
-        sConnstring = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer = True Then
+            sConnstring = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConnstring = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         sSQL = ""
         sSQL = " Select name "
         sSQL &= " from sysdatabases "

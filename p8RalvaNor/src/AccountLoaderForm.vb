@@ -154,7 +154,12 @@ L0:
         ' Early exits here return Nothing, not an empty table.
         OnLoadAcctMore = ds
 
-        Dim mConString As String = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        Dim mConString As String
+        If bolConWithServer Then
+            mConString = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        Else
+            mConString = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+        End If
         Dim mComString As String = ""
 
         mComString = " Select name "

@@ -132,7 +132,11 @@ L0:
         Dim vRow As DataRow
         OnLoadAcct = vTable
 
-        sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
 
         ' Only databases named cwd plus four characters plus four digits are listed.
         ' Characters 4-7 become the code, so "cwdA0011234" gives "A001".
@@ -193,7 +197,11 @@ L0:
         Dim vRow As DataRow
         OnLoadAcctMore = vTable
 
-        sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
 
         mFormInfo.MyP8Client.ConnectionString = sConn
 
@@ -290,7 +298,11 @@ L0:
         rs = New DataTable
         OnLoadUnit = rs
 
-        sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
 
         ' Each unit's label joins the SYSTAB name with the unit name, e.g. "X(Y)". The unit
         ' number KNO becomes ZtBh and later the HDO filter.

@@ -64,7 +64,11 @@ Err_:
         ' Nothing, and OnLoadTree then stops.
         OnLoadAcct = dt1
         ' Connects to master so that databases across the server can be enumerated.
-        sConnectionString = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConnectionString = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConnectionString = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         '连接ＳＱＬ,获取数据库信息
         mFormInfo.MyP8Client.ConnectionString = sConnectionString
         ''下面根据海信编号取对应的数据库(能找到账套数据库才认可)
@@ -151,7 +155,11 @@ Err_:
         OnLoadAcctMore = dt1
 
 
-        sConnectionString = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConnectionString = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConnectionString = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
 
         sSQL = " Select name "
         sSQL = sSQL + " from sysdatabases "

@@ -114,7 +114,11 @@ MErr:
         Dim vResult As DataTable
         Dim vRow As DataRow
 
-        hConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer = True Then
+            hConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            hConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
 
         sSQL = "SELECT name n1"
         sSQL = sSQL & ",right(name,len(name)-4) n2"
@@ -182,7 +186,11 @@ MErr:
 
         Dim vRow As DataRow
 
-        hConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer = True Then
+            hConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            hConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         sSQL = ""
         sSQL = " Select name "
         sSQL = sSQL & " from sysdatabases "

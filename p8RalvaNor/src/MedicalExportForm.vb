@@ -77,7 +77,11 @@ L0:
         Dim dtTemail As DataTable = Nothing
 
         ' Connects to master so every database on the server can be listed before one is chosen.
-        sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         mFormInfo.MyP8Client.ConnectionString = sConn
         SvAcct = CommLib.DBExpand.xSQL_FindDB(mFormInfo.eDataBaseType, mFormInfo.MyP8Client, "SYS_SET", 0)
         n = CType(SvAcct(0), DataTable).Rows.Count

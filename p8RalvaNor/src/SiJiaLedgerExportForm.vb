@@ -56,8 +56,13 @@ ErrHandler:
 
         '获取包含数据库信息的连接字符串
         Dim StrConn As String
-        StrConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", _
-          Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            StrConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", _
+              Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            StrConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, _
+              Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         mFormInfo.MyP8Client.ConnectionString = StrConn
 
         ' SvAcct(0) is read as a DataTable whose first column holds database names. db is its row
@@ -131,8 +136,14 @@ ErrHandler:
         Dim dt As DataTable = Nothing
         Dim tmpDT As DataTable = Nothing
 
-        Dim StrConnMaster As String = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", _
-         Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Dim StrConnMaster As String
+        If bolConWithServer Then
+            StrConnMaster = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", _
+             Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            StrConnMaster = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, _
+             Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         Dim strSQL As String
         strSQL = " Select name "
         strSQL = strSQL & " from sysdatabases "

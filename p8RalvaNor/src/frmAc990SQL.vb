@@ -84,7 +84,11 @@ LError:
         ' returns a table with no rows.
         OnLoadAcct = DT
         Dim mConn As String
-        mConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "AC990ZW", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer = True Then
+            mConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "AC990ZW", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            mConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "AC990ZW", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
 
         Dim csSql As String
         ' The third column is a blank placeholder so column 3 lines up with the multi-database
@@ -146,7 +150,11 @@ LError:
         Dim dtZT As DataTable = Nothing
 
         Dim mConn As String
-        mConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer = True Then
+            mConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            mConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
 
         Dim csSql As String
         csSql = ""

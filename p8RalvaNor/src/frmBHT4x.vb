@@ -91,7 +91,11 @@ err_Renamed:
         ' returns a table. With no rows, the tree loop runs zero times.
         OnLoadAcct = vTable
         Dim sConnstr As String
-        sConnstr = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer = True Then
+            sConnstr = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConnstr = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         Dim sSQL As String
         Dim arrZt As DataTable
         ' This keeps only names of 'cwd' plus four characters plus four digits, 11 in all. ZtBh
@@ -143,7 +147,11 @@ err_Renamed:
         Dim vTable As DataTable = New DataTable
         OnLoadAcctMore = vTable
         Dim sConn As String
-        sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer = True Then
+            sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         Dim sSQL As String
         Dim arrZt As DataTable
         mFormInfo.MyP8Client.ConnectionString = sConn

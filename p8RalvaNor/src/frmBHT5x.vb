@@ -141,7 +141,11 @@ L0:
         ' nothing, that empty table is what the caller gets.
         OnLoadAcct = tbSource
 
-        sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        If bolConWithServer = True Then
+            sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        Else
+            sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
+        End If
         '系统数据库
         sSql = "select substring(name,4,4) "
         sSql = sSql + ",name"
@@ -201,7 +205,11 @@ L0:
         Dim tbSource As New DataTable
         Dim sAcctData As New DataTable
         OnLoadAcctMore = tbSource
-        sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        If bolConWithServer = True Then
+            sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        Else
+            sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
+        End If
         '系统数据库
         mFormInfo.MyP8Client.ConnectionString = sConn
 
@@ -298,7 +306,11 @@ L0:
         Dim tb As New DataTable
         Dim sAcctData As New DataTable
         OnLoadUnit = tb
-        sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        If bolConWithServer = True Then
+            sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        Else
+            sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
+        End If
 
         '帐套单位信息
         sSql = "select d.KNO"
