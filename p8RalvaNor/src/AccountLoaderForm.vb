@@ -642,6 +642,7 @@ L0:
                 If pAvi.xStoped Then Exit Function
 
             Next
+            pAvi.xAddStep()
         Else
             ' In this mode there is a single opening balance as of BegPeriod. Whole-account
             ' rows carry a NULL client and come with prefix roll-up. Per-client rows come
@@ -714,7 +715,7 @@ L0:
             If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, , iMaxProjectCount) Then
                 Exit Function
             End If
-            ' The non-period mode adds one progress step, but the per-period loop adds none.
+            ' Each mode adds one progress step.
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If

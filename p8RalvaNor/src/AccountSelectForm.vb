@@ -808,6 +808,7 @@ L0:
                 If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' Without per-period balances, one file is written. The first half holds account
             ' totals with NULL project columns. The second half holds totals per project code

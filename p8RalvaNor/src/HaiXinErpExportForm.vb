@@ -502,7 +502,7 @@ Err_:
         Dim i As Integer
         OnTranGLBal = False
         ' One query is run per period; the flag passed is False only for BegPeriod and True for
-        ' the later periods. This branch does not advance the progress step.
+        ' the later periods. Each branch adds one progress step.
         If clsFormExpand.OnIsZZGLBal(mFormInfo) = True Then
             For i = BegPeriod To EndPeriod
                 sSQL = " SELECT sAccCode AS KMDM, "
@@ -523,6 +523,7 @@ Err_:
                                                pAvi, i > BegPeriod, 1, "") = False Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             '月初余额
             sSQL = "SELECT sAccCode"

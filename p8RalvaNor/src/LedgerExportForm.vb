@@ -662,6 +662,7 @@ OOo:
                 If Me.mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, Me.mFormInfo.MyP8Client, sSQL, pAvi, (MyI > BegPeriod), 1) = False Then Exit Function
                 If pAvi.xStoped() = True Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSQL = "SELECT a.科目编号"
             ' The NULL placeholders stand where the third SELECT puts 部门编号, 项目编号 and 单位编号; all

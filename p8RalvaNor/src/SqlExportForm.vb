@@ -548,6 +548,7 @@ Err:
                 If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, I > BegPeriod, 1, "") = False Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else    '月末
             strSQL = "select kmdm,"
             ' Three empty columns pad the account rows to the same shape as the cw_xmhz rows (bm,

@@ -368,6 +368,7 @@ Err:
                 If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, iSql, pAvi, i > BegPeriod, 1L, "") = False Then Exit Function
                 If pAvi.xStoped = True Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' Opening balances come from the same yearly table, ordered by jfkm.
             iSql = "select jfkm,ycye,ycsl from " & CurYear & "aakm order by 1"

@@ -308,8 +308,8 @@ OnError:
             End If
             pAvi.xAddStep()
         Else
-            ' Runs one query per period from BegPeriod to EndPeriod. Unlike the opening-balance
-            ' branch, this branch adds no progress step.
+            ' Runs one query per period from BegPeriod to EndPeriod, then adds one progress step
+            ' like the opening-balance branch.
             For iRow As Integer = BegPeriod To EndPeriod
                 strSql = "SELECT KMDM,"
                 strSql &= "KJY,"
@@ -332,6 +332,7 @@ OnError:
                     Exit Function
                 End If
             Next
+            pAvi.xAddStep()
 
         End If
 

@@ -569,6 +569,7 @@ LError:
                 If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod)) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' Without period balances, only the opening amount and quantity of BegPeriod are
             ' exported.

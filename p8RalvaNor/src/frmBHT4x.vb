@@ -626,6 +626,7 @@ err_Renamed:
                                          1, "") = False Then Exit Function
                 If pAvi.xStoped = True Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSQL = "select a.KNO"
             sSQL = sSQL & ",sum(b.f * b.MY) * " & DBExpand.xSQL_Case(m_DataBaseType, "LEFT(a.KNO,1)='1' or LEFT(a.KNO,1)='4'", 1, -1)

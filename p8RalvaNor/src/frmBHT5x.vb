@@ -847,6 +847,7 @@ L0:
                 If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mSql, pAvi, (i > BegPeriod), 1) = False Then Exit Function
                 If pAvi.xStoped() = True Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
 
 

@@ -661,6 +661,7 @@ Err_:
                 Exit Function
             End If
             If pAvi.xStoped Then Exit Function
+            pAvi.xAddStep()
         Else
             m_Sql = "select c.Code"
             '期初
