@@ -316,8 +316,8 @@ L0:
 
         Dim tmpNode As TreeNode
         Dim lCount As Integer
-        ' This throws when the loader returned Nothing, and the error handler then shows the
-        ' message.
+        ' A loader that returned Nothing has already shown its message.
+        If IsNothing(dt) Then Exit Sub
         For lCount = 0 To dt.Rows.Count - 1
             ' Column 5 is DispName. The whole row is kept in Tag for OnLoadTreeItem and
             ' iniTranPar.

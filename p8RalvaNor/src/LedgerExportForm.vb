@@ -354,6 +354,7 @@ MErr:
         ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             vData1 = OnLoadAcctMore()
         End If
+        If IsNothing(vData1) Then Exit Sub
 
         For MyIStr As Int32 = 0 To vData1.Rows.Count - 1
             Dim tmpNode As TreeNode = Me.TVItems.Nodes.Add(vData1.Rows(MyIStr).Item(5))

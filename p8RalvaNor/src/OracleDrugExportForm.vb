@@ -76,6 +76,7 @@ err:
         End If
 
         TVItems.Nodes.Clear()
+        If IsNothing(vAcct) Then Exit Sub
         Dim i As Integer
         Dim vTreeNode As TreeNode
         For i = 0 To vAcct.Rows.Count - 1

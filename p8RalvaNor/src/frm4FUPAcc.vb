@@ -281,6 +281,7 @@ Err_tag:
             End If
 
         End If
+        If IsNothing(dt) Then Exit Sub
         Dim i As Integer
         For i = 0 To dt.Rows.Count - 1
             ' Column 5 is DispName. The whole row is kept in Tag for OnLoadTreeItem and

@@ -324,6 +324,7 @@ LError:
         Else
             Exit Sub
         End If
+        If IsNothing(rs) Then Exit Sub
 
         Dim N As TreeNode
         Dim i As Integer
