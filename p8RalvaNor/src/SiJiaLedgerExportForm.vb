@@ -171,7 +171,7 @@ ErrHandler:
             strSQL = strSQL & " from [" & Replace(Convert.ToString(clsComm.xFormat(tmpDT.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)), "]", "]]") & "].dbo.sysobjects "
             ' A database yields a row only when it holds a user table of this name. LIKE without
             ' wildcards acts as a plain comparison here.
-            strSQL += " where upper(name) like 'sh_ParameterSet' and type ='U'"
+            strSQL += " where upper(name) like 'SH_PARAMETERSET' and type ='U'"
         Next
 
 
