@@ -105,7 +105,7 @@ ErrHandle:
         mySvrConn = CommLib.DBExpand.xGetConntionString(ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
         '查找中纺华帐套
         tbDatabase = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "MONTHLOGB")(0)
-        If tbDatabase Is Nothing Or tbDatabase.Rows.Count = 0 Then
+        If tbDatabase Is Nothing OrElse tbDatabase.Rows.Count = 0 Then
             MsgBox("无南北中纺财务帐套！", MsgBoxStyle.Information)
             Exit Function
         End If

@@ -139,7 +139,7 @@ L0:
         OnLoadAcctMore = tDT
         Dim sAcct As String = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
         tDT = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "001DOC", 0)(0)
-        If tDT Is Nothing Or tDT.Rows.Count = 0 Then
+        If tDT Is Nothing OrElse tDT.Rows.Count = 0 Then
             CommLib.ModPub.MsgBox("无财务帐套！", vbInformation, "")
             Return OnLoadAcctMore
         End If
