@@ -562,7 +562,7 @@ Err_:
         sSQL += ",''"
         sSQL += " FROM glVoucherDetail "
         ' Lines are ordered by period, voucher word and voucher number.
-        sSQL += " WHERE nYear = " & CurYear & "  ORDER BY 3,4,5  "
+        sSQL += " WHERE nYear = " & CurYear & " and nPeriod between " & BegPeriod & " and " & EndPeriod & "  ORDER BY 3,4,5  "
         If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, _
                                                pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function

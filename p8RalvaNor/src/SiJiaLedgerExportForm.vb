@@ -566,8 +566,9 @@ ErrHandler:
         ' A header matches its lines only when code, type and month all agree, so none of the
         ' three keys can be dropped.
         sSql = sSql & "  ON cw_Warrant.WarrantCode = cw_WarrantSub.WarrantCode AND  cw_Warrant.TypeId = cw_WarrantSub.Typeid AND  cw_Warrant.WarrantMonth = cw_WarrantSub.WarrantMonth  "
-        ' The year filter is on the line date, not the header date.
+        ' The year and month filters are on the line date, not the header date.
         sSql += " where year(cw_WarrantSub.warrantDate)=" & CurYear
+        sSql += " and month(cw_WarrantSub.warrantDate) between " & BegPeriod & " and " & EndPeriod
         ' Sorted by month, voucher type name and voucher code, the third to fifth columns.
         sSql = sSql & " order by 3,4,5"
 
