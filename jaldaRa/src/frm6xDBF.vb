@@ -850,7 +850,7 @@ err_label:
         TranPgr.AddStep()
 
         ' The order is fixed and each step runs only if the previous one returned True. A failure
-        ' or a stop request in any step skips all later files.
+        ' or a stop request in any step skips all later files, and the export is not finished.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then     '获得具体的导出内容是导出一、二级科目
             '各项依次导出,其中一项未完成时不再导出其后各项
             Dim bGoOn As Boolean = True
@@ -877,6 +877,7 @@ err_label:
             If bGoOn AndAlso CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
                 bGoOn = OnTranGLVoucher()
             End If
+            If Not bGoOn Then Exit Function
 
 
         End If

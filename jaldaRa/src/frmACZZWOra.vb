@@ -466,12 +466,13 @@ L:
 
         End If
 
-' A step that returns False jumps here. The remaining steps are skipped, but OnExportOK still runs
-' and True is returned. Only runtime errors reach L1, write the log and return False.
-L:
         Call mExportClass.OnExportOK()
         '数据导出成功
         Return (True)
+' A step that returns False jumps here. The remaining steps are skipped, OnExportOK does not run
+' and False is returned. Runtime errors reach L1, write the log and return False.
+L:
+        Return (blExportSuccess)
 L1:
         Call clsFile.xWriteLogs(sTmpExportPath, "导出数据失败:" & Err.Description, True)
         Return (blExportSuccess)

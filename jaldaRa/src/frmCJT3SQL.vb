@@ -379,11 +379,11 @@ err:
 
         ' 期初数据 is the only export info set in OnP8Start, so this block is the whole export.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
-            ' Runs once. Exit Do skips the remaining exports after the first step that returns
-            ' False, but OnExportOK below still runs and the function still returns True.
+            ' Runs once. The first step that returns False skips the remaining exports and
+            ' OnExportOK, and the function returns False.
             Do
                 If CheckExportFile(eExportFileType.iExportPeriod) Then
-                    If OnTranPeriod() = False Then Exit Do
+                    If OnTranPeriod() = False Then Exit Function
                 End If
 
                 ' This step must run before the ones after it, because it sets
@@ -391,22 +391,22 @@ err:
                 ' queries. If ProjectType is not selected, both keep the values from the previous
                 ' ledger, or False and 0 before any run.
                 If CheckExportFile(eExportFileType.iExportProjectType) Then
-                    If OnTranProjectType() = False Then Exit Do
+                    If OnTranProjectType() = False Then Exit Function
                 End If
 
                 If CheckExportFile(eExportFileType.iExportProject) Then
-                    If OnTranProject() = False Then Exit Do
+                    If OnTranProject() = False Then Exit Function
                 End If
 
                 If CheckExportFile(eExportFileType.iExportAccount) Then
-                    If OnTranAccount() = False Then Exit Do
+                    If OnTranAccount() = False Then Exit Function
                 End If
 
                 If CheckExportFile(eExportFileType.iExportGLBal) Then
-                    If OnTranGLBal() = False Then Exit Do
+                    If OnTranGLBal() = False Then Exit Function
                 End If
                 If CheckExportFile(eExportFileType.iExportGLVoucher) Then
-                    If OnTranGLVoucher() = False Then Exit Do
+                    If OnTranGLVoucher() = False Then Exit Function
                 End If
             Loop While False
         End If

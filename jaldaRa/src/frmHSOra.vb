@@ -346,7 +346,7 @@ L0:
 
 
         ' The finance files are written in this order. A failed or stopped step jumps to L0, which
-        ' skips every later step, and the files written so far are still finished by OnExportOK.
+        ' skips every later step and OnExportOK, and False is returned.
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(eExportFileType.iExportPeriod) AndAlso OnTranPeriod() = False Then GoTo L0
             If CheckExportFile(eExportFileType.iExportProjectType) AndAlso OnTranProjectType() = False Then GoTo L0
@@ -374,7 +374,9 @@ L0:
             If CheckExportFile(eExportFileType.iExportIC_Sale) AndAlso OnTranIC_Sale() = False Then GoTo L0 '导出销售
         End If
 
+        OnMyTranProc = True
 L0:
+        If OnMyTranProc = False Then Exit Function
 
         mExportClass.OnExportOK()
 

@@ -558,12 +558,13 @@ OnErr:
 
         End If
 
-' Every step that fails or sees the progress stopped jumps here, so a partial or cancelled run
-' still calls OnExportOK and returns True. Only a raised error reaches OnErr and returns False. A
-' failed define file exits earlier with False, before OnExportOK.
-OnOK:
         Call mExportClass.OnExportOK()
         Return True
+' Every step that fails or sees the progress stopped jumps here, so a partial or cancelled run
+' skips OnExportOK and returns False. A raised error reaches OnErr and also returns False. A
+' failed define file exits earlier with False, before OnExportOK.
+OnOK:
+        Return bolOK
 
 OnErr:
         Call CommLib.clsFile.xWriteLogs(sTmpExportPath, "导出数据失败:" & Err.Description, True)

@@ -697,8 +697,8 @@ L0:
                     Exit Function
                 End If
                 If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                    ' On failure, control goes to L2, past the view drop and the inventory steps.
-                    ' L2 finishes the export files and returns True.
+                    ' On failure, control goes to L2, past the inventory steps. L2 drops the view
+                    ' and returns False without finishing the export files.
                     If OnTranPeriod() = False Then GoTo L2 '期间
                 End If
 
@@ -762,9 +762,12 @@ L0:
             End If
         End If
 
-L2:
         mExportClass.OnExportOK()
         Return True
+        Exit Function
+' A failed or stopped finance step jumps here. The view is dropped and False is returned.
+L2:
+        fn_Execute("drop view " & sBD_Accsubj)
         Exit Function
 ' Errors are logged in the export folder and the function returns False.
 L1:

@@ -374,8 +374,8 @@ ErrLine:
         TranPgr.AddStep()
 
         ' Each step runs only if its file type was selected. The first step that fails or is
-        ' stopped skips all later ones. OnExportOK still runs and the result is True. Only a
-        ' raised error logs and returns False.
+        ' stopped skips all later ones and OnExportOK, and the result is False. A raised error
+        ' logs and returns False.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Inv) Then
 
             If CheckExportFile(eExportFileType.iExportICCate) Then If Not OnTranICCate() Then GoTo ExitLine
@@ -390,10 +390,11 @@ ErrLine:
 
 
         End If
-ExitLine:
         mExportClass.OnExportOK()
 
         Return True
+ExitLine:
+        Exit Function
 ErrLine:
         xWriteLogs(sExportPath, "导出数据失败:" & Err.Description)
 

@@ -1631,13 +1631,13 @@ xxx:
             End If
         End If
 
-' Both the normal end of the steps and any step returning False arrive here. A False step skips
-' the remaining steps, but OnExportOK still runs and True is returned. Only a runtime error
-' reaches sError and returns False.
-Tran_Error:
         mExportClass.OnExportOK()
 
         Return True
+' Any step returning False arrives here. It skips the remaining steps and OnExportOK, and False is
+' returned. A runtime error reaches sError and also returns False.
+Tran_Error:
+        Return OnMyTranProc
 
 ' The OnTran* steps have no handler of their own, so their runtime errors land here. The message
 ' is logged in the export folder.

@@ -718,7 +718,7 @@ OnErr:
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, m_DataBaseType, iExportInfo, lPeriodCount, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") = False Then Exit Function
         TranPgr.AddStep()
         ' Steps run in this fixed order. The first chosen step that fails jumps to OnOK, skipping
-        ' the rest, but the export is still finished and True returned.
+        ' the rest, and the export is not finished and False is returned.
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             '//导入会计期       
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) AndAlso OnTranPeriod() = False Then GoTo OnOK
@@ -729,9 +729,9 @@ OnErr:
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) AndAlso OnTranGLVoucher() = False Then GoTo OnOK
         End If
 
-OnOK:
         mExportClass.OnExportOK()
         Return True
+OnOK:
 Exit Function
 OnErr:
         ' Errors are logged into the export folder and the function returns False.

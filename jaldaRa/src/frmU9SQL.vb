@@ -1116,8 +1116,7 @@ PROC_ERR:
             ' fills iMaxProjectCount and vProj.
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 ' A step that fails or is cancelled returns False and jumps to EXPORT_OK. The
-                ' remaining steps are skipped, but OnExportOK still runs and the method returns
-                ' True.
+                ' remaining steps and OnExportOK are skipped, and the method returns False.
                 If OnTranPeriod() = False Then GoTo EXPORT_OK
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
@@ -1150,10 +1149,11 @@ PROC_ERR:
             End If
 
         End If
-EXPORT_OK:
         mExportClass.OnExportOK()
 
         Return True
+EXPORT_OK:
+        Exit Function
 
 ' Only a raised error reaches this point. It is logged in the export folder, and the method
 ' returns False.

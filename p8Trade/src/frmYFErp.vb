@@ -1138,27 +1138,26 @@ ErrExit:
 
         pAvi.xAddStep()
 
-        ' The steps run in a fixed order, and each one only if its file type was selected. Their
-        ' Boolean results are not read, so each later step runs whatever the earlier ones
-        ' returned.
+        ' The steps run in a fixed order, and each one only if its file type was selected. A step
+        ' that returns False stops the later ones, and the function returns False.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                OnTranPeriod()          '导出期间定义
+                If Not OnTranPeriod() Then Exit Function          '导出期间定义
             End If
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                OnTranProjectType()      '导出项目类型
+                If Not OnTranProjectType() Then Exit Function      '导出项目类型
             End If
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                OnTranProject()      '导出项目
+                If Not OnTranProject() Then Exit Function      '导出项目
             End If
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                OnTranAccount()      '导出科目
+                If Not OnTranAccount() Then Exit Function      '导出科目
             End If
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBal()       '导出科目余额
+                If Not OnTranGLBal() Then Exit Function       '导出科目余额
             End If
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()       '导出凭证
+                If Not OnTranGLVoucher() Then Exit Function       '导出凭证
             End If
         End If
 

@@ -506,39 +506,39 @@ L0:
         ' turn, whatever happened to the earlier ones.
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Inv) = True Then
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICCate) = True Then
-                Call OnTranICCate()
+                If Not OnTranICCate() Then Exit Function
             End If
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICType) = True Then
-                Call OnTranICType()
+                If Not OnTranICType() Then Exit Function
             End If
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICItem) = True Then
-                Call OnTranICItem()
+                If Not OnTranICItem() Then Exit Function
             End If
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICStock) = True Then
-                Call OnTranICStock()
+                If Not OnTranICStock() Then Exit Function
             End If
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBussType) = True Then
-                Call OnTranICBussType()
+                If Not OnTranICBussType() Then Exit Function
             End If
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBal) = True Then
-                Call OnTranICBal()
+                If Not OnTranICBal() Then Exit Function
             End If
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICList) = True Then
-                Call OnTranICList()
+                If Not OnTranICList() Then Exit Function
             End If
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportIC_Buy) = True Then
-                Call OnTranIC_Buy()
+                If Not OnTranIC_Buy() Then Exit Function
             End If
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportIC_Sale) = True Then
-                Call OnTranIC_Sale()
+                If Not OnTranIC_Sale() Then Exit Function
             End If
 
         End If

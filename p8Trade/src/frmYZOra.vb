@@ -507,31 +507,31 @@ PError:
         End If
         pAvi.xAddStep()
 
-        ' Each step runs only when its file type was selected. Their return values are ignored, so
-        ' a failed step does not stop the later ones.
+        ' Each step runs only when its file type was selected. A step that returns False stops the
+        ' later ones, and the function returns False.
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then   '期间
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then    '项目类型
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then   '项目
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then     '科目
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then   '凭证
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
 
             End If
         End If
-        ' Reached whether or not the individual steps succeeded.
+        ' Reached only when every selected step succeeded.
         mExportClass.OnExportOK()
 
         Return True
