@@ -757,6 +757,7 @@ L0:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 4
 
         ' The number of periods is inclusive: periods 1 to 12 give 12.
         lPeriodCount = EndPeriod - BegPeriod + 1

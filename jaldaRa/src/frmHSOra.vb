@@ -332,6 +332,7 @@ L0:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = Me.mArrExportInfo
+        iMaxProjectCount = 5
 
 
         OnMyTranProc = False

@@ -521,6 +521,7 @@ OnErr:
         EndPeriod = iEndPeriod
         Me.sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 1
         bolOK = False
 
         TranPgr.SetTipText("正在创建主文件...")
@@ -592,8 +593,8 @@ OnOK:
         '往来单位分类        类别编码 档案类型
         Dim sql As String = ""
         Dim bolOK As Boolean = False
-        ' iMaxProjectCount is set only here, so the account, balance and voucher steps pass 0 when
-        ' this step has not run during the form's life.
+        ' iMaxProjectCount is also set in OnMyTranProc, so the account, balance and voucher steps
+        ' pass 1 even when this step is not selected.
         iMaxProjectCount = 1
         sql = "select 'WL'" & ",'往来单位'"
         ' Oracle requires a FROM clause for a constant SELECT, and dual gives exactly one row.

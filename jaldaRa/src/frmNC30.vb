@@ -588,6 +588,7 @@ L1:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 1
 
         Ok = False
         TranPgr.SetTipText("正在创建主文件...")
@@ -698,8 +699,8 @@ L1:
         Dim sSQl As String = ""
         Dim Ok As Boolean = False
 
-        ' The balance and voucher exports also pass iMaxProjectCount, so they see 1 only after
-        ' this export has run; until then the field is 0.
+        ' The balance and voucher exports also pass iMaxProjectCount, which OnMyTranProc also
+        ' sets to 1, so they see 1 even when this export is not selected.
         iMaxProjectCount = 1
         sSQl = "SELECT a.subjcode"
         sSQl &= ",a.subjname"

@@ -492,6 +492,7 @@ ErrProc:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 5
         OnMyTranProc = False
         TranPgr.SetTipText("正在创建主文件...")
         ' The period count is EndPeriod - BegPeriod + 1, e.g. 3 to 5 gives 3.
@@ -579,9 +580,9 @@ ErrProc:
     Private Function OnTranProject() As Boolean
         Dim sc As String
         OnTranProject = False
-        ' iMaxProjectCount is assigned only here, yet the account, balance and voucher exports
-        ' size their item columns with it. If this export is not selected, they run with the value
-        ' left from an earlier book, which is 0 on the first run.
+        ' iMaxProjectCount is also assigned in OnMyTranProc, and the account, balance and voucher
+        ' exports size their item columns with it, so they have 5 even when this export is not
+        ' selected.
         iMaxProjectCount = 5
         sc = ""
         ' Items are exported flat: empty parent code, level 1 and leaf flag 1.

@@ -707,9 +707,8 @@ ErrExit:
         Dim mRes As Boolean = False
         Dim i As Integer
 
-        ' iMaxProjectCount is set only here. The balance and voucher exports use it for their
-        ' project columns. When this step is not run, they use the value left by an earlier run,
-        ' or 0 for a new form. With 0, they have no project columns and no project rows.
+        ' iMaxProjectCount is also set in OnMyTranProc. The balance and voucher exports use it for
+        ' their project columns, so it is 10 even when this step is not run.
         iMaxProjectCount = 10
         mSQL = "SELECT ACC_ACCODE"
         mSQL += ",ACC_ACNAME"
@@ -1118,6 +1117,7 @@ ErrExit:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 10
 
         ' This is the first day of BegPeriod in yyyy-MM-01 form. BegPeriod 3 gives CurYear-03-01.
         sBegDate = Format(CurYear, "0000") & "-" & Format(BegPeriod, "00") & "-01"

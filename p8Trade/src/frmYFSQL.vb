@@ -401,8 +401,8 @@ Err:
         Dim vSQL As String = ""
         '导出科目
         OnTranAccount = False
-        ' OnTranGLBal and OnTranGLVoucher also read this slot count; they run after this export in
-        ' OnMyTranProc.
+        ' OnTranGLBal and OnTranGLVoucher also read this slot count, which OnMyTranProc also sets,
+        ' so they have it even when this export is not selected.
         iMaxProjectCount = 10
         vSQL = "SELECT ACC_ACCODE"
         vSQL = vSQL & ",ACC_ACNAME"
@@ -651,6 +651,7 @@ Err:
         sExportPath = sTmpExportPath
 
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 10
 
         ' Export dates run from the start of BegPeriod to the end of EndPeriod, taken from the
         ' table OnLoadPeriod filled.
@@ -662,8 +663,8 @@ Err:
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) Then Exit Function
         pAvi.xAddStep()
 
-        ' The export order matters: OnTranAccount sets the type-slot count that the balance and
-        ' voucher exports use.
+        ' The type-slot count that the balance and voucher exports use is set above and again by
+        ' OnTranAccount.
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
