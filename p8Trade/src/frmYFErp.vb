@@ -387,6 +387,7 @@ errProc:
         vAcct = e.Tag
         ' Item(3) and Item(2) are the database and name columns built by OnLoadAcct.
         mDBName = vAcct.Item(3)
+        m_SUBDB_CODE = vAcct.Item(0)
         Me.sCompanyName = vAcct.Item(2)
 
         If mDBName = "" Then Exit Function
@@ -399,8 +400,7 @@ errProc:
         End If
 
         If bolConWithServer = True Then
-            ' m_SUBDB_CODE is not changed here. The export queries filter on the value left by the
-            ' last OnLoadTreeItem or OnLoadYear.
+            ' m_SUBDB_CODE was set above from this node's row, as OnLoadTreeItem sets it.
             m_DataConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, _
            Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
         Else
