@@ -732,6 +732,7 @@ err:
                 If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSql, TranPgr, (iPeriod > BegPeriod)) = False Then Exit Function
                 If TranPgr.Stoped Then Exit Function
             Next
+            TranPgr.AddStep()
             iResult = True
         End If
         Return iResult

@@ -345,6 +345,7 @@ ErrDeal:
                     End If
                 End If
             Next
+            pAvi.xAddStep()
 
         Else
             ' The opening balance for BegPeriod comes from NCSJS for period 1, otherwise from the

@@ -397,7 +397,7 @@ PError:
 
         If CommLib.clsFormExpand.OnIsZZGLBal(mFormInfo) Then
             ' Runs one eVoucherTemp export per period. Only the first period omits the trailing
-            ' True argument. This branch adds no progress step.
+            ' True argument. One progress step is added after the loop.
             For iPeriod = BegPeriod To EndPeriod
                 sSql = ""
                 If iPeriod = BegPeriod Then
@@ -410,6 +410,7 @@ PError:
                     End If
                 End If
             Next
+            pAvi.xAddStep()
         Else
 
             sSql = " select KMDM"
