@@ -181,6 +181,7 @@ errProc:
         Me.TVItems.Nodes.Clear()
 
         ProDB = OnLoadDB()
+        If IsNothing(ProDB) Then Exit Sub
         If ProDB.Rows.Count = 0 Then Exit Sub
 
         For i = 0 To ProDB.Rows.Count - 1

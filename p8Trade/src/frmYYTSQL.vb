@@ -361,6 +361,7 @@ L0:
         '账套树
         vAcct = New DataTable
         vAcct = OnLoadAcctMore()
+        If IsNothing(vAcct) Then Exit Sub
 
         For i = 0 To vAcct.Rows.Count - 1
             ' Column 5 is DispName. This depends on the order in which OnLoadAcctMore adds its
