@@ -314,6 +314,10 @@ err_label:
         '完成后的后置处理 
         '恢复进度条
         MyBase.EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            ModPub.MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         MyBase.OnTranBatchOK()
     End Sub
 

@@ -191,6 +191,10 @@ L0:
 
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         OnTranBatchOK()
     End Sub
 

@@ -353,6 +353,10 @@ err:
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         '控件可用:
         EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         OnTranBatchOK()
     End Sub
 

@@ -504,6 +504,10 @@ OnErr:
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         '后台处理完成回调函数,包括取消和异常中止
         EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         Call OnTranBatchOK()
     End Sub
 

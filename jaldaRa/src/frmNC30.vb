@@ -570,6 +570,10 @@ L1:
     ''' </summary>
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         OnTranBatchOK()
     End Sub
     Public Function CheckExportFile(ByVal i As eExportFileType) As Boolean

@@ -474,6 +474,10 @@ ErrProc:
     End Sub
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         OnTranBatchOK()
     End Sub
     Public Function CheckExportFile(ByVal i As CommLib.clsExportTran.eExportFileType) As Boolean

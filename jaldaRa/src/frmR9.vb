@@ -224,6 +224,10 @@ Err_:
     Private Sub CompleteProc(ByVal o As System.Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
 
         MyBase.EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
 
         MyBase.OnTranBatchOK()
     End Sub

@@ -224,10 +224,14 @@ ErrLine:
     End Sub
 
     ''' <summary>
-    ''' OnTranBatchOK runs after the worker ends, whether or not it stored an error.
+    ''' OnTranBatchOK runs after the worker ends, unless it stored an error, which is shown instead.
     ''' </summary>
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         Me.EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         OnTranBatchOK()
     End Sub
 

@@ -183,6 +183,10 @@ get_error:
 
     Private Sub CompleteProc(ByVal o As Object, ByVal e As RunWorkerCompletedEventArgs)
         EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         OnTranBatchOK()
     End Sub
 

@@ -203,6 +203,10 @@ L0:
 
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            ModPub.MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         OnTranBatchOK()
     End Sub
 

@@ -136,6 +136,10 @@ PROC_ERR:
     ''' </summary>
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         Call EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
 
         Call OnTranBatchOK()
     End Sub

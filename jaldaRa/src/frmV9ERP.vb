@@ -428,6 +428,10 @@ ErrHandle:
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
 
         Me.EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            ModPub.MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         Me.OnTranBatchOK()
     End Sub
 
