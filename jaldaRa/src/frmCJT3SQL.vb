@@ -205,7 +205,7 @@ err:
         '查找指定系统的所有账套
         TempTable = xSQL_FindDB(eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "AA_Account")(0)
 
-        If TempTable Is Nothing Or TempTable.Rows.Count = 0 Then
+        If TempTable Is Nothing OrElse TempTable.Rows.Count = 0 Then
             MsgBox("无用友畅捷通帐套！", MsgBoxStyle.Information, "")
             Exit Function
         End If
