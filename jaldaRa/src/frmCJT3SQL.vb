@@ -201,6 +201,7 @@ err:
 
         strConn = xGetConntionString(ConfigData, Me.m_DataBaseType, _
         "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        mFormInfo.MyP8Client.ConnectionString = strConn
 
         '查找指定系统的所有账套
         TempTable = xSQL_FindDB(eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "AA_Account")(0)
