@@ -369,22 +369,22 @@ ErrHandle:
                 ' The exports run in this fixed order. ProjectType must run before the others that
                 ' use iMaxProjectCount.
                 If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                    OnTranPeriod()
+                    If Not OnTranPeriod() Then Exit Function
                 End If
                 If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                    OnTranProjectType()
+                    If Not OnTranProjectType() Then Exit Function
                 End If
                 If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                    OnTranProject()
+                    If Not OnTranProject() Then Exit Function
                 End If
                 If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                    OnTranAccount()
+                    If Not OnTranAccount() Then Exit Function
                 End If
                 If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                    OnTranGLBal()
+                    If Not OnTranGLBal() Then Exit Function
                 End If
                 If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                    OnTranGLVoucher()
+                    If Not OnTranGLVoucher() Then Exit Function
                 End If
             End If
 

@@ -366,16 +366,15 @@ Hand:
         ' Project types run before accounts because they set iMaxProjectCount, and the 'C', 'D'
         ' and 'X' codes in the account rows are the type codes written there.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
         mExportClass.OnExportOK()
-        ' Step results aren't checked; once the define file is written this returns True even if a
-        ' later export returns False.
+        ' A step that returns False stops the export, and the function returns False.
         bOK = True
         Return bOK
     End Function

@@ -502,12 +502,12 @@ errproc:
             ' The order of these steps matters. OnTranProjectType sets iMaxProjectCount and sBWB,
             ' which the account, balance and voucher exports read. If the category step is not
             ' selected, those fields keep their earlier values.
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) = True Then OnTranPeriod()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) = True Then OnTranProjectType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) = True Then OnTranProject()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) = True Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) = True Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) = True AndAlso Not OnTranPeriod() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) = True AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) = True AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) = True AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) = True AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) = True AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
         mExportClass.OnExportOK()
         Return True

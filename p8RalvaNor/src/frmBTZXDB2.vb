@@ -389,12 +389,12 @@ ErrorHandler:
         ' Files are written in this order: periods, voucher types, vouchers, accounts, balances
         ' and voucher lines. Each one is written only if CheckExportFile lists its type.
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod() '期间文件
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
-            If (CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount)) Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then GoTo Finally_ '期间文件
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then GoTo Finally_
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then GoTo Finally_
+            If (CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount)) AndAlso Not OnTranAccount() Then GoTo Finally_
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then GoTo Finally_
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then GoTo Finally_
         End If
         mExportClass.OnExportOK()
         Ret = True

@@ -473,15 +473,14 @@ L0:
         ' returned. The period count is EndPeriod - BegPeriod + 1, so periods 3 to 5 give 3.
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, Me.mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) Then Exit Function
         pAvi.xAddStep()
-        ' The file steps run in this order and their results are not checked here, so a later file
-        ' is still attempted after an earlier one returns False.
+        ' The file steps run in this order, and a step that returns False stops the later ones.
         If Me.iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True

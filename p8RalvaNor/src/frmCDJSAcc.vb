@@ -277,12 +277,12 @@ L0:
         '生成财务文件
         If Me.iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
 
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then Me.OnTranPeriod()   '期间
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then Me.OnTranProjectType() '核算项目类别
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then Me.OnTranProject() '核算项目
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then Me.OnTranAccount()  '会计科目
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then Me.OnTranGLBal()    '科目余额
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then Me.OnTranGLVoucher()   '会计凭证
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True AndAlso Not Me.OnTranPeriod() Then Exit Function   '期间
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True AndAlso Not Me.OnTranProjectType() Then Exit Function '核算项目类别
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True AndAlso Not Me.OnTranProject() Then Exit Function '核算项目
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True AndAlso Not Me.OnTranAccount() Then Exit Function  '会计科目
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True AndAlso Not Me.OnTranGLBal() Then Exit Function    '科目余额
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True AndAlso Not Me.OnTranGLVoucher() Then Exit Function   '会计凭证
         End If
 
         Me.mExportClass.OnExportOK()

@@ -303,10 +303,12 @@ L0:
         ' GLVoucher pass it on.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             '数据
-            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
-            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            ' GLBal and GLVoucher also return False when the range has no cp period file, so they
+            ' do not stop the export.
             If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
             If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 

@@ -211,17 +211,17 @@ ErrLine:
         If rtn Then
             '期间信息 
             rtn = CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)
-            If rtn Then OnTranPeriod()
+            If rtn AndAlso Not OnTranPeriod() Then Exit Function
             rtn = CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)
-            If rtn Then OnTranProjectType()
+            If rtn AndAlso Not OnTranProjectType() Then Exit Function
             rtn = CheckExportFile(clsExportTran.eExportFileType.iExportProject)
-            If rtn Then OnTranProject()
+            If rtn AndAlso Not OnTranProject() Then Exit Function
             rtn = CheckExportFile(clsExportTran.eExportFileType.iExportAccount)
-            If rtn Then OnTranAccount()
+            If rtn AndAlso Not OnTranAccount() Then Exit Function
             rtn = CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)
-            If rtn Then OnTranGLBal()
+            If rtn AndAlso Not OnTranGLBal() Then Exit Function
             rtn = CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)
-            If rtn Then OnTranGLVoucher()
+            If rtn AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True

@@ -338,28 +338,28 @@ L0:
             ' The order of these exports matters because OnTranProjectType prepares
             ' iMaxProjectCount for the later files.
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then   '导出期间文件
-                OnTranPeriod()
+                If Not OnTranPeriod() Then GoTo lbl_Exit1
             End If
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then  '导出项目分类文件
-                OnTranProjectType()
+                If Not OnTranProjectType() Then GoTo lbl_Exit1
             End If
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then      '导出项目文件
-                OnTranProject()
+                If Not OnTranProject() Then GoTo lbl_Exit1
             End If
 
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then         '导出科目文件
-                OnTranAccount()
+                If Not OnTranAccount() Then GoTo lbl_Exit1
             End If
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then           '导出科目金额文件
-                OnTranGLBal()
+                If Not OnTranGLBal() Then GoTo lbl_Exit1
             End If
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()                    '导出记账凭证
+                If Not OnTranGLVoucher() Then GoTo lbl_Exit1                    '导出记账凭证
             End If
 
         End If

@@ -426,32 +426,32 @@ errHand:
         End If
 
         pAvi.xAddStep()
-        ' The return values of the steps below are not checked; a step that fails or is stopped
-        ' still lets the later steps and OnExportOK run.
+        ' A step that fails or is stopped ends the export here, before the later steps and
+        ' OnExportOK run.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
             '期间
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) = True Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then GoTo OnTranEndErr
             End If
             '项目分类
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) = True Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then GoTo OnTranEndErr
             End If
             '项目
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) = True Then
-                OnTranProject()
+                If Not OnTranProject() Then GoTo OnTranEndErr
             End If
             '科目
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) = True Then
-                OnTranAccount()
+                If Not OnTranAccount() Then GoTo OnTranEndErr
             End If
             '期初余额
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) = True Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then GoTo OnTranEndErr
             End If
             '凭证
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) = True Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then GoTo OnTranEndErr
             End If
         End If
         mExportClass.OnExportOK()

@@ -449,25 +449,25 @@ LoadDataErr:
         pAvi.xAddStep()
 
         ' Steps run in this order, and each runs only when its file type is selected. A step
-        ' returning False does not stop the later ones.
+        ' returning False stops the later ones.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then       '输出全账 套
             bom = CheckExportFile(eExportFileType.iExportPeriod)
-            If bom Then OnTranPeriod()
+            If bom AndAlso Not OnTranPeriod() Then Exit Function
 
             bom = CheckExportFile(eExportFileType.iExportProjectType)
-            If bom Then OnTranProjectType()
+            If bom AndAlso Not OnTranProjectType() Then Exit Function
 
             bom = CheckExportFile(eExportFileType.iExportProject)
-            If bom Then OnTranProject()
+            If bom AndAlso Not OnTranProject() Then Exit Function
 
             bom = CheckExportFile(eExportFileType.iExportAccount)
-            If bom Then OnTranAccount()
+            If bom AndAlso Not OnTranAccount() Then Exit Function
 
             bom = CheckExportFile(eExportFileType.iExportGLBal)
-            If bom Then OnTranGLBal()
+            If bom AndAlso Not OnTranGLBal() Then Exit Function
 
             bom = CheckExportFile(eExportFileType.iExportGLVoucher)
-            If bom Then OnTranGLVoucher()
+            If bom AndAlso Not OnTranGLVoucher() Then Exit Function
 
         End If
 

@@ -417,28 +417,28 @@ Err_Line:
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
-                Me.OnTranPeriod()
+                If Not Me.OnTranPeriod() Then Exit Function
             End If
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
-                Me.OnTranProjectType()
+                If Not Me.OnTranProjectType() Then Exit Function
             End If
 
             '扩充1  需要导出项目设置
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
-                Me.OnTranProject()
+                If Not Me.OnTranProject() Then Exit Function
             End If
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
-                Me.OnTranAccount()
+                If Not Me.OnTranAccount() Then Exit Function
             End If
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
-                Me.OnTranGLBal()
+                If Not Me.OnTranGLBal() Then Exit Function
             End If
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
-                Me.OnTranGLVoucher()
+                If Not Me.OnTranGLVoucher() Then Exit Function
             End If
 
         End If
@@ -446,39 +446,39 @@ Err_Line:
         '是否包含库存信息
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Inv) Then
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICCate) Then
-                Me.OnTranICCate()
+                If Not Me.OnTranICCate() Then Exit Function
             End If
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICType) Then
-                Me.OnTranICType()
+                If Not Me.OnTranICType() Then Exit Function
             End If
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICItem) Then
-                Me.OnTranICItem()
+                If Not Me.OnTranICItem() Then Exit Function
             End If
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICStock) Then
-                Me.OnTranICStock()
+                If Not Me.OnTranICStock() Then Exit Function
             End If
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBussType) Then
-                Me.OnTranICBussType()
+                If Not Me.OnTranICBussType() Then Exit Function
             End If
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBal) Then
-                Me.OnTranICBal()
+                If Not Me.OnTranICBal() Then Exit Function
             End If
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICList) Then
-                Me.OnTranICList()
+                If Not Me.OnTranICList() Then Exit Function
             End If
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportIC_Buy) Then
-                Me.OnTranIC_Buy()
+                If Not Me.OnTranIC_Buy() Then Exit Function
             End If
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportIC_Sale) Then
-                Me.OnTranIC_Sale()
+                If Not Me.OnTranIC_Sale() Then Exit Function
             End If
 
         End If

@@ -389,15 +389,15 @@ ErrorHandler:
         pAvi.xAddStep()
         ' Each file is written only when its type is selected, in this fixed order.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then GoTo ErrorHandler
 
             ' This must be set before the account, balance and voucher exports that pass it on.
             iMaxProjectCount = 1
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then GoTo ErrorHandler
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then GoTo ErrorHandler
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then GoTo ErrorHandler
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then GoTo ErrorHandler
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then GoTo ErrorHandler
 
         End If
         Call mExportClass.OnExportOK()

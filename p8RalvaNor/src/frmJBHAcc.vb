@@ -796,38 +796,38 @@ L0:
 
             '创建科目类别档案
             If CheckExportFile(eExportFileType.iExportPeriod) Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
 
             '-----------------------------------------
             ' 项目类型档案
 
             If CheckExportFile(eExportFileType.iExportProjectType) Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
 
             '-----------------------------------------
             '成本中心档案
             If CheckExportFile(eExportFileType.iExportProject) Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
 
             '-----------------------------------------
             '创建科目档案
             If CheckExportFile(eExportFileType.iExportAccount) Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
 
             '-----------------------------------------
             '创建余额档案
             If CheckExportFile(eExportFileType.iExportGLBal) Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
 
             '-----------------------------------------
             '创建凭证
             If CheckExportFile(eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
 
         End If

@@ -369,24 +369,24 @@ L0:
                 ' account, balance and voucher exports pass it on. When project types are not
                 ' selected, the value left from an earlier run is used.
                 If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                    Me.OnTranPeriod()
+                    If Not Me.OnTranPeriod() Then Exit Function
                 End If
 
                 If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                    Me.OnTranProjectType()
+                    If Not Me.OnTranProjectType() Then Exit Function
                 End If
                 If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                    Me.OnTranProject()
+                    If Not Me.OnTranProject() Then Exit Function
                 End If
 
                 If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                    Me.OnTranAccount()
+                    If Not Me.OnTranAccount() Then Exit Function
                 End If
                 If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                    Me.OnTranGLBal()
+                    If Not Me.OnTranGLBal() Then Exit Function
                 End If
                 If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                    Me.OnTranGLVoucher()
+                    If Not Me.OnTranGLVoucher() Then Exit Function
                 End If
 
             End If

@@ -449,12 +449,12 @@ myError:
             ' Order matters: OnTranProjectType sets iMaxProjectCount, which the chart, balance
             ' and voucher steps use afterwards.
             If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
-                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
-                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
-                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
-                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
-                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
+                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+                If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
             End If
 
             Call mExportClass.OnExportOK()
