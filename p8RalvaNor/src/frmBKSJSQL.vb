@@ -353,6 +353,7 @@ ErrHandle:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 7
 
 
         OnMyTranProc = False
@@ -420,8 +421,8 @@ ErrHandle:
     Private Function OnTranProjectType() As Boolean
         Dim CommandText As String = ""
         OnTranProjectType = False
-        ' This is set only here, yet the Project, Account, GLBalance and GLVoucher exports also
-        ' pass it. If this export is skipped, those calls get 0.
+        ' This is also set in OnMyTranProc, so the Project, Account, GLBalance and GLVoucher
+        ' exports get 7 even if this export is skipped.
         iMaxProjectCount = 7
         ' DISTINCT over constant columns gives one row per table that has data; an empty table
         ' adds no type.

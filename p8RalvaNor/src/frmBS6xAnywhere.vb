@@ -356,6 +356,7 @@ Hand:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 3
 
         bOK = False
         pAvi.xSetTipText("正在创建主文件...")
@@ -398,8 +399,8 @@ Hand:
         Dim mSQl As String = ""
         Dim bOK As Boolean = False
 
-        ' iMaxProjectCount is set only here, so the account, balance and voucher exports get 0
-        ' when the project type export isn't selected.
+        ' iMaxProjectCount is also set in OnMyTranProc, so the account, balance and voucher exports
+        ' get 3 when the project type export isn't selected.
         iMaxProjectCount = 3
         ' DISTINCT over constant columns gives one row per table, and none for an empty table.
         mSQl = "SELECT distinct 'C'"

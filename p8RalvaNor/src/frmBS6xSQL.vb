@@ -273,7 +273,8 @@ errproc:
 
         Dim sSql As String = ""
         OnTranProjectType = False
-        ' This value is passed to the account, balance and voucher exports and is set only here.
+        ' This value is passed to the account, balance and voucher exports and is also set in
+        ' OnMyTranProc.
         iMaxProjectCount = 3
         ' Each category row appears once through DISTINCT, and only if its code table has at least
         ' one row. An empty table contributes no category.
@@ -493,6 +494,7 @@ errproc:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 3
         pAvi.xSetTipText("正在创建主文件...")
         ' The period count is inclusive. Periods 3 to 5 give 3.
         If mExportClass.xExportDefineFile(Me.m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) = False Then Exit Function
@@ -501,7 +503,7 @@ errproc:
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             ' The order of these steps matters. OnTranProjectType sets iMaxProjectCount and sBWB,
             ' which the account, balance and voucher exports read. If the category step is not
-            ' selected, those fields keep their earlier values.
+            ' selected, sBWB keeps its earlier value; iMaxProjectCount is set to 3 above.
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) = True AndAlso Not OnTranPeriod() Then Exit Function
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) = True AndAlso Not OnTranProjectType() Then Exit Function
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) = True AndAlso Not OnTranProject() Then Exit Function

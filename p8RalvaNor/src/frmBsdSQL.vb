@@ -466,6 +466,7 @@ L0:
         m_dbArr = Nothing
         CurYear = Me.iCurYear : BegPeriod = Me.iBegPeriod : EndPeriod = Me.iEndPeriod
         sExportPath = sTmpExportPath : iExportInfo = Me.mArrExportInfo
+        iMaxProjectCount = 1
 
         OnMyTranProc = False
         pAvi.xSetTipText("正在创建主文件...")
@@ -498,8 +499,8 @@ L0:
 
     Private Function OnTranProjectType() As Boolean
         Dim sSQL As String = ""
-        ' iMaxProjectCount is set to 1 only here, so the account, balance and voucher exports
-        ' receive 0 when the project type file is not chosen.
+        ' iMaxProjectCount is also set to 1 in OnMyTranProc, so the account, balance and voucher
+        ' exports receive 1 when the project type file is not chosen.
         iMaxProjectCount = 1
         OnTranProjectType = False
         ' DISTINCT over constants yields one row when cwldw has rows and none when it is empty.

@@ -228,6 +228,7 @@ ErrorExit:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 8
 
         'Export Define File
         pAvi.xSetTipText("正在创建主文件...")
@@ -275,7 +276,7 @@ ErrorExit:
     Private Function OnTranProjectType() As Boolean
         OnTranProjectType = False
         ' OnTranAccount, OnTranGLBal and OnTranGLVoucher pass this value to xExport_ToFile. It is
-        ' set only here, so it stays 0 when the project-category file is not selected.
+        ' also set in OnMyTranProc, so it is 8 when the project-category file is not selected.
         iMaxProjectCount = 8    '最多的记账形态数
         Dim sSql As String = "Select lbbh,lbmc from zw_xmlb "
         sSql &= " order by 1"

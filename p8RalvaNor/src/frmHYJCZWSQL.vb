@@ -438,6 +438,7 @@ LoadDataErr:
         sExportPath = sTmpExportPath
 
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 2
 
         OnMyTranProc = False
 
@@ -491,9 +492,9 @@ LoadDataErr:
         Dim sql As String = ""
         OnTranProjectType = False
 
-        ' OnTranAccount, OnTranGLBal and OnTranGLVoucher read this value, and it is set only here,
-        ' so when the project type file is not selected they get 0. The value 2 matches the two
-        ' types F and W below.
+        ' OnTranAccount, OnTranGLBal and OnTranGLVoucher read this value. It is also set in
+        ' OnMyTranProc, so they get 2 when the project type file is not selected. The value 2
+        ' matches the two types F and W below.
         iMaxProjectCount = 2
         sql = "SELECT distinct 'F'"
         sql &= ",' 辅助核算'"

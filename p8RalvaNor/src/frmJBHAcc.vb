@@ -775,6 +775,7 @@ L0:
         '参数设置
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 1
 
         OnMyTranProc = False
         pAvi.xSetTipText("正在创建主文件...")
@@ -866,9 +867,8 @@ L0:
         OnTranProjectType = False
 
         Dim mTable As DataTable
-        ' iMaxProjectCount is set to 1 only here. When cost-centre types are not exported, the
-        ' cost-centre, account, balance and voucher exports that pass it receive the field default
-        ' of 0.
+        ' iMaxProjectCount is also set to 1 in OnMyTranProc, so the cost-centre, account, balance
+        ' and voucher exports that pass it receive 1 when cost-centre types are not exported.
         iMaxProjectCount = 1
         '读取成本中心分类
         sTran = "SELECT BM"

@@ -433,6 +433,7 @@ myError:
         sExportPath = sTmpExportPath
 
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 4
 
         bolSuccess = False
 
@@ -481,8 +482,8 @@ myError:
         Dim sSql As String = ""
         OnTranProjectType = False
 
-        ' Only this step sets the count. The account, balance and voucher steps read it, so
-        ' they see 4 only after this step has run.
+        ' OnMyTranProc also sets the count. The account, balance and voucher steps read it, so
+        ' they see 4 even when this step does not run.
         iMaxProjectCount = 4
 
         sSql = ""

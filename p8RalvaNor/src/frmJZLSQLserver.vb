@@ -383,6 +383,7 @@ Err:
         EndPeriod = iEndPeriod '期间
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo  '导出信息
+        iMaxProjectCount = 3
 
         bolExists = False
         pAvi.xSetTipText("正在创建主文件...")
@@ -451,8 +452,8 @@ Err:
 
         OnTranProjectType = False
 
-        ' iMaxProjectCount is set only here. If the project type file is not selected, the
-        ' account, balance and voucher exports use its earlier value, 0 before any run.
+        ' iMaxProjectCount is also set in OnMyTranProc, so the account, balance and voucher
+        ' exports get 3 when the project type file is not selected.
         iMaxProjectCount = 3
         ' DISTINCT over a constant yields one row per type when TacCalendar has rows, and none
         ' when it is empty. The letters C, P and D are the codes used in OnTranProject and
@@ -689,8 +690,7 @@ Err:
             ' '' sorts before any non-empty value, so each account's tgensum total row comes
             ' before its tasssum analysis rows.
             sSQL = sSQL & " order by 1,2,3,4"
-            ' This passes iMaxProjectCount, so it relies on OnTranProjectType having set it in the
-            ' same run.
+            ' This passes iMaxProjectCount, which OnMyTranProc sets to 3.
             If mExportClass.xExport_ToFile(sExportPath, _
                     clsExportTran.eExportFileType.iExportGLBal, _
                      mFormInfo.MyP8Client, _
