@@ -235,8 +235,7 @@ ErrHandle:
             Dim DBnode As TreeNode = TVItems.Nodes.Add(dtDB.Rows(i).Item(0))
             DBnode.Tag = dtDB.Rows(i).Item(0)
             ' OnLoadAcct builds its connection from mDBName, so it must be set before the call.
-            ' After the loop it holds the last database, and OnLoadTreeItem and iniTranPar connect
-            ' with that value.
+            ' OnLoadTreeItem and iniTranPar set it again from the ledger node's parent.
             mDBName = dtDB.Rows(i).Item(0)
             DTAcctData = OnLoadAcct()
             If IsNothing(DTAcctData) OrElse DTAcctData.Rows.Count = 0 Then
@@ -267,6 +266,7 @@ ErrHandle:
             ' Column 0 is ZtID, the ledger ID that every export query filters on.
             ID = vAcct.Item(0)
             txtCustName.Text = e.Text
+            mDBName = CStr(e.Parent.Tag)
 
             If bolConWithServer Then
                 m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
@@ -311,6 +311,7 @@ ErrHandle:
         Else
             sCompanyName = Trim(e.Text)
         End If
+        mDBName = CStr(e.Parent.Tag)
 
         If bolConWithServer Then
             m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, cobServer.Text, "", "", txtUID.Text, txtPWD.Text)

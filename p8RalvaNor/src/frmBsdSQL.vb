@@ -439,6 +439,9 @@ L0:
         Else
             sCompanyName = (Trim(e.Text))
         End If
+        ' The set's year database is built as OnLoadPeriod builds it.
+        sID = vAcct(0)
+        m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "zt" & sID & mFormInfo.iBegYear, cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
         '连接与数据库操作.
         mFormInfo.MyP8Client.ConnectionString = Me.m_sConn
         OnTranBatch()

@@ -331,6 +331,7 @@ Public Class frmIFCASql
         Else
             sCompanyName = Trim(e.Text)
         End If
+        mFormInfo.MyP8Client.ConnectionString = m_sConn
 
         ' Starts the base batch only after the connection and company name point at this account
         ' set.
