@@ -87,7 +87,11 @@ lxErr:
         vData = vResult
         ' In single-set mode the database is always AccountBook, and its Parameter rows are
         ' listed; column 0 is that literal name.
-        sqlcon = CommLib.DBExpand.xGetConntionString(ModPub.ConfigData, Me.mFormInfo.eDataBaseType, "AccountBook", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If Me.bolConWithServer Then
+            sqlcon = CommLib.DBExpand.xGetConntionString(ModPub.ConfigData, Me.mFormInfo.eDataBaseType, "AccountBook", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            sqlcon = CommLib.DBExpand.xGetConntionString(ModPub.ConfigData, Me.mFormInfo.eDataBaseType, "AccountBook", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         sSQL = "select 'AccountBook',UnitName"
         sSQL = sSQL & ",SystemYear"
         sSQL = sSQL & ",SystemMonth"
@@ -147,7 +151,11 @@ lxErr:
         ' vData is still Nothing here, so the early returns in this function give Nothing rather
         ' than an empty table.
         vResult = vData
-        sqlcon = CommLib.DBExpand.xGetConntionString(ModPub.ConfigData, Me.mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If Me.bolConWithServer Then
+            sqlcon = CommLib.DBExpand.xGetConntionString(ModPub.ConfigData, Me.mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            sqlcon = CommLib.DBExpand.xGetConntionString(ModPub.ConfigData, Me.mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         sSQL = ""
         sSQL = " Select name "
         sSQL = sSQL & " from sysdatabases "

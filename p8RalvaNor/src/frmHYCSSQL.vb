@@ -57,7 +57,11 @@ errHand:
         Dim strSQL As String
         Dim tmpConn As String
 
-        tmpConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer = True Then
+            tmpConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            tmpConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         strSQL = ""
         strSQL = " Select name "
         strSQL = strSQL & " from sysdatabases "
@@ -161,7 +165,11 @@ errHand:
         Dim strSQL As String
         Dim tmpConn As String
 
-        tmpConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer = True Then
+            tmpConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            tmpConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         strSQL = ""
         strSQL = " Select name "
         strSQL = strSQL & " from sysdatabases "
@@ -397,9 +405,13 @@ errHand:
                     txtCustName.Text = sCompanyName
                 End If
 
-                ' Unlike OnLoadTreeItem and iniTranPar, this connection always uses the server
-                ' name from cobServer and ignores bolConWithServer.
-                mFormInfo.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(2), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+                ' As in OnLoadTreeItem and iniTranPar, bolConWithServer chooses the server name or
+                ' the IP, instance and port.
+                If bolConWithServer = True Then
+                    mFormInfo.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(2), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+                Else
+                    mFormInfo.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(2), txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+                End If
                 OnTranBatch()
             End If
         Next

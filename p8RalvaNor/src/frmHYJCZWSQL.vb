@@ -189,7 +189,11 @@ loadacctErr:
 
         ' vData is Nothing here, so every early exit returns Nothing.
         OnLoadAcctMore = vData
-        Conn = DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, , , txtUID.Text, txtPWD.Text)
+        If bolConWithServer Then
+            Conn = DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, , , txtUID.Text, txtPWD.Text)
+        Else
+            Conn = DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+        End If
 
         sql = ""
         sql &= " Select name "

@@ -93,7 +93,11 @@ Err_Line:
 
         ' Connects to master to list databases; the queries below reach each database through a
         ' three-part name.
-        sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        If bolConWithServer Then
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        Else
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
+        End If
         sql = ""
         sql = " Select name "
         sql = sql & " from sysdatabases "
@@ -193,7 +197,11 @@ Err_Line:
 
         OnLoadAcctMore = v_m0
 
-        sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        If bolConWithServer Then
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        Else
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
+        End If
         ' Lists every non-system database without checking for the DINNER table, and UFSYSTEM is
         ' not excluded here.
         sql = " Select name n1,name n2,name n3,name n4,'' n5 from sysdatabases "

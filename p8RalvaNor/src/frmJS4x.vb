@@ -192,7 +192,12 @@ myError:
         xDataView.Columns.Add("BMCD")
         OnLoadAcct = xDataView
 
-        Dim mConStr As String = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        Dim mConStr As String
+        If bolConWithServer = True Then
+            mConStr = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        Else
+            mConStr = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
+        End If
         ' System databases are skipped, and every other database is probed for zw_xt_szztt
         ' below.
         Dim sTmpSql As String = "Select name from sysdatabases where name not in ('master','model','tempdb')"

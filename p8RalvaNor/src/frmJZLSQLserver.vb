@@ -93,9 +93,15 @@ Err:
         '****************************************************
         '创建帐套的连接字符串
         '****************************************************
-        sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, _
-                "master", cobServer.Text, "", "", _
-                txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, _
+                    "master", cobServer.Text, "", "", _
+                    txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, _
+                    "master", txtIP.Text, txtInstance.Text, txtPort.Text, _
+                    txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         '****************************************************
         sSQL = ""
         ' Lists all databases except the system and sample ones named below.
