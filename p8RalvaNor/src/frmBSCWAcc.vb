@@ -369,6 +369,7 @@ L0:
 
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
 
         End If
 

@@ -529,6 +529,7 @@ sSQL, TranPgr, (i > BegPeriod), 1)) Then
                 End If
                 If TranPgr.Stoped Then GoTo Finally_
             Next
+            TranPgr.AddStep()
 
         Else
 

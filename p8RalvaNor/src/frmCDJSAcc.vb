@@ -338,7 +338,7 @@ L0:
         Dim vSql As String
         OnTranGLBal = False
         vSql = ""
-        ' When OnIsZZGLBal is true, no balance file is written and no progress step is added.
+        ' When OnIsZZGLBal is true, no balance file is written; the progress step is still added.
         If clsFormExpand.OnIsZZGLBal(Me.mFormInfo) = False Then
             ' Opening balance is the month-1 cumulative balance with that month's movement backed
             ' out, times the account's balance direction. For example, 1000 - 300 debit + 100
@@ -352,6 +352,7 @@ L0:
             Dim i As Integer
             For i = Me.BegPeriod To Me.EndPeriod
             Next
+            Me.pAvi.xAddStep()
         End If
 
         OnTranGLBal = True

@@ -432,6 +432,7 @@ L0:
 
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
 
         Else
             sSql = "SELECT 代码1+iif(isnull(代码2),'',代码2)+iif(isnull(代码3),'',代码3)+iif(isnull(代码4),'',代码4)+iif(isnull(代码5),'',代码5)"

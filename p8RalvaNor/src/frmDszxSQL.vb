@@ -427,6 +427,7 @@ lerr:
                 If TranPgr.Stoped Then Exit Function
 
             Next
+            TranPgr.AddStep()
         Else
             m_SQL = "SELECT substring(代码,3,len(代码)-2)"
             m_SQL &= ",(case when left(substring(代码,3,len(代码)-2),1)='1' or left(substring(代码,3,len(代码)-2),1)='4' then 1 else -1 end) * (结余+贷额-借额) "

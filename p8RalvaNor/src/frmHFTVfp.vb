@@ -387,6 +387,7 @@ err_Renamed:
                     Exit Function
                 End If
             Next
+            pAvi.xAddStep()
         End If
         OnTranGLBal = True
     End Function

@@ -555,14 +555,15 @@ lxErr:
         Dim bRet As Boolean = False
         Dim sSQL As String = ""
         If clsFormExpand.OnIsZZGLBal(Me.mFormInfo) Then
-            ' After the first period each file is appended rather than overwritten. This branch
-            ' adds no progress step.
+            ' After the first period each file is appended rather than overwritten. The progress
+            ' step is added after the loop.
             For iPerid = Me.BegPeriod To Me.EndPeriod
                 If Not Me.mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, _
                         Me.mFormInfo.MyP8Client, sSQL, Me.pAvi, iPerid > Me.BegPeriod, 1, "") Then Exit Function
 
                 If Me.pAvi.xStoped Then Exit Function
             Next
+            Me.pAvi.xAddStep()
         Else
             sSQL = " SELECT  Code1"
             ' '**' marks an unused code level, so Code1 1001, Code2 01 and the rest '**' give

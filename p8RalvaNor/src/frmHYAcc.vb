@@ -475,6 +475,7 @@ lbl_Exit1:
                 If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, I > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' Period 1 needs no roll-forward, so ncye is exported as it stands.
             If BegPeriod = 1 Then

@@ -554,8 +554,8 @@ OnTranEnd:
         If clsFormExpand.OnIsZZGLBal(mFormInfo) Then
             For i As Integer = BegPeriod To EndPeriod
                 ' For each period i, the closing balance of i is exported, signed by the account's
-                ' direction (借 gives +, anything else −), with i in the second column. Unlike the
-                ' else branch, no progress step is added here.
+                ' direction (借 gives +, anything else −), with i in the second column. As in the
+                ' else branch, a progress step is added after the loop.
                 sql = "SELECT A.[科目编码] AS 科目代码," & i
                 sql = sql & " ,A.[期末余额]*(CASE  WHEN B.余额方向 ='借' THEN 1 ELSE -1 END) AS 期初余额 "
                 sql = sql & " ,0"
@@ -577,6 +577,7 @@ OnTranEnd:
                 End If
 
             Next
+            pAvi.xAddStep()
         Else
             ' MAX always returns one row, NULL when the previous year has no periods; Proceid then
             ' stays 0 and the filter below asks for period 0.

@@ -601,6 +601,7 @@ LoadDataErr:
                 If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, i > BegPeriod) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sql = "SELECT km"
             ' There is one NULL column per project slot, and the count must equal the

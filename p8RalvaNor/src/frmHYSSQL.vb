@@ -567,10 +567,11 @@ Err_Line:
             For i = BegPeriod To EndPeriod
                 mStr = ""
                 ' When OnIsZZGLBal holds, there is one call per period, and the sixth argument is
-                ' False only for the first period. This branch does not call xAddStep.
+                ' False only for the first period. xAddStep is called after the loop.
                 If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mStr, Me.pAvi, i > BegPeriod, 1, "") Then Exit Function
                 If Me.pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             mStr = ""
             If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mStr, Me.pAvi, False, iMaxProjectCount, "") Then Exit Function

@@ -1091,6 +1091,7 @@ L0:
                 End If
 
             Next
+            pAvi.xAddStep()
 
         Else
             '直接从数据库中取累计余额

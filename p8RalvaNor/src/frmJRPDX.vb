@@ -518,6 +518,7 @@ L0:
                 bolStoped = Me.pAvi.xStoped
                 If bolStoped Then Exit Function
             Next
+            Me.pAvi.xAddStep()
         Else
 
             If Me.BegPeriod = 1 Then

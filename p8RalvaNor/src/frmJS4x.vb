@@ -681,6 +681,7 @@ myError:
                     If pAvi.xStoped Then Exit Function
                 End If
             Next
+            pAvi.xAddStep()
         Else
             sSql = "SELECT kmdm "
             ' This branch pads one empty column per auxiliary category, while the branches

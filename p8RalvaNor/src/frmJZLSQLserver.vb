@@ -643,6 +643,7 @@ Err:
                 End If
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' This is the same prior-movement sum, built once for BegPeriod. With BegPeriod = 1 it
             ' stays empty and is not used.
