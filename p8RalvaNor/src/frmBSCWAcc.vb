@@ -62,8 +62,7 @@ L0:
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
         Dim tblData As DataTable = Nothing
 
-        ' A missing file yields Nothing. OnLoadTree's loop then raises, and its handler shows the
-        ' message.
+        ' A missing file yields Nothing, and OnLoadTree then leaves the tree empty.
         If Not System.IO.File.Exists(sFile) Then Return Nothing
 
         Dim tblAcct As New DataTable
@@ -172,6 +171,7 @@ L0:
             tbla = OnLoadDataFile(sFile)
         End If
 
+        If IsNothing(tbla) Then Exit Sub
         For i As Integer = 0 To tbla.Rows.Count - 1
             ' Column 2 is DispName. The whole row is kept in Tag for later selection and export.
             vNode = TVItems.Nodes.Add(tbla.Rows(i).Item(2))

@@ -389,6 +389,7 @@ L0:
         ElseIf m_eLoadType = eLoadType.AcctMore Then
             dt = OnLoadAcctMore()
         End If
+        If IsNothing(dt) Then Exit Sub
         For ai = 0 To dt.Rows.Count - 1
             ' Column 6 is DispName, the "zth|dwmc" text. iniTranPar recovers the company name from
             ' this text, so the column order built in OnLoadAcct and OnLoadAcctMore must stay as

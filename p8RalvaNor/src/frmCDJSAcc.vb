@@ -208,6 +208,7 @@ L0:
         End If
 
         Dim i As Integer, vNode As TreeNode
+        If IsNothing(vData) Then Exit Sub
         For i = 0 To vData.Rows.Count - 1
             vNode = Me.TVItems.Nodes.Add(vData.Rows(i).Item(2))
             vNode.Tag = vData.Rows(i)

@@ -172,6 +172,7 @@ err_Renamed:
 
         TVItems.Nodes.Clear()
         dt = OnLoadAcctFile(sFile)
+        If IsNothing(dt) Then Exit Sub
         For i = 0 To dt.Rows.Count - 1
             ' The node shows AcctName, and the whole row is kept in Tag for later steps.
             n = TVItems.Nodes.Add(dt.Rows.Item(i).Item(1))

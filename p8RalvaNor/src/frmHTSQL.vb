@@ -173,6 +173,7 @@ ErrorExit:
             vData = OnLoadAcctMore()
         End If
         Dim i As Integer
+        If IsNothing(vData) Then Exit Sub
         For i = 0 To vData.Rows.Count - 1
             ' The node shows DBName, while the Tag keeps the whole row. Later code reads item 0 as
             ' the account number and item 1 as the company name.

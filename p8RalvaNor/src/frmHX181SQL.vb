@@ -298,8 +298,8 @@ lxErr:
         '加载客户数据,到树中
         Dim vAcct As DataTable = Nothing
 
-        ' Any other load type leaves vAcct as Nothing, and the loop below raises an error that the
-        ' handler reports.
+        ' Any other load type, or a loader that fails after its message, leaves vAcct as Nothing,
+        ' and the tree stays empty.
         If Me.m_eLoadType = p8Form.frmP8Form.eLoadType.Acct Then
             vAcct = OnLoadAcct()
         ElseIf Me.m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
@@ -308,6 +308,7 @@ lxErr:
         Dim vNode As TreeNode
         Dim iRow As Integer
 
+        If IsNothing(vAcct) Then Exit Sub
         For iRow = 0 To vAcct.Rows.Count - 1
             ' Column index 5 is DispName and index 2 is Database in the table built by OnLoadAcct
             ' and OnLoadAcctMore; later code reads them by position, so the column order there

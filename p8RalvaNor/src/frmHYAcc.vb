@@ -216,6 +216,7 @@ L0:
             End If
 
             Dim i As Integer
+            If IsNothing(mAcctData) Then Exit Sub
             For i = 0 To mAcctData.Rows.Count - 1
                 ' Column 2 is the Access file path or the SQL Server database name. After this
                 ' loop m_sConn points at the last account set until a node is selected.

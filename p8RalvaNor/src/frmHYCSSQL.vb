@@ -51,8 +51,7 @@ errHand:
 
 
         ' The return value is fixed to Nothing here, before tb is loaded, so every Exit Function
-        ' below and the error handler return Nothing; OnLoadTree then ends in its own error
-        ' handler.
+        ' below and the error handler return Nothing; OnLoadTree then leaves the tree empty.
         OnLoadAcctMore = tb
         Dim strSQL As String
         Dim tmpConn As String
@@ -304,6 +303,7 @@ errHand:
         Else
             tbAcct = OnLoadAcctMore()
         End If
+        If IsNothing(tbAcct) Then Exit Sub
         For i As Integer = 0 To tbAcct.Rows.Count - 1
             Dim tmpNode As TreeNode
             ' Node text is DispName and the Tag is the whole DataRow; OnLoadTreeItem, GetNode and

@@ -336,6 +336,7 @@ LoadPeriodErr:
             vbData = OnLoadAcctMore()
         End If
 
+        If IsNothing(vbData) Then Exit Sub
         For i = 0 To vbData.Rows.Count - 1
             ' Column 5 is DispName. Other code reads column 2 (Database) and column 6 (Dwsm), so
             ' the column order built in OnLoadAcct and OnLoadAcctMore must not change.

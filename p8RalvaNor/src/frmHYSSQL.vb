@@ -305,6 +305,7 @@ Err_Line:
         ElseIf m_eLoadType = eLoadType.AcctMore Then
             dt = OnLoadAcctMore()
         End If
+        If IsNothing(dt) Then Exit Sub
         For i = 0 To dt.Rows.Count - 1
             Dim mNode As TreeNode
             ' Item(5) is DispName, and this node text is what iniTranPar splits on the bar.

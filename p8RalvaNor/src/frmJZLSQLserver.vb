@@ -254,10 +254,11 @@ Err:
         TVItems.Nodes.Clear()
         Dim _accttmpTab As DataTable = Nothing
 
-        ' OnLoadAcctMore returns Nothing when no account set is found or on error. The loop then
-        ' raises, and the handler shows the message.
+        ' OnLoadAcctMore returns Nothing when no account set is found or on error, after its own
+        ' message, and the tree is then left empty.
         _accttmpTab = OnLoadAcctMore()
 
+        If IsNothing(_accttmpTab) Then Exit Sub
         For Row As Integer = 0 To _accttmpTab.Rows.Count - 1
             Dim newnode As TreeNode
             ' Column 5 is DispName. The row itself becomes the tag that OnLoadTreeItem and
