@@ -81,7 +81,7 @@ errHand:
             If strSQL <> "" Then strSQL = strSQL & " Union All "
             strSQL = strSQL & " select '" & clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "' n1"
             strSQL = strSQL & " from " & clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & ".dbo.sysobjects "
-            strSQL = strSQL & " where upper(name) ='ReportInfo' and type ='U'"
+            strSQL = strSQL & " where upper(name) ='REPORTINFO' and type ='U'"
         Next
         '
         mFormInfo.MyP8Client.ConnectionString = tmpConn
@@ -191,7 +191,7 @@ errHand:
             ' and C in name order and ReportInfo only in B and C, ZtBh becomes 2 and 3.
             strSQL = strSQL & " select '" & (i + 1) & "','" & clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "' n1"
             strSQL = strSQL & " from " & clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & ".dbo.sysobjects "
-            strSQL = strSQL & " where upper(name) ='ReportInfo' and type ='U'"
+            strSQL = strSQL & " where upper(name) ='REPORTINFO' and type ='U'"
         Next
         '
         mFormInfo.MyP8Client.ConnectionString = tmpConn
