@@ -146,7 +146,7 @@ ErrorProc:
 
         DTTmp = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer,
             mFormInfo.MyP8Client, "T_ztbm")(0)
-        If DTTmp Is Nothing Or DTTmp.Rows.Count = 0 Then
+        If DTTmp Is Nothing OrElse DTTmp.Rows.Count = 0 Then
             CommLib.ModPub.MsgBox("无博通资讯帐套！", MsgBoxStyle.Information, "")
             Exit Function
         End If
@@ -208,7 +208,7 @@ ErrorHandler:
 
         mFormInfo.MyP8Client.CommandText = SQLTmp
         mDT = mFormInfo.MyP8Client.GetDataTable
-        If (mDT Is Nothing Or mDT.Rows.Count = 0) Then
+        If (mDT Is Nothing OrElse mDT.Rows.Count = 0) Then
             CommLib.ModPub.MsgBox("该帐套年度信息已经丢失！", MsgBoxStyle.Information, "")
             GoTo Finally_
         End If

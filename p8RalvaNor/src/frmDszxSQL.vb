@@ -113,7 +113,7 @@ L0:
         m_SQL = CType(xSQL_FindDB(eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "ZTB", 0)(0), DataTable)
 
 
-        If (m_SQL Is Nothing) Or (m_SQL.Rows.Count = 0) Then
+        If (m_SQL Is Nothing) OrElse (m_SQL.Rows.Count = 0) Then
             MsgBox("无电算之星帐套！", MsgBoxStyle.Information, "")
             Return OnLoadAcctMore
         End If

@@ -256,7 +256,7 @@ ErrorHandler:
         dt = mFormInfo.MyP8Client.GetDataTable()
         ' With no vouchers, months 1..12 are offered. Otherwise the range runs from 1 to the
         ' number of distinct months found.
-        If IsNothing(dt) Or dt.Rows.Count <= 0 Then
+        If IsNothing(dt) OrElse dt.Rows.Count <= 0 Then
             EndPeriod = 12
         Else
             EndPeriod = dt.Rows.Count
