@@ -470,6 +470,8 @@ lerr:
         m_SQL &= " From CP" & CurYear & " c"
         ' The inner join keeps only lines whose ID matches a PZID in CPMS for the same year.
         m_SQL &= " inner join CPMS" & CurYear & " m on c.ID=m.PZID "
+        ' Only the months BegPeriod to EndPeriod of the year table are exported.
+        m_SQL &= " where month(日期) between " & BegPeriod & " and " & EndPeriod
         ' Rows are ordered by period only, so the order within a period is not fixed by this
         ' query.
         m_SQL &= " order by 期间"
