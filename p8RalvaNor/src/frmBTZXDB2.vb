@@ -362,7 +362,11 @@ ErrorHandler:
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         Me.EnableTranStatus(True)
 
-        ' This runs after every run, including a failed one.
+        ' A failed run shows the worker's error instead of finishing the batch.
+        If Not IsNothing(e.Result) Then
+            CommLib.ModPub.MsgBox(e.Result, MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         Me.OnTranBatchOK()
     End Sub
 
