@@ -75,14 +75,14 @@ ErrLine:
     Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         MyBase.OnLoadYear(0, 0)
         On Error GoTo ErrLine
-        Dim sql As String = "select distinct kjyear from kjzq"
+        Dim sql As String = "select distinct kjyear from kjzq order by kjyear"
         mFormInfo.MyP8Client.CommandText = sql
         Dim tb As DataTable = mFormInfo.MyP8Client.GetDataTable
         ' On an empty result the message is shown and the base receives 0 for both years.
         If IsNothing(tb) OrElse tb.Rows.Count = 0 Then
             MsgBox("该帐套年度信息已经丢失!", MsgBoxStyle.Critical, "")
         Else
-            ' Start and end years are taken from the first and last rows as returned.
+            ' Start and end years are taken from the first and last rows, sorted by year.
             iStartYear = tb.Rows(0).Item(0)
             iEndYear = tb.Rows(tb.Rows.Count - 1).Item(0)
         End If

@@ -189,6 +189,7 @@ errHandle:
         Dim sSQL As String = ""
         sSQL = "Select distinct year(DFromDate)"
         sSQL = sSQL & " from TacCalendar "
+        sSQL = sSQL & " order by 1"
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         mFormInfo.MyP8Client.CommandText = sSQL
         Dim vTran As DataTable = mFormInfo.MyP8Client.GetDataTable
