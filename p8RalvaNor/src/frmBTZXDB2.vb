@@ -143,6 +143,7 @@ ErrorProc:
            CommLib.ModPub.ConfigData, m_DataBaseType,
            "master", Me.cobServer.Text, "", "",
            Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        mFormInfo.MyP8Client.ConnectionString = sConn
 
         DTTmp = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer,
             mFormInfo.MyP8Client, "T_ztbm")(0)
