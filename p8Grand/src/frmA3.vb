@@ -764,29 +764,29 @@ err_:
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
 
             ' OnTranProject sets iMaxProjectCount to 5, and the Account, Balance and Voucher
             ' exports use it for column counts and sort clauses. Keep it ahead of them. If the
             ' Project file is not selected, the field keeps its earlier value, which starts at 0.
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
 
         End If
@@ -795,33 +795,33 @@ err_:
             '2.存货
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then
-                OnTranICCate()
+                If Not OnTranICCate() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportICType) Then
-                OnTranICType()
+                If Not OnTranICType() Then Exit Function
             End If
 
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) Then
-                OnTranICItem()
+                If Not OnTranICItem() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) Then
-                OnTranICStock()
+                If Not OnTranICStock() Then Exit Function
             End If
 
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) Then
-                OnTranICBussType()
+                If Not OnTranICBussType() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) Then
-                OnTranICBal()
+                If Not OnTranICBal() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportICList) Then
-                OnTranICList()
+                If Not OnTranICList() Then Exit Function
             End If
 
         End If
@@ -829,15 +829,15 @@ err_:
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) = True Then
             '4.固定资产
             If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then
-                OnTranFA_Cate()
+                If Not OnTranFA_Cate() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then
-                OnTranFA_Card()
+                If Not OnTranFA_Card() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then
-                OnTranFA_Depreciation()
+                If Not OnTranFA_Depreciation() Then Exit Function
             End If
 
         End If

@@ -758,29 +758,29 @@ EndProc:
 
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '帐套基本信息
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
             ' This must stay before the account, balance and voucher exports, because it sets
             ' iMaxProjectCount, which they read.
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
 
             '总帐科目期初余额表
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
 
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
             '进销存帐套资料导出
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICCate) Then OnTranICCate()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICType) Then OnTranICType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICItem) Then OnTranICItem()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICStock) Then OnTranICStock()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBussType) Then OnTranICBussType()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICCate) AndAlso Not OnTranICCate() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICType) AndAlso Not OnTranICType() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICItem) AndAlso Not OnTranICItem() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICStock) AndAlso Not OnTranICStock() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBussType) AndAlso Not OnTranICBussType() Then Exit Function
 
             '进销存信息导出
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBal) Then OnTranICBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICList) Then OnTranICList()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICBal) AndAlso Not OnTranICBal() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportICList) AndAlso Not OnTranICList() Then Exit Function
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True

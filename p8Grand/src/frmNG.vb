@@ -763,25 +763,25 @@ ErrorHandler:
 
         TranPgr.AddStep()
         ' Order matters: OnTranProject sets iMaxProjectCount before the account, balance and
-        ' voucher exports read it. Return values of these calls are not checked, so a failed
-        ' step does not stop the later ones from running.
+        ' voucher exports read it. A step that returns False ends the export there, except
+        ' OnTranWage, which also returns False when the wage tables cannot be read.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(eExportFileType.iExportPeriod) Then Call OnTranPeriod()
-            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
-            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
 
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
-            If CheckExportFile(eExportFileType.iExportICCate) Then OnTranICCate()
-            If CheckExportFile(eExportFileType.iExportICType) Then OnTranICType()
-            If CheckExportFile(eExportFileType.iExportICItem) Then OnTranICItem()
-            If CheckExportFile(eExportFileType.iExportICStock) Then OnTranICStock()
-            If CheckExportFile(eExportFileType.iExportICBussType) Then OnTranICBussType()
-            If CheckExportFile(eExportFileType.iExportICBal) Then OnTranICBal()
-            If CheckExportFile(eExportFileType.iExportICList) Then OnTranICList()
+            If CheckExportFile(eExportFileType.iExportICCate) AndAlso Not OnTranICCate() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportICType) AndAlso Not OnTranICType() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportICItem) AndAlso Not OnTranICItem() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportICStock) AndAlso Not OnTranICStock() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportICBussType) AndAlso Not OnTranICBussType() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportICBal) AndAlso Not OnTranICBal() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportICList) AndAlso Not OnTranICList() Then Exit Function
         End If
 
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag) Then
@@ -791,9 +791,9 @@ ErrorHandler:
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
             ' OnTranFA_Cate fills sLen, which OnTranFA_Card uses to build parent codes, so
             ' Cate must run before Card.
-            If CheckExportFile(eExportFileType.iExportFA_Cate) Then OnTranFA_Cate()
-            If CheckExportFile(eExportFileType.iExportFA_Card) Then OnTranFA_Card()
-            If CheckExportFile(eExportFileType.iExportFA_Depreciation) Then OnTranFA_Depreciation()
+            If CheckExportFile(eExportFileType.iExportFA_Cate) AndAlso Not OnTranFA_Cate() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportFA_Card) AndAlso Not OnTranFA_Card() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportFA_Depreciation) AndAlso Not OnTranFA_Depreciation() Then Exit Function
         End If
 
         Call mExportClass.OnExportOK()

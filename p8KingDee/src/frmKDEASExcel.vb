@@ -469,7 +469,7 @@ L0:
             ' depends on indexYear set during the account step.
             bolTemp = CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)
             If bolTemp Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
 
             bolTemp = CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)
@@ -483,17 +483,17 @@ L0:
 
             bolTemp = CheckExportFile(clsExportTran.eExportFileType.iExportAccount)
             If bolTemp Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
 
             bolTemp = CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)
             If bolTemp Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
 
             bolTemp = CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)
             If bolTemp Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
 

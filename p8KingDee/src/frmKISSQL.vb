@@ -1256,7 +1256,7 @@ Handler:
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             ' Each step runs only if its file type is selected. A step that returns False,
             ' including after a stop in the progress window, jumps to LOOPEnd and skips all later
-            ' steps in both groups.
+            ' steps in both groups, and the export is not finished.
             If CheckExportFile(eExportFileType.iExportPeriod) Then
                 If Not OnTranPeriod() Then GoTo LOOPEnd
             End If
@@ -1316,12 +1316,13 @@ Handler:
                 If Not OnTranIC_Sale() Then GoTo LOOPEnd
             End If
         End If
+        bResult = True
 LOOPEnd:
-        ' Reached after the last step or the first failing one. OnExportOK runs and True is
-        ' returned either way; only an InitData or define-file failure leaves without it.
+        ' Reached after the last step or the first failing one. After a failing one bResult is
+        ' still False, so OnExportOK is skipped and False is returned.
+        If Not bResult Then Return bResult
         mExportClass.OnExportOK()
 
-        bResult = True
         Return bResult
     End Function
 #End Region

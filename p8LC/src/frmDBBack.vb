@@ -390,27 +390,27 @@ Errhand:
         End If
         Call TranPgr.AddStep()
 
-        ' Each export's result is ignored here, so a failed step skips only its own AddStep and
-        ' the later exports still run.
+        ' A step that returns False ends the export here, before OnExportOK, and False is
+        ' returned.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             '导出期间信息
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
 
             '导出项目类型信息
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
 
             '导出项目信息
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
 
             '导出科目的起初信息
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
 
             '导出科目余额
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
 
             '导出凭证信息
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
 
         Call mExportClass.OnExportOK()

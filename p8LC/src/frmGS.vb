@@ -413,14 +413,14 @@ Err_Ex:
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) Then Exit Function
         TranPgr.AddStep()
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
-            If Me.CheckExportFile(eExportFileType.iExportPeriod) Then Call OnTranPeriod()
+            If Me.CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
             ' iMaxProjectCount and vProj are set only in OnTranProjectType. If that file type is
             ' not picked, OnTranAccount emits no item columns and passes 0 as the count.
-            If Me.CheckExportFile(eExportFileType.iExportProjectType) Then Call OnTranProjectType()
-            If Me.CheckExportFile(eExportFileType.iExportProject) Then Call OnTranProject()
-            If Me.CheckExportFile(eExportFileType.iExportAccount) Then Call OnTranAccount()
-            If Me.CheckExportFile(eExportFileType.iExportGLBal) Then Call OnTranGLBal()
-            If Me.CheckExportFile(eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
+            If Me.CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If Me.CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If Me.CheckExportFile(eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If Me.CheckExportFile(eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If Me.CheckExportFile(eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
         mExportClass.OnExportOK()
         Return True

@@ -390,22 +390,22 @@ EndProc:
         ' type is enabled.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(eExportFileType.iExportPeriod) Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportProjectType) Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportProject) Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportAccount) Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportGLBal) Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
         mExportClass.OnExportOK()

@@ -348,32 +348,32 @@ Err1:
 
             '期间表
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             '辅助项码表
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             '辅助项表
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             '科目表
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             '科目余额表
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             '账套凭证表
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
         mExportClass.OnExportOK()
 
-        ' Returns True once the main file is written, whatever the per-table exports return.
+        ' Reached only when every selected table export returned True.
         Return True
     End Function
     Private Function OnTranPeriod() As Boolean

@@ -2181,8 +2181,8 @@ L0:
 
     ''' <summary>
     ''' Export entry for the ledger in vAcct. Reloads the year and period range from the globals,
-    ''' reconnects, writes the define file, then picks the table layout by version. It returns True
-    ''' once routing is done, whatever the routed call returned.
+    ''' reconnects, writes the define file, then picks the table layout by version. It returns what
+    ''' the routed call returned, and finishes the export only when that is True.
     ''' </summary>
     Public Overrides Function OnMyTranProc() As Boolean
         On Error GoTo L0
@@ -2233,6 +2233,7 @@ L0:
                 OnMyTranProc = OnTranProcV5(Me.sExportPath, CurYear, BegPeriod, EndPeriod, iExportInfo, TranPgr)
             End If
         End If
+        If Not OnMyTranProc Then Exit Function
         mExportClass.OnExportOK()
         Return True
 ' The error goes to the log in the export folder. The function returns the False set at the start.
@@ -2244,8 +2245,8 @@ L0:
 #Region "导出数据管理"
 
     ''' <summary>
-    ''' Runs the selected exports in this fixed order. Each step runs whether or not the one before
-    ''' it succeeded.
+    ''' Runs the selected exports in this fixed order. A step that returns False ends the run and
+    ''' False is returned.
     ''' </summary>
     Private Function OnTranProcV8(ByVal sExportPath As String, _
                                   ByVal CurYear As Long, ByVal BegPeriod As Long, _
@@ -2264,74 +2265,74 @@ L0:
         '1.帐务处理
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             ' acct_check is where iMaxProjectCount is set, and the account, balance and voucher
             ' steps read it. It must stay ahead of them.
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                OnTranProjectTypeV8()
+                If Not OnTranProjectTypeV8() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                OnTranProjectV8()
+                If Not OnTranProjectV8() Then Exit Function
             End If
             '科目
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                OnTranAccountV8()
+                If Not OnTranAccountV8() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBalV8()
+                If Not OnTranGLBalV8() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucherV8()
+                If Not OnTranGLVoucherV8() Then Exit Function
             End If
         End If
         '3.存货核算
         If iExportInfo.Contains(eExportInfo.iExportInfo_Inv) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then
-                OnTranICCate()
+                If Not OnTranICCate() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportICType) Then
-                OnTranICType()
+                If Not OnTranICType() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) Then
-                OnTranICItem()
+                If Not OnTranICItem() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) Then
-                OnTranICStock()
+                If Not OnTranICStock() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) Then
-                OnTranICBussType()
+                If Not OnTranICBussType() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) Then
-                OnTranICBal()
+                If Not OnTranICBal() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportICList) Then
-                OnTranICList()
+                If Not OnTranICList() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) Then
-                OnTranIC_Buy()
+                If Not OnTranIC_Buy() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) Then
-                OnTranIC_Sale()
+                If Not OnTranIC_Sale() Then Exit Function
             End If
         End If
         '4.工资
         If iExportInfo.Contains(eExportInfo.iExportInfo_Wag) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportWage) Then
-                OnTranWage()
+                If Not OnTranWage() Then Exit Function
             End If
         End If
         '5.固定资产
         If iExportInfo.Contains(eExportInfo.iExportInfo_FA) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then
-                OnTranFA_Cate()
+                If Not OnTranFA_Cate() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then
-                OnTranFA_Card()
+                If Not OnTranFA_Card() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then
-                OnTranFA_Depreciation()
+                If Not OnTranFA_Depreciation() Then Exit Function
             End If
 
         End If
@@ -2356,24 +2357,24 @@ L0:
         '1.帐务处理
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                OnTranProjectTypeV5()
+                If Not OnTranProjectTypeV5() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                OnTranProjectV5()
+                If Not OnTranProjectV5() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                OnTranAccountV5()
+                If Not OnTranAccountV5() Then Exit Function
             End If
             '加载期初余额
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBalV5()
+                If Not OnTranGLBalV5() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucherV5()
+                If Not OnTranGLVoucherV5() Then Exit Function
             End If
         End If
         OnTranProcV5 = True

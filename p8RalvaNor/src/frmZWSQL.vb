@@ -326,32 +326,32 @@ errH:
 
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If  ''期间
             ' This is reset before the project exports, which receive it as an argument.
             iMaxProjectCount = 0
 
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If  ''项目类别
 
 
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If  ''项目
 
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If  ''科目
 
             ''科目余额
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
 
             ''凭证
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
         Me.mExportClass.OnExportOK()

@@ -356,32 +356,32 @@ error1:
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             '导出时间信息
             If CheckExportFile(eExportFileType.iExportPeriod) Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
 
             '导出项目类型信息
             If CheckExportFile(eExportFileType.iExportProjectType) Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
 
             '导出项目信息
             If CheckExportFile(eExportFileType.iExportProject) Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
 
             '导出科目信息
             If CheckExportFile(eExportFileType.iExportAccount) Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
 
             '导出科目余额信息
             If CheckExportFile(eExportFileType.iExportGLBal) Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
 
             '导出记帐凭证信息
             If CheckExportFile(eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
 
@@ -390,47 +390,47 @@ error1:
         If iExportInfo.Contains(eExportInfo.iExportInfo_Inv) Then
             '导出商品分类信息
             If CheckExportFile(eExportFileType.iExportICCate) Then
-                OnTranICCate()
+                If Not OnTranICCate() Then Exit Function
             End If
 
             '导出商品类型信息
             If CheckExportFile(eExportFileType.iExportICType) Then
-                OnTranICType()
+                If Not OnTranICType() Then Exit Function
             End If
 
             '导出商品信息
             If CheckExportFile(eExportFileType.iExportICItem) Then
-                OnTranICItem()
+                If Not OnTranICItem() Then Exit Function
             End If
 
             '导出仓库信息
             If CheckExportFile(eExportFileType.iExportICStock) Then
-                OnTranICStock()
+                If Not OnTranICStock() Then Exit Function
             End If
 
             '导出业务类型信息
             If CheckExportFile(eExportFileType.iExportICBussType) Then
-                OnTranICBussType()
+                If Not OnTranICBussType() Then Exit Function
             End If
 
             '导出期初库存信息
             If CheckExportFile(eExportFileType.iExportICBal) Then
-                OnTranICBal()
+                If Not OnTranICBal() Then Exit Function
             End If
 
             '导出库存流水账
             If CheckExportFile(eExportFileType.iExportICList) Then
-                OnTranICList()
+                If Not OnTranICList() Then Exit Function
             End If
 
             '导出采购发票账
             If CheckExportFile(eExportFileType.iExportIC_Buy) Then
-                OnTranIC_Buy()
+                If Not OnTranIC_Buy() Then Exit Function
             End If
 
             '导出销售发票账
             If CheckExportFile(eExportFileType.iExportIC_Sale) Then
-                OnTranIC_Sale()
+                If Not OnTranIC_Sale() Then Exit Function
             End If
         End If
 

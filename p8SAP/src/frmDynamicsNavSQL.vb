@@ -375,12 +375,12 @@ ErrLabel:
             pAvi.xAddStep()
             If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) = True Then
                 '会计分录
-                If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then OnTranPeriod() '会计期间文件;
-                If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then OnTranProjectType() '项目分类
-                If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then OnTranProject() '项目
-                If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then OnTranAccount() ' 科目文件;
-                If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then OnTranGLBal() '科目余额;
-                If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher() '凭证文件;
+                If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True AndAlso Not OnTranPeriod() Then Exit Function '会计期间文件;
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True AndAlso Not OnTranProjectType() Then Exit Function '项目分类
+                If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True AndAlso Not OnTranProject() Then Exit Function '项目
+                If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True AndAlso Not OnTranAccount() Then Exit Function ' 科目文件;
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True AndAlso Not OnTranGLBal() Then Exit Function '科目余额;
+                If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True AndAlso Not OnTranGLVoucher() Then Exit Function '凭证文件;
             End If
             mExportClass.OnExportOK()
             bok = True

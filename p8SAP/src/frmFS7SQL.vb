@@ -1121,27 +1121,27 @@ ErrHand:
 
         pAvi.xAddStep()
 
-        ' The steps run in this order, and a step that returns False does not stop the ones after
-        ' it. OnTranAccount must come before OnTranGLBal and OnTranGLVoucher because they use
+        ' The steps run in this order, and a step that returns False ends the export there.
+        ' OnTranAccount must come before OnTranGLBal and OnTranGLVoucher because they use
         ' iMaxProjectCount.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                Call Me.OnTranPeriod()  '期间信息
+                If Not Me.OnTranPeriod() Then Exit Function  '期间信息
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                Call Me.OnTranProjectType() '导入科目序列
+                If Not Me.OnTranProjectType() Then Exit Function '导入科目序列
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                Call Me.OnTranProject()    '导入核算项目
+                If Not Me.OnTranProject() Then Exit Function    '导入核算项目
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                Call Me.OnTranAccount()  '导入科目信息
+                If Not Me.OnTranAccount() Then Exit Function  '导入科目信息
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                Call Me.OnTranGLBal()    '导入试算平衡表
+                If Not Me.OnTranGLBal() Then Exit Function    '导入试算平衡表
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                Call Me.OnTranGLVoucher() '导入凭证
+                If Not Me.OnTranGLVoucher() Then Exit Function '导入凭证
             End If
         End If
 

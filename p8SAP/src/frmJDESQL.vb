@@ -352,19 +352,19 @@ Err:
         ' Each file is written only if its type is selected, and only when NormalSubject is part
         ' of the export info.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod() '期间文件
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function '期间文件
 
             ' iMaxProjectCount is set only in OnTranProjectType. Account, balance and voucher
             ' export pass it on, so when JC_BU is not selected they receive 0.
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType() '科目段分文件
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function '科目段分文件
 
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject() '账套信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function '账套信息
 
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount() '会计科目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function '会计科目
 
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal() '总帐期初期末余额表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function '总帐期初期末余额表
 
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher() '凭证主数据
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function '凭证主数据
         End If
         mExportClass.OnExportOK()
         bolTran = True
