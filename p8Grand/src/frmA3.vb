@@ -25,7 +25,7 @@ Public Class frmA3
     Dim BegPeriod As Integer
     Dim EndPeriod As Integer
     Dim iExportInfo As ArrayList
-    Dim iMaxProjectCount As Integer
+    Dim iMaxProjectCount As Integer = 5
     Dim i As Integer
     Dim s As String
     Dim sBegPeriod As String
@@ -772,7 +772,7 @@ err_:
 
             ' OnTranProject sets iMaxProjectCount to 5, and the Account, Balance and Voucher
             ' exports use it for column counts and sort clauses. Keep it ahead of them. If the
-            ' Project file is not selected, the field keeps its earlier value, which starts at 0.
+            ' Project file is not selected, the field keeps its value, which also starts at 5.
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
                 If Not OnTranProject() Then Exit Function
             End If

@@ -27,7 +27,7 @@ Public Class frmI6
     Private BegPeriod As Integer
     Private EndPeriod As Integer
     Private iExportInfo As ArrayList
-    Private iMaxProjectCount As Integer
+    Private iMaxProjectCount As Integer = 5
     ''' <summary>
     ''' This class-level counter is shared by the loops in OnTranGLBal, OnTranGLVoucher and
     ''' OnTranICBal. Each of them overwrites it.
@@ -870,9 +870,9 @@ EndProc:
         Dim strSQL As String = ""
         OnTranProject = False
 
-        ' iMaxProjectCount is set only here. OnTranAccount, OnTranGLBal and OnTranGLVoucher size
-        ' their column lists and sort keys by it. When this file is not exported they see 0, or a
-        ' value left from an earlier run.
+        ' iMaxProjectCount is set here and also starts at 5 where it is declared. OnTranAccount,
+        ' OnTranGLBal and OnTranGLVoucher size their column lists and sort keys by it, so they see
+        ' 5 when this file is not exported.
         iMaxProjectCount = 5
 
         ' Every branch yields the type letter, code, name, an empty parent and two constant 1s.

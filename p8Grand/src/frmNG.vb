@@ -63,7 +63,7 @@ Public Class frmNG
     ''' <summary>
     ''' Set to 4 only by OnTranProject.
     ''' </summary>
-    Private iMaxProjectCount As Integer '最大项目个数
+    Private iMaxProjectCount As Integer = 4 '最大项目个数
     ''' <summary>
     ''' Shared loop counter of several export methods, so its value between calls carries no
     ''' meaning.
@@ -1022,9 +1022,9 @@ Err1:
 
     Private Function OnTranProject() As Boolean
         Dim strSql As String = ""
-        ' iMaxProjectCount, set just below, is assigned only in this method. OnTranGLBal
+        ' iMaxProjectCount, set just below, also starts at 4 where it is declared. OnTranGLBal
         ' builds its blank columns and sort from it, and OnTranAccount and OnTranGLVoucher
-        ' pass it to xExport_ToFile, so all three depend on this step having run first.
+        ' pass it to xExport_ToFile, so all three get 4 even when this step is skipped.
         OnTranProject = False
         '按客商、部门、人员、项目核算汇总
         iMaxProjectCount = 4
@@ -1230,8 +1230,8 @@ Err1:
             ' quantity.
             strSql = "SELECT k.kmdm"
             ' The four detail parts below always emit exactly four auxiliary columns. The
-            ' union therefore only lines up when iMaxProjectCount is 4, and it is set to 4
-            ' only in OnTranProject.
+            ' union therefore only lines up when iMaxProjectCount is 4, which it is from its
+            ' declaration and OnTranProject.
             For i = 1 To iMaxProjectCount
                 strSql = strSql & ",''"
             Next

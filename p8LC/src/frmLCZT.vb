@@ -20,7 +20,7 @@ Public Class frmLCZT
     Private m_DataBaseType As DBExpand.eDataBaseType
     Private iExportInfo As ArrayList
 
-    Private iMaxProjectCount As Integer
+    Private iMaxProjectCount As Integer = 20
     ''' <summary>
     ''' Shared loop counter for the SQL builders. They only run one after another within
     ''' OnMyTranProc.
@@ -499,8 +499,8 @@ Err1:
         sql = sql & " where  f.FiscalYear='" & CurYear & "'  "
         sql = sql & " and aaa.OrgnID ='" & vAcct(0) & "'"
         sql = sql & " order by 1"
-        ' The column count passed here is iMaxProjectCount, which only OnTranProjectType sets to
-        ' 20. If the category export is skipped, it stays 0.
+        ' The column count passed here is iMaxProjectCount, which OnTranProjectType sets to 20.
+        ' It also starts at 20, so skipping the category export leaves it at 20.
         If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount) Then Exit Function
         If TranPgr.Stoped Then Exit Function '返回，不执行后面的操作
         TranPgr.AddStep()

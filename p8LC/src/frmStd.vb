@@ -834,8 +834,8 @@ L0:
     End Function
 
     ''' <summary>
-    ''' Sets iMaxProjectCount to 8, the width the account, balance and voucher steps use. Those
-    ''' steps depend on this having run first in the same export.
+    ''' Sets iMaxProjectCount to 8, the width the account, balance and voucher steps use.
+    ''' OnTranProcV8 sets it too, so those steps get 8 when this step is skipped.
     ''' </summary>
     Private Function OnTranProjectTypeV8() As Boolean
         On Error Resume Next
@@ -2253,6 +2253,9 @@ L0:
                                   ByVal EndPeriod As Long, ByVal iExportInfo As ArrayList, ByVal pAvi As SysProg.IProgress) As Boolean
 
         OnTranProcV8 = False
+        ' The V8 account, balance and voucher queries carry eight project columns even when the
+        ' project types are not exported.
+        iMaxProjectCount = 8
 
         ' dPeriod rows line up with the period list. The start date comes from column 1 of the
         ' beginning period and the end date from column 2 of the ending period. When the index
@@ -2349,6 +2352,8 @@ L0:
         Dim lDayOfMonth As Long
 
         OnTranProcV5 = False
+        ' The V5 queries carry four project columns even when the project types are not exported.
+        iMaxProjectCount = 4
 
         lDayOfMonth = Val(LC_Option("ZW_LSYJRQ", CurYear))
         sBegDate = CDate(clsComm.xOnGetBegDate(CurYear, BegPeriod, lDayOfMonth)).ToString("yyyyMMdd")

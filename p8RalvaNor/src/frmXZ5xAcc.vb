@@ -24,7 +24,7 @@ Partial Public Class frmXZ5xAcc
     Private EndPeriod As Integer = iEndPeriod
     Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
     Private iExportInfo As ArrayList = mArrExportInfo
-    Private iMaxProjectCount As Integer
+    Private iMaxProjectCount As Integer = 1
     Private mDBName As String = ""
     Private m_sConn As String
 
@@ -417,7 +417,7 @@ HE:
         sSQL = ""
         OnTranProjectType = False
         ' Later steps pass iMaxProjectCount to the account, balance and voucher exports. If the
-        ' project type file is not selected, it keeps its previous value, which starts at 0.
+        ' project type file is not selected, it keeps its value, which also starts at 1.
         iMaxProjectCount = 1
 
 

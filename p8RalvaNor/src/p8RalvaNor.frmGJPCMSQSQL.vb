@@ -22,7 +22,7 @@ Public Class frmGJPCMSQSQL
     Private EndPeriod As Integer = iEndPeriod
     Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
-    Private iMaxProjectCount As Integer
+    Private iMaxProjectCount As Integer = 4
     Private iItemCount As Integer
     Private vItem As DataTable
     Private sItemValue As String
@@ -467,8 +467,8 @@ error1:
         Dim strSQL As String = ""
         OnTranProjectType = False
 
-        ' This is the only assignment of iMaxProjectCount. If the project-type file is not
-        ' selected, the account, balance and voucher exports pass 0.
+        ' iMaxProjectCount also starts at 4 where it is declared, so the account, balance and
+        ' voucher exports pass 4 even if the project-type file is not selected.
         iMaxProjectCount = 4
         strSQL = ""
         ' These four codes must match the tags written by OnTranProject and the account dimension

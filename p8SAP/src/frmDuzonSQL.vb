@@ -20,7 +20,7 @@ Public Class frmDuzonSQL
     Private iExportInfo As ArrayList = mArrExportInfo '导出数据内容列表
     Private m_DataBaseType As CommLib.DBExpand.eDataBaseType '数据库类型
     Private m_sConn As String '数据库连接
-    Private iMaxProjectCount As Integer '各项目数据最大的项目数
+    Private iMaxProjectCount As Integer = 1 '各项目数据最大的项目数
     Private mDBName As String       '数据库名称
     Private m_Owner As String       '数据库用户
 
@@ -366,8 +366,8 @@ Err1:
     Private Function OnTranAccount() As Boolean
         Dim sSQL As String = ""
         OnTranAccount = False
-        ' iMaxProjectCount is set only here. OnTranGLBal and OnTranGLVoucher pass it on, so it
-        ' stays 0 when the account export is not selected.
+        ' iMaxProjectCount is set here and also starts at 1. OnTranGLBal and OnTranGLVoucher
+        ' pass it on, so it is 1 when the account export is not selected.
         iMaxProjectCount = 1
         ' Columns: code, name, first character of the code, and a direction where '1' is kept and
         ' any other flag becomes -1. The last two columns mark accounts whose TRCD_TY starts with

@@ -21,7 +21,7 @@ Public Class frmFS7SQL
     Private iExportInfo As ArrayList = mArrExportInfo
     Private m_DataBaseType As CommLib.DBExpand.eDataBaseType
     Private m_sConn As String   'Conntion String for Get Organization,Account ,year ,currency 
-    Private iMaxProjectCount As Integer
+    Private iMaxProjectCount As Integer = 1
     '拆分核算项目的连接符号
     Const m_SplitKey As String = "-"
     Const m_BegLevel As Integer = 2 '起始级次
@@ -618,8 +618,8 @@ ErrHand:
     Private Function OnTranAccount() As Boolean
         Dim sSQL As String = ""
         OnTranAccount = False
-        ' OnTranGLBal and OnTranGLVoucher read iMaxProjectCount, and it is set only here, so this
-        ' step has to run before them.
+        ' OnTranGLBal and OnTranGLVoucher read iMaxProjectCount, which is set here and also
+        ' starts at 1, so they get 1 even when this step is not selected.
         iMaxProjectCount = 1
 
         sSQL = "SELECT GVLACTNO "

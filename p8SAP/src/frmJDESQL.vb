@@ -16,7 +16,7 @@ Public Class frmJDESQL
     Dim EndPeriod As Integer = iEndPeriod
     Dim m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer
     Dim iExportInfo As ArrayList = mArrExportInfo
-    Dim iMaxProjectCount As Integer
+    Dim iMaxProjectCount As Integer = 1
     Dim mDBName As String = ""
     Dim m_sConn As String
     Dim SvAcct As New ArrayList
@@ -354,8 +354,8 @@ Err:
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function '期间文件
 
-            ' iMaxProjectCount is set only in OnTranProjectType. Account, balance and voucher
-            ' export pass it on, so when JC_BU is not selected they receive 0.
+            ' iMaxProjectCount is set in OnTranProjectType and also starts at 1. Account, balance
+            ' and voucher export pass it on, so when JC_BU is not selected they receive 1.
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function '科目段分文件
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function '账套信息
