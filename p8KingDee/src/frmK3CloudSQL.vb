@@ -263,6 +263,8 @@ ErrH:
     Private Function iniTranPar(e As TreeNode) As Boolean
         vAcct = e.Tag
         m_PK_Corp = vAcct.Item(0)
+        mDBName = vAcct(2)
+        DataID = vAcct(6)
         If InStr(e.Text, "|") > 0 Then
             sCompanyName = Trim(Split(e.Text, "|")(1))
         Else

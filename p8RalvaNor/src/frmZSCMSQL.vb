@@ -251,8 +251,8 @@ L0:
                 vAcct = IIf(IsNothing(Me.TVItems.Nodes(i).Tag), "", Me.TVItems.Nodes(i).Tag)
                 sCompanyName = vAcct(1)
                 mZTNO = vAcct(0)
-                ' Every checked node uses m_sConn, which holds the connection string last built by
-                ' OnLoadYear or OnLoadDataFile.
+                ' Each checked node's database (column 3) gives the connection, as in OnLoadYear.
+                m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, vAcct(3), Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
                 MyBase.OnTranBatch()
             End If

@@ -300,8 +300,9 @@ errH:
                 sCompanyName = vAcct.Item(1)
                 mZTNO = vAcct.Item(0)
 
-                ' This connection comes from the last OnLoadYear or OnLoadDataFile call. Each set
-                ' is kept apart in the queries by mZTNO.
+                ' The connection is built from this set's database (column 3), as in OnLoadYear.
+                ' Sets in one database are kept apart in the queries by mZTNO.
+                m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(3), Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
                 Me.OnTranBatch()
             End If

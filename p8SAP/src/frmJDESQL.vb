@@ -220,7 +220,8 @@ Err:
             ACCTNODE.Tag = D.Rows(i)(0)
             ' mDBName is set before OnLoadAcct because that call builds its connection string and
             ' table names from it. After the loop it keeps the last database listed, and later
-            ' connection strings in OnLoadTreeItem and iniTranPar use that value.
+            ' connection strings in OnLoadTreeItem use that value; iniTranPar takes each set's own
+            ' Database column.
             mDBName = D.Rows(i)(0)
             Dim Dt As DataTable = OnLoadAcct()
             If IsNothing(Dt) OrElse Dt.Rows.Count = 0 Then Continue For
@@ -290,6 +291,7 @@ Err:
     Private Function iniTranPar(ByVal e As TreeNode) As Boolean
         vAcct = e.Tag
         ZTID = vAcct(0)
+        mDBName = vAcct("Database")
         ' The node text has the form code|name, so the part after the first '|' becomes the
         ' company name. Text without '|' is used as a whole.
         If InStr(e.Text, "|") > 0 Then
