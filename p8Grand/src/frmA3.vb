@@ -235,7 +235,11 @@ err_:
 
         If (m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Or m_DataBaseType = DBExpand.eDataBaseType.eDB_Sybase) Then
 
-            sConn = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+            If bolConWithServer Then
+                sConn = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+            Else
+                sConn = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+            End If
             sql = " Select name "
             sql &= " from sysdatabases "
             sql &= " Where upper(name) not in ('MASTER','PUBS','NORTHWIND','MSDB','MODEL','TEMPDB') "

@@ -217,7 +217,11 @@ EndProc:
         strConn = ""
         OnLoadAcctMore = dbTable
         If m_DataBaseType = eDataBaseType.eDB_SQLServer Or m_DataBaseType = eDataBaseType.eDB_Sybase Then
-            strConn = CommLib.DBExpand.xGetConntionString(ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+            If bolConWithServer = True Then
+                strConn = CommLib.DBExpand.xGetConntionString(ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+            Else
+                strConn = CommLib.DBExpand.xGetConntionString(ConfigData, m_DataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+            End If
             sql = " Select name "
             sql &= " from sysdatabases "
             ' System and sample databases are excluded.

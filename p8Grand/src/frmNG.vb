@@ -305,7 +305,11 @@ ErrorHandler:
 
             ' SQL Server: first list the USER* databases from master, then keep only those
             ' holding a user table Z_PZ01.
-            sConnect = xGetConntionString(ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+            If bolConWithServer Then
+                sConnect = xGetConntionString(ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+            Else
+                sConnect = xGetConntionString(ConfigData, m_DataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+            End If
             'find ng db
             sql = " Select name "
             sql &= " from sysdatabases "

@@ -68,9 +68,15 @@ Label_Err:
         Dim dt As DataTable = Nothing
         Dim dr As DataRow
         Dim sConn, sSQL As String
-        sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", _
+        If bolConWithServer Then
+            sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", _
                                     MyBase.cobServer.Text, "", "", MyBase.txtUID.Text, MyBase.txtPWD.Text, , , _
                                     "")
+        Else
+            sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", _
+                                    MyBase.txtIP.Text, MyBase.txtInstance.Text, MyBase.txtPort.Text, MyBase.txtUID.Text, MyBase.txtPWD.Text, , , _
+                                    "")
+        End If
         mFormInfo.MyP8Client.ConnectionString = sConn
         ' The first table in the result supplies the database names in its column 0.
         SvAcct = CommLib.DBExpand.xSQL_FindDB(mFormInfo.eDataBaseType, mFormInfo.MyP8Client, "chart", 0)
@@ -139,9 +145,15 @@ Label_Err:
         Dim sConn, sSQL As String
         vAcct = Nothing
         dt = Nothing
-        sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", _
+        If bolConWithServer Then
+            sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", _
                                     MyBase.cobServer.Text, "", "", MyBase.txtUID.Text, MyBase.txtPWD.Text, , , _
                                     "Auto Translate=False")
+        Else
+            sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", _
+                                    MyBase.txtIP.Text, MyBase.txtInstance.Text, MyBase.txtPort.Text, MyBase.txtUID.Text, MyBase.txtPWD.Text, , , _
+                                    "Auto Translate=False")
+        End If
         sSQL = " Select name "
         sSQL += " from sysdatabases "
         ' System databases and sample databases are left out of the candidate list.
