@@ -780,6 +780,7 @@ err:
 
 
             Next
+            TranPgr.AddStep()
 
         Else
             ' Account-level rows carry one NULL per auxiliary column, so their column count

@@ -817,6 +817,7 @@ L0:
                 '----------------------
 
             Next
+            pAvi.xAddStep()
         Else
             Dim col_colCount As Integer
             Dim colCount As Integer

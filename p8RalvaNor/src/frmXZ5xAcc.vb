@@ -573,6 +573,7 @@ HE:
 
                 If pAvi.xStoped = True Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSQL = "select iif(instr(1,facctid,'-'), left(facctid,instr(1,facctid,'-')-1),facctid)"
             ' When kmbj is set, the second column is kmbj followed by the part of facctid after

@@ -364,8 +364,8 @@ L0:
             pAvi.xAddStep()
         Else
             ' One query per period from BegPeriod to EndPeriod. The boolean argument is False only
-            ' for the first period, and the count argument is 1 here. The progress step is not
-            ' advanced in this branch.
+            ' for the first period, and the count argument is 1 here. The progress step is
+            ' advanced once after the loop.
             For i = BegPeriod To EndPeriod
                 sSql = "select tb.itembm"
                 sSql = sSql & " ," & i
@@ -396,6 +396,7 @@ L0:
                                                            pAvi, i > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         End If
         OnTranGLBal = True
     End Function

@@ -489,8 +489,8 @@ L0:
                 sSql = sSql & " order by 1,2"
 
                 ' The flag is False only for the first period in the range and True for every
-                ' later one, so all periods go into the same balance file. This branch never calls
-                ' xAddStep.
+                ' later one, so all periods go into the same balance file. This branch calls
+                ' xAddStep once, after the loop.
                 If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, _
                                               sSql, pAvi, (i > BegPeriod), 1, "") = False Then
                     Exit Function
@@ -498,6 +498,7 @@ L0:
                     If pAvi.xStoped Then Exit Function
                 End If
             Next
+            pAvi.xAddStep()
         Else
             ' Without per-period balances, only opening balances are exported: the closing balance
             ' of the period before BegPeriod. When BegPeriod is 1 that is month 12 of the previous

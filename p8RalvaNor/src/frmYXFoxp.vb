@@ -426,6 +426,7 @@ Err1:
                     Exit Function
                 End If
             Next
+            pAvi.xAddStep()
         Else
 
             ' When the balance is not exported per period, only the signed opening balance per

@@ -450,6 +450,7 @@ Over:
 
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSql = ""
             sSql = " select  KMDM "

@@ -558,6 +558,7 @@ ErrorHandle:
                     End If
                 End If
             Next
+            pAvi.xAddStep()
         Else
             ' Without per-period balances, only the opening row of BegPeriod is exported. An empty
             ' column per auxiliary type keeps the layout the same as the account file.

@@ -636,6 +636,7 @@ error1:
                 '判断用户是否点击停止按钮
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
             OnTranGLBal = True
             Exit Function
         End If

@@ -466,6 +466,7 @@ ErrLabel:
                 If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") Then Exit Function
                 If pAvi.xStoped = True Then Return bok
             Next
+            pAvi.xAddStep()
         Else
             sSQL = ""
             ' Periods are calendar months of the posting date, so starting at period 1 needs only

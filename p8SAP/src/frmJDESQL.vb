@@ -501,9 +501,10 @@ Err:
                 If Not (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
                                                     mFormInfo.MyP8Client, sSQL, pAvi, y > BegPeriod, _
                                                      1)) Then Exit Function
-                ' This mode checks for a stop after each period but never calls xAddStep.
+                ' This mode checks for a stop after each period and calls xAddStep after the loop.
                 If pAvi.xStoped() Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' There are three union parts: totals per object, totals per object.subsidiary (only
             ' where a subsidiary is present), and object.subsidiary totals per business unit. The
