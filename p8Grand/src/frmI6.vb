@@ -527,6 +527,7 @@ EndProc:
         Else
             If m_eLoadType = frmP8Form.eLoadType.Acct Then
                 dData = OnLoadAcct()
+                If IsNothing(dData) Then Exit Sub
                 For i = 0 To dData.Rows.Count - 1
                     rNode = TVItems.Nodes.Add(dData.Rows(i).Item(7))
                     rNode.Tag = dData.Rows(i)

@@ -230,6 +230,7 @@ Errhand:
         Else
             mTable = OnLoadDataFile(sFile)
         End If
+        If IsNothing(mTable) Then Exit Sub
 
         Dim iNode As TreeNode
         Dim i As Integer

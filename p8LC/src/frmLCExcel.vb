@@ -238,6 +238,7 @@ EndProc:
         Else
             dt = OnLoadDataFile(sFile)
         End If
+        If IsNothing(dt) Then Exit Sub
 
         Dim iRow As Integer
         Dim oNode As TreeNode

@@ -60,8 +60,7 @@ L0:
         Dim rowNew As DataRow
         Dim sPWD As String, sUID As String
 
-        ' A missing file returns Nothing, so OnLoadTree fails on Rows and reports the error
-        ' through its own handler.
+        ' A missing file returns Nothing, and OnLoadTree leaves the tree empty.
         If (Not System.IO.File.Exists(sFile)) Then
             Exit Function
         End If
@@ -177,6 +176,7 @@ L0:
         Else
             tblAcct = OnLoadDataFile(CStr(sFile))
         End If
+        If IsNothing(tblAcct) Then Exit Sub
 
         Dim i As Integer
         For i = 0 To tblAcct.Rows.Count - 1

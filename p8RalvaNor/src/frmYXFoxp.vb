@@ -63,7 +63,7 @@ Err1:
     End Function
     ''' <summary>
     ''' A single DBF file is one account set. Returns Nothing when the file is missing, and
-    ''' OnLoadTree then fails on DT.Rows and shows the error.
+    ''' OnLoadTree then leaves the tree empty.
     ''' </summary>
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
         Dim DT As DataTable = Nothing
@@ -164,6 +164,7 @@ Err1:
         Else
             DT = OnLoadDataFile(sFile)
         End If
+        If IsNothing(DT) Then Exit Sub
         Dim vNode As TreeNode
         For I As Integer = 0 To DT.Rows.Count - 1
             ' Column 1 (ZtName) is the node text and the DataRow is kept in Tag for

@@ -242,6 +242,7 @@ error1:
         TVItems.Nodes.Clear()
         Dim tmpAcct As DataTable = Nothing
         tmpAcct = OnLoadAcctMore()
+        If IsNothing(tmpAcct) Then Exit Sub
         For i As Integer = 0 To tmpAcct.Rows.Count - 1
             ' Item(5) is DispName.
             Dim TVNode As TreeNode = TVItems.Nodes.Add(tmpAcct.Rows(i).Item(5))

@@ -280,6 +280,7 @@ Label_Err:
         ElseIf m_eLoadType = eLoadType.AcctMore Then
             vAcctData = OnLoadAcctMore()
         End If
+        If IsNothing(vAcctData) Then Exit Sub
         For i = 0 To vAcctData.Rows.Count - 1
             vTreeNode = TVItems.Nodes.Add(vAcctData.Rows(i)(5))
             vTreeNode.Tag = vAcctData.Rows(i)
