@@ -167,7 +167,7 @@ Err1:
             sSQL = "select u.name "
             sSQL = sSQL & " from sysusers u "
             sSQL = sSQL & " inner join sysobjects o on u.uid=o.uid"
-            sSQL = sSQL & " where upper(o.name) = 'A0Orgn' "
+            sSQL = sSQL & " where upper(o.name) = 'A0ORGN' "
             sSQL = sSQL & " and o.type ='U'"
             MyClient.ConnectionString = m_sConn
             MyClient.CommandText = sSQL

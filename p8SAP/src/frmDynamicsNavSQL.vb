@@ -178,7 +178,7 @@ Label_Err:
             sSQL &= ",'" & CommLib.clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "' n2"
             sSQL &= ",'" & CommLib.clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "' n3"
             sSQL &= " from [" & CommLib.clsComm.xFormat(dt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "].dbo.sysobjects "
-            sSQL &= " where upper(name) like 'Company' and type ='U'"
+            sSQL &= " where upper(name) like 'COMPANY' and type ='U'"
         Next
         If sSQL <> "" Then
             sSQL &= " order by 1"
