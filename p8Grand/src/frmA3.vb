@@ -1833,7 +1833,7 @@ err_:
         m_ClsForm.MyP8Client.CommandText = sql
         TmpData = m_ClsForm.MyP8Client.GetDataTable
 
-        If TmpData Is Nothing = True Or TmpData.Rows.Count = 0 Then
+        If TmpData Is Nothing = True OrElse TmpData.Rows.Count = 0 Then
         Else
             If TmpData.Rows(0)(0).ToString = "" Then
                 A3_IsOldVer = True

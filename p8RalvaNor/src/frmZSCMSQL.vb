@@ -97,7 +97,7 @@ L0:
         sConn = DBExpand.xGetConntionString(ModPub.ConfigData, m_DataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
         ' The first column of each returned row is used as a database name.
         oTable = CType(DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "AccVoucherMaster", 0)(0), DataTable)
-        If oTable Is Nothing Or oTable.Rows.Count = 0 Then
+        If oTable Is Nothing OrElse oTable.Rows.Count = 0 Then
             ModPub.MsgBox("无财务帐套！", MsgBoxStyle.Information, "")
             Return dt
         End If

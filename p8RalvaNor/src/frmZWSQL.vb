@@ -126,7 +126,7 @@ errH:
 
         sConn = CommLib.DBExpand.xGetConntionString(ConfigData, m_DataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
         vTable = DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "xtcs", 0)(0)
-        If vTable Is Nothing Or vTable.Rows.Count = 0 Then MsgBox("无财务帐套！", MsgBoxStyle.Information, "") : Exit Function
+        If vTable Is Nothing OrElse vTable.Rows.Count = 0 Then MsgBox("无财务帐套！", MsgBoxStyle.Information, "") : Exit Function
 
         vDt.TableName = "AcctData"
         ' The column order must match OnLoadDataFile: 0 number, 1 name, 2 tree text, 3 database.
