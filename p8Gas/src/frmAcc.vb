@@ -289,6 +289,10 @@ err:
     ''' </summary>
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         MyBase.EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            CommLib.ModPub.MsgBox(CStr(e.Result), MsgBoxStyle.Critical)
+            Exit Sub
+        End If
         MyBase.OnTranBatchOK()
     End Sub
     '从文件中读取帐套信息....加载帐套信息TREE

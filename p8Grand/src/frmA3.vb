@@ -713,6 +713,10 @@ err_:
     ''' </summary>
     Private Sub CompleteProc(ByVal o As Object, ByVal e As RunWorkerCompletedEventArgs)
         EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical)
+            Exit Sub
+        End If
         OnTranBatchOK()
     End Sub
 

@@ -729,6 +729,10 @@ ErrorHandler:
 
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         MyBase.EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            CommLib.ModPub.MsgBox(CStr(e.Result), MsgBoxStyle.Critical, sSysTitle)
+            Exit Sub
+        End If
         MyBase.OnTranBatchOK()
     End Sub
 

@@ -449,6 +449,10 @@ Handler:
 
         ' Runs after the worker ends, whether or not it failed.
         EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            CommLib.ModPub.MsgBox(CStr(e.Result), vbCritical)
+            Exit Sub
+        End If
         OnTranBatchOK()
     End Sub
 

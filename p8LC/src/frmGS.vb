@@ -366,6 +366,10 @@ Err_Ex:
     End Sub
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         Me.EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical)
+            Exit Sub
+        End If
         Me.OnTranBatchOK()
     End Sub
     Public Function CheckExportFile(ByVal i As clsExportTran.eExportFileType) As Boolean

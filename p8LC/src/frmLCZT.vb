@@ -319,6 +319,10 @@ Err1:
     End Sub
     Private Sub CompleteProc(ByVal o As System.Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            ModPub.MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         OnTranBatchOK()  '恢复标题 
     End Sub
     Public Function CheckExportFile(ByVal i As clsExportTran.eExportFileType) As Boolean
