@@ -157,7 +157,7 @@ Errhand:
         On Error GoTo Errhand
 
         '取凭证表有多少年数
-        strSql = "Select Distinct ZWPZK_KJND " & " from " & fn_TBName("ZWPZK")
+        strSql = "Select Distinct ZWPZK_KJND " & " from " & fn_TBName("ZWPZK") & " order by 1"
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         mFormInfo.MyP8Client.CommandText = strSql
         mTableYear = mFormInfo.MyP8Client.GetDataTable
@@ -165,9 +165,8 @@ Errhand:
         If IsNothing(mTableYear) OrElse mTableYear.Rows.Count = 0 Then
             MsgBox("该帐套年度信息已经丢失!", MsgBoxStyle.Critical, "")
         Else
-            ' The first and last rows are taken as the year range in the order the driver returns
-            ' them; the query has no ORDER BY. With no rows both stay 0 and the base still
-            ' receives 0, 0.
+            ' The rows are in ascending order, so the first and last rows are the year range.
+            ' With no rows both stay 0 and the base still receives 0, 0.
             CurBegYear = mTableYear.Rows(0).Item(0)
             CurEndYear = mTableYear.Rows(mTableYear.Rows.Count - 1).Item(0)
         End If

@@ -230,15 +230,15 @@ Label_Err:
         Dim i, t As Integer
         Dim vAcct As DataTable
         Dim sSQL As String = ""
-        sSQL = "select  distinct year([Starting Date]) from " + fn_TBName("Accounting Period", Me.sCompanyName)
+        sSQL = "select  distinct year([Starting Date]) from " + fn_TBName("Accounting Period", Me.sCompanyName) + " order by 1"
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         mFormInfo.MyP8Client.CommandText = sSQL
         vAcct = mFormInfo.MyP8Client.GetDataTable
         If IsNothing(vAcct) = True OrElse vAcct.Rows.Count = 0 Then
             ModPub.MsgBox("该帐套年度信息已经丢失!", MsgBoxStyle.Critical, "")
         Else
-            ' The first and last rows are taken as the start and end year. If no year is found,
-            ' both stay 0 and the base still gets (0, 0).
+            ' The rows are ascending, so the first and last rows are the start and end year. If no
+            ' year is found, both stay 0 and the base still gets (0, 0).
             t = vAcct.Rows(0)(0)
             i = vAcct.Rows(vAcct.Rows.Count - 1)(0)
         End If
