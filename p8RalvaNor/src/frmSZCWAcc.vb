@@ -112,14 +112,14 @@ Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear
 
     On Error GoTo ErrHand
 
-    Sql = "select distinct year from pzGL"
+    Sql = "select distinct year from pzGL order by 1"
     mFormInfo.MyP8Client.CommandText = Sql
     dt = mFormInfo.MyP8Client.GetDataTable()
     If IsNothing(dt) = True OrElse dt.Rows.Count = 0 Then
         CommLib.ModPub.MsgBox("该帐套年度信息已经丢失!", MsgBoxStyle.Critical, "")
     Else
-        ' The first row gives the start year and the last row the end year; with no rows both stay
-        ' 0 and the base still gets (0, 0).
+        ' The years come sorted, so the first row gives the start year and the last row the end
+        ' year; with no rows both stay 0 and the base still gets (0, 0).
         sd = dt.Rows(0)(0)
         Ed = dt.Rows(dt.Rows.Count - 1)(0)
     End If
