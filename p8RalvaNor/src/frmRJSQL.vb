@@ -622,6 +622,7 @@ Err:
                 End If
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             SqlStr = "SELECT k.HEADCODE"
             ' An empty or NULL HDCODE gives '', so the row belongs to the account alone. Otherwise

@@ -491,6 +491,7 @@ L0:
 
                 If pAvi.xStoped Then Exit Function
             Next i
+            pAvi.xAddStep()
         Else
             sSql = "select p.strAccountCode"
             ' The first part must have as many columns as the second. The second adds one customer
