@@ -453,6 +453,9 @@ Err:
         End If
 
         pAvi.xAddStep()
+        ' The account, balance and voucher queries carry one item column, so the count is set
+        ' here too, for runs that do not export the project types.
+        iMaxProjectCount = 1
         ' Each file is written only when voucher data is in the export info and its file type is
         ' selected.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
@@ -531,9 +534,8 @@ Err:
         Dim SqlStr As String = ""
         Dim bolR As Boolean = False
 
-        ' The account, balance and voucher exports pass this value on, so this export must run
-        ' before them, as OnMyTranProc orders it. When file 109 is not selected the value is not
-        ' set here and keeps what it held before, 0 on a new form.
+        ' The account, balance and voucher exports pass this value on. OnMyTranProc sets the same
+        ' value before the steps, for runs where file 109 is not selected.
         iMaxProjectCount = 1
 
         ' DISTINCT over constants yields one category row 'B' when the ledger has any ZW_HD rows

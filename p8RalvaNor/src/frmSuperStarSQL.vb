@@ -570,7 +570,9 @@ ENbdProc:
 
         pAvi.xAddStep()
 
-
+        ' The account, balance and voucher queries always carry four auxiliary columns, so the
+        ' count is set here too, for runs that do not export the project classes.
+        iMaxProjectCount = 4
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
             ' Must stay before the account, balance and voucher exports, because OnTranProjectType
@@ -613,9 +615,9 @@ ENbdProc:
         Dim strSQL As String = ""
         OnTranProjectType = False
 
-        ' Only this line sets iMaxProjectCount. The account, balance and voucher exports pass it
-        ' as the count of auxiliary columns. If project classes are not exported it keeps its
-        ' earlier value, which is 0 on a new form.
+        ' The account, balance and voucher exports pass iMaxProjectCount as the count of auxiliary
+        ' columns. OnMyTranProc sets the same value before the steps, for runs that do not export
+        ' project classes.
         iMaxProjectCount = 4
 
         strSQL = "SELECT fClsID"

@@ -442,6 +442,9 @@ ProvErr:
            CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") Then Exit Function
         pAvi.xAddStep()
         '---------------------------------------------------------------------------------
+        ' The account, balance and voucher queries carry one item column, so the count is set
+        ' here too, for runs that do not export the project types.
+        iMaxProjectCount = 1
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '二、基础信息ok
             '期间表
@@ -506,8 +509,8 @@ ProvErr:
     Private Function OnTranProjectType() As Boolean
         Dim strSQL As String = ""
         Dim vReturn As Boolean = False
-        ' Later exports pass iMaxProjectCount. If this export is not selected, the field keeps its
-        ' earlier value, which is 0 on the first run.
+        ' Later exports pass iMaxProjectCount. OnMyTranProc sets the same value before the steps,
+        ' for runs where this export is not selected.
         iMaxProjectCount = 1
         '----------------------------
         strSQL = "SELECT distinct 'BM'"

@@ -343,7 +343,7 @@ Err:
         sSql = ""
 
         ' Two dimension types are exported, CS and P. The account, balance and voucher exports
-        ' pass this count. If this step is skipped it stays 0.
+        ' pass this count, which OnMyTranProc also sets for runs that skip this step.
         iMaxProjectCount = 2
         sSql = "SELECT 'CS','单位往来' "
         sSql += "UNION ALL SELECT 'P','个人'"
@@ -546,7 +546,9 @@ Err:
         Call pAvi.xAddStep()
 
         ' Steps run in this order because later files use values set by earlier ones, such as
-        ' iMaxProjectCount.
+        ' iMaxProjectCount. The account, balance and voucher queries carry two dimension columns,
+        ' so the count is set here too, for runs that do not export the project types.
+        iMaxProjectCount = 2
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 If OnTranPeriod() = False Then Exit Function    '1. 导入期间表文件
