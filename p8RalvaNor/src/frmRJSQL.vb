@@ -82,7 +82,11 @@ Err:
         Dim Ldr As DataRow
 
         vAcct = GetAcct
-        AcctConnStr = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "rockzht", mFormInfo.AcctServer, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        If bolConWithServer Then
+            AcctConnStr = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "rockzht", mFormInfo.AcctServer, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        Else
+            AcctConnStr = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "rockzht", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
+        End If
 
         ' The second column is "ZHTH|ZHTMCH", shown in the tree; iniTranPar takes the part after
         ' '|' as the company name.
