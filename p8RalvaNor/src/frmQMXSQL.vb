@@ -658,8 +658,9 @@ Line999:
         sSqlcmd += ",CASE WHEN B.NDB006=-1 THEN ISNULL(B.NDB014,0) ELSE 0 END"
         sSqlcmd += ",C.NDA009 " 'V4.0 增加
         sSqlcmd += " FROM KJSNUA A,KJSNDB B,KJSNDA C  "
-        ' Sorted by month, NUA002 and NDB002, so vouchers come out in period order.
-        sSqlcmd += " WHERE A.NUA001=B.NDB001 AND B.NDB002=C.NDA002 AND B.NDB001=C.NDA001 AND YEAR(C.NDA003)=" + CStr(CurYear) + "    ORDER BY 3,4,5  "
+        ' Limited to the months BegPeriod to EndPeriod of CurYear, and sorted by month, NUA002 and
+        ' NDB002, so vouchers come out in period order.
+        sSqlcmd += " WHERE A.NUA001=B.NDB001 AND B.NDB002=C.NDA002 AND B.NDB001=C.NDA001 AND YEAR(C.NDA003)=" + CStr(CurYear) + " AND MONTH(C.NDA003) BETWEEN " + CStr(BegPeriod) + " AND " + CStr(EndPeriod) + "    ORDER BY 3,4,5  "
 
         If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSqlcmd, pAvi, False, iMaxProjectCount, "") Then Exit Function
         If pAvi.xStoped Then GoTo Line999

@@ -547,6 +547,9 @@ err_handle:
         sSQL &= " ,0"
         sSQL &= " ,fmaker"
         sSQL &= " from glvch"
+        ' Only CurYear and the periods BegPeriod to EndPeriod, read from FTerm as in the columns
+        ' above.
+        sSQL &= " where left(FTerm,4)='" & CurYear & "' and convert(int,right(FTerm,2)) between " & BegPeriod & " and " & EndPeriod
         ' Rows are sorted by date, period, voucher type and voucher number.
         sSQL &= " order by 2,3,4,5"
         If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then Exit Function

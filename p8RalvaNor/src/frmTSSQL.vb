@@ -640,7 +640,7 @@ Err_:
         SQL = SQL + " FROM VHED INNER JOIN VDTL ON VHED.MAK_NO = VDTL.MAK_NO "
         ' The sort is by period, then voucher type, then voucher number, so each voucher's lines
         ' stay together.
-        SQL = SQL + " WHERE (VDTL.VOH_ID >='2') AND (VDTL.VOH_ID <='8') AND  YEAR(VHED.VOH_DAT)= " & CurYear & "    ORDER BY 3,4,5  "
+        SQL = SQL + " WHERE (VDTL.VOH_ID >='2') AND (VDTL.VOH_ID <='8') AND  YEAR(VHED.VOH_DAT)= " & CurYear & " AND MONTH(VHED.VOH_DAT) BETWEEN " & BegPeriod & " AND " & EndPeriod & "    ORDER BY 3,4,5  "
 
 
         If Not mExportClass.xExport_ToFile(Me.sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLVoucher, Me.mFormInfo.MyP8Client, SQL, pAvi, False, iMaxProjectCount, "") Then
