@@ -164,7 +164,7 @@ EndProc:
 
         mFormInfo.MyP8Client.ConnectionString = sConn
         mFormInfo.MyP8Client.CommandText = sRetSQL
-        dt = CType(mFormInfo.MyP8Client.GetValue(), DataTable)
+        dt = mFormInfo.MyP8Client.GetDataTable()
 
         '创建返回结果集
         Dim vDt As New DataTable
