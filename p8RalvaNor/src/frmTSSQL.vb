@@ -459,22 +459,22 @@ Err_:
         If (iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin)) Then
 
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then '期间
-                Me.OnTranPeriod()
+                If Not Me.OnTranPeriod() Then Exit Function
             End If
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then '项目分类
-                Me.OnTranProjectType()
+                If Not Me.OnTranProjectType() Then Exit Function
             End If
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then '项目
-                Me.OnTranProject()
+                If Not Me.OnTranProject() Then Exit Function
             End If
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then '科目
-                Me.OnTranAccount()
+                If Not Me.OnTranAccount() Then Exit Function
             End If
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then '期初表
-                Me.OnTranGLBal()
+                If Not Me.OnTranGLBal() Then Exit Function
             End If
             If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then '凭证
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
 
         End If
