@@ -396,6 +396,7 @@ Public Class frmALGJQL
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 5
 
         bolTran = False
 
@@ -464,8 +465,8 @@ Public Class frmALGJQL
 
     ''' <summary>
     ''' Sets iMaxProjectCount to 5, the five auxiliary type columns that OnTranAccount emits.
-    ''' OnTranAccount, OnTranGLBal and OnTranGLVoucher pass this value to the export, so if the
-    ''' auxiliary type file is not selected, they run with the Integer default of 0.
+    ''' OnTranAccount, OnTranGLBal and OnTranGLVoucher pass this value to the export; OnMyTranProc
+    ''' also sets it to 5, so they get 5 even if the auxiliary type file is not selected.
     ''' </summary>
     Private Function OnTranProjectType() As Boolean
         Dim strSql As String = ""
