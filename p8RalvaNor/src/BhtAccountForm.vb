@@ -150,7 +150,11 @@ ErrProc:
         ' below.
         OnLoadAcct = oNewTable
 
-        sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         ' Matches database names of 'cwd' plus four characters plus four digits, 11 in all.
         ' substring(name,4,4) takes the four characters after 'cwd' as the set code, so
         ' 'cwdA0012023' gives 'A001'.
@@ -214,7 +218,11 @@ ErrProc:
 
         OnLoadAcctMore = oNewTable
 
-        sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         mFormInfo.MyP8Client.ConnectionString = sConn
 
         ' Only the first table returned by xSQL_FindDB is read, and its first column is taken
@@ -310,7 +318,11 @@ ErrProc:
 
         OnLoadUnit = New DataTable
 
-        sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, sDBName, cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, sDBName, cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, sDBName, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         ' Units are cross-joined with SYSTAB, so each unit is shown as "setname(unitname)".
         ' With one SYSTAB row this gives one row per unit.
         sSQL = "select d.KNO"

@@ -61,9 +61,13 @@ lErr:
         OnLoadAcctMore = Nothing
         Dim sConn As String
         With mFormInfo
-            ' The account-set list is read through the master database. Only the server combo
-            ' box is used here, not the IP, instance or port fields.
-            sConn = DBExpand.xGetConntionString(ConfigData, .eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+            ' The account-set list is read through the master database, on the server combo box
+            ' or on the IP, instance and port fields, as bolConWithServer says.
+            If bolConWithServer = True Then
+                sConn = DBExpand.xGetConntionString(ConfigData, .eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+            Else
+                sConn = DBExpand.xGetConntionString(ConfigData, .eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+            End If
             .MyP8Client.ConnectionString = sConn
 
             SvAcct = DBExpand.xSQL_FindDB(.eDataBaseType, .MyP8Client, "comsys", 0)
