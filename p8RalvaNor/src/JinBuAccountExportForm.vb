@@ -151,6 +151,7 @@ ProErr:
         Dim vDt As DataTable = Nothing
         m_sFile = sFile
         vDt = OnLoadDataFile(sFile)
+        If IsNothing(vDt) Then Exit Sub
         Dim CurNode As TreeNode
         For i As Integer = 0 To vDt.Rows.Count - 1
             ' Column 5 is DispName.

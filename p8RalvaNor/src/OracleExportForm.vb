@@ -206,6 +206,7 @@ L0:
         Dim mNodeAcct As System.Windows.Forms.TreeNode
 
         arrDB = OnLoadDB()
+        If arrDB.Count = 0 Then Exit Sub
         m_ds = arrDB.Item(0)
         For iRow = 0 To m_ds.Rows.Count - 1
             mNodeDB = Me.TVItems.Nodes.Add(m_ds.Rows(iRow).Item(0))

@@ -199,6 +199,7 @@ lErr:
         Dim vAcct As DataTable = Nothing
 
         vAcct = OnLoadAcctMore()
+        If IsNothing(vAcct) Then Exit Sub
 
         For i = 0 To vAcct.Rows.Count - 1
             ' Index 5 is DispName and vAcct(2) is Database, so changing the column order in

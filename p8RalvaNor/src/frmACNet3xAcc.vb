@@ -64,8 +64,7 @@ L0:
     End Function
 
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
-        ' A missing file returns Nothing. The caller's handler catches the failure that follows
-        ' when it reads Rows.
+        ' A missing file returns Nothing, and the caller then leaves the tree empty.
         If Dir(sFile) = "" Then Exit Function
 
         OnLoadDataFile = New DataTable
@@ -184,6 +183,7 @@ L0:
         Else
             dta = OnLoadDataFile(sFile)
         End If
+        If IsNothing(dta) Then Exit Sub
 
 
         Dim i As Integer

@@ -304,6 +304,7 @@ Public Class frmALGJQL
             ElseIf m_eLoadType = eLoadType.AcctMore Then
                 mDt = OnLoadAcctMore()
             End If
+            If IsNothing(mDt) Then Exit Sub
             Dim Nod As TreeNode
             For I As Integer = 0 To mDt.Rows.Count - 1
                 Nod = TVItems.Nodes.Add(mDt.Rows(I).Item(5))
