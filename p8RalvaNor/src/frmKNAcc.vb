@@ -313,12 +313,12 @@ L0:
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
 
-            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod() '期间数据表
-            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType() '项目类型数据表
-            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject() '项目数据表
-            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount() '科目表
-            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal() '科目金额表
-            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher() '凭证数据表
+            If CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function '期间数据表
+            If CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function '项目类型数据表
+            If CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function '项目数据表
+            If CheckExportFile(eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function '科目表
+            If CheckExportFile(eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function '科目金额表
+            If CheckExportFile(eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function '凭证数据表
         End If
 
         mExportClass.OnExportOK()

@@ -660,29 +660,28 @@ hErr:
 
             '期间
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                ' Step results are ignored, so a failed or stopped step does not prevent the later
-                ' steps from running.
-                OnTranPeriod()
+                ' A failed or stopped step ends the export here, so the later steps do not run.
+                If Not OnTranPeriod() Then Exit Function
             End If
             '项目大类（新增）
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             '项目
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             '科目
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             '总帐余额
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             '总帐明细
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
 
         End If

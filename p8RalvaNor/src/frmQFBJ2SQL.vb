@@ -376,17 +376,16 @@ ErrHandler:
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) Then Return OnMyTranProc
         pAvi.xAddStep()
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
-            ' Return values are not checked here. Each later step still runs and reads
-            ' pAvi.xStoped on its own.
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then OnTranICCate()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) Then OnTranICType()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) Then OnTranICItem()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) Then OnTranICStock()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) Then OnTranICBussType()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) Then OnTranICBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) Then OnTranICList()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) Then OnTranIC_Buy()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) Then OnTranIC_Sale()
+            ' A failed or stopped step ends the export here, so the later steps do not run.
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) AndAlso Not OnTranICCate() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) AndAlso Not OnTranICType() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) AndAlso Not OnTranICItem() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) AndAlso Not OnTranICStock() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) AndAlso Not OnTranICBussType() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) AndAlso Not OnTranICBal() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) AndAlso Not OnTranICList() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) AndAlso Not OnTranIC_Buy() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) AndAlso Not OnTranIC_Sale() Then Exit Function
 
 
         End If

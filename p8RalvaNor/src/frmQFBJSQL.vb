@@ -476,31 +476,31 @@ L0:
 
         If iExportInfo.Contains(eExportInfo.iExportInfo_Inv) Then
             If CheckExportFile(eExportFileType.iExportICCate) Then
-                OnTranICCate()
+                If Not OnTranICCate() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportICType) Then
-                OnTranICType()
+                If Not OnTranICType() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportICItem) Then
-                OnTranICItem()
+                If Not OnTranICItem() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportICStock) Then
-                OnTranICStock()
+                If Not OnTranICStock() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportICBussType) Then
-                OnTranICBussType()
+                If Not OnTranICBussType() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportICBal) Then
-                OnTranICBal()
+                If Not OnTranICBal() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportICList) Then
-                OnTranICList()
+                If Not OnTranICList() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportIC_Buy) Then
-                OnTranIC_Buy()
+                If Not OnTranIC_Buy() Then Exit Function
             End If
             If CheckExportFile(eExportFileType.iExportIC_Sale) Then
-                OnTranIC_Sale()
+                If Not OnTranIC_Sale() Then Exit Function
             End If
         End If
 

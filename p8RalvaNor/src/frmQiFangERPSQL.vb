@@ -511,15 +511,15 @@ Err:
                                               CurYear, BegPeriod, EndPeriod, ".", 0, 0, "", "") Then Exit Function
         '开始处理业务代码
         pAvi.xAddStep()
-        ' The order matters because the project type step resets iMaxProjectCount. Step results
-        ' are not checked, so a failed step does not stop the later ones.
+        ' The order matters because the project type step resets iMaxProjectCount. A failed step
+        ' stops the later ones.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
-            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
 
         ' This is reached only when no error was raised.

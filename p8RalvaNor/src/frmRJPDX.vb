@@ -351,27 +351,27 @@ L0:
 
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                Call OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                Call OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                Call OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                Call OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                Call OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                Call OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
 

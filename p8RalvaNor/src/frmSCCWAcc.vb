@@ -346,8 +346,8 @@ L0:
         ' reports completion.
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
-                ' A failed or cancelled step jumps to L0. The remaining steps are skipped, but
-                ' OnExportOK still runs and True is still returned.
+                ' A failed or cancelled step jumps to L0. The remaining steps are skipped, and
+                ' OnExportOK is not run and False is returned.
                 If Not OnTranPeriod() Then GoTo L0
             End If
 
@@ -373,7 +373,9 @@ L0:
             End If
 
         End If
+        OnMyTranProc = True
 L0:
+        If Not OnMyTranProc Then Exit Function
         '如果iExportInfo=33为文件号，需要调用Me.mExportClass.OnExportOK()非显示导出成功信息，如果是文件夹则显示导出成功信息
         mExportClass.OnExportOK()
         Return True

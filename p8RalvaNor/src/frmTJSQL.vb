@@ -322,34 +322,33 @@ L0:
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
 
             ' Must stay ahead of the account, balance and voucher steps, because OnTranProjectType
             ' resets iMaxProjectCount to 0 and those steps pass it on. If this step is skipped,
             ' they get whatever value the field already held.
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
-        ' Return values of the individual steps are not checked here, so OnExportOK runs after a
-        ' step has stopped or failed as well.
+        ' Reached only when no step has stopped or failed.
         Call mExportClass.OnExportOK()
         OnMyTranProc = True
     End Function

@@ -448,12 +448,12 @@ L0:
             ' Keep this order. OnTranProjectType sets iMaxProjectCount to 1, and the project,
             ' account, balance and voucher exports read it. If the project type file is not
             ' selected, they get whatever value the field already holds.
-            If Me.CheckExportFile(eExportFileType.iExportPeriod) Then Call OnTranPeriod()
-            If Me.CheckExportFile(eExportFileType.iExportProjectType) Then Call OnTranProjectType()
-            If Me.CheckExportFile(eExportFileType.iExportProject) Then Call OnTranProject()
-            If Me.CheckExportFile(eExportFileType.iExportAccount) Then Call OnTranAccount()
-            If Me.CheckExportFile(eExportFileType.iExportGLBal) Then Call OnTranGLBal()
-            If Me.CheckExportFile(eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
+            If Me.CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+            If Me.CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If Me.CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If Me.CheckExportFile(eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If Me.CheckExportFile(eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If Me.CheckExportFile(eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
 
         Call mExportClass.OnExportOK()
