@@ -398,6 +398,10 @@ L0:
 
         pAvi.xAddStep()
 
+        ' Departments, projects and units are the three dimensions the account, balance and
+        ' voucher queries always carry, so the count is 3 even when the project types are not
+        ' exported.
+        iMaxProjectCount = 3
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
             If CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
@@ -431,9 +435,8 @@ L0:
         Dim sSQL As String = ""
         Dim bOK As Boolean = False
 
-        ' iMaxProjectCount is set only here, to match the three types B, X and W. If the 项目类型
-        ' export is not selected, it stays 0 for the later exports, and the opening-balance query
-        ' gets no NULL placeholders.
+        ' iMaxProjectCount is 3 here, to match the three types B, X and W. OnMyTranProc sets the
+        ' same value before the exports, so it is also 3 when the 项目类型 export is not selected.
         iMaxProjectCount = 3
         ' DISTINCT on a constant yields one row per type only when that table has rows, so an
         ' empty 部门编号 table emits no B type.

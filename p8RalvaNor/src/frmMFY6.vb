@@ -284,6 +284,10 @@ Err_Handle:
         End If
         pAvi.xAddStep()
 
+        ' Customers, departments and staff are the three dimensions the account, balance and
+        ' voucher queries always carry, so the count is 3 even when the project types are not
+        ' exported.
+        iMaxProjectCount = 3
         ' The checks run in a fixed order, so types and projects are written before the accounts
         ' that refer to their codes.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
@@ -315,8 +319,8 @@ Exit_ProNode:
 
         Dim sSql As String = ""
         Dim bSucess As Boolean = False
-        ' Set only here. If the project-type file is not selected, the later exports pass this
-        ' field's default of 0.
+        ' OnMyTranProc sets the same value before the exports, so the later exports also get 3
+        ' when the project-type file is not selected.
         iMaxProjectCount = 3
 
         sSql = ""

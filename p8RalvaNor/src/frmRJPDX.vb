@@ -349,6 +349,9 @@ L0:
         End If
         pAvi.xAddStep()
 
+        ' Items are the only dimension, so the later exports read one dimension column even
+        ' when the project types are not exported.
+        iMaxProjectCount = 1
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 If Not OnTranPeriod() Then Exit Function
@@ -419,9 +422,9 @@ L0:
         Dim strSQL As String = ""
         Dim bool As Boolean = False
 
-        ' This is set only here. The account, voucher and start-period balance exports pass it on,
-        ' so when the item-class export is not selected they get whatever an earlier run left,
-        ' which is 0 at first.
+        ' The account, voucher and start-period balance exports pass this on. OnMyTranProc sets the
+        ' same value before the exports, so they also get 1 when the item-class export is not
+        ' selected.
         iMaxProjectCount = 1
 
         ' DISTINCT over constants gives the single class 'B' when the item table has rows and no

@@ -422,6 +422,9 @@ errHand:
         ' The period count is inclusive, so periods 3 to 5 give 3.
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, (EndPeriod - BegPeriod + 1), CurYear, BegPeriod, EndPeriod) = False Then Exit Function
         pAvi.xAddStep()
+        ' Counterparties are the only dimension, so the later exports read one dimension column
+        ' even when the project types are not exported.
+        iMaxProjectCount = 1
         ' Nothing below runs unless the account information option is selected.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
@@ -451,8 +454,8 @@ errHand:
     Private Function OnTranProjectType() As Boolean
         Dim sSql As String = ""
         OnTranProjectType = False
-        ' Account and balance exports pass iMaxProjectCount. It is set only here, so it stays 0
-        ' when the project type export is not chosen.
+        ' Account and balance exports pass iMaxProjectCount. OnMyTranProc sets the same value
+        ' before the exports, so it is also 1 when the project type export is not chosen.
         iMaxProjectCount = 1
         '添加往来科目根节点
         sSql = "SELECT distinct 'C'"

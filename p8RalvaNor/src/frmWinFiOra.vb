@@ -444,10 +444,13 @@ L0:
         End If
         pAvi.xAddStep()
 
+        ' Customers are the only dimension, so the later exports read one dimension column even
+        ' when the project types are not exported.
+        Me.iMaxProjectCount = 1
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
             ' Keep this order. OnTranProjectType sets iMaxProjectCount to 1, and the project,
             ' account, balance and voucher exports read it. If the project type file is not
-            ' selected, they get whatever value the field already holds.
+            ' selected, they get the 1 set above.
             If Me.CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
             If Me.CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
             If Me.CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
