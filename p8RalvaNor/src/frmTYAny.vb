@@ -243,6 +243,10 @@ ErrProc:
     End Function
 
     Private Function iniTranPar(ByVal e As TreeNode) As Boolean
+        ' The export queries read this set's row, code and start year, as OnLoadTreeItem sets them.
+        vAcct = CType(e.Tag, DataRow)
+        acctCode = vAcct.Item(0).ToString()
+        startYear = Int16.Parse(vAcct.Item(2).ToString())
         ' Text containing "|" uses the trimmed second piece as the company name, so "01|Main"
         ' gives "Main".
         If InStr(e.Text, "|") > 0 Then
