@@ -68,7 +68,11 @@ ErrHandler:
         Dim strConn As String
         dtZt = Nothing
         OnLoadAcct = dtAcct
-        strConn = CommLib.DBExpand.xGetConntionString(ConfigData, Me.mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If Me.bolConWithServer Then
+            strConn = CommLib.DBExpand.xGetConntionString(ConfigData, Me.mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            strConn = CommLib.DBExpand.xGetConntionString(ConfigData, Me.mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         dtAcct = CommLib.DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "ztdb")(0)
         If dtAcct Is Nothing Or dtAcct.Rows.Count = 0 Then
             MsgBox("无千方百剂财务软件帐套信息!", MsgBoxStyle.Information)
@@ -79,7 +83,11 @@ ErrHandler:
         ' one returned.
         For i As Integer = 0 To dtAcct.Rows.Count - 1
             strDB = clsComm.xFormat(dtAcct.Rows(i)(0))
-            strConn = CommLib.DBExpand.xGetConntionString(ConfigData, Me.mFormInfo.eDataBaseType, strDB, cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+            If Me.bolConWithServer Then
+                strConn = CommLib.DBExpand.xGetConntionString(ConfigData, Me.mFormInfo.eDataBaseType, strDB, cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+            Else
+                strConn = CommLib.DBExpand.xGetConntionString(ConfigData, Me.mFormInfo.eDataBaseType, strDB, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+            End If
             strSQL = "select ztid"
             ' DispName is "ztid|ztname": ztid 3 and ztname X give "3|X".
             strSQL = strSQL & ",convert(varchar,ztid)+'|'+ztname"
@@ -134,7 +142,11 @@ ErrHandler:
         Dim strSQL As String
         Dim strConn As String
         OnLoadAcctMore = dtAcctst
-        strConn = CommLib.DBExpand.xGetConntionString(ConfigData, Me.mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If Me.bolConWithServer Then
+            strConn = CommLib.DBExpand.xGetConntionString(ConfigData, Me.mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            strConn = CommLib.DBExpand.xGetConntionString(ConfigData, Me.mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         strSQL = ""
 
         strSQL = " Select name "

@@ -161,7 +161,11 @@ Err_Handle:
         ' The result is preset to Nothing, so every early Exit Function and the error path return
         ' Nothing.
         OnLoadAcct = AcctDT
-        sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If Me.bolConWithServer Then
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         '选择数据库时连接字符串才是没有数据库的名字
         mFormInfo.MyP8Client.ConnectionString = sConn
 
@@ -243,7 +247,11 @@ Err_Handle:
         ' The result is preset to Nothing, so every early Exit Function and the error path return
         ' Nothing.
         OnLoadAcctMore = AcctDT
-        sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If Me.bolConWithServer Then
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         sSQL = " Select name "
         sSQL += " from sysdatabases "
         ' System databases are excluded by name. upper() makes the match case-insensitive.

@@ -129,7 +129,12 @@ L0:
         Dim vRows As DataRow
         Dim sSql As String
         OnLoadAcct = vData
-        Dim sConn As String = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "Jlsystem", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        Dim sConn As String
+        If bolConWithServer = True Then
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "Jlsystem", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        Else
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "Jlsystem", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+        End If
         sSql = "select l_ZtNumber"
         ' This column is the display name "number|name". Rows with an empty number are skipped
         ' below.
@@ -200,7 +205,12 @@ L0:
         Dim SourceTable As DataTable = Nothing
         Dim TempTable As DataTable = Nothing
         OnLoadAcctMore = vData
-        Dim sConn As String = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        Dim sConn As String
+        If bolConWithServer = True Then
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+        Else
+            sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+        End If
         sSql = ""
         sSql = " Select name "
         sSql = sSql & " from sysdatabases "

@@ -79,7 +79,11 @@ Err:
         ' The return value is set to Nothing first, so every early Exit Function returns Nothing
         ' rather than a partial table.
         OnLoadAcct = objTb
-        sConnStr = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer = True Then
+            sConnStr = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            sConnStr = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, txtInstance.Text, txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         mFormInfo.MyP8Client.ConnectionString() = sConnStr
         SvAcct = xSQL_FindDB(mFormInfo.eDataBaseType, mFormInfo.MyP8Client, tableName:="Pu_AccountSet")
         ' Column 0 of the first table returned is used as the database name in the query below.
@@ -163,7 +167,11 @@ Err:
         Dim dr As DataRow
         ' Early exits return Nothing.
         OnLoadAcctMore = objTb
-        sConnStr = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer = True Then
+            sConnStr = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            sConnStr = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, txtInstance.Text, txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
 
         sSQL = " Select name "
         sSQL = sSQL & " from sysdatabases "
