@@ -499,6 +499,7 @@ err_Renamed:
                 End If
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' Without monthly balances, only the opening balance before BegPeriod is exported,
             ' e.g. BegPeriod 4 reads yek03.

@@ -482,6 +482,7 @@ L0:
                 If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, ii > BegPeriod) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' No month of the year comes before period 1, so the stored opening is exported
             ' unchanged.

@@ -585,6 +585,7 @@ L0:
                 If mExportClass.xExport_ToFile(Me.sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") = False Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' Without the per-period mode, only BegPeriod opening balances are exported, in three
             ' parts: rolled-up parents, plain per-account sums, and per-item sums.

@@ -426,6 +426,7 @@ Exit_ProNode:
                     GoTo Exit_ProNode
                 End If
             Next
+            pAvi.xAddStep()
         Else
 
             ' Four blocks are joined with Union All. Each block fills at most one of fCustID,

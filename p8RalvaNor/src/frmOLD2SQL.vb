@@ -458,6 +458,7 @@ errHand:
                 If Not mExportClass.xExport_ToFile(sExportPath, iExportGLBal, mFormInfo.MyP8Client, strSQL, pAvi, (iCurInt > BegPeriod), 1, "") Then Exit Function
                 If pAvi.xStoped() Then Exit Function
             Next
+            pAvi.xAddStep()
         End If
 
         OnTranGLBal = True

@@ -556,6 +556,7 @@ L0:
                 End If
                 If pAvi.xStoped Then GoTo L0
             Next
+            pAvi.xAddStep()
         Else
 
             strSQL = "SELECT k.HEADCODE"

@@ -522,6 +522,7 @@ Err_Handle:
                 End If
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSQL = ""
             ' The additive branch runs when the AccountsDate year equals CurYear or formats to 0.

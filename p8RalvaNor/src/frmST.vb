@@ -443,6 +443,7 @@ ErrorHand:
                 ' step is added.
                 If pBar.xStoped Then Exit Function
             Next
+            pBar.xAddStep()
         End If
         bl = True
         Return bl

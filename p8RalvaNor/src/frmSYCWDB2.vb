@@ -357,6 +357,7 @@ errLine:
                 If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, TranPgr, (j > BegPeriod), 1, "") Then Exit Function
                 If TranPgr.Stoped Then Exit Function
             Next
+            TranPgr.AddStep()
         Else
             sSql = "SELECT b.kmbm"
             sSql &= ",sum(a.qchye)"

@@ -579,6 +579,7 @@ errHand:
                 If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, j > BegPeriod, 1) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSql = "SELECT z.subjectNumber"
             sSql = sSql & ",''"

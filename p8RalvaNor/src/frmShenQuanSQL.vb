@@ -627,6 +627,7 @@ L0:
                     If pAvi.xStoped Then Exit Function
                 End If
             Next
+            pAvi.xAddStep()
 
         Else
             sSql = "SELECT a.l_SubjectCode "

@@ -527,6 +527,7 @@ err_:
                     If pAvi.xStoped = True Then Exit Function
                 End If
             Next
+            pAvi.xAddStep()
         Else
             sSQL = "select s.T_SUBJECT_CODE"
             ' Subject-level rows carry NULL in every item column so they line up with the
