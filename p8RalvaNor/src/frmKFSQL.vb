@@ -259,6 +259,7 @@ err_Renamed:
         Dim mAcct As DataTable = Nothing
         mAcct = OnLoadAcctMore()
         Dim k As Integer
+        If IsNothing(mAcct) Then Exit Sub
         For k = 0 To mAcct.Rows.Count - 1
             ' Column 5 is DispName, so the node text has the "number|name" form that iniTranPar
             ' expects.

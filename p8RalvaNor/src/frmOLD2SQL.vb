@@ -118,6 +118,7 @@ errHand:
         Dim TNode As TreeNode
         Dim iRow As Integer
 
+        If IsNothing(dtAcct) Then Exit Sub
         For iRow = 0 To dtAcct.Rows.Count - 1
             TNode = TVItems.Nodes.Add(dtAcct.Rows(iRow).Item(1))
             TNode.Tag = dtAcct.Rows(iRow)

@@ -240,6 +240,7 @@ L0:
 
         Dim nNote As TreeNode, i As Integer
 
+        If IsNothing(vAcctFile) Then Exit Sub
         For i = 0 To vAcctFile.Rows.Count - 1
             nNote = Me.TVItems.Nodes.Add(vAcctFile.Rows(i)(5))
             nNote.Tag = vAcctFile.Rows(i)

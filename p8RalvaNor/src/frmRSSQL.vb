@@ -102,6 +102,7 @@ Err_Handle:
             vAcct = OnLoadAcctMore()
         End If
 
+        If IsNothing(vAcct) Then Exit Sub
         For i As Integer = 0 To vAcct.Rows.Count - 1
             ' Item(5) is DispName. The row in Tag is later read by position: 1 is ZtName and 2 is
             ' Database.

@@ -235,6 +235,7 @@ Err_:
         dTree = OnLoadAcctMore()
 
 
+        If IsNothing(dTree) Then Exit Sub
         For i = 0 To dTree.Rows.Count - 1
             Dim TVNode As TreeNode = TVItems.Nodes.Add(dTree.Rows(i).Item(5))
             TVNode.Tag = dTree.Rows(i)

@@ -200,6 +200,7 @@ L0:
         dt = OnLoadAcctMore()
         Dim i As Integer
         Dim rNode As TreeNode
+        If IsNothing(dt) Then Exit Sub
         For i = 0 To dt.Rows.Count - 1
             rNode = Me.TVItems.Nodes.Add(dt.Rows(i).Item("DispName"))
             rNode.Tag = dt.Rows(i)

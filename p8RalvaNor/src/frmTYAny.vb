@@ -198,6 +198,7 @@ ErrProc:
 
         AcctInfo = OnLoadDataFile(vData)
         Dim MyNode As TreeNode
+        If IsNothing(AcctInfo) Then Exit Sub
         For i As Integer = 0 To AcctInfo.Rows.Count - 1
             ' The node shows the book name. Its Tag holds the DataRow that OnLoadTreeItem and
             ' GetNode read back.

@@ -324,6 +324,7 @@ Err:
         ElseIf Me.m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             DT_Acct = OnLoadAcctMore()
         End If
+        If IsNothing(DT_Acct) Then Exit Sub
         For i = 0 To DT_Acct.Rows.Count - 1
             ' Index 5 is DispName, given the column order built in OnLoadAcct and OnLoadAcctMore.
             ' Reordering those columns changes the node text.

@@ -303,6 +303,7 @@ L0:
             vdt = OnLoadAcctMore()
         End If
 
+        If IsNothing(vdt) Then Exit Sub
         For i = 0 To vdt.Rows.Count - 1
             ' Column 7 (DispName) is the node text, and the whole row is kept in Tag for the later
             ' export.

@@ -226,8 +226,9 @@ err_:
         Dim DbTmpNode, TmpNode As TreeNode
         Dim TmpAcct As DataTable
         Dim TmpAlt As ArrayList = OnLoadDB()
-        ' OnLoadDB returns an empty list when the server field is blank or on error. Indexing it
-        ' then jumps to err_.
+        ' OnLoadDB returns an empty list when the server field is blank or on error, and the
+        ' tree then stays empty.
+        If TmpAlt.Count = 0 Then Exit Sub
         Dim dtTmp As DataTable = TmpAlt(0)
         Dim i, j As Integer
         For i = 0 To dtTmp.Rows.Count - 1
