@@ -280,7 +280,7 @@ Err_Handle:
             sSQL = sSQL & ",'" & SqlText(clsComm.xFormat(rDB.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & "' n2"
             sSQL = sSQL & ",'" & SqlText(clsComm.xFormat(rDB.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & "' n3"
             sSQL = sSQL & " from [" & SqlName(clsComm.xFormat(rDB.Rows(i).Item(0), clsComm.iDataFormat.iString, Nothing, 0)) & "].dbo.sysobjects "
-            sSQL += " where upper(name) like 'SYS_Knowledge' and type ='U'"
+            sSQL += " where upper(name) like 'SYS_KNOWLEDGE' and type ='U'"
         Next
         If sSQL <> "" Then
             sSQL += " order by 1"
