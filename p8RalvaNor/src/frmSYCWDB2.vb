@@ -104,7 +104,7 @@ err_:
         Dim sConn As String
         sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
         CurDataT = xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_Sybase, mFormInfo.MyP8Client, "BBDW", 0)(0)
-        If CurDataT Is Nothing Or CurDataT.Rows.Count = 0 Then
+        If CurDataT Is Nothing OrElse CurDataT.Rows.Count = 0 Then
             CommLib.ModPub.MsgBox("无苏源财务帐套！", MsgBoxStyle.Information, "")
             Exit Function
         End If
@@ -145,7 +145,7 @@ errLine:
         mFormInfo.MyP8Client.ConnectionString = vAcct(2)
         mFormInfo.MyP8Client.CommandText = sSql
         Dim InDataT As DataTable = mFormInfo.MyP8Client.GetDataTable()
-        If InDataT Is Nothing Or InDataT.Rows.Count = 0 Then
+        If InDataT Is Nothing OrElse InDataT.Rows.Count = 0 Then
             CommLib.ModPub.MsgBox("该帐套年度信息已经丢失！", MsgBoxStyle.Information, "")
         Else
             InDataT = mFormInfo.MyP8Client.GetDataTable
