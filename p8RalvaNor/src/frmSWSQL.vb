@@ -384,6 +384,7 @@ ErrHand:
         sSql += " ,isnull(creditquantity,0)"
         sSql += " ,''"
         sSql += " from " & fn_TBName("ZWPZMX" & CurYear)
+        sSql += " where month0 between " & BegPeriod & " and " & EndPeriod
         ' Sorted by voucher time, month and voucher number. The fourth column is a constant, so it
         ' does not change the order.
         sSql += " order by 2,3,4,5"
