@@ -254,6 +254,10 @@ errLine:
     End Sub
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            CommLib.ModPub.MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         MyBase.OnTranBatchOK()
     End Sub
     Public Overrides Function OnMyTranProc() As Boolean
