@@ -73,6 +73,7 @@ ErrHandler:
         Else
             strConn = CommLib.DBExpand.xGetConntionString(ConfigData, Me.mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
         End If
+        mFormInfo.MyP8Client.ConnectionString = strConn
         dtAcct = CommLib.DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "ztdb")(0)
         If dtAcct Is Nothing OrElse dtAcct.Rows.Count = 0 Then
             MsgBox("无千方百剂财务软件帐套信息!", MsgBoxStyle.Information)

@@ -103,6 +103,7 @@ err_:
         OnLoadAcctMore = CurDataT
         Dim sConn As String
         sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        mFormInfo.MyP8Client.ConnectionString = sConn
         CurDataT = xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_Sybase, mFormInfo.MyP8Client, "BBDW", 0)(0)
         If CurDataT Is Nothing OrElse CurDataT.Rows.Count = 0 Then
             CommLib.ModPub.MsgBox("无苏源财务帐套！", MsgBoxStyle.Information, "")
