@@ -195,7 +195,7 @@ Err_Handle:
                 ' zero-based position is formatted with three digits, for example 0 → "000" and 12
                 ' → "012". Unlike OnLoadAcctMore, this numbering starts at 000.
                 sSQL = sSQL & "  select distinct '" & SqlText(CType(SvAcct(0), DataTable).Rows(sel).Item(0)) & "'"
-                sSQL += ",  " + sel.ToString("000")
+                sSQL += ",  '" + sel.ToString("000") + "'"
                 sSQL += ", sys_knowledge_content"
                 sSQL = sSQL & " FROM [" & SqlName(CType(SvAcct(0), DataTable).Rows(sel).Item(0)) & "].dbo.SYS_Knowledge"
                 sSQL += " where sys_knowledge_code='UnitName'"
