@@ -447,9 +447,8 @@ Err:
     Public Overrides Function OnMyTranProc() As Boolean
         Dim bRes As Boolean = False
 
-        ' Any error logs to sExportPath and returns False, and OnExportOK is then skipped. The
-        ' step results below are not checked, so a step returning False does not stop the later
-        ' ones.
+        ' Any error logs to sExportPath and returns False, and OnExportOK is then skipped. A step
+        ' returning False below also stops the later ones and skips OnExportOK.
         On Error GoTo Myerr
 
         ' These are read again here because the user may change year and periods after the window
@@ -474,12 +473,12 @@ Err:
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             ' The project type step resets iMaxProjectCount, so it must run before the account,
             ' balance and voucher steps.
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()               '期间定义表
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()       '项目类别
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()              '项目表
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()               '科目
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()                '期末余额
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()            '凭证
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function               '期间定义表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function       '项目类别
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function              '项目表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function               '科目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function                '期末余额
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function            '凭证
 
         End If
         mExportClass.OnExportOK()

@@ -779,36 +779,35 @@ L100:
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '导出会计期间  
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                ' Return values are not checked, so each selected file is attempted even when an
-                ' earlier one failed or was stopped.
-                OnTranPeriod()
+                ' A failed or stopped step ends the export and False is returned.
+                If Not OnTranPeriod() Then Exit Function
             End If
             '导出项目分类  
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
                 ' This must run before the account, balance and entry exports, because they read
                 ' vProj. If this file is not selected, vProj keeps whatever an earlier run or
                 ' ledger left in it.
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             '导出项目  
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             '导出会计科目  
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             '导出会计平衡  
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             '导出会计分录  
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
-        ' This is reached even if some files failed. Only a runtime error skips it, in which case
-        ' the error is logged and False is returned.
+        ' This is reached only when every selected file succeeded. A runtime error skips it, in
+        ' which case the error is logged and False is returned.
         mExportClass.OnExportOK()
         Return True
 Err_Renamed:

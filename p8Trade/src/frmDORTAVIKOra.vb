@@ -495,12 +495,12 @@ LoadErr:
             ' Order matters: OnTranProjectType sets iMaxProjectCount, which the account, balance
             ' and voucher exports read. If the type file is skipped, the value stays 0 or whatever
             ' a previous run left.
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod() '期间文件;文件2
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType() '核算主体类型代码表  ;文件 9
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject() '核算主体类型代码表  ;文件 8
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount() '导出科目;文件4
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal() '余额文件
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher() '账务文件
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function '期间文件;文件2
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function '核算主体类型代码表  ;文件 9
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function '核算主体类型代码表  ;文件 8
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function '导出科目;文件4
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function '余额文件
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function '账务文件
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True

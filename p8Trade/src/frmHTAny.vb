@@ -431,22 +431,22 @@ ErrHandler:
         ' file types that are selected.
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
-                OnTranPeriod() '期间
+                If Not OnTranPeriod() Then Exit Function '期间
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher() '记帐凭证单据
+                If Not OnTranGLVoucher() Then Exit Function '记帐凭证单据
             End If
         End If
 

@@ -511,22 +511,22 @@ ExitHere:
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             '期间("期间数据文件")
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Me.OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not Me.OnTranPeriod() Then Exit Function
 
             '项目类型("项目类型数据文件")
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Me.OnTranProjectType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not Me.OnTranProjectType() Then Exit Function
 
             '项目表("项目表数据文件")
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Me.OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not Me.OnTranProject() Then Exit Function
 
             '会计科目("会计科目代码表")
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Me.OnTranAccount()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not Me.OnTranAccount() Then Exit Function
 
             '科目余额("科目余额表")
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Me.OnTranGLBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not Me.OnTranGLBal() Then Exit Function
 
             '记账凭证("凭证表及表体")
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Me.OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not Me.OnTranGLVoucher() Then Exit Function
 
         End If
 

@@ -637,12 +637,12 @@ ErrProc:
         OnInitData(CurYear, BegPeriod, EndPeriod)
 
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Call OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Call OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Call OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Call OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Call OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Call OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then GoTo StepFailed
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then GoTo StepFailed
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then GoTo StepFailed
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then GoTo StepFailed
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then GoTo StepFailed
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then GoTo StepFailed
         End If
         mExportClass.OnExportOK()
 
@@ -650,6 +650,11 @@ ErrProc:
         OnAfterExport()
         OnMyTranProc = True
 
+        Exit Function
+StepFailed:
+        ' A failed or stopped step ends the export without OnExportOK; the decoded copies are
+        ' still removed.
+        OnAfterExport()
         Exit Function
 Err:
         clsFile.xWriteLogs(sExportPath, "导出数据失败:" & Err.Description)

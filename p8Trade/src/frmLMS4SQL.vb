@@ -437,27 +437,27 @@ err_:
 
             ' 导出期间信息
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
-                Call Me.OnTranPeriod()
+                If Not Me.OnTranPeriod() Then Exit Function
             End If
             ' 导出辅助核算类别信息 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
-                Call Me.OnTranProjectType()
+                If Not Me.OnTranProjectType() Then Exit Function
             End If
             ' 导出辅助核算项目信息  
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
-                Call Me.OnTranProject()
+                If Not Me.OnTranProject() Then Exit Function
             End If
             ' 导出科目表信息 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
-                Call Me.OnTranAccount()
+                If Not Me.OnTranAccount() Then Exit Function
             End If
             ' 导出科目余额 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
-                Call Me.OnTranGLBal()
+                If Not Me.OnTranGLBal() Then Exit Function
             End If
             ' 导出凭证信息 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
-                Call Me.OnTranGLVoucher()
+                If Not Me.OnTranGLVoucher() Then Exit Function
             End If
         End If
 

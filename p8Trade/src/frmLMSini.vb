@@ -540,6 +540,7 @@ L0:
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
         End If
+        Return True
     End Function
 
     ''' <summary>
@@ -1083,25 +1084,25 @@ L1:
 
             If CheckExportFile(eExportFileType.iExportPeriod) Then
 
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
 
             End If
 
             If CheckExportFile(eExportFileType.iExportProjectType) Then
 
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
 
             End If
 
             If CheckExportFile(eExportFileType.iExportProject) Then
 
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
 
             End If
 
             If CheckExportFile(eExportFileType.iExportAccount) Then
 
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
 
             End If
 
@@ -1109,13 +1110,13 @@ L1:
             '转换会计科目余额表(会计科目余额表)
             If CheckExportFile(eExportFileType.iExportGLBal) Then
 
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
 
             End If
 
             If CheckExportFile(eExportFileType.iExportGLVoucher) Then
 
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
 
             End If
 

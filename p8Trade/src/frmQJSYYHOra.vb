@@ -644,9 +644,11 @@ L0:
             End If
         End If
 
-' Any failed step jumps here and skips the steps after it, yet still ends with OnExportOK and
-' True. False comes back only when the main file cannot be created or from the L1 handler.
+        OnMyTranProc = True
+' Any failed step jumps here and skips the steps after it; the export is then not finished and
+' False is returned.
 libExit:
+        If OnMyTranProc = False Then Exit Function
 
         mExportClass.OnExportOK()
         Return True

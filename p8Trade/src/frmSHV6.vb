@@ -1325,26 +1325,26 @@ L0:
         sBegDate = Replace(clsComm.xFormat(clsComm.xOnGetBegDate(CurYear, BegPeriod, lYearLen)), "-", "")
         sEndDate = Replace(clsComm.xFormat(clsComm.xOnGetEndDate(CurYear, EndPeriod, lYearLen)), "-", "")
         If Me.iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-            ' Each step's result is ignored, so one failing step does not stop the later files.
-            ' The order still matters, because the category step fills vProj and iMaxProjectCount
+            ' A failing step stops the later files, and False is returned.
+            ' The order matters, because the category step fills vProj and iMaxProjectCount
             ' for the steps after it.
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                Call OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                Call OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                Call OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                Call OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                Call OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                Call OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
         mExportClass.OnExportOK()

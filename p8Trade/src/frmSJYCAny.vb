@@ -408,16 +408,16 @@ ErrorHandler:
         ' balances, vouchers; each runs only if its file type is selected.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             '记帐-02
-            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
 
-            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
+            If CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
 
-            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
 
-            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
+            If CheckExportFile(eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
 
-            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal() '2
-            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher() '3
+            If CheckExportFile(eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function '2
+            If CheckExportFile(eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function '3
 
 
         End If

@@ -2132,8 +2132,9 @@ L0:
 
         pAvi.xAddStep()
 
-        ' Errors raised inside the steps go to L0 and are written to the export log.
-        OnTranProcV3(sExportPath, CurYear, BegPeriod, EndPeriod, iExportInfo, pAvi)
+        ' Errors raised inside the steps go to L0 and are written to the export log. A failed or
+        ' stopped step ends the export without OnExportOK.
+        If Not OnTranProcV3(sExportPath, CurYear, BegPeriod, EndPeriod, iExportInfo, pAvi) Then Exit Function
         mExportClass.OnExportOK()
 
         OnMyTranProc = True
@@ -2198,15 +2199,15 @@ L0:
         sEndDate = clsComm.xOnGetEndDate(CurYear, EndPeriod, iBegDate)
 
         ' Order matters: the project-type step sets iMaxProjectCount before the account, balance
-        ' and voucher steps use it. The result of each step is not checked, so every selected step
-        ' runs.
+        ' and voucher steps use it. A step that returns False stops the steps after it, and False
+        ' is returned.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectTypeV3()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProjectV3()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccountV3()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBalV3()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucherV3()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectTypeV3() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProjectV3() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccountV3() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBalV3() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucherV3() Then Exit Function
 
         End If
 

@@ -2067,9 +2067,10 @@ L0:
         Else
             OnMyTranProc = OnTranProcV5(sExportPath, CurYear, BegPeriod, EndPeriod, iExportInfo, pAvi)
         End If
+        ' A failed or stopped step ends the export without OnExportOK.
+        If OnMyTranProc = False Then Exit Function
 
         mExportClass.OnExportOK()
-        ' The branch result is replaced here, so only a raised error returns False.
         OnMyTranProc = True
         Exit Function
 L0:
@@ -2092,56 +2093,56 @@ L0:
         '导出信息
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '导出期数
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
             '导出核算项目类别
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectTypeV8()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectTypeV8() Then Exit Function
             '导出核算项目
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProjectV8()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProjectV8() Then Exit Function
             '导出科目
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccountV8()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccountV8() Then Exit Function
             '导出科目余额
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBalV8()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBalV8() Then Exit Function
             '导出凭证
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucherV8()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucherV8() Then Exit Function
         End If
 
         '导出IC
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
             '导出核算项目类别
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then OnTranICCate()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) AndAlso Not OnTranICCate() Then Exit Function
             '导出核算项目类型
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) Then OnTranICType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) AndAlso Not OnTranICType() Then Exit Function
             '导出核算项目
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) Then OnTranICItem()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) AndAlso Not OnTranICItem() Then Exit Function
             '导出仓库
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) Then OnTranICStock()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) AndAlso Not OnTranICStock() Then Exit Function
             '导出业务类型
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) Then OnTranICBussType()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) AndAlso Not OnTranICBussType() Then Exit Function
             '导出库存余额
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) Then OnTranICBal()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) AndAlso Not OnTranICBal() Then Exit Function
             '导出库存流水帐
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) Then OnTranICList()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) AndAlso Not OnTranICList() Then Exit Function
             '导出采购发票 【BR帐】
-            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) Then OnTranIC_Buy()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) AndAlso Not OnTranIC_Buy() Then Exit Function
             '导出销售发票 【SR帐】
-            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) Then OnTranIC_Sale()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) AndAlso Not OnTranIC_Sale() Then Exit Function
         End If
 
 
         '工资
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag) Then
             '导出工资
-            If CheckExportFile(clsExportTran.eExportFileType.iExportWage) Then OnTranWage()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportWage) AndAlso Not OnTranWage() Then Exit Function
         End If
 
         '固定资产
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
             '导出固定资产类别
-            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then OnTranFA_Cate()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) AndAlso Not OnTranFA_Cate() Then Exit Function
             '导出固定资产卡片
-            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then OnTranFA_Card()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) AndAlso Not OnTranFA_Card() Then Exit Function
             '导出固定资产变动单
-            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then OnTranFA_Depreciation()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) AndAlso Not OnTranFA_Depreciation() Then Exit Function
         End If
         OnTranProcV8 = True
     End Function
@@ -2160,17 +2161,17 @@ L0:
         '导出信息
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             '导出期数
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
             '导出核算项目类别
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectTypeV5()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectTypeV5() Then Exit Function
             '导出核算项目
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProjectV5()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProjectV5() Then Exit Function
             '导出科目
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccountV5()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccountV5() Then Exit Function
             '导出科目余额
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBalV5()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBalV5() Then Exit Function
             '导出凭证
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucherV5()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucherV5() Then Exit Function
         End If
         OnTranProcV5 = True
     End Function

@@ -626,14 +626,13 @@ errhand:
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) = False Then Exit Function
         pAvi.xAddStep()
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then    '基本档案
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod() '会计期间
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType() '项目核算类型信息
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject() '项目档案
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount() '科目档案
-            ' Return values are not checked, so a failed or stopped step does not prevent the
-            ' later files from being attempted.
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function '会计期间
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function '项目核算类型信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function '项目档案
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function '科目档案
+            ' A failed or stopped step stops the later files, and False is returned.
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
 
         mExportClass.OnExportOK()

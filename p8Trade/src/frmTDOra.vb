@@ -569,22 +569,22 @@ err_:
 
             '总帐
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
-                Me.OnTranProjectType()
+                If Not Me.OnTranProjectType() Then Exit Function
             End If
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then
-                Me.OnTranProject()
+                If Not Me.OnTranProject() Then Exit Function
             End If
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then
-                Me.OnTranAccount()
+                If Not Me.OnTranAccount() Then Exit Function
             End If
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then
-                Me.OnTranGLBal()
+                If Not Me.OnTranGLBal() Then Exit Function
             End If
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
 
