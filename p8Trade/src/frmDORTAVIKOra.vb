@@ -483,6 +483,8 @@ LoadErr:
     Public Overrides Function OnMyTranProc() As Boolean
         '获取导出范围
         CurYear = iCurYear : BegPeriod = iBegPeriod : EndPeriod = iEndPeriod : sExportPath = sTmpExportPath : iExportInfo = mArrExportInfo
+        ' The account and voucher exports always carry the one JG column.
+        iMaxProjectCount = 1
 
 
         OnMyTranProc = False
@@ -492,9 +494,8 @@ LoadErr:
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod) Then Exit Function
         pAvi.xAddStep() '
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then '导出帐务数据
-            ' Order matters: OnTranProjectType sets iMaxProjectCount, which the account, balance
-            ' and voucher exports read. If the type file is skipped, the value stays 0 or whatever
-            ' a previous run left.
+            ' OnTranProjectType sets iMaxProjectCount, which the account, balance and voucher
+            ' exports read. If the type file is skipped, the value set above, 1, is used.
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function '期间文件;文件2
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function '核算主体类型代码表  ;文件 9
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function '核算主体类型代码表  ;文件 8

@@ -495,7 +495,7 @@ Err:
             ' auxiliary amount table.
             stmp = "select kmbh"
             ' The union lines up only while this count equals the single 项目编号 column below.
-            ' iMaxProjectCount is set to 1 only in OnTranProjectType.
+            ' iMaxProjectCount is set to 1 in OnMyTranProc and OnTranProjectType.
             For i = 1 To iMaxProjectCount
                 stmp = stmp & ",''"
             Next i
@@ -625,6 +625,8 @@ ErrProc:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        ' The account, balance and voucher exports always carry one item column.
+        iMaxProjectCount = 1
 
         pAvi.xSetTipText("正在创建主文件...")
 

@@ -598,6 +598,8 @@ L0:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        ' The balance and voucher exports always carry the five fixed auxiliary columns.
+        iMaxProjectCount = 5
         OnMyTranProc = False
 
         '创建主文件
@@ -718,9 +720,8 @@ L1:
         Dim sSql As String = ""
         OnTranProject = False
 
-        ' iMaxProjectCount is set only here. OnTranAccount, OnTranGLBal and OnTranGLVoucher build
-        ' their auxiliary columns from it. Until this step has run the field is 0, and their loops
-        ' add no auxiliary columns, so keep this step before them. The value 5 matches the five
+        ' iMaxProjectCount is also set in OnMyTranProc. OnTranAccount, OnTranGLBal and
+        ' OnTranGLVoucher build their auxiliary columns from it. The value 5 matches the five
         ' fixed types Dept, WBKS, NBKS, KH and GYS.
         iMaxProjectCount = 5
 

@@ -770,8 +770,8 @@ L0:
         OnTranProjectType = False
 
         ' There are 17 project slots: six fixed kinds, ten custom flags F_ZF01 to F_ZF10, and
-        ' 'ZX'. The subject, balance and voucher exports pass this value on. If this step is not
-        ' run, it stays 0.
+        ' 'ZX'. The subject, balance and voucher exports pass this value on. OnMyTranProc also
+        ' sets it, for when this step is not run.
         iMaxProjectCount = 17
 
         ' Each fixed kind is listed once, and only when its dictionary table holds at least one
@@ -1733,6 +1733,8 @@ L0:
         BegPeriod = iBegPeriod                      '记账凭证开始期间
         EndPeriod = iEndPeriod                      '记账凭证结束期间
         sExportPath = sTmpExportPath                '导出路径
+        ' The subject and voucher exports always carry the 17 project columns.
+        iMaxProjectCount = 17
         iExportInfo = mArrExportInfo                '导出类型
         m_DataBaseType = mFormInfo.eDataBaseType    '数据库类型
 

@@ -601,7 +601,7 @@ L0:
         OnTranProjectTypeV3 = False
         ' Four project slots: C, E, D and one P classification. The account, balance and voucher
         ' exports pass this value, so this step must run before them. If it is not selected, the
-        ' value stays where it was, which is 0 on a fresh form.
+        ' 4 set in OnMyTranProc is used.
         iMaxProjectCount = 4
         sSQL = ""
         If m_DataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere Then
@@ -2115,6 +2115,8 @@ L0:
         EndPeriod = Me.iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        ' The account, balance and voucher exports always carry the four project columns.
+        iMaxProjectCount = 4
         ' Rebuilds m_sConn and m_sOwner for this account. Without it, the connection of whichever
         ' node was viewed last would be used.
         If LC_Owner(sAcctCode, sServer, sDBName) = False Then

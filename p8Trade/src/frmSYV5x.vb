@@ -2089,6 +2089,8 @@ L0:
         itemp = CLng(Val(LC_Option("ZW_LSYJRQ", CurYear))) '获取临时凭证排列日期
         sBegDate = clsComm.xOnGetBegDate(CurYear, BegPeriod, itemp)
         sEndDate = clsComm.xOnGetEndDate(CurYear, EndPeriod, itemp)
+        ' The account, balance and voucher exports always carry the eight project columns.
+        iMaxProjectCount = 8
 
         '导出信息
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
@@ -2157,6 +2159,8 @@ L0:
         itemp = CLng(Val(LC_Option("ZW_LSYJRQ", CurYear))) '获取临时凭证排列日期
         sBegDate = clsComm.xOnGetBegDate(CurYear, BegPeriod, itemp)
         sEndDate = clsComm.xOnGetEndDate(CurYear, EndPeriod, itemp)
+        ' The account, balance and voucher exports always carry the four project columns.
+        iMaxProjectCount = 4
 
         '导出信息
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
