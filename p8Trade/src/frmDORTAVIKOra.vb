@@ -439,13 +439,14 @@ LoadErr:
     Private Function iniTranPar(ByVal e As System.Windows.Forms.TreeNode) As Boolean
         vAcct = e.Tag
         mCompanyCode = vAcct("br_id")
+        mDBName = vAcct.Item(2)
         '获取机构名称(名称 可能带着 是主帐套的金额帐短信代码用“|” 区分开的)
         If InStr(e.Text, "|") > 0 Then
             sCompanyName = Trim(Split(e.Text, "|")(1))
         Else
             sCompanyName = Trim(e.Text)
         End If
-        ' The connection is built from mDBName as last set, not from this row's Database column.
+        ' The connection is built from this row's Database column, as OnLoadTreeItem does.
         If bolConWithServer Then
             m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
         Else

@@ -115,8 +115,13 @@ Err:
                 ' Tag is the account DataRow, and item 2 is its data path.
                 m_sFile = TVItems.Nodes.Item(i).Tag.item(2)
                 vAcct = IIf(IsNothing(TVItems.Nodes.Item(i).Tag), "", TVItems.Nodes.Item(i).Tag)
+                ' The data path is resolved for each checked set, as OnLoadTreeItem does.
+                mDataPath = clsComm.xFormat(Trim(vAcct(2)), clsComm.iDataFormat.iString)
+                If Not mDataPath Like "?:\*" Then
+                    mDataPath = clsComm.xFormat(Trim(vAcct(0)), clsComm.iDataFormat.iString) & "\" & mDataPath
+                End If
                 mFormInfo.MyP8Client.ConnectionString = _
-                       DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(2), "", "", "", "", "", "", "", "")
+                       DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDataPath, "", "", "", "", "", "", "", "")
                 ' Node text may be "code|company name". The part after "|" is used as the company
                 ' name.
                 If InStr(TVItems.Nodes.Item(i).Text, "|") > 0 Then

@@ -544,6 +544,8 @@ L0:
         Else
             m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, Me.mDBName, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
         End If
+        ' The export steps query through MyP8Client, so it is pointed at this book's database.
+        mFormInfo.MyP8Client.ConnectionString = m_sConn
 
         MyBase.OnTranBatch()
     End Function

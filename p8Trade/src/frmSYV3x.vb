@@ -2117,9 +2117,9 @@ L0:
         iExportInfo = mArrExportInfo
         ' The account, balance and voucher exports always carry the four project columns.
         iMaxProjectCount = 4
-        ' Rebuilds m_sConn and m_sOwner for this account. Without it, the connection of whichever
-        ' node was viewed last would be used.
-        If LC_Owner(sAcctCode, sServer, sDBName) = False Then
+        ' Rebuilds m_sConn and m_sOwner for this account from its own row, as OnLoadYear does.
+        ' Without it, the connection of whichever node was viewed last would be used.
+        If LC_Owner(sAcctCode, sServer, vAcct(2)) = False Then
             Exit Function
         End If
         mFormInfo.MyP8Client.ConnectionString = m_sConn
