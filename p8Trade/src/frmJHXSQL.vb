@@ -81,7 +81,11 @@ ExitHere:
         aDT3 = Nothing
         ' sysdatabases is read from master, so this connection names master instead of a set
         ' database.
-        sSQL = xGetConntionString(ConfigData, Me.mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        If bolConWithServer Then
+            sSQL = xGetConntionString(ConfigData, Me.mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        Else
+            sSQL = xGetConntionString(ConfigData, Me.mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
+        End If
 
         '查询该服务器下有哪些帐套
         Dim iFor As Integer
@@ -183,7 +187,11 @@ ExitHere:
         ' currencies".
         aEmptyDT = aDT
 
-        sSQL = xGetConntionString(ConfigData, Me.m_DataBaseType, sDBName, cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        If bolConWithServer Then
+            sSQL = xGetConntionString(ConfigData, Me.m_DataBaseType, sDBName, cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        Else
+            sSQL = xGetConntionString(ConfigData, Me.m_DataBaseType, sDBName, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
+        End If
 
         '查询该帐套有哪些币种
         Dim vSQL As String
