@@ -612,10 +612,11 @@ LoadErr:
             Dim i As Integer
             For i = BegPeriod To EndPeriod
                 ' sSql is empty in both branches. The per-period loop passes False only for the
-                ' first period and adds no progress step.
+                ' first period.
                 If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, i > BegPeriod, 1) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount) Then Exit Function
             If pAvi.xStoped Then Exit Function

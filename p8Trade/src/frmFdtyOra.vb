@@ -385,6 +385,7 @@ Err_Handle:
                     If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, True) Then Exit Function
                 End If
             Next iArr
+            pAvi.xAddStep()
         Else
             ' Both halves of this UNION must return the same column count: code, iMaxProjectCount
             ' project columns, amount, 0. The first half fills the project columns with NULL.

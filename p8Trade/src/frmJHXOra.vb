@@ -439,6 +439,7 @@ NoProc:
                 If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (iPeriod > BegPeriod), 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' Without per-period balances, only PRD=0 rows are exported as the opening balance.
             ' This join also matches BRNO.

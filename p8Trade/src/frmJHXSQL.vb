@@ -699,6 +699,7 @@ ExitHere:
                 If pAvi.xStoped Then Exit Function
 
             Next iFor
+            pAvi.xAddStep()
         Else
             '标准科目表
             vSQL = "select A.KM,(SUM(A.JVAL)-SUM(A.DVAL))*MAX(CASE WHEN B.DIR=2 THEN -1 ELSE B.DIR END)"

@@ -402,6 +402,7 @@ ERROR_Renamed:
                     Exit Function
                 End If
             Next
+            pAvi.xAddStep()
         Else
             strTmp = "select a.BM,"
             strTmp = strTmp & " b.QC,"

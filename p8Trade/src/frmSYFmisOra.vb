@@ -524,6 +524,7 @@ ErrExit:
                     End If
                 End If
             Next
+            pAvi.xAddStep()
         Else
             ' Without the detailed balance source, only the signed opening balance is exported,
             ' with 0 in the quantity column.

@@ -413,6 +413,7 @@ fErr:
             ' Sorts by period first, then account code.
             sql = sql & " ORDER BY 2,1"
             If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi) <> True Then Exit Function
+            pAvi.xAddStep()
         Else
             sql = "select SACC_CODE_C"
             sql = sql + ",NOPEN_BAL"

@@ -481,6 +481,7 @@ errHandle:
             sSQL = sSQL + " order by 2,1"
 
             If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, True) Then Exit Function
+            pAvi.xAddStep()
         Else
             ' Starting at period 1 exports the year-opening balance stored on period '01'.
             If BegPeriod = 1 Then
