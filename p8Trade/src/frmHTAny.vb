@@ -282,6 +282,7 @@ ErrHandler:
         Else
             dtt = OnLoadDataFile(sFile)
         End If
+        If IsNothing(dtt) Then Exit Sub
 
         Dim nodeTemp As System.Windows.Forms.TreeNode
         For i As Integer = 0 To dtt.Rows.Count - 1

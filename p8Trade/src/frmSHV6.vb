@@ -463,6 +463,7 @@ L0:
             End If
         End If
         Dim i As Integer, j As Integer
+        If IsNothing(ds) Then Exit Sub
 
         For i = 0 To ds.Rows.Count - 1
             m_DataBaseType = Me.mFormInfo.eDataBaseType

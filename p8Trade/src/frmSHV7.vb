@@ -554,6 +554,7 @@ L0:
         Dim dr As DataRow
 
         '加载帐套
+        If IsNothing(dt) Then Exit Sub
         For i = 0 To dt.Rows.Count - 1
             ' The type is reset per account because OnLoadYear overwrites m_DataBaseType from the
             ' selected row.

@@ -283,6 +283,7 @@ ErrorHandle:
         Else
             TmpVar = OnLoadDataFile(CStr(sFile))
         End If
+        If IsNothing(TmpVar) Then Exit Sub
 
         '插入父节点和子节点
         For i As Integer = 0 To TmpVar.Rows.Count - 1

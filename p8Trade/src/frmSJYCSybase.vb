@@ -122,8 +122,8 @@ Err_Handle:
                 Next
             Next
         Else
-            ' When nothing is found, the function returns Nothing and OnLoadTree's loop then falls
-            ' into its own error handler.
+            ' When nothing is found, the function returns Nothing and OnLoadTree leaves the tree
+            ' empty.
             CommLib.ModPub.MsgBox("无山经数据库!")
             Exit Function
         End If
@@ -284,6 +284,7 @@ Err_Handle:
         Else
             TreeTable = OnLoadDataFile(sFile)
         End If
+        If IsNothing(TreeTable) Then Exit Sub
 
         For i As Integer = 0 To TreeTable.Rows.Count - 1
             ' Column 1 becomes the node text, and the whole row goes into Tag for OnLoadTreeItem.

@@ -117,7 +117,7 @@ ErrExit:
         m_DataBaseType = mFormInfo.eDataBaseType
 
         myReader = OnLoadAcct()
-        If myReader.Rows.Count = 0 Then
+        If IsNothing(myReader) OrElse myReader.Rows.Count = 0 Then
             Exit Sub
         End If
         myReader.TableName = "AcctData"

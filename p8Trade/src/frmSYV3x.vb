@@ -428,7 +428,8 @@ L0:
 
         Dim i As Integer
         Dim iNode As TreeNode
-        ' A loader that returned Nothing makes aData.Rows raise, and L0 shows the message.
+        ' A loader that returned Nothing has shown its own message, and the tree stays empty.
+        If IsNothing(aData) Then Exit Sub
         For i = 0 To aData.Rows.Count - 1
             Me.m_DataBaseType = mFormInfo.eDataBaseType
             ' Columns are read by position, so the AcctData order ZtBh, ZtName, Database,

@@ -470,6 +470,7 @@ L0:
             End If
         End If
         Dim RowNums As Integer
+        If IsNothing(pTable) Then Exit Sub
         For RowNums = 0 To pTable.Rows.Count - 1
             m_DataBaseType = mFormInfo.eDataBaseType
             NewNode = TVItems.Nodes.Add(pTable.Rows(RowNums).Item(1))
