@@ -120,7 +120,7 @@ errHandle:
 
                 sSQL = sSQL + " inner join sysobjects o on u.uid=o.uid"
 
-                sSQL = sSQL + " where upper(o.name) = 'A0Orgn' "
+                sSQL = sSQL + " where upper(o.name) = 'A0ORGN' "
                 sSQL = sSQL + " and o.type ='U'"
                 ' GetSQLValues returns "" on no row or any error. fn_TBName then writes no
                 ' owner.table part.
@@ -174,7 +174,7 @@ errHandle:
 
                 sSQL = sSQL + " inner join sysobjects o on u.uid=o.uid"
 
-                sSQL = sSQL + " where upper(o.name) = 'A0Orgn' "
+                sSQL = sSQL + " where upper(o.name) = 'A0ORGN' "
                 sSQL = sSQL + " and o.type ='U'"
                 m_Owner = GetSQLValues(m_sConn, sSQL)
             Else
@@ -299,7 +299,7 @@ errHandle:
             sSQL = "select u.name "
             sSQL = sSQL + " from sysusers u "
             sSQL = sSQL + " inner join sysobjects o on u.uid=o.uid"
-            sSQL = sSQL + " where upper(o.name) = 'A0Orgn' "
+            sSQL = sSQL + " where upper(o.name) = 'A0ORGN' "
             sSQL = sSQL + " and o.type ='U'"
             m_Owner = GetSQLValues(m_sConn, sSQL)
         Else

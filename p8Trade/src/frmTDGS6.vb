@@ -108,7 +108,7 @@ ExitHand:
                 Sql = "select u.name "
                 Sql = Sql & " from sysusers u "
                 Sql = Sql & " inner join sysobjects o on u.uid=o.uid"
-                Sql = Sql & " where upper(o.name) = 'A0Orgn' "
+                Sql = Sql & " where upper(o.name) = 'A0ORGN' "
                 Sql = Sql & " and o.type ='U'"
                 ' On SQL Server, table names are qualified with the user that owns A0Orgn. On
                 ' other databases, the database name is used as the schema.
@@ -157,7 +157,7 @@ ReportErr:
                 Sql = "select u.name "
                 Sql = Sql & " from sysusers u "
                 Sql = Sql & " inner join sysobjects o on u.uid=o.uid"
-                Sql = Sql & " where upper(o.name) = 'A0Orgn' "
+                Sql = Sql & " where upper(o.name) = 'A0ORGN' "
                 Sql = Sql & " and o.type ='U'"
                 m_Owner = GetSQLValues(m_sConn, Sql)
             Else
@@ -274,7 +274,7 @@ ReportErr:
             Sql = "select u.name "
             Sql = Sql & " from sysusers u "
             Sql = Sql & " inner join sysobjects o on u.uid=o.uid"
-            Sql = Sql & " where upper(o.name) = 'A0Orgn' "
+            Sql = Sql & " where upper(o.name) = 'A0ORGN' "
             Sql = Sql & " and o.type ='U'"
             m_Owner = GetSQLValues(m_sConn, Sql)
         Else
