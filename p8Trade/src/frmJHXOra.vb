@@ -282,7 +282,7 @@ NoProc:
         mFormInfo.MyP8Client.CommandText = sSQL
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         ds = mFormInfo.MyP8Client.GetDataTable
-        If Not ((ds Is Nothing) Or (ds.Rows.Count = 0)) Then
+        If Not ((ds Is Nothing) OrElse (ds.Rows.Count = 0)) Then
             '首先赋初值
             iBegYear = ds.Rows(0)(0)
             iEndYear1 = ds.Rows(0)(1)

@@ -152,7 +152,7 @@ L0:
         clsDb.CommandText = sSQL
         clsDb.ConnectionString = m_sConn
         dataSource = clsDb.GetDataTable
-        If IsNothing(dataSource) Or dataSource.Rows.Count = 0 Then Exit Function
+        If IsNothing(dataSource) OrElse dataSource.Rows.Count = 0 Then Exit Function
         OnLoadZR = dataSource
         Exit Function
 L0:

@@ -178,7 +178,7 @@ On Error GoTo L0
 
         dt = myclient.GetDataTable
 
-        If IsNothing(dt) Or dt.Rows.Count = 0 Then
+        If IsNothing(dt) OrElse dt.Rows.Count = 0 Then
             Exit Function
         End If
 

@@ -2354,7 +2354,7 @@ L0:
 
             ds = rs.GetDataTable()
             ' No matching account row means failure, and the connection stays cleared.
-            If IsNothing(ds) = True Or ds.Rows.Count = 0 Then
+            If IsNothing(ds) = True OrElse ds.Rows.Count = 0 Then
                 Exit Function
             End If
 

@@ -2311,7 +2311,7 @@ L0:
             p8.CommandText = ssql
             p8.ConnectionString = sCon
             vTable = p8.GetDataTable
-            If IsNothing(vTable) Or vTable.Rows.Count = 0 Then Exit Function
+            If IsNothing(vTable) OrElse vTable.Rows.Count = 0 Then Exit Function
             If clsComm.xFormat(p8.GetDataTable.Rows(0).Item(0)) <> "" Then
                 sDBName = clsComm.xFormat(vTable.Rows(0).Item("gsdbztxx_base"))
                 m_sOwner = clsComm.xFormat(vTable.Rows(0).Item("gsdbztxx_owner"))

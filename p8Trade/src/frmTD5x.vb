@@ -276,7 +276,7 @@ fErr:
 
         vTab = mFormInfo.MyP8Client.GetDataTable
 
-        If Not (vTab Is Nothing Or vTab.Rows.Count = 0) Then
+        If Not (vTab Is Nothing OrElse vTab.Rows.Count = 0) Then
             iYearFrom = xFormat(mFormInfo.MyP8Client.GetDataTable().Rows(0)(0), iDataFormat.iInteger)
             iYearTo = xFormat(mFormInfo.MyP8Client.GetDataTable().Rows(0)(1), iDataFormat.iInteger)
         End If

@@ -269,7 +269,7 @@ err_:
         mFormInfo.MyP8Client.ConnectionString = m_sConn
 
         mRs = mFormInfo.MyP8Client.GetDataTable
-        If mRs Is Nothing Or mRs.Rows.Count = 0 Then
+        If mRs Is Nothing OrElse mRs.Rows.Count = 0 Then
         Else
             iLocalMin = CommLib.clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0)(0), CommLib.clsComm.iDataFormat.iInteger)
             iLocalMax = CommLib.clsComm.xFormat(mFormInfo.MyP8Client.GetDataTable.Rows(0)(1), CommLib.clsComm.iDataFormat.iInteger)
@@ -350,7 +350,7 @@ err_:
             mFormInfo.MyP8Client.CommandText = s
             vProj = mFormInfo.MyP8Client.GetDataTable
             ' A null or empty result leaves iMaxProjectCount at whatever value it already held.
-            If vProj Is Nothing Or vProj.Rows.Count = 0 Then
+            If vProj Is Nothing OrElse vProj.Rows.Count = 0 Then
             Else
                 iMaxProjectCount = vProj.Rows.Count
             End If
