@@ -475,6 +475,7 @@ NoProc:
         sSQL += " WHERE A.VID=B.VID AND A.YR=B.YR  AND A.VGNO=C.VGNO AND A.YR=C.YR AND A.BRNO=B.BRNO "
         sSQL = sSQL & " AND A.BRNO=" & Val(mCompanyCode)
         sSQL = sSQL & " AND A.YR=" & CurYear
+        sSQL = sSQL & " AND A.PRD BETWEEN " & BegPeriod & " AND " & EndPeriod
         sSQL = sSQL & " AND A.MNY='" & Replace(mAmnyCode, "'", "''") & "'"
         ' Rows are ordered by period, voucher group name and voucher number.
         sSQL += " order by 3,4,5"

@@ -745,6 +745,7 @@ ExitHere:
         vSQL = vSQL + " FROM  AVOUCHER A,AVCHITEM B,AVCHGRP C "
         vSQL = vSQL + " WHERE A.VID=B.VID AND A.YR=B.YR  AND A.VGNO=C.VGNO AND A.YR=C.YR "
         vSQL = vSQL + " AND A.YR=" & CurYear
+        vSQL = vSQL + " AND A.PRD BETWEEN " & BegPeriod & " AND " & EndPeriod
         vSQL = vSQL + " AND A.MNY='" & Replace(mAmnyCode, "'", "''") & "'"
         ' Rows are sorted by period, voucher group name and voucher number.
         vSQL = vSQL + " order by 3,4,5"
