@@ -123,6 +123,10 @@ Public Class frm2000PDX
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         ' This re-enables the controls disabled when the conversion started.
         MyBase.EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical)
+            Exit Sub
+        End If
         MyBase.OnTranBatchOK()
     End Sub
 

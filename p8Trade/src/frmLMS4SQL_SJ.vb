@@ -124,6 +124,10 @@ QuitP8:
 
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         Me.EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical)
+            Exit Sub
+        End If
         MyBase.OnTranBatchOK()
     End Sub
 

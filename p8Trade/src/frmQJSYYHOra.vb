@@ -582,6 +582,10 @@ L0:
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         ' The controls are re-enabled on completion whatever the outcome.
         MyBase.EnableTranStatus(True)
+        If Not IsNothing(e.Result) Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "")
+            Exit Sub
+        End If
         OnTranBatchOK()
     End Sub
     Public Function CheckExportFile(ByVal i As eExportFileType) As Boolean
