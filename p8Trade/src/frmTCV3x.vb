@@ -280,6 +280,7 @@ err_handle:
         Else
             m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
         End If
+        mFormInfo.MyP8Client.ConnectionString = m_sConn
 
         Arr = DBExpand.xSQL_FindDB(m_DataBaseType, mFormInfo.MyP8Client, "zwbmzd")
         If DirectCast(Arr(0), DataTable).Rows.Count = 0 Then
