@@ -15,7 +15,7 @@ Public Class AccountExportForm2
     Private sBegDate, sEndDate, strDate As String
     Private CurYear, BegPeriod, EndPeriod As Integer
     Private iExportInfo As ArrayList
-    Private iMaxProjectCount As Integer
+    Private iMaxProjectCount As Integer = 9
     Private i As Integer
     Private s, sBegPeriod As String
     Private TmpData As DataTable
@@ -23,7 +23,7 @@ Public Class AccountExportForm2
     Private sql As String = ""
     Private iAcctCount As Integer = 0
     Private SvAcct As ArrayList = New ArrayList
-    Private vProjKey As ArrayList = New ArrayList
+    Private vProjKey As ArrayList = New ArrayList(New String() {"B", "C", "D", "E", "G", "H", "I", "N", "S"})
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         ' The base is started once without form info and again at the end, after mFormInfo
@@ -342,10 +342,9 @@ L0:
             Return bolRes
         Else
             pAvi.xAddStep()
-            ' OnTranProjectType is what fills vProjKey and sets iMaxProjectCount. The project,
-            ' account, balance and voucher exports all loop over them, so it has to run before
-            ' those steps. If it is not selected, the count stays 0 and their dimension loops
-            ' add nothing.
+            ' OnTranProjectType sets iMaxProjectCount to 9 and appends the nine keys to vProjKey;
+            ' both also start that way where they are declared. The project, account, balance
+            ' and voucher exports all loop over them.
             If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
                 If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                     If Not OnTranPeriod() Then Exit Function
@@ -448,8 +447,9 @@ L999:
         Dim bolRes As Boolean = False
 
         iMaxProjectCount = 9
-        ' vProjKey is a field and is appended to on every call, so a second ticked database
-        ' makes it 18 entries long. Only the first iMaxProjectCount entries are ever read.
+        ' vProjKey is a field that starts with these nine keys and is appended to on every
+        ' call, so it grows by nine each time. Only the first iMaxProjectCount entries are ever
+        ' read.
         ' Position 0 ("B") is special: later queries test it through blevl, while keys 1 to 8
         ' are tested through property bits.
         vProjKey.Add("B")

@@ -394,9 +394,9 @@ LErr:
                 OnTranPeriod() ' 期间档，期初帐表数据根据分无法实现
             End If
 
-            ' OnTranProjectType sets this to 3. If the project-type file is not selected, the
-            ' later exports are passed 0.
-            iMaxProjectCount = 0
+            ' OnTranProjectType sets this to 3 too, the number of dimension columns E, D and C
+            ' that the account, balance and voucher queries always carry.
+            iMaxProjectCount = 3
             ' The order is types, then projects, then accounts, balances and vouchers. The
             ' accounts and vouchers refer to the type letters E, D and C and to the project codes.
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then

@@ -24,7 +24,7 @@ Public Class frmRHAny
     Private EndPeriod As Integer = iEndPeriod
     Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_AnyWhere
     Private iExportInfo As ArrayList = mArrExportInfo
-    Private iMaxProjectCount As Integer
+    Private iMaxProjectCount As Integer = 1
     Private vItem As DataTable
     Private sItemValue As String
     Private m_sConn As String
@@ -372,8 +372,8 @@ L0:
     Private Function OnTranProjectType() As Boolean
         Dim sSQL As String = ""
         OnTranProjectType = False
-        ' iMaxProjectCount is assigned only here. When the project-type file is not selected it
-        ' stays 0 for the account, balance and voucher exports.
+        ' iMaxProjectCount also starts at 1 where it is declared, so the account, balance and
+        ' voucher exports get 1 when the project-type file is not selected.
         iMaxProjectCount = 1
         ' The type codes '1' to '4' must match the first column of each branch in OnTranProject.
         sSQL = sSQL & " SELECT '1','Department'"
