@@ -89,7 +89,12 @@ L0:
 
     Public Function OnLoadCorp() As DataTable
         On Error GoTo L0
-10:     Dim sTmpConnString As String = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+10:     Dim sTmpConnString As String
+        If Me.bolConWithServer Then
+            sTmpConnString = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            sTmpConnString = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         ' This connects to master to list the candidate account set databases before a database is
         ' chosen.
         mFormInfo.MyP8Client.ConnectionString = sTmpConnString
@@ -155,7 +160,12 @@ L0:
         vAcct = e.Tag
         Dim sTmpDatabase As String = vAcct(2)
 
-        Dim sTmpConnString As String = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sTmpDatabase, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Dim sTmpConnString As String
+        If Me.bolConWithServer Then
+            sTmpConnString = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sTmpDatabase, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            sTmpConnString = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sTmpDatabase, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
         mFormInfo.MyP8Client.ConnectionString = sTmpConnString
         mFormInfo.MyP8Client.CommandText = sql
         Dim TmpData As DataTable = mFormInfo.MyP8Client.GetDataTable

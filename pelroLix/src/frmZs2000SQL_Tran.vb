@@ -149,15 +149,20 @@ ErrExit:
         ' rather than Nothing, and the tree then shows no nodes.
         Dim vSource As DataTable = vTmp
 
-        If Me.cobServer.Text = "" Then
+        If bolConWithServer AndAlso Me.cobServer.Text = "" Then
             MsgBox("请输入服务器名称!", MsgBoxStyle.Information)
             Return vSource
         End If
 
         ' The account list is read from the STDataBase table in the master database, using
         ' whatever credentials the form holds.
-        sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", _
-        Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", _
+            Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        Else
+            sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", _
+            Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+        End If
 
         vSQL = "select ID"
         vSQL = vSQL + ",DBName"
