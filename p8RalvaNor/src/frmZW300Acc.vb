@@ -430,6 +430,7 @@ Err:
                 If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' This path exports one opening balance, for BegPeriod only, with the same two-branch
             ' rule as the per-period query.

@@ -489,8 +489,8 @@ ErrorProc:
         vSql = ""
 
         ' In this branch one balance export runs per period from BegPeriod to EndPeriod. The
-        ' fifth argument is False only for the first period, and no progress step is added
-        ' here.
+        ' fifth argument is False only for the first period, and one progress step is added
+        ' after the last period.
         If clsFormExpand.OnIsZZGLBal(mFormInfo) = True Then
             For i As Integer = BegPeriod To EndPeriod
                 If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, _
@@ -499,6 +499,7 @@ ErrorProc:
                     Exit Function
                 End If
             Next
+            pAvi.xAddStep()
         Else
             ' Opening balances come from the amount and quantity columns of the account table.
             ' Rows with a blank account code are skipped.

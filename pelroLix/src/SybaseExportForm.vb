@@ -542,6 +542,7 @@ Err:
                 End If
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSql = "select KMDM,"
             sSql = sSql & "'',"

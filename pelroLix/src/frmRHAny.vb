@@ -497,6 +497,7 @@ L0:
                 If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1, "") = False Then Exit Function
                 If pAvi.xStoped = True Then Exit Function
             Next i
+            pAvi.xAddStep()
         Else
             sSQL = " select a.d_kmbm"
             ' The account-level row carries an empty code in the second column. Ordering by 1, 2

@@ -750,6 +750,7 @@ ErrExit:
                 If pAvi.xStoped() Then Exit Function
 
             Next
+            pAvi.xAddStep()
 
         Else
 
