@@ -108,8 +108,7 @@ L0:
 
         Return the_AcctData
 
-' On error the function returns Nothing. OnLoadTree then fails on ds.Rows and reports through
-' its own handler.
+' On error the function returns Nothing, and OnLoadTree then leaves the tree empty.
 L0:
         ModPub.MsgBox(Err.Description, MsgBoxStyle.Critical, "")
     End Function
@@ -182,6 +181,7 @@ L0:
         Dim ds As DataTable = Nothing
 
         ds = OnLoadAcct()
+        If IsNothing(ds) Then Exit Sub
         Dim vItem As TreeNode
         For i As Integer = 0 To ds.Rows.Count - 1
             vItem = TVItems.Nodes.Add(ds.Rows(i)(7))

@@ -138,8 +138,8 @@ L0:
 180:    End If
         Return OutData
 
-' On an error the message is shown and Nothing is returned, so OnLoadTree then fails into its own
-' handler.
+' On an error the message is shown and Nothing is returned, so OnLoadTree then leaves the tree
+' empty.
 L0:
 200:    CommLib.ModPub.MsgBox(Err.Description, MsgBoxStyle.Critical, "")
     End Function
@@ -274,6 +274,7 @@ L0:
 
         '打开总账帐套
         Dim TmpData As DataTable = OnLoadCorp()
+        If IsNothing(TmpData) Then Exit Sub
         ' After loading, m_BUKRS holds the code of the last leaf added. It stays empty when no
         ' account set has leaves.
         m_BUKRS = ""

@@ -221,6 +221,7 @@ ErrorHandler:
         dbFile = Nothing
 
         dbFile = OnLoadDataFile(vData)
+        If IsNothing(dbFile) Then Exit Sub
 
         With dbFile
             For i = 0 To .Rows.Count - 1

@@ -197,6 +197,7 @@ L0:
         Else
             dt = OnLoadDataFile(sFile)
         End If
+        If IsNothing(dt) Then Exit Sub
 
         For i = 0 To dt.Rows.Count - 1
             ' Item 1 (AcctName) becomes the node text. The row itself is kept in Tag for
