@@ -163,7 +163,7 @@ LErr:
         mFormInfo.MyP8Client.ConnectionString = mConn
         dtAcct = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "pub_t_userInfo", 0)(0)
 
-        If dtAcct Is Nothing Or dtAcct.Rows.Count = 0 Then
+        If dtAcct Is Nothing OrElse dtAcct.Rows.Count = 0 Then
             CommLib.ModPub.MsgBox("无财务帐套！", MsgBoxStyle.Information, "")
             Exit Function
         End If
