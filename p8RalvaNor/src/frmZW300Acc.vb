@@ -491,9 +491,8 @@ Err:
         sSQL &= " from 凭证表 A "
         sSQL &= " left join 科目表 B"
         sSQL &= " on A.科目ID=B.科目ID"
-        ' The month range is not tied to a year, so matching months from every year in the file
-        ' are exported.
-        sSQL &= " where month(日期) between " & BegPeriod & " and " & EndPeriod
+        ' Only the chosen year's months are exported, even when the file holds several years.
+        sSQL &= " where year(日期)=" & CurYear & " and month(日期) between " & BegPeriod & " and " & EndPeriod
         ' Ordered by date, month, type and voucher number.
         sSQL &= " order by 2,3,4,5"
 
