@@ -649,14 +649,14 @@ ErrProc:
         '如果需要导出凭证，则通过编号查找凭证信息
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then Me.OnTranPeriod()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) AndAlso Not Me.OnTranPeriod() Then Exit Function
             ' OnTranProject, OnTranAccount, OnTranGLBal and OnTranGLVoucher read vPro and
             ' iMaxProjectCount filled here, so this step must run before them.
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then Me.OnTranProjectType() ' 辅助核算方案
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then Me.OnTranProject() ' 辅助核算
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then Me.OnTranAccount() ' 科目计划
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then Me.OnTranGLBal() ' 科目余额
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then Me.OnTranGLVoucher() ' 单据
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) AndAlso Not Me.OnTranProjectType() Then Exit Function ' 辅助核算方案
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) AndAlso Not Me.OnTranProject() Then Exit Function ' 辅助核算
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) AndAlso Not Me.OnTranAccount() Then Exit Function ' 科目计划
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) AndAlso Not Me.OnTranGLBal() Then Exit Function ' 科目余额
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not Me.OnTranGLVoucher() Then Exit Function ' 单据
 
         End If
 

@@ -253,24 +253,24 @@ ProErr:
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
         '*******************************************************************

@@ -329,30 +329,30 @@ L0:
         Me.pAvi.xAddStep()
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) = True Then
             If Me.CheckExportFile(eExportFileType.iExportPeriod) = True Then
-                Me.OnTranPeriod()
+                If Not Me.OnTranPeriod() Then Exit Function
             End If
             ' This value is passed to every later export call, and it is reset for each account
             ' set.
             Me.iMaxProjectCount = 0
             ''核算项目分类
             If Me.CheckExportFile(eExportFileType.iExportProjectType) = True Then
-                Me.OnTranProjectType()
+                If Not Me.OnTranProjectType() Then Exit Function
             End If
             '核算项目
             If Me.CheckExportFile(eExportFileType.iExportProject) = True Then
-                Me.OnTranProject()
+                If Not Me.OnTranProject() Then Exit Function
             End If
             '科目表
             If Me.CheckExportFile(eExportFileType.iExportAccount) = True Then
-                Me.OnTranAccount()
+                If Not Me.OnTranAccount() Then Exit Function
             End If
             '科目余额表
             If Me.CheckExportFile(eExportFileType.iExportGLBal) = True Then
-                Me.OnTranGLBal()
+                If Not Me.OnTranGLBal() Then Exit Function
             End If
             '凭证录入
             If Me.CheckExportFile(eExportFileType.iExportGLVoucher) = True Then
-                Me.OnTranGLVoucher()
+                If Not Me.OnTranGLVoucher() Then Exit Function
             End If
         End If
         mExportClass.OnExportOK()

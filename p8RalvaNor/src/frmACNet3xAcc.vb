@@ -260,24 +260,24 @@ L0:
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then
-                Call OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             '找出某项目是几层工程类别
             iMaxProjectCount = 0
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
-                Call OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then
-                Call OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then
-                Call OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then
-                Call OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then
-                Call OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
         mExportClass.OnExportOK()

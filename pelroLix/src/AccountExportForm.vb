@@ -435,28 +435,28 @@ L0:
 
             '导出会计期
             bolZZST = CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod)
-            If bolZZST Then OnTranPeriod()
+            If bolZZST AndAlso Not OnTranPeriod() Then Exit Function
 
             '导出项目逻辑类型
             bolZZST = CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType)
-            If bolZZST Then OnTranProjectType()
+            If bolZZST AndAlso Not OnTranProjectType() Then Exit Function
 
 
             '导出项目
             bolZZST = CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject)
-            If bolZZST Then OnTranProject()
+            If bolZZST AndAlso Not OnTranProject() Then Exit Function
 
             '导出科目表
             bolZZST = CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount)
-            If bolZZST Then OnTranAccount()
+            If bolZZST AndAlso Not OnTranAccount() Then Exit Function
 
             '导出科目余额表
             bolZZST = CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal)
-            If bolZZST Then OnTranGLBal()
+            If bolZZST AndAlso Not OnTranGLBal() Then Exit Function
 
             '导出凭证表 iExportInfo
             bolZZST = CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher)
-            If bolZZST Then OnTranGLVoucher()
+            If bolZZST AndAlso Not OnTranGLVoucher() Then Exit Function
 
 
         End If

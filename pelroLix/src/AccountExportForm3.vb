@@ -367,8 +367,7 @@ ErrorProc:
     End Sub
     ''' <summary>
     ''' Year, periods and export list are re-read for every batch, because New captured them
-    ''' only once. Only a failed define file ends the run before OnExportOK. The results of the
-    ''' individual steps are not checked here.
+    ''' only once. A failed define file or step ends the run before OnExportOK.
     ''' </summary>
     Public Overrides Function OnMyTranProc() As Boolean
         Dim blnIsOK As Boolean = False
@@ -387,22 +386,22 @@ ErrorProc:
 
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then
-                Call OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
-                Call OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then
-                Call OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then
-                Call OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then
-                Call OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then
-                Call OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
         Call mExportClass.OnExportOK()

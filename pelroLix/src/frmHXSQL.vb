@@ -391,7 +391,7 @@ LErr:
         pAvi.xAddStep()
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
-                OnTranPeriod() ' 期间档，期初帐表数据根据分无法实现
+                If Not OnTranPeriod() Then Exit Function ' 期间档，期初帐表数据根据分无法实现
             End If
 
             ' OnTranProjectType sets this to 3 too, the number of dimension columns E, D and C
@@ -400,21 +400,21 @@ LErr:
             ' The order is types, then projects, then accounts, balances and vouchers. The
             ' accounts and vouchers refer to the type letters E, D and C and to the project codes.
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then
-                OnTranProjectType() '核算项目类别档
+                If Not OnTranProjectType() Then Exit Function '核算项目类别档
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then
-                OnTranProject() '核算项目建立档
+                If Not OnTranProject() Then Exit Function '核算项目建立档
             End If
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then
-                OnTranAccount() '会计科目
+                If Not OnTranAccount() Then Exit Function '会计科目
             End If
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBal() '总帐帐表
+                If Not OnTranGLBal() Then Exit Function '总帐帐表
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher() '转入凭证数据
+                If Not OnTranGLVoucher() Then Exit Function '转入凭证数据
             End If
         End If
 

@@ -348,12 +348,12 @@ L0:
         ' The steps run in a fixed order: periods, auxiliary types, auxiliary items, accounts,
         ' balances, vouchers. Their return values are not used.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then Me.OnTranPeriod()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then Me.OnTranProjectType()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then Me.OnTranProject()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then Me.OnTranAccount()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then Me.OnTranGLBal()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then Me.OnTranGLVoucher()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True AndAlso Not Me.OnTranPeriod() Then Exit Function
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True AndAlso Not Me.OnTranProjectType() Then Exit Function
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True AndAlso Not Me.OnTranProject() Then Exit Function
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True AndAlso Not Me.OnTranAccount() Then Exit Function
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True AndAlso Not Me.OnTranGLBal() Then Exit Function
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True AndAlso Not Me.OnTranGLVoucher() Then Exit Function
         End If
 
         mExportClass.OnExportOK()
