@@ -318,7 +318,7 @@ errH:
 
         TranPgr.AddStep()
         If iExportInfo.Contains(eExportInfo.iExportInfo_Wag) Then
-            If CheckExportFile(eExportFileType.iExportWage) Then OnTranWage()
+            If CheckExportFile(eExportFileType.iExportWage) AndAlso Not OnTranWage() Then Exit Function
 
         End If
         mExportClass.OnExportOK()

@@ -430,8 +430,8 @@ ErrLine:
             Exit Function
         End If
         ' Every export step follows the same pattern. It returns False on a failed export or when
-        ' the user stops, and advances the progress only on success. The callers ignore the
-        ' result, so one failed step does not stop the steps after it.
+        ' the user stops, and advances the progress only on success. The callers stop at a
+        ' failed step.
         If TranPgr.Stoped Then
             GoTo ErrLine
         Else
@@ -1791,7 +1791,7 @@ ErrLine:
         End If
 
 
-        mExportClass.OnExportOK()
+        If _Result Then mExportClass.OnExportOK()
 
 
         Return _Result
@@ -1823,33 +1823,33 @@ ErrLine:
         ' iMaxProjectCount.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                OnTranProjectType95()
+                If Not OnTranProjectType95() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                OnTranProject95()
+                If Not OnTranProject95() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                OnTranAccount95()
+                If Not OnTranAccount95() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBal95()
+                If Not OnTranGLBal95() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher95()
+                If Not OnTranGLVoucher95() Then Exit Function
             End If
         End If
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then
-                OnTranFA_Cate95()
+                If Not OnTranFA_Cate95() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then
-                OnTranFA_Card95()
+                If Not OnTranFA_Card95() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then
-                OnTranFA_Depreciation95()
+                If Not OnTranFA_Depreciation95() Then Exit Function
             End If
         End If
 
@@ -1882,34 +1882,34 @@ ErrLine:
 
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                OnTranProjectType97()
+                If Not OnTranProjectType97() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                OnTranProject97()
+                If Not OnTranProject97() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                OnTranAccount97()
+                If Not OnTranAccount97() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                OnTranGLBal97()
+                If Not OnTranGLBal97() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                OnTranGLVoucher97()
+                If Not OnTranGLVoucher97() Then Exit Function
             End If
 
         End If
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then
-                OnTranFA_Cate97()
+                If Not OnTranFA_Cate97() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then
-                OnTranFA_Card97()
+                If Not OnTranFA_Card97() Then Exit Function
             End If
             If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then
-                OnTranFA_Depreciation97()
+                If Not OnTranFA_Depreciation97() Then Exit Function
             End If
 
         End If

@@ -652,12 +652,12 @@ lErr:
         TranPgr.AddStep()
 
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()
-            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()
-            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
 
         mExportClass.OnExportOK()

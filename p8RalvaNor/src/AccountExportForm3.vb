@@ -442,17 +442,16 @@ error_handle:
         ' keeps its earlier value.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
 
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function
 
         End If
-        ' The results of the individual steps are not checked here; OnExportOK runs whatever
-        ' they returned.
+        ' A failed or stopped step above returns False before OnExportOK.
         mExportClass.OnExportOK()
         Return True
     End Function

@@ -300,13 +300,13 @@ L0:
         ' The exports run in this order: periods, project categories, projects, accounts, balances
         ' and vouchers. Each one runs only if its file type was chosen.
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod() '会计期间
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType() '基础设置-核算类别
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then OnTranProject() '数据录入-项目-项目档案
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function '会计期间
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function '基础设置-核算类别
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function '数据录入-项目-项目档案
 
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount() '科目数据
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal() '余额数据
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher() '凭证数据
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function '科目数据
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function '余额数据
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function '凭证数据
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True

@@ -288,26 +288,25 @@ err_handle:
         pAvi.xAddStep()
 
 
-        ' Return values of the parts below are not checked, so one failing part does not stop
-        ' the next.
+        ' A failing part below stops the parts after it, and False is returned.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
-                Me.OnTranPeriod()
+                If Not Me.OnTranPeriod() Then Exit Function
             End If
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then
-                Me.OnTranProject()
+                If Not Me.OnTranProject() Then Exit Function
             End If
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then
-                Me.OnTranAccount()
+                If Not Me.OnTranAccount() Then Exit Function
             End If
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then
-                Me.OnTranGLBal()
+                If Not Me.OnTranGLBal() Then Exit Function
             End If
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then
-                Me.OnTranGLVoucher()
+                If Not Me.OnTranGLVoucher() Then Exit Function
             End If
         End If
 

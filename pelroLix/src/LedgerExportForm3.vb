@@ -353,14 +353,14 @@ L0:
         ' over those. If file 109 is not selected, iMaxProjectCount stays 0 and those loops
         ' add nothing.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()         ''会计期间(期间数据573)
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectType()    ''项目类型表
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProject()        ''项目表
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccount()        ''科目表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function         ''会计期间(期间数据573)
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function    ''项目类型表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function        ''项目表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function        ''科目表
 
             '' 明细账文件 
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBal()           ''账户余额
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()       ''记账凭证
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function           ''账户余额
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function       ''记账凭证
         End If
 
         Call mExportClass.OnExportOK()

@@ -225,12 +225,12 @@ Quit:
         ' All six exports run only when the journal list is selected, in this order. The project
         ' category export resets iMaxProjectCount, which the later exports receive.
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then Me.OnTranPeriod()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then Me.OnTranProjectType()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then Me.OnTranProject()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then Me.OnTranAccount()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then Me.OnTranGLBal()
-            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then Me.OnTranGLVoucher()
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) AndAlso Not Me.OnTranPeriod() Then GoTo Quit
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) AndAlso Not Me.OnTranProjectType() Then GoTo Quit
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) AndAlso Not Me.OnTranProject() Then GoTo Quit
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) AndAlso Not Me.OnTranAccount() Then GoTo Quit
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) AndAlso Not Me.OnTranGLBal() Then GoTo Quit
+            If Me.CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not Me.OnTranGLVoucher() Then GoTo Quit
         End If
 
         mExportClass.OnExportOK()

@@ -428,12 +428,12 @@ L0:
         pAvi.xAddStep()
 
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(eExportFileType.iExportPeriod) Then OnTranPeriod()          '1.期别文件
-            If CheckExportFile(eExportFileType.iExportProjectType) Then OnTranProjectType()  '2.项目类别文件
-            If CheckExportFile(eExportFileType.iExportProject) Then OnTranProject()        '3.项目文件
-            If CheckExportFile(eExportFileType.iExportAccount) Then OnTranAccount()        '4.科目文件
-            If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()            '5.余额文件
-            If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()    '6.帐头文件
+            If CheckExportFile(eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function          '1.期别文件
+            If CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function  '2.项目类别文件
+            If CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function        '3.项目文件
+            If CheckExportFile(eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function        '4.科目文件
+            If CheckExportFile(eExportFileType.iExportGLBal) AndAlso Not OnTranGLBal() Then Exit Function            '5.余额文件
+            If CheckExportFile(eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucher() Then Exit Function    '6.帐头文件
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True

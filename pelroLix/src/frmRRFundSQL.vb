@@ -513,12 +513,12 @@ Err:
         ' The order matters: iMaxProjectCount is set by the item-type export and used by every
         ' export after it. Each step runs only when its file type is selected.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then Call Me.OnTranPeriod()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then Call Me.OnTranProjectType()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then Call Me.OnTranProject()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then Call Me.OnTranAccount()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then Call Me.OnTranGLBal()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then Call Me.OnTranGLVoucher()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True AndAlso Not Me.OnTranPeriod() Then Exit Function
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True AndAlso Not Me.OnTranProjectType() Then Exit Function
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True AndAlso Not Me.OnTranProject() Then Exit Function
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True AndAlso Not Me.OnTranAccount() Then Exit Function
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True AndAlso Not Me.OnTranGLBal() Then Exit Function
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True AndAlso Not Me.OnTranGLVoucher() Then Exit Function
         End If
 
 

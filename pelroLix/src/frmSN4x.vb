@@ -468,12 +468,12 @@ ErrHandle:
         ' its file type is not selected and no earlier run filled them, those steps see no item
         ' keys.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-            If (CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)) Then Call OnTranPeriod()
-            If (CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)) Then Call OnTranProjectType()
-            If (CheckExportFile(clsExportTran.eExportFileType.iExportProject)) Then Call OnTranProject()
-            If (CheckExportFile(clsExportTran.eExportFileType.iExportAccount)) Then Call OnTranAccount()
-            If (CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)) Then Call OnTranGLBal()
-            If (CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)) Then Call OnTranGLVoucher()
+            If (CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)) AndAlso Not OnTranPeriod() Then Exit Function
+            If (CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)) AndAlso Not OnTranProjectType() Then Exit Function
+            If (CheckExportFile(clsExportTran.eExportFileType.iExportProject)) AndAlso Not OnTranProject() Then Exit Function
+            If (CheckExportFile(clsExportTran.eExportFileType.iExportAccount)) AndAlso Not OnTranAccount() Then Exit Function
+            If (CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)) AndAlso Not OnTranGLBal() Then Exit Function
+            If (CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)) AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True

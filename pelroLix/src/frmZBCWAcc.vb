@@ -274,27 +274,27 @@ L0:
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then
                 ' The order matters: item types come before items, and both come before accounts
                 ' that refer to them by code.
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
                 ' iMaxProjectCount is set only here. If this step is skipped, the later steps pass
                 ' 0.
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
 
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
 
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
 
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
         mExportClass.OnExportOK()
