@@ -23,7 +23,7 @@ Public Class AccountExportForm2
     Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType
     Dim m_sConn As String
     Dim m_DataConn As String
-    Dim iMaxProjectCount As Integer
+    Dim iMaxProjectCount As Integer = 3
 
     Public Sub New()
         CurYear = iCurYear
@@ -405,8 +405,8 @@ L0:
         Dim str As String = ""
         OnTranProjectType = False
 
-        ' iMaxProjectCount is set only here. OnTranAccount, OnTranGLBal and OnTranGLVoucher pass
-        ' it as the auxiliary column count, so this step has to run before them.
+        ' OnTranAccount, OnTranGLBal and OnTranGLVoucher pass iMaxProjectCount as the auxiliary
+        ' column count. It starts at 3 where it is declared and is set again here.
         iMaxProjectCount = 3
 
         '====================================================

@@ -1819,8 +1819,9 @@ ErrLine:
         TranPgr.AddStep()
 
         ' Steps run in a fixed order, each only when its file type is selected. The 95 account,
-        ' balance and voucher steps rely on the auxiliary-type step for the value of
-        ' iMaxProjectCount.
+        ' balance and voucher queries always carry the four built-in auxiliary columns, even
+        ' when the auxiliary-type step is not selected.
+        iMaxProjectCount = 4
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 If Not OnTranPeriod() Then Exit Function

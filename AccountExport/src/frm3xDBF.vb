@@ -35,7 +35,7 @@ Public Class frm3xDBF
 
     Private m_sConn As String
 
-    Private iMaxProjectCount As Integer
+    Private iMaxProjectCount As Integer = 1
 
 
     Public Overloads Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
@@ -409,8 +409,8 @@ lErr:
         Dim sSql As String = ""
         OnTranProjectType = False
 
-        ' OnTranAccount, OnTranGLBal and OnTranGLVoucher all read this count. If the project-type
-        ' export is not selected, it stays at its default of 0.
+        ' OnTranAccount, OnTranGLBal and OnTranGLVoucher all read this count. It starts at 1 where
+        ' it is declared, so it is the same when the project-type export is not selected.
         iMaxProjectCount = 1
 
         ' The constant DISTINCT row yields one project type when wldm has any rows, and none when

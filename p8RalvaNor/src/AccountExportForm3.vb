@@ -33,7 +33,7 @@ Public Class AccountExportForm3
     Private BegPeriod As Integer
     Private EndPeriod As Integer
     Private iExportInfo As ArrayList
-    Private iMaxProjectCount As Integer
+    Private iMaxProjectCount As Integer = 1
     Private i As Integer
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
@@ -437,9 +437,8 @@ error_handle:
         End If
         pAvi.xAddStep()
 
-        ' OnTranProjectType sets iMaxProjectCount, which the account, balance and voucher
-        ' exports pass on, so it must run before them. If that step is not selected, the field
-        ' keeps its earlier value.
+        ' The account, balance and voucher exports pass iMaxProjectCount on. It starts at 1 where
+        ' it is declared and OnTranProjectType sets it to 1 again.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function

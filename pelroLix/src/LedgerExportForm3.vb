@@ -28,7 +28,7 @@ Public Class LedgerExportForm3
     Private BegPeriod As Integer
     Private EndPeriod As Integer
     Private iExportInfo As ArrayList
-    Private iMaxProjectCount As Integer
+    Private iMaxProjectCount As Integer = 9
     Private i As Integer
     Private s As String
     Private sBegPeriod As String
@@ -38,7 +38,7 @@ Public Class LedgerExportForm3
     Private sql As String = ""
     Private iAcctCount As Integer = 0
     Private SvAcct As New ArrayList
-    Private vProjKey As New ArrayList
+    Private vProjKey As New ArrayList(New String() {"B", "C", "D", "E", "G", "H", "I", "N", "S"})
 
     Public Overrides Sub OnP8Start(ByVal vClsForm As clsForm)
         MyBase.OnP8Start(Nothing)
@@ -348,10 +348,9 @@ L0:
         End If
         pAvi.xAddStep()
 
-        ' OnTranProjectType must run before the later steps. It fills vProjKey and
-        ' iMaxProjectCount, and the project, account, balance and voucher queries all loop
-        ' over those. If file 109 is not selected, iMaxProjectCount stays 0 and those loops
-        ' add nothing.
+        ' The project, account, balance and voucher queries all loop over vProjKey and
+        ' iMaxProjectCount. Both start with the nine keys where they are declared, so file 109
+        ' need not be selected.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function         ''会计期间(期间数据573)
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function    ''项目类型表

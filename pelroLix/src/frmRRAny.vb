@@ -26,7 +26,7 @@ Public Class frmRRAny
     Private EndPeriod As Integer
     Private m_DataBaseType As eDataBaseType
     Private iExportInfo As ArrayList
-    Private iMaxProjectCount As Integer
+    Private iMaxProjectCount As Integer = 4
     Private sItemValue As String
     Private iItemCount As Integer
     Private mDBName As String = ""
@@ -463,8 +463,9 @@ L0:
     Private Function OnTranProjectType() As Boolean
         Dim sSql As String = ""
         OnTranProjectType = False
-        ' iMaxProjectCount is set only here. It equals the four auxiliary column slots (E, C, D,
-        ' P) that the account, balance and voucher queries emit.
+        ' iMaxProjectCount starts at 4 where it is declared and is set again here. It equals the
+        ' four auxiliary column slots (E, C, D, P) that the account, balance and voucher queries
+        ' emit.
         iMaxProjectCount = 4
         ' DISTINCT over a constant yields one row when the table has any rows and none when it is
         ' empty, so a type is listed only if it has entries.

@@ -25,7 +25,7 @@ Public Class frmRRFundSQL
     Private m_DataBaseType As DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer
     Private iExportInfo As ArrayList = mArrExportInfo
 
-    Private iMaxProjectCount As Integer
+    Private iMaxProjectCount As Integer = 3
     Private iItemCount As Integer
     Private vItem As DataTable
     Private sItemValue As String
@@ -550,8 +550,8 @@ Err:
 
     Private Function OnTranProjectType() As Boolean
         Dim sSql As String = ""
-        ' The other exports pass iMaxProjectCount as their column count, so this method must run
-        ' before them. If it is skipped, the field stays at its default of 0.
+        ' The other exports pass iMaxProjectCount as their column count. It starts at 3 where it
+        ' is declared, so it is the same when this method is skipped.
         iMaxProjectCount = 3
         Dim ReVal As Boolean = False
 

@@ -20,7 +20,7 @@ Public Class frmSN4x
     Dim BegPeriod As Integer
     Dim EndPeriod As Integer
     Dim iExportInfo As ArrayList
-    Dim iMaxProjectCount As Integer
+    Dim iMaxProjectCount As Integer = 9
     Dim i As Integer
     Dim s As String
     Dim sBegPeriod As String
@@ -29,7 +29,7 @@ Public Class frmSN4x
     Dim sql As String = ""
     Dim iAcctCount As Integer = 0
     Dim SvAcct As New ArrayList
-    Dim vProjKey As New ArrayList
+    Dim vProjKey As New ArrayList(New String() {"B", "C", "D", "E", "G", "H", "I", "N", "S"})
 #Region "p8Form"
     '==================================================================================================
     Public Overloads Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
@@ -464,9 +464,8 @@ ErrHandle:
                                               (EndPeriod - BegPeriod + 1), CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") Then Exit Function
         pAvi.xAddStep()
 
-        ' The order matters. OnTranProjectType fills the item keys that the later steps read. If
-        ' its file type is not selected and no earlier run filled them, those steps see no item
-        ' keys.
+        ' The later steps read the item keys. They start with the nine keys where they are
+        ' declared, so the project-type file need not be selected.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If (CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)) AndAlso Not OnTranPeriod() Then Exit Function
             If (CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)) AndAlso Not OnTranProjectType() Then Exit Function
@@ -515,8 +514,8 @@ ErrHandle:
         Dim sSQL As String = ""
         OnTranProjectType = False
 
-        ' This is the only place that fills vProjKey and sets iMaxProjectCount. The project,
-        ' account, balance and voucher exports read both, so this has to run before them.
+        ' vProjKey and iMaxProjectCount also start with these nine keys where they are declared.
+        ' The project, account, balance and voucher exports read both.
         iMaxProjectCount = 9
 
         ' The list is never cleared, so a later run appends the same nine keys again; only indexes

@@ -27,7 +27,7 @@ Public Class frmZBCWAcc
     Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access
     Private iExportInfo As ArrayList = mArrExportInfo
 
-    Private iMaxProjectCount As Integer
+    Private iMaxProjectCount As Integer = 3
     Private mDBName As String = ""
     Private m_sConn As String
 
@@ -277,8 +277,7 @@ L0:
                 If Not OnTranPeriod() Then Exit Function
             End If
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then
-                ' iMaxProjectCount is set only here. If this step is skipped, the later steps pass
-                ' 0.
+                ' iMaxProjectCount starts at 3 where it is declared and is set again here.
                 If Not OnTranProjectType() Then Exit Function
             End If
 
