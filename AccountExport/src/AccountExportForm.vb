@@ -93,6 +93,9 @@ errH:
                     m_sFile = TVItems.Nodes(i).Tag.item(3)
                     vAcct = IIf(IsNothing(TVItems.Nodes(i).Tag), "", TVItems.Nodes(i).Tag)
                     mFormInfo.MyP8Client.ConnectionString = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(3))
+                    ' OnTranWage reads this set's folder and connection, as OnLoadYear builds them.
+                    sPath = Trim(vAcct(3))
+                    m_sConn = xGetConntionString(ConfigData, m_DataBaseType, sPath)
 
                     ' Node text is "code|name" from column 1 of the account query; only the name
                     ' is kept, so "001|Plant" gives "Plant".

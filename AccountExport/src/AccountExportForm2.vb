@@ -150,6 +150,8 @@ L0:
                     Me.vAcct = IIf(IsNothing(Me.TVItems.Nodes(idx).Tag), "", _
                                     Me.TVItems.Nodes(idx).Tag)
                     mFormInfo.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, m_sFile, "", "", "", "", "", "", "", "")
+                    ' OnMyTranProc connects through m_DataConn, built as OnLoadYear builds it.
+                    m_DataConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, vAcct(4), mFormInfo.AcctServer, "", "", mFormInfo.AcctUid, mFormInfo.AcctPwd, "", "", "")
                     sCompanyName = vAcct.Item(2).ToString.Trim '2：单位名称；1：单位编号
                     Me.OnTranBatch()
                 End If

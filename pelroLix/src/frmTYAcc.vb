@@ -97,6 +97,15 @@ ErrM:
         For i As Integer = 0 To TVItems.Nodes.Count - 1
             If TVItems.Nodes(i).Checked = True Then '只有选中账套才需要导入
                 vAcct = IIf(IsNothing(TVItems.Nodes(i).Tag), "", TVItems.Nodes(i).Tag)
+                ' OnMyTranProc connects through m_sConn, so it is built for this set's database as
+                ' OnLoadYear builds it. An Access file holds every set, and its connection stays.
+                If mFormInfo.eDataBaseType <> DBExpand.eDataBaseType.eDB_Access Then
+                    If bolConWithServer = True Then
+                        m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(0), cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+                    Else
+                        m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(0), txtIP.Text, txtInstance.Text, txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+                    End If
+                End If
                 sCompanyName = vAcct(1) '实际帐套描述
                 MyBase.OnTranBatch()
             End If
@@ -496,7 +505,7 @@ ErrM:
         ' For example, periods 3 to 5 give 3.
         lPeriodCount = EndPeriod - BegPeriod + 1
 
-        ' This uses the connection of the account last loaded in the tree.
+        ' This uses the connection that OnTranProc built for the set being exported.
         mFormInfo.MyP8Client.ConnectionString = m_sConn
 
         pAvi.xSetTipText("正在创建主文件...")
