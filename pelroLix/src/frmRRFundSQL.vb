@@ -114,11 +114,19 @@ Err:
         ' dt still refers to the empty table created here after dtCent is reassigned. Early
         ' returns therefore give an empty, column-less table.
         dt = dtCent
-        sTmpConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, _
-                                                                    "master", cobServer.Text, _
-                                                                          "", "", _
-                                                                    txtUID.Text, txtPWD.Text, _
-                                                                    "", "", "")
+        If bolConWithServer = True Then
+            sTmpConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, _
+                                                                        "master", cobServer.Text, _
+                                                                              "", "", _
+                                                                        txtUID.Text, txtPWD.Text, _
+                                                                        "", "", "")
+        Else
+            sTmpConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, _
+                                                                        "master", txtIP.Text, _
+                                                                        txtInstance.Text, txtPort.Text, _
+                                                                        txtUID.Text, txtPWD.Text, _
+                                                                        "", "", "")
+        End If
         '读取所有数据库
         sSql = "select name from sysdatabases order by 1"
         mFormInfo.MyP8Client.ConnectionString = sTmpConn
@@ -221,11 +229,19 @@ Err:
 
         ' dt is Nothing here, so early returns from this method give Nothing, not an empty table.
         dt = dtCent
-        sTmpConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, _
-                                                                    "master", cobServer.Text, _
-                                                                          "", "", _
-                                                                    txtUID.Text, txtPWD.Text, _
-                                                                    "", "", "")
+        If bolConWithServer = True Then
+            sTmpConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, _
+                                                                        "master", cobServer.Text, _
+                                                                              "", "", _
+                                                                        txtUID.Text, txtPWD.Text, _
+                                                                        "", "", "")
+        Else
+            sTmpConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, _
+                                                                        "master", txtIP.Text, _
+                                                                        txtInstance.Text, txtPort.Text, _
+                                                                        txtUID.Text, txtPWD.Text, _
+                                                                        "", "", "")
+        End If
         '读取所有数据库
         sSql = " Select name "
         sSql &= " from sysdatabases "

@@ -64,7 +64,11 @@ Err_Handle:
         OnLoadAcctMore = Nothing
         '开始装帐套树
         '建连接字符串
-        sAcctSection = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        If bolConWithServer Then
+            sAcctSection = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            sAcctSection = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
         '建连接
         mFormInfo.MyP8Client.ConnectionString = sAcctSection
         '根据连接的字符串去查找帐库和帐套

@@ -109,7 +109,11 @@ ErrHandle:
         If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             ' The account-set list is read from STDataBase through a connection opened on
             ' master, not on an account database.
-            sSqlConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+            If bolConWithServer = True Then
+                sSqlConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+            Else
+                sSqlConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+            End If
         ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_Access Then
 
         ElseIf m_DataBaseType = DBExpand.eDataBaseType.eDB_ODBC_Dns Then
