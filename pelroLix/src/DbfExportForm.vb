@@ -698,6 +698,7 @@ ErrorHand:
                         Exit Function
                     End If
                 Next
+                pAvi.xAddStep()
             Else
                 ' Each row is signed by its own 借贷, then the sum by the account's 借贷. Because of
                 ' the prefix join, a bg row is counted under every code that is a prefix of it.

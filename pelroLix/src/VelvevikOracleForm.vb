@@ -307,11 +307,12 @@ Quit:
             Dim i As Integer
             For i = BegPeriod To EndPeriod
                 ' The SQL is empty in this branch. True is passed for every period after the
-                ' first, and no progress step is added.
+                ' first, and one progress step is added after the last period.
                 If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") Then GoTo Quit
                 If pAvi.xStoped Then GoTo Quit
 
             Next
+            pAvi.xAddStep()
         End If
         OnTranGLBal = True
 Quit:

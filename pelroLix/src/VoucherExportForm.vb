@@ -452,6 +452,7 @@ Over:
                 ' A stop request ends the loop, and the function then returns False.
                 If pAvi.xStoped() Then GoTo Over
             Next
+            pAvi.xAddStep()
         Else
             '不打通
             sSql = "SELECT p.KMDM "

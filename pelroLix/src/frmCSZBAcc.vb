@@ -394,6 +394,7 @@ Err_LoadTree:
                 End If
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSql = "SELECT FSubjectCode"
             ' Opening balances are signed by class, e.g. 500 on code 2202 becomes -500. Only the

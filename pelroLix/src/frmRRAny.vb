@@ -610,6 +610,7 @@ L0:
                 If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (lIndex > BegPeriod), 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' Fallback when OnIsZZGLBal is false: only opening balances of BegPeriod are exported.
             ' Account-level rows get iMaxProjectCount NULL placeholders, and auxiliary rows from

@@ -676,6 +676,7 @@ Err:
                 End If
                 If pAvi.xStoped = True Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSql = "SELECT a.sCode"
             sSql &= ",''"

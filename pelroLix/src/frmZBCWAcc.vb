@@ -409,6 +409,7 @@ L0:
                     Exit Function
                 End If
             Next
+            pAvi.xAddStep()
         Else
             sSQL = "select subjkey"
             sSQL = sSQL & ",''"

@@ -512,6 +512,7 @@ ErrHandle:
                 If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, mSQLStart, pAvi, I > BegPeriod) Then Exit Function
                 If pAvi.xStoped() Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             mSQL = "SELECT a.SelfID "
             ' The balance column name is built from the year and start period, each
