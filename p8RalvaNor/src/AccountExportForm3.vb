@@ -318,6 +318,7 @@ error_handle:
                 re = OnLoadAcctMore()
             End If
         End If
+        If IsNothing(re) Then Exit Sub
 
         Dim iSubNode As TreeNode
         Dim i As Integer

@@ -109,8 +109,7 @@ L0:
 
         Return vAcct
 L0:
-        ' On error, the function returns Nothing, and OnLoadTree then falls into its own
-        ' handler when it reads Rows.
+        ' On error, the function returns Nothing, and OnLoadTree then leaves the tree empty.
         MsgBox(Err.Description, MsgBoxStyle.Critical)
     End Function
 
@@ -188,6 +187,7 @@ L0:
         Me.TVItems.Nodes.Clear()
         Dim mData As DataTable = Nothing
         mData = OnLoadAcct()
+        If IsNothing(mData) Then Exit Sub
         For i As Integer = 0 To mData.Rows.Count() - 1
             ' Column 7 is DispName; column 2, read in OnLoadTreeItem, is Database.
             vNode = Me.TVItems.Nodes.Add(mData.Rows(i)(7))

@@ -68,6 +68,7 @@ ErrHand:
         End If
 
         TVItems.Nodes.Clear()
+        If IsNothing(vDataTable) Then Exit Sub
         Dim i As Integer
         Dim mNode As TreeNode
         For i = 0 To vDataTable.Rows.Count - 1

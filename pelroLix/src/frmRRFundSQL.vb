@@ -391,6 +391,7 @@ Err:
         ElseIf m_eLoadType = frmP8Form.eLoadType.AcctMore Then
             dt = OnLoadAcctMore()
         End If
+        If IsNothing(dt) Then Exit Sub
         Dim nod As TreeNode
         For iRow As Integer = 0 To dt.Rows.Count - 1
             nod = TVItems.Nodes.Add(dt.Rows(iRow).Item(dt.Columns.IndexOf("DispName")))

@@ -108,8 +108,8 @@ Err_Handle:
             Return dt
         Else
             MsgBox("无北京石基财务软件帐套信息!", MsgBoxStyle.Critical, "")
-            ' Returns Nothing when no ledger database is found; OnLoadTree then fails on
-            ' vAcctTab.Rows and shows the error.
+            ' Returns Nothing when no ledger database is found; OnLoadTree then leaves the tree
+            ' empty.
             Return OnLoadAcctMore
         End If
 Err_Handle:
@@ -209,6 +209,7 @@ Err_Handle:
         MyBase.OnLoadTree(Nothing)
         Dim vAcctTab As DataTable = Nothing
         vAcctTab = OnLoadAcctMore()
+        If IsNothing(vAcctTab) Then Exit Sub
 
         Dim j As Integer
         Dim vTmpTreeNode As TreeNode
