@@ -583,9 +583,10 @@ HandlerErr:
         strErr += ",a.ivoucherno ,0 ,b.csubcode ,b.cdigest,b.mmoneyj "
         strErr += ",b.mmoneyd ,0,0,a.cformmaker"
         strErr += " from A_VoucherPro a,A_VoucherEntry b "
-        ' Only entries whose voucher header is in CurYear are exported; entries without a
-        ' matching header are dropped by the join.
+        ' Only entries whose voucher header is in CurYear and the chosen periods are exported;
+        ' entries without a matching header are dropped by the join.
         strErr += " Where a.cacctyear = " & CurYear & "  And a.nvoucherid = b.nvoucherid"
+        strErr += " and a.cperiod between " & BegPeriod & " and " & EndPeriod
         strErr += " order by 2,5"
         '---------------------------------------------------------
         If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, strErr, pAvi, False, iMaxProjectCount, "") = False Then
