@@ -120,6 +120,10 @@ errH:
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
 
         EnableTranStatus(1)
+        If e.Error Is Nothing AndAlso Not IsNothing(e.Result) Then
+            CommLib.ModPub.MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         OnTranBatchOK()
 
     End Sub

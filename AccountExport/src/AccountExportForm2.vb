@@ -167,6 +167,10 @@ L0:
 
     Private Sub CompleteProc(ByVal o As Object, ByVal e As RunWorkerCompletedEventArgs)
         Me.EnableTranStatus(True)
+        If e.Error Is Nothing AndAlso Not IsNothing(e.Result) Then
+            ModPub.MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         Me.OnTranBatchOK()
     End Sub
     Public Overrides Sub OnLoadTree(ByVal sFile As Object)

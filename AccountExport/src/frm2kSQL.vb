@@ -180,6 +180,10 @@ nextdbname:
     End Sub
     Private Sub CompleteProc(ByVal o As Object, ByVal e As RunWorkerCompletedEventArgs)
         EnableTranStatus(True)
+        If e.Error Is Nothing AndAlso Not IsNothing(e.Result) Then
+            ModPub.MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
         OnTranBatchOK()
     End Sub
 

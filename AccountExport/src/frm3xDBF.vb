@@ -185,6 +185,10 @@ lErr:
     End Sub
     Private Sub CompleteProc(ByVal o As Object, ByVal e As RunWorkerCompletedEventArgs)
         EnableTranStatus(True)
+        If e.Error Is Nothing AndAlso Not IsNothing(e.Result) Then
+            MsgBox(CStr(e.Result), MsgBoxStyle.Critical, "")
+            Exit Sub
+        End If
 
         OnTranBatchOK()
     End Sub
