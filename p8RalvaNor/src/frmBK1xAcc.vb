@@ -395,6 +395,7 @@ L0:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 1
         OnMyTranProc = False        '初始化处理状态
         pAvi.xSetTipText("正在创建主文件...")
         If Not mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, _
@@ -407,7 +408,7 @@ L0:
         Else
             pAvi.xAddStep()
             ' The steps run in a fixed order: OnTranProjectType sets iMaxProjectCount before
-            ' the later steps read it.
+            ' the later steps read it. It is also set to 1 above, for when that step is not run.
             If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
                 If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                     If Not OnTranPeriod() Then Exit Function
@@ -474,7 +475,7 @@ L0:
         Dim tmpSQL As String = ""
         OnTranProjectType = False
         ' OnTranProject, OnTranAccount, OnTranGLBal and OnTranGLVoucher pass this count on. It
-        ' is 1 only if the category step ran; otherwise it keeps its default of 0.
+        ' is also set to 1 in OnMyTranProc, so they get 1 when the category step does not run.
         iMaxProjectCount = 1    '最大值为辅助核算项目的个数
 
         ' DISTINCT over constants yields a single category row '1' when at least one

@@ -393,6 +393,7 @@ p_Err:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 6
 
 
         bolFail = False
@@ -406,8 +407,8 @@ p_Err:
             pAvi.xAddStep()
         End If
 
-        ' Order matters here. OnTranProjectType sets iMaxProjectCount, and the account, balance
-        ' and voucher exports size their auxiliary columns from it.
+        ' OnTranProjectType sets iMaxProjectCount, and the account and voucher exports size their
+        ' auxiliary columns from it. It is also set to 6 above, for when that step is not run.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
 
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then

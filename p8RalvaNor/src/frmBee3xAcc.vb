@@ -342,6 +342,7 @@ L0:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 1
         OnMyTranProc = False
         pAvi.xSetTipText("正在创建主文件...")
         ' Table names are the year padded to four digits followed by the account set ID padded to
@@ -388,8 +389,8 @@ L0:
     Private Function OnTranProjectType() As Boolean
         Dim Sql As String = ""
         OnTranProjectType = False
-        ' Later exports pass iMaxProjectCount. If the ProjectType export is switched off, it keeps
-        ' its default of 0.
+        ' Later exports pass iMaxProjectCount. OnMyTranProc also sets it to 1, so they get 1 even
+        ' when the ProjectType export is switched off.
         iMaxProjectCount = 1
         ' DISTINCT over sys000 makes this a single 'W' row whenever sys000 has at least one row.
         ' If sys000 is empty, no project type is written.

@@ -703,6 +703,7 @@ hErr:
 		EndPeriod = iEndPeriod '需转帐的截止月
 		sExportPath = sTmpExportPath
 		iExportInfo = mArrExportInfo
+        iMaxProjectCount = 3
         OnMyTranProc = False
         '==>创建基础目录
         pAvi.xSetTipText("正在创建主文件...")
@@ -758,8 +759,8 @@ hErr:
 	Private Function OnTranProjectType() As Boolean
 		Dim sSQL As String = ""
         OnTranProjectType = False
-        ' iMaxProjectCount is only assigned here. When this export is not selected, the later
-        ' exports receive 0.
+        ' iMaxProjectCount is also set to 3 in OnMyTranProc, so the later exports receive 3 even
+        ' when this export is not selected.
         iMaxProjectCount = 3
         ' This produces the three category codes W, B and G, one row each, because of DISTINCT. It
         ' returns no rows if sys000 is empty. The same codes are used by OnTranProject and

@@ -436,6 +436,7 @@ Err:
         EndPeriod = iEndPeriod         '结束期间
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo  '导出的文件信息
+        iMaxProjectCount = 1
 
         bResult = False
 
@@ -446,8 +447,8 @@ Err:
         End If
         pAvi.xAddStep()
 
-        ' Project types must run before accounts, balances and vouchers because those steps read
-        ' iMaxProjectCount set there.
+        ' Project types run before accounts, balances and vouchers. Those steps read
+        ' iMaxProjectCount, which is set to 1 above as well as there.
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             '导出期间信息
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then
@@ -507,8 +508,8 @@ Err:
 
         Dim sSql As String = ""
         ' Only the single auxiliary type 'WL' is exported, so 1 is passed on to the account,
-        ' balance and voucher exports. If this step is not selected, iMaxProjectCount keeps
-        ' whatever value it had before.
+        ' balance and voucher exports. OnMyTranProc also sets it, so they get 1 when this step
+        ' is not selected.
         iMaxProjectCount = 1
 
         ' DISTINCT on constants yields one row when comCustomer has any rows and none when it is

@@ -412,6 +412,7 @@ errLine:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 6
         OnMyTranProc = False
         pAvi.xSetTipText("正在创建主文件...")
         ' The period count is inclusive: periods 1 to 12 give 12 - 1 + 1 = 12.
@@ -423,7 +424,7 @@ errLine:
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) = True Then
             ' Project types run before the account, balance and voucher exports because
             ' OnTranProjectType sets iMaxProjectCount, which those calls pass on. If project types
-            ' are not selected, the count keeps its earlier value, 0 on first use.
+            ' are not selected, the count is the 6 set above.
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then OnTranPeriod()
             If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then OnTranProjectType()
             If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then OnTranProject()
