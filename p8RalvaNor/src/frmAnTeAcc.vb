@@ -240,6 +240,7 @@ L0:
             End If
         Else
             dt = OnLoadAcctMore()
+            If IsNothing(dt) Then Exit Sub
         End If
         ' If OnLoadDataFile returned Nothing because the file is missing, dt.Rows raises an error
         ' here. The handler below then shows it as a message.
