@@ -293,15 +293,15 @@ err:
 
         If iExportInfo.Contains(eExportInfo.iExportInfo_Inv) = True Then
 
-            If CheckExportFile(eExportFileType.iExportICType) = True Then OnTranICType()
-            If CheckExportFile(eExportFileType.iExportICCate) = True Then OnTranICCate()
-            If CheckExportFile(eExportFileType.iExportICItem) = True Then OnTranICItem()
-            If CheckExportFile(eExportFileType.iExportICStock) = True Then OnTranICStock()
-            If CheckExportFile(eExportFileType.iExportICBussType) = True Then OnTranICBussType()
-            If CheckExportFile(eExportFileType.iExportICBal) = True Then OnTranICBal()
-            If CheckExportFile(eExportFileType.iExportICList) = True Then OnTranICList()
-            If CheckExportFile(eExportFileType.iExportIC_Buy) = True Then OnTranICBuy()
-            If CheckExportFile(eExportFileType.iExportIC_Sale) = True Then OnTranICSale()
+            If CheckExportFile(eExportFileType.iExportICType) = True AndAlso Not OnTranICType() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportICCate) = True AndAlso Not OnTranICCate() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportICItem) = True AndAlso Not OnTranICItem() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportICStock) = True AndAlso Not OnTranICStock() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportICBussType) = True AndAlso Not OnTranICBussType() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportICBal) = True AndAlso Not OnTranICBal() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportICList) = True AndAlso Not OnTranICList() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportIC_Buy) = True AndAlso Not OnTranICBuy() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportIC_Sale) = True AndAlso Not OnTranICSale() Then Exit Function
 
         End If
         mExportClass.OnExportOK()

@@ -420,22 +420,22 @@ ErrHandle:
         ' being selected.
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) = True Then
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) = True Then
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) = True Then
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) = True Then
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) = True Then
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) = True Then
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
 

@@ -345,15 +345,15 @@ Skip2:
 
         pAvi.xAddStep()
 
-        ' Steps run in this fixed order, each only if its file type is selected. Their return
-        ' values are ignored, so one failing step does not stop the later ones.
+        ' Steps run in this fixed order, each only if its file type is selected. A failing step
+        ' ends the export before the later ones.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then Call OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then Call OnTranProjectType()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then Call OnTranProject()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then Call OnTranAccount()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then Call OnTranGLBal()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then Call OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True AndAlso Not OnTranPeriod() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True AndAlso Not OnTranProjectType() Then Exit Function
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True AndAlso Not OnTranProject() Then Exit Function
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True AndAlso Not OnTranAccount() Then Exit Function
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True AndAlso Not OnTranGLBal() Then Exit Function
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True AndAlso Not OnTranGLVoucher() Then Exit Function
 
 
         End If

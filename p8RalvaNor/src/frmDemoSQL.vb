@@ -425,12 +425,12 @@ errLine:
             ' Project types run before the account, balance and voucher exports because
             ' OnTranProjectType sets iMaxProjectCount, which those calls pass on. If project types
             ' are not selected, the count is the 6 set above.
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then OnTranProjectType()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then OnTranProject()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then OnTranAccount()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then OnTranGLBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True AndAlso Not OnTranPeriod() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
         If m_Type = 2 Then
             ' This applies only to type 2, where m_Msg came from the fifth start parameter.

@@ -445,15 +445,15 @@ Err_Disc_Local:
         ' Only the inventory group is handled. The files are produced in this fixed order, and each one
         ' only when its file type is selected.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) = True Then Call OnTranICCate()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) = True Then Call OnTranICType()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) = True Then Call OnTranICItem()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) = True Then Call OnTranICStock()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) = True Then Call OnTranICBussType()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) = True Then Call OnTranICBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) = True Then Call OnTranICList()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) = True Then Call OnTranIC_Buy()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) = True Then Call OnTranIC_Sale()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) = True AndAlso Not OnTranICCate() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) = True AndAlso Not OnTranICType() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) = True AndAlso Not OnTranICItem() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) = True AndAlso Not OnTranICStock() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) = True AndAlso Not OnTranICBussType() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) = True AndAlso Not OnTranICBal() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) = True AndAlso Not OnTranICList() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) = True AndAlso Not OnTranIC_Buy() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) = True AndAlso Not OnTranIC_Sale() Then Exit Function
         End If
 
         Call mExportClass.OnExportOK()
