@@ -793,4 +793,19 @@ Public Class ExportTests
         Assert.Contains("截止期间=3", files("MainDefine"))
         Assert.Equal("2020-01-15|1|1001|0|200;2020-01-15|1|2202|200|0;2020-03-10|3|1001|0|100;2020-03-10|3|2202|100|0", Cols(files("Voucher"), 1, 2, 6, 14, 15))
     End Sub
+    <Fact>
+    Public Sub SqlServer_AFailedStepEndsTheExportOfTheSet()
+        ' The year's database lacks its voucher lines table: the voucher step fails, so the set
+        ' is neither packed nor logged as exported.
+        MakeServerDb(mServer & "/TySystem.db",
+            "create table HDSystem_DataBases(Number text, CountingRoomName text, DataBasesName text); insert into HDSystem_DataBases values('001','演示单位','ly001');" &
+            "create table AccountYear(Number text, KjYear int, databasesname text); insert into AccountYear values('001',2020,'ly0012020');")
+        MakeServerDb(mServer & "/ly0012020.db",
+            "create table Cwzz_AccCode(Ccode text, Cname text, BalanceOri text, ParentCode text, CodeLevel int, EndFlag int); insert into Cwzz_AccCode values('1001','现金','借','',1,1);" &
+            "create table Cwzz_AccSum(Ccode text, Year int, Period int, Ycye real); insert into Cwzz_AccSum values('1001',2020,1,500);" &
+            "create table Cwzz_AccVouchMain(VouchId int, Year int, Ddate text, Period int, VouchNo int, Doc int); insert into Cwzz_AccVouchMain values(1,2020,'2020-01-15',1,1,1);")
+        Dim files = Export(GetType(p8RalvaNor.frmLYSQL), Nothing, mServer, "sa", "sa")
+        Assert.False(files.ContainsKey("dat"))
+        Assert.DoesNotContain("导出数据成功!", files("Export.log"))
+    End Sub
 End Class
