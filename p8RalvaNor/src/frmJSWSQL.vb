@@ -606,6 +606,7 @@ L0:
 
 
             Next
+            pAvi.xAddStep()
 
         Else
             If bVer3 Then

@@ -378,6 +378,7 @@ err_:
                     If pAvi.xStoped = True Then Exit Function
                 End If
             Next
+            pAvi.xAddStep()
         Else
             SQL = ""
             SQL = "select kmbh"

@@ -523,9 +523,9 @@ L0:
                 ' The flag is False only for the first month in range and True for the rest. All
                 ' months use the same export path and file type.
                 If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod), 1, "") Then Exit Function
-                ' This branch adds no progress step.
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSQL = "SELECT distinct KMDM"
             ' Gives the opening balance before BegPeriod. For example, a BegPeriod of 4 reads
