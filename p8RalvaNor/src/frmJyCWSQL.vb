@@ -303,6 +303,7 @@ L0:
         ElseIf m_eLoadType = P8Form.frmP8Form.eLoadType.AcctMore Then
             vtb = OnLoadAcctMore()
         End If
+        If IsNothing(vtb) Then Exit Sub
         Dim i As Integer, newNode As TreeNode
         For i = 0 To vtb.Rows.Count - 1
             ' The node text is DispName and the Tag holds the whole row, which OnLoadTreeItem and

@@ -99,8 +99,7 @@ OnError:
             Next
             tblRet = tAcctData
         Else
-            ' With no rows, Nothing is returned. OnLoadTree then fails on Rows and shows the error
-            ' message.
+            ' With no rows, Nothing is returned and OnLoadTree leaves the tree empty.
             MsgBox("无科艺财务软件帐套信息!", MsgBoxStyle.Information, "")
         End If
         Return tblRet
@@ -142,8 +141,8 @@ OnError:
         m_DataBaseType = mFormInfo.eDataBaseType
         TVItems.Nodes.Clear()
         Dim tAcctData As DataTable = Nothing
-        ' An error from an empty result lands in the OnError handler below.
         tAcctData = OnLoadDataFile(vData)
+        If IsNothing(tAcctData) Then Exit Sub
         Dim i As Integer
         For i = 0 To tAcctData.Rows.Count - 1
             Dim e As TreeNode
