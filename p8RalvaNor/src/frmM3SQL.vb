@@ -417,6 +417,7 @@ L0:
         sExportPath = sTmpExportPath
 
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 1
 
         OnMyTranProc = False
 
@@ -490,8 +491,8 @@ L0:
         Dim sSQL As String = ""
         OnTranProjectType = False
 
-        ' Later account, balance and voucher exports pass iMaxProjectCount. It stays 0 until this
-        ' runs, so this export must run before them.
+        ' Later account, balance and voucher exports pass iMaxProjectCount, the one project
+        ' column their queries carry.
         iMaxProjectCount = 1
         sSQL = " SELECT distinct 'W'"
         sSQL = sSQL + ",'往来核算'"

@@ -422,6 +422,7 @@ err_Renamed:
         CurYear = iCurYear : BegPeriod = iBegPeriod : EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 3
 
         mExports = False
         pAvi.xSetTipText("正在创建主文件...")
@@ -491,8 +492,8 @@ l_exit:
         Dim str1 As String = ""
         OnTranProjectType = False
 
-        ' iMaxProjectCount is set only here, yet OnTranProject, OnTranAccount, OnTranGLBal and
-        ' OnTranGLVoucher also pass it, so this step must run before them.
+        ' iMaxProjectCount is the three project columns that OnTranProject, OnTranAccount,
+        ' OnTranGLBal and OnTranGLVoucher also pass.
         iMaxProjectCount = 3
         ' This returns three fixed rows W, B and G. DISTINCT over sys000 yields one row each, and
         ' none if sys000 is empty. The letters must match those used in OnTranProject and
