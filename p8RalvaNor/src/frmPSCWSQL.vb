@@ -71,6 +71,7 @@ Herr:
         Dim vdt As New DataTable, dbdt As DataTable, RowT As DataRow, strSQL As String
 
         strSQL = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        mFormInfo.MyP8Client.ConnectionString = strSQL
 
         dbdt = CommLib.DBExpand.xSQL_FindDB(CommLib.DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "AAComIn", 0).Item(0)
 
