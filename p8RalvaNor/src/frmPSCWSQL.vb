@@ -128,9 +128,8 @@ Herr:
         Dim strSQL As String
 
         ' Without GROUP BY this returns a single row, so Rows(0) and the last row are the same row
-        ' and the ORDER BY changes nothing. When GLVou is empty, min and max are NULL. Converting
-        ' NULL to Integer raises, so the code jumps to Herr and never reaches
-        ' MyBase.OnLoadYear(BegYear, EndYear).
+        ' and the ORDER BY changes nothing. When GLVou is empty, min and max are NULL, and the
+        ' year-lost message is shown.
         strSQL = "SELECT min(year(DocDate)),max(year(DocDate))"
         strSQL = strSQL + " FROM GLVou "
         strSQL = strSQL + " order by 1"
@@ -140,7 +139,7 @@ Herr:
         mFormInfo.MyP8Client.CommandText = strSQL
 
         Dim vDt As DataTable = mFormInfo.MyP8Client.GetDataTable()
-        If IsNothing(vDt) OrElse vDt.Rows.Count = 0 Then
+        If IsNothing(vDt) OrElse vDt.Rows.Count = 0 OrElse IsDBNull(vDt.Rows(0).Item(0)) OrElse IsDBNull(vDt.Rows(0).Item(1)) Then
             MsgBox("该帐套年度信息已经丢失!", MsgBoxStyle.Critical, "")
         Else
             BegYear = vDt.Rows(0).Item(0)
