@@ -257,12 +257,12 @@ err_:
         Else
             pAvi.xAddStep()
             If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) = True Then
-                If CheckExportFile(eExportFileType.iExportPeriod) = True Then OnTranPeriod()
-                If CheckExportFile(eExportFileType.iExportProjectType) = True Then OnTranProjectType()
-                If CheckExportFile(eExportFileType.iExportProject) = True Then OnTranProject()
-                If CheckExportFile(eExportFileType.iExportAccount) = True Then OnTranAccount()
-                If CheckExportFile(eExportFileType.iExportGLBal) = True Then OnTranGLBal()
-                If CheckExportFile(eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()
+                If CheckExportFile(eExportFileType.iExportPeriod) = True AndAlso Not OnTranPeriod() Then Exit Function
+                If CheckExportFile(eExportFileType.iExportProjectType) = True AndAlso Not OnTranProjectType() Then Exit Function
+                If CheckExportFile(eExportFileType.iExportProject) = True AndAlso Not OnTranProject() Then Exit Function
+                If CheckExportFile(eExportFileType.iExportAccount) = True AndAlso Not OnTranAccount() Then Exit Function
+                If CheckExportFile(eExportFileType.iExportGLBal) = True AndAlso Not OnTranGLBal() Then Exit Function
+                If CheckExportFile(eExportFileType.iExportGLVoucher) = True AndAlso Not OnTranGLVoucher() Then Exit Function
             End If
             mExportClass.OnExportOK()
             OnMyTranProc = True
