@@ -339,14 +339,16 @@ L0:
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, ".") = False Then Exit Function
         pAvi.xAddStep()
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then Me.OnTranPeriod()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not Me.OnTranPeriod() Then Exit Function
             ' This is reset to 0 before each set's project-type export, and later exports pass
             ' the same field.
             iMaxProjectCount = 0
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then Me.OnTranProjectType()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then Me.OnTranProject()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then Me.OnTranAccount()
-            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then Me.OnTranGLBal()
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not Me.OnTranProjectType() Then Exit Function
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not Me.OnTranProject() Then Exit Function
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not Me.OnTranAccount() Then Exit Function
+            If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not Me.OnTranGLBal() Then Exit Function
+            ' Not stopped on: a range whose months have no CWPZ table leaves only the ORDER BY,
+            ' so the voucher step returns False although there is nothing to export.
             If Me.CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then Me.OnTranGLVoucher()
 
         End If

@@ -254,21 +254,21 @@ Err_Renamed:
         If bErr Then
             Dim bCheck As Boolean
             bCheck = CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)
-            If bCheck Then OnTranPeriod()
+            If bCheck AndAlso Not OnTranPeriod() Then Exit Function
             bCheck = CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)
-            If bCheck Then OnTranProjectType()
+            If bCheck AndAlso Not OnTranProjectType() Then Exit Function
 
             bCheck = CheckExportFile(clsExportTran.eExportFileType.iExportProject)
-            If bCheck Then OnTranProject()
+            If bCheck AndAlso Not OnTranProject() Then Exit Function
 
             bCheck = CheckExportFile(clsExportTran.eExportFileType.iExportAccount)
-            If bCheck Then OnTranAccount()
+            If bCheck AndAlso Not OnTranAccount() Then Exit Function
 
             bCheck = CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)
-            If bCheck Then OnTranGLBal()
+            If bCheck AndAlso Not OnTranGLBal() Then Exit Function
 
             bCheck = CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)
-            If bCheck Then OnTranGLVoucher()
+            If bCheck AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
 
         mExportClass.OnExportOK()

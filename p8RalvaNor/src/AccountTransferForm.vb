@@ -392,25 +392,25 @@ ErrorHand:
             Dim tmpFlag As Boolean
             'D1 期间         clsExportT.eExportFileType.iExportPeriod
             tmpFlag = CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)
-            If tmpFlag Then OnTranPeriod()
+            If tmpFlag AndAlso Not OnTranPeriod() Then Exit Function
 
             '项目分类  clsExportT.eExportFileType.iExportProjectType
             tmpFlag = CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)
-            If tmpFlag Then OnTranProjectType()  'new
+            If tmpFlag AndAlso Not OnTranProjectType() Then Exit Function  'new
 
             '辅助信息        clsExportT.eExportFileType.iExportProject
             tmpFlag = CheckExportFile(clsExportTran.eExportFileType.iExportProject)
 
-            If tmpFlag Then OnTranProject()
+            If tmpFlag AndAlso Not OnTranProject() Then Exit Function
             '会计科目        clsExportT.eExportFileType.iExportAccount
             tmpFlag = CheckExportFile(clsExportTran.eExportFileType.iExportAccount)
-            If tmpFlag Then OnTranAccount()
+            If tmpFlag AndAlso Not OnTranAccount() Then Exit Function
             '科目余额        clsExportT.eExportFileType.iExportGLBal
             tmpFlag = CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)
-            If tmpFlag Then OnTranGLBal()
+            If tmpFlag AndAlso Not OnTranGLBal() Then Exit Function
             '凭证            clsExportT.eExportFileType.iExportGLVoucher
             tmpFlag = CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)
-            If tmpFlag Then OnTranGLVoucher()
+            If tmpFlag AndAlso Not OnTranGLVoucher() Then Exit Function
 
         End If
         mExportClass.OnExportOK()
