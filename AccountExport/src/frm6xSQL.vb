@@ -413,8 +413,8 @@ ErrL:
     Private Function OnTranProjectType() As Boolean
         Dim mySql As String = "", bEnd As Boolean = False, bRet As Boolean
         ' Sets the dimension-column count used by OnTranAccount, OnTranGLBal and
-        ' OnTranGLVoucher, so this step must run before them. The three dimensions are C, D
-        ' and P.
+        ' OnTranGLVoucher; OnMyTranProc also sets it, so it is 3 when this step is skipped. The
+        ' three dimensions are C, D and P.
         iMaxProjectCount = 3
         ' Each type row appears once, and only when its table has rows for CurYear.
         mySql = "SELECT distinct 'C'"
@@ -610,8 +610,8 @@ ErrL:
             '科目余额
             mySql = "SELECT y.kmdm "
             ' Adds iMaxProjectCount empty dimension columns. Every other branch of the union
-            ' hard-codes three (wldm, bmdm, xmdm), so the columns line up only when the count
-            ' is 3.
+            ' hard-codes three (wldm, bmdm, xmdm); OnMyTranProc sets the count to 3, so they
+            ' line up.
             For i = 1 To iMaxProjectCount
                 mySql += ",'' "
             Next
@@ -804,6 +804,7 @@ ErrL:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        iMaxProjectCount = 3
         mFormInfo.MyP8Client.ConnectionString = m_DataConn
 
         '创建主文件
@@ -815,9 +816,9 @@ ErrL:
         End If
         TranPgr.AddStep()
 
-        ' Steps run in a fixed order. OnTranProjectType has to come before the account,
-        ' balance and voucher steps because it sets iMaxProjectCount. A failed or stopped step
-        ' ends the export before the later ones.
+        ' Steps run in a fixed order. iMaxProjectCount is set above, so the account, balance
+        ' and voucher steps get three dimension columns. A failed or stopped step ends the
+        ' export before the later ones.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(eExportFileType.iExportPeriod) Then '期间导出
                 If Not OnTranPeriod() Then Exit Function
