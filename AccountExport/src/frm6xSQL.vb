@@ -173,6 +173,13 @@ ErrL:
                     vAcct = IIf(IsNothing(TVItems.Nodes(i).Tag), "", TVItems.Nodes(i).Tag)
                     ' Column 2 of the company row is the company name.
                     sCompanyName = vAcct(2)
+                    ' OnMyTranProc connects through m_DataConn; it is built from this node as
+                    ' OnLoadYear builds it (the Period format does not reload the periods).
+                    If bolConWithServer Then
+                        m_DataConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(If(mFormInfo.eCollectStyle = eCollectStyle.eAcct, 3, 0)), cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+                    Else
+                        m_DataConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(If(mFormInfo.eCollectStyle = eCollectStyle.eAcct, 3, 0)), txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+                    End If
                     Me.OnTranBatch()
                 End If
             Next
