@@ -453,6 +453,7 @@ L0:
                 If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, pAvi, (i > BegPeriod), 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
 
         Else
             Dim dcName As String = "", sumSL As String = ""
