@@ -148,6 +148,7 @@ L0:
         Else
             mytb = OnLoadDataFile(sFile)
         End If
+        If IsNothing(mytb) Then Exit Sub
 
         Dim Node As TreeNode, i As Integer
 

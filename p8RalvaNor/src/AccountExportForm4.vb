@@ -223,8 +223,9 @@ err_rtn:
             dt = OnLoadDataFile(sFile)
         End If
 
-        ' If the loader returned Nothing, reading dt.Rows raises an error, which the handler below
-        ' shows as a message.
+        ' A loader that returned Nothing has already shown its message (or found no file), so the
+        ' tree stays empty.
+        If IsNothing(dt) Then Exit Sub
         For i As Integer = 0 To dt.Rows.Count - 1
             Dim tn As TreeNode = TVItems.Nodes.Add(dt.Rows(i)(1))
             ' The DataRow is kept on the node. Later code reads it by column index: 1 is AcctName
