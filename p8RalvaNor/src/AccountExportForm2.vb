@@ -122,7 +122,7 @@ L0:
         ' several sets.
         dtTmp = xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "CWKMTBLE")(0)
 
-        If dtTmp Is Nothing Or dtTmp.Rows.Count = 0 Then
+        If dtTmp Is Nothing OrElse dtTmp.Rows.Count = 0 Then
             MsgBox("无财务帐套！", MsgBoxStyle.Information)
             ' temp is still Nothing here, so OnLoadTree stops without adding nodes.
             Return temp

@@ -149,7 +149,7 @@ Err:
     MyConn = DBExpand.xGetConntionString(ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
 
     dtDataFile = DBExpand.xSQL_FindDB(1, mFormInfo.MyP8Client, "ZW_XKM", 0)(0)
-    If dtDataFile Is Nothing Or dtDataFile.Rows.Count = 0 Then
+    If dtDataFile Is Nothing OrElse dtDataFile.Rows.Count = 0 Then
       ModPub.MsgBox("无财务帐套！", MsgBoxStyle.Information, "")
       Exit Function
     End If
