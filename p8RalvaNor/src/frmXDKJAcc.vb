@@ -344,13 +344,13 @@ PROC_ERR:
         ' Exports run in this order and each runs only when its file type is chosen; project types
         ' must run before projects.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(eExportFileType.iExportPeriod) = True Then OnTranPeriod()
-            If CheckExportFile(eExportFileType.iExportProjectType) = True Then OnTranProjectType()
-            If CheckExportFile(eExportFileType.iExportProject) = True Then OnTranProject()
+            If CheckExportFile(eExportFileType.iExportPeriod) = True AndAlso Not OnTranPeriod() Then GoTo PROC_EXIT
+            If CheckExportFile(eExportFileType.iExportProjectType) = True AndAlso Not OnTranProjectType() Then GoTo PROC_EXIT
+            If CheckExportFile(eExportFileType.iExportProject) = True AndAlso Not OnTranProject() Then GoTo PROC_EXIT
 
-            If CheckExportFile(eExportFileType.iExportAccount) = True Then OnTranAccount()
-            If CheckExportFile(eExportFileType.iExportGLBal) = True Then OnTranGLBal()
-            If CheckExportFile(eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()
+            If CheckExportFile(eExportFileType.iExportAccount) = True AndAlso Not OnTranAccount() Then GoTo PROC_EXIT
+            If CheckExportFile(eExportFileType.iExportGLBal) = True AndAlso Not OnTranGLBal() Then GoTo PROC_EXIT
+            If CheckExportFile(eExportFileType.iExportGLVoucher) = True AndAlso Not OnTranGLVoucher() Then GoTo PROC_EXIT
 
         End If
         mExportClass.OnExportOK()

@@ -437,32 +437,32 @@ Err:
             Dim IsExport As Boolean
             IsExport = CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)
             If IsExport Then
-                Call Me.OnTranPeriod()
+                If Not Me.OnTranPeriod() Then Exit Function
             End If
 
             IsExport = CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)
             If IsExport Then
-                Call Me.OnTranProjectType()
+                If Not Me.OnTranProjectType() Then Exit Function
             End If
 
             IsExport = CheckExportFile(clsExportTran.eExportFileType.iExportProject)
             If IsExport Then
-                Call Me.OnTranProject()
+                If Not Me.OnTranProject() Then Exit Function
             End If
 
             IsExport = CheckExportFile(clsExportTran.eExportFileType.iExportAccount)
             If IsExport Then
-                Call Me.OnTranAccount()
+                If Not Me.OnTranAccount() Then Exit Function
             End If
 
             IsExport = CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)
             If IsExport Then
-                Call Me.OnTranGLBal()
+                If Not Me.OnTranGLBal() Then Exit Function
             End If
 
             IsExport = CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)
             If IsExport Then
-                Call Me.OnTranGLVoucher()
+                If Not Me.OnTranGLVoucher() Then Exit Function
             End If
         End If
 

@@ -415,16 +415,16 @@ L0:
                                            0, _
                                            "") = False Then Exit Function
         pAvi.xAddStep()
-        ' Step results are not checked here, and OnExportOK runs after all of them.
+        ' A step that returns False ends the export, so OnExportOK runs only after all of them.
         ' OnTranProjectType resets iMaxProjectCount to 0 before OnTranProject. OnTranProject and
         ' the later exports are handed that value, so keep this order.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then   '帐套基本信息
-            If CheckExportFile(eExportFileType.iExportPeriod) = True Then OnTranPeriod()       '会计期间
-            If CheckExportFile(eExportFileType.iExportProjectType) = True Then OnTranProjectType()  '辅助类别
-            If CheckExportFile(eExportFileType.iExportProject) = True Then OnTranProject()
-            If CheckExportFile(eExportFileType.iExportAccount) = True Then OnTranAccount()    '科目信息
-            If CheckExportFile(eExportFileType.iExportGLBal) = True Then OnTranGLBal()        '科目余额
-            If CheckExportFile(eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()               '凭证
+            If CheckExportFile(eExportFileType.iExportPeriod) = True AndAlso Not OnTranPeriod() Then Exit Function       '会计期间
+            If CheckExportFile(eExportFileType.iExportProjectType) = True AndAlso Not OnTranProjectType() Then Exit Function  '辅助类别
+            If CheckExportFile(eExportFileType.iExportProject) = True AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(eExportFileType.iExportAccount) = True AndAlso Not OnTranAccount() Then Exit Function    '科目信息
+            If CheckExportFile(eExportFileType.iExportGLBal) = True AndAlso Not OnTranGLBal() Then Exit Function        '科目余额
+            If CheckExportFile(eExportFileType.iExportGLVoucher) = True AndAlso Not OnTranGLVoucher() Then Exit Function               '凭证
         End If
         mExportClass.OnExportOK()
         OnMyTranProc = True

@@ -372,32 +372,32 @@ L0:
         End If
         pAvi.xAddStep()
 
-        ' bolTranOK is reassigned by every CheckExportFile call. Each step therefore runs whenever
-        ' its own file type is selected, whatever the result of the step before it.
+        ' bolTranOK is reassigned by every CheckExportFile call. Each step runs when its own file
+        ' type is selected, and a step that returns False ends the export.
         If iExportInfo.Contains(eExportInfo.iExportInfo_Fin) Then
             '导出会计期间
             bolTranOK = CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)
-            If bolTranOK Then bolTranOK = OnTranPeriod()
+            If bolTranOK AndAlso Not OnTranPeriod() Then Exit Function
 
             bolTranOK = CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)
-            If bolTranOK Then bolTranOK = OnTranProjectType()
+            If bolTranOK AndAlso Not OnTranProjectType() Then Exit Function
 
             bolTranOK = CheckExportFile(clsExportTran.eExportFileType.iExportProject)
-            If bolTranOK Then bolTranOK = OnTranProject()
+            If bolTranOK AndAlso Not OnTranProject() Then Exit Function
 
             '导出帐户信息
             bolTranOK = CheckExportFile(clsExportTran.eExportFileType.iExportAccount)
-            If bolTranOK Then bolTranOK = OnTranAccount()
+            If bolTranOK AndAlso Not OnTranAccount() Then Exit Function
 
             '导出发生金额
             bolTranOK = CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)
-            If bolTranOK Then bolTranOK = OnTranGLBal()
+            If bolTranOK AndAlso Not OnTranGLBal() Then Exit Function
 
 
 
             '导出凭证
             bolTranOK = CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)
-            If bolTranOK Then bolTranOK = OnTranGLVoucher()
+            If bolTranOK AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
         '完成转换
         mExportClass.OnExportOK()

@@ -422,25 +422,25 @@ err_Renamed:
         bolExport = iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin)
         If bolExport Then '总帐
             bolExport = CheckExportFile(clsExportTran.eExportFileType.iExportPeriod)
-            If bolExport Then Call OnTranPeriod()
+            If bolExport AndAlso Not OnTranPeriod() Then Exit Function
 
             ' Project types run before projects because OnTranProjectType resets iMaxProjectCount
             ' to 0, and that value is then passed to the later exports.
             bolExport = CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)
-            If bolExport Then Call OnTranProjectType()
+            If bolExport AndAlso Not OnTranProjectType() Then Exit Function
 
             bolExport = CheckExportFile(clsExportTran.eExportFileType.iExportProject)
-            If bolExport Then Call OnTranProject()
+            If bolExport AndAlso Not OnTranProject() Then Exit Function
 
 
             bolExport = CheckExportFile(clsExportTran.eExportFileType.iExportAccount)
-            If bolExport Then Call OnTranAccount()
+            If bolExport AndAlso Not OnTranAccount() Then Exit Function
 
             bolExport = CheckExportFile(clsExportTran.eExportFileType.iExportGLBal)
-            If bolExport Then Call OnTranGLBal()
+            If bolExport AndAlso Not OnTranGLBal() Then Exit Function
 
             bolExport = CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher)
-            If bolExport Then Call OnTranGLVoucher()
+            If bolExport AndAlso Not OnTranGLVoucher() Then Exit Function
 
         End If
 

@@ -321,29 +321,29 @@ ErrHand:
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) Then '财务核算数据
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) Then '年度期间
-                OnTranPeriod()
+                If Not OnTranPeriod() Then Exit Function
             End If
 
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) Then '核算项目分类
-                OnTranProjectType()
+                If Not OnTranProjectType() Then Exit Function
             End If
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) Then '核算项目表
-                OnTranProject()
+                If Not OnTranProject() Then Exit Function
             End If
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) Then '会计科目表
-                OnTranAccount()
+                If Not OnTranAccount() Then Exit Function
             End If
 
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) Then '科目余额表
-                OnTranGLBal()
+                If Not OnTranGLBal() Then Exit Function
             End If
 
             If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) Then '会计凭证表
-                OnTranGLVoucher()
+                If Not OnTranGLVoucher() Then Exit Function
             End If
         End If
 
