@@ -444,6 +444,7 @@ PROC_EXIT:
                 If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod, 1) = False Then GoTo PROC_EXIT
                 If pAvi.xStoped() = True Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSQL = "select zz_kmcode"
             sSQL = sSQL & " ,sum((a.jfje-a.dfje)*iif(b.ye_flag='0',1,-1))"

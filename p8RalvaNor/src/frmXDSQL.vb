@@ -568,6 +568,7 @@ Err:
                     GoTo Err
                 End If
             Next
+            pAvi.xAddStep()
         Else
             ' Without per-period balances only the opening balance and quantity are sent.
             pArrType = "select d_s_Kmdm,d_n_Ncye,d_n_Ycsl from Kjkm order by 1"

@@ -572,6 +572,7 @@ L0:
                                                ZZQJ > BegPeriod) = False Then Exit Function
                 If pAvi.xStoped = True Then Exit Function
             Next ZZQJ
+            pAvi.xAddStep()
         Else
             ' Otherwise only opening balances of the start period are exported, skipping zero
             ' rows.

@@ -491,6 +491,7 @@ MyERR:
                 If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > BegPeriod)) = False Then Exit Function
                 If pAvi.xStoped = True Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' Opening balance per account is the sum of (debit - credit) times 余额方向 over reviewed
             ' vouchers dated before the first day of BegPeriod. Example: debit 100 and credit 30

@@ -518,6 +518,7 @@ L0:
                 If pAvi.xStoped Then Exit Function
 
             Next
+            pAvi.xAddStep()
 
         Else '金蝶的金额式格式，数据文件中自带余额
             sSelectStr = "SELECT distinct KMH"

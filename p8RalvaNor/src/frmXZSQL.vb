@@ -460,6 +460,7 @@ errProc:
                 End If
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             If BegPeriod = 1 Then
                 ' For period 1 the opening balance is ncjye when it is nonzero, otherwise ncdye.

@@ -523,6 +523,7 @@ L0:
 
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             strSQL = "SELECT item_cd "
             strSQL += ",sum(lsum+csum-dsum)"

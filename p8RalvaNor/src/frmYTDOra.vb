@@ -552,6 +552,7 @@ err_Renamed:
                 If Not mExportClass.xExport_ToFile(Me.sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, I > BegPeriod) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             sSql = "select KMNO,QCYE,0"
             sSql = sSql & " from " & fn_TBName("xt_kmye")

@@ -439,6 +439,7 @@ ErrHand:
                 If pAvi.xStoped Then Exit Function
 
             Next
+            pAvi.xAddStep()
         End If
 
         bOK = True

@@ -556,6 +556,7 @@ err_line:
                 If pAvi.xStoped Then GoTo err_line
 
             Next
+            pAvi.xAddStep()
         Else
             ' Without that option only one row per account is written: the balance at the start of
             ' BegPeriod in CurYear, signed by the account direction.

@@ -520,6 +520,7 @@ Err:
                 If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, i > BegPeriod) Then Exit Function
                 If pAvi.xStoped() Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             ' Without per-period balances, only one opening balance is exported, taken as of the
             ' start of BegPeriod.
