@@ -259,6 +259,7 @@ Err0:
         Else
             tmpTable = Me.OnLoadDataFile(sFile)
         End If
+        If IsNothing(tmpTable) Then Exit Sub
 
         For iLoop = 0 To tmpTable.Rows.Count - 1
             ' The node shows the company name. The whole row goes into Tag because the export

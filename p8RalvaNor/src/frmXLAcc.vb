@@ -276,6 +276,7 @@ L0:
         Else
             dt = OnLoadDataFile(sFile)
         End If
+        If IsNothing(dt) Then Exit Sub
         Dim nd As TreeNode
         Dim iV As Integer
         For iV = 0 To dt.Rows.Count - 1

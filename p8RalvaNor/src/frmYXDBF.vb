@@ -224,6 +224,7 @@ ErrHand:
         TVItems.Nodes.Clear()
 
         Dim AcctDataTable As DataTable = OnLoadAcctFile(sFile)
+        If IsNothing(AcctDataTable) Then Exit Sub
 
         For i = 0 To AcctDataTable.Rows.Count - 1
             NewNode = TVItems.Nodes.Add(AcctDataTable.Rows(i)(1))
