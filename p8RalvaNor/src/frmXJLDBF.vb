@@ -551,8 +551,8 @@ Err0:
         Dim sSQL As String = ""
         Dim sMonth As String
 
-        ' All twelve months are read whatever BegPeriod and EndPeriod are.
-        For i = 1 To 12
+        ' Only the months BegPeriod to EndPeriod are read.
+        For i = BegPeriod To EndPeriod
             sMonth = i.ToString("00")
             ' Each month has its own table named year, two-digit month and AAPZ, e.g. <year>03AAPZ
             ' for month 3. Months whose file is missing are left out of the union.

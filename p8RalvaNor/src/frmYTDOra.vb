@@ -601,6 +601,8 @@ err_Renamed:
         ' Header and detail rows join on all five key columns, and only ledger ZZBM '00' is read.
         sSql = sSql & " Where a.NF=b.NF  and a.YF=b.YF and a.PZNO=b.PZNO and a.PZZLNO=b.PZZLNO and a.ZZBM=b.ZZBM "
         sSql = sSql & " and a.NF=" & CurYear
+        ' YF is compared as two-digit text, as in the balance query.
+        sSql = sSql & " and a.YF between '" & Format(BegPeriod, "00") & "' and '" & Format(EndPeriod, "00") & "'"
         sSql = sSql & " and a.ZZBM ='00'"
         ' The ordinals refer to select positions: 3 is YF, 4 is a constant null, 5 is PZNO. The
         ' result is ordered by period, then voucher number.
