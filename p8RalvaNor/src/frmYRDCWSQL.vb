@@ -130,6 +130,7 @@ L0:
         dt = Nothing
 
         sOpenConn = xGetConntionString(ConfigData, m_DataBaseType, "master", MyBase.cobServer.Text, "", "", MyBase.txtUID.Text, MyBase.txtPWD.Text)
+        mFormInfo.MyP8Client.ConnectionString = sOpenConn
         dt = xSQL_FindDB(eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "TZW_DWBHK", 0)(0)
 
         ' dt being Nothing or having no rows means no database holds TZW_DWBHK, so no account sets
