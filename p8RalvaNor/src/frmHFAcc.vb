@@ -260,13 +260,13 @@ L0:
         '  总账信息转储标志位
         '=====================================================
         If iExportInfo.Contains(CommLib.clsComm.eExportInfo.iExportInfo_Fin) = True Then
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) = True Then OnTranPeriod()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportPeriod) = True AndAlso Not OnTranPeriod() Then Exit Function
             iMaxProjectCount = 1
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) = True Then OnTranProjectType()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) = True Then OnTranProject()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) = True Then OnTranAccount()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) = True Then OnTranGLBal()
-            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProjectType) = True AndAlso Not OnTranProjectType() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportProject) = True AndAlso Not OnTranProject() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportAccount) = True AndAlso Not OnTranAccount() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLBal) = True AndAlso Not OnTranGLBal() Then Exit Function
+            If CheckExportFile(CommLib.clsExportTran.eExportFileType.iExportGLVoucher) = True AndAlso Not OnTranGLVoucher() Then Exit Function
         End If
         mExportClass.OnExportOK()
         Return True

@@ -409,15 +409,15 @@ L0:
         ' Every file below is written only when base information was requested, and each only if
         ' its file type is enabled.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) = True Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True Then OnTranPeriod()    '输出会计期间表
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) = True AndAlso Not OnTranPeriod() Then Exit Function    '输出会计期间表
             ' Every later export that takes a project count is given 1, matching the single
             ' project column xmdm1.
             iMaxProjectCount = 1
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True Then OnTranProjectType()    '输出项目类型
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True Then OnTranProject()    '输出项目信息
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True Then OnTranAccount()    '输出会计科目
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True Then OnTranGLBal()    '输出总帐余额
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True Then OnTranGLVoucher()    '输出总帐凭证
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) = True AndAlso Not OnTranProjectType() Then Exit Function    '输出项目类型
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) = True AndAlso Not OnTranProject() Then Exit Function    '输出项目信息
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) = True AndAlso Not OnTranAccount() Then Exit Function    '输出会计科目
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) = True AndAlso Not OnTranGLBal() Then Exit Function    '输出总帐余额
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) = True AndAlso Not OnTranGLVoucher() Then Exit Function    '输出总帐凭证
         End If
 
         mExportClass.OnExportOK()
