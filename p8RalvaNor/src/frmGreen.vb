@@ -663,6 +663,7 @@ L0:
                                     mFormInfo.MyP8Client, sSQL, pAvi, (lBalYear > BegPeriod), 1) Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
 
         Else
             sSQL = " select " & MyIIf("len(bh) > 36", _

@@ -473,6 +473,7 @@ HError:
                 If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, strSql, pAvi, bolFirstRun, 1, "") Then Exit Function
                 If pAvi.xStoped Then Exit Function
             Next
+            pAvi.xAddStep()
         Else
             strSql = "SELECT a.BM"
             For i As Integer = 0 To iMaxProjectCount - 1

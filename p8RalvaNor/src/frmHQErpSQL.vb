@@ -521,6 +521,7 @@ ErrHandle:
                 If pAvi.xStoped Then Exit Function
 
             Next
+            pAvi.xAddStep()
         Else
             ' acctmon is matched as a four-digit year followed by a two-digit period, so period 1
             ' becomes "01". Opening balances are multiplied by 1 for 'J' direction and by -1

@@ -451,8 +451,8 @@ ErrHandle:
         Dim iQj As Integer
         OnTranGLBal = False
 
-        ' When this check is true, no balance file is written here and the progress step is not
-        ' advanced, but True is still returned.
+        ' When this check is true, no balance file is written here; the progress step is still
+        ' advanced and True is returned.
         If clsFormExpand.OnIsZZGLBal(mFormInfo) = False Then
             sSQL = "select a.kmbh"
 
@@ -527,6 +527,7 @@ ErrHandle:
             pAvi.xAddStep()
         Else
             '用自制描述科目余额表
+            pAvi.xAddStep()
         End If
         Return True
     End Function

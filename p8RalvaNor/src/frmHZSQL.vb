@@ -666,6 +666,7 @@ EndHere:
                 If bResult = False Then Exit Function
                 If pAvi.xStoped() = True Then Exit Function
             Next i
+            Call pAvi.xAddStep()
         Else
             ''导出期初余额
             strSQL = "SELECT 会计科目"

@@ -451,6 +451,7 @@ LB:
                 If pAvi.xStoped Then Exit Function
 
             Next
+            pAvi.xAddStep()
         Else
 
 
