@@ -344,7 +344,7 @@ ErrorHD:
         Dim dt As DataTable = Nothing
         Dim newRow As DataRow
 
-        ' Returns Nothing when the file is missing, which OnLoadTree then hits.
+        ' Returns Nothing when the file is missing, and OnLoadTree then leaves the tree empty.
         If Not File.Exists(sFile) Then Exit Function
 
         dt = New DataTable
@@ -451,8 +451,8 @@ ErrorHD:
         End If
 
         ' tmpDs is Nothing when the data file is missing, when a loader hits an error, or when
-        ' m_eLoadType is neither value. The error that follows lands in ErrorHD, and the tree
-        ' stays cleared.
+        ' m_eLoadType is neither value. The tree then stays cleared.
+        If IsNothing(tmpDs) Then Exit Sub
         For iRow = 0 To tmpDs.Rows.Count - 1
             ' Column 5 is DispName. The Tag keeps the whole row so that column 2 can later build
             ' the connection.

@@ -223,6 +223,7 @@ ErrHandle:
         Else
             vTblAcctData = OnLoadDataFile(sFile)
         End If
+        If IsNothing(vTblAcctData) Then Exit Sub
         Dim vNode As TreeNode
         For lp As Integer = 0 To vTblAcctData.Rows.Count - 1
             ' Column 1 (the name) becomes the node text. Tag keeps the whole row, whose column 0

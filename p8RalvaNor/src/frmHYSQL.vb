@@ -96,9 +96,8 @@ Ope_err:
 
         If IsNothing(tmpDt1) OrElse tmpDt1.Rows.Count = 0 Then
             ModPub.MsgBox("无惠友帐套!")
-            ' tmpDtInner is still Nothing here, so the caller gets no table. In OnLoadTree,
-            ' reading its rows then raises an error, which that method's handler shows as a
-            ' message.
+            ' tmpDtInner is still Nothing here, so the caller gets no table, and OnLoadTree
+            ' leaves the tree empty.
             Return tmpDtInner
         End If
 
@@ -246,6 +245,7 @@ Ope_err:
 
 
         acts = OnLoadAcctMore()
+        If IsNothing(acts) Then Exit Sub
 
         Dim tmpnd As TreeNode
         For i As Integer = 0 To acts.Rows.Count - 1

@@ -303,6 +303,7 @@ L0:
         Else
             rsTmp = OnLoadDataFile(sFile)
         End If
+        If IsNothing(rsTmp) Then Exit Sub
         For i As Integer = 0 To rsTmp.Rows.Count - 1
             Dim iND As TreeNode
             iND = TVItems.Nodes.Add(rsTmp.Rows(i).Item(1))

@@ -345,6 +345,7 @@ EndHere:
         ElseIf m_eLoadType = p8Form.frmP8Form.eLoadType.AcctMore Then
             orgTable = OnLoadAcctMore()
         End If
+        If IsNothing(orgTable) Then Exit Sub
 
         Dim TN As TreeNode
         Dim i As Integer

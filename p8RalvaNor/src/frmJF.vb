@@ -376,6 +376,7 @@ Err_Line:
         Else
             vAcctData = OnLoadAcct()
         End If
+        If IsNothing(vAcctData) Then Exit Sub
 
         Dim i As Integer
         Dim acctNode As TreeNode
