@@ -430,6 +430,7 @@ L0:
 
         sSQL &= " From Zzk" & CurYear & " "
         sSQL &= " where  pznd = " & CurYear
+        sSQL &= " and convert(int,pzyd) between " & BegPeriod & " and " & EndPeriod & " "
         ' Sorted by column 3 (pzyd), column 4 (a constant null), column 5 (pzh) and column 2
         ' (zzrq).
         sSQL &= "order by 3,4,5,2"

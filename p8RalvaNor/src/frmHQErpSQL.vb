@@ -576,6 +576,8 @@ ErrHandle:
         vsql = vsql & " 1"
         vsql = vsql & " FROM Acct_yijzpzflxx INNER JOIN"
         vsql = vsql & " Acct_Yijzpzjbxx ON Acct_yijzpzflxx.fenlxxljz = Acct_Yijzpzjbxx.fenlxxljz"
+        vsql = vsql & " WHERE right(left(AcctDate,10),4) = '" & Format(CurYear, "0000") & "'"
+        vsql = vsql & " AND right(rtrim(Acct_Yijzpzjbxx.AcctMon),2) BETWEEN '" & Format(BegPeriod, "00") & "' AND '" & Format(EndPeriod, "00") & "'"
         vsql = vsql & " order by 期间,Acct_Yijzpzjbxx.pingzz,Acct_Yijzpzjbxx.fenlxxljz"
 
 

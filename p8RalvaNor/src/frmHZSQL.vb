@@ -708,6 +708,7 @@ EndHere:
         strSQL = strSQL & " LEFT OUTER JOIN HZCW_KJKM E ON A.参考三级科目编号=E.科目编号 "
         strSQL = strSQL & " INNER JOIN HZCW_PZ B ON A.凭证编号=B.凭证编号 AND A.帐套编号=B.帐套编号 "
         strSQL = strSQL & " AND A.帐套编号=" & SID & " AND YEAR(B.记帐日期)=" & CurYear
+        strSQL = strSQL & " AND MONTH(B.记帐日期) BETWEEN " & BegPeriod & " AND " & EndPeriod
         ' Sorting by month, voucher type and voucher number keeps each voucher's lines together,
         ' in period order.
         strSQL = strSQL & "    ORDER BY 3,4,5  "

@@ -469,6 +469,7 @@ LB:
         ' The third column is month(rq). Rows are ordered by month, then a1, then a2, then date.
         sCondtion = "select '',rq,month(rq),a1,a2,0,kkm,a7,a11,a12,0,0,a15 "
         sCondtion = sCondtion & " from " & CurYear & "p1"
+        sCondtion = sCondtion & " where month(rq) between " & BegPeriod & " and " & EndPeriod
         sCondtion = sCondtion & "  order by 3,4,5,2"
 
         If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sCondtion, pAvi, False, iMaxProjectCount) Then Exit Function
