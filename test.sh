@@ -17,9 +17,15 @@ export MONO_IOMAP=all LANG=zh_CN.GBK LC_ALL=zh_CN.GBK
 # has Mono look for its native DLLs in the folder above bin/, then in the library path
 export LD_LIBRARY_PATH="$PWD/bin${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}"
 set +e
-# from bin/, App's own working folder
-(cd bin && xvfb-run -a -s "-screen 0 1280x1024x24" mono xunit.console.exe Tests.dll -noshadow -parallel none -xml ../TestResults/results.xml)
-rc=$?
+# from bin/, App's own working folder. libgdiplus now and then frees a font twice (GdipDeleteFont
+# from the finalizer) and Mono hangs in its crash report: a run that ends without results is
+# stopped after 10 minutes and run once more.
+for attempt in 1 2; do
+  (cd bin && timeout -k 10 600 xvfb-run -a -s "-screen 0 1280x1024x24" mono xunit.console.exe Tests.dll -noshadow -parallel none -xml ../TestResults/results.xml)
+  rc=$?
+  [ -f TestResults/results.xml ] && break
+  echo "the test runner ended without results (exit $rc)"
+done
 set -e
 python3 - <<'PY'
 import os, xml.etree.ElementTree as E
