@@ -232,16 +232,7 @@ ProvErr:
             Exit Function
         End If
 
-        ' QYQJ comes from left(ctf_set_2,7): its first four characters give the begin year and its
-        ' last two the begin period. A data-folder ledger has no QYQJ, so begin falls back to the
-        ' latest period.
-        If mFormInfo.mAcctFile <> "" And m_QYQJ <> "" Then
-            m_BngYear = xFormat(Microsoft.VisualBasic.Left(m_QYQJ, 4), clsComm.iDataFormat.iInteger, Nothing, 0)
-            m_BngPeriod = xFormat(Microsoft.VisualBasic.Right(m_QYQJ, 2), clsComm.iDataFormat.iInteger, Nothing, 0)
-        Else
-            m_BngYear = m_EndYear
-            m_BngPeriod = m_EndPeriod
-        End If
+        xSetBegin()
         MyBase.OnLoadYear(m_BngYear, m_EndYear)
 
         Exit Function
@@ -249,6 +240,20 @@ ProvErr:
         ModPub.MsgBox(Err.Description, MsgBoxStyle.Critical, "")
         Exit Function
     End Function
+    ''' <summary>
+    ''' The begin year and period of this ledger. QYQJ comes from left(ctf_set_2,7): its first four
+    ''' characters give the begin year and its last two the begin period. A data-folder ledger has
+    ''' no QYQJ, so begin falls back to the latest period.
+    ''' </summary>
+    Private Sub xSetBegin()
+        If mFormInfo.mAcctFile <> "" And m_QYQJ <> "" Then
+            m_BngYear = xFormat(Microsoft.VisualBasic.Left(m_QYQJ, 4), clsComm.iDataFormat.iInteger, Nothing, 0)
+            m_BngPeriod = xFormat(Microsoft.VisualBasic.Right(m_QYQJ, 2), clsComm.iDataFormat.iInteger, Nothing, 0)
+        Else
+            m_BngYear = m_EndYear
+            m_BngPeriod = m_EndPeriod
+        End If
+    End Sub
 
     Public Overrides Function OnLoadPeriod(ByVal arrPeriod As System.Collections.ArrayList) As Boolean
         On Error GoTo ProvErr
@@ -328,14 +333,7 @@ ProvErr:
             m_EndYear = xFormat(Microsoft.VisualBasic.Left(dtYear.Rows(0)(0), 4), clsComm.iDataFormat.iInteger, Nothing, 0)
             m_EndPeriod = xFormat(Microsoft.VisualBasic.Mid(dtYear.Rows(0)(0), 7, 2), clsComm.iDataFormat.iInteger, Nothing, 0)
         End If
-        ' The begin year and period come from this ledger's QYQJ, as in OnLoadYear.
-        If mFormInfo.mAcctFile <> "" And m_QYQJ <> "" Then
-            m_BngYear = xFormat(Microsoft.VisualBasic.Left(m_QYQJ, 4), clsComm.iDataFormat.iInteger, Nothing, 0)
-            m_BngPeriod = xFormat(Microsoft.VisualBasic.Right(m_QYQJ, 2), clsComm.iDataFormat.iInteger, Nothing, 0)
-        Else
-            m_BngYear = m_EndYear
-            m_BngPeriod = m_EndPeriod
-        End If
+        xSetBegin()
         If Not mFormInfo.mAcctFile = "" Then
             wsPath = clsFile.GetParentPath(clsFile.GetParentPath(Trim(mFormInfo.mAcctFile))) + "\tf" + Format(vAcct(0), "000")
         Else
