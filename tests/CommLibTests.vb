@@ -124,16 +124,23 @@ Public Class CommLibTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub ExportTranWritesAFileFromASourceThroughP8Client()
+    ''' <summary>An empty Access file in a new temp folder (sDir), and a client on it through the database stand-in.</summary>
+    Private Shared Function AccessSource(ByRef sDir As String) As P8Client
         DbStandIn.StandInHost.xRegister()
-        Dim sDir As String = Path.Combine(Path.GetTempPath(), "CommLibExport" & Guid.NewGuid().ToString("N"))
+        sDir = Path.Combine(Path.GetTempPath(), "CommLibExport" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sDir)
         Dim sMdb As String = Path.Combine(sDir, "acct.mdb")
         File.WriteAllBytes(sMdb, New Byte() {})
+        Dim client As New P8Client(eDataBaseType.eDB_Access)
+        client.ConnectionString = xGetConntionString(Nothing, eDataBaseType.eDB_Access, sMdb)
+        Return client
+    End Function
+
+    <Fact>
+    Public Sub ExportTranWritesAFileFromASourceThroughP8Client()
+        Dim sDir As String = Nothing
+        Dim client As P8Client = AccessSource(sDir)
         Try
-            Dim client As New P8Client(eDataBaseType.eDB_Access)
-            client.ConnectionString = xGetConntionString(Nothing, eDataBaseType.eDB_Access, sMdb)
             client.CommandText = "create table xmlb(lbdm text, lbmc text); insert into xmlb values('01','部门'), ('02',' 往来单位 ')"
             client.Exec()
             Dim tran As New clsExportTran(New p8Form.clsForm With {.sExportCaption = "测试"})
@@ -152,14 +159,9 @@ Public Class CommLibTests
 
     <Fact>
     Public Sub ExportTranReportsAFailedExportAsFalse()
-        DbStandIn.StandInHost.xRegister()
-        Dim sDir As String = Path.Combine(Path.GetTempPath(), "CommLibExport" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(sDir)
-        Dim sMdb As String = Path.Combine(sDir, "acct.mdb")
-        File.WriteAllBytes(sMdb, New Byte() {})
+        Dim sDir As String = Nothing
+        Dim client As P8Client = AccessSource(sDir)
         Try
-            Dim client As New P8Client(eDataBaseType.eDB_Access)
-            client.ConnectionString = xGetConntionString(Nothing, eDataBaseType.eDB_Access, sMdb)
             Dim tran As New clsExportTran(New p8Form.clsForm With {.sExportCaption = "测试"})
             Dim pgr As New clsProgress(clsProgress.iProgressBarType.iNoBar, Nothing)
             ' A query on a table the source lacks: the error is logged and the export reports False.
@@ -176,14 +178,9 @@ Public Class CommLibTests
 
     <Fact>
     Public Sub ExportTranWritesQuantityOnlyLinesAndNumbersTheFirstDocument()
-        DbStandIn.StandInHost.xRegister()
-        Dim sDir As String = Path.Combine(Path.GetTempPath(), "CommLibExport" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(sDir)
-        Dim sMdb As String = Path.Combine(sDir, "acct.mdb")
-        File.WriteAllBytes(sMdb, New Byte() {})
+        Dim sDir As String = Nothing
+        Dim client As P8Client = AccessSource(sDir)
         Try
-            Dim client As New P8Client(eDataBaseType.eDB_Access)
-            client.ConnectionString = xGetConntionString(Nothing, eDataBaseType.eDB_Access, sMdb)
             client.CommandText = "create table pz(bz int, rq text, qj int, pzlx text, pzh int, fjs int, km text, xm text, zy text, jje real, dje real, jsl real, dsl real, zd text);" &
                 "insert into pz values(null,'2020-01-15',1,'记',1,1,'1403','','盘盈',0,0,0.003,0,'张三');" &
                 "create table dj(dh int, lx text, bh text, rq text, ck text, fck text, kh text, ch text, dj real, sl real, je real, jhj real, jhje real, zy text, zd text);" &
