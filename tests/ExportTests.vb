@@ -808,4 +808,22 @@ Public Class ExportTests
         Assert.False(files.ContainsKey("dat"))
         Assert.DoesNotContain("导出数据成功!", files("Export.log"))
     End Sub
+
+    <Fact>
+    Public Sub Excel_TakesTheBaseCurrencyAndTheNameFromTheHeading()
+        ' Workbooks named without a year: the name comes from the heading cell with a colon. The
+        ' balance's opening block and the journal's debit and credit hold 原币 and 本位币 apart.
+        Dim sDir = Path.Combine(mFolder, "EAS")
+        MakeDb(Path.Combine(sDir, "科目余额表.xls"), "create table ""科目余额表$""(A,B,C,D,E,F);" &
+            "insert into ""科目余额表$"" values('科目编号','科目名称','期初余额',null,null,'本期借方')," &
+            "(null,'单位:演示公司','方向','金额','本位币','金额'),('1001','现金','借',70,500,0),('2202','应付账款','贷',40,300,200);")
+        MakeDb(Path.Combine(sDir, "序时账.xls"), "create table ""序时账$""(A,B,C,D,E,F,G,H,I);" &
+            "insert into ""序时账$"" values('日期','凭证字号','科目编号','科目名称','摘要','借方',null,'贷方',null)," &
+            "(null,'单位:演示公司',null,null,null,'原币','本位币','原币','本位币'),(null,null,null,null,null,null,null,null,null)," &
+            "('2020-01-15','记-1','1001','现金','购货',0,0,30,200),('2020-01-15','记-1','2202','应付账款','购货',30,200,0,0);")
+        Dim files = Export(GetType(p8LC.frmLCExcel), "tsItemhand", sDir & "\序时账.xls")
+        AssertPackage(files, "演示公司/2020.dat")
+        Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
+        Assert.Equal("1001|0|200;2202|200|0", Cols(files("Voucher"), 6, 14, 15))
+    End Sub
 End Class

@@ -141,7 +141,7 @@ EndProc:
                 End If
                 ' Fallback: the name is taken from the first header cell containing a colon, using
                 ' the text after the colon up to the first space.
-                If vRow("ZtName") = "" Then
+                If vRow("ZtName").ToString = "" Then
                     sSQL = "select * from [" & sTable & "A1:Q" & iReadHeadRow & "]"
                     mFormInfo.MyP8Client.CommandText = sSQL
                     ds = xSQL_GetRows(mFormInfo.MyP8Client, "")
@@ -561,9 +561,8 @@ EndProc:
         End If
         sSQL += ",''"
         ' Starts at iReadHeadRow + 2 (row 4) instead of + 1, which skips the second journal header
-        ' row. Only columns A to J are read, so a header found past the tenth column names a field
-        ' this range does not contain.
-        sSQL += vbCr & "from [" & vAcct(5) & "A" & iReadHeadRow + 2 & ":J" & lVchCount & "]"
+        ' row. Columns A to Q are read, as in the other journal queries.
+        sSQL += vbCr & "from [" & vAcct(5) & "A" & iReadHeadRow + 2 & ":Q" & lVchCount & "]"
         sSQL += vbCr & " in '" & vAcct(3) & "' 'Excel " & dictSet("xlsVersion") & ";HDR=NO;'"
         ' Only rows dated in the current year and within the chosen period range are exported.
         sSQL += " Where year([F" & VchRow("colDate") & "]) = " & CurYear & ""
@@ -647,6 +646,7 @@ EndProc:
         i_cnn.ConnectionString = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, strFileName, "", "", "", "", "", "", "", "Extended Properties='Excel " & "12.0" & ";HDR=NO;IMEX=1'")
         i_cnn.CursorLocation = 3
         i_cnn.Open()
+        i_cnn.Close()
         xlsxEngineCheck = True
         ' dictSet("xlsVersion") is shared by every later connection string. The last file checked
         ' decides 8.0 or 12.0 for all of them.
@@ -712,7 +712,7 @@ EndInstance:
                         ' Hashtable.Add throws on a key that already exists. Each header text must
                         ' therefore match only once within the scanned rows.
                         If Trim(vValue(iCol + 1, iRow + 1)) = "金额" Then xGetRowInfo.Add("colAmount", iCol + 2)
-                        If Trim(vValue(iCol + 2, iRow + 1)) = "本位币" Then xGetRowInfo.Add("colAmount", iCol + 3)
+                        If Trim(vValue(iCol + 2, iRow + 1)) = "本位币" Then xGetRowInfo.Item("colAmount") = iCol + 3
                         If Trim(vValue(iCol + 3, iRow + 1)) = "数量" Then xGetRowInfo.Add("colQuantity", iCol + 4)
                     End If
                 Next
@@ -740,9 +740,9 @@ EndInstance:
                     ElseIf sValue = "借方" Then
                         ' 借方 and 贷方 are kept only when the cell below reads 本位币. This means the
                         ' journal header also spans two rows.
-                        If Trim(vValue(iCol + 1, iRow + 1)) = "本位币" Then xGetRowInfo.Add("colAmtDebt", iCol + 1)
+                        If Trim(vValue(iCol + 1, iRow + 1)) = "本位币" Then xGetRowInfo.Add("colAmtDebt", iCol + 2)
                     ElseIf sValue = "贷方" Then
-                        If Trim(vValue(iCol + 1, iRow + 1)) = "本位币" Then xGetRowInfo.Add("colAmtCredit", iCol + 1)
+                        If Trim(vValue(iCol + 1, iRow + 1)) = "本位币" Then xGetRowInfo.Add("colAmtCredit", iCol + 2)
                     ElseIf sValue = "方向" Then
                         xGetRowInfo.Add("colDC", iCol + 1)
                     ElseIf sValue = "金额" Then
