@@ -173,10 +173,11 @@ L0:
       vObject(i, 1) = "MANDT   BUKRS   LIFNR   AKONT"
       vObject(i, 2) = pAryItem
 
-      pAryItem = New Object(1) {}
+      pAryItem = New Object(2) {}
       i += 1
       pAryItem(0) = "MANDT = '" & m_MANDT & "'"
-      pAryItem(1) = "and BUKRS = '" & m_BUKRS & "'"
+      pAryItem(1) = "and GJAHR = " & iYear & ""
+      pAryItem(2) = "and BUKRS = '" & m_BUKRS & "'"
       vObject(i, 0) = "LFC1_H"
       vObject(i, 1) = "MANDT   BUKRS   LIFNR   GJAHR   UMSAV   UM01H"
       vObject(i, 1) = vObject(i, 1) & "   UM02H   UM03H   UM04H   UM05H   UM06H   UM07H"
@@ -184,10 +185,11 @@ L0:
       vObject(i, 1) = vObject(i, 1) & "   UM14H   UM15H   UM16H"
       vObject(i, 2) = pAryItem
 
-      pAryItem = New Object(1) {}
+      pAryItem = New Object(2) {}
       i += 1
       pAryItem(0) = "MANDT = '" & m_MANDT & "'"
-      pAryItem(1) = "and BUKRS = '" & m_BUKRS & "'"
+      pAryItem(1) = "and GJAHR = " & iYear & ""
+      pAryItem(2) = "and BUKRS = '" & m_BUKRS & "'"
       vObject(i, 0) = "LFC1_S"
       vObject(i, 1) = "MANDT   BUKRS   LIFNR   GJAHR   UMSAV   UM01S"
       vObject(i, 1) = vObject(i, 1) & "   UM02S   UM03S   UM04S   UM05S   UM06S   UM07S"
@@ -337,8 +339,8 @@ L0:
             ' DATA is cleared before each call so that rowcount counts only this pass. iRem keeps
             ' the running total.
             rs.rows.RemoveAll()
-            ' A failed call in a pass is skipped without setting sErr, and the remaining passes
-            ' still run.
+            ' A failed call in a pass ends the export: sErr holds the RFC exception and the
+            ' function returns 0.
             If RFC_READ_TABLE.Call Then
                If rs.rowcount > 0 Then
                   iRem += rs.rowcount
@@ -382,6 +384,12 @@ L0:
                      oWriter.WriteLine(STRLINE)
                   Next
                End If
+            Else
+               sErr = RFC_READ_TABLE.Exception()
+               oWriter.Flush()
+               oWriter.Close()
+               oWriter = Nothing
+               Exit Function
             End If
             ' This removes the fourth OPTIONS row. That row is the BELNR suffix condition only
             ' when vWhere has exactly three entries, as the BKPF and BSEG entries built by
@@ -426,9 +434,12 @@ L0:
       Exit Function
 ' On error the return value stays 0, even if rows were already written.
 L0:
-      rs.rows.RemoveAll
-      oWriter.Flush()
-      oWriter.Close()
+      sErr = Err.Description
+      If Not rs Is Nothing Then rs.rows.RemoveAll
+      If Not oWriter Is Nothing Then
+         oWriter.Flush()
+         oWriter.Close()
+      End If
       oWriter = Nothing
 
       sErr = Err.Description
