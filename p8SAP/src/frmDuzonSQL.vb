@@ -100,7 +100,7 @@ Errhand:
         ' database before OnTranBatch.
         mFormInfo.MyP8Client.ConnectionString = m_sConn
 
-        If InStr(e.Parent.Text, "|") > 0 Then
+        If InStr(e.Text, "|") > 0 Then
             sCompanyName = Trim(Split(e.Text, "|")(1))
         Else
             sCompanyName = Trim(e.Text)
@@ -163,7 +163,7 @@ Err1:
             If CType(e.Tag, DataRow).Table.TableName = "AcctData" Then
                 Me.vAcct = IIf(IsNothing(e.Tag), "", e.Tag)
                 e.Nodes.Clear()
-                If InStr(e.Parent.Text, "|") > 0 Then
+                If InStr(e.Text, "|") > 0 Then
                     sCompanyName = Trim(Split(e.Text, "|")(1))
                 Else
                     sCompanyName = Trim(e.Text)
@@ -552,7 +552,7 @@ Err1:
             sSQL = sSQL & " SELECT  A.ACCT_CD,A.CO_CD, A.TR_CD,"
             sSQL = sSQL & " ISNULL( SUM( CASE WHEN A.FILL_DT < '" & Format(CurYear, "0000") & Format(BegPeriod, "00") & "01'"
             sSQL = sSQL & " AND A.DRCR_FG = ( CASE B.DRCR_FG WHEN '1' THEN '3' ELSE '4' END) THEN A.ACCT_AM"
-            sSQL = sSQL & " WHEN A.FILL_DT < '" & Format(CurYear, "0000") & "0101' AND A.DRCR_FG = ( CASE B.DRCR_FG WHEN '1' THEN '4' ELSE '3' END) "
+            sSQL = sSQL & " WHEN A.FILL_DT < '" & Format(CurYear, "0000") & Format(BegPeriod, "00") & "01' AND A.DRCR_FG = ( CASE B.DRCR_FG WHEN '1' THEN '4' ELSE '3' END) "
             sSQL = sSQL & " THEN A.ACCT_AM * -1  ELSE 0 END ), 0 ) AS AM_1"
             sSQL = sSQL & " FROM " & fn_TBName("ADOCUD", "A")
             sSQL = sSQL & " LEFT OUTER JOIN " & fn_TBName("SACCT", "B")
