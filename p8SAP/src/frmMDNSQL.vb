@@ -94,8 +94,8 @@ Err_Renamed:
             Dim x As Integer = 0
             Do While (x <= num3)
                 ' m_sConn must point at this database before fn_CompanyName runs, because that
-                ' function opens its own client on m_sConn. After the loop, m_sConn and
-                ' m_CompanyName still hold the last database's values, and OnLoadYear reuses them.
+                ' function opens its own client on m_sConn. OnLoadTreeItem and iniTranPar set both
+                ' again for the chosen database.
                 If bolConWithServer Then
                     m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, CType(CType(SvAcct(0), DataTable).Rows(x).Item(0), String), Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "auto translate=false")
                 Else
@@ -104,9 +104,9 @@ Err_Renamed:
                 m_CompanyName = fn_CompanyName(CType(CType(SvAcct(0), DataTable).Rows(x).Item(0), String))
                 ' " Union All " is placed only between selects, never before the first one.
                 If (x <> 0) Then CompanySQL = CompanySQL & ControlChars.CrLf & " Union All " & ControlChars.CrLf
-                CompanySQL = CompanySQL & "  select distinct '" & CType(SvAcct(0), DataTable).Rows(x).Item(0) & "'"
+                CompanySQL = CompanySQL & "  select distinct '" & Replace(CStr(CType(SvAcct(0), DataTable).Rows(x).Item(0)), "'", "''") & "'"
                 CompanySQL = CompanySQL & ",name"
-                CompanySQL = CompanySQL & " FROM [" & CType(SvAcct(0), DataTable).Rows(x).Item(0) & "].dbo." & fn_TBName("Company Information", m_CompanyName)
+                CompanySQL = CompanySQL & " FROM [" & Replace(CStr(CType(SvAcct(0), DataTable).Rows(x).Item(0)), "]", "]]") & "].dbo." & fn_TBName("Company Information", m_CompanyName)
                 x += 1
             Loop
             ' This order applies to the whole union and sorts the rows by database name.
@@ -322,6 +322,7 @@ Err_Renamed:
                 m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, mDBName, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "auto translate=false")
             End If
             mFormInfo.MyP8Client.ConnectionString = m_sConn
+            m_CompanyName = fn_CompanyName(mDBName)
             Me.txtCustName.Text = sCompanyName
             OnLoadYear(0, 0)
             OnLoadPeriod(Nothing)
@@ -358,6 +359,7 @@ Err_Renamed:
             m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, mDBName, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "auto translate=false")
         End If
         mFormInfo.MyP8Client.ConnectionString = m_sConn
+        m_CompanyName = fn_CompanyName(mDBName)
         MyBase.OnTranBatch()
     End Function
 
