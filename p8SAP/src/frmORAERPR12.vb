@@ -426,8 +426,8 @@ Err_Renamed:
         Dim Node As TreeNode
 
         For Each Node In e.Nodes
-            If Node.Checked = True And Node.Nodes.Count = 0 AndAlso Node.Tag.GetType Is GetType(DataRow) Then
-                TmpdbArr.Add(Node.Parent.Parent.Parent.Text)
+            If Node.Checked = True And Node.Nodes.Count = 0 AndAlso Node.Tag.GetType Is GetType(DataRow) AndAlso CType(Node.Tag, DataRow).Table.TableName = "AcctData" Then
+                TmpdbArr.Add(Node.Parent.Parent.Text)
             Else
                 GetTranTable(Node, TmpdbArr)
             End If
@@ -449,7 +449,7 @@ Err_Renamed:
         Dim Node As TreeNode
 
         For Each Node In e.Nodes
-            If Node.Checked = True And Node.Nodes.Count = 0 AndAlso Node.Tag.GetType Is GetType(DataRow) Then
+            If Node.Checked = True And Node.Nodes.Count = 0 AndAlso Node.Tag.GetType Is GetType(DataRow) AndAlso CType(Node.Tag, DataRow).Table.TableName = "AcctData" Then
                 GetNode = True
 
                 Call iniTranPar(Node)
@@ -539,6 +539,7 @@ Err_Renamed:
             ' OnTranGLVoucher read it, so it must exist before them and be dropped only after
             ' them.
             sBD_Accsubj = fn_create_gl_code()
+            If sBD_Accsubj = "" Then Exit Function
 
             ' Run order matters: OnTranPeriod sets iMaxProjectCount (also set above), which the
             ' account, balance and voucher exports use.
@@ -552,6 +553,7 @@ Err_Renamed:
             OnMyTranProc = True
 L1:
             Call fn_Execute("drop view " & sBD_Accsubj)
+            sBD_Accsubj = ""
             ' A step that returned False skipped the later ones; the view is still dropped.
             If Not OnMyTranProc Then Exit Function
         End If
@@ -561,6 +563,8 @@ L1:
 ' Errors are written to the export log, and the function returns False.
 err_handle:
         xWriteLogs(sTmpExportPath, "导出数据失败:" & Err.Description, True)
+        If sBD_Accsubj <> "" Then Call fn_Execute("drop view " & sBD_Accsubj)
+        sBD_Accsubj = ""
     End Function
 
     Private Function OnTranPeriod() As Boolean
