@@ -95,7 +95,7 @@ Public Class frmSAPECC
             Else
                 ' The part of NLS_LANG after its first dot is compared in upper case. For example,
                 ' AMERICAN_AMERICA.WE8DEC switches the Oracle link type to ODP.
-                bl = (Split(Environment.GetEnvironmentVariable("nls_lang"), ".")(1).ToUpper = "WE8DEC")
+                bl = (UBound(Split(Environment.GetEnvironmentVariable("nls_lang"), ".")) >= 1 AndAlso Split(Environment.GetEnvironmentVariable("nls_lang"), ".")(1).ToUpper = "WE8DEC")
             End If
 
 
@@ -448,7 +448,7 @@ L0:
     Private Function GetNode(ByVal e As Object) As Boolean
         Dim item As TreeNode
         For Each item In e.Nodes
-            If item.Checked AndAlso item.Nodes.Count = 0 AndAlso item.Tag.GetType Is GetType(DataRow) Then
+            If item.Checked AndAlso item.Nodes.Count = 0 AndAlso item.Tag.GetType Is GetType(DataRow) AndAlso DirectCast(item.Tag, DataRow).Table.TableName = "AcctData" Then
                 GetNode = True
                 iniTranPar(item)
             Else
@@ -459,6 +459,8 @@ L0:
 
     Private Function iniTranPar(ByVal e As TreeNode) As Boolean
         vAcct = e.Tag
+        m_SAKLN = Val(vAcct(1))
+        If m_SAKLN < 10 Then m_SAKLN = 10
         '得科目信息
         m_KTOPL = DirectCast(e.Parent.Tag, DataRow).Item(2)
         m_BUKRS = DirectCast(e.Parent.Tag, DataRow).Item(0)
@@ -471,6 +473,8 @@ L0:
         Else
             m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
         End If
+        ' Sets m_Owner and the client's connection string for the selected database.
+        Call OnLoadCorp()
 
         Call OnTranBatch()
     End Function
@@ -971,6 +975,7 @@ L0:
         ' The file is opened for append in the system default ANSI code page, so running the
         ' export again adds to an existing Voucher.txt.
         SaveFile = New IO.StreamWriter(sFileName, True, System.Text.Encoding.Default)
+        Try
 
         pAvi.xSetProgressStep(ySetp)
         pAvi.xSetTipText("正在导出会计凭证...")
@@ -1144,8 +1149,10 @@ L3:
 
         Next
 
+        Finally
         SaveFile.Flush()
         SaveFile.Close()
+        End Try
         SaveFile = Nothing
         Call clsComm.DoExchange(sFileName)
         clsFile.xWriteLogs(sExportPath, "导出会计凭证记录数: " & CStr(yiCount))
