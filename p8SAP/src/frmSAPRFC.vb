@@ -507,7 +507,7 @@ L0:
     Private Function GetTranTable(ByVal e As Object, ByVal TmpdbArr As ArrayList) As Boolean
         For Each x As TreeNode In e.Nodes
             If x.Checked = True AndAlso x.Nodes.Count = 0 AndAlso x.Tag.GetType Is GetType(DataRow) Then
-                TmpdbArr.Add(x.Parent.Parent.Parent.Text)
+                TmpdbArr.Add(x.Parent.Parent.Text)
             Else
                 GetTranTable(x, TmpdbArr)
             End If
