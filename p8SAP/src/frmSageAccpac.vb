@@ -164,7 +164,7 @@ Err:
         ''SQL查询语句
         Dim StrSQL As String = ""
         ' The trailing space in the table name is removed by fn_TBName.
-        StrSQL = "select  DISTINCT LEFT(AUDTDATE, 4)  from " & fn_TBName("GLJEH ") ''查询年度
+        StrSQL = "select  DISTINCT FSCSYR  from " & fn_TBName("GLJEH ") ''查询年度
         StrSQL = StrSQL & " where AUDTORG='" & fn_SqlStr(ORGID) & "' order by 1" '' GroupID ==AUDTORG
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         mFormInfo.MyP8Client.CommandText = StrSQL
@@ -199,8 +199,8 @@ Err:
         Dim StrSQL As String = "select distinct FSCSPERD "
         StrSQL = StrSQL & " From " & fn_TBName("GLJEH")
         StrSQL = StrSQL & " where AUDTORG='" & fn_SqlStr(ORGID) & "'"
-        ' The year is compared as text against the first four characters of AUDTDATE.
-        StrSQL = StrSQL & " And left(AUDTDATE,4) ='" & iBegYear & "'"
+        ' The year is compared against the fiscal year FSCSYR, as the exports do.
+        StrSQL = StrSQL & " And FSCSYR = " & iBegYear
         StrSQL = StrSQL & " order by 1"
 
         mFormInfo.MyP8Client.CommandText = StrSQL
@@ -531,9 +531,9 @@ Err:
                 strSQL = strSQL & ") * CASE WHEN acctbal = 1 THEN 1 ELSE - 1 END  AS QCYE "
                 strSQL = strSQL & " ,0 AS QCSL "
                 ' The whole net of period i goes to one side only: debit when acctbal is 1, credit
-                ' when acctbal is -1. It is not split by the sign of the amount.
+                ' otherwise. It is not split by the sign of the amount.
                 strSQL = strSQL & " ,CASE WHEN acctbal = 1 THEN GLAFS.NETPERD" & i & " ELSE 0 END AS JFFSJE"
-                strSQL = strSQL & " ,CASE WHEN acctbal = -1 THEN GLAFS.NETPERD" & i & " ELSE 0 END AS DFFSJE"
+                strSQL = strSQL & " ,CASE WHEN acctbal <> 1 THEN GLAFS.NETPERD" & i & " ELSE 0 END AS DFFSJE"
                 strSQL = strSQL & " ,0 AS JFFSSL,0 AS DFFSSL"
                 strSQL = strSQL & " from GLAFS,GLAMF "
                 strSQL = strSQL & " where GLAFS.acctid=GLAMF.acctid "
@@ -601,8 +601,8 @@ Err:
         ' value. Zero gives 0 on both sides.
         strSQL = strSQL & " ,case when D.transamt>0 then D.transamt else 0 end" 'JFJE
         strSQL = strSQL & " ,case when D.transamt>0 then 0 else abs(D.transamt) end"  'DFJE
-        strSQL = strSQL & " ,case when D.transqty>0 then D.transamt else 0 end" 'JFSLRATE
-        strSQL = strSQL & " ,case when D.transqty>0 then 0 else abs(D.transamt) end,D.audtuser "  'DFSLRATE,USERID
+        strSQL = strSQL & " ,case when D.transqty>0 then D.transqty else 0 end" 'JFSLRATE
+        strSQL = strSQL & " ,case when D.transqty>0 then 0 else abs(D.transqty) end,D.audtuser "  'DFSLRATE,USERID
         strSQL = strSQL & " FROM   GLJEH H "
         ' With the not-null test below, this left join keeps only headers that have detail lines.
         strSQL = strSQL & " left join GLJED D on H.BATCHID=D.batchnbr "
