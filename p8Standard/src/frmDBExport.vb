@@ -556,6 +556,10 @@ OOO:
         ' Runs after loadCtrlDict, because matching relies on the Tag values set there.
         setControlChecked(m_eDataBaseType)
         refreshControl()
+        If StartPara <> "" Then
+            txtUID.Text = Split(StartPara, "|")(3)
+            txtPWD.Text = Split(StartPara, "|")(4)
+        End If
         initserverbtn()
     End Sub
 
