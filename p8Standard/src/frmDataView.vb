@@ -92,7 +92,7 @@ Public Class frmDataView
     ''' example, iFetchData = 3 shows at most 60 rows, and each run re-reads from the first row.
     ''' </summary>
     Private Sub OnExec()
-        Dim tmpSqlReader As Object
+        Dim tmpSqlReader As Object = Nothing
         Dim tmpDt As DataTable
         Dim tmpdCol As DataColumn
         Dim tmpNewRow As DataRow
@@ -152,6 +152,7 @@ Public Class frmDataView
             Me.Focus()
         Finally
             If Not tmpfrmProg Is Nothing Then tmpfrmProg.Dispose()
+            If Not tmpSqlReader Is Nothing Then tmpSqlReader.Close()
         End Try
     End Sub
 
