@@ -144,7 +144,7 @@ error_Renamed:
         '取得账套信息
         On Error GoTo ErrorH
 
-        Return OnLoadAcct()
+        Return OnLoadAcctMore()
 ErrorH:
         Err.Raise(Err.Number, Err.Source, Err.Description)
     End Function
@@ -261,7 +261,7 @@ ErrorH:
         If e.Tag.GetType Is GetType(DataRow) Then
             vAcct = e.Tag
             txtCustName.Text = vAcct(1)
-            mDBName = vAcct(1)
+            mDBName = vAcct(2)
 
 
             If bolConWithServer Then
