@@ -228,7 +228,7 @@ Public Class frmOther
                         SD.sDisplay = CType(aryInstance(i), CommLib.ServerInfo).ServerName
                         SD.sPort = CType(aryInstance(i), CommLib.ServerInfo).Port
                         SD.sUid = "system"
-                        SD.sPwd = "manage"
+                        SD.sPwd = "manager"
                         aryItem.Add(SD)
                     Next
                 Case DBExpand.eDataBaseType.eDB_Sybase
@@ -546,6 +546,7 @@ Public Class frmOther
         tsItemOther.Text = e.ClickedItem.Text
         m_eDataBaseType = CType(o, CommLib.DBExpand.eDataBaseType)
         refreshControl()
+        initserverbtn()
 
 
     End Sub
