@@ -253,7 +253,17 @@ Public Class frmFileSearch
 
     Private Sub CompleteProc(ByVal o As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         EnableTranStatus(True)
-        CommLib.ModPub.MsgBox("搜索完成 ! ", Microsoft.VisualBasic.MsgBoxStyle.Information + Microsoft.VisualBasic.MsgBoxStyle.OkOnly, "")
+        If e.Error Is Nothing AndAlso Not e.Cancelled AndAlso TypeOf e.Result Is String Then
+            CommLib.ModPub.MsgBox(CStr(e.Result), Microsoft.VisualBasic.MsgBoxStyle.Exclamation + Microsoft.VisualBasic.MsgBoxStyle.OkOnly, "")
+        Else
+            CommLib.ModPub.MsgBox("搜索完成 ! ", Microsoft.VisualBasic.MsgBoxStyle.Information + Microsoft.VisualBasic.MsgBoxStyle.OkOnly, "")
+        End If
+    End Sub
+
+    Private Sub AddFoundFile(ByVal vFile As String)
+        LVFile.Items.Add(System.IO.Path.GetFileName(vFile))
+        LVFile.Items(LVFile.Items.Count - 1).SubItems.Add(System.IO.Path.GetDirectoryName(vFile))
+        LVFile.Items(LVFile.Items.Count - 1).Tag = vFile
     End Sub
 
     Private Sub searchfile(ByVal vPath As String)
@@ -283,13 +293,7 @@ Public Class frmFileSearch
                 Dim filename() As String = System.IO.Directory.GetFiles(vPath, mPattern(i))
                 If filename.Length > 0 Then
                     For j As Integer = 0 To filename.Length - 1
-                        ' Keeps the add and both Count - 1 lookups on the same item for anyone
-                        ' else holding this lock.
-                        SyncLock Me
-                            LVFile.Items.Add(System.IO.Path.GetFileName(filename(j)))
-                            LVFile.Items(LVFile.Items.Count - 1).SubItems.Add(System.IO.Path.GetDirectoryName(filename(j)))
-                            LVFile.Items(LVFile.Items.Count - 1).Tag = filename(j)
-                        End SyncLock
+                        Me.Invoke(New Action(Of String)(AddressOf AddFoundFile), filename(j))
 
                     Next
                 End If
