@@ -207,10 +207,9 @@ L0:
                 Next
             End If
         Else
-            ' Outside the CaiGou style the list is BegPeriod+1 through BegPeriod+12, which is 1 to
-            ' 12 when BegPeriod is 0.
+            ' Outside the CaiGou style the list is periods 1 to 12.
             For ii As Integer = 1 To 12
-                vPeriodList.Add(BegPeriod + ii)
+                vPeriodList.Add(ii)
             Next
         End If
         Call MyBase.OnLoadPeriod(vPeriodList)
@@ -303,14 +302,16 @@ L0:
             mSQL &= " select 'P',x.bm,x.mc,x.FL,f.JS+1,1"
             mSQL &= " from " & fn_TBName("PUB_XM x")
             mSQL &= " inner join " & fn_TBName("PUB_XMFL f") & " on f.BM = x.FL"
-            mSQL &= " Union All"
-            mSQL &= " select 'Z',bm,mc"
-            mSQL &= ",(select max(BM) "
-            mSQL &= " from " & fn_TBName("PUB_ZFZ")
-            mSQL &= " where b.BM like BM+'%'"
-            mSQL &= " and BM <>b.BM)"
-            mSQL &= ",JS,ZXJ"
-            mSQL &= " from " & fn_TBName("PUB_ZFZ b")
+            If fn_TBName("PUB_ZFZ") <> "" Then
+                mSQL &= " Union All"
+                mSQL &= " select 'Z',bm,mc"
+                mSQL &= ",(select max(BM) "
+                mSQL &= " from " & fn_TBName("PUB_ZFZ")
+                mSQL &= " where b.BM like BM+'%'"
+                mSQL &= " and BM <>b.BM)"
+                mSQL &= ",JS,ZXJ"
+                mSQL &= " from " & fn_TBName("PUB_ZFZ b")
+            End If
             mSQL &= " order by 1,2"
         End If
         If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportProject, mFormInfo.MyP8Client, mSQL, pAvi, False, 1, "") = False Then Exit Function
@@ -348,7 +349,7 @@ L0:
     Private Function OnTranGLBal() As Boolean
         Dim mSQL As String = ""
         OnTranGLBal = False
-        If fn_TBName("PUB_KM") <> "" And fn_TBName("PUB_KM") <> "" And fn_TBName("ZW_FZZZ") <> "" Then
+        If fn_TBName("PUB_KM") <> "" And fn_TBName("ZW_KMZZ") <> "" And fn_TBName("ZW_FZZZ") <> "" Then
             If CommLib.clsFormExpand.OnIsZZGLBal(mFormInfo) = True Then
                 For jj As Integer = BegPeriod To EndPeriod
                     mSQL = "SELECT a.BH"
