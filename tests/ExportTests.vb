@@ -734,6 +734,29 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub SqlServer_OpeningBalanceLeavesOutAVoidedEntry()
+        ' The opening voucher (no sort) holds a voided entry of 100 on 1001-01: neither it nor its
+        ' parent 1001 takes it into the opening balance.
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/cw.db",
+            "create table A110Accg(AccgID text, AccgName text, IsValid int, IsStart int); insert into A110Accg values('1','演示单位',1,1);" &
+            "create table A111AccgYear(AccgYearID text, AccgID text, FiscalYear int, IsValid int); insert into A111AccgYear values('Y1','1',2020,1);" &
+            "create table A111AccPeriod(AccpID text, AccgYearID text, AccPeriod int, BeginDate text, EndDate text, IsValid int); insert into A111AccPeriod values('P1','Y1',1,'2020-01-01','2020-01-31',1);" &
+            "create table A111AssbSort(AssbSortID text, AssbSortNO text, AssbSortName text, AccgYearID text, ListOrder int);" &
+            "create table A111AssbItem(AssbItemID text, AssbSortID text, AssbItemNO text, AssbItemName text, AccgYearID text); create table A111AssbSortConn(AssbSortGroupID text, AssbSortID text);" &
+            "create table A111AccTitle(AcctID text, AcctNO text, AcctName text, AccClass int, BalanceDirection int, AssbSortGroupID text, AccgYearID text, IsValid int);" &
+            "insert into A111AccTitle values('A1','1001','现金',1,0,null,'Y1',1),('A2','1001-01','库存现金',1,0,null,'Y1',1),('A3','2202','应付账款',2,1,null,'Y1',1);" &
+            "create table A111VoucherSort(VoucherSortID text, VoucherSortName text);" &
+            "create table A111Voucher(VoucherID text, AccpID text, IsValid int, VoucherSortID text, VoucherSortON int, PrepVoucDate text, Attachments int, Preparer text); insert into A111Voucher values('V0','P1',1,'',0,'2020-01-01',0,'张三');" &
+            "create table A111VoucherEntry(VoucEntryID text, VoucherID text, VoucEntryON int, AcctID text, Digest text, VoucRDMoney real, VoucRCMoney real, VoucAmount real, IsAssbEntry int, IsValid int);" &
+            "insert into A111VoucherEntry values('E1','V0',1,'A2','期初',500,0,0,0,1),('E2','V0',2,'A3','期初',0,500,0,0,1),('E3','V0',3,'A2','期初',100,0,0,0,0);" &
+            "create table A111AssbEntry(VoucEntryID text, AssbItemGroupID text, AcctID text, Digest text, VoucRDMoney real, VoucRCMoney real, VoucAmount real, IsValid int);")
+        Dim files = Export(GetType(p8Trade.frmCRECFIS2x), "tsItemhand", mServer, "sa", "sa")
+        AssertPackage(files, "(cw) 演示单位/2020.dat")
+        Assert.Equal("1001|500;1001-01|500;2202|500", Cols(files("Balance"), 0, 7))
+    End Sub
+
+    <Fact>
     Public Sub Oracle_ReadsTheAccountsOfTheSchemaOfTheSet()
         ' The login's schema (ZW) holds the sets (KJDW); the account query's parent, level and leaf
         ' columns read KJKM of that schema too.

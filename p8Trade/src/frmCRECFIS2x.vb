@@ -127,10 +127,10 @@ Err_Renamed:
                 End If
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
 
-                ' Here the text before "|" is used. OnLoadTreeItem uses the text after it. Text
+                ' Here the text after "|" is used, as in OnLoadTreeItem. Text
                 ' without "|" is used whole in both places.
                 sCompanyName = If(InStr(TVItems.Nodes(i).Text, "|") > 0,
-                                        Trim(Split(TVItems.Nodes(i).Text, "|")(0)),
+                                        Trim(Split(TVItems.Nodes(i).Text, "|")(1)),
                                         Trim(TVItems.Nodes(i).Text))
                 '如果选中了
                 MyBase.OnTranBatch()
@@ -613,7 +613,7 @@ Err_Renamed:
             sSQL += ",sum(case when VoucRDMoney <> 0 then VoucAmount else 0 end) fDQty"
             sSQL += ",sum(case when VoucRCMoney <> 0 then VoucAmount else 0 end) fCQty"
             sSQL += " from A111VoucherEntry"
-            sSQL += " where VoucherID in ("
+            sSQL += " where IsValid = 1 and VoucherID in ("
             sSQL += " select v.VoucherID"
             sSQL += " from A111Voucher v"
             sSQL += " inner join A111AccPeriod p on v.AccpID = p.AccpID "
