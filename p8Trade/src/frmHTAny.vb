@@ -130,13 +130,13 @@ ErrHandler:
         dt = Nothing
 
         Dim bFilter As Boolean = False
-        ' With no file given, the configured DataFile is used instead.
-        If mFormInfo.DataFile <> "" AndAlso sFile = "" Then
+        ' With no file given, the configured AcctFile is used instead.
+        If mFormInfo.AcctFile <> "" AndAlso sFile = "" Then
             bFilter = True
         End If
 
         If bFilter Then '过滤
-            sFile = mFormInfo.DataFile
+            sFile = mFormInfo.AcctFile
         End If
 
         If sFile = "" Then
