@@ -344,9 +344,9 @@ L0:
                             vAcct(0) = xFormat(xTrim(Book.fZTH))
                             vAcct(1) = xFormat(xTrim(Book.fZTJC) & "(" & Year(iYear) & ")")
                             vAcct(2) = xFormat(xTrim(Book.fMC))
-                            ' The path is stored as read, without the GetParentPath prefix used in
-                            ' the check above.
-                            vAcct(3) = xFormat(xTrim(Book.fPath))
+                            ' The path is stored with the GetParentPath prefix used in the check
+                            ' above.
+                            vAcct(3) = GetParentPath(sAcct) & "\" & xFormat(xTrim(Book.fPath))
                             vAcct(4) = Year(iYear)
                             iPek = iPek + 1
                             MyVatInvoiceTable.Rows.Add(vAcct)
@@ -1025,6 +1025,7 @@ L0:
                 myreader.Close()
                 sFile = Dir()
             End While
+            If pAvi.xStoped Then Exit For
         Next
         On Error Resume Next '先flush再close
         ' Closes any reader left open by a stop request.
@@ -1159,7 +1160,7 @@ L0:
         Dim mfsM1 As System.IO.FileStream
         Dim sFile As String = sExportPath & "\Account.txt"
 
-        mfsM1 = New System.IO.FileStream(sFile, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+        mfsM1 = New System.IO.FileStream(sFile, FileMode.Create, FileAccess.ReadWrite)
 
         pAvi.xSetTipText("正在搜索科目信息...")
         pAvi.xSetProgressValue(0)
