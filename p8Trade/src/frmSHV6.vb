@@ -605,7 +605,7 @@ L0:
         ' number in m_strYear, which fn_TBName and LC_Option append to table names, so this must
         ' be set before any export query is built.
         m_strYear = IIf(i = i_LastYear, "", i)
-        If lYear = i_FirstYear Then
+        If i = i_FirstYear Then
             m_MinyYear = Val(Mid(LC_Option("ZW_QSDATE"), 5, 2))
         End If
         If m_MinyYear = 0 Then m_MinyYear = 1
@@ -703,7 +703,7 @@ L0:
                 sSQL += vbCrLf & " union all"
             End If
             If vProj.rows(i).item(0) = "ZX" Then
-                vProj.rows(i).item(0) = Mid(vProj.rows(i).item(0), 2, Len(vProj.rows(i).item(0)) - 2)
+                vProj.rows(i).item(6) = Mid(vProj.rows(i).item(6), 2, Len(vProj.rows(i).item(6)) - 2)
 
                 If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                     sSQL = sSQL + " SELECT 'ZX' || h.F_FLBH"
@@ -775,7 +775,7 @@ L0:
         sSQL = "SELECT " & LC_DM_V5("k.F_KMBH", "k.F_KMJS", LC_Option("ZW_KMSTRU", CurYear))
         sSQL += ",k.F_KMMC"
         sSQL += ",k.F_KMSX"
-        sSQL += ",(case when k.F_YEFX='J' or isnull(k.F_YEFX,'')='' then 1 else -1 end) "
+        sSQL += ",(case when k.F_YEFX='J' or k.F_YEFX is null or k.F_YEFX='' then 1 else -1 end) "
         ' Counts each account's auxiliary dimensions. Each flag is 0 or 1, and a non-empty F_FLBH
         ' adds one. Example: F_DW=1, F_BMHS=1 and a category give 3.
         sSQL += "," & DBExpand.xSQL_IsNull(m_DataBaseType, "k.F_DW", "0")
@@ -844,7 +844,7 @@ L0:
                 ' Balances are stored unsigned. Multiplying by +1 for debit direction (J or blank)
                 ' and -1 otherwise gives a signed opening balance, matching the direction column
                 ' written by OnTranAccount.
-                l_Ye = l_Ye & " * (case when k.F_YEFX='J' or isnull(k.F_YEFX,'')='' then 1 else -1 end )"
+                l_Ye = l_Ye & " * (case when k.F_YEFX='J' or k.F_YEFX is null or k.F_YEFX='' then 1 else -1 end )"
 
 
                 If l = 1 Then
@@ -854,7 +854,7 @@ L0:
                 End If
 
 
-                m_Sl = m_Sl & " * (case when k.F_YEFX='J' or isnull(k.F_YEFX,'')='' then 1 else -1 end )"
+                m_Sl = m_Sl & " * (case when k.F_YEFX='J' or k.F_YEFX is null or k.F_YEFX='' then 1 else -1 end )"
                 sSQL = "SELECT " & LC_DM_V5("a.F_KMBH", "k.F_KMJS", LC_Option("ZW_KMSTRU", CurYear))
                 sSQL += "," & l
                 sSQL += "," & l_Ye
@@ -900,7 +900,7 @@ L0:
             Else
                 l_Ye = "a.F_YE" & Format(BegPeriod - 1, "00")
             End If
-            l_Ye = l_Ye & " * (case when k.F_YEFX='J' or isnull(k.F_YEFX,'')='' then 1 else -1 end )"
+            l_Ye = l_Ye & " * (case when k.F_YEFX='J' or k.F_YEFX is null or k.F_YEFX='' then 1 else -1 end )"
 
 
             If BegPeriod = 1 Then
@@ -910,7 +910,7 @@ L0:
             End If
 
 
-            m_Sl = m_Sl & " * (case when k.F_YEFX='J' or isnull(k.F_YEFX,'')='' then 1 else -1 end )"
+            m_Sl = m_Sl & " * (case when k.F_YEFX='J' or k.F_YEFX is null or k.F_YEFX='' then 1 else -1 end )"
             sSQL = "SELECT " & LC_DM_V5("a.F_KMBH", "k.F_KMJS", LC_Option("ZW_KMSTRU", CurYear))
             ' Plain account rows leave every auxiliary column blank. There are iMaxProjectCount of
             ' them so these rows line up with the cross-dimension member below.
@@ -1311,7 +1311,7 @@ L0:
         EndPeriod = Me.iEndPeriod
         sExportPath = Me.sTmpExportPath
         iExportInfo = Me.mArrExportInfo
-        m_DataBaseType = Me.mFormInfo.eDataBaseType
+        m_DataBaseType = vAcct(4)
         ' LC_Owner clears and rebuilds m_sConn and m_sOwner, so the export client's connection
         ' string can only be assigned after it.
         If Not LC_Owner(sAcct, vServer, sDB) Then Exit Function
@@ -1420,10 +1420,10 @@ L0:
         If sAcctCode = "" Then
             If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
                 If bolConWithServer Then
-                    sConn = DBExpand.xGetConntionString(ConfigData, m_DataBaseType, _
+                    m_sConn = DBExpand.xGetConntionString(ConfigData, m_DataBaseType, _
                         "system", sServer, "", "", Me.txtUID.Text, Me.txtPWD.Text)
                 Else
-                    sConn = DBExpand.xGetConntionString(ConfigData, m_DataBaseType, _
+                    m_sConn = DBExpand.xGetConntionString(ConfigData, m_DataBaseType, _
                                    "system", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, _
                        Me.txtUID.Text, Me.txtPWD.Text)
                 End If
@@ -1472,7 +1472,7 @@ L0:
                     sConn = DBExpand.xGetConntionString(ConfigData, m_DataBaseType, "cwmaster", Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
                 End If
             End If
-            sSQL = "select F_NAME,* from LSZTXX where F_ZTBH =  " & LC_Quote(sAcctCode)
+            sSQL = "select F_NAME from LSZTXX where F_ZTBH =  " & LC_Quote(sAcctCode)
             clsDb.CommandText = sSQL
             clsDb.ConnectionString = sConn
             ds = clsDb.GetDataTable
@@ -1548,7 +1548,7 @@ L0:
             i = i + Val(Mid(sStructural, j, 1))
             ' The level is tested both as an integer and as a quoted string, so the same
             ' expression works whether the level column is numeric or character.
-            LC_DM_V5 = LC_DM_V5 & " when convert(int," & sJS_Field & ") = " & j & " then " & DBExpand.xSQL_SubString(m_DataBaseType, sDM_Field, 1, i)
+            LC_DM_V5 = LC_DM_V5 & " when cast(" & sJS_Field & " as int) = " & j & " then " & DBExpand.xSQL_SubString(m_DataBaseType, sDM_Field, 1, i)
             LC_DM_V5 = LC_DM_V5 & " when " & sJS_Field & " = '" & j & "' then " & DBExpand.xSQL_SubString(m_DataBaseType, sDM_Field, 1, i)
         Next
         LC_DM_V5 = LC_DM_V5 & " else " & sDM_Field & " end)"
