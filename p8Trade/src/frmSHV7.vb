@@ -692,7 +692,8 @@ L0:
         ' Years are the first four characters of the options. The end year is one past the ZW_KJRQ
         ' year; for example, '20200709' gives 2021.
         iBegYear = Val(Strings.Left(LC_Option("ZW_CSNDQJ"), 4))
-        iEndYear = Val(Strings.Left(LC_Option("ZW_KJRQ"), 4)) + 1
+        iEndYear = Val(Strings.Left(LC_Option("ZW_KJRQ"), 4))
+        If iEndYear <> 0 Then iEndYear = iEndYear + 1
 
         If iEndYear = 0 Then iEndYear = Val(Strings.Left(LC_Option("ZW_KJND"), 4))
 
@@ -817,10 +818,10 @@ L0:
         sSQL = sSQL & " Where F_SYZT='1' "
         '专项核算
         sSQL = sSQL & vbNewLine & " union all " & vbNewLine
-        ' 'ZX' is tested against ACBMZD, so it appears only when that table has rows.
+        ' 'ZX' is tested against LSHSZD, so it appears only when that table has rows.
         sSQL = sSQL & " SELECT distinct 'ZX'"
         sSQL = sSQL & ",'专项核算'"
-        sSQL = sSQL & " FROM " & fn_TBName("ACBMZD")
+        sSQL = sSQL & " FROM " & fn_TBName("LSHSZD")
 
         sSQL = sSQL & " Order by 1"
 
@@ -1670,17 +1671,17 @@ L0:
 
         sSQL = sSQL & " where "
 
-        ' The outer join on all five keys lets an entry without auxiliary rows export once with
+        ' The outer join on the shared keys lets an entry without auxiliary rows export once with
         ' blank auxiliary columns. An entry with several auxiliary rows exports once per row.
         If m_DataBaseType = DBExpand.eDataBaseType.eDB_Oracle Then
             sSQL = sSQL & "  p.F_CODE = h.F_CODE(+)"
-            sSQL = sSQL & " and p.F_VDATE = h.F_VDATE(+)"
+            If fn_Check(fn_TBName("LSPZK1"), "F_VDATE") Then sSQL = sSQL & " and p.F_VDATE = h.F_VDATE(+)"
             sSQL = sSQL & " and p.F_DATE = h.F_DATE(+)"
             sSQL = sSQL & " and p.F_PZBH = h.F_PZBH(+)"
             sSQL = sSQL & " and p.F_FLBH = h.F_FLBH(+)"
         Else
             sSQL = sSQL & "  p.F_CODE *= h.F_CODE"
-            sSQL = sSQL & " and p.F_VDATE *= h.F_VDATE"
+            If fn_Check(fn_TBName("LSPZK1"), "F_VDATE") Then sSQL = sSQL & " and p.F_VDATE *= h.F_VDATE"
             sSQL = sSQL & " and p.F_DATE *= h.F_DATE"
             sSQL = sSQL & " and p.F_PZBH *= h.F_PZBH"
             sSQL = sSQL & " and p.F_FLBH *= h.F_FLBH"
@@ -1741,7 +1742,7 @@ L0:
         ' The subject and voucher exports always carry the 17 project columns.
         iMaxProjectCount = 17
         iExportInfo = mArrExportInfo                '导出类型
-        m_DataBaseType = mFormInfo.eDataBaseType    '数据库类型
+        m_DataBaseType = vAcct(4)    '数据库类型
 
         ' LC_Owner sets m_sConn and m_sOwner, which fn_TBName and LC_Option use, so it must run
         ' before any statement is built.
@@ -1927,7 +1928,7 @@ L1:
                 End If
             End If
 
-            strSQL = "select F_NAME,* from LSZTXX where F_ZTBH =  " & sAcctCode
+            strSQL = "select F_NAME from LSZTXX where F_ZTBH =  " & sAcctCode
 
             vAcct1.CommandText = strSQL
             vAcct1.ConnectionString = sConn
