@@ -816,6 +816,26 @@ Public Class ExportTests
         Assert.Contains("截止期间=3", files("MainDefine"))
         Assert.Equal("2020-01-15|1|1001|0|200;2020-01-15|1|2202|200|0;2020-03-10|3|1001|0|100;2020-03-10|3|2202|100|0", Cols(files("Voucher"), 1, 2, 6, 14, 15))
     End Sub
+
+    <Fact>
+    Public Sub Access_ExportsTheBalancesOfTheChosenPeriodsOfTheYear()
+        ' The set's periods are 3 and 4 of 2020, and the file also holds a 2019 voucher: period 4
+        ' opens with 2020's March voucher alone.
+        Dim sFile = MakeDb(Path.Combine(mFolder, "sy.mdb"),
+            "create table zt_info(zt_name text, zt_deptname text, zt_flag text, zt_syear int); insert into zt_info values('演示单位','财务部','1',2020);" &
+            "create table zw_accperiod(fiscalyear text, accperiod text); insert into zw_accperiod values('2020','03'),('2020','04');" &
+            "create table ZW_Acccode(acccode text, accname text, a_property text); insert into ZW_Acccode values('1001','现金','0'),('2202','应付账款','1');" &
+            "create table zw_voucher(voucher_id int, fiscalyear text, accperiod text, vchdate text, vchsign text, vchno int, affix int, biller text, dctype text);" &
+            "insert into zw_voucher values(1,'2019','03','2019-03-10','记',1,1,'张三',null),(2,'2020','03','2020-03-15','记',1,1,'张三',null);" &
+            "create table zw_vchentry(voucher_id int, rowno int, acccode text, digest text, md real, mc real);" &
+            "insert into zw_vchentry values(1,1,'1001','付款',0,50),(1,2,'2202','付款',50,0),(2,1,'1001','购货',0,200),(2,2,'2202','购货',200,0);")
+        Dim files = Export(GetType(p8Trade.frmSY1xAcc), "tsItemhand", sFile, bPerPeriod:=True)
+        AssertPackage(files, "演示单位(财务部)/2020.dat")
+        Dim bal = Cols(files("Balance"), 0, 1, 2, 4, 5).Split(";"c)
+        Assert.Contains("1001|04|-200|0|0", bal)
+        Assert.Contains("2202|04|200|0|0", bal)
+    End Sub
+
     <Fact>
     Public Sub SqlServer_AFailedStepEndsTheExportOfTheSet()
         ' The year's database lacks its voucher lines table: the voucher step fails, so the set

@@ -351,13 +351,13 @@ Step_Err:
         'Dsl	Number	18-2
         If CommLib.clsFormExpand.OnIsZZGLBal(mFormInfo) Then
             sSQL = ""
-            ' Runs one pass per period in the range, numbered from i = 0. The period text is i + 1
-            ' padded to two digits, so BegPeriod 3 to EndPeriod 5 gives three passes labelled 01,
-            ' 02 and 03.
+            ' Runs one pass per period in the range, numbered from i = 0. The period text is BegPeriod + i
+            ' padded to two digits, so BegPeriod 3 to EndPeriod 5 gives three passes labelled 03,
+            ' 04 and 05.
             iMaxNo = EndPeriod - BegPeriod
             For i = 0 To iMaxNo
                 sSQL = "select v.Acccode,"
-                sSQL &= " '" & Format(i + 1, "00") & "',"
+                sSQL &= " '" & Format(BegPeriod + i, "00") & "',"
                 sSQL &= " sum(v.ye),"
                 sSQL &= " sum(v.sl),"
                 sSQL &= " sum(v.jfje),"
@@ -379,7 +379,8 @@ Step_Err:
                 ' Opening balance is the year-opening ('年初') vouchers plus every voucher from an
                 ' earlier period. The period test compares two-digit text, so '09' < '10' holds
                 ' only because both sides are zero-padded.
-                sSQL &= " AND (Trim(zw_Voucher.VchSign)='年初' or zw_voucher.accperiod < '" & Format(i + 1, "00") & "')"
+                sSQL &= " AND (Trim(zw_Voucher.VchSign)='年初' or zw_voucher.accperiod < '" & Format(BegPeriod + i, "00") & "')"
+                sSQL &= " AND zw_voucher.fiscalyear = '" & CurYear & "'"
                 sSQL &= " union all "
                 sSQL &= " Select Acccode"
                 sSQL &= " ,0"
@@ -392,7 +393,7 @@ Step_Err:
                 sSQL &= " WHERE(zw_voucher.voucher_id = zw_vchentry.voucher_id)"
                 ' Year-opening vouchers are left out of the period movement so they are not
                 ' counted both as opening balance and as movement.
-                sSQL &= " AND zw_voucher.accperiod = '" & Format(i + 1, "00") & "' and Trim(zw_Voucher.VchSign)<>'年初') v "
+                sSQL &= " AND zw_voucher.fiscalyear = '" & CurYear & "' AND zw_voucher.accperiod = '" & Format(BegPeriod + i, "00") & "' and Trim(zw_Voucher.VchSign)<>'年初') v "
                 sSQL &= " group by v.Acccode"
                 sSQL &= " order by 1"
                 ' The flag is True only on the first pass, so the first period is written
