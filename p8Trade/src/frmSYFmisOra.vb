@@ -774,7 +774,7 @@ ErrExit:
         Dim sValue As String = ""
         If sUserName = "" Then Return sValue
         '20111115 取当前连接中的数据
-        sSQL = "select case when SHORTENEDFORM='' then Name else SHORTENEDFORM end"
+        sSQL = "select case when SHORTENEDFORM is null or SHORTENEDFORM='' then Name else SHORTENEDFORM end"
         sSQL = sSQL & " from " & sUserName & ".PUB_T_INTERNALUNIT"
         sSQL = sSQL & " where PARENTUNITNO =1"
         xGetCompanyName = GetSQLValues(m_sConn, sSQL)
