@@ -112,6 +112,7 @@ Public Class frmYFPDX
             End If
         Next
         MyBase.OnTranBatchOK()
+        Return True
     End Function
     Private m_DataBaseType As DBExpand.eDataBaseType
     Public Overrides Sub OnLoadTree(ByVal sFile As Object)
