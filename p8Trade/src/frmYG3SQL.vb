@@ -472,7 +472,7 @@ L0:
         Next
 
         For i As Integer = 0 To iMaxZX - 1
-            sSQL = sSQL & ",(select convert(varchar(30), ZXHSLXBM) "
+            sSQL = sSQL & ",(select max(convert(varchar(30), ZXHSLXBM)) "
             sSQL = sSQL & " from " & fn_TBName("TF_ZXHSKMDY")
             sSQL = sSQL & " where (kmdm = a.kmdm or a.kmdm like kmdm+'%')"
             sSQL = sSQL & " and ZXHSLXBM = " & vZX.Rows(i)(0)
@@ -709,11 +709,11 @@ L0:
         sSQL = sSQL & ",t.FTypeName"
         sSQL = sSQL & ",(select FTypeCode from " & fn_TBName("TAAssetType") & " where FTypeID = t.FParentTypeID)"
         sSQL = sSQL & ",(select count(*) "
-        sSQL = sSQL & " from " & fn_TBName("TAAssetType t")
+        sSQL = sSQL & " from " & fn_TBName("TAAssetType")
         sSQL = sSQL & " where FTypeID >0"
         sSQL = sSQL & " and t.FTypeCode like FTypeCode+'%')"
         sSQL = sSQL & ",(select case when count(*) >1 then 0 else 1 end "
-        sSQL = sSQL & " from " & fn_TBName("TAAssetType t")
+        sSQL = sSQL & " from " & fn_TBName("TAAssetType")
         sSQL = sSQL & " where FTypeCode like t.FTypeCode+'%')"
         sSQL = sSQL & " from " & fn_TBName("TAAssetType t")
         sSQL = sSQL & " where FTypeID >0"
