@@ -101,7 +101,7 @@ Err_Handle:
         If e.Tag.GetType Is GetType(DataRow) Then
             vAcct = e.Tag   '数据库信息
             ' Must be set before OnLoadYear, because fn_Option reads XTCS through fn_TBName.
-            m_Curdbname = vAcct(0)
+            m_Curdbname = vAcct(3)
             ' Node text has the form "owner | name" (or "code|name"). The part after the first bar
             ' is used as the company name.
             If InStr(e.Text, "|") > 0 Then
@@ -201,7 +201,7 @@ Err_Handle:
     End Function
     Private Function iniTranPar(ByVal e As TreeNode) As Boolean
         vAcct = e.Tag   '数据库信息
-        m_Curdbname = vAcct(0)
+        m_Curdbname = vAcct(3)
         If InStr(e.Text, "|") > 0 Then
             sCompanyName = Trim(Split(e.Text, "|")(1))
         Else
@@ -375,7 +375,7 @@ Err_Handle:
         End If
 
         ' The first branch gives KMID followed by one NULL per project type. Each later branch
-        ' gives KMNO and CODE followed by count-1 NULLs. With 2 types both shapes are 5 columns
+        ' gives KMNO, then CODE in its own type's column and NULL in the others. With 2 types both shapes are 5 columns
         ' wide (id, two columns, QCYE, 0), which UNION ALL requires.
         sSql = "select KMID"
         Dim i, k As Integer
@@ -397,9 +397,8 @@ Err_Handle:
             sDxid = IIf(vProj.Rows(i)(0) Is DBNull.Value, "", vProj.Rows(i)(0))
             sSql = sSql & vbCrLf & " Union All" & vbCrLf
             sSql = sSql & " Select KMNO"
-            sSql = sSql & ",CODE "
-            For k = 1 To iMaxProjectCount - 1
-                sSql = sSql & ",NULL"
+            For k = 0 To iMaxProjectCount - 1
+                sSql = sSql & IIf(k = i, ",CODE ", ",NULL")
             Next
             sSql = sSql & ",QCYE"
             sSql = sSql & ",0"
