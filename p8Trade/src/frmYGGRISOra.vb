@@ -99,7 +99,7 @@ L0:
         On Error GoTo L0
         If e.Tag.GetType Is GetType(DataRow) Then
             vAcct = e.Tag
-            m_Curdbname = CType(vAcct(0), String)
+            m_Curdbname = CType(vAcct(3), String)
             ' Text without "|" is used whole as the company name.
             If InStr(e.Text, "|") > 0 Then
                 sCompanyName = Trim(Split(e.Text, "|")(1))
@@ -206,7 +206,7 @@ L0:
         vAcct = e.Tag
         ' m_Curdbname must be set before any SQL is built, because fn_TBName prefixes every table
         ' with it.
-        m_Curdbname = vAcct(0)
+        m_Curdbname = vAcct(3)
         If InStr(e.Text, "|") > 0 Then
             sCompanyName = Trim(Split(e.Text, "|")(1))
         Else
@@ -325,6 +325,7 @@ L0:
         yeSQL = yeSQL & " AND A.BZXZ=2"
         yeSQL = yeSQL & " GROUP BY B.CODE ) YE ," & fn_TBName("ZWITEMSYW", "") & " KM"
         yeSQL = yeSQL & " WHERE KM.LEAF=0"
+        yeSQL = yeSQL & " AND TO_DATE('" & CurYear & "-01-01', 'YYYY-MM-DD') BETWEEN KM.STIME AND KM.ETIME - 1 "
         ' Each non-leaf subject gets the sum of every leaf whose code starts with its own. For
         ' example, parent 1001 over leaves 100101 (300) and 100102 (-50) gets 250.
         yeSQL = yeSQL & " AND YE.CODE LIKE KM.CODE || '%'"
