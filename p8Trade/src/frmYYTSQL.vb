@@ -192,6 +192,8 @@ L0:
         sSql &= " from sysdatabases "
         ' System and sample databases are excluded by their upper-cased names.
         sSql &= " Where upper(name) not in ('MASTER','PUBS','NORTHWIND','MSDB','MODEL','TEMPDB','UFSYSTEM') "
+        ' Only databases that are online and open to this login are listed.
+        sSql &= " and has_dbaccess(name) = 1 "
         sSql &= " Order by name "
 
         '取数
@@ -216,9 +218,7 @@ L0:
             ' keep it one identifier; the two lines above double "'" instead because there it sits
             ' in a string literal.
             sSql &= " from [" & Replace(CommLib.clsComm.xFormat(vDB.Rows(iRow)(0)), "]", "]]") & "].dbo.sysobjects "
-            ' A database counts as an account only if it has a user table named SYSCONFIG. All
-            ' databases go into one UNION ALL query, so a single failing part leaves no result at
-            ' all.
+            ' A database counts as an account only if it has a user table named SYSCONFIG.
             sSql &= " where (upper(name) ='SYSCONFIG')  and type ='U'"
 
         Next
