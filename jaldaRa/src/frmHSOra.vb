@@ -1051,7 +1051,8 @@ L0:
 
         m_cli.CommandText = Sql
 
-        Return m_cli.Exec = ""
+        Dim dtTable As DataTable = m_cli.GetDataTable
+        Return Not IsNothing(dtTable) AndAlso dtTable.Rows.Count > 0
 L0:
     End Function
     ''' <summary>
