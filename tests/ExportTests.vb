@@ -641,6 +641,28 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub SqlServer_ExportsThePeriodBalancesOfTheCheckedCompanyOnly()
+        ' GL_Kmxx holds the chart of company 001 (the set's ztbh) and 1122 of company 002.
+        MakeServerDb(mServer & "/anyisys.db", "create table AnyiGL(zth text, ztmc text, dbname text); insert into AnyiGL values('001','演示单位','ANYI001');")
+        MakeServerDb(mServer & "/ANYI001.db",
+            "create table GL_ZTCS(ztbh text, ZTMC text); insert into GL_ZTCS values('001','演示单位');" &
+            "create table PubKjqj(kjnd int, kjqjxh int); insert into PubKjqj values(2020,1);" &
+            "create table PubBmxx(gsdm text, bmdm text, bmmc text); create table gl_xmzl(gsdm text, xmdm text, xmmc text);" &
+            "create table PubZyxx(gsdm text, zydm text, zyxm text); create table PubKszl(gsdm text, dwdm text, dwmc text);" &
+            "create table GL_Fzxlb(gsdm text, lbdm text, lbmc text, SFQY int); create table GL_Fzxzl(gsdm text, lbdm text, fzdm text, fzmc text);" &
+            "create table GL_Kmxx(gsdm text, kmdm text, kmmc text, kmxz int, yefx text, fzhs text);" &
+            "insert into GL_Kmxx values('001','1001','现金',1,'J',''),('001','2202','应付账款',2,'D',''),('002','1122','应收账款',1,'J','');" &
+            "create table GL_Yeb(kmdm text, kjnd text, yeblx text, ncj real, ncd real, yj1 real, yd1 real);" &
+            "insert into GL_Yeb values('1001','2020','B',500,0,0,200),('2202','2020','B',0,300,200,0);" &
+            "create table GL_Pzml(gsdm text, kjqj text, pzly text, pzh text, pzrq text, fjzs int, zt int, sr text);" &
+            "create table GL_Pznr(gsdm text, kjqj text, pzly text, pzh text, flh int, kmdm text, bmdm text, xmdm text, zydm text, wldm text, " &
+            String.Join(", ", Enumerable.Range(4, 7).Select(Function(i) "fzdm" & i & " text")) & ", zy text, jdbz text, je real, sl real);")
+        Dim files = Export(GetType(jaldaRa.frmR9), Nothing, mServer, "sa", "sa", bPerPeriod:=True)
+        AssertPackage(files, "演示单位/2020.dat")
+        Assert.Equal("1001|1|500|0|200;2202|1|300|200|0", Cols(files("Balance"), 0, 1, 2, 4, 5))
+    End Sub
+
+    <Fact>
     Public Sub SqlServer_OffersTheYearsUpToTheLatestVoucher()
         ' The set is a database holding AAComIn; its years run from its first voucher's to its last's.
         MakeServerDb(mServer & "/pscw.db",

@@ -1064,7 +1064,7 @@ Err_:
         ' type.
         sSQL = sSQL & " SELECT distinct lbdm"
         sSQL = sSQL & " FROM " & fn_TbName("GL_Fzxlb")
-        sSQL = sSQL & " where gsdm ='" & CurYear & "' or gsdm='" & m_PK_Corp & "' or gsdm='' or gsdm='SY1'"
+        sSQL = sSQL & " where (gsdm ='" & CurYear & "' or gsdm='" & m_PK_Corp & "' or gsdm='' or gsdm='SY1')"
 
         If fn_Check(fn_TbName("GL_Fzxlb"), "kjnd") Then sSQL = sSQL & " and kjnd ='" & CurYear & "'"
 
@@ -1328,7 +1328,7 @@ Err_:
 
                 sSQL = sSQL & " from " & fn_TbName("GL_Kmxx", "k")
 
-                sSQL = sSQL & " left join " & fn_TbName("GL_Yeb", "y")
+                sSQL = sSQL & " inner join " & fn_TbName("GL_Yeb", "y")
                 sSQL = sSQL & " on  y.kmdm like rtrim(k.kmdm) + '%'"
 
                 sSQL = sSQL & " and y.kjnd = '" & CurYear & "'"
@@ -1608,18 +1608,18 @@ Err_:
 
         sSQL = sSQL & ",(select max(lbdm) "
         sSQL = sSQL & " from " & fn_TbName("FA_Gdlb")
-        sSQL = sSQL & " where lbdm =o.lbdm"
+        sSQL = sSQL & " where (gsdm='' or gsdm='SY1' or gsdm='_' or gsdm='" & m_PK_Corp & "')"
         sSQL = sSQL & " and o.lbdm like lbdm+'%'"
         sSQL = sSQL & " and lbdm <>o.lbdm)"
 
         sSQL = sSQL & ",(select count(*) "
         sSQL = sSQL & " from " & fn_TbName("FA_Gdlb")
-        sSQL = sSQL & " where lbdm =o.lbdm"
+        sSQL = sSQL & " where (gsdm='' or gsdm='SY1' or gsdm='_' or gsdm='" & m_PK_Corp & "')"
         sSQL = sSQL & " and o.lbdm like lbdm+'%')"
 
         sSQL = sSQL & ",(select case when count(*) >1 then 0 else 1 end "
         sSQL = sSQL & " from " & fn_TbName("FA_Gdlb")
-        sSQL = sSQL & " where lbdm =o.lbdm"
+        sSQL = sSQL & " where (gsdm='' or gsdm='SY1' or gsdm='_' or gsdm='" & m_PK_Corp & "')"
         sSQL = sSQL & " and lbdm like o.lbdm+'%')"
 
         sSQL = sSQL & " from " & fn_TbName("FA_Gdlb o")
@@ -1793,7 +1793,7 @@ Err_:
         ' queries (GL_Yeb, GL_Fzxzl and the company code filter) are used; otherwise the 95
         ' queries over GL_kmye and GL_fzye are used.
         If sVersion <> "" Then
-            If sVersion > "9.5" Or sVersion = "" Then
+            If Val(sVersion) > 9.5 Or sVersion = "" Then
                 If m_DataBaseType = CommLib.DBExpand.eDataBaseType.eDB_SQLServer Then
                     sSQL = " select name from sysobjects where name='GL_Yeb' and xtype='U'"
                 Else
