@@ -64,7 +64,7 @@ Partial Public Class frmSelsaRoNCExcel
                 If strTmp = "方向" Then If Not dictCol.ContainsKey("colDC") Then dictCol("colDC") = j + 1
                 If strTmp = "本币" Then
                     ' 本币 is taken as opening balance only when the cell above reads 期初余额.
-                    If Trim(m_RS(j, i - 1)) = "期初余额" Then dictCol("colBegBal") = j + 1
+                    If i > 0 AndAlso Trim(m_RS(j, i - 1)) = "期初余额" Then dictCol("colBegBal") = j + 1
                 End If
             Next
             Application.DoEvents()
@@ -90,6 +90,7 @@ Partial Public Class frmSelsaRoNCExcel
         ' A client cursor is needed so recordCount is known and AbsolutePosition can be set below.
         m_Cn.CursorLocation = 3 'adUseClient
         m_Cn.Open(m_sConn)
+        Try
         m_DBC = New Dictionary(Of String, Object)
         m_DBC("rowCount") = 0
         For i = dictCol("rowStart") To readRows
@@ -137,7 +138,7 @@ Partial Public Class frmSelsaRoNCExcel
                 Next
             End If
             pAvi.xSetTipText(Dir(dictAcctFile("t_bal" & indexYear), vbNormal) & vbCrLf & "正在搜索" & "会计科目" & "..." & m_DBC("rowCount"))
-            pAvi.xSetProgressValue((i - dictCol("rowStart") + m_RS.recordCount) / (readRows - dictCol("rowStart")) * 100)
+            pAvi.xSetProgressValue((i - dictCol("rowStart") + m_RS.recordCount) / If(readRows > dictCol("rowStart"), readRows - dictCol("rowStart"), 1) * 100)
             ' Cancel skips the export, so the function returns False.
             If pAvi.xStoped = True Then GoTo ExitExport2
             ' Together with the loop's own step of 1, this advances i by lngEnd, so rows are read
@@ -147,7 +148,9 @@ Partial Public Class frmSelsaRoNCExcel
         Next
 
 
-        If m_Cn.State = ConnectionState.Open Then m_Cn.Close()
+        Finally
+            If m_Cn.State = ConnectionState.Open Then m_Cn.Close()
+        End Try
 
         m_Cn = Nothing
         m_RS = Nothing
