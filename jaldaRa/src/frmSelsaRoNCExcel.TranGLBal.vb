@@ -69,7 +69,7 @@ Partial Public Class frmSelsaRoNCExcel
                     ElseIf strtitle = "本币" Then
                         ' A "本币" header counts only when the cell above it reads "期初余额", as in a
                         ' two-row header.
-                        If Trim(vData(c, r - 1)) = "期初余额" Then
+                        If r > 0 AndAlso Trim(vData(c, r - 1)) = "期初余额" Then
                             dictindex.Item("colBegBal") = c + 1
                         End If
                     ElseIf strtitle = "借方期初" Then
@@ -132,8 +132,11 @@ Partial Public Class frmSelsaRoNCExcel
                 pAvi.xSetTipText(Dir(dictBalFile("t_bal" & indexYear)) & vbCrLf & "正在搜索" & "科目余额" & "..." & ((i - dictindex("rowStart")) + recSetR.recordCount))
                 ' Example: rowStart 5, rowall 205 and 40 rows found at i = 105 give (100 + 40) /
                 ' 200 = 70%.
-                pAvi.xSetProgressValue(CInt((((i - dictindex("rowStart")) + recSetR.recordCount) / (rowall - dictindex("rowStart"))) * 100))
+                pAvi.xSetProgressValue(CInt((((i - dictindex("rowStart")) + recSetR.recordCount) / If(rowall > dictindex("rowStart"), rowall - dictindex("rowStart"), 1)) * 100))
                 If pAvi.xStoped Then
+                    If cn.State = ConnectionState.Open Then cn.Close()
+                    cn = Nothing
+                    recSetR = Nothing
                     Exit Function
                 End If
                 ' Together with Next, this moves i forward by iReadRow, so each pass reads one
