@@ -353,6 +353,8 @@ NextVchFile:
             ' Any error is shown in full and the function returns False.
             ModPub.MsgBox(ex.ToString, MsgBoxStyle.OkOnly, "")
         Finally
+            If rs IsNot Nothing AndAlso rs.State = ConnectionState.Open Then rs.Close()
+            rs = Nothing
             rst = Nothing
             rsExcel = Nothing
             rd = Nothing
