@@ -190,6 +190,7 @@ ErrHandle:
         iRecordset.ConnectionString = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, mFormInfo.eDataBaseType, "" + strFileName + "", "", "", "", "", "", "", "", "Extended Properties='Excel 12.0;HDR=NO;IMEX=1'")
         iRecordset.CursorLocation = 3
         iRecordset.Open()
+        iRecordset.Close()
         xlsxEngineCheck = True
         ' A successful open switches later connections to the 12.0 provider. A failed open falls
         ' back to 8.0.
