@@ -891,4 +891,23 @@ Public Class ExportTests
         Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
         Assert.Equal("1001|0|200;2202|200|0", Cols(files("Voucher"), 6, 14, 15))
     End Sub
+
+    <Fact>
+    Public Sub NCExcel_ALedgerWithoutAUnitRowTakesItsNameFromTheJournal()
+        ' The balance sheet has no 核算单位 row: the set is named from the journal's 单位: row.
+        Dim sDir = Path.Combine(mFolder, "NC")
+        MakeDb(Path.Combine(sDir, "余额表.xls"), "create table ""Sheet1$""(A,B,C);" &
+            "insert into ""Sheet1$"" values('科目余额表',null,null),('期间:2020.01-2020.12',null,null),('科目编码','科目名称','期初余额')," &
+            "('1001','现金',500),('2202','应付账款',-300),(null,null,null);")
+        MakeDb(Path.Combine(sDir, "序时账.xls"), "create table ""Sheet1$""(A,B,C);" &
+            "insert into ""Sheet1$"" values('序时账',null,null),('期间:2020-01',null,null),('单位:甲公司',null,null),(null,null,null),(null,null,null),(null,null,null);")
+        Dim f As Form = p8FormTests.Start(GetType(jaldaRa.frmSelsaRoNCExcel), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs
+            Find(f, "cobServer").Text = sDir & "\序时账.xls"
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Assert.Empty(d.Texts)
+        End Using
+        Assert.Equal("甲公司", CType(Find(f, "TVItems"), TreeView).Nodes(0).Text)
+        f.Dispose()
+    End Sub
 End Class

@@ -206,9 +206,8 @@ L0:
 
         m_P8Client.CommandText = strSQL
         rs = DBExpand.xSQL_GetRows(m_P8Client, "")
-        iRows = UBound(rs, 1)
         ''帐套名需在第三、四行
-        If iRows <= 0 And i = lTableCount - 1 Then
+        If IsNothing(rs) Then
 
             ' Fallback: read the ledger name from the first voucher file's heading row instead of
             ' the balance file.
@@ -232,16 +231,14 @@ L0:
 
             m_P8Client.CommandText = strSQL
             rs = DBExpand.xSQL_GetRows(m_P8Client, "")
-            iRows = UBound(rs, 2)
-            If iRows <= 0 Then
+            If IsNothing(rs) Then
                 ' Last fallback: a fixed placeholder ledger read from the voucher file's first
                 ' sheet, so one selectable row still exists when no heading row matches.
                 strSQL = "select distinct '001','公司','公司','公司'"
                 strSQL = strSQL & " from [" & tbname & "]"
                 m_P8Client.CommandText = strSQL
                 rs = DBExpand.xSQL_GetRows(m_P8Client, "")
-                iRows = UBound(rs, 2)
-                If iRows <= 0 Then
+                If IsNothing(rs) Then
                     Call ModPub.MsgBox("无可用帐套信息", MsgBoxStyle.Information, "")
                     Exit Function
                 End If
