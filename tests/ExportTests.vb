@@ -454,10 +454,8 @@ Public Class ExportTests
         Assert.Equal("2020-01-15|1001.01|100|购货|200|0;2020-01-15|2202.01|100|购货|0|200", Cols(files("Voucher"), 1, 6, 7, 13, 14, 15))
     End Sub
 
-    <Fact>
-    Public Sub SqlServer_DataTabListsTheDatabasesHoldingAccInformation()
-        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
-        MakeServerDb(mServer & "/UFDATA_001_2020.db",
+    ''' <summary>The year database of the U8 package's account set 001.</summary>
+    Private Const U8Year As String =
             "create table AccInformation(cSysID text, cName text, cValue text); insert into AccInformation values('AA','VersionFlag','8.5');" &
             "create table Vendor(cVenCode text, cVenName text); create table Customer(cCusCode text, cCusName text); create table Person(cPersonCode text, cPersonName text);" &
             "create table Department(cDepCode text, cDepName text, iDepGrade int, bDepEnd int); create table fItem(citem_class text, citem_name text, ctable text);" &
@@ -467,7 +465,12 @@ Public Class ExportTests
             "insert into GL_accsum values('1001',1,'借',500,0,0,200,0,0),('2202',1,'贷',300,0,200,0,0,0);" &
             "create table GL_accass(ccode text, iperiod int, cbegind_c text, mb real, nb_s real, csup_id text, ccus_id text, cdept_id text, cperson_id text, citem_id text);" &
             "create table GL_accvouch(iperiod int, dbill_date text, csign text, ino_id int, idoc int, ccode text, csup_id text, ccus_id text, cdept_id text, cperson_id text, citem_id text, cdigest text, md real, mc real, nd_s real, nc_s real, cbill text, inid int, iflag int);" &
-            "insert into GL_accvouch values(1,'2020-01-15','记',1,1,'1001',null,null,null,null,null,'购货',0,200,0,0,'张三',1,null),(1,'2020-01-15','记',1,1,'2202',null,null,null,null,null,'购货',200,0,0,0,'张三',2,null);")
+            "insert into GL_accvouch values(1,'2020-01-15','记',1,1,'1001',null,null,null,null,null,'购货',0,200,0,0,'张三',1,null),(1,'2020-01-15','记',1,1,'2202',null,null,null,null,null,'购货',200,0,0,0,'张三',2,null);"
+
+    <Fact>
+    Public Sub SqlServer_DataTabListsTheDatabasesHoldingAccInformation()
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/UFDATA_001_2020.db", U8Year)
         ' The data tab: the sets are the server's databases holding AccInformation, listed by
         ' DBExpand.xSQL_FindDB (an ArrayList holding its DataTable) through master.
         Dim files = Export(GetType(jaldaRa.frmU8SQL), "tsItemhand", mServer, "sa", "sa")
@@ -909,5 +912,17 @@ Public Class ExportTests
         End Using
         Assert.Equal("甲公司", CType(Find(f, "TVItems"), TreeView).Nodes(0).Text)
         f.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub SqlServer_U8AcctTabExportsTheLaterYearsOfAnOpenEndedDatabase()
+        ' The set's database has no end year, so it also holds 2021, the year exported.
+        MakeServerDb(mServer & "/UFSystem.db",
+            "create table UA_Account(cAcc_ID text, cacc_Name text, cAcc_Path text); insert into UA_Account values('001','演示单位','');" &
+            "create table UA_Period(cAcc_ID text, iYear int, iID int, dBegin text, dEnd text); insert into UA_Period values('001',2020,1,'2020-01-01','2020-01-31'),('001',2021,1,'2021-01-01','2021-01-31');" &
+            "create table UA_AccountDatabase(cAcc_Id text, cDatabase text, iBeginYear int, iEndYear int); insert into UA_AccountDatabase values('001','UFDATA_001_2020',2020,null);")
+        MakeServerDb(mServer & "/UFDATA_001_2020.db", U8Year)
+        Dim files = Export(GetType(jaldaRa.frmU8SQL), "tsItemAuto", mServer, "sa", "sa")
+        AssertPackage(files, "演示单位/2021.dat")
     End Sub
 End Class

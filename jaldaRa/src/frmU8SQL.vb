@@ -313,9 +313,12 @@ L0:
             ' In this mode, column 2 of the account row is used as the database name.
             m_Curdbname = vAcct(2)
 
-            ' This is built from the server combo whatever the connection mode; OnLoadPeriod
-            ' rebuilds it right after.
-            m_DataConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, m_Curdbname, cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+            ' This is built for the chosen connection mode; OnLoadPeriod rebuilds it right after.
+            If bolConWithServer Then
+                m_DataConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, m_Curdbname, cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+            Else
+                m_DataConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, m_Curdbname, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+            End If
 
             sTemp = "select distinct year(min(dbill_date)),year(max(dbill_date)) "
             sTemp += " from GL_accvouch "
@@ -522,7 +525,7 @@ L0:
 
         If (IsNothing(vData) = False AndAlso vData.Rows.Count() = 0) Or IsNothing(vData) = True Then
         Else
-            ' An item class is skipped when OnIsExistItemClass finds no non-empty citemcode in its
+            ' An item class is skipped when OnIsExistItemClass finds no non-empty item code in its
             ' table. The ctable value is placed directly after FROM.
             For iCount As Integer = 0 To vData.Rows.Count - 1
                 '获取自定义项表名称
@@ -1584,9 +1587,8 @@ L0:
                 sDBName = "select cDatabase "
                 sDBName += "from UA_AccountDatabase "
                 sDBName += "where cAcc_Id ='" & clsComm.xFormat(vAcct(0), CommLib.clsComm.iDataFormat.iString, Nothing, 0) & "' "
-                ' Here a null iEndYear matches only iBeginYear itself, whereas OnLoadPeriod treats
-                ' it as running to 9999.
-                sDBName += "and " & CurYear & " between iBeginYear and isnull(iEndYear,iBeginYear)"
+                ' A null iEndYear counts as open up to 9999, as in OnLoadPeriod.
+                sDBName += "and " & CurYear & " between iBeginYear and isnull(iEndYear,9999)"
 
                 m_Curdbname = GetSQLValues(m_sConn, sDBName)
             Else
@@ -1757,10 +1759,13 @@ L0:
         Dim mP8Client As New CommLib.P8Client(m_DataBaseType)
         Dim sSql As String, sTmp As String
 
-        ' This returns the first non-empty citemcode, or "" when there is none or on any error.
-        sSql = "SELECT Top 1 citemcode"
+        ' This returns the first non-empty item code (cInvCode for the inventory table), or ""
+        ' when there is none or on any error.
+        Dim sField As String = "citemcode"
+        If LCase(sTable) = "inventory" Then sField = "cInvCode"
+        sSql = "SELECT Top 1 " & sField
         sSql += " FROM " & sTable
-        sSql += " where citemcode <> ''"
+        sSql += " where " & sField & " <> ''"
 
         mP8Client.ConnectionString = sConn
         mP8Client.CommandText = sSql
@@ -1885,9 +1890,9 @@ L0:
             mP8Client.CommandText = sTmp
 
             sCon = clsComm.xFormat(mP8Client.GetValue(), clsComm.iDataFormat.iString, Nothing, 0)
-            ' An empty result keeps whatever BegDate already held, which in a batch may be the
-            ' previous account's value. Only an empty or invalid value triggers the fallback.
-            If sCon <> "" Then BegDate = sCon
+            ' An empty result clears BegDate, so the fallback below applies. Only an empty or
+            ' invalid value triggers the fallback.
+            BegDate = sCon
             ' Fallback: period 3 gives the four-digit year followed by -03-01.
             If BegDate = "" Or Not IsDate(BegDate) Then BegDate = Format(CurYear, "0000") & "-" & Format(BegPeriod, "00") & "-01"
 
@@ -1899,7 +1904,7 @@ L0:
             mP8Client.CommandText = sTmp
 
             sCon = clsComm.xFormat(mP8Client.GetValue(), clsComm.iDataFormat.iString, Nothing, 0)
-            If sCon <> "" Then EndDate = sCon
+            EndDate = sCon
             ' Fallback: the last day of EndPeriod, computed as in OnTranFA_Depreciation.
             If EndDate = "" Or Not IsDate(EndDate) Then EndDate = DateAdd(DateInterval.Month, 1, DateSerial(CInt(CurYear), CInt(EndPeriod), 1)).AddDays(-1).ToString("yyyy-MM-dd")
         End If
