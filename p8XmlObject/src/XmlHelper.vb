@@ -8,7 +8,7 @@ Public Class XmlHelper
     Public Shared Function GetDefaultXml() As String
         Dim sContent As New System.Text.StringBuilder
         sContent.AppendLine("<?xml version=""1.0""?>")
-        sContent.AppendLine("<Declare xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance "" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns=""http://tempuri.org/XMLSchema.xsd"">")
+        sContent.AppendLine("<Declare xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns=""http://tempuri.org/XMLSchema.xsd"">")
         sContent.AppendLine("<TxType/> ")
         sContent.AppendLine("</Declare>")
         Return sContent.ToString
@@ -25,15 +25,16 @@ Public Class XmlHelper
     ''' </summary>
     Public Shared Sub Serialization(Of T)(ByVal instance As T, ByVal encode As System.Text.Encoding, ByVal path As String)
         Try
-            Dim XmlWriter As New System.Xml.XmlTextWriter(path, encode)
+            Using XmlWriter As New System.Xml.XmlTextWriter(path, encode)
             XmlWriter.Formatting = System.Xml.Formatting.Indented
             ' The declaration is written with standalone="no".
             XmlWriter.WriteStartDocument(False)
             Dim xre As New System.Xml.Serialization.XmlSerializer(GetType(T))
             xre.Serialize(XmlWriter, instance)
             XmlWriter.Close()
+            End Using
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -59,6 +60,7 @@ Public Class XmlHelper
             ' call.
             sMD5Value = Space(32)
             Dim Result As String = MD5Cal2(System.IO.Directory.GetFiles(sPath)(i), sMD5Value)
+            If Not CBool(Result) Then Throw New System.IO.IOException("MD5 could not be computed for " & Files)
             xmlInfo = New System.IO.FileInfo(Files)
 
             xmlProp.File_Type = "税软采集"
