@@ -182,7 +182,7 @@ Public Class AsyncHelper
         MyBase.OnProgressChanged(e)
         If mProgress Is Nothing Then Exit Sub
         ' Reports made with any other user state are left to outside handlers only.
-        If e.UserState.GetType IsNot GetType(NoticeInfo) Then Exit Sub
+        If e.UserState Is Nothing OrElse e.UserState.GetType IsNot GetType(NoticeInfo) Then Exit Sub
         Dim cNotice As NoticeInfo = CType(e.UserState, NoticeInfo)
         Select Case cNotice.iMethod
             Case MethodType.AddProgress
