@@ -57,7 +57,7 @@ Friend Class FrmProgress
         End Select
 
         ' The left-right layout is tested first and wins when both layout flags are set.
-        If CheckFormStyle(FormStyle.iLeft_Right) Then
+        If CheckFormStyle(FormStyle.iLeft_Right) AndAlso Not mAviType = AviType.iNone Then
             picLeftRightShow.Visible = True : picUpDownShow.Visible = False
             lblNotice.TextAlign = ContentAlignment.MiddleLeft
         ElseIf CheckFormStyle(FormStyle.iUp_Down) AndAlso Not mAviType = AviType.iNone Then
@@ -176,6 +176,7 @@ Friend Class FrmProgress
     Public Function xDispose() As Boolean
         Me.mIsStop = True
         Me.DialogResult = System.Windows.Forms.DialogResult.Cancel
+        Return True
     End Function
 
     Public Sub GetActivate()
