@@ -102,16 +102,16 @@ Public Class SysProgress
 
     Public Sub Dispose() Implements IProgress.Dispose
         Try
+            If mFrmParent IsNot Nothing Then
+                ' The handler is removed before closing so that MoveCenter cannot run against a
+                ' closing form, and also when the window was already closed by its stop button.
+                RemoveHandler mFrmParent.LocationChanged, AddressOf Me.MoveCenter
+            End If
             If CheckProgressObjExists() = True Then
                 SyncLock mFrmProgress
                     ' mDisposing is set first so that the existence check fails for any later
                     ' call. This also makes a second Dispose a no-op.
                     mDisposing = True
-                    If mFrmParent IsNot Nothing Then
-                        ' The handler is removed before closing so that MoveCenter cannot run
-                        ' against a closing form.
-                        RemoveHandler mFrmParent.LocationChanged, AddressOf Me.MoveCenter
-                    End If
                     mFrmProgress.Hide()
                     mFrmProgress.Owner = Nothing
                     mFrmProgress.Close()
