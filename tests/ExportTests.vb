@@ -236,16 +236,7 @@ Public Class ExportTests
     <Fact>
     Public Sub FoxPro_ExportsTheYearFolderOfTheDataFolder()
         Dim sDir = Path.Combine(mFolder, "ZT001")
-        MakeDb(Path.Combine(sDir, "2020", "uf.db"),
-            "create table za20(科目编码 text, 科目名称 text, 中性 text, 类型 text, 帐类 text);" &
-            "insert into za20 values('1001','现金','资产','占用',''),('2202','应付账款','负债','来源','B');" &
-            "create table zb20(科目编码 text, 年初 real); insert into zb20 values('1001',500),('2202',300);" &
-            "create table sb20(科目编码 text, 年初 real); insert into sb20 values('1001',0),('2202',0);" &
-            "create table bb20(科目编码 text, 往来 text, 年初 real); insert into bb20 values('2202','C01',300);" &
-            "create table MB20(往来单位 text); insert into MB20 values('C01');" &
-            "create table zl20(类别 text, 类别名 text); insert into zl20 values('1','记');" &
-            "create table zh20(月 text, 日 text, 期间 int, 类别 text, 凭证号 int, 单据 int, 科目编码 text, 往来 text, 摘要 text, 方向 int, 金额 real, 数量 real, 制单 text, 行号 int);" &
-            "insert into zh20 values('01','15',1,'1',1,1,'1001','','购货',1,200,0,'张三',1),('01','15',1,'1',1,1,'2202','C01','购货',0,200,0,'张三',2);")
+        MakeDb(Path.Combine(sDir, "2020", "uf.db"), FoxProYear)
         ' The data tab: a folder whose year folders (2020) hold the year's tables.
         Dim files = Export(GetType(jaldaRa.frm6xDBF), "tsItemhand", sDir)
         AssertPackage(files, "ZT001/2020.dat")
@@ -254,6 +245,18 @@ Public Class ExportTests
         ' The date is built with + between strings, which FoxPro joins.
         Assert.Equal("2020-01-15|记|1001||0|200;2020-01-15|记|2202|C01|200|0", Cols(files("Voucher"), 1, 3, 6, 7, 14, 15))
     End Sub
+
+    ''' <summary>The year tables of the FoxPro package's account set.</summary>
+    Private Const FoxProYear As String =
+            "create table za20(科目编码 text, 科目名称 text, 中性 text, 类型 text, 帐类 text);" &
+            "insert into za20 values('1001','现金','资产','占用',''),('2202','应付账款','负债','来源','B');" &
+            "create table zb20(科目编码 text, 年初 real); insert into zb20 values('1001',500),('2202',300);" &
+            "create table sb20(科目编码 text, 年初 real); insert into sb20 values('1001',0),('2202',0);" &
+            "create table bb20(科目编码 text, 往来 text, 年初 real); insert into bb20 values('2202','C01',300);" &
+            "create table MB20(往来单位 text); insert into MB20 values('C01');" &
+            "create table zl20(类别 text, 类别名 text); insert into zl20 values('1','记');" &
+            "create table zh20(月 text, 日 text, 期间 int, 类别 text, 凭证号 int, 单据 int, 科目编码 text, 往来 text, 摘要 text, 方向 int, 金额 real, 数量 real, 制单 text, 行号 int);" &
+            "insert into zh20 values('01','15',1,'1',1,1,'1001','','购货',1,200,0,'张三',1),('01','15',1,'1',1,1,'2202','C01','购货',0,200,0,'张三',2);"
 
     <Fact>
     Public Sub Paradox_ExportsTheDataFolder()
@@ -924,5 +927,16 @@ Public Class ExportTests
         MakeServerDb(mServer & "/UFDATA_001_2020.db", U8Year)
         Dim files = Export(GetType(jaldaRa.frmU8SQL), "tsItemAuto", mServer, "sa", "sa")
         AssertPackage(files, "演示单位/2021.dat")
+    End Sub
+
+    <Fact>
+    Public Sub FoxPro_ListsTheSetsOfAFolderWithAnApostrophe()
+        ' The account file's folder goes into the CS query as a quoted path.
+        Dim sDir = Path.Combine(mFolder, "Wang's")
+        MakeDb(Path.Combine(sDir, "cs.db"), "create table CS(帐套号 text, 核算单位 text); insert into CS values('001','甲公司');")
+        File.WriteAllBytes(Path.Combine(sDir, "CS.DBF"), New Byte() {})
+        MakeDb(Path.Combine(sDir, "ZT001", "2020", "uf.db"), FoxProYear)
+        Dim files = Export(GetType(jaldaRa.frm6xDBF), Nothing, Path.Combine(sDir, "CS.DBF"))
+        AssertPackage(files, "甲公司/2020.dat")
     End Sub
 End Class

@@ -86,7 +86,7 @@ Public Class frm6xDBF
             Dim CS6Path As String
             CS6Path = clsComm.xGetSpecialPath(0, clsComm.eSpecialFolder.CommonPrograms) & "\用友会计软件系统\用友会计软件.lnk"
             If IO.File.Exists(CS6Path) = False Then
-                CS6Path = clsComm.xGetSpecialPath(0, clsComm.eSpecialFolder.CommonPrograms) & "\用友会计软件系统\用友会计软件.lnk"
+                CS6Path = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Programs) & "\用友会计软件系统\用友会计软件.lnk"
                 If IO.File.Exists(CS6Path) = False Then
                     CS6Path = ""
                 End If
@@ -348,7 +348,7 @@ err_label:
             xErrMsg = "select 帐套号"
             xErrMsg = xErrMsg & ",帐套号+'|'+核算单位"
             xErrMsg = xErrMsg & ",核算单位"
-            xErrMsg = xErrMsg & ",'" & clsFile.GetParentPath(sFile) & "\ZT' + 帐套号"  '帐套路径
+            xErrMsg = xErrMsg & ",'" & Replace(clsFile.GetParentPath(sFile), "'", "''") & "\ZT' + 帐套号"  '帐套路径
             xErrMsg = xErrMsg & " from CS order by 1"
             mFormInfo.MyP8Client.CommandText = xErrMsg
 
