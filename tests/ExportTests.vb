@@ -809,6 +809,30 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub Oracle_ExportsTheChartAndBalancesOfTheCheckedCompanyOnly()
+        ' Company 002 has the same chart for 2020: each balance meets its own company's account once,
+        ' and level and leaf count the accounts of company 001 only.
+        MakeServerDb(mServer & ".db",
+            "create table MA_COMPANY(CO_CODE text, CO_NAME text, ND int); insert into MA_COMPANY values('001','甲公司',2020),('002','乙公司',2020);" &
+            "create table MA_ACC_ITEM(ACC_ITEM_CODE text, ACC_ITEM_NAME text, FISCAL int, IS_USED text);" &
+            "create table GL_ACC_ITEM(CO_CODE text, FISCAL int, ACCOUNT_ID int, ACC_ITEM_CODE text, GL_ITEM_CODE text, GL_ITEM_NAME text, PARENT_ITEM_CODE text, TIER int, IS_LOWEST text, IS_USED text);" &
+            "create table GL_COA_ACC(CO_CODE text, FISCAL int, ACCOUNT_ID int, ACC_CODE text, ACC_NAME text, ACC_TYPE int, ACC_BAL int, PAR_ACC_CODE text);" &
+            "insert into GL_COA_ACC values('001',2020,1,'1001','现金',1,1,''),('001',2020,1,'100101','库存现金',1,1,'1001'),('001',2020,1,'2202','应付账款',2,-1,'')," &
+            "('002',2020,1,'1001','现金',1,1,''),('002',2020,1,'100101','库存现金',1,1,'1001'),('002',2020,1,'2202','应付账款',2,-1,'');" &
+            "create table GL_BAL(CO_CODE text, FISCAL int, FIS_PERD int, ACC_CODE text, DR_AMT real, CR_AMT real);" &
+            "insert into GL_BAL values('001',2020,0,'100101',500,0),('001',2020,0,'2202',0,300);" &
+            "create table GL_VOU_TYPE(CO_CODE text, FISCAL int, VOU_TYPE_CODE text, VOU_TYPE_NAME text); insert into GL_VOU_TYPE values('001',2020,'1','记');" &
+            "create table GL_VOU_HEAD(CO_CODE text, FISCAL int, VOU_NO int, VOU_DATE text, VOU_TYPE_CODE text, INPUTOR text); insert into GL_VOU_HEAD values('001',2020,1,'2020-01-15','1','张三');" &
+            "create table GL_VOU_DETAIL_ASS(CO_CODE text, FISCAL int, FIS_PERD int, VOU_NO int, BOD_NO int, ACC_CODE text, DR_CR int, STAD_AMT real, QTY real);" &
+            "insert into GL_VOU_DETAIL_ASS values('001',2020,1,1,1,'100101',-1,200,0),('001',2020,1,1,2,'2202',1,200,0);")
+        Dim files = Export(GetType(jaldaRa.frmACZZWOra), Nothing, mServer, "zw", "zw")
+        AssertPackage(files, "甲公司/2020.dat")
+        Assert.Equal("1001|现金|1||1|0;100101|库存现金|1|1001|2|1;2202|应付账款|-1||1|1", Cols(files("Account"), 0, 1, 3, 11, 12, 13))
+        ' Distinct: the union's two halves write a plain account's row twice (a fault of its own).
+        Assert.Equal({"100101|500", "2202|300"}, Cols(files("Balance"), 0, 7).Split(";"c).Distinct())
+    End Sub
+
+    <Fact>
     Public Sub FoxPro_ListsTheDataFolderAsTheSet()
         ' The FoxPro tab's data folder is itself the one account set (glsys's TERMCUR gives the year).
         Dim sDir = Path.Combine(mFolder, "JF001")

@@ -219,7 +219,7 @@ L:
         MyBase.sCompanyName = vAcct.Item(1)
         SQL = "SELECT distinct min(ND),max(ND) "
         SQL = SQL & " from " & fn_TBName("MA_COMPANY")
-        SQL = SQL & " where CO_CODE = " & m_PK_Corp
+        SQL = SQL & " where CO_CODE = '" & fn_SQLStr(m_PK_Corp) & "'"
         SQL = SQL & " order by 1"
         mFormInfo.MyP8Client.CommandText = SQL
         TmpData = mFormInfo.MyP8Client.GetDataTable()
@@ -544,7 +544,7 @@ L1:
         SQL = SQL & "  FROM " & fn_TBName("GL_ACC_ITEM")
         SQL = SQL & " WHERE FISCAL=" & CurYear
         SQL = SQL & " AND IS_USED='Y'"
-        SQL = SQL & " AND  CO_CODE = " & m_PK_Corp
+        SQL = SQL & " AND  CO_CODE = '" & fn_SQLStr(m_PK_Corp) & "'"
         SQL = SQL & " AND ACCOUNT_ID=001"
         SQL = SQL & "  order by 1,2"
         If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportProject, mFormInfo.MyP8Client, SQL, TranPgr, False, 1, "") Then
@@ -593,10 +593,10 @@ L1:
         End If
 
         SQL = SQL & " ,PAR_ACC_CODE"
-        SQL = SQL & ",(SELECT case when count(*)=0 then 1 else count(*)+1 end  FROM " & fn_TBName("GL_COA_ACC b") & " where  ACC_CODE like b.ACC_CODE||'%' and ACC_CODE>b.ACC_CODE) "
-        SQL = SQL & ",(SELECT case when count(*)=0 then 1 else 0 end FROM " & fn_TBName("GL_COA_ACC b") & "  where  b.ACC_CODE like ACC_CODE||'%' and b.ACC_CODE>ACC_CODE )"
+        SQL = SQL & ",(SELECT case when count(*)=0 then 1 else count(*)+1 end  FROM " & fn_TBName("GL_COA_ACC b") & " where  a.ACC_CODE like b.ACC_CODE||'%' and a.ACC_CODE>b.ACC_CODE and b.CO_CODE=a.CO_CODE and b.FISCAL=a.FISCAL and b.ACCOUNT_ID=a.ACCOUNT_ID) "
+        SQL = SQL & ",(SELECT case when count(*)=0 then 1 else 0 end FROM " & fn_TBName("GL_COA_ACC b") & "  where  b.ACC_CODE like a.ACC_CODE||'%' and b.ACC_CODE>a.ACC_CODE and b.CO_CODE=a.CO_CODE and b.FISCAL=a.FISCAL and b.ACCOUNT_ID=a.ACCOUNT_ID )"
 
-        SQL = SQL & " FROM " & fn_TBName("GL_COA_ACC ")
+        SQL = SQL & " FROM " & fn_TBName("GL_COA_ACC a")
         SQL = SQL & " WHERE CO_CODE = '" & fn_SQLStr(m_PK_Corp) & "'"
         SQL = SQL & " AND FISCAL = '" & CurYear & "'"
         SQL = SQL & " AND ACCOUNT_ID =001 "
@@ -637,7 +637,7 @@ L1:
             SQL = SQL & " FROM " & fn_TBName("GL_BAL a")
             SQL = SQL & " left join " & fn_TBName("GL_COA_ACC b")
             SQL = SQL & " on a.ACC_CODE=b.ACC_CODE"
-            SQL = SQL & " AND a.FISCAL=b.FISCAL "
+            SQL = SQL & " AND a.FISCAL=b.FISCAL AND a.CO_CODE=b.CO_CODE "
             SQL = SQL & " WHERE a.CO_CODE = '" & fn_SQLStr(m_PK_Corp) & "'"
             SQL = SQL & " AND a.FISCAL = '" & CurYear & "'"
             ' Only periods before the start period count, so this is the opening balance. With
@@ -667,7 +667,7 @@ L1:
             SQL = SQL & " FROM " & fn_TBName("GL_BAL a")
             SQL = SQL & " left join " & fn_TBName("GL_COA_ACC b")
             SQL = SQL & " on a.ACC_CODE=b.ACC_CODE"
-            SQL = SQL & " AND a.FISCAL=b.FISCAL "
+            SQL = SQL & " AND a.FISCAL=b.FISCAL AND a.CO_CODE=b.CO_CODE "
             SQL = SQL & " WHERE a.CO_CODE = '" & fn_SQLStr(m_PK_Corp) & "'"
             SQL = SQL & " AND a.FISCAL = '" & CurYear & "'"
             SQL = SQL & " AND a.FIS_PERD < " & BegPeriod
