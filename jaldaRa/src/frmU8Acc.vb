@@ -524,7 +524,7 @@ get_error:
             GoTo xxx
         End If
 
-        ' An item class is added only when its table returns a citemcode. A check returning ""
+        ' An item class is added only when its table returns an item code. A check returning ""
         ' (empty table or failing query) skips the class.
         For i = 0 To vDs.Rows.Count - 1
             If OnIsExistItemClass(mFormInfo.MyP8Client.ConnectionString, vDs.Rows(i).Item(1)) <> "" Then
@@ -1709,7 +1709,8 @@ get_error:
     End Function
 
     ''' <summary>
-    ''' Returns the first citemcode of sTable. It returns "" when the table is empty, lacks that
+    ''' Returns the first item code of sTable (cInvCode for the inventory table, otherwise
+    ''' citemcode). It returns "" when the table is empty, lacks that
     ''' column, or the query fails. Callers treat a non-empty result as "class has rows".
     ''' </summary>
     Private Function OnIsExistItemClass(ByVal sConn As String _
@@ -1721,7 +1722,7 @@ get_error:
         OnIsExistItemClass = ""
 
         Dim xSQL As String
-        xSQL = "SELECT Top 1 citemcode"
+        xSQL = "SELECT Top 1 " & IIf(LCase(sTable) = "inventory", "cInvCode", "citemcode")
         xSQL = xSQL & " FROM " & sTable
 
         Dim vOption As String
