@@ -276,7 +276,7 @@ lErr:
 
         ' The ledger path is two levels above a_dwdm plus DWLJ. Its column position, index 3, is
         ' read as vAcct(3) elsewhere, and DWRQ at index 4 is read as vAcct(4) in OnLoadPeriod.
-        sSql &= ",'" & IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(sFile)) & "\' + DWLJ"
+        sSql &= ",'" & Replace(IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(sFile)), "'", "''") & "\' + DWLJ"
         sSql &= ",DWRQ"
         sSql &= " from a_dwdm "
         ' Ledgers with an empty DWRQ are not listed.
