@@ -172,6 +172,7 @@ Public Class frmSAPR3
 L1:
         Exit Sub
 L2:
+        MsgBox(Err.Description, MsgBoxStyle.Critical, "")
         GoTo L1
     End Sub
     Public Overrides Sub OnLoadTreeItem(ByVal e As System.Windows.Forms.TreeNode)
@@ -394,12 +395,12 @@ L0:
     End Sub
 
     ''' <summary>
-    ''' This walks the tree and exports every checked leaf whose Tag is a DataRow, searching other
+    ''' This walks the tree and exports every checked chart leaf (an AcctData row), searching other
     ''' nodes recursively. It runs inside WorkProc on the background worker.
     ''' </summary>
     Private Function GetNode(ByVal e As Object) As Boolean
         For Each nd As Windows.Forms.TreeNode In e.Nodes
-            If nd.Checked = True AndAlso nd.Nodes.Count = 0 AndAlso nd.Tag.GetType Is GetType(DataRow) Then
+            If nd.Checked = True AndAlso nd.Nodes.Count = 0 AndAlso nd.Tag.GetType Is GetType(DataRow) AndAlso CType(nd.Tag, DataRow).Table.TableName = "AcctData" Then
                 GetNode = True
                 iniTranPar(nd)
             Else
@@ -425,6 +426,15 @@ L0:
         Else
             m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
         End If
+        mFormInfo.MyP8Client.ConnectionString = m_sConn
+        If m_DataBaseType = eDataBaseType.eDB_Oracle Or m_DataBaseType = eDataBaseType.eDB_ODBC_Dns Then
+            m_Owner = mDBName
+        Else
+            mFormInfo.MyP8Client.CommandText = "select name from sysusers where uid in (select uid from sysobjects where name ='T000' and type ='U')"
+            m_Owner = CStr(mFormInfo.MyP8Client.GetValue)
+        End If
+        m_SAKLN = Val(vAcct.Item(1))   '科目长度
+        If m_SAKLN < 10 Then m_SAKLN = 10
         MyBase.OnTranBatch()
     End Function
 
@@ -899,6 +909,7 @@ L1:
         ' The file is opened in append mode with the system default ANSI code page, so rows are
         ' added after anything already in Voucher.txt in the export folder.
         oFile = New StreamWriter(sOutFile, True, System.Text.Encoding.Default)
+        Try
         TranPgr.SetProgressStep(CInt(j), 0)
         TranPgr.SetTipText("正在导出会计凭证...")
         ' One query runs for each BELNR prefix read from p8sap.ini. When 段数 reads as 0, j is 0 and
@@ -1072,6 +1083,10 @@ L1:
                 Exit For
             End If
         Next
+        Catch
+            oFile.Close()
+            Throw
+        End Try
         ' This point is also reached after a user stop. The rows written so far stay in the file,
         ' DoExchange still runs on it, and the function returns True.
         oFile.Flush()
@@ -1154,8 +1169,8 @@ L1:
             SQL = SQL & " (select distinct mseg.bwart + mseg.shkzg as ywlx"
         End If
         SQL = SQL & ",mseg.bwart,mseg.mandt,mseg.shkzg"
-        SQL = SQL & " from SAPPRD.mseg where mandt='" & m_MANDT & "' and mjahr='" & CurYear & "') mg"
-        SQL = SQL & " ,SAPPRD.t156ht"
+        SQL = SQL & " from " & fn_TBName("mseg") & " where mandt='" & m_MANDT & "' and mjahr='" & CurYear & "') mg"
+        SQL = SQL & " ," & fn_TBName("t156ht")
         SQL = SQL & " Where mg.bwart = t156ht.bwart And mg.mandt = t156ht.mandt"
         SQL = SQL & " and mg.mandt='" & m_MANDT & "' and t156ht.SPRAS='" & m_SPRAS & "'"
         SQL = SQL & " order by 1"
