@@ -89,7 +89,7 @@ Public Class frmSAPYDCX
 
 
     Public Overrides Sub OnLoadTree(ByVal vData As Object)
-        ' Any error ends loading without a message, which can leave the tree partly filled.
+        ' Any error ends loading with a message, which can leave the tree partly filled.
         On Error GoTo L2
 
         m_DataBaseType = mFormInfo.eDataBaseType
@@ -211,6 +211,7 @@ Public Class frmSAPYDCX
 L1:
         Exit Sub
 L2:
+        MsgBox(Err.Description, MsgBoxStyle.Critical, "")
         GoTo L1
 
     End Sub
@@ -444,7 +445,7 @@ L0:
         For Each node In e.Nodes
             ' Each checked chart runs a full batch in turn, with its client, company and chart
             ' loaded into the fields first.
-            If node.Checked AndAlso node.Nodes.Count = 0 AndAlso node.Tag.GetType Is GetType(DataRow) Then
+            If node.Checked AndAlso node.Nodes.Count = 0 AndAlso node.Tag.GetType Is GetType(DataRow) AndAlso CType(node.Tag, DataRow).Table.TableName = "AcctData" Then
                 GetNode = True
                 iniTranPar(node)
             Else
@@ -457,6 +458,8 @@ L0:
         ' This sets the same fields as OnLoadTreeItem, without reloading years or periods, before
         ' OnTranBatch uses them.
         vAcct = e.Tag
+        Me.m_SAKLN = Val(vAcct(1))
+        If m_SAKLN < 0 Then m_SAKLN = 10
         Me.m_KTOPL = e.Parent.Tag(2)
         m_BUKRS = e.Parent.Tag(0)
 
@@ -472,6 +475,9 @@ L0:
             m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, Me.mDBName, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
 
         End If
+        ' The exports read this database: its connection, and on Oracle its schema as the owner.
+        mFormInfo.MyP8Client.ConnectionString = m_sConn
+        m_Owner = mDBName
 
         OnTranBatch()
     End Function
@@ -839,11 +845,10 @@ L1:
         sql &= ",ZZLIFNR" '客户供应商
         sql &= ",''"
         sql &= ",case when DRCRK='S' then HSL else 0 end"
-        ' The credit amount is written as -HSL, and the credit quantity as MSL without a sign
-        ' change.
+        ' The credit amount is written as -HSL, and the credit quantity as -MSL.
         sql &= ",case when DRCRK='H' then -HSL else 0 end"
         sql &= ",case when DRCRK='S' then MSL else 0 end"
-        sql &= ",case when DRCRK='H' then MSL else 0 end "
+        sql &= ",case when DRCRK='H' then -MSL else 0 end "
         sql &= ",USNAM"
         sql &= " from " & fn_TBName("FAGLFLEXA")
         sql &= " where RCLNT='" & fn_SqlStr(m_MANDT) & "' "
