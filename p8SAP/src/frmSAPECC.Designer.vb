@@ -30,6 +30,11 @@ Partial Class frmSAPECC
         '
         Me.TVItems.LineColor = System.Drawing.Color.Black
         '
+        'pnOp
+        '
+        Me.pnOp.Controls.Add(Me.Label8)
+        Me.pnOp.Controls.Add(Me.CmbType)
+        '
         'CmbType
         '
         Me.CmbType.FormattingEnabled = True

@@ -27,6 +27,11 @@ Partial Class frmSAPR3
         '
         Me.TVItems.LineColor = System.Drawing.Color.Black
         '
+        'pnOp
+        '
+        Me.pnOp.Controls.Add(Me.Label8)
+        Me.pnOp.Controls.Add(Me.CmbType)
+        '
         'CmbType
         '
         Me.CmbType.FormattingEnabled = True
