@@ -413,13 +413,13 @@ LoadErr:
 
     ''' <summary>
     ''' e is late-bound so it can be the TreeView or a TreeNode, since both expose Nodes. A node is
-    ''' exported when it is checked, has no children and is tagged with a DataRow. Other nodes are
+    ''' exported when it is checked, has no children and is tagged with a branch (AcctData) row. Other nodes are
     ''' searched recursively. The result is True only for a match among e's direct children.
     ''' </summary>
     Private Function GetNode(ByVal e) As Boolean
         Dim tmpNode As System.Windows.Forms.TreeNode
         For Each tmpNode In e.Nodes
-            If tmpNode.Checked AndAlso tmpNode.Nodes.Count = 0 AndAlso tmpNode.Tag.GetType Is GetType(DataRow) Then
+            If tmpNode.Checked AndAlso tmpNode.Nodes.Count = 0 AndAlso tmpNode.Tag.GetType Is GetType(DataRow) AndAlso CType(tmpNode.Tag, DataRow).Table.TableName = "AcctData" Then
                 '说明是机构
                 GetNode = True
                 iniTranPar(tmpNode)
@@ -584,7 +584,7 @@ LoadErr:
         ' 10. Top-level codes get null.
         sSql &= " ,(select max(a.ACC_NO) "
         sSql &= " from " & fn_TBName("GLS_COM_ITEM  a")
-        sSql &= " where GCI.ACC_NO like a.ACC_NO ||'%' and length(a.ACC_NO) < length(gci.ACC_NO))"
+        sSql &= " where GCI.ACC_NO like a.ACC_NO ||'%' and length(a.ACC_NO) < length(gci.ACC_NO) and a.ACC_CODE = gci.ACC_CODE)"
         sSql &= " ,gci.acc_lvl"
         sSql &= " ,case when sub_acc_yn='N' then 1 else 0 end  "
         sSql &= " from " & fn_TBName("GLS_COM_ITEM gci")
