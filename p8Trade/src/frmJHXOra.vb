@@ -407,7 +407,7 @@ NoProc:
                 sSQL += " ,(SUM(A.JQTY)-SUM(A.DQTY))*MAX(CASE WHEN B.DIR=2 then -1 ELSE  B.DIR END) AS QCSL "
                 sSQL += " ,0 AS JFLJJE ,0 AS DFLJJE ,0 AS JFLJSL ,0 AS DFLJSL "
                 sSQL = sSQL & " from " & fn_TBName("AINITVAL") & " A," & fn_TBName("AKM") & " B"
-                sSQL += " Where A.KM=B.KM AND A.YR=B.YR "
+                sSQL += " Where A.KM=B.KM AND A.YR=B.YR AND A.BRNO=B.BRNO "
                 sSQL = sSQL & " AND A.PRD <" & iPeriod
                 sSQL = sSQL & " AND  A.YR=" & CurYear
                 ' Single quotes in the account set code are doubled so it stays one SQL literal.
@@ -425,7 +425,7 @@ NoProc:
                 sSQL += " ,0 AS QCSL "
                 sSQL += " ,SUM(A.JVAL) AS JFLJJE ,SUM(A.DVAL) AS DFLJJE ,SUM(A.JQTY) AS JFLJSL ,SUM(A.DQTY) AS DFLJSL "
                 sSQL = sSQL & " from " & fn_TBName("AINITVAL") & " A," & fn_TBName("AKM") & " B"
-                sSQL += " Where A.KM=B.KM AND A.YR=B.YR "
+                sSQL += " Where A.KM=B.KM AND A.YR=B.YR AND A.BRNO=B.BRNO "
                 sSQL = sSQL & " AND A.PRD =" & iPeriod
                 sSQL = sSQL & " AND  A.YR=" & CurYear
                 sSQL = sSQL & " AND A.MNY='" & Replace(mAmnyCode, "'", "''") & "'"
