@@ -102,7 +102,7 @@ err_:
 
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
                 If InStr(Me.TVItems.Nodes(i).Text, "|") > 0 Then
-                    sCompanyName = Trim(Split(Me.TVItems.Nodes(i).Text, "|")(0))
+                    sCompanyName = Trim(Split(Me.TVItems.Nodes(i).Text, "|")(1))
                 Else
                     sCompanyName = Trim(Me.TVItems.Nodes(i).Text)
                 End If
@@ -491,7 +491,7 @@ Err_Renamed:
         p8Tmp.CommandText = sSQL
         rs = p8Tmp.GetDataTable()
         If rs.Rows.Count > 0 Then
-            If rs.Rows(0)(0) = "" Or IsDBNull(rs.Rows(0)(0)) Then
+            If IsDBNull(rs.Rows(0)(0)) OrElse rs.Rows(0)(0) = "" Then
                 CommLib.ModPub.MsgBox("没有该年度数据,请选择正确的年度！", MsgBoxStyle.Information, "")
                 Exit Function
             End If
