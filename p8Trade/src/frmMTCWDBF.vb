@@ -592,6 +592,7 @@ ERROR_Renamed:
 
         Return strReturn
 ERROR_Renamed:
+        Return "101"
     End Function
     Private Function xGetBankCode(ByVal iYear As Long) As String
         On Error GoTo ERROR_Renamed
@@ -614,6 +615,7 @@ ERROR_Renamed:
         Return strReturn
 
 ERROR_Renamed:
+        Return "102"
     End Function
 
 End Class
