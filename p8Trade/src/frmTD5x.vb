@@ -106,9 +106,7 @@ fErr:
                 ' queries.
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
                 If InStr(TVItems.Nodes(i).Text, "|") > 0 Then '包含两部分
-                    ' The first part of the node text is taken as the company name here, while
-                    ' OnLoadTreeItem takes the second.
-                    sCompanyName = Trim(Split(TVItems.Nodes(i).Text, "|")(0))
+                    sCompanyName = Trim(Split(TVItems.Nodes(i).Text, "|")(1))
                 Else
                     sCompanyName = Trim(TVItems.Nodes(i).Text)
                 End If

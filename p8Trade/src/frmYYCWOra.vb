@@ -74,10 +74,10 @@ ErrDeal:
                 End If
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
 
-                ' Here the company name is the text before the first "|", or the whole node text
-                ' if there is none.
+                ' Here the company name is the text after the first "|", as in OnLoadTreeItem, or
+                ' the whole node text if there is none.
                 If InStr(TVItems.Nodes(i).Text, "|") > 0 Then
-                    sCompanyName = Trim(Split(TVItems.Nodes(i).Text, "|")(0))
+                    sCompanyName = Trim(Split(TVItems.Nodes(i).Text, "|")(1))
                 Else
                     sCompanyName = Trim(TVItems.Nodes(i).Text)
                 End If
