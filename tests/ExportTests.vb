@@ -715,6 +715,33 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub SqlServer_ExportsTheAccountAndBalanceFilesOfTheOrganisation()
+        ' One organisation, two accounts with opening balances, one voucher: the account file's count
+        ' query and the year query run, and the package holds the accounts and their balance rows.
+        Dim s20 = Function(sCol As String) String.Join(",", Enumerable.Range(1, 20).Select(Function(k) String.Format(sCol, k)))
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/LC.db",
+            "create table A0Orgn(OrgnID text, OrgnNO text, OrgnName text, IsInCorp text); insert into A0Orgn values('O1','01','演示公司','1');" &
+            "create table A2FiscalYear(FiscalYearID int, FiscalYear int); insert into A2FiscalYear values(1,2020);" &
+            "create table A2CorpPeriod(CorpPeriod int, StartDate text, EndDate text); insert into A2CorpPeriod values(1,'2020-01-01','2020-01-31');" &
+            "create table A2AsstSort(AsstSortID int, AsstSortNO text, AsstSortName text, FiscalYearID int, OrgnID text, ListOrder int);" &
+            "create table A2AsstItem(AsstItemID int, AsstSortID int, AsstItemNO text, AsstItemName text, NOLevel int, IsLowest int, pid int, OrgnID text, FiscalYearID int);" &
+            "create table A2Acct(AcctID int, AcctNO text, AcctName text, Direction text, FiscalYearID int); insert into A2Acct values(1,'1001','现金','借',1),(2,'2202','应付账款','贷',1);" &
+            $"create table A2AcctAttr(AcctID int, OrgnID text, FiscalYearID int, {s20("AsstSort{0} default '0'")}); insert into A2AcctAttr(AcctID,OrgnID,FiscalYearID) values(1,'O1',1),(2,'O1',1);" &
+            $"create table A2SYFZYE(ZWFZYE_KMBH text, {s20("ZWFZYE_XMBH{0} text")}, ZWFZYE_NCYE real, ZWFZYE_DWBH text, ZWFZYE_KJND text, ZWFZYE_KJQJ text);" &
+            "create table A2SYKMYE(ZWKMYE_KMBH text, ZWKMYE_NCYE real, ZWKMYE_DWBH text, ZWKMYE_KJND text, ZWKMYE_KJQJ text); insert into A2SYKMYE values('1001',500,'01','2020','01'),('2202',300,'01','2020','01');" &
+            "create table A2VchSort(VchSortID int, VchSortSName text); insert into A2VchSort values(1,'记');" &
+            "create table A2Vch(VchID int, VchDate text, VchSortID int, VchNO int, Attachments int, Preparer text); insert into A2Vch values(1,'2020-01-15',1,1,0,'张三');" &
+            "create table A2VchEntry(VchEntryID int, VchID int, AcctID int, FiscalYearID int, OrgnID text, Summary text, IsSpecial int, RDMoney real, RCMoney real);" &
+            "insert into A2VchEntry values(1,1,1,1,'O1','购货',0,0,200),(2,1,2,1,'O1','购货',0,200,0);" &
+            $"create table A2AsstEntry(VchEntryID int, {s20("AsstItemID{0} int")}, RDMoney real, RCMoney real);")
+        Dim files = Export(GetType(p8LC.frmLCZT), Nothing, mServer, "sa", "sa")
+        AssertPackage(files, "演示公司/2020.dat")
+        Assert.Equal("1001|现金;2202|应付账款", Cols(files("Account"), 0, 1))
+        Assert.Equal("1001;2202", Cols(files("Balance"), 0))
+    End Sub
+
+    <Fact>
     Public Sub Access_OpeningBalanceCountsEachPostingOnceWithTheParentsSign()
         ' The opening balance: a parent takes its sub-accounts' postings (signed by its direction,
         ' 1 or not 1) and every account its own postings, each once.

@@ -67,6 +67,7 @@ Public Class frmLCZT
         '将所有数据库加入节点
         Dim iArr As System.Collections.ArrayList
         iArr = OnLoadDB()
+        If iArr.Count = 0 Then Exit Sub
         Dim DBTable As DataTable = iArr(0)
         Dim i As Integer
         For i = 0 To DBTable.Rows.Count - 1
@@ -201,7 +202,6 @@ Err1:
         m_AcctNO = vAcct(0)
         sCompanyName = vAcct(2)
         sql = "Select distinct min(FiscalYear),max(FiscalYear)"
-        sql = sql & ",FiscalYear"
         sql = sql & " From " & fn_TBName("A2FiscalYear")
         sql = sql & " order by 1"
         mFormInfo.MyP8Client.ConnectionString = m_sConn
@@ -471,10 +471,11 @@ Err1:
         Dim sql As String = ""
         OnTranAccount = False
 
-        sql = "select count(*) from  " & fn_TBName("A2Acct") & ""
+        sql = "select count(*) from  " & fn_TBName("A2Acct") & " aa"
+        sql = sql & " inner join " & fn_TBName("A2AcctAttr") & " aaa on aaa.AcctID=aa.AcctID"
         sql = sql & " left join " & fn_TBName("A2FiscalYear") & " f on aa.FiscalYearID=f.FiscalYearID"
         sql = sql & " where  f.FiscalYear='" & CurYear & "'  "
-        sql = sql & " and co.OrgnID ='" & vAcct(0) & "'"
+        sql = sql & " and aaa.OrgnID ='" & vAcct(0) & "'"
         mFormInfo.MyP8Client.CommandText = sql
         Dim iMaxRow As Int64
         iMaxRow = clsComm.xFormat(DBExpand.xSQL_GetValue(mFormInfo.MyP8Client), clsComm.iDataFormat.iInteger)
@@ -533,7 +534,7 @@ Err1:
             ' anything else negates it. A credit account opening at 500 exports as -500.
             sql = sql & ",fz.ZWFZYE_NCYE*(case " & " when mm.Direction ='借' then 1 else -1 end)"
             sql = sql & ",0"
-            sql = sql & " from A2SYFZYE fz"
+            sql = sql & " from " & fn_TBName("A2SYFZYE") & " fz"
             sql = sql & " left join " & fn_TBName("A0Orgn") & " ao on ao.OrgnNO  =fz.ZWFZYE_DWBH"
             sql = sql & " left join (select aa.AcctNo,aa.Direction"
             sql = sql & " from " & fn_TBName("A2Acct") & " aa"

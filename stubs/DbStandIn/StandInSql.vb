@@ -12,7 +12,8 @@
 '    expr"; "+" and "-" as Transact-SQL adds and subtracts (two strings join, numbers add, a
 '    datetime plus or minus a number moves by days, NULL gives NULL); "*=" / "=*" as LEFT JOIN
 '    where the FROM list is plain tables and the WHERE conditions are joined by AND; a string
-'    compared with a number is read as a number; N'...' as '...'.
+'    compared with a number is read as a number (year/month/day(x) with a string too); joins nested
+'    without parentheses (a LEFT JOIN b JOIN c ON x ON y) as a LEFT JOIN (b JOIN c ON x) ON y; N'...' as '...'.
 '  - Jet and FoxPro: StandInSqlJet (expressions) and StandInSqlJetTables (text files, Excel sheets
 '    and ranges, IN '<file>'); Oracle: StandInSqlOracle; InterBase/FireBird: StandInSqlInterBase;
 '    DB2: StandInSqlDb2.
@@ -114,6 +115,8 @@ Public Module StandInSql
                 xOuterJoins(toks)
                 xChains(toks, New Dictionary(Of String, String) From {{"+", "sql_add"}, {"-", "sql_sub"}})
                 xNumericCompare(toks)
+                xDatePartCompare(toks)
+                xNestedJoins(toks)
             Case eStandInEngine.Jet, eStandInEngine.FoxPro
                 toks = xReadJet(sSql, vEngine)
                 If vEngine = eStandInEngine.Jet Then xJetTables(toks, vConn)
@@ -756,6 +759,52 @@ Public Module StandInSql
             ElseIf toks(a).Kind = eTok.Num AndAlso (toks(b).Kind = eTok.Word AndAlso Not xIsKeyword(toks(b))) AndAlso xNext(toks, b) < toks.Count AndAlso toks(xNext(toks, b)).Kind = eTok.Open Then
                 toks.Insert(xClose(toks, xNext(toks, b)) + 1, New SqlTok(eTok.Word, " + 0"))
             End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' year/month/day(x) 与字符串常量比较 (year(d) = '2020'): Transact-SQL 把字符串转为 int 再比, 常量写成数字。
+    ''' </summary>
+    Private Sub xDatePartCompare(ByVal toks As List(Of SqlTok))
+        For i As Integer = toks.Count - 1 To 0 Step -1
+            Dim iOpen As Integer = xCallOpen(toks, i)
+            If iOpen < 0 OrElse Not toks(i).IsWord("year", "month", "day") Then Continue For
+            Dim iOp As Integer = xNext(toks, xClose(toks, iOpen))
+            If iOp >= toks.Count OrElse Not toks(iOp).IsOp("=", "<>", "!=", "<", ">", "<=", ">=") Then Continue For
+            Dim b As Integer = xNext(toks, iOp)
+            If b < toks.Count AndAlso toks(b).Kind = eTok.Str Then toks.Insert(b + 1, New SqlTok(eTok.Word, " + 0"))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' 不加括号的嵌套连接 a LEFT JOIN b INNER JOIN c ON x ON y (b 与 c 先连接, ON y 配给 b 的 JOIN):
+    ''' 写成 a LEFT JOIN (b INNER JOIN c ON x) ON y。表 (名称 [AS] 别名, 或括号) 之后紧接着另一个连接的
+    ''' JOIN, 其表前加 "(", 配给它的 ON 前加 ")"; 各层括号中的 ON 配给该层最近一个尚未配到 ON 的 JOIN。
+    ''' </summary>
+    Private Sub xNestedJoins(ByVal toks As List(Of SqlTok))
+        Dim dictAt As New SortedDictionary(Of Integer, String)
+        Dim stk As New Stack(Of Stack(Of Boolean))
+        stk.Push(New Stack(Of Boolean))
+        For i As Integer = 0 To toks.Count - 1
+            If toks(i).Kind = eTok.Open Then
+                stk.Push(New Stack(Of Boolean))
+            ElseIf toks(i).Kind = eTok.Close Then
+                If stk.Count > 1 Then stk.Pop()
+            ElseIf toks(i).IsWord("on") AndAlso stk.Peek.Count > 0 Then
+                If stk.Peek.Pop() Then dictAt(i) = ")"
+            ElseIf toks(i).IsWord("join") AndAlso Not toks(xPrev(toks, i)).IsWord("cross") Then
+                Dim iTab As Integer = xNext(toks, i), j As Integer = iTab
+                If j < toks.Count AndAlso toks(j).Kind = eTok.Open Then j = xNext(toks, xClose(toks, j))
+                Do While j < toks.Count AndAlso (toks(j).Kind = eTok.Dot OrElse toks(j).IsWord("as") OrElse ((toks(j).Kind = eTok.Word Or toks(j).Kind = eTok.Name) AndAlso Not xIsKeyword(toks(j))))
+                    j = xNext(toks, j)
+                Loop
+                Dim bNested As Boolean = j < toks.Count AndAlso toks(j).IsWord("inner", "left", "right", "full", "cross", "join")
+                If bNested Then dictAt(iTab) = "("
+                stk.Peek.Push(bNested)
+            End If
+        Next
+        For Each kv In dictAt.Reverse()
+            toks.Insert(kv.Key, New SqlTok(If(kv.Value = "(", eTok.Open, eTok.Close), kv.Value))
         Next
     End Sub
 #End Region
