@@ -676,7 +676,7 @@ L0:
 
         If Not LC_Owner(sDBName, sServer, sOwner) Then Exit Function
 
-        mFormInfo.MyP8Client = New CommLib.P8Client(mFormInfo.eDataBaseType)
+        mFormInfo.MyP8Client = New CommLib.P8Client(m_DataBaseType)
         mFormInfo.MyP8Client.ConnectionString = m_sConn
 
         sCompanyName = LC_Option("CW_SYDWMC", 0)
@@ -1375,8 +1375,6 @@ L0:
 
         msg = msg & " Where k.KCCKYE_KJND = '" & CurYear & "'"
         msg = msg & " And k.KCCKYE_KJQJ between '" & Format(BegPeriod, "00") & "' and '" & Format(EndPeriod, "00") & "'"
-        msg = msg & " And c.KCCYYE_KJND = '" & CurYear & "'"
-        msg = msg & " And c.KCCYYE_KJQJ between '" & Format(BegPeriod, "00") & "' and '" & Format(EndPeriod, "00") & "'"
 
 
         ' Sums run over all warehouses, giving one row per period and item.
