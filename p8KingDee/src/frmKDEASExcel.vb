@@ -1427,6 +1427,7 @@ L0:
         cn.ConnectionString = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, "" & strFileName & "", , , , , , , , "Extended Properties='Excel 12.0;HDR=NO;IMEX=1'")
         cn.CursorLocation = 3
         cn.Open()
+        cn.Close()
 
         xlsxEngineCheck = True
         ' xlsVersion is shared by all files. Once a .xlsx opens, the .xls files are also opened
