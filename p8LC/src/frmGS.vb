@@ -71,6 +71,7 @@ Public Class frmGS
         Me.TVItems.Nodes.Clear()
         Dim TmpData As DataTable
         Dim RtnInfo As ArrayList = OnLoadDB()
+        If RtnInfo.Count = 0 Then Exit Sub
         Dim dbt As DataTable = RtnInfo(0)
         For i As Integer = 0 To dbt.Rows.Count - 1
             Dim sdb As TreeNode = Me.TVItems.Nodes.Add(dbt.Rows(i)(0))
