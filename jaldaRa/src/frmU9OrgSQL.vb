@@ -120,7 +120,7 @@ OnErr:
         For Each tn As TreeNode In e.Nodes
             ' Only checked leaf nodes tagged with a DataRow are exported. A checked node with
             ' children is merely searched, so each set of books must be checked itself.
-            If tn.Checked AndAlso tn.Nodes.Count = 0 AndAlso tn.Tag.GetType Is GetType(DataRow) Then
+            If tn.Checked AndAlso tn.Nodes.Count = 0 AndAlso tn.Level = 3 AndAlso tn.Tag.GetType Is GetType(DataRow) Then
                 fTran = True
                 ' Books are processed one after another. Each one overwrites the shared fields
                 ' before its batch starts.
@@ -141,7 +141,7 @@ OnErr:
         m_PK_AccountCode = e.Parent.Tag.Item(5)
         m_PK_Org = e.Parent.Tag.Item(6)
         sCompanyName = e.Parent.Text
-        m_Curdbname = e.Parent.Parent.Parent.Text
+        m_Curdbname = e.Parent.Parent.Parent.Tag.Item(2)
 
         If bolConWithServer Then
             ' Connects to the database named by the book's root node.
@@ -325,8 +325,8 @@ OnErr:
         MyBase.OnLoadTreeItem(Nothing)
 
         On Error GoTo OnErr
-        ' Only leaf (set-of-books) nodes load years and periods.
-        If e.Nodes.Count <> 0 Then
+        ' Only set-of-books nodes (level 3) load years and periods.
+        If e.Nodes.Count <> 0 OrElse e.Level <> 3 Then
         Else
             vAcct = e.Tag
 
@@ -334,7 +334,7 @@ OnErr:
             m_PK_AccountCode = e.Parent.Tag.Item(5)
             m_PK_Org = e.Parent.Tag.Item(6)
             sCompanyName = e.Parent.Text
-            m_Curdbname = e.Parent.Parent.Parent.Text
+            m_Curdbname = e.Parent.Parent.Parent.Tag.Item(2)
 
 
             If bolConWithServer Then
@@ -624,6 +624,7 @@ OnErr:
             sSQL = sSQL & " Where (C.Code='" & BegPeriod.ToString("00") & "') And (C.YEAR=" & CurYear & ") AND (A.accesskey_soB=" & m_PK_SOB & ")"
             sSQL = sSQL & " And (A.ACCESSKEY_ISSUMLOWLEVEL=0)"
             sSQL = sSQL & " and "
+            If iMaxProjectCount <= 0 Then sSQL = sSQL & " 1=0 "
             For i = 0 To iMaxProjectCount - 1
                 If i = 0 Then
                     sSQL = sSQL & " (B.Segment" & vObjects(0, i) & "<>'0'"
@@ -867,7 +868,10 @@ ERRHD:
         ' after GetRows. Lock type 1 is read-only.
         rsRt.Open(sSQL, m_sConn, 3, 1)
 
-        If rsRt.EOF Then Exit Function
+        If rsRt.EOF Then
+            rsRt.Close()
+            Exit Function
+        End If
         ' GetRows returns a two-dimensional array indexed (field, row). So v(0, i) is the segment
         ' NUMBER of row i, v(1, i) its value-set code and v(2, i) its translated name.
         v = rsRt.GetRows
@@ -878,5 +882,6 @@ ERRHD:
 
 Exit Function
 OnErr:
+        If Not IsNothing(rsRt) AndAlso rsRt.State <> 0 Then rsRt.Close()
     End Function
 End Class

@@ -124,6 +124,14 @@ Public Class AdoRecordset
     ''' <summary>记录集的游标位置; 取回全部行, 与连接的设置一样不影响结果。</summary>
     Public Property CursorLocation() As Integer = 2
 
+    ''' <summary>0 = adStateClosed, 1 = adStateOpen.</summary>
+    Public ReadOnly Property State() As Integer
+        Get
+            If mView Is Nothing Then Return 0
+            Return 1
+        End Get
+    End Property
+
     ''' <summary>
     ''' 打开查询: ActiveConnection 是 ADODB.Connection 或连接串 (此时自己打开一个连接, Close 时关闭)。
     ''' 游标类型与锁类型 (3 静态, 1 只读) 即此处的做法。
