@@ -158,6 +158,12 @@ Public Class ComStandInTests
     End Sub
 
     <Fact>
+    Public Sub ShczTxt_FileWithNoSectionHeaderIsNotTheStandardFile()
+        Dim sText = "帐套名称=001" & vbCrLf & "单位名称=演示单位" & vbCrLf
+        Assert.Equal("|| [未找到上海市财政标准txt配置文件]", LoadedTextFile(GetType(p8Standard.ShczTxtForm), "shcz.txt", sText))
+    End Sub
+
+    <Fact>
     Public Sub Standard98001_LoadsTheAccountSetAndThePeriodsFromItsCalendar()
         ' Periods flagged 1 from the first period on or after 启用会计期 are offered.
         Dim sText = "[账套]" & vbCrLf & "帐套名称=001" & vbCrLf & "单位名称=演示单位" & vbCrLf & "会计年度=2021" & vbCrLf & "启用会计期=202103" & vbCrLf &

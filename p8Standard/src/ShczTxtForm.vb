@@ -90,13 +90,13 @@ L0:
         ' Keeps the folder without its trailing backslash, e.g. C:\data\shcz.txt gives C:\data.
         ' WriteSchemaINI copies data files from here.
         dictSet("strReadFileDir") = Mid(dictSet("strReadFile"), 1, InStrRev(dictSet("strReadFile"), "\") - 1)
-        If dictINI.Count = 0 Then
+        If dictINI Is Nothing OrElse dictINI.Count = 0 Then
             CommLib.ModPub.MsgBox("未找到上海市财政标准txt配置文件", MsgBoxStyle.Information, "系统提示")
             Exit Function
         End If
         ' Both spellings of the account-set section name are accepted, and it must be the first
         ' section.
-        If Not (dictINI("Section1") = "账套" Or dictINI("Section1") = "帐套") Then
+        If Not dictINI.ContainsKey("Section1") OrElse Not (dictINI("Section1") = "账套" Or dictINI("Section1") = "帐套") Then
             CommLib.ModPub.MsgBox("未找到上海市财政标准txt配置文件", MsgBoxStyle.Information, "系统提示")
             Exit Function
         End If
