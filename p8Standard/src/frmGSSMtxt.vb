@@ -106,9 +106,9 @@ hErr:
         ' The folder is everything before the last backslash, so C:\data\GSSM.TXT gives C:\data.
         ' The path must contain a backslash.
         dictSet("strReadFileDir") = Mid(dictSet("strReadFile"), 1, InStrRev(dictSet("strReadFile"), "\") - 1)
-        If dictINI.Count = 0 Then MsgBox("未找到国家标准GB/T 19581-2004txt配置文件", MsgBoxStyle.Information, "系统提示") : Exit Function
+        If IsNothing(dictINI) OrElse dictINI.Count = 0 Then MsgBox("未找到国家标准GB/T 19581-2004txt配置文件", MsgBoxStyle.Information, "系统提示") : Exit Function
         ' The first section of the configuration file must be named 电子账簿.
-        If dictINI("Section1") <> "电子账簿" Then MsgBox("未找到国家标准GB/T 19581-2004txt配置文件", MsgBoxStyle.Information, "系统提示") : Exit Function
+        If Not dictINI.ContainsKey("Section1") OrElse dictINI("Section1") <> "电子账簿" Then MsgBox("未找到国家标准GB/T 19581-2004txt配置文件", MsgBoxStyle.Information, "系统提示") : Exit Function
         '将ini内容写入数据库***************************************
         WriteSchemaINI(dictSet("strReadFileDir"), dictINI)
         m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, dictSet("strReadFileDir"))
@@ -483,6 +483,7 @@ hErr:
         If iFieldsCount = 0 Then Exit Function
         iLineCur = 0
         objTextStream = New System.IO.StreamReader(sFile, System.Text.Encoding.Default)
+        Try
         While objTextStream.Peek > -1
             strLineCur = objTextStream.ReadLine
             If Not Trim(strLineCur) = "" Then
@@ -502,7 +503,9 @@ hErr:
                 iLineCur = iLineCur + 1
             End If
         End While
-        objTextStream.Close()
+        Finally
+            objTextStream.Close()
+        End Try
         ' With no data lines the result is still the one-row array from OnInitData.
         OnReadData = vData
     End Function
