@@ -321,6 +321,7 @@ Public Class ExportTests
             "2020-01-15	1	记	1	1	1001	购货	0	200	张三" & vbCrLf & "2020-01-15	1	记	1	1	2202	购货	200	0	张三" & vbCrLf, Text.Encoding.Default)
         Dim files = Export(GetType(p8Standard.frmNational), Nothing, Path.Combine(sDir, "FORMAT.INI"), bSelect:=True)
         AssertPackage(files, "演示单位/2020.dat")
+        Assert.Equal("1|2020-01-01|2020-01-31;2|2020-02-01|2020-02-29", Cols(files("Period"), 0, 1, 2))
         Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
         Assert.Equal("1001|500;2202|-300", Cols(files("Balance"), 0, 7))
         Assert.Equal("2020-01-15|记|1001|购货|0|200;2020-01-15|记|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))

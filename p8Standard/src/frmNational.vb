@@ -127,7 +127,8 @@ L0:
 
         Dim sStartPeriod As String = CommLib.DBExpand.xReadProFile(m_sFile, "账套", "启用会计期")
         Dim vTime As String, vPeriods() As String
-        Dim iStartPeriodIDX As Integer = 0
+        ' Row 0 is left empty because OnCreateXML writes from row 1.
+        Dim iStartPeriodIDX As Integer = 1
         Dim curPeriod As Integer
         Dim arrTimes As New ArrayList
         For curPeriod = 0 To iCNT - 1
@@ -297,6 +298,7 @@ L0:
 
         ' Encoding.Default is the system ANSI code page, so the data files are decoded with it.
         txt = New System.IO.StreamReader(sFile, System.Text.Encoding.Default)
+        Try
         Do While txt.Peek > -1
             sLine = txt.ReadLine
             If Trim(sLine) = "" Then Continue Do
@@ -316,7 +318,9 @@ L0:
             Next
             iRows += 1
         Loop
-        txt.Close()
+        Finally
+            txt.Close()
+        End Try
         OnReadData = vData
 
 
