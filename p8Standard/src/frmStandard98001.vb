@@ -131,7 +131,7 @@ L0:
         dictSet("strReadFile") = Trim(sFile)
         ' Folder of the INI file, e.g. "D:\in\format.ini" gives "D:\in".
         dictSet("strReadFileDir") = Mid(dictSet("strReadFile"), 1, InStrRev(dictSet("strReadFile"), "\") - 1)
-        If dictINI.Count = 0 Then
+        If dictINI Is Nothing OrElse dictINI.Count = 0 Then
             MsgBox("未找到上海市财政标准txt配置文件", MsgBoxStyle.Information, "系统提示")
             Exit Function
         End If
