@@ -137,7 +137,7 @@ L0:
         End If
 
         ' Both spellings of the account set section name are accepted.
-        If Not (dictINI("Section1") = "账套" Or dictINI("Section1") = "帐套") Then
+        If Not dictINI.ContainsKey("Section1") OrElse Not (dictINI("Section1") = "账套" Or dictINI("Section1") = "帐套") Then
             MsgBox("未找到上海市财政标准txt配置文件", MsgBoxStyle.Information, "系统提示")
             Exit Function
         End If
