@@ -157,7 +157,7 @@ Partial Public Class frmP8Form
                 clsSvrData.sDisplay = CType(Servers(iRow), ServerInfo).ServerName
                 clsSvrData.sPort = CStr(CType(Servers(iRow), ServerInfo).Port)
                 clsSvrData.sUid = "system"
-                clsSvrData.sPwd = "manage"
+                clsSvrData.sPwd = "manager"
                 aryItems.Add(clsSvrData)
             Next
 
