@@ -593,6 +593,7 @@ OOO:
         tsItemOther.Text = e.ClickedItem.Text
         m_eDataBaseType = iTag
         refreshControl()
+        initserverbtn()
     End Sub
 
     Private Sub cmdServer_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdServer.Click
