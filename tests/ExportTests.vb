@@ -631,6 +631,30 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub SqlServer_ExportsAuxiliaryBalancesKeptByDepartmentOnly()
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        ' 6602's opening balance is kept by department 01 alone: zwxmzd holds no project for it.
+        MakeServerDb(mServer & "/tc01.db",
+            "create table zwxtcs(csmc text, val text); insert into zwxtcs values('ZW_SYDWMC','演示单位'),('ZW_QYNDQJ','202001');" &
+            "create table zwkjqj(qjbh text, qsrq text, jsrq text); insert into zwkjqj values('01','0101','0131');" &
+            "create table zwbmzd(bmbh text, bmmc text, jc int, mx int); insert into zwbmzd values('01','办公室',1,1);" &
+            "create table zwxmzd(xmnm text, xmmc text, mx int, bmbh text, xmbh text);" &
+            "create table zwkmzd(kmbh text, kmmc text, kmsx int, yefx text, bmhs text, xmhs text, jc int, mx int);" &
+            "insert into zwkmzd values('1001','现金',1,'1','0','0',1,1),('6602','管理费用',5,'1','1','0',1,1);" &
+            "create table zwkmje(kmbh text, kjnd text, kjqj text, dqye real, jffs real, dffs real); insert into zwkmje values('1001','2020','01',500,0,0),('6602','2020','01',100,0,0);" &
+            "create table zwfzje(kmbh text, bmbh text, xmbh text, kjnd text, kjqj text, dqye real, jffs real, dffs real); insert into zwfzje values('6602','01','','2020','01',100,0,0);" &
+            "create table zwpzlx(lxbh text, lxmc text); insert into zwpzlx values('1','记');" &
+            "create table zwpzb(pznm int, pzrq text, kjnd text, kjqj text, lxbh text, pzbh int, fjzs int, zdr text); insert into zwpzb values(1,'20200115','2020','01','1',1,0,'张三');" &
+            "create table zwpzfl(pznm int, flbh int, kmbh text, bmbh text, xmbh text, zy text, jje real, dje real);" &
+            "insert into zwpzfl values(1,1,'6602','01','','办公费',200,0),(1,2,'1001','','','办公费',0,200);")
+        Dim files = Export(GetType(p8Trade.frmTCV3x), Nothing, mServer, "sa", "sa")
+        AssertPackage(files, "演示单位/2020.dat")
+        ' The department's opening balance is exported beside its voucher line, with no project.
+        Assert.Equal("1001|||500;6602|||100;6602|01||100", Cols(files("Balance"), 0, 1, 2, 7))
+        Assert.Equal("6602|01||200|0;1001|||0|200", Cols(files("Voucher"), 6, 7, 8, 14, 15))
+    End Sub
+
+    <Fact>
     Public Sub SqlServer_ExportsAccountsUsedInTheYearButMissingFromTheChart()
         MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
         ' The year's accounts are those with a balance (zw_mxhz<year>) or a voucher line

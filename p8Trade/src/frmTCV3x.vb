@@ -110,7 +110,7 @@ err_handle:
             If File.Exists(StartPara) Then
                 sServer = UCase(DBExpand.xReadProFile(StartPara, "database", "servername"))
                 mFormInfo.AcctFile = StartPara
-                cobServer.Text = StartPara
+                cobServer.Text = sServer
                 OnAutoSearch = True
             End If
 
@@ -545,11 +545,10 @@ err_handle:
             sSQL = sSQL & ",z.xmnm "
             sSQL = sSQL & ",b.dqye - (case when k.yefx='1' then 1 else -1 end ) * (b.jffs - b.dffs)"
             sSQL = sSQL & ",0 " 'bwbz
-            ' The comma join to zwxmzd, filtered on bmbh and xmbh below, acts as an inner join.
-            ' Auxiliary balance rows with no matching project row are dropped from the export.
-            sSQL = sSQL & " From zwfzje b left join zwkmzd k on b.kmbh = k.kmbh,zwxmzd z"
+            ' The left join to zwxmzd on bmbh and xmbh keeps auxiliary balance rows with no
+            ' matching project row, with an empty xmnm, as the voucher query does.
+            sSQL = sSQL & " From zwfzje b left join zwkmzd k on b.kmbh = k.kmbh left join zwxmzd z on b.bmbh = z.bmbh and b.xmbh=z.xmbh "
             sSQL = sSQL & " WHERE b.kjnd = '" & Format(CurYear, "0000") & "' and b.kjqj='" & Format(BegPeriod, "00") & "'"
-            sSQL = sSQL & " and b.bmbh = z.bmbh and b.xmbh=z.xmbh "
             sSQL = sSQL & " Order by b.kmbh"
             If (mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, Me.iMaxProjectCount) = False) Then GoTo errhand
             If pAvi.xStoped() Then GoTo errhand
