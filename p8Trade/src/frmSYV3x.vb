@@ -983,10 +983,10 @@ L0:
                 sSQL &= " and b.F_KMBH = s.F_KMBH(+)"
                 sSQL &= " and w.F_HSBH = s.F_HSBH(+)"
             Else
-                sSQL &= " and b.F_KMBH = a.F_KMBH"
-                sSQL &= " and w.F_HSBH = a.F_HSBH"
-                sSQL &= " and b.F_KMBH = s.F_KMBH"
-                sSQL &= " and w.F_HSBH = s.F_HSBH"
+                sSQL &= " and b.F_KMBH *= a.F_KMBH"
+                sSQL &= " and w.F_HSBH *= a.F_HSBH"
+                sSQL &= " and b.F_KMBH *= s.F_KMBH"
+                sSQL &= " and w.F_HSBH *= s.F_HSBH"
             End If
             ' The loop below appends ",2,3,4,5" when iMaxProjectCount is 4, so rows sort by
             ' account and then by the project columns. It must follow ORDER BY 1 directly.
@@ -1405,9 +1405,12 @@ L0:
                                                 False, _
                                                 iMaxProjectCount, _
                                                 "") _
-            Then Exit Function
-            ' Removes the view or tempdb table left by LC_GET_BAL. It is reached only when the
-            ' export returned True.
+            Then
+                LC_DROP_BAL()
+                Exit Function
+            End If
+            ' Removes the view or tempdb table left by LC_GET_BAL. A failed export removes it
+            ' before leaving.
             LC_DROP_BAL()
             If pAvi.xStoped Then Exit Function
             pAvi.xAddStep()
@@ -1490,9 +1493,12 @@ L0:
                                             False, _
                                             iMaxProjectCount, _
                                             "") _
-        Then Exit Function
+        Then
+            LC_DROP_FZYS()
+            Exit Function
+        End If
 
-        ' Reached only when the export returned True.
+        ' Reached when the export returned True. A failed export drops the view before leaving.
         LC_DROP_FZYS()
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
@@ -2103,12 +2109,11 @@ L0:
 
         Dim sAcctCode As String
         Dim sServer As String
-        Dim eDataBaseType As CommLib.DBExpand.eDataBaseType
         OnMyTranProc = False
 
         sAcctCode = vAcct(0)
         sServer = vAcct(3)
-        eDataBaseType = vAcct(4)
+        m_DataBaseType = vAcct(4)
         ' The fields are refreshed here because their initial values were copied when the form was
         ' built.
         CurYear = Me.iCurYear
@@ -2137,7 +2142,11 @@ L0:
 
         ' Errors raised inside the steps go to L0 and are written to the export log. A failed or
         ' stopped step ends the export without OnExportOK.
-        If Not OnTranProcV3(sExportPath, CurYear, BegPeriod, EndPeriod, iExportInfo, pAvi) Then Exit Function
+        If mLC_Version > 6 Then
+            If Not OnTranProcV8(sExportPath, CurYear, BegPeriod, EndPeriod, iExportInfo, pAvi) Then Exit Function
+        Else
+            If Not OnTranProcV3(sExportPath, CurYear, BegPeriod, EndPeriod, iExportInfo, pAvi) Then Exit Function
+        End If
         mExportClass.OnExportOK()
 
         OnMyTranProc = True
@@ -2158,35 +2167,35 @@ L0:
         sEndDate = clsComm.xOnGetEndDate(CurYear, EndPeriod, iBegDate)
 
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then OnTranPeriod()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) Then OnTranProjectTypeV8()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) Then OnTranProjectV8()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) Then OnTranAccountV8()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) Then OnTranGLBalV8()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) Then OnTranGLVoucherV8()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) AndAlso Not OnTranPeriod() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProjectType) AndAlso Not OnTranProjectTypeV8() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportProject) AndAlso Not OnTranProjectV8() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportAccount) AndAlso Not OnTranAccountV8() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLBal) AndAlso Not OnTranGLBalV8() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportGLVoucher) AndAlso Not OnTranGLVoucherV8() Then Exit Function
 
         End If
 
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Inv) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) Then OnTranICCate()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) Then OnTranICType()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) Then OnTranICItem()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) Then OnTranICStock()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) Then OnTranICBussType()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) Then OnTranICBal()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) Then OnTranICList()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) Then OnTranIC_Buy()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) Then OnTranIC_Sale()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICCate) AndAlso Not OnTranICCate() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICType) AndAlso Not OnTranICType() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICItem) AndAlso Not OnTranICItem() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICStock) AndAlso Not OnTranICStock() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBussType) AndAlso Not OnTranICBussType() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICBal) AndAlso Not OnTranICBal() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportICList) AndAlso Not OnTranICList() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Buy) AndAlso Not OnTranIC_Buy() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportIC_Sale) AndAlso Not OnTranIC_Sale() Then Exit Function
         End If
 
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Wag) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportWage) Then OnTranWage()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportWage) AndAlso Not OnTranWage() Then Exit Function
         End If
 
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_FA) Then
-            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) Then OnTranFA_Cate()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) Then OnTranFA_Card()
-            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) Then OnTranFA_Depreciation()
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Cate) AndAlso Not OnTranFA_Cate() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Card) AndAlso Not OnTranFA_Card() Then Exit Function
+            If CheckExportFile(clsExportTran.eExportFileType.iExportFA_Depreciation) AndAlso Not OnTranFA_Depreciation() Then Exit Function
         End If
 
         Return True
@@ -2501,7 +2510,7 @@ L0:
             ' Each level gets two arms, one comparing the level as a number and one as text, so a
             ' numeric or a character level column both match. A level beyond the structure, or an
             ' empty structure, falls through to ELSE and keeps the whole field.
-            sQuoted = sQuoted & " when convert(int," & sJS_Field & ") = " & lI & " then " & DBExpand.xSQL_SubString(m_DataBaseType, sDM_Field, 1, iTemp)
+            sQuoted = sQuoted & " when cast(" & sJS_Field & " as int) = " & lI & " then " & DBExpand.xSQL_SubString(m_DataBaseType, sDM_Field, 1, iTemp)
             sQuoted = sQuoted & " when " & sJS_Field & " = '" & lI & "' then " & DBExpand.xSQL_SubString(m_DataBaseType, sDM_Field, 1, iTemp)
         Next
         sQuoted = sQuoted & " else " & sDM_Field & " end)"
