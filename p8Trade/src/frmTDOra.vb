@@ -71,11 +71,11 @@ err_:
         pStep = New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(pStep.OnGetSetp)
         ' Each checked node is exported in turn with its own schema. The connection string is
-        ' rebuilt from the node's first column before the batch runs.
+        ' rebuilt from the node's schema user (ZT_YHM) before the batch runs.
         For i = 0 To Me.TVItems.Nodes.Count - 1
             If Me.TVItems.Nodes(i).Checked Then
                 Me.vAcct = IIf(IsNothing(Me.TVItems.Nodes(i).Tag), "", Me.TVItems.Nodes(i).Tag)
-                sDBName = CommLib.clsComm.xFormat(vAcct(0), CommLib.clsComm.iDataFormat.iString)
+                sDBName = CommLib.clsComm.xFormat(vAcct(3), CommLib.clsComm.iDataFormat.iString)
 
                 If Me.bolConWithServer Then
                     m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
@@ -138,7 +138,7 @@ err_:
             sCompanyName = Trim(e.Text)
         End If
 
-        sDBName = CommLib.clsComm.xFormat(vAcct(0), CommLib.clsComm.iDataFormat.iString)
+        sDBName = CommLib.clsComm.xFormat(vAcct(3), CommLib.clsComm.iDataFormat.iString)
         If Me.bolConWithServer Then
             m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sDBName, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
         Else
