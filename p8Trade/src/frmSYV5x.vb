@@ -2435,10 +2435,9 @@ L0:
         vLevel = 0
         For i = 1 To Len(sStructural)
             vLevel = CLng(vLevel + Val(Mid(sStructural, i, 1)))
-            ' Each level is tested twice, once as an integer through convert(int,...) and once as
-            ' a quoted string, so the level column matches whichever way it is stored. The
-            ' convert(int, x) form is the T-SQL/Sybase spelling.
-            LC_DM_V5 = LC_DM_V5 & " when convert(int," & sJS_Field & ") = " & i & " then " & DBExpand.xSQL_SubString(m_DataBaseType, sDM_Field, 1, vLevel)
+            ' Each level is tested twice, once as an integer through cast(... as int) and once as
+            ' a quoted string, so the level column matches whichever way it is stored.
+            LC_DM_V5 = LC_DM_V5 & " when cast(" & sJS_Field & " as int) = " & i & " then " & DBExpand.xSQL_SubString(m_DataBaseType, sDM_Field, 1, vLevel)
             LC_DM_V5 = LC_DM_V5 & " when " & sJS_Field & " = '" & i & "' then " & DBExpand.xSQL_SubString(m_DataBaseType, sDM_Field, 1, vLevel)
         Next
         LC_DM_V5 = LC_DM_V5 & " else " & sDM_Field & " end)"
