@@ -2048,6 +2048,7 @@ L0:
         EndPeriod = iEndPeriod
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
+        m_DataBaseType = CInt(vAcct(4))
 
         '数据源设置
         If LC_Owner(vAcct_ZtBh, vAcct_Server, vAcct_Name) = False Then Exit Function
