@@ -99,9 +99,9 @@ Label_Err:
                 ' There is one SELECT per database found, joined with UNION ALL. Each returns the
                 ' database name as a literal plus the name from its Company table, sorted by
                 ' database name.
-                sSQL &= "  select distinct '" & CType(SvAcct(0), DataTable).Rows(i)(0) & "'"
+                sSQL &= "  select distinct '" & Replace(CStr(CType(SvAcct(0), DataTable).Rows(i)(0)), "'", "''") & "'"
                 sSQL += ",name"
-                sSQL &= " FROM [" & CType(SvAcct(0), DataTable).Rows(i)(0) & "].dbo.Company"
+                sSQL &= " FROM [" & Replace(CStr(CType(SvAcct(0), DataTable).Rows(i)(0)), "]", "]]") & "].dbo.Company"
             Next
             sSQL += " order by 1"
             mFormInfo.MyP8Client.ConnectionString = sConn
