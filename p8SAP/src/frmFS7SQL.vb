@@ -138,6 +138,7 @@ ErrHand:
                    txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "Auto Translate=False")
         End If
         mFormInfo.MyP8Client.ConnectionString = m_sConn
+        Call fn_OnGetAccountMask(vMask)
 
         ' Company text has the form "code<padding>|description". The part after "|" is used as the
         ' name; without a "|", the whole text is used.
@@ -1122,8 +1123,7 @@ ErrHand:
         pAvi.xAddStep()
 
         ' The steps run in this order, and a step that returns False ends the export there.
-        ' OnTranAccount must come before OnTranGLBal and OnTranGLVoucher because they use
-        ' iMaxProjectCount.
+        ' OnTranGLBal and OnTranGLVoucher use iMaxProjectCount, which starts at 1.
         If iExportInfo.Contains(clsComm.eExportInfo.iExportInfo_Fin) Then
             If CheckExportFile(clsExportTran.eExportFileType.iExportPeriod) Then
                 If Not Me.OnTranPeriod() Then Exit Function  '期间信息
