@@ -61,9 +61,11 @@ Public Class ExportTests
     ''' window; returns the files of the package (their lines as the export wrote them, exchanged
     ''' back) and Export.log.
     ''' </summary>
-    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False) As Dictionary(Of String, String())
+    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False, Optional bPerPeriod As Boolean = False) As Dictionary(Of String, String())
         Dim sOut = Path.Combine(mFolder, "out")
         Dim f As Form = p8FormTests.Start(t, "Year", sOut)
+        ' The setting that has the balances written period by period.
+        If bPerPeriod Then ModPub.ConfigData.Tables("tSys").Rows.Add("FormFormat", "ZZGL", "Y")
         Using d As New p8FormTests.Dialogs With {.Logon = sServer}
             If sTab IsNot Nothing Then
                 Dim ts As ToolStrip = Find(f, "tsTab")
@@ -1014,5 +1016,20 @@ Public Class ExportTests
         MakeDb(Path.Combine(sDir, "ZT001", "2020", "uf.db"), FoxProYear)
         Dim files = Export(GetType(jaldaRa.frm6xDBF), Nothing, Path.Combine(sDir, "CS.DBF"))
         AssertPackage(files, "甲公司/2020.dat")
+    End Sub
+
+    <Fact>
+    Public Sub Db2_ExportsTheBalancesPeriodByPeriod()
+        ' The per-period balances on DB2: codes joined with ||, from the schema's tables.
+        MakeServerDb(mServer & "/master.db",
+            "create table F0010(CCCO text, CCNAME text, CCDFYJ int); insert into F0010 values('00001','演示公司',120001);" &
+            "create table F0901(GMCO text, GMAID text, GMMCU text, GMOBJ text, GMSUB text, GMDL01 text); insert into F0901 values('00001','1','       100','1001','01','现金');" &
+            "create table F0902(GBAID text, GBCO text, GBFY int, GBLT text, GBAPYC real, " & String.Join(", ", Enumerable.Range(1, 14).Select(Function(i) "GBAN" & i.ToString("00") & " real")) & ");" &
+            "insert into F0902(GBAID, GBCO, GBFY, GBLT, GBAPYC, GBAN01) values('1','00001',20,'AA',50000,20000);" &
+            "create table F0006(MCMCU text, MCDC text, MCCO text, MCSTYL text); insert into F0006 values('       100','总部','00001','BS');" &
+            "create table F0911(GLCO text, GLDGJ int, GLDOC int, GLJELN int, GLOBJ text, GLSUB text, GLMCU text, GLEXA text, GLEXR text, GLAA real, GLU real, GLUSER text, GLFY int, GLCTRY int, GLPN int, GLLT text);")
+        Dim files = Export(GetType(p8SAP.frmJDESQL), "tsItemDB2", mServer, "db2admin", "db2admin", bPerPeriod:=True)
+        AssertPackage(files, "演示公司/2020.dat")
+        Assert.Equal("100.1001.01|1|500|200;100.1001.01|2|700|0", Cols(files("Balance").Take(2).ToArray, 0, 1, 2, 4))
     End Sub
 End Class

@@ -219,9 +219,8 @@ Err:
             ACCTNODE = TVItems.Nodes.Add(D.Rows(i)(0))
             ACCTNODE.Tag = D.Rows(i)(0)
             ' mDBName is set before OnLoadAcct because that call builds its connection string and
-            ' table names from it. After the loop it keeps the last database listed, and later
-            ' connection strings in OnLoadTreeItem use that value; iniTranPar takes each set's own
-            ' Database column.
+            ' table names from it. OnLoadTreeItem and iniTranPar set it again from the selected
+            ' row's Database column before building their connection strings.
             mDBName = D.Rows(i)(0)
             Dim Dt As DataTable = OnLoadAcct()
             If IsNothing(Dt) OrElse Dt.Rows.Count = 0 Then Continue For
@@ -248,6 +247,7 @@ Err:
         If (e.Tag.GetType() Is GetType(DataRow)) Then
             vAcct = e.Tag
             ZTID = vAcct(0)
+            mDBName = vAcct("Database")
             Me.txtCustName.Text = e.Text
             If bolConWithServer = True Then
                 m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, _
@@ -461,11 +461,13 @@ Err:
         Dim sSQL As String = ""
         Dim bolOK As Boolean = False
         Dim y As Integer
+        Dim sAdd As String = "+"
+        If m_DataBaseType <> DBExpand.eDataBaseType.eDB_SQLServer Then sAdd = "||"
         If clsFormExpand.OnIsZZGLBal(mFormInfo) = True Then
             For y = BegPeriod To EndPeriod
-                sSQL = "select case when rtrim(a.GMMCU) <>'' then rtrim(a.GMMCU) + '.' else '' end " & _
-                       " + case when rtrim(a.gmsub) <>'' then rtrim(a.GMOBJ) + '.' else rtrim(a.GMOBJ) end " & _
-                       " + rtrim(a.gmsub),"
+                sSQL = "select case when rtrim(a.GMMCU) <>'' then rtrim(a.GMMCU) " & sAdd & " '.' else '' end " & _
+                       " " & sAdd & " case when rtrim(a.gmsub) <>'' then rtrim(a.GMOBJ) " & sAdd & " '.' else rtrim(a.GMOBJ) end " & _
+                       " " & sAdd & " rtrim(a.gmsub),"
 
                 ' In this mode each row carries its period number y, and the loop writes one query
                 ' per period from BegPeriod to EndPeriod.
@@ -482,9 +484,9 @@ Err:
                 sSQL &= " ,0 "
                 sSQL &= " ,SUM(b.GBAN" & Format(y, "00") & "/100) " '合计发生额是当期
                 sSQL &= " ,0,0,0 "
-                sSQL &= " from F0901 a  "
-                sSQL &= " left join  F0902 b on b.GBAID =a.GMAID and b.GBCO=a.GMCO "
-                sSQL &= " left join F0006 c on a.GMMCU=c.MCMCU "
+                sSQL &= " from " & fn_TBName("F0901") & " a  "
+                sSQL &= " left join  " & fn_TBName("F0902") & " b on b.GBAID =a.GMAID and b.GBCO=a.GMCO "
+                sSQL &= " left join " & fn_TBName("F0006") & " c on a.GMMCU=c.MCMCU "
                 sSQL &= " where b.GBCO='" & Replace(ZTID, "'", "''") & "'" & _
                         " and c.MCCO='" & Replace(ZTID, "'", "''") & "' "
                 ' Only balances of business units whose MCSTYL is 'BS' are exported in this mode.
@@ -492,9 +494,9 @@ Err:
                 ' GBFY holds the year modulo 1000, so 2017 is matched as 17.
                 sSQL &= "  and b.GBFY=" & Me.CurYear Mod 1000
                 sSQL &= "  and b.gblt='AA' "
-                sSQL &= " group by case when rtrim(a.GMMCU) <>'' then rtrim(a.GMMCU) + '.' else '' end " & _
-                            " + case when rtrim(a.gmsub) <>'' then rtrim(a.GMOBJ) + '.' else rtrim(a.GMOBJ) end " & _
-                                " + rtrim(a.gmsub)"
+                sSQL &= " group by case when rtrim(a.GMMCU) <>'' then rtrim(a.GMMCU) " & sAdd & " '.' else '' end " & _
+                            " " & sAdd & " case when rtrim(a.gmsub) <>'' then rtrim(a.GMOBJ) " & sAdd & " '.' else rtrim(a.GMOBJ) end " & _
+                                " " & sAdd & " rtrim(a.gmsub)"
                 sSQL &= " order by 1,2"
                 ' The sixth argument is False only for the first period and True for every later
                 ' period in this loop.
