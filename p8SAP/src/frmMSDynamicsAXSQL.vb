@@ -266,8 +266,8 @@ err:
     Public Overrides Function OnLoadYear(ByVal iStartYear As Integer, ByVal iEndYear As Integer) As Boolean
         MyBase.OnLoadYear(0, 0)
 
-        ' An aggregate without GROUP BY always returns one row, so the empty-table check only
-        ' fires when no table comes back at all. A company with no postings yields NULL years.
+        ' An aggregate without GROUP BY always returns one row. A company with no postings yields
+        ' NULL years, which is treated the same as no year data.
         Dim strSQL As String = "select distinct  min(year(transdate)),max(year(transdate)) "
         strSQL = strSQL & "from LEDGERTRANS"
         ' Doubling single quotes keeps the company id inside its string literal.
@@ -276,7 +276,7 @@ err:
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         Dim dtYear As DataTable = mFormInfo.MyP8Client.GetDataTable
 
-        If IsNothing(dtYear) = True OrElse dtYear.Rows.Count = 0 Then
+        If IsNothing(dtYear) = True OrElse dtYear.Rows.Count = 0 OrElse IsDBNull(dtYear.Rows(0)(0)) = True Then
             MsgBox("该帐套无年度信息!", MsgBoxStyle.Critical)
             Exit Function
         End If
@@ -380,12 +380,12 @@ err:
         Strsql = Strsql & ",0"
         ' Parent is the longest other account of which this number is a prefix; MAX picks it
         ' because a longer prefix sorts after its shorter ones. Empty string when there is none.
-        Strsql = Strsql & ",(SELECT isnull(MAX(accountnum),'') FROM [LEDGERTABLE] WHERE t1.accountnum LIKE accountnum + '%' and t1.accountnum>accountnum)"
+        Strsql = Strsql & ",(SELECT isnull(MAX(accountnum),'') FROM [LEDGERTABLE] WHERE dataareaid=t1.dataareaid and t1.accountnum LIKE accountnum + '%' and t1.accountnum>accountnum)"
         ' Level is the number of prefix accounts plus one; both branches of the CASE evaluate to
         ' count+1, so a top account is level 1.
-        Strsql = Strsql & ",(SELECT case when count(*)=0 then 1 else count(*)+1 end  FROM [LEDGERTABLE] WHERE t1.accountnum LIKE accountnum + '%' and t1.accountnum>accountnum)"
+        Strsql = Strsql & ",(SELECT case when count(*)=0 then 1 else count(*)+1 end  FROM [LEDGERTABLE] WHERE dataareaid=t1.dataareaid and t1.accountnum LIKE accountnum + '%' and t1.accountnum>accountnum)"
         ' 1 marks a leaf: no longer account starts with this number.
-        Strsql = Strsql & ",(SELECT case when count(*)=0 then 1 else 0 end FROM [LEDGERTABLE] WHERE accountnum LIKE t1.accountnum  + '%' and accountnum>t1.accountnum)"
+        Strsql = Strsql & ",(SELECT case when count(*)=0 then 1 else 0 end FROM [LEDGERTABLE] WHERE dataareaid=t1.dataareaid and accountnum LIKE t1.accountnum  + '%' and accountnum>t1.accountnum)"
 
 
         Strsql = Strsql & "from [LEDGERTABLE] t1 "
