@@ -91,8 +91,8 @@ Public Class frmALGJQL
                     If I <> 0 Then tmpSql = tmpSql + vbCrLf + " Union All " + vbCrLf
                     ' One SELECT per database is joined with UNION ALL. The database name is
                     ' returned as a literal, so each row keeps the database it came from.
-                    tmpSql = tmpSql + " select distinct '" & CType(SvAcct(0), DataTable).Rows(I)(0) & "',name "
-                    tmpSql = tmpSql + " from [" & CType(SvAcct(0), DataTable).Rows(I)(0) & "].dbo.database_inComeAndGo where maincrop=1"
+                    tmpSql = tmpSql + " select distinct '" & Replace(CStr(CType(SvAcct(0), DataTable).Rows(I)(0)), "'", "''") & "',name "
+                    tmpSql = tmpSql + " from [" & Replace(CStr(CType(SvAcct(0), DataTable).Rows(I)(0)), "]", "]]") & "].dbo.database_inComeAndGo where maincrop=1"
                 Next
 
                 ' Appended once, so the ORDER BY sorts the whole union rather than the last
