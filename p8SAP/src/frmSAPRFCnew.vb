@@ -1263,8 +1263,6 @@ L1:
                 sStr = sStr & " - sum(a.UM" & i.ToString("00") & "H)"
             Next
             sStr = sStr & " ,0"
-            ' xCreateTableObject does not limit the LFC1 extracts by year, so the gjahr condition
-            ' here does that.
             sStr = sStr & " From (" & fn_TBName("lfc1_H", "a")
             sStr = sStr & " left join " & fn_TBName("LFB1", "b")
             sStr = sStr & " on a.mandt=b.mandt and a.lifnr=b.lifnr and a.bukrs=b.bukrs)"
@@ -1834,10 +1832,11 @@ L0:
         vObject(i, 1) = "MANDT   BUKRS   LIFNR   AKONT"
         vObject(i, 2) = wherestr
 
-        wherestr = New Object(1) {}
+        wherestr = New Object(2) {}
         i = i + 1
         wherestr(0) = "MANDT = '" & m_MANDT & "'"
-        wherestr(1) = "and BUKRS = '" & m_BUKRS & "'"
+        wherestr(1) = "and GJAHR = " & iYear & ""
+        wherestr(2) = "and BUKRS = '" & m_BUKRS & "'"
 
         vObject(i, 0) = "LFC1_H"
         vObject(i, 1) = "MANDT   BUKRS   LIFNR   GJAHR   UMSAV   UM01H"
@@ -1846,10 +1845,11 @@ L0:
         vObject(i, 1) = vObject(i, 1) & "   UM14H   UM15H   UM16H"
         vObject(i, 2) = wherestr
 
-        wherestr = New Object(1) {}
+        wherestr = New Object(2) {}
         i = i + 1
         wherestr(0) = "MANDT = '" & m_MANDT & "'"
-        wherestr(1) = "and BUKRS = '" & m_BUKRS & "'"
+        wherestr(1) = "and GJAHR = " & iYear & ""
+        wherestr(2) = "and BUKRS = '" & m_BUKRS & "'"
 
         vObject(i, 0) = "LFC1_S"
         vObject(i, 1) = "MANDT   BUKRS   LIFNR   GJAHR   UMSAV   UM01S"
