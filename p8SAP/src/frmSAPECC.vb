@@ -191,8 +191,7 @@ L1:
         Exit Sub
 
 L2:
-        ' Errors are dropped without a message, and the tree keeps whatever nodes were added
-        ' before the failure.
+        MsgBox(Err.Description, MsgBoxStyle.Critical, "")
         GoTo L1
     End Sub
 
