@@ -1585,9 +1585,11 @@ L1:
         Return True
 L0:
 
-        sRFC_TableName_DATA.rows.RemoveAll()
-        wFile.Flush()
-        wFile.Close()
+        If Not sRFC_TableName_DATA Is Nothing Then sRFC_TableName_DATA.rows.RemoveAll()
+        If Not wFile Is Nothing Then
+            wFile.Flush()
+            wFile.Close()
+        End If
         wFile = Nothing
         strLog = Err.Description
         CommLib.ModPub.MsgBox(strLog, MsgBoxStyle.OkOnly, "")
@@ -2023,9 +2025,11 @@ L0:
         Exit Function
 L0:
 
-        sRFC_TableName_DATA.rows.RemoveAll()
-        wFile.Flush()
-        wFile.Close()
+        If Not sRFC_TableName_DATA Is Nothing Then sRFC_TableName_DATA.rows.RemoveAll()
+        If Not wFile Is Nothing Then
+            wFile.Flush()
+            wFile.Close()
+        End If
         wFile = Nothing
         sErr = Err.Description
         CommLib.ModPub.MsgBox(sErr, MsgBoxStyle.OkOnly, "")
