@@ -187,7 +187,7 @@ Partial Public Class frmSelsaRoNCExcel
                     pAvi.xSetTipText(Dir(dictVchFile("t_vch" & iVchFile)) & vbCrLf & "正在搜索" & "会计凭证" & "..." & (row - dictCell("rowStart") + rsExcel.recordCount))
                     ' With rowStart 5 and rowRead 2005, at row 1005 with 300 records this gives
                     ' (1000 + 300) / 2000 * 100 = 65.
-                    pAvi.xSetProgressValue(((row - dictCell("rowStart") + rsExcel.recordCount) / (rowRead - dictCell("rowStart"))) * 100)
+                    pAvi.xSetProgressValue(((row - dictCell("rowStart") + rsExcel.recordCount) / If(rowRead > dictCell("rowStart"), rowRead - dictCell("rowStart"), 1)) * 100)
 
                     ' Leaving here runs Finally, and rows already gathered for this workbook are
                     ' not exported.
@@ -320,7 +320,7 @@ Partial Public Class frmSelsaRoNCExcel
                             End If
                             pAvi.xSetTipText(Dir(psql) & vbCrLf & "正在搜索" & "会计凭证" & "..." & (row - 1 + rsExcel.recordCount))
                             ' Progress here counts from row 1 of the part file.
-                            pAvi.xSetProgressValue(((row - 1 + rsExcel.recordCount) / (rowRead - 1)) * 100)
+                            pAvi.xSetProgressValue(((row - 1 + rsExcel.recordCount) / If(rowRead > 1, rowRead - 1, 1)) * 100)
                             If pAvi.xStoped Then
                                 GoTo AFTER_PROC
                             End If
