@@ -2990,7 +2990,7 @@ L0:
 
         For i = 1 To Len(sStructural)
             lPos = lPos + Val(Mid(sStructural, i, 1))
-            LC_PDM_V5 = LC_PDM_V5 & " when convert(int," & sJS_Field & ") = " & (1 + i) & " then " & xSQL_SubString(m_DataBaseType, sDM_Field, 1, lPos)
+            LC_PDM_V5 = LC_PDM_V5 & " when cast(" & sJS_Field & " as int) = " & (1 + i) & " then " & xSQL_SubString(m_DataBaseType, sDM_Field, 1, lPos)
         Next
 
         LC_PDM_V5 = LC_PDM_V5 & " else " & sDM_Field & " end)"
