@@ -417,7 +417,7 @@ Err_Renamed:
         Dim sSQL As String
         Dim vi As New ArrayList
         Dim sYearID As String = ""
-        CurYear = iCurYear
+        CurYear = mFormInfo.iBegYear
         ' FiscalYear is compared as quoted text. An unknown year gives an empty ID, which leads to
         ' the message below.
         sYearID = GetSQLValues(m_sConn, "select AccgYearID from A111AccgYear where AccgID = '" & SqlText(m_AccgID) & "' and FiscalYear='" & CurYear & "'")
