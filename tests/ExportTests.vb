@@ -926,7 +926,7 @@ Public Class ExportTests
     <Fact>
     Public Sub Access_ExportsTheBalancesOfTheChosenPeriodsOfTheYear()
         ' The set's periods are 3 and 4 of 2020, and the file also holds a 2019 voucher: period 4
-        ' opens with 2020's March voucher alone.
+        ' opens with 2020's March voucher alone, and each period's rows are kept.
         Dim sFile = MakeDb(Path.Combine(mFolder, "sy.mdb"),
             "create table zt_info(zt_name text, zt_deptname text, zt_flag text, zt_syear int); insert into zt_info values('演示单位','财务部','1',2020);" &
             "create table zw_accperiod(fiscalyear text, accperiod text); insert into zw_accperiod values('2020','03'),('2020','04');" &
@@ -937,9 +937,7 @@ Public Class ExportTests
             "insert into zw_vchentry values(1,1,'1001','付款',0,50),(1,2,'2202','付款',50,0),(2,1,'1001','购货',0,200),(2,2,'2202','购货',200,0);")
         Dim files = Export(GetType(p8Trade.frmSY1xAcc), "tsItemhand", sFile, bPerPeriod:=True)
         AssertPackage(files, "演示单位(财务部)/2020.dat")
-        Dim bal = Cols(files("Balance"), 0, 1, 2, 4, 5).Split(";"c)
-        Assert.Contains("1001|04|-200|0|0", bal)
-        Assert.Contains("2202|04|200|0|0", bal)
+        Assert.Equal("1001|03|0|0|200;2202|03|0|200|0;1001|04|-200|0|0;2202|04|200|0|0", Cols(files("Balance"), 0, 1, 2, 4, 5))
     End Sub
 
     <Fact>

@@ -396,9 +396,8 @@ Step_Err:
                 sSQL &= " AND zw_voucher.fiscalyear = '" & CurYear & "' AND zw_voucher.accperiod = '" & Format(BegPeriod + i, "00") & "' and Trim(zw_Voucher.VchSign)<>'年初') v "
                 sSQL &= " group by v.Acccode"
                 sSQL &= " order by 1"
-                ' The flag is True only on the first pass, so the first period is written
-                ' differently from the ones after it.
-                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i = 0), 1, "") = False Then Exit Function
+                ' The first pass starts the file and each later pass appends its period.
+                If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, (i > 0), 1, "") = False Then Exit Function
                 If pAvi.xStoped = True Then GoTo Step_Err
                 pAvi.xAddStep()
                 OnTranGLBal = True
