@@ -744,7 +744,8 @@ Public Class ExportTests
     <Fact>
     Public Sub SqlServer_ExportsTheAccountAndBalanceFilesOfTheOrganisation()
         ' One organisation, two accounts with opening balances, one voucher: the account file's count
-        ' query and the year query run, and the package holds the accounts and their balance rows.
+        ' query and the year query run, and the package holds the accounts, their balances and the
+        ' voucher, read past the 20 item columns.
         Dim s20 = Function(sCol As String) String.Join(",", Enumerable.Range(1, 20).Select(Function(k) String.Format(sCol, k)))
         MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
         MakeServerDb(mServer & "/LC.db",
@@ -765,7 +766,8 @@ Public Class ExportTests
         Dim files = Export(GetType(p8LC.frmLCZT), Nothing, mServer, "sa", "sa")
         AssertPackage(files, "演示公司/2020.dat")
         Assert.Equal("1001|现金;2202|应付账款", Cols(files("Account"), 0, 1))
-        Assert.Equal("1001;2202", Cols(files("Balance"), 0))
+        Assert.Equal("1001|500;2202|-300", Cols(files("Balance"), 0, 7))
+        Assert.Equal("1001|0|200;2202|200|0", Cols(files("Voucher"), 6, 14, 15))
     End Sub
 
     <Fact>

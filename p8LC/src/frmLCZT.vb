@@ -577,7 +577,7 @@ Err1:
             For i = 1 To 20
                 sql = sql & "," & i + 1
             Next
-            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxCount + 4) Then
+            If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount) Then
                 Exit Function
             End If
             If TranPgr.Stoped Then Exit Function '返回，不执行后面的操作
@@ -671,7 +671,7 @@ Err1:
         sql = sql & " and (MONTH(V.VchDate) between '" & BegPeriod & "' and '" & EndPeriod & "') "
         ' Sorted by month, voucher type short name, voucher number, then date.
         sql = sql & " Order by 3,4,5,2"
-        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxCount + 4) Then Exit Function
+        If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sql, TranPgr, False, iMaxProjectCount) Then Exit Function
         If TranPgr.Stoped Then Exit Function '返回，不执行后面的操作
         TranPgr.AddStep()
 

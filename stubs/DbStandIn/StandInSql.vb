@@ -763,16 +763,20 @@ Public Module StandInSql
     End Sub
 
     ''' <summary>
-    ''' year/month/day(x) 与字符串常量比较 (year(d) = '2020'): Transact-SQL 把字符串转为 int 再比, 常量写成数字。
+    ''' year/month/day(x) 与字符串常量比较 (year(d) = '2020', month(d) between '1' and '3'): Transact-SQL 把字符串转为 int 再比, 常量写成数字。
     ''' </summary>
     Private Sub xDatePartCompare(ByVal toks As List(Of SqlTok))
         For i As Integer = toks.Count - 1 To 0 Step -1
             Dim iOpen As Integer = xCallOpen(toks, i)
             If iOpen < 0 OrElse Not toks(i).IsWord("year", "month", "day") Then Continue For
             Dim iOp As Integer = xNext(toks, xClose(toks, iOpen))
-            If iOp >= toks.Count OrElse Not toks(iOp).IsOp("=", "<>", "!=", "<", ">", "<=", ">=") Then Continue For
+            If iOp >= toks.Count OrElse Not (toks(iOp).IsOp("=", "<>", "!=", "<", ">", "<=", ">=") OrElse toks(iOp).IsWord("between")) Then Continue For
             Dim b As Integer = xNext(toks, iOp)
-            If b < toks.Count AndAlso toks(b).Kind = eTok.Str Then toks.Insert(b + 1, New SqlTok(eTok.Word, " + 0"))
+            If b >= toks.Count OrElse toks(b).Kind <> eTok.Str Then Continue For
+            toks.Insert(b + 1, New SqlTok(eTok.Word, " + 0"))
+            ' BETWEEN 'a' AND 'b': the second bound as well
+            b = xNext(toks, xNext(toks, b + 1))
+            If toks(iOp).IsWord("between") AndAlso b < toks.Count AndAlso toks(b).Kind = eTok.Str Then toks.Insert(b + 1, New SqlTok(eTok.Word, " + 0"))
         Next
     End Sub
 
