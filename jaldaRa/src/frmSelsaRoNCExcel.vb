@@ -146,7 +146,6 @@ L0:
     End Function
 
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
-        Dim i, iRows As Integer
         Dim drSub As DataRow
         Dim dtblSub As DataTable
         Dim strSQL As String

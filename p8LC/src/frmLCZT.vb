@@ -35,7 +35,6 @@ Public Class frmLCZT
     Private m_KMTX As String
     Private vProj As ArrayList
     Private iProjLen As Int64
-    Private iMaxCount As Integer
     Public Overrides Sub OnP8Start(vClsForm As p8Form.clsForm)
         ' Initialises the base with no settings first. The second call below passes the configured
         ' info.
