@@ -698,7 +698,7 @@ Public Module DBExpand
         Dim sFile As String = xGetOraclePath() & "\network\admin\tnsnames.ora"
         If Not File.Exists(sFile) Then Return rtn
         Dim sText As String = File.ReadAllText(sFile, Encoding.Default)
-        Dim iDepth As Integer = 0, sName As String = "", info As ServerInfo = Nothing
+        Dim iDepth As Integer = 0, info As ServerInfo = Nothing
         For Each sLine As String In Split(sText, vbLf)
             Dim s As String = Trim(Replace(sLine, vbCr, ""))
             If s.StartsWith("#") OrElse s = "" Then Continue For
