@@ -30,9 +30,9 @@ Public Class clsSysbase
 
             ' Adds the client folder to this process's PATH so that libraries beside the provider
             ' dll can be found. The folder is appended only once per process.
-            Dim mPath As String = System.Environment.GetEnvironmentVariable("PATH")
-            If Not (";" & mPath & ";").ToLower().Contains(";" & mClientPath.ToLower() & ";") Then
-                System.Environment.SetEnvironmentVariable("PATH", mPath + ";" + mClientPath)
+            Dim sPath As String = System.Environment.GetEnvironmentVariable("PATH")
+            If Not (";" & sPath & ";").ToLower().Contains(";" & mClientPath.ToLower() & ";") Then
+                System.Environment.SetEnvironmentVariable("PATH", sPath + ";" + mClientPath)
             End If
             mDllPath = mClientPath & "\" & mDllName & ".dll"
 
