@@ -198,17 +198,17 @@ Public Class AsyncHelper
             Case MethodType.Stoped
 
             Case MethodType.SetCaption
-                mProgress.SetCaption(CType(e.UserState, NoticeInfo).sPara(0))
+                mProgress.SetCaption(cNotice.sPara(0))
             Case MethodType.SetProgressStep1
-                mProgress.SetProgressStep(CType(e.UserState, NoticeInfo).sPara(0))
+                mProgress.SetProgressStep(cNotice.sPara(0))
             Case MethodType.SetProgressStep2
-                mProgress.SetProgressStep(CType(e.UserState, NoticeInfo).sPara(0), CType(e.UserState, NoticeInfo).sPara(1))
+                mProgress.SetProgressStep(cNotice.sPara(0), cNotice.sPara(1))
             Case MethodType.SetProgressValue1
-                mProgress.SetProgressValue(CType(e.UserState, NoticeInfo).sPara(0))
+                mProgress.SetProgressValue(cNotice.sPara(0))
             Case MethodType.SetProgressValue2
-                mProgress.SetProgressValue(CType(e.UserState, NoticeInfo).sPara(0), CType(e.UserState, NoticeInfo).sPara(1))
+                mProgress.SetProgressValue(cNotice.sPara(0), cNotice.sPara(1))
             Case MethodType.SetTipText
-                mProgress.SetTipText(CType(e.UserState, NoticeInfo).sPara(0))
+                mProgress.SetTipText(cNotice.sPara(0))
         End Select
     End Sub
 
