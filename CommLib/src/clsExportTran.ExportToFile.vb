@@ -152,7 +152,6 @@ LErr:
 LErr:
     End Function
     Public Function OnExportOK() As String
-        Dim sPath As String
         Dim sFile As String
 
         OnExportOK = ""
