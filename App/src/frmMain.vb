@@ -965,7 +965,6 @@ HError:
     End Sub
 
     Private Sub picBorder_Click(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim sExpPath As String
         Dim sFile As String = ""
         Dim sName As String = ""
         Dim ofrm As Object = Nothing
