@@ -136,7 +136,6 @@ LogAndClean:
             If m_CureExportClass Is Nothing Then
                 OnDeleteTempFiles(sTmpExportPath)
             End If
-Exits:
         Catch ex As Exception
             Debug.WriteLine(ex.Message)
             If m_BatchMode = True AndAlso m_CureExportClass Is Nothing Then
