@@ -62,8 +62,6 @@ Partial Public Class frmP8Form
                     Case DBExpand.eDataBaseType.eDB_Oracle
                         txtUID.Text = "system"
                         txtPWD.Text = "manager"
-                    Case DBExpand.eDataBaseType.eDB_SQLServer
-                    Case DBExpand.eDataBaseType.eDB_Oracle
                     Case Else
                         ' Unsupported types leave before the server buttons are set up and before
                         ' items load.
@@ -80,8 +78,6 @@ Partial Public Class frmP8Form
                 Case DBExpand.eDataBaseType.eDB_Oracle
                     txtUID.Text = "system"
                     txtPWD.Text = "manager"
-                Case DBExpand.eDataBaseType.eDB_SQLServer
-                Case DBExpand.eDataBaseType.eDB_Oracle
                 Case DBExpand.eDataBaseType.eDB_DB2
                 Case DBExpand.eDataBaseType.eDB_ODBC_Dns
                 Case Else
