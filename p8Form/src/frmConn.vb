@@ -28,7 +28,7 @@ Public Class frmConn
         End If
     End Sub
     ''' <summary>
-    ''' Row order decides the fallback selection: index 0 is SqlServer2000.
+    ''' Row order decides the fallback selection: index 0 is SQL Server.
     ''' </summary>
     Private Sub initCob()
         Dim MyTable As New DataTable("db")
@@ -147,8 +147,8 @@ Public Class frmConn
             Select Case cobDataBase.SelectedValue
                 Case eDataBaseType.eDB_SQLLite
                     cnnTemp.P8Connection.ConnectionString = xCnnStrToOdbc(Trim(txtConn.Text))
-                ' Oracle8i reaches this case only when the driver text, upper-cased, is "ADO.NET
-                ' ODBC". Otherwise the case value is -1, which no list entry matches, so Oracle8i
+                ' Oracle reaches this case only when the driver text, upper-cased, is "ADO.NET
+                ' ODBC". Otherwise the case value is -1, which no list entry matches, so Oracle
                 ' falls through to Case Else and keeps its string unchanged.
                 Case If(UCase(cobLinkType.Text) = "ADO.NET ODBC", eDataBaseType.eDB_Oracle, CType(-1, eDataBaseType))
                     '-newLInk类型要转换成ODBC的连接字符串格式
@@ -188,7 +188,7 @@ Public Class frmConn
     End Sub
 
     Private Sub txtConn_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtConn.DoubleClick
-        ' Index 0 is "ADO.NET" in the default driver list but "ADO" for Oracle8i. The data link
+        ' Index 0 is "ADO.NET" in the default driver list but "ADO" for Oracle. The data link
         ' dialog is skipped for whichever driver is first, and always for informix.
         If (cobLinkType.SelectedIndex = 0) Then Exit Sub
         If (cobDataBase.SelectedValue = eDataBaseType.eDB_Informix) Then Exit Sub

@@ -205,7 +205,7 @@ Partial Public Class frmP8Form
             Exit Sub
         End If
 
-        ' For SERVER the database argument is always "master"; other types pass the server combo
+        ' For SQL Server the database argument is always "master"; other types pass the server combo
         ' text.
         If m_ClsForm.eDataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
             sDataBase = "master"

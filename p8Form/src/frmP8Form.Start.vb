@@ -33,7 +33,7 @@ Partial Public Class frmP8Form
         Next
         mclsExportFileType.mArrCurExportInfo = arrAll
         ' This runs after arrAll is built, so with nothing ticked mArrCurExportInfo stays empty
-        ' while mArrExportInfo carries eFin.
+        ' while mArrExportInfo carries iExportInfo_Fin.
         If mArrExportInfo.Count = 0 Then mArrExportInfo.Add(clsComm.eExportInfo.iExportInfo_Fin)
         '删除日志信息
         If System.IO.File.Exists(txtExportPath.Text + "\Export.log") Then System.IO.File.Delete(txtExportPath.Text + "\Export.log")
