@@ -1,8 +1,8 @@
 ' Stand-in for the ADO.NET provider factories that can't be had here: System.Data.OleDb (SQL Server,
-' Access, Excel, text, FoxPro, Paradox, InterBase through OLE DB), Oracle.DataAccess.Client and
-' Dm (Sybase.Data.AseClient: stubs/Sybase.Data.AseClient, on this base). The test and run
-' configuration registers them under those invariant names (stubs/App.exe.config, tests/App.config),
-' and System.Data.Odbc (SQL Anywhere, DB2, dBase, Informix drivers). The SQL goes to SQLite through
+' Access, Excel, text, FoxPro, Paradox, InterBase through OLE DB), Oracle.DataAccess.Client, Dm and
+' System.Data.Odbc (SQL Anywhere, DB2, dBase, Informix drivers); Sybase.Data.AseClient is
+' stubs/Sybase.Data.AseClient, on this base. The test and run configuration registers them under
+' those invariant names (stubs/App.exe.config, tests/App.config). The SQL goes to SQLite through
 ' Mono.Data.Sqlite, read as each engine reads it (StandInSql); StandInSource says which SQLite file
 ' a connection string names.
 Imports System.Data.Common
