@@ -57,15 +57,15 @@ Friend Module StandInSqlOracle
         ' 条件 (以同层 AND 分开; BETWEEN 的 AND 不算), 有同层 OR 时不改; 各条件中 (+) 的位置
         Dim lstCond As New List(Of List(Of SqlTok)), cur As New List(Of SqlTok), bBetween As Boolean = False, bOuter As Boolean = False
         Dim iDepth As Integer = 0
-        Dim j2 As Integer = iWhere + 1
-        Do While j2 < iEnd
-            Dim t As SqlTok = toks(j2)
-            Dim iPlus As Integer = xPlusEnd(toks, j2)
+        Dim j As Integer = iWhere + 1
+        Do While j < iEnd
+            Dim t As SqlTok = toks(j)
+            Dim iPlus As Integer = xPlusEnd(toks, j)
             If iPlus >= 0 Then
                 ' (+) 记作一个记号, 其后再去掉
                 cur.Add(New SqlTok(eTok.Op, "(+)"))
                 bOuter = True
-                j2 = iPlus + 1
+                j = iPlus + 1
                 Continue Do
             End If
             If t.Kind = eTok.Open Then iDepth += 1
@@ -78,7 +78,7 @@ Friend Module StandInSqlOracle
                 If iDepth = 0 AndAlso t.IsWord("and") Then bBetween = False
                 cur.Add(t)
             End If
-            j2 += 1
+            j += 1
         Loop
         lstCond.Add(cur)
         If Not bOuter Then Exit Sub
