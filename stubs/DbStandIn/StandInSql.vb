@@ -625,9 +625,9 @@ Public Module StandInSql
                 ' 各项先各自处理 (其中的括号), 再合成
                 Dim arrTerm As New List(Of List(Of SqlTok))
                 For Each tm In lstTerm
-                    Dim sub1 As List(Of SqlTok) = toks.GetRange(tm.Item1, tm.Item2 - tm.Item1 + 1)
-                    xChainsInside(sub1, dictOp)
-                    arrTerm.Add(sub1)
+                    Dim lstTermToks As List(Of SqlTok) = toks.GetRange(tm.Item1, tm.Item2 - tm.Item1 + 1)
+                    xChainsInside(lstTermToks, dictOp)
+                    arrTerm.Add(lstTermToks)
                 Next
                 Dim sAcc As String = String.Concat(arrTerm(0).Select(Function(x) x.Text))
                 For k As Integer = 0 To lstOp.Count - 1
