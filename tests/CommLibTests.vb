@@ -71,11 +71,11 @@ Public Class CommLibTests
         Assert.Equal("ab c", clsComm.xFormat(" ab" & vbTab & "c" & vbCrLf))
         Assert.Equal("abc", clsComm.xFormat("abcdef", clsComm.iDataFormat.iString, , 3))
         Assert.Equal("", clsComm.xFormat(DBNull.Value, clsComm.iDataFormat.iString))
-        Assert.Equal(12L, clsComm.xFormat("12", 2, Nothing, 0))
+        Assert.Equal(12L, clsComm.xFormat("12", clsComm.iDataFormat.iInteger, Nothing, 0))
         Assert.Equal(0, clsComm.xFormat("x12", clsComm.iDataFormat.iInteger, 0))
         Assert.Equal(3.46, clsComm.xFormat("3.456", clsComm.iDataFormat.iDouble, 0, 2))
         Assert.Equal(1, clsComm.xFormat(True, clsComm.iDataFormat.iBit, 0))
-        Assert.Equal("2020-02-29", clsComm.xFormat("20200229", 6))
+        Assert.Equal("2020-02-29", clsComm.xFormat("20200229", clsComm.iDataFormat.iDate))
         Assert.Equal("2021-03-01", clsComm.xFormat(#3/1/2021 10:30:00 AM#, clsComm.iDataFormat.iDate))
     End Sub
 
