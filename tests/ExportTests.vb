@@ -386,16 +386,16 @@ Public Class ExportTests
     <Fact>
     Public Sub SapRfc_DumpsTheTablesAndExports()
         ' The SAP system <server>.db; the collector offers the years up to five ahead and takes the last.
-        Dim y = Date.Today.Year + 5, fn = Function(f As String) String.Join(",", Enumerable.Range(1, 16).Select(Function(i) String.Format(f, i)))
+        Dim y = Date.Today.Year + 5, s16 = Function(sCol As String) String.Join(",", Enumerable.Range(1, 16).Select(Function(i) String.Format(sCol, i)))
         MakeServerDb(mServer & ".db", "create table T000(MANDT,MTEXT); insert into T000 values('800','生产');" &
             "create table T001(MANDT,BUKRS,BUTXT,KTOPL,SPRAS); insert into T001 values('800','1000','演示公司','CN01','1');" &
             "create table T002(SPRAS,LAISO); insert into T002 values('1','ZH'); create table T004(MANDT,KTOPL,SAKLN); insert into T004 values('800','CN01','10');" &
             "create table SKA1(MANDT,KTOPL,SAKNR,XBILK,GVTYP); insert into SKA1 values('800','CN01','1001','X',''),('800','CN01','2202','X','');" &
             "create table SKAT(MANDT,KTOPL,SPRAS,SAKNR,TXT50); insert into SKAT values('800','CN01','1','1001','现金'),('800','CN01','1','2202','应付账款');" &
             "create table SKB1(MANDT,BUKRS,SAKNR,MITKZ); insert into SKB1 values('800','1000','1001',''),('800','1000','2202','');" &
-            $"create table GLT0(RACCT,HSLVT,RCLNT,BUKRS,RRCTY,RYEAR,RLDNR,{fn("HSL{0:00}")}); insert into GLT0(RACCT,HSLVT,RCLNT,BUKRS,RRCTY,RYEAR) values('1001',500,'800','1000','0','{y}'),('2202',-300,'800','1000','0','{y}');" &
+            $"create table GLT0(RACCT,HSLVT,RCLNT,BUKRS,RRCTY,RYEAR,RLDNR,{s16("HSL{0:00}")}); insert into GLT0(RACCT,HSLVT,RCLNT,BUKRS,RRCTY,RYEAR) values('1001',500,'800','1000','0','{y}'),('2202',-300,'800','1000','0','{y}');" &
             "create table KNA1(MANDT,KUNNR,NAME1); create table KNB1(MANDT,KUNNR,BUKRS,AKONT); create table LFA1(MANDT,NAME1,LIFNR); create table LFB1(MANDT,BUKRS,LIFNR,AKONT);" &
-            $"create table KNC1(MANDT,KUNNR,BUKRS,GJAHR,UMSAV,{fn("UM{0:00}S")},{fn("UM{0:00}H")}); create table LFC1(MANDT,BUKRS,LIFNR,GJAHR,UMSAV,{fn("UM{0:00}S")},{fn("UM{0:00}H")});" &
+            $"create table KNC1(MANDT,KUNNR,BUKRS,GJAHR,UMSAV,{s16("UM{0:00}S")},{s16("UM{0:00}H")}); create table LFC1(MANDT,BUKRS,LIFNR,GJAHR,UMSAV,{s16("UM{0:00}S")},{s16("UM{0:00}H")});" &
             $"create table BKPF(BUDAT,MONAT,BLART,BELNR,BKTXT,USNAM,MANDT,BUKRS text,GJAHR text,BSTAT); insert into BKPF values('{y}0115','01','SA','0100000001','购货','张三','800','1000','{y}','');" &
             "create table BSEG(MANDT,BUKRS text,GJAHR text,BELNR,HKONT,KUNNR,SGTXT,SHKZG,DMBTR);" &
             $"insert into BSEG values('800','1000','{y}','0100000001','1001','','付现','H',200),('800','1000','{y}','0100000001','2202','','应付','S',200);")
