@@ -288,7 +288,7 @@ Err:
     '传入转输入参数，根据参数执行数据转入
     Public Overrides Function OnTranProc() As Boolean
         If Not MyBase.OnCheckInput() Then Exit Function
-        pAvi = New clsProgress(5, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
         Dim proStep As New clsProStep(Me)
         pAvi.xSetProgressStep(proStep.OnGetSetp, 0)

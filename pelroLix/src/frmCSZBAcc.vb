@@ -232,7 +232,7 @@ Err_LoadTree:
     Public Overrides Function OnTranProc() As Boolean
 
         If OnCheckInput() = False Then Exit Function
-        pAvi = New CommLib.clsProgress(5, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
         Dim p As p8Form.clsProStep = New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(p.OnGetSetp, 0)

@@ -88,7 +88,7 @@ ErrM:
     Public Overrides Function OnTranProc() As Boolean
         ' Exit Function here leaves the default False as the result.
         If Not MyBase.OnCheckInput Then Exit Function
-        pAvi = New clsProgress(5, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
         '设置进度条
         Dim vStep As New p8Form.clsProStep(Me)
