@@ -19,7 +19,7 @@ Public Class frm7xACC
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = 0
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer '最大项目数
     Private iItemCount As Integer       '实际项目数

@@ -10,7 +10,7 @@ Public Class frmTYAcc
     Dim lDays As Integer
 
     Dim CurYear As Integer = iCurYear, BegPeriod As Integer = iBegPeriod, EndPeriod As Integer = iEndPeriod '北京通用选择的年份和月份
-    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = 0
+    Dim m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access
     Dim iExportInfo As ArrayList = mArrExportInfo
 
     Dim iMaxProjectCount As Integer
