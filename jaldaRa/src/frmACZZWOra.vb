@@ -42,10 +42,10 @@ Public Class frmACZZWOra
     '定义窗体信息
     Public Overrides Sub OnP8Start(ByVal vClsForm As p8Form.clsForm)
         MyBase.OnP8Start(Nothing)
-        mFormInfo.IntArrDataBaseType = New Integer(0) {3}
+        mFormInfo.IntArrDataBaseType = New Integer(0) {DBExpand.eDataBaseType.eDB_Oracle}
         mFormInfo.eCollectType = clsComm.eCollectType.DataBase
 
-        mFormInfo.IntArrExportInfo = New Integer(0) {1}
+        mFormInfo.IntArrExportInfo = New Integer(0) {clsComm.eExportInfo.iExportInfo_Fin}
         MyBase.OnP8Start(mFormInfo)
     End Sub
     '根据输入的内容的到下一选择的列表
