@@ -342,7 +342,6 @@ LErr:
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Overrides Function OnTranProc() As Boolean
-        Dim bTran As Boolean
         If OnCheckInput() = False Then Exit Function
 
         pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
@@ -370,8 +369,7 @@ LErr:
             End If
         Next 'Next
         OnTranBatchOK()
-        bTran = True
-        Return bTran
+        Return True
     End Function
     Public Overrides Function OnMyTranProc() As Boolean
         Dim bResult As Boolean = False
