@@ -112,7 +112,7 @@ ErrorHand:
         Dim strFilePath As String = ""
         Dim strFilter As String = ""
         Dim iCount As Integer = 0
-        Dim FileSearcher As FileInfo()
+        Dim WxhFiles As FileInfo()
         Dim i As Integer
         Dim sAttributes As String = Hex(16)
         Dim ID As Long
@@ -139,9 +139,9 @@ ErrorHand:
 
         strFilePath = sFile & "\"
 
-        FileSearcher = New DirectoryInfo(strFilePath).GetFiles("*.WXH")
+        WxhFiles = New DirectoryInfo(strFilePath).GetFiles("*.WXH")
 
-        iCount = FileSearcher.Length
+        iCount = WxhFiles.Length
 
         If iCount = 0 Then
             Return d_AcctData
@@ -149,7 +149,7 @@ ErrorHand:
 
         For i = 0 To iCount - 1
 
-            sName = xTrim(FileSearcher(i).Name)
+            sName = xTrim(WxhFiles(i).Name)
 
             If sName <> "." And _
                 sName <> ".." And _
