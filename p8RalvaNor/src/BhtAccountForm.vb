@@ -1010,7 +1010,7 @@ ErrProc:
                 For i = 1 To iMaxProjectCount
                     ' Auxiliary columns here are named by group code, as in the other
                     ' queries.
-                    sSQL += ",b.K" & CommLib.clsComm.xFormat(vPro(0, i - 1), 2, Nothing, 0)
+                    sSQL += ",b.K" & CommLib.clsComm.xFormat(vPro(0, i - 1), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
                 Next
 
                 sSQL += ",sum(b.MY * b.f * a.F)"
@@ -1023,13 +1023,13 @@ ErrProc:
                 sSQL = sSQL + " and (a.HDO='" & mUnitNo & "' or a.HDO='')"
                 sSQL = sSQL + " and ("
                 For i = 1 To iMaxProjectCount
-                    sSQL = sSQL & IIf(i = 1, "", " or ") & "b.K" & CommLib.clsComm.xFormat(vPro(0, i - 1), 2, Nothing, 0) & "<>''"
+                    sSQL = sSQL & IIf(i = 1, "", " or ") & "b.K" & CommLib.clsComm.xFormat(vPro(0, i - 1), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) & "<>''"
                 Next
                 sSQL = sSQL + " )"
                 sSQL = sSQL + " and b.ye='0'"
                 sSQL = sSQL + " group by a.KNO"
                 For i = 1 To iMaxProjectCount
-                    sSQL = sSQL & ",b.K" & CommLib.clsComm.xFormat(vPro(0, i - 1), 2, Nothing, 0)
+                    sSQL = sSQL & ",b.K" & CommLib.clsComm.xFormat(vPro(0, i - 1), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
                 Next
                 sSQL = sSQL & " ORDER BY 1"
                 ' Sorts by KNO, then by each auxiliary column; with three groups this appends
@@ -1058,7 +1058,7 @@ ErrProc:
 
                 sSQL += " select a.KNO"
                 For i = 1 To iMaxProjectCount
-                    sSQL += ",b.K" & CommLib.clsComm.xFormat(vPro(0, i - 1), 2, Nothing, 0)
+                    sSQL += ",b.K" & CommLib.clsComm.xFormat(vPro(0, i - 1), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
                 Next
 
                 sSQL += ",sum(b.MY * b.f * a.F)"
@@ -1071,12 +1071,12 @@ ErrProc:
                 sSQL = sSQL + " and (a.HDO='" & mUnitNo & "' or a.HDO='')"
                 sSQL = sSQL + " and ("
                 For i = 1 To iMaxProjectCount
-                    sSQL = sSQL & IIf(i = 1, "", " or ") & "b.K" & CommLib.clsComm.xFormat(vPro(0, i - 1), 2, Nothing, 0) & "<>''"
+                    sSQL = sSQL & IIf(i = 1, "", " or ") & "b.K" & CommLib.clsComm.xFormat(vPro(0, i - 1), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0) & "<>''"
                 Next
                 sSQL = sSQL + " )"
                 sSQL = sSQL + " group by a.KNO"
                 For i = 1 To iMaxProjectCount
-                    sSQL = sSQL & ",b.K" & CommLib.clsComm.xFormat(vPro(0, i - 1), 2, Nothing, 0)
+                    sSQL = sSQL & ",b.K" & CommLib.clsComm.xFormat(vPro(0, i - 1), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
                 Next
                 sSQL = sSQL & " ORDER BY 1"
                 For i = 1 To iMaxProjectCount
