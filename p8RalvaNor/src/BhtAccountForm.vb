@@ -697,7 +697,7 @@ ErrProc:
         sSQL += " left join BHTMONTH b on b.nType=x.nType And b.YY=x.YY and b.MM=x.MM "
         sSQL += " ) x"
         sSQL += " order by 1"
-        If Not mExportClass.xExportPeriod(sExportPath, 0, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
 

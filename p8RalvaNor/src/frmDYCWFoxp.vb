@@ -345,7 +345,7 @@ mFormInfo.AcctUid, mFormInfo.AcctPwd)
         vTranResult = False
         strSql = ""
         ' Always exports 12 periods for CurYear.
-        If mExportClass.xExportPeriod(sExportPath, 0, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then Exit Function
         If pAvi.xStoped() = True Then Exit Function
         pAvi.xAddStep()
         vTranResult = True

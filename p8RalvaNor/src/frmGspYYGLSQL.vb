@@ -279,7 +279,7 @@ Err_:
         Dim tmp As String = ""
         OnTranPeriod = False
         tmp = ""
-        If Not mExportClass.xExportPeriod(sExportPath, 0, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
         OnTranPeriod = True

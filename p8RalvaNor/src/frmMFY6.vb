@@ -307,7 +307,7 @@ Err_Handle:
         Dim sSql As String = ""
         Dim bSucess As Boolean = False
         ' Always exports 12 periods for CurYear.
-        If Not mExportClass.xExportPeriod(sExportPath, 0, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped Then GoTo Exit_ProNode
         pAvi.xAddStep()
 

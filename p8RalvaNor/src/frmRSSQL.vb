@@ -451,7 +451,7 @@ Err_Handle:
         OnTranPeriod = False
         Dim sSQL As String = ""
         ' The period file is written with fixed arguments, not from BegPeriod and EndPeriod.
-        If Not mExportClass.xExportPeriod(sExportPath, 0, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         Else
             If pAvi.xStoped Then Exit Function

@@ -362,7 +362,7 @@ L0:
         Dim sSQL As String = ""
         OnTranPeriod = False
         ' The selected BegPeriod and EndPeriod are not passed to this call; only CurYear is.
-        If Not mExportClass.xExportPeriod(sExportPath, 0, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function

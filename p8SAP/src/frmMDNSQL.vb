@@ -425,7 +425,7 @@ Err_Renamed:
 
         OnTranPeriod = False
         ' Always exports 12 periods of CurYear, whatever BegPeriod and EndPeriod are.
-        If Not (mExportClass.xExportPeriod(sExportPath, 0, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client)) Then
+        If Not (mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client)) Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function

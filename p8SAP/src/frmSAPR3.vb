@@ -546,7 +546,7 @@ L1:
     Private Function OnTranPeriod() As Boolean
         Dim SQL As String = ""
         OnTranPeriod = False
-        If Not mExportClass.xExportPeriod(sExportPath, 0, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) Then
             Exit Function
         End If
         If TranPgr.Stoped Then Exit Function
