@@ -222,7 +222,7 @@ ProErr:
 
     Public Overrides Function OnTranProc() As Boolean
         If OnCheckInput() = False Then Exit Function
-        pAvi = New clsProgress(5, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
         Dim vProStep As New clsProStep(Me)
         pAvi.xSetProgressStep(vProStep.OnGetSetp, 0)

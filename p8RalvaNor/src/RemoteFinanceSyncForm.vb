@@ -297,7 +297,7 @@ lErr:
         End If
         With mFormInfo
 
-            pAvi = New clsProgress(5, Me)
+            pAvi = New clsProgress(clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
             .TranPgr = pAvi
 
             Dim ClsProgressStep As New clsProStep(Me)

@@ -330,7 +330,7 @@ ErrHandle:
 
         If Not OnCheckInput() Then Exit Function
         ' The progress object is stored in pAvi and mFormInfo before any export reads it.
-        pAvi = New CommLib.clsProgress(5, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
         Dim oProStep As New clsProStep(Me)
         pAvi.xSetProgressStep(oProStep.OnGetSetp)

@@ -246,7 +246,7 @@ err:
 
         If OnCheckInput() = False Then Exit Function
 
-        pAvi = New CommLib.clsProgress(5, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim tmpStep As New p8Form.clsProStep(Me)

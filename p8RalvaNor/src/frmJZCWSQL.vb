@@ -229,7 +229,7 @@ err_:
         If OnCheckInput() = False Then Exit Function
 
         ' The progress bar is sized for five steps.
-        pAvi = New clsProgress(5, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
         Dim iStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(iStep.OnGetSetp)

@@ -254,7 +254,7 @@ Err_Handle:
             Exit Function
         End If
         ' The progress bar is created for 5 steps.
-        pAvi = New clsProgress(5, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
         Dim clsStep = New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(clsStep.OnGetSetp, 0)

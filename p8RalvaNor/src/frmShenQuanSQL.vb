@@ -437,7 +437,7 @@ L0:
     Public Overrides Function OnTranProc() As Boolean
         Dim pStep As p8Form.clsProStep
         If MyBase.OnCheckInput() = False Then Exit Function
-        pAvi = New CommLib.clsProgress(5, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
         pStep = New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(pStep.OnGetSetp(), 0)

@@ -414,7 +414,7 @@ Err:
 
         If OnCheckInput = False Then Exit Function
 
-        pAvi = New clsProgress(5, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
         Dim ClsProSetp As New p8Form.clsProStep(Me)
 

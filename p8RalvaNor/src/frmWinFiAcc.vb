@@ -251,7 +251,7 @@ L0:
 
         Else
             '=======================================
-            pAvi = New CommLib.clsProgress(5, Me)
+            pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
             mFormInfo.TranPgr = pAvi
             Dim cls As New p8Form.clsProStep(Me)
             pAvi.xSetProgressStep(cls.OnGetSetp)

@@ -321,7 +321,7 @@ Err:
     End Function
     Public Overrides Function OnTranProc() As Boolean
         If Not Me.OnCheckInput Then Exit Function
-        pAvi = New clsProgress(5, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
         Dim vProStep As New clsProStep(Me)
         pAvi.xSetProgressStep(vProStep.OnGetSetp)
