@@ -21,7 +21,7 @@ Public Class AccountExportForm6
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
 
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = 0
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access
     Private iExportInfo As System.Collections.ArrayList = mArrExportInfo
 
     Private iMaxProjectCount As Integer

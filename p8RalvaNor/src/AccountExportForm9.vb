@@ -148,7 +148,7 @@ Err:
     Dim MyConn As String
     MyConn = DBExpand.xGetConntionString(ConfigData, m_DataBaseType, "master", cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
 
-    dtDataFile = DBExpand.xSQL_FindDB(1, mFormInfo.MyP8Client, "ZW_XKM", 0)(0)
+    dtDataFile = DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "ZW_XKM", 0)(0)
     If dtDataFile Is Nothing OrElse dtDataFile.Rows.Count = 0 Then
       ModPub.MsgBox("无财务帐套！", MsgBoxStyle.Information, "")
       Exit Function

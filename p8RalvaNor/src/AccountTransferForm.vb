@@ -20,7 +20,7 @@ Public Class AccountTransferForm
     Private CurYear As Integer = iCurYear      '采集年度
     Private BegPeriod As Integer = iBegPeriod        '起始期间
     Private EndPeriod As Integer = iEndPeriod       '截至期间
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = 0 '账套类型
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access '账套类型
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer             '辅助核算最大条数
     '读取数据库

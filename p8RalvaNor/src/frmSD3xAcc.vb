@@ -14,7 +14,7 @@ Public Class frmSD3xAcc
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
 
-    Private m_DataBaseType As DBExpand.eDataBaseType = 0
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
 
     Private iExportInfo As System.Collections.ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer

@@ -19,7 +19,7 @@ Public Class frmSWSQL
         '识别文件类型
         mFormInfo.eCollectType = clsComm.eCollectType.DataBase
         mFormInfo.IntArrExportInfo = New Integer() {CommLib.clsComm.eExportInfo.iExportInfo_Fin}
-        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access, 1}
+        mFormInfo.IntArrDataBaseType = New Integer() {DBExpand.eDataBaseType.eDB_Access, DBExpand.eDataBaseType.eDB_SQLServer}
         m_DataBaseType = DBExpand.eDataBaseType.eDB_Access
         '账套
         mFormInfo.AcctUsePath = False

@@ -12,7 +12,7 @@ Public Class frmSYAcc
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As commLib.DBExpand.eDataBaseType = 0
+    Private m_DataBaseType As commLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access
     Private iExportInfo As ArrayList = mArrExportInfo
     Private m_sConn As String
     Private iMaxProjectCount As Integer

@@ -20,7 +20,7 @@ Public Class frmWinFiAcc
     Dim CurYear As Integer = iCurYear
     Dim BegPeriod As Integer = iBegPeriod
     Dim EndPeriod As Integer = iEndPeriod
-    Dim m_DataBaseType As eDataBaseType = 0
+    Dim m_DataBaseType As eDataBaseType = eDataBaseType.eDB_Access
     Dim iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
     Dim mDBName As String = ""

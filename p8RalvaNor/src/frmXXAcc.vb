@@ -33,7 +33,7 @@ Public Class frmXXAcc
     Private CurYear As Integer = iCurYear
     Private BegPeriod As Integer = iBegPeriod
     Private EndPeriod As Integer = iEndPeriod
-    Private m_DataBaseType As DBExpand.eDataBaseType = 0
+    Private m_DataBaseType As DBExpand.eDataBaseType = DBExpand.eDataBaseType.eDB_Access
 
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer

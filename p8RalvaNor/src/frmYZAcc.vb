@@ -16,7 +16,7 @@ Public Class frmYZAcc
     Private EndPeriod As Integer = iEndPeriod
 
 
-    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = 0
+    Private m_DataBaseType As CommLib.DBExpand.eDataBaseType = CommLib.DBExpand.eDataBaseType.eDB_Access
     Private iExportInfo As ArrayList = mArrExportInfo
     Private iMaxProjectCount As Integer
 
