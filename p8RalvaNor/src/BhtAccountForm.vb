@@ -77,7 +77,7 @@ Public Class BhtAccountForm
         Dim i As Long
         ' &H80000001 is HKEY_CURRENT_USER. Each subkey under this path is one installed
         ' version, and only names containing "6." are listed.
-        sName = CommLib.clsReg.RegEnumKey(&H80000001, "Software\bhtsoft\Smcw", "")
+        sName = CommLib.clsReg.RegEnumKey(CommLib.clsReg.eHKEY_Area.HKEY_CURRENT_USER, "Software\bhtsoft\Smcw", "")
         If sName.Length > 0 Then
             For i = 0 To sName.Length - 1
                 If sName(i) Like "*6.*" Then
@@ -85,16 +85,16 @@ Public Class BhtAccountForm
                     sSP = "保会通财务软件 Ver" + sName(i)
                     ' sPara becomes "DBType|location". For DBType 1 the location is the server
                     ' of the named ODBC DSN; for any other type it is the DataDir folder.
-                    sSN = CommLib.clsComm.OnlyText(CommLib.clsReg.RegGetValue(&H80000001, "Software\bhtsoft\Smcw\" + sName(i), "DBType", ""))
+                    sSN = CommLib.clsComm.OnlyText(CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_CURRENT_USER, "Software\bhtsoft\Smcw\" + sName(i), "DBType", ""))
                     If sSN = "1" Then
-                        sDatabase = CommLib.clsComm.OnlyText(CommLib.clsReg.RegGetValue(&H80000001, "Software\bhtsoft\Smcw\" + sName(i), "DSN", ""))
-                        sServerName = CommLib.clsComm.OnlyText(CommLib.clsReg.RegGetValue(&H80000001, "SOFTWARE\ODBC\ODBC.INI\" + sDatabase, "Server", ""))
+                        sDatabase = CommLib.clsComm.OnlyText(CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_CURRENT_USER, "Software\bhtsoft\Smcw\" + sName(i), "DSN", ""))
+                        sServerName = CommLib.clsComm.OnlyText(CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_CURRENT_USER, "SOFTWARE\ODBC\ODBC.INI\" + sDatabase, "Server", ""))
                         ' User DSNs are read first; if no server is found there, the system
                         ' DSNs under HKEY_LOCAL_MACHINE (&H80000002) are tried.
-                        If sServerName = "" Then sServerName = CommLib.clsComm.OnlyText(CommLib.clsReg.RegGetValue(&H80000002, "Software\ODBC\ODBC.INI\" + sDatabase, "Server", ""))
+                        If sServerName = "" Then sServerName = CommLib.clsComm.OnlyText(CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "Software\ODBC\ODBC.INI\" + sDatabase, "Server", ""))
                         sSN = sSN + "|" + sServerName
                     Else
-                        sSN = sSN + "|" + CommLib.clsComm.OnlyText(CommLib.clsReg.RegGetValue(&H80000001, "Software\bhtsoft\Smcw\" + sName(i), "DataDir", ""))
+                        sSN = sSN + "|" + CommLib.clsComm.OnlyText(CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_CURRENT_USER, "Software\bhtsoft\Smcw\" + sName(i), "DataDir", ""))
                     End If
                     NewItems.Add("sName", sSP)
                     NewItems.Add("sPara", sSN)

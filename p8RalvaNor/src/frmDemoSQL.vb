@@ -51,12 +51,12 @@ Public Class frmDemoSQL
         sName = "" : sPath = ""
         ' Each subkey of SOFTWARE\Demo becomes one entry holding "sName" and "sPara". A missing
         ' value reads as an empty string rather than failing.
-        Dim sValue() As String = clsReg.RegEnumKey(-2147483646, "SOFTWARE\Demo", "")
+        Dim sValue() As String = clsReg.RegEnumKey(clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Demo", "")
         If sValue Is Nothing = False AndAlso sValue.Length > 0 Then
             For i As Integer = 0 To sValue.Length - 1
                 vPara = New Hashtable
-                sPara = clsComm.OnlyText(CStr(clsReg.RegGetValue(-2147483646, "SOFTWARE\Demo\" + sValue(i), "StartPath", "")))
-                sName = clsComm.OnlyText(CStr(clsReg.RegGetValue(-2147483646, "SOFTWARE\Demo\" + sValue(i), "DisplayName", "")))
+                sPara = clsComm.OnlyText(CStr(clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Demo\" + sValue(i), "StartPath", "")))
+                sName = clsComm.OnlyText(CStr(clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Demo\" + sValue(i), "DisplayName", "")))
                 vPara.Add("sName", sName)
                 vPara.Add("sPara", sPara)
                 arr.Add(vPara)

@@ -59,7 +59,7 @@ Public Class frmGXAny
       '1.找帐套名
       Dim sAcctName As String = ""
       '2.找安装路径
-      Dim strPath As String = clsComm.OnlyText(clsReg.RegGetValue(-2147483647, "Software\ODBC\ODBC.INI\gxcwnet", "Driver", ""))
+      Dim strPath As String = clsComm.OnlyText(clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_CURRENT_USER, "Software\ODBC\ODBC.INI\gxcwnet", "Driver", ""))
       '如果Driver=""没有找到此驱动
 
       If strPath <> "" Then

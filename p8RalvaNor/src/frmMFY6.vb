@@ -44,10 +44,10 @@ Public Class frmMFY6
 
         ' &H80000001 is HKEY_CURRENT_USER. An entry is listed only when a last-used link is
         ' recorded.
-        If clsComm.OnlyText(clsReg.RegGetValue(&H80000001, "Software\深圳蜜蜂源软件有限公司\蜜蜂源财务软件V6\DBConnection" _
+        If clsComm.OnlyText(clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_CURRENT_USER, "Software\深圳蜜蜂源软件有限公司\蜜蜂源财务软件V6\DBConnection" _
                                             , "LastLink", "")) <> "" Then
             sName = "蜜蜂源财务软件V6"
-            sPara = clsComm.OnlyText(clsReg.RegGetValue(&H80000001, "Software\深圳蜜蜂源软件有限公司\蜜蜂源财务软件V6\DBConnection" _
+            sPara = clsComm.OnlyText(clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_CURRENT_USER, "Software\深圳蜜蜂源软件有限公司\蜜蜂源财务软件V6\DBConnection" _
                                                 , "DefaultDataPath", ""))
             Ht.Add("sName", sName)
             Ht.Add("sPara", sPara)
@@ -62,7 +62,7 @@ Public Class frmMFY6
         If StartPara <> "" Then
             ' No separator is added, so StartPara must already end with one. The file name is the
             ' last link plus ".bac".
-            sLink = StartPara & clsComm.OnlyText(clsReg.RegGetValue(&H80000001, "Software\深圳蜜蜂源软件有限公司\蜜蜂源财务软件V6\DBConnection" _
+            sLink = StartPara & clsComm.OnlyText(clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_CURRENT_USER, "Software\深圳蜜蜂源软件有限公司\蜜蜂源财务软件V6\DBConnection" _
                                     , "LastLink", "")) & ".bac"
             If System.IO.File.Exists(sLink) Then
                 mFormInfo.mAcctFile = sLink

@@ -63,12 +63,12 @@ Public Class frmTFFoxProv
         Dim rv() As String
         ' &H80000002 is HKEY_LOCAL_MACHINE. Value names are split at "@", and only those whose
         ' prefix matches 天风* are kept.
-        rv = clsReg.RegEnumKey(&H80000002, "SOFTWARE\Microsoft\MS Setup (ACME)\Table Files", "")
+        rv = clsReg.RegEnumKey(clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\MS Setup (ACME)\Table Files", "")
         If rv.Length > 0 Then
             For i = 0 To rv.Length - 1
                 sName = Microsoft.VisualBasic.Left(rv(i), InStr(rv(i), "@") - 1)
                 If sName Like "天风*" Then
-                    sParaPath = clsComm.OnlyText(clsReg.RegGetValue(&H80000002, "SOFTWARE\Microsoft\MS Setup (ACME)\Table Files", rv(i), ""))
+                    sParaPath = clsComm.OnlyText(clsReg.RegGetValue(clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\MS Setup (ACME)\Table Files", rv(i), ""))
                     ' The install folder is two levels above the registered path. It is accepted
                     ' only if tfwin.exe is there.
                     sParaPath = clsFile.GetParentPath(clsFile.GetParentPath(sParaPath))
