@@ -503,7 +503,7 @@ err_:
         sSQL += " from " & fn_TBName("SUBJECT s")
         sSQL += " where T_ACCOUNT = '" & mCompanyCode & "'"
         sSQL += " Order By 1"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, CType(iMaxProjectCount, Long), "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
         Else
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
@@ -575,7 +575,7 @@ err_:
             For i = 1 To iMaxProjectCount
                 sSQL += "," & i + 1
             Next
-            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, CType(iMaxProjectCount, Long), "") = False Then
+            If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
                 Exit Function
             Else
                 If pAvi.xStoped = True Then Exit Function
@@ -634,7 +634,7 @@ err_:
         sSQL += " and m.T_DATE between TO_DATE('" & xOnGetBegDate(CurYear, BegPeriod, 0) & "','yyyy-mm-dd') and TO_DATE('" & xOnGetEndDate(CurYear, EndPeriod, 0) & "','yyyy-mm-dd') "
         ' Keeps the lines of one voucher together and in entry order.
         sSQL += " order by m.T_DATE,m.T_TYPE,m.T_VOUCHER_CODE,b.T_ORDER"
-        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, CType(iMaxProjectCount, Long), "") = False Then
+        If mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") = False Then
         Else
             If pAvi.xStoped = True Then Exit Function
             pAvi.xAddStep()
