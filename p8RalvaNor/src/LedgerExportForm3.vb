@@ -302,8 +302,8 @@ L0:
         If Not OnCheckInput() Then Return False
         pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iOneBar, Me)
         mFormInfo.TranPgr = pAvi
-        Dim smpl As New p8Form.clsProStep(Me)
-        pAvi.xSetProgressStep(smpl.OnGetSetp, 0)
+        Dim pStep As New p8Form.clsProStep(Me)
+        pAvi.xSetProgressStep(pStep.OnGetSetp, 0)
 
         Dim iI As Int32
         For iI = 0 To TVItems.Nodes.Count() - 1

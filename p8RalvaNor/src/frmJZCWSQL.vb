@@ -193,16 +193,16 @@ err_:
     End Sub
 
     Private Function GetNode(ByVal e) As Boolean
-        Dim Sweb As TreeNode
+        Dim tNode As TreeNode
         ' Each checked leaf whose Tag is a DataRow re-points vAcct, mDBName and m_sConn and runs
         ' one batch, so ledgers are exported one after another on shared state. Recursive results
         ' are discarded, and the return value reflects only this level.
-        For Each Sweb In e.Nodes
-            If Sweb.Checked AndAlso Sweb.Nodes.Count = 0 AndAlso (Sweb.Tag.GetType() Is GetType(DataRow)) Then
+        For Each tNode In e.Nodes
+            If tNode.Checked AndAlso tNode.Nodes.Count = 0 AndAlso (tNode.Tag.GetType() Is GetType(DataRow)) Then
                 GetNode = True
-                iniTranPar(Sweb)
+                iniTranPar(tNode)
             Else
-                GetNode(Sweb)
+                GetNode(tNode)
             End If
         Next
     End Function

@@ -224,7 +224,7 @@ err_Renamed:
         On Error GoTo err_Renamed
         MyBase.OnLoadPeriod(Nothing)
 
-        Dim arrPerdsnailMax As System.Collections.ArrayList
+        Dim arrMonth As System.Collections.ArrayList
         Dim i As Integer
         Dim Year As Integer
 
@@ -234,12 +234,12 @@ err_Renamed:
         BegPeriod = 1
         EndPeriod = 12
 
-        arrPerdsnailMax = New System.Collections.ArrayList
+        arrMonth = New System.Collections.ArrayList
         For i = BegPeriod To EndPeriod
-            arrPerdsnailMax.Add(i)
+            arrMonth.Add(i)
         Next
 
-        MyBase.OnLoadPeriod(arrPerdsnailMax)
+        MyBase.OnLoadPeriod(arrMonth)
         Exit Function
 
 

@@ -49,10 +49,10 @@ Public Class frmYQSQL
 
         Dim He As New Hashtable '值集合
 
-        Dim har As New ArrayList '最终的值集合
+        Dim arrResult As New ArrayList '最终的值集合
         Dim sCriteria As String = ""
 
-        Return har
+        Return arrResult
     End Function
 
 
