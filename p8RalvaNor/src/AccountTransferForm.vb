@@ -396,7 +396,7 @@ ErrorHand:
 
             '项目分类  clsExportT.eExportFileType.iExportProjectType
             tmpFlag = CheckExportFile(clsExportTran.eExportFileType.iExportProjectType)
-            If tmpFlag AndAlso Not OnTranProjectType() Then Exit Function  'new
+            If tmpFlag AndAlso Not OnTranProjectType() Then Exit Function
 
             '辅助信息        clsExportT.eExportFileType.iExportProject
             tmpFlag = CheckExportFile(clsExportTran.eExportFileType.iExportProject)
