@@ -54,7 +54,7 @@ Err_Handle:
 
         If Not MyBase.OnCheckInput() Then Exit Function
 
-        pAvi = New CommLib.clsProgress(5, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
 
         Dim pStep As p8Form.clsProStep = New p8Form.clsProStep(Me)

@@ -105,7 +105,7 @@ Err:
         End If
 
         ' The progress bar has 5 steps.
-        pAvi = New clsProgress(5, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
         Dim vProStep As New p8Form.clsProStep(Me)
         pAvi.xSetProgressStep(vProStep.OnGetSetp, 0)

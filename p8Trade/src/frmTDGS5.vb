@@ -78,7 +78,7 @@ errHandle:
         If MyBase.OnCheckInput = False Then Exit Function
 
         ' The progress object is shared by every export step through pAvi.
-        pAvi = New CommLib.clsProgress(5, Me)
+        pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
 
         vProgress = New p8Form.clsProStep(Me)

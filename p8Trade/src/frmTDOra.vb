@@ -64,7 +64,7 @@ err_:
         Dim pStep As p8Form.clsProStep
         Dim i As Integer
 
-        Me.pAvi = New CommLib.clsProgress(5, Me)
+        Me.pAvi = New CommLib.clsProgress(CommLib.clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
 
         '启动进度

@@ -59,7 +59,7 @@ ErrDeal:
         If Not MyBase.OnCheckInput() Then
             Exit Function
         End If
-        pAvi = New clsProgress(5, Me)
+        pAvi = New clsProgress(clsProgress.iProgressBarType.iDoubleBarWithTime, Me)
         mFormInfo.TranPgr = pAvi
         vProStep = New clsProStep(Me)
         pAvi.xSetProgressStep(vProStep.OnGetSetp())
