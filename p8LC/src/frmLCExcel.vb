@@ -424,7 +424,7 @@ EndProc:
         Dim sSQL As String = ""
         OnTranPeriod = False
         ' Periods 0 to 12 of the current year are always written, whatever range was chosen.
-        If mExportClass.xExportPeriod(sExportPath, 0, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then Exit Function
+        If mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, TranPgr, mFormInfo.MyP8Client) = False Then Exit Function
         If TranPgr.Stoped = True Then Exit Function
         TranPgr.AddStep()
         '

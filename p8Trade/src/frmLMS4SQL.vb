@@ -246,7 +246,7 @@ err_:
         Dim sCmd As String = ""
         OnTranPeriod = False
         ' Always exports all 12 periods of the year, regardless of the chosen range.
-        If Not Me.mExportClass.xExportPeriod(Me.sExportPath, 0, 12, 0, CurYear, pAvi, Me.mFormInfo.MyP8Client) Then Exit Function
+        If Not Me.mExportClass.xExportPeriod(Me.sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, Me.mFormInfo.MyP8Client) Then Exit Function
         If Me.pAvi.xStoped Then Exit Function
         Me.pAvi.xAddStep()
         OnTranPeriod = True

@@ -432,7 +432,7 @@ ErrorHandler:
         Dim sSql As String = ""
         OnTranPeriod = False
 
-        If Not mExportClass.xExportPeriod(sExportPath, 0, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then 'eExportFileType.iExportPeriod 
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then 'eExportFileType.iExportPeriod 
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function

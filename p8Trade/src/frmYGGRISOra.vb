@@ -264,7 +264,7 @@ L0:
     Private Function OnTranPeriod() As Boolean
         Dim cSQL As String = ""
         Dim bl As Boolean = False
-        If mExportClass.xExportPeriod(sExportPath, 0, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
+        If mExportClass.xExportPeriod(sExportPath, CommLib.clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) = False Then
             Exit Function
         End If
         If pAvi.xStoped Then Exit Function

@@ -243,7 +243,7 @@ ErrDeal:
         SQL = ""
         OnTranPeriod = False
 
-        If Not mExportClass.xExportPeriod(sExportPath, 0, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, pAvi, mFormInfo.MyP8Client) Then
             Exit Function
         ElseIf pAvi.xStoped Then
             Exit Function
