@@ -163,37 +163,37 @@ Public Class frmDBExport
 
     Private Sub refreshControl()
         Select Case m_eDataBaseType
-            Case 9999 'ODBC
+            Case DBExpand.eDataBaseType.eDB_ODBC_Dns
                 lblServer.Text = "数据源名:"
                 txtUID.Text = ""
                 txtPWD.Text = ""
                 cobDB.Enabled = True
-            Case 1 'SqlServer
+            Case DBExpand.eDataBaseType.eDB_SQLServer
                 lblServer.Text = "服务器名:"
                 txtUID.Text = IIf(clsComm.xCheckIsLocal(cobServer.Text), "", "sa")
                 txtPWD.Text = ""
                 cobDB.Enabled = True
-            Case 3 'ORACLE
+            Case DBExpand.eDataBaseType.eDB_Oracle
                 lblServer.Text = "服 务 名:"
                 txtUID.Text = "system"
                 txtPWD.Text = "manager"
                 cobDB.Enabled = True
-            Case 2 'Sybase
+            Case DBExpand.eDataBaseType.eDB_Sybase
                 lblServer.Text = "服务器名:"
                 txtUID.Text = IIf(clsComm.xCheckIsLocal(cobServer.Text), "", "sa")
                 txtPWD.Text = ""
                 cobDB.Enabled = True
-            Case 0 'ACCESS
+            Case DBExpand.eDataBaseType.eDB_Access
                 lblServer.Text = "工作组库:"
                 txtUID.Text = ""
                 txtPWD.Text = ""
                 cobDB.Enabled = True
-            Case 5, 6 'ANYWHERE,INTERBASE
+            Case DBExpand.eDataBaseType.eDB_AnyWhere, DBExpand.eDataBaseType.eDB_InterBase
                 lblServer.Text = "数据库名:"
                 txtUID.Text = ""
                 txtPWD.Text = ""
                 cobDB.Enabled = False
-            Case 9 'DB2
+            Case DBExpand.eDataBaseType.eDB_DB2
                 lblServer.Text = "数据库名:"
                 txtUID.Text = ""
                 txtPWD.Text = ""
