@@ -430,7 +430,7 @@ L0:
         Me.EnableTranStatus(False)
 
         '设置加载文件
-        Me.TranPgr = New SysProg.AsyncHelper(Me, 31, 102)
+        Me.TranPgr = New SysProg.AsyncHelper(Me, 31, SysProg.SysProgress.AviType.iFind)
         AddHandler Me.TranPgr.DoWork, AddressOf Me.WorkProc
         AddHandler Me.TranPgr.RunWorkerCompleted, AddressOf Me.CompleteProc
 
