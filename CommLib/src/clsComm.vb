@@ -403,8 +403,14 @@ Public Class clsComm
     Public Shared Sub KillProcess(ByVal sNamePatterns As String, ByVal bWait As Boolean, ByVal bIgnoreCase As Boolean)
         If Trim(sNamePatterns) = "" Then Exit Sub
         For Each p As Process In Process.GetProcesses()
+            ' A process that has ended since the list was taken has no name to read.
+            Dim sName As String
+            Try
+                sName = p.ProcessName
+            Catch ex As InvalidOperationException
+                Continue For
+            End Try
             For Each sPattern As String In Split(sNamePatterns, ",")
-                Dim sName As String = p.ProcessName
                 If Trim(sPattern) = "" Then Continue For
                 If IIf(bIgnoreCase, LCase(sName) Like LCase(Trim(sPattern)), sName Like Trim(sPattern)) Then
                     Try
