@@ -402,7 +402,7 @@ Err1:
     Private Function OnTranPeriod() As Boolean
         Dim sSql As String = ""
         OnTranPeriod = False
-        If Not mExportClass.xExportPeriod(sExportPath, 0, 12, 0, CurYear, _
+        If Not mExportClass.xExportPeriod(sExportPath, clsComm.ePeriodType.iPeriodMonth, 12, 0, CurYear, _
                    pAvi, mFormInfo.MyP8Client) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
