@@ -34,7 +34,7 @@ Public Class frmYZOra
         Dim vReturn As New ArrayList, RegistrationCode As String
         ' &H80000002 is HKEY_LOCAL_MACHINE. If there is no install path, an empty list is returned
         ' and nothing is offered.
-        RegistrationCode = CommLib.clsReg.RegGetValue(&H80000002, "SOFTWARE\better.sjz\cwwin", "path", "")
+        RegistrationCode = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\better.sjz\cwwin", "path", "")
         If RegistrationCode = "" Then Return vReturn
 
         RegistrationCode = CommLib.clsComm.xFormat(RegistrationCode, CommLib.clsComm.iDataFormat.iString)
@@ -48,7 +48,7 @@ Public Class frmYZOra
                 sServerString = Microsoft.VisualBasic.Strings.Right(sServerString, Microsoft.VisualBasic.Strings.Len(sServerString) - 1)
             End If
             RegistrationCode = CommLib.clsComm.xGetUninstall("中国邮政财务软件")
-            RegistrationCode = CommLib.clsReg.RegGetValue(&H80000002, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" + RegistrationCode, "DisplayName", "")
+            RegistrationCode = CommLib.clsReg.RegGetValue(CommLib.clsReg.eHKEY_Area.HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" + RegistrationCode, "DisplayName", "")
             ' sName keeps its earlier value when no uninstall display name is found.
             If RegistrationCode <> "" Then
                 sName = RegistrationCode
