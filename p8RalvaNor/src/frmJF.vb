@@ -474,8 +474,6 @@ Err_Line:
 
     Public Overrides Function OnMyTranProc() As Boolean
 
-        Dim bOK As Boolean = False
-
         ' Year, periods and export options are read again here, because the user may have changed
         ' them after the form was built.
         CurYear = iCurYear
@@ -484,7 +482,6 @@ Err_Line:
         sExportPath = sTmpExportPath
         iExportInfo = mArrExportInfo
 
-        bOK = False
         pAvi.xSetTipText("正在创建主文件...")
         ' The period count is inclusive. For example, periods 3 to 5 give 3.
         If mExportClass.xExportDefineFile(m_ClsMenu, sExportPath, mFormInfo.eDataBaseType, iExportInfo, EndPeriod - BegPeriod + 1, CurYear, BegPeriod, EndPeriod, "", 0, 0, "", "") = False Then Exit Function
@@ -507,8 +504,7 @@ Err_Line:
 
         ' A step that returns False ends the export, so this reports True only once every
         ' step has run.
-        bOK = True
-        Return bOK
+        Return True
 
     End Function
 
