@@ -177,6 +177,28 @@ Public Class CommLibTests
     End Sub
 
     <Fact>
+    Public Sub ExportTranWritesAnAccountWithoutANameWhenTheSourceHasACharset()
+        Dim sDir As String = Nothing
+        Dim client As P8Client = AccessSource(sDir)
+        Try
+            ' A source whose text is read through a charset (mEncoding set on connecting), and an account with no name.
+            clsComm.mEncoding = "iso-8859-1"
+            Dim tran As New clsExportTran(New p8Form.clsForm With {.sExportCaption = "测试"})
+            Dim pgr As New clsProgress(clsProgress.iProgressBarType.iNoBar, Nothing)
+            Dim dict As New Dictionary(Of String, Object) From {{"rowCount", 1}, {"row1col1", "1001"}, {"row1col2", DBNull.Value},
+                {"row1col3", 1}, {"row1col4", 1}, {"row1col5", 0}, {"row1col6", ""}}
+            Assert.True(tran.xExport_ToFile2(sDir, clsExportTran.eExportFileType.iExportAccount, client, dict, pgr))
+            pgr.Dispose()
+            Dim sFile As String = Path.Combine(sDir, "Account.txt")
+            clsComm.DoExchange(sFile)
+            Assert.Equal("1001||1|1|0", String.Join("|", File.ReadAllLines(sFile, Encoding.Default)(0).Split(vbTab).Take(5)))
+        Finally
+            clsComm.mEncoding = ""
+            Directory.Delete(sDir, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ExportTranWritesQuantityOnlyLinesAndNumbersTheFirstDocument()
         Dim sDir As String = Nothing
         Dim client As P8Client = AccessSource(sDir)

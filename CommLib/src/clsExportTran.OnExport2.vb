@@ -60,7 +60,7 @@ Partial Public Class clsExportTran
                         sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 2), clsComm.iDataFormat.iString, Nothing, 255)
                     Else
                         sRow = sRow & vbTab & _
-                                clsComm.xFormat(System.Text.Encoding.GetEncoding("gb2312").GetString(System.Text.Encoding.GetEncoding(clsComm.mEncoding).GetBytes(dict("row" & iRow & "col" & 2))), clsComm.iDataFormat.iString, Nothing, 255)
+                                clsComm.xFormat(System.Text.Encoding.GetEncoding("gb2312").GetString(System.Text.Encoding.GetEncoding(clsComm.mEncoding).GetBytes(clsComm.xFormat(dict("row" & iRow & "col" & 2), clsComm.iDataFormat.iString))), clsComm.iDataFormat.iString, Nothing, 255)
                     End If
                     sRow = sRow & vbTab & iBxfw
                     sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & 4), clsComm.iDataFormat.iInteger, 0, 0)
