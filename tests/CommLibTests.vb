@@ -177,7 +177,7 @@ Public Class CommLibTests
     End Sub
 
     <Fact>
-    Public Sub ExportTranWritesAnAccountWithoutANameWhenTheSourceHasACharset()
+    Public Sub ExportTranWritesAccountsAndLinesWithoutANameWhenTheSourceHasACharset()
         Dim sDir As String = Nothing
         Dim client As P8Client = AccessSource(sDir)
         Try
@@ -188,10 +188,18 @@ Public Class CommLibTests
             Dim dict As New Dictionary(Of String, Object) From {{"rowCount", 1}, {"row1col1", "1001"}, {"row1col2", DBNull.Value},
                 {"row1col3", 1}, {"row1col4", 1}, {"row1col5", 0}, {"row1col6", ""}}
             Assert.True(tran.xExport_ToFile2(sDir, clsExportTran.eExportFileType.iExportAccount, client, dict, pgr))
+            ' A voucher line whose account has no name.
+            dict = New Dictionary(Of String, Object) From {{"rowCount", 1}, {"row1col1", 1}, {"row1col2", "2020-01-15"}, {"row1col3", 1},
+                {"row1col4", "张三"}, {"row1col5", "购货"}, {"row1col6", 1}, {"row1col7", "1001"}, {"row1col8", ""}, {"row1col9", DBNull.Value},
+                {"row1col10", 200}, {"row1col11", 0}, {"row1col12", 0}, {"row1col13", 0}, {"row1col14", ""}}
+            Assert.True(tran.xExport_ToFile2(sDir, clsExportTran.eExportFileType.iExportGLVoucher, client, dict, pgr))
             pgr.Dispose()
             Dim sFile As String = Path.Combine(sDir, "Account.txt")
             clsComm.DoExchange(sFile)
             Assert.Equal("1001||1|1|0", String.Join("|", File.ReadAllLines(sFile, Encoding.Default)(0).Split(vbTab).Take(5)))
+            sFile = Path.Combine(sDir, "Voucher.txt")
+            clsComm.DoExchange(sFile)
+            Assert.Equal("1|1001||200", String.Join("|", {0, 6, 13, 14}.Select(Function(i) File.ReadAllLines(sFile, Encoding.Default)(0).Split(vbTab)(i))))
         Finally
             clsComm.mEncoding = ""
             Directory.Delete(sDir, True)

@@ -150,7 +150,7 @@ Partial Public Class clsExportTran
                     If clsComm.mEncoding = "" Then
                         sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 2), clsComm.iDataFormat.iString, Nothing, 255)
                     Else
-                        sRow = sRow & vbTab & clsComm.xFormat(System.Text.Encoding.GetEncoding("gb2312").GetString(System.Text.Encoding.GetEncoding(clsComm.mEncoding).GetBytes(dict("row" & iRow & "col" & iProjectStartCol + 2))), clsComm.iDataFormat.iString, Nothing, 255)
+                        sRow = sRow & vbTab & clsComm.xFormat(System.Text.Encoding.GetEncoding("gb2312").GetString(System.Text.Encoding.GetEncoding(clsComm.mEncoding).GetBytes(clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 2), clsComm.iDataFormat.iString))), clsComm.iDataFormat.iString, Nothing, 255)
                     End If
                     sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 3), clsComm.iDataFormat.iDouble, 0, 2)
                     sRow = sRow & vbTab & clsComm.xFormat(dict("row" & iRow & "col" & iProjectStartCol + 4), clsComm.iDataFormat.iDouble, 0, 2)
