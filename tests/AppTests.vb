@@ -179,6 +179,29 @@ Public Class AppTests
     End Sub
 
     <Fact>
+    Public Sub AutoSearchChangesTheMenuOnTheUIThread()
+        AppInit()
+        Dim t = Config.Tables("tMenu")
+        For Each r As DataRow In t.Select("fIsDetail = 1")
+            r.Delete()
+        Next
+        t.AcceptChanges()
+        Dim iThreads As New List(Of Integer)
+        AddHandler t.RowDeleted, Sub(s, e) iThreads.Add(Threading.Thread.CurrentThread.ManagedThreadId)
+        Using d As New Dialogs
+            Dim f = OpenMain()
+            ' A hit of an earlier search, which the next search clears.
+            t.Rows.Add("0001", "北京账务", "00", 2, 1, "None.frmA")
+            t.AcceptChanges()
+            GetType(frmMain).GetMethod("SearchAuto", NP).Invoke(f, Nothing)
+            WaitSearch(f)
+            ' The table is the UI's: the search changes it on the UI thread, not beside it.
+            Assert.Equal({Threading.Thread.CurrentThread.ManagedThreadId}, iThreads)
+            f.Close()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EveryMenuRowOpensItsCollector()
         AppInit()
         Using d As New Dialogs
