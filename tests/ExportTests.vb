@@ -280,6 +280,30 @@ Public Class ExportTests
         Assert.Equal("2020-01-15|记|1001|购货|0|200;2020-01-15|记|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
     End Sub
 
+    ''' <summary>
+    ''' A Paradox set whose balance rows (ZWYE) hold amounts (ATTRIB 0 debit, 1 credit) and quantities
+    ''' (4, 5) by month ('00' the opening): a stock account with an opening and a January receipt,
+    ''' a credit account with a January credit.
+    ''' </summary>
+    Private Shared Function MakeParadoxQuantities(sDir As String) As String
+        MakeDb(Path.Combine(sDir, "bj.db"),
+            "create table KMZD2020(HEADCODE text, HEADNAME text, ITEMTYPE int, REMAIN_D text);" &
+            "insert into KMZD2020 values('1403','原材料',1,'D'),('2202','应付账款',2,'C');" &
+            "create table ZWYE2020(HEADCODE text, ATTRIB int, VALUE real, YEMONTH text);" &
+            "insert into ZWYE2020 values('1403',0,500,'00'),('1403',4,10,'00'),('1403',0,100,'01'),('1403',4,2,'01'),('2202',1,300,'00'),('2202',1,100,'01');" &
+            "create table PZFL2020(VOUCHER_T text, VOUCHER_NAME text);" &
+            "create table CKV2020(PZMONTH text, PZDAY text, VOUCHER_T text, VOUCHER_N int, ATTEST_N int, HEADCODE text, ABSTRACT text, AMOUNT_D_C text, AMOUNT_M real, QUANTITY real, MARK_C text, V_ROW int);")
+        File.WriteAllBytes(Path.Combine(sDir, "CFG2020.BJ"), New Byte() {})
+        Return sDir
+    End Function
+
+    <Fact>
+    Public Sub Paradox_QuantitiesDoNotMultiplyTheOpeningBalance()
+        ' Each quantity row joins its own month's amount row, not every amount row of the account.
+        Dim files = Export(GetType(pelroLix.frmBJ6xPDX), "tsItemhand", MakeParadoxQuantities(Path.Combine(mFolder, "ZW0001")))
+        Assert.Equal("1403|500|10;2202|300|0", Cols(files("Balance"), 0, 7, 8))
+    End Sub
+
     <Fact>
     Public Sub DBase_ExportsTheDataFolder()
         Dim sDir = Path.Combine(mFolder, "AY")

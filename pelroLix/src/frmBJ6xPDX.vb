@@ -451,12 +451,13 @@ ErrProc:
                 sql = sql & ", iif(a.REMAIN_D='D', SUM((b.ATTRIB*-2 + 1) * b.VALUE),0) as ljjfje"
                 sql = sql & ", iif(a.REMAIN_D<>'D', SUM((b.ATTRIB*-2 + 1) * b.VALUE),0) as ljdfje"
                 ' Quantity rows use ATTRIB 4 and 5. ATTRIB*-2 + 9 maps 4 to +1 and 5 to -1, the
-                ' same netting as the amount rows.
+                ' same netting as the amount rows. Each joins the amount row of its month and side
+                ' (4 to 0, 5 to 1), so no amount is counted once per quantity row.
                 sql = sql & ", iif(a.REMAIN_D='D', SUM((s.ATTRIB*-2 + 9) * s.VALUE),0) as ljjfsl"
                 sql = sql & ", iif(a.REMAIN_D<>'D',SUM((s.ATTRIB*-2 + 9) * s.VALUE),0) as ljdfsl"
                 sql = sql & " FROM  (KMZD" & CurYear & " a "
                 sql = sql & " left join ZWYE" & CurYear & " b on (a.HEADCODE = b.HEADCODE and (b.ATTRIB =0 or b.ATTRIB=1))"
-                sql = sql & " ) left join ZWYE" & CurYear & " s on (a.HEADCODE = s.HEADCODE and (s.ATTRIB =4 or s.ATTRIB=5))"
+                sql = sql & " ) left join ZWYE" & CurYear & " s on (a.HEADCODE = s.HEADCODE and s.YEMONTH = b.YEMONTH and s.ATTRIB = b.ATTRIB + 4)"
                 ' Months are compared as text, so Format(i, "00") pads them to two digits. Without
                 ' it '3' would sort after '10' and the < test below would pick the wrong months.
                 sql = sql & " where b.YEMONTH = '" & Format(i, "00") & "'"
@@ -474,7 +475,7 @@ ErrProc:
                 sql = sql & ", 0 as ljdfsl"
                 sql = sql & " FROM  (KMZD" & CurYear & " a "
                 sql = sql & " left join ZWYE" & CurYear & " b on (a.HEADCODE = b.HEADCODE and (b.ATTRIB =0 or b.ATTRIB=1))"
-                sql = sql & " ) left join ZWYE" & CurYear & " s on (a.HEADCODE = s.HEADCODE and (s.ATTRIB =4 or s.ATTRIB=5))"
+                sql = sql & " ) left join ZWYE" & CurYear & " s on (a.HEADCODE = s.HEADCODE and s.YEMONTH = b.YEMONTH and s.ATTRIB = b.ATTRIB + 4)"
                 sql = sql & " where b.YEMONTH < '" & Format(i, "00") & "'"
                 sql = sql & " group by a.HEADCODE, a.REMAIN_D) n  "
                 sql = sql & vbCrLf & " group by acode order by 1"
@@ -498,7 +499,7 @@ ErrProc:
             sql = sql & ",iif(a.REMAIN_D='D',1,-1) * SUM((s.ATTRIB*-2 + 9) * s.VALUE)"
             sql = sql & " FROM  (KMZD" & CurYear & " a "
             sql = sql & " left join ZWYE" & CurYear & " b on (a.HEADCODE = b.HEADCODE and (b.ATTRIB =0 or b.ATTRIB=1))"
-            sql = sql & " ) left join ZWYE" & CurYear & " s on (a.HEADCODE = s.HEADCODE and (s.ATTRIB =4 or s.ATTRIB=5))"
+            sql = sql & " ) left join ZWYE" & CurYear & " s on (a.HEADCODE = s.HEADCODE and s.YEMONTH = b.YEMONTH and s.ATTRIB = b.ATTRIB + 4)"
             sql = sql & " where b.YEMONTH < '" & Format(BegPeriod, "00") & "'"
             sql = sql & " group by a.HEADCODE, a.REMAIN_D"
             sql = sql & " ORDER BY 1,2"
