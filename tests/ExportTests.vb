@@ -305,6 +305,13 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub Paradox_PerPeriodBalancesKeepACreditAccountsCredit()
+        ' Period by period: opening, opening quantity, debit, credit, debit and credit quantity.
+        Dim files = Export(GetType(pelroLix.frmBJ6xPDX), "tsItemhand", MakeParadoxQuantities(Path.Combine(mFolder, "ZW0001")), bPerPeriod:=True)
+        Assert.Equal("1403|1|500|10|100|0|2|0;2202|1|300|0|0|100|0|0", Cols(files("Balance").Take(2).ToArray, 0, 1, 2, 3, 4, 5, 6, 7))
+    End Sub
+
+    <Fact>
     Public Sub DBase_ExportsTheDataFolder()
         Dim sDir = Path.Combine(mFolder, "AY")
         MakeDb(Path.Combine(sDir, "ay.db"),

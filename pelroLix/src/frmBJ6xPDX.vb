@@ -447,14 +447,15 @@ ErrProc:
                 sql = sql & ", 0 as qcsl"
                 ' ATTRIB*-2 + 1 maps ATTRIB 0 to +1 and ATTRIB 1 to -1, so one SUM nets the two
                 ' amount rows. For example, 500 on 0 and 200 on 1 gives 300. The debit-or-credit
-                ' column it lands in is chosen by REMAIN_D.
+                ' column it lands in is chosen by REMAIN_D, and a credit account's is negated, so a
+                ' credit of 100 is 100 in the credit column.
                 sql = sql & ", iif(a.REMAIN_D='D', SUM((b.ATTRIB*-2 + 1) * b.VALUE),0) as ljjfje"
-                sql = sql & ", iif(a.REMAIN_D<>'D', SUM((b.ATTRIB*-2 + 1) * b.VALUE),0) as ljdfje"
+                sql = sql & ", iif(a.REMAIN_D<>'D', -SUM((b.ATTRIB*-2 + 1) * b.VALUE),0) as ljdfje"
                 ' Quantity rows use ATTRIB 4 and 5. ATTRIB*-2 + 9 maps 4 to +1 and 5 to -1, the
                 ' same netting as the amount rows. Each joins the amount row of its month and side
                 ' (4 to 0, 5 to 1), so no amount is counted once per quantity row.
                 sql = sql & ", iif(a.REMAIN_D='D', SUM((s.ATTRIB*-2 + 9) * s.VALUE),0) as ljjfsl"
-                sql = sql & ", iif(a.REMAIN_D<>'D',SUM((s.ATTRIB*-2 + 9) * s.VALUE),0) as ljdfsl"
+                sql = sql & ", iif(a.REMAIN_D<>'D',-SUM((s.ATTRIB*-2 + 9) * s.VALUE),0) as ljdfsl"
                 sql = sql & " FROM  (KMZD" & CurYear & " a "
                 sql = sql & " left join ZWYE" & CurYear & " b on (a.HEADCODE = b.HEADCODE and (b.ATTRIB =0 or b.ATTRIB=1))"
                 sql = sql & " ) left join ZWYE" & CurYear & " s on (a.HEADCODE = s.HEADCODE and s.YEMONTH = b.YEMONTH and s.ATTRIB = b.ATTRIB + 4)"
