@@ -601,6 +601,30 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub SqlServer_ExportsTheItemBalancesOfAnAccountWithOneItemKind()
+        ' An account kept by partner only (sAssBook 'B'): its item balances have no department or person.
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/rr001.db",
+            "create table zAccountM(sAccID text, sAccName text, dtBegin text, sEnter text); insert into zAccountM values('001','演示','2020-01-01','演示单位');" &
+            "create table zPeroid(nYear int, byPeroid int, dtBegin text, dtEnd text); insert into zPeroid values(2020,1,'2020-01-01','2020-01-31');" &
+            "create table Enter(lId int, sEnterID text, sEnterName text); insert into Enter values(1,'C01','甲公司');" &
+            "create table Dept(lId int, sDeptID text, sDeptName text); create table Person(lId int, sPersonID text, sName text);" &
+            "create table Code(lId int, sCode text, sCodeName text, bDirect int, sAssBook text); insert into Code values(1,'1001','现金',1,''),(2,'2202','应付账款',0,'B');" &
+            "create table AccSum(lCodeID int, byPeroid int, mBegin real, dAmtBegin real); insert into AccSum values(1,1,500,0),(2,1,300,0);" &
+            "create table AssAcc(lCodeID int, lEnterID int, lDeptID int, lPersonID int, byPeroid int, mBegin real, dBegin real); insert into AssAcc values(2,1,0,0,1,300,0);" &
+            "create table Sign(sSign text, sSignName text); insert into Sign values('J','记');" &
+            "create table RegMain(lTieId int, dtBill text, byPeroid int, sSign text, lRegId int, nDocu int, lUBill text); insert into RegMain values(1,'2020-01-15',1,'J',1,1,'张三');" &
+            "create table RegSub(lTieId int, lCodeId int, lEnterId int, lDeptId int, lPersonId int, sDigest text, bDirect int, mMoney real, dAmount real, nRow int);" &
+            "insert into RegSub values(1,1,0,0,0,'购货',0,200,0,1),(1,2,1,0,0,'购货',1,200,0,2);" &
+            "create table UnregMain(lTieId int, dtBill text, byPeroid int, sSign text, lRegId int, nDocu int, lUBill text);" &
+            "create table UnregSub(lTieId int, lCodeId int, lEnterId int, lDeptId int, lPersonId int, sDigest text, bDirect int, mMoney real, dAmount real, nRow int);")
+        Dim files = Export(GetType(pelroLix.frmRRFundSQL), Nothing, mServer, "sa", "sa")
+        AssertPackage(files, "演示(2020)/2020.dat")
+        Assert.Equal("1001||500;2202||300;2202|C01|300", Cols(files("Balance"), 0, 1, 7))
+        Assert.Equal("2020-01-15|记|1001||0|200;2020-01-15|记|2202|C01|200|0", Cols(files("Voucher"), 1, 3, 6, 7, 14, 15))
+    End Sub
+
+    <Fact>
     Public Sub SqlServer_ExportsTheVouchersOfTheFiscalYearByItsCalendar()
         ' The fiscal year 2020 begins on 2019-12-26: a voucher of its first period is dated in 2019.
         MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")

@@ -689,7 +689,8 @@ Err:
             sSql &= " inner join Code a on b.lCodeID=a.lId"
             sSql &= " where b.byPeroid= " & BegPeriod
             ' The first half gives one account-level row with blank item columns. The second adds
-            ' rows only where Enter, Dept and Person all match, because these are inner joins.
+            ' a row per item balance; Enter, Dept and Person are outer joins, so an item kind the
+            ' balance lacks stays blank, as in the voucher lines.
             sSql &= " union all"
             sSql &= " SELECT a.sCode"
             sSql &= ",c.sEnterID"
@@ -699,13 +700,13 @@ Err:
             sSql &= ",sum(b.dBegin)"
             sSql &= " FROM  AssAcc b"
             sSql &= " inner join Code  a on b.lCodeID=a.lId"
-            sSql &= " inner join Enter c on b.lEnterID=c.lId"
-            sSql &= " inner join Dept c1 on b.lDeptID=c1.lId"
-            sSql &= " inner join Person c2 on b.lPersonID=c2.lId"
+            sSql &= " left join Enter c on b.lEnterID=c.lId"
+            sSql &= " left join Dept c1 on b.lDeptID=c1.lId"
+            sSql &= " left join Person c2 on b.lPersonID=c2.lId"
             sSql &= " where b.byPeroid= " & BegPeriod
             sSql &= " group by b.lCodeID,b.lEnterID,a.sCode,c.sEnterID,c1.sDeptID,c2.sPersonID"
             ' An empty string sorts before any ID, so each account-level row comes ahead of its
-            ' item rows.
+            ' item rows that name a partner (one without a partner, NULL there, sorts first).
             sSql &= " ORDER BY 1,2"
 
             If mExportClass.xExport_ToFile(sExportPath, _
