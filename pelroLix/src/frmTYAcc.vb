@@ -497,8 +497,8 @@ ErrM:
         EndPeriod = iEndPeriod
 
         sExportPath = sTmpExportPath
-        ' Export queries built after this point take their Access branches.
-        m_DataBaseType = DBExpand.eDataBaseType.eDB_Access
+        ' Export queries built after this point take the branches of the set's database type.
+        m_DataBaseType = mFormInfo.eDataBaseType
         iExportInfo = mArrExportInfo
         iMaxProjectCount = 0
 
