@@ -629,20 +629,33 @@ Public Class ExportTests
         ' The SQL Server tab of a package also kept in Access: the chart's if_debit gives the
         ' direction (a cost account 5401 is debit), not the first digit of the code.
         MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
-        MakeServerDb(mServer & "/ty001.db",
-            "create table copys(copy_id text, copy_name text, co_name text); insert into copys values('001','演示','演示单位');" &
-            "create table acc_periods(copy_month text, start_date text, end_date text); insert into acc_periods values('01','2020-01-01','2020-01-31');" &
-            "create table acc_chart(acc_id text, acc_name text, acc_type int, if_debit int); insert into acc_chart values('1001','现金',1,1),('5401','主营业务成本',5,1);" &
-            "create table ledger(acc_id text, copy_month text, bal_os real, this_od real, this_oc real); insert into ledger values('1001','01',500,0,200),('5401','01',300,200,0);" &
-            "create table vouchs(v_date text, copy_month text, v_type text, v_no int, att_num int, operator text); insert into vouchs values('2020-01-15','01','记',1,1,'张三');" &
-            "create table vouch_info(v_no int, copy_month text, v_type text, acc_id text, abs_text text, amt_debit real, amt_credit real, num_debit real, num_credit real);" &
-            "insert into vouch_info values(1,'01','记','1001','购货',0,200,0,0),(1,'01','记','5401','购货',200,0,0,0);")
+        MakeServerDb(mServer & "/ty001.db", TYSet)
         Dim files = Export(GetType(pelroLix.frmTYAcc), "tsItemSQL Server", mServer, "sa", "sa")
         Assert.Contains("数据库类型=SQL Server", files("MainDefine"))
         Assert.Equal("1001|现金|1|1;5401|主营业务成本|5|1", Cols(files("Account"), 0, 1, 2, 3))
         Assert.Equal("1001|500;5401|300", Cols(files("Balance"), 0, 7))
         Assert.Equal("2020-01-15|记|1001|购货|0|200;2020-01-15|记|5401|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_ExportsTheBalancesOfTheSetPeriodByPeriod()
+        ' The month is made a number in SQL Server's own way (Access's int() is not one of its functions).
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/ty001.db", TYSet)
+        Dim files = Export(GetType(pelroLix.frmTYAcc), "tsItemSQL Server", mServer, "sa", "sa", bPerPeriod:=True)
+        Assert.Contains("导出数据成功!", files("Export.log"))
+        Assert.Equal("1001|01|500|0|200;5401|01|300|200|0", Cols(files("Balance"), 0, 1, 2, 4, 5))
+    End Sub
+
+    ''' <summary>A set of the package kept in Access or SQL Server (frmTYAcc), one month.</summary>
+    Private Const TYSet As String =
+            "create table copys(copy_id text, copy_name text, co_name text); insert into copys values('001','演示','演示单位');" &
+            "create table acc_periods(copy_month text, start_date text, end_date text); insert into acc_periods values('01','2020-01-01','2020-01-31');" &
+            "create table acc_chart(acc_id text, acc_name text, acc_type int, if_debit int); insert into acc_chart values('1001','现金',1,1),('5401','主营业务成本',5,1);" &
+            "create table ledger(acc_id text, copy_month text, bal_os real, this_od real, this_oc real); insert into ledger values('1001','01',500,0,200),('5401','01',300,200,0);" &
+            "create table vouchs(v_date text, copy_month text, v_type text, v_no int, att_num int, operator text); insert into vouchs values('2020-01-15','01','记',1,1,'张三');" &
+            "create table vouch_info(v_no int, copy_month text, v_type text, acc_id text, abs_text text, amt_debit real, amt_credit real, num_debit real, num_credit real);" &
+            "insert into vouch_info values(1,'01','记','1001','购货',0,200,0,0),(1,'01','记','5401','购货',200,0,0,0);"
 
     <Fact>
     Public Sub SqlServer_ExportsTheVouchersOfTheFiscalYearByItsCalendar()

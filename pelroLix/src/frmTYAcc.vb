@@ -432,8 +432,12 @@ ErrM:
             sSQL &= ",0"
             sSQL &= " FROM ledger a,acc_chart b"
             ' copy_month is converted to a number here so the BETWEEN compares numerically rather
-            ' than as text.
-            sSQL &= " WHERE int(a.copy_month) between " & BegPeriod & " and " & EndPeriod
+            ' than as text, by each database's own function.
+            If m_DataBaseType = DBExpand.eDataBaseType.eDB_SQLServer Then
+                sSQL &= " WHERE convert(int, a.copy_month) between " & BegPeriod & " and " & EndPeriod
+            Else
+                sSQL &= " WHERE int(a.copy_month) between " & BegPeriod & " and " & EndPeriod
+            End If
             sSQL &= " and a.acc_id=b.acc_id "
             sSQL &= " ORDER BY 1,2"
         Else
