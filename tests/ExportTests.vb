@@ -631,6 +631,8 @@ Public Class ExportTests
         MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
         MakeServerDb(mServer & "/ty001.db", TYSet)
         Dim files = Export(GetType(pelroLix.frmTYAcc), "tsItemSQL Server", mServer, "sa", "sa")
+        ' The set is shown as "<database>|<company>"; the package is the company's.
+        AssertPackage(files, "演示单位/2020.dat")
         Assert.Contains("数据库类型=SQL Server", files("MainDefine"))
         Assert.Equal("1001|现金|1|1;5401|主营业务成本|5|1", Cols(files("Account"), 0, 1, 2, 3))
         Assert.Equal("1001|500;5401|300", Cols(files("Balance"), 0, 7))

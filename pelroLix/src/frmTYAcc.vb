@@ -106,7 +106,8 @@ ErrM:
                         m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(0), txtIP.Text, txtInstance.Text, txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
                     End If
                 End If
-                sCompanyName = vAcct(1) '实际帐套描述
+                ' A SQL Server set is shown as "<database>|<company>": the company is the text after "|".
+                sCompanyName = Mid(vAcct(1), InStr(vAcct(1), "|") + 1) '实际帐套描述
                 MyBase.OnTranBatch()
             End If
         Next
