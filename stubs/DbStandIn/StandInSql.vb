@@ -13,7 +13,8 @@
 '    datetime plus or minus a number moves by days, NULL gives NULL); "*=" / "=*" as LEFT JOIN
 '    where the FROM list is plain tables and the WHERE conditions are joined by AND; a string
 '    compared with a number is read as a number (year/month/day(x) with a string too); joins nested
-'    without parentheses (a LEFT JOIN b JOIN c ON x ON y) as a LEFT JOIN (b JOIN c ON x) ON y; N'...' as '...'.
+'    without parentheses (a LEFT JOIN b JOIN c ON x ON y) as a LEFT JOIN (b JOIN c ON x) ON y; N'...' as '...';
+'    LIKE with a [...] character class as GLOB (StandInSql.xLikeClasses).
 '  - Jet and FoxPro: StandInSqlJet (expressions) and StandInSqlJetTables (text files, Excel sheets
 '    and ranges, IN '<file>'); Oracle: StandInSqlOracle; InterBase/FireBird: StandInSqlInterBase;
 '    DB2: StandInSqlDb2.
@@ -110,6 +111,7 @@ Public Module StandInSql
             Case eStandInEngine.SqlServer, eStandInEngine.Ase, eStandInEngine.AnyWhere
                 xNames(toks, vConn)
                 xFunctions(toks, vConn)
+                xLikeClasses(toks)
                 xTop(toks)
                 xSelectAlias(toks)
                 xOuterJoins(toks)
@@ -777,6 +779,48 @@ Public Module StandInSql
             ' BETWEEN 'a' AND 'b': the second bound as well
             b = xNext(toks, xNext(toks, b + 1))
             If toks(iOp).IsWord("between") AndAlso b < toks.Count AndAlso toks(b).Kind = eTok.Str Then toks.Insert(b + 1, New SqlTok(eTok.Word, " + 0"))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' LIKE 'pattern' 的模式含 [...] 字符类 (name like 'cwd____[0-9][0-9]'): SQLite 的 LIKE 无字符类,
+    ''' 写成同义的 GLOB ('%' 为 '*', '_' 为 '?', 字母与字符类兼含大小写, 如 Transact-SQL 不区分大小写)。
+    ''' </summary>
+    Private Sub xLikeClasses(ByVal toks As List(Of SqlTok))
+        For i As Integer = 0 To toks.Count - 1
+            If Not toks(i).IsWord("like") Then Continue For
+            Dim b As Integer = xNext(toks, i)
+            If b >= toks.Count OrElse toks(b).Kind <> eTok.Str OrElse Not toks(b).Text.Contains("[") Then Continue For
+            If xNext(toks, b) < toks.Count AndAlso toks(xNext(toks, b)).IsWord("escape") Then Continue For
+            Dim sLike As String = toks(b).Text.Substring(1, toks(b).Text.Length - 2).Replace("''", "'")
+            Dim sb As New StringBuilder
+            Dim j As Integer = 0
+            Do While j < sLike.Length
+                Dim c As Char = sLike(j)
+                Dim k As Integer = If(c = "["c, sLike.IndexOf("]"c, j + 1), -1)
+                If k > j Then
+                    Dim sClass As String = sLike.Substring(j + 1, k - j - 1)
+                    Dim sNot As String = If(sClass.StartsWith("^"), "^", "")
+                    sClass = sClass.Substring(sNot.Length)
+                    sb.Append("[" & sNot & sClass & sClass.ToUpperInvariant() & sClass.ToLowerInvariant() & "]")
+                    j = k + 1
+                    Continue Do
+                End If
+                If c = "%"c Then
+                    sb.Append("*")
+                ElseIf c = "_"c Then
+                    sb.Append("?")
+                ElseIf c = "*"c Or c = "?"c Or c = "["c Then
+                    sb.Append("[" & c & "]")
+                ElseIf Char.ToUpperInvariant(c) <> Char.ToLowerInvariant(c) Then
+                    sb.Append("[" & Char.ToLowerInvariant(c) & Char.ToUpperInvariant(c) & "]")
+                Else
+                    sb.Append(c)
+                End If
+                j += 1
+            Loop
+            toks(i) = New SqlTok(eTok.Word, "glob")
+            toks(b) = New SqlTok(eTok.Str, xQuote(sb.ToString()))
         Next
     End Sub
 
