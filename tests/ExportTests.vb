@@ -1122,4 +1122,29 @@ Public Class ExportTests
         AssertPackage(files, "演示公司/2020.dat")
         Assert.Equal("100.1001.01|1|500|200;100.1001.01|2|700|0", Cols(files("Balance").Take(2).ToArray, 0, 1, 2, 4))
     End Sub
+
+    ''' <summary>A 保会通 5.x set's database: its options, its unit 01, chart, opening lines and one voucher.</summary>
+    Private Const Bht5Db As String = "create table SYSTAB(NA text, PY int); insert into SYSTAB values('演示公司',2020);" &
+            "create table SmDw(KNO text, NA text); insert into SmDw values('01','总部'); create table CWPRG11(KNO text, NA text, HDO text, FNO text, SUB int);" &
+            "create table CWPRG10(KNO text, NA text, F int, CK text, HDO text); insert into CWPRG10 values('1001','现金',1,'',''),('2202','应付账款',-1,'','');" &
+            "create table CWBOOK1(TT text, CER text, KNO text, K0 text, K1 text, K2 text, K3 text, K4 text, MRY text, F int, MY real, NU real, RN int, HDO text, YE text);" &
+            "insert into CWBOOK1 values('202001','0','1001','','','','','','',1,500,0,1,'01','0'),('202001','0','2202','','','','','','',-1,300,0,2,'01','0')," &
+            "('202001','V1','1001','','','','','','',-1,200,0,1,'01','1'),('202001','V1','2202','','','','','','',1,200,0,2,'01','1');" &
+            "create table CWDIR1(TT text, CER text, T text, PN text, OPP text, HDO text); insert into CWDIR1 values('202001','V1','20200115','购货','01','01');" &
+            "create table CERCLS(CNO text, NA text); insert into CERCLS values('V','记'); create table OPR(OPNO text, NA text); insert into OPR values('01','张三');"
+
+    <Fact>
+    Public Sub SqlServer_Bht5ListsTheUnitsOfTheSet()
+        ' The units (SmDw) are the set's exportable nodes, under its database.
+        MakeServerDb(mServer & "/cwd00012020.db", Bht5Db)
+        Dim f As Form = p8FormTests.Start(GetType(p8RalvaNor.frmBHT5x), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs
+            GetType(p8Form.frmP8Form).GetMethod("tsTab_ItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
+                .Invoke(f, {Find(f, "tsTab"), New ToolStripItemClickedEventArgs(CType(Find(f, "tsTab"), ToolStrip).Items("tsItemSQL Server"))})
+            Find(f, "cobServer").Text = mServer
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+        End Using
+        Assert.Equal("01|演示公司(总部)", CType(Find(f, "TVItems"), TreeView).Nodes(0).Nodes(0).Text)
+        f.Dispose()
+    End Sub
 End Class

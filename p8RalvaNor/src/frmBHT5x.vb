@@ -338,7 +338,7 @@ L0:
         sAcctData.Columns.Add("DispName")
         Dim dr As DataRow
         Dim i As Integer
-        If IsNothing(TbSource) OrElse tb.Rows.Count = 0 Then
+        If IsNothing(TbSource) OrElse TbSource.Rows.Count = 0 Then
             sSql = "select ''"
             sSql = sSql + ",rtrim(NA)"
             sSql = sSql + " from SYSTAB "
