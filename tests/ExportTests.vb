@@ -1133,18 +1133,36 @@ Public Class ExportTests
             "create table CWDIR1(TT text, CER text, T text, PN text, OPP text, HDO text); insert into CWDIR1 values('202001','V1','20200115','购货','01','01');" &
             "create table CERCLS(CNO text, NA text); insert into CERCLS values('V','记'); create table OPR(OPNO text, NA text); insert into OPR values('01','张三');"
 
+    ''' <summary>frmBHT5x on the SQL Server tab, its sets loaded from the test's server; the messages shown go to texts.</summary>
+    Private Function LoadBht5(sUid As String, texts As List(Of String)) As Form
+        Dim f As Form = p8FormTests.Start(GetType(p8RalvaNor.frmBHT5x), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs With {.Texts = texts}
+            GetType(p8Form.frmP8Form).GetMethod("tsTab_ItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
+                .Invoke(f, {Find(f, "tsTab"), New ToolStripItemClickedEventArgs(CType(Find(f, "tsTab"), ToolStrip).Items("tsItemSQL Server"))})
+            Find(f, "cobServer").Text = mServer
+            Find(f, "txtUID").Text = sUid
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+        End Using
+        Return f
+    End Function
+
     <Fact>
     Public Sub SqlServer_Bht5ListsTheUnitsOfTheSet()
         ' The units (SmDw) are the set's exportable nodes, under its database.
         MakeServerDb(mServer & "/cwd00012020.db", Bht5Db)
-        Dim f As Form = p8FormTests.Start(GetType(p8RalvaNor.frmBHT5x), "Year", Path.Combine(mFolder, "out"))
-        Using d As New p8FormTests.Dialogs
-            GetType(p8Form.frmP8Form).GetMethod("tsTab_ItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
-                .Invoke(f, {Find(f, "tsTab"), New ToolStripItemClickedEventArgs(CType(Find(f, "tsTab"), ToolStrip).Items("tsItemSQL Server"))})
-            Find(f, "cobServer").Text = mServer
-            CType(Find(f, "btnloadAcct"), Button).PerformClick()
-        End Using
+        Dim f = LoadBht5("", New List(Of String))
         Assert.Equal("01|演示公司(总部)", CType(Find(f, "TVItems"), TreeView).Nodes(0).Nodes(0).Text)
+        f.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub SqlServer_Bht5ReadsTheUnitsYearFromTheNamedServer()
+        ' The unit's year is read from the server and login typed in, as its export reads.
+        MakeServerDb(mServer & "/cwd00012020.db", Bht5Db)
+        Dim texts As New List(Of String)
+        Dim f = LoadBht5("sa", texts)
+        Assert.Empty(texts)
+        Assert.Equal("2020", Find(f, "cobYear").Text)
         f.Dispose()
     End Sub
 End Class

@@ -508,9 +508,9 @@ L0:
 
 
             If bolConWithServer = True Then
-                m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, Me.mFormInfo.AcctServer, "", "", mFormInfo.AcctUid, mFormInfo.AcctPwd)
+                m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
             Else
-                m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, mFormInfo.AcctUid, mFormInfo.AcctPwd)
+                m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
             End If
 
             ' m_sConn has to be set before OnLoadYear, because OnGetOption reads the year through
