@@ -1129,8 +1129,8 @@ Public Class ExportTests
             "create table CWPRG10(KNO text, NA text, F int, CK text, HDO text); insert into CWPRG10 values('1001','现金',1,'',''),('2202','应付账款',-1,'','');" &
             "create table CWBOOK1(TT text, CER text, KNO text, K0 text, K1 text, K2 text, K3 text, K4 text, MRY text, F int, MY real, NU real, RN int, HDO text, YE text);" &
             "insert into CWBOOK1 values('202001','0','1001','','','','','','',1,500,0,1,'01','0'),('202001','0','2202','','','','','','',-1,300,0,2,'01','0')," &
-            "('202001','V1','1001','','','','','','',-1,200,0,1,'01','1'),('202001','V1','2202','','','','','','',1,200,0,2,'01','1');" &
-            "create table CWDIR1(TT text, CER text, T text, PN text, OPP text, HDO text); insert into CWDIR1 values('202001','V1','20200115','购货','01','01');" &
+            "('202001','V1','1001','','','','','','购货',-1,200,0,1,'01','1'),('202001','V1','2202','','','','','','购货',1,200,0,2,'01','1');" &
+            "create table CWDIR1(TT text, CER text, T text, PN text, OPP text, HDO text); insert into CWDIR1 values('202001','V1','20200115','1','01','01');" &
             "create table CERCLS(CNO text, NA text); insert into CERCLS values('V','记'); create table OPR(OPNO text, NA text); insert into OPR values('01','张三');"
 
     ''' <summary>frmBHT5x on the SQL Server tab, its sets loaded from the test's server; the messages shown go to texts.</summary>
@@ -1164,5 +1164,15 @@ Public Class ExportTests
         Assert.Empty(texts)
         Assert.Equal("2020", Find(f, "cobYear").Text)
         f.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub SqlServer_Bht5ExportsTheUnit()
+        ' The period step reckons each month's last day (the day before the next month's first).
+        MakeServerDb(mServer & "/cwd00012020.db", Bht5Db)
+        Dim files = Export(GetType(p8RalvaNor.frmBHT5x), "tsItemSQL Server", mServer, "sa", "sa")
+        AssertPackage(files, "演示公司(总部)/2020.dat")
+        Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
+        Assert.Equal("2020-01-15|记|V1|1001|购货|0|200;2020-01-15|记|V1|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 4, 6, 13, 14, 15))
     End Sub
 End Class
