@@ -1133,9 +1133,9 @@ Public Class ExportTests
             "create table CWDIR1(TT text, CER text, T text, PN text, OPP text, HDO text); insert into CWDIR1 values('202001','V1','20200115','1','01','01');" &
             "create table CERCLS(CNO text, NA text); insert into CERCLS values('V','记'); create table OPR(OPNO text, NA text); insert into OPR values('01','张三');"
 
-    ''' <summary>frmBHT5x on the SQL Server tab, its sets loaded from the test's server; the messages shown go to texts.</summary>
-    Private Function LoadBht5(sUid As String, texts As List(Of String)) As Form
-        Dim f As Form = p8FormTests.Start(GetType(p8RalvaNor.frmBHT5x), "Year", Path.Combine(mFolder, "out"))
+    ''' <summary>A 保会通 collector on the SQL Server tab, its sets loaded from the test's server; the messages shown go to texts.</summary>
+    Private Function LoadBht(t As Type, sUid As String, texts As List(Of String)) As Form
+        Dim f As Form = p8FormTests.Start(t, "Year", Path.Combine(mFolder, "out"))
         Using d As New p8FormTests.Dialogs With {.Texts = texts}
             GetType(p8Form.frmP8Form).GetMethod("tsTab_ItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
                 .Invoke(f, {Find(f, "tsTab"), New ToolStripItemClickedEventArgs(CType(Find(f, "tsTab"), ToolStrip).Items("tsItemSQL Server"))})
@@ -1150,7 +1150,7 @@ Public Class ExportTests
     Public Sub SqlServer_Bht5ListsTheUnitsOfTheSet()
         ' The units (SmDw) are the set's exportable nodes, under its database.
         MakeServerDb(mServer & "/cwd00012020.db", Bht5Db)
-        Dim f = LoadBht5("", New List(Of String))
+        Dim f = LoadBht(GetType(p8RalvaNor.frmBHT5x), "", New List(Of String))
         Assert.Equal("01|演示公司(总部)", CType(Find(f, "TVItems"), TreeView).Nodes(0).Nodes(0).Text)
         f.Dispose()
     End Sub
@@ -1160,7 +1160,18 @@ Public Class ExportTests
         ' The unit's year is read from the server and login typed in, as its export reads.
         MakeServerDb(mServer & "/cwd00012020.db", Bht5Db)
         Dim texts As New List(Of String)
-        Dim f = LoadBht5("sa", texts)
+        Dim f = LoadBht(GetType(p8RalvaNor.frmBHT5x), "sa", texts)
+        Assert.Empty(texts)
+        Assert.Equal("2020", Find(f, "cobYear").Text)
+        f.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub SqlServer_Bht4ReadsTheSetsYearFromTheNamedServer()
+        MakeServerDb(mServer & "/cwd00012020.db", "create table SYSTAB(NA text, PY int); insert into SYSTAB values('演示公司',2020);" &
+            "create table SYSCSTAB(CS int, CSN int); insert into SYSCSTAB values(4,1),(4,2);")
+        Dim texts As New List(Of String)
+        Dim f = LoadBht(GetType(p8RalvaNor.frmBHT4x), "sa", texts)
         Assert.Empty(texts)
         Assert.Equal("2020", Find(f, "cobYear").Text)
         f.Dispose()

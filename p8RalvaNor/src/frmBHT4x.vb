@@ -337,11 +337,11 @@ err_Renamed:
                 m_sConn = DBExpand.xGetConntionString(ConfigData, _
                                                 mFormInfo.eDataBaseType, _
                                                 mDBName, _
-                                                mFormInfo.AcctServer, _
+                                                cobServer.Text, _
                                                 "", _
                                                 "", _
-                                                mFormInfo.AcctUid, _
-                                                mFormInfo.AcctPwd, _
+                                                txtUID.Text, _
+                                                txtPWD.Text, _
                                                 "", "", "")
             Else
                 m_sConn = DBExpand.xGetConntionString(ConfigData, _
@@ -350,8 +350,8 @@ err_Renamed:
                                                 txtIP.Text, _
                                                 txtInstance.Text, _
                                                 txtPort.Text, _
-                                                mFormInfo.AcctUid, _
-                                                mFormInfo.AcctPwd, _
+                                                txtUID.Text, _
+                                                txtPWD.Text, _
                                                 "", "", "")
 
             End If
