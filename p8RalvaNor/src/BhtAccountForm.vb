@@ -525,10 +525,10 @@ ErrProc:
                 m_sConn = CommLib.DBExpand.xGetConntionString(CommLib.ModPub.ConfigData, _
                                         mFormInfo.eDataBaseType, _
                                         mDBName, _
-                                        mFormInfo.AcctServer, _
+                                        cobServer.Text, _
                                         "", "", _
-                                        mFormInfo.AcctUid, _
-                                        mFormInfo.AcctPwd, _
+                                        txtUID.Text, _
+                                        txtPWD.Text, _
                                         "", "", "")
 
             Else
@@ -538,8 +538,8 @@ ErrProc:
                                         txtIP.Text, _
                                         txtInstance.Text, _
                                         txtPort.Text, _
-                                        mFormInfo.AcctUid, _
-                                        mFormInfo.AcctPwd, _
+                                        txtUID.Text, _
+                                        txtPWD.Text, _
                                         "", "", "")
 
             End If
@@ -569,8 +569,8 @@ ErrProc:
         Next
     End Function
     ''' <summary>
-    ''' Same unit setup as OnLoadTreeItem, but the credentials come from the text boxes; it ends
-    ''' by running OnTranBatch for this one unit.
+    ''' Same unit setup and connection as OnLoadTreeItem; it ends by running OnTranBatch for this
+    ''' one unit.
     ''' </summary>
     Private Function iniTranPar(ByVal e As TreeNode) As Boolean
         vAcct = e.Tag
