@@ -1196,4 +1196,19 @@ Public Class ExportTests
         Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
         Assert.Equal("2020-01-15|记|V1|1001|购货|0|200;2020-01-15|记|V1|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 4, 6, 13, 14, 15))
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_Ac990ListsTheSetsOfTheDatabasesWithZTXX()
+        ' 载入多帐套: of the server's databases only those holding ZTXX are read.
+        MakeServerDb(mServer & "/AC990ZW.db", "create table ZTXX(ZTID text, ZTMC text); insert into ZTXX values('001','演示单位');")
+        MakeServerDb(mServer & "/other.db", "create table t(a int);")
+        Dim f As Form = p8FormTests.Start(GetType(p8RalvaNor.frmAc990SQL), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs
+            Find(f, "cobServer").Text = mServer
+            Find(f, "txtUID").Text = "sa"
+            CType(Find(f, "btnloadAcctMore"), Button).PerformClick()
+        End Using
+        Assert.Equal("001|演示单位", CType(Find(f, "TVItems"), TreeView).Nodes(0).Text)
+        f.Dispose()
+    End Sub
 End Class

@@ -188,19 +188,19 @@ LError:
 
 
         csSql = ""
-        If IsNothing(dtDB) OrElse dtDB.Rows.Count = 0 Then
+        If IsNothing(dtZT) OrElse dtZT.Rows.Count = 0 Then
             MsgBox("无Ac990帐套!", MsgBoxStyle.Information)
             Exit Function
         End If
-        For i = 0 To (dtDB.Rows.Count - 1)
+        For i = 0 To (dtZT.Rows.Count - 1)
             If csSql <> "" Then csSql = csSql & vbCrLf & "union all" & vbCrLf
             csSql = csSql & "select ZTID"
             ' Column 1 becomes "database|ZTMC" and column 2 the database name, matching the layout
             ' that OnLoadAcct produces.
-            csSql = csSql & ",'" & Replace(xFormat(dtDB.Rows(i)(0)), "'", "''") & "|' + ZTMC"
-            csSql = csSql & ",'" & Replace(xFormat(dtDB.Rows(i)(0)), "'", "''") & "'"
+            csSql = csSql & ",'" & Replace(xFormat(dtZT.Rows(i)(0)), "'", "''") & "|' + ZTMC"
+            csSql = csSql & ",'" & Replace(xFormat(dtZT.Rows(i)(0)), "'", "''") & "'"
             csSql = csSql & ",ZTMC"
-            csSql = csSql & " from [" & Replace(xFormat(dtDB.Rows(i)(0)), "]", "]]") & "].dbo.ZTXX"
+            csSql = csSql & " from [" & Replace(xFormat(dtZT.Rows(i)(0)), "]", "]]") & "].dbo.ZTXX"
         Next
         ' ORDER BY after the last SELECT sorts the whole union by ledger ID.
         If csSql <> "" Then csSql = csSql & " order by 1"
