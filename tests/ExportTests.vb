@@ -1211,4 +1211,21 @@ Public Class ExportTests
         Assert.Equal("001|演示单位", CType(Find(f, "TVItems"), TreeView).Nodes(0).Text)
         f.Dispose()
     End Sub
+
+    <Fact>
+    Public Sub FoxPro_ExportsTheDataFolderOfItsYearTables()
+        ' The data folder is the set: <year>aakm holds the chart and opening balances, <year><month>aapz
+        ' each month's vouchers (FoxPro tables named by their files).
+        Dim sDir = Path.Combine(mFolder, "XLT")
+        MakeDb(Path.Combine(sDir, "xlt.db"),
+            "create table [2020aakm](jfkm text, kmmc text, jd text, jz text, ycye real, ycsl real); insert into [2020aakm] values('1001','现金','J','1',500,0),('2202','应付账款','D','1',300,0);" &
+            String.Concat(Enumerable.Range(1, 12).Select(Function(i) "create table [2020" & i.ToString("00") & "aapz](rq text, bh int, fj int, jfkm text, zy text, jfje real, dfje real, jfsl real, dfsl real);")) &
+            "insert into [202001aapz] values('2020-01-15',1,1,'1001','购货',0,200,0,0),('2020-01-15',1,1,'2202','购货',200,0,0,0);")
+        File.WriteAllBytes(Path.Combine(sDir, "2020aakm.dbf"), New Byte() {})
+        Dim files = Export(GetType(p8RalvaNor.XltExportForm), "tsItemhand", sDir)
+        AssertPackage(files, "XLT/2020.dat")
+        Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
+        Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
+        Assert.Equal("2020-01-15|1001|购货|0|200;2020-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
+    End Sub
 End Class

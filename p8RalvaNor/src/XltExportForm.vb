@@ -51,8 +51,8 @@ Err:
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
         Dim iTable As DataTable = Nothing
         Dim iRow As DataRow, i As Integer
-        ' A missing file returns Nothing, so the tree stays empty.
-        If IO.File.Exists(sFile) = False Then
+        ' A missing folder returns Nothing, so the tree stays empty.
+        If IO.Directory.Exists(sFile) = False Then
             Exit Function
         End If
 
@@ -61,7 +61,7 @@ Err:
         iTable.Columns.Add("ZtBh")
         iTable.Columns.Add("ZtName")
         iTable.Columns.Add("ZtFile")
-        If IO.File.Exists(sFile) Then
+        If IO.Directory.Exists(sFile) Then
             iRow = iTable.NewRow
             ' The data table holds at most one row, and its ZtBh is always 1.
             iRow("ZtBh") = 1
@@ -216,7 +216,7 @@ Err:
 
     Private Function iniTranPar(ByVal e As TreeNode) As Boolean
         vAcct = CType(e.Tag, DataRow)
-        mDBName = vAcct(3)
+        mDBName = vAcct(2)
         If InStr(e.Text, "|") > 0 Then
             ' The text after the first "|" is the company name, e.g. "01 | Name" gives "Name".
             sCompanyName = Trim(Split(e.Text, "|")(1))
@@ -343,8 +343,8 @@ Err:
 
         OnTranAccount = False
         ' Reads the yearly table, e.g. "2020aakm". Only rows with a non-empty jz are taken. jd 'J'
-        ' maps to 1 and any other value to -1.
-        iSql = "select jfkm,kmmc,left(jfkm,1),iif(jd='J',1,-1) from " & CurYear & "aakm where jz<>'' order by 1"
+        ' maps to 1 and any other value to -1, and no account carries projects.
+        iSql = "select jfkm,kmmc,left(jfkm,1),iif(jd='J',1,-1),0 from " & CurYear & "aakm where jz<>'' order by 1"
 
         If mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportAccount, mFormInfo.MyP8Client, iSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
         If pAvi.xStoped = True Then Exit Function

@@ -9,7 +9,8 @@
 '    Jet's Format and Str (SQLite has a format, T-SQL a str) are jet_format, jet_str; the other
 '    functions the collectors' SQL calls are registered under their names (StandInFunctionsJet);
 '  - TOP n is LIMIT n; a function's result compared with a number (=, <, >, BETWEEN ...) is compared
-'    as a number, as Jet converts the text.
+'    as a number, as Jet converts the text;
+'  - FoxPro: a table after FROM or JOIN is its file's name, which may begin with digits (2020aakm).
 ' The SQLite files hold dates as text (yyyy-MM-dd [HH:mm:ss]); such text is a date to + and -.
 ' &, + and - are read left to right at one level (Jet binds & after + and -).
 Imports System.Globalization
@@ -22,6 +23,7 @@ Friend Module StandInSqlJet
     Friend Function xReadJet(ByVal sSql As String, ByVal vEngine As eStandInEngine) As List(Of SqlTok)
         If vEngine = eStandInEngine.Jet Then sSql = xDateLiterals(sSql)
         Dim toks As List(Of SqlTok) = xTokens(sSql, vEngine)
+        If vEngine = eStandInEngine.FoxPro Then xDigitTables(toks)
         ' "..." 为字符串
         For i As Integer = 0 To toks.Count - 1
             If toks(i).Kind = eTok.Name AndAlso toks(i).Text.StartsWith("""") Then
@@ -89,6 +91,17 @@ Friend Module StandInSqlJet
                 toks(i) = New SqlTok(eTok.Word, "sql_" & t.Text.ToLower())
             ElseIf t.IsWord("format", "str") AndAlso vEngine = eStandInEngine.Jet Then
                 toks(i) = New SqlTok(eTok.Word, "jet_" & t.Text.ToLower())
+            End If
+        Next
+    End Sub
+
+    ''' <summary>FoxPro 的表名即文件名, 可以数字开头: FROM/JOIN 后的数字紧接一个词 (2020aakm) 为一个名称。</summary>
+    Private Sub xDigitTables(ByVal toks As List(Of SqlTok))
+        For i As Integer = toks.Count - 3 To 0 Step -1
+            Dim a As Integer = xPrev(toks, i)
+            If toks(i).Kind = eTok.Num AndAlso toks(i + 1).Kind = eTok.Space AndAlso toks(i + 2).Kind = eTok.Word AndAlso a >= 0 AndAlso toks(a).IsWord("from", "join") Then
+                toks(i) = New SqlTok(eTok.Name, "[" & toks(i).Text & toks(i + 2).Text & "]")
+                toks.RemoveRange(i + 1, 2)
             End If
         Next
     End Sub
