@@ -1228,4 +1228,28 @@ Public Class ExportTests
         Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
         Assert.Equal("2020-01-15|1001|购货|0|200;2020-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
     End Sub
+
+    <Fact>
+    Public Sub Access_ExportsTheUnitOfTheSetFolder()
+        MakeDb(Path.Combine(mFolder, "BHT", "bht.db"), BhtUnits)
+        ' The set folder's units (SmDw) are the sets exported; the first one, U1, is checked.
+        Dim files = Export(GetType(p8RalvaNor.AccountSelectForm), "tsItemAccess", Path.Combine(mFolder, "BHT"), bSelect:=True)
+        AssertPackage(files, "保会通(一分厂)/2020.dat")
+        Assert.Equal(12, files("Period").Length)
+        Assert.Equal("2020-01-15|记|1001|购货|0|200;2020-01-15|记|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
+    End Sub
+
+    ''' <summary>A set folder of two units, each with its own chart (CWPRG10 by HDO); U1's January voucher moves 200.</summary>
+    Private Const BhtUnits As String =
+            "create table SYSTAB(NA text, PY int); insert into SYSTAB values('保会通',2020);" &
+            "create table SmDw(KNO text, NA text); insert into SmDw values('U1','一分厂'),('U2','二分厂');" &
+            "create table CWPRG10(HDO text, KNO text, NA text, F int, CK text, FNO text);" &
+            "insert into CWPRG10 values('U1','1001','现金',1,'',''),('U1','2202','应付账款',-1,'',''),('U2','1001','现金',1,'',''),('U2','2202','应付账款',-1,'','');" &
+            "create table CWPRG11(HDO text, KNO text, NA text, FNO text);" &
+            "create table CWBOOK1(HDO text, TT text, CER text, KNO text, F int, MY real, NU real, ye text, K0 text, K1 text, K2 text, K3 text, K4 text, MRY text, RN int);" &
+            "insert into CWBOOK1 values('U1','202001','0','1001',1,500,0,'0','','','','','','',1),('U1','202001','0','2202',-1,300,0,'0','','','','','','',2)," &
+            "('U1','202001','1','1001',-1,200,0,'1','','','','','','购货',1),('U1','202001','1','2202',1,200,0,'1','','','','','','购货',2);" &
+            "create table CWDIR1(HDO text, TT text, CER text, T text, PN int, OPP text); insert into CWDIR1 values('U1','202001','1','20200115',1,'01');" &
+            "create table CERCLS(CNO text, NA text); insert into CERCLS values('1','记');" &
+            "create table OPR(OPNO text, NA text); insert into OPR values('01','张三');"
 End Class

@@ -609,7 +609,7 @@ L0:
             sSQL = sSQL & " , 1 as nType"
             sSQL = sSQL & " , '" & CurYear & "' as YY"
             sSQL = sSQL & ",'" & Format(DateSerial(CurYear, i, 1), "YYYYMMDD") & "' as T0"
-            sSQL = sSQL & ",'" & Format(xFormat(DateAdd("m", 1, DateSerial(CurYear, i, 1)), clsComm.iDataFormat.iDate) - 1, "YYYYMMDD") & "' as T1"
+            sSQL = sSQL & ",'" & Format(DateAdd("d", -1, DateAdd("m", 1, DateSerial(CurYear, i, 1))), "YYYYMMDD") & "' as T1"
             sSQL = sSQL & " from SYSTAB"
         Next
         sSQL &= " ) x"
