@@ -1239,6 +1239,14 @@ Public Class ExportTests
         Assert.Equal("2020-01-15|记|1001|购货|0|200;2020-01-15|记|2202|购货|200|0", Cols(files("Voucher"), 1, 3, 6, 13, 14, 15))
     End Sub
 
+    <Fact>
+    Public Sub Access_PeriodBalancesCountTheUnitsPostingsOnceWhereUnitsChartTheSameCode()
+        MakeDb(Path.Combine(mFolder, "BHT", "bht.db"), BhtUnits)
+        Dim files = Export(GetType(p8RalvaNor.AccountSelectForm), "tsItemAccess", Path.Combine(mFolder, "BHT"), bSelect:=True, bPerPeriod:=True)
+        AssertPackage(files, "保会通(一分厂)/2020.dat")
+        Assert.Equal("1001|1|500|0|200;2202|1|300|200|0", Cols(files("Balance").Take(2).ToArray, 0, 1, 2, 4, 5))
+    End Sub
+
     ''' <summary>A set folder of two units, each with its own chart (CWPRG10 by HDO); U1's January voucher moves 200.</summary>
     Private Const BhtUnits As String =
             "create table SYSTAB(NA text, PY int); insert into SYSTAB values('保会通',2020);" &

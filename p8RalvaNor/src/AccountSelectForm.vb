@@ -797,6 +797,7 @@ L0:
                 sSQL &= " inner join CWPRG10 a on b.KNO LIKE rtrim(a.KNO) + '%' "
 
                 sSQL &= " where m.HDO='" & mUnitNo & "'"
+                sSQL &= " and (a.HDO='" & mUnitNo & "' or a.HDO='')"
                 sSQL &= " and m.TT between '" & CurYear & Format(i, "00") & "'"
                 sSQL &= " and '" & CurYear & Format(i, "00") & "'"
                 sSQL &= " and b.MY<>0 group by a.KNO) v"
