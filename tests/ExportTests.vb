@@ -1247,6 +1247,20 @@ Public Class ExportTests
         Assert.Equal("1001|1|500|0|200;2202|1|300|200|0", Cols(files("Balance").Take(2).ToArray, 0, 1, 2, 4, 5))
     End Sub
 
+    <Fact>
+    Public Sub Access_PeriodBalancesOfTheDataFileCountTheUnitsPostingsOnce()
+        ' The same units in a data file, with one auxiliary group (CWPRG_FZ_GRP) and the lines' own
+        ' dates and voucher numbers.
+        Dim sFile = MakeDb(Path.Combine(mFolder, "bht.cwd"), BhtUnits &
+            "create table CWPRG_FZ_GRP(HDO text, KNO text, NA text, FNO text); insert into CWPRG_FZ_GRP values('','1','部门','');" &
+            "create table CWPRG_FZ1(HDO text, KNO text, NA text, FNO text);" &
+            "alter table CWBOOK1 add column T text; alter table CWBOOK1 add column PN int; alter table CWBOOK1 add column MRYCK text;" &
+            "alter table CWBOOK1 add column OPR0 text; update CWBOOK1 set T='20200115';")
+        Dim files = Export(GetType(p8RalvaNor.BhtAccountForm), "tsItemAccess", sFile, bSelect:=True, bPerPeriod:=True)
+        AssertPackage(files, "保会通(一分厂)/2020.dat")
+        Assert.Equal("1001|1|500|0|200;2202|1|300|200|0", Cols(files("Balance").Take(2).ToArray, 0, 1, 2, 4, 5))
+    End Sub
+
     ''' <summary>A set folder of two units, each with its own chart (CWPRG10 by HDO); U1's January voucher moves 200.</summary>
     Private Const BhtUnits As String =
             "create table SYSTAB(NA text, PY int); insert into SYSTAB values('保会通',2020);" &
@@ -1255,7 +1269,7 @@ Public Class ExportTests
             "insert into CWPRG10 values('U1','1001','现金',1,'',''),('U1','2202','应付账款',-1,'',''),('U2','1001','现金',1,'',''),('U2','2202','应付账款',-1,'','');" &
             "create table CWPRG11(HDO text, KNO text, NA text, FNO text);" &
             "create table CWBOOK1(HDO text, TT text, CER text, KNO text, F int, MY real, NU real, ye text, K0 text, K1 text, K2 text, K3 text, K4 text, MRY text, RN int);" &
-            "insert into CWBOOK1 values('U1','202001','0','1001',1,500,0,'0','','','','','','',1),('U1','202001','0','2202',-1,300,0,'0','','','','','','',2)," &
+            "insert into CWBOOK1 values('U1','202001','','1001',1,500,0,'0','','','','','','',1),('U1','202001','','2202',-1,300,0,'0','','','','','','',2)," &
             "('U1','202001','1','1001',-1,200,0,'1','','','','','','购货',1),('U1','202001','1','2202',1,200,0,'1','','','','','','购货',2);" &
             "create table CWDIR1(HDO text, TT text, CER text, T text, PN int, OPP text); insert into CWDIR1 values('U1','202001','1','20200115',1,'01');" &
             "create table CERCLS(CNO text, NA text); insert into CERCLS values('1','记');" &

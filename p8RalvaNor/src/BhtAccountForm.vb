@@ -959,6 +959,7 @@ ErrProc:
                 sSQL += " inner join CWPRG10 a on b.KNO LIKE rtrim(a.KNO) + '%' "
 
                 sSQL = sSQL & " where m.HDO='" & mUnitNo & "'"
+                sSQL = sSQL & " and (a.HDO='" & mUnitNo & "' or a.HDO='')"
                 ' Both bounds are the same period string, so each query covers exactly one
                 ' period.
                 sSQL = sSQL & " and m.TT between '" & CurYear & "" & Format(i, "00") & "' and '" & _
