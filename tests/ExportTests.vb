@@ -1274,4 +1274,21 @@ Public Class ExportTests
             "create table CWDIR1(HDO text, TT text, CER text, T text, PN int, OPP text); insert into CWDIR1 values('U1','202001','1','20200115',1,'01');" &
             "create table CERCLS(CNO text, NA text); insert into CERCLS values('1','记');" &
             "create table OPR(OPNO text, NA text); insert into OPR values('01','张三');"
+
+    <Fact>
+    Public Sub Oracle_LedgerListsTheSchemaHoldingTheBooksTable()
+        ' 装载账套 lists the schemas (users) that hold F_MONTHLOG; the first one is opened.
+        MakeServerDb(mServer & ".db", "create table F_MONTHLOG(ayear int, amonth int); insert into F_MONTHLOG values(2020,0),(2020,1);")
+        Dim f As Form = p8FormTests.Start(GetType(pelroLix.LedgerExportForm4), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs
+            Find(f, "cobServer").Text = mServer
+            Find(f, "txtUID").Text = "zw"
+            Find(f, "txtPWD").Text = "zw"
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Dim tv As TreeView = Find(f, "TVItems")
+            Assert.Equal("ZW", tv.Nodes(0).Text)
+            Assert.Same(tv.Nodes(0), tv.SelectedNode)
+        End Using
+        f.Dispose()
+    End Sub
 End Class

@@ -274,11 +274,12 @@ errHandle:
         vAcctTbl = OnLoadAcctMore()
 
         If vAcctTbl Is Nothing Then Exit Sub
+        vAcctTbl.TableName = "AcctData"
 
 
         For i As Integer = 0 To vAcctTbl.Rows.Count - 1
             ' 树加入了级别，帐套带下级目录了
-            tNode = Me.TVItems.Nodes.Add(vAcctTbl.Rows(i).Item(7))
+            tNode = Me.TVItems.Nodes.Add(vAcctTbl.Rows(i).Item(1))
 
             tNode.Tag = vAcctTbl.Rows(i)
         Next
