@@ -1288,6 +1288,9 @@ Public Class ExportTests
             Dim tv As TreeView = Find(f, "TVItems")
             Assert.Equal("ZW", tv.Nodes(0).Text)
             Assert.Same(tv.Nodes(0), tv.SelectedNode)
+            ' Opened with the server and login of the form: its years are read.
+            Assert.Equal("2020", Find(f, "cobYear").Text)
+            Assert.Empty(d.Texts)
         End Using
         f.Dispose()
     End Sub
