@@ -1294,4 +1294,27 @@ Public Class ExportTests
         End Using
         f.Dispose()
     End Sub
+    <Fact>
+    Public Sub Oracle_LedgerExportsTheBookInOraclesSql()
+        ' One analysis type (部门, items in BITEM); 2202 carries it.
+        MakeServerDb(mServer & ".db",
+            "create table F_MONTHLOG(ayear int, amonth int); insert into F_MONTHLOG values(2020,0),(2020,1);" &
+            "create table TBLDEF(tblid int, tblname text); insert into TBLDEF values(1,'BITEM');" &
+            "create table F_VFIELD(ismain int, fldname text, tblid int, property int, propertys text, isbalance text, dispname text); insert into F_VFIELD values(2,'bcode',1,1,'SELECT bname FROM BITEM;','T','部门');" &
+            "create table BITEM(bcode text, bname text); insert into BITEM values('01','财务部'),('0101','会计科');" &
+            "create table ACODE(acode text, aname text, atype int, dc int, blevl int, property int); insert into ACODE values('1001','现金',1,1,0,0),('2202','应付账款',2,-1,1,0);" &
+            "create table F_BALANCE(ayear int, amonth int, acode text, bcode text, rmbbalance real, qtybalance real);" &
+            "insert into F_BALANCE values(2020,0,'1001',' ',500,0),(2020,0,'2202','01',300,0);" &
+            "create table F_VTYPE(vtype int, vname text); insert into F_VTYPE values(1,'记');" &
+            "create table F_HVOUCHER(ayear int, amonth int, vtype int, vno int, vdate text, vappendix int, vPrepare text); insert into F_HVOUCHER values(2020,1,1,1,'2020-01-15',1,'张三');" &
+            "create table F_IVOUCHER(ayear int, amonth int, vtype int, vno int, ino int, acode text, bcode text, expl text, vdc int, rmb real, qty real);" &
+            "insert into F_IVOUCHER values(2020,1,1,1,1,'1001',' ','购货',-1,200,0),(2020,1,1,1,2,'2202','01','购货',1,200,0);")
+        Dim files = Export(GetType(pelroLix.LedgerExportForm4), Nothing, mServer, "zw", "zw")
+        AssertPackage(files, "ZW/2020.dat")
+        ' The parent is found through ||, the analysis columns through nvl.
+        Assert.Equal("2|01|财务部||1|0;2|0101|会计科|01|2|1", Cols(files("Project"), 0, 1, 2, 3, 4, 5))
+        Assert.Equal("1001|现金|1|0|;2202|应付账款|-1|1|2", Cols(files("Account"), 0, 1, 3, 4, 5))
+        Assert.Equal("1001||500;2202||300;2202|01|300", Cols(files("Balance"), 0, 1, 7))
+        Assert.Equal("2020-01-15|1|1001||0|200;2020-01-15|1|2202|01|200|0", Cols(files("Voucher"), 1, 4, 6, 7, 14, 15))
+    End Sub
 End Class

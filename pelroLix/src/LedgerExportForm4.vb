@@ -269,6 +269,7 @@ errHandle:
         Dim tNode As TreeNode
         On Error GoTo errHandle
 
+        m_DataBaseType = mFormInfo.eDataBaseType
         Me.TVItems.Nodes.Clear()
         Dim vAcctTbl As DataTable = Nothing
         vAcctTbl = OnLoadAcctMore()
