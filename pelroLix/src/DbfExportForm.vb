@@ -748,7 +748,7 @@ ErrorHand:
                 sSql = sSql & ",p.借方金额"
                 sSql = sSql & ",p.贷方金额"
                 sSql = sSql & ",iif(p.借方金额<>0,p.商品数量,0)"
-                sSql = sSql & ",iif(p.借方金额<>0,p.商品数量,0)"
+                sSql = sSql & ",iif(p.贷方金额<>0,p.商品数量,0)"
                 sSql = sSql & ",v.制单 "
                 sSql = sSql & ",p.序号"
                 sSql = sSql & " FROM pzh" & ii & " v inner join pz" & ii & " p "
