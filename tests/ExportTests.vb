@@ -61,7 +61,7 @@ Public Class ExportTests
     ''' window; returns the files of the package (their lines as the export wrote them, exchanged
     ''' back) and Export.log.
     ''' </summary>
-    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False, Optional bPerPeriod As Boolean = False) As Dictionary(Of String, String())
+    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False, Optional bPerPeriod As Boolean = False, Optional bFA As Boolean = False) As Dictionary(Of String, String())
         Dim sOut = Path.Combine(mFolder, "out")
         Dim f As Form = p8FormTests.Start(t, "Year", sOut)
         ' The setting that has the balances written period by period.
@@ -88,6 +88,11 @@ Public Class ExportTests
             For Each s In {"chkExportInfo_Inv", "chkExportInfo_Wag", "chkExportInfo_FA"}
                 CType(Find(f, s), CheckBox).Checked = False
             Next
+            ' The fixed assets alone, in place of the finance data.
+            If bFA Then
+                CType(Find(f, "chkExportInfo_FA"), CheckBox).Checked = True
+                CType(Find(f, "chkExportInfo_Fin"), CheckBox).Checked = False
+            End If
             CType(Find(f, "btnTran"), Button).PerformClick()
             Dim t0 = Date.Now
             Do Until d.Shown.Contains("frmLog") OrElse (Date.Now - t0).TotalSeconds > 60
@@ -1316,5 +1321,21 @@ Public Class ExportTests
         Assert.Equal("1001|现金|1|0|;2202|应付账款|-1|1|2", Cols(files("Account"), 0, 1, 3, 4, 5))
         Assert.Equal("1001||500;2202||300;2202|01|300", Cols(files("Balance"), 0, 1, 7))
         Assert.Equal("2020-01-15|1|1001||0|200;2020-01-15|1|2202|01|200|0", Cols(files("Voucher"), 1, 4, 6, 7, 14, 15))
+    End Sub
+    <Fact>
+    Public Sub SqlServer_AnAssetCategoryWithOneSubcategoryIsNoLeaf()
+        ' Category 01 has one subcategory, 02 two; the fixed assets are exported alone.
+        MakeServerDb(mServer & "/anyisys.db", "create table AnyiGL(zth text, ztmc text, dbname text); insert into AnyiGL values('001','演示单位','ANYI001');")
+        MakeServerDb(mServer & "/ANYI001.db",
+            "create table GL_ZTCS(ztbh text, ZTMC text); insert into GL_ZTCS values('001','演示单位');" &
+            "create table GL_Kmxx(gsdm text, kmdm text); insert into GL_Kmxx values('001','1001');" &
+            "create table GL_Yeb(kmdm text); create table GL_Pzml(gsdm text, kjqj text, zt int); insert into GL_Pzml values('001','202001',1);" &
+            "create table FA_Gdlb(gsdm text, lbdm text, lbmc text);" &
+            "insert into FA_Gdlb values('001','01','房屋'),('001','0101','办公楼'),('001','02','设备'),('001','0201','电脑'),('001','0202','打印机');" &
+            "create table FA_Zjff(gsdm text, zjffdm text, zjffmc text); create table FA_kp(gsdm text, lbdm text, kpbh text, gddm text, gdmc text, gdgg text, gdsl int, ksrq text, zjff text, yjnx int, yz real, ljzj real, jczl real);" &
+            "create table FA_Zjfp(gsdm text, gddm text, kjnd text, ZJL01 real, ZJ01 real); create table PubKjqj(kjnd text, kjqjxh int, jsrq text);")
+        Dim files = Export(GetType(AccountExport.frm2kSQL), Nothing, mServer, "sa", "sa", bFA:=True)
+        Assert.Contains("导出数据成功!", files("Export.log"))
+        Assert.Equal("01||1|0;0101|01|2|1;02||1|0;0201|02|2|1;0202|02|2|1", Cols(files("FA_Cate"), 0, 2, 3, 4))
     End Sub
 End Class

@@ -1599,8 +1599,8 @@ ErrLine:
         sSQL &= " where o.lbdm>=lbdm"
         sSQL &= " and o.lbdm like rtrim(lbdm)+'%'"
         sSQL &= " and (gsdm='' or gsdm='_' or gsdm='" & m_PK_Corp & "'))"
-        ' The result is 1 unless more than one longer code starts with this one.
-        sSQL &= ",(select case when count(*) >1 then 0 else 1 end "
+        ' The result is 1 unless a longer code starts with this one.
+        sSQL &= ",(select case when count(*) >0 then 0 else 1 end "
         sSQL &= " from " & fn_TbName("FA_Gdlb")
         sSQL &= " where lbdm>o.lbdm"
         sSQL &= " and lbdm like rtrim(o.lbdm)+'%'"
