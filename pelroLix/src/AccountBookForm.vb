@@ -92,13 +92,14 @@ Over:
         Dim row As DataRow
         Dim _Sql As String
         '连接帐套文件
+        m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, sFile, mFormInfo.AcctServer, "", "", mFormInfo.AcctUid, mFormInfo.AcctPwd, "", "", "")
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         _Sql = "SELECT b.cAccountID"            '帐套编号
         _Sql += ", b.cAccountName"              '显示帐套名称
         ' The third column is the database path: the folder taken from the account-book file
         ' name, then "\Data\", the book's cDatabaseName and ".mdb". Rows are read by position
         ' below, so the columns must stay in the order code, name, path.
-        _Sql += ",'" & xGetFileNameWOExt(xFormat(mFormInfo.AcctFile, clsComm.iDataFormat.iString, Nothing, 0)) & "\Data\'" & "+ i.cDatabaseName + '.mdb'"
+        _Sql += ",'" & Replace(GetParentPath(sFile), "'", "''") & "\Data\'" & "+ i.cDatabaseName + '.mdb'"
         _Sql += " FROM xz_AccountBook b"  '帐套文件
         _Sql += " INNER JOIN xz_AccountBookInfo i ON b.cAccountID = i.cAccountID"    '帐套信息
         ' Sorted by book number.
@@ -283,7 +284,7 @@ HandlerErr:
         Dim dt As DataTable = Nothing
         m_sFile = sFile
         If mFormInfo.eCollectStyle = clsComm.eCollectStyle.ACCT_STYLE Then
-            dt = OnLoadDataFile(sFile)
+            dt = OnLoadAcctFile(sFile)
         Else
             dt = OnLoadDataFile(sFile)
         End If
