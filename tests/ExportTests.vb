@@ -1338,4 +1338,23 @@ Public Class ExportTests
         Assert.Contains("导出数据成功!", files("Export.log"))
         Assert.Equal("01||1|0;0101|01|2|1;02||1|0;0201|02|2|1;0202|02|2|1", Cols(files("FA_Cate"), 0, 2, 3, 4))
     End Sub
+    <Fact>
+    Public Sub SqlServer_OpensASetFoundThroughMasterWhenAnyiGLListsNone()
+        ' anyisys lists no set: the databases holding GL_ZTCS are the sets.
+        MakeServerDb(mServer & "/anyisys.db", "create table AnyiGL(zth text, ztmc text, dbname text);")
+        MakeServerDb(mServer & "/ANYI001.db",
+            "create table GL_ZTCS(ztbh text, ZTMC text); insert into GL_ZTCS values('001','演示单位');" &
+            "create table GL_Kmxx(gsdm text, kmdm text); create table GL_Pzml(gsdm text, kjqj text, zt int); insert into GL_Pzml values('','202001',1);")
+        Dim f As Form = p8FormTests.Start(GetType(AccountExport.frm2kSQL), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs
+            Find(f, "cobServer").Text = mServer
+            Find(f, "txtUID").Text = "sa"
+            Find(f, "txtPWD").Text = "sa"
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Assert.Equal("ANYI001", CType(Find(f, "TVItems"), TreeView).Nodes(0).Text)
+            Assert.Equal("2020", Find(f, "cobYear").Text)
+            Assert.Empty(d.Texts)
+        End Using
+        f.Dispose()
+    End Sub
 End Class

@@ -217,6 +217,9 @@ nextdbname:
                 ' The 1 passed here in account mode and the 0 in the other branch select different
                 ' search results.
                 _d = CType(DBExpand.xSQL_FindDB(m_DataBaseType, mFormInfo.MyP8Client, "GL_ZTCS", 1)(0), DataTable)
+                ' Its rows name the database in column 2 only; column 3, which the account mode reads, is
+                ' the same name.
+                _d.Columns.Add("dbname", GetType(String), "DataBase")
             End If
         Else
             _d = CType(DBExpand.xSQL_FindDB(m_DataBaseType, mFormInfo.MyP8Client, "GL_ZTCS", 0)(0), DataTable)
