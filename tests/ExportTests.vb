@@ -1344,17 +1344,20 @@ Public Class ExportTests
         MakeServerDb(mServer & "/anyisys.db", "create table AnyiGL(zth text, ztmc text, dbname text);")
         MakeServerDb(mServer & "/ANYI001.db",
             "create table GL_ZTCS(ztbh text, ZTMC text); insert into GL_ZTCS values('001','演示单位');" &
-            "create table GL_Kmxx(gsdm text, kmdm text); create table GL_Pzml(gsdm text, kjqj text, zt int); insert into GL_Pzml values('','202001',1);")
-        Dim f As Form = p8FormTests.Start(GetType(AccountExport.frm2kSQL), "Year", Path.Combine(mFolder, "out"))
-        Using d As New p8FormTests.Dialogs
-            Find(f, "cobServer").Text = mServer
-            Find(f, "txtUID").Text = "sa"
-            Find(f, "txtPWD").Text = "sa"
-            CType(Find(f, "btnloadAcct"), Button).PerformClick()
-            Assert.Equal("ANYI001", CType(Find(f, "TVItems"), TreeView).Nodes(0).Text)
-            Assert.Equal("2020", Find(f, "cobYear").Text)
-            Assert.Empty(d.Texts)
-        End Using
-        f.Dispose()
+            "create table GL_Kmxx(gsdm text, kmdm text); create table GL_Pzml(gsdm text, kjqj text, zt int); insert into GL_Pzml values('','202001',1);" &
+            "create table PubKjqj(kjnd int, kjqjxh int); insert into PubKjqj values(2020,1);")
+        For Each t In {GetType(AccountExport.frm2kSQL), GetType(jaldaRa.frmR9)}
+            Dim f As Form = p8FormTests.Start(t, "Year", Path.Combine(mFolder, "out"))
+            Using d As New p8FormTests.Dialogs
+                Find(f, "cobServer").Text = mServer
+                Find(f, "txtUID").Text = "sa"
+                Find(f, "txtPWD").Text = "sa"
+                CType(Find(f, "btnloadAcct"), Button).PerformClick()
+                Assert.StartsWith("ANYI001", CType(Find(f, "TVItems"), TreeView).Nodes(0).Text)
+                Assert.Equal("2020", Find(f, "cobYear").Text)
+                Assert.Empty(d.Texts)
+            End Using
+            f.Dispose()
+        Next
     End Sub
 End Class

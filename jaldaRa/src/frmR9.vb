@@ -265,6 +265,9 @@ Err_:
                 End If
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
                 v = xSQL_FindDB(m_DataBaseType, mFormInfo.MyP8Client, "GL_ZTCS", 1)(0)
+                ' Its rows name the database in column 2 only; column 3, which the account mode reads, is
+                ' the same name.
+                v.Columns.Add("dbname", GetType(String), "DataBase")
             End If
 
         Else
