@@ -1343,10 +1343,10 @@ Public Class ExportTests
         ' anyisys lists no set: the databases holding GL_ZTCS are the sets.
         MakeServerDb(mServer & "/anyisys.db", "create table AnyiGL(zth text, ztmc text, dbname text);")
         MakeServerDb(mServer & "/ANYI001.db",
-            "create table GL_ZTCS(ztbh text, ZTMC text); insert into GL_ZTCS values('001','演示单位');" &
+            "create table GL_ZTCS(ztbh text, ZTMC text, hsdwdm text); insert into GL_ZTCS values('001','演示单位','001');" &
             "create table GL_Kmxx(gsdm text, kmdm text); create table GL_Pzml(gsdm text, kjqj text, zt int); insert into GL_Pzml values('','202001',1);" &
-            "create table PubKjqj(kjnd int, kjqjxh int); insert into PubKjqj values(2020,1);")
-        For Each t In {GetType(AccountExport.frm2kSQL), GetType(jaldaRa.frmR9)}
+            "create table gl_yeb(kmdm text); create table PubKjqj(kjnd int, kjqjxh int, zth text, gsdm text); insert into PubKjqj values(2020,1,'001','001');")
+        For Each t In {GetType(AccountExport.frm2kSQL), GetType(jaldaRa.frmR9), GetType(jaldaRa.frmU9SQL)}
             Dim f As Form = p8FormTests.Start(t, "Year", Path.Combine(mFolder, "out"))
             Using d As New p8FormTests.Dialogs
                 Find(f, "cobServer").Text = mServer

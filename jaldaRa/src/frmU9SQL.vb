@@ -208,6 +208,9 @@ PROC_ERR:
                 End If
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
                 vDataBase = DBExpand.xSQL_FindDB(DBExpand.eDataBaseType.eDB_SQLServer, mFormInfo.MyP8Client, "gl_yeb", 1)(0)
+                ' Its rows name the database in column 2 only; column 3, which the account mode reads, is
+                ' the same name.
+                vDataBase.Columns.Add("dbname", GetType(String), "DataBase")
 
             End If
         Else
