@@ -150,7 +150,7 @@ Public Class ClsCompress
                             Dim strTempFileInZip As String = strFile.Replace(strMainZipTopDirectoryPath, "")
 
                             If strTempFileInZip.StartsWith("\") Then
-                                strTempFileInZip = strTempFileInZip.Substring(0)
+                                strTempFileInZip = strTempFileInZip.Substring(1)
                             End If
 
                             ' 初始化一个zip实体，并初始化文件路径，
@@ -731,7 +731,7 @@ Public Class ClsCompress
                         Dim strTempFileInZip As String = strFile.Substring(3)
 
                         If strTempFileInZip.StartsWith("\") Then
-                            strTempFileInZip = strTempFileInZip.Substring(0)
+                            strTempFileInZip = strTempFileInZip.Substring(1)
                         End If
 
                         ' 初始化一个zip实体，并初始化文件路径，
