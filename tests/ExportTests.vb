@@ -1360,4 +1360,23 @@ Public Class ExportTests
             f.Dispose()
         Next
     End Sub
+
+    <Fact>
+    Public Sub AnyWhere_Bs6ExportsEachPeriodsBalances()
+        ' A set's data file: its options (zw_xtzt) open the year 2020 at period 1; the account balances
+        ' (zw_kmye) of periods 1 and 2.
+        Dim sFile = MakeDb(Path.Combine(mFolder, "ais001.DB"),
+            "create table zw_xtzt(fcsdm text, fcslr text); insert into zw_xtzt values('jzyear','2020'),('year','2020'),('jzterm','1'),('term','2'),('bwbdm','RMB');" &
+            "create table t_khdm(fkhdm text, fkhmc text, fifmx int); create table t_bmdm(fbmdm text, fbmmc text, fifmx int); create table zw_xmdm(fxmdm text, fxmmc text, fifmx int);" &
+            "create table zw_kmdm(fyear int, fkmdm text, fkmmc text, fjdfx int, fifwl int, fifbm int, fxmlx text, fkmjg text, fkmjb int, fifmx int);" &
+            "insert into zw_kmdm values(2020,'1001','现金',1,0,0,'','4',1,1),(2020,'2202','应付账款',-1,0,0,'','4',1,1);" &
+            "create table zw_kmye(fyear int, fterm int, fkmdm text, fqcye real, fjffse real, fdffse real);" &
+            "insert into zw_kmye values(2020,1,'1001',500,0,200),(2020,1,'2202',300,200,0),(2020,2,'1001',300,0,0),(2020,2,'2202',100,0,0);" &
+            "create table zw_pzto(fyear int, fpzxh int, fterm int, fri int, fpzlx text, fpzbh int, ffjzs int, fzd text); insert into zw_pzto values(2020,1,1,15,'记',1,1,'张三');" &
+            "create table zw_pzti(fyear int, fpzxh int, fxh int, fkmdm text, fkhdm text, fbmdm text, fxmdm text, fzy text, fjfje real, fdfje real);" &
+            "insert into zw_pzti values(2020,1,1,'1001','','','','购货',0,200),(2020,1,2,'2202','','','','购货',200,0);")
+        Dim files = Export(GetType(p8RalvaNor.frmBS6xAnywhere), "tsItemhand", sFile, bPerPeriod:=True)
+        AssertPackage(files, "ais001/2020.dat")
+        Assert.Equal("1001|1|500|0|200;2202|1|300|200|0;1001|2|300|0|0;2202|2|100|0|0", Cols(files("Balance"), 0, 1, 2, 4, 5))
+    End Sub
 End Class

@@ -516,6 +516,7 @@ Hand:
         If vdBalbz = "" Then vdBalbz = "RMB"
         If clsFormExpand.OnIsZZGLBal(mFormInfo) Then
             For i = BegPeriod To EndPeriod
+                vSql = "select fkmdm,fterm,fqcye,0,fjffse,fdffse,0,0 from zw_kmye where fyear=" & CurYear & " and fterm=" & i & " order by 1"
                 ' The sixth argument is False only for the first period.
                 If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, vSql, pAvi, i > BegPeriod) Then Exit Function
                 If pAvi.xStoped Then Exit Function
