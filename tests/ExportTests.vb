@@ -1379,4 +1379,21 @@ Public Class ExportTests
         AssertPackage(files, "ais001/2020.dat")
         Assert.Equal("1001|1|500|0|200;2202|1|300|200|0;1001|2|300|0|0;2202|2|100|0|0", Cols(files("Balance"), 0, 1, 2, 4, 5))
     End Sub
+
+    <Fact>
+    Public Sub Access_BscwExportsEachPeriodsOpeningAndMovements()
+        ' The journal of the data file: a 2019 opening entry, then a January and a February entry of 2020.
+        Dim sFile = MakeDb(Path.Combine(mFolder, "bscw.mdb"),
+            "create table perioddate(periodstartdate text); insert into perioddate values('2020-01-01'),('2020-02-01');" &
+            "create table ACCOUNT(ACCOUNTCODE text, F_ACCOUNTDESCRIPTION text); insert into ACCOUNT values('1001','现金'),('3001','实收资本'),('5401','主营业务成本');" &
+            "create table DOCUMENTDETAILHISTORY(ACCOUNT text, DOCUMENTDATE text, DOCUMENTTYPE text, DOCUMENTNUMBER int, F_DETAILDESCRIPTION text, DEBITNATURALAMOUNT real, CREDITNATURALAMOUNT real, DEBITHOMEAMOUNT real, CREDITHOMEAMOUNT real, MOD_USER text);" &
+            "insert into DOCUMENTDETAILHISTORY values('1001','2019-12-20','记',1,'投资',500,0,500,0,'张三'),('3001','2019-12-20','记',1,'投资',0,500,0,500,'张三')," &
+            "('5401','2020-01-15','记',1,'购货',200,0,200,0,'张三'),('1001','2020-01-15','记',1,'购货',0,200,0,200,'张三')," &
+            "('5401','2020-02-10','记',2,'购货',100,0,100,0,'张三'),('1001','2020-02-10','记',2,'购货',0,100,0,100,'张三');")
+        Dim files = Export(GetType(p8RalvaNor.frmBSCWAcc), "tsItemhand", sFile, bPerPeriod:=True)
+        AssertPackage(files, "bscw/2020.dat")
+        ' Period by period: the opening (all entries before the period), the period's debit and credit.
+        Assert.Equal("1001|1|500|0|200;3001|1|-500|0|0;5401|1|0|200|0;1001|2|300|0|100;3001|2|-500|0|0;5401|2|200|100|0",
+                     Cols(files("Balance").Take(6).ToArray, 0, 1, 2, 4, 5))
+    End Sub
 End Class

@@ -356,9 +356,14 @@ L0:
         Else
 
             For i As Integer = BegPeriod To EndPeriod
-                sSelCmd = "SELECT A.ACCOUNT,SUM(A.DEBITNATURALAMOUNT)-SUM(A.CREDITNATURALAMOUNT),0," & _
-                                    "SUM(A.DEBITHOMEAMOUNT),SUM(A.CREDITHOMEAMOUNT),0,0" & _
+                ' Period i opens with every entry dated before its month; its debit and credit are
+                ' the entries of its month.
+                sSelCmd = "SELECT A.ACCOUNT," & i & ",SUM(IIF(YEAR(A.DOCUMENTDATE)<" & xFormat(CurYear, iDataFormat.iInteger) & " OR MONTH(A.DOCUMENTDATE)<" & i & ",A.DEBITNATURALAMOUNT,0))" & _
+                                    "-SUM(IIF(YEAR(A.DOCUMENTDATE)<" & xFormat(CurYear, iDataFormat.iInteger) & " OR MONTH(A.DOCUMENTDATE)<" & i & ",A.CREDITNATURALAMOUNT,0)),0," & _
+                                    "SUM(IIF(MONTH(A.DOCUMENTDATE)=" & i & " AND YEAR(A.DOCUMENTDATE)=" & xFormat(CurYear, iDataFormat.iInteger) & ",A.DEBITHOMEAMOUNT,0))," & _
+                                    "SUM(IIF(MONTH(A.DOCUMENTDATE)=" & i & " AND YEAR(A.DOCUMENTDATE)=" & xFormat(CurYear, iDataFormat.iInteger) & ",A.CREDITHOMEAMOUNT,0)),0,0" & _
                                     " FROM DOCUMENTDETAILHISTORY A WHERE YEAR(A.DOCUMENTDATE)<" & xFormat(CurYear, iDataFormat.iInteger)
+                sSelCmd &= " OR YEAR(A.DOCUMENTDATE)=" & xFormat(CurYear, iDataFormat.iInteger) & " AND MONTH(A.DOCUMENTDATE)<=" & i
                 sSelCmd &= " GROUP BY A.ACCOUNT ORDER BY 1"
 
                 ' The flag is False only for the first period in the range; later periods pass
