@@ -59,11 +59,11 @@ Public Class ExportTests
     ''' Drives the collector as a user does: the tab (Nothing = the one it opens on), the server or
     ''' file box, the login, 装载账套, the first account set checked, 导出, and waits for the log
     ''' window; returns the files of the package (their lines as the export wrote them, exchanged
-    ''' back) and Export.log.
+    ''' back) and Export.log. A begin period exports from it to the year's last, in the Period format.
     ''' </summary>
-    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False, Optional bPerPeriod As Boolean = False, Optional bFA As Boolean = False) As Dictionary(Of String, String())
+    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False, Optional bPerPeriod As Boolean = False, Optional bFA As Boolean = False, Optional iBegPeriod As Integer = 0) As Dictionary(Of String, String())
         Dim sOut = Path.Combine(mFolder, "out")
-        Dim f As Form = p8FormTests.Start(t, "Year", sOut)
+        Dim f As Form = p8FormTests.Start(t, If(iBegPeriod > 0, "Period", "Year"), sOut)
         ' The setting that has the balances written period by period.
         If bPerPeriod Then ModPub.ConfigData.Tables("tSys").Rows.Add("FormFormat", "ZZGL", "Y")
         Using d As New p8FormTests.Dialogs With {.Logon = sServer}
@@ -85,6 +85,7 @@ Public Class ExportTests
             ' Ticked as a click on its box ticks it: the form ticks its parents too (two-level trees).
             n.Checked = True
             CType(f, p8Form.frmP8Form).TVItems_AfterCheck(n.TreeView, New TreeViewEventArgs(n, TreeViewAction.ByMouse))
+            If iBegPeriod > 0 Then Find(f, "cobBegPeriod").Text = CStr(iBegPeriod)
             For Each s In {"chkExportInfo_Inv", "chkExportInfo_Wag", "chkExportInfo_FA"}
                 CType(Find(f, s), CheckBox).Checked = False
             Next
@@ -1380,20 +1381,30 @@ Public Class ExportTests
         Assert.Equal("1001|1|500|0|200;2202|1|300|200|0;1001|2|300|0|0;2202|2|100|0|0", Cols(files("Balance"), 0, 1, 2, 4, 5))
     End Sub
 
-    <Fact>
-    Public Sub Access_BscwExportsEachPeriodsOpeningAndMovements()
-        ' The journal of the data file: a 2019 opening entry, then a January and a February entry of 2020.
-        Dim sFile = MakeDb(Path.Combine(mFolder, "bscw.mdb"),
+    ''' <summary>A data file of the package: a 2019 opening entry, then a January and a February entry of 2020.</summary>
+    Private Function MakeBscwFile() As String
+        Return MakeDb(Path.Combine(mFolder, "bscw.mdb"),
             "create table perioddate(periodstartdate text); insert into perioddate values('2020-01-01'),('2020-02-01');" &
             "create table ACCOUNT(ACCOUNTCODE text, F_ACCOUNTDESCRIPTION text); insert into ACCOUNT values('1001','现金'),('3001','实收资本'),('5401','主营业务成本');" &
             "create table DOCUMENTDETAILHISTORY(ACCOUNT text, DOCUMENTDATE text, DOCUMENTTYPE text, DOCUMENTNUMBER int, F_DETAILDESCRIPTION text, DEBITNATURALAMOUNT real, CREDITNATURALAMOUNT real, DEBITHOMEAMOUNT real, CREDITHOMEAMOUNT real, MOD_USER text);" &
             "insert into DOCUMENTDETAILHISTORY values('1001','2019-12-20','记',1,'投资',500,0,500,0,'张三'),('3001','2019-12-20','记',1,'投资',0,500,0,500,'张三')," &
             "('5401','2020-01-15','记',1,'购货',200,0,200,0,'张三'),('1001','2020-01-15','记',1,'购货',0,200,0,200,'张三')," &
             "('5401','2020-02-10','记',2,'购货',100,0,100,0,'张三'),('1001','2020-02-10','记',2,'购货',0,100,0,100,'张三');")
-        Dim files = Export(GetType(p8RalvaNor.frmBSCWAcc), "tsItemhand", sFile, bPerPeriod:=True)
+    End Function
+
+    <Fact>
+    Public Sub Access_BscwExportsEachPeriodsOpeningAndMovements()
+        Dim files = Export(GetType(p8RalvaNor.frmBSCWAcc), "tsItemhand", MakeBscwFile(), bPerPeriod:=True)
         AssertPackage(files, "bscw/2020.dat")
         ' Period by period: the opening (all entries before the period), the period's debit and credit.
         Assert.Equal("1001|1|500|0|200;3001|1|-500|0|0;5401|1|0|200|0;1001|2|300|0|100;3001|2|-500|0|0;5401|2|200|100|0",
                      Cols(files("Balance").Take(6).ToArray, 0, 1, 2, 4, 5))
+    End Sub
+
+    <Fact>
+    Public Sub Access_BscwOpensTheChosenPeriodWithTheEntriesBeforeIt()
+        ' Periods 2 to 12: the opening balance takes January's entries too.
+        Dim files = Export(GetType(p8RalvaNor.frmBSCWAcc), "tsItemhand", MakeBscwFile(), iBegPeriod:=2)
+        Assert.Equal("1001|300;3001|-500;5401|200", Cols(files("Balance"), 0, 7))
     End Sub
 End Class

@@ -342,9 +342,10 @@ L0:
 
         If Not (OnIsZZGLBal(mFormInfo)) Then
             ' The opening balance is the debit total minus the credit total over all history
-            ' before CurYear, e.g. debits 500 and credits 200 give 300.
+            ' before BegPeriod of CurYear, e.g. debits 500 and credits 200 give 300.
             sSelCmd = "SELECT A.ACCOUNT,SUM(A.DEBITNATURALAMOUNT)-SUM(A.CREDITNATURALAMOUNT),0" _
                 & " FROM DOCUMENTDETAILHISTORY A WHERE YEAR(A.DOCUMENTDATE)<" & xFormat(CurYear, iDataFormat.iInteger) _
+                & " OR YEAR(A.DOCUMENTDATE)=" & xFormat(CurYear, iDataFormat.iInteger) & " AND MONTH(A.DOCUMENTDATE)<" & BegPeriod _
                 & " GROUP BY A.ACCOUNT ORDER BY 1"
 
             If Not (mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLBal _
