@@ -343,6 +343,24 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub DBase_DcOffersTheYearOfItsYearFile()
+        ' BEZ.DBF (the bez table) and BEZ2019.DBF both match BEZ*.DBF; the year file gives the year.
+        Dim sDir = Path.Combine(mFolder, "DC")
+        MakeDb(Path.Combine(sDir, "dc.db"),
+            "create table bzz(zhh text, zhm text, ZMX text); insert into bzz values('1001','现金',''),('2202','应付账款','√');" &
+            "create table bez(zhh text, ezhh text, ezhm text, EMX text); create table bez2019(zhh text, ezhh text, ezhm text, EMX text);" &
+            "create table m191001(MYUE int, MRI int, MEJKM text, Mjdbz text, MYE real, MJFJE real, MDFJE real); insert into m191001 values(0,99,null,'借',500,0,0);" &
+            "create table p1901(Pri int, Pzh text, Pdj int, Pzhh text, Pezhh text, Pzy text, Pjfje real, Pdfje real, Pzzr text);" &
+            "insert into p1901 values(15,'12',1,'1001','','购货',0,200,'张三'),(15,'12',1,'2202','','购货',200,0,'张三');")
+        For Each s In {"BEZ.DBF", "BEZ2019.DBF", "m191001.DBF", "P1901.DBF"}
+            File.WriteAllBytes(Path.Combine(sDir, s), New Byte() {})
+        Next
+        Dim files = Export(GetType(p8RalvaNor.frmDC), "tsItemhand", sDir)
+        AssertPackage(files, "DC/2019.dat")
+        Assert.Equal("1001|现金;2202|应付账款", Cols(files("Account"), 0, 1))
+    End Sub
+
+    <Fact>
     Public Sub Text_ExportsTheFilesTheDescriptorNames()
         Dim sDir = Path.Combine(mFolder, "GB")
         Directory.CreateDirectory(sDir)

@@ -171,8 +171,9 @@ ErrHand:
         Dim FileName, tmpStr As String, tmplong As Long
         FileName = Dir(mDBName & "\BEZ*.DBF", FileAttribute.Normal)
         Do While FileName <> ""
-            FileName = Dir()
-            If FileName <> "" Then
+            ' BEZ.DBF (the bez table) matches too and holds no year; Dir returns the files in no
+            ' set order, so it is told by its name.
+            If IsNumeric(Mid(FileName, 4, 4)) Then
                 ' The year is characters 4 to 7 of the file name. For example "BEZ2019.DBF" gives
                 ' 2019.
                 tmplong = clsComm.xFormat(Microsoft.VisualBasic.Right(Microsoft.VisualBasic.Left(FileName, 7), 4), clsComm.iDataFormat.iInteger)
@@ -185,6 +186,7 @@ ErrHand:
                 If tmplong > iEndYear Then iEndYear = tmplong
 
             End If
+            FileName = Dir()
         Loop
 
         ' If no year file was found (called with 0,0), no years are loaded and the method returns
