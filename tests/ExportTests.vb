@@ -724,6 +724,24 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub SqlServer_SiJiaJoinsEachLineToItsOwnYearsVoucher()
+        ' The ledger holds 2019 and 2020 (the later year is exported); voucher 1 of type 1 in January is in both.
+        MakeServerDb(mServer & "/SJ.db",
+            "create table sh_ParameterSet(CompanyName text); insert into sh_ParameterSet values('四佳公司');" &
+            "create table cw_Subject(SubjectCode text, SubjectName text, BalanceDirection text, ParentCode text, imageindex int, EndFlag int);" &
+            "insert into cw_Subject values('1001','现金','借方','0',0,1),('2202','应付账款','贷方','0',0,1);" &
+            "create table cw_SubjectMoth(SubjectCode text, MonthName int, BeginValue real); insert into cw_SubjectMoth values('1001',1,500),('2202',1,300);" &
+            "create table cw_Warrant(WarrantCode int, TypeId int, WarrantMonth int, WarrantTName text, AffixNumber int, zhizheng text, warrantDate datetime);" &
+            "insert into cw_Warrant values(1,1,1,'记',1,'张三','2019-01-10'),(1,1,1,'记',2,'李四','2020-01-15');" &
+            "create table cw_WarrantSub(WarrantCode int, Typeid int, WarrantMonth int, warrantDate datetime, SubjectCode text, Resume text, BorrowValue real, LendValue real);" &
+            "insert into cw_WarrantSub values(1,1,1,'2019-01-10','1001','收款',100,0),(1,1,1,'2019-01-10','2202','收款',0,100)," &
+            "(1,1,1,'2020-01-15','1001','购货',0,200),(1,1,1,'2020-01-15','2202','购货',200,0);")
+        Dim files = Export(GetType(p8RalvaNor.SiJiaLedgerExportForm), Nothing, mServer, "sa", "sa")
+        AssertPackage(files, "四佳公司/2020.dat")
+        Assert.Equal("2020-01-15|2|1001|购货|0|200|李四;2020-01-15|2|2202|购货|200|0|李四", Cols(files("Voucher"), 1, 5, 6, 13, 14, 15, 18))
+    End Sub
+
+    <Fact>
     Public Sub SqlServer_OpeningBalanceSumsEachSideOfTheAccountOnce()
         MakeServerDb(mServer & "/OFIS2SYS.db",
             "create table ACCOUNT_SET(set_id text, set_name text, set_dbname text); insert into ACCOUNT_SET values('01','demo','olddb');")

@@ -563,9 +563,9 @@ ErrHandler:
         sSql = sSql & ",0 "
         sSql = sSql & ",cw_Warrant.zhizheng"
         sSql = sSql & " FROM cw_Warrant INNER JOIN cw_WarrantSub "
-        ' A header matches its lines only when code, type and month all agree, so none of the
-        ' three keys can be dropped.
-        sSql = sSql & "  ON cw_Warrant.WarrantCode = cw_WarrantSub.WarrantCode AND  cw_Warrant.TypeId = cw_WarrantSub.Typeid AND  cw_Warrant.WarrantMonth = cw_WarrantSub.WarrantMonth  "
+        ' A header matches its lines only when code, type, month and year all agree (the ledger
+        ' keeps every year's vouchers), so none of the four keys can be dropped.
+        sSql = sSql & "  ON cw_Warrant.WarrantCode = cw_WarrantSub.WarrantCode AND  cw_Warrant.TypeId = cw_WarrantSub.Typeid AND  cw_Warrant.WarrantMonth = cw_WarrantSub.WarrantMonth AND year(cw_Warrant.warrantDate) = year(cw_WarrantSub.warrantDate)  "
         ' The year and month filters are on the line date, not the header date.
         sSql += " where year(cw_WarrantSub.warrantDate)=" & CurYear
         sSql += " and month(cw_WarrantSub.warrantDate) between " & BegPeriod & " and " & EndPeriod
