@@ -1219,6 +1219,16 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub SqlServer_BhtSelectReadsTheUnitsYearFromTheNamedServer()
+        MakeServerDb(mServer & "/cwd00012020.db", Bht5Db)
+        Dim texts As New List(Of String)
+        Dim f = LoadBht(GetType(p8RalvaNor.AccountSelectForm), "sa", texts)
+        Assert.Empty(texts)
+        Assert.Equal("2020", Find(f, "cobYear").Text)
+        f.Dispose()
+    End Sub
+
+    <Fact>
     Public Sub SqlServer_Bht4ReadsTheSetsYearFromTheNamedServer()
         MakeServerDb(mServer & "/cwd00012020.db", "create table SYSTAB(NA text, PY int); insert into SYSTAB values('演示公司',2020);" &
             "create table SYSCSTAB(CS int, CSN int); insert into SYSCSTAB values(4,1),(4,2);")

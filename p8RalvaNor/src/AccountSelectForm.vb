@@ -485,12 +485,12 @@ L0:
                 sCompanyName = Trim(e.Text)
             End If
 
-            ' Selecting a unit connects with the stored account credentials. The export path
-            ' in iniTranPar uses the text boxes instead.
+            ' Selecting a unit connects with the server and login typed in, as the export
+            ' path in iniTranPar does.
             If bolConWithServer Then
-                m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, mFormInfo.AcctServer, "", "", mFormInfo.AcctUid, mFormInfo.AcctPwd, "", "", "")
+                m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
             Else
-                m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, txtIP.Text, txtInstance.Text, txtPort.Text, mFormInfo.AcctUid, mFormInfo.AcctPwd, "", "", "")
+                m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
             End If
             mFormInfo.MyP8Client.ConnectionString = m_sConn
 
