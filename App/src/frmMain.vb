@@ -147,18 +147,9 @@ Public Class frmMain
         Try
             mbFirst = True
             ' The menu table is the UI's, which reads and changes it meanwhile (tree, manual
-            ' search): it is cleared and read on the UI thread (Invoke), and the search works on
-            ' its own copy, tbData.
-            Me.Invoke(New MethodInvoker(Sub()
-                Dim dvTree As DataView = New DataView(fConfigData.Tables("tMenu"), "fID like '00%' and fLevel>1 ", "fID", DataViewRowState.CurrentRows)
-                dvTree.AllowDelete = True
-                For iPos As Integer = 0 To dvTree.Count - 1
-                    dvTree.BeginInit()
-                    dvTree.Delete(0)
-                    dvTree.EndInit()
-                Next
-                fConfigData.AcceptChanges()
-            End Sub))
+            ' search): it is cleared (ClearSearchData, as at load) and read on the UI thread
+            ' (Invoke), and the search works on its own copy, tbData.
+            Me.Invoke(New MethodInvoker(AddressOf ClearSearchData))
 
             Dim tbData As DataTable = Me.Invoke(New Func(Of DataTable)(AddressOf GetSearchData))
             For iPos As Integer = 0 To tbData.Rows.Count - 1
