@@ -672,7 +672,7 @@ L0:
             mSql = mSql + " , 1 as nType"
             mSql = mSql + " , '" + CStr(CurYear) + "' as YY"
             mSql = mSql + ",'" + Format(DateSerial(CurYear, mPeriod, 1), "YYYYMMDD") + "' as T0"
-            mSql = mSql + ",'" + Format(DateAdd("d", -1, xFormat(DateAdd("m", 1, DateSerial(CurYear, mPeriod, 1)), clsComm.iDataFormat.iDate)), "YYYYMMDD") + "' as T1"
+            mSql = mSql + ",'" + Format(DateAdd("d", -1, DateAdd("m", 1, DateSerial(CurYear, mPeriod, 1))), "YYYYMMDD") + "' as T1"
             mSql = mSql + " from SYSTAB"
         Next
         mSql = mSql + " ) x"
