@@ -1453,4 +1453,21 @@ Public Class ExportTests
         Dim files = Export(GetType(p8RalvaNor.frmBSCWAcc), "tsItemhand", MakeBscwFile(), iBegPeriod:=2)
         Assert.Equal("1001|300;3001|-500;5401|200", Cols(files("Balance"), 0, 7))
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_KfOffersTheYearsOfASetWhoseVoucherTableIsEmpty()
+        ' The current year's voucher table (CWMC) has no rows yet; the earlier years are kept in PreAccount.
+        MakeServerDb(mServer & "/kf.db",
+            "create table CWMC(n1 text, n3 datetime, n4 int, n5 text, n6 real, n7 real, sl real);" &
+            "create table PreAccount(Year int); insert into PreAccount values(2019),(2020);")
+        Dim f As Form = p8FormTests.Start(GetType(p8RalvaNor.frmKFSQL), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs
+            Find(f, "cobServer").Text = mServer
+            Find(f, "txtUID").Text = "sa"
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Assert.Empty(d.Texts)
+        End Using
+        Assert.Equal("2020", Find(f, "cobYear").Text)
+        f.Dispose()
+    End Sub
 End Class

@@ -192,9 +192,10 @@ err_Renamed:
         SQL = "select distinct Year(n3) from CWMC"
         mFormInfo.MyP8Client.CommandText = SQL
         vDS_Year = mFormInfo.MyP8Client.GetDataTable
-        ' mCurrentYear is the first year returned from CWMC. A chosen year that differs from it
-        ' sends later queries to a table named with the year appended.
-        mCurrentYear = clsComm.xFormat(vDS_Year.Rows(0).Item(0), clsComm.iDataFormat.iInteger)
+        ' mCurrentYear is the first year returned from CWMC, or 0 while CWMC has no rows. A chosen
+        ' year that differs from it sends later queries to a table named with the year appended.
+        mCurrentYear = 0
+        If vDS_Year.Rows.Count <> 0 Then mCurrentYear = clsComm.xFormat(vDS_Year.Rows(0).Item(0), clsComm.iDataFormat.iInteger)
 
         ' Years from CWMC and PreAccount are merged and sorted, so the first and last rows give
         ' the oldest and newest year.
