@@ -1470,4 +1470,21 @@ Public Class ExportTests
         Assert.Equal("2020", Find(f, "cobYear").Text)
         f.Dispose()
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_Old2WritesTheProjectFile()
+        ' The set is a database holding ACCOUNT_AUX_RELATION; its project file is written (empty) beside the project category file.
+        MakeServerDb(mServer & "/old2.db",
+            "create table ACCOUNT_AUX_RELATION(account_id text); create table FISCAL_YEAR(year_id int); insert into FISCAL_YEAR values(2020);" &
+            "create table account(account_id text, account_name text, group_id text, account_level int, is_group int); insert into account values('1001','现金','10',1,0);" &
+            "create table GEN_LEDGER(year_id int, account_id text, amt_begin real, qty_begin real); insert into GEN_LEDGER values(2020,'1001',500,0);" &
+            "create table SUB_LEDGER(year_id int, account_id text, debit_amt real, credit_amt real);" &
+            "create table VOUCHER(voucher_id int, voucher_date datetime, voucher_type_id int, voucher_attach int, voucher_checked text);" &
+            "create table VOUCHER_ROW(voucher_id int, account_id text, explanation text, debit_amt real, credit_amt real);" &
+            "create table VOUCHER_TYPE(voucher_type_id int, voucher_type_name text);")
+        Dim files = Export(GetType(p8RalvaNor.frmOLD2SQL), Nothing, mServer, "sa", "sa")
+        AssertPackage(files, "old2/2020.dat")
+        Assert.True(files.ContainsKey("ProjectType"))
+        Assert.True(files.ContainsKey("Project"))
+    End Sub
 End Class

@@ -362,7 +362,7 @@ errHand:
     Private Function OnTranProject() As Boolean
         OnTranProject = False
 
-        If Not mExportClass.xExportZeroFile(sExportPath, iExportProjectType, pAvi) Then Exit Function
+        If Not mExportClass.xExportZeroFile(sExportPath, iExportProject, pAvi) Then Exit Function
         If pAvi.xStoped() Then Exit Function
         pAvi.xAddStep()
 
