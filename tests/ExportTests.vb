@@ -61,7 +61,7 @@ Public Class ExportTests
     ''' window; returns the files of the package (their lines as the export wrote them, exchanged
     ''' back) and Export.log. A begin period exports from it to the year's last, in the Period format.
     ''' </summary>
-    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False, Optional bPerPeriod As Boolean = False, Optional bFA As Boolean = False, Optional iBegPeriod As Integer = 0) As Dictionary(Of String, String())
+    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False, Optional bPerPeriod As Boolean = False, Optional bFA As Boolean = False, Optional iBegPeriod As Integer = 0, Optional bInv As Boolean = False) As Dictionary(Of String, String())
         Dim sOut = Path.Combine(mFolder, "out")
         Dim f As Form = p8FormTests.Start(t, If(iBegPeriod > 0, "Period", "Year"), sOut)
         ' The setting that has the balances written period by period.
@@ -94,6 +94,8 @@ Public Class ExportTests
                 CType(Find(f, "chkExportInfo_FA"), CheckBox).Checked = True
                 CType(Find(f, "chkExportInfo_Fin"), CheckBox).Checked = False
             End If
+            ' The inventory data, where the collector reads it alone.
+            If bInv Then CType(Find(f, "chkExportInfo_Inv"), CheckBox).Checked = True
             CType(Find(f, "btnTran"), Button).PerformClick()
             Dim t0 = Date.Now
             Do Until d.Shown.Contains("frmLog") OrElse (Date.Now - t0).TotalSeconds > 60
@@ -1486,5 +1488,27 @@ Public Class ExportTests
         AssertPackage(files, "old2/2020.dat")
         Assert.True(files.ContainsKey("ProjectType"))
         Assert.True(files.ContainsKey("Project"))
+    End Sub
+
+    <Fact>
+    Public Sub SqlServer_QfbjExportsEachOfTwoEqualLinesOfABill()
+        ' A sales bill with two detail lines alike in every column.
+        MakeServerDb(mServer & "/qfbj.db",
+            "create table ztdb(ztid int, ztname text, dbname text); insert into ztdb values(1,'演示公司','qfbj');" &
+            "create table ptype(rec int, typeId text, FullName text, ParId text, leveal int, deleted int, Standard text, Unit1 text, recPrice real); insert into ptype values(1,'P01','螺丝','00000',1,0,'','个',5);" &
+            "create table Stock(Rec int, typeId text, FullName text, ParId text, deleted int); insert into Stock values(1,'S01','总库','00000',0);" &
+            "create table BillType(BillType int, BillName text); insert into BillType values(11,'销售单');" &
+            "create table billindex(BillID int, BillType int, BillCode text, BillDate datetime, KRec int, KRec2 int, eRec int, Comment text, RedWord int); insert into billindex values(1,11,'XS-001','2020-01-15',1,0,1,'',0);" &
+            "create table employee(REC int, FullName text); insert into employee values(1,'张三');" &
+            "create table cstype(Rec int, FullName text); insert into cstype values(1,'甲公司');" &
+            "create table saleBill(BillID int, PRec int, Qty real, unit text, DiscountPrice real, total real, tax real, Comment text, ProviderId int); insert into saleBill values(1,1,2,'个',5,10,0,'',1),(1,1,2,'个',5,10,0,'',1);" &
+            "create table buyBill(BillID int, PRec int, Qty real, unit text, DiscountPrice real, total real, tax real, Comment text, ProviderId int);" &
+            "create table CommissionBill(BillID int, PRec int, Qty real, unit text, DiscountPrice real, total real, tax real, Comment text, ProviderId int);" &
+            "create table pricediffbill(BillID int, PRec int, Qty real, unit text, Price real, difftotal real, Comment text, ProviderId int);" &
+            "create table sendbill(BillID int, PRec int, Qty real, unit text, salePrice real, total real, Comment text, ProviderId int);" &
+            "create table moveBill(BillID int, PRec int, Qty real, unit text, Price real, total real, Comment text, ProviderId int);")
+        Dim files = Export(GetType(p8RalvaNor.frmQFBJ2SQL), Nothing, mServer, "sa", "sa", bInv:=True)
+        Assert.Contains("导出数据成功!", files("Export.log"))
+        Assert.Equal(2, files("ICList").Length)
     End Sub
 End Class

@@ -524,19 +524,19 @@ ErrHandler:
         sSQL = sSQL & " , e.FullName from"
 
         ' The six detail tables are stacked by column position, so each branch must list its nine
-        ' columns in the same order. Union, unlike Union All, drops rows that are identical in all
-        ' nine columns.
+        ' columns in the same order. Union All keeps detail rows that are identical in all nine
+        ' columns.
         sSQL = sSQL & " (Select BillID,PRec,Qty,unit,DiscountPrice as Price,total,tax,Comment,ProviderId from saleBill "
-        sSQL = sSQL & " Union"
+        sSQL = sSQL & " Union All"
         sSQL = sSQL & " Select BillID,PRec,Qty,unit,DiscountPrice as Price,total,tax,Comment,ProviderId from buyBill"
-        sSQL = sSQL & " Union"
+        sSQL = sSQL & " Union All"
         ' difftotal sits in the total position here, so it is exported as Total for this table.
         sSQL = sSQL & " Select BillID,PRec,Qty,unit,Price,difftotal,0,Comment,ProviderId from pricediffbill"
-        sSQL = sSQL & " Union"
+        sSQL = sSQL & " Union All"
         sSQL = sSQL & " Select BillID,PRec,Qty,unit,salePrice,total,0,Comment,ProviderId from sendbill"
-        sSQL = sSQL & " Union"
+        sSQL = sSQL & " Union All"
         sSQL = sSQL & " Select BillID,PRec,Qty,unit,Price,total,0,Comment,ProviderId from moveBill"
-        sSQL = sSQL & " Union"
+        sSQL = sSQL & " Union All"
         sSQL = sSQL & " Select BillID,PRec,Qty,unit,DiscountPrice,total,tax,Comment,ProviderId from CommissionBill) b"
         sSQL = sSQL & " inner join billindex i on i.BillID =b.BillID"
         sSQL = sSQL & " inner join ptype  t on b.PRec =t.rec"
