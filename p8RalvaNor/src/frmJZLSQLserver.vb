@@ -61,12 +61,13 @@ Public Class frmJZLSQLserver
             For iIndex = 0 To sKeys.Length - 1
                 sName = sKeys(iIndex)
                 ' Any subkey of HKLM\Software starting with 棕榈 counts as an installation. The
-                ' fixed display name is reported instead of the key name.
+                ' fixed display name is reported instead of the key name, once however many match.
                 If sName Like "棕榈*" Then
                     sName = "金棕榈财务管理系统2000(网络版b)"
                     p8Info.Add("sName", sName)
                     p8Info.Add("sPara", sPara)
                     arrResult.Add(p8Info)
+                    Exit For
                 End If
             Next
         End If
