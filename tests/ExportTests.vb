@@ -1511,4 +1511,21 @@ Public Class ExportTests
         Assert.Contains("导出数据成功!", files("Export.log"))
         Assert.Equal(2, files("ICList").Length)
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_JzlListsADatabaseWithSeveralDBACTablesOnce()
+        ' A set's database holds many DBAC tables; the tree lists the database once.
+        MakeServerDb(mServer & "/jzl.db",
+            "create table DBAC1101(a int); create table DBAC1102(a int);" &
+            "create table TacCalendar(DFromDate datetime, TPeriod text); insert into TacCalendar values('2020-01-01','1');")
+        Dim f As Form = p8FormTests.Start(GetType(p8RalvaNor.frmJZLSQLserver), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs
+            Find(f, "cobServer").Text = mServer
+            Find(f, "txtUID").Text = "sa"
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Assert.Empty(d.Texts)
+        End Using
+        Assert.Equal({"001|jzl"}, CType(Find(f, "TVItems"), TreeView).Nodes.Cast(Of TreeNode).Select(Function(n) n.Text).ToArray)
+        f.Dispose()
+    End Sub
 End Class

@@ -134,12 +134,12 @@ Err:
             If sSQL <> "" Then
                 sSQL = sSQL & " Union All "
             End If
-            sSQL = sSQL & " select '" & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString) & "' n1"
+            sSQL = sSQL & " select distinct '" & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString) & "' n1"
             sSQL = sSQL & ",'" & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString) & "' n2"
             sSQL = sSQL & ",'" & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString) & "' n3"
             sSQL = sSQL & ",'" & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString) & "' n4"
             sSQL = sSQL & " from " & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString) & ".dbo.sysobjects "
-            ' A database with several matching tables returns one row per table.
+            ' A database with several matching tables returns one row (distinct).
             sSQL = sSQL & " where upper(name) like 'DBAC%' and type ='U' and (status & 512 = 0) "
 
         Next
