@@ -1528,4 +1528,21 @@ Public Class ExportTests
         Assert.Equal({"001|jzl"}, CType(Find(f, "TVItems"), TreeView).Nodes.Cast(Of TreeNode).Select(Function(n) n.Text).ToArray)
         f.Dispose()
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_IfcaReadsTheYearsOfTheSelectedSetsOwnDatabase()
+        ' Two databases each holding a set; the first set, selected on loading, reads its years from
+        ' its own database, not from the last one listed.
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        For Each db In {("IFCA1", 2019), ("IFCA2", 2021)}
+            MakeServerDb(mServer & "/" & db.Item1 & ".db",
+                "create table GL_AccountSetting(AccountSettingID int, AccountSettingCode text, AccountSettingName text); insert into GL_AccountSetting values(1,'01','演示公司');" &
+                $"create table GL_Voucher(AccountSettingID int, Year int, Month int, RecordStatus text); insert into GL_Voucher values(1,{db.Item2},1,'Active');")
+        Next
+        Dim texts As New List(Of String)
+        Dim f = LoadBht(GetType(p8RalvaNor.frmIFCASql), "sa", texts)
+        Assert.Empty(texts)
+        Assert.Equal("2019", Find(f, "cobYear").Text)
+        f.Dispose()
+    End Sub
 End Class

@@ -110,6 +110,11 @@ Public Class frmIFCASql
 
             vAcct = e.Tag
             mDBName = e.Parent.Text
+            If Me.bolConWithServer = True Then
+                m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, mDBName, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+            Else
+                m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, mDBName, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
+            End If
 
             m_PK_Acct = vAcct(0)
 
