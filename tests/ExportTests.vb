@@ -1545,4 +1545,21 @@ Public Class ExportTests
         Assert.Equal("2019", Find(f, "cobYear").Text)
         f.Dispose()
     End Sub
+
+    <Fact>
+    Public Sub Paradox_JrOffersTheYearsOfItsVouchers()
+        ' The data folder's vouchers (pzmaster) are of 2019 and 2020: those are the years offered.
+        Dim sDir = Path.Combine(mFolder, "JR")
+        MakeDb(Path.Combine(sDir, "jr.db"), "create table pzmaster(MYear text, MMonth text); insert into pzmaster values('2019','12'),('2020','01');")
+        Dim f As Form = p8FormTests.Start(GetType(p8RalvaNor.frmJRPDX), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs
+            GetType(p8Form.frmP8Form).GetMethod("tsTab_ItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
+                .Invoke(f, {Find(f, "tsTab"), New ToolStripItemClickedEventArgs(CType(Find(f, "tsTab"), ToolStrip).Items("tsItemhand"))})
+            Find(f, "cobServer").Text = sDir
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Assert.Empty(d.Texts)
+        End Using
+        Assert.Equal({"2019", "2020"}, CType(Find(f, "cobYear"), ComboBox).Items.Cast(Of String))
+        f.Dispose()
+    End Sub
 End Class

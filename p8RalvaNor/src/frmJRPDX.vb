@@ -189,12 +189,19 @@ L0:
 
         sql = "Select min(MYear),max(MYear) From pzmaster"
 
-        EndYear = Year(Now) - 15
+        BegYear = Year(Now) - 15
 
-        BegYear = Year(Now) + 1
+        EndYear = Year(Now) + 1
 
+        ' The years of the vouchers, where pzmaster holds any; else the range above.
+        Me.mFormInfo.MyP8Client.CommandText = sql
+        Dim dt As DataTable = Me.mFormInfo.MyP8Client.GetDataTable
+        If Not IsNothing(dt) AndAlso dt.Rows.Count > 0 AndAlso Not IsDBNull(dt.Rows(0)(0)) Then
+            BegYear = dt.Rows(0)(0)
+            EndYear = dt.Rows(0)(1)
+        End If
 
-        MyBase.OnLoadYear(EndYear, BegYear)
+        MyBase.OnLoadYear(BegYear, EndYear)
 
         Exit Function
 
