@@ -1562,4 +1562,22 @@ Public Class ExportTests
         Assert.Equal({"2019", "2020"}, CType(Find(f, "cobYear"), ComboBox).Items.Cast(Of String))
         f.Dispose()
     End Sub
+
+    <Fact>
+    Public Sub Access_JbhOffersAllTwelvePeriodsOfAnEarlierYear()
+        ' A set kept from 2019 (from January) to June 2020: 2019 offers its twelve periods.
+        Dim sFile = MakeDb(Path.Combine(mFolder, "jbh.mdb"), "create table TZSZ(TZMC text, GBBZ text, [YEAR] int, [MONTH] int, NIAN int, YUE int); insert into TZSZ values('演示公司','Y',2019,1,2020,6);")
+        Dim f As Form = p8FormTests.Start(GetType(p8RalvaNor.frmJBHAcc), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs
+            GetType(p8Form.frmP8Form).GetMethod("tsTab_ItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
+                .Invoke(f, {Find(f, "tsTab"), New ToolStripItemClickedEventArgs(CType(Find(f, "tsTab"), ToolStrip).Items("tsItemhand"))})
+            Find(f, "cobServer").Text = sFile
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Dim cob As ComboBox = Find(f, "cobYear")
+            cob.SelectedIndex = cob.Items.IndexOf("2019")
+            Assert.Empty(d.Texts)
+        End Using
+        Assert.Equal(Enumerable.Range(1, 12).Select(Function(i) CStr(i)), CType(Find(f, "cobBegPeriod"), ComboBox).Items.Cast(Of String))
+        f.Dispose()
+    End Sub
 End Class

@@ -562,7 +562,7 @@ L0:
         If CurYear = iEYear Then
             iEMonth = iEMonth
         Else
-            iEMonth = 1
+            iEMonth = 12
         End If
 
         For i = iBMonth To iEMonth
