@@ -1580,4 +1580,30 @@ Public Class ExportTests
         Assert.Equal(Enumerable.Range(1, 12).Select(Function(i) CStr(i)), CType(Find(f, "cobBegPeriod"), ComboBox).Items.Cast(Of String))
         f.Dispose()
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_JbhListsTheSetsOfTheServerWhenTheSearchNamesNoDatabase()
+        ' The search found the system database's connection without a catalog: the sets are read
+        ' from the server's databases holding CW_SYSTEM_TZSZ.
+        Dim sConn = xGetConntionString(Nothing, eDataBaseType.eDB_SQLServer, "JBH", mServer, "", "", "sa", "sa")
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/JBH.db", "create table CW_SYSTEM_TZSZ(ID text, TZMC text, CONNECT_S text); insert into CW_SYSTEM_TZSZ values('001','演示公司','" & sConn & "');" &
+            "create table TZSZ(TZMC text, GBBZ text, [YEAR] int, [MONTH] int, NIAN int, YUE int); insert into TZSZ values('演示公司','Y',2020,1,2020,6);")
+        Dim cfg As New DataSet
+        Dim tSys = cfg.Tables.Add("tSys")
+        For Each c In {"fCate", "fKey", "fValue", "fComment"}
+            tSys.Columns.Add(c)
+        Next
+        Dim m As New clsMenu With {.fID = "9901", .fName = "test", .fCollectFormat = "Year", .fConfigData = cfg,
+            .fClass = GetType(p8RalvaNor.frmJBHAcc).FullName & "|" & CInt(eDataBaseType.eDB_SQLServer) & "|Data Source=" & mServer & ";User ID=sa;Password=sa"}
+        Dim f As Object = Activator.CreateInstance(GetType(p8RalvaNor.frmJBHAcc))
+        Using d As New p8FormTests.Dialogs
+            f.Text = "test"
+            f.OnStart("test", Path.Combine(mFolder, "out"), "", m)
+            f.Show()
+            Assert.Empty(d.Texts)
+        End Using
+        Assert.Equal("001|演示公司", CType(Find(f, "TVItems"), TreeView).Nodes(0).Text)
+        f.Dispose()
+    End Sub
 End Class

@@ -330,7 +330,7 @@ L0:
         ' When the connection string named no initial catalog, the databases on the server are
         ' searched instead.
         If mSYSDB = "" Then
-            OnLoadAcctMore()
+            OnLoadAcct = OnLoadAcctMore()
             Exit Function
         End If
 
