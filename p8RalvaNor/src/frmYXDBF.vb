@@ -432,6 +432,11 @@ ErrHand:
         Else
             Dim i As Integer
             For i = BegPeriod To EndPeriod
+                ' Period i opens with the year's NCS and the voucher lines of the months before it, in
+                ' the account's direction as above; its debit and credit are the lines of its month.
+                sSQL = "select KM12.KMA," & i & ",(KM12.NCS+sum(iif(MONTH(MXZ_0.RQ)<" & i & ",MXZ_0.JJ-MXZ_0.DD,0)))*iif(KM12.NCS>=0,1,-1),0," & _
+                    "sum(iif(MONTH(MXZ_0.RQ)=" & i & ",MXZ_0.JJ,0)),sum(iif(MONTH(MXZ_0.RQ)=" & i & ",MXZ_0.DD,0)),0,0" & _
+                    " from KM12 left join MXZ_0 on MXZ_0.KMA=KM12.KMA and MXZ_0.PZHM is not null group by KM12.KMA,KM12.NCS order by 1"
 
                 ' The append argument is False only for the first period, so each later period is
                 ' added after it.
