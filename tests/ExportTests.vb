@@ -1625,4 +1625,26 @@ Public Class ExportTests
         Assert.Equal("1001|1|500|0|200;2202|1|300|0|0;5401|1|0|200|0;1001|2|300|0|0;2202|2|300|0|100;5401|2|200|100|0",
                      Cols(files("Balance").Take(6).ToArray, 0, 1, 2, 4, 5))
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_ZscmNamesTheSetOfTheDatabaseFileByItsLongName()
+        ' The database file typed in, which the server knows by its path.
+        Dim sFile = Path.Combine(mFolder, "zscm.mdf")
+        File.WriteAllBytes(sFile, New Byte() {})
+        MakeServerDb(sFile.Replace("/", "_") & ".db",
+            "create table AccSystemOption(subno text, SUBNAME text, SUBVALUE text); insert into AccSystemOption values('1','CO_LongName','甲公司');" &
+            "create table AccVoucherMaster([date] text, period int); insert into AccVoucherMaster values('2020-01-15',1);")
+        Dim f As Form = p8FormTests.Start(GetType(p8RalvaNor.frmZSCMSQL), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs
+            Find(f, "cobServer").Text = sFile
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Dim tv As TreeView = Find(f, "TVItems")
+            Assert.Equal("甲公司", tv.Nodes(0).Text)
+            ' The set chosen: the company is named by it too.
+            tv.SelectedNode = tv.Nodes(0)
+            Assert.Equal("甲公司", Find(f, "txtCustName").Text)
+            Assert.Empty(d.Texts)
+        End Using
+        f.Dispose()
+    End Sub
 End Class

@@ -73,8 +73,8 @@ L0:
                 ' The number comes from the source row position, padded to three digits (index 0
                 ' gives "001"). Skipped blank rows leave gaps in the numbering.
                 DestRow("ZtBh") = Format(i + 1, "000")
-                DestRow("ZtName") = clsComm.xFormat(DestDt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
-                DestRow("DispName") = clsComm.xFormat(DestDt.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0)
+                DestRow("ZtName") = clsComm.xFormat(DestDt.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
+                DestRow("DispName") = clsComm.xFormat(DestDt.Rows(i)(1), clsComm.iDataFormat.iString, Nothing, 0)
                 DestRow("Database") = sFile
                 destnionDate.Rows.Add(DestRow)
 
