@@ -1611,6 +1611,11 @@ Public Class ExportTests
     Public Sub FoxPro_YxExportsEachPeriodsOpeningAndMovements()
         ' The sets' file sys\yxcwuser.dbf; set 01's year 2020 in yx01\2020\zw: the accounts with their
         ' openings (KM12), a January and a February entry and a line without voucher number (MXZ_0).
+    ''' <summary>
+    ''' The sets' file sys\yxcwuser.dbf; set 01's year 2020 in yx01\2020\zw: the accounts with their
+    ''' openings (KM12), a January and a February entry and a line without voucher number (MXZ_0).
+    ''' </summary>
+    Private Function MakeYxSets() As String
         Dim sDir = Path.Combine(mFolder, "yxcw")
         MakeDb(Path.Combine(sDir, "sys", "yxcwuser.dbf"), "create table yxcwuser(XH text, DW text); insert into yxcwuser values('01','甲公司');")
         MakeDb(Path.Combine(sDir, "yx01", "2020", "zw", "km12.dbf"),
@@ -1618,12 +1623,24 @@ Public Class ExportTests
             "create table MXZ_0(RQ text, PZHM int, KMA text, ZY text, JJ real, DD real);" &
             "insert into MXZ_0 values('2020-01-15',1,'5401','购货',200,0),('2020-01-15',1,'1001','购货',0,200)," &
             "('2020-01-31',null,'1001','本月合计',0,200),('2020-02-10',2,'5401','赊购',100,0),('2020-02-10',2,'2202','赊购',0,100);")
-        Dim files = Export(GetType(p8RalvaNor.frmYXDBF), Nothing, sDir & "\sys\yxcwuser.dbf", bPerPeriod:=True)
+        Return sDir & "\sys\yxcwuser.dbf"
+    End Function
+
+    <Fact>
+    Public Sub FoxPro_YxExportsEachPeriodsOpeningAndMovements()
+        Dim files = Export(GetType(p8RalvaNor.frmYXDBF), Nothing, MakeYxSets(), bPerPeriod:=True)
         AssertPackage(files, "甲公司/2020.dat")
         ' Period by period: the opening (the year's and the entries before the period) in the
         ' account's direction, the period's debit and credit.
         Assert.Equal("1001|1|500|0|200;2202|1|300|0|0;5401|1|0|200|0;1001|2|300|0|0;2202|2|300|0|100;5401|2|200|100|0",
                      Cols(files("Balance").Take(6).ToArray, 0, 1, 2, 4, 5))
+    End Sub
+
+    <Fact>
+    Public Sub FoxPro_YxOpensTheChosenPeriodWithTheEntriesBeforeIt()
+        ' Periods 2 to 12: the opening balance takes January's entries too.
+        Dim files = Export(GetType(p8RalvaNor.frmYXDBF), Nothing, MakeYxSets(), iBegPeriod:=2)
+        Assert.Equal("1001|300;2202|300;5401|200", Cols(files("Balance"), 0, 7))
     End Sub
 
     <Fact>

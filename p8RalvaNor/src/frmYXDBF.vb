@@ -423,7 +423,9 @@ ErrHand:
         If Not CommLib.clsFormExpand.OnIsZZGLBal(mFormInfo) Then
             ' Multiplying by the sign of NCS gives its absolute value, which pairs with the
             ' direction column of the account export: NCS = -150 exports as 150 with direction -1.
-            sSQL = "select KMA,NCS*iif(NCS>=0,1,-1),0 from KM12 order by 1"
+            ' The voucher lines of the months before BegPeriod are added to NCS first.
+            sSQL = "select KM12.KMA,(KM12.NCS+sum(iif(MONTH(MXZ_0.RQ)<" & BegPeriod & ",MXZ_0.JJ-MXZ_0.DD,0)))*iif(KM12.NCS>=0,1,-1),0" & _
+                " from KM12 left join MXZ_0 on MXZ_0.KMA=KM12.KMA and MXZ_0.PZHM is not null group by KM12.KMA,KM12.NCS order by 1"
             If Not mExportClass.xExport_ToFile(sExportPath, CommLib.clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSQL, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
             If pAvi.xStoped Then Exit Function
