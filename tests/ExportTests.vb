@@ -1466,6 +1466,19 @@ Public Class ExportTests
         Using d As New p8FormTests.Dialogs
             Find(f, "cobServer").Text = mServer
             Find(f, "txtUID").Text = "sa"
+    Public Sub AnyWhere_HzReadsTheYearsOfTheSetsDataFile()
+        ' As the search finds it: the install folder's 海众.ini names the data file, whose para rows are the sets.
+        Dim sDir = Path.Combine(mFolder, "hz")
+        Dim sFile = MakeDb(Path.Combine(sDir, "hzcw.db"),
+            "create table para(c1 text, c2 text); insert into para values('1','演示单位');" &
+            "create table sysyear(num int, year int); insert into sysyear values(1,2020);" &
+            "create table credence(dat text); insert into credence values('2020-01-15');")
+        File.WriteAllLines(Path.Combine(sDir, "海众.ini"), {"[database]", "databasename=hzcw", "[hzcw]", "database=" & sFile}, Text.Encoding.Default)
+        Dim f As Form = p8FormTests.Start(GetType(p8RalvaNor.frmHZAny), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs
+            Assert.True(CType(f, p8RalvaNor.frmHZAny).OnAutoSearch(sDir))
+            ' The server box names the engine; the set's database is the file the ini names.
+            Find(f, "cobServer").Text = "hzcw"
             CType(Find(f, "btnloadAcct"), Button).PerformClick()
             Assert.Empty(d.Texts)
         End Using

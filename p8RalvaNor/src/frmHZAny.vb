@@ -221,7 +221,7 @@ ErrorHandler:
             sSQL &= " from DBA.credence"
             sSQL &= " order by 1"
         End If
-        mFormInfo.MyP8Client.ConnectionString = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(3), cobServer.Text, "", "", sUser, sPWD, "", "", "")
+        mFormInfo.MyP8Client.ConnectionString = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(2), cobServer.Text, "", "", sUser, sPWD, "", "", "")
         mFormInfo.MyP8Client.CommandText = sSQL
         dt = mFormInfo.MyP8Client.GetDataTable()
         ' With no rows both years stay 0 when passed to the base.
@@ -251,7 +251,7 @@ ErrorHandler:
         sSQL &= " from DBA.credence"
         sSQL &= " order by 1"
 
-        mFormInfo.MyP8Client.ConnectionString = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(3), cobServer.Text, "", "", sUser, sPWD, "", "", "")
+        mFormInfo.MyP8Client.ConnectionString = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, vAcct(2), cobServer.Text, "", "", sUser, sPWD, "", "", "")
         mFormInfo.MyP8Client.CommandText = sSQL
         dt = mFormInfo.MyP8Client.GetDataTable()
         ' With no vouchers, months 1..12 are offered. Otherwise the range runs from 1 to the
