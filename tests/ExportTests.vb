@@ -57,11 +57,13 @@ Public Class ExportTests
 
     ''' <summary>
     ''' Drives the collector as a user does: the tab (Nothing = the one it opens on), the server or
-    ''' file box, the login, 装载账套, the first account set checked, 导出, and waits for the log
-    ''' window; returns the files of the package (their lines as the export wrote them, exchanged
-    ''' back) and Export.log. A begin period exports from it to the year's last, in the Period format.
+    ''' file box, the login, 装载账套, the first account set (or the top level's set iSet) checked,
+    ''' 导出, and waits for the log window; returns the files of the package (their lines as the
+    ''' export wrote them, exchanged back) and Export.log. A begin period exports from it to the
+    ''' year's last, in the Period format.
     ''' </summary>
     Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False, Optional bPerPeriod As Boolean = False, Optional bFA As Boolean = False, Optional iBegPeriod As Integer = 0, Optional bInv As Boolean = False) As Dictionary(Of String, String())
+    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False, Optional bPerPeriod As Boolean = False, Optional bFA As Boolean = False, Optional iBegPeriod As Integer = 0, Optional iSet As Integer = 0) As Dictionary(Of String, String())
         Dim sOut = Path.Combine(mFolder, "out")
         Dim f As Form = p8FormTests.Start(t, If(iBegPeriod > 0, "Period", "Year"), sOut)
         ' The setting that has the balances written period by period.
@@ -76,7 +78,7 @@ Public Class ExportTests
             If sUid <> "" Then Find(f, "txtUID").Text = sUid
             If sPwd <> "" Then Find(f, "txtPWD").Text = sPwd
             CType(Find(f, "btnloadAcct"), Button).PerformClick()
-            Dim n = CType(Find(f, "TVItems"), TreeView).Nodes(0)
+            Dim n = CType(Find(f, "TVItems"), TreeView).Nodes(iSet)
             Do While n.Nodes.Count > 0
                 n = n.Nodes(0)
             Loop
@@ -1454,6 +1456,28 @@ Public Class ExportTests
         ' Periods 2 to 12: the opening balance takes January's entries too.
         Dim files = Export(GetType(p8RalvaNor.frmBSCWAcc), "tsItemhand", MakeBscwFile(), iBegPeriod:=2)
         Assert.Equal("1001|300;3001|-500;5401|200", Cols(files("Balance"), 0, 7))
+    End Sub
+
+    ''' <summary>A set of the 恒源 package (a database holding ReportInfo): 1001 closes 2019 at dBal, and a 2020 voucher debits it dBal.</summary>
+    Private Shared Function HycsDb(dBal As Integer) As String
+        Return "create table ReportInfo(序号 int, 报表名称 text); insert into ReportInfo values(1,'资产负债表');" &
+            "create table AccountPeriod(会计年度 int, 会计期间 int); insert into AccountPeriod values(2020,1);" &
+            "create table Subject(科目编码 text, 科目名称 text, 余额方向 text); insert into Subject values('1001','现金','借');" &
+            "create table SubjectPeriod(科目编码 text, 会计年度 int, 会计期间 int, 期末余额 real); insert into SubjectPeriod values('1001',2019,12," & dBal & ");" &
+            "create table Vouch(日期 text, 会计年度 int, 会计期间 int, 凭证编号 int, 附件 int, 科目编码 text, 摘要 text, 借方金额 real, 贷方金额 real, 借方数量 real, 贷方数量 real, 制单 text);" &
+            "insert into Vouch values('2020-01-15',2020,1,1,1,'1001','收款'," & dBal & ",0,0,0,'张三');"
+    End Function
+
+    <Fact>
+    Public Sub SqlServer_HycsExportsTheCheckedSetNotTheOneSelected()
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/hy1.db", HycsDb(100))
+        MakeServerDb(mServer & "/hy2.db", HycsDb(500))
+        ' Loading selects the first set (hy1); the second (hy2) is checked and exported.
+        Dim files = Export(GetType(p8RalvaNor.frmHYCSSQL), Nothing, mServer, "sa", "sa", iSet:=1)
+        AssertPackage(files, "hy2/2020.dat")
+        Assert.Equal("1001|500", Cols(files("Balance"), 0, 7))
+        Assert.Equal("2020-01-15|1001|500", Cols(files("Voucher"), 1, 6, 14))
     End Sub
 
     <Fact>
