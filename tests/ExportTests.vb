@@ -1490,6 +1490,26 @@ Public Class ExportTests
         Using d As New p8FormTests.Dialogs
             Find(f, "cobServer").Text = mServer
             Find(f, "txtUID").Text = "sa"
+    Public Sub SqlServer_HyListsTheDatabasesWhoseNamesNeedBrackets()
+        ' Databases named with a space, a hyphen or a quote, each holding both packages' tables.
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        For Each s In {"hy 2020", "hy-2021", "hy'2022"}
+            MakeServerDb(mServer & "/" & s & ".db", "create table HYYDMK(cnxtbs text, dm text, dmcc text); " & HycsDb(100))
+        Next
+        For Each c In {New With {.t = GetType(p8RalvaNor.frmHYJCZWSQL), .b = "btnloadAcctMore"}}
+            Dim f As Form = p8FormTests.Start(c.t, "Year", Path.Combine(mFolder, "out"))
+            Using d As New p8FormTests.Dialogs
+                Find(f, "cobServer").Text = mServer
+                Find(f, "txtUID").Text = "sa"
+                CType(Find(f, c.b), Button).PerformClick()
+            End Using
+            ' Column 2 of each set's row is its database.
+            Assert.Equal(c.t.Name & c.b & "hy 2020;hy'2022;hy-2021", c.t.Name & c.b & String.Join(";", CType(Find(f, "TVItems"), TreeView).Nodes.Cast(Of TreeNode).Select(Function(n) CType(n.Tag, DataRow)(2))))
+            f.Dispose()
+        Next
+    End Sub
+
+    <Fact>
     Public Sub AnyWhere_HzReadsTheYearsOfTheSetsDataFile()
         ' As the search finds it: the install folder's 海众.ini names the data file, whose para rows are the sets.
         Dim sDir = Path.Combine(mFolder, "hz")

@@ -217,12 +217,13 @@ loadacctErr:
             For k = 0 To vTable.Rows.Count - 1
                 If sql <> "" Then sql &= " Union All "
                 ' For every database, this part yields its name in four columns only if the
-                ' database holds a user table HYYDMK. Databases without it add no row.
-                sql &= " select '" & clsComm.xFormat(vTable.Rows(k).Item(0)) & "' n1"
-                sql &= ",'" & clsComm.xFormat(vTable.Rows(k).Item(0)) & "' n2"
-                sql &= ",'" & clsComm.xFormat(vTable.Rows(k).Item(0)) & "' n3"
-                sql &= ",'" & clsComm.xFormat(vTable.Rows(k).Item(0)) & "' n4"
-                sql &= " from " & clsComm.xFormat(vTable.Rows(k).Item(0)) & ".dbo.sysobjects "
+                ' database holds a user table HYYDMK. Databases without it add no row. The name is
+                ' a text with quotes doubled and a bracketed database name with ']' doubled.
+                sql &= " select '" & Replace(clsComm.xFormat(vTable.Rows(k).Item(0)), "'", "''") & "' n1"
+                sql &= ",'" & Replace(clsComm.xFormat(vTable.Rows(k).Item(0)), "'", "''") & "' n2"
+                sql &= ",'" & Replace(clsComm.xFormat(vTable.Rows(k).Item(0)), "'", "''") & "' n3"
+                sql &= ",'" & Replace(clsComm.xFormat(vTable.Rows(k).Item(0)), "'", "''") & "' n4"
+                sql &= " from [" & Replace(clsComm.xFormat(vTable.Rows(k).Item(0)), "]", "]]") & "].dbo.sysobjects "
                 sql &= " where upper(name) ='HYYDMK' and type ='U'"
 
             Next
