@@ -1496,7 +1496,7 @@ Public Class ExportTests
         For Each s In {"hy 2020", "hy-2021", "hy'2022"}
             MakeServerDb(mServer & "/" & s & ".db", "create table HYYDMK(cnxtbs text, dm text, dmcc text); " & HycsDb(100))
         Next
-        For Each c In {New With {.t = GetType(p8RalvaNor.frmHYJCZWSQL), .b = "btnloadAcctMore"}}
+        For Each c In {New With {.t = GetType(p8RalvaNor.frmHYJCZWSQL), .b = "btnloadAcctMore"}, New With {.t = GetType(p8RalvaNor.frmHYCSSQL), .b = "btnloadAcct"}, New With {.t = GetType(p8RalvaNor.frmHYCSSQL), .b = "btnloadAcctMore"}}
             Dim f As Form = p8FormTests.Start(c.t, "Year", Path.Combine(mFolder, "out"))
             Using d As New p8FormTests.Dialogs
                 Find(f, "cobServer").Text = mServer

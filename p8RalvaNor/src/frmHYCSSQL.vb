@@ -79,8 +79,8 @@ errHand:
         End If
         For i As Integer = 0 To tbInfo.Rows.Count - 1
             If strSQL <> "" Then strSQL = strSQL & " Union All "
-            strSQL = strSQL & " select '" & clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "' n1"
-            strSQL = strSQL & " from " & clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & ".dbo.sysobjects "
+            strSQL = strSQL & " select '" & Replace(clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n1"
+            strSQL = strSQL & " from [" & Replace(clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
             strSQL = strSQL & " where upper(name) ='REPORTINFO' and type ='U'"
         Next
         '
@@ -98,10 +98,10 @@ errHand:
             If strSQL <> "" Then strSQL = strSQL & vbCrLf & " Union All " & vbCrLf
             ' One distinct row set per database: column 0 is the database name, 1 is 序号, and 2 and
             ' 3 are both 报表名称. The final order by 1 sorts the union by database name.
-            strSQL = strSQL & " select distinct '" & clsComm.xFormat(tbreport.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "',序号 "
+            strSQL = strSQL & " select distinct '" & Replace(clsComm.xFormat(tbreport.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "',序号 "
             strSQL = strSQL & ",[报表名称]"
             strSQL = strSQL & ",[报表名称]"
-            strSQL = strSQL & " from [" & clsComm.xFormat(tbreport.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "].dbo.[ReportInfo] "
+            strSQL = strSQL & " from [" & Replace(clsComm.xFormat(tbreport.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0), "]", "]]") & "].dbo.[ReportInfo] "
         Next
         If strSQL <> "" Then
             strSQL = strSQL & " order by 1"
@@ -189,8 +189,8 @@ errHand:
             ' row per database that has a ReportInfo user table. The number is the 1-based
             ' position in the full sysdatabases list, not among the matches: with databases A, B
             ' and C in name order and ReportInfo only in B and C, ZtBh becomes 2 and 3.
-            strSQL = strSQL & " select '" & (i + 1) & "','" & clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & "' n1"
-            strSQL = strSQL & " from " & clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0) & ".dbo.sysobjects "
+            strSQL = strSQL & " select '" & (i + 1) & "','" & Replace(clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0), "'", "''") & "' n1"
+            strSQL = strSQL & " from [" & Replace(clsComm.xFormat(tbInfo.Rows(i)(0), clsComm.iDataFormat.iString, Nothing, 0), "]", "]]") & "].dbo.sysobjects "
             strSQL = strSQL & " where upper(name) ='REPORTINFO' and type ='U'"
         Next
         '
