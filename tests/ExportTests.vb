@@ -62,8 +62,7 @@ Public Class ExportTests
     ''' export wrote them, exchanged back) and Export.log. A begin period exports from it to the
     ''' year's last, in the Period format.
     ''' </summary>
-    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False, Optional bPerPeriod As Boolean = False, Optional bFA As Boolean = False, Optional iBegPeriod As Integer = 0, Optional bInv As Boolean = False) As Dictionary(Of String, String())
-    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False, Optional bPerPeriod As Boolean = False, Optional bFA As Boolean = False, Optional iBegPeriod As Integer = 0, Optional iSet As Integer = 0) As Dictionary(Of String, String())
+    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False, Optional bPerPeriod As Boolean = False, Optional bFA As Boolean = False, Optional iBegPeriod As Integer = 0, Optional bInv As Boolean = False, Optional iSet As Integer = 0) As Dictionary(Of String, String())
         Dim sOut = Path.Combine(mFolder, "out")
         Dim f As Form = p8FormTests.Start(t, If(iBegPeriod > 0, "Period", "Year"), sOut)
         ' The setting that has the balances written period by period.
@@ -1492,11 +1491,14 @@ Public Class ExportTests
             Find(f, "txtUID").Text = "sa"
     Public Sub SqlServer_HyListsTheDatabasesWhoseNamesNeedBrackets()
         ' Databases named with a space, a hyphen or a quote, each holding both packages' tables.
+    Public Sub SqlServer_SetsAreListedFromDatabasesWhoseNamesNeedBrackets()
+        ' Databases named with a space, a hyphen or a quote, each holding the tables of each package.
         MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
         For Each s In {"hy 2020", "hy-2021", "hy'2022"}
-            MakeServerDb(mServer & "/" & s & ".db", "create table HYYDMK(cnxtbs text, dm text, dmcc text); " & HycsDb(100))
+            MakeServerDb(mServer & "/" & s & ".db", "create table HYYDMK(cnxtbs text, dm text, dmcc text); create table DATABASE_INCOMEANDGO(a int); create table WarrentForm(dat text); create table DBAC1101(a int); " & HycsDb(100))
         Next
-        For Each c In {New With {.t = GetType(p8RalvaNor.frmHYJCZWSQL), .b = "btnloadAcctMore"}, New With {.t = GetType(p8RalvaNor.frmHYCSSQL), .b = "btnloadAcct"}, New With {.t = GetType(p8RalvaNor.frmHYCSSQL), .b = "btnloadAcctMore"}}
+        For Each c In {New With {.t = GetType(p8RalvaNor.frmHYJCZWSQL), .b = "btnloadAcctMore"}, New With {.t = GetType(p8RalvaNor.frmHYCSSQL), .b = "btnloadAcct"}, New With {.t = GetType(p8RalvaNor.frmHYCSSQL), .b = "btnloadAcctMore"},
+                          New With {.t = GetType(p8RalvaNor.frmALGJQL), .b = "btnloadAcctMore"}, New With {.t = GetType(p8RalvaNor.frmJZLSQLserver), .b = "btnloadAcct"}}
             Dim f As Form = p8FormTests.Start(c.t, "Year", Path.Combine(mFolder, "out"))
             Using d As New p8FormTests.Dialogs
                 Find(f, "cobServer").Text = mServer

@@ -172,13 +172,13 @@ Public Class frmALGJQL
                     tmpSql = tmpSql + vbCrLf + " union all "
                 End If
 
-                ' The database name appears three times as literals n1 to n3. Only column 0 is
-                ' read back.
-                tmpSql = tmpSql + " select '" & clsComm.xFormat(mDt.Rows(I)(0)) & "' n1"
-                tmpSql = tmpSql + ",'" & clsComm.xFormat(mDt.Rows(I)(0)) & "' n2"
-                tmpSql = tmpSql + ",'" & clsComm.xFormat(mDt.Rows(I)(0)) & "' n3"
+                ' The database name appears three times as literals n1 to n3, with quotes doubled,
+                ' and once bracketed with ']' doubled. Only column 0 is read back.
+                tmpSql = tmpSql + " select '" & Replace(clsComm.xFormat(mDt.Rows(I)(0)), "'", "''") & "' n1"
+                tmpSql = tmpSql + ",'" & Replace(clsComm.xFormat(mDt.Rows(I)(0)), "'", "''") & "' n2"
+                tmpSql = tmpSql + ",'" & Replace(clsComm.xFormat(mDt.Rows(I)(0)), "'", "''") & "' n3"
 
-                tmpSql = tmpSql + " from " & clsComm.xFormat(mDt.Rows(I)(0)) & ".dbo.sysobjects "
+                tmpSql = tmpSql + " from [" & Replace(clsComm.xFormat(mDt.Rows(I)(0)), "]", "]]") & "].dbo.sysobjects "
                 ' Each branch returns a row only when that database has a user table of this name,
                 ' so only account set databases are listed. LIKE without wildcards acts as an
                 ' equality test here.

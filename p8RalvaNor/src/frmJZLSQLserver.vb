@@ -129,16 +129,17 @@ Err:
         Dim iAcctDBRowIndex As Integer
         Dim newRow As DataRow
         ' Builds one SELECT per database, joined with UNION ALL, so a single query finds which
-        ' databases hold DBAC tables. The database name fills all four columns.
+        ' databases hold DBAC tables. The database name fills all four columns (quotes doubled) and
+        ' is bracketed with ']' doubled in the FROM.
         For iAcctDBRowIndex = 0 To vAccttmpTab.Rows.Count - 1
             If sSQL <> "" Then
                 sSQL = sSQL & " Union All "
             End If
-            sSQL = sSQL & " select distinct '" & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString) & "' n1"
-            sSQL = sSQL & ",'" & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString) & "' n2"
-            sSQL = sSQL & ",'" & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString) & "' n3"
-            sSQL = sSQL & ",'" & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString) & "' n4"
-            sSQL = sSQL & " from " & clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString) & ".dbo.sysobjects "
+            sSQL = sSQL & " select distinct '" & Replace(clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString), "'", "''") & "' n1"
+            sSQL = sSQL & ",'" & Replace(clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString), "'", "''") & "' n2"
+            sSQL = sSQL & ",'" & Replace(clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString), "'", "''") & "' n3"
+            sSQL = sSQL & ",'" & Replace(clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString), "'", "''") & "' n4"
+            sSQL = sSQL & " from [" & Replace(clsComm.xFormat(vAccttmpTab.Rows(iAcctDBRowIndex)(0), clsComm.iDataFormat.iString), "]", "]]") & "].dbo.sysobjects "
             ' A database with several matching tables returns one row (distinct).
             sSQL = sSQL & " where upper(name) like 'DBAC%' and type ='U' and (status & 512 = 0) "
 
