@@ -1494,11 +1494,14 @@ Public Class ExportTests
     Public Sub SqlServer_SetsAreListedFromDatabasesWhoseNamesNeedBrackets()
         ' Databases named with a space, a hyphen or a quote, each holding the tables of each package.
         MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
-        For Each s In {"hy 2020", "hy-2021", "hy'2022"}
-            MakeServerDb(mServer & "/" & s & ".db", "create table HYYDMK(cnxtbs text, dm text, dmcc text); create table DATABASE_INCOMEANDGO(a int); create table WarrentForm(dat text); create table DBAC1101(a int); " & HycsDb(100))
+        Dim arrDb = {"hy 2020", "hy'2022", "hy-2021"}
+        For i = 0 To 2
+            MakeServerDb(mServer & "/" & arrDb(i) & ".db", "create table HYYDMK(cnxtbs text, dm text, dmcc text); create table DATABASE_INCOMEANDGO(a int); create table WarrentForm(dat text); create table DBAC1101(a int); " &
+                "create table ZTXX(ZTID text, ZTMC text); insert into ZTXX values('Z" & i & "','演示单位'); create table Z" & i & "_XTSZ(DQKJN int, DQKJY int, QYBZ int); create table Z" & i & "_Ye(KJN int); " & HycsDb(100))
         Next
         For Each c In {New With {.t = GetType(p8RalvaNor.frmHYJCZWSQL), .b = "btnloadAcctMore"}, New With {.t = GetType(p8RalvaNor.frmHYCSSQL), .b = "btnloadAcct"}, New With {.t = GetType(p8RalvaNor.frmHYCSSQL), .b = "btnloadAcctMore"},
-                          New With {.t = GetType(p8RalvaNor.frmALGJQL), .b = "btnloadAcctMore"}, New With {.t = GetType(p8RalvaNor.frmJZLSQLserver), .b = "btnloadAcct"}}
+                          New With {.t = GetType(p8RalvaNor.frmALGJQL), .b = "btnloadAcctMore"}, New With {.t = GetType(p8RalvaNor.frmJZLSQLserver), .b = "btnloadAcct"},
+                          New With {.t = GetType(p8RalvaNor.frmACNet3xSQL), .b = "btnloadAcct"}}
             Dim f As Form = p8FormTests.Start(c.t, "Year", Path.Combine(mFolder, "out"))
             Using d As New p8FormTests.Dialogs
                 Find(f, "cobServer").Text = mServer
@@ -1506,7 +1509,7 @@ Public Class ExportTests
                 CType(Find(f, c.b), Button).PerformClick()
             End Using
             ' Column 2 of each set's row is its database.
-            Assert.Equal(c.t.Name & c.b & "hy 2020;hy'2022;hy-2021", c.t.Name & c.b & String.Join(";", CType(Find(f, "TVItems"), TreeView).Nodes.Cast(Of TreeNode).Select(Function(n) CType(n.Tag, DataRow)(2))))
+            Assert.Equal(c.t.Name & c.b & String.Join(";", arrDb), c.t.Name & c.b & String.Join(";", CType(Find(f, "TVItems"), TreeView).Nodes.Cast(Of TreeNode).Select(Function(n) CType(n.Tag, DataRow)(2))))
             f.Dispose()
         Next
     End Sub

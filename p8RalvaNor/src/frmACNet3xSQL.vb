@@ -402,11 +402,11 @@ OnError:
 
             If Not tSql = "" Then tSql = tSql & " UNION ALL "
 
-            tSql = tSql & "SELECT '" & tDBName & "',COUNT(*) "
-            tSql = tSql & "FROM " & tDBName & ".dbo.sysobjects "
+            tSql = tSql & "SELECT '" & tDBName.Replace("'", "''") & "',COUNT(*) "
+            tSql = tSql & "FROM [" & tDBName.Replace("]", "]]") & "].dbo.sysobjects "
             ' HAVING COUNT(*)>0 drops every database without the table, so the union returns only
             ' databases that hold a ZTXX user table.
-            tSql = tSql & "WHERE xtype='U' AND id=OBJECT_ID('" & tDBName & ".dbo." & tableName & "') HAVING COUNT(*)>0"
+            tSql = tSql & "WHERE xtype='U' AND id=OBJECT_ID('[" & tDBName.Replace("]", "]]").Replace("'", "''") & "].dbo." & tableName & "') HAVING COUNT(*)>0"
         Next
 
         mFormInfo.MyP8Client.CommandText = tSql
@@ -436,7 +436,7 @@ OnError:
             If Not tSql = "" Then tSql = tSql & " UNION ALL "
             ' Column 2 carries the database name, so later queries can reach each ledger's tables
             ' through a database.dbo.id prefix.
-            tSql = tSql & "SELECT ZTID,ZTMC,'" & tBaseDT.Rows(i).Item(0) & "' FROM " & tBaseDT.Rows(i).Item(0) & ".dbo.ZTXX"
+            tSql = tSql & "SELECT ZTID,ZTMC,'" & Replace(tBaseDT.Rows(i).Item(0), "'", "''") & "' FROM [" & Replace(tBaseDT.Rows(i).Item(0), "]", "]]") & "].dbo.ZTXX"
         Next
         tSql = tSql & " ORDER BY 1"
 
@@ -455,7 +455,7 @@ OnError:
 
             ' Each ledger keeps its settings in a table named after its ledger id. Only the first
             ' row is read, and a ledger with no rows keeps blank QYN, QYY and QYBZ.
-            tSql = "SELECT DQKJN,DQKJY,QYBZ FROM " & tBaseDT.Rows(i).Item(2) & ".dbo." & tBaseDT.Rows(i).Item(0) & "_XTSZ"
+            tSql = "SELECT DQKJN,DQKJY,QYBZ FROM [" & Replace(tBaseDT.Rows(i).Item(2), "]", "]]") & "].dbo." & tBaseDT.Rows(i).Item(0) & "_XTSZ"
             mFormInfo.MyP8Client.CommandText = tSql
             tTables = mFormInfo.MyP8Client.GetDataTable
 
