@@ -1725,5 +1725,29 @@ Public Class ExportTests
             Assert.Empty(d.Texts)
         End Using
         f.Dispose()
+    ''' <summary>A set of the package whose sets hold cm_xtcs: 1001 opens period 1 of 2020 at dBal, and a voucher debits it dBal.</summary>
+    Private Shared Function HtDb(dBal As Integer) As String
+        Dim sKm = String.Join(", ", Enumerable.Range(1, 8).Select(Function(i) "km" & i & " text"))
+        Dim sNone = String.Concat(Enumerable.Repeat("'',", 8))
+        Return "create table cm_xtcs(mkdm text, csmc text, val text); insert into cm_xtcs values('ZWGL','ZW_QYNDQJ','202001'),('ZWGL','ZW_KJND','2020');" &
+            "create table zwkjqj(qjbh text, qsrq text, jsrq text); insert into zwkjqj values('01','0101','0131');" &
+            "create table zw_xmlb(lbbh text, lbmc text); create table zw_xmdm(lbbh text, xmdm text, xmmc text); create table zwpzlx(lxbh text, lxmc text); insert into zwpzlx values('1','记');" &
+            "create table zwkmzd(kmbh text, kmmc text, kmsx text, yefx text, " & sKm.Replace("km", "kmhs") & "); insert into zwkmzd values('1001','现金','1','1'," & sNone.TrimEnd(","c) & ");" &
+            "create table zwkmje(kjnd text, kjqj text, kmbh text, " & sKm & ", dqye real, jffs real, dffs real); insert into zwkmje values('2020','01','1001'," & sNone & dBal & ",0,0);" &
+            "create table zwkmsl(kjnd text, kjqj text, kmbh text, " & sKm & ", sldqye real, sljffs real, sldffs real);" &
+            "create table zwpzb(pznm int, kjnd text, kjqj text, lxbh text, pzrq text, pzbh int, fjzs int, Zdr text); insert into zwpzb values(1,'2020','01','1','20200115',1,1,'张三');" &
+            "create table zwpzfl(pznm int, flbh int, kmbh text, " & sKm & ", zy text, jje real, dje real, jsl real, dsl real); insert into zwpzfl values(1,1,'1001'," & sNone & "'收款'," & dBal & ",0,0,0);"
+    End Function
+
+    <Fact>
+    Public Sub SqlServer_HtExportsTheCheckedSetOnTheServerTyped()
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/ht1.db", HtDb(100))
+        MakeServerDb(mServer & "/ht2.db", HtDb(500))
+        ' Loading selects the first set (ht1); the second (ht2) is checked and exported, period 1 alone.
+        Dim files = Export(GetType(p8RalvaNor.frmHTSQL), Nothing, mServer, "sa", "sa", iBegPeriod:=1, iSet:=1)
+        AssertPackage(files, "ht2/2020(1-1).dat")
+        Assert.Equal("1001|500", Cols(files("Balance"), 0, 7))
+        Assert.Equal("2020-01-15|1001|500", Cols(files("Voucher"), 1, 6, 14))
     End Sub
 End Class

@@ -210,9 +210,14 @@ ErrorExit:
             If TVItems.Nodes(I).Checked Then
                 vAcct = IIf(IsNothing(TVItems.Nodes(I).Tag), "", TVItems.Nodes(I).Tag)
                 sCompanyName = vAcct(1)
-                ' The connection is rebuilt for each checked account, so every OnTranBatch call
-                ' reads that account's database.
-                Me.mFormInfo.MyP8Client.ConnectionString = DBExpand.xGetConntionString(ConfigData, Me.mFormInfo.eDataBaseType, vAcct(0), "", "", "", "", "", "", "", "")
+                ' The connection is rebuilt for each checked account on the server and login typed,
+                ' as in OnLoadYear, so every OnTranBatch call reads that account's database.
+                If bolConWithServer Then
+                    m_sConn = DBExpand.xGetConntionString(ConfigData, Me.mFormInfo.eDataBaseType, vAcct(0), Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+                Else
+                    m_sConn = DBExpand.xGetConntionString(ConfigData, Me.mFormInfo.eDataBaseType, vAcct(0), Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+                End If
+                Me.mFormInfo.MyP8Client.ConnectionString = m_sConn
                 OnTranBatch()
             End If
         Next
