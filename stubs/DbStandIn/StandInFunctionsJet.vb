@@ -1,7 +1,7 @@
 ' Stand-in for the functions and operators of Jet (Access, Paradox, dBase, text, Excel) and Visual
 ' FoxPro that the collectors' SQL calls and SQLite lacks, registered as SQLite functions: the
 ' operators & (jet_concat), + (jet_add) and - (jet_sub) as StandInSqlJet writes them, Val, CDate, CInt,
-' CLng, CDbl, CStr, Format (jet_format), Str (jet_str) and InStr with a start (instr of 3 arguments).
+' CLng, CDbl, CStr, UCase, Format (jet_format), Str (jet_str) and InStr with a start (instr of 3 arguments).
 ' Null in gives Null out, but where Jet raises "Invalid use of Null" (Val, CDate, CInt, CLng, CDbl, CStr, Str).
 ' Dates are held as text in the SQLite files; text of the form yyyy-MM-dd [HH:mm:ss[.fff]] is a date
 ' here, and a date result is written that way (without the time when it is midnight).
@@ -157,6 +157,16 @@ Friend Class fnJetCStr
     Public Overrides Function Invoke(ByVal args() As Object) As Object
         xJetNullError(args(0))
         Return xJetText(args(0))
+    End Function
+End Class
+
+' ucase(x): 大写的文本; Null 为 Null
+<SqliteFunction(Name:="ucase", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Friend Class fnJetUCase
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        If xIsNull(args(0)) Then Return DBNull.Value
+        Return xJetText(args(0)).ToUpper()
     End Function
 End Class
 
