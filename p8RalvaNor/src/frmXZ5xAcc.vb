@@ -467,7 +467,7 @@ HE:
         sSQL = sSQL & " union all"
         sSQL = sSQL & " select '现金流量表', '现金流量表'+dm"
         sSQL = sSQL & ",mc,'',1,1"
-        sSQL = sSQL & " from gys"
+        sSQL = sSQL & " from 现金流量表"
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         ' These types are left out because the fixed union above already covers them, so they are
         ' not exported twice.
