@@ -1755,6 +1755,8 @@ Public Class ExportTests
         Dim sFile = MakeDb(Path.Combine(mFolder, "演示.xzl"),
             "create table MSysObjects(name text, type int); insert into MSysObjects values('XZLS01',1);" &
             "create table XZLS01(ij int, ztbeginYear int, ztbeginMonth int, gc text); insert into XZLS01 values(2020,2020,1,'');" &
+    ''' <summary>The categories, their items, a balance and a voucher line on a cash-flow item, as both editions' book files hold them.</summary>
+    Private Const XzBookSql As String =
             "create table leibie(lb text); insert into leibie values('客户'),('供应商'),('部门'),('职员'),('现金流量表');" &
             "create table kehu(dm text, mc text); insert into kehu values('001','甲公司');" &
             "create table gys(dm text, mc text); insert into gys values('001','乙公司');" &
@@ -1764,8 +1766,24 @@ Public Class ExportTests
             "create table xzyeyjlj(facctid text, kmname text, jd text, fzhsxm text, kmbj text, z13 real, s13 real); insert into xzyeyjlj values('1001','现金','借','(无)','',500,0);" &
             "create table m4box(lb text, pzlbmc text);" &
             "create table xpzk(fdate text, fperiod text, fgroup text, fnum int, fattchment int, facctid text, fclsname1 text, fobjid1 text, fexp text, fdebit real, fcredit real, sdebit real, scredit real, fpreparer text, fcash text);" &
-            "insert into xpzk values('2020-01-15','202001','记',1,1,'1001','现金流量表','01','销售',200,0,0,0,'张三','');")
-        Dim files = Export(GetType(p8RalvaNor.frmXZ5xAcc), "tsItemhand", sFile)
-        Assert.Equal("供应商|供应商001|乙公司;客户|客户001|甲公司;现金流量表|现金流量表01|销售收到的现金;职员|职员01|张三;部门|部门01|财务部", Cols(files("Project"), 0, 1, 2))
+            "insert into xpzk values('2020-01-15','202001','记',1,1,'1001','现金流量表','01','销售',200,0,0,0,'张三','');"
+
+    Private Const XzProjects As String = "供应商|供应商001|乙公司;客户|客户001|甲公司;现金流量表|现金流量表01|销售收到的现金;职员|职员01|张三;部门|部门01|财务部"
+
+    <Fact>
+    Public Sub Access_Xz5xExportsTheCashFlowItemsAsProjects()
+        ' The cash-flow category's projects are its own items (the voucher line names 现金流量表01), not the suppliers.
+        Dim sFile = MakeDb(Path.Combine(mFolder, "演示.xzl"),
+            "create table MSysObjects(name text, type int); insert into MSysObjects values('XZLS01',1);" &
+            "create table XZLS01(ij int, ztbeginYear int, ztbeginMonth int, gc text); insert into XZLS01 values(2020,2020,1,'');" & XzBookSql)
+        Assert.Equal(XzProjects, Cols(Export(GetType(p8RalvaNor.frmXZ5xAcc), "tsItemhand", sFile)("Project"), 0, 1, 2))
+    End Sub
+
+    <Fact>
+    Public Sub Access_XzErpExportsTheCashFlowItemsAsProjects()
+        Dim sFile = MakeDb(Path.Combine(mFolder, "erp.mdb"),
+            "create table xzls(ij int, ztbeginYear int, ztbeginMonth int, gc text); insert into xzls values(2020,2020,1,'');" &
+            "create table kjkm(facctid text, kmname text, jd text, fzhsxm text, kmbj text); insert into kjkm values('1001','现金','借','(无)','');" & XzBookSql)
+        Assert.Equal(XzProjects, Cols(Export(GetType(p8RalvaNor.ErpExportForm), "tsItemhand", sFile)("Project"), 0, 1, 2))
     End Sub
 End Class

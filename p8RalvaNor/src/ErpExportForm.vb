@@ -381,7 +381,7 @@ L0:
         sSql = sSql & " union all"
         sSql = sSql & " select '现金流量表', '现金流量表'+dm"
         sSql = sSql & ",mc,'',1,1"
-        sSql = sSql & " from gys"
+        sSql = sSql & " from 现金流量表"
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         ' Lists the remaining categories, leaving out the five that are already queried above.
         ' Each category name is then used as a table name in its own union branch.
