@@ -1786,4 +1786,13 @@ Public Class ExportTests
             "create table kjkm(facctid text, kmname text, jd text, fzhsxm text, kmbj text); insert into kjkm values('1001','现金','借','(无)','');" & XzBookSql)
         Assert.Equal(XzProjects, Cols(Export(GetType(p8RalvaNor.ErpExportForm), "tsItemhand", sFile)("Project"), 0, 1, 2))
     End Sub
+
+    <Fact>
+    Public Sub Access_Xz5xNamesThePackageAfterTheBooksCompany()
+        ' The company name kept in the book's XZLS table (gc) names the package.
+        Dim sFile = MakeDb(Path.Combine(mFolder, "演示.xzl"),
+            "create table MSysObjects(name text, type int); insert into MSysObjects values('XZLS01',1);" &
+            "create table XZLS01(ij int, ztbeginYear int, ztbeginMonth int, gc text); insert into XZLS01 values(2020,2020,1,'演示单位');" & XzBookSql)
+        AssertPackage(Export(GetType(p8RalvaNor.frmXZ5xAcc), "tsItemhand", sFile), "演示单位/2020.dat")
+    End Sub
 End Class

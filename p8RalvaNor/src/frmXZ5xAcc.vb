@@ -641,7 +641,7 @@ HE:
 
     ''' <summary>
     ''' Reads one column from the first row of the first local table whose name starts with XZLS and
-    ''' returns it as an integer. It returns "" when no such table exists or the table has no rows.
+    ''' returns it as text. It returns "" when no such table exists or the table has no rows.
     ''' </summary>
     Private Function OnGetOption(ByVal sKey As String) As String
         Dim sSQL As String
@@ -666,7 +666,7 @@ HE:
             OnGetOption = ""
             Exit Function
         Else
-            OnGetOption = clsComm.xFormat(adoTmp1.Rows(0)(0), clsComm.iDataFormat.iInteger, Nothing, 0)
+            OnGetOption = clsComm.xFormat(adoTmp1.Rows(0)(0), clsComm.iDataFormat.iString, Nothing, 0)
         End If
 
 
