@@ -1457,28 +1457,6 @@ Public Class ExportTests
         Assert.Equal("1001|300;3001|-500;5401|200", Cols(files("Balance"), 0, 7))
     End Sub
 
-    ''' <summary>A set of the 恒源 package (a database holding ReportInfo): 1001 closes 2019 at dBal, and a 2020 voucher debits it dBal.</summary>
-    Private Shared Function HycsDb(dBal As Integer) As String
-        Return "create table ReportInfo(序号 int, 报表名称 text); insert into ReportInfo values(1,'资产负债表');" &
-            "create table AccountPeriod(会计年度 int, 会计期间 int); insert into AccountPeriod values(2020,1);" &
-            "create table Subject(科目编码 text, 科目名称 text, 余额方向 text); insert into Subject values('1001','现金','借');" &
-            "create table SubjectPeriod(科目编码 text, 会计年度 int, 会计期间 int, 期末余额 real); insert into SubjectPeriod values('1001',2019,12," & dBal & ");" &
-            "create table Vouch(日期 text, 会计年度 int, 会计期间 int, 凭证编号 int, 附件 int, 科目编码 text, 摘要 text, 借方金额 real, 贷方金额 real, 借方数量 real, 贷方数量 real, 制单 text);" &
-            "insert into Vouch values('2020-01-15',2020,1,1,1,'1001','收款'," & dBal & ",0,0,0,'张三');"
-    End Function
-
-    <Fact>
-    Public Sub SqlServer_HycsExportsTheCheckedSetNotTheOneSelected()
-        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
-        MakeServerDb(mServer & "/hy1.db", HycsDb(100))
-        MakeServerDb(mServer & "/hy2.db", HycsDb(500))
-        ' Loading selects the first set (hy1); the second (hy2) is checked and exported.
-        Dim files = Export(GetType(p8RalvaNor.frmHYCSSQL), Nothing, mServer, "sa", "sa", iSet:=1)
-        AssertPackage(files, "hy2/2020.dat")
-        Assert.Equal("1001|500", Cols(files("Balance"), 0, 7))
-        Assert.Equal("2020-01-15|1001|500", Cols(files("Voucher"), 1, 6, 14))
-    End Sub
-
     <Fact>
     Public Sub SqlServer_KfOffersTheYearsOfASetWhoseVoucherTableIsEmpty()
         ' The current year's voucher table (CWMC) has no rows yet; the earlier years are kept in PreAccount.
@@ -1489,45 +1467,6 @@ Public Class ExportTests
         Using d As New p8FormTests.Dialogs
             Find(f, "cobServer").Text = mServer
             Find(f, "txtUID").Text = "sa"
-    Public Sub SqlServer_HyListsTheDatabasesWhoseNamesNeedBrackets()
-        ' Databases named with a space, a hyphen or a quote, each holding both packages' tables.
-    Public Sub SqlServer_SetsAreListedFromDatabasesWhoseNamesNeedBrackets()
-        ' Databases named with a space, a hyphen or a quote, each holding the tables of each package.
-        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
-        Dim arrDb = {"hy 2020", "hy'2022", "hy-2021"}
-        For i = 0 To 2
-            MakeServerDb(mServer & "/" & arrDb(i) & ".db", "create table HYYDMK(cnxtbs text, dm text, dmcc text); create table DATABASE_INCOMEANDGO(a int); create table WarrentForm(dat text); create table DBAC1101(a int); " &
-                "create table ZTXX(ZTID text, ZTMC text); insert into ZTXX values('Z" & i & "','演示单位'); create table Z" & i & "_XTSZ(DQKJN int, DQKJY int, QYBZ int); create table Z" & i & "_Ye(KJN int); " & HycsDb(100))
-        Next
-        For Each c In {New With {.t = GetType(p8RalvaNor.frmHYJCZWSQL), .b = "btnloadAcctMore"}, New With {.t = GetType(p8RalvaNor.frmHYCSSQL), .b = "btnloadAcct"}, New With {.t = GetType(p8RalvaNor.frmHYCSSQL), .b = "btnloadAcctMore"},
-                          New With {.t = GetType(p8RalvaNor.frmALGJQL), .b = "btnloadAcctMore"}, New With {.t = GetType(p8RalvaNor.frmJZLSQLserver), .b = "btnloadAcct"},
-                          New With {.t = GetType(p8RalvaNor.frmACNet3xSQL), .b = "btnloadAcct"}}
-            Dim f As Form = p8FormTests.Start(c.t, "Year", Path.Combine(mFolder, "out"))
-            Using d As New p8FormTests.Dialogs
-                Find(f, "cobServer").Text = mServer
-                Find(f, "txtUID").Text = "sa"
-                CType(Find(f, c.b), Button).PerformClick()
-            End Using
-            ' Column 2 of each set's row is its database.
-            Assert.Equal(c.t.Name & c.b & String.Join(";", arrDb), c.t.Name & c.b & String.Join(";", CType(Find(f, "TVItems"), TreeView).Nodes.Cast(Of TreeNode).Select(Function(n) CType(n.Tag, DataRow)(2))))
-            f.Dispose()
-        Next
-    End Sub
-
-    <Fact>
-    Public Sub AnyWhere_HzReadsTheYearsOfTheSetsDataFile()
-        ' As the search finds it: the install folder's 海众.ini names the data file, whose para rows are the sets.
-        Dim sDir = Path.Combine(mFolder, "hz")
-        Dim sFile = MakeDb(Path.Combine(sDir, "hzcw.db"),
-            "create table para(c1 text, c2 text); insert into para values('1','演示单位');" &
-            "create table sysyear(num int, year int); insert into sysyear values(1,2020);" &
-            "create table credence(dat text); insert into credence values('2020-01-15');")
-        File.WriteAllLines(Path.Combine(sDir, "海众.ini"), {"[database]", "databasename=hzcw", "[hzcw]", "database=" & sFile}, Text.Encoding.Default)
-        Dim f As Form = p8FormTests.Start(GetType(p8RalvaNor.frmHZAny), "Year", Path.Combine(mFolder, "out"))
-        Using d As New p8FormTests.Dialogs
-            Assert.True(CType(f, p8RalvaNor.frmHZAny).OnAutoSearch(sDir))
-            ' The server box names the engine; the set's database is the file the ini names.
-            Find(f, "cobServer").Text = "hzcw"
             CType(Find(f, "btnloadAcct"), Button).PerformClick()
             Assert.Empty(d.Texts)
         End Using
@@ -1669,10 +1608,6 @@ Public Class ExportTests
         f.Dispose()
     End Sub
 
-    <Fact>
-    Public Sub FoxPro_YxExportsEachPeriodsOpeningAndMovements()
-        ' The sets' file sys\yxcwuser.dbf; set 01's year 2020 in yx01\2020\zw: the accounts with their
-        ' openings (KM12), a January and a February entry and a line without voucher number (MXZ_0).
     ''' <summary>
     ''' The sets' file sys\yxcwuser.dbf; set 01's year 2020 in yx01\2020\zw: the accounts with their
     ''' openings (KM12), a January and a February entry and a line without voucher number (MXZ_0).
@@ -1725,6 +1660,75 @@ Public Class ExportTests
             Assert.Empty(d.Texts)
         End Using
         f.Dispose()
+    End Sub
+
+    ''' <summary>A set of the 恒源 package (a database holding ReportInfo): 1001 closes 2019 at dBal, and a 2020 voucher debits it dBal.</summary>
+    Private Shared Function HycsDb(dBal As Integer) As String
+        Return "create table ReportInfo(序号 int, 报表名称 text); insert into ReportInfo values(1,'资产负债表');" &
+            "create table AccountPeriod(会计年度 int, 会计期间 int); insert into AccountPeriod values(2020,1);" &
+            "create table Subject(科目编码 text, 科目名称 text, 余额方向 text); insert into Subject values('1001','现金','借');" &
+            "create table SubjectPeriod(科目编码 text, 会计年度 int, 会计期间 int, 期末余额 real); insert into SubjectPeriod values('1001',2019,12," & dBal & ");" &
+            "create table Vouch(日期 text, 会计年度 int, 会计期间 int, 凭证编号 int, 附件 int, 科目编码 text, 摘要 text, 借方金额 real, 贷方金额 real, 借方数量 real, 贷方数量 real, 制单 text);" &
+            "insert into Vouch values('2020-01-15',2020,1,1,1,'1001','收款'," & dBal & ",0,0,0,'张三');"
+    End Function
+
+    <Fact>
+    Public Sub SqlServer_HycsExportsTheCheckedSetNotTheOneSelected()
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/hy1.db", HycsDb(100))
+        MakeServerDb(mServer & "/hy2.db", HycsDb(500))
+        ' Loading selects the first set (hy1); the second (hy2) is checked and exported.
+        Dim files = Export(GetType(p8RalvaNor.frmHYCSSQL), Nothing, mServer, "sa", "sa", iSet:=1)
+        AssertPackage(files, "hy2/2020.dat")
+        Assert.Equal("1001|500", Cols(files("Balance"), 0, 7))
+        Assert.Equal("2020-01-15|1001|500", Cols(files("Voucher"), 1, 6, 14))
+    End Sub
+
+    <Fact>
+    Public Sub SqlServer_SetsAreListedFromDatabasesWhoseNamesNeedBrackets()
+        ' Databases named with a space, a hyphen or a quote, each holding the tables of each package.
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        Dim arrDb = {"hy 2020", "hy'2022", "hy-2021"}
+        For i = 0 To 2
+            MakeServerDb(mServer & "/" & arrDb(i) & ".db", "create table HYYDMK(cnxtbs text, dm text, dmcc text); create table DATABASE_INCOMEANDGO(a int); create table WarrentForm(dat text); create table DBAC1101(a int); " &
+                "create table ZTXX(ZTID text, ZTMC text); insert into ZTXX values('Z" & i & "','演示单位'); create table Z" & i & "_XTSZ(DQKJN int, DQKJY int, QYBZ int); create table Z" & i & "_Ye(KJN int); " & HycsDb(100))
+        Next
+        For Each c In {New With {.t = GetType(p8RalvaNor.frmHYJCZWSQL), .b = "btnloadAcctMore"}, New With {.t = GetType(p8RalvaNor.frmHYCSSQL), .b = "btnloadAcct"}, New With {.t = GetType(p8RalvaNor.frmHYCSSQL), .b = "btnloadAcctMore"},
+                          New With {.t = GetType(p8RalvaNor.frmALGJQL), .b = "btnloadAcctMore"}, New With {.t = GetType(p8RalvaNor.frmJZLSQLserver), .b = "btnloadAcct"},
+                          New With {.t = GetType(p8RalvaNor.frmACNet3xSQL), .b = "btnloadAcct"}}
+            Dim f As Form = p8FormTests.Start(c.t, "Year", Path.Combine(mFolder, "out"))
+            Using d As New p8FormTests.Dialogs
+                Find(f, "cobServer").Text = mServer
+                Find(f, "txtUID").Text = "sa"
+                CType(Find(f, c.b), Button).PerformClick()
+            End Using
+            ' Column 2 of each set's row is its database.
+            Assert.Equal(c.t.Name & c.b & String.Join(";", arrDb), c.t.Name & c.b & String.Join(";", CType(Find(f, "TVItems"), TreeView).Nodes.Cast(Of TreeNode).Select(Function(n) CType(n.Tag, DataRow)(2))))
+            f.Dispose()
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub AnyWhere_HzReadsTheYearsOfTheSetsDataFile()
+        ' As the search finds it: the install folder's 海众.ini names the data file, whose para rows are the sets.
+        Dim sDir = Path.Combine(mFolder, "hz")
+        Dim sFile = MakeDb(Path.Combine(sDir, "hzcw.db"),
+            "create table para(c1 text, c2 text); insert into para values('1','演示单位');" &
+            "create table sysyear(num int, year int); insert into sysyear values(1,2020);" &
+            "create table credence(dat text); insert into credence values('2020-01-15');")
+        File.WriteAllLines(Path.Combine(sDir, "海众.ini"), {"[database]", "databasename=hzcw", "[hzcw]", "database=" & sFile}, Text.Encoding.Default)
+        Dim f As Form = p8FormTests.Start(GetType(p8RalvaNor.frmHZAny), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs
+            Assert.True(CType(f, p8RalvaNor.frmHZAny).OnAutoSearch(sDir))
+            ' The server box names the engine; the set's database is the file the ini names.
+            Find(f, "cobServer").Text = "hzcw"
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Assert.Empty(d.Texts)
+        End Using
+        Assert.Equal("2020", Find(f, "cobYear").Text)
+        f.Dispose()
+    End Sub
+
     ''' <summary>A set of the package whose sets hold cm_xtcs: 1001 opens period 1 of 2020 at dBal, and a voucher debits it dBal.</summary>
     Private Shared Function HtDb(dBal As Integer) As String
         Dim sKm = String.Join(", ", Enumerable.Range(1, 8).Select(Function(i) "km" & i & " text"))
@@ -1749,12 +1753,8 @@ Public Class ExportTests
         AssertPackage(files, "ht2/2020(1-1).dat")
         Assert.Equal("1001|500", Cols(files("Balance"), 0, 7))
         Assert.Equal("2020-01-15|1001|500", Cols(files("Voucher"), 1, 6, 14))
-    <Fact>
-    Public Sub Access_Xz5xExportsTheCashFlowItemsAsProjects()
-        ' The book's cash-flow category holds its own items: they are the category's projects, not the suppliers.
-        Dim sFile = MakeDb(Path.Combine(mFolder, "演示.xzl"),
-            "create table MSysObjects(name text, type int); insert into MSysObjects values('XZLS01',1);" &
-            "create table XZLS01(ij int, ztbeginYear int, ztbeginMonth int, gc text); insert into XZLS01 values(2020,2020,1,'');" &
+    End Sub
+
     ''' <summary>The categories, their items, a balance and a voucher line on a cash-flow item, as both editions' book files hold them.</summary>
     Private Const XzBookSql As String =
             "create table leibie(lb text); insert into leibie values('客户'),('供应商'),('部门'),('职员'),('现金流量表');" &
