@@ -374,7 +374,7 @@ ErrorHand:
 
         '科目信息S.EXCEL
         strSQL = "select KMBM,KMMC,KMLX,KMXZ as JDFX,0 " & _
-                "from CW_ZL_KM where NF='" & CurYear & "' and KMBM<>'700' order by 1"
+                "from CW_ZL_KM where NF='" & CurYear & "' and ZTZ_DM='" & Replace(Convert.ToString(mCurAcct.Item(0)), "'", "''") & "' and KMBM<>'700' order by 1"
 
         If Not mExportClass.xExport_ToFile(sExportPath, _
                                             clsExportTran.eExportFileType.iExportAccount, _
@@ -401,7 +401,7 @@ ErrorHand:
             strSQL = "select b.KMBM,'',(" & _
             "sum(a.JF*b.KMXZ)-sum(a.DF*b.KMXZ)),sum(a.SL) " & _
             "from CW_ZW_PZ a right join (select * from " & _
-            "CW_ZL_KM where KMBM not in ('660','700') and NF='" & CurYear & "') b on " & _
+            "CW_ZL_KM where KMBM not in ('660','700') and NF='" & CurYear & "' and ZTZ_DM='" & Replace(Convert.ToString(mCurAcct.Item(0)), "'", "''") & "') b on " & _
             "a.KMBM like b.KMBM+'%' where a.PZLX_DM is null and a.NF='" & CurYear & "' group by b.KMBM order by 1"
 
             If Not mExportClass.xExport_ToFile(sExportPath, _
@@ -424,8 +424,8 @@ ErrorHand:
                 strSQL = "select a.KMBM,a.QJ,a.QCYE,a.QCSL,isnull(sum(b.JF),0) as JFFS,isnull(sum(b.DF),0) as DFFS,0 as JFSL,0 as DFSL " & _
                 "from (select a.KMBM," & i & " as QJ,isnull(b.QCYE,0) as QCYE,isnull(b.QCSL,0) as QCSL from CW_ZL_KM a left join " & _
                 "(select a.KMBM,(sum(b.JF*a.KMXZ)-sum(b.DF*a.KMXZ)) as QCYE,0 as QCSL from CW_ZL_KM a left join CW_ZW_PZ b on b.KMBM like a.KMBM+'%' where b.QJ<" & i & " and b.NF=" & _
-                CurYear & " and b.KMBM not in ('660','700') group by a.KMBM) b on a.KMBM=b.KMBM " & _
-                "where a.NF=" & CurYear & " and a.KMBM not in ('660','700')) a left join (select * from CW_ZW_PZ where NF=" & _
+                CurYear & " and b.KMBM not in ('660','700') and a.NF=" & CurYear & " and a.ZTZ_DM='" & Replace(Convert.ToString(mCurAcct.Item(0)), "'", "''") & "' group by a.KMBM) b on a.KMBM=b.KMBM " & _
+                "where a.NF=" & CurYear & " and a.ZTZ_DM='" & Replace(Convert.ToString(mCurAcct.Item(0)), "'", "''") & "' and a.KMBM not in ('660','700')) a left join (select * from CW_ZW_PZ where NF=" & _
                 CurYear & " and QJ=" & i & " and KMBM not in ('660','700')) b on a.KMBM=b.KMBM " & _
                 "group by a.KMBM,a.QJ,a.QCYE,a.QCSL order by 1"
 
@@ -459,7 +459,7 @@ ErrorHand:
         ' -1, and is 0 otherwise. Rows with QJ 0 or HL 1 are excluded. Output is ordered by
         ' period, voucher type, then voucher number.
         strSQL = "select null,a.DJRQ,a.QJ,a.PZLX_DM,a.PZXH,a.FJ,a.KMBM,'',a.ZY,a.JF,a.DF,(case when b.JDFX=1 then a.SL*JDFX else 0 end),(case when b.JDFX=-1 then a.SL*b.JDFX else 0 end),'MF' from CW_ZW_PZ a left " & _
-                    "join (select KMBM,KMMC,KMLX,KMXZ as JDFX,0 as HSXM from CW_ZL_KM where NF='" & CurYear & "') b on a.KMBM=b.KMBM " & _
+                    "join (select KMBM,KMMC,KMLX,KMXZ as JDFX,0 as HSXM from CW_ZL_KM where NF='" & CurYear & "' and ZTZ_DM='" & Replace(Convert.ToString(mCurAcct.Item(0)), "'", "''") & "') b on a.KMBM=b.KMBM " & _
                     "where a.QJ<>0 and a.NF='" & CurYear & "' and a.QJ>=" & BegPeriod & " and a.QJ<=" & EndPeriod & " and a.HL<>1" & _
                     " order by 3,4,5"
 
