@@ -1795,4 +1795,23 @@ Public Class ExportTests
             "create table XZLS01(ij int, ztbeginYear int, ztbeginMonth int, gc text); insert into XZLS01 values(2020,2020,1,'演示单位');" & XzBookSql)
         AssertPackage(Export(GetType(p8RalvaNor.frmXZ5xAcc), "tsItemhand", sFile), "演示单位/2020.dat")
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_TjListsTheLedgerOfADatabaseWhoseNameNeedsBrackets()
+        ' The server holds the ledger TJ-2020 (a name T-SQL reads only in brackets) and another database.
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/other.db", "create table t(a int);")
+        MakeServerDb(mServer & "/TJ-2020.db", "create table TJERPLite6_Data(企业名称 text); insert into TJERPLite6_Data values('演示单位');" &
+            "create table AccountPeriod(会计年度 int, 会计期间 int); insert into AccountPeriod values(2020,1);")
+        Dim texts As New List(Of String)
+        Dim f As Form = p8FormTests.Start(GetType(p8RalvaNor.frmTJSQL), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs With {.Texts = texts}
+            Find(f, "cobServer").Text = mServer
+            Find(f, "txtUID").Text = "sa"
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+        End Using
+        Assert.Empty(texts)
+        Assert.Equal("001|TJ-2020", String.Join(";", CType(Find(f, "TVItems"), TreeView).Nodes.Cast(Of TreeNode).Select(Function(n) n.Text)))
+        f.Dispose()
+    End Sub
 End Class

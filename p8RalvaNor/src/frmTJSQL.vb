@@ -61,8 +61,9 @@ L0:
         Dim sSQL As String
         sSQL = " Select name "
         sSQL = sSQL & " from sysdatabases "
-        ' System and sample databases are excluded; UPPER makes the match case-insensitive.
-        sSQL = sSQL & " Where upper(name) not in ('MASTER','PUBS','NORTHWIND','MSDB','MODEL','TEMPDB') "
+        ' System and sample databases, and those the login cannot open (an offline one), are
+        ' excluded; UPPER makes the match case-insensitive.
+        sSQL = sSQL & " Where upper(name) not in ('MASTER','PUBS','NORTHWIND','MSDB','MODEL','TEMPDB') and has_dbaccess(name) = 1 "
         sSQL = sSQL & " Order by name "
         mFormInfo.MyP8Client.ConnectionString = sConn
         mFormInfo.MyP8Client.CommandText = sSQL
@@ -82,10 +83,10 @@ L0:
             If sSQL <> "" Then
                 sSQL = sSQL & vbCrLf & " union all "
             End If
-            sSQL = sSQL & " select '" & CommLib.clsComm.xFormat(dt1.Rows(i).Item(0), clsComm.iDataFormat.iString) & "' n1"
-            sSQL = sSQL & ",'" & CommLib.clsComm.xFormat(dt1.Rows(i).Item(0), clsComm.iDataFormat.iString) & "' n2"
-            sSQL = sSQL & ",'" & CommLib.clsComm.xFormat(dt1.Rows(i).Item(0), clsComm.iDataFormat.iString) & "' n3"
-            sSQL = sSQL & " from " & CommLib.clsComm.xFormat(dt1.Rows(i).Item(0), clsComm.iDataFormat.iString) & ".dbo.sysobjects "
+            sSQL = sSQL & " select '" & Replace(CommLib.clsComm.xFormat(dt1.Rows(i).Item(0), clsComm.iDataFormat.iString), "'", "''") & "' n1"
+            sSQL = sSQL & ",'" & Replace(CommLib.clsComm.xFormat(dt1.Rows(i).Item(0), clsComm.iDataFormat.iString), "'", "''") & "' n2"
+            sSQL = sSQL & ",'" & Replace(CommLib.clsComm.xFormat(dt1.Rows(i).Item(0), clsComm.iDataFormat.iString), "'", "''") & "' n3"
+            sSQL = sSQL & " from [" & Replace(CommLib.clsComm.xFormat(dt1.Rows(i).Item(0), clsComm.iDataFormat.iString), "]", "]]") & "].dbo.sysobjects "
             sSQL = sSQL & " where upper(name) ='TJERPLITE6_DATA' and type ='U'"
         Next
         If sSQL <> "" Then
