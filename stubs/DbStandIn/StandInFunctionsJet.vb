@@ -1,7 +1,7 @@
 ' Stand-in for the functions and operators of Jet (Access, Paradox, dBase, text, Excel) and Visual
 ' FoxPro that the collectors' SQL calls and SQLite lacks, registered as SQLite functions: the
 ' operators & (jet_concat), + (jet_add) and - (jet_sub) as StandInSqlJet writes them, Val, CDate, CInt,
-' CLng, CDbl, CStr, UCase, Format (jet_format), Str (jet_str) and InStr with a start (instr of 3 arguments).
+' CLng, CDbl, CStr, UCase, Format (jet_format), Str (jet_str), Switch and InStr with a start (instr of 3 arguments).
 ' Null in gives Null out, but where Jet raises "Invalid use of Null" (Val, CDate, CInt, CLng, CDbl, CStr, Str).
 ' Dates are held as text in the SQLite files; text of the form yyyy-MM-dd [HH:mm:ss[.fff]] is a date
 ' here, and a date result is written that way (without the time when it is midnight).
@@ -109,6 +109,19 @@ Friend Class fnJetVal
     Public Overrides Function Invoke(ByVal args() As Object) As Object
         xJetNullError(args(0))
         Return Val(xJetText(args(0)))
+    End Function
+End Class
+
+' switch(c1, v1, c2, v2, ...): 第一个为真 (非 0) 的条件的值, 都不为真时为 Null
+<SqliteFunction(Name:="switch", Arguments:=-1, FuncType:=FunctionType.Scalar)>
+Friend Class fnJetSwitch
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        Dim d As Double
+        For i As Integer = 0 To args.Length - 2 Step 2
+            If xJetNumber(args(i), d) AndAlso d <> 0 Then Return args(i + 1)
+        Next
+        Return DBNull.Value
     End Function
 End Class
 
