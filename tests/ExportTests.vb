@@ -1814,4 +1814,38 @@ Public Class ExportTests
         Assert.Equal("001|TJ-2020", String.Join(";", CType(Find(f, "TVItems"), TreeView).Nodes.Cast(Of TreeNode).Select(Function(n) n.Text)))
         f.Dispose()
     End Sub
+
+    ''' <summary>
+    ''' A folder of the package: System\zt.mdb lists sets 01 and 02, each kept in Data\ZT&lt;set&gt;\2020 (ly.mdb the
+    ''' chart, totals and the month tables l_pz1..12; funds.mdb its counterparty C&lt;set&gt;); returns zt.mdb.
+    ''' </summary>
+    Private Function MakeShenQuan() As String
+        Dim sRoot = Path.Combine(mFolder, "SQ")
+        For Each sSet In {"01", "02"}
+            Dim sPz = String.Join("", Enumerable.Range(1, 12).Select(Function(m) "create table l_pz" & m & "(makeDate text, warrantType text, warrantNumber int, followBill int, subjectNumber text, acceptNumber text, payNumber text, brief text, loanTag int, naturalMoney real, auditName text);"))
+            MakeDb(Path.Combine(sRoot, "Data", "ZT" & sSet, "2020", "ly.mdb"),
+                "create table l_subject(subjectNumber text, subjectName text, loanTag int, specialSubject int, codeLen int, subjectStruct text, isSubordinate int, isUse int);" &
+                "insert into l_subject values('1001','现金',0,0,4,'4222',0,1),('1122','应收账款',0,254,4,'4222',0,1);" &
+                "create table l_subjectAddUp(subjectNumber text, month int, debitBwAddup real, loanBwAddup real);" & sPz &
+                "insert into l_pz1 values('2020-01-15','记',1001,1,'1001','','','收款',0,100,''),('2020-01-15','记',1002,1,'1122','C" & sSet & "','','收款',1,100,'');")
+            MakeDb(Path.Combine(sRoot, "Data", "ZT" & sSet, "2020", "funds.mdb"),
+                "create table l_accountFund(Number text, Name text, SubjectCode text, SpecialSubject int, LastIssueBorrow real, LastIssueSend real);" &
+                "insert into l_accountFund values('C" & sSet & "','客户" & sSet & "','1122',254,300,0);")
+        Next
+        Return MakeDb(Path.Combine(sRoot, "System", "zt.mdb"),
+            "create table zt(ztNumber text, ztName text, bwNumber text, bwName text, BeginUseDate text, AYBeginMonth int);" &
+            "insert into zt values('01','甲单位','','','2020-01-01',1),('02','乙单位','','','2020-01-01',1);")
+    End Function
+
+    <Fact>
+    Public Sub Access_ShenQuanExportsTheSetOfTheGivenSetFile()
+        ' The set file typed in (not one found by the menu's search); the set's data is its year's ly.mdb.
+        Dim files = Export(GetType(p8RalvaNor.frmShenQuanAcc), Nothing, MakeShenQuan())
+        AssertPackage(files, "01(甲单位)/2020.dat")
+        Assert.Equal("1001|现金;1122|应收账款", Cols(files("Account"), 0, 1))
+        Assert.Equal("C|C01|客户01", Cols(files("Project"), 0, 1, 2))
+        Assert.Equal("1122|C01|300", Cols(files("Balance"), 0, 1, 7))
+        Assert.Equal("2020-01-15|1001||100|0;2020-01-15|1122|C01|0|100", Cols(files("Voucher"), 1, 6, 7, 14, 15))
+    End Sub
+
 End Class

@@ -312,7 +312,7 @@ errHand:
         Dim dt As DataTable = Nothing
         m_sFile = sFile
         If mFormInfo.eCollectStyle = eCollectStyle.eAcct Then
-            dt = OnLoadAcctFile(mFormInfo.mAcctFile)
+            dt = OnLoadAcctFile(CStr(sFile))
         Else
             dt = OnLoadDataFile(CStr(sFile))
         End If
@@ -416,6 +416,9 @@ errHand:
         Else
             SubConn = ""
         End If
+        ' The set's data of the year is its ly.mdb (the set file holds only the list of sets).
+        m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mSystemPath & "\" & CurYear & "\ly.mdb", "", "", "", txtUID.Text, txtPWD.Text)
+        mFormInfo.MyP8Client.ConnectionString = m_sConn
 
 
         pAvi.xSetTipText("正在创建主文件...")
