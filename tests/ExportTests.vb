@@ -1848,4 +1848,38 @@ Public Class ExportTests
         Assert.Equal("2020-01-15|1001||100|0;2020-01-15|1122|C01|0|100", Cols(files("Voucher"), 1, 6, 7, 14, 15))
     End Sub
 
+    <Fact>
+    Public Sub Access_ShenQuanExportsEachCheckedSetFromItsOwnFolder()
+        ' Both sets checked; loading selects the first (01), whose folder the form took for every set.
+        Dim sOut = Path.Combine(mFolder, "out")
+        Dim f As Form = p8FormTests.Start(GetType(p8RalvaNor.frmShenQuanAcc), "Year", sOut)
+        Using d As New p8FormTests.Dialogs
+            Find(f, "cobServer").Text = MakeShenQuan()
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            For Each n As TreeNode In CType(Find(f, "TVItems"), TreeView).Nodes
+                n.Checked = True
+            Next
+            For Each s In {"chkExportInfo_Inv", "chkExportInfo_Wag", "chkExportInfo_FA"}
+                CType(Find(f, s), CheckBox).Checked = False
+            Next
+            CType(Find(f, "btnTran"), Button).PerformClick()
+            Dim t0 = Date.Now
+            Do Until d.Shown.Contains("frmLog") OrElse (Date.Now - t0).TotalSeconds > 60
+                Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            Loop
+        End Using
+        f.Dispose()
+        Using zf As New ICSharpCode.SharpZipLib.Zip.ZipFile(Path.Combine(sOut, "02(乙单位)", "2020.dat"))
+            zf.Password = "SuperStar"
+            For Each s In {"Project", "Balance"}
+                Dim sTmp = Path.Combine(mFolder, s & ".txt")
+                Using fs = File.Create(sTmp)
+                    zf.GetInputStream(zf.GetEntry(s & ".txt")).CopyTo(fs)
+                End Using
+                clsComm.DoExchange(sTmp)
+                Assert.Equal(If(s = "Project", "C02|客户02", "1122|C02|300"), Cols(File.ReadAllLines(sTmp, Text.Encoding.Default), If(s = "Project", {1, 2}, {0, 1, 7})))
+            Next
+        End Using
+    End Sub
 End Class

@@ -373,6 +373,9 @@ errHand:
         wsFile = vAcct(8)
         sID = vAcct(0)
         BeginUseDate = vAcct(6)
+        ' The set's folder, as OnLoadYear finds it for a clicked set.
+        mSystemPath = GetParentPath(GetParentPath(wsFile))
+        If BZ = "T" Then mSystemPath = mSystemPath & "\Data\ZT" & sID
         ' The company name is the text after "|" when present, so "01|Name" gives "Name";
         ' otherwise the whole node text.
         If InStr(e.Text, "|") > 0 Then
