@@ -126,7 +126,8 @@ ErrorHand:
         Dim alServer As New ArrayList
         Dim alDataBase As New ArrayList
 
-        strSQL = "select name from sysdatabases"
+        ' Only the databases the login can open (an offline one would fail the probes below).
+        strSQL = "select name from sysdatabases where has_dbaccess(name) = 1"
 
         thisconn = DBExpand.xGetConntionString(ModPub.ConfigData, mDataBaseType, "master", MyBase.cobServer.Text, "", "", MyBase.txtUID.Text, MyBase.txtPWD.Text, "", "", "")
         m_frm.MyP8Client.ConnectionString = thisconn
