@@ -1882,4 +1882,32 @@ Public Class ExportTests
             Next
         End Using
     End Sub
+
+    ''' <summary>A database of two sets (CW_ZW_ZT), each with its own chart in CW_ZL_KM, both with a 1001; set 001 kept 2019 too.</summary>
+    Private Const StSets As String =
+            "create table CW_ZW_ZT(ZT_DM text, ZT_MC text); insert into CW_ZW_ZT values('001','甲单位'),('002','乙单位');" &
+            "create table CW_ZL_KM(ZTZ_DM text, NF int, KMBM text, KMMC text, KMLX int, KMXZ int);" &
+            "insert into CW_ZL_KM values('001',2019,'1001','现金',1,1),('001',2020,'1001','现金',1,1),('002',2020,'1001','库存现金',1,1),('002',2020,'1002','银行存款',1,1);" &
+            "create table CW_ZW_QJ(ZT_DM text, NF int, QJ int, QSRQ text, JZRQ text); insert into CW_ZW_QJ values('001',2020,1,'2020-01-01','2020-01-31');" &
+            "create table CW_ZW_PZ(NF int, QJ int, DJRQ text, PZLX_DM text, PZXH int, FJ int, KMBM text, ZY text, JF real, DF real, SL real, HL int);" &
+            "insert into CW_ZW_PZ values(2020,0,'2020-01-01',null,0,0,'1001','期初',500,0,0,0),(2020,1,'2020-01-15','记',1,1,'1001','收款',100,0,0,0);"
+
+    <Fact>
+    Public Sub SqlServer_StExportsTheChartOfTheCheckedSetOnly()
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/stcw.db", StSets)
+        Dim files = Export(GetType(p8RalvaNor.frmST), Nothing, mServer, "sa", "sa")
+        AssertPackage(files, "甲单位/2020.dat")
+        Assert.Equal("1001|现金", Cols(files("Account"), 0, 1))
+        Assert.Equal("1001|500", Cols(files("Balance"), 0, 7))
+        Assert.Equal("2020-01-15|1001|收款|100|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
+    End Sub
+
+    <Fact>
+    Public Sub SqlServer_StPeriodBalancesTakeTheSetsChartOfTheYear()
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/stcw.db", StSets)
+        Dim files = Export(GetType(p8RalvaNor.frmST), Nothing, mServer, "sa", "sa", bPerPeriod:=True)
+        Assert.Equal("1001|1|500|100|0", Cols(files("Balance"), 0, 1, 2, 4, 5))
+    End Sub
 End Class
