@@ -116,10 +116,9 @@ ErrorHandler:
             R = tmpDT.NewRow
             R("AcctNum") = CStr(DTTmp.Rows(i)(0))
             R("AcctName") = CStr(DTTmp.Rows(i)(1))
-            R("sConn") = CommLib.DBExpand.xGetConntionString(
-                CommLib.ModPub.ConfigData, m_DataBaseType,
-                CStr(DTTmp.Rows(i)(2)), Me.cobServer.Text, "", "",
-                Me.txtUID.Text, Me.txtPWD.Text, "", "", "")
+            ' Every set of T_ztbm is kept in the database that holds T_ztbm (the queries tell the
+            ' sets apart by zhtbm).
+            R("sConn") = mConn
 
             tmpDT.Rows.Add(R)
         Next
