@@ -214,8 +214,9 @@ ErrorHandler:
         End If
 
         tmpDT = mFormInfo.MyP8Client.GetDataTable
-        iMaxYear = CommLib.clsComm.xFormat(vAcctTmp.Rows(0)(0), CommLib.clsComm.iDataFormat.iInteger)
-        iMinYear = CommLib.clsComm.xFormat(vAcctTmp.Rows(0)(1), CommLib.clsComm.iDataFormat.iInteger)
+        ' One row per voucher year, in order: the first and last rows give the range.
+        iMaxYear = CommLib.clsComm.xFormat(tmpDT.Rows(tmpDT.Rows.Count - 1)(0), CommLib.clsComm.iDataFormat.iInteger)
+        iMinYear = CommLib.clsComm.xFormat(tmpDT.Rows(0)(0), CommLib.clsComm.iDataFormat.iInteger)
         MyBase.OnLoadYear(iMinYear, iMaxYear)
 
 Finally_:
