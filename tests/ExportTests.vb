@@ -1910,4 +1910,20 @@ Public Class ExportTests
         Dim files = Export(GetType(p8RalvaNor.frmST), Nothing, mServer, "sa", "sa", bPerPeriod:=True)
         Assert.Equal("1001|1|500|100|0", Cols(files("Balance"), 0, 1, 2, 4, 5))
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_DszxExportsTheVouchersOfTheSet()
+        ' ZWTABLE lists set 1, kept in the database DSZX_1; a voucher of 15 January 2020.
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/DSZX.db", "create table ZWTABLE(ID int, 帐套名 text); insert into ZWTABLE values(1,'电算公司');")
+        MakeServerDb(mServer & "/DSZX_1.db",
+            "create table KMDM2020(代码 text, 名称 text); insert into KMDM2020 values('011001','现金'),('012202','应付账款');" &
+            "create table TJK2020(代码 text, 月份 int, 结余 real, 借额 real, 贷额 real, 数借 real, 数贷 real); insert into TJK2020 values('011001',1,300,0,200,0,0),('012202',1,100,200,0,0,0);" &
+            "create table CPMS2020(ID int, PZID int); insert into CPMS2020 values(1,7);" &
+            "create table CP2020(ID int, 日期 datetime, 种类 text, 号数 int, 附件 int, 代码 text, 摘要 text, 借额 real, 贷额 real, 数借 real, 数贷 real, 制证 text);" &
+            "insert into CP2020 values(7,'2020-01-15','记',1,1,'011001','购货',0,200,0,0,'张三'),(7,'2020-01-15','记',1,1,'012202','购货',200,0,0,0,'张三');")
+        Dim files = Export(GetType(p8RalvaNor.frmDszxSQL), Nothing, mServer, "sa", "sa")
+        AssertPackage(files, "电算公司/2020.dat")
+        Assert.Equal("2020-01-15|1|1001|购货|0|200;2020-01-15|1|2202|购货|200|0", Cols(files("Voucher"), 1, 2, 6, 13, 14, 15))
+    End Sub
 End Class

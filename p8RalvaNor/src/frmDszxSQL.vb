@@ -460,7 +460,8 @@ lerr:
         m_SQL = " SELECT m.ID"
         ' Style 23 gives the date as yyyy-mm-dd.
         m_SQL &= ",convert(varchar(100), 日期,23)"
-        m_SQL &= ",convert(int, left(convert(varchar(100),日期,107),2)) as 期间"
+        ' Style 101 (mm/dd/yyyy) begins with the month, the voucher's period.
+        m_SQL &= ",convert(int, left(convert(varchar(100),日期,101),2)) as 期间"
         m_SQL &= ",种类"
         m_SQL &= ",号数"
         m_SQL &= ",附件"
