@@ -1926,4 +1926,37 @@ Public Class ExportTests
         AssertPackage(files, "电算公司/2020.dat")
         Assert.Equal("2020-01-15|1|1001|购货|0|200;2020-01-15|1|2202|购货|200|0", Cols(files("Voucher"), 1, 2, 6, 13, 14, 15))
     End Sub
+
+    ''' <summary>A data folder of the package: the year 2020, whose vouchers (cp2001) are of January alone; tjk20 keeps January and February.</summary>
+    Private Function MakeDszxFolder() As String
+        Dim sDir = Path.Combine(mFolder, "DSZX")
+        MakeDb(Path.Combine(sDir, "dszx.db"),
+            "create table kmdm20(代码1 text, 代码2 text, 代码3 text, 代码4 text, 代码5 text, 名称 text); insert into kmdm20 values('1001',null,null,null,null,'现金'),('2202',null,null,null,null,'应付账款');" &
+            "create table tjk20(代码1 text, 代码2 text, 代码3 text, 代码4 text, 代码5 text, 月份 int, 结余 real, 借额 real, 贷额 real, 数借 real, 数贷 real);" &
+            "insert into tjk20 values('1001',null,null,null,null,1,300,0,200,0,0),('2202',null,null,null,null,1,-100,200,0,0,0),('1001',null,null,null,null,2,300,0,0,0,0),('2202',null,null,null,null,2,-100,0,0,0,0);" &
+            "create table cp2001(日期 text, 种类 text, 号数 int, 代码1 text, 代码2 text, 代码3 text, 代码4 text, 代码5 text, 摘要 text, 借额 real, 贷额 real, 制证 text);" &
+            "insert into cp2001 values('200115','记',1,'1001',null,null,null,null,'购货',0,200,'张三'),('200115','记',1,'2202',null,null,null,null,'购货',200,0,'张三');")
+        For Each s In {"kmdm20.dbf", "cp2001.dbf"}
+            File.WriteAllBytes(Path.Combine(sDir, s), New Byte() {})
+        Next
+        Return sDir
+    End Function
+
+    <Fact>
+    Public Sub FoxPro_DszxExportsThePeriodsAfterTheLastVoucherMonth()
+        ' Period by period over the year: February on has no voucher file, and reads its own month.
+        Dim files = Export(GetType(p8RalvaNor.frmDszx), "tsItemhand", MakeDszxFolder(), bPerPeriod:=True)
+        AssertPackage(files, "DSZX/2020.dat")
+        Assert.DoesNotContain(files("Export.log"), Function(s) s.Contains("出错"))
+        Assert.Equal("1001|1|500|0|200;2202|1|300|200|0;1001|2|300|0|0;2202|2|100|0|0", Cols(files("Balance"), 0, 1, 2, 4, 5))
+    End Sub
+
+    <Fact>
+    Public Sub FoxPro_DszxExportsARangeWithoutVoucherFiles()
+        ' Periods 2 to 12, none with a voucher file: the balances of February, and no voucher.
+        Dim files = Export(GetType(p8RalvaNor.frmDszx), "tsItemhand", MakeDszxFolder(), iBegPeriod:=2)
+        Assert.DoesNotContain(files("Export.log"), Function(s) s.Contains("出错"))
+        Assert.Equal("1001|300;2202|100", Cols(files("Balance"), 0, 7))
+        Assert.Empty(files("Voucher"))
+    End Sub
 End Class

@@ -307,8 +307,7 @@ L0:
             If CheckExportFile(eExportFileType.iExportProjectType) AndAlso Not OnTranProjectType() Then Exit Function
             If CheckExportFile(eExportFileType.iExportProject) AndAlso Not OnTranProject() Then Exit Function
             If CheckExportFile(eExportFileType.iExportAccount) AndAlso Not OnTranAccount() Then Exit Function
-            ' GLBal and GLVoucher also return False when the range has no cp period file, so they
-            ' do not stop the export.
+            ' GLBal and GLVoucher do not stop the export.
             If CheckExportFile(eExportFileType.iExportGLBal) Then OnTranGLBal()
             If CheckExportFile(eExportFileType.iExportGLVoucher) Then OnTranGLVoucher()
 
@@ -416,7 +415,8 @@ L0:
                 sSql &= " FROM tjk" & Strings.Right(CurYear, 2)
                 ' Uses the first period from i onward that has a cp file, while the second column
                 ' still reports i. For example, with periods 3..5 where cp2303 is missing and
-                ' cp2304 exists, period 3 is exported with the balances of month 4.
+                ' cp2304 exists, period 3 is exported with the balances of month 4. With no cp file
+                ' from i on, period i reads its own month.
                 For vperiod = i To EndPeriod
                     tmpStr = "cp" & Strings.Right(CurYear, 2) & Format(vperiod, "00")
                     If Dir(mDBName & "\" & tmpStr & ".dbf", vbNormal) <> "" Then
@@ -424,6 +424,7 @@ L0:
                         Exit For
                     End If
                 Next
+                If vperiod > EndPeriod Then sSql &= " where 月份=" & i
 
                 sSql &= " and isnull(代码1)=0"
                 sSql &= " ORDER BY 1"
@@ -441,7 +442,7 @@ L0:
             sSql &= " FROM tjk" & Strings.Right(CurYear, 2)
 
             ' The single balance query reads the month of the first period in the range that has a
-            ' voucher file.
+            ' voucher file, or the begin period's month when none has.
             For i = BegPeriod To EndPeriod
                 tmpStr = "cp" & Strings.Right(CurYear, 2) & Format(i, "00")
                 If Dir(mDBName & "\" & tmpStr & ".dbf", vbNormal) <> "" Then
@@ -449,6 +450,7 @@ L0:
                     Exit For
                 End If
             Next
+            If i > EndPeriod Then sSql &= " where 月份=" & BegPeriod
 
             sSql &= " and isnull(代码1)=0"
             sSql &= " ORDER BY 1"
@@ -495,8 +497,9 @@ L0:
                 sSql &= " FROM " & tmpStr
             End If
         Next
-        ' Vouchers come out ordered by period, then 种类, then 号数.
-        sSql &= " order by 3,4,5"
+        ' Vouchers come out ordered by period, then 种类, then 号数. With no cp file in the range
+        ' the query stays empty, which writes an empty voucher file.
+        If sSql <> "" Then sSql &= " order by 3,4,5"
         If Not mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportGLVoucher, mFormInfo.MyP8Client, _
               sSql, pAvi, False, iMaxProjectCount, "") Then Exit Function
 
