@@ -10,7 +10,8 @@
 '    functions the collectors' SQL calls are registered under their names (StandInFunctionsJet);
 '  - TOP n is LIMIT n; a function's result compared with a number (=, <, >, BETWEEN ...) is compared
 '    as a number, as Jet converts the text;
-'  - FoxPro: a table after FROM or JOIN is its file's name, which may begin with digits (2020aakm).
+'  - FoxPro: a table after FROM or JOIN is its file's name, which may begin with digits (2020aakm)
+'    or hold a hyphen (mx-km).
 ' The SQLite files hold dates as text (yyyy-MM-dd [HH:mm:ss]); such text is a date to + and -.
 ' &, + and - are read left to right at one level (Jet binds & after + and -).
 Imports System.Globalization
@@ -24,6 +25,7 @@ Friend Module StandInSqlJet
         If vEngine = eStandInEngine.Jet Then sSql = xDateLiterals(sSql)
         Dim toks As List(Of SqlTok) = xTokens(sSql, vEngine)
         If vEngine = eStandInEngine.FoxPro Then xDigitTables(toks)
+        If vEngine = eStandInEngine.FoxPro Then xHyphenTables(toks)
         ' "..." 为字符串
         For i As Integer = 0 To toks.Count - 1
             If toks(i).Kind = eTok.Name AndAlso toks(i).Text.StartsWith("""") Then
@@ -101,6 +103,17 @@ Friend Module StandInSqlJet
             Dim a As Integer = xPrev(toks, i)
             If toks(i).Kind = eTok.Num AndAlso toks(i + 1).Kind = eTok.Space AndAlso toks(i + 2).Kind = eTok.Word AndAlso a >= 0 AndAlso toks(a).IsWord("from", "join") Then
                 toks(i) = New SqlTok(eTok.Name, "[" & toks(i).Text & toks(i + 2).Text & "]")
+                toks.RemoveRange(i + 1, 2)
+            End If
+        Next
+    End Sub
+
+    ''' <summary>FoxPro 的表名即文件名, 可以含连字符: FROM/JOIN 后紧连的 词-词 (mx-km) 为一个名称。</summary>
+    Private Sub xHyphenTables(ByVal toks As List(Of SqlTok))
+        For i As Integer = toks.Count - 3 To 0 Step -1
+            Dim a As Integer = xPrev(toks, i)
+            If toks(i).Kind = eTok.Word AndAlso toks(i + 1).Text = "-" AndAlso toks(i + 2).Kind = eTok.Word AndAlso a >= 0 AndAlso toks(a).IsWord("from", "join") Then
+                toks(i) = New SqlTok(eTok.Name, "[" & toks(i).Text & "-" & toks(i + 2).Text & "]")
                 toks.RemoveRange(i + 1, 2)
             End If
         Next
