@@ -1959,4 +1959,30 @@ Public Class ExportTests
         Assert.Equal("1001|300;2202|100", Cols(files("Balance"), 0, 7))
         Assert.Empty(files("Voucher"))
     End Sub
+
+    ''' <summary>A data folder of the package: periods 1 and 2 of 2020, each with its opening (to2020&lt;mm&gt;) and its vouchers (zc2020&lt;mm&gt;).</summary>
+    Private Function MakeHftFolder() As String
+        Dim sDir = Path.Combine(mFolder, "HFT")
+        MakeDb(Path.Combine(sDir, "hft.db"),
+            "create table ""mx-km""(KM1 text, KM2 text, KM3 text, KM4 text, KM5 text, HZKM1 text, HZKM2 text, HZKM3 text, HZKM4 text, HZKM5 text, lb text);" &
+            "insert into ""mx-km"" values('1001','','','','','现金','','','','','T'),('2202','01','','','','应付账款','甲公司','','','','F');" &
+            "create table to202001(KM1 text, KM2 text, KM3 text, KM4 text, QCYE real); insert into to202001 values('1001','','','',500),('2202','01','','',-300);" &
+            "create table to202002(KM1 text, KM2 text, KM3 text, KM4 text, QCYE real); insert into to202002 values('1001','','','',300),('2202','01','','',-100);" &
+            "create table zc202001(HZRQ text, pzlb text, hzpdh int, hzfj int, KM1 text, KM2 text, KM3 text, KM4 text, hzzy text, hzjf real, hzdf real, name text);" &
+            "insert into zc202001 values('20200115','记',1,1,'1001','','','','购货',0,200,'张三'),('20200115','记',1,1,'2202','01','','','购货',200,0,'张三');" &
+            "create table zc202002(HZRQ text, pzlb text, hzpdh int, hzfj int, KM1 text, KM2 text, KM3 text, KM4 text, hzzy text, hzjf real, hzdf real, name text);" &
+            "insert into zc202002 values('20200210','记',1,1,'1001','','','','付款',0,100,'张三'),('20200210','记',1,1,'2202','01','','','付款',100,0,'张三');")
+        For Each s In {"zc202001.dbf", "zc202002.dbf"}
+            File.WriteAllBytes(Path.Combine(sDir, s), New Byte() {})
+        Next
+        Return sDir
+    End Function
+
+    <Fact>
+    Public Sub FoxPro_HftExportsTheVouchersOfTheYearsPeriods()
+        ' The periods are those of the year's voucher files, in whatever order Dir lists them.
+        Dim files = Export(GetType(p8RalvaNor.frmHFTVfp), "tsItemhand", MakeHftFolder())
+        AssertPackage(files, "HFT/2020.dat")
+        Assert.Equal("2020-01-15|1|1001|0|200;2020-01-15|1|2202.01|200|0;2020-02-10|2|1001|0|100;2020-02-10|2|2202.01|100|0", Cols(files("Voucher"), 1, 2, 6, 14, 15))
+    End Sub
 End Class

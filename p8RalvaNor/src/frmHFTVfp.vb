@@ -151,6 +151,8 @@ err_Renamed:
             sFileName = Dir()
         Loop
         If arrPer.Count > 0 Then
+            ' Dir gives no sorted order; the first and last periods are the begin and the end.
+            arrPer.Sort()
             MyBase.OnLoadPeriod(arrPer)
         Else
             CommLib.ModPub.MsgBox("无可用的期间!", MsgBoxStyle.Critical, "")
