@@ -1985,4 +1985,12 @@ Public Class ExportTests
         AssertPackage(files, "HFT/2020.dat")
         Assert.Equal("2020-01-15|1|1001|0|200;2020-01-15|1|2202.01|200|0;2020-02-10|2|1001|0|100;2020-02-10|2|2202.01|100|0", Cols(files("Voucher"), 1, 2, 6, 14, 15))
     End Sub
+
+    <Fact>
+    Public Sub FoxPro_HftExportsEachPeriodsBalances()
+        ' Period by period: each period's opening, and its vouchers' debit and credit, at each level.
+        Dim files = Export(GetType(p8RalvaNor.frmHFTVfp), "tsItemhand", MakeHftFolder(), bPerPeriod:=True)
+        AssertPackage(files, "HFT/2020.dat")
+        Assert.Equal("1001|1|500|0|200;2202|1|-300|200|0;2202.01|1|-300|200|0;1001|2|300|0|100;2202|2|-100|100|0;2202.01|2|-100|100|0", Cols(files("Balance"), 0, 1, 2, 4, 5))
+    End Sub
 End Class

@@ -362,6 +362,7 @@ err_Renamed:
 
     Private Function OnTranGLBal() As Boolean
         Dim sSql As String = ""
+        Dim sFrom As String
         Dim i As Integer
 
         OnTranGLBal = False
@@ -383,6 +384,17 @@ err_Renamed:
             pAvi.xAddStep()
         Else
             For i = BegPeriod To EndPeriod
+                ' Period i opens with QCYE of its own table (to + year + period) and moves by the
+                ' debits and credits of its voucher file, where it has one; summed at the same four
+                ' levels.
+                sFrom = "select KM1,KM2,KM3,KM4,QCYE,0 as hzjf,0 as hzdf from to" + CStr(CurYear) + i.ToString("00")
+                If File.Exists(vAcct.Item(3) & "\zc" & CurYear & i.ToString("00") & ".dbf") Then sFrom += " union all select KM1,KM2,KM3,KM4,0,hzjf,hzdf from zc" + CStr(CurYear) + i.ToString("00")
+                sFrom = " from (" + sFrom + ") b "
+                sSql = "select KM1," & i & ",sum(QCYE),0,sum(hzjf),sum(hzdf),0,0" + sFrom + " group by KM1 "
+                sSql += " union all select KM1+'.'+KM2," & i & ",sum(QCYE),0,sum(hzjf),sum(hzdf),0,0" + sFrom + " where KM2<>'' group by KM1,KM2 "
+                sSql += " union all select KM1+'.'+KM2+'.'+KM3," & i & ",sum(QCYE),0,sum(hzjf),sum(hzdf),0,0" + sFrom + " where KM3<>'' group by KM1,KM2,KM3 "
+                sSql += " union all select KM1+'.'+KM2+'.'+KM3+'.'+KM4," & i & ",sum(QCYE),0,sum(hzjf),sum(hzdf),0,0" + sFrom + " where KM4<>'' group by KM1,KM2,KM3,KM4 "
+                sSql += " order by 1"
                 If Not mExportClass.xExport_ToFile(sExportPath, clsExportTran.eExportFileType.iExportGLBal, mFormInfo.MyP8Client, sSql, pAvi, (i > BegPeriod), 1, "") Then
                     Exit Function
                 End If
