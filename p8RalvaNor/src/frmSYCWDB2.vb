@@ -150,8 +150,9 @@ errLine:
             CommLib.ModPub.MsgBox("该帐套年度信息已经丢失！", MsgBoxStyle.Information, "")
         Else
             InDataT = mFormInfo.MyP8Client.GetDataTable
-            iEYear = CommLib.clsComm.xFormat(CurDataT.Rows(0)(0), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
-            iSYear = CommLib.clsComm.xFormat(CurDataT.Rows(0)(1), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+            ' One row per voucher year, in order: the first and last rows give the range.
+            iEYear = CommLib.clsComm.xFormat(InDataT.Rows(InDataT.Rows.Count - 1)(0), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
+            iSYear = CommLib.clsComm.xFormat(InDataT.Rows(0)(0), CommLib.clsComm.iDataFormat.iInteger, Nothing, 0)
             MyBase.OnLoadYear(iSYear, iEYear)
         End If
     End Function
