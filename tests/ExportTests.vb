@@ -2011,4 +2011,22 @@ Public Class ExportTests
         AssertPackage(files, "SYZT/2020.dat")
         Assert.Equal("2020-01-15|1001|购货|0|200;2020-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_BtzxOffersTheYearsOfTheSetsVouchers()
+        ' 装载账套: the sets of T_ztbm, whose vouchers are of 2019 and 2020; the later year is exported.
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/BTZX.db",
+            "create table T_ztbm(ZTBM text, ZTMC text); insert into T_ztbm values('01','博通公司');" &
+            "create table T_KMBM(kmid int, zhtbm text, kmbm text, kmmc text, yefx int, mx text); insert into T_KMBM values(1,'01','1001','现金',1,'1'),(2,'01','2202','应付账款',-1,'1');" &
+            "create table T_KMYE(kmid int, nian int, yue int, qchye real, qchshl real); insert into T_KMYE values(1,2020,1,500,0),(2,2020,1,-300,0);" &
+            "create table t_pzlx(pzlxbm text, qc text); insert into t_pzlx values('1','记');" &
+            "create table T_PZ(pzhID int, zhtbm text, nian int, yue int, pzrq text, pzlxbm text, fjs int, zhdr text);" &
+            "insert into T_PZ values(1,'01',2019,12,'2019-12-20','1',1,'张三'),(2,'01',2020,1,'2020-01-15','1',1,'张三');" &
+            "create table t_pzmx(pzhid int, KMID int, zhaiyao text, jfje real, dfje real, fx int, sl real);" &
+            "insert into t_pzmx values(1,1,'收款',100,0,1,0),(1,2,'收款',0,100,-1,0),(2,1,'购货',0,200,-1,0),(2,2,'购货',200,0,1,0);")
+        Dim files = Export(GetType(p8RalvaNor.frmBTZXDB2), Nothing, mServer, "sa", "sa")
+        AssertPackage(files, "博通公司/2020.dat")
+        Assert.Equal("2020-01-15|1001|购货|0|200;2020-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
+    End Sub
 End Class
