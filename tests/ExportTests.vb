@@ -2029,4 +2029,26 @@ Public Class ExportTests
         AssertPackage(files, "博通公司/2020.dat")
         Assert.Equal("2020-01-15|1001|购货|0|200;2020-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
     End Sub
+    <Fact>
+    Public Sub Text_Standard98001ExportsTheVouchersOfPeriodsThreeToTwelve()
+        ' A calendar of twelve periods, vouchers in periods 3 and 12; exported from period 3 to 12.
+        Dim sDir = Path.Combine(mFolder, "98001")
+        Directory.CreateDirectory(sDir)
+        Dim ini As New List(Of String) From {"[账套]", "帐套名称=001", "单位名称=演示单位", "会计年度=2020", "启用会计期=20200101", "[会计月历]", "期间数=12"}
+        For i = 1 To 12
+            ini.Add("期间" & i & "=" & i & ",2020" & i.ToString("00") & "01,2020" & i.ToString("00") & "28,1")
+        Next
+        ini.AddRange({"[科目]", "文件名=account.dat", "字段1=科目代码,C,20", "字段2=科目名称,C,60", "字段3=科目类别,C,10", "字段4=借贷方向,C,1",
+            "[余额]", "文件名=bal.dat", "字段1=科目代码,C,20", "字段2=会计期间,C,2", "字段3=货币代码,C,4", "字段4=本位币期初借方余额,N,16", "字段5=本位币期初贷方余额,N,16", "字段6=期初借方数量,N,16", "字段7=期初贷方数量,N,16",
+            "[凭证]", "文件名=voucher.dat", "字段1=凭证日期,C,10", "字段2=期间,C,2", "字段3=凭证字,C,4", "字段4=凭证号,C,10", "字段5=附单据数,N,4", "字段6=科目代码,C,20",
+            "字段7=摘要,C,60", "字段8=借方金额,N,16", "字段9=贷方金额,N,16", "字段10=数量,N,16", "字段11=制单人,C,20"})
+        File.WriteAllLines(Path.Combine(sDir, "format.ini"), ini, Text.Encoding.Default)
+        File.WriteAllText(Path.Combine(sDir, "account.dat"), "1001	现金	1	D" & vbCrLf & "2202	应付账款	2	C" & vbCrLf, Text.Encoding.Default)
+        File.WriteAllText(Path.Combine(sDir, "bal.dat"), "1001	3	*	500	0	0	0" & vbCrLf & "2202	3	*	0	300	0	0" & vbCrLf, Text.Encoding.Default)
+        File.WriteAllText(Path.Combine(sDir, "voucher.dat"), "2020-03-15	3	记	1	1	1001	购货	0	200	0	张三" & vbCrLf &
+            "2020-12-15	12	记	1	1	2202	付款	200	0	0	张三" & vbCrLf, Text.Encoding.Default)
+        Dim files = Export(GetType(p8Standard.frmStandard98001), Nothing, sDir & "\format.ini", iBegPeriod:=3)
+        AssertPackage(files, "演示单位/2020(3-12).dat")
+        Assert.Equal("2020-03-15|1001|购货;2020-12-15|2202|付款", Cols(files("Voucher"), 1, 6, 13))
+    End Sub
 End Class

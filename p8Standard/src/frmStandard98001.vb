@@ -425,8 +425,8 @@ L0:
             sSQL = sSQL & ",iif(rtrim(贷方金额)<>'0',数量,0)"
             sSQL = sSQL & ",制单人"
             sSQL = sSQL & " from voucher.txt "
-            ' 期间 is text, so the bounds are quoted and compared as strings.
-            sSQL = sSQL & " where 期间 between '" & iBegP & "' and '" & iEndP & "'"
+            ' 期间 is text, so its number is compared, e.g. period 12 lies between 3 and 12.
+            sSQL = sSQL & " where val(期间) between " & iBegP & " and " & iEndP
             ' Ordered by date, period, voucher word and voucher number, so the lines of one
             ' voucher come out together.
             sSQL = sSQL & " order by 2,3,4,5"
