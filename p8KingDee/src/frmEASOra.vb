@@ -312,7 +312,7 @@ ErrHandler:
         Dim sSql2 As String
         Dim sTmp As String = ""
         Dim iTmp As Integer
-        Dim arrField As ArrayList = Nothing
+        Dim arrField As ArrayList = New ArrayList
 
 
 
@@ -412,7 +412,9 @@ ErrHandler:
                 End If
                 ' iField counts the item types. It sets how many item-code columns the chart,
                 ' balance and voucher queries carry, and it is passed with each of those exports.
+                ' arrField keeps their TOIDs in this order, the balance's column of each type.
                 iField = iField + 1
+                arrField.Add(xFormat(rst("TOID"), clsComm.iDataFormat.iString, Nothing, 0))
             Loop
             rst.Close()
             sSql = sSql & " order by 1,2"
@@ -519,6 +521,13 @@ ErrHandler:
                 rst2 = PCnn2.GetDataReader()
                 iTmp = 0
                 Do While rst2.Read
+                    ' A type this config lacks stays NULL, so each code lands in its type's
+                    ' column, as TCODEn of the chart file (e.g. a config of the second type only
+                    ' fills column 2).
+                    Do While iTmp < arrField.IndexOf(xFormat(rst2("TOID"), clsComm.iDataFormat.iString, Nothing, 0))
+                        iTmp = iTmp + 1
+                        sSql = sSql & ",NULL"
+                    Loop
                     iTmp = iTmp + 1
                     sSql = sSql & vbCrLf & ",("
                     If LCase(xFormat(rst2("TTABLENAME"), clsComm.iDataFormat.iString, Nothing, 0)) = "tsysitem" Then
