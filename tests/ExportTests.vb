@@ -2051,4 +2051,24 @@ Public Class ExportTests
         AssertPackage(files, "演示单位/2020(3-12).dat")
         Assert.Equal("2020-03-15|1001|购货;2020-12-15|2202|付款", Cols(files("Voucher"), 1, 6, 13))
     End Sub
+    <Fact>
+    Public Sub AnyWhere_SjycOffersNoPeriodsForAYearWithoutVouchers()
+        ' A data file whose vouchers are of 2018 and 2020; the year between is chosen.
+        Dim sFile = MakeDb(Path.Combine(mFolder, "sjyc.DB"),
+            "create table zw_data_order(zw_year int, zw_month int, zw_data_character int); insert into zw_data_order values(2018,1,0),(2020,3,0);")
+        Dim f As Form = p8FormTests.Start(GetType(p8Trade.frmSJYCAny), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs
+            Dim ts As ToolStrip = Find(f, "tsTab")
+            GetType(p8Form.frmP8Form).GetMethod("tsTab_ItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
+                .Invoke(f, {ts, New ToolStripItemClickedEventArgs(ts.Items("tsItemhand"))})
+            Find(f, "cobServer").Text = sFile
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Assert.Equal("3", Find(f, "cobBegPeriod").Text)
+            CType(Find(f, "cobYear"), ComboBox).SelectedItem = "2019"
+            Assert.Equal({"该年度期间信息已经丢失!"}, d.Texts)
+        End Using
+        Assert.Equal(0, CType(Find(f, "cobBegPeriod"), ComboBox).Items.Count)
+        f.Dispose()
+    End Sub
+
 End Class

@@ -247,7 +247,7 @@ ErrorHandle:
         myClient.ConnectionString = m_sConn
         dt = myClient.GetDataTable
         If _
-         IsNothing(dt) OrElse dt.Rows.Count = 0 Then
+         IsNothing(dt) OrElse dt.Rows.Count = 0 OrElse IsDBNull(dt.Rows(0)(0)) Then
             MsgBox("该年度期间信息已经丢失!", MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "")
 
             Exit Function
