@@ -2071,4 +2071,25 @@ Public Class ExportTests
         f.Dispose()
     End Sub
 
+    <Fact>
+    Public Sub Sybase_SjycOffersNoPeriodsForASetWithoutVouchers()
+        ' Two sets on the server: SJ1 has vouchers of 2020, SJ2 none; loading selects SJ1, then SJ2 is selected.
+        Dim sSet = "create table acc_invoice_ljpz(acc_invoice_year int); create table acc_table(acc_name varchar(60));" &
+            "create table zw_data_order(zw_year int, zw_month int, zw_data_character int);"
+        MakeServerDb(mServer & "/SJ1.db", sSet & "insert into zw_data_order values(2020,1,0);")
+        MakeServerDb(mServer & "/SJ2.db", sSet)
+        Dim f As Form = p8FormTests.Start(GetType(p8Trade.frmSJYCSybase), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs
+            Find(f, "cobServer").Text = mServer
+            Find(f, "txtUID").Text = "sa"
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Assert.Empty(d.Texts)
+            Dim tv As TreeView = Find(f, "TVItems")
+            Assert.Equal("SJ1;SJ2", String.Join(";", tv.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text)))
+            tv.SelectedNode = tv.Nodes(1)
+            Assert.Contains("该年度期间信息已经丢失!", d.Texts)
+        End Using
+        Assert.Equal(0, CType(Find(f, "cobBegPeriod"), ComboBox).Items.Count)
+        f.Dispose()
+    End Sub
 End Class

@@ -248,13 +248,12 @@ Err_Handle:
         MyP8Client.ConnectionString = m_sConn
         MyTable = MyP8Client.GetDataTable()
 
-        If IsNothing(MyTable) OrElse MyTable.Rows.Count = 0 Then
+        If IsNothing(MyTable) OrElse MyTable.Rows.Count = 0 OrElse IsDBNull(MyTable.Rows(0).Item(0)) Then
             CommLib.ModPub.MsgBox("该年度期间信息已经丢失!", MsgBoxStyle.Critical)
             Exit Function
         Else
             ' These are Strings, so the comparisons and arithmetic below work by numeric
-            ' conversion. A NULL from a year with no rows raises an error, and this function has
-            ' no handler of its own.
+            ' conversion. A year with no rows gives NULL and is stopped by the test above.
             iMinPeriod = MyTable.Rows(0).Item(0)
             iMaxPeriod = MyTable.Rows(0).Item(1)
             If iMinPeriod <= 0 Then iMinPeriod = 1
