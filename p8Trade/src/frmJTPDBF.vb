@@ -709,7 +709,7 @@ Err:
     End Function
 
     Private Sub OnDecodeDB(ByVal sSource As String, ByVal sDest As String)
-        Shell(Application.StartupPath & "\Support\JTP\COMDBF.exe @@J," & sSource & "," & sDest, AppWinStyle.Hide)
+        Shell(Application.StartupPath & "\Support\JTP\COMDBF.exe @@J," & sSource & "," & sDest, AppWinStyle.Hide, True)
 
     End Sub
 
