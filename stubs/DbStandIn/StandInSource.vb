@@ -5,7 +5,8 @@
 '  - a folder data source (DBF, Paradox, text) holds one: the first SQLite file in it by name;
 '    a Jet text folder without one is an in-memory database (its text files: StandInConnection);
 '  - a server and database map to <StandInDataFolder>\<server>\<database>.db, a server alone (an
-'    Oracle TNS name) to <StandInDataFolder>\<server>.db (SQL Server and ASE: its master). The
+'    Oracle TNS name, a SQL Anywhere ENG without a database) to <StandInDataFolder>\<server>.db
+'    (SQL Server and ASE: its master). The
 '    ODBC drivers' keys count too (DBF, DBQ, Hostname, Host, UID). StandInDataFolder is an
 '    appSettings key (relative to the program's folder).
 Imports System.Configuration
@@ -61,6 +62,8 @@ Public Module StandInSource
 
         Dim sServer As String = xValue(b, "Data Source", "Hostname", "Host", "Server", "DataSource")
         Dim sDataBase As String = xValue(b, "Initial Catalog", "Database", "DBN")
+        ' SQL Anywhere: an engine (ENG) named without a database or file runs its one database, <StandInDataFolder>\<engine>.db
+        If sServer = "" AndAlso sDataBase = "" Then sDataBase = xValue(b, "ENG")
         If sDataBase = "" Then sDataBase = sDefaultDb
         ' Oracle: Data Source=(DESCRIPTION=...(HOST=h)...(SERVICE_NAME=s))
         If sServer.StartsWith("(") Then
