@@ -95,4 +95,22 @@ Public Class p8EntryTests
             Directory.Delete(sRoot, True)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ClassWithoutADotIsReportedOnce()
+        ' A class setting without a dot ("TestsEntryFake"), opened with an owner window.
+        Try
+            Dim sFile = WriteConfig()
+            Dim ds As New DataSet
+            clsEncrypt.DecryptData(ds, sFile)
+            ds.Tables("tMenu").Rows(2)("fClass") = "TestsEntryFake"
+            clsEncrypt.EncrptData(ds, sFile)
+            Using owner As New Form, d As New p8FormTests.Dialogs
+                Assert.False(New clsEntry(sFile).OnLoadDllManual("0101", owner))
+                Assert.Equal(1, d.Texts.Count)
+            End Using
+        Finally
+            Directory.Delete(sRoot, True)
+        End Try
+    End Sub
 End Class

@@ -168,7 +168,7 @@ Public Class clsEntry
 ErrHandle:
         MsgBox(Err.Description, MsgBoxStyle.Critical)
         If Not IsNothing(vOwner) Then
-            retClass.Owner.Activate()
+            vOwner.Activate()
         End If
     End Function
     Public Function OnLoadConfig(Optional ByVal vOwner As Object = Nothing) As clsMenu
