@@ -58,4 +58,24 @@ Public Class p8GasTests
         f.Dispose()
         Directory.Delete(sDir, True)
     End Sub
+
+    <Fact>
+    Public Sub Access_GasOffersNoInventoryWithoutItemActivity()
+        ' A data file without the ItemActivity table (no inventory data).
+        DbStandIn.StandInHost.xRegister()
+        Dim sDir = Path.Combine(Path.GetTempPath, "p8GasTests" & Guid.NewGuid.ToString("N"))
+        Dim sGdb = ExportTests.MakeDb(Path.Combine(sDir, "demo.GDB"),
+            "create table Business(strUserName text, StrStartDate text); insert into Business values('演示单位','2020-01-01');" &
+            "create table AccountYear(intYear int); insert into AccountYear values(2020);" &
+            "create table AccountPeriod(intYear int, bytPeriod int, strStartDate text, strEndDate text); insert into AccountPeriod values(2020,1,'2020-01-01','2020-01-31');")
+        Dim f As Form = p8FormTests.Start(GetType(p8Gas.frmAcc), "Year", Path.Combine(sDir, "out"))
+        Using d As New p8FormTests.Dialogs
+            Find(f, "cobServer").Text = sGdb
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Assert.Equal("2020", Find(f, "cobYear").Text)
+            Assert.False(Find(f, "chkExportInfo_Inv").Enabled)
+        End Using
+        f.Dispose()
+        Directory.Delete(sDir, True)
+    End Sub
 End Class

@@ -359,7 +359,7 @@ err:
         Dim bRet As Boolean = False
         mFormInfo.MyP8Client.CommandText = "Select top 1 lngActivityID from ItemActivity"
         bRet = mFormInfo.MyP8Client.CheckSQL
-        Return True
+        Return bRet
 err:
         Return bRet
 
