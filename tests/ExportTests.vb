@@ -2092,4 +2092,24 @@ Public Class ExportTests
         Assert.Equal(0, CType(Find(f, "cobBegPeriod"), ComboBox).Items.Count)
         f.Dispose()
     End Sub
+
+    <Fact>
+    Public Sub AnyWhere_A3ListsTheSetsOfTheNgsoftEngine()
+        ' The file-based install as the search finds it: the server box holds its marker NGSOFT (engine NGSoft's catalog).
+        MakeServerDb("NGSoft.db", "create table ngusers(ucode text, uname text, dbname text); insert into ngusers values('01','演示单位','a3db01');" &
+            "create table ngyeardb(ucode text, uyear int); insert into ngyeardb values('01',2020);")
+        MakeServerDb("a3db01.db", "create table gl_trn12(tr_date datetime); insert into gl_trn12 values('2020-01-15');" &
+            "create table accper(uyear int, accper int); insert into accper values(2020,1); create table gl_def(id int, title text); insert into gl_def values(1,'1');")
+        Dim f As Form = p8FormTests.Start(GetType(p8Grand.frmA3), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs
+            Dim ts As ToolStrip = Find(f, "tsTab")
+            GetType(p8Form.frmP8Form).GetMethod("tsTab_ItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
+                .Invoke(f, {ts, New ToolStripItemClickedEventArgs(ts.Items("tsItemAnyWhere"))})
+            Find(f, "cobServer").Text = "NGSOFT"
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Assert.Empty(d.Texts)
+        End Using
+        Assert.Equal("演示单位", String.Join(";", CType(Find(f, "TVItems"), TreeView).Nodes.Cast(Of TreeNode).Select(Function(n) n.Text)))
+        f.Dispose()
+    End Sub
 End Class

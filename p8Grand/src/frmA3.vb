@@ -182,7 +182,7 @@ err_:
         ' "NGSOFT" is the server marker OnP8Search stores for file-based installs. It routes to
         ' the account-list query instead of a single file.
         If UCase(sFile) = "NGSOFT" Then
-            OnLoadAcct()
+            OnLoadDataFile = OnLoadAcct()
             Exit Function
         End If
 
