@@ -2112,4 +2112,25 @@ Public Class ExportTests
         Assert.Equal("演示单位", String.Join(";", CType(Find(f, "TVItems"), TreeView).Nodes.Cast(Of TreeNode).Select(Function(n) n.Text)))
         f.Dispose()
     End Sub
+
+    <Fact>
+    Public Sub AnyWhere_I6ListsTheSetsOfTheNgsoftEngine()
+        ' The file-based install as the search finds it: the server box holds its marker NGSOFT (engine NGSoft's catalog).
+        MakeServerDb("NGSoft.db", "create table ngusers(ucode text, uname text, dbname text); insert into ngusers values('01','演示单位','i6db01');" &
+            "create table ngyeardb(ucode text, uyear int); insert into ngyeardb values('01',2020);")
+        MakeServerDb("i6db01.db", "create table fg_orglist(ocode text, oname text, ifcorp text); insert into fg_orglist values('001','总公司','Y');" &
+            "create table accper(uyear int, accper int); insert into accper values(2020,1);")
+        Dim f As Form = p8FormTests.Start(GetType(p8Grand.frmI6), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs
+            Dim ts As ToolStrip = Find(f, "tsTab")
+            GetType(p8Form.frmP8Form).GetMethod("tsTab_ItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
+                .Invoke(f, {ts, New ToolStripItemClickedEventArgs(ts.Items("tsItemAnyWhere"))})
+            Find(f, "cobServer").Text = "NGSOFT"
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Assert.Empty(d.Texts)
+        End Using
+        Dim n = CType(Find(f, "TVItems"), TreeView).Nodes(0)
+        Assert.Equal("演示单位/总公司", n.Text & "/" & n.Nodes(0).Text)
+        f.Dispose()
+    End Sub
 End Class

@@ -167,7 +167,7 @@ EndProc:
         ' account tables rather than opened as a file.
         If UCase(sFile) = "NGSOFT" Then
             '从NGUSERS表取出数据
-            OnLoadAcct()
+            OnLoadDataFile = OnLoadAcct()
         Else
             Dim R As DataRow
             If System.IO.File.Exists(sFile) Then
