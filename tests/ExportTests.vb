@@ -2133,4 +2133,22 @@ Public Class ExportTests
         Assert.Equal("演示单位/总公司", n.Text & "/" & n.Nodes(0).Text)
         f.Dispose()
     End Sub
+
+    <Fact>
+    Public Sub AnyWhere_NgsoftEngineWithoutSetsIsReportedOnce()
+        ' The file-install marker NGSOFT in the server box, its engine's catalog holding no set.
+        MakeServerDb("NGSoft.db", "create table ngusers(ucode text, uname text, dbname text); create table ngyeardb(ucode text, uyear int);")
+        For Each t In {GetType(p8Grand.frmA3), GetType(p8Grand.frmI6)}
+            Dim f As Form = p8FormTests.Start(t, "Year", Path.Combine(mFolder, "out"))
+            Using d As New p8FormTests.Dialogs
+                Dim ts As ToolStrip = Find(f, "tsTab")
+                GetType(p8Form.frmP8Form).GetMethod("tsTab_ItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
+                    .Invoke(f, {ts, New ToolStripItemClickedEventArgs(ts.Items("tsItemAnyWhere"))})
+                Find(f, "cobServer").Text = "NGSOFT"
+                CType(Find(f, "btnloadAcct"), Button).PerformClick()
+                Assert.Equal(t.Name & ": 没有搜索到新中大财务软件的帐套信息!", t.Name & ": " & String.Join(";", d.Texts))
+            End Using
+            f.Dispose()
+        Next
+    End Sub
 End Class

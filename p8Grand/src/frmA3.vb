@@ -533,6 +533,7 @@ err_:
             End If
 
         End If
+        If IsNothing(Result) Then Exit Sub
 
         'Add tree node according to Account data table
         Dim itemRow As DataRow

@@ -508,6 +508,7 @@ EndProc:
         '得到公司账套
         If m_DataBaseType = eDataBaseType.eDB_AnyWhere Then
             dData = OnLoadDataFile(vData)
+            If IsNothing(dData) Then Exit Sub
             For i = 0 To dData.Rows.Count - 1
                 ' Column 7 is DispName, and column 2 of the tag row is Database, which is passed
                 ' to OnLoadSAcct.
