@@ -459,10 +459,10 @@ OnErr:
         ' be set before OnTranBatch runs for this book.
         vAcct = e.Tag
         mDBName = e.Parent.Parent.Text
+        m_PK_Corp = Trim(Split(e.Parent.Text, "|")(0))
         MyBase.sCompanyName = e.Text
         If InStr(e.Text, "|") > 0 Then
             sCompanyName = Trim(Split(e.Text, "|")(1))                                     '加载公司名称
-            m_PK_Corp = Trim(Split(e.Text, "|")(0))
         Else
             sCompanyName = Trim(e.Text)
         End If
