@@ -14,7 +14,8 @@
 '    where the FROM list is plain tables and the WHERE conditions are joined by AND; a string
 '    compared with a number is read as a number (year/month/day(x) with a string too); joins nested
 '    without parentheses (a LEFT JOIN b JOIN c ON x ON y) as a LEFT JOIN (b JOIN c ON x) ON y; N'...' as '...';
-'    LIKE with a [...] character class as GLOB (StandInSql.xLikeClasses).
+'    LIKE with a [...] character class as GLOB (StandInSql.xLikeClasses); UPDATE t SET .. FROM t JOIN x ON c
+'    as UPDATE t SET .. FROM x WHERE c (StandInSql.xUpdateFrom).
 '  - Jet and FoxPro: StandInSqlJet (expressions) and StandInSqlJetTables (text files, Excel sheets
 '    and ranges, IN '<file>'); Oracle: StandInSqlOracle; InterBase/FireBird: StandInSqlInterBase;
 '    DB2: StandInSqlDb2.
@@ -110,6 +111,7 @@ Public Module StandInSql
         Select Case vEngine
             Case eStandInEngine.SqlServer, eStandInEngine.Ase, eStandInEngine.AnyWhere
                 xNames(toks, vConn)
+                xUpdateFrom(toks)
                 xFunctions(toks, vConn)
                 xLikeClasses(toks)
                 xTop(toks)
@@ -431,6 +433,41 @@ Public Module StandInSql
             toks.RemoveRange(k, iLast - k + 1)
             If bMember Then toks.InsertRange(i, xTokens("SELECT * FROM (", eStandInEngine.Sqlite))
         Next
+    End Sub
+
+    ''' <summary>
+    ''' UPDATE t SET ... FROM t [INNER] JOIN x ON c [WHERE w]: 其中 FROM 的 t 即被更新的行 (SQLite 的
+    ''' UPDATE FROM 自带 t, 再写一次 t 则列名有歧义), 写成 UPDATE t SET ... FROM x WHERE (c) AND (w)。
+    ''' </summary>
+    Private Sub xUpdateFrom(ByVal toks As List(Of SqlTok))
+        Dim iT As Integer = xNext(toks, xNext(toks, -1))
+        If iT >= toks.Count OrElse Not toks(xNext(toks, -1)).IsWord("update") Then Return
+        ' 同层的 FROM、其后第一个 ON、ON 条件的末尾 (下一个连接、WHERE、; 或语句末尾) 与 WHERE
+        Dim iFrom As Integer = -1, iOn As Integer = -1, iOnEnd As Integer = toks.Count, iWhere As Integer = -1, iEnd As Integer = toks.Count, iDepth As Integer = 0
+        For i As Integer = iT + 1 To toks.Count - 1
+            If toks(i).Kind = eTok.Open Then iDepth += 1
+            If toks(i).Kind = eTok.Close Then iDepth -= 1
+            If iDepth <> 0 Then Continue For
+            If toks(i).Kind = eTok.Semi Then iEnd = i : iOnEnd = Math.Min(iOnEnd, i) : Exit For
+            If iFrom < 0 AndAlso toks(i).IsWord("from") Then iFrom = i
+            If iFrom >= 0 AndAlso iOn < 0 AndAlso toks(i).IsWord("on") Then iOn = i : Continue For
+            If iOn >= 0 AndAlso iOnEnd = toks.Count AndAlso toks(i).IsWord("inner", "left", "right", "full", "cross", "join", "where") Then iOnEnd = i
+            If iFrom >= 0 AndAlso toks(i).IsWord("where") Then iWhere = i
+        Next
+        If iFrom < 0 OrElse iOn < 0 Then Return
+        Dim a As Integer = xNext(toks, iFrom), b As Integer = xNext(toks, a)
+        If String.Compare(toks(a).Bare, toks(iT).Bare, True) <> 0 OrElse b >= toks.Count Then Return
+        If toks(b).IsWord("inner") Then b = xNext(toks, b)
+        If b >= toks.Count OrElse Not toks(b).IsWord("join") Then Return
+        Dim lstCond As List(Of SqlTok) = toks.GetRange(iOn + 1, iOnEnd - iOn - 1)
+        If iWhere >= 0 Then
+            toks.Insert(iEnd, New SqlTok(eTok.Close, ")"))
+            toks.InsertRange(iWhere + 1, xTokens(" (", eStandInEngine.Sqlite).Concat(lstCond).Concat(xTokens(") AND (", eStandInEngine.Sqlite)))
+        Else
+            toks.InsertRange(iEnd, xTokens(" WHERE ", eStandInEngine.Sqlite).Concat(lstCond))
+        End If
+        toks.RemoveRange(iOn, iOnEnd - iOn)
+        toks.RemoveRange(a, b - a + 1)
     End Sub
 
     ''' <summary>查询列 "别名 = 表达式" 为 "表达式 AS 别名"。</summary>
