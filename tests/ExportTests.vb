@@ -2178,4 +2178,24 @@ Public Class ExportTests
         AssertPackage(files, "甲账簿/2020.dat")
         Assert.Equal("1001|现金", Cols(files("Account"), 0, 1))
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_SboExportsEachPeriodsBalances()
+        ' Period by period: 2020's entries are of January and March only (no February entry).
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/Sbo-Common.db", "create table SRGC(dbName text, cmpName text, dbUser text); insert into SRGC values('SBODEMO','演示公司','dbo');")
+        MakeServerDb(mServer & "/SBODEMO.db",
+            "create table OACT(AcctCode text, AcctName text, Levels int, FatherNum text, GroupMask int, Postable text);" &
+            "insert into OACT values('1001','现金',2,'',1,'Y'),('2202','应付账款',2,'',2,'Y');" &
+            "create table OJDT(TransId int, RefDate datetime, TransType int, UserSign int, FinncPriod int); insert into OJDT values(1,'2020-01-15',30,1,1),(2,'2020-03-10',30,1,3);" &
+            "create table JDT1(TransId int, Line_ID int, Account text, ShortName text, LineMemo text, Debit real, Credit real, RefDate datetime);" &
+            "insert into JDT1 values(1,0,'1001','1001','购货',0,200,'2020-01-15'),(1,1,'2202','2202','购货',200,0,'2020-01-15'),(2,0,'1001','1001','收款',100,0,'2020-03-10'),(2,1,'2202','2202','收款',0,100,'2020-03-10');" &
+            "create table OUSR(INTERNAL_K int, U_NAME text); insert into OUSR values(1,'张三'); create table OCRD(CardCode text, CardName text);" &
+            "create table ACCHART(ACC_ACCODE text, ACC_BEGBAL real, ACC_CRDR text, ACC_FCID int, ACC_QUID int, ACC_INHERITTAG text); insert into ACCHART values('1001',500,'1',0,0,'0'),('2202',300,'2',0,0,'0');" &
+            "create table VOUCHER(VOU_ACCODE text, VOU_CRDR text, VOU_AMT real, VOU_QUANTITY real, VOU_VOUCHDATE datetime, VOU_CANCELED text);" &
+            "insert into VOUCHER values('1001','2',200,0,'2020-01-15','0'),('2202','1',200,0,'2020-01-15','0'),('1001','1',100,0,'2020-03-10','0'),('2202','2',100,0,'2020-03-10','0');")
+        Dim files = Export(GetType(p8SAP.frmSBO), Nothing, mServer, "sa", "sa", bPerPeriod:=True)
+        AssertPackage(files, "演示公司/2020.dat")
+        Assert.Equal("1001|1|500|0|200;2202|1|300|200|0;1001|2|300|0|0;2202|2|100|0|0;1001|3|300|100|0;2202|3|100|0|100", Cols(files("Balance"), 0, 1, 2, 4, 5))
+    End Sub
 End Class

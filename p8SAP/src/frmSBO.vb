@@ -288,7 +288,7 @@ Err_Handle:
         mFormInfo.MyP8Client.CommandText = SQL
         vPeriodTab = mFormInfo.MyP8Client.GetDataTable
 
-        ' The local variable hides the field, so this copy is what OnTranGLBal later reads.
+        ' The local variable hides the field, so the field is set through Me.
         Me.vPeriodTab = vPeriodTab
 
         If IsNothing(vPeriodTab) OrElse vPeriodTab.Rows.Count = 0 Then
@@ -449,8 +449,8 @@ Err_Handle:
                 xSQL &= ",SUM((case when VOU_CRDR = '1' then 1 else -1 end) * VOU_AMT) fAmt"
                 xSQL &= ",SUM((case when VOU_CRDR = '1' then 1 else -1 end) * VOU_QUANTITY) fQty"
                 xSQL &= " from VOUCHER"
-                ' Period N is read from row N - 1 of vPeriodTab.
-                xSQL &= " where VOU_VOUCHDATE <  convert(datetime,'" & vPeriodTab.Rows(iPeriod - 1).Item(1) & "')"
+                ' Period N runs from the first to the last day of month N of CurYear.
+                xSQL &= " where VOU_VOUCHDATE <  convert(datetime,'" & Format(DateSerial(CurYear, iPeriod, 1), "yyyyMMdd") & "')"
                 xSQL &= " and VOU_CANCELED<>'1'"
                 xSQL &= " Group by VOU_ACCODE"
                 xSQL &= " ) v "
@@ -482,7 +482,7 @@ Err_Handle:
                 xSQL &= ",SUM((case when VOU_CRDR = '1' then IsNull(VOU_QUANTITY,0) else 0 end)) fJFQty"
                 xSQL &= ",SUM((case when VOU_CRDR = '1' then 0 else IsNull(VOU_QUANTITY,0) end)) fDFQty"
                 xSQL &= " from VOUCHER"
-                xSQL &= " where VOU_VOUCHDATE between  convert(datetime,'" & vPeriodTab.Rows(iPeriod - 1).Item(1) & "') and convert(datetime,'" & vPeriodTab.Rows(iPeriod - 1).Item(2) & "')"
+                xSQL &= " where VOU_VOUCHDATE between  convert(datetime,'" & Format(DateSerial(CurYear, iPeriod, 1), "yyyyMMdd") & "') and convert(datetime,'" & Format(DateSerial(CurYear, iPeriod + 1, 0), "yyyyMMdd") & "')"
                 xSQL &= " and VOU_CANCELED<>'1'"
                 xSQL &= " Group by VOU_ACCODE"
                 xSQL &= " ) v "
