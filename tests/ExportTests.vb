@@ -2198,4 +2198,17 @@ Public Class ExportTests
         AssertPackage(files, "演示公司/2020.dat")
         Assert.Equal("1001|1|500|0|200;2202|1|300|200|0;1001|2|300|0|0;2202|2|100|0|0;1001|3|300|100|0;2202|3|100|0|100", Cols(files("Balance"), 0, 1, 2, 4, 5))
     End Sub
+
+    <Fact>
+    Public Sub FoxPro_UbsPerPeriodBalancesKeepACreditAccountsCredit()
+        ' Period by period: a credit account (opening -300) with a January debit of 200.
+        Dim sDir = Path.Combine(mFolder, "UBS")
+        MakeDb(Path.Combine(sDir, "ubs.db"),
+            "create table gldata(accno text, desp text, lastybal real); insert into gldata values('1001','现金',500),('2202','应付账款',-300);" &
+            "create table glpost(accno text, fperiod int, date text, batchno text, vouc_seq int, desp text, debitamt real, creditamt real, userid text);" &
+            "insert into glpost values('1001',1,'2020-01-15','B1',1,'购货',0,200,'张三'),('2202',1,'2020-01-15','B1',2,'购货',200,0,'张三'),('1001',2,'2020-02-10','B2',1,'收款',100,0,'张三'),('2202',2,'2020-02-10','B2',2,'收款',0,100,'张三');")
+        Dim files = Export(GetType(p8SAP.frmUBSFoxP), "tsItemhand", sDir, bPerPeriod:=True)
+        AssertPackage(files, "UBS/2020.dat")
+        Assert.Equal("1001|1|500|0|200;2202|1|300|200|0;1001|2|300|100|0;2202|2|100|0|100", Cols(files("Balance"), 0, 1, 2, 4, 5))
+    End Sub
 End Class

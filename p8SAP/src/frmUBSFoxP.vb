@@ -445,12 +445,13 @@ Err_Renamed:
         Dim i As Integer
         If clsFormExpand.OnIsZZGLBal(mFormInfo) Then
             For i = BegPeriod To EndPeriod
-                ' Column 3 is the balance at the start of period i: the year opening balance plus
-                ' earlier debits minus earlier credits. Example: lastybal -500 gives 500; prior
-                ' debits 200 and credits 50 give 650. Columns 5 and 6 are the debits and credits
-                ' of period i itself.
+                ' Column 3 is the balance at the start of period i, on the side of the account's
+                ' direction (the sign of lastybal): the year opening balance plus earlier debits
+                ' minus earlier credits, turned for a credit account. Example: lastybal -500 gives
+                ' 500; prior debits 200 and credits 50 give 350. Columns 5 and 6 are the debits and
+                ' credits of period i itself.
                 sSQL = " SELECT V.KMDM , MAX(V.QJ) "
-                sSQL = sSQL & ", SUM(V.QCYE)+ SUM(V.JFLJJE1)-SUM(V.DFLJJE1) "
+                sSQL = sSQL & ", (SUM(V.QCYE)+ SUM(V.JFLJJE1)-SUM(V.DFLJJE1)) * iif(SUM(V.QCYE)<0,-1,1) "
                 sSQL = sSQL & ", SUM(V.QCSL)+ SUM(V.JFLJSL1)-SUM(V.DFLJSL1) "
                 sSQL = sSQL & ", SUM(V.JFLJJE) , SUM(V.DFLJJE) , SUM(JFLJSL) , SUM(DFLJSL) "
                 sSQL = sSQL & " FROM ( "
@@ -458,9 +459,8 @@ Err_Renamed:
                 ' outer SUM per account merges the three parts into one row.
                 sSQL = sSQL & " SELECT accno as KMDM, "
                 sSQL = sSQL & i & " AS QJ"
-                ' abs() drops the sign of the opening balance, so the debit or credit direction
-                ' comes only from the account export.
-                sSQL = sSQL & ",abs(lastybal) AS QCYE "
+                ' The signed opening balance; the outer query turns the sum to the account's side.
+                sSQL = sSQL & ",lastybal AS QCYE "
                 ' Quantity columns are always zero because only amounts are read from gldata and
                 ' glpost.
                 sSQL = sSQL & ",0 AS QCSL "
