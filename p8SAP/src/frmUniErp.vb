@@ -85,9 +85,10 @@ Err:
             m_sConn = DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, txtIP.Text _
              , txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
         End If
-        ' Each checked unit may live in a different database, so the connection is rebuilt before
-        ' its batch runs.
+        ' Each checked unit may live in a different database, so the connection and the owner of
+        ' its tables are read again before its batch runs.
         mFormInfo.MyP8Client.ConnectionString = m_sConn
+        m_Owner = sGetOwner()
         If InStr(e.Text, "|") > 0 Then
             ' Unit node text is "MINOR_CD|CD_NM" from OnLoadAcct, so the part after "|" is the
             ' unit name.
@@ -160,6 +161,7 @@ ErrP:
                      , txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
                 End If
                 mFormInfo.MyP8Client.ConnectionString = m_sConn
+                m_Owner = sGetOwner()
                 OnLoadYear(0, 0)
                 OnLoadPeriod(Nothing)
             End If
