@@ -2211,4 +2211,36 @@ Public Class ExportTests
         AssertPackage(files, "UBS/2020.dat")
         Assert.Equal("1001|1|500|0|200;2202|1|300|200|0;1001|2|300|100|0;2202|2|100|0|100", Cols(files("Balance"), 0, 1, 2, 4, 5))
     End Sub
+
+    <Fact>
+    Public Sub Oracle_QjsyyhExportsTheChartOfTheBooksOnly()
+        ' The group's chart CH0 maps the same accounts as the book's chart CH1 and one more (6601).
+        MakeServerDb(mServer & ".db",
+            "create table ORG_CORP(PK_CORP text); create table ORG_GROUP(CODE text, NAME text, PK_GROUP text); insert into ORG_GROUP values('01','集团','G1');" &
+            "create table ORG_ORGS(CODE text, NAME text, PK_CORP text, PK_GROUP text, ISBUSINESSUNIT text); insert into ORG_ORGS values('01','甲公司','C1','G1','Y');" &
+            "create table ORG_ACCOUNTINGBOOK(CODE text, NAME text, PK_ACCOUNTINGBOOK text, PK_CURRACCCHART text, PK_GROUP text, PK_ORG text, PK_RELORG text, PK_SETOFBOOK text);" &
+            "insert into ORG_ACCOUNTINGBOOK values('0101','甲账簿','B1','CH1','G1','C1','C1','S1');" &
+            "create table ORG_SETOFBOOK(PK_SETOFBOOK text, PK_STANDARDCURR text, PK_ACCPERIODSCHEME text); insert into ORG_SETOFBOOK values('S1','CNY','P1');" &
+            "create table BD_ACCPERIOD(PK_ACCPERIODSCHEME text, PERIODYEAR int); insert into BD_ACCPERIOD values('P1',2020);" &
+            "create table BD_ACCPERIODMONTH(PK_ACCPERIODSCHEME text, ACCPERIODMTH text, YEARMTH text); insert into BD_ACCPERIODMONTH values('P1','01','2020-01');" &
+            "create table BD_ACCOUNT(PK_ACCOUNT text, CODE text, NAME text, BALANORIENT text, ACCLEV int, ENABLESTATE text);" &
+            "insert into BD_ACCOUNT values('A1','1001','现金','0',1,'2'),('A2','2202','应付账款','1',1,'2'),('A3','6601','销售费用','0',1,'2');" &
+            "create table BD_ACCASOA(PK_ACCASOA text, PK_ACCOUNT text, PK_ACCCHART text, NAME text, ENDFLAG text);" &
+            "insert into BD_ACCASOA values('S01','A1','CH0','现金','Y'),('S02','A2','CH0','应付账款','Y'),('S03','A3','CH0','销售费用','Y'),('S11','A1','CH1','现金','Y'),('S12','A2','CH1','应付账款','Y');" &
+            "create table BD_ACCASS(PK_ACCASOA text, ID int, PK_ENTITY text); create table BD_ACCASSITEM(PK_ACCASSITEM text, CODE text);" &
+            "create table ORG_DEPT(PK_DEPT text, CODE text, NAME text, PK_ORG text); create table BD_CUST_SUPPLIER(PK_CUST_SUP text, CODE text, NAME text, PK_ORG text);" &
+            "create table BD_CUSTOMER(PK_CUSTOMER text, CODE text, NAME text, PK_ORG text); create table BD_SUPPLIER(PK_SUPPLIER text, CODE text, NAME text, PK_ORG text);" &
+            "create table GL_DOCFREE1(ASSID text, F1 text, F4 text, F5 text, F12 text, F13 text);" &
+            "create table GL_BALANCE(PK_ACCOUNTINGBOOK text, YEAR text, PERIOD text, PK_ACCASOA text, ASSID text, LOCALDEBITAMOUNT real, LOCALCREDITAMOUNT real, DEBITQUANTITY real, CREDITQUANTITY real);" &
+            "insert into GL_BALANCE values('B1','2020','00','S11',null,500,0,0,0),('B1','2020','00','S12',null,0,300,0,0);" &
+            "create table BD_VOUCHERTYPE(PK_VOUCHERTYPE text, NAME text, PK_ORG text); insert into BD_VOUCHERTYPE values('V1','记','C1');" &
+            "create table GL_VOUCHER(PK_VOUCHER text, PREPAREDDATE text, PERIOD text, PK_VOUCHERTYPE text, NUM int, ATTACHMENT int, BILLMAKER text, PK_ACCOUNTINGBOOK text, YEAR text, DISCARDFLAG text, DR int);" &
+            "insert into GL_VOUCHER values('VC1','2020-01-15','01','V1',1,1,'张三','B1','2020','N',0);" &
+            "create table GL_DETAIL(PK_VOUCHER text, ACCOUNTCODE text, ASSID text, EXPLANATION text, LOCALDEBITAMOUNT real, LOCALCREDITAMOUNT real, DEBITQUANTITY real, CREDITQUANTITY real, DR int);" &
+            "insert into GL_DETAIL values('VC1','1001',null,'购货',0,200,0,0,0),('VC1','2202',null,'购货',200,0,0,0,0);")
+        Dim files = Export(GetType(p8Trade.frmQJSYYHOra), Nothing, mServer, "zw", "zw")
+        AssertPackage(files, "甲公司_甲账簿/2020.dat")
+        Assert.Equal("1001|现金;2202|应付账款", Cols(files("Account"), 0, 1))
+        Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
+    End Sub
 End Class

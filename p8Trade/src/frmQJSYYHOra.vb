@@ -862,6 +862,7 @@ L1:
         Next
 
         sSql = sSql & " Where B.ENABLESTATE='2'"
+        sSql = sSql & " And A.PK_ACCCHART='" & Replace(Convert.ToString(m_PK_AccChart), "'", "''") & "'"
         sSql = sSql & " Order By B.CODE"
 
         If mExportClass.xExport_ToFile(sExportPath, eExportFileType.iExportAccount2, mFormInfo.MyP8Client, sSql, TranPgr, False, iMaxProjectCount, "") = False Then
