@@ -2243,4 +2243,31 @@ Public Class ExportTests
         Assert.Equal("1001|现金;2202|应付账款", Cols(files("Account"), 0, 1))
         Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
     End Sub
+
+    ''' <summary>The collector after 装载账套 on the server (login sUid), its first set's first leaf ticked.</summary>
+    Private Function LoadAndTick(t As Type, sServer As String, Optional sUid As String = "", Optional sPwd As String = "") As p8Form.frmP8Form
+        Dim f As p8Form.frmP8Form = p8FormTests.Start(t, "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs With {.Logon = sServer}
+            Find(f, "cobServer").Text = sServer
+            If sUid <> "" Then Find(f, "txtUID").Text = sUid
+            If sPwd <> "" Then Find(f, "txtPWD").Text = sPwd
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Dim n = CType(Find(f, "TVItems"), TreeView).Nodes(0)
+            Do While n.Nodes.Count > 0
+                n = n.Nodes(0)
+            Loop
+            n.Checked = True
+            f.TVItems_AfterCheck(n.TreeView, New TreeViewEventArgs(n, TreeViewAction.ByMouse))
+        End Using
+        Return f
+    End Function
+
+    <Fact>
+    Public Sub Oracle_ZennoNorTransfersTheTickedSegmentsTables()
+        ' A segment ticked under its ledger and the schema APPS, then the table transfer.
+        MakeServerDb(mServer & ".db", ORA_LEDGER)
+        Dim f = LoadAndTick(GetType(p8SAP.frmORAERPRZennoNor), mServer, "apps", "apps")
+        f.OnTranTableProc(Nothing, Nothing)
+        f.Dispose()
+    End Sub
 End Class

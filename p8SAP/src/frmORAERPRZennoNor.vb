@@ -426,7 +426,7 @@ err:
         Dim vData As TreeNode
         For Each vData In e.Nodes
             If vData.Checked = True AndAlso vData.Nodes.Count = 0 AndAlso vData.Tag.GetType() Is GetType(System.Data.DataRow) Then
-                TmpdbArr.Add(vData.Parent.Parent.Parent.Text)
+                TmpdbArr.Add(vData.Parent.Parent.Text)
             Else
                 GetTranTable(vData, TmpdbArr)
             End If
