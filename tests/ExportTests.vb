@@ -2270,4 +2270,13 @@ Public Class ExportTests
         f.OnTranTableProc(Nothing, Nothing)
         f.Dispose()
     End Sub
+
+    <Fact>
+    Public Sub Oracle_ZennoNorGSTransfersTheTickedValuesTables()
+        ' A balancing value ticked under its ledger and the schema APPS, then the table transfer.
+        MakeServerDb(mServer & ".db", ORA_LEDGER)
+        Dim f = LoadAndTick(GetType(p8SAP.frmORAERPRZennoNor_GS), mServer, "apps", "apps")
+        f.OnTranTableProc(Nothing, Nothing)
+        f.Dispose()
+    End Sub
 End Class

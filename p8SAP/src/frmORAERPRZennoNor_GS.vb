@@ -423,7 +423,7 @@ ErrorHandle:
     Private Function GetTranTable(ByVal e As Object, ByVal TmpdbArr As ArrayList) As Boolean
         For Each tvn As TreeNode In e.Nodes
             If tvn.Checked AndAlso tvn.Nodes.Count = 0 AndAlso tvn.Tag.GetType Is GetType(DataRow) Then
-                TmpdbArr.Add(tvn.Parent.Parent.Parent.Text)
+                TmpdbArr.Add(tvn.Parent.Parent.Text)
             Else
                 GetTranTable(tvn, TmpdbArr)
             End If
