@@ -2279,4 +2279,15 @@ Public Class ExportTests
         f.OnTranTableProc(Nothing, Nothing)
         f.Dispose()
     End Sub
+
+    <Fact>
+    Public Sub SapRfc_NewTransfersTheTickedChartsTables()
+        ' A chart of accounts ticked under its company and the client 800, then the table transfer.
+        MakeServerDb(mServer & ".db", "create table T000(MANDT,MTEXT); insert into T000 values('800','生产');" &
+            "create table T001(MANDT,BUKRS,BUTXT,KTOPL,SPRAS); insert into T001 values('800','1000','演示公司','CN01','1');" &
+            "create table T002(SPRAS,LAISO); insert into T002 values('1','ZH'); create table T004(MANDT,KTOPL,SAKLN); insert into T004 values('800','CN01','10');")
+        Dim f = LoadAndTick(GetType(p8SAP.frmSAPRFCnew), mServer)
+        f.OnTranTableProc(Nothing, Nothing)
+        f.Dispose()
+    End Sub
 End Class

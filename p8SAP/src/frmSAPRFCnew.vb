@@ -624,7 +624,7 @@ L0:
         For Each tn In e.Nodes()
 
             If tn.Checked AndAlso tn.Nodes.Count = 0 AndAlso tn.Tag.GetType Is GetType(DataRow) Then
-                TmpdbArr.Add(tn.Parent.Parent.Parent.Text)
+                TmpdbArr.Add(tn.Parent.Parent.Text)
             Else
                 GetTranTable(tn, TmpdbArr)
             End If
