@@ -2029,6 +2029,7 @@ Public Class ExportTests
         AssertPackage(files, "博通公司/2020.dat")
         Assert.Equal("2020-01-15|1001|购货|0|200;2020-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
     End Sub
+
     <Fact>
     Public Sub Text_Standard98001ExportsTheVouchersOfPeriodsThreeToTwelve()
         ' A calendar of twelve periods, vouchers in periods 3 and 12; exported from period 3 to 12.
@@ -2051,6 +2052,7 @@ Public Class ExportTests
         AssertPackage(files, "演示单位/2020(3-12).dat")
         Assert.Equal("2020-03-15|1001|购货;2020-12-15|2202|付款", Cols(files("Voucher"), 1, 6, 13))
     End Sub
+
     <Fact>
     Public Sub AnyWhere_SjycOffersNoPeriodsForAYearWithoutVouchers()
         ' A data file whose vouchers are of 2018 and 2020; the year between is chosen.
@@ -2243,6 +2245,14 @@ Public Class ExportTests
         Assert.Equal("1001|现金;2202|应付账款", Cols(files("Account"), 0, 1))
         Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
     End Sub
+
+    ' An Oracle applications schema: a ledger whose chart has one balancing segment value.
+    Private Const ORA_LEDGER As String =
+        "create table GL_SETS_OF_BOOKS(SET_OF_BOOKS_ID int, NAME text, DESCRIPTION text, CURRENCY_CODE text, CHART_OF_ACCOUNTS_ID int); insert into GL_SETS_OF_BOOKS values(1,'主账簿','','CNY',101);" &
+        "create table fnd_flex_values(flex_value_id int, flex_value_set_id int, flex_value text, summary_flag text, enabled_flag text); insert into fnd_flex_values values(1,10,'01','N','Y');" &
+        "create table fnd_flex_values_tl(flex_value_id int, language text, DESCRIPTION text); insert into fnd_flex_values_tl values(1,'ZHS','总部');" &
+        "create table fnd_id_flex_segments(segment_num int, flex_value_set_id int, application_id int, id_flex_code text, id_flex_num int, application_column_name text); insert into fnd_id_flex_segments values(1,10,101,'GL#',101,'SEGMENT1');" &
+        "create table fnd_segment_attribute_values(application_id int, id_flex_code text, id_flex_num int, application_column_name text, segment_attribute_type text, attribute_value text); insert into fnd_segment_attribute_values values(101,'GL#',101,'SEGMENT1','GL_BALANCING','Y');"
 
     ''' <summary>The collector after 装载账套 on the server (login sUid), its first set's first leaf ticked.</summary>
     Private Function LoadAndTick(t As Type, sServer As String, Optional sUid As String = "", Optional sPwd As String = "") As p8Form.frmP8Form
