@@ -145,10 +145,12 @@ PError:
         End If
 
 
-        ' The first column of each row becomes both the node text and its Tag.
+        ' The first column of each row becomes the node text; the row itself is its Tag, of the
+        ' table OnSelectFristAcct and the export take.
+        vData2.TableName = "AcctData"
         For i As Integer = 0 To vData2.Rows.Count - 1
             With TVItems.Nodes.Add(vData2.Rows(i)(0))
-                .Tag = vData2.Rows(i)(0)
+                .Tag = vData2.Rows(i)
             End With
         Next
 
