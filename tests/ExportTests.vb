@@ -2316,4 +2316,19 @@ Public Class ExportTests
         Assert.Equal("1001|现金|1;2202|应付账款|-1", Cols(files("Account"), 0, 1, 3))
         Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
     End Sub
+
+    <Fact>
+    Public Sub Oracle_YzExportsTheCreditLineOfAVoucher()
+        ' One voucher: 1001 on the credit side (JDGJZ 'D'), 2202 on the debit side ('J').
+        MakeServerDb(mServer & "/SYSCW.db", "create table ST_YHZT(DWDM text, DWMC text, ZT_YHM text); insert into ST_YHZT values('001','邮政公司','ZW');")
+        MakeServerDb(mServer & ".db",
+            "create table HS_ZKBJ(JL_DATE text, ZKNAME text, ZKBJ text); insert into HS_ZKBJ values('2020-01-31','CWZK','1');" &
+            "create table HS_YKMK(KMDM text, KMMC text, JDGJZ text); insert into HS_YKMK values('1001','现金','J'),('2202','应付账款','D');" &
+            "create table HS_KMYEK(KMDM text, YE real, MON int); insert into HS_KMYEK values('1001',500,1),('2202',300,1);" &
+            "create table HS_YSFZ(PZID int, NYR text, AL text, I_LSH int, I_APP int, RY_ZHZ text); insert into HS_YSFZ values(1,'2020-01-15','3',1,1,'张三');" &
+            "create table HS_PZJLK(PZID int, I_REC int, ZJKM text, AY text, JDGJZ text, ZJYE real); insert into HS_PZJLK values(1,1,'1001','购货','D',200),(1,2,'2202','购货','J',200);")
+        Dim files = Export(GetType(p8Trade.frmYZOra), Nothing, mServer, "zw", "zw")
+        AssertPackage(files, "001/2020.dat")
+        Assert.Equal("2020-01-15|1001|购货|0|200;2020-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
+    End Sub
 End Class

@@ -454,7 +454,7 @@ PError:
         sSql = sSql & ",v.ZJKM"
         sSql = sSql & ",v.AY"
         sSql = sSql & ",case when v.JDGJZ='J' then v.ZJYE else 0 end"
-        sSql = sSql & ",case when v.JDGJZ='J' then v.ZJYE else 0 end"
+        sSql = sSql & ",case when v.JDGJZ<>'J' then v.ZJYE else 0 end"
         sSql = sSql & ",0"
         sSql = sSql & ",0"
         sSql = sSql & ",m.RY_ZHZ"
