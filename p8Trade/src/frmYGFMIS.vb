@@ -449,10 +449,11 @@ Err_Handle:
         sSql = sSql & " Where v.Ttime between TO_DATE('" & CommLib.clsComm.xOnGetBegDate(CurYear, BegPeriod, 0) & "','YYYY-MM-DD') and TO_DATE('" & CommLib.clsComm.xOnGetEndDate(CurYear, EndPeriod, 0) & "','YYYY-MM-DD')"
         sSql = sSql & " order by v.BILLID,v.BILLID1,v.BILLID2"
 
+        ' The voucher lines carry no project columns.
         If mExportClass.xExport_ToFile( _
           sExportPath, _
           CommLib.clsExportTran.eExportFileType.iExportGLVoucher, _
-            mFormInfo.MyP8Client, sSql, pAvi, False, iMaxProjectCount, "") = False Then Exit Function
+            mFormInfo.MyP8Client, sSql, pAvi, False, 0, "") = False Then Exit Function
         If pAvi.xStoped Then Exit Function
         pAvi.xAddStep()
 
