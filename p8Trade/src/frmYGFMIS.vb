@@ -445,7 +445,6 @@ Err_Handle:
         sSql = sSql & ",0"
         sSql = sSql & ",v.ZZR"
         sSql = sSql & " from " & fn_TBName("XTBill" & CurYear, "v")
-        sSql = sSql & " ," & fn_TBName("ZW_PZMX b", "")
         sSql = sSql & " Where v.Ttime between TO_DATE('" & CommLib.clsComm.xOnGetBegDate(CurYear, BegPeriod, 0) & "','YYYY-MM-DD') and TO_DATE('" & CommLib.clsComm.xOnGetEndDate(CurYear, EndPeriod, 0) & "','YYYY-MM-DD')"
         sSql = sSql & " order by v.BILLID,v.BILLID1,v.BILLID2"
 
