@@ -62,7 +62,7 @@ Public Class ExportTests
     ''' export wrote them, exchanged back) and Export.log. A begin period exports from it to the
     ''' year's last, in the Period format.
     ''' </summary>
-    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False, Optional bPerPeriod As Boolean = False, Optional bFA As Boolean = False, Optional iBegPeriod As Integer = 0, Optional bInv As Boolean = False, Optional iSet As Integer = 0) As Dictionary(Of String, String())
+    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False, Optional bPerPeriod As Boolean = False, Optional bFA As Boolean = False, Optional iBegPeriod As Integer = 0, Optional bInv As Boolean = False, Optional iSet As Integer = 0, Optional iAlso As Integer = -1) As Dictionary(Of String, String())
         Dim sOut = Path.Combine(mFolder, "out")
         Dim f As Form = p8FormTests.Start(t, If(iBegPeriod > 0, "Period", "Year"), sOut)
         ' The setting that has the balances written period by period.
@@ -86,6 +86,8 @@ Public Class ExportTests
             ' Ticked as a click on its box ticks it: the form ticks its parents too (two-level trees).
             n.Checked = True
             CType(f, p8Form.frmP8Form).TVItems_AfterCheck(n.TreeView, New TreeViewEventArgs(n, TreeViewAction.ByMouse))
+            ' A second set of the top level ticked too (iAlso), where two are exported together.
+            If iAlso >= 0 Then n.TreeView.Nodes(iAlso).Checked = True
             If iBegPeriod > 0 Then Find(f, "cobBegPeriod").Text = CStr(iBegPeriod)
             For Each s In {"chkExportInfo_Inv", "chkExportInfo_Wag", "chkExportInfo_FA"}
                 CType(Find(f, s), CheckBox).Checked = False
@@ -2374,5 +2376,23 @@ Public Class ExportTests
         Dim files = Export(GetType(p8Trade.frmYGFMIS), Nothing, mServer, "zw", "zw")
         AssertPackage(files, "邮政公司/2020.dat")
         Assert.Equal("2020-01-15|1001|购货|0|200;2020-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
+    End Sub
+
+    <Fact>
+    Public Sub Oracle_TdExportsASetWithoutProjectTypesAfterOneWithSome()
+        ' Two ledgers ticked: ZW has a project type, ZX (the later) none.
+        MakeServerDb(mServer & "/SYSCW.db", "create table ST_YHZT(DWDM text, DWMC text, ZT_YHM text); insert into ST_YHZT values('001','甲公司','ZW'),('002','乙公司','ZX');")
+        Dim sLedger = "create table XT_KMZD(NF text, KMNO text, KMMC text, KMFX text); insert into XT_KMZD values('2020','1001','现金','j');" &
+            "create table XT_KMYE(NF text, YF text, KMNO text, QCYE real, JFFS real, DFFS real); insert into XT_KMYE values('2020','01','1001',500,0,0);" &
+            "create table XT_XMZD(ID text, code text, name text, XMNO int, PID text, LEVELID text);" &
+            "create table ZW_FZHS_KM(NF text, KMNO text, ID text); create table ZW_FZHS_TZ(RQ text, ID text, KMNO text, CODE text, QCYE real);" &
+            "create table ZW_PZLB(NF text, PZZLNO text, PZZLMC text);" &
+            "create table ZW_PZML(NF text, YF text, DD text, PZZLNO text, PZNO int, FJ int, ZZR text);" &
+            "create table ZW_PZMX(NF text, YF text, PZZLNO text, PZNO int, SH int, KMNO text, FZZCODE1 text, FZZCODE2 text, FZZCODE3 text, ZY text, JDBZ text, JE real);"
+        MakeServerDb(mServer & ".db", sLedger & "insert into XT_XMZD values('*','01','部门',1,null,'01'),('01','0101','财务部',1,null,'01');")
+        MakeServerDb(mServer & "/ZX.db", sLedger)
+        Dim files = Export(GetType(p8Trade.frmTDOra), Nothing, mServer, "zw", "zw", iAlso:=1)
+        ' Each set's export ends in success.
+        Assert.Equal(2, files("Export.log").Count(Function(l) l = "导出数据成功!"))
     End Sub
 End Class

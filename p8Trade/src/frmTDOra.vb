@@ -349,8 +349,9 @@ err_:
             s = s & " order by XMNO"
             mFormInfo.MyP8Client.CommandText = s
             vProj = mFormInfo.MyP8Client.GetDataTable
-            ' A null or empty result leaves iMaxProjectCount at whatever value it already held.
+            ' A null or empty result means no project columns.
             If vProj Is Nothing OrElse vProj.Rows.Count = 0 Then
+                iMaxProjectCount = 0
             Else
                 iMaxProjectCount = vProj.Rows.Count
             End If
