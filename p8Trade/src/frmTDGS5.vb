@@ -122,8 +122,8 @@ errHandle:
 
                 sSQL = sSQL + " where upper(o.name) = 'A0ORGN' "
                 sSQL = sSQL + " and o.type ='U'"
-                ' GetSQLValues returns "" on no row or any error. fn_TBName then writes no
-                ' owner.table part.
+                ' GetSQLValues returns "" on no row or any error. fn_TBName then writes the
+                ' table without an owner.
                 m_Owner = GetSQLValues(m_sConn, sSQL)
             Else
                 ' On Oracle the database entry itself is used as the owner prefix.
@@ -626,13 +626,13 @@ errHandle:
 
     ''' <summary>
     ''' Builds "owner.table[year] [alias]". For example, owner dbo, table A2Acct, year 2023 and
-    ''' alias A gives "dbo.A2Acct2023 A". The table name is written only when m_Owner is non-empty.
+    ''' alias A gives "dbo.A2Acct2023 A". With m_Owner empty the table is written without an owner.
     ''' </summary>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal iYear As Long = 0, Optional ByVal sAliasName As String = "") As String
         sTableName = Trim(sTableName)
 
 
-        Dim sReturn As String = ""
+        Dim sReturn As String = sTableName
         If m_Owner <> "" Then sReturn = m_Owner & "." & sTableName
 
         If iYear <> 0 Then sReturn = sReturn & Format(iYear, "0000")
