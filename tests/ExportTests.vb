@@ -2395,4 +2395,24 @@ Public Class ExportTests
         ' Each set's export ends in success.
         Assert.Equal(2, files("Export.log").Count(Function(l) l = "导出数据成功!"))
     End Sub
+
+    <Fact>
+    Public Sub Oracle_YgfmisExportsASetWithoutProjectTypes()
+        ' No project type in XTGLDXLX: the project file is empty and the rest is exported.
+        MakeServerDb(mServer & "/SYSCW.db", "create table ST_YHZT(DWDM text, DWMC text, ZT_YHM text); insert into ST_YHZT values('001','邮政公司','ZW');")
+        MakeServerDb(mServer & ".db",
+            "create table XTCS(CSMC text, CSZ text); insert into XTCS values('HSDWMC','邮政公司'),('XT_StartYear','2020'),('XT_MaxYear','2020');" &
+            "create table XTGLDXLX(DXLXID text, DXLXNAME text, stime text, etime text);" &
+            "create table ZW_FZHS_KM(NF text, KMNO text, ID text);" &
+            "create table zwitemsyw(IID int, CODE text, itemlevel int, CAP1 text, CAP2 text, CAP3 text, CAP4 text, CAP5 text, CAP6 text, CAP7 text, CAP8 text, CAP9 text, CAP10 text, CAPTION text, KMFX text, NF text, KMNO text, stime text, etime text);" &
+            "insert into zwitemsyw values(1,'1001',1,'现金',null,null,null,null,null,null,null,null,null,'现金','j','2020','1001','2000-01-01',null),(2,'2202',1,'应付账款',null,null,null,null,null,null,null,null,null,'应付账款','d','2020','2202','2000-01-01',null);" &
+            "create table ZWKMHZB2020(KMID text, DXLXID text, YF text, QCYE real); insert into ZWKMHZB2020 values('1001',null,'01',500);" &
+            "create table ZW_FZHS_TZ(KMNO text, CODE text, QCYE real, RQ text, ID text);" &
+            "create table ZW_PZLB(NF int, PZZLNO text, PZZLMC text); insert into ZW_PZLB values(2020,'1','记');" &
+            "create table XTBill2020(BILLID int, BILLID1 int, BILLID2 int, NF int, PZZLNO text, PZNO int, FJ int, Ttime text, KMID int, SUMMARY text, BZJD int, TMONEYF real, ZZR text);" &
+            "insert into XTBill2020 values(1,1,1,2020,'1',1,1,'2020-01-15',1,'购货',1,200,'张三'),(1,1,2,2020,'1',1,1,'2020-01-15',2,'购货',0,200,'张三');")
+        Dim files = Export(GetType(p8Trade.frmYGFMIS), Nothing, mServer, "zw", "zw")
+        AssertPackage(files, "邮政公司/2020.dat")
+        Assert.Equal("2020-01-15|1001|购货|0|200;2020-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
+    End Sub
 End Class

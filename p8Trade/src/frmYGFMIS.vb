@@ -305,7 +305,8 @@ Err_Handle:
             sSql = sSql & " from " & fn_TBName("XTGLDX" & sProj, "")
         Next
 
-        sSql = sSql & vbCrLf & " order by 1,2"
+        ' With no project type the query stays empty and the project file has no records.
+        If iMaxProjectCount > 0 Then sSql = sSql & vbCrLf & " order by 1,2"
         If mExportClass.xExport_ToFile( _
           sExportPath, _
           CommLib.clsExportTran.eExportFileType.iExportProject, _
