@@ -1,6 +1,6 @@
 ' Stand-in for the system tables of the SQL Server and Sybase ASE servers that can't be had here,
 ' as the collectors and the ASE data enumerator (SybaseVSIntegrationASE) read them: sysdatabases (the database files
-' of the server's folder), and per database sysobjects, syscolumns, sysusers, systypes, sysxtypes,
+' of the server's folder; one that is not an SQLite file is offline, status 512), and per database sysobjects, syscolumns, sysusers, systypes, sysxtypes,
 ' syscomments and sysprocedures, taken from that database's SQLite file. Each is a temporary table
 ' of the connection, made when a statement first names it (StandInSql, StandInConnection.xCatalog).
 ' sysaltfiles (p8Tool's frmBackup): each database's data and log file (StandInServerCommands).
@@ -28,8 +28,14 @@ Friend Module StandInCatalog
                 Array.Sort(arrFile, StringComparer.OrdinalIgnoreCase)
                 For Each s As String In arrFile
                     iId += 1
-                    xExec(con, "INSERT INTO " & sTemp & " VALUES(@p0, @p1, NULL, 0, 0, 0, @p2, 0, 80, @p3)",
-                          Path.GetFileNameWithoutExtension(s), iId, File.GetCreationTime(s).ToString("yyyy-MM-dd HH:mm:ss"), s)
+                    ' status 512 (offline): a file that is not empty and not an SQLite database can't be opened
+                    Dim bHead(15) As Byte
+                    Using fs As New FileStream(s, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+                        fs.Read(bHead, 0, 16)
+                    End Using
+                    Dim iStatus As Integer = If(New FileInfo(s).Length > 0 AndAlso Text.Encoding.ASCII.GetString(bHead) <> "SQLite format 3" & vbNullChar, 512, 0)
+                    xExec(con, "INSERT INTO " & sTemp & " VALUES(@p0, @p1, NULL, 0, @p4, 0, @p2, 0, 80, @p3)",
+                          Path.GetFileNameWithoutExtension(s), iId, File.GetCreationTime(s).ToString("yyyy-MM-dd HH:mm:ss"), s, iStatus)
                 Next
             Case "sysaltfiles"
                 ' 每个库的数据文件 (groupid 1) 与日志文件 (groupid 0), 库号同 sysdatabases; 文件为链接所指的 (StandInServerCommands)

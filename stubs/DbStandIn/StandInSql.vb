@@ -7,7 +7,7 @@
 '    [, style]) and the date functions (their first argument handed as text) as registered
 '    functions (StandInFunctions); "db..t", "db.dbo.t", "[db].dbo.t" as the database db of the
 '    same server (StandInConnection.xSchema), the catalog sysdatabases/sysobjects/syscolumns ...
-'    (StandInCatalog), has_dbaccess(db) (1 for a database of the server);
+'    (StandInCatalog), has_dbaccess(db) (1 for an online database of the server);
 '    TOP n as LIMIT n (of its own member in a UNION); select items "alias =
 '    expr"; "+" and "-" as Transact-SQL adds and subtracts (two strings join, numbers add, a
 '    datetime plus or minus a number moves by days, NULL gives NULL); "*=" / "=*" as LEFT JOIN
@@ -358,7 +358,7 @@ Public Module StandInSql
     ''' <summary>
     ''' 函数: isnull(a, b) 为 ifnull; left/right (SQLite 的关键字) 为 sql_left/sql_right;
     ''' convert 与 dateadd/datediff/datepart/datename 的第一个参数 (类型、日期部分) 作为文本;
-    ''' object_id('db.dbo.t') 为该库 sysobjects 中的 id; has_dbaccess(db) 为 db 在 sysdatabases 中时的 1。
+    ''' object_id('db.dbo.t') 为该库 sysobjects 中的 id; has_dbaccess(db) 为 db 在 sysdatabases 中且未脱机时的 1。
     ''' </summary>
     Private Sub xFunctions(ByVal toks As List(Of SqlTok), ByVal vConn As StandInConnection)
         For i As Integer = toks.Count - 1 To 0 Step -1
@@ -374,10 +374,11 @@ Public Module StandInSql
                 toks.RemoveRange(i, xClose(toks, iOpen) - i + 1)
                 toks.InsertRange(i, xTokens(sSub, eStandInEngine.Sqlite))
             ElseIf t.IsWord("has_dbaccess") AndAlso lstArg.Count = 1 Then
-                ' has_dbaccess(db): 1 for a database of this server (all are open to the login), else NULL
+                ' has_dbaccess(db): 1 for a database of this server that is online (all are open to the
+                ' login), else NULL
                 Dim iClose As Integer = xClose(toks, iOpen)
                 toks.RemoveAt(iClose)
-                toks.InsertRange(iClose, xTokens(") IN (SELECT name FROM " & vConn.xCatalog("", "sysdatabases") & ") THEN 1 END)", eStandInEngine.Sqlite))
+                toks.InsertRange(iClose, xTokens(") IN (SELECT name FROM " & vConn.xCatalog("", "sysdatabases") & " WHERE status & 512 = 0) THEN 1 END)", eStandInEngine.Sqlite))
                 toks.RemoveRange(i, iOpen - i + 1)
                 toks.InsertRange(i, xTokens("(CASE WHEN (", eStandInEngine.Sqlite))
             ElseIf t.IsWord("isnull") AndAlso lstArg.Count = 2 Then
