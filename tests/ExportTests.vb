@@ -2415,4 +2415,28 @@ Public Class ExportTests
         AssertPackage(files, "邮政公司/2020.dat")
         Assert.Equal("2020-01-15|1001|购货|0|200;2020-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_RRFundListsTheSetsBesideAnOfflineDatabase()
+        ' A database of the server that can't be opened (offline) sorts before the set's own.
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        Dim sOffline = Path.Combine(DbStandIn.StandInSource.xDataFolder(), mServer, "archive.db")
+        mServerFiles.Add(sOffline)
+        File.WriteAllText(sOffline, "offline")
+        MakeServerDb(mServer & "/rr001.db",
+            "create table zAccountM(sAccID text, sAccName text, dtBegin text, sEnter text); insert into zAccountM values('001','演示','2020-01-01','演示单位');" &
+            "create table zPeroid(nYear int, byPeroid int, dtBegin text, dtEnd text); insert into zPeroid values(2020,1,'2020-01-01','2020-01-31');" &
+            "create table Enter(lId int, sEnterID text, sEnterName text); create table Dept(lId int, sDeptID text, sDeptName text); create table Person(lId int, sPersonID text, sName text);" &
+            "create table Code(lId int, sCode text, sCodeName text, bDirect int, sAssBook text); insert into Code values(1,'1001','现金',1,'');" &
+            "create table AccSum(lCodeID int, byPeroid int, mBegin real, dAmtBegin real); insert into AccSum values(1,1,500,0);" &
+            "create table AssAcc(lCodeID int, lEnterID int, lDeptID int, lPersonID int, byPeroid int, mBegin real, dBegin real);" &
+            "create table Sign(sSign text, sSignName text);" &
+            "create table RegMain(lTieId int, dtBill text, byPeroid int, sSign text, lRegId int, nDocu int, lUBill text);" &
+            "create table RegSub(lTieId int, lCodeId int, lEnterId int, lDeptId int, lPersonId int, sDigest text, bDirect int, mMoney real, dAmount real, nRow int);" &
+            "create table UnregMain(lTieId int, dtBill text, byPeroid int, sSign text, lRegId int, nDocu int, lUBill text);" &
+            "create table UnregSub(lTieId int, lCodeId int, lEnterId int, lDeptId int, lPersonId int, sDigest text, bDirect int, mMoney real, dAmount real, nRow int);")
+        Dim files = Export(GetType(pelroLix.frmRRFundSQL), Nothing, mServer, "sa", "sa")
+        AssertPackage(files, "演示(2020)/2020.dat")
+        Assert.Equal("1001|500", Cols(files("Balance"), 0, 7))
+    End Sub
 End Class

@@ -127,8 +127,8 @@ Err:
                                                                         txtUID.Text, txtPWD.Text, _
                                                                         "", "", "")
         End If
-        '读取所有数据库
-        sSql = "select name from sysdatabases order by 1"
+        '读取所有数据库 (the login's online ones: one it can't open would fail the probe below)
+        sSql = "select name from sysdatabases where has_dbaccess(name) = 1 order by 1"
         mFormInfo.MyP8Client.ConnectionString = sTmpConn
         mFormInfo.MyP8Client.CommandText = sSql
         dtMyDb = mFormInfo.MyP8Client.GetDataTable
@@ -245,8 +245,8 @@ Err:
         '读取所有数据库
         sSql = " Select name "
         sSql &= " from sysdatabases "
-        ' System and sample databases are skipped before probing.
-        sSql &= " Where upper(name) not in ('MASTER','PUBS','NORTHWIND','MSDB','MODEL','TEMPDB') "
+        ' System and sample databases, and those the login can't open, are skipped before probing.
+        sSql &= " Where upper(name) not in ('MASTER','PUBS','NORTHWIND','MSDB','MODEL','TEMPDB') and has_dbaccess(name) = 1 "
         sSql &= " Order by name "
         mFormInfo.MyP8Client.ConnectionString = sTmpConn
         mFormInfo.MyP8Client.CommandText = sSql
