@@ -2439,4 +2439,25 @@ Public Class ExportTests
         AssertPackage(files, "演示(2020)/2020.dat")
         Assert.Equal("1001|500", Cols(files("Balance"), 0, 7))
     End Sub
+
+    <Fact>
+    Public Sub Access_FupOpensWithEveryOpeningVoucher()
+        ' Two opening vouchers (vno 0, no period): 1001's opening is in the first, 2202's in the second.
+        Dim sFile = MakeDb(Path.Combine(mFolder, "四方.LAPUTADB"),
+            "create table mysetting(Vname text, ShortSetting text); insert into mysetting values('AccName','四方公司');" &
+            "create table ac(ACID text, ACTitle text, BalanceType int, isdept int, isStaff int, isPrj int, isCompany int, isPO int, isGoods int, isStorage int);" &
+            "insert into ac values('1001','现金',1,0,0,0,0,0,0,0),('2202','应付账款',-1,0,0,0,0,0,0,0);" &
+            "create table company(CompanyId text, CompanyName text, isGroup int, Id int); create table deptstaff(DeptStaffID text, DeptStaffName text, IsGroup int, Id int);" &
+            "create table prj(PrjId text, PrjName text, isGroup int, Id int); create table po(Poid text, PoName text, IsGroup int, Id int);" &
+            "create table goods(GoodsId text, GoodsName text, IsGroup int, Id int); create table storage(StorageID text, StorageName text, IsGroup int, Id int);" &
+            "create table vouchertype(vtype int, vcaption text); insert into vouchertype values(1,'记');" &
+            "create table voucher(vid int, vno int, period text, vtype int, vdate text, maker text);" &
+            "insert into voucher values(1,0,'',1,null,''),(2,0,'',1,null,''),(3,1,'202001',1,'2020-01-15','张三');" &
+            "create table voucheritem(vid int, ACID text, DeptStaffID text, PrjID text, CompanyID text, POID text, GoodsID text, StorageID text, comment text, Debit real, Credit real, DQty real, CQty real);" &
+            "insert into voucheritem values(1,'1001','','','','','','','期初',500,0,0,0),(2,'2202','','','','','','','期初',0,300,0,0)," &
+            "(3,'1001','','','','','','','购货',0,200,0,0),(3,'2202','','','','','','','购货',200,0,0,0);")
+        Dim files = Export(GetType(p8RalvaNor.frm4FUPAcc), "tsItemAccess", sFile)
+        AssertPackage(files, "四方/2020.dat")
+        Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
+    End Sub
 End Class

@@ -584,10 +584,9 @@ Err_tag:
                 For i = 0 To 5
                     sSQL += "'',"
                 Next
-                ' The = comparison needs the subquery to return at most one voucher. More than one
-                ' makes SQL Server raise an error, and none yields NULL for this column.
-                sSQL += " (select sum(Debit-Credit) from voucheritem where vid =(Select vid from voucher where vno<=0 and period='') and acid like a.acid+'%')*BalanceType,"
-                sSQL += " (select sum(DQty-CQty) from voucheritem where vid =(Select vid from voucher where vno<=0 and period='') and acid like a.acid+'%')*BalanceType"
+                ' Every starting voucher counts; with none this column is NULL.
+                sSQL += " (select sum(Debit-Credit) from voucheritem where vid in (Select vid from voucher where vno<=0 and period='') and acid like a.acid+'%')*BalanceType,"
+                sSQL += " (select sum(DQty-CQty) from voucheritem where vid in (Select vid from voucher where vno<=0 and period='') and acid like a.acid+'%')*BalanceType"
                 sSQL += " from ac a where acid<>'' "
                 sSQL += " union all "
                 '辅助
@@ -601,7 +600,7 @@ Err_tag:
                 sSQL += " ,(a.Debit-a.Credit)*b.BalanceType"
                 sSQL += " ,(a.DQty-a.CQty)*b.BalanceType"
                 sSQL += " from voucheritem a left join ac b on a.acid=b.acid"
-                sSQL += " where vid =(Select vid from voucher where vno<=0 and period='')"
+                sSQL += " where vid in (Select vid from voucher where vno<=0 and period='')"
                 ' Auxiliary rows are kept only when at least one of the six ids is filled in.
                 ' Lines without any id are covered by the account rows of the first branch.
                 sSQL += " and (DeptStaffID<>'' or PrjID<>'' or CompanyID<>'' or POID<>'' or GoodsID<>'' or StorageID<>'')"
