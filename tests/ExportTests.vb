@@ -2460,4 +2460,26 @@ Public Class ExportTests
         AssertPackage(files, "四方/2020.dat")
         Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_Ledger3OpensTheChosenPeriodWithItsBalance()
+        ' The Period format from February: the opening is the balance after January (ZYE1), not the year's (ZYE0).
+        MakeServerDb(mServer & "/MF.db", "create table [001DOC](dm text); create table SYS000(name text); insert into SYS000 values('蜜蜂公司');" &
+            "create table [2020001K1](bm text, mc text); create table [2020001K2](bm text, mc text); create table [2020001K4](KHBH text, KHName text);" &
+            "create table [2020001K0](DM text, ID text); insert into [2020001K0] values('1','1'),('2','2');" &
+            "create table [2020001K8](KMBM text, KMMC text, KMLB text, YEFX text, USE_KH text, USE_BM text, USE_ZY text);" &
+            "insert into [2020001K8] values('1001','现金','1','J','N','N','N'),('2202','应付账款','2','D','N','N','N');" &
+            "create table [2020001KB](KMBM text, ZWBZL text, ZYE0 real, ZYE1 real); insert into [2020001KB] values('1001','$$$',500,300),('2202','$$$',-300,-100);" &
+            "create table [2020001KA](KMBM text, SYE0 real);" &
+            "create table [2020001KE](KMBM text, KHBM text, KZWBZL text, KZYE0 real, KZYE1 real); create table [2020001KD](KMBM text, KHBM text, KSYE0 real);" &
+            "create table [2020001KH](KMBM text, BMBM text, BZWBZL text, BZYE0 real, BZYE1 real); create table [2020001KG](KMBM text, BMBM text, BSYE0 real);" &
+            "create table [2020001KK](KMBM text, ZYBM text, ZZWBZL text, ZZYE0 real, ZZYE1 real); create table [2020001KJ](KMBM text, ZYBM text, ZSYE0 real);" &
+            "create table [2020001P0](dm text, mc text); insert into [2020001P0] values('1','记');" &
+            "create table [2020001P1](pdh int, lb text, yue int, ri int, kmh text, khbm text, bmbm text, zybm text, zy text, jd text, je real, sl real);" &
+            "insert into [2020001P1] values(1,'1',2,10,'1001','','','','收款','J',100,0),(1,'1',2,10,'2202','','','','收款','D',100,0);" &
+            "create table [2020001P2](pdh int, lb text, yue int, fjzs int, jzr text); insert into [2020001P2] values(1,'1',2,1,'张三');")
+        Dim files = Export(GetType(p8RalvaNor.LedgerExportForm3), "tsItemSQL Server", mServer, "sa", "sa", iBegPeriod:=2)
+        AssertPackage(files, "蜜蜂公司/2020(2-12).dat")
+        Assert.Equal("1001|300;2202|100", Cols(files("Balance"), 0, 7))
+    End Sub
 End Class

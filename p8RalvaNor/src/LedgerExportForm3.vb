@@ -506,34 +506,35 @@ L0:
                 pAvi.xAddStep()
             Next
         Else
-            ' These are period-0 opening amounts and quantities, signed by direction. Each row
-            ' carries at most one of customer, department or staff code.
-            sSql = "SELECT y.KMBM ,'' as fCustID,'' as fBMID,'' as fZYID,(case when b.YEFX='J' then 1 else -1 end) * y.ZYE0 as Bal,(case when b.YEFX='J' then 1 else -1 end) * s.SYE0 as Qty"
+            ' These are the amounts after period BegPeriod-1 (period 0 is the year's opening) and
+            ' the year's opening quantities, signed by direction. Each row carries at most one of
+            ' customer, department or staff code.
+            sSql = "SELECT y.KMBM ,'' as fCustID,'' as fBMID,'' as fZYID,(case when b.YEFX='J' then 1 else -1 end) * y.ZYE" & (BegPeriod - 1) & " as Bal,(case when b.YEFX='J' then 1 else -1 end) * s.SYE0 as Qty"
             sSql += " FROM ([" & CurYear & "001KB] y"
             sSql += " LEFT JOIN [" & CurYear & "001K8] b on y.KMBM=b.KMBM ) "
             sSql += "  LEFT JOIN [" & CurYear & "001KA] s on s.KMBM=y.KMBM "
             sSql += "  WHERE y.ZWBZL = '$$$' "
-            sSql += " Union All SELECT y.KMBM ,y.KHBM as fCustID,'' as fBMID,'' as fZYID,(case when b.YEFX='J' then 1 else -1 end) * y.KZYE0 as Bal,(case when b.YEFX='J' then 1 else -1 end) * s.KSYE0 as Qty"
+            sSql += " Union All SELECT y.KMBM ,y.KHBM as fCustID,'' as fBMID,'' as fZYID,(case when b.YEFX='J' then 1 else -1 end) * y.KZYE" & (BegPeriod - 1) & " as Bal,(case when b.YEFX='J' then 1 else -1 end) * s.KSYE0 as Qty"
             sSql += "  FROM ([" & CurYear & "001KE] y"
             sSql += "  left join [" & CurYear & "001K8] b on y.KMBM=b.KMBM ) "
             sSql += "   LEFT JOIN [" & CurYear & "001KD] s on y.KMBM=s.KMBM and y.KHBM=s.KHBM "
-            sSql += "   where y.KZWBZL = '$$$' and not (y.KZYE0=0 and s.KSYE0=0) "
-            sSql += "Union All SELECT y.KMBM ,'' as fCustID,y.BMBM as fBMID,'' as fZYID,(case when b.YEFX='J' then 1 else -1 end) * y.BZYE0 as Bal,(case when b.YEFX='J' then 1 else -1 end) * s.BSYE0 as Qty"
+            sSql += "   where y.KZWBZL = '$$$' and not (y.KZYE" & (BegPeriod - 1) & "=0 and s.KSYE0=0) "
+            sSql += "Union All SELECT y.KMBM ,'' as fCustID,y.BMBM as fBMID,'' as fZYID,(case when b.YEFX='J' then 1 else -1 end) * y.BZYE" & (BegPeriod - 1) & " as Bal,(case when b.YEFX='J' then 1 else -1 end) * s.BSYE0 as Qty"
             sSql += "  FROM ([" & CurYear & "001KH] y"
             sSql += "  left join [" & CurYear & "001K8] b on y.KMBM=b.kmbm ) "
             sSql += "   LEFT JOIN [" & CurYear & "001KG] s on y.KMBM=s.KMBM and y.BMBM=s.BMBM "
-            sSql += "  where y.BZWBZL = '$$$' and not (y.BZYE0=0 and s.BSYE0=0)"
-            sSql += " Union All SELECT y.KMBM ,'' as fCustID,'' as fBMID,y.ZYBM as fZYID,(case when b.YEFX='J' then 1 else -1 end) * y.ZZYE0 as Bal,(case when b.YEFX='J' then 1 else -1 end) * s.ZSYE0 as Qty"
+            sSql += "  where y.BZWBZL = '$$$' and not (y.BZYE" & (BegPeriod - 1) & "=0 and s.BSYE0=0)"
+            sSql += " Union All SELECT y.KMBM ,'' as fCustID,'' as fBMID,y.ZYBM as fZYID,(case when b.YEFX='J' then 1 else -1 end) * y.ZZYE" & (BegPeriod - 1) & " as Bal,(case when b.YEFX='J' then 1 else -1 end) * s.ZSYE0 as Qty"
             sSql += "   FROM ([" & CurYear & "001KK] y"
             sSql += "   left join [" & CurYear & "001K8] b on y.KMBM=b.kmbm ) "
             sSql += "    left join [" & CurYear & "001KJ] s on y.KMBM=s.KMBM and y.ZYBM=s.ZYBM"
-            sSql += "   where y.ZZWBZL = '$$$' and not (y.ZZYE0=0 and s.ZSYE0=0)"
+            sSql += "   where y.ZZWBZL = '$$$' and not (y.ZZYE" & (BegPeriod - 1) & "=0 and s.ZSYE0=0)"
 
             sSql += "  order by 1,2"
             mFormInfo.MyP8Client.CommandText = sSql
             YearDT = mFormInfo.MyP8Client.GetDataTable
 
-            ' When the period-0 query returns no rows, sSql is replaced by a GL_Bal query at Term
+            ' When the query above returns no rows, sSql is replaced by a GL_Bal query at Term
             ' BegPeriod-1 (BegPeriod 1 reads Term 0). Otherwise xExport_ToFile runs the same query
             ' again.
             If IsNothing(YearDT) OrElse YearDT.Rows.Count = 0 Then
