@@ -2482,4 +2482,27 @@ Public Class ExportTests
         AssertPackage(files, "蜜蜂公司/2020(2-12).dat")
         Assert.Equal("1001|300;2202|100", Cols(files("Balance"), 0, 7))
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_FupReadsTheYearsOfASetListedAfterTheSaasSets()
+        ' 装载账套 (the sets of SaaS4DB's accinfo), then 载入多帐套 (the databases holding mysetting): the set's years are its vouchers'.
+        MakeServerDb(mServer & "/SaaS4DB.db", "create table accinfo(ID int, accname text); insert into accinfo values(1,'云账套');")
+        MakeServerDb(mServer & "/SaaS4DB_12020.db", "create table t(a int);")
+        MakeServerDb(mServer & "/FUP.db", "create table mysetting(Vname text, ShortSetting text); insert into mysetting values('AccName','四方公司');" &
+            "create table voucher(vid int, vno int, period text); insert into voucher values(1,1,'202001');")
+        Dim texts As New List(Of String)
+        Dim f As Form = p8FormTests.Start(GetType(p8RalvaNor.frm4FUPAcc), "Year", Path.Combine(mFolder, "out"))
+        Using d As New p8FormTests.Dialogs With {.Texts = texts}
+            Find(f, "cobServer").Text = mServer
+            Find(f, "txtUID").Text = "sa"
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Assert.Equal("1|云账套", CType(Find(f, "TVItems"), TreeView).Nodes(0).Text)
+            texts.Clear()
+            CType(Find(f, "btnloadAcctMore"), Button).PerformClick()
+        End Using
+        Assert.Empty(texts)
+        Assert.Equal("FUP", CType(Find(f, "TVItems"), TreeView).Nodes(0).Text)
+        Assert.Equal("2020", Find(f, "cobYear").Text)
+        f.Dispose()
+    End Sub
 End Class

@@ -157,6 +157,8 @@ Err_tag:
         Else
             MsgBox("无四方财务软件帐套信息!", vbCritical)
         End If
+        ' These sets are databases of their own, so OnLoadYear and OnGetOption read their tables.
+        AcctFl = 0
 
         Return dt
 
