@@ -123,6 +123,12 @@ Public Class StandInCommand
         Return mSqlite.ExecuteScalar()
     End Function
 
+    ' 释放时一并释放 SQLite 命令 (其语句不留到回收时, 连接关闭时即关闭文件)
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing Then mSqlite.Dispose()
+        MyBase.Dispose(disposing)
+    End Sub
+
     ' 每次执行前把 SQLite 命令挂到连接当前打开的 SQLite 连接上, 命令文本按连接的引擎读
     Private Sub xBind()
         If mConnection Is Nothing OrElse mConnection.mSqlite Is Nothing Then Throw New InvalidOperationException("连接未打开")
