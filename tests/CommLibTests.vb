@@ -233,4 +233,33 @@ Public Class CommLibTests
             Directory.Delete(sDir, True)
         End Try
     End Sub
+
+    <Runtime.InteropServices.DllImport("libc")>
+    Private Shared Function readlink(sPath As String, bytBuf() As Byte, iSize As IntPtr) As IntPtr
+    End Function
+
+    ''' <summary>How many files in sDir the process holds open (its /proc/self/fd links that point there).</summary>
+    Private Shared Function OpenFiles(sDir As String) As Integer
+        Dim bytBuf(4095) As Byte
+        Return Directory.GetFileSystemEntries("/proc/self/fd").Count(Function(s) Encoding.UTF8.GetString(bytBuf, 0, Math.Max(0, CInt(readlink(s, bytBuf, New IntPtr(bytBuf.Length))))).StartsWith(sDir))
+    End Function
+
+    <Fact>
+    Public Sub AdoConQueriesLeaveNoConnectionOpen()
+        Dim sDir As String = Nothing
+        Dim ado As New clsAdoCon With {.ConnectionString = AccessSource(sDir).ConnectionString}
+        Try
+            ado.CommandText = "create table xmlb(lbdm text); insert into xmlb values('01')"
+            Assert.Equal("", ado.Exec())
+            ado.CommandText = "select lbdm from xmlb"
+            Assert.Equal("01", ado.GetDataTable().Rows(0)(0))
+            Assert.Equal("01", ado.GetDataSet().Tables(0).Rows(0)(0))
+            Assert.Equal("01", ado.GetValue())
+            Assert.Equal("01", ado.GetValues()(0))
+            ' Each query's recordset opened its own connection on the source; none is left open.
+            Assert.Equal(0, OpenFiles(sDir))
+        Finally
+            Directory.Delete(sDir, True)
+        End Try
+    End Sub
 End Class

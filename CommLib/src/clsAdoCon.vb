@@ -118,6 +118,8 @@ ExitF:
             Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
             Try
+                ' The recordset is closed first, and with it the connection it opened itself.
+                If mRecordset.State = 1 Then mRecordset.Close()
                 With mP8Connection
                     ' Cleanup errors are swallowed so they cannot hide the result or the
                     ' original error.
@@ -147,6 +149,7 @@ ExitF:
             Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
             Try
+                If mRecordset.State = 1 Then mRecordset.Close()
                 With mP8Connection
                     If .State = 1 Then mP8Connection.Close()
                 End With
@@ -206,6 +209,7 @@ ExitF:
             ModPub.MsgBox(Err.Description, MsgBoxStyle.OkOnly, "")
         Finally
             Try
+                If mRecordset.State = 1 Then mRecordset.Close()
                 If mP8Connection.State = 1 Then mP8Connection.Close()
                 mP8Connection = Nothing
             Catch ex As Exception
@@ -240,6 +244,7 @@ ExitF:
             Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
             Try
+                If mRecordset.State = 1 Then mRecordset.Close()
                 With mP8Connection
                     If .State = 1 Then mP8Connection.Close()
                 End With
