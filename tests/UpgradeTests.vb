@@ -75,4 +75,24 @@ Public Class UpgradeTests
             Directory.Delete(sRoot, True)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ZipKeepsAnEmptySubfolder()
+        ' A folder tree holding a file and an empty subfolder: the archive holds both.
+        Dim sRoot As String = Path.Combine(Path.GetTempPath(), "upg" & Guid.NewGuid.ToString("N"))
+        Dim sTree As String = Path.Combine(sRoot, "P8")
+        Directory.CreateDirectory(Path.Combine(sTree, "Empty"))
+        Try
+            File.WriteAllText(Path.Combine(sTree, "a.dll"), "a")
+            Dim sZip As String = Path.Combine(sRoot, "P8.zip")
+            Assert.True(ClsCompress.Zip({sTree}, sZip, sRoot))
+            Using zf As New ZipFile(sZip)
+                Dim names = zf.Cast(Of ZipEntry).Select(Function(e) e.Name.Replace("\", "/").TrimStart("/"c)).ToList()
+                Assert.Contains("P8/a.dll", names)
+                Assert.Contains("P8/Empty/", names)
+            End Using
+        Finally
+            Directory.Delete(sRoot, True)
+        End Try
+    End Sub
 End Class

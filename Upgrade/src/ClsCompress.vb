@@ -228,9 +228,10 @@ Public Class ClsCompress
             GetDirectoryFiles(directories(j), AllFilesPath)
         Next
 
-        ' An empty folder is added as its own path so it is not lost from the list.
+        ' An empty folder is added as its own path, ending in a backslash so that Zip writes it
+        ' as a directory entry, so it is not lost from the list.
         If filesPath.Length = 0 AndAlso directories.Length = 0 Then
-            AllFilesPath.Add(strParentDirectoryPath)
+            AllFilesPath.Add(strParentDirectoryPath & "\")
         End If
     End Sub
 
