@@ -91,6 +91,12 @@ Public Class UpgradeTests
                 Assert.Contains("P8/a.dll", names)
                 Assert.Contains("P8/Empty/", names)
             End Using
+            ' Zip2 names its entries by the path past the drive root ("C:\").
+            Dim sZip2 As String = Path.Combine(sRoot, "P8-2.zip")
+            Assert.True(ClsCompress.Zip2({sTree}, sRoot, sZip2, "", True))
+            Using zf As New ZipFile(sZip2)
+                Assert.Contains(zf.Cast(Of ZipEntry), Function(e) e.IsDirectory AndAlso e.Name.Replace("\", "/").EndsWith("P8/Empty/"))
+            End Using
         Finally
             Directory.Delete(sRoot, True)
         End Try

@@ -672,7 +672,7 @@ Public Class ClsCompress
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function Zip2(ByVal filesOrDirectoriesPaths() As String, ByVal strMainZipTopDirectoryPath As String, ByVal strZipPath As String, ByVal strPassword As String, ByVal bOverWrite As Boolean) As Boolean
-        ' Level is fixed at 4. Every gathered path is read as a file.
+        ' Level is fixed at 4. Every gathered path but an empty folder's is read as a file.
         Try
             Dim allFilesPath As New Generic.List(Of String)
             If filesOrDirectoriesPaths.Length > 0 Then
@@ -720,6 +720,11 @@ Public Class ClsCompress
                     strFile = allFilesPath(iFileCount).ToString
 
                     Try
+                        ' A path ending in a backslash (an empty folder) becomes a directory entry with no data.
+                        If strFile.EndsWith("\") Then
+                            objZipOutPutStream.PutNextEntry(New ZipEntry(strFile.Substring(3)))
+                            Continue For
+                        End If
                         ' 初始化一个fs
                         strFileStream = File.OpenRead(strFile)
                         ' 初始化一个缓冲区
