@@ -2505,4 +2505,46 @@ Public Class ExportTests
         Assert.Equal("2020", Find(f, "cobYear").Text)
         f.Dispose()
     End Sub
+
+    <Fact>
+    Public Sub ExcelEas_AnAccountSheetThatCannotBeReadStopsTheExport()
+        ' The sheet's heading has 金额 under 借方 and 贷方 with no line above them, which the
+        ' heading lookup can't read (it looks two lines up for the opening-balance caption): the
+        ' export stops with the error, and no package is made and logged as a success.
+        Dim sDir = Path.Combine(mFolder, "EAS")
+        MakeDb(Path.Combine(sDir, "科目余额表.xls"), "create table ""Sheet1$""(A,B,C,D,E,F,G,H,I);" &
+            "insert into ""Sheet1$"" values('科目代码','科目名称','方向','借方','贷方',null,null,null,null)," &
+            "(null,null,null,'金额','金额',null,null,null,null),('1001','现金','借',500,null,null,null,null,null),('2202','应付账款','贷',null,300,null,null,null,null);")
+        MakeDb(Path.Combine(sDir, "凭证.xls"), "create table ""Sheet1$""(A,B,C,D,E,F,G,H,I,J,K);" &
+            "insert into ""Sheet1$"" values('公司','记账日期','期间','凭证类型','凭证号','摘要','科目编码','科目名称','借方','贷方','制单')," &
+            "('演示公司','2020-01-15','1','记','1','购货','1001','现金',null,200,'张三'),('演示公司',null,null,null,null,'购货','2202','应付账款',200,null,null);")
+        Dim sOut = Path.Combine(mFolder, "out")
+        Dim f As Form = p8FormTests.Start(GetType(p8KingDee.frmKDEASExcel), "Year", sOut)
+        Using d As New p8FormTests.Dialogs
+            Dim ts As ToolStrip = Find(f, "tsTab")
+            GetType(p8Form.frmP8Form).GetMethod("tsTab_ItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
+                .Invoke(f, {ts, New ToolStripItemClickedEventArgs(ts.Items("tsItemhand"))})
+            Find(f, "cobServer").Text = sDir & "\凭证.xls"
+            CType(Find(f, "btnloadAcct"), Button).PerformClick()
+            Dim n = CType(Find(f, "TVItems"), TreeView).Nodes(0)
+            n.Checked = True
+            CType(f, p8Form.frmP8Form).TVItems_AfterCheck(n.TreeView, New TreeViewEventArgs(n, TreeViewAction.ByMouse))
+            For Each s In {"chkExportInfo_Inv", "chkExportInfo_Wag", "chkExportInfo_FA"}
+                CType(Find(f, s), CheckBox).Checked = False
+            Next
+            CType(Find(f, "btnTran"), Button).PerformClick()
+            Dim t0 = Date.Now
+            Do Until d.Shown.Contains("frmLog") OrElse (Date.Now - t0).TotalSeconds > 60
+                Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            Loop
+            ' The error is shown.
+            Assert.NotEmpty(d.Texts.Where(Function(s) s <> "是否确认开始导出数据?"))
+        End Using
+        f.Dispose()
+        Assert.False(Directory.Exists(sOut) AndAlso Directory.GetFiles(sOut, "*.dat", SearchOption.AllDirectories).Any())
+        If File.Exists(Path.Combine(sOut, "Export.log")) Then
+            Assert.DoesNotContain("导出数据成功!", File.ReadAllText(Path.Combine(sOut, "Export.log"), Text.Encoding.Default))
+        End If
+    End Sub
 End Class

@@ -758,10 +758,12 @@ L0:
                 Application.DoEvents()
             Next row
         Catch ex As Exception
-            ' An exception while reading is caught here without a message. The rows gathered up to
-            ' that point still go to the export below.
+            ' An exception while reading shows its text and ends the account export with False, as
+            ' the voucher export does.
             rs1 = Nothing
             cn = Nothing
+            MsgBox(ex.ToString)
+            Return bolSuccessed
         Finally
             ' Also runs when a cancel returns from inside the loop, so the ADODB connection is
             ' closed on every exit path.
