@@ -747,8 +747,8 @@ L0:
 
                 pAvi.xSetTipText(Dir(dictAcctFile("t_bal" & indexYear)) & vbCrLf & "正在搜索" & "会计科目" & "..." & rc("rowCount"))
                 ' Percentage of data rows handled. With rowStart 5 and rowCount 105, the block at
-                ' row 13 returning 8 records gives (8 + 8) / 100 × 100 = 16.
-                pAvi.xSetProgressValue((row - dictTable("rowStart") + rs1.RecordCount) / (rowCount - dictTable("rowStart")) * 100)
+                ' row 13 returning 8 records gives (8 + 8) / 101 × 100, about 16.
+                pAvi.xSetProgressValue((row - dictTable("rowStart") + rs1.RecordCount) / (rowCount - dictTable("rowStart") + 1) * 100)
                 iReaded += 1
                 If pAvi.xStoped Then Return False
 
@@ -961,7 +961,7 @@ L0:
                 End If
 
                 pAvi.xSetTipText(Dir(dictBalFile("t_bal" & indexYear)) & vbCrLf & "正在搜索" & "科目余额" & "..." & row - dictTable("rowStart") + rs1.RecordCount)
-                pAvi.xSetProgressValue((row - dictTable("rowStart") + rs1.RecordCount) / (rowCount - dictTable("rowStart")) * 100)
+                pAvi.xSetProgressValue((row - dictTable("rowStart") + rs1.RecordCount) / (rowCount - dictTable("rowStart") + 1) * 100)
                 If pAvi.xStoped Then Return bolSuccessed
 
                 row = row + iReadRow - 1
@@ -1204,7 +1204,7 @@ L0:
                     End If
 
                     pAvi.xSetTipText(Dir(dictVchFile("t_vch" & iFiles)) & vbCrLf & "正在搜索" & "会计凭证" & "..." & row - dictTable("rowStart") + rs1.RecordCount)
-                    pAvi.xSetProgressValue((row - dictTable("rowStart") + rs1.RecordCount) / (rowCount - dictTable("rowStart")) * 100)
+                    pAvi.xSetProgressValue((row - dictTable("rowStart") + rs1.RecordCount) / (rowCount - dictTable("rowStart") + 1) * 100)
                     If pAvi.xStoped Then Return bolSuccessed
 
                     row = row + iReadRow - 1
