@@ -627,7 +627,7 @@ L0:
                         ' balances are ignored.
                         If row >= 1 Then
                             '排除公司科目金蝶财务软件中设有的科目
-                            If Trim(rs(col, row - 1)) Like "[年期]初余额" Then
+                            If Trim(rs(col, row - 1) & "") Like "[年期]初余额" Then
                                 dictTable("colBegBalDebt") = col + 1
                             End If
                         End If
@@ -644,13 +644,13 @@ L0:
                             ' Three-line header layout: 金额 sits under 借方 or 贷方, which in turn sits
                             ' under the opening-balance caption. The caption may lie up to three
                             ' columns to the left.
-                            If Trim(rs(col, row - 1)) = "借方" Or Trim(rs(col - 1, row - 1)) = "借方" Then
-                                If Trim(rs(col, row - 2)) Like "[年期]初余额" Or Trim(rs(col - 1, row - 2)) Like "[年期]初余额" Then
+                            If Trim(rs(col, row - 1) & "") = "借方" Or Trim(rs(col - 1, row - 1) & "") = "借方" Then
+                                If Trim(rs(col, row - 2) & "") Like "[年期]初余额" Or Trim(rs(col - 1, row - 2) & "") Like "[年期]初余额" Then
                                     dictTable("colBegBalDebt") = col + 1
                                 End If
                             Else
-                                If Trim(rs(col, row - 1)) = "贷方" Or Trim(rs(col - 1, row - 1)) = "贷方" Then
-                                    If Trim(rs(col, row - 2)) Like "[年期]初余额" Or Trim(rs(col - 1, row - 2)) Like "[年期]初余额" Or Trim(rs(col - 2, row - 2)) Like "[年期]初余额" Or Trim(rs(col - 3, row - 2)) Like "[年期]初余额" Then
+                                If Trim(rs(col, row - 1) & "") = "贷方" Or Trim(rs(col - 1, row - 1) & "") = "贷方" Then
+                                    If Trim(rs(col, row - 2) & "") Like "[年期]初余额" Or Trim(rs(col - 1, row - 2) & "") Like "[年期]初余额" Or Trim(rs(col - 2, row - 2) & "") Like "[年期]初余额" Or Trim(rs(col - 3, row - 2) & "") Like "[年期]初余额" Then
                                         dictTable("colBegBalCredit") = col + 1
                                     End If
                                 Else
@@ -663,7 +663,7 @@ L0:
                             ' 本位币 under the opening-balance caption gives a single signed amount
                             ' column. OnTranGLBal uses it when no separate debit and credit pair
                             ' was found.
-                            If Trim(rs(col, row - 1)) Like "[年期]初余额" Or Trim(rs(col - 1, row - 1)) Like "[年期]初余额" Then
+                            If Trim(rs(col, row - 1) & "") Like "[年期]初余额" Or Trim(rs(col - 1, row - 1) & "") Like "[年期]初余额" Then
                                 dictTable("colBegBal") = col + 1
                             End If
                         End If
@@ -859,7 +859,7 @@ L0:
                     ElseIf colName = "借方" Then
                         If row >= 1 Then
                             '排除公司科目金蝶财务软件中设有的科目
-                            If Trim(rs(col, row - 1)) Like "[年期]初余额" Then
+                            If Trim(rs(col, row - 1) & "") Like "[年期]初余额" Then
                                 dictTable("colBegBalDebt") = col + 1
                             End If
                         End If
@@ -871,13 +871,13 @@ L0:
                         End If
                     ElseIf colName = "金额" Then
                         If row >= 1 Then
-                            If Trim(rs(col, row - 1)) = "借方" Or Trim(rs(col - 1, row - 1)) = "借方" Then
-                                If Trim(rs(col, row - 2)) Like "[年期]初余额" Or Trim(rs(col - 1, row - 2)) Like "[年期]初余额" Then
+                            If Trim(rs(col, row - 1) & "") = "借方" Or Trim(rs(col - 1, row - 1) & "") = "借方" Then
+                                If Trim(rs(col, row - 2) & "") Like "[年期]初余额" Or Trim(rs(col - 1, row - 2) & "") Like "[年期]初余额" Then
                                     dictTable("colBegBalDebt") = col + 1
                                 End If
                             Else
-                                If Trim(rs(col, row - 1)) = "贷方" Or Trim(rs(col - 1, row - 1)) = "贷方" Then
-                                    If Trim(rs(col, row - 2)) Like "[年期]初余额" Or Trim(rs(col - 1, row - 2)) Like "[年期]初余额" Or Trim(rs(col - 2, row - 2)) Like "[年期]初余额" Or Trim(rs(col - 3, row - 2)) Like "[年期]初余额" Then
+                                If Trim(rs(col, row - 1) & "") = "贷方" Or Trim(rs(col - 1, row - 1) & "") = "贷方" Then
+                                    If Trim(rs(col, row - 2) & "") Like "[年期]初余额" Or Trim(rs(col - 1, row - 2) & "") Like "[年期]初余额" Or Trim(rs(col - 2, row - 2) & "") Like "[年期]初余额" Or Trim(rs(col - 3, row - 2) & "") Like "[年期]初余额" Then
                                         dictTable("colBegBalCredit") = col + 1
                                     End If
                                 Else
@@ -887,7 +887,7 @@ L0:
                         End If
                     ElseIf colName = "本位币" Then
                         If row >= 1 Then
-                            If Trim(rs(col, row - 1)) Like "[年期]初余额" Or Trim(rs(col - 1, row - 1)) Like "[年期]初余额" Then
+                            If Trim(rs(col, row - 1) & "") Like "[年期]初余额" Or Trim(rs(col - 1, row - 1) & "") Like "[年期]初余额" Then
                                 dictTable("colBegBal") = col + 1
                             End If
                         End If
