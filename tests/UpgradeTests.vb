@@ -101,4 +101,27 @@ Public Class UpgradeTests
             Directory.Delete(sRoot, True)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub Zip2ReplacesTheArchiveItZippedBefore()
+        ' The tree is zipped again to the same path after a file is taken out of it: the archive
+        ' holds what the tree holds now.
+        Dim sRoot As String = Path.Combine(Path.GetTempPath(), "upg" & Guid.NewGuid.ToString("N"))
+        Dim sTree As String = Path.Combine(sRoot, "P8")
+        Directory.CreateDirectory(sTree)
+        Try
+            File.WriteAllText(Path.Combine(sTree, "a.dll"), "a")
+            File.WriteAllText(Path.Combine(sTree, "b.dll"), New String("b"c, 1000))
+            Dim sZip As String = Path.Combine(sRoot, "P8.zip")
+            Assert.True(ClsCompress.Zip2({sTree}, sRoot, sZip, "", True))
+            File.Delete(Path.Combine(sTree, "b.dll"))
+            Assert.True(ClsCompress.Zip2({sTree}, sRoot, sZip, "", True))
+            Using zf As New ZipFile(sZip)
+                Assert.Equal(1L, zf.Count)
+                Assert.True(zf.TestArchive(True))
+            End Using
+        Finally
+            Directory.Delete(sRoot, True)
+        End Try
+    End Sub
 End Class

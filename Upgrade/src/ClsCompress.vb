@@ -698,7 +698,8 @@ Public Class ClsCompress
                 Dim objZipOutPutStream As ZipOutputStream
                 ' 初始化一个具有指定流及缓冲的objZipOutPutStream
                 If File.Exists(strZipPath) = True Then
-                    strFileEntStream = File.OpenWrite(strZipPath)
+                    ' The old archive is emptied, so no tail of a longer one is left behind the new.
+                    strFileEntStream = File.Create(strZipPath)
                     objZipOutPutStream = New ZipOutputStream(strFileEntStream)
                 Else
                     strFileEntStream = File.Create(strZipPath)
