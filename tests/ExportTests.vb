@@ -2580,4 +2580,20 @@ Public Class ExportTests
         Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
         Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
     End Sub
+
+    <Fact>
+    Public Sub ExcelEas_LoadsAFolderHoldingAnotherWorkbook()
+        ' Beside the balance sheet and the journal, a workbook whose first cell is empty.
+        Dim sDir = Path.Combine(mFolder, "EAS")
+        MakeDb(Path.Combine(sDir, "科目余额表.xls"), "create table ""Sheet1$""(A,B,C,D,E,F,G,H,I);" &
+            "insert into ""Sheet1$"" values('科目代码','科目名称','方向','期初余额',null,'本期发生',null,'期末余额',null)," &
+            "(null,null,null,'借方','贷方','借方','贷方','借方','贷方'),('1001','现金','借',500,null,0,200,300,null),('2202','应付账款','贷',null,300,200,0,null,100);")
+        MakeDb(Path.Combine(sDir, "凭证.xls"), "create table ""Sheet1$""(A,B,C,D,E,F,G,H,I,J,K);" &
+            "insert into ""Sheet1$"" values('公司','记账日期','期间','凭证类型','凭证号','摘要','科目编码','科目名称','借方','贷方','制单')," &
+            "('演示公司','2020-01-15','1','记','1','购货','1001','现金',null,200,'张三'),('演示公司',null,null,null,null,'购货','2202','应付账款',200,null,null);")
+        MakeDb(Path.Combine(sDir, "说明.xls"), "create table ""Sheet1$""(A,B); insert into ""Sheet1$"" values(null,'说明'),(null,'金蝶EAS导出');")
+        Dim files = Export(GetType(p8KingDee.frmKDEASExcel), "tsItemhand", sDir & "\凭证.xls")
+        AssertPackage(files, "演示公司/2020.dat")
+        Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
+    End Sub
 End Class

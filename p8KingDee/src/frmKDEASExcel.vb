@@ -1316,7 +1316,7 @@ nextLoop:
                         End If
 
                         '取到科目代码，名称所在的行的位置
-                        If Trim(rs1(0, 0)) = "科目代码" And Trim(rs1(1, 0)) = "科目名称" Then
+                        If Trim(rs1(0, 0) & "") = "科目代码" And Trim(rs1(1, 0) & "") = "科目名称" Then
                             ' A second sheet starting with 科目代码/科目名称 in A1:B1 rejects the folder;
                             ' only one balance file is allowed.
                             If dictBalFile("TableCount") > 0 Then
@@ -1345,7 +1345,7 @@ nextLoop:
                             dictVchFile("t_vch" & dictVchFile("TableCount")) = filePath & fileRaw
                             ' The company name is taken from A2 only when A1 is 公司. OnLoadDataFile
                             ' supplies a default for file 1 otherwise.
-                            If Trim(rs1(0, 0)) = "公司" Then
+                            If Trim(rs1(0, 0) & "") = "公司" Then
                                 dictVchFile("t_vch" & dictVchFile("TableCount") & "_CompanyName") = Trim(rs1(0, 1))
                             End If
                             bolHasDataFile = True
