@@ -2596,4 +2596,19 @@ Public Class ExportTests
         AssertPackage(files, "演示公司/2020.dat")
         Assert.Equal("1001|现金|1|1;2202|应付账款|2|-1", Cols(files("Account"), 0, 1, 2, 3))
     End Sub
+
+    <Fact>
+    Public Sub ExcelEas_ReadsAJournalOfNineColumns()
+        ' The journal's heading fills columns A to I; the columns after it read as empty.
+        Dim sDir = Path.Combine(mFolder, "EAS")
+        MakeDb(Path.Combine(sDir, "科目余额表.xls"), "create table ""Sheet1$""(A,B,C,D,E,F,G,H,I);" &
+            "insert into ""Sheet1$"" values('科目代码','科目名称','方向','期初余额',null,'本期发生',null,'期末余额',null)," &
+            "(null,null,null,'借方','贷方','借方','贷方','借方','贷方'),('1001','现金','借',500,null,0,200,300,null),('2202','应付账款','贷',null,300,200,0,null,100);")
+        MakeDb(Path.Combine(sDir, "凭证.xls"), "create table ""Sheet1$""(A,B,C,D,E,F,G,H,I);" &
+            "insert into ""Sheet1$"" values('公司','记账日期','凭证类型','凭证号','摘要','科目编码','借方','贷方','制单')," &
+            "('演示公司','2020-01-15','记','1','购货','1001',null,200,'张三'),('演示公司',null,null,null,'购货','2202',200,null,null);")
+        Dim files = Export(GetType(p8KingDee.frmKDEASExcel), "tsItemhand", sDir & "\凭证.xls")
+        AssertPackage(files, "演示公司/2020.dat")
+        Assert.Equal("2020-01-15|记|1|1001|购货|0|200|张三;2020-01-15|记|1|2202|购货|200|0|张三", Cols(files("Voucher"), 1, 3, 4, 6, 13, 14, 15, 18))
+    End Sub
 End Class

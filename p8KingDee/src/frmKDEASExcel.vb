@@ -1460,7 +1460,7 @@ L0:
         Dim j As Integer = 0
         For j = 0 To 9
             ' Every named Case falls through to the count below; only Case Else skips a cell.
-            Select Case Trim(vRow(j, 0))
+            Select Case Trim(vRow(j, 0) & "")
                 Case "公司", "记账日期"
                     ' 有就有吧，暂不做处理
                     '有些凭证公司字段不存在的，只要有期间就行
