@@ -312,7 +312,7 @@ ErrLine:
         ' NULL, and converting them to Integer raises an error that ErrLine shows.
         Dim sFilter As String = "SELECT max(year(billDate)),min(year(billDate))"
         sFilter &= " FROM MasterBill"
-        sFilter &= " ORDER BY year(billDate)"
+        sFilter &= " ORDER BY 1"
 
         mFormInfo.MyP8Client.ConnectionString = m_sConn
         mFormInfo.MyP8Client.CommandText = sFilter
