@@ -54,8 +54,14 @@ Public Class frmNC6x
             ' mDBName must be set before OnLoadAcct, because Oracle8i table names are prefixed
             ' with it.
             mDBName = dbdata.Rows(i).Item(0)
-            ' OnLoadAcct uses whatever connection is already on MyP8Client, here the "master"
-            ' connection set by OnLoadDB.
+            ' OnLoadAcct uses whatever connection is already on MyP8Client, so it is set to this
+            ' database first.
+            If bolConWithServer = True Then
+                m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, cobServer.Text, "", "", txtUID.Text, txtPWD.Text)
+            Else
+                m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text)
+            End If
+            mFormInfo.MyP8Client.ConnectionString = m_sConn
             tmpdt = OnLoadAcct()
 
             If IsNothing(tmpdt) = True OrElse tmpdt.Rows.Count = 0 Then
