@@ -2611,4 +2611,33 @@ Public Class ExportTests
         AssertPackage(files, "演示公司/2020.dat")
         Assert.Equal("2020-01-15|记|1|1001|购货|0|200|张三;2020-01-15|记|1|2202|购货|200|0|张三", Cols(files("Voucher"), 1, 3, 4, 6, 13, 14, 15, 18))
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_Nc6xExportsTheCheckedBooksDatabase()
+        ' Two databases with a book each, of the same keys; the first is selected on loading, the second's book is checked.
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        For Each s In {"NCA|甲账簿|1001|现金", "NCB|乙账簿|1002|银行存款"}
+            Dim v = s.Split("|"c)
+            MakeServerDb(mServer & "/" & v(0) & ".db",
+                "create table ORG_CORP(PK_CORP text);" &
+                "create table org_accountingbook(CODE text, NAME text, pk_accountingbook text, pk_curraccchart text, pk_group text, pk_org text, pk_relorg text, pk_setofbook text);" &
+                "insert into org_accountingbook values('01','" & v(1) & "','B1','CH1','G1','C1','C1','S1');" &
+                "create table org_setofbook(pk_setofbook text, pk_standardcurr text, pk_accperiodscheme text); insert into org_setofbook values('S1','CNY','P1');" &
+                "create table bd_accperiod(pk_accperiodscheme text, periodyear int); insert into bd_accperiod values('P1',2020);" &
+                "create table bd_accperiodmonth(pk_accperiodscheme text, accperiodmth text, YEARMTH text); insert into bd_accperiodmonth values('P1','01','2020-01');" &
+                "create table ORG_DEPT(CODE text, NAME text, PK_ORG text, Pk_Dept text); create table BD_CUST_SUPPLIER(CODE text, NAME text, PK_ORG text, Pk_Cust_Sup text);" &
+                "create table BD_CUSTOMER(CODE text, NAME text, PK_ORG text, pk_customer text); create table BD_SUPPLIER(CODE text, NAME text, PK_ORG text, Pk_Supplier text);" &
+                "create table BD_ACCASOA(PK_ACCASOA text, PK_ACCOUNT text, NAME text, PK_ACCCHART text); insert into BD_ACCASOA values('AS1','AC1','" & v(3) & "','CH1');" &
+                "create table BD_ACCOUNT(PK_ACCOUNT text, CODE text, NAME text, balanorient text, UNIT text); insert into BD_ACCOUNT values('AC1','" & v(2) & "','" & v(3) & "','0',null);" &
+                "create table BD_MEASDOC(PK_MEASDOC text); create table Bd_ACCASS(pk_accasoa text, Id int, Pk_Entity text); create table BD_ACCASSITEM(pk_accassitem text, Code text);" &
+                "create table GL_BALANCE(PK_ACCASOA text, PK_ACCOUNTINGBOOK text, YEAR text, PERIOD text, LOCALDEBITAMOUNT real, LOCALCREDITAMOUNT real, DEBITQUANTITY real, CREDITQUANTITY real, ASSID text);" &
+                "create table GL_DOCFREE1(ASSID text, f1 text, f4 text, f5 text, f12 text, f13 text);" &
+                "create table gl_voucher(pk_voucher text, prepareddate text, period text, NUM int, attachment int, pk_vouchertype text, billmaker text, PK_ACCOUNTINGBOOK text, year text, discardflag text, dr int);" &
+                "create table gl_detail(pk_voucher text, ACCOUNTCODE text, Assid text, explanation text, localdebitamount real, localcreditamount real, debitquantity real, creditquantity real, dr int);" &
+                "create table bd_vouchertype(Pk_Vouchertype text, Name text, PK_ORG text);")
+        Next
+        Dim files = Export(GetType(jaldaRa.frmNC6x), "tsItemSQL Server", mServer, "sa", "sa", iSet:=1)
+        AssertPackage(files, "乙账簿/2020.dat")
+        Assert.Equal("1002|银行存款", Cols(files("Account"), 0, 1))
+    End Sub
 End Class
