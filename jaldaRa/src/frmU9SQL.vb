@@ -1177,7 +1177,8 @@ PROC_ERR:
             ' run keep using it instead of m_DataConn.
             mFormInfo.MyP8Client.ConnectionString = m_sConn
             mFormInfo.MyP8Client.CommandText = sSql
-            mFormInfo.MyP8Client.Exec()
+            ' Exec returns the error's text rather than raising it.
+            If mFormInfo.MyP8Client.Exec() <> "" Then Return False
             bolOK = True
         Catch ex As Exception
 
