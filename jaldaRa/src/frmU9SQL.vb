@@ -175,6 +175,8 @@ PROC_ERR:
         Me.sCompanyName = e.Tag.item(1).ToString.Trim
         ' hsdwdm; every export query filters gsdm by this value.
         m_PK_Corp = e.Tag.item(0)
+        ' The company's ztbh, which the queries filter zth on, as OnLoadTreeItem writes it.
+        vAcct(0) = e.Tag.item(2)
         Call OnTranBatch()
 
     End Function
