@@ -2661,4 +2661,15 @@ Public Class ExportTests
         AssertPackage(files, "甲单位/2020.dat")
         Assert.Equal("1001|现金", Cols(files("Account"), 0, 1))
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_U9ExportsTheCheckedCompanysSet()
+        ' anyisys lists no set: the databases holding gl_yeb are the sets; the first set's company is selected on loading, the second's checked.
+        MakeServerDb(mServer & "/anyisys.db", "create table AnyiGL(zth text, ztmc text, dbname text);")
+        MakeU9Set("ANYI001", "甲单位", "1001", "现金")
+        MakeU9Set("ANYI002", "乙单位", "1002", "银行存款")
+        Dim files = Export(GetType(jaldaRa.frmU9SQL), Nothing, mServer, "sa", "sa", iSet:=1)
+        AssertPackage(files, "乙单位/2020.dat")
+        Assert.Equal("1002|银行存款", Cols(files("Account"), 0, 1))
+    End Sub
 End Class

@@ -1175,9 +1175,8 @@ PROC_ERR:
         Try
             Dim sSql As String
             sSql = "Select * from " & sTableName
-            ' This switches the shared client to m_sConn, and the queries that follow in the same
-            ' run keep using it instead of m_DataConn.
-            mFormInfo.MyP8Client.ConnectionString = m_sConn
+            ' The queries that follow in the same run keep this connection, the exported set's.
+            mFormInfo.MyP8Client.ConnectionString = m_DataConn
             mFormInfo.MyP8Client.CommandText = sSql
             ' Exec returns the error's text rather than raising it.
             If mFormInfo.MyP8Client.Exec() <> "" Then Return False
