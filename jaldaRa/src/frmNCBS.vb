@@ -606,8 +606,6 @@ L0:
         m_PK_AccPeriodScheme = vAcct.Item(4)
         m_PK_StartAccPeriod = vAcct.Item(5)
         m_PK_SubjScheme = vAcct.Item(6)
-        ' Only the earliest year's period key is refreshed here.
-        InitPeriodParas(0, 0, m_PK_AccPeriod)
         ' For an export, sCompanyName is the book's name, not the entity name set in OnLoadYear.
         sCompanyName = e.Text
         If bolConWithServer Then
@@ -615,6 +613,9 @@ L0:
         Else
             m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, mDBName, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
         End If
+        mFormInfo.MyP8Client.ConnectionString = m_sConn
+        ' Only the earliest year's period key is refreshed here, on the book's database.
+        InitPeriodParas(0, 0, m_PK_AccPeriod)
 
 
         ' OnTranBatch exports the book whose fields were just set, so the connection must be built
