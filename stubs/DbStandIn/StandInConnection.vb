@@ -122,6 +122,8 @@ Public Class StandInConnection
             If Engine = eStandInEngine.AnyWhere AndAlso String.Compare(sUser, "DBA", True) <> 0 Then arrOwner.Add("DBA")
         ElseIf StandInSource.xIsServerForm(mConnectionString) Then
             arrOwner.Add("dbo")
+            ' SQL Server、ASE 登录用户自己的表 (用户.表)
+            If String.Compare(sUser, "dbo", True) <> 0 Then arrOwner.Add(sUser)
         End If
         For Each sOwner As String In arrOwner
             If sOwner <> "" AndAlso String.Compare(sOwner, "main", True) <> 0 AndAlso String.Compare(sOwner, "temp", True) <> 0 AndAlso sOpen <> ":memory:" Then
