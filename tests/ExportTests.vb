@@ -2672,4 +2672,26 @@ Public Class ExportTests
         AssertPackage(files, "乙单位/2020.dat")
         Assert.Equal("1002|银行存款", Cols(files("Account"), 0, 1))
     End Sub
+
+    <Fact>
+    Public Sub SqlServer_V9ExportsTheAccountsProjectCategory()
+        ' A ledger with one project category (D1, 部门), which account 1001 carries in 2020; the tables are the login V9's.
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        MakeServerDb(mServer & "/V9.db",
+            "create table SYS_DWML(dwbm text, dwmc text, sjdwmc text); insert into SYS_DWML values('001','甲公司','集团');" &
+            "create table sys_kjnd(nd text); insert into sys_kjnd values('2020');" &
+            "create table sys_kjqj(nd text, yf int, qsrq text, jsrq text); insert into sys_kjqj values('2020',1,'2020-01-01','2020-01-31');" &
+            "create table zz_bz(dwbm text, bzbm text, bbbz text); insert into zz_bz values('001','RMB','Y');" &
+            "create table ZZ_DL(dwbm text, DLBM text, DLMC text, FJFA text); insert into ZZ_DL values('001','D1','部门','2');" &
+            "create table zz_xm(dwbm text, DLBM text, xmbm text, xmmc text, xmjc int, MJBZ text); insert into zz_xm values('001','D1','01','财务部',1,'Y');" &
+            "create table ZZ_KM(DWBM text, KMBM text, KMMC text, YEFX text); insert into ZZ_KM values('001','1001','现金','1'),('001','2202','应付账款','2');" &
+            "create table ZZ_DLKM(dwbm text, kmbm text, DLBM text, QSND text, ZZND text); insert into ZZ_DLKM values('001','1001','D1','2000','9999');" &
+            "create table zz_ye(dwbm text, kjnd text, kjqj text, bzbm text, kmbm text, qcye3 real, QCQUANTITY real, jfse3 real, dfse3 real, JQUANTITY real, DQUANTITY real);" &
+            "create table zz_xmye(dwbm text, kjnd text, kjqj text, bzbm text, kmbm text, xmbm1 text, xmbm2 text, xmbm3 text, qcye3 real, QCQUANTITY real);" &
+            "create table ZZ_PZ(dwbm text, GLH int, ZDRQ text, KJND text, KJQJ text, LBJC text, PZBM int, FDJS int, ZDRM text);" &
+            "create table ZZ_FL(DWBM text, GLH int, FLH int, KMBM text, XMBM1 text, XMBM2 text, XMBM3 text, ZYNR text, JFSE3 real, DFSE3 real, JQuantity real, DQuantity real);")
+        Dim files = Export(GetType(jaldaRa.frmV9ERP), Nothing, mServer, "V9", "V9")
+        AssertPackage(files, "甲公司/2020.dat")
+        Assert.Equal("1001|1|D1;2202|0|", Cols(files("Account"), 0, 4, 5))
+    End Sub
 End Class

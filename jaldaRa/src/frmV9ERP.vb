@@ -526,6 +526,10 @@ ErrHandle:
         ' at no fewer than three. It then sets how many project columns every later file carries.
         If iMaxProjectCount < 3 Then
             ReDim Preserve vProj(1, 2)
+            For i = 0 To tmpDataTable.Rows.Count - 1
+                vProj(0, i) = tmpDataTable.Rows(i).Item(0)
+                vProj(1, i) = tmpDataTable.Rows(i).Item(1)
+            Next
             For i = tmpDataTable.Rows.Count To 2
                 vProj(0, i) = ""
             Next
