@@ -396,6 +396,7 @@ ErrHandle:
         Else
             m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, mDBName, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
         End If
+        mFormInfo.MyP8Client.ConnectionString = m_sConn
         MyBase.OnTranBatch()
     End Function
 
