@@ -272,7 +272,7 @@ ErrHandle:
         sCompanyName = CType(vAcct(2), String)
         vSQL = "select distinct min(nd),max(nd) "
         vSQL = vSQL & " from " & fn_TBName("sys_kjnd")
-        vSQL = vSQL & " Order by nd"
+        vSQL = vSQL & " Order by 1"
 
         If bolConWithServer Then
             m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, mDBName, Me.cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
