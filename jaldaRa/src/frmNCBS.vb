@@ -606,6 +606,7 @@ L0:
         m_PK_AccPeriodScheme = vAcct.Item(4)
         m_PK_StartAccPeriod = vAcct.Item(5)
         m_PK_SubjScheme = vAcct.Item(6)
+        m_StartAccYear = vAcct.Item(7)
         ' For an export, sCompanyName is the book's name, not the entity name set in OnLoadYear.
         sCompanyName = e.Text
         If bolConWithServer Then
