@@ -2641,13 +2641,13 @@ Public Class ExportTests
         Assert.Equal("1002|银行存款", Cols(files("Account"), 0, 1))
     End Sub
 
-    ''' <summary>A set's database for frmU9SQL: company 001 (set 001) of the name, with one account; no GL_XMZL, no PUBZYXX.</summary>
-    Private Sub MakeU9Set(sDb As String, sName As String, sCode As String, sAcct As String)
+    ''' <summary>A set's database for frmU9SQL: company 001 (of set sSet) of the name, with one account; no GL_XMZL, no PUBZYXX.</summary>
+    Private Sub MakeU9Set(sDb As String, sName As String, sCode As String, sAcct As String, Optional sSet As String = "001")
         MakeServerDb(mServer & "/" & sDb & ".db",
-            "create table GL_ZTCS(ztbh text, ZTMC text, hsdwdm text); insert into GL_ZTCS values('001','" & sName & "','001');" &
-            "create table PubKjqj(kjnd int, kjqjxh int, zth text, gsdm text, jsrq text); insert into PubKjqj values(2020,1,'001','001','20200131');" &
+            "create table GL_ZTCS(ztbh text, ZTMC text, hsdwdm text); insert into GL_ZTCS values('" & sSet & "','" & sName & "','001');" &
+            "create table PubKjqj(kjnd int, kjqjxh int, zth text, gsdm text, jsrq text); insert into PubKjqj values(2020,1,'" & sSet & "','001','20200131');" &
             "create table GL_Fzxlb(gsdm text, kjnd text, SFQY int, lbdm text, lbmc text); create table GL_Fzxzl(gsdm text, kjnd text, lbdm text, fzdm text, fzmc text);" &
-            "create table GL_Kmxx(zth text, gsdm text, kjnd text, kmdm text, kmmc text, kmxz text, yefx text, fzhs text); insert into GL_Kmxx values('001','001','2020','" & sCode & "','" & sAcct & "','1','J','');" &
+            "create table GL_Kmxx(zth text, gsdm text, kjnd text, kmdm text, kmmc text, kmxz text, yefx text, fzhs text); insert into GL_Kmxx values('" & sSet & "','001','2020','" & sCode & "','" & sAcct & "','1','J','');" &
             "create table gl_yeb(gsdm text, zth text, kjnd text, yeblx text, kmdm text, ncj real, ncd real, yj1 real, yd1 real, fzdm0 text, fzdm1 text, fzdm2 text, fzdm3 text, fzdm4 text, fzdm5 text, fzdm6 text, fzdm7 text, fzdm8 text, fzdm9 text, fzdm10 text);" &
             "create table GL_Pzml(gsdm text, zth text, kjqj text, pzly text, pzh text, pzrq text, fjzs int, jzr text, sr text);" &
             "create table GL_Pznr(gsdm text, zth text, kjqj text, pzly text, pzh text, flh int, kmdm text, bmdm text, xmdm text, zydm text, wldm text, fzdm4 text, fzdm5 text, fzdm6 text, fzdm7 text, fzdm8 text, fzdm9 text, fzdm10 text, zy text, jdbz text, je real, sl real);")
@@ -2664,10 +2664,10 @@ Public Class ExportTests
 
     <Fact>
     Public Sub SqlServer_U9ExportsTheCheckedCompanysSet()
-        ' anyisys lists no set: the databases holding gl_yeb are the sets; the first set's company is selected on loading, the second's checked.
+        ' anyisys lists no set: the databases holding gl_yeb are the sets (001 and 002); the first set's company is selected on loading, the second's checked.
         MakeServerDb(mServer & "/anyisys.db", "create table AnyiGL(zth text, ztmc text, dbname text);")
         MakeU9Set("ANYI001", "甲单位", "1001", "现金")
-        MakeU9Set("ANYI002", "乙单位", "1002", "银行存款")
+        MakeU9Set("ANYI002", "乙单位", "1002", "银行存款", "002")
         Dim files = Export(GetType(jaldaRa.frmU9SQL), Nothing, mServer, "sa", "sa", iSet:=1)
         AssertPackage(files, "乙单位/2020.dat")
         Assert.Equal("1002|银行存款", Cols(files("Account"), 0, 1))

@@ -164,8 +164,8 @@ PROC_ERR:
         Return bolflag
     End Function
     ''' <summary>
-    ''' Sets the account-set row, company name and company code that the export queries read; these
-    ''' must be set before OnTranBatch.
+    ''' Sets the account-set row, company name, company code and connection that the export
+    ''' queries read; these must be set before OnTranBatch.
     ''' </summary>
     Private Function iniTranPar(ByVal e As TreeNode) As Boolean
         sCompanyName = e.Parent.Text
@@ -177,6 +177,19 @@ PROC_ERR:
         m_PK_Corp = e.Tag.item(0)
         ' The company's ztbh, which the queries filter zth on, as OnLoadTreeItem writes it.
         vAcct(0) = e.Tag.item(2)
+        ' OnTranBatch reads the periods (OnLoadPeriod) on the shared client before OnMyTranProc
+        ' connects, so the client is set to the set's database here, as OnMyTranProc finds it.
+        If mFormInfo.eCollectStyle = clsComm.eCollectStyle.eAcct Then
+            m_Curdbname = vAcct(3).ToString.Trim
+        Else
+            m_Curdbname = vAcct(2)
+        End If
+        If bolConWithServer Then
+            m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, m_Curdbname, Me.cobServer.Text, "", "", Me.txtUID.Text, Me.txtPWD.Text)
+        Else
+            m_sConn = DBExpand.xGetConntionString(ModPub.ConfigData, mFormInfo.eDataBaseType, m_Curdbname, Me.txtIP.Text, Me.txtInstance.Text, Me.txtPort.Text, Me.txtUID.Text, Me.txtPWD.Text)
+        End If
+        mFormInfo.MyP8Client.ConnectionString = m_sConn
         Call OnTranBatch()
 
     End Function
