@@ -471,6 +471,7 @@ OnErr:
         Else
             m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
         End If
+        mFormInfo.MyP8Client.ConnectionString = m_sConn
         Call OnTranBatch()
     End Function
 
