@@ -62,7 +62,7 @@ Public Class ExportTests
     ''' export wrote them, exchanged back) and Export.log. A begin period exports from it to the
     ''' year's last, in the Period format.
     ''' </summary>
-    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False, Optional bPerPeriod As Boolean = False, Optional bFA As Boolean = False, Optional iBegPeriod As Integer = 0, Optional bInv As Boolean = False, Optional iSet As Integer = 0, Optional iAlso As Integer = -1) As Dictionary(Of String, String())
+    Private Function Export(t As Type, sTab As String, sServer As String, Optional sUid As String = "", Optional sPwd As String = "", Optional bSelect As Boolean = False, Optional bPerPeriod As Boolean = False, Optional bFA As Boolean = False, Optional iBegPeriod As Integer = 0, Optional bInv As Boolean = False, Optional iSet As Integer = 0, Optional iAlso As Integer = -1, Optional sCustName As String = "") As Dictionary(Of String, String())
         Dim sOut = Path.Combine(mFolder, "out")
         Dim f As Form = p8FormTests.Start(t, If(iBegPeriod > 0, "Period", "Year"), sOut)
         ' The setting that has the balances written period by period.
@@ -99,6 +99,8 @@ Public Class ExportTests
             End If
             ' The inventory data, where the collector reads it alone.
             If bInv Then CType(Find(f, "chkExportInfo_Inv"), CheckBox).Checked = True
+            ' The unit name typed in, where the collector fills none on loading.
+            If sCustName <> "" Then Find(f, "txtCustName").Text = sCustName
             CType(Find(f, "btnTran"), Button).PerformClick()
             Dim t0 = Date.Now
             Do Until d.Shown.Contains("frmLog") OrElse (Date.Now - t0).TotalSeconds > 60
@@ -2723,5 +2725,32 @@ Public Class ExportTests
         Dim files = Export(GetType(jaldaRa.frmNC20), "tsItemSQL Server", mServer, "sa", "sa")
         AssertPackage(files, "甲账簿/2020.dat")
         Assert.Equal("1001|现金", Cols(files("Account"), 0, 1))
+    End Sub
+
+    <Fact>
+    Public Sub SqlServer_Nc30ExportsTheCheckedBooksDatabase()
+        ' Two databases with a book each, of the same keys; the first's book is selected on loading, the second's is checked.
+        MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
+        For Each s In {"NCA|甲公司|1001|现金", "NCB|乙公司|1002|银行存款"}
+            Dim v = s.Split("|"c)
+            MakeServerDb(mServer & "/" & v(0) & ".db",
+                "create table bd_corp(unitcode text, unitname text, pk_corp text, PK_CURRENCY text, ishasaccount text, dr int); insert into bd_corp values('01','" & v(1) & "','C1','CNY','Y',0);" &
+                "create table SM_CREATECORP(pk_corp text, funccode text, ACCOUNTYEAR text, ACCOUNTMONTH text); insert into SM_CREATECORP values('C1','2002','2020','01');" &
+                "create table bd_accperiod(pk_accperiod text, periodyear int, dr int); insert into bd_accperiod values('P1',2020,0);" &
+                "create table bd_accperiodmonth(pk_accperiod text, month text, begindate text, enddate text, isadj text, dr int); insert into bd_accperiodmonth values('P1','01','2020-01-01','2020-01-31','N',0);" &
+                "create table bd_cubasdoc(custcode text, custname text, pk_corp text, dr int);" &
+                "create table bd_subjtype(pk_subjtype text, typeindex int); insert into bd_subjtype values('T1',1);" &
+                "create table bd_subjass(pk_bdinfo text, pk_accsubj text); create table bd_bdinfo(pk_bdinfo text, TABLEPKNAME text);" &
+                "create table bd_accsubj(pk_accsubj text, PK_CORP text, subjcode text, subjname text, balanorient int, pk_subjtype text, dr int);" &
+                "insert into bd_accsubj values('S1','C1','" & v(2) & "','" & v(3) & "',1,'T1',0);" &
+                "create table gl_balance(pk_corp text, pk_accsubj text, year text, period text, localdebitamount real, localcreditamount real, debitquantity real, creditquantity real, assid text, dr int);" &
+                "create table gl_freevalue(freevalueid text, checktype text, valuecode text, dr int);" &
+                "create table bd_voucherType(pk_vouchertype text, vouchtypename text);" &
+                "create table gl_voucher(pk_voucher text, pk_corp text, year text, period text, prepareddate text, pk_vouchertype text, no int, attachment int, voucherkind int, DISCARDFLAG text, dr int);" &
+                "create table gl_detail(pk_detail text, pk_voucher text, pk_accsubj text, assid text, explanation text, localdebitamount real, localcreditamount real, debitquantity real, creditquantity real, dr int);")
+        Next
+        Dim files = Export(GetType(jaldaRa.frmNC30), "tsItemSQL Server", mServer, "sa", "sa", iSet:=1, sCustName:="乙公司")
+        AssertPackage(files, "乙公司/2020.dat")
+        Assert.Equal("1002|银行存款", Cols(files("Account"), 0, 1))
     End Sub
 End Class

@@ -532,6 +532,7 @@ L1:
         Else
             m_sConn = xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
         End If
+        mFormInfo.MyP8Client.ConnectionString = m_sConn
 
         OnTranBatch()
     End Function
