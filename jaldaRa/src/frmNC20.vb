@@ -352,6 +352,13 @@ OnErr:
         MyBase.sCompanyName = Me.sCompanyName
         ' Raises if vAcct is Nothing, and the handler reports it.
         m_PK_StartAccPeriod = vAcct(5) '账套启用期间
+        ' The client is on the database loaded, clicked or exported last, so it is set to the book's.
+        If bolConWithServer Then
+            m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, cobServer.Text, "", "", txtUID.Text, txtPWD.Text, "", "", "")
+        Else
+            m_sConn = CommLib.DBExpand.xGetConntionString(ConfigData, mFormInfo.eDataBaseType, mDBName, txtIP.Text, txtInstance.Text, txtPort.Text, txtUID.Text, txtPWD.Text, "", "", "")
+        End If
+        mFormInfo.MyP8Client.ConnectionString = m_sConn
         ' Min and max years cover all rows of bd_accperiod, not one book. With no rows, iMin and
         ' iMax stay 0 and the base receives (0, 0).
         sql = "select min(p.periodyear),max(p.periodyear) "
