@@ -2782,4 +2782,24 @@ Public Class ExportTests
         Dim files = Export(GetType(jaldaRa.frmNC20), "tsItemSQL Server", mServer, "sa", "sa")
         AssertPackage(files, "甲账簿/2019.dat")
     End Sub
+
+    <Fact>
+    Public Sub DBase_AyOffersTheYearsOfTheDataFolder()
+        ' Two years' a_km<year>.dbf files, in whatever order Dir lists them; the last year is exported.
+        Dim sDir = Path.Combine(mFolder, "AY")
+        MakeDb(Path.Combine(sDir, "ay.db"),
+            "create table a_yj2020(NY text, KJBEGIN text); insert into a_yj2020 values('202001','2020-01-01');" &
+            "create table wldm2020(DWBH text, DWMC text, WLMX text);" &
+            "create table a_km2020(KMDM text, KMMC text, KMXZ text, KMLB text); insert into a_km2020 values('1001','现金','1','0');" &
+            "create table kmye2020(KMDM text, KMYEFX text, WBDM text, KMNCYE real); insert into kmye2020 values('1001','借',null,500);" &
+            "create table kmsl2020(KMDM text, KMSLYE real); create table wlsl2020(KMDM text, DWBH text, NCJFSL real, NCDFSL real);" &
+            "create table wlkm2020(KMDM text, DWBH text, NCJFYE real, NCDFYE real);" &
+            "create table a_pz2020(PZRQ text, PZH text, FJZS int, KMDM text, WLDM text, ZY text, JD text, RMB real, SL real, SR text);")
+        For Each s In {"a_cz.DBF", "a_km2019.dbf", "a_km2020.dbf"}
+            File.WriteAllBytes(Path.Combine(sDir, s), New Byte() {})
+        Next
+        Dim files = Export(GetType(AccountExport.frm3xDBF), "tsItemhand", sDir)
+        AssertPackage(files, "AY/2020.dat")
+        Assert.Equal("1001|现金", Cols(files("Account"), 0, 1))
+    End Sub
 End Class

@@ -348,8 +348,8 @@ lErr:
         Loop
 
         If arrYear.Count <> 0 Then
-            ' The first and last entries found bound the year range, so the order Dir returns
-            ' decides them.
+            ' Dir gives no sorted order; the first and last years bound the range.
+            arrYear.Sort()
             MyBase.OnLoadYear(arrYear(0), arrYear(arrYear.Count - 1))
         Else
             MsgBox("无可用的帐套文件!", MsgBoxStyle.Critical, "")
