@@ -1,7 +1,7 @@
 ' Stand-in for the functions and operators of Jet (Access, Paradox, dBase, text, Excel) and Visual
 ' FoxPro that the collectors' SQL calls and SQLite lacks, registered as SQLite functions: the
 ' operators & (jet_concat), + (jet_add) and - (jet_sub) as StandInSqlJet writes them, Val, CDate, CInt,
-' CLng, CDbl, CStr, UCase, Format (jet_format), Str (jet_str), Switch and InStr with a start (instr of 3 arguments).
+' CLng, Int, CDbl, CStr, UCase, Format (jet_format), Str (jet_str), Switch and InStr with a start (instr of 3 arguments).
 ' Null in gives Null out, but where Jet raises "Invalid use of Null" (Val, CDate, CInt, CLng, CDbl, CStr, Str).
 ' Dates are held as text in the SQLite files; text of the form yyyy-MM-dd [HH:mm:ss[.fff]] is a date
 ' here, and a date result is written that way (without the time when it is midnight).
@@ -152,6 +152,16 @@ End Class
 <SqliteFunction(Name:="clng", Arguments:=1, FuncType:=FunctionType.Scalar)>
 Friend Class fnJetCLng
     Inherits fnJetCInt
+End Class
+
+' int(x): 不大于它的最大整数 (VB 的 Int); Null 为 Null
+<SqliteFunction(Name:="int", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Friend Class fnJetInt
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        If xIsNull(args(0)) Then Return DBNull.Value
+        Return CLng(Math.Floor(xJetConvNumber(args(0))))
+    End Function
 End Class
 
 ' cdbl(x): 双精度数; Null 与不是数的文本为错误
