@@ -2802,4 +2802,26 @@ Public Class ExportTests
         AssertPackage(files, "AY/2020.dat")
         Assert.Equal("1001|现金", Cols(files("Account"), 0, 1))
     End Sub
+
+    <Fact>
+    Public Sub Text_LcBackupExportsEachLineOfTheTables()
+        ' LSTABLE.TXT lists each table's data file (in ZW\) and columns; the files' lines end in CR LF.
+        Dim sDir = Path.Combine(mFolder, "LCBAK")
+        Directory.CreateDirectory(Path.Combine(sDir, "ZW"))
+        File.WriteAllText(Path.Combine(sDir, "LSTABLE.TXT"), String.Join(vbCrLf,
+            "ZW	ZWKMZD	KMZD.TXT	科目	ZWKMZD_KMBH C 20,ZWKMZD_KMMC C 60,ZWKMZD_YEFX C 1",
+            "ZW	ZWKMJE	KMJE.TXT	余额	ZWKMJE_KMBH C 20,ZWKMJE_KJND C 4,ZWKMJE_KJQJ C 2,ZWKMJE_NCYE N 16,ZWKMJE_DQYE N 16,ZWKMJE_JFFS N 16,ZWKMJE_DFFS N 16",
+            "ZW	ZWPZFL	PZFL.TXT	凭证明细	ZWPZFL_PZNM C 10,ZWPZFL_KMBH C 20,ZWPZFL_ZY C 60,ZWPZFL_JZFX C 1,ZWPZFL_JE N 16,ZWPZFL_SL N 16",
+            "ZW	ZWPZK	PZK.TXT	凭证	ZWPZK_PZNM C 10,ZWPZK_KJND C 4,ZWPZK_KJQJ C 2,ZWPZK_PZRQ C 8,ZWPZK_LXBH C 2,ZWPZK_PZBH C 6,ZWPZK_FJZS N 4,ZWPZK_ZDR C 20",
+            "ZW	ZWPZLX	PZLX.TXT	凭证类型	ZWPZLX_LXBH C 2,ZWPZLX_LXMC C 20") & vbCrLf, Text.Encoding.Default)
+        For Each kv In {({"KMZD.TXT", "1001	现金	1", "2202	应付账款	0"}), ({"KMJE.TXT", "1001	2020	01	500	300	0	200", "2202	2020	01	300	100	200	0"}),
+                         ({"PZFL.TXT", "P1	1001	购货	0	200	0", "P1	2202	购货	1	200	0"}), ({"PZK.TXT", "P1	2020	01	20200115	01	0001	1	张三"}), ({"PZLX.TXT", "01	记"})}
+            File.WriteAllText(Path.Combine(sDir, "ZW", kv(0)), String.Join(vbCrLf, kv.Skip(1)) & vbCrLf, Text.Encoding.Default)
+        Next
+        Dim files = Export(GetType(p8LC.frmDBBack), "tsItemhand", Path.Combine(sDir, "LSTABLE.TXT"))
+        AssertPackage(files, "LSTABLE/2020.dat")
+        Assert.Equal("1001|现金|1;2202|应付账款|-1", Cols(files("Account"), 0, 1, 3))
+        Assert.Equal("1001|500;2202|-300", Cols(files("Balance"), 0, 7))
+        Assert.Equal("2020-01-15|1001|购货|0|200;2020-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
+    End Sub
 End Class

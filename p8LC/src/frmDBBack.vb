@@ -578,9 +578,8 @@ Errhand:
     Private Function OnGetData(ByVal sFile As String) As Object
         Dim myStreamReader As New System.IO.StreamReader(sFile, System.Text.Encoding.Default)
         With myStreamReader
-            ' The delimiter array holds one Char, so only the first character of vbCrLf splits the
-            ' text. Line feeds stay at the start of the following element.
-            OnGetData = .ReadToEnd.Split(New Char() {vbCrLf})
+            ' Split at each CR LF, so no line keeps the line feed.
+            OnGetData = .ReadToEnd.Split(New String() {vbCrLf}, StringSplitOptions.None)
             .Close()
         End With
     End Function
@@ -609,8 +608,7 @@ Errhand:
         '如果找到一个应该被导出的字段，导出字段头，然后导出相应字段的内容
         For i = 0 To UBound(m_Table) - 1
             ' Matching is by substring: a line qualifies when its first tab field contains sFlg
-            ' and its second contains sTable. Field 0 is trimmed because each line after the first
-            ' begins with the line feed left over from OnGetData's split. And evaluates both
+            ' and its second contains sTable; field 0 is trimmed. And evaluates both
             ' Splits, so a line with no tab raises an error, which jumps to Errhand and ends this
             ' table's import.
             If InStr(Split(m_Table(i), Chr(9))(0).Trim, sFlg) > 0 And InStr(Split(m_Table(i), Chr(9))(1), sTable) > 0 Then
