@@ -2824,4 +2824,22 @@ Public Class ExportTests
         Assert.Equal("1001|500;2202|-300", Cols(files("Balance"), 0, 7))
         Assert.Equal("2020-01-15|1001|购货|0|200;2020-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
     End Sub
+
+    <Fact>
+    Public Sub InterBase_E2ExportsTheWholeYearAfterTheStartYear()
+        ' A set started in April 2020, now in 2021: the year offered last, 2021, runs from January.
+        Dim sFile = MakeDb(Path.Combine(mFolder, "e2.gdb"),
+            "create table AccInfo(CORPNAME text, StartYear int, CurrYear int, StartMon int, CurrMon int); insert into AccInfo values('演示公司',2020,2021,4,1);" &
+            "create table subject(id int, subcode text, name text, dcflag text, paytype int); insert into subject values(1,'1001','现金','D',0),(2,'2202','应付账款','C',0);" &
+            "create table balance(subid int, yearmon text, bdebit real, bcredit real, bdamt real, bcamt real); insert into balance values(1,'202101',500,0,0,0),(1,'202104',300,0,0,0);" &
+            "create table Client(Clientid int, ClientNo text, shortname text); create table Vendor(VendorID int, VendorNo text, shortname text);" &
+            "create table ClientBala(subid int, Clientid int, yearmon text, bdebit real, bcredit real); create table VendorBALA(subid int, VendorID int, yearmon text, bdebit real, bcredit real);" &
+            "create table credtype(credtypeid int, name text); insert into credtype values(1,'记');" &
+            "create table credence(credid int, creddate text, yearmon text, credtypeid int, credno int, billnumber int, BILLMAKER text); insert into credence values(1,'2021-01-15','202101',1,1,1,'张三');" &
+            "create table creditem(credid int, subid int, Clientid int, Vendorid int, brief text, debit real, credit real, fenluno int); insert into creditem values(1,1,null,null,'购货',0,200,1),(1,2,null,null,'购货',200,0,2);")
+        Dim files = Export(GetType(p8Super.frmE2Int), "tsItemhand", sFile)
+        AssertPackage(files, "演示公司/2021.dat")
+        Assert.Equal("1001|500", Cols(files("Balance"), 0, 7))
+        Assert.Equal("2021-01-15|1001|购货|0|200;2021-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
+    End Sub
 End Class

@@ -19,6 +19,7 @@ Public Class frmE2Int
     Private m_sConn As String
     Private iMaxProjectCount As Integer
     Private m_SD_Ver As String
+    Private m_iStartYear, m_iStartMon As Int32
     Private sServer As String
 
     Public Sub New()
@@ -315,7 +316,9 @@ Err1:
         iEndYear = SD_Option("CurrYear")
         iBegPeriod = SD_Option("StartMon")
         iEndPeriod = SD_Option("CurrMon")
-        BegPeriod = iBegPeriod
+        ' Kept apart: iBegYear and BegPeriod take the year and period chosen for the export.
+        m_iStartYear = iBegYear
+        m_iStartMon = iBegPeriod
 
         If iBegYear <= 0 Or iEndYear <= 0 Then
             CommLib.ModPub.MsgBox("速达财务软件帐套信息丢失!", MsgBoxStyle.Critical, "")
@@ -339,8 +342,8 @@ Err1:
 
         ' Only the account set's starting year begins at its starting month. For example, a start
         ' of 2020 month 4 offers periods 4 to 12 for 2020 and 1 to 12 for every other year.
-        If iBegYear = CurYear Then
-            For m = BegPeriod To 12
+        If m_iStartYear = CurYear Then
+            For m = m_iStartMon To 12
                 arrPeriods.Add(m)
             Next
         Else
