@@ -553,10 +553,10 @@ err:
             strSql &= " where a.currentperiod=" & BegPeriod
             strSql &= " and a.Year=" & CurYear
             strSql &= " ) a group by a.科目代码,a.科目名称,a.direction) a "
-            ' The prefix join adds each account's amount into every account whose code starts its
+            ' The prefix join adds each account's amount into every account of CurYear whose code starts its
             ' code. Amounts on 100201 and 100202 both add into 1002. Accounts with no journal rows
             ' get 0.
-            strSql &= " right join AA_Account b on a.KMDM like b.code+'%' group by b.code "
+            strSql &= " right join AA_Account b on a.KMDM like b.code+'%' and b.accountingyear=" & CurYear & " group by b.code "
             strSql &= " union all "
             ' There is one union block per analysis category. Each fills only its own XMDM slot
             ' and leaves the others ''. The amount is abs(Dr - Cr), so Dr 100 and Cr 300 give 200.
