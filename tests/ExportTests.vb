@@ -2843,7 +2843,7 @@ Public Class ExportTests
         Assert.Equal("2021-01-15|1001|购货|0|200;2021-01-15|2202|购货|200|0", Cols(files("Voucher"), 1, 6, 13, 14, 15))
     End Sub
 
-    ''' <summary>A set kept for 2020 and 2021: its chart holds each account once a year; 2021's opening is 1001 500 debit and 2202 300 credit.</summary>
+    ''' <summary>A set kept for 2020 and 2021: its chart holds each account once a year; 2021's opening is 1001 500 debit and 2202 300 credit (2020's 1001 400).</summary>
     Private Sub MakeCjt3Set()
         MakeServerDb(mServer & "/UFTSystem.db", "create table EAP_Account(cAcc_Num text, cAcc_Name text, DsName text); insert into EAP_Account values('001','演示公司','CJT001');")
         Dim sAux = "isauxaccdepartment int, isauxaccperson int, isauxacccustomer int, isauxaccsupplier int, isauxaccinventory int, isauxaccproject int"
@@ -2853,7 +2853,8 @@ Public Class ExportTests
             "(3,'1001','现金','BCB904BB-5154-4B1F-8A46-6ECAF2BE4E12',2021,0,0,0,0,0,0),(4,'2202','应付账款','C',2021,0,0,0,0,0,0);" &
             "create table GL_Journal(idaccount int, direction text, Year int, currentperiod int, isPeriodBegin int, periodBeginAmountDr real, periodBeginAmountCr real, amountDr real, amountCr real, entryid int," &
             " idauxAccDepartment int, idauxAccPerson int, idauxAccCustomer int, idauxAccSupplier int, idauxAccInventory int, idauxAccProject int);" &
-            "insert into GL_Journal values(3,'BCB904BB-5154-4B1F-8A46-6ECAF2BE4E12',2021,1,1,500,0,0,0,null,null,null,null,null,null,null),(4,'C',2021,1,1,0,300,0,0,null,null,null,null,null,null,null);" &
+            "insert into GL_Journal values(3,'BCB904BB-5154-4B1F-8A46-6ECAF2BE4E12',2021,1,1,500,0,0,0,null,null,null,null,null,null,null),(4,'C',2021,1,1,0,300,0,0,null,null,null,null,null,null,null)," &
+            "(1,'BCB904BB-5154-4B1F-8A46-6ECAF2BE4E12',2020,1,1,400,0,0,0,null,null,null,null,null,null,null);" &
             "create table AA_Department(id int, code text, name text, idparent int, depth int, isEndNode int); create table AA_Person(id int, code text, name text);" &
             "create table AA_Partner(id int, code text, name text, partnerType text); create table AA_Inventory(id int, code text, name text); create table AA_Project(id int, code text, name text);" &
             "create table GL_Doc(id int, voucherdate text, accountingperiod int, accountingyear int, code text, attachedvouchernum int);" &
@@ -2866,5 +2867,14 @@ Public Class ExportTests
         Dim files = Export(GetType(jaldaRa.frmCJT3SQL), Nothing, mServer, "sa", "sa")
         AssertPackage(files, "演示公司/2021.dat")
         Assert.Equal("1001|500;2202|300", Cols(files("Balance"), 0, 7))
+    End Sub
+
+    <Fact>
+    Public Sub SqlServer_Cjt3PeriodBalancesTakeTheYearExported()
+        MakeCjt3Set()
+        Dim files = Export(GetType(jaldaRa.frmCJT3SQL), Nothing, mServer, "sa", "sa", bPerPeriod:=True)
+        AssertPackage(files, "演示公司/2021.dat")
+        ' Each period's opening of 1001: 2021's 500, no movement.
+        Assert.Equal({"500"}, files("Balance").Where(Function(l) l.StartsWith("1001" & vbTab)).Select(Function(l) l.Split(vbTab)(2)).Distinct())
     End Sub
 End Class

@@ -655,30 +655,30 @@ err:
             For iPeriod As Integer = BegPeriod To EndPeriod
                 If iPeriod = 1 Then
                     ' Period 1 takes its opening balance and its debits and credits from the same
-                    ' period-1 journal rows.
+                    ' period-1 journal rows of CurYear.
                     strSql = "select b.code as KMDM, 1 as period,isnull(sum(a.NCYE),0),0, isnull(sum(a.jfe),0), isnull(sum(a.dfe),0),0,0 " & _
                     "from (select a.科目代码 as KMDM,a.科目名称 as KMMC, case when a.direction='BCB904BB-5154-4B1F-8A46-6ECAF2BE4E12' then sum(a.借方余额) else SUM(a.贷方余额) end as NCYE,sum(a.jfe) as jfe,sum(a.dfe) as dfe,0 as NCSL,a.direction from " & _
                     "(select a.idaccount as ID,b.code as 科目代码,b.name as 科目名称,isnull(a.periodBeginAmountDr,0) as 借方余额,isnull(a.periodBeginAmountCr,0) as 贷方余额,isnull(a.amountDr,0) as jfe, isnull(a.amountCr,0) as dfe, a.direction from GL_Journal a " & _
-                    "right join AA_Account b on a.idaccount=b.id where a.currentperiod=1) a group by a.科目代码,a.科目名称,a.direction) a right join AA_Account b on a.KMDM like b.code+'%' and b.accountingyear=" & CurYear & " group by b.code"
+                    "right join AA_Account b on a.idaccount=b.id where a.currentperiod=1 and a.Year=" & CurYear & ") a group by a.科目代码,a.科目名称,a.direction) a right join AA_Account b on a.KMDM like b.code+'%' and b.accountingyear=" & CurYear & " group by b.code"
 
                 Else
                     ' For periods after 1, the opening balance is the year-begin balance
-                    ' (isPeriodBegin=1 rows) plus debits minus credits of all earlier periods.
+                    ' (isPeriodBegin=1 rows) plus debits minus credits of all earlier periods, of CurYear.
                     ' Debit and credit come from iPeriod alone. Begin 1000, earlier Dr 500 and Cr
                     ' 200 give 1300.
                     strSql = "select t_ncye.kmdm," + xFormat(iPeriod, iDataFormat.iString) + ",(isnull(SUM(t_ncye.ncye),0)+isnull(SUM(b.jfe),0)-"
                     strSql &= "ISNULL(sum(b.dfe),0)) as qcye,0,ISNULL(sum(c.jfe),0) as jfe,"
                     strSql &= "ISNULL(SUM(c.dfe),0) as dfe,0,0 from (select b.code as kmdm,isnull(sum(a.NCYE),0) as ncye from "
                     strSql &= "(select a.科目代码 as KMDM,a.科目名称 as KMMC, case when a.direction='BCB904BB-5154-4B1F-8A46-6ECAF2BE4E12' then sum(a.借方余额) else SUM(a.贷方余额) end as NCYE,0 as NCSL,a.direction from "
-                    strSql &= "(select a.idaccount as ID,b.code as 科目代码,b.name as 科目名称,isnull(a.periodBeginAmountDr,0) as 借方余额,isnull(a.periodBeginAmountCr,0) as 贷方余额,a.direction from GL_Journal a right join AA_Account b on a.idaccount=b.id where a.isPeriodBegin=1) a "
-                    strSql &= "group by a.科目代码,a.科目名称,a.direction) a right join AA_Account b on a.KMDM like b.code+'%' group by b.code) t_ncye left join (select b.code as KMDM, isnull(sum(a.NCYE),0) as ncye,isnull(sum(a.jfe),0) as jfe, isnull(sum(a.dfe),0) as dfe from "
+                    strSql &= "(select a.idaccount as ID,b.code as 科目代码,b.name as 科目名称,isnull(a.periodBeginAmountDr,0) as 借方余额,isnull(a.periodBeginAmountCr,0) as 贷方余额,a.direction from GL_Journal a right join AA_Account b on a.idaccount=b.id where a.isPeriodBegin=1 and a.Year=" & CurYear & ") a "
+                    strSql &= "group by a.科目代码,a.科目名称,a.direction) a right join AA_Account b on a.KMDM like b.code+'%' and b.accountingyear=" & CurYear & " group by b.code) t_ncye left join (select b.code as KMDM, isnull(sum(a.NCYE),0) as ncye,isnull(sum(a.jfe),0) as jfe, isnull(sum(a.dfe),0) as dfe from "
                     strSql &= "(select a.科目代码 as KMDM,a.科目名称 as KMMC, case when a.direction='BCB904BB-5154-4B1F-8A46-6ECAF2BE4E12' then sum(a.借方余额) else SUM(a.贷方余额) end as NCYE,sum(a.jfe) as jfe,sum(a.dfe) as dfe,0 as NCSL,a.direction from "
                     strSql += "(select a.idaccount as ID,b.code as 科目代码,b.name as 科目名称,isnull(a.periodBeginAmountDr,0) as 借方余额,isnull(a.periodBeginAmountCr,0) as 贷方余额,isnull(a.amountDr,0) as jfe, isnull(a.amountCr,0) as dfe, a.direction from GL_Journal a right join AA_Account b on a.idaccount=b.id where a.currentperiod<" + _
-                     xFormat(iPeriod, iDataFormat.iString) + ") a group by a.科目代码,a.科目名称,a.direction) a "
-                    strSql &= "right join AA_Account b on a.KMDM like b.code+'%' group by b.code) b on t_ncye.kmdm=b.KMDM left join (select b.code as KMDM, isnull(sum(a.jfe),0) as jfe, isnull(sum(a.dfe),0) as dfe from (select a.科目代码 as KMDM,a.科目名称 as KMMC, case when a.direction='BCB904BB-5154-4B1F-8A46-6ECAF2BE4E12' then sum(a.借方余额) else SUM(a.贷方余额) end as NCYE,sum(a.jfe) as jfe,sum(a.dfe) as dfe,0 as NCSL,a.direction from "
+                     xFormat(iPeriod, iDataFormat.iString) + " and a.Year=" & CurYear & ") a group by a.科目代码,a.科目名称,a.direction) a "
+                    strSql &= "right join AA_Account b on a.KMDM like b.code+'%' and b.accountingyear=" & CurYear & " group by b.code) b on t_ncye.kmdm=b.KMDM left join (select b.code as KMDM, isnull(sum(a.jfe),0) as jfe, isnull(sum(a.dfe),0) as dfe from (select a.科目代码 as KMDM,a.科目名称 as KMMC, case when a.direction='BCB904BB-5154-4B1F-8A46-6ECAF2BE4E12' then sum(a.借方余额) else SUM(a.贷方余额) end as NCYE,sum(a.jfe) as jfe,sum(a.dfe) as dfe,0 as NCSL,a.direction from "
                     strSql += "(select a.idaccount as ID,b.code as 科目代码,b.name as 科目名称,isnull(a.periodBeginAmountDr,0) as 借方余额,isnull(a.periodBeginAmountCr,0) as 贷方余额,isnull(a.amountDr,0) as jfe, isnull(a.amountCr,0) as dfe, a.direction from GL_Journal a right join AA_Account b on a.idaccount=b.id where a.currentperiod=" + _
-                    xFormat(iPeriod, iDataFormat.iString) + ") a group by a.科目代码,a.科目名称,a.direction) a "
-                    strSql &= "right join AA_Account b on a.KMDM like b.code+'%' group by b.code) c"
+                    xFormat(iPeriod, iDataFormat.iString) + " and a.Year=" & CurYear & ") a group by a.科目代码,a.科目名称,a.direction) a "
+                    strSql &= "right join AA_Account b on a.KMDM like b.code+'%' and b.accountingyear=" & CurYear & " group by b.code) c"
                     strSql &= " on b.KMDM=c.KMDM"
                     strSql &= " group by t_ncye.kmdm"
                 End If
