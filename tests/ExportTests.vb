@@ -2697,31 +2697,34 @@ Public Class ExportTests
         Assert.Equal("1001|1|D1;2202|0|", Cols(files("Account"), 0, 4, 5))
     End Sub
 
+    ''' <summary>An NC20 database sDb: company 01 (C1) with book sBook of year sYear and account sCode sName.</summary>
+    Private Sub MakeNc20Db(sDb As String, sBook As String, sYear As String, sCode As String, sName As String)
+        MakeServerDb(mServer & "/" & sDb & ".db",
+            "create table bd_corp(unitcode text, unitname text, pk_corp text, fathercorp text, ishasaccount text, dr int); insert into bd_corp values('01','甲公司','C1','','Y',0);" &
+            "create table bd_glorg(pk_glorg text, pk_entityorg text); insert into bd_glorg values('O1','C1');" &
+            "create table bd_glbook(pk_glbook text, pk_main_currtype text, pk_accperiodscheme text, pk_subjscheme text); insert into bd_glbook values('B1','','','');" &
+            "create table bd_glorgbook(glorgbookcode text, glorgbookname text, pk_glorgbook text, pk_startaccperiod text, pk_glorg text, pk_glbook text, dr int, isstartuse text);" &
+            "insert into bd_glorgbook values('01','" & sBook & "','G1','" & sYear & "','O1','B1',0,'Y');" &
+            "create table bd_accperiod(periodyear text, dr int); insert into bd_accperiod values('" & sYear & "',0);" &
+            "create table bd_accperiodmonth(month text, dr int); insert into bd_accperiodmonth values('01',0);" &
+            "create table bd_cubasdoc(custcode text, custname text, pk_corp text, dr int);" &
+            "create table bd_subjtype(pk_subjtype text, typeindex int); insert into bd_subjtype values('T1',1);" &
+            "create table bd_subjass(pk_bdinfo text, pk_accsubj text); create table bd_bdinfo(pk_bdinfo text, TABLEPKNAME text);" &
+            "create table bd_accsubj(pk_accsubj text, PK_CORP text, subjcode text, subjname text, balanorient int, pk_subjtype text, dr int);" &
+            "insert into bd_accsubj values('S1','C1','" & sCode & "','" & sName & "',1,'T1',0);" &
+            "create table gl_balance(pk_corp text, pk_accsubj text, year text, period text, localdebitamount real, localcreditamount real, debitquantity real, creditquantity real, assid text, dr int);" &
+            "create table gl_freevalue(freevalueid text, checktype text, valuecode text, dr int);" &
+            "create table bd_voucherType(pk_vouchertype text, vouchtypename text);" &
+            "create table gl_voucher(pk_voucher text, pk_corp text, year text, period text, prepareddate text, pk_vouchertype text, no int, attachment int, voucherkind int, DISCARDFLAG text, dr int);" &
+            "create table gl_detail(pk_detail text, pk_voucher text, pk_accsubj text, assid text, explanation text, localdebitamount real, localcreditamount real, debitquantity real, creditquantity real, dr int);")
+    End Sub
+
     <Fact>
     Public Sub SqlServer_Nc20ExportsTheCheckedBooksDatabase()
         ' Two databases with a book each, of the same keys; the second is loaded last, the first's book is checked.
         MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
-        For Each s In {"NCA|甲账簿|1001|现金", "NCB|乙账簿|1002|银行存款"}
-            Dim v = s.Split("|"c)
-            MakeServerDb(mServer & "/" & v(0) & ".db",
-                "create table bd_corp(unitcode text, unitname text, pk_corp text, fathercorp text, ishasaccount text, dr int); insert into bd_corp values('01','甲公司','C1','','Y',0);" &
-                "create table bd_glorg(pk_glorg text, pk_entityorg text); insert into bd_glorg values('O1','C1');" &
-                "create table bd_glbook(pk_glbook text, pk_main_currtype text, pk_accperiodscheme text, pk_subjscheme text); insert into bd_glbook values('B1','','','');" &
-                "create table bd_glorgbook(glorgbookcode text, glorgbookname text, pk_glorgbook text, pk_startaccperiod text, pk_glorg text, pk_glbook text, dr int, isstartuse text);" &
-                "insert into bd_glorgbook values('01','" & v(1) & "','G1','2020','O1','B1',0,'Y');" &
-                "create table bd_accperiod(periodyear text, dr int); insert into bd_accperiod values('2020',0);" &
-                "create table bd_accperiodmonth(month text, dr int); insert into bd_accperiodmonth values('01',0);" &
-                "create table bd_cubasdoc(custcode text, custname text, pk_corp text, dr int);" &
-                "create table bd_subjtype(pk_subjtype text, typeindex int); insert into bd_subjtype values('T1',1);" &
-                "create table bd_subjass(pk_bdinfo text, pk_accsubj text); create table bd_bdinfo(pk_bdinfo text, TABLEPKNAME text);" &
-                "create table bd_accsubj(pk_accsubj text, PK_CORP text, subjcode text, subjname text, balanorient int, pk_subjtype text, dr int);" &
-                "insert into bd_accsubj values('S1','C1','" & v(2) & "','" & v(3) & "',1,'T1',0);" &
-                "create table gl_balance(pk_corp text, pk_accsubj text, year text, period text, localdebitamount real, localcreditamount real, debitquantity real, creditquantity real, assid text, dr int);" &
-                "create table gl_freevalue(freevalueid text, checktype text, valuecode text, dr int);" &
-                "create table bd_voucherType(pk_vouchertype text, vouchtypename text);" &
-                "create table gl_voucher(pk_voucher text, pk_corp text, year text, period text, prepareddate text, pk_vouchertype text, no int, attachment int, voucherkind int, DISCARDFLAG text, dr int);" &
-                "create table gl_detail(pk_detail text, pk_voucher text, pk_accsubj text, assid text, explanation text, localdebitamount real, localcreditamount real, debitquantity real, creditquantity real, dr int);")
-        Next
+        MakeNc20Db("NCA", "甲账簿", "2020", "1001", "现金")
+        MakeNc20Db("NCB", "乙账簿", "2020", "1002", "银行存款")
         Dim files = Export(GetType(jaldaRa.frmNC20), "tsItemSQL Server", mServer, "sa", "sa")
         AssertPackage(files, "甲账簿/2020.dat")
         Assert.Equal("1001|现金", Cols(files("Account"), 0, 1))
@@ -2758,27 +2761,8 @@ Public Class ExportTests
     Public Sub SqlServer_Nc20ListsTheYearsOfTheSelectedBooksDatabase()
         ' Two databases with a book each, of other years; the second is loaded last, the first's book is selected and checked.
         MakeServerDb(mServer & "/master.db", "create table spt_values(name text);")
-        For Each s In {"NCA|甲账簿|2019", "NCB|乙账簿|2020"}
-            Dim v = s.Split("|"c)
-            MakeServerDb(mServer & "/" & v(0) & ".db",
-                "create table bd_corp(unitcode text, unitname text, pk_corp text, fathercorp text, ishasaccount text, dr int); insert into bd_corp values('01','甲公司','C1','','Y',0);" &
-                "create table bd_glorg(pk_glorg text, pk_entityorg text); insert into bd_glorg values('O1','C1');" &
-                "create table bd_glbook(pk_glbook text, pk_main_currtype text, pk_accperiodscheme text, pk_subjscheme text); insert into bd_glbook values('B1','','','');" &
-                "create table bd_glorgbook(glorgbookcode text, glorgbookname text, pk_glorgbook text, pk_startaccperiod text, pk_glorg text, pk_glbook text, dr int, isstartuse text);" &
-                "insert into bd_glorgbook values('01','" & v(1) & "','G1','" & v(2) & "','O1','B1',0,'Y');" &
-                "create table bd_accperiod(periodyear text, dr int); insert into bd_accperiod values('" & v(2) & "',0);" &
-                "create table bd_accperiodmonth(month text, dr int); insert into bd_accperiodmonth values('01',0);" &
-                "create table bd_cubasdoc(custcode text, custname text, pk_corp text, dr int);" &
-                "create table bd_subjtype(pk_subjtype text, typeindex int); insert into bd_subjtype values('T1',1);" &
-                "create table bd_subjass(pk_bdinfo text, pk_accsubj text); create table bd_bdinfo(pk_bdinfo text, TABLEPKNAME text);" &
-                "create table bd_accsubj(pk_accsubj text, PK_CORP text, subjcode text, subjname text, balanorient int, pk_subjtype text, dr int);" &
-                "insert into bd_accsubj values('S1','C1','1001','现金',1,'T1',0);" &
-                "create table gl_balance(pk_corp text, pk_accsubj text, year text, period text, localdebitamount real, localcreditamount real, debitquantity real, creditquantity real, assid text, dr int);" &
-                "create table gl_freevalue(freevalueid text, checktype text, valuecode text, dr int);" &
-                "create table bd_voucherType(pk_vouchertype text, vouchtypename text);" &
-                "create table gl_voucher(pk_voucher text, pk_corp text, year text, period text, prepareddate text, pk_vouchertype text, no int, attachment int, voucherkind int, DISCARDFLAG text, dr int);" &
-                "create table gl_detail(pk_detail text, pk_voucher text, pk_accsubj text, assid text, explanation text, localdebitamount real, localcreditamount real, debitquantity real, creditquantity real, dr int);")
-        Next
+        MakeNc20Db("NCA", "甲账簿", "2019", "1001", "现金")
+        MakeNc20Db("NCB", "乙账簿", "2020", "1001", "现金")
         Dim files = Export(GetType(jaldaRa.frmNC20), "tsItemSQL Server", mServer, "sa", "sa")
         AssertPackage(files, "甲账簿/2019.dat")
     End Sub
